@@ -1,0 +1,3 @@
+namespace CrystalImportBridge_4_8
+{
+}

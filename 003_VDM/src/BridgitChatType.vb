@@ -1,0 +1,12 @@
+''' <summary>
+''' Values run from zero in declared order, so inserting one renumbers those after it.
+''' </summary>
+Public Enum BridgitChatType
+    Bridgit
+    ReportBuilder
+    FRViewer
+    VizViewer
+    FRDesigner
+    VizDesigner
+    Analysis
+End Enum

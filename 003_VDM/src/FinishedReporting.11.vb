@@ -1,0 +1,156 @@
+Option Compare Text
+
+Imports System.ComponentModel
+Imports System.Data.Common
+Imports System.Data.SqlClient
+Imports System.Runtime.CompilerServices
+Imports System.Runtime.InteropServices
+Imports System.Text.Json
+Imports System.Text.Json.Serialization
+Imports DevExpress.AIIntegration
+Imports DevExpress.AIIntegration.Blazor.Chat
+Imports DevExpress.AIIntegration.WinForms.Chat
+Imports DevExpress.Data
+Imports DevExpress.DataAccess.Sql
+Imports DevExpress.DataAccess.UI.Wizard
+Imports DevExpress.Utils
+Imports DevExpress.XtraCharts
+Imports DevExpress.XtraEditors
+Imports DevExpress.XtraEditors.TextEditController
+Imports DevExpress.XtraReports
+Imports DevExpress.XtraReports.Parameters
+Imports DevExpress.XtraReports.UI
+
+Partial Public Class FinishedReporting
+    Inherits DevExpress.XtraBars.Ribbon.RibbonForm
+    Implements IFinishedReportDesignerBridgitHost
+    Implements IFinishedReportDesignerAsyncContextHost
+
+
+    ''' <summary>
+    ''' Captures the context on the UI thread, builds the snapshot off it, then re-checks on the UI
+    ''' thread that the same conversation is still current. Returns Nothing when no context can be
+    ''' captured.
+    ''' </summary>
+    Public Async Function PrepareFinishedReportDesignerContextAsync(capabilities As IEnumerable(Of String), includeData As Boolean) As Task(Of FinishedReportDesignerSnapshot) Implements IFinishedReportDesignerBridgitHost.PrepareFinishedReportDesignerContextAsync
+        Dim context = Await OnFinishedDesignerUiAsync(Function() _
+            CaptureFinishedDesignerContext(capabilities)).ConfigureAwait(False)
+        If context Is Nothing Then Return Nothing
+        ' Built on the thread pool so a large snapshot does not block the designer UI.
+        Dim snapshot = Await Task.Run(Function() _
+            BuildFinishedDesignerSnapshot(context, includeData)).ConfigureAwait(False)
+        ' Released before the staleness check, so it is freed even when the snapshot is then
+        ' discarded.
+        If context.Filtered IsNot Nothing Then
+            context.Filtered.Dispose()
+        End If
+        Dim stillCurrent = Await OnFinishedDesignerUiAsync(Function() _
+            FinishedDesignerContextIsStillCurrent(context)).ConfigureAwait(False)
+        ' A stale snapshot is never returned; callers see a cancellation instead.
+        If Not stillCurrent Then
+            Throw New OperationCanceledException("The Designer conversation changed during context preparation.")
+        End If
+        Return snapshot
+    End Function
+
+    Public Async Function GenerateFinishedReportDesignCandidateAsync(contract As FinishedReportDesignerAssistantContract,
+                                                                     cancellationToken As Threading.CancellationToken,
+                                                                     shouldDeliverResult As Func(Of Boolean)) As Task(Of FinishedReportDesignerApplyResult) Implements IFinishedReportDesignerBridgitHost.GenerateFinishedReportDesignCandidateAsync
+        ' A blank stage falls back to a generic label for the progress text.
+        Dim stageDetail = If(String.IsNullOrWhiteSpace(contract.stage), "Your requested report changes", contract.stage)
+        Dim progressDetail = DesignerChainedChatClient.ProgressDetail(stageDetail)
+        Await PublishFinishedDesignerProgressAsync(If(
+            contract.responseKind = "undo_last",
+            "Bridgit is preparing the previous report design...",
+            $"Bridgit is building a draft with {contract.operations.Count} planned changes: " & progressDetail), shouldDeliverResult).ConfigureAwait(False)
+
+        ' Candidate generation touches the designer, so it runs on the UI thread.
+        Dim candidate = Await OnFinishedDesignerUiAsync(Function() _
+            GenerateFinishedDesignerCandidate(contract, cancellationToken, shouldDeliverResult)).ConfigureAwait(False)
+        ' No report means there is nothing to render; the result is passed through as is.
+        If candidate.Report Is Nothing Then Return candidate.Result
+        Try
+            Await PublishFinishedDesignerProgressAsync(
+                "Bridgit is rendering the draft and checking its layout, totals, and chart values: " & progressDetail,
+                shouldDeliverResult).ConfigureAwait(False)
+            candidate.Result = Await RenderFinishedDesignerCandidateAsync(candidate.Report, cancellationToken, contract.designBrief).ConfigureAwait(False)
+            Return Await OnFinishedDesignerUiAsync(Function() candidate.Result).ConfigureAwait(False)
+        Catch ex As OperationCanceledException
+            candidate.Report.Dispose()
+            Throw
+        Catch ex As Exception
+            candidate.Report.Dispose()
+            Return New FinishedReportDesignerApplyResult() With {.ErrorMessage = ex.Message}
+        End Try
+    End Function
+
+    Public Async Function PublishFinishedDesignerResultAsync(contract As FinishedReportDesignerAssistantContract, result As FinishedReportDesignerApplyResult) As Task
+        ' The outer await gets the Task created on the UI thread; the inner await waits for that
+        ' publish to finish.
+        Await (Await OnFinishedDesignerUiAsync(Of Task)(Function() PublishFinishedDesignerResult(contract, result)).ConfigureAwait(False)).ConfigureAwait(False)
+    End Function
+
+    Public Async Sub AttachStandaloneFinishedReportDesignerChat(chat As AIChatControl, seedOnAttach As Boolean)
+        ' Voice transfer is always enabled through this entry point, since it passes False for
+        ' enableVoice.
+        Await Me.AttachStandaloneFinishedReportDesignerChatAsync(chat, seedOnAttach, False)
+    End Sub
+
+    Private Async Function AttachStandaloneFinishedReportDesignerChatAsync(chat As AIChatControl, seedOnAttach As Boolean, enableVoice As Boolean) As Task
+        Dim candidateChat = chat
+        If candidateChat Is Nothing OrElse IsDisposed OrElse Disposing Then Return
+        ' Called off the UI thread, the attach is re-posted to the UI thread and this call returns
+        ' at once.
+        If InvokeRequired Then
+            BeginInvoke(Sub()
+                            DispatchFinishedDesignerUiAsync(
+                                Function()
+                                    Return Me.AttachStandaloneFinishedReportDesignerChatAsync(candidateChat, seedOnAttach, False)
+                                End Function)
+                        End Sub)
+            Return
+        End If
+        ' Checked again after every await, because another chat context may have become active
+        ' meanwhile.
+        If Not My.Forms.BridgeIt_Form.IsStandaloneContextActive(candidateChat, BridgitChatType.FRDesigner, Me) Then Return
+        designerAiChat = candidateChat
+        designerAiChat.UseStreaming = If(VDMSettings.Bridgit_Streaming, DefaultBoolean.True, DefaultBoolean.False)
+        BridgitChatFileUploadSettings.ApplyToFinishedReportDesignerChat(designerAiChat)
+        ' Captured once so the tag, the settings registry and the seeding all use the same id.
+        Dim attachedChatId = designerChatId
+        Dim settings = BuildFinishedReportDesignerChatSettings()
+        designerAiChat.Tag = attachedChatId
+        ChatSettingsRegistry.Upsert(attachedChatId, settings)
+        designerAttachmentId = Guid.NewGuid().ToString("N")
+        FinishedReportDesignerBridgitRegistry.Register(attachedChatId, Me)
+        Dim restoredPrior = My.Forms.BridgeIt_Form.TryRestoreStandaloneContextMessages(candidateChat, BridgitChatType.FRDesigner, Me, Nothing)
+        ' Failures while attaching, setting the chip or focusing are swallowed, so seeding below
+        ' still runs.
+        Try
+            Await designerAiChat.AttachAsync()
+            If Not My.Forms.BridgeIt_Form.IsStandaloneContextActive(candidateChat, BridgitChatType.FRDesigner, Me) Then Return
+            Await designerAiChat.SetViewerVoiceComposerOptionsAsync(True, True)
+            ' The Designer bridgit conversation identifies itself with a header chip.
+            If Not My.Forms.BridgeIt_Form.IsStandaloneContextActive(candidateChat, BridgitChatType.FRDesigner, Me) Then Return
+            Await designerAiChat.SetStandaloneContextChipAsync("Finished Reports Designer")
+            If Not My.Forms.BridgeIt_Form.IsStandaloneContextActive(candidateChat, BridgitChatType.FRDesigner, Me) Then Return
+            Await designerAiChat.FocusComposerAsync()
+        Catch
+        End Try
+        If Not My.Forms.BridgeIt_Form.IsStandaloneContextActive(candidateChat, BridgitChatType.FRDesigner, Me) Then Return
+        ' Restored messages count as initialized and are not reseeded; otherwise the chat is
+        ' cleared and seeded on request or on first attach.
+        If restoredPrior Then
+            designerChatInitialized = True
+        ElseIf seedOnAttach OrElse Not designerChatInitialized Then
+            designerAiChat.LoadMessages(Array.Empty(Of BlazorChatMessage)())
+            designerChatInitialized = True
+            SeedFinishedReportDesignerChat(attachedChatId, settings, enableVoice)
+        End If
+        If Not enableVoice Then
+            Await AiChatWebViewEnhancements.TransferActiveVoiceToDesignerAsync(candidateChat, attachedChatId)
+        End If
+    End Function
+
+
+End Class

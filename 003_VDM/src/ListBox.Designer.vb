@@ -1,0 +1,37 @@
+<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
+Partial Class ListBox
+    Inherits DevExpress.XtraEditors.XtraScrollableControl
+
+    'UserControl overrides dispose to clean up the component list.
+    <System.Diagnostics.DebuggerNonUserCode()> _
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        Try
+            If disposing AndAlso components IsNot Nothing Then
+                components.Dispose()
+            End If
+        Finally
+            MyBase.Dispose(disposing)
+        End Try
+    End Sub
+
+    'Required by the Windows Form Designer
+    Private components As System.ComponentModel.IContainer
+
+    'NOTE: The following procedure is required by the Windows Form Designer
+    'It can be modified using the Windows Form Designer.  
+    'Do not modify it using the code editor.
+    <System.Diagnostics.DebuggerStepThrough()> _
+    Private Sub InitializeComponent()
+        Me.SuspendLayout()
+        '
+        'ListBox
+        '
+        Me.AutoScroll = True
+        Me.AutoScrollMargin = New System.Drawing.Size(5, 1)
+        Me.BackColor = System.Drawing.Color.Transparent
+        Me.Name = "ListBox"
+        Me.Size = New System.Drawing.Size(89, 150)
+        Me.ResumeLayout(False)
+
+    End Sub
+End Class

@@ -1,0 +1,63 @@
+Partial Class LogonWizard
+    Inherits DevExpress.XtraEditors.XtraForm
+
+    Friend WithEvents LabelControl23 As DevExpress.XtraEditors.LabelControl
+    Friend WithEvents txtDatabaseAccess As DevExpress.XtraEditors.TextEdit
+    Friend WithEvents btnOpenAccessDatabase As DevExpress.XtraEditors.SimpleButton
+    Friend WithEvents OpenFileDialog1 As OpenFileDialog
+    Friend WithEvents LabelControl24 As DevExpress.XtraEditors.LabelControl
+    Friend WithEvents btnDownloadAccessDatabaseEngine As DevExpress.XtraEditors.SimpleButton
+    Friend WithEvents btnTestConnectionSQLOracleCache As DevExpress.XtraEditors.SimpleButton
+    Friend WithEvents btnTestConnectionODBC As DevExpress.XtraEditors.SimpleButton
+    Friend WithEvents btnTestConnectionSelectPlatform As DevExpress.XtraEditors.SimpleButton
+    Friend WithEvents btnTestConnectionOLEDB As DevExpress.XtraEditors.SimpleButton
+    Friend WithEvents btnTestConnectionAccess As DevExpress.XtraEditors.SimpleButton
+    Friend WithEvents WizardPageADO As DevExpress.XtraWizard.WizardPage
+    Friend WithEvents btnTestConnectionADO As DevExpress.XtraEditors.SimpleButton
+    Friend WithEvents btnRefreshListADO As DevExpress.XtraEditors.SimpleButton
+    Friend WithEvents btnNewDSNAdo As DevExpress.XtraEditors.SimpleButton
+    Friend WithEvents txtPasswordADO As DevExpress.XtraEditors.TextEdit
+    Friend WithEvents LabelControl25 As DevExpress.XtraEditors.LabelControl
+    Friend WithEvents LabelControl26 As DevExpress.XtraEditors.LabelControl
+    Friend WithEvents txtUsernameADO As DevExpress.XtraEditors.TextEdit
+    Friend WithEvents LabelControl27 As DevExpress.XtraEditors.LabelControl
+    Friend WithEvents cmbDSNAdo As DevExpress.XtraEditors.ComboBoxEdit
+    Friend WithEvents LblAdditionalProfiles As DevExpress.XtraEditors.LabelControl
+    Friend WithEvents CmbAdditionalProfiles As DevExpress.XtraEditors.CheckedComboBoxEdit
+    Friend WithEvents LblSelectedSchemas As DevExpress.XtraEditors.LabelControl
+    Friend WithEvents CmbSchemas As DevExpress.XtraEditors.CheckedComboBoxEdit
+    Friend WithEvents WizardPageRevQ As DevExpress.XtraWizard.WizardPage
+    Friend WithEvents TxtRevQOrganization As DevExpress.XtraEditors.TextEdit
+    Friend WithEvents LabelControl30 As DevExpress.XtraEditors.LabelControl
+    Friend WithEvents BtnTestRevQ As DevExpress.XtraEditors.SimpleButton
+    Friend WithEvents TxtRevQPassword As DevExpress.XtraEditors.TextEdit
+    Friend WithEvents LabelControl28 As DevExpress.XtraEditors.LabelControl
+    Friend WithEvents LabelControl29 As DevExpress.XtraEditors.LabelControl
+    Friend WithEvents TxtRevQUsername As DevExpress.XtraEditors.TextEdit
+    Friend WithEvents LabelControl31 As DevExpress.XtraEditors.LabelControl
+    Friend WithEvents TxtRevQServer As DevExpress.XtraEditors.TextEdit
+    Friend WithEvents WizardPageDeepSee As DevExpress.XtraWizard.WizardPage
+    Friend WithEvents TxtDeepSeeServer As DevExpress.XtraEditors.TextEdit
+    Friend WithEvents lblDeepSeeServer As DevExpress.XtraEditors.LabelControl
+    Friend WithEvents BtnDeepSeeTestConnection As DevExpress.XtraEditors.SimpleButton
+    Friend WithEvents TxtDeepSeePassword As DevExpress.XtraEditors.TextEdit
+    Friend WithEvents LabelControl32 As DevExpress.XtraEditors.LabelControl
+    Friend WithEvents LabelControl33 As DevExpress.XtraEditors.LabelControl
+    Friend WithEvents TxtDeepSeeUserName As DevExpress.XtraEditors.TextEdit
+    Friend WithEvents ChkSSLTLS As DevExpress.XtraEditors.CheckEdit
+    Friend WithEvents WizardPageACE As DevExpress.XtraWizard.WizardPage
+    Friend WithEvents LabelControl34 As DevExpress.XtraEditors.LabelControl
+    Friend WithEvents TxtACEServer As DevExpress.XtraEditors.TextEdit
+    Friend WithEvents TxtACECustomerID As DevExpress.XtraEditors.TextEdit
+    Friend WithEvents LabelControl35 As DevExpress.XtraEditors.LabelControl
+    Friend WithEvents BtnACETestConnection As DevExpress.XtraEditors.SimpleButton
+    Friend WithEvents LabelControl37 As DevExpress.XtraEditors.LabelControl
+    Friend WithEvents TxtACEAPIKey As DevExpress.XtraEditors.TextEdit
+    Friend WithEvents TxtACEReportName As DevExpress.XtraEditors.TextEdit
+    Friend WithEvents LabelControl36 As DevExpress.XtraEditors.LabelControl
+    Friend WithEvents TxtParameter As DevExpress.XtraEditors.TextEdit
+    Friend WithEvents LabelControl38 As DevExpress.XtraEditors.LabelControl
+    Friend WithEvents BtnResolveHostIP As DevExpress.XtraEditors.SimpleButton
+    Friend WithEvents WizardPageQuaneVo As DevExpress.XtraWizard.WizardPage
+
+End Class

@@ -1,0 +1,15 @@
+Friend Enum ReportBuilderExampleRenderMode
+    GuidanceCompact
+    DirectReuseFull
+End Enum
+
+''' <summary>
+''' None is the zero default; Invalid and Ambiguous tell failed selections apart from no selection.
+''' </summary>
+Friend Enum SavedExampleVisibleSelectionKind
+    None
+    Category
+    Example
+    Invalid
+    Ambiguous
+End Enum

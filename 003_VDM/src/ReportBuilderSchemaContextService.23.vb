@@ -1,0 +1,243 @@
+Imports System.Threading
+Imports System.Threading.Tasks
+
+Partial Friend NotInheritable Class ReportBuilderSchemaContextService
+
+    Partial Private NotInheritable Class SchemaSelectionDecision
+        Private _SourcePhrase As String
+
+        Public Property SourcePhrase As String
+            Get
+                Return _SourcePhrase
+            End Get
+            Set(value As String)
+                _SourcePhrase = value
+            End Set
+        End Property
+    End Class
+
+    Private NotInheritable Class SchemaJoinEdge
+        Public Property FromTable As String = ""
+        Public Property FromColumn As String = ""
+        Public Property ToTable As String = ""
+        Public Property ToColumn As String = ""
+        Public Property Source As String = ""
+        Public Property Confidence As Integer
+    End Class
+
+    Private NotInheritable Class KnowledgeSqlSource
+        Public Property Sql As String = ""
+        Public Property PatternSignature As String = ""
+        Public Property Score As Integer
+        Public Property SourcePriority As Integer
+    End Class
+
+    Private NotInheritable Class SchemaContextBudget
+        Public Property ProfileName As String = "focused"
+        Public Property TableLimit As Integer
+        Public Property ColumnLimitPerTable As Integer
+        Public Property TotalColumnLimit As Integer
+        Public Property PromptTargetCharacters As Integer
+    End Class
+
+    Private NotInheritable Class ProviderTableMetadata
+        Public Property ObjectType As String = ""
+        Public Property Description As String = ""
+    End Class
+
+    Private NotInheritable Class ProviderIndexColumnMetadata
+        Public Property IsUnique As Boolean?
+        ''' <summary>
+        ''' Index names are compared case-insensitively, so names differing only in case count as
+        ''' one.
+        ''' </summary>
+        Public Property IndexNames As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+    End Class
+
+    Private NotInheritable Class SelectedSharedKeyGroup
+        Public Property ColumnName As String = ""
+        Public Property Tables As New List(Of String)()
+        Public Property Members As New List(Of String)()
+        Public Property TableCount As Integer
+        Public Property HasPrimaryKey As Boolean
+    End Class
+
+    Private Async Function LoadCatalogForConnectionAsync(
+        connectionString As String,
+        cancellationToken As CancellationToken,
+        forceRefresh As Boolean,
+        progress As IProgress(Of KnowledgeSchemaRefreshProgress)
+    ) As Task(Of ReportBuilderSchemaCatalog)
+        ' The cache-hit and shared-load flags are dropped here; only the catalog reaches the
+        ' caller.
+        Dim loadOutcome = Await BuildCatalogLoadAsync(connectionString, cancellationToken, forceRefresh, progress).ConfigureAwait(False)
+        Return loadOutcome.Catalog
+    End Function
+
+    Private Async Function BuildCatalogLoadAsync(
+        connectionString As String,
+        cancellationToken As CancellationToken,
+        forceRefresh As Boolean,
+        progress As IProgress(Of KnowledgeSchemaRefreshProgress)
+    ) As Task(Of CatalogLoadResult)
+
+        cancellationToken.ThrowIfCancellationRequested()
+
+        If String.IsNullOrWhiteSpace(connectionString) Then
+            Return New CatalogLoadResult()
+        End If
+
+        Dim dependencies = ReportBuilderPipelineDependencyScope.Current
+        ' A custom provider is used only when it is not the default provider type. If it returns
+        ' no tables, loading falls through to the profile-based path.
+        If dependencies?.SchemaCatalogProvider IsNot Nothing AndAlso Not TypeOf dependencies.SchemaCatalogProvider Is ReportBuilderSchemaCatalogProvider Then
+            Dim customCatalog = Await dependencies.SchemaCatalogProvider.LoadCatalogAsync(
+                connectionString,
+                cancellationToken,
+                forceRefresh
+            ).ConfigureAwait(False)
+
+            If customCatalog IsNot Nothing AndAlso customCatalog.Tables IsNot Nothing AndAlso customCatalog.Tables.Count > 0 Then
+                ApplyResolvedProviderInfo(connectionString, customCatalog)
+                Return New CatalogLoadResult() With {
+                    .Catalog = customCatalog,
+                    .CacheHit = False
+                }
+            End If
+        End If
+
+        Dim knowledgeStore = New ConnectionKnowledgeStore(connectionString)
+
+        Dim selectedProfile = knowledgeStore.LoadProfile()
+
+        If selectedProfile Is Nothing Then
+            Return New CatalogLoadResult()
+        End If
+
+        ' Catalog refresh needs both:
+        ' - the concrete discovery query to run, and
+        ' - the exact connection that query will run against.
+        Dim schemaQuery = If(selectedProfile.SchemaDiscoveryQuery, "").Trim()
+
+        If String.IsNullOrWhiteSpace(schemaQuery) Then
+            Return New CatalogLoadResult()
+        End If
+
+        ' The key includes the discovery query, so changing the profile's query never reuses a
+        ' catalog built from the old one.
+        Dim cacheKey = BuildCatalogCacheKey(connectionString, schemaQuery)
+
+        Dim cachedEntry As CachedCatalogEntry = Nothing
+
+        If Not forceRefresh AndAlso CatalogCache.TryGetValue(cacheKey, cachedEntry) AndAlso
+           cachedEntry IsNot Nothing AndAlso
+           cachedEntry.Catalog IsNot Nothing Then
+
+            ' Provider info is reapplied even on a cache hit, because it is derived from the
+            ' current connection string.
+            ApplyResolvedProviderInfo(connectionString, cachedEntry.Catalog)
+
+            Return New CatalogLoadResult() With {
+                .Catalog = cachedEntry.Catalog,
+                .CacheHit = True
+            }
+        End If
+
+        ' On a normal cache miss, the catalog is loaded on the calling thread and is not shared
+        ' with other callers. If the store has no tables, an empty result is returned rather than
+        ' forcing a reload.
+        If Not forceRefresh Then
+            Dim loadedCatalog = knowledgeStore.LoadSchemaCatalog(schemaQuery)
+            If loadedCatalog IsNot Nothing AndAlso loadedCatalog.Tables IsNot Nothing AndAlso loadedCatalog.Tables.Count > 0 Then
+                ApplyResolvedProviderInfo(connectionString, loadedCatalog)
+                CatalogCache(cacheKey) = New CachedCatalogEntry() With {
+                    .Catalog = loadedCatalog
+                }
+                Return New CatalogLoadResult() With {
+                    .Catalog = loadedCatalog,
+                    .CacheHit = False
+                }
+            End If
+
+            Return New CatalogLoadResult()
+        End If
+
+        ' A forced refresh drops the cached catalog before reloading. If the reload returns no
+        ' tables, the key is left with no cached catalog.
+        If cachedEntry IsNot Nothing Then
+            Dim removedEntry As CachedCatalogEntry = Nothing
+            CatalogCache.TryRemove(cacheKey, removedEntry)
+        End If
+
+        Dim loadFactory As Func(Of Task(Of ReportBuilderSchemaCatalog)) =
+            Async Function()
+                Dim refreshedCatalog = Await Task.Run(Function() knowledgeStore.LoadSchemaCatalog(schemaQuery)).ConfigureAwait(False)
+
+                ' A missing or table-less result is returned as Nothing and not cached, so a
+                ' failed discovery never replaces good data.
+                If refreshedCatalog Is Nothing OrElse refreshedCatalog.Tables Is Nothing OrElse refreshedCatalog.Tables.Count = 0 Then
+                    Return Nothing
+                End If
+
+                ApplyResolvedProviderInfo(connectionString, refreshedCatalog)
+                CatalogCache(cacheKey) = New CachedCatalogEntry() With {
+                    .Catalog = refreshedCatalog
+                }
+
+                Return refreshedCatalog
+            End Function
+
+        Dim lazyLoad = New Lazy(Of Task(Of ReportBuilderSchemaCatalog))(
+            loadFactory,
+            LazyThreadSafetyMode.ExecutionAndPublication
+        )
+
+        ' GetOrAdd lets concurrent forced refreshes for one key share a single load.
+        ' ExecutionAndPublication makes the winning Lazy run its factory only once. If another
+        ' caller's load was already registered, this Lazy is discarded unused.
+        Dim sharedLoad = CatalogLoads.GetOrAdd(cacheKey, lazyLoad)
+        Dim isSharedInFlight = Not ReferenceEquals(sharedLoad, lazyLoad)
+
+        Try
+            ' The shared load never sees this token, so cancelling stops only this caller's wait.
+            ' A catalog that finishes loading is still cached for later callers.
+            Dim catalog = Await sharedLoad.Value.ConfigureAwait(False)
+            cancellationToken.ThrowIfCancellationRequested()
+
+            Return New CatalogLoadResult() With {
+                .Catalog = catalog,
+                .SharedInFlight = isSharedInFlight
+            }
+        Finally
+            Dim removedLoad As Lazy(Of Task(Of ReportBuilderSchemaCatalog)) = Nothing
+            ' Each caller removes the key once its wait ends, so the next forced refresh starts a
+            ' fresh load instead of reusing a finished task.
+            CatalogLoads.TryRemove(cacheKey, removedLoad)
+        End Try
+    End Function
+
+    Private Shared Async Function LoadCatalogFromSourceAsync(
+        connectionString As String,
+        schemaQuery As String,
+        cancellationToken As CancellationToken,
+        progress As IProgress(Of KnowledgeSchemaRefreshProgress)
+    ) As Task(Of ReportBuilderSchemaCatalog)
+
+        ' A null or blank query returns Nothing without touching the store. The token only
+        ' prevents the background work from starting.
+        Dim normalizedSchemaQuery = If(schemaQuery, "").Trim()
+
+        If String.IsNullOrWhiteSpace(normalizedSchemaQuery) Then
+            Return Nothing
+        End If
+
+        Return Await Task.Run(
+            Function()
+                Dim knowledgeStore = New ConnectionKnowledgeStore(connectionString)
+                Return knowledgeStore.LoadSchemaCatalog(normalizedSchemaQuery)
+            End Function,
+            cancellationToken).ConfigureAwait(False)
+
+    End Function
+
+End Class

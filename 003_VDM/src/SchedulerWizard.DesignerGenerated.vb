@@ -1,0 +1,6 @@
+Partial Class SchedulerWizard
+    Inherits DevExpress.XtraEditors.XtraForm
+
+
+
+End Class

@@ -1,0 +1,70 @@
+Namespace VDM
+Partial Class VDMMain
+    Inherits DevExpress.XtraBars.Ribbon.RibbonForm
+
+    Friend WithEvents NavPageStandardChart As DevExpress.XtraBars.Navigation.NavigationPage
+    Friend WithEvents StandardChartSplit As DevExpress.XtraEditors.SplitContainerControl
+    Friend WithEvents tcCharting As DevExpress.XtraTab.XtraTabControl
+    Friend WithEvents tabChart1 As DevExpress.XtraTab.XtraTabPage
+    Friend WithEvents PanelControl6 As DevExpress.XtraEditors.PanelControl
+    Friend WithEvents grpChart1MarkerLines As DevExpress.XtraEditors.GroupControl
+    Friend WithEvents LabelControl15 As DevExpress.XtraEditors.LabelControl
+    Friend WithEvents LabelControl14 As DevExpress.XtraEditors.LabelControl
+    Friend WithEvents LabelControl13 As DevExpress.XtraEditors.LabelControl
+    Friend WithEvents LabelControl12 As DevExpress.XtraEditors.LabelControl
+    Friend WithEvents LabelControl11 As DevExpress.XtraEditors.LabelControl
+    Friend WithEvents LabelControl10 As DevExpress.XtraEditors.LabelControl
+    Friend WithEvents LabelControl9 As DevExpress.XtraEditors.LabelControl
+    Friend WithEvents LabelControl8 As DevExpress.XtraEditors.LabelControl
+    Friend WithEvents LabelControl7 As DevExpress.XtraEditors.LabelControl
+    Friend WithEvents LabelControl6 As DevExpress.XtraEditors.LabelControl
+    Friend WithEvents txtChart1ML5 As DevExpress.XtraEditors.TextEdit
+    Friend WithEvents txtChart1ML4 As DevExpress.XtraEditors.TextEdit
+    Friend WithEvents txtChart1ML3 As DevExpress.XtraEditors.TextEdit
+    Friend WithEvents txtChart1ML2 As DevExpress.XtraEditors.TextEdit
+    Friend WithEvents txtChart1ML1 As DevExpress.XtraEditors.TextEdit
+    Friend WithEvents grpChart1Options As DevExpress.XtraEditors.GroupControl
+    Friend WithEvents chkShowTrend As DevExpress.XtraEditors.CheckEdit
+    Friend WithEvents chkChart1ShowLegend As DevExpress.XtraEditors.CheckEdit
+    Friend WithEvents chkChart1DateTime As DevExpress.XtraEditors.CheckEdit
+    Friend WithEvents chkShowAvg As DevExpress.XtraEditors.CheckEdit
+    Friend WithEvents chk3D As DevExpress.XtraEditors.CheckEdit
+    Friend WithEvents chkSmartLabels As DevExpress.XtraEditors.CheckEdit
+    Friend WithEvents chkChart1BollingerBands As DevExpress.XtraEditors.CheckEdit
+    Friend WithEvents chkAnimate As DevExpress.XtraEditors.CheckEdit
+    Friend WithEvents chkSortByY As DevExpress.XtraEditors.CheckEdit
+    Friend WithEvents grpChart1Main As DevExpress.XtraEditors.GroupControl
+    Friend WithEvents LabelControl5 As DevExpress.XtraEditors.LabelControl
+    Friend WithEvents LabelControl4 As DevExpress.XtraEditors.LabelControl
+    Friend WithEvents LabelControl3 As DevExpress.XtraEditors.LabelControl
+    Friend WithEvents Label1 As DevExpress.XtraEditors.LabelControl
+    Friend WithEvents LabelControl1 As DevExpress.XtraEditors.LabelControl
+    Friend WithEvents btnRefreshChart1 As DevExpress.XtraEditors.SimpleButton
+    Friend WithEvents cmbChartOption2 As DevExpress.XtraEditors.ComboBoxEdit
+    Friend WithEvents cmbChartOption1 As DevExpress.XtraEditors.ComboBoxEdit
+    Friend WithEvents cmbGraphValueType As DevExpress.XtraEditors.ComboBoxEdit
+    Friend WithEvents cmbChartType As DevExpress.XtraEditors.ComboBoxEdit
+    Friend WithEvents txtChartTitle As DevExpress.XtraEditors.TextEdit
+    Friend WithEvents tabChart2 As DevExpress.XtraTab.XtraTabPage
+    Friend WithEvents PanelControl8 As DevExpress.XtraEditors.PanelControl
+    Friend WithEvents grpChart2MarkerLines As DevExpress.XtraEditors.GroupControl
+    Friend WithEvents LabelControl18 As DevExpress.XtraEditors.LabelControl
+    Friend WithEvents LabelControl19 As DevExpress.XtraEditors.LabelControl
+    Friend WithEvents LabelControl20 As DevExpress.XtraEditors.LabelControl
+    Friend WithEvents LabelControl21 As DevExpress.XtraEditors.LabelControl
+    Friend WithEvents LabelControl22 As DevExpress.XtraEditors.LabelControl
+    Friend WithEvents LabelControl23 As DevExpress.XtraEditors.LabelControl
+    Friend WithEvents LabelControl24 As DevExpress.XtraEditors.LabelControl
+    Friend WithEvents LabelControl25 As DevExpress.XtraEditors.LabelControl
+    Friend WithEvents LabelControl26 As DevExpress.XtraEditors.LabelControl
+    Friend WithEvents LabelControl27 As DevExpress.XtraEditors.LabelControl
+    Friend WithEvents txtChart2ML5 As DevExpress.XtraEditors.TextEdit
+    Friend WithEvents txtChart2ML4 As DevExpress.XtraEditors.TextEdit
+    Friend WithEvents txtChart2ML3 As DevExpress.XtraEditors.TextEdit
+    Friend WithEvents txtChart2ML2 As DevExpress.XtraEditors.TextEdit
+    Friend WithEvents txtChart2ML1 As DevExpress.XtraEditors.TextEdit
+    Friend WithEvents grpChart2Options As DevExpress.XtraEditors.GroupControl
+    Friend WithEvents chkShowTrend2 As DevExpress.XtraEditors.CheckEdit
+    Friend WithEvents chkChart2ShowLegend As DevExpress.XtraEditors.CheckEdit
+End Class
+End Namespace

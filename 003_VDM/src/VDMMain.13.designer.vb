@@ -1,0 +1,49 @@
+Partial Class VDMMain
+    Inherits DevExpress.XtraBars.Ribbon.RibbonForm
+
+    Friend WithEvents ColSortType As DevExpress.XtraTreeList.Columns.TreeListColumn
+    Friend WithEvents cmbSortTypes As DevExpress.XtraEditors.Repository.RepositoryItemImageComboBox
+    Friend WithEvents ColAddRemoveSort As DevExpress.XtraTreeList.Columns.TreeListColumn
+    Friend WithEvents btnAddRemoveSort As DevExpress.XtraEditors.Repository.RepositoryItemButtonEdit
+    Friend WithEvents ColReturnedName As DevExpress.XtraTreeList.Columns.TreeListColumn
+    Friend WithEvents txtReturnedNameSummary As DevExpress.XtraEditors.Repository.RepositoryItemTextEdit
+    Friend WithEvents colGroupReturnedName As DevExpress.XtraTreeList.Columns.TreeListColumn
+    Friend WithEvents btnApplyFilterGroup As DevExpress.XtraEditors.SimpleButton
+    Friend WithEvents BtnUpdateFilterGroupMenu As DevExpress.XtraBars.BarButtonItem
+    Friend WithEvents txtFilterStatement As DevExpress.XtraRichEdit.RichEditControl
+    Friend WithEvents ImgCollectionHeaders As DevExpress.Utils.ImageCollection
+    Friend WithEvents NbiViewErrors As DevExpress.XtraNavBar.NavBarItem
+    Friend WithEvents NavPageViewErrors As DevExpress.XtraBars.Navigation.NavigationPage
+    Friend WithEvents GridViewErrors As DevExpress.XtraGrid.GridControl
+    Friend WithEvents GridView5 As DevExpress.XtraGrid.Views.Grid.GridView
+    Friend WithEvents CardView2 As DevExpress.XtraGrid.Views.Card.CardView
+    Friend WithEvents txtDataSetFilter As DevExpress.XtraRichEdit.RichEditControl
+    Friend WithEvents txtReturnedNameGroup As DevExpress.XtraEditors.Repository.RepositoryItemTextEdit
+    Friend WithEvents chkReplaceNumericNulls As DevExpress.XtraBars.BarCheckItem
+    Friend WithEvents BtnCreateEditValueList As DevExpress.XtraBars.BarButtonItem
+    Friend WithEvents tvColumnDescription As DevExpress.XtraTreeList.Columns.TreeListColumn
+    Friend WithEvents SplitContainerParameterDescription As DevExpress.XtraEditors.SplitContainerControl
+    Friend WithEvents RepositoryItemTextEdit5 As DevExpress.XtraEditors.Repository.RepositoryItemTextEdit
+    Friend WithEvents btnAtTodayXYearsOut As DevExpress.XtraBars.BarButtonItem
+    Friend WithEvents btnAtTodayXMonthsAgo As DevExpress.XtraBars.BarButtonItem
+    Friend WithEvents btnAtTodayXMonthsOut As DevExpress.XtraBars.BarButtonItem
+    Friend WithEvents brlcCacheFunctions As DevExpress.XtraBars.BarLinkContainerItem
+    Friend WithEvents chkINORDER As DevExpress.XtraBars.BarCheckItem
+    Friend WithEvents BtnSaveEncrypted As DevExpress.XtraBars.BarButtonItem
+    Friend WithEvents FolderBrowserDialog1 As System.Windows.Forms.FolderBrowserDialog
+    Friend WithEvents FolderBrowserDialogAS As System.Windows.Forms.FolderBrowserDialog
+    Friend WithEvents fbdLookupDirectory As System.Windows.Forms.FolderBrowserDialog
+    Friend WithEvents BtnRebuildVoV As DevExpress.XtraEditors.SimpleButton
+    Friend WithEvents btnAtWRUsername As DevExpress.XtraBars.BarButtonItem
+    Friend WithEvents btnAtWRRole As DevExpress.XtraBars.BarButtonItem
+    Friend WithEvents btnAtWREmail As DevExpress.XtraBars.BarButtonItem
+    Friend WithEvents TmrHeartbeat As System.Windows.Forms.Timer
+    Friend WithEvents TmrIdleTimeout As System.Windows.Forms.Timer
+    Friend WithEvents chkSelectTop As DevExpress.XtraBars.BarCheckItem
+    Friend WithEvents BtnAddNewGrid As DevExpress.XtraBars.BarButtonItem
+    Friend WithEvents BtnRemoveGrid As DevExpress.XtraBars.BarButtonItem
+    Friend WithEvents GridCategory As DevExpress.XtraBars.Ribbon.RibbonPageCategory
+    Friend WithEvents RbnPageGridOptions As DevExpress.XtraBars.Ribbon.RibbonPage
+    Friend WithEvents RbnPageGroupGrid As DevExpress.XtraBars.Ribbon.RibbonPageGroup
+    Friend WithEvents BarEditItemCmbGrid As DevExpress.XtraBars.BarEditItem
+End Class

@@ -1,0 +1,5 @@
+Imports DevExpress.XtraEditors
+
+Partial Friend NotInheritable Class VdmMcpClientSetupForm
+    Inherits XtraForm
+End Class
