@@ -96,7 +96,7 @@ Friend NotInheritable Class BridgitResultObservationService
         If String.IsNullOrWhiteSpace(normalizedSql) Then Return ""
         ' Lowercase hex of SHA-256 over the normalized SQL. IsCurrentForSql compares these
         ' ordinally.
-        Return Convert.ToHexString(SHA256.HashData(Encoding.UTF8.GetBytes(normalizedSql))).ToLowerInvariant()
+        Return Net48.ToHexString(Net48.HashData(Encoding.UTF8.GetBytes(normalizedSql))).ToLowerInvariant()
     End Function
 
     ''' <summary>
@@ -107,6 +107,6 @@ Friend NotInheritable Class BridgitResultObservationService
         Dim typeName = If(value?.GetType()?.FullName, "System.Object")
         ' Invariant culture gives the same fingerprint for the same value under any user locale.
         Dim rendered = If(TypeOf value Is IFormattable, DirectCast(value, IFormattable).ToString(Nothing, CultureInfo.InvariantCulture), Convert.ToString(value, CultureInfo.InvariantCulture))
-        Return Convert.ToHexString(SHA256.HashData(Encoding.UTF8.GetBytes(typeName & ControlChars.NullChar & rendered)))
+        Return Net48.ToHexString(Net48.HashData(Encoding.UTF8.GetBytes(typeName & ControlChars.NullChar & rendered)))
     End Function
 End Class

@@ -165,7 +165,7 @@ Friend NotInheritable Class BridgitSchedulerJobService
     ''' </summary>
     Private Function RelativeView(view As VdmMcpSchedulerView) As String
         Dim value = VdmMcpSchedulerDocument.Value(view.Records, "View")
-        Return If(Path.IsPathRooted(value), Path.GetRelativePath(session.SchedulerViewRoot, value), value)
+        Return If(Path.IsPathRooted(value), Net48.GetRelativePath(session.SchedulerViewRoot, value), value)
     End Function
     Private Function ReadSource(name As String, connectionId As String) As BridgitSchedulerSource
         Return BridgitSchedulerSource.Read(session.SchedulerViewRoot, name, connectionId, approve)
@@ -367,7 +367,7 @@ Friend NotInheritable Class BridgitSchedulerJobService
         If VdmMcpSchedulerDocument.Value(records, "Insights") = "True" Then
             Dim location = VdmMcpSchedulerDocument.Value(records, "InsightsDataLocation")
             ' A relative path fails Path.IsPathFullyQualified, so only absolute locations pass.
-            If String.IsNullOrWhiteSpace(location) OrElse Not Path.IsPathFullyQualified(location) Then add($"{fieldPath}.InsightsDataLocation", "missing_insights_location", "Supply the absolute Insights data location for the runner; setup does not create or inspect it.")
+            If String.IsNullOrWhiteSpace(location) OrElse Not Net48.IsPathFullyQualified(location) Then add($"{fieldPath}.InsightsDataLocation", "missing_insights_location", "Supply the absolute Insights data location for the runner; setup does not create or inspect it.")
             Dim retentionDays As Integer
             ' Non-numeric or negative retention fails; 0 passes.
             If Not Integer.TryParse(VdmMcpSchedulerDocument.Value(records, "InsightsDataDuration"), retentionDays) OrElse retentionDays < 0 Then add($"{fieldPath}.InsightsDataDuration", "invalid_insights_duration", "Supply a nonnegative number of retention days, matching native Insights setup.")
@@ -429,7 +429,7 @@ Friend NotInheritable Class BridgitSchedulerJobService
             If writesFile AndAlso (String.IsNullOrWhiteSpace(sourceFileName) OrElse sourceFileName.Length > 120 OrElse sourceFileName.IndexOfAny(Path.GetInvalidFileNameChars()) >= 0 OrElse sourceFileName.EndsWith(".", StringComparison.Ordinal)) Then add($"{exportPath}.FileName", "missing_filename", "Choose a valid output base filename; the native exporter appends the extension.")
             ' Both If statements sit on one line, so the directory is required for every
             ' file-writing output and for FinishedReport even when it only prints or embeds.
-            If writesFile OrElse item = "FinishedReport" Then If String.IsNullOrWhiteSpace(location) OrElse Not Path.IsPathFullyQualified(location) Then add($"{exportPath}.ExportLocation", "missing_output_directory", "Specify the absolute directory accessible to the scheduler runner. Native Finished Report setup needs it even for printing/embedding; setup does not create or test it.")
+            If writesFile OrElse item = "FinishedReport" Then If String.IsNullOrWhiteSpace(location) OrElse Not Net48.IsPathFullyQualified(location) Then add($"{exportPath}.ExportLocation", "missing_output_directory", "Specify the absolute directory accessible to the scheduler runner. Native Finished Report setup needs it even for printing/embedding; setup does not create or test it.")
             If item <> "CombinedExport" AndAlso Not source.Components.Contains(item) Then add(exportPath, "missing_view_component", $"The source view has no saved configuration for {item}")
             If VdmMcpSchedulerDocument.Value(records, item & "_AddDateBefore") = "True" OrElse VdmMcpSchedulerDocument.Value(records, item & "_AddDateAfter") = "True" Then
                 Dim dateFormat = VdmMcpSchedulerDocument.Value(records, item & "_DateFormat")

@@ -71,6 +71,6 @@ Friend Shared Function Read(root As String, connection As String, name As String
     End If
     ' Revision is the 64-character hex SHA-256 of the raw bytes, so any byte change gives a new
     ' revision.
-    Return New VdmMcpNativeViewDocument() With {.Bytes = bytes, .Lines = values, .SavedPath = path, .Revision = Convert.ToHexString(Security.Cryptography.SHA256.HashData(bytes)), .ConnectionIds = connectionIds.ToArray(), .Sections = sections.ToArray()}
+    Return New VdmMcpNativeViewDocument() With {.Bytes = bytes, .Lines = values, .SavedPath = path, .Revision = Net48.ToHexString(Net48.HashData(bytes)), .ConnectionIds = connectionIds.ToArray(), .Sections = sections.ToArray()}
 End Function
 End Class

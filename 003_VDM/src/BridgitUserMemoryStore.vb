@@ -159,7 +159,7 @@ Friend NotInheritable Class BridgitUserMemoryStore
             ' character.
             Dim encrypted = ProtectedData.Protect(New UTF8Encoding(False).GetBytes(json), Nothing, DataProtectionScope.CurrentUser)
             File.WriteAllBytes(tempPath, encrypted)
-            File.Move(tempPath, storagePath, True)
+            Net48.Move(tempPath, storagePath, True)
         Finally
             ' Removes the temp file only when Move did not happen. Delete errors are swallowed so
             ' the original exception surfaces.
@@ -204,7 +204,7 @@ Friend NotInheritable Class BridgitUserMemoryStore
             identity = "VDM_USER"
         End If
         Using sha As SHA256 = SHA256.Create()
-            Return Convert.ToHexString(sha.ComputeHash(Encoding.UTF8.GetBytes(identity))).ToLowerInvariant().Substring(0, 24)
+            Return Net48.ToHexString(sha.ComputeHash(Encoding.UTF8.GetBytes(identity))).ToLowerInvariant().Substring(0, 24)
         End Using
     End Function
 

@@ -56,7 +56,7 @@ Friend Module BridgitWorkspaceContextRegistry
         ' With no usable identity each call returns a fresh random id, so such callers never share
         ' a workspace.
         If String.IsNullOrWhiteSpace(identity) Then Return "workspace:" & Guid.NewGuid().ToString("N")
-        Dim hash = Convert.ToHexString(System.Security.Cryptography.SHA256.HashData(System.Text.Encoding.UTF8.GetBytes(identity))).ToLowerInvariant()
+        Dim hash = Net48.ToHexString(Net48.HashData(System.Text.Encoding.UTF8.GetBytes(identity))).ToLowerInvariant()
         ' The id is "workspace:" plus the first 24 hex characters (96 bits) of the SHA-256 digest.
         Return "workspace:" & hash.Substring(0, 24)
     End Function

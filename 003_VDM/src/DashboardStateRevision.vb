@@ -12,7 +12,7 @@ Public NotInheritable Class DashboardStateRevision
         Dim utf8 = Encoding.UTF8.GetBytes(If(dashboardXml, ""))
         ' Lowercase hex SHA-256 of the UTF-8 XML, so identical layouts always give the same
         ' 64-character revision; Nothing hashes the same as an empty string.
-        Dim hash = Convert.ToHexString(SHA256.HashData(utf8)).ToLowerInvariant()
+        Dim hash = Net48.ToHexString(Net48.HashData(utf8)).ToLowerInvariant()
 
         ' The reference ID is an identity hash of the object rather than its content, so it can
         ' collide and differs between runs; it is 0 when there is no object.

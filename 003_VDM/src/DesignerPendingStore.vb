@@ -54,7 +54,7 @@ Friend Module DesignerPendingStore
             ' previous file whole.
             Dim temp = filePath & ".tmp"
             File.WriteAllText(temp, JsonSerializer.Serialize(history))
-            File.Move(temp, filePath, True)
+            Net48.Move(temp, filePath, True)
         Catch ex As Exception
             ' Save failures are only logged. The request continues without a recovery copy.
             BridgitChatLogger.LogEvent(chatId, "designer.recovery_save_failed", New With {.ErrorType = ex.GetType().Name}, "", "")

@@ -77,7 +77,7 @@ Friend Module DesignerResponseChain
     ''' Null hashes like an empty string; the result is uppercase hex of SHA-256.
     ''' </summary>
     Friend Function Hash(value As String) As String
-        Return Convert.ToHexString(SHA256.HashData(System.Text.Encoding.UTF8.GetBytes(If(value, ""))))
+        Return Net48.ToHexString(Net48.HashData(System.Text.Encoding.UTF8.GetBytes(If(value, ""))))
     End Function
 
     Friend Sub Clear(chatId As String)

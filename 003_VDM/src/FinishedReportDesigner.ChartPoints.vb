@@ -38,7 +38,7 @@ Public NotInheritable Class FinishedReportDesignerChartPoints
     ''' </summary>
     Private Shared Function HandlerName(chart As XRChart) As String
         Return "__BridgitPoints_" &
-            Convert.ToHexString(Security.Cryptography.SHA256.HashData(Text.Encoding.UTF8.GetBytes(chart.Name))).Substring(0, 16)
+            Net48.ToHexString(Net48.HashData(Text.Encoding.UTF8.GetBytes(chart.Name))).Substring(0, 16)
     End Function
     Public Shared Function ReadSpecification(chart As XRChart) As Specification
         Dim pointsHandlerName = HandlerName(chart)
@@ -182,7 +182,7 @@ Public NotInheritable Class FinishedReportDesignerChartPoints
                 state.Rows += 1
                 If summaryFunction <> "COUNT" AndAlso Not row.Row.IsNull(valueField) Then
                     Dim value = Convert.ToDouble(row(valueField), CultureInfo.InvariantCulture)
-                    If Not Double.IsFinite(value) Then Throw New InvalidOperationException($"Chart '{chart.Name}' series '{designerSeries.Name}' contains a non-finite measure.")
+                    If Not Net48.IsFinite(value) Then Throw New InvalidOperationException($"Chart '{chart.Name}' series '{designerSeries.Name}' contains a non-finite measure.")
                     state.Values += 1
                     state.Sum += value
                     state.Minimum = Math.Min(state.Minimum, value)
@@ -218,7 +218,7 @@ Public NotInheritable Class FinishedReportDesignerChartPoints
                         value = state.Maximum
                 End Select
                 ' A sum of finite values can still overflow to infinity.
-                If Not Double.IsFinite(value) Then Throw New InvalidOperationException($"Chart '{chart.Name}' series '{designerSeries.Name}' produced a non-finite aggregate.")
+                If Not Net48.IsFinite(value) Then Throw New InvalidOperationException($"Chart '{chart.Name}' series '{designerSeries.Name}' produced a non-finite aggregate.")
                 ' The scale type is set from each key in turn, so the last point decides the
                 ' scale.
                 If TypeOf group.Key Is System.DateTime Then

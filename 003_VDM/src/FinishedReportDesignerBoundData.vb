@@ -181,7 +181,7 @@ Friend NotInheritable Class FinishedReportDesignerBoundData
             For Each child In Subreports.OrderBy(Function(value) value.Key, StringComparer.Ordinal)
                 hash.AppendData(Encoding.UTF8.GetBytes(child.Key & child.Value.Bindings.QueryDataFingerprint()))
             Next
-            Return Convert.ToHexString(hash.GetHashAndReset())
+            Return Net48.ToHexString(hash.GetHashAndReset())
         End Using
     End Function
 
@@ -292,7 +292,7 @@ Friend NotInheritable Class FinishedReportDesignerBoundData
                 ' Layout bytes are included so layout edits change the fingerprint.
                 hash.AppendData(child.Value.Layout)
             Next
-            Return Convert.ToHexString(hash.GetHashAndReset())
+            Return Net48.ToHexString(hash.GetHashAndReset())
         End Using
     End Function
 

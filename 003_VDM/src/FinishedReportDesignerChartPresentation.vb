@@ -101,8 +101,8 @@ Friend NotInheritable Class FinishedReportDesignerChartPresentation
             End If
 
             ' NaN and infinities convert without error, so they are rejected here.
-            If (TypeOf value Is Double AndAlso Not Double.IsFinite(DirectCast(value, Double))) OrElse
-               (TypeOf value Is Single AndAlso Not Single.IsFinite(DirectCast(value, Single))) Then
+            If (TypeOf value Is Double AndAlso Not Net48.IsFinite(DirectCast(value, Double))) OrElse
+               (TypeOf value Is Single AndAlso Not Net48.IsFinite(DirectCast(value, Single))) Then
                 Throw New InvalidOperationException("Series presentation numbers must be finite.")
             End If
             If item.name = "TopNOptions.Count" AndAlso CInt(value) < 1 Then Throw New InvalidOperationException("Top N count must be positive.")

@@ -168,7 +168,7 @@ Friend NotInheritable Class FinishedReportDesignerChartVerification
                     Dim values = If(aggregation <> "COUNT",
                                     group.Where(Function(row) Not row.Row.IsNull(valueField)).[Select](Function(row) Convert.ToDouble(row(valueField), Globalization.CultureInfo.InvariantCulture)).ToArray(),
                                     Array.Empty(Of Double)())
-                    If values.Any(Function(candidateValue) Not Double.IsFinite(candidateValue)) Then Throw New InvalidOperationException("Non-finite chart values require separate review.")
+                    If values.Any(Function(candidateValue) Not Net48.IsFinite(candidateValue)) Then Throw New InvalidOperationException("Non-finite chart values require separate review.")
                     ' A group whose values are all null still yields a SUM point of 0, but no
                     ' AVERAGE, MIN or MAX point. COUNT counts every row in the group, including
                     ' rows with a null value field.
@@ -226,7 +226,7 @@ Friend NotInheritable Class FinishedReportDesignerChartVerification
             End If
             ' Pie slices need finite positive values; zero or negative ones are refused rather
             ' than ranked.
-            If expected.Count = 0 OrElse expected.Values.Any(Function(value) value <= 0 OrElse Not Double.IsFinite(value)) Then
+            If expected.Count = 0 OrElse expected.Values.Any(Function(value) value <= 0 OrElse Not Net48.IsFinite(value)) Then
                 Throw New InvalidOperationException("Empty, zero or negative pie values require separate rendered Top N review.")
             End If
             Dim options = series.TopNOptions
@@ -303,7 +303,7 @@ Friend NotInheritable Class FinishedReportDesignerChartVerification
     ''' comparison.
     ''' </summary>
     Private Shared Function SameValue(ByVal actual As Double, ByVal expected As Double) As Boolean
-        Return Double.IsFinite(actual) AndAlso Math.Abs(actual - expected) <= Math.Max(0.000001, Math.Abs(expected) * 0.000000000001)
+        Return Net48.IsFinite(actual) AndAlso Math.Abs(actual - expected) <= Math.Max(0.000001, Math.Abs(expected) * 0.000000000001)
     End Function
 
     Private Shared Function IndependentTimeBin(ByVal value As Date, ByVal unit As String, ByVal multiplier As Integer) As Date

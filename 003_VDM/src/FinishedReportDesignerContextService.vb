@@ -301,7 +301,7 @@ Friend NotInheritable Class FinishedReportDesignerContextService
     Friend Shared Function WithAttachmentRevision(contentRevision As String,
                                                   attachmentId As String) As String
         ' Example: revision "AB" and attachment "x" hash the UTF-8 text "AB:x".
-        Return Convert.ToHexString(System.Security.Cryptography.SHA256.HashData(
+        Return Net48.ToHexString(Net48.HashData(
             System.Text.Encoding.UTF8.GetBytes(contentRevision & ":" & attachmentId)))
     End Function
 
@@ -359,7 +359,7 @@ Friend NotInheritable Class FinishedReportDesignerContextService
                 End Using
             End If
             ' The result is uppercase hexadecimal, 64 characters for SHA-256.
-            Return Convert.ToHexString(digest.GetHashAndReset())
+            Return Net48.ToHexString(digest.GetHashAndReset())
         End Using
     End Function
 

@@ -132,7 +132,7 @@ Friend NotInheritable Class FinishedReportDesignerExportReview
     Private Shared Function WorksheetPattern(values As IEnumerable(Of WorksheetValue)) As String
         Return JsonSerializer.Serialize(values.Select(Function(cell)
                                                           Dim parsed As Double
-                                                          If cell.Kind = "n" AndAlso Double.TryParse(cell.Value, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, parsed) AndAlso Double.IsFinite(parsed) Then Return "n:" & parsed.ToString("R", Globalization.CultureInfo.InvariantCulture)
+                                                          If cell.Kind = "n" AndAlso Double.TryParse(cell.Value, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, parsed) AndAlso Net48.IsFinite(parsed) Then Return "n:" & parsed.ToString("R", Globalization.CultureInfo.InvariantCulture)
                                                           Return If(cell.Kind = "b", "b:", "s:") & cell.Value
                                                       End Function).ToArray())
     End Function
@@ -400,7 +400,7 @@ Friend NotInheritable Class FinishedReportDesignerExportReview
         If kind Is GetType(Date) Then
             Dim serial As Double
             Dim textDate As Date
-            If cell.Kind = "n" AndAlso Double.TryParse(cell.Value, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, serial) AndAlso Double.IsFinite(serial) Then
+            If cell.Kind = "n" AndAlso Double.TryParse(cell.Value, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, serial) AndAlso Net48.IsFinite(serial) Then
                 Try
                     ' 1462 days is the gap between the 1900 and 1904 date systems. FromOADate
                     ' throws ArgumentException for serials outside its range, which is reported as
@@ -429,7 +429,7 @@ Friend NotInheritable Class FinishedReportDesignerExportReview
         If cell.Kind <> "n" Then Return False
         If kind Is GetType(Double) OrElse kind Is GetType(Single) Then
             Dim parsed As Double
-            If Not Double.TryParse(cell.Value, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, parsed) OrElse Not Double.IsFinite(parsed) Then Return False
+            If Not Double.TryParse(cell.Value, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, parsed) OrElse Not Net48.IsFinite(parsed) Then Return False
             value = parsed
         Else
             Dim parsedDecimal As Decimal
@@ -797,7 +797,7 @@ Friend NotInheritable Class FinishedReportDesignerExportReview
                 ' Worksheet-side numbers must come from cells of kind "n". A numeric column
                 ' exported as text gives no key.
                 If types IsNot Nothing AndAlso types(index) <> "n" Then Return Nothing
-                Dim parsed As Double : If Not Double.TryParse(text, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, parsed) OrElse Not Double.IsFinite(parsed) Then Return Nothing
+                Dim parsed As Double : If Not Double.TryParse(text, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, parsed) OrElse Not Net48.IsFinite(parsed) Then Return Nothing
                 If kind Is GetType(Decimal) OrElse kind IsNot GetType(Double) AndAlso kind IsNot GetType(Single) Then
                     Dim decimalValue As Decimal, roundTripValue As Decimal
                     ' Source and heading values (types Nothing) that are decimal or integral must
@@ -861,7 +861,7 @@ Friend NotInheritable Class FinishedReportDesignerExportReview
                     material.Append(entry.FullName).Append(vbLf).Append(entryDocument.ToString(SaveOptions.DisableFormatting)).Append(vbLf)
                 End Using
             Next
-            Return Convert.ToHexString(SHA256.HashData(Encoding.UTF8.GetBytes(material.ToString())))
+            Return Net48.ToHexString(Net48.HashData(Encoding.UTF8.GetBytes(material.ToString())))
         End Using
     End Function
 

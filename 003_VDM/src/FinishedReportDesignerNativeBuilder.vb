@@ -608,7 +608,7 @@ Friend NotInheritable Class FinishedReportDesignerNativeBuilder
                 EnsureNewName(report, rowDefinition.name)
                 ' Single.IsFinite also rejects NaN, which the <= 0 test alone lets through because
                 ' any comparison with NaN is false.
-                If rowDefinition.height <= 0 OrElse Not Single.IsFinite(rowDefinition.height) Then
+                If rowDefinition.height <= 0 OrElse Not Net48.IsFinite(rowDefinition.height) Then
                     Throw New InvalidOperationException("Table row height must be positive and finite.")
                 End If
 
@@ -616,7 +616,7 @@ Friend NotInheritable Class FinishedReportDesignerNativeBuilder
                 table.Rows.Add(row)
                 For Each cellDefinition In rowDefinition.cells
                     EnsureNewName(report, cellDefinition.name)
-                    If cellDefinition.weight <= 0 OrElse Not Double.IsFinite(cellDefinition.weight) Then
+                    If cellDefinition.weight <= 0 OrElse Not Net48.IsFinite(cellDefinition.weight) Then
                         Throw New InvalidOperationException("Table cell weight must be positive and finite.")
                     End If
 
@@ -793,7 +793,7 @@ Friend NotInheritable Class FinishedReportDesignerNativeBuilder
             Dim value = If(descriptor.PropertyType.IsEnum, [Enum].Parse(descriptor.PropertyType, setting.value, False), descriptor.Converter.ConvertFromInvariantString(setting.value))
             ' AndAlso binds tighter than OrElse, so this reads (Double and not finite) or (Single
             ' and not finite).
-            If TypeOf value Is Double AndAlso Not Double.IsFinite(CDbl(value)) OrElse TypeOf value Is Single AndAlso Not Single.IsFinite(CSng(value)) Then
+            If TypeOf value Is Double AndAlso Not Net48.IsFinite(CDbl(value)) OrElse TypeOf value Is Single AndAlso Not Net48.IsFinite(CSng(value)) Then
                 Throw New InvalidOperationException("Chart presentation numbers must be finite.")
             End If
             ' Any GridSpacing at or below zero is rejected.
@@ -896,7 +896,7 @@ Friend NotInheritable Class FinishedReportDesignerNativeBuilder
                     value = descriptor.Converter.ConvertFromInvariantString(setting.value)
                 End If
 
-                If (TypeOf value Is Single AndAlso Not Single.IsFinite(CSng(value))) OrElse (TypeOf value Is Double AndAlso Not Double.IsFinite(CDbl(value))) Then
+                If (TypeOf value Is Single AndAlso Not Net48.IsFinite(CSng(value))) OrElse (TypeOf value Is Double AndAlso Not Net48.IsFinite(CDbl(value))) Then
                     Throw New InvalidOperationException("Numeric report properties must be finite.")
                 End If
                 descriptor.SetValue(target, value)

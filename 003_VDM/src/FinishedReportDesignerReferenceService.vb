@@ -189,7 +189,7 @@ Friend NotInheritable Class FinishedReportDesignerReferenceService
                 Dim fontElement = fonts(fontId)
                 style.FontName = If(CStr(fontElement.Element(Ns + "name")?.Attribute("val")), "Calibri")
                 ' The clamp keeps the Font constructor away from zero or huge sizes.
-                style.FontSize = Math.Clamp(CSng(NumberValue(fontElement.Element(Ns + "sz")?.Attribute("val"), 11)), 1.0F, 72.0F)
+                style.FontSize = Net48.Clamp(CSng(NumberValue(fontElement.Element(Ns + "sz")?.Attribute("val"), 11)), 1.0F, 72.0F)
                 If fontElement.Element(Ns + "b") IsNot Nothing Then style.FontStyle = style.FontStyle Or Drawing.FontStyle.Bold
                 If fontElement.Element(Ns + "i") IsNot Nothing Then style.FontStyle = style.FontStyle Or Drawing.FontStyle.Italic
                 If fontElement.Element(Ns + "u") IsNot Nothing Then style.FontStyle = style.FontStyle Or Drawing.FontStyle.Underline
@@ -223,13 +223,13 @@ Friend NotInheritable Class FinishedReportDesignerReferenceService
             ' Width in characters is converted to pixels as width * 7 + 5, so the default 8.43
             ' gives about 64 px. Hidden columns get 0 so their cells are skipped. The first
             ' matching col element wins.
-            columns(column - area.Item1.Column) = If(CStr(definition?.Attribute("hidden")) = "1", 0.0F, CType(Math.Clamp(NumberValue(definition?.Attribute("width"), defaultWidth) * 7 + 5, 12.0, 600.0), Single))
+            columns(column - area.Item1.Column) = If(CStr(definition?.Attribute("hidden")) = "1", 0.0F, CType(Net48.Clamp(NumberValue(definition?.Attribute("width"), defaultWidth) * 7 + 5, 12.0, 600.0), Single))
         Next
         For row = area.Item1.Row To area.Item2.Row
             Dim definition = document.Descendants(Ns + "row").FirstOrDefault(Function(item) IntegerValue(item.Attribute("r"), 0) = row)
             ' Height in points is converted to pixels at 96 DPI, so 15 pt becomes 20 px. The clamp
             ' keeps every visible row between 12 and 300 px.
-            rows(row - area.Item1.Row) = If(CStr(definition?.Attribute("hidden")) = "1", 0.0F, CType(Math.Clamp(NumberValue(definition?.Attribute("ht"), defaultHeight) * 96 / 72, 12.0, 300.0), Single))
+            rows(row - area.Item1.Row) = If(CStr(definition?.Attribute("hidden")) = "1", 0.0F, CType(Net48.Clamp(NumberValue(definition?.Attribute("ht"), defaultHeight) * 96 / 72, 12.0, 300.0), Single))
         Next
         Dim imageWidth As Single = Math.Max(1.0F, columns.Sum())
         Dim imageHeight As Single = Math.Max(1.0F, rows.Sum())
@@ -268,7 +268,7 @@ Friend NotInheritable Class FinishedReportDesignerReferenceService
                     ' ReadStyles always returns at least one style, so Count - 1 is never
                     ' negative. Math.Clamp would throw if max were below min. An out-of-range s
                     ' attribute falls back to the first or last style.
-                    Dim style = styles(Math.Clamp(cell.style, 0, styles.Count - 1))
+                    Dim style = styles(Net48.Clamp(cell.style, 0, styles.Count - 1))
                     Using background As New SolidBrush(style.BackColor), foreground As New SolidBrush(style.ForeColor), textFont As New Font(style.FontName, style.FontSize, style.FontStyle), format As New StringFormat()
                         canvas.FillRectangle(background, bounds)
                         ' A "general" alignment right-aligns numeric cells, as spreadsheets do.
@@ -296,7 +296,7 @@ Friend NotInheritable Class FinishedReportDesignerReferenceService
     Private Shared Function DisplayValue(cell As CellReference, style As WorkbookStyle) As String
         Dim numeric As Double
         ' Text, General, "@", unparsable and non-finite values are shown exactly as stored.
-        If Not cell.numeric OrElse style.NumberFormat = "General" OrElse style.NumberFormat = "@" OrElse Not Double.TryParse(cell.value, NumberStyles.Float, CultureInfo.InvariantCulture, numeric) OrElse Not Double.IsFinite(numeric) Then Return cell.value
+        If Not cell.numeric OrElse style.NumberFormat = "General" OrElse style.NumberFormat = "@" OrElse Not Double.TryParse(cell.value, NumberStyles.Float, CultureInfo.InvariantCulture, numeric) OrElse Not Net48.IsFinite(numeric) Then Return cell.value
         Try
             Dim ecmaFormat = style.NumberFormat
             ' The letters d, y, H or h mark a date or time format. Bracketed codes such as elapsed
@@ -345,12 +345,12 @@ Friend NotInheritable Class FinishedReportDesignerReferenceService
             ' Only the last six hex digits are used, so ARGB values such as "FF4472C4" lose their
             ' alpha. Malformed hex throws and is caught below, returning the fallback.
             Dim baseColor = ColorTranslator.FromHtml("#" & rgb.Substring(Math.Max(0, rgb.Length - 6)))
-            Dim tint = Math.Clamp(NumberValue(element?.Attribute("tint"), 0), -1.0, 1.0)
+            Dim tint = Net48.Clamp(NumberValue(element?.Attribute("tint"), 0), -1.0, 1.0)
             Dim adjust = Function(value As Integer)
                              ' A negative tint scales toward black and a positive tint blends
                              ' toward white. For example, 200 with tint 0.5 gives 228, and 200
                              ' with tint -0.25 gives 150.
-                             Return CInt(Math.Clamp(If(tint < 0, value * (1 + tint), value * (1 - tint) + 255 * tint), 0.0, 255.0))
+                             Return CInt(Net48.Clamp(If(tint < 0, value * (1 + tint), value * (1 - tint) + 255 * tint), 0.0, 255.0))
                          End Function
             Return Drawing.Color.FromArgb(adjust(baseColor.R), adjust(baseColor.G), adjust(baseColor.B))
         Catch
@@ -367,7 +367,7 @@ Friend NotInheritable Class FinishedReportDesignerReferenceService
     Private Shared Function NumberValue(attribute As XAttribute, fallback As Double) As Double
         Dim value As Double
         ' NaN and infinities are treated as missing.
-        Return If(Double.TryParse(CStr(attribute), NumberStyles.Float, CultureInfo.InvariantCulture, value) AndAlso Double.IsFinite(value), value, fallback)
+        Return If(Double.TryParse(CStr(attribute), NumberStyles.Float, CultureInfo.InvariantCulture, value) AndAlso Net48.IsFinite(value), value, fallback)
     End Function
 
     Private Shared Function ParseAddress(value As String) As (Row As Integer, Column As Integer)

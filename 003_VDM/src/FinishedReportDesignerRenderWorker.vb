@@ -24,10 +24,9 @@ Friend NotInheritable Class FinishedReportDesignerRenderWorker
                 .Bindings = data.ToScriptWorkerState(), .Brief = brief
             }
             Dim requestPath = Path.Combine(workDirectory, "request.json")
-            Await File.WriteAllTextAsync(requestPath, JsonSerializer.Serialize(requestValue), cancellationToken).ConfigureAwait(False)
+            Await Net48.WriteAllTextAsync(requestPath, JsonSerializer.Serialize(requestValue), cancellationToken).ConfigureAwait(False)
             Dim startInfo As New ProcessStartInfo(assemblyPath) With {.UseShellExecute = False, .CreateNoWindow = True, .WorkingDirectory = Path.GetDirectoryName(assemblyPath)}
-            startInfo.ArgumentList.Add(CommandSwitch)
-            startInfo.ArgumentList.Add(requestPath)
+            startInfo.Arguments = CommandSwitch & " """ & requestPath & """"
             Using child As New Process With {.StartInfo = startInfo}
                 child.Start()
                 Using timeoutSource = System.Threading.CancellationTokenSource.CreateLinkedTokenSource(cancellationToken)
@@ -36,7 +35,7 @@ Friend NotInheritable Class FinishedReportDesignerRenderWorker
                     Try
                         Await child.WaitForExitAsync(timeoutSource.Token).ConfigureAwait(False)
                     Catch ex As OperationCanceledException
-                        If Not child.HasExited Then child.Kill(True)
+                        If Not child.HasExited Then child.Kill()
                         timedOut = True
                     End Try
                     If timedOut Then
@@ -59,9 +58,9 @@ Friend NotInheritable Class FinishedReportDesignerRenderWorker
                 End Using
                 Dim resultPath = Path.Combine(workDirectory, "result.json")
                 If child.ExitCode <> 0 OrElse Not File.Exists(resultPath) Then Return New FinishedReportDesignerApplyResult With {.ErrorMessage = "The detached render process failed before producing validation evidence; the active report was not changed."}
-                Dim result = JsonSerializer.Deserialize(Of FinishedReportDesignerApplyResult)(Await File.ReadAllTextAsync(resultPath, cancellationToken).ConfigureAwait(False), FinishedReportDesignerBridgitRegistry.JsonOptions)
+                Dim result = JsonSerializer.Deserialize(Of FinishedReportDesignerApplyResult)(Await Net48.ReadAllTextAsync(resultPath, cancellationToken).ConfigureAwait(False), FinishedReportDesignerBridgitRegistry.JsonOptions)
                 Dim failurePath = Path.Combine(workDirectory, "failure.txt")
-                If File.Exists(failurePath) Then result.LocalExceptionStack = Await File.ReadAllTextAsync(failurePath, cancellationToken).ConfigureAwait(False)
+                If File.Exists(failurePath) Then result.LocalExceptionStack = Await Net48.ReadAllTextAsync(failurePath, cancellationToken).ConfigureAwait(False)
                 Return result
             End Using
         Finally

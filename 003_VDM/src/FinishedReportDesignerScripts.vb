@@ -128,7 +128,7 @@ Friend NotInheritable Class FinishedReportDesignerScripts
     ''' </summary>
     Friend Shared Function Fingerprint(report As XtraReport) As String
         Dim value = JsonSerializer.Serialize(New With {.language = report.ScriptLanguage.ToString(), .source = If(report.ScriptsSource, ""), .bindings = Bindings(report)})
-        Return Convert.ToHexString(SHA256.HashData(Encoding.UTF8.GetBytes(value)))
+        Return Net48.ToHexString(Net48.HashData(Encoding.UTF8.GetBytes(value)))
     End Function
 
     Friend Shared Function Describe(report As XtraReport, includeSource As Boolean) As Object

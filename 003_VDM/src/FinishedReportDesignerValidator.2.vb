@@ -58,7 +58,7 @@ Friend NotInheritable Class FinishedReportDesignerValidator
         For Each band In FinishedReportDesignerNativeBuilder.AllBands(report)
             CheckName(band.Name, names, issues)
             ' NaN, infinite and negative heights are rejected.
-            If Not Single.IsFinite(band.HeightF) OrElse band.HeightF < 0F Then issues.Add($"Band '{band.Name}' has invalid height.")
+            If Not Net48.IsFinite(band.HeightF) OrElse band.HeightF < 0F Then issues.Add($"Band '{band.Name}' has invalid height.")
             If band.HeightF > printableHeight AndAlso Not TypeOf band Is DetailReportBand Then issues.Add($"Band '{band.Name}' is taller than the printable page.")
             Dim group = TryCast(band, GroupHeaderBand)
             If group IsNot Nothing Then
@@ -89,7 +89,7 @@ Friend NotInheritable Class FinishedReportDesignerValidator
             CheckName(control.Name, names, issues)
             ' Left and top tolerate half a unit of negative rounding, but width and height must be
             ' strictly positive.
-            If Not Single.IsFinite(control.LeftF) OrElse Not Single.IsFinite(control.TopF) OrElse Not Single.IsFinite(control.WidthF) OrElse Not Single.IsFinite(control.HeightF) OrElse control.LeftF < -0.5F OrElse control.TopF < -0.5F OrElse control.WidthF <= 0F OrElse control.HeightF <= 0F Then
+            If Not Net48.IsFinite(control.LeftF) OrElse Not Net48.IsFinite(control.TopF) OrElse Not Net48.IsFinite(control.WidthF) OrElse Not Net48.IsFinite(control.HeightF) OrElse control.LeftF < -0.5F OrElse control.TopF < -0.5F OrElse control.WidthF <= 0F OrElse control.HeightF <= 0F Then
                 issues.Add($"Control '{control.Name}' has invalid bounds.")
             ElseIf Not TypeOf control Is XRTableRow AndAlso Not TypeOf control Is XRTableCell Then
                 ' Table rows and cells are sized by their host table, so only the table itself is

@@ -57,7 +57,7 @@ Friend NotInheritable Class FinishedReportDesignerValidator
         Dim names As New HashSet(Of String)(StringComparer.Ordinal)
         For Each reportBand As Band In FinishedReportDesignerNativeBuilder.AllBands(report)
             CheckName(reportBand.Name, names, issues)
-            If Not Single.IsFinite(reportBand.HeightF) OrElse reportBand.HeightF < 0.0F Then
+            If Not Net48.IsFinite(reportBand.HeightF) OrElse reportBand.HeightF < 0.0F Then
                 issues.Add(String.Format("Band '{0}' has invalid height.", reportBand.Name))
             End If
             ' Detail report bands are exempt from the page-height limit. Their direct child
@@ -94,7 +94,7 @@ Friend NotInheritable Class FinishedReportDesignerValidator
             CheckName(reportControl.Name, names, issues)
             ' Left and top may be up to half a unit negative. Width and height must be strictly
             ' positive.
-            If Not Single.IsFinite(reportControl.LeftF) OrElse Not Single.IsFinite(reportControl.TopF) OrElse Not Single.IsFinite(reportControl.WidthF) OrElse Not Single.IsFinite(reportControl.HeightF) OrElse reportControl.LeftF < -0.5F OrElse reportControl.TopF < -0.5F OrElse reportControl.WidthF <= 0.0F OrElse reportControl.HeightF <= 0.0F Then
+            If Not Net48.IsFinite(reportControl.LeftF) OrElse Not Net48.IsFinite(reportControl.TopF) OrElse Not Net48.IsFinite(reportControl.WidthF) OrElse Not Net48.IsFinite(reportControl.HeightF) OrElse reportControl.LeftF < -0.5F OrElse reportControl.TopF < -0.5F OrElse reportControl.WidthF <= 0.0F OrElse reportControl.HeightF <= 0.0F Then
                 issues.Add(String.Format("Control '{0}' has invalid bounds.", reportControl.Name))
             ElseIf Not TypeOf reportControl Is XRTableRow AndAlso Not TypeOf reportControl Is XRTableCell Then
                 Dim parentWidth As Single = If(TypeOf reportControl.Parent Is Band, printableWidth, reportControl.Parent.WidthF)

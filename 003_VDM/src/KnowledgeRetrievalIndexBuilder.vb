@@ -665,7 +665,7 @@ Friend NotInheritable Class KnowledgeRetrievalIndexBuilder
         ' empty field, and the "O" format keeps the timestamp text culture-independent.
         Dim payload = String.Join("|", {entry.Category, entry.SourceId, entry.DisplayName, entry.RetrievalText, String.Join(",", entry.TableTokens), String.Join(",", entry.ColumnTokens), String.Join(",", entry.DescriptionTokens), String.Join(",", entry.OutputKinds), entry.BehaviorUseCount.ToString(), If(entry.BehaviorRecencyUtc.HasValue, entry.BehaviorRecencyUtc.Value.ToString("O"), Nothing), entry.Importance, entry.Scope, entry.IsEnabled.ToString(), entry.IsPreferred.ToString()})
         Using hashProvider = SHA256.Create()
-            Return Convert.ToHexString(hashProvider.ComputeHash(Encoding.UTF8.GetBytes(payload)))
+            Return Net48.ToHexString(hashProvider.ComputeHash(Encoding.UTF8.GetBytes(payload)))
         End Using
     End Function
 
@@ -717,7 +717,7 @@ Friend NotInheritable Class KnowledgeRetrievalIndexBuilder
         ' still hashes differently from a missing vocabulary, which returns an empty string.
         Dim payload = $"{String.Join("|", linkPayloads).Trim()}||{String.Join("|", validatedMatchPayloads)}"
         Using hashProvider = SHA256.Create()
-            Return Convert.ToHexString(hashProvider.ComputeHash(Encoding.UTF8.GetBytes(payload)))
+            Return Net48.ToHexString(hashProvider.ComputeHash(Encoding.UTF8.GetBytes(payload)))
         End Using
     End Function
 

@@ -392,7 +392,7 @@ Friend NotInheritable Class KnowledgeRetrievalIndexService
         ' "sales" are cached separately. The SHA-256 hex key is always 64 characters, whatever the
         ' request length.
         Dim rawKey = (If(model, "").Trim().ToLowerInvariant()) & ChrW(0) & (If(requestText, "").Trim())
-        Return Convert.ToHexString(SHA256.HashData(Encoding.UTF8.GetBytes(rawKey))).ToLowerInvariant()
+        Return Net48.ToHexString(Net48.HashData(Encoding.UTF8.GetBytes(rawKey))).ToLowerInvariant()
     End Function
 
     Private Shared Sub TrimRequestEmbeddingCache()

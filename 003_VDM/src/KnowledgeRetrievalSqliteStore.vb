@@ -1227,7 +1227,7 @@ FROM entries"
     Private Shared Function ComputeHash(value As String) As String
         Using sha As SHA256 = SHA256.Create()
             Dim bytes = sha.ComputeHash(Encoding.UTF8.GetBytes((If(value, "")).Trim()))
-            Return Convert.ToHexString(bytes).ToLowerInvariant()
+            Return Net48.ToHexString(bytes).ToLowerInvariant()
         End Using
     End Function
 

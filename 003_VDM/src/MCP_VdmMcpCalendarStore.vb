@@ -166,7 +166,7 @@ Friend NotInheritable Class VdmMcpCalendarStore
     End Function
 
     Friend Shared Function Digest(value() As Byte) As String
-        Return Convert.ToHexString(SHA256.HashData(value))
+        Return Net48.ToHexString(Net48.HashData(value))
     End Function
 
     Private Shared Function FileSnapshot(content() As Byte) As VdmMcpCalendarSnapshot

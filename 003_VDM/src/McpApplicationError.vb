@@ -39,7 +39,7 @@ Friend NotInheritable Class VdmMcpApplicationErrors
         ' below cannot throw, and malformed values are left out of the payload.
         If sqlState IsNot Nothing AndAlso
            (sqlState.Length <> 5 OrElse
-            Not sqlState.All(Function(ch As Char) Char.IsAsciiLetterOrDigit(ch))) Then
+            Not sqlState.All(Function(ch As Char) Net48.IsAsciiLetterOrDigit(ch))) Then
             sqlState = Nothing
         End If
         Dim category = "application_error"

@@ -44,7 +44,7 @@ Friend NotInheritable Class VdmMcpMasterJobDesktopGuard
             .connectionIds = plan.ConnectionIds.OrderBy(Function(profile) profile, StringComparer.OrdinalIgnoreCase).ToArray(),
             .executionCount = plan.ExecutionCount
         })
-        Return Convert.ToHexString(SHA256.HashData(Encoding.UTF8.GetBytes(canonical)))
+        Return Net48.ToHexString(Net48.HashData(Encoding.UTF8.GetBytes(canonical)))
 
     End Function
 
@@ -75,7 +75,7 @@ Friend NotInheritable Class VdmMcpMasterJobDesktopGuard
                         Throw New McpException("Linked source files/directories cannot be handed to native execution.")
                     End If
                 End If
-                candidate = Path.GetDirectoryName(Path.TrimEndingDirectorySeparator(candidate))
+                candidate = Path.GetDirectoryName(Net48.TrimEndingDirectorySeparator(candidate))
             End While
 
             ' .vdmj and .vdmmj files may be at most 4 MiB (4,194,304 bytes), and every other file
@@ -89,7 +89,7 @@ Friend NotInheritable Class VdmMcpMasterJobDesktopGuard
             ' Under Option Compare Text this comparison ignores case, so a lowercase hex hash in
             ' the plan matches the uppercase ToHexString output. The size is checked again after
             ' reading because the file can grow after the earlier check.
-            If snapshot.Length > maxSize OrElse Convert.ToHexString(SHA256.HashData(snapshot)) <> item.Value Then
+            If snapshot.Length > maxSize OrElse Net48.ToHexString(Net48.HashData(snapshot)) <> item.Value Then
                 Throw New McpException("A saved native source changed after execution approval. Prepare the master job again.")
             End If
         Next

@@ -65,7 +65,7 @@ Public Class OpenAIKnowledgeExampleReportService
             .UserRequest = If(shaped Is Nothing OrElse String.IsNullOrWhiteSpace(shaped.examplePrompt), BuildFallbackPrompt(importedView.ViewName, importedView.SqlTemplate), shaped.examplePrompt.Trim()),
             .SqlTemplate = importedView.SqlTemplate.Trim(),
             .SourceSqlTemplate = importedView.SqlTemplate,
-            .SourceSqlSha256 = Convert.ToHexString(SHA256.HashData(Encoding.UTF8.GetBytes(importedView.SqlTemplate))),
+            .SourceSqlSha256 = Net48.ToHexString(Net48.HashData(Encoding.UTF8.GetBytes(importedView.SqlTemplate))),
             .SourceKind = "vdm",
             .SourceViewName = If(importedView.ViewName, "").Trim(),
             .SourceFilePath = If(importedView.SourceFilePath, "").Trim(),

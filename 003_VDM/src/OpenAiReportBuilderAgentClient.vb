@@ -184,7 +184,7 @@ Friend NotInheritable Class OpenAiReportBuilderAgentClient
 			delayMs = CInt(Math.Min(MaxRetryDelayMilliseconds, retryAfter.Value.TotalMilliseconds))
 		Else
 			Dim exponentialDelay = 500 * CInt(Math.Pow(2, Math.Max(0, attempt - 1)))
-			Dim jitter = Random.Shared.Next(100, 401)
+			Dim jitter = New Random().Next(100, 401)
 			delayMs = Math.Min(MaxRetryDelayMilliseconds, exponentialDelay + jitter)
 		End If
 		Return TimeSpan.FromMilliseconds(Math.Max(100, delayMs))

@@ -72,7 +72,7 @@ Friend NotInheritable Class ParameterLibraryStore
             Dim temp = Path.Combine(Path.GetDirectoryName(filePath), ".parameter-library-" & Guid.NewGuid().ToString("N") & ".tmp")
             Try
                 File.WriteAllBytes(temp, content)
-                If File.Exists(filePath) Then File.Replace(temp, filePath, Nothing) Else File.Move(temp, filePath, False)
+                If File.Exists(filePath) Then File.Replace(temp, filePath, Nothing) Else Net48.Move(temp, filePath, False)
             Finally
                 ' Removes the temporary file if writing or replacing failed.
                 If File.Exists(temp) Then File.Delete(temp)
@@ -95,7 +95,7 @@ Friend NotInheritable Class ParameterLibraryStore
     Private Shared Function Revision(bytes As Byte()) As String
         ' A hex SHA-256 string never equals "missing", so an absent file cannot match a real
         ' revision.
-        Return If(bytes Is Nothing, "missing", Convert.ToHexString(SHA256.HashData(bytes)))
+        Return If(bytes Is Nothing, "missing", Net48.ToHexString(Net48.HashData(bytes)))
     End Function
 
     Private Shared Function ResolvePath(root As String) As String

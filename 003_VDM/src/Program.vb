@@ -17,7 +17,7 @@ Module Program
 
         ' High-DPI mode and visual styles must be set before any window is created, so they come
         ' before both render workers and the main form.
-        Application.SetHighDpiMode(HighDpiMode.PerMonitorV2)
+        Net48.SetHighDpiMode(HighDpiMode.PerMonitorV2)
         Application.EnableVisualStyles()
         Application.SetCompatibleTextRenderingDefault(False)
 

@@ -136,7 +136,7 @@ Friend NotInheritable Class ReportBuilderDatabaseFailure
         Dim state = (If(value, "")).Trim().ToUpperInvariant()
         If state.Length <> 5 Then Return ""
         For Each character In state
-            If Not Char.IsAsciiLetterOrDigit(character) Then Return ""
+            If Not Net48.IsAsciiLetterOrDigit(character) Then Return ""
         Next
 
         Return state

@@ -264,7 +264,7 @@ Partial Friend Module ReportBuilderEvalLogicHelpers
         Dim discoverySql As String = "SELECT legacy discovery columns".Trim()
         Dim discoverySqlHash As String
         Using hashAlgorithm As System.Security.Cryptography.SHA256 = System.Security.Cryptography.SHA256.Create()
-            discoverySqlHash = Convert.ToHexString(hashAlgorithm.ComputeHash(System.Text.Encoding.UTF8.GetBytes(discoverySql))).ToLowerInvariant()
+            discoverySqlHash = Net48.ToHexString(hashAlgorithm.ComputeHash(System.Text.Encoding.UTF8.GetBytes(discoverySql))).ToLowerInvariant()
         End Using
 
         Try

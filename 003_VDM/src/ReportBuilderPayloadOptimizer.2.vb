@@ -424,7 +424,7 @@ Friend NotInheritable Class ReportBuilderPayloadOptimizer
     Friend Shared Function HashText(value As String) As String
         Dim source = If(value, "")
         Using sha = SHA256.Create()
-            Return Convert.ToHexString(sha.ComputeHash(Encoding.UTF8.GetBytes(source))).Substring(0, 16).ToLowerInvariant()
+            Return Net48.ToHexString(sha.ComputeHash(Encoding.UTF8.GetBytes(source))).Substring(0, 16).ToLowerInvariant()
         End Using
     End Function
 

@@ -123,7 +123,7 @@ Friend NotInheritable Class ReportBuilderRequestContextBuilder
                         context.ContinueAfterSuppressedRuntimeRepairFeedback = False
                         If content.Contains(HiddenFeedbackMarker, StringComparison.Ordinal) Then
                             ' The marker is removed wherever it appears, not only as a prefix.
-                            Dim feedbackBody As String = content.Replace(HiddenFeedbackMarker, "", StringComparison.Ordinal).Trim()
+                            Dim feedbackBody As String = content.Replace(HiddenFeedbackMarker, "").Trim()
                             Dim voiceWorkflowParsed As VoiceWorkflowHandoffParseResult = Nothing
                             ' The voice handoff is checked before the suppression hook and the
                             ' repair path. A handoff therefore never counts as repair feedback,
@@ -420,8 +420,8 @@ Friend NotInheritable Class ReportBuilderRequestContextBuilder
         End If
 
         Dim normalized As String = content _
-            .Replace(HiddenFeedbackMarker, "", StringComparison.Ordinal) _
-            .Replace(VoiceWorkflowHandoffMarker, "", StringComparison.Ordinal) _
+            .Replace(HiddenFeedbackMarker, "") _
+            .Replace(VoiceWorkflowHandoffMarker, "") _
             .Trim()
         ' A handoff is recognised either by its marker or by the leading phrase once both markers
         ' have been removed.

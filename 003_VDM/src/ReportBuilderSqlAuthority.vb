@@ -151,7 +151,7 @@ Friend NotInheritable Class ReportBuilderSqlAuthority
         ' Tokens are joined by line feeds before hashing, so whitespace-only reformatting gives
         ' the same 64-character uppercase hex hash.
         Dim payload = String.Join(vbLf, Tokens(sql).Select(Function(token) token.Text))
-        Return Convert.ToHexString(SHA256.HashData(Encoding.UTF8.GetBytes(payload)))
+        Return Net48.ToHexString(Net48.HashData(Encoding.UTF8.GetBytes(payload)))
     End Function
 
     ''' <summary>

@@ -178,7 +178,7 @@ Friend Module ReportBuilderTraceLogSnapshotBuilder
         If payload Is Nothing Then Return ""
         Dim bytes = Encoding.UTF8.GetBytes(JsonSerializer.Serialize(payload))
         Using sha256 As SHA256 = SHA256.Create()
-            Return Convert.ToHexString(sha256.ComputeHash(bytes)).ToLowerInvariant()
+            Return Net48.ToHexString(sha256.ComputeHash(bytes)).ToLowerInvariant()
         End Using
     End Function
 

@@ -1117,7 +1117,7 @@ Friend NotInheritable Class ReportViewerVoiceContextRegistry
             .HasArtifact = context.ReportArtifactBytes IsNot Nothing AndAlso context.ReportArtifactBytes.Length > 0,
             .HasConstruction = context.ConstructionArtifactBytes IsNot Nothing AndAlso context.ConstructionArtifactBytes.Length > 0
         })
-        Return Convert.ToHexString(Security.Cryptography.SHA256.HashData(Encoding.UTF8.GetBytes(state)))
+        Return Net48.ToHexString(Net48.HashData(Encoding.UTF8.GetBytes(state)))
     End Function
 
 End Class

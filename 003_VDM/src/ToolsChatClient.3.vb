@@ -107,9 +107,9 @@ Partial Public NotInheritable Class ToolsChatClient
     End Function
 
     Private Shared Function StripReportBuilderInternalMarkers(text As String) As String
-        Return If(text, "").Replace(ReportBuilderHiddenFeedbackMarker, "", StringComparison.Ordinal) _
-                .Replace(ReportBuilderDiscoveryRequestMarker, "", StringComparison.Ordinal) _
-                .Replace(ReportBuilderVoiceWorkflowHandoffMarker, "", StringComparison.Ordinal)
+        Return If(text, "").Replace(ReportBuilderHiddenFeedbackMarker, "") _
+                .Replace(ReportBuilderDiscoveryRequestMarker, "") _
+                .Replace(ReportBuilderVoiceWorkflowHandoffMarker, "")
     End Function
 
     ''' <summary>

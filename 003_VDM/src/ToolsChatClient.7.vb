@@ -221,7 +221,7 @@ Partial Public NotInheritable Class ToolsChatClient
             ' Disposing early, for example when the consumer stops reading, still releases the
             ' hold and dispatches queued voice work.
             DispatchCompletion()
-            Return ValueTask.CompletedTask
+            Return New ValueTask()
         End Function
 
         Private Sub DispatchCompletion()

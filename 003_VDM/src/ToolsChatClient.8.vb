@@ -251,7 +251,7 @@ Partial Public NotInheritable Class ToolsChatClient
 
         Public Function DisposeAsync() As ValueTask Implements IAsyncDisposable.DisposeAsync
             _disposed = True
-            Return If(_inner Is Nothing, ValueTask.CompletedTask, _inner.DisposeAsync())
+            Return If(_inner Is Nothing, New ValueTask(), _inner.DisposeAsync())
         End Function
     End Class
 End Class

@@ -676,7 +676,7 @@ Partial Public NotInheritable Class ToolsChatClient
         ' The key includes the media type and file name, so identical bytes under another name get
         ' their own entry. The hash is 64 lowercase hex characters.
         Using sha As SHA256 = SHA256.Create()
-            Dim hash = Convert.ToHexString(sha.ComputeHash(bytes)).ToLowerInvariant()
+            Dim hash = Net48.ToHexString(sha.ComputeHash(bytes)).ToLowerInvariant()
             Return $"{mediaType}|{fileName}|{hash}"
         End Using
     End Function

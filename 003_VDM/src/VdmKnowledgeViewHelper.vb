@@ -35,7 +35,7 @@ Public NotInheritable Class VdmKnowledgeViewHelper
     ''' advancedQuery stays blank unless the view is set to use it.
     ''' </summary>
     Public Shared Async Function BuildKnowledgeDocumentJsonAsync(fileName As String, connectionName As String) As Task(Of String)
-        Dim lines As List(Of String) = (Await File.ReadAllLinesAsync(fileName).ConfigureAwait(False)).ToList()
+        Dim lines As List(Of String) = (Await Net48.ReadAllLinesAsync(fileName).ConfigureAwait(False)).ToList()
         Dim parsedView As ParsedVdmView = ParseView(lines, Path.GetFileNameWithoutExtension(fileName))
         Dim document As New VdmKnowledgeDocument With {
             .viewName = parsedView.ViewName,
@@ -61,7 +61,7 @@ Public NotInheritable Class VdmKnowledgeViewHelper
     ''' Either way its whitespace is collapsed to single spaces.
     ''' </summary>
     Public Shared Async Function ExtractExampleReportImportAsync(fileName As String, connectionName As String) As Task(Of VdmKnowledgeImportResult)
-        Dim lines As List(Of String) = (Await File.ReadAllLinesAsync(fileName).ConfigureAwait(False)).ToList()
+        Dim lines As List(Of String) = (Await Net48.ReadAllLinesAsync(fileName).ConfigureAwait(False)).ToList()
         Dim parsedView As ParsedVdmView = ParseView(lines, Path.GetFileNameWithoutExtension(fileName))
         Dim sqlTemplate As String =
             If(parsedView.UseAdvancedQuery,

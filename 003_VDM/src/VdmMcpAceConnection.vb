@@ -55,7 +55,7 @@ Friend NotInheritable Class VdmMcpAceConnection
             ' The endpoint includes the API key in its query, so the key appears only inside the
             ' hash. The NUL separator keeps different endpoint and parameter pairs from joining
             ' into the same input.
-            Return Convert.ToHexString(SHA256.HashData(Encoding.UTF8.GetBytes(endpoint.AbsoluteUri + vbNullChar + parameterName)))
+            Return Net48.ToHexString(Net48.HashData(Encoding.UTF8.GetBytes(endpoint.AbsoluteUri + vbNullChar + parameterName)))
         End Get
     End Property
 

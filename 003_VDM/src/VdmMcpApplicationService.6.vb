@@ -75,7 +75,7 @@ Partial Friend NotInheritable Class VdmMcpApplicationService
             ' All three must hold for persistence. A null KnowledgeRoot becomes an empty string,
             ' which is not fully qualified, so it yields schema_only.
             Dim persistenceEnabled As Boolean = contextValue.KnowledgeAccess = VdmMcpKnowledgeAccess.Manage AndAlso
-                Path.IsPathFullyQualified(If(contextValue.KnowledgeRoot, String.Empty)) AndAlso
+                Net48.IsPathFullyQualified(If(contextValue.KnowledgeRoot, String.Empty)) AndAlso
                 ConnectionKnowledgePersistenceScope.Mode = KnowledgePersistenceMode.ReadWrite
             ' The hook carries the choice between starting a knowledge refresh and clearing
             ' knowledge along with the snapshot into UpdateLiveSnapshot.

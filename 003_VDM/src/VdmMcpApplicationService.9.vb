@@ -230,7 +230,7 @@ Friend NotInheritable Class VdmMcpApplicationErrors
         Dim sqlState = sqlError?.SqlState
         ' SQLSTATE is kept only as five ASCII letters or digits, which also makes the
         ' two-character prefix below safe.
-        If sqlState IsNot Nothing AndAlso (sqlState.Length <> 5 OrElse Not sqlState.All(Function(ch) Char.IsAsciiLetterOrDigit(ch))) Then sqlState = Nothing
+        If sqlState IsNot Nothing AndAlso (sqlState.Length <> 5 OrElse Not sqlState.All(Function(ch) Net48.IsAsciiLetterOrDigit(ch))) Then sqlState = Nothing
         Dim category = "application_error"
         ' Branch order sets precedence: cancellation, then timeout, then connection stage, then
         ' database classification.

@@ -156,7 +156,7 @@ Partial Friend NotInheritable Class VdmMcpApplicationService
     ''' 64 uppercase hex characters.
     ''' </summary>
     Private Shared Function DiscoverySqlHash(schemaSql As String, joinSql As String) As String
-        Return Convert.ToHexString(SHA256.HashData(Encoding.UTF8.GetBytes(
+        Return Net48.ToHexString(Net48.HashData(Encoding.UTF8.GetBytes(
             (If(schemaSql, "").Trim() & ControlChars.Lf & ControlChars.NullChar &
              ControlChars.Lf & If(joinSql, "").Trim()))))
     End Function

@@ -77,7 +77,7 @@ Friend NotInheritable Class VdmMcpArtifactHistory
     End Function
 
     Private Shared Function Digest(bytes As Byte()) As String
-        Return Convert.ToHexString(SHA256.HashData(bytes))
+        Return Net48.ToHexString(Net48.HashData(bytes))
     End Function
 
     Private Shared Function ReadLocked(path As String, maximum As Integer) As Byte()
@@ -125,7 +125,7 @@ Friend NotInheritable Class VdmMcpArtifactHistory
 
     Private Function Load(path As String) As Checkpoint
         ' Paths from Files or Selected pass through the same resolution under root.
-        path = VdmMcpSchedulerFiles.Resolve(root, IO.Path.GetRelativePath(root, path), ".json")
+        path = VdmMcpSchedulerFiles.Resolve(root, Net48.GetRelativePath(root, path), ".json")
         Dim entry = Json.JsonSerializer.Deserialize(Of Checkpoint)(ReadLocked(path, 16384))
         ' The Id must equal its folder name, so a checkpoint folder copied under another name is
         ' rejected. Kind is matched by Contains, which ignores Option Compare Text, so only
@@ -171,7 +171,7 @@ Friend NotInheritable Class VdmMcpArtifactHistory
 
     Private Function Store(kind As String, name As String, bytes As Byte(), connectionId As String,
                            token As Threading.CancellationToken, Optional restoredFrom As String = Nothing) As Checkpoint
-        Dim path = Resolve(kind, name), storedName = IO.Path.GetRelativePath(SourceRoot(kind), path)
+        Dim path = Resolve(kind, name), storedName = Net48.GetRelativePath(SourceRoot(kind), path)
         AuthorizeBytes(kind, bytes, path, connectionId)
         ' Every existing checkpoint is loaded and verified. One unreadable or altered checkpoint
         ' therefore makes Store throw.
@@ -254,7 +254,7 @@ Friend NotInheritable Class VdmMcpArtifactHistory
                     Return New With {.checkpoint = Metadata(Store(request.ArtifactKind, request.ArtifactName, bytes, request.ConnectionId, token)), .native_file_changed = False, .sql_executed = False}
                 Case "list"
                     RequireAccess(request.ArtifactKind, request.ConnectionId)
-                    Dim relative = IO.Path.GetRelativePath(SourceRoot(request.ArtifactKind), Resolve(request.ArtifactKind, request.ArtifactName))
+                    Dim relative = Net48.GetRelativePath(SourceRoot(request.ArtifactKind), Resolve(request.ArtifactKind, request.ArtifactName))
                     If request.Offset < 0 OrElse request.Limit < 1 OrElse request.Limit > 100 Then _
                         Throw New McpException("Use offset >= 0 and limit 1–100.")
                     Dim matchingEntries As New List(Of Checkpoint)
@@ -360,7 +360,7 @@ Friend NotInheritable Class VdmMcpArtifactHistory
                             AuthorizeBytes(entry.Kind, entry.Bytes, destination, request.ConnectionId)
                             ' overwrite=False makes the move throw when nativePath exists, so a
                             ' restore never replaces a file.
-                            IO.File.Move(temporary, nativePath, False)
+                            Net48.Move(temporary, nativePath, False)
                         Finally
                             If IO.File.Exists(temporary) Then IO.File.Delete(temporary)
                         End Try
@@ -398,7 +398,7 @@ Friend NotInheritable Class VdmMcpArtifactHistory
         Dim path = If(knownPath, If(node("file_path")?.GetValue(Of String)(), TryCast(node("saved"), Nodes.JsonObject)?("file_path")?.GetValue(Of String)()))
         If path Is Nothing Then Return result
         Try
-            RequireAccess(kind, connectionId) : Dim relative = IO.Path.GetRelativePath(SourceRoot(kind), path), resolved = Resolve(kind, relative)
+            RequireAccess(kind, connectionId) : Dim relative = Net48.GetRelativePath(SourceRoot(kind), path), resolved = Resolve(kind, relative)
             Dim expected = If(expectedSourceRevision, If(node("native_revision")?.GetValue(Of String)(), node("source_revision")?.GetValue(Of String)()))
             Dim createCheckpoint As Func(Of Object) =
                 Function()

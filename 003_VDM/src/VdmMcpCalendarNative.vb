@@ -135,7 +135,7 @@ Friend NotInheritable Class VdmMcpCalendarNative
             Dim windows As String = Nothing
             ' IANA names are converted first, for example America/New_York becomes Eastern
             ' Standard Time. Windows ids are left unchanged.
-            If TimeZoneInfo.TryConvertIanaIdToWindowsId(name, windows) Then name = windows
+            If Net48.TryConvertIanaIdToWindowsId(name, windows) Then name = windows
             Return TimeZoneInfo.FindSystemTimeZoneById(name)
         Catch exception As Exception When TypeOf exception Is TimeZoneNotFoundException OrElse TypeOf exception Is InvalidTimeZoneException
             Throw New McpException("Unknown time_zone. Supply a valid Windows or IANA time-zone identifier.")

@@ -156,7 +156,7 @@ Friend NotInheritable Class VdmMcpCalendarStore
     ''' also ignore case. Contains calls on arrays and lists stay case-sensitive.
     ''' </summary>
     Friend Shared Function Digest(value As Byte()) As String
-        Return Convert.ToHexString(Security.Cryptography.SHA256.HashData(value))
+        Return Net48.ToHexString(Net48.HashData(value))
     End Function
 
     ''' <summary>

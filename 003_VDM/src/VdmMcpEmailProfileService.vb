@@ -241,7 +241,7 @@ Friend NotInheritable Class VdmMcpEmailProfileService
                 End Using
                 Parse(targetPath, bytes) : token.ThrowIfCancellationRequested() : verify() : Resolve(draft.Name)
                 If draft.OriginalBytes Is Nothing Then
-                    CommitAction(Sub() File.Move(tempPath, targetPath, False), verify, token)
+                    CommitAction(Sub() Net48.Move(tempPath, targetPath, False), verify, token)
                 Else
                     Using source As New FileStream(targetPath, FileMode.Open, FileAccess.Read, FileShare.Read Or FileShare.Delete)
                         If Digest(ReadBytes(source)) <> draft.SourceRevision Then Throw New ModelContextProtocol.McpException("The saved email profile changed. Reopen it before saving; newer credentials/settings were not overwritten.")
@@ -288,7 +288,7 @@ Friend NotInheritable Class VdmMcpEmailProfileService
         Return draft.Encoding.GetPreamble().Concat(draft.Encoding.GetBytes(builder.ToString())).ToArray()
     End Function
     Private Shared Function Digest(bytes As Byte()) As String
-        Return Convert.ToHexString(SHA256.HashData(bytes))
+        Return Net48.ToHexString(Net48.HashData(bytes))
     End Function
     Private Shared Function Instructions() As Object
         Return New With {.supported_transports = {"smtp", "microsoft_graph"}, .non_secret_fields = VdmMcpEmailProfileFields.NativeNames.Keys.ToArray(), .required_smtp = {"sender", "smtp_server", "smtp_port"}, .required_graph = {"sender", "default_recipients", "graph_tenant_id", "graph_client_id"}, .local_only_credentials = {"SMTP password", "Microsoft Graph client secret", "access/refresh tokens"}, .credential_policy = "Never put SMTP passwords, Graph client secrets, access tokens or other secrets in MCP arguments or chat. Enter/change credentials locally in VDM's Email Profiles editor. MCP only configures non-secret SMTP or Microsoft Graph settings and preserves existing encrypted credential records without decoding them.", .workflow = {"Read setup instructions and list_scheduler_email_profiles.", "Create a profile draft or open a saved profile; only supply non-secret settings.", "Inspect missing_or_invalid_settings, ask for missing setup information, update with the current expected_revision and validate.", "Save; an existing profile requires overwrite_existing=true. Existing credential and opaque records are preserved.", "The user enters any credentials locally in VDM's Email Profiles editor and saves there. MCP never opens the editor automatically.", "Call refresh_scheduler_email_profiles to make current safe metadata selectable by scheduler tools. Reopen drafts after local saves."}, .limits = New With {.maximum_drafts = 20, .maximum_file_bytes = MaximumBytes}, .email_sent = False, .authentication_tested = False, .delivery_test_tool_available = False, .note = "Saving a profile affects jobs that select that profile by name on future runs. Configuration validation does not establish valid credentials or delivery readiness. No profile deletion, rename, send-test action or credential-storage migration is included."}

@@ -51,7 +51,7 @@ Friend NotInheritable Class VdmMcpFinishedReportService
     ''' </summary>
     Private Shared Function Guidance() As (String, String)
         Dim value = ReportBuilderPromptCatalog.FinishedReportDesignerAgent()
-        Return (value, Convert.ToHexString(SHA256.HashData(Encoding.UTF8.GetBytes(value))))
+        Return (value, Net48.ToHexString(Net48.HashData(Encoding.UTF8.GetBytes(value))))
     End Function
     Friend Async Function InstructionsAsync(token As Threading.CancellationToken) As Task(Of Object)
         Await gate.WaitAsync(token).ConfigureAwait(False)

@@ -50,7 +50,7 @@ Friend NotInheritable Class VdmMcpFinishedReportService
         ' line feed and the Excel prompt. Editing either prompt changes it, and ApplyAsync then
         ' rejects contracts quoting the old value. WorkflowGuidance and BindingExamples are not
         ' hashed.
-        Dim revision = Convert.ToHexString(Security.Cryptography.SHA256.HashData(Text.Encoding.UTF8.GetBytes(revisionSource)))
+        Dim revision = Net48.ToHexString(Net48.HashData(Text.Encoding.UTF8.GetBytes(revisionSource)))
         Return (prompt, revision)
     End Function
     Private Shared Function BindingExamples() As Object

@@ -209,7 +209,7 @@ Friend NotInheritable Class VdmMcpFinishedReportStore
             Try
                 ' With overwrite False, an existing view is never replaced. If the move fails and
                 ' the destination exists, the failure is reported as a name collision.
-                File.Move(tempFile, destination, False)
+                Net48.Move(tempFile, destination, False)
             Catch ex As IOException When File.Exists(destination)
                 Throw New McpException("A view with that name already exists. Choose a new view_name; existing files are never overwritten.")
             End Try

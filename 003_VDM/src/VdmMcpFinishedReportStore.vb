@@ -41,7 +41,7 @@ Friend NotInheritable Class VdmMcpFinishedReportStore
             Try
                 ' Move without overwrite is the only publish step. A clash raises an IOException,
                 ' which is reported as a name conflict only when the destination really exists.
-                File.Move(staged, destination, False)
+                Net48.Move(staged, destination, False)
             Catch exception As IOException When File.Exists(destination)
                 Throw New McpException("A view with that name already exists. Choose a new view_name; existing files are never overwritten.")
             End Try

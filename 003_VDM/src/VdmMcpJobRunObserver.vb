@@ -195,7 +195,7 @@ Friend NotInheritable Class VdmMcpJobRunObserver
         Dim result As New OutputState() With {.OriginalPath = pathValue}
         Try
             ' Relative paths are rejected. The catch below turns them into capture_unavailable.
-            If Not System.IO.Path.IsPathFullyQualified(pathValue) Then Throw New System.IO.IOException()
+            If Not Net48.IsPathFullyQualified(pathValue) Then Throw New System.IO.IOException()
             Dim check As String = System.IO.Path.GetFullPath(pathValue)
             ' Every existing ancestor up to the volume root is checked. A reparse point anywhere
             ' in the chain rejects the file. GetDirectoryName returns Nothing at the root, which
@@ -204,7 +204,7 @@ Friend NotInheritable Class VdmMcpJobRunObserver
                 If System.IO.File.Exists(check) OrElse System.IO.Directory.Exists(check) Then
                     If (System.IO.File.GetAttributes(check) And System.IO.FileAttributes.ReparsePoint) <> 0 Then Throw New System.IO.IOException()
                 End If
-                check = System.IO.Path.GetDirectoryName(System.IO.Path.TrimEndingDirectorySeparator(check))
+                check = System.IO.Path.GetDirectoryName(Net48.TrimEndingDirectorySeparator(check))
             End While
             Using source As New System.IO.FileStream(pathValue, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.Read)
                 result.Length = source.Length
@@ -222,7 +222,7 @@ Friend NotInheritable Class VdmMcpJobRunObserver
                     snapshot.Position = 0
                     ' The hash is taken from the copy, so it describes exactly the bytes
                     ' ReadOutput serves.
-                    result.Hash = Convert.ToHexString(SHA256.HashData(snapshot))
+                    result.Hash = Net48.ToHexString(Net48.HashData(snapshot))
                 End Using
                 ' The total is increased only after a complete copy, and nothing here lowers it.
                 storedBytes += source.Length

@@ -61,7 +61,7 @@ Private Property CapturedAt As DateTimeOffset = DateTimeOffset.UtcNow
 Friend Shared Function Capture(root As String, connectionId As String) As VdmMcpKnowledgeSnapshot
     Dim snapshot As New VdmMcpKnowledgeSnapshot()
     Try
-        If String.IsNullOrWhiteSpace(root) OrElse Not IO.Path.IsPathFullyQualified(root) Then
+        If String.IsNullOrWhiteSpace(root) OrElse Not Net48.IsPathFullyQualified(root) Then
             snapshot.State = "unavailable" : Return snapshot
         End If
         Dim profileId As String = ConnectionKnowledgeStore.SanitizePathSegment(connectionId)
@@ -88,7 +88,7 @@ Friend Shared Function Capture(root As String, connectionId As String) As VdmMcp
                 Dim bytes As Byte() = ordinaryBytes.ToArray()
                 ' The revision is a SHA-256 of the raw file bytes, so any byte change, even
                 ' whitespace, makes callers re-read the context.
-                snapshot.Revision = Convert.ToHexString(SHA256.HashData(bytes))
+                snapshot.Revision = Net48.ToHexString(Net48.HashData(bytes))
                 ' The strict UTF-8 decoder throws on invalid bytes, and that is caught below. A
                 ' leading byte order mark is trimmed because the decoder keeps it. With
                 ' DateParseHandling.None, date strings stay as written.

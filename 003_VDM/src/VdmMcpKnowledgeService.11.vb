@@ -240,7 +240,7 @@ Friend NotInheritable Class VdmMcpKnowledgeService
                     ' An empty -wal file hashes as "missing", so a zero-length WAL and an absent
                     ' one give the same revision. The result joins the main file and WAL parts,
                     ' for example "<hex>:missing". The -shm file is never part of the revision.
-                    parts.Add(If(actual <> filePath AndAlso stream.Length = 0, "missing", Convert.ToHexString(SHA256.HashData(stream))))
+                    parts.Add(If(actual <> filePath AndAlso stream.Length = 0, "missing", Net48.ToHexString(Net48.HashData(stream))))
                 End Using
             Else
                 parts.Add("missing")
@@ -577,7 +577,7 @@ Friend NotInheritable Class VdmMcpKnowledgeService
     Private Function ResolvePath(connectionId As String) As String
         ' The root must be fully qualified so Combine cannot resolve it relative to the working
         ' directory.
-        If Not IO.Path.IsPathFullyQualified(If(configuration.KnowledgeRoot, "")) Then Throw New McpException("No captured knowledge directory is available. Restart MCP sharing.")
+        If Not Net48.IsPathFullyQualified(If(configuration.KnowledgeRoot, "")) Then Throw New McpException("No captured knowledge directory is available. Restart MCP sharing.")
         Dim profileSegment = ConnectionKnowledgeStore.SanitizePathSegment(connectionId)
         ' Windows drops trailing dots from file names, so such segments and the relative names are
         ' refused.
@@ -624,7 +624,7 @@ Friend NotInheritable Class VdmMcpKnowledgeService
     End Function
 
     Private Shared Function Hash(bytes() As Byte) As String
-        Return Convert.ToHexString(SHA256.HashData(bytes))
+        Return Net48.ToHexString(Net48.HashData(bytes))
     End Function
 
     Private Shared Function HasText(value As JToken) As Boolean

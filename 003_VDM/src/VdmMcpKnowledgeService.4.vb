@@ -176,7 +176,7 @@ Partial Friend NotInheritable Class VdmMcpKnowledgeService
     Friend Shared Function DiscoveryQueryHash(sql As String) As String
         ' Convert.ToHexString returns uppercase hex, and the caller's failingSchemaHash is
         ' compared ordinally. A lowercase hash of the same failing query is therefore rejected.
-        Return Convert.ToHexString(SHA256.HashData(Encoding.UTF8.GetBytes(NormalizeDiscoverySql(sql))))
+        Return Net48.ToHexString(Net48.HashData(Encoding.UTF8.GetBytes(NormalizeDiscoverySql(sql))))
     End Function
 
     Friend Shared Function NormalizeDiscoverySql(sql As String) As String

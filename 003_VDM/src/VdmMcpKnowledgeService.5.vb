@@ -210,7 +210,7 @@ Partial Friend NotInheritable Class VdmMcpKnowledgeService
             ' The size is checked before hashing, and profiles over 16 MiB (16777216 bytes) are
             ' rejected.
             If stream.Length > 16777216 Then Throw New McpException("The knowledge profile exceeds the supported size.")
-            Return Convert.ToHexString(SHA256.HashData(stream))
+            Return Net48.ToHexString(Net48.HashData(stream))
         End Using
     End Function
 
@@ -228,7 +228,7 @@ Partial Friend NotInheritable Class VdmMcpKnowledgeService
                     ' An empty WAL hashes the same as an absent one, so a checkpointed database
                     ' keeps its revision. The result looks like "<db hash>:missing" or "<db
                     ' hash>:<wal hash>".
-                    components.Add(If(path <> filePath AndAlso stream.Length = 0, "missing", Convert.ToHexString(SHA256.HashData(stream))))
+                    components.Add(If(path <> filePath AndAlso stream.Length = 0, "missing", Net48.ToHexString(Net48.HashData(stream))))
                 End Using
             Else
                 components.Add("missing")

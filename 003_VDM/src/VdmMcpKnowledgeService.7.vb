@@ -226,7 +226,7 @@ Partial Friend NotInheritable Class VdmMcpKnowledgeService
             ' Credit weight runs from 0.5 for a zero score to 1.0 for the top-scoring selection.
             ' For example, with a max of 0.8, a candidate scored 0.4 gets 0.5 + 0.5 * 0.5 = 0.75.
             ' When no selection scored above zero, every candidate gets 0.75.
-            Dim weight As Double = Math.Round(If(maxScore > 0, 0.5 + 0.5 * Math.Clamp(candidate.LastScore / maxScore, 0.0, 1.0), 0.75), 4)
+            Dim weight As Double = Math.Round(If(maxScore > 0, 0.5 + 0.5 * Net48.Clamp(candidate.LastScore / maxScore, 0.0, 1.0), 0.75), 4)
             ' Because the weight is always at least 0.5, the score is never zero. A rejection at
             ' weight 0.75 scores -0.5625, and a repair success at weight 1.0 scores 0.85.
             Dim score As Double = If(outcome = "user_rejected", -0.75, If(outcome = "repair_success", 0.85, 1.0)) * weight

@@ -107,7 +107,7 @@ Partial Friend NotInheritable Class VdmMcpKnowledgeService
     End Function
 
     Private Shared Function NativeKnowledgePath(root As String, connectionId As String) As String
-        If Not Path.IsPathFullyQualified(If(root, String.Empty)) Then Throw New McpException("No captured knowledge directory is available. Restart MCP sharing.")
+        If Not Net48.IsPathFullyQualified(If(root, String.Empty)) Then Throw New McpException("No captured knowledge directory is available. Restart MCP sharing.")
         Dim folder = ConnectionKnowledgeStore.SanitizePathSegment(connectionId)
         ' Windows drops trailing dots from names, so "a." would resolve to the folder of "a".
         ' Dot-only names would leave the root.
@@ -164,7 +164,7 @@ Partial Friend NotInheritable Class VdmMcpKnowledgeService
     ''' gives a new revision.
     ''' </summary>
     Private Shared Function Hash(bytes() As Byte) As String
-        Return Convert.ToHexString(Security.Cryptography.SHA256.HashData(bytes))
+        Return Net48.ToHexString(Net48.HashData(bytes))
     End Function
 
     Private Shared Function HasText(value As JToken) As Boolean

@@ -174,7 +174,7 @@ Partial Friend NotInheritable Class VdmMcpKnowledgeService
     Private Shared Function Compatible(entry As KnowledgeRetrievalIndexEntry, model As String, dimensions As Integer) As Boolean
         If entry.Embedding IsNot Nothing AndAlso entry.Embedding.Count = dimensions Then
             If entry.Embedding.Any(Function(v) Not (v = 0.0F)) Then
-                If entry.Embedding.All(Function(v) Single.IsFinite(v)) AndAlso entry.EmbeddingModel = model Then
+                If entry.Embedding.All(Function(v) Net48.IsFinite(v)) AndAlso entry.EmbeddingModel = model Then
                     ' Equal signatures show the vector was built from the entry's current text.
                     Return entry.EmbeddingSourceSignature = entry.SourceSignature
                 End If
@@ -195,7 +195,7 @@ Partial Friend NotInheritable Class VdmMcpKnowledgeService
     End Function
 
     Private Shared Function CheckedVector(values As Double(), dimensions As Integer) As List(Of Single)
-        If dimensions < 1 OrElse dimensions > 4096 OrElse values Is Nothing OrElse values.Length <> dimensions OrElse values.Any(Function(v) Not Double.IsFinite(v)) Then
+        If dimensions < 1 OrElse dimensions > 4096 OrElse values Is Nothing OrElse values.Length <> dimensions OrElse values.Any(Function(v) Not Net48.IsFinite(v)) Then
             Throw New McpException("Supply a finite numeric vector with exactly the declared 1..4096 dimensions.")
         End If
         ' Dividing by the largest magnitude before squaring keeps large values from overflowing to

@@ -34,8 +34,8 @@ Friend NotInheritable Class VdmMcpKnowledgeSources
     ''' </summary>
     Friend Shared Function CombinedRevision(nativeHash As String, ownedHash As String) As String
         If ownedHash = "missing" Then Return nativeHash
-        Return Convert.ToHexString(
-            SHA256.HashData(Encoding.UTF8.GetBytes("VDM MCP Knowledge v1" & vbLf & nativeHash & vbLf & ownedHash)))
+        Return Net48.ToHexString(
+            Net48.HashData(Encoding.UTF8.GetBytes("VDM MCP Knowledge v1" & vbLf & nativeHash & vbLf & ownedHash)))
     End Function
 
     Friend ReadOnly NativeDocument As JObject

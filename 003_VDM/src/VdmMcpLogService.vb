@@ -448,8 +448,8 @@ Friend NotInheritable Class VdmMcpLogService
         ' An unset root makes discovery report log_directory_unavailable. A relative root is an
         ' error.
         If String.IsNullOrWhiteSpace(configuration.LogRoot) Then Return Nothing
-        If Not Path.IsPathFullyQualified(configuration.LogRoot) Then Throw New McpException("Configure an absolute native log directory before sharing logs.")
-        Dim result = Path.TrimEndingDirectorySeparator(Path.GetFullPath(configuration.LogRoot)) : RejectLinks(result) : Return result
+        If Not Net48.IsPathFullyQualified(configuration.LogRoot) Then Throw New McpException("Configure an absolute native log directory before sharing logs.")
+        Dim result = Net48.TrimEndingDirectorySeparator(Path.GetFullPath(configuration.LogRoot)) : RejectLinks(result) : Return result
     End Function
     Private Sub CheckPath(ByVal pathValue As String)
         Dim root = RootPath()
@@ -463,7 +463,7 @@ Friend NotInheritable Class VdmMcpLogService
         ' loop.
         Do While Not String.IsNullOrEmpty(current)
             If (File.Exists(current) OrElse Directory.Exists(current)) AndAlso (File.GetAttributes(current) And FileAttributes.ReparsePoint) <> 0 Then Throw New McpException("Linked log files/directories are unavailable through MCP.")
-            current = Path.GetDirectoryName(Path.TrimEndingDirectorySeparator(current))
+            current = Path.GetDirectoryName(Net48.TrimEndingDirectorySeparator(current))
         Loop
     End Sub
     ''' <summary>
@@ -471,7 +471,7 @@ Friend NotInheritable Class VdmMcpLogService
     ''' </summary>
     Private Shared ReadOnly NativeEncoding As New UTF8Encoding(False, True)
     Private Sub CheckHandle(ByVal handle As Microsoft.Win32.SafeHandles.SafeFileHandle)
-        If Not OperatingSystem.IsWindows() Then Throw New McpException("Native VDM log access is supported on Windows only.")
+        If Not (Environment.OSVersion.Platform = PlatformID.Win32NT) Then Throw New McpException("Native VDM log access is supported on Windows only.")
         ' A return of zero is failure. A value not below the capacity means the path did not fit
         ' the buffer.
         Dim buffer As New StringBuilder(32768), size = GetFinalPathNameByHandle(handle, buffer, CUInt(buffer.Capacity), 0UI) : If size = 0UI OrElse size >= buffer.Capacity Then Throw New McpException("The opened log path could not be verified.")
@@ -502,6 +502,6 @@ Friend NotInheritable Class VdmMcpLogService
     End Function
     Private Shared Function Hash(ByVal bytes As Byte()) As String
         ' Uppercase hex SHA-256, 64 characters.
-        Return Convert.ToHexString(SHA256.HashData(bytes))
+        Return Net48.ToHexString(Net48.HashData(bytes))
     End Function
 End Class

@@ -161,7 +161,7 @@ Friend NotInheritable Class VdmMcpMasterJobService
                     If VdmMcpSchedulerDocument.Value(records, "Enabled") = "False" Then Continue For
                     Dim profile = VdmMcpSchedulerDocument.Value(records, "ConnectionProfileName")
                     Dim viewPath = VdmMcpSchedulerDocument.Value(view.Records, "View"),
-                        relativeView = If(IO.Path.IsPathRooted(viewPath), IO.Path.GetRelativePath(session.SchedulerViewRoot, viewPath), viewPath)
+                        relativeView = If(IO.Path.IsPathRooted(viewPath), Net48.GetRelativePath(session.SchedulerViewRoot, viewPath), viewPath)
                     Dim source = VdmMcpSchedulerSource.Read(session.SchedulerViewRoot, relativeView, profile, Sub(id)
                                                                                                                   If Not session.ConnectionFactories.ContainsKey(id) Then Throw New ModelContextProtocol.McpException("A source profile is not enabled for this MCP session.")
                                                                                                                   profiles.Add(id)
@@ -196,7 +196,7 @@ Friend NotInheritable Class VdmMcpMasterJobService
             ' root. Each path is resolved again, so a file that no longer resolves under its root
             ' fails.
             Dim root = If(expected.Key.EndsWith(".vdm", StringComparison.OrdinalIgnoreCase), session.SchedulerViewRoot, session.SchedulerJobRoot),
-                path = VdmMcpSchedulerFiles.Resolve(root, IO.Path.GetRelativePath(root, expected.Key), IO.Path.GetExtension(expected.Key)),
+                path = VdmMcpSchedulerFiles.Resolve(root, Net48.GetRelativePath(root, expected.Key), IO.Path.GetExtension(expected.Key)),
                 limit = If(path.EndsWith(".vdm", StringComparison.OrdinalIgnoreCase), 16 * 1024 * 1024, MaximumBytes)
             If Not IO.File.Exists(path) OrElse New IO.FileInfo(path).Length > limit OrElse Digest(IO.File.ReadAllBytes(path)) <> expected.Value Then Throw New ModelContextProtocol.McpException("A prepared master, child job or source view changed. Prepare and review a new run before execution.")
         Next
@@ -316,7 +316,7 @@ Friend NotInheritable Class VdmMcpMasterJobService
             If Not IO.Path.IsPathRooted(jobPath) Then Throw New ModelContextProtocol.McpException("This native master uses relative job paths. Save it with absolute scheduler-job references in VDM before opening it through MCP.")
             ' The path is turned back into a relative one so that ReadJob resolves it under the
             ' job root.
-            Dim relative = IO.Path.GetRelativePath(session.SchedulerJobRoot, jobPath)
+            Dim relative = Net48.GetRelativePath(session.SchedulerJobRoot, jobPath)
             document.Jobs.Add(ReadJob(relative, token))
             ' The limit is checked after adding, so the 101st reference fails.
             If document.Jobs.Count > MaximumJobs Then Throw New ModelContextProtocol.McpException("A master job supports at most 100 saved scheduler-job references.")
@@ -354,7 +354,7 @@ Friend NotInheritable Class VdmMcpMasterJobService
         Next
         ' Name is kept relative to the job root. RequireJobUnchanged resolves it again and
         ' compares it with Path.
-        Return New JobReference With {.Name = IO.Path.GetRelativePath(session.SchedulerJobRoot, path), .Path = path, .Revision = Digest(bytes)}
+        Return New JobReference With {.Name = Net48.GetRelativePath(session.SchedulerJobRoot, path), .Path = path, .Revision = Digest(bytes)}
     End Function
 
     Private Async Function ValidateAsync(draft As MasterDocument, token As Threading.CancellationToken) As Task(Of MasterValidation)
@@ -415,7 +415,7 @@ Friend NotInheritable Class VdmMcpMasterJobService
             Try
                 ' With overwrite False, an existing target makes the move fail instead of being
                 ' replaced.
-                IO.File.Move(temporary, path, False)
+                Net48.Move(temporary, path, False)
             Catch exception As IO.IOException When IO.File.Exists(path)
                 Throw New ModelContextProtocol.McpException("A master job with that filename already exists. Choose a new master_job_name; existing files are never overwritten.")
             End Try
@@ -430,7 +430,7 @@ Friend NotInheritable Class VdmMcpMasterJobService
     Private Sub RequireSourceUnchanged(draft As MasterDocument)
         ' A draft from create has no source file to compare.
         If draft.SourcePath Is Nothing Then Return
-        Dim relative = IO.Path.GetRelativePath(session.SchedulerJobRoot, draft.SourcePath),
+        Dim relative = Net48.GetRelativePath(session.SchedulerJobRoot, draft.SourcePath),
             path = VdmMcpSchedulerFiles.Resolve(session.SchedulerJobRoot, relative, ".vdmmj")
         If Not IO.File.Exists(path) OrElse Digest(ReadBytes(path)) <> draft.SourceRevision Then Throw New ModelContextProtocol.McpException("The saved source master job changed or was removed. Reopen it before editing or saving this draft.")
     End Sub
@@ -476,7 +476,7 @@ Friend NotInheritable Class VdmMcpMasterJobService
 
     Private Shared Function Digest(bytes As Byte()) As String
         ' The digest is 64 hex characters. With Option Compare Text, hash comparisons ignore case.
-        Return Convert.ToHexString(SHA256.HashData(bytes))
+        Return Net48.ToHexString(Net48.HashData(bytes))
     End Function
 
     Private Shared Function WithExtension(name As String, extension As String) As String

@@ -388,7 +388,7 @@ Friend NotInheritable Class VdmMcpMasterJobService
                             Dim viewName = VdmMcpSchedulerDocument.Value(view.Records, "View")
                             ' Rooted view paths are made relative to the view root before
                             ' VdmMcpSchedulerSource.Read resolves them.
-                            Dim relativeView = If(Path.IsPathRooted(viewName), Path.GetRelativePath(session.SchedulerViewRoot, viewName), viewName)
+                            Dim relativeView = If(Path.IsPathRooted(viewName), Net48.GetRelativePath(session.SchedulerViewRoot, viewName), viewName)
                             Dim source = VdmMcpSchedulerSource.Read(session.SchedulerViewRoot, relativeView, profileName,
                                                                     Sub(id)
                                                                         ' Rejects profiles without a connection factory in
@@ -432,7 +432,7 @@ Friend NotInheritable Class VdmMcpMasterJobService
             ' .vdm view files resolve under the view root with a 16 MiB limit (16 × 1024 × 1024);
             ' all other files use the job root and 4 MiB.
             Dim root = If(entry.Key.EndsWith(".vdm", StringComparison.OrdinalIgnoreCase), session.SchedulerViewRoot, session.SchedulerJobRoot)
-            Dim path = VdmMcpSchedulerFiles.Resolve(root, IO.Path.GetRelativePath(root, entry.Key), IO.Path.GetExtension(entry.Key))
+            Dim path = VdmMcpSchedulerFiles.Resolve(root, Net48.GetRelativePath(root, entry.Key), IO.Path.GetExtension(entry.Key))
             Dim maximum = If(path.EndsWith(".vdm", StringComparison.OrdinalIgnoreCase), 16777216, MaximumBytes)
             If Not File.Exists(path) OrElse New FileInfo(path).Length > maximum OrElse Digest(File.ReadAllBytes(path)) <> entry.Value Then Throw New McpException("A prepared master, child job or source view changed. Prepare and review a new run before execution.")
         Next
@@ -456,7 +456,7 @@ Friend NotInheritable Class VdmMcpMasterJobService
     Private Sub RequireSourceUnchanged(draft As MasterDocument)
         ' A draft never loaded from disk has no source to compare.
         If draft.SourcePath Is Nothing Then Return
-        Dim relative = IO.Path.GetRelativePath(session.SchedulerJobRoot, draft.SourcePath)
+        Dim relative = Net48.GetRelativePath(session.SchedulerJobRoot, draft.SourcePath)
         ' The extension follows the source, so single-job runs are resolved as .vdmj.
         Dim path = VdmMcpSchedulerFiles.Resolve(session.SchedulerJobRoot, relative, If(draft.SourcePath.EndsWith(".vdmj", StringComparison.OrdinalIgnoreCase), ".vdmj", ".vdmmj"))
         If Not File.Exists(path) OrElse Digest(ReadBytes(path)) <> draft.SourceRevision Then Throw New McpException("The saved source master job changed or was removed. Reopen it before editing or saving this draft.")
@@ -518,7 +518,7 @@ Friend NotInheritable Class VdmMcpMasterJobService
             If String.IsNullOrWhiteSpace(line) OrElse Not line.StartsWith(Prefix, StringComparison.Ordinal) Then Throw New McpException("Unsupported native master-job record. Empty or unknown records cannot be executed safely and are not discarded.")
             Dim nativePath = line.Substring(Prefix.Length) : NativePathText(nativePath)
             If Not IO.Path.IsPathRooted(nativePath) Then Throw New McpException("This native master uses relative job paths. Save it with absolute scheduler-job references in VDM before opening it through MCP.")
-            Dim jobName = IO.Path.GetRelativePath(session.SchedulerJobRoot, nativePath)
+            Dim jobName = Net48.GetRelativePath(session.SchedulerJobRoot, nativePath)
             document.Jobs.Add(ReadJob(jobName, token))
             ' Checked after each add, so the 101st reference fails.
             If document.Jobs.Count > MaximumJobs Then Throw New McpException("A master job supports at most 100 saved scheduler-job references.")
@@ -551,7 +551,7 @@ Friend NotInheritable Class VdmMcpMasterJobService
         Next
         ' Name is stored relative to the job root so RequireJobUnchanged can re-resolve it and
         ' compare with Path.
-        Return New JobReference With {.Name = IO.Path.GetRelativePath(session.SchedulerJobRoot, path), .Path = path, .Revision = Digest(bytes)}
+        Return New JobReference With {.Name = Net48.GetRelativePath(session.SchedulerJobRoot, path), .Path = path, .Revision = Digest(bytes)}
     End Function
 
     Private Function SaveNew(draft As MasterDocument, name As String, verify As Action, token As CancellationToken) As Object
@@ -579,7 +579,7 @@ Friend NotInheritable Class VdmMcpMasterJobService
             VdmMcpSchedulerFiles.Resolve(session.SchedulerJobRoot, fileName, ".vdmmj")
             Try
                 ' Overwrite is False, so an existing master is never replaced.
-                File.Move(temporary, path, False)
+                Net48.Move(temporary, path, False)
             Catch ex As IO.IOException When File.Exists(path)
                 Throw New McpException("A master job with that filename already exists. Choose a new master_job_name; existing files are never overwritten.")
             End Try
@@ -627,7 +627,7 @@ Friend NotInheritable Class VdmMcpMasterJobService
 
     Private Shared Function Digest(bytes As Byte()) As String
         ' Gives 64 uppercase hex characters, which are the revision strings compared throughout.
-        Return Convert.ToHexString(Security.Cryptography.SHA256.HashData(bytes))
+        Return Net48.ToHexString(Net48.HashData(bytes))
     End Function
     Private Shared Function WithExtension(name As String, extension As String) As String
         ' Nothing passes through unchanged; "daily" becomes "daily.vdmj", and "daily.VDMJ" is kept

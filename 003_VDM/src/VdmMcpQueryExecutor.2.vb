@@ -261,8 +261,8 @@ Friend NotInheritable Class VdmMcpQueryExecutor
         ' Non-finite floating-point values and unknown ADO.NET types are kept
         ' as bounded text so the consumer can see the limitation instead of
         ' having an exception hide the rest of the result.
-        If TypeOf value Is Double AndAlso Not Double.IsFinite(CDbl(value)) _
-       OrElse TypeOf value Is Single AndAlso Not Single.IsFinite(CSng(value)) Then
+        If TypeOf value Is Double AndAlso Not Net48.IsFinite(CDbl(value)) _
+       OrElse TypeOf value Is Single AndAlso Not Net48.IsFinite(CSng(value)) Then
             ' NaN and infinities become text such as "NaN", because System.Text.Json rejects them
             ' by default and the budget serialization would throw.
             Return Convert.ToString(value, Globalization.CultureInfo.InvariantCulture)

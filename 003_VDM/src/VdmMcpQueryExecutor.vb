@@ -53,7 +53,7 @@ Friend NotInheritable Class VdmMcpQueryExecutor
         Dim value = reader.GetValue(ordinal)
         ' System.Text.Json rejects NaN and Infinity by default, and the byte budget below
         ' serializes every cell. These values are therefore returned as invariant text.
-        If value IsNot Nothing AndAlso ((TypeOf value Is Double AndAlso Not Double.IsFinite(CDbl(value))) OrElse (TypeOf value Is Single AndAlso Not Single.IsFinite(CSng(value)))) Then Return Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture)
+        If value IsNot Nothing AndAlso ((TypeOf value Is Double AndAlso Not Net48.IsFinite(CDbl(value))) OrElse (TypeOf value Is Single AndAlso Not Net48.IsFinite(CSng(value)))) Then Return Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture)
         ' Fixed-size scalars are returned unchanged and are never clipped.
         If TypeOf value Is Boolean OrElse TypeOf value Is Byte OrElse TypeOf value Is SByte OrElse TypeOf value Is Short OrElse TypeOf value Is UShort OrElse TypeOf value Is Integer OrElse TypeOf value Is UInteger OrElse TypeOf value Is Long OrElse TypeOf value Is ULong OrElse TypeOf value Is Decimal OrElse TypeOf value Is Double OrElse TypeOf value Is Single OrElse TypeOf value Is Date OrElse TypeOf value Is DateTimeOffset OrElse TypeOf value Is Guid Then Return value
         Dim text2 = Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture)

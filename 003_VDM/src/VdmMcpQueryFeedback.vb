@@ -90,7 +90,7 @@ Friend NotInheritable Class VdmMcpQueryFeedback
         If report IsNot Nothing Then Return report.TargetFingerprint
         ' The null character separates the type name from the connection string, so the two parts
         ' cannot run together. The result is 64 hex characters.
-        Return Convert.ToHexString(SHA256.HashData(Encoding.UTF8.GetBytes(connection.GetType().FullName & vbNullChar & connection.ConnectionString)))
+        Return Net48.ToHexString(Net48.HashData(Encoding.UTF8.GetBytes(connection.GetType().FullName & vbNullChar & connection.ConnectionString)))
     End Function
 
     Friend Shared Function ProviderKind(connection As DbConnection) As String

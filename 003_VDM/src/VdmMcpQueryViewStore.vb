@@ -83,7 +83,7 @@ Friend NotInheritable Class VdmMcpQueryViewStore
             Try
                 ' With overwrite False, an existing view makes the move fail; only that case
                 ' becomes the name-clash error, and other IO errors propagate.
-                IO.File.Move(tempPath, path, False)
+                Net48.Move(tempPath, path, False)
             Catch ex As IO.IOException When IO.File.Exists(path)
                 Throw New ModelContextProtocol.McpException("A view with that name already exists. Choose a new view_name; existing files are never overwritten.")
             End Try

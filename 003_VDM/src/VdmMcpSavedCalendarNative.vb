@@ -123,12 +123,12 @@ Partial Friend NotInheritable Class VdmMcpSavedCalendarNative
             ' are still listed.
             referencesComplete = (savedJobs.Length <= 50)
             For Each savedReference In savedJobs.Take(50)
-                If String.IsNullOrWhiteSpace(jobRoot) OrElse Not IO.Path.IsPathFullyQualified(savedReference) Then
+                If String.IsNullOrWhiteSpace(jobRoot) OrElse Not Net48.IsPathFullyQualified(savedReference) Then
                     referencesComplete = False
                     Continue For
                 End If
 
-                Dim relative As String = IO.Path.GetRelativePath(jobRoot, savedReference)
+                Dim relative As String = Net48.GetRelativePath(jobRoot, savedReference)
                 ' References that resolve outside jobRoot, such as "..\x" or a different drive,
                 ' are withheld and mark the list incomplete.
                 If IO.Path.IsPathRooted(relative) OrElse relative = ".." OrElse relative.StartsWith(".." & IO.Path.DirectorySeparatorChar, StringComparison.Ordinal) Then

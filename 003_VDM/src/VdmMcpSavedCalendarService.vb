@@ -68,7 +68,7 @@ Friend NotInheritable Class VdmMcpSavedCalendarService
 		Using stream = New FileStream(path, FileMode.Open, FileAccess.Read, FileShare.Read)
 			' 4194304 bytes is 4 MiB. The whole file is hashed with SHA-256 as uppercase hex.
 			If stream.Length > 4194304L Then Throw New McpException("A referenced job exceeds the 4 MiB limit.")
-			Return Convert.ToHexString(SHA256.HashData(stream))
+			Return Net48.ToHexString(Net48.HashData(stream))
 		End Using
 	End Function
 
@@ -271,7 +271,7 @@ Friend NotInheritable Class VdmMcpSavedCalendarService
 				columns("DataFieldOne") = String.Join("|", jobs.Keys)
 			Else
 				For Each referenceName In VdmMcpSavedCalendarNative.Jobs(selected)
-					Dim relative = Path.GetRelativePath(configuration.SchedulerJobRoot, referenceName)
+					Dim relative = Net48.GetRelativePath(configuration.SchedulerJobRoot, referenceName)
 					Dim resolvedPair = Await scheduler.InspectForCalendarAsync(relative, token).ConfigureAwait(False)
 					jobs.Add(resolvedPair.Key, resolvedPair.Value)
 				Next
@@ -285,7 +285,7 @@ Friend NotInheritable Class VdmMcpSavedCalendarService
 			For Each row In family
 				For Each referenceName In VdmMcpSavedCalendarNative.Jobs(row)
 					Try
-						Dim resolved = VdmMcpSchedulerFiles.Resolve(configuration.SchedulerJobRoot, Path.GetRelativePath(configuration.SchedulerJobRoot, referenceName), ".vdmj")
+						Dim resolved = VdmMcpSchedulerFiles.Resolve(configuration.SchedulerJobRoot, Net48.GetRelativePath(configuration.SchedulerJobRoot, referenceName), ".vdmj")
 						jobs(resolved) = JobRevision(resolved)
 					Catch ex As McpException
 					End Try

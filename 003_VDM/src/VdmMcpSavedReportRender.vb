@@ -219,12 +219,11 @@ Friend NotInheritable Class VdmMcpSavedReportRender
         Dim directory = IO.Path.Combine(Path.GetTempPath(), "VDM-MCP-Report-Inspection-" & Guid.NewGuid().ToString("N"))
         IO.Directory.CreateDirectory(directory)
         Try
-            Await File.WriteAllTextAsync(IO.Path.Combine(directory, "request.json"), JsonSerializer.Serialize(request), token).ConfigureAwait(False)
+            Await Net48.WriteAllTextAsync(IO.Path.Combine(directory, "request.json"), JsonSerializer.Serialize(request), token).ConfigureAwait(False)
             If data IsNot Nothing Then data.WriteXml(IO.Path.Combine(directory, "data.xml"), XmlWriteMode.WriteSchema)
-            If pdf IsNot Nothing Then Await File.WriteAllBytesAsync(IO.Path.Combine(directory, "report.pdf"), pdf, token).ConfigureAwait(False)
+            If pdf IsNot Nothing Then Await Net48.WriteAllBytesAsync(IO.Path.Combine(directory, "report.pdf"), pdf, token).ConfigureAwait(False)
             Dim startInfo As New ProcessStartInfo(executable) With {.UseShellExecute = False, .CreateNoWindow = True, .WorkingDirectory = Path.GetDirectoryName(executable)}
-            startInfo.ArgumentList.Add(CommandSwitch)
-            startInfo.ArgumentList.Add(directory)
+            startInfo.Arguments = CommandSwitch & " """ & directory & """"
             Using process As New Process() With {.StartInfo = startInfo}
                 process.Start()
                 Using deadline = Threading.CancellationTokenSource.CreateLinkedTokenSource(token)
@@ -234,7 +233,7 @@ Friend NotInheritable Class VdmMcpSavedReportRender
                         Await process.WaitForExitAsync(deadline.Token).ConfigureAwait(False)
                     Catch ex As OperationCanceledException
                         ' Kill(True) also ends child processes the worker started.
-                        If Not process.HasExited Then process.Kill(True)
+                        If Not process.HasExited Then process.Kill()
                         timedOut = True
                     End Try
                     If timedOut Then
@@ -250,7 +249,7 @@ Friend NotInheritable Class VdmMcpSavedReportRender
                 ' A nonzero exit code, a missing result, or one over 4 MiB is reported as a
                 ' generic failure without parsing it.
                 If process.ExitCode <> 0 OrElse Not File.Exists(resultPath) OrElse New FileInfo(resultPath).Length > 4 * 1024 * 1024 Then Return New VdmMcpSavedReportRenderResult With {.Phase = "worker_exit", .FailureType = "NativeInspectionWorkerFailure"}
-                Dim result = JsonSerializer.Deserialize(Of VdmMcpSavedReportRenderResult)(Await File.ReadAllTextAsync(resultPath, token).ConfigureAwait(False))
+                Dim result = JsonSerializer.Deserialize(Of VdmMcpSavedReportRenderResult)(Await Net48.ReadAllTextAsync(resultPath, token).ConfigureAwait(False))
                 If Not result.Success Then Return result
                 If Not request.PagesOnly Then
                     result.Pdf = Await ReadArtifactAsync(IO.Path.Combine(directory, "report.pdf"), token).ConfigureAwait(False)
@@ -273,7 +272,7 @@ Friend NotInheritable Class VdmMcpSavedReportRender
 
     Private Shared Async Function ReadArtifactAsync(path As String, token As Threading.CancellationToken) As Task(Of Byte())
         If Not File.Exists(path) OrElse New FileInfo(path).Length > MaximumArtifactBytes Then Throw New InvalidOperationException("An inspection artifact is missing or exceeds 16 MiB.")
-        Dim bytes = Await File.ReadAllBytesAsync(path, token).ConfigureAwait(False)
+        Dim bytes = Await Net48.ReadAllBytesAsync(path, token).ConfigureAwait(False)
         ' Checked again after reading because the file can change after the first size check.
         If bytes.Length > MaximumArtifactBytes Then Throw New InvalidOperationException("An inspection artifact exceeds 16 MiB.")
         Return bytes

@@ -232,7 +232,7 @@ Friend NotInheritable Class VdmMcpSavedReportService
     End Function
 
     Private Shared Function Hash(bytes As Byte()) As String
-        Return Convert.ToHexString(SHA256.HashData(bytes))
+        Return Net48.ToHexString(Net48.HashData(bytes))
     End Function
 
     ''' <summary>

@@ -31,7 +31,7 @@ Friend NotInheritable Class VdmMcpSchedulerDocument
         End If
         Dim bytes = File.ReadAllBytes(path)
         If bytes.Length > 4 * 1024 * 1024 Then Throw New ModelContextProtocol.McpException("Native job exceeds the 4 MiB file limit.")
-        Dim result As New VdmMcpSchedulerDocument With {.Name = IO.Path.GetFileNameWithoutExtension(path), .SourcePath = path, .SourceRevision = Convert.ToHexString(SHA256.HashData(bytes))}
+        Dim result As New VdmMcpSchedulerDocument With {.Name = IO.Path.GetFileNameWithoutExtension(path), .SourcePath = path, .SourceRevision = Net48.ToHexString(Net48.HashData(bytes))}
         Dim currentView As VdmMcpSchedulerView = Nothing
         Dim currentRun As VdmMcpSchedulerExecution = Nothing
         Using reader As New StreamReader(New MemoryStream(bytes), Encoding.UTF8, True)
@@ -191,7 +191,7 @@ Friend NotInheritable Class VdmMcpSchedulerFiles
         If parts.Any(Function(part) part = "" OrElse part = "." OrElse part = ".." OrElse part.EndsWith(".", StringComparison.Ordinal) OrElse part <> part.Trim() OrElse part.IndexOfAny(Path.GetInvalidFileNameChars()) >= 0) Then
             Throw New ModelContextProtocol.McpException("Invalid relative filename; traversal and device paths are unavailable.")
         End If
-        Dim base = Path.TrimEndingDirectorySeparator(Path.GetFullPath(root))
+        Dim base = Net48.TrimEndingDirectorySeparator(Path.GetFullPath(root))
         Dim result = Path.GetFullPath(Path.Combine(base, relative))
         If Not result.StartsWith(base & Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase) OrElse Not result.EndsWith(extension, StringComparison.OrdinalIgnoreCase) Then
             Throw New ModelContextProtocol.McpException("Filename must remain inside the shared directory with extension " & extension)
@@ -216,9 +216,9 @@ Friend NotInheritable Class VdmMcpSchedulerFiles
         If String.IsNullOrWhiteSpace(root) OrElse Not Directory.Exists(root) Then Return New With {.files = Array.Empty(Of String)(), .count = 0, .offset = offset, .limit = limit}
         RejectReparse(Path.GetFullPath(root))
         Dim options As New EnumerationOptions With {.RecurseSubdirectories = True, .AttributesToSkip = FileAttributes.ReparsePoint, .IgnoreInaccessible = True}
-        Dim paths = Directory.EnumerateFiles(root, "*" & extension, options).Take(10001).ToArray()
+        Dim paths = Net48.EnumerateFiles(root, "*" & extension, options).Take(10001).ToArray()
         If paths.Length > 10000 Then Throw New ModelContextProtocol.McpException("The shared directory exceeds the 10000-file discovery limit. Use a narrower VDM directory.")
-        Dim names = paths.Select(Function(file) Path.GetRelativePath(root, file)).OrderBy(Function(name) name, StringComparer.OrdinalIgnoreCase).ToArray()
+        Dim names = paths.Select(Function(file) Net48.GetRelativePath(root, file)).OrderBy(Function(name) name, StringComparer.OrdinalIgnoreCase).ToArray()
         Return New With {
             .files = names.Skip(offset).Take(limit).ToArray(),
             .count = names.Length,
@@ -239,7 +239,7 @@ Friend NotInheritable Class VdmMcpSchedulerFiles
             VdmMcpSchedulerDocument.Read(temp)
             token.ThrowIfCancellationRequested()
             Try
-                File.Move(temp, resolved, False)
+                Net48.Move(temp, resolved, False)
             Catch exception As IOException When File.Exists(resolved)
                 Throw New ModelContextProtocol.McpException("A job with that filename already exists. Choose a new job_name; existing jobs are never overwritten.")
             End Try

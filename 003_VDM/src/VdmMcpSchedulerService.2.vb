@@ -307,7 +307,7 @@ Friend NotInheritable Class VdmMcpSchedulerService
         Dim path = VdmMcpSchedulerDocument.Value(view.Records, "View")
         ' Rooted stored paths are shown and re-read relative to the view root; relative paths are
         ' kept as stored.
-        Return If(Not IO.Path.IsPathRooted(path), path, IO.Path.GetRelativePath(session.SchedulerViewRoot, path))
+        Return If(Not IO.Path.IsPathRooted(path), path, Net48.GetRelativePath(session.SchedulerViewRoot, path))
     End Function
 
     Private Function ReadSource(name As String, connectionId As String) As VdmMcpSchedulerSource
@@ -547,7 +547,7 @@ Friend NotInheritable Class VdmMcpSchedulerService
         If VdmMcpSchedulerDocument.Value(records, "Insights") = "True" Then
             Dim location = VdmMcpSchedulerDocument.Value(records, "InsightsDataLocation")
             ' IsPathFullyQualified also rejects drive-relative paths such as "C:data".
-            If String.IsNullOrWhiteSpace(location) OrElse Not IO.Path.IsPathFullyQualified(location) Then add(path & ".InsightsDataLocation", "missing_insights_location", "Supply the absolute Insights data location for the runner; MCP does not create or inspect it.")
+            If String.IsNullOrWhiteSpace(location) OrElse Not Net48.IsPathFullyQualified(location) Then add(path & ".InsightsDataLocation", "missing_insights_location", "Supply the absolute Insights data location for the runner; MCP does not create or inspect it.")
             Dim duration As Integer
             ' Zero days is accepted; only negative or non-numeric values are reported.
             If Not Integer.TryParse(VdmMcpSchedulerDocument.Value(records, "InsightsDataDuration"), duration) OrElse duration < 0 Then add(path & ".InsightsDataDuration", "invalid_insights_duration", "Supply a nonnegative number of retention days, matching native Insights setup.")
@@ -611,7 +611,7 @@ Friend NotInheritable Class VdmMcpSchedulerService
             If writes AndAlso (String.IsNullOrWhiteSpace(fileName) OrElse fileName.Length > 120 OrElse fileName.IndexOfAny(IO.Path.GetInvalidFileNameChars()) >= 0 OrElse fileName.EndsWith(".", StringComparison.Ordinal)) Then add(exportPath & ".FileName", "missing_filename", "Choose a valid output base filename; the native exporter appends the extension.")
             ' FinishedReport needs an absolute directory even when it only prints or embeds.
             If writes OrElse output = "FinishedReport" Then
-                If String.IsNullOrWhiteSpace(directory) OrElse Not IO.Path.IsPathFullyQualified(directory) Then add(exportPath & ".ExportLocation", "missing_output_directory", "Specify the absolute directory accessible to the scheduler runner. Native Finished Report setup needs it even for printing/embedding; MCP does not create or test it.")
+                If String.IsNullOrWhiteSpace(directory) OrElse Not Net48.IsPathFullyQualified(directory) Then add(exportPath & ".ExportLocation", "missing_output_directory", "Specify the absolute directory accessible to the scheduler runner. Native Finished Report setup needs it even for printing/embedding; MCP does not create or test it.")
             End If
             If output <> "CombinedExport" AndAlso Not source.Components.Contains(output) Then add(exportPath, "missing_view_component", "The source view has no saved configuration for " & output)
             If VdmMcpSchedulerDocument.Value(records, output & "_AddDateBefore") = "True" OrElse VdmMcpSchedulerDocument.Value(records, output & "_AddDateAfter") = "True" Then

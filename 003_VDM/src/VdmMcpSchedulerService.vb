@@ -110,7 +110,7 @@ Friend NotInheritable Class VdmMcpSchedulerService
         Dim path = VdmMcpSchedulerDocument.Value(view.Records, "View")
         ' Absolute view paths saved in a job are made relative to the view root, so ReadSource
         ' gets a root-relative name, as it does for names supplied by the caller.
-        If IO.Path.IsPathRooted(path) Then Return IO.Path.GetRelativePath(session.SchedulerViewRoot, path)
+        If IO.Path.IsPathRooted(path) Then Return Net48.GetRelativePath(session.SchedulerViewRoot, path)
         Return path
     End Function
 
@@ -405,7 +405,7 @@ Friend NotInheritable Class VdmMcpSchedulerService
             Dim location = VdmMcpSchedulerDocument.Value(records, "InsightsDataLocation")
             ' IsPathFullyQualified rejects drive-relative and root-relative paths such as "C:data"
             ' or "\data", which would depend on the runner's current directory.
-            If String.IsNullOrWhiteSpace(location) OrElse Not IO.Path.IsPathFullyQualified(location) Then add($"{path}.InsightsDataLocation", "missing_insights_location", "Supply the absolute Insights data location for the runner; MCP does not create or inspect it.")
+            If String.IsNullOrWhiteSpace(location) OrElse Not Net48.IsPathFullyQualified(location) Then add($"{path}.InsightsDataLocation", "missing_insights_location", "Supply the absolute Insights data location for the runner; MCP does not create or inspect it.")
             Dim retentionDays As Integer
             ' Zero days is accepted. A blank or non-numeric value fails TryParse.
             If Not Integer.TryParse(VdmMcpSchedulerDocument.Value(records, "InsightsDataDuration"), retentionDays) OrElse retentionDays < 0 Then add($"{path}.InsightsDataDuration", "invalid_insights_duration", "Supply a nonnegative number of retention days, matching native Insights setup.")
@@ -488,7 +488,7 @@ Friend NotInheritable Class VdmMcpSchedulerService
             End If
             ' FinishedReport needs an absolute directory even when it only prints or embeds.
             If isFileOutput OrElse output = "FinishedReport" Then
-                If String.IsNullOrWhiteSpace(location) OrElse Not IO.Path.IsPathFullyQualified(location) Then add($"{outputPath}.ExportLocation", "missing_output_directory", "Specify the absolute directory accessible to the scheduler runner. Native Finished Report setup needs it even for printing/embedding; MCP does not create or test it.")
+                If String.IsNullOrWhiteSpace(location) OrElse Not Net48.IsPathFullyQualified(location) Then add($"{outputPath}.ExportLocation", "missing_output_directory", "Specify the absolute directory accessible to the scheduler runner. Native Finished Report setup needs it even for printing/embedding; MCP does not create or test it.")
             End If
             If output <> "CombinedExport" AndAlso Not source.Components.Contains(output) Then add(outputPath, "missing_view_component", $"The source view has no saved configuration for {output}")
             If VdmMcpSchedulerDocument.Value(records, output & "_AddDateBefore") = "True" OrElse VdmMcpSchedulerDocument.Value(records, output & "_AddDateAfter") = "True" Then

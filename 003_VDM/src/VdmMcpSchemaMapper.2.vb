@@ -11,8 +11,8 @@ Module VdmMcpSchemaMapper
     ''' the four strings.
     ''' </summary>
     Friend Function ObjectId(catalog As String, schema As String, name As String, kind As String) As String
-        Return Convert.ToHexString(
-            SHA256.HashData(
+        Return Net48.ToHexString(
+            Net48.HashData(
                 Encoding.UTF8.GetBytes(
                     System.Text.Json.JsonSerializer.Serialize(New String() {catalog, schema, name, kind}))))
     End Function

@@ -20,7 +20,7 @@ Friend Module VdmMcpSchemaMapper
     ''' the same id.
     ''' </summary>
     Friend Function ObjectId(ByVal catalog As String, ByVal schema As String, ByVal name As String, ByVal kind As String) As String
-        Return Convert.ToHexString(SHA256.HashData(Encoding.UTF8.GetBytes(JsonSerializer.Serialize(New String() {catalog, schema, name, kind}))))
+        Return Net48.ToHexString(Net48.HashData(Encoding.UTF8.GetBytes(JsonSerializer.Serialize(New String() {catalog, schema, name, kind}))))
     End Function
 
     Friend Function FromCachedMetadata(ByVal connectionId As String, ByVal tables As DataTable, ByVal views As DataTable, ByVal columns As DataTable) As VdmMcpConnectionSnapshot

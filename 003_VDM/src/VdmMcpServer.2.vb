@@ -94,7 +94,7 @@ Friend NotInheritable Class VdmMcpServer
     Friend Function StartAsync(port As Integer) As Task
         ' 32 random bytes become 64 hex characters, the length the Authorization check expects.
         ' Every call gets a new key.
-        Return Task.Run(Function() StartCoreAsync(port, Convert.ToHexString(RandomNumberGenerator.GetBytes(32))))
+        Return Task.Run(Function() StartCoreAsync(port, Net48.ToHexString(Net48.GetBytes(32))))
     End Function
 
     Friend Function StartWithTokenAsync(port As Integer, token As String) As Task
@@ -124,7 +124,7 @@ Friend NotInheritable Class VdmMcpServer
         End If
         ' Middleware threads read this field through Volatile.Read. Each request is checked
         ' against the current hash, so the old key fails on its next request.
-        Volatile.Write(expectedKeyHash, Convert.FromHexString(apiKeyHash))
+        Volatile.Write(expectedKeyHash, Net48.FromHexString(apiKeyHash))
         ' Only the hash of the new key is known here, so the old plain key is cleared rather than
         ' left on display.
         accessTokenValue = ""
@@ -152,7 +152,7 @@ Friend NotInheritable Class VdmMcpServer
             sessionLifetime = New CancellationTokenSource()
             ' A supplied hash is decoded directly. Otherwise the generated or supplied token is
             ' hashed. Clients always authenticate against this value.
-            Volatile.Write(expectedKeyHash, Convert.FromHexString(If(apiKeyHash, VdmMcpSettings.HashToken(tokenValue))))
+            Volatile.Write(expectedKeyHash, Net48.FromHexString(If(apiKeyHash, VdmMcpSettings.HashToken(tokenValue))))
 
             Dim builder As WebApplicationBuilder = WebApplication.CreateSlimBuilder(
                 New WebApplicationOptions() With {
@@ -365,7 +365,7 @@ Friend NotInheritable Class VdmMcpServer
                         ' must match the stored hash byte for byte. When currentHash is Nothing,
                         ' as after stop, every request fails here.
                         validHeader = currentHash IsNot Nothing AndAlso
-                            CryptographicOperations.FixedTimeEquals(SHA256.HashData(Encoding.UTF8.GetBytes(headerValue.Substring(7))), currentHash)
+                            CryptographicOperations.FixedTimeEquals(Net48.HashData(Encoding.UTF8.GetBytes(headerValue.Substring(7))), currentHash)
                     End If
 
                     If validHeader = False Then

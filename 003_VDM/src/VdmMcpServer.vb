@@ -84,7 +84,7 @@ Friend NotInheritable Class VdmMcpServer
 
     Friend Function StartAsync(port As Integer) As Task
         ' A fresh 256-bit bearer is generated for every listening session.
-        Return Task.Run(Function() StartCoreAsync(port, Convert.ToHexString(RandomNumberGenerator.GetBytes(32))))
+        Return Task.Run(Function() StartCoreAsync(port, Net48.ToHexString(Net48.GetBytes(32))))
     End Function
 
     Friend Function StartWithTokenAsync(port As Integer, token As String) As Task
@@ -113,7 +113,7 @@ Friend NotInheritable Class VdmMcpServer
     Friend Function RotateKeyHash(apiKeyHash As String) As Boolean
         VdmMcpSettingsStore.ValidateToken(apiKeyHash)
         If Not IsRunning Then Return False
-        Volatile.Write(expectedKeyHash, Convert.FromHexString(apiKeyHash))
+        Volatile.Write(expectedKeyHash, Net48.FromHexString(apiKeyHash))
         ' This applies only when the tools also implement IVdmMcpQueryFeedbackTools. Any other
         ' tool set is left as is.
         TryCast(ApplicationTools, IVdmMcpQueryFeedbackTools)?.InvalidateQueryFeedback()
@@ -142,7 +142,7 @@ Friend NotInheritable Class VdmMcpServer
             sessionLifetime = New CancellationTokenSource()
             ' An explicit hash takes priority over a plain token. The hash is stored before the
             ' host starts, so the very first request is already checked.
-            Volatile.Write(expectedKeyHash, Convert.FromHexString(If(apiKeyHash, VdmMcpSettings.HashToken(tokenValue))))
+            Volatile.Write(expectedKeyHash, Net48.FromHexString(If(apiKeyHash, VdmMcpSettings.HashToken(tokenValue))))
             ' Empty Args keep the desktop program's command line out of the host configuration.
             Dim builder = WebApplication.CreateSlimBuilder(New WebApplicationOptions() With {
                 .Args = Array.Empty(Of String)(),
@@ -247,7 +247,7 @@ Friend NotInheritable Class VdmMcpServer
                             ' fails here.
                             authorized = expectedHash IsNot Nothing AndAlso
                                 CryptographicOperations.FixedTimeEquals(
-                                    SHA256.HashData(Encoding.UTF8.GetBytes(headerValue.Substring(7))),
+                                    Net48.HashData(Encoding.UTF8.GetBytes(headerValue.Substring(7))),
                                     expectedHash)
                         End If
 

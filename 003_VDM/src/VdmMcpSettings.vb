@@ -53,14 +53,14 @@ Friend NotInheritable Class VdmMcpSettings
 
     Friend Shared Function NewToken() As String
         ' 32 random bytes give 64 hex characters, the exact form ValidateToken accepts.
-        Return Convert.ToHexString(RandomNumberGenerator.GetBytes(32))
+        Return Net48.ToHexString(Net48.GetBytes(32))
     End Function
 
     Friend Shared Function HashToken(value As String) As String
         VdmMcpSettingsStore.ValidateToken(value)
         ' This hashes the hex text, not the decoded bytes. Keys differing only in letter case
         ' therefore give different hashes.
-        Return Convert.ToHexString(SHA256.HashData(Encoding.UTF8.GetBytes(value)))
+        Return Net48.ToHexString(Net48.HashData(Encoding.UTF8.GetBytes(value)))
     End Function
 
     Friend Shared Function MatchesToken(value As String, hash As String) As Boolean
@@ -68,7 +68,7 @@ Friend NotInheritable Class VdmMcpSettings
         ' well-formed key.
         If value IsNot Nothing AndAlso value.Length = 64 AndAlso value.All(Function(c) Uri.IsHexDigit(c)) Then
             VdmMcpSettingsStore.ValidateToken(hash)
-            Return CryptographicOperations.FixedTimeEquals(SHA256.HashData(Encoding.UTF8.GetBytes(value)), Convert.FromHexString(hash))
+            Return CryptographicOperations.FixedTimeEquals(Net48.HashData(Encoding.UTF8.GetBytes(value)), Net48.FromHexString(hash))
         End If
         Return False
     End Function
@@ -115,8 +115,8 @@ Friend NotInheritable Class VdmMcpSettings
         Next
         ' Out-of-range sizes are corrected instead of rejected. For example, a width of 800
         ' becomes 1100.
-        WindowWidth = Math.Clamp(WindowWidth, 1100, 1900)
-        WindowHeight = Math.Clamp(WindowHeight, 720, 1100)
-        ActivityPanelHeight = Math.Clamp(ActivityPanelHeight, 120, 700)
+        WindowWidth = Net48.Clamp(WindowWidth, 1100, 1900)
+        WindowHeight = Net48.Clamp(WindowHeight, 720, 1100)
+        ActivityPanelHeight = Net48.Clamp(ActivityPanelHeight, 120, 700)
     End Sub
 End Class

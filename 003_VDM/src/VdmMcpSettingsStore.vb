@@ -34,7 +34,7 @@ Friend NotInheritable Class VdmMcpSettingsStore
     Private Shared ReadOnly notificationLock As New Object()
 
     Friend Sub New(directory As String)
-        If String.IsNullOrWhiteSpace(directory) OrElse Not Path.IsPathFullyQualified(directory) Then Throw New ArgumentException("An absolute MCP settings directory is required.")
+        If String.IsNullOrWhiteSpace(directory) OrElse Not Net48.IsPathFullyQualified(directory) Then Throw New ArgumentException("An absolute MCP settings directory is required.")
         filePath = Path.Combine(directory, "settings.json")
     End Sub
 
@@ -49,7 +49,7 @@ Friend NotInheritable Class VdmMcpSettingsStore
         If Not File.Exists(filePath) Then Return New VdmMcpSettings() With {.Token = VdmMcpSettings.NewToken()}
         Dim bytes As Byte() = ReadBytes()
         ' The revision covers the raw bytes, so even a whitespace edit counts as a change.
-        revision = Convert.ToHexString(SHA256.HashData(bytes))
+        revision = Net48.ToHexString(Net48.HashData(bytes))
         Dim settings As VdmMcpSettings = JsonSerializer.Deserialize(Of VdmMcpSettings)(bytes)
         If settings Is Nothing Then Throw New InvalidDataException("Empty MCP settings.")
         settings.Validate()
@@ -75,7 +75,7 @@ Friend NotInheritable Class VdmMcpSettingsStore
         ' FileShare.None makes a concurrent save in another process fail with IOException instead
         ' of waiting.
         Using [lock] As New FileStream(filePath & ".lock", FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.None)
-            Dim currentRevision As String = If(File.Exists(filePath), Convert.ToHexString(SHA256.HashData(ReadBytes())), "missing")
+            Dim currentRevision As String = If(File.Exists(filePath), Net48.ToHexString(Net48.HashData(ReadBytes())), "missing")
             If currentRevision <> revision Then Throw New IOException("MCP settings changed in another VDM instance. Restart VDM to reload before saving.")
             value.ProtectedToken = Nothing
             Dim json As Byte() = JsonSerializer.SerializeToUtf8Bytes(value, options)
@@ -91,9 +91,9 @@ Friend NotInheritable Class VdmMcpSettingsStore
                     stream.Flush(True)
                 End Using
                 If backupExisting AndAlso File.Exists(filePath) Then File.Copy(filePath, $"{filePath}.{Guid.NewGuid():N}.bak")
-                File.Move(tempPath, filePath, True)
+                Net48.Move(tempPath, filePath, True)
                 ' The revision advances only after the move succeeds.
-                revision = Convert.ToHexString(SHA256.HashData(json))
+                revision = Net48.ToHexString(Net48.HashData(json))
             Finally
                 If File.Exists(tempPath) Then File.Delete(tempPath)
             End Try

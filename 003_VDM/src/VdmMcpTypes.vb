@@ -69,7 +69,7 @@ Friend NotInheritable Class VdmMcpDiagnosticStore
                 Dim path = IO.Path.Combine(directory, "activity.jsonl")
                 ' Rotation happens once the file reaches 1,048,576 bytes, checked before the
                 ' append. It overwrites the single older file.
-                If IO.File.Exists(path) AndAlso New IO.FileInfo(path).Length >= 1024 * 1024 Then IO.File.Move(path, IO.Path.Combine(directory, "activity.previous.jsonl"), True)
+                If IO.File.Exists(path) AndAlso New IO.FileInfo(path).Length >= 1024 * 1024 Then Net48.Move(path, IO.Path.Combine(directory, "activity.previous.jsonl"), True)
                 ' Without a byte-order mark, the first line of a new file stays plain JSON.
                 IO.File.AppendAllText(path, JsonSerializer.Serialize(entry) & Environment.NewLine, New Text.UTF8Encoding(False))
             End SyncLock

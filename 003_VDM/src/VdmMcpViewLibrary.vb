@@ -49,7 +49,7 @@ Friend NotInheritable Class VdmMcpNativeViewDocument
             .Bytes = fileBytes,
             .Lines = fileLines.ToArray(),
             .SavedPath = filePath,
-            .Revision = Convert.ToHexString(System.Security.Cryptography.SHA256.HashData(fileBytes))
+            .Revision = Net48.ToHexString(Net48.HashData(fileBytes))
         }
         Dim sectionKinds As New HashSet(Of String)(StringComparer.Ordinal)
         ' The requested connection is always listed. Duplicates that differ only in case collapse
@@ -127,7 +127,7 @@ Friend NotInheritable Class VdmMcpNativeViewDocument
     End Function
 
     Friend Sub VerifySource()
-        If Not File.Exists(SavedPath) OrElse New FileInfo(SavedPath).Length > 16 * 1024 * 1024 OrElse Not String.Equals(Convert.ToHexString(System.Security.Cryptography.SHA256.HashData(File.ReadAllBytes(SavedPath))), Revision, StringComparison.Ordinal) Then Throw New McpException("The saved view changed after open_view. Reopen it in MCP before displaying it; the desktop was not changed.")
+        If Not File.Exists(SavedPath) OrElse New FileInfo(SavedPath).Length > 16 * 1024 * 1024 OrElse Not String.Equals(Net48.ToHexString(Net48.HashData(File.ReadAllBytes(SavedPath))), Revision, StringComparison.Ordinal) Then Throw New McpException("The saved view changed after open_view. Reopen it in MCP before displaying it; the desktop was not changed.")
     End Sub
 
     ''' <summary>
@@ -164,7 +164,7 @@ Friend NotInheritable Class VdmMcpNativeViewDocument
             File.WriteAllBytes(temporaryPath, Bytes)
             token.ThrowIfCancellationRequested()
             Try
-                File.Move(temporaryPath, target, False)
+                Net48.Move(temporaryPath, target, False)
             Catch moveError As IOException When File.Exists(target)
                 Throw New McpException("A view with that name already exists. Choose a new name; existing files are never overwritten.")
             End Try

@@ -149,9 +149,9 @@ Friend NotInheritable Class VdmMcpVisualizeEvidence
                 ev.value = value
             Case TypeCode.Single
                 ' NaN and infinities are not passed on as values.
-                If Single.IsFinite(CSng(value)) Then ev.value = value Else ev.status = "unavailable"
+                If Net48.IsFinite(CSng(value)) Then ev.value = value Else ev.status = "unavailable"
             Case TypeCode.Double
-                If Double.IsFinite(CDbl(value)) Then ev.value = value Else ev.status = "unavailable"
+                If Net48.IsFinite(CDbl(value)) Then ev.value = value Else ev.status = "unavailable"
             Case Else
                 ev.status = "unavailable"
         End Select

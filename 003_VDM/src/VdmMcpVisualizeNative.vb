@@ -311,7 +311,7 @@ Friend NotInheritable Class VdmMcpVisualizeNative
             ' This is the last cancellation point. Once the file is moved, the save is complete.
             token.ThrowIfCancellationRequested()
             Try
-                IO.File.Move(tempPath, path, False)
+                Net48.Move(tempPath, path, False)
             Catch exception As IO.IOException When IO.File.Exists(path)
                 Throw New McpException("A view with that name already exists. Choose a new view_name; existing files are never overwritten.")
             End Try

@@ -37,7 +37,7 @@ Friend NotInheritable Class VdmMcpVisualizeRenderWorker
         Directory.CreateDirectory(workDirectory)
 
         Try
-            Await File.WriteAllTextAsync(Path.Combine(workDirectory, "dashboard.xml"), xml, token).ConfigureAwait(False)
+            Await Net48.WriteAllTextAsync(Path.Combine(workDirectory, "dashboard.xml"), xml, token).ConfigureAwait(False)
             ' The schema is written so that the helper's ReadSchema restores the column types.
             data.WriteXml(Path.Combine(workDirectory, "data.xml"), XmlWriteMode.WriteSchema)
 
@@ -47,10 +47,8 @@ Friend NotInheritable Class VdmMcpVisualizeRenderWorker
                 .WorkingDirectory = Path.GetDirectoryName(executable)
             }
 
-            ' ArgumentList passes each value as its own argument, so a temp path with spaces still
-            ' arrives whole as args(1).
-            info.ArgumentList.Add(CommandSwitch)
-            info.ArgumentList.Add(workDirectory)
+            ' The path is quoted, so a temp path with spaces still arrives whole as args(1).
+            info.Arguments = CommandSwitch & " """ & workDirectory & """"
 
             Using renderer As New Process() With {.StartInfo = info}
 
@@ -70,7 +68,7 @@ Friend NotInheritable Class VdmMcpVisualizeRenderWorker
 
                         If Not renderer.HasExited Then
                             ' Kill(True) also ends child processes of the renderer.
-                            renderer.Kill(True)
+                            renderer.Kill()
                         End If
 
                         cancelled = True
@@ -100,7 +98,7 @@ Friend NotInheritable Class VdmMcpVisualizeRenderWorker
                     Return New VdmMcpVisualizeRenderResult() With {.ErrorMessage = "The isolated dashboard renderer exited with code 0x" & renderer.ExitCode.ToString("X8") & " before returning evidence." & reason & " The previous revision was retained."}
                 End If
 
-                Return JsonSerializer.Deserialize(Of VdmMcpVisualizeRenderResult)(Await File.ReadAllTextAsync(result, token).ConfigureAwait(False))
+                Return JsonSerializer.Deserialize(Of VdmMcpVisualizeRenderResult)(Await Net48.ReadAllTextAsync(result, token).ConfigureAwait(False))
             End Using
 
         Finally

@@ -56,7 +56,7 @@ Friend NotInheritable Class VdmMcpVisualizeService
     ''' each. Any change to the hashed text produces a different value.
     ''' </summary>
     Private Shared Function Revision(text As String) As String
-        Return Convert.ToHexString(SHA256.HashData(Encoding.UTF8.GetBytes(text)))
+        Return Net48.ToHexString(Net48.HashData(Encoding.UTF8.GetBytes(text)))
     End Function
 
     Friend Function Instructions() As Object

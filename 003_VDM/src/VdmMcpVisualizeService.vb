@@ -60,7 +60,7 @@ Friend NotInheritable Class VdmMcpVisualizeService
     ''' text gives a different value.
     ''' </summary>
     Private Shared Function Revision(text As String) As String
-        Return Convert.ToHexString(Security.Cryptography.SHA256.HashData(Encoding.UTF8.GetBytes(text)))
+        Return Net48.ToHexString(Net48.HashData(Encoding.UTF8.GetBytes(text)))
     End Function
     Friend Function Instructions() As Object
         RequireActive()

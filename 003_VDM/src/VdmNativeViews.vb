@@ -42,7 +42,7 @@ Friend NotInheritable Class VdmMcpNativeViewDocument
         End Using
         Dim document As VdmMcpNativeViewDocument
         document = New VdmMcpNativeViewDocument With {.Bytes = bytes, .Lines = lines.ToArray(), .SavedPath = path,
-            .Revision = Convert.ToHexString(SHA256.HashData(bytes))
+            .Revision = Net48.ToHexString(Net48.HashData(bytes))
         }
         document.IsVoV = IO.Path.GetExtension(path).Equals(".vdmv", StringComparison.OrdinalIgnoreCase)
         Dim sections As New HashSet(Of String)(StringComparer.Ordinal)
@@ -189,7 +189,7 @@ Friend NotInheritable Class VdmMcpNativeViewDocument
         ' The size is checked before the whole file is hashed. Any change in content, including a
         ' deleted or enlarged file, fails the Revision comparison.
         If Not IO.File.Exists(SavedPath) OrElse New IO.FileInfo(SavedPath).Length > 16777216L OrElse
-                Not String.Equals(Convert.ToHexString(SHA256.HashData(IO.File.ReadAllBytes(SavedPath))), Revision, StringComparison.Ordinal) Then Throw New McpException("The saved view changed after open_view. Reopen it in MCP before displaying it; the desktop was not changed.")
+                Not String.Equals(Net48.ToHexString(Net48.HashData(IO.File.ReadAllBytes(SavedPath))), Revision, StringComparison.Ordinal) Then Throw New McpException("The saved view changed after open_view. Reopen it in MCP before displaying it; the desktop was not changed.")
     End Sub
     Friend Function ReadDesignQuery(connectionId As String) As VdmMcpViewDocument
         Dim queryLines As New List(Of String)
@@ -225,7 +225,7 @@ Friend NotInheritable Class VdmMcpNativeViewDocument
             ' The source bytes were copied at open time. Cancellation may discard the copy but may never publish a partial file.
             IO.File.WriteAllBytes(temp, Bytes) : token.ThrowIfCancellationRequested()
             Try
-                IO.File.Move(temp, path, False)
+                Net48.Move(temp, path, False)
             Catch ex As IO.IOException When IO.File.Exists(path)
                 Throw New McpException("A view with that name already exists. Choose a new name; existing files are never overwritten.")
             End Try

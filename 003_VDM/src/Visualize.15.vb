@@ -23,7 +23,7 @@ Partial Public Class Visualize
         ' Empty and blank segments are dropped and the rest trimmed, so " Legend . Visible " and
         ' "Legend..Visible" both walk Legend, then set Visible. Names match without regard to
         ' case.
-        Dim segments = mutation.propertyPath.Split("."c, StringSplitOptions.RemoveEmptyEntries Or StringSplitOptions.TrimEntries)
+        Dim segments = mutation.propertyPath.Split("."c).Select(Function(segment) segment.Trim()).Where(Function(segment) segment.Length > 0).ToArray()
         For index = 0 To segments.Length - 2
             current = current.GetType().GetProperty(segments(index), BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.IgnoreCase).GetValue(current)
             ' Intermediate objects are never created. A null link in the chain stops the whole

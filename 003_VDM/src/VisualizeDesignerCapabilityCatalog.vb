@@ -368,7 +368,7 @@ Public NotInheritable Class VisualizeDesignerCapabilityCatalog
         Dim currentType = rootType
         ' Segments are trimmed and empty ones dropped, so " Title . Text " and "Title..Text" both
         ' become Title, Text.
-        Dim segments = propertyPath.Split("."c, StringSplitOptions.RemoveEmptyEntries Or StringSplitOptions.TrimEntries)
+        Dim segments = propertyPath.Split("."c).Select(Function(segment) segment.Trim()).Where(Function(segment) segment.Length > 0).ToArray()
         For index = 0 To segments.Length - 1
             ' The lookup ignores case, and indexed properties are rejected at every step.
             Dim propertyInfo = currentType.GetProperty(segments(index), BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.IgnoreCase)
@@ -417,7 +417,7 @@ Public NotInheritable Class VisualizeDesignerCapabilityCatalog
         Dim rows = (If(members, Enumerable.Empty(Of VisualizeDesignerCapabilityMember)())).[Select](Function(member) String.Join("|", {member.CapabilityId, member.TypeName, member.MemberKind, member.MemberName, member.ValueType, member.Classification, member.Reason}.Select(Function(value) If(value, "")))).OrderBy(Function(line) line, StringComparer.Ordinal)
         ' The result is a SHA-256 hash of the LF-joined UTF-8 rows, written as 64 lowercase hex
         ' characters and compared ordinally with BaselineClassificationFingerprint.
-        Return Convert.ToHexString(SHA256.HashData(Encoding.UTF8.GetBytes(String.Join(vbLf, rows)))).ToLowerInvariant()
+        Return Net48.ToHexString(Net48.HashData(Encoding.UTF8.GetBytes(String.Join(vbLf, rows)))).ToLowerInvariant()
     End Function
 
     ''' <summary>

@@ -54,7 +54,7 @@ Friend NotInheritable Class VdmMcpRevqConnection
             ' Hashing a JSON array keeps the four values apart, so ("ab","c") and ("a","bc") give
             ' different fingerprints, and the password only appears inside a 64-character SHA-256
             ' hex digest.
-            Return Convert.ToHexString(SHA256.HashData(JsonSerializer.SerializeToUtf8Bytes({endpoint.AbsoluteUri, username, password, organization})))
+            Return Net48.ToHexString(Net48.HashData(JsonSerializer.SerializeToUtf8Bytes({endpoint.AbsoluteUri, username, password, organization})))
         End Get
     End Property
 
@@ -237,7 +237,7 @@ Friend NotInheritable Class VdmMcpRevqConnection
                                 .XmlResolver = Nothing,
                                 .MaxCharactersInDocument = 16777216L}
                             Using reader = XmlReader.Create(stream, settings)
-                                Dim document = Await XDocument.LoadAsync(reader, LoadOptions.None, token).ConfigureAwait(False)
+                                Dim document = Await Task.FromResult(XDocument.Load(reader, LoadOptions.None)).ConfigureAwait(False)
                                 Return ReadRows(document, token).CreateDataReader
                             End Using
                         End Using
