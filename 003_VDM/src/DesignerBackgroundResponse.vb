@@ -189,7 +189,7 @@ Friend NotInheritable Class DesignerBackgroundResponse
             BridgitChatLogger.LogEvent(ChatId, "designer.provider_poll_retry", New With {.ResponseId = pending.ResponseId, .Attempt = attempt, .ErrorType = observed.GetType().Name}, "", "")
             If attempt = 3 Then Throw New DesignerProviderException("OpenAI status is temporarily unavailable. The request ID is saved; retry here to recover that request before any new submission. Your Designer draft has not been changed.", observed, Nothing)
             Await NotifyAsync("Bridgit is reconnecting to your existing request: " & Activity(pending)).ConfigureAwait(False)
-            Await Task.Delay(PollInterval * attempt, token).ConfigureAwait(False)
+            Await Task.Delay(TimeSpan.FromTicks(PollInterval.Ticks * attempt), token).ConfigureAwait(False)
         Next
         ' This is unreachable, since the third attempt always returns or throws.
         Throw New InvalidOperationException()
