@@ -29,8 +29,13 @@ Module Program
             Return
         End If
 
-        If commandLineArgs.Length = 3 AndAlso commandLineArgs(1) = "--beltalor-report-render-check" Then
+        If commandLineArgs.Length = 3 AndAlso commandLineArgs(1) = FinishedReportDesignerRenderWorker.CommandSwitch Then
             FinishedReportDesignerRenderWorker.Run(commandLineArgs(2))
+            Return
+        End If
+
+        If commandLineArgs.Length = 3 AndAlso commandLineArgs(1) = VdmMcpSavedReportRender.CommandSwitch Then
+            VdmMcpSavedReportRender.Run(commandLineArgs(2))
             Return
         End If
 
