@@ -1146,9 +1146,10 @@ namespace CrystalImportBridge_4_8
         {
             try
             {
-                // Only the first three comma parts after "Date (" are used. Any parse error leaves
+                // Only the first three comma parts after "Date (" are used, the third up to its ")". Any parse error leaves
                 // the text unchanged.
                 string[] dateParts = filterValue.Split(new string[] { "Date (" }, StringSplitOptions.None)[1].Split(',');
+                dateParts[2] = dateParts[2].Split(')')[0];
                 filterValue = filterValue.Replace("Date (" + dateParts[0] + "," + dateParts[1] + "," + dateParts[2].Replace(")", "") + ")",
                     "'" + dateParts[0].Trim() + "-" + dateParts[1].Trim() + "-" + dateParts[2].Replace(")", "").Trim() + "'");
             }

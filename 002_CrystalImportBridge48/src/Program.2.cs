@@ -63,6 +63,24 @@ namespace CrystalImportBridge_4_8
         public string CommandText { get; set; }
     }
 
+    public sealed class CrystalLinkInfo
+    {
+        public string SourceTable { get; set; }
+        public string SourceField { get; set; }
+        public string DestinationTable { get; set; }
+        public string DestinationField { get; set; }
+        public string Type { get; set; }
+    }
+
+    public sealed class CrystalFieldInfo
+    {
+        public string Schema { get; set; }
+        public string Table { get; set; }
+        public string Field { get; set; }
+        public string Type { get; set; }
+        public string QualifiedName { get; set; }
+    }
+
     public sealed class CrystalFormulaInfo
     {
         public string Name { get; set; }
