@@ -21,8 +21,7 @@ namespace CrystalDecisions.CrystalReports.Engine
         /// <summary>Reads a report file written in the stand-in's own format (see ReportFile.cs).</summary>
         public void Load(string filename) => ReportFile.Load(this, filename);
 
-        public void Close() { }
-        public void Dispose() => Close();
+        public void Dispose() { }
     }
 
     public class Subreports : StandInList<ReportDocument> { internal void Add(ReportDocument report) => Items.Add(report); }

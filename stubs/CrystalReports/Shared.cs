@@ -18,7 +18,7 @@ namespace CrystalDecisions.Shared
     public enum LinkJoinType { Equal, LeftOuter, RightOuter }
     public enum DiscreteOrRangeKind { DiscreteValue, RangeValue, DiscreteAndRangeValue }
     public enum ParameterValueKind { StringParameter, NumberParameter, CurrencyParameter, BooleanParameter, DateParameter, DateTimeParameter, TimeParameter }
-    public enum ParameterType { ReportParameter, StoreProcedureParameter, QueryParameter }
+    public enum ParameterType { ReportParameter }
     [Flags] public enum ParameterFieldUsage2 { }
     public enum FieldKind { DatabaseField, FormulaField, ParameterField, SummaryField, RunningTotalField, SpecialVarField, GroupNameField }
     public enum ReportObjectKind { FieldObject, TextObject, BlobFieldObject, PictureObject, LineObject, BoxObject, SubreportObject, ChartObject, CrossTabObject }
@@ -76,7 +76,7 @@ namespace CrystalDecisions.Shared
 
     public class ParameterValues : StandInList<ParameterValue>
     {
-        public void Add(ParameterValue value) => Items.Add(value);
+        internal void Add(ParameterValue value) => Items.Add(value);
     }
 
     /// <summary>A report's parameter as ReportDocument.ParameterFields gives it.</summary>
