@@ -667,7 +667,7 @@ namespace ServiceInstaller_Net
             try
             {
                 dynamic shell = Activator.CreateInstance(
-                    Type.GetTypeFromCLSID(new System.Guid("72C24DD5-D70A-438B-8A42-98424B88AFB8"))!)!;
+                    (Type.GetTypeFromCLSID(new System.Guid("72C24DD5-D70A-438B-8A42-98424B88AFB8")) ?? Type.GetType("IWshRuntimeLibrary.WshShell, WshShell"))!)!;
 
                 dynamic sc = shell.CreateShortcut(Path.Combine(desktop, shortcutName + ".lnk"));
                 sc.TargetPath = Path.Combine(targetDirectory, "BRATAREX.exe");
