@@ -40,7 +40,7 @@ namespace AutoScheduler
         {
             SetProcessID();
             LoadSettings();
-            _schedulerInfo.VDMSettings = _vdmSettings;
+            _schedulerInfo.PELLANIASettings = _vdmSettings;
 
             WriteLog(_processId, string.Empty, "Scheduler Service Started", false, string.Empty, "Info", 6056);
             var nextMinute = RoundUpToNextMinute(DateTime.Now);
@@ -60,7 +60,7 @@ namespace AutoScheduler
                     // Settings are reloaded every minute so changes to the options file take
                     // effect without restarting the service.
                     LoadSettings();
-                    _schedulerInfo.VDMSettings = _vdmSettings;
+                    _schedulerInfo.PELLANIASettings = _vdmSettings;
                     await RunSchedulerCheckAsync(stoppingToken);
                 }
                 catch (OperationCanceledException) when (stoppingToken.IsCancellationRequested)

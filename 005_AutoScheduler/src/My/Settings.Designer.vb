@@ -67,6 +67,24 @@ Namespace My
                 Me("Name") = value
             End Set
         End Property
+        
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("")>  _
+        Public ReadOnly Property SFXLocation() As String
+            Get
+                Return CType(Me("SFXLocation"),String)
+            End Get
+        End Property
+        
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("")>  _
+        Public ReadOnly Property MonitorEventsLocation() As String
+            Get
+                Return CType(Me("MonitorEventsLocation"),String)
+            End Get
+        End Property
     End Class
 End Namespace
 
