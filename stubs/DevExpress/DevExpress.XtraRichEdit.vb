@@ -51,6 +51,7 @@ Namespace DevExpress.XtraRichEdit
         Public Property SpellChecker As Object
         Public Property MenuManager As Object
         Public Event AutoCorrect As AutoCorrectEventHandler
+        Public Event ContentChanged As EventHandler
 
         ''' <summary>Text with CR LF line ends; positions count each line end as one character.</summary>
         Public Overrides Property Text As String
@@ -68,8 +69,8 @@ Namespace DevExpress.XtraRichEdit
                 Return "<html><body>" & Net.WebUtility.HtmlEncode(PlainText).Replace(vbLf, "<br/>") & "</body></html>"
             End Get
             Set(value As String)
-                Dim s = Text.RegularExpressions.Regex.Replace(If(value, ""), "<br\s*/?>|</p>", vbLf, Text.RegularExpressions.RegexOptions.IgnoreCase)
-                s = Text.RegularExpressions.Regex.Replace(s, "<[^>]*>", "")
+                Dim s = System.Text.RegularExpressions.Regex.Replace(If(value, ""), "<br\s*/?>|</p>", vbLf, System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+                s = System.Text.RegularExpressions.Regex.Replace(s, "<[^>]*>", "")
                 MyBase.Text = Net.WebUtility.HtmlDecode(s).Trim(ChrW(13), ChrW(10))
             End Set
         End Property
@@ -118,6 +119,7 @@ Namespace DevExpress.XtraRichEdit
         Protected Overrides Sub OnTextChanged(e As EventArgs)
             If Not highlighting AndAlso Document.UpdateLevel = 0 Then ForceSyntaxHighlight()
             MyBase.OnTextChanged(e)
+            RaiseEvent ContentChanged(Me, e)
         End Sub
 
         ''' <summary>Document units are 1/300 inch; the bounds are those of the character at the position.</summary>
@@ -138,7 +140,7 @@ Namespace DevExpress.XtraRichEdit
         ''' <summary>Before a separator is typed, the word before the caret goes to the AutoCorrect handlers.</summary>
         Protected Overrides Sub OnKeyPress(e As KeyPressEventArgs)
             Dim separator = e.KeyChar = ChrW(13) OrElse (Not Char.IsLetterOrDigit(e.KeyChar) AndAlso e.KeyChar <> "_"c AndAlso Not Char.IsControl(e.KeyChar))
-            If Not ReadOnly AndAlso separator Then
+            If Not Me.ReadOnly AndAlso separator Then
                 Dim caret = SelectionStart
                 If caret > 0 Then
                     Dim args As New AutoCorrectEventArgs With {.AutoCorrectInfo = New AutoCorrectInfo(Me, caret)}

@@ -1,0 +1,61 @@
+' Borrowed by dx4 until dx1's versions land: minimal stand-ins for DevExpress XtraBars / XtraEditors / Utils base types that dx4's types derive from.
+Namespace DevExpress.Utils
+    Public Enum DefaultBoolean
+        [True]
+        [False]
+        [Default]
+    End Enum
+    Public Class AppearanceObject
+    End Class
+End Namespace
+
+Namespace DevExpress.XtraBars
+    Public Class BarItem
+        Inherits System.ComponentModel.Component
+    End Class
+    Public Class BarButtonItem
+        Inherits BarItem
+    End Class
+    Public Class BarCheckItem
+        Inherits BarItem
+    End Class
+    Public Class BarSubItem
+        Inherits BarItem
+    End Class
+    Public Class BarEditItem
+        Inherits BarItem
+    End Class
+    Public Class RibbonGalleryBarItem
+        Inherits BarItem
+    End Class
+    Public Class PopupMenu
+        Inherits System.ComponentModel.Component
+    End Class
+End Namespace
+
+Namespace DevExpress.XtraBars.Ribbon
+    Public Class RibbonPageGroup
+        Inherits System.ComponentModel.Component
+    End Class
+    Public Class RibbonPage
+        Inherits System.ComponentModel.Component
+    End Class
+    Public Class RibbonPageCategory
+        Inherits System.ComponentModel.Component
+    End Class
+    Public Class BackstageViewButtonItem
+        Inherits System.ComponentModel.Component
+    End Class
+    Public Class BackstageViewTabItem
+        Inherits System.ComponentModel.Component
+    End Class
+End Namespace
+
+Namespace DevExpress.XtraEditors.Repository
+    Public Class RepositoryItemComboBox
+        Inherits System.ComponentModel.Component
+    End Class
+    Public Class RepositoryItemFontEdit
+        Inherits RepositoryItemComboBox
+    End Class
+End Namespace
