@@ -1,0 +1,254 @@
+' Stands in for DevExpress XtraGrid.Views.Grid (and its ViewInfo): the table view with grouping, cell selection and hit tests.
+Imports DevExpress.XtraGrid.Columns
+Imports DevExpress.XtraGrid.Views.Base
+
+Namespace DevExpress.XtraGrid.Views.Grid
+
+    Public Class GridView
+        Inherits ColumnView
+
+        Public ReadOnly Property OptionsView As New GridOptionsView()
+        Public ReadOnly Property OptionsBehavior As New GridOptionsBehavior()
+        Public ReadOnly Property OptionsCustomization As New GridOptionsCustomization()
+        Public ReadOnly Property OptionsMenu As New GridOptionsMenu()
+        Public ReadOnly Property OptionsLayout As New GridOptionsLayout()
+        Public ReadOnly Property OptionsFind As New GridOptionsFind()
+        Public ReadOnly Property GroupSummary As New List(Of Object)()
+        Public Property HorzScrollVisibility As ScrollVisibility
+        Public Property VertScrollVisibility As ScrollVisibility
+        Public Property RowHeight As Integer = -1
+        Public Property Images As Object
+        Public Property FindFilterText As String = ""
+        Private ReadOnly _cells As New List(Of GridCell)()
+
+        Public Event RowCellClick As RowCellClickEventHandler
+
+        Public Sub New()
+        End Sub
+
+        Public Sub New(grid As GridControl)
+            GridControl = grid
+        End Sub
+
+        Public ReadOnly Property GroupCount As Integer
+            Get
+                Return SortInfo.GroupCount
+            End Get
+        End Property
+
+        Public ReadOnly Property GroupedColumns As List(Of GridColumn)
+            Get
+                Return Columns.Where(Function(c) c.GroupIndex >= 0).OrderBy(Function(c) c.GroupIndex).ToList()
+            End Get
+        End Property
+
+        Public Sub ClearGrouping()
+            BeginUpdate()
+            For Each c In Columns
+                If c.GroupIndex >= 0 Then c.GroupIndex = -1
+            Next
+            EndUpdate()
+        End Sub
+
+        Public Sub ExpandAllGroups()
+        End Sub
+
+        Public Sub CollapseAllGroups()
+        End Sub
+
+        Public Sub BestFitColumns()
+        End Sub
+
+        Public Sub BestFitColumns(applyToAll As Boolean)
+        End Sub
+
+        ' Selected cells: those selected one by one, else every visible cell of the selected rows.
+        Public Function GetSelectedCells() As GridCell()
+            If _cells.Count > 0 Then Return _cells.ToArray()
+            Dim cols = VisibleColumnsInOrder()
+            Return GetSelectedRows().SelectMany(Function(h) cols.Select(Function(c) New GridCell(h, c))).ToArray()
+        End Function
+
+        Public Function GetSelectedCells(rowHandle As Integer) As GridColumn()
+            Return GetSelectedCells().Where(Function(c) c.RowHandle = rowHandle).Select(Function(c) c.Column).ToArray()
+        End Function
+
+        Public Sub SelectCell(rowHandle As Integer, column As GridColumn)
+            _cells.Add(New GridCell(rowHandle, column))
+        End Sub
+
+        Public Sub UnselectCell(rowHandle As Integer, column As GridColumn)
+            _cells.RemoveAll(Function(c) c.RowHandle = rowHandle AndAlso c.Column Is column)
+        End Sub
+
+        Public Function CalcHitInfo(pt As Point) As ViewInfo.GridHitInfo
+            Dim info As New ViewInfo.GridHitInfo()
+            If GridControl IsNot Nothing AndAlso GridControl.MainView Is Me Then
+                Dim t = GridControl.Table
+                Dim p = t.PointToClient(GridControl.PointToScreen(pt))
+                Dim h = t.HitTest(p.X, p.Y)
+                info.RowHandle = If(h.RowIndex >= 0, h.RowIndex, DevExpress.XtraGrid.GridControl.InvalidRowHandle)
+                If h.ColumnIndex >= 0 AndAlso h.ColumnIndex < t.Columns.Count Then info.Column = Columns.ColumnByFieldName(t.Columns(h.ColumnIndex).Name)
+                info.InRow = h.RowIndex >= 0
+                info.InRowCell = h.Type = DataGridViewHitTestType.Cell
+                info.InColumn = h.Type = DataGridViewHitTestType.ColumnHeader
+            End If
+            Return info
+        End Function
+
+        Public Function CalcHitInfo(x As Integer, y As Integer) As ViewInfo.GridHitInfo
+            Return CalcHitInfo(New Point(x, y))
+        End Function
+
+        Friend Sub RaiseRowCellClick(rowHandle As Integer, columnIndex As Integer, button As MouseButtons, clicks As Integer, x As Integer, y As Integer)
+            Dim col As GridColumn = Nothing
+            If columnIndex >= 0 AndAlso columnIndex < GridControl.Table.Columns.Count Then col = Columns.ColumnByFieldName(GridControl.Table.Columns(columnIndex).Name)
+            RaiseEvent RowCellClick(Me, New RowCellClickEventArgs(New MouseEventArgs(button, clicks, x, y, 0), rowHandle, col))
+        End Sub
+
+        Public Sub MakeRowVisible(rowHandle As Integer)
+            If GridControl IsNot Nothing AndAlso rowHandle >= 0 AndAlso rowHandle < GridControl.Table.Rows.Count Then
+                GridControl.Table.FirstDisplayedScrollingRowIndex = rowHandle
+            End If
+        End Sub
+
+        Public Sub MakeRowVisible(rowHandle As Integer, invalidate As Boolean)
+            MakeRowVisible(rowHandle)
+        End Sub
+
+        Public Sub ShowEditor()
+        End Sub
+
+        Public Sub CloseEditor()
+        End Sub
+
+        Public Sub HideEditor()
+        End Sub
+
+        Public Function PostEditor() As Boolean
+            Return True
+        End Function
+
+        Public Function UpdateCurrentRow() As Boolean
+            Return True
+        End Function
+
+        Public Sub HideFindPanel()
+            FindFilterText = ""
+        End Sub
+
+        Public Sub ShowFindPanel()
+        End Sub
+
+        Public Sub ApplyFindFilter(text As String)
+            FindFilterText = If(text, "")
+        End Sub
+    End Class
+
+    Public Class GridOptionsView
+        Public Property ShowGroupPanel As Boolean = True
+        Public Property ShowFooter As Boolean
+        Public Property ColumnAutoWidth As Boolean = True
+        Public Property GroupFooterShowMode As GroupFooterShowMode
+        Public Property ShowGroupedColumns As Boolean
+        Public Property ShowHorizontalLines As Object
+        Public Property ShowVerticalLines As Object
+        Public Property ShowIndicator As Boolean = True
+        Public Property ShowAutoFilterRow As Boolean
+        Public Property ShowColumnHeaders As Boolean = True
+        Public Property RowAutoHeight As Boolean
+        Public Property EnableAppearanceEvenRow As Boolean
+        Public Property EnableAppearanceOddRow As Boolean
+        Public Property ShowDetailButtons As Boolean = True
+        Public Property ShowViewCaption As Boolean
+        Public Property AllowCellMerge As Boolean
+        Public Property ColumnHeaderAutoHeight As Object
+        Public Property BestFitMaxRowCount As Integer = -1
+    End Class
+
+    Public Class GridOptionsBehavior
+        Public Property Editable As Boolean = True
+        Public Property [ReadOnly] As Boolean
+        Public Property AllowAddRows As Object
+        Public Property AllowDeleteRows As Object
+        Public Property AutoPopulateColumns As Boolean = True
+        Public Property AllowIncrementalSearch As Boolean
+        Public Property AutoExpandAllGroups As Boolean
+        Public Property AlignGroupSummaryInGroupRow As Object
+    End Class
+
+    Public Class GridOptionsCustomization
+        Public Property AllowSort As Boolean = True
+        Public Property AllowGroup As Boolean = True
+        Public Property AllowFilter As Boolean = True
+        Public Property AllowColumnMoving As Boolean = True
+        Public Property AllowColumnResizing As Boolean = True
+        Public Property AllowQuickHideColumns As Boolean = True
+        Public Property AllowRowSizing As Boolean
+    End Class
+
+    Public Class GridOptionsMenu
+        Public Property EnableColumnMenu As Boolean = True
+        Public Property EnableGroupPanelMenu As Boolean = True
+        Public Property EnableFooterMenu As Boolean = True
+        Public Property ShowConditionalFormattingItem As Boolean
+        Public Property ShowGroupSummaryEditorItem As Boolean
+        Public Property ShowAddNewSummaryItem As Object
+        Public Property ShowAutoFilterRowItem As Boolean = True
+    End Class
+
+    Public Class GridOptionsLayout
+        Public Property StoreAppearance As Boolean
+        Public Property StoreAllOptions As Boolean
+        Public Property StoreDataSettings As Boolean = True
+        Public Property StoreVisualOptions As Boolean = True
+    End Class
+
+    Public Class GridOptionsFind
+        Public Property AlwaysVisible As Boolean
+        Public Property AllowFindPanel As Boolean = True
+        Public Property FindNullPrompt As String = ""
+        Public Property ShowFindButton As Boolean = True
+        Public Property ShowClearButton As Boolean = True
+    End Class
+
+    Public Enum GroupFooterShowMode
+        Hidden
+        VisibleIfExpanded
+        VisibleAlways
+    End Enum
+
+    Public Enum GridMultiSelectMode
+        RowSelect
+        CellSelect
+        CheckBoxRowSelect
+    End Enum
+
+    Public Delegate Sub RowCellClickEventHandler(sender As Object, e As RowCellClickEventArgs)
+
+    Public Class RowCellClickEventArgs
+        Inherits MouseEventArgs
+        Public ReadOnly Property RowHandle As Integer
+        Public ReadOnly Property Column As GridColumn
+
+        Public Sub New(e As MouseEventArgs, rowHandle As Integer, column As GridColumn)
+            MyBase.New(e.Button, e.Clicks, e.X, e.Y, e.Delta)
+            Me.RowHandle = rowHandle
+            Me.Column = column
+        End Sub
+    End Class
+
+End Namespace
+
+Namespace DevExpress.XtraGrid.Views.Grid.ViewInfo
+
+    Public Class GridHitInfo
+        Public Property RowHandle As Integer = DevExpress.XtraGrid.GridControl.InvalidRowHandle
+        Public Property Column As GridColumn
+        Public Property InRow As Boolean
+        Public Property InRowCell As Boolean
+        Public Property InColumn As Boolean
+        Public Property InGroupRow As Boolean
+    End Class
+
+End Namespace

@@ -1,0 +1,172 @@
+' Stands in for DevExpress XtraGrid: GridControl is a DataGridView showing its main view's rows.
+Imports System.ComponentModel
+Imports DevExpress.XtraGrid.Views.Base
+
+Namespace DevExpress.XtraGrid
+
+    Public Class GridControl
+        Inherits DataGridView
+        Implements ISupportInitialize
+
+        Public Const InvalidRowHandle As Integer = Integer.MinValue
+        Public Const NewItemRowHandle As Integer = Integer.MinValue + 1
+        Public Const AutoFilterRowHandle As Integer = Integer.MinValue + 2
+        Private _mainView As BaseView
+        Private _dataSource As Object
+        Private _dataMember As String = ""
+        Private _filling As Boolean
+        Friend ReadOnly Property Table As DataGridView
+            Get
+                Return Me
+            End Get
+        End Property
+
+        Public ReadOnly Property ViewCollection As New ViewRepositoryCollection()
+
+        Public Sub New()
+            AllowUserToAddRows = False
+            Me.AllowUserToDeleteRows = False
+            Me.ReadOnly = True
+            Me.RowHeadersVisible = False
+            Me.SelectionMode = DataGridViewSelectionMode.FullRowSelect
+            Me.AutoGenerateColumns = False
+            AddHandler Me.CurrentCellChanged, AddressOf TableCurrentChanged
+            AddHandler Me.SelectionChanged, AddressOf TableSelectionChanged
+            AddHandler Me.CellMouseClick, AddressOf TableCellClick
+        End Sub
+
+        Public Property MainView As BaseView
+            Get
+                Return _mainView
+            End Get
+            Set(value As BaseView)
+                _mainView = value
+                If value IsNot Nothing Then
+                    value.GridControl = Me
+                    If Not ViewCollection.Contains(value) Then ViewCollection.Add(value)
+                End If
+                RefreshGrid()
+            End Set
+        End Property
+
+        Public ReadOnly Property FocusedView As BaseView
+            Get
+                Return _mainView
+            End Get
+        End Property
+
+        Public Shadows Property DataSource As Object
+            Get
+                Return _dataSource
+            End Get
+            Set(value As Object)
+                _dataSource = value
+                Dim cv = TryCast(_mainView, ColumnView)
+                If cv IsNot Nothing Then cv.OnDataSourceChanged()
+                RefreshGrid()
+            End Set
+        End Property
+
+        Public Shadows Property DataMember As String
+            Get
+                Return _dataMember
+            End Get
+            Set(value As String)
+                _dataMember = If(value, "")
+                RefreshGrid()
+            End Set
+        End Property
+
+        Public Property RepositoryItems As New List(Of Object)()
+
+        Public Sub BeginInit() Implements ISupportInitialize.BeginInit
+        End Sub
+
+        Public Sub EndInit() Implements ISupportInitialize.EndInit
+            RefreshGrid()
+        End Sub
+
+        Public Sub ForceInitialize()
+            RefreshGrid()
+        End Sub
+
+        Public Sub ShowRibbonPrintPreview()
+        End Sub
+
+        Public Sub ShowPrintPreview()
+        End Sub
+
+        ' Shows the main view's visible columns and rows, in the view's order.
+        Friend Sub RefreshGrid()
+            Dim cv = TryCast(_mainView, ColumnView)
+            If cv Is Nothing OrElse cv.UpdateLocked Then Return
+            _filling = True
+            Try
+                Rows.Clear()
+                Me.Columns.Clear()
+                Dim cols = cv.VisibleColumnsInOrder()
+                For Each c In cols
+                    Dim tc As New DataGridViewTextBoxColumn() With {.HeaderText = c.GetCaption(), .Name = c.FieldName}
+                    If c.Width > 0 Then tc.Width = c.Width
+                    Me.Columns.Add(tc)
+                Next
+                If cols.Count > 0 Then
+                    For h = 0 To cv.RowCount - 1
+                        Dim vals(cols.Count - 1) As Object
+                        For i = 0 To cols.Count - 1
+                            vals(i) = cv.GetRowCellDisplayText(h, cols(i))
+                        Next
+                        Me.Rows.Add(vals)
+                    Next
+                End If
+                If cv.FocusedRowHandle >= 0 AndAlso cv.FocusedRowHandle < Me.Rows.Count AndAlso cols.Count > 0 Then
+                    Me.CurrentCell = Me.Rows(cv.FocusedRowHandle).Cells(0)
+                End If
+                Me.ClearSelection()
+                For Each h In cv.SelectedHandles
+                    If h >= 0 AndAlso h < Me.Rows.Count Then Me.Rows(h).Selected = True
+                Next
+            Finally
+                _filling = False
+            End Try
+        End Sub
+
+        Private Sub TableCurrentChanged(sender As Object, e As EventArgs)
+            If _filling OrElse Me.CurrentCell Is Nothing Then Return
+            Dim cv = TryCast(_mainView, ColumnView)
+            If cv IsNot Nothing Then cv.FocusedRowHandle = Me.CurrentCell.RowIndex
+        End Sub
+
+        Private Sub TableSelectionChanged(sender As Object, e As EventArgs)
+            If _filling Then Return
+            Dim cv = TryCast(_mainView, ColumnView)
+            If cv Is Nothing Then Return
+            cv.SelectedHandles.Clear()
+            For Each r As DataGridViewRow In Me.SelectedRows
+                cv.SelectedHandles.Add(r.Index)
+            Next
+        End Sub
+
+        Private Sub TableCellClick(sender As Object, e As DataGridViewCellMouseEventArgs)
+            Dim gv = TryCast(_mainView, Views.Grid.GridView)
+            If gv IsNot Nothing AndAlso e.RowIndex >= 0 Then gv.RaiseRowCellClick(e.RowIndex, e.ColumnIndex, e.Button, e.Clicks, e.X, e.Y)
+        End Sub
+    End Class
+
+    Public Class ViewRepositoryCollection
+        Inherits System.Collections.ObjectModel.Collection(Of BaseView)
+
+        Public Sub AddRange(views As BaseView())
+            For Each v In views
+                Add(v)
+            Next
+        End Sub
+    End Class
+
+    Public Enum ColumnFilterMode
+        [Default]
+        Value
+        DisplayText
+    End Enum
+
+End Namespace
