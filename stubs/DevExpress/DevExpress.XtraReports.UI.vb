@@ -1288,14 +1288,25 @@ Namespace DevExpress.XtraReports.UI
             Return Convert.ChangeType(text, t, Globalization.CultureInfo.InvariantCulture)
         End Function
 
+        Private ReadOnly Defaults As New Dictionary(Of Type, Object)
+
+        ''' <summary>One element per object: its type and the simple properties that differ from a new one.</summary>
         Private Function Element(tag As String, c As Object, extraChildren As Func(Of Object, IEnumerable(Of XElement))) As XElement
-            Dim e As New XElement(tag, New XAttribute("ControlType", c.GetType().FullName))
+            Dim e As New XElement(tag)
+            If tag <> "Scripts" Then e.SetAttributeValue(If(TypeOf c Is XRControl, "ControlType", "ObjectType"), c.GetType().FullName)
+            Dim d As Object = Nothing
+            If Not Defaults.TryGetValue(c.GetType(), d) Then
+                d = Activator.CreateInstance(c.GetType())
+                Defaults(c.GetType()) = d
+            End If
             For Each p In Writable(c.GetType())
+                If p.Name = "Height" OrElse p.Name = "Width" Then Continue For
                 Dim v = p.GetValue(c)
                 If v Is Nothing Then Continue For
                 If p.PropertyType Is GetType(Object) AndAlso Not (SimpleTypes.Contains(v.GetType()) OrElse TypeOf v Is Date) Then Continue For
                 Dim s = ToText(v)
-                If s = "" AndAlso p.Name <> "Text" Then Continue For
+                Dim dv = p.GetValue(d)
+                If dv IsNot Nothing AndAlso ToText(dv) = s Then Continue For
                 e.SetAttributeValue(p.Name, s)
             Next
             If extraChildren IsNot Nothing Then e.Add(extraChildren(c))
@@ -1342,14 +1353,14 @@ Namespace DevExpress.XtraReports.UI
                 r.Add(New XElement("Margins", New XAttribute("Left", rep.Margins.Left), New XAttribute("Right", rep.Margins.Right),
                                    New XAttribute("Top", rep.Margins.Top), New XAttribute("Bottom", rep.Margins.Bottom)))
             End If
-            r.Add(Element("Scripts", c.Scripts, Nothing))
+            Dim sc = Element("Scripts", c.Scripts, Nothing)
+            If sc.HasAttributes Then r.Add(sc)
             Return r.Where(Function(x) x IsNot Nothing)
         End Function
 
         Public Sub Save(report As XtraReport, stream As Stream)
             Dim root = Element("XtraReportsLayoutSerializer", report, AddressOf ControlChildren)
             root.SetAttributeValue("SerializerVersion", "23.2.5.0")
-            root.Element("Scripts")?.Attribute("ControlType")?.Remove()
             Dim doc As New XDocument(New XDeclaration("1.0", "utf-8", Nothing), root)
             Using w As New StreamWriter(stream, New UTF8Encoding(False), 4096, True)
                 doc.Save(w)
@@ -1525,7 +1536,7 @@ Namespace DevExpress.XtraReports.UI
             For Each m As Match In SetRx.Matches(code)
                 Dim target As Object = If(m.Groups(1).Success, If(objects.ContainsKey(m.Groups(1).Value), objects(m.Groups(1).Value), Nothing), report)
                 If target Is Nothing Then Continue For
-                Dim p = target.GetType().GetProperty(m.Groups(2).Value, BindingFlags.Public Or BindingFlags.Instance)
+                Dim p = target.GetType().GetProperty(If(m.Groups(2).Value = "LocationFloat", "LocationF", m.Groups(2).Value), BindingFlags.Public Or BindingFlags.Instance)
                 If p Is Nothing OrElse Not p.CanWrite OrElse p.GetIndexParameters().Length > 0 Then Continue For
                 Dim raw = m.Groups(3).Value
                 Try
