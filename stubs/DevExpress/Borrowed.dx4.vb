@@ -1,10 +1,5 @@
 ' Borrowed by dx4 until dx1's versions land: minimal stand-ins for DevExpress XtraBars / XtraEditors / Utils base types that dx4's types derive from.
 Namespace DevExpress.Utils
-    Public Enum DefaultBoolean
-        [True]
-        [False]
-        [Default]
-    End Enum
     Public Class AppearanceObject
     End Class
 End Namespace
