@@ -54,3 +54,24 @@ Namespace DevExpress.XtraEditors.Repository
         Inherits RepositoryItemComboBox
     End Class
 End Namespace
+
+Namespace DevExpress.LookAndFeel
+    Public Class UserLookAndFeel
+        Public Sub New(owner As Object)
+        End Sub
+    End Class
+End Namespace
+
+Namespace DevExpress.DataAccess
+    Public Enum DocumentLoadingBehavior
+        [Default]
+        LoadAsIs
+        LoadSafely
+    End Enum
+End Namespace
+
+Namespace DevExpress.XtraPivotGrid
+    Public Class PivotGridControl
+        Inherits Control
+    End Class
+End Namespace

@@ -63,10 +63,18 @@ Namespace DevExpress.DashboardWin.Bars
     Public Class ConvertToTreemapBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
     Public Class CrossDataSourceFilteringBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
     Public Class DashboardAutomaticUpdatesBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
-    Public Class DashboardBackstageNewButton : Inherits DevExpress.XtraBars.Ribbon.BackstageViewButtonItem : End Class
-    Public Class DashboardBackstageOpenButton : Inherits DevExpress.XtraBars.Ribbon.BackstageViewButtonItem : End Class
-    Public Class DashboardBackstageSaveAsButton : Inherits DevExpress.XtraBars.Ribbon.BackstageViewButtonItem : End Class
-    Public Class DashboardBackstageSaveButton : Inherits DevExpress.XtraBars.Ribbon.BackstageViewButtonItem : End Class
+    Public Class DashboardBackstageNewButton : Inherits DevExpress.XtraBars.Ribbon.BackstageViewButtonItem
+        Public Property ServiceProvider As IServiceProvider
+    End Class
+    Public Class DashboardBackstageOpenButton : Inherits DevExpress.XtraBars.Ribbon.BackstageViewButtonItem
+        Public Property ServiceProvider As IServiceProvider
+    End Class
+    Public Class DashboardBackstageSaveAsButton : Inherits DevExpress.XtraBars.Ribbon.BackstageViewButtonItem
+        Public Property ServiceProvider As IServiceProvider
+    End Class
+    Public Class DashboardBackstageSaveButton : Inherits DevExpress.XtraBars.Ribbon.BackstageViewButtonItem
+        Public Property ServiceProvider As IServiceProvider
+    End Class
     Public Class DashboardColorSchemeBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
     Public Class DashboardDesignRibbonPageGroup : Inherits DevExpress.XtraBars.Ribbon.RibbonPageGroup : End Class
     Public Class DashboardItemDesignRibbonPage : Inherits DevExpress.XtraBars.Ribbon.RibbonPage : End Class
