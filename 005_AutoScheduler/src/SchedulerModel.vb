@@ -118,7 +118,7 @@ Public Class SchedulerModel
             dtStart = DateTime.Now
             SchedulerCon.Connection.Open()
             SchedulerData = New DataSet()
-            Dim cnt As Integer = AppointmentAdaptor.Fill(SchedulerData, "Appointment")
+            Dim cnt As Integer = AppointmentAdaptor.Fill(SchedulerData, "SchedulerData")
             SchedulerCon.Connection.Close()
         Catch ex As Exception
         End Try

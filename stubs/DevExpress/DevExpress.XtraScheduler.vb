@@ -109,6 +109,7 @@ Namespace DevExpress.XtraScheduler
     ''' <summary>Values kept by custom field name.</summary>
     Public Class CustomFieldCollection
         Private ReadOnly values As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
+        Friend Changed As Action
         Default Public Property Item(name As String) As Object
             Get
                 Dim v As Object = Nothing
@@ -117,6 +118,7 @@ Namespace DevExpress.XtraScheduler
             End Get
             Set(value As Object)
                 values(name) = value
+                If Changed IsNot Nothing Then Changed()
             End Set
         End Property
         Public ReadOnly Property Count As Integer
@@ -368,6 +370,7 @@ Namespace DevExpress.XtraScheduler
         End Sub
         Public Sub New(type As AppointmentType)
             Me.Type = type
+            fields.Changed = AddressOf Changed
         End Sub
         Public Sub New(type As AppointmentType, start As DateTime, [end] As DateTime)
             Me.New(type)
@@ -376,17 +379,77 @@ Namespace DevExpress.XtraScheduler
 
         Public Property Id As Object
         Public Property Type As AppointmentType
-        Public Property Subject As String = ""
-        Public Property Description As String = ""
-        Public Property Location As String = ""
-        Public Property AllDay As Boolean
-        Public Property StatusKey As Object = 0
-        Public Property LabelKey As Object = 0
         Public Property ResourceId As Object
-        Public Property TimeZoneId As String = ""
         Public Property ReminderInfo As String
         Public Property RecurrenceIndex As Integer = -1
         Public Property RecurrencePattern As Appointment
+
+        ''' <summary>The storage that keeps this appointment: told of each change (writes its row, raises AppointmentsChanged).</summary>
+        Friend Property Storage As AppointmentStorage
+
+        Private Sub Changed()
+            If Storage IsNot Nothing Then Storage.NotifyChanged(Me)
+        End Sub
+
+        Private m_Subject As String = "", m_Description As String = "", m_Location As String = "", m_TimeZoneId As String = ""
+        Private m_AllDay As Boolean, m_StatusKey As Object = 0, m_LabelKey As Object = 0
+
+        Public Property Subject As String
+            Get
+                Return m_Subject
+            End Get
+            Set(value As String)
+                m_Subject = value : Changed()
+            End Set
+        End Property
+        Public Property Description As String
+            Get
+                Return m_Description
+            End Get
+            Set(value As String)
+                m_Description = value : Changed()
+            End Set
+        End Property
+        Public Property Location As String
+            Get
+                Return m_Location
+            End Get
+            Set(value As String)
+                m_Location = value : Changed()
+            End Set
+        End Property
+        Public Property TimeZoneId As String
+            Get
+                Return m_TimeZoneId
+            End Get
+            Set(value As String)
+                m_TimeZoneId = value : Changed()
+            End Set
+        End Property
+        Public Property AllDay As Boolean
+            Get
+                Return m_AllDay
+            End Get
+            Set(value As Boolean)
+                m_AllDay = value : Changed()
+            End Set
+        End Property
+        Public Property StatusKey As Object
+            Get
+                Return m_StatusKey
+            End Get
+            Set(value As Object)
+                m_StatusKey = value : Changed()
+            End Set
+        End Property
+        Public Property LabelKey As Object
+            Get
+                Return m_LabelKey
+            End Get
+            Set(value As Object)
+                m_LabelKey = value : Changed()
+            End Set
+        End Property
 
         Public Property Start As DateTime
             Get
@@ -397,6 +460,7 @@ Namespace DevExpress.XtraScheduler
                 m_Start = value
                 If length < TimeSpan.Zero Then length = TimeSpan.Zero
                 m_End = value + length
+                Changed()
             End Set
         End Property
 
@@ -405,7 +469,7 @@ Namespace DevExpress.XtraScheduler
                 Return m_End
             End Get
             Set(value As DateTime)
-                m_End = value
+                m_End = value : Changed()
             End Set
         End Property
 
@@ -414,7 +478,7 @@ Namespace DevExpress.XtraScheduler
                 Return m_End - m_Start
             End Get
             Set(value As TimeSpan)
-                m_End = m_Start + value
+                m_End = m_Start + value : Changed()
             End Set
         End Property
 
@@ -690,6 +754,7 @@ Namespace DevExpress.XtraScheduler
         Public Function Add(appointment As Appointment) As Integer
             If appointment.Id Is Nothing Then appointment.Id = NextId()
             list.Add(appointment)
+            appointment.Storage = Me
             WriteRow(appointment)
             owner.OnInserted(appointment)
             Return list.Count - 1
@@ -704,6 +769,7 @@ Namespace DevExpress.XtraScheduler
         Public Sub Remove(appointment As Appointment)
             If Not owner.OnDeleting(appointment) Then Return
             list.Remove(appointment)
+            appointment.Storage = Nothing
             Dim row = TryCast(appointment.GetSourceObject(Nothing), DataRowView)
             If row IsNot Nothing Then
                 row.Row.Delete()
@@ -805,6 +871,7 @@ Namespace DevExpress.XtraScheduler
             End If
             If a.Type = AppointmentType.Pattern AndAlso a.RecurrenceInfo IsNot Nothing Then patterns(Convert.ToString(a.RecurrenceInfo.Id, CultureInfo.InvariantCulture).ToLowerInvariant()) = a
             list.Add(a)
+            a.Storage = Me
         End Sub
 
         Private Shared Sub LinkExceptions(patterns As Dictionary(Of String, Appointment), exceptions As List(Of Appointment))
@@ -1284,16 +1351,25 @@ Namespace DevExpress.XtraScheduler
             Start = value
         End Sub
 
+        Private refreshPending As Boolean
+
+        ' A storage changed while the control is hidden is listed again when it shows.
         Private Sub StorageChanged(sender As Object, e As PersistentObjectsEventArgs)
-            RefreshData()
+            If IsHandleCreated AndAlso Visible Then RefreshData() Else refreshPending = True
         End Sub
 
-        ''' <summary>Lists the occurrences of the 31 days from the shown date.</summary>
+        Protected Overrides Sub OnVisibleChanged(e As EventArgs)
+            MyBase.OnVisibleChanged(e)
+            If Visible AndAlso refreshPending Then RefreshData()
+        End Sub
+
+        ''' <summary>Lists the occurrences of the shown day.</summary>
         Public Sub RefreshData()
+            refreshPending = False
             list.BeginUpdate()
             list.Items.Clear()
             If m_DataStorage IsNot Nothing Then
-                For Each a In m_DataStorage.GetAppointments(New TimeInterval(shownFrom, shownFrom.AddDays(31))).OrderBy(Function(item) item.Start)
+                For Each a In m_DataStorage.GetAppointments(New TimeInterval(shownFrom, shownFrom.AddDays(1))).OrderBy(Function(item) item.Start)
                     Dim row As New ListViewItem(New String() {a.Subject, a.Start.ToString("g"), a.End.ToString("g"), If(a.IsRecurring, a.RecurrenceInfo.Type.ToString(), "")}) With {.Tag = a}
                     list.Items.Add(row)
                 Next
