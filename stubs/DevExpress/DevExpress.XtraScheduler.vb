@@ -771,12 +771,7 @@ Namespace DevExpress.XtraScheduler
             list.Remove(appointment)
             appointment.Storage = Nothing
             Dim row = TryCast(appointment.GetSourceObject(Nothing), DataRowView)
-            If row IsNot Nothing Then
-                row.Row.Delete()
-            Else
-                Dim dataRow = TryCast(appointment.GetSourceObject(Nothing), DataRow)
-                If dataRow IsNot Nothing Then dataRow.Delete()
-            End If
+            If row IsNot Nothing Then row.Row.Delete()
             owner.OnDeleted(appointment)
         End Sub
 
@@ -833,8 +828,9 @@ Namespace DevExpress.XtraScheduler
             list.Clear()
             Dim patterns As New Dictionary(Of String, Appointment)
             Dim exceptions As New List(Of Appointment)
-            For Each row As DataRow In t.Rows
-                If row.RowState = DataRowState.Deleted Then Continue For
+            ' Each appointment's source object is its row's view, as a bound list hands it out.
+            For Each view As DataRowView In t.DefaultView
+                Dim row = view.Row
                 Dim a As New Appointment(CType(If(Cell(row, Mappings.Type), 0), AppointmentType))
                 a.Id = If(Cell(row, Mappings.AppointmentId), If(t.PrimaryKey.Length = 1, Cell(row, t.PrimaryKey(0).ColumnName), Nothing))
                 Dim s = Cell(row, Mappings.Start), e = Cell(row, Mappings.End)
@@ -858,7 +854,7 @@ Namespace DevExpress.XtraScheduler
                     info.FromXml(rec)
                     a.SetRecurrenceInfo(info)
                 End If
-                a.SetSourceObject(row)
+                a.SetSourceObject(view)
                 Place(a, patterns, exceptions)
             Next
             LinkExceptions(patterns, exceptions)
@@ -890,8 +886,8 @@ Namespace DevExpress.XtraScheduler
         Private Sub WriteRow(a As Appointment)
             Dim t = Table()
             If t Is Nothing Then Return
-            Dim row = TryCast(a.GetSourceObject(Nothing), DataRow)
-            If row Is Nothing Then row = t.NewRow()
+            Dim view = TryCast(a.GetSourceObject(Nothing), DataRowView)
+            Dim row = If(view Is Nothing, t.NewRow(), view.Row)
             Dim put = Sub(column As String, value As Object)
                           If Not String.IsNullOrEmpty(column) AndAlso t.Columns.Contains(column) AndAlso Not t.Columns(column).ReadOnly Then row(column) = If(value, DBNull.Value)
                       End Sub
@@ -913,7 +909,7 @@ Namespace DevExpress.XtraScheduler
             Next
             If row.RowState = DataRowState.Detached Then
                 t.Rows.Add(row)
-                a.SetSourceObject(row)
+                a.SetSourceObject(t.DefaultView.Cast(Of DataRowView)().FirstOrDefault(Function(item) item.Row Is row))
             End If
         End Sub
 
@@ -1088,13 +1084,13 @@ Namespace DevExpress.XtraScheduler
         Public Event AppointmentDeleting As PersistentObjectCancelEventHandler
 
         Friend Sub OnInserted(a As Appointment)
-            RaiseEvent AppointmentsInserted(Me, New PersistentObjectsEventArgs(New Appointment() {a}))
+            RaiseEvent AppointmentsInserted(Me, New PersistentObjectsEventArgs(New AppointmentBaseCollection From {a}))
         End Sub
         Friend Sub OnChanged(a As Appointment)
-            RaiseEvent AppointmentsChanged(Me, New PersistentObjectsEventArgs(New Appointment() {a}))
+            RaiseEvent AppointmentsChanged(Me, New PersistentObjectsEventArgs(New AppointmentBaseCollection From {a}))
         End Sub
         Friend Sub OnDeleted(a As Appointment)
-            RaiseEvent AppointmentsDeleted(Me, New PersistentObjectsEventArgs(New Appointment() {a}))
+            RaiseEvent AppointmentsDeleted(Me, New PersistentObjectsEventArgs(New AppointmentBaseCollection From {a}))
         End Sub
         Friend Function OnDeleting(a As Appointment) As Boolean
             Dim e As New PersistentObjectCancelEventArgs(a)
