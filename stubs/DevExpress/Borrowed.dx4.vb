@@ -21,7 +21,7 @@ Namespace DevExpress.XtraBars
         Inherits BarItem
     End Class
     Public Class RibbonGalleryBarItem
-        Inherits BarItem
+        Inherits BarButtonItem
     End Class
     Public Class PopupMenu
         Inherits System.ComponentModel.Component

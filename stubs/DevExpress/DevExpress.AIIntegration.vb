@@ -6,12 +6,6 @@ Imports Microsoft.Extensions.DependencyInjection
 
 Namespace DevExpress.AIIntegration
 
-    Public Enum ChatMessageRole
-        User
-        Assistant
-        System
-    End Enum
-
     ''' <summary>A service provider over another one; the program's registered chat client is its IChatClient.</summary>
     Public Class AIExtensionsContainerDefault
         Implements IServiceProvider, IKeyedServiceProvider
@@ -77,6 +71,12 @@ End Namespace
 
 Namespace DevExpress.AIIntegration.Blazor.Chat
 
+    Public Enum ChatMessageRole
+        User
+        Assistant
+        System
+    End Enum
+
     Public Enum ResponseContentFormat
         Automatic
         Markdown
@@ -94,11 +94,16 @@ Namespace DevExpress.AIIntegration.Blazor.Chat
     End Class
 
     Public Class BlazorChatMessage
-        Public Sub New(role As ChatRole, content As String, files As List(Of AIChatUploadFileInfo))
-            Me.Role = If(role = ChatRole.Assistant, ChatMessageRole.Assistant, If(role = ChatRole.System, ChatMessageRole.System, ChatMessageRole.User))
+        Public Sub New(role As ChatRole, content As String, Optional files As List(Of AIChatUploadFileInfo) = Nothing)
+            Me.New(If(role = ChatRole.Assistant, ChatMessageRole.Assistant, If(role = ChatRole.System, ChatMessageRole.System, ChatMessageRole.User)), content, files)
+        End Sub
+        Public Sub New(role As ChatMessageRole, content As String, Optional files As List(Of AIChatUploadFileInfo) = Nothing)
+            Me.Role = role
             Me.Content = content
             Me.Files = files
         End Sub
+        ''' <summary>A custom renderer the program attaches to a message, if any.</summary>
+        Public Property Renderer As Object
         Public ReadOnly Property Role As ChatMessageRole
         Public Property Content As String
         Public ReadOnly Property Files As List(Of AIChatUploadFileInfo)
@@ -192,6 +197,11 @@ Namespace DevExpress.AIIntegration.WinForms.Chat
             Return Task.CompletedTask
         End Function
 
+        Public Sub RefreshLayout()
+            PerformLayout()
+            Render()
+        End Sub
+
         Public Function CancelRequestAsync() As Task
             cancel?.Cancel()
             Return Task.CompletedTask
@@ -235,7 +245,7 @@ Namespace DevExpress.AIIntegration.WinForms.Chat
         End Function
 
         Private Shared Function ToChatMessage(m As Blazor.Chat.BlazorChatMessage) As ChatMessage
-            Dim role = If(m.Role = ChatMessageRole.Assistant, ChatRole.Assistant, If(m.Role = ChatMessageRole.System, ChatRole.System, ChatRole.User))
+            Dim role = If(m.Role = Blazor.Chat.ChatMessageRole.Assistant, ChatRole.Assistant, If(m.Role = Blazor.Chat.ChatMessageRole.System, ChatRole.System, ChatRole.User))
             Dim msg As New ChatMessage(role, m.Content)
             If m.Files IsNot Nothing Then
                 For Each f In m.Files
@@ -262,15 +272,15 @@ Namespace DevExpress.AIIntegration.WinForms.Chat
             End If
             Dim sb As New System.Text.StringBuilder
             For Each m In list
-                If m.Role = ChatMessageRole.System Then Continue For
+                If m.Role = Blazor.Chat.ChatMessageRole.System Then Continue For
                 Dim body = If(m.Content, "")
                 If m.Typing Then body = "..."
-                If m.Role = ChatMessageRole.Assistant AndAlso body.Length > 0 Then
+                If m.Role = Blazor.Chat.ChatMessageRole.Assistant AndAlso body.Length > 0 Then
                     Dim e As New Blazor.Chat.WebView.AIChatControlMarkdownConvertEventArgs(body)
                     RaiseEvent MarkdownConvert(Me, e)
                     If e.HtmlText IsNot Nothing Then body = Net.WebUtility.HtmlDecode(System.Text.RegularExpressions.Regex.Replace(e.HtmlText.ToString(), "<[^>]*>", ""))
                 End If
-                sb.AppendLine(If(m.Role = ChatMessageRole.User, "You: ", "Assistant: ") & body).AppendLine()
+                sb.AppendLine(If(m.Role = Blazor.Chat.ChatMessageRole.User, "You: ", "Assistant: ") & body).AppendLine()
             Next
             view.Text = sb.ToString()
             view.SelectionStart = view.TextLength

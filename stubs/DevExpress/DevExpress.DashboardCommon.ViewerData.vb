@@ -20,11 +20,24 @@ Namespace DevExpress.DashboardCommon.ViewerData
             DataMember = m.DataMember
             Name = If(m.Name, m.DataMember)
             SummaryType = m.SummaryType
+            Format = m.NumericFormat.FormatType.ToString()
         End Sub
         Public ReadOnly Property ID As String
         Public ReadOnly Property DataMember As String
         Public ReadOnly Property Name As String
         Public ReadOnly Property SummaryType As SummaryType
+        Public ReadOnly Property Format As String
+        Public ReadOnly Property UniqueName As String
+            Get
+                Return ID
+            End Get
+        End Property
+        ''' <summary>The field the summary is taken over.</summary>
+        Public ReadOnly Property SummarySource As String
+            Get
+                Return DataMember
+            End Get
+        End Property
     End Class
 
     Public Class DimensionValue

@@ -235,6 +235,26 @@ Namespace DevExpress.DashboardCommon
             Me.SummaryType = summaryType
         End Sub
         Public Property SummaryType As SummaryType
+        Public Property FilterString As String
+        Public Property Expression As String
+        Public Property Calculation As MeasureCalculation
+        Public Property WindowDefinition As MeasureCalculationWindowDefinition
+    End Class
+
+    Public MustInherit Class MeasureCalculation
+    End Class
+
+    Public MustInherit Class MeasureCalculationWindowDefinition
+    End Class
+
+    Public Enum GridWindowDefinitionMode
+        Rows
+        Columns
+    End Enum
+
+    Public Class GridWindowDefinition
+        Inherits MeasureCalculationWindowDefinition
+        Public Property DefinitionMode As GridWindowDefinitionMode
     End Class
 
     ''' <summary>The data items an item uses; DataItems lists them and gives each a unique id.</summary>
@@ -264,6 +284,7 @@ Namespace DevExpress.DashboardCommon
 #Region "Data sources and parameters"
     Public Interface IDashboardDataSource
         Inherits Native.IDashboardComponent
+        Property Data As Object
     End Interface
 
     Public Class CalculatedField
@@ -293,6 +314,14 @@ Namespace DevExpress.DashboardCommon
         Public Property Name As String Implements Native.IDashboardComponent.Name
         Public Property ComponentName As String Implements Native.IDashboardComponent.ComponentName
         Public Property DataSource As Object
+        Public Property Data As Object Implements IDashboardDataSource.Data
+            Get
+                Return DataSource
+            End Get
+            Set(value As Object)
+                DataSource = value
+            End Set
+        End Property
         Public Property DataMember As String
         Public Property Filter As String
         Public ReadOnly Property CalculatedFields As New DashboardCollection(Of CalculatedField)
@@ -621,6 +650,19 @@ Namespace DevExpress.DashboardCommon
     Public MustInherit Class MapDashboardItem
         Inherits DataDashboardItem
         Public Property Area As ShapefileArea
+        Public ReadOnly Property TooltipMeasures As New MeasureCollection
+        Friend Overrides Function Measures() As IEnumerable(Of Measure)
+            Return TooltipMeasures
+        End Function
+    End Class
+
+    Public Class ValueMap
+        Public Sub New()
+        End Sub
+        Public Sub New(value As Measure)
+            Me.Value = value
+        End Sub
+        Public Property Value As Measure
     End Class
 
     Public Class ChoroplethMapDashboardItem
@@ -628,13 +670,12 @@ Namespace DevExpress.DashboardCommon
         Public Property AttributeDimension As Dimension
         Public Property AttributeName As String
         Public Property TooltipAttributeName As String
-        Public ReadOnly Property TooltipMeasures As New MeasureCollection
-        Public ReadOnly Property Maps As New DashboardCollection(Of Object)
+        Public ReadOnly Property Maps As New DashboardCollection(Of ValueMap)
         Friend Overrides Function Axes() As Dictionary(Of String, List(Of Dimension))
             Return New Dictionary(Of String, List(Of Dimension)) From {{"Default", Axis({AttributeDimension})}}
         End Function
         Friend Overrides Function Measures() As IEnumerable(Of Measure)
-            Return TooltipMeasures
+            Return Maps.Select(Function(m) m.Value).Concat(TooltipMeasures)
         End Function
     End Class
 
@@ -651,7 +692,7 @@ Namespace DevExpress.DashboardCommon
         Inherits GeoPointMapDashboardItemBase
         Public Property Value As Measure
         Friend Overrides Function Measures() As IEnumerable(Of Measure)
-            Return {Value}
+            Return {Value}.Concat(TooltipMeasures)
         End Function
     End Class
     Public Class BubbleMapDashboardItem
@@ -659,7 +700,7 @@ Namespace DevExpress.DashboardCommon
         Public Property Weight As Measure
         Public Property Color As Measure
         Friend Overrides Function Measures() As IEnumerable(Of Measure)
-            Return {Weight, Color}
+            Return {Weight, Color}.Concat(TooltipMeasures)
         End Function
     End Class
     Public Class PieMapDashboardItem
@@ -670,7 +711,7 @@ Namespace DevExpress.DashboardCommon
             Return New Dictionary(Of String, List(Of Dimension)) From {{"Default", Axis({Latitude, Longitude, Argument}, TooltipDimensions)}}
         End Function
         Friend Overrides Function Measures() As IEnumerable(Of Measure)
-            Return Values
+            Return Values.Concat(TooltipMeasures)
         End Function
     End Class
 
@@ -696,6 +737,7 @@ Namespace DevExpress.DashboardCommon
         Inherits DashboardItem
         Public Property Url As String
         Public Property ImageData As Byte()
+        Public Property ImageAltText As String
     End Class
 
     ''' <summary>A group or tab page: a container other items name as their ParentContainer.</summary>
@@ -736,6 +778,11 @@ Namespace DevExpress.DashboardCommon
         Public Property Parent As DashboardLayoutGroup
         Public Property Weight As Double = 1
         Public Property DashboardItem As DashboardItem
+        Public ReadOnly Property ItemName As String
+            Get
+                Return DashboardItem?.ComponentName
+            End Get
+        End Property
 
         Private Sub MoveNextTo(target As DashboardLayoutNode, after As Boolean)
             If target Is Nothing OrElse target Is Me OrElse target.Parent Is Nothing Then Return
@@ -782,18 +829,52 @@ Namespace DevExpress.DashboardCommon
     Public Class MeasureDefinition
         Public Sub New()
         End Sub
-        Public Sub New(dataMember As String, summaryType As SummaryType)
+        Public Sub New(dataMember As String, summaryType As SummaryType, Optional filterString As String = Nothing, Optional expression As String = Nothing, Optional calculation As MeasureCalculation = Nothing, Optional windowDefinition As MeasureCalculationWindowDefinition = Nothing)
             Me.DataMember = dataMember
             Me.SummaryType = summaryType
+            Me.FilterString = filterString
+            Me.Expression = expression
+            Me.Calculation = calculation
+            Me.WindowDefinition = windowDefinition
         End Sub
         Public Property DataMember As String
         Public Property SummaryType As SummaryType
+        Public Property FilterString As String
+        Public Property Expression As String
+        Public Property Calculation As MeasureCalculation
+        Public Property WindowDefinition As MeasureCalculationWindowDefinition
     End Class
     Public Class ColorSchemeMeasureKey
+        Public Sub New()
+        End Sub
+        Public Sub New(definitions As IEnumerable(Of MeasureDefinition))
+            MeasureDefinitions.AddRange(definitions)
+        End Sub
         Public ReadOnly Property MeasureDefinitions As New List(Of MeasureDefinition)
     End Class
-    Public Class ColorSchemeDimensionKey
+    Public Class DimensionDefinition
+        Public Sub New()
+        End Sub
+        Public Sub New(dataMember As String, dateTimeGroupInterval As DateTimeGroupInterval)
+            Me.DataMember = dataMember
+            Me.DateTimeGroupInterval = dateTimeGroupInterval
+        End Sub
+        Public Sub New(dataMember As String, textGroupInterval As TextGroupInterval)
+            Me.DataMember = dataMember
+            Me.TextGroupInterval = textGroupInterval
+        End Sub
         Public Property DataMember As String
+        Public Property DateTimeGroupInterval As DateTimeGroupInterval = DateTimeGroupInterval.Year
+        Public Property TextGroupInterval As TextGroupInterval
+    End Class
+    Public Class ColorSchemeDimensionKey
+        Public Sub New()
+        End Sub
+        Public Sub New(definition As DimensionDefinition, value As Object)
+            DimensionDefinition = definition
+            Me.Value = value
+        End Sub
+        Public Property DimensionDefinition As DimensionDefinition
         Public Property Value As Object
     End Class
     Public Class ColorDefinition
@@ -825,7 +906,18 @@ Namespace DevExpress.DashboardCommon
         Public ReadOnly Property CustomProperties As New CustomProperties
         Public ReadOnly Property Title As New DashboardTitle
         Public Property LayoutRoot As DashboardLayoutGroup = New DashboardLayoutGroup()
-        Public Event RequestParameters As EventHandler
+        Public Property RequestParameters As Boolean = True
+        Private updateLevel As Integer
+
+        ''' <summary>Changes between BeginUpdate and EndUpdate rebuild the layout once, at the end.</summary>
+        Public Sub BeginUpdate()
+            updateLevel += 1
+        End Sub
+
+        Public Sub EndUpdate()
+            If updateLevel > 0 Then updateLevel -= 1
+            If updateLevel = 0 Then RebuildLayout()
+        End Sub
 
         ''' <summary>Lays the items out in one row, grouped under their containers.</summary>
         Public Sub RebuildLayout()
@@ -915,12 +1007,12 @@ Namespace DevExpress.DashboardCommon
     Public Class DashboardParameterState
         Public Sub New()
         End Sub
-        Public Sub New(name As String, value As Object, type As Type)
-            Me.Name = name
+        Public Sub New(parameterName As String, value As Object, type As Type)
+            Me.ParameterName = parameterName
             Me.Value = value
             Me.Type = type
         End Sub
-        Public Property Name As String
+        Public Property ParameterName As String
         Public Property Value As Object
         Public Property Type As Type
     End Class
@@ -940,7 +1032,7 @@ Namespace DevExpress.DashboardCommon
                     If(i.RangeFilterState Is Nothing, Nothing, New XElement("RangeFilterState",
                         If(i.RangeFilterState.PeriodName Is Nothing, Nothing, New XAttribute("PeriodName", i.RangeFilterState.PeriodName)),
                         If(i.RangeFilterState.Selection Is Nothing, Nothing, {Native.DashboardXml.ValueElement("Minimum", i.RangeFilterState.Selection.Minimum), Native.DashboardXml.ValueElement("Maximum", i.RangeFilterState.Selection.Maximum)})))))),
-                New XElement("Parameters", Parameters.Select(Function(p) Native.DashboardXml.ValueElement("Parameter", p.Value, New XAttribute("Name", If(p.Name, "")))))))
+                New XElement("Parameters", Parameters.Select(Function(p) Native.DashboardXml.ValueElement("Parameter", p.Value, New XAttribute("Name", If(p.ParameterName, "")))))))
         End Function
 
         Public Sub LoadFromXml(document As XDocument)

@@ -10,7 +10,7 @@ Namespace DevExpress.DashboardWin.Bars
     Public Class CardsToolsRibbonPageCategory : Inherits DevExpress.XtraBars.Ribbon.RibbonPageCategory
         Public Property Control As Object
     End Class
-    Public Class ChangeWeightedLegendTypeBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
+    Public Class ChangeWeightedLegendTypeBarItem : Inherits DevExpress.XtraBars.BarSubItem : End Class
     Public Class ChartLayoutPageGroup : Inherits DevExpress.XtraBars.Ribbon.RibbonPageGroup : End Class
     Public Class ChartLegendPositionPageGroup : Inherits DevExpress.XtraBars.Ribbon.RibbonPageGroup : End Class
     Public Class ChartRotateBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
@@ -36,7 +36,7 @@ Namespace DevExpress.DashboardWin.Bars
     Public Class CommonItemDesignRibbonPageGroup : Inherits DevExpress.XtraBars.Ribbon.RibbonPageGroup : End Class
     Public Class ContentArrangeInColumnsBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
     Public Class ContentArrangeInRowsBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
-    Public Class ContentArrangementCountBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
+    Public Class ContentArrangementCountBarItem : Inherits DevExpress.XtraBars.BarEditItem : End Class
     Public Class ContentArrangementRibbonPageGroup : Inherits DevExpress.XtraBars.Ribbon.RibbonPageGroup : End Class
     Public Class ContentAutoArrangeBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
     Public Class ConvertDashboardItemTypeBarItem : Inherits DevExpress.XtraBars.BarSubItem : End Class
@@ -241,7 +241,7 @@ Namespace DevExpress.DashboardWin.Bars
     Public Class MapAfricaBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
     Public Class MapAsiaBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
     Public Class MapCanadaBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
-    Public Class MapDefaultShapefileBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
+    Public Class MapDefaultShapefileBarItem : Inherits DevExpress.XtraBars.BarSubItem : End Class
     Public Class MapEuropeBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
     Public Class MapFullExtentBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
     Public Class MapImportBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
@@ -267,7 +267,7 @@ Namespace DevExpress.DashboardWin.Bars
     Public Class PieLabelsDataLabelsArgumentAndPercentBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
     Public Class PieLabelsDataLabelsArgumentAndValueBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
     Public Class PieLabelsDataLabelsArgumentValueAndPercentBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
-    Public Class PieLabelsDataLabelsBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
+    Public Class PieLabelsDataLabelsBarItem : Inherits DevExpress.XtraBars.BarSubItem : End Class
     Public Class PieLabelsDataLabelsNoneBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
     Public Class PieLabelsDataLabelsPercentBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
     Public Class PieLabelsDataLabelsValueAndPercentBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
@@ -293,7 +293,7 @@ Namespace DevExpress.DashboardWin.Bars
     Public Class PieTargetDimensionsArgumentsBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
     Public Class PieTargetDimensionsPointsBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
     Public Class PieTargetDimensionsSeriesBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
-    Public Class PieTooltipsBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
+    Public Class PieTooltipsBarItem : Inherits DevExpress.XtraBars.BarSubItem : End Class
     Public Class PiesToolsRibbonPageCategory : Inherits DevExpress.XtraBars.Ribbon.RibbonPageCategory
         Public Property Control As Object
     End Class

@@ -325,17 +325,6 @@ Namespace DevExpress.DashboardWin.Native
         Inherits System.ComponentModel.Component
         Public ReadOnly Property LookAndFeel As New DevExpress.LookAndFeel.UserLookAndFeel(Me)
     End Class
-
-    Public Interface IVisualizeDesignerPreviewHost
-    End Interface
-    Public Interface IVisualizeDesignerCancellableHost
-    End Interface
-    Public Interface IVisualizeDesignerRequestPublicationHost
-    End Interface
-    Public Interface IVisualizeDesignerProgressHost
-    End Interface
-    Public Interface IVisualizeDesignerBridgitHost
-    End Interface
 End Namespace
 
 Namespace DevExpress.DashboardWin.Bars
