@@ -208,7 +208,7 @@ Namespace DevExpress.AIIntegration.WinForms.Chat
         End Function
 
         ''' <summary>Adds the message; a user message is answered by the chat client the program registered.</summary>
-        Public Async Function SendMessage(text As String, role As ChatRole, files As IEnumerable(Of Blazor.Chat.AIChatUploadFileInfo)) As Task
+        Public Async Function SendMessage(text As String, role As ChatRole, Optional files As IEnumerable(Of Blazor.Chat.AIChatUploadFileInfo) = Nothing) As Task
             list.Add(New Blazor.Chat.BlazorChatMessage(role, text, files?.ToList()))
             Render()
             If role <> ChatRole.User Then Return

@@ -270,6 +270,13 @@ Namespace DevExpress.DashboardWin
     Public Class DashboardViewer
         Inherits DashboardControlBase
 
+        Public Sub New()
+        End Sub
+
+        Public Sub New(container As System.ComponentModel.IContainer)
+            container?.Add(Me)
+        End Sub
+
         Public Sub MaximizeDashboardItem(componentName As String)
             MaximizedItem = componentName
             Invalidate()
