@@ -81,9 +81,12 @@ Namespace DevExpress.XtraGrid.Views.Base
         Public Event FocusedRowChanged As DevExpress.XtraGrid.Views.Base.FocusedRowChangedEventHandler
         Public Event SelectionChanged As EventHandler
 
+        Public ReadOnly Property DataController As BaseGridController
+
         Public Sub New()
             Columns = New GridColumnCollection(Me)
             SortInfo = New GridColumnSortInfoCollection(Me)
+            DataController = New BaseGridController(AddressOf GetRow)
         End Sub
 
         Public Property ActiveFilterString As String
@@ -220,8 +223,18 @@ Namespace DevExpress.XtraGrid.Views.Base
             Return GetRowCellValue(rowHandle, column.FieldName)
         End Function
 
+        ' Unbound columns give their expression's value on the row.
         Public Function GetRowCellValue(rowHandle As Integer, fieldName As String) As Object
-            Return ValueOf(GetRow(rowHandle), fieldName)
+            Dim row = GetRow(rowHandle)
+            Dim col = Columns.ColumnByFieldName(fieldName)
+            If row IsNot Nothing AndAlso col IsNot Nothing AndAlso col.UnboundType <> UnboundColumnType.Bound AndAlso col.UnboundExpression <> "" Then
+                Try
+                    Return New DevExpress.Data.Filtering.Helpers.ExpressionEvaluator(Nothing, DevExpress.Data.Filtering.CriteriaOperator.Parse(col.UnboundExpression)).Evaluate(row)
+                Catch ex As Exception
+                    Return Nothing
+                End Try
+            End If
+            Return ValueOf(row, fieldName)
         End Function
 
         Public Function GetRowCellDisplayText(rowHandle As Integer, column As GridColumn) As String

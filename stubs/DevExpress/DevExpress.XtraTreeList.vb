@@ -75,10 +75,6 @@ Namespace DevExpress.XtraTreeList
             Return n
         End Function
 
-        Public Function AppendNode(nodeData As Object, parentNodeId As Integer) As TreeListNode
-            Return AppendNode(nodeData, If(parentNodeId < 0, Nothing, FindNodeByID(parentNodeId)))
-        End Function
-
         Public Function AppendNode(nodeData As Object, parentNode As TreeListNode, tag As Object) As TreeListNode
             Dim n = AppendNode(nodeData, parentNode)
             n.Tag = tag
