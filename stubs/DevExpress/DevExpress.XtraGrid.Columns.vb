@@ -25,6 +25,9 @@ Namespace DevExpress.XtraGrid.Columns
         Public Property FilterMode As ColumnFilterMode
         Public ReadOnly Property OptionsColumn As New OptionsColumn()
         Public ReadOnly Property OptionsFilter As New OptionsColumnFilter()
+        Public ReadOnly Property DisplayFormat As New DevExpress.Utils.FormatInfo()
+        Public ReadOnly Property AppearanceCell As New DevExpress.Utils.AppearanceObject()
+        Public ReadOnly Property AppearanceHeader As New DevExpress.Utils.AppearanceObject()
 
         Public ReadOnly Property View As ColumnView
             Get
@@ -163,8 +166,8 @@ Namespace DevExpress.XtraGrid.Columns
             Return View.SortInfo.Cast(Of GridColumnSortInfo)().FirstOrDefault(Function(s) s.Column Is Me)
         End Function
 
-        Friend Overridable Function FormatValue(v As Object) As String
-            Return v.ToString()
+        Friend Function FormatValue(v As Object) As String
+            Return DisplayFormat.GetDisplayText(v)
         End Function
 
         Public Sub BestFit()

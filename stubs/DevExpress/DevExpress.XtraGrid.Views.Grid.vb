@@ -14,6 +14,7 @@ Namespace DevExpress.XtraGrid.Views.Grid
         Public ReadOnly Property OptionsLayout As New GridOptionsLayout()
         Public ReadOnly Property OptionsFind As New GridOptionsFind()
         Public ReadOnly Property GroupSummary As New List(Of Object)()
+        Public ReadOnly Property Appearance As New GridViewAppearances()
         Public Property HorzScrollVisibility As ScrollVisibility
         Public Property VertScrollVisibility As ScrollVisibility
         Public Property RowHeight As Integer = -1
@@ -143,6 +144,20 @@ Namespace DevExpress.XtraGrid.Views.Grid
         Public Sub ApplyFindFilter(text As String)
             FindFilterText = If(text, "")
         End Sub
+    End Class
+
+    Public Class GridViewAppearances
+        Public ReadOnly Property Row As New DevExpress.Utils.AppearanceObject()
+        Public ReadOnly Property EvenRow As New DevExpress.Utils.AppearanceObject()
+        Public ReadOnly Property OddRow As New DevExpress.Utils.AppearanceObject()
+        Public ReadOnly Property SelectedRow As New DevExpress.Utils.AppearanceObject()
+        Public ReadOnly Property FocusedRow As New DevExpress.Utils.AppearanceObject()
+        Public ReadOnly Property FocusedCell As New DevExpress.Utils.AppearanceObject()
+        Public ReadOnly Property HeaderPanel As New DevExpress.Utils.AppearanceObject()
+        Public ReadOnly Property FooterPanel As New DevExpress.Utils.AppearanceObject()
+        Public ReadOnly Property GroupRow As New DevExpress.Utils.AppearanceObject()
+        Public ReadOnly Property GroupPanel As New DevExpress.Utils.AppearanceObject()
+        Public ReadOnly Property Empty As New DevExpress.Utils.AppearanceObject()
     End Class
 
     Public Class GridOptionsView

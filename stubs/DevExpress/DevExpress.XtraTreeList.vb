@@ -20,6 +20,7 @@ Namespace DevExpress.XtraTreeList
         Public ReadOnly Property OptionsFilter As New TreeListOptionsFilter()
         Public ReadOnly Property OptionsSelection As New TreeListOptionsSelection()
         Public Property FocusedColumn As TreeListColumn
+        Public ReadOnly Property Appearance As New TreeListAppearanceCollection()
         Public Property SelectImageList As Object
         Public Property KeyFieldName As String = ""
         Public Property ParentFieldName As String = ""
@@ -336,6 +337,18 @@ Namespace DevExpress.XtraTreeList
             If tp Is Nothing Then Return v.Value
             Return Convert.ChangeType(v.Value, tp, Globalization.CultureInfo.InvariantCulture)
         End Function
+    End Class
+
+    Public Class TreeListAppearanceCollection
+        Public ReadOnly Property Row As New DevExpress.Utils.AppearanceObject()
+        Public ReadOnly Property SelectedRow As New DevExpress.Utils.AppearanceObject()
+        Public ReadOnly Property FocusedRow As New DevExpress.Utils.AppearanceObject()
+        Public ReadOnly Property FocusedCell As New DevExpress.Utils.AppearanceObject()
+        Public ReadOnly Property Empty As New DevExpress.Utils.AppearanceObject()
+        Public ReadOnly Property FilterPanel As New DevExpress.Utils.AppearanceObject()
+        Public ReadOnly Property HeaderPanel As New DevExpress.Utils.AppearanceObject()
+        Public ReadOnly Property EvenRow As New DevExpress.Utils.AppearanceObject()
+        Public ReadOnly Property OddRow As New DevExpress.Utils.AppearanceObject()
     End Class
 
     Public Class TreeListMultiSelection
