@@ -17,6 +17,8 @@ Namespace DevExpress.XtraGrid.Columns
         Public Property Width As Integer = 75
         Public Property MinWidth As Integer = 20
         Public Property MaxWidth As Integer
+        Public Property ImageIndex As Integer = -1
+        Public Property ImageAlignment As StringAlignment
         Public Property Tag As Object
         Public Property UnboundType As UnboundColumnType = UnboundColumnType.Bound
         Public Property UnboundExpression As String = ""
@@ -104,8 +106,9 @@ Namespace DevExpress.XtraGrid.Columns
 
         Public Property SortOrder As ColumnSortOrder
             Get
-                Dim s = SortEntry()
-                Return If(s Is Nothing, ColumnSortOrder.None, s.SortOrder)
+                If View Is Nothing Then Return ColumnSortOrder.None
+                Dim k = View.SortInfo.Keys().FirstOrDefault(Function(x) x.Key Is Me)
+                Return If(k.Key Is Nothing, ColumnSortOrder.None, k.Value)
             End Get
             Set(value As ColumnSortOrder)
                 If View Is Nothing Then Return
@@ -306,13 +309,17 @@ Namespace DevExpress.XtraGrid.Columns
         End Sub
     End Class
 
-    ' Columns sorted together as one merged entry; each keeps its own order.
+    ' Columns sorted together as one entry of the sort list; each keeps its own order.
     Public Class GridMergedColumnSortInfo
-        Public ReadOnly Property Columns As New List(Of GridColumnSortInfo)()
+        Inherits GridColumnSortInfo
+        Public ReadOnly Property Columns As New List(Of GridColumn)()
+        Friend ReadOnly Orders As New List(Of ColumnSortOrder)()
 
         Public Sub New(columns As GridColumn(), sortOrders As ColumnSortOrder())
+            MyBase.New(If(columns.Length > 0, columns(0), Nothing), If(sortOrders.Length > 0, sortOrders(0), ColumnSortOrder.Ascending))
             For i = 0 To columns.Length - 1
-                Me.Columns.Add(New GridColumnSortInfo(columns(i), If(i < sortOrders.Length, sortOrders(i), ColumnSortOrder.Ascending)))
+                Me.Columns.Add(columns(i))
+                Orders.Add(If(i < sortOrders.Length, sortOrders(i), ColumnSortOrder.Ascending))
             Next
         End Sub
     End Class
@@ -322,7 +329,6 @@ Namespace DevExpress.XtraGrid.Columns
         Inherits System.Collections.ObjectModel.Collection(Of GridColumnSortInfo)
 
         Private ReadOnly _view As ColumnView
-        Public ReadOnly Property MergedColumnSortInfos As New List(Of GridMergedColumnSortInfo)()
 
         Public Sub New(view As ColumnView)
             _view = view
@@ -334,12 +340,20 @@ Namespace DevExpress.XtraGrid.Columns
             Return s
         End Function
 
-        Public Overloads Function Add(merged As GridMergedColumnSortInfo) As GridMergedColumnSortInfo
-            MergedColumnSortInfos.Add(merged)
-            For Each s In merged.Columns
-                Add(s)
+        ' Each column with its order, merged entries opened up.
+        Friend Function Keys() As List(Of KeyValuePair(Of GridColumn, ColumnSortOrder))
+            Dim r As New List(Of KeyValuePair(Of GridColumn, ColumnSortOrder))()
+            For Each s In Me
+                Dim m = TryCast(s, GridMergedColumnSortInfo)
+                If m Is Nothing Then
+                    r.Add(New KeyValuePair(Of GridColumn, ColumnSortOrder)(s.Column, s.SortOrder))
+                Else
+                    For i = 0 To m.Columns.Count - 1
+                        r.Add(New KeyValuePair(Of GridColumn, ColumnSortOrder)(m.Columns(i), m.Orders(i)))
+                    Next
+                End If
             Next
-            Return merged
+            Return r
         End Function
 
         Public ReadOnly Property GroupCount As Integer
@@ -352,7 +366,6 @@ Namespace DevExpress.XtraGrid.Columns
             For Each s In Me.Where(Function(x) x.Column Is Nothing OrElse x.Column.GroupIndex < 0).ToList()
                 Remove(s)
             Next
-            MergedColumnSortInfos.Clear()
         End Sub
 
         Public Sub ClearAndAddRange(infos As GridColumnSortInfo())
@@ -364,7 +377,7 @@ Namespace DevExpress.XtraGrid.Columns
 
         Protected Overrides Sub InsertItem(index As Integer, item As GridColumnSortInfo)
             Dim old = Me.FirstOrDefault(Function(s) s.Column Is item.Column)
-            If old IsNot Nothing Then
+            If old IsNot Nothing AndAlso Not TypeOf item Is GridMergedColumnSortInfo Then
                 Dim at = IndexOf(old)
                 MyBase.RemoveItem(at)
                 If at < index Then index -= 1
@@ -380,7 +393,6 @@ Namespace DevExpress.XtraGrid.Columns
 
         Protected Overrides Sub ClearItems()
             MyBase.ClearItems()
-            MergedColumnSortInfos.Clear()
             _view.Resort()
         End Sub
     End Class

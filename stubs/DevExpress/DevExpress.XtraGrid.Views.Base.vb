@@ -51,6 +51,39 @@ Namespace DevExpress.XtraGrid.Views.Base
             If _grid IsNot Nothing AndAlso _grid.MainView Is Me Then _grid.RefreshGrid()
         End Sub
 
+        Public Overridable ReadOnly Property DataSource As Object
+            Get
+                Return If(_grid Is Nothing, Nothing, _grid.DataSource)
+            End Get
+        End Property
+
+        Public Overridable ReadOnly Property DataRowCount As Integer
+            Get
+                Return 0
+            End Get
+        End Property
+
+        Public Overridable Sub PopulateColumns()
+        End Sub
+
+        Public Overridable Sub SaveLayoutToStream(stream As Stream)
+        End Sub
+
+        Public Overridable Sub RestoreLayoutFromStream(stream As Stream)
+        End Sub
+
+        Public Function CalcHitInfo(pt As Point) As ViewInfo.BaseHitInfo
+            Return CalcHitInfoCore(pt)
+        End Function
+
+        Friend Overridable Function CalcHitInfoCore(pt As Point) As ViewInfo.BaseHitInfo
+            Return New ViewInfo.BaseHitInfo()
+        End Function
+
+        Public Function CalcHitInfo(x As Integer, y As Integer) As ViewInfo.BaseHitInfo
+            Return CalcHitInfo(New Point(x, y))
+        End Function
+
         Public Sub LayoutChanged()
             RefreshData()
         End Sub
@@ -98,11 +131,6 @@ Namespace DevExpress.XtraGrid.Views.Base
             End Set
         End Property
 
-        Public ReadOnly Property DataSource As Object
-            Get
-                Return If(GridControl Is Nothing, Nothing, GridControl.DataSource)
-            End Get
-        End Property
 
         Friend Sub OnDataSourceChanged()
             _rows = Nothing
@@ -148,12 +176,12 @@ Namespace DevExpress.XtraGrid.Views.Base
             _source = src
             _sourceCount = src.Count
             Dim idx = Enumerable.Range(0, src.Count).ToList()
-            Dim keys = SortInfo.Cast(Of GridColumnSortInfo)().Where(Function(s) s.Column IsNot Nothing AndAlso s.SortOrder <> ColumnSortOrder.None).ToList()
+            Dim keys = SortInfo.Keys().Where(Function(s) s.Key IsNot Nothing AndAlso s.Value <> ColumnSortOrder.None).ToList()
             If keys.Count > 0 Then
                 Dim ordered = idx.OrderBy(Function(i) 0)
                 For Each k In keys
-                    Dim col = k.Column
-                    If k.SortOrder = ColumnSortOrder.Descending Then
+                    Dim col = k.Key
+                    If k.Value = ColumnSortOrder.Descending Then
                         ordered = ordered.ThenByDescending(Function(i) ValueOf(src(i), col), ValueComparer.Instance)
                     Else
                         ordered = ordered.ThenBy(Function(i) ValueOf(src(i), col), ValueComparer.Instance)
@@ -189,7 +217,7 @@ Namespace DevExpress.XtraGrid.Views.Base
             End Get
         End Property
 
-        Public ReadOnly Property DataRowCount As Integer
+        Public Overrides ReadOnly Property DataRowCount As Integer
             Get
                 Return RowCount
             End Get
@@ -360,12 +388,12 @@ Namespace DevExpress.XtraGrid.Views.Base
             ActiveFilter.Clear()
         End Sub
 
-        Public Sub PopulateColumns()
+        Public Overrides Sub PopulateColumns()
             Columns.Clear()
             PopulateColumnsCore()
         End Sub
 
-        Public Sub PopulateColumns(dataSource As Object)
+        Public Overloads Sub PopulateColumns(dataSource As Object)
             PopulateColumns()
         End Sub
 
@@ -512,7 +540,7 @@ Namespace DevExpress.XtraGrid.Views.Base
         End Sub
 
         ' Layouts keep the columns: field, caption, visibility, order, width, sorting and grouping.
-        Public Sub SaveLayoutToStream(stream As Stream)
+        Public Overrides Sub SaveLayoutToStream(stream As Stream)
             Dim x As New XElement("Layout", Columns.Cast(Of GridColumn)().Select(Function(c) New XElement("Column",
                 New XAttribute("FieldName", c.FieldName), New XAttribute("Name", c.Name), New XAttribute("Caption", c.Caption),
                 New XAttribute("Visible", c.Visible), New XAttribute("VisibleIndex", c.VisibleIndex), New XAttribute("Width", c.Width),
@@ -520,11 +548,11 @@ Namespace DevExpress.XtraGrid.Views.Base
             x.Save(stream)
         End Sub
 
-        Public Sub SaveLayoutToStream(stream As Stream, options As Object)
+        Public Overloads Sub SaveLayoutToStream(stream As Stream, options As Object)
             SaveLayoutToStream(stream)
         End Sub
 
-        Public Sub RestoreLayoutFromStream(stream As Stream)
+        Public Overrides Sub RestoreLayoutFromStream(stream As Stream)
             Dim x = XElement.Load(stream)
             BeginUpdate()
             Dim sorts As New List(Of Tuple(Of Integer, GridColumn, ColumnSortOrder))()
@@ -550,7 +578,7 @@ Namespace DevExpress.XtraGrid.Views.Base
             EndUpdate()
         End Sub
 
-        Public Sub RestoreLayoutFromStream(stream As Stream, options As Object)
+        Public Overloads Sub RestoreLayoutFromStream(stream As Stream, options As Object)
             RestoreLayoutFromStream(stream)
         End Sub
 
@@ -611,6 +639,7 @@ Namespace DevExpress.XtraGrid.Views.Base
 
     Public Class ColumnViewOptionsPrint
         Public Property AutoWidth As Boolean = True
+        Public Property ShowPrintExportProgress As Boolean = True
         Public Property ExpandAllDetails As Boolean
         Public Property PrintDetails As Boolean
         Public Property PrintHeader As Boolean = True
@@ -654,5 +683,12 @@ Namespace DevExpress.XtraGrid.Views.Base
         ShowForFocusedRow
         ShowOnlyInEditor
     End Enum
+
+End Namespace
+
+Namespace DevExpress.XtraGrid.Views.Base.ViewInfo
+
+    Public Class BaseHitInfo
+    End Class
 
 End Namespace

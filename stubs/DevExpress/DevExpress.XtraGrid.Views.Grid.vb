@@ -82,7 +82,19 @@ Namespace DevExpress.XtraGrid.Views.Grid
             _cells.RemoveAll(Function(c) c.RowHandle = rowHandle AndAlso c.Column Is column)
         End Sub
 
-        Public Function CalcHitInfo(pt As Point) As ViewInfo.GridHitInfo
+        Friend Overrides Function CalcHitInfoCore(pt As Point) As DevExpress.XtraGrid.Views.Base.ViewInfo.BaseHitInfo
+            Return CalcGridHitInfo(pt)
+        End Function
+
+        Public Shadows Function CalcHitInfo(pt As Point) As ViewInfo.GridHitInfo
+            Return CalcGridHitInfo(pt)
+        End Function
+
+        Public Shadows Function CalcHitInfo(x As Integer, y As Integer) As ViewInfo.GridHitInfo
+            Return CalcGridHitInfo(New Point(x, y))
+        End Function
+
+        Private Function CalcGridHitInfo(pt As Point) As ViewInfo.GridHitInfo
             Dim info As New ViewInfo.GridHitInfo()
             If GridControl IsNot Nothing AndAlso GridControl.MainView Is Me Then
                 Dim t = GridControl.Table
@@ -95,10 +107,6 @@ Namespace DevExpress.XtraGrid.Views.Grid
                 info.InColumn = h.Type = DataGridViewHitTestType.ColumnHeader
             End If
             Return info
-        End Function
-
-        Public Function CalcHitInfo(x As Integer, y As Integer) As ViewInfo.GridHitInfo
-            Return CalcHitInfo(New Point(x, y))
         End Function
 
         Friend Sub RaiseRowCellClick(rowHandle As Integer, columnIndex As Integer, button As MouseButtons, clicks As Integer, x As Integer, y As Integer)
@@ -133,6 +141,15 @@ Namespace DevExpress.XtraGrid.Views.Grid
         Public Function UpdateCurrentRow() As Boolean
             Return True
         End Function
+
+        Public Sub ShowFilterEditor(column As GridColumn)
+        End Sub
+
+        Public Sub ColumnsCustomization()
+        End Sub
+
+        Public Sub DestroyCustomization()
+        End Sub
 
         Public Sub HideFindPanel()
             FindFilterText = ""
@@ -258,6 +275,7 @@ End Namespace
 Namespace DevExpress.XtraGrid.Views.Grid.ViewInfo
 
     Public Class GridHitInfo
+        Inherits DevExpress.XtraGrid.Views.Base.ViewInfo.BaseHitInfo
         Public Property RowHandle As Integer = DevExpress.XtraGrid.GridControl.InvalidRowHandle
         Public Property Column As GridColumn
         Public Property InRow As Boolean

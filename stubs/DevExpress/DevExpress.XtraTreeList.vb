@@ -905,6 +905,15 @@ Namespace DevExpress.XtraTreeList.Columns
         End Function
     End Class
 
+    Public Class TreeListBand
+        Inherits Component
+        Public Property Caption As String = ""
+        Public Property Name As String = ""
+        Public Property Width As Integer = 75
+        Public Property Visible As Boolean = True
+        Public ReadOnly Property Columns As New List(Of TreeListColumn)()
+    End Class
+
     Public Class TreeListOptionsColumn
         Public Property AllowEdit As Boolean = True
         Public Property [ReadOnly] As Boolean
