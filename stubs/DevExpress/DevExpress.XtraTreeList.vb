@@ -20,6 +20,7 @@ Namespace DevExpress.XtraTreeList
         Public ReadOnly Property OptionsFilter As New TreeListOptionsFilter()
         Public ReadOnly Property OptionsSelection As New TreeListOptionsSelection()
         Public Property FocusedColumn As TreeListColumn
+        Public ReadOnly Property Appearance As New TreeListAppearanceCollection()
         Public Property SelectImageList As Object
         Public Property KeyFieldName As String = ""
         Public Property ParentFieldName As String = ""
@@ -73,10 +74,6 @@ Namespace DevExpress.XtraTreeList
             n.SetData(nodeData)
             owner.AddNode(n)
             Return n
-        End Function
-
-        Public Function AppendNode(nodeData As Object, parentNodeId As Integer) As TreeListNode
-            Return AppendNode(nodeData, If(parentNodeId < 0, Nothing, FindNodeByID(parentNodeId)))
         End Function
 
         Public Function AppendNode(nodeData As Object, parentNode As TreeListNode, tag As Object) As TreeListNode
@@ -340,6 +337,18 @@ Namespace DevExpress.XtraTreeList
             If tp Is Nothing Then Return v.Value
             Return Convert.ChangeType(v.Value, tp, Globalization.CultureInfo.InvariantCulture)
         End Function
+    End Class
+
+    Public Class TreeListAppearanceCollection
+        Public ReadOnly Property Row As New DevExpress.Utils.AppearanceObject()
+        Public ReadOnly Property SelectedRow As New DevExpress.Utils.AppearanceObject()
+        Public ReadOnly Property FocusedRow As New DevExpress.Utils.AppearanceObject()
+        Public ReadOnly Property FocusedCell As New DevExpress.Utils.AppearanceObject()
+        Public ReadOnly Property Empty As New DevExpress.Utils.AppearanceObject()
+        Public ReadOnly Property FilterPanel As New DevExpress.Utils.AppearanceObject()
+        Public ReadOnly Property HeaderPanel As New DevExpress.Utils.AppearanceObject()
+        Public ReadOnly Property EvenRow As New DevExpress.Utils.AppearanceObject()
+        Public ReadOnly Property OddRow As New DevExpress.Utils.AppearanceObject()
     End Class
 
     Public Class TreeListMultiSelection
@@ -894,6 +903,15 @@ Namespace DevExpress.XtraTreeList.Columns
         Public Overrides Function ToString() As String
             Return GetCaption()
         End Function
+    End Class
+
+    Public Class TreeListBand
+        Inherits Component
+        Public Property Caption As String = ""
+        Public Property Name As String = ""
+        Public Property Width As Integer = 75
+        Public Property Visible As Boolean = True
+        Public ReadOnly Property Columns As New List(Of TreeListColumn)()
     End Class
 
     Public Class TreeListOptionsColumn
