@@ -506,7 +506,7 @@ Namespace DevExpress.XtraCharts
             DevExpress.XtraPrinting.ExportWriter.Html(PointsTable(), path, Name)
         End Sub
         Public Sub ExportToPdf(path As String)
-            DevExpress.XtraPrinting.ExportWriter.Placeholder(PointsTable(), path, "PDF")
+            DevExpress.XtraPrinting.PdfWriter.Write(PointsTable(), path, Name)
         End Sub
         Public Sub ExportToXlsx(path As String)
             DevExpress.XtraPrinting.ExportWriter.Placeholder(PointsTable(), path, "XLSX")

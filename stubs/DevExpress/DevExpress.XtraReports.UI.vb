@@ -748,7 +748,36 @@ Namespace DevExpress.XtraReports.UI
         Public Property Multiline As Boolean
         Public Property AutoWidth As Boolean
         Public Property Angle As Single
-        Public Event SummaryCalculated As EventHandler
+        Public Event SummaryCalculated As TextFormatEventHandler
+    End Class
+
+    Public Class TextFormatEventArgs
+        Inherits EventArgs
+        Public Sub New(format As String, value As Object)
+            Me.Format = format : Me.Value = value
+        End Sub
+        Public Property Format As String
+        Public Property Value As Object
+        Public Property Text As String
+    End Class
+
+    Public Delegate Sub TextFormatEventHandler(sender As Object, e As TextFormatEventArgs)
+
+    Public Class XRControlParameter
+        Public Sub New()
+        End Sub
+        Public Sub New(name As String, parameter As Parameter)
+            Me.Name = name : Me.Parameter = parameter
+        End Sub
+        Public Property Name As String = ""
+        Public Property Parameter As Parameter
+        Public Property DataMember As String = ""
+        Public Property Value As Object
+    End Class
+
+    Public Class SubreportBase
+        Inherits XRControl
+        Public Property ReportSource As XtraReport
     End Class
 
     Public Class XRRichText
@@ -828,21 +857,12 @@ Namespace DevExpress.XtraReports.UI
     End Class
 
     Public Class XRSubreport
-        Inherits XRControl
-        Private _source As XtraReport
-        Public Property ReportSource As XtraReport
-            Get
-                Return _source
-            End Get
-            Set(value As XtraReport)
-                _source = value
-            End Set
-        End Property
+        Inherits SubreportBase
         Public Property ReportSourceUrl As String = ""
         Public Property GenerateOwnPages As Boolean
         Friend Overrides Sub RenderPass()
             MyBase.RenderPass()
-            If _source IsNot Nothing Then _source.RenderPass()
+            If ReportSource IsNot Nothing Then ReportSource.RenderPass()
         End Sub
     End Class
 
@@ -894,7 +914,7 @@ Namespace DevExpress.XtraReports.UI
         Public Property PaletteName As String = ""
         Public ReadOnly Property Series As New DevExpress.XtraCharts.SeriesCollection()
         Public Property Diagram As DevExpress.XtraCharts.Diagram = New DevExpress.XtraCharts.XYDiagram()
-        Public ReadOnly Property Parameters As New ParameterCollection()
+        Public ReadOnly Property Parameters As New List(Of XRControlParameter)
         Public ReadOnly Property Legend As New DevExpress.XtraCharts.Legend()
         Public ReadOnly Property Titles As New List(Of DevExpress.XtraCharts.ChartTitle)
         Public Property SeriesTemplate As New DevExpress.XtraCharts.Series()
@@ -999,7 +1019,7 @@ Namespace DevExpress.XtraReports.UI
         Private _ps As PrintingSystem
         Public ReadOnly Property PrintingSystem As PrintingSystem
             Get
-                If _ps Is Nothing Then _ps = New PrintingSystem() With {.Source = Me}
+                If _ps Is Nothing Then _ps = New PrintingSystem()
                 Return _ps
             End Get
         End Property
@@ -1026,7 +1046,7 @@ Namespace DevExpress.XtraReports.UI
             For Each c In AllChildren().OfType(Of XRChart)().ToList()
                 c.DrawPoints()
             Next
-            PrintingSystem.Source = Me
+            PrintingSystem.Source = ExportTable()
             PrintingSystem.BuildPages()
         End Sub
 
@@ -1198,7 +1218,7 @@ Namespace DevExpress.XtraReports.UI
             ExportToXls(stream)
         End Sub
         Public Sub ExportToPdf(path As String)
-            ExportWriter.Placeholder(ExportTable(), path, "PDF")
+            PdfWriter.Write(ExportTable(), path, DisplayName)
         End Sub
         Public Sub ExportToPdf(path As String, options As PdfExportOptions)
             ExportToPdf(path)
