@@ -184,6 +184,8 @@ Namespace DevExpress.XtraCharts
     Public Class DateTimeSummaryOptions
         Inherits SummaryOptionsBase
         Public Property MeasureUnit As DateTimeMeasureUnit = DateTimeMeasureUnit.Day
+        Public Property UseAxisMeasureUnit As Boolean = True
+        Public Property MeasureUnitMultiplier As Integer = 1
     End Class
 
     Public Class NumericSummaryOptions
@@ -199,7 +201,17 @@ Namespace DevExpress.XtraCharts
         Inherits SummaryOptionsBase
     End Class
 
+    Public Enum TopNMode
+        Count
+        ThresholdValue
+        ThresholdPercent
+    End Enum
+
     Public Class TopNOptions
+        Public Property Mode As TopNMode = TopNMode.Count
+        Public Property OthersArgument As String = "Others"
+        Public Property ThresholdValue As Double
+        Public Property ThresholdPercent As Double
         Public Property Enabled As Boolean
         Public Property Count As Integer = 5
         Public Property ShowOthers As Boolean
@@ -210,7 +222,51 @@ Namespace DevExpress.XtraCharts
         Public Overridable ReadOnly Property ViewType As ViewType = ViewType.Bar
     End Class
 
+    Public Class Indicator
+        Public Property Name As String = ""
+        Public Property Color As Color = Color.Empty
+        Public Property ShowInLegend As Boolean
+        Public ReadOnly Property LineStyle As New LineStyle()
+    End Class
+
+    Public Class LineStyle
+        Public Property Thickness As Integer = 1
+        Public Property DashStyle As Drawing2D.DashStyle = Drawing2D.DashStyle.Solid
+    End Class
+
+    Public Class MovingAverage
+        Inherits Indicator
+        Public Property PointsCount As Integer = 10
+        Public Property ValueLevel As Integer
+    End Class
+
+    Public Class SimpleMovingAverage
+        Inherits MovingAverage
+        Public Sub New()
+        End Sub
+        Public Sub New(name As String)
+            Me.Name = name
+        End Sub
+    End Class
+
+    Public Class WeightedMovingAverage
+        Inherits SimpleMovingAverage
+    End Class
+
+    Public Class ExponentialMovingAverage
+        Inherits SimpleMovingAverage
+    End Class
+
+    Public Class TriangularMovingAverage
+        Inherits SimpleMovingAverage
+    End Class
+
     Public Class XYDiagram2DSeriesViewBase
+        Inherits SeriesViewBase
+        Public ReadOnly Property Indicators As New List(Of Indicator)
+    End Class
+
+    Public Class PieSeriesViewBase
         Inherits SeriesViewBase
     End Class
 
@@ -243,6 +299,17 @@ Namespace DevExpress.XtraCharts
         Public ReadOnly Property DataFilters As New DataFilterCollection()
         Public Property FilterString As String = ""
         Public Property ArgumentScaleType As ScaleType = ScaleType.Auto
+
+        ''' <summary>Auto resolves from the points: dates, then numbers, else text.</summary>
+        Public ReadOnly Property ActualArgumentScaleType As ScaleType
+            Get
+                If ArgumentScaleType <> ScaleType.Auto Then Return ArgumentScaleType
+                If Points.Count > 0 AndAlso Points.All(Function(p) TypeOf p.ArgumentValue Is Date) Then Return ScaleType.DateTime
+                Dim d As Double
+                If Points.Count > 0 AndAlso Points.All(Function(p) Double.TryParse(p.Argument, Globalization.NumberStyles.Any, Globalization.CultureInfo.InvariantCulture, d)) Then Return ScaleType.Numerical
+                Return ScaleType.Qualitative
+            End Get
+        End Property
         Public Property ValueScaleType As ScaleType = ScaleType.Numerical
         Public ReadOnly Property DateTimeSummaryOptions As New DateTimeSummaryOptions()
         Public ReadOnly Property NumericSummaryOptions As New NumericSummaryOptions()
@@ -321,7 +388,12 @@ Namespace DevExpress.XtraCharts
 
     Public Delegate Sub CustomDrawSeriesPointEventHandler(sender As Object, e As CustomDrawSeriesPointEventArgs)
 
+    Public Class NumericScaleOptions
+        Public Property ScaleMode As ScaleMode = ScaleMode.Automatic
+    End Class
+
     Public Class DateTimeScaleOptions
+        Public Property MeasureUnitMultiplier As Integer = 1
         Public Property ScaleMode As ScaleMode = ScaleMode.Automatic
         Public Property GridAlignment As DateTimeGridAlignment = DateTimeGridAlignment.Day
         Public Property MeasureUnit As DateTimeMeasureUnit = DateTimeMeasureUnit.Day
@@ -362,6 +434,7 @@ Namespace DevExpress.XtraCharts
         Public ReadOnly Property GridLines As New GridLines()
         Public ReadOnly Property WholeRange As New WholeRange()
         Public ReadOnly Property DateTimeScaleOptions As New DateTimeScaleOptions()
+        Public ReadOnly Property NumericScaleOptions As New NumericScaleOptions()
         Public ReadOnly Property QualitativeScaleOptions As New QualitativeScaleOptions()
         Public Property TitleVisible As Boolean
         Public Property Visible As Boolean = True
@@ -389,6 +462,8 @@ Namespace DevExpress.XtraCharts
     Public Class PivotGridDataSourceOptions
         Public Property AutoBindingSettingsEnabled As Boolean = True
         Public Property AutoLayoutSettingsEnabled As Boolean = True
+        Public Property SelectionOnly As Boolean = True
+        Public Property RetrieveDataByColumns As Boolean = True
     End Class
 
     Public Class ChartOptionsPrint

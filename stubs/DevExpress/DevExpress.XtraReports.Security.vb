@@ -34,6 +34,7 @@ Namespace DevExpress.XtraReports.Diagnostics
         Public Property Data As Object
         Public Property ErrorSource As ErrorSource
         Public Property ErrorType As ErrorType
+        Public Property ErrorCategory As String = "Layout"
     End Class
 
     ''' <summary>Finds plain layout faults: controls that reach past their band's right edge (the page less margins) and controls that overlap.</summary>

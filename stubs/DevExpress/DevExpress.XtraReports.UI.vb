@@ -62,6 +62,12 @@ Namespace DevExpress.XtraReports.UI
         None
         [String]
         [DateTime]
+        [Date]
+        Time
+        TimeOffset
+        DateTimeOffset
+        DateOnly
+        [Single]
         [TimeSpan]
         [Byte]
         Int16
@@ -89,10 +95,27 @@ Namespace DevExpress.XtraReports.UI
     End Enum
 
     Public Enum RestrictionLevel
-        None
-        Level1
-        Level2
+        UnrestrictedLoading
+        RestrictedLoading
     End Enum
+
+    Public Enum DefaultCrossTabControl
+        XRCrossTab
+        XRPivotGrid
+        CrossTabControl = XRCrossTab
+        PivotGridControl = XRPivotGrid
+    End Enum
+
+    Public Class DataSourceRowEventArgs
+        Inherits EventArgs
+        Public Sub New(currentRow As Integer, rowCount As Integer)
+            Me.CurrentRow = currentRow : Me.RowCount = rowCount
+        End Sub
+        Public ReadOnly Property CurrentRow As Integer
+        Public ReadOnly Property RowCount As Integer
+    End Class
+
+    Public Delegate Sub DataSourceRowEventHandler(sender As Object, e As DataSourceRowEventArgs)
 
     Public Enum ScriptLanguage
         CSharp
@@ -440,7 +463,13 @@ Namespace DevExpress.XtraReports.UI
         End Sub
     End Class
 
+    Public Class BasicExpressionBinding
+        Public Property PropertyName As String
+        Public Property Expression As String
+    End Class
+
     Public Class ExpressionBinding
+        Inherits BasicExpressionBinding
         Public Sub New()
         End Sub
         Public Sub New(propertyName As String, expression As String)
@@ -450,8 +479,6 @@ Namespace DevExpress.XtraReports.UI
             Me.EventName = eventName : Me.PropertyName = propertyName : Me.Expression = expression
         End Sub
         Public Property EventName As String = "BeforePrint"
-        Public Property PropertyName As String
-        Public Property Expression As String
     End Class
 
     Public Class ExpressionBindingCollection
@@ -817,6 +844,24 @@ Namespace DevExpress.XtraReports.UI
         Inherits XRControl
     End Class
 
+    ''' <summary>A line or box drawn from one band to another.</summary>
+    Public Class XRCrossBandControl
+        Inherits XRControl
+        Public Property StartBand As Band
+        Public Property EndBand As Band
+        Public Property StartPointF As PointF
+        Public Property EndPointF As PointF
+    End Class
+
+    Public Class XRCrossBandLine
+        Inherits XRCrossBandControl
+        Public Property LineStyle As Drawing2D.DashStyle = Drawing2D.DashStyle.Solid
+    End Class
+
+    Public Class XRCrossBandBox
+        Inherits XRCrossBandControl
+    End Class
+
     Public Class XRBarCode
         Inherits XRControl
         Public Property ShowText As Boolean = True
@@ -833,11 +878,61 @@ Namespace DevExpress.XtraReports.UI
         Public Property Weight As Double = 1
     End Class
 
+    ''' <summary>A typed view of a control's children (a table's rows, a row's cells).</summary>
+    Public Class TypedControls(Of T As XRControl)
+        Implements IEnumerable(Of T)
+        Private ReadOnly inner As XRControlCollection
+        Public Sub New(inner As XRControlCollection)
+            Me.inner = inner
+        End Sub
+        Default Public ReadOnly Property Item(index As Integer) As T
+            Get
+                Return CType(inner(index), T)
+            End Get
+        End Property
+        Default Public ReadOnly Property Item(name As String) As T
+            Get
+                Return CType(inner(name), T)
+            End Get
+        End Property
+        Public ReadOnly Property Count As Integer
+            Get
+                Return inner.Count
+            End Get
+        End Property
+        Public Sub Add(item As T)
+            inner.Add(item)
+        End Sub
+        Public Sub AddRange(items As IEnumerable(Of T))
+            For Each i In items
+                inner.Add(i)
+            Next
+        End Sub
+        Public Sub Insert(index As Integer, item As T)
+            inner.Insert(index, item)
+        End Sub
+        Public Sub Remove(item As T)
+            inner.Remove(item)
+        End Sub
+        Public Function IndexOf(item As T) As Integer
+            Return inner.IndexOf(item)
+        End Function
+        Public Sub Clear()
+            inner.Clear()
+        End Sub
+        Public Function GetEnumerator() As IEnumerator(Of T) Implements IEnumerable(Of T).GetEnumerator
+            Return inner.Cast(Of T)().GetEnumerator()
+        End Function
+        Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return GetEnumerator()
+        End Function
+    End Class
+
     Public Class XRTableRow
         Inherits XRControl
-        Public ReadOnly Property Cells As XRControlCollection
+        Public ReadOnly Property Cells As TypedControls(Of XRTableCell)
             Get
-                Return Controls
+                Return New TypedControls(Of XRTableCell)(Controls)
             End Get
         End Property
         Public Property Weight As Double = 1
@@ -845,9 +940,9 @@ Namespace DevExpress.XtraReports.UI
 
     Public Class XRTable
         Inherits XRControl
-        Public ReadOnly Property Rows As XRControlCollection
+        Public ReadOnly Property Rows As TypedControls(Of XRTableRow)
             Get
-                Return Controls
+                Return New TypedControls(Of XRTableRow)(Controls)
             End Get
         End Property
         Public Sub BeginInitTable()
@@ -875,9 +970,6 @@ Namespace DevExpress.XtraReports.UI
         Public ReadOnly Property DataFields As New List(Of Object)
     End Class
 
-    Public Class DefaultCrossTabControl
-        Inherits XRControl
-    End Class
 
     Public Class XRPivotGrid
         Inherits XRControl
@@ -1013,7 +1105,7 @@ Namespace DevExpress.XtraReports.UI
         Public Property Bookmark As String = ""
         Public Property ShowPrintMarginsWarning As Boolean = True
 
-        Public Event DataSourceRowChanged As EventHandler
+        Public Event DataSourceRowChanged As DataSourceRowEventHandler
         Public Shadows Event Disposed As EventHandler
 
         Private _ps As PrintingSystem

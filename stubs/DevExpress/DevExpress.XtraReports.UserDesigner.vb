@@ -442,6 +442,7 @@ Namespace DevExpress.XtraReports.UserDesigner
         Public Property ActiveDesignPanel As XRDesignPanel
         Public Property XtraTabbedMdiManager As DevExpress.XtraBars.Docking2010.DocumentManager
         Public Property DesignDockManager As XRDesignDockManager
+        Public ReadOnly Property DesignPanelListeners As New List(Of XRDesignPanelListener)
 
         Public Event DesignPanelLoaded As DesignerLoadedEventHandler
         Public Event AnyDocumentActivated As EventHandler(Of DevExpress.XtraBars.Docking2010.Views.DocumentEventArgs)
@@ -519,6 +520,8 @@ Namespace DevExpress.XtraReports.UserDesigner
 
     Public Class FieldListDockPanel
         Inherits DesignDockPanel
+        Public Sub UpdateDataSource(host As IDesignerHost)
+        End Sub
     End Class
     Public Class ErrorListDockPanel
         Inherits DesignDockPanel

@@ -7,6 +7,12 @@ Namespace DevExpress.XtraReports.Configuration
         ''' <summary>Off by default: CodeDOM layouts load only when a caller turns this on.</summary>
         Public Property AllowCodeDomLayoutDeserialization As Boolean
         Public Property StorageOptions As New Object()
+        Public ReadOnly Property UserDesignerOptions As New UserDesignerOptions()
+    End Class
+
+    Public Class UserDesignerOptions
+        Public Property DefaultCrossTabControl As DevExpress.XtraReports.UI.DefaultCrossTabControl = DevExpress.XtraReports.UI.DefaultCrossTabControl.XRCrossTab
+        Public Property ReportLoadingRestrictionLevel As DevExpress.XtraReports.UI.RestrictionLevel = DevExpress.XtraReports.UI.RestrictionLevel.RestrictedLoading
     End Class
 End Namespace
 
