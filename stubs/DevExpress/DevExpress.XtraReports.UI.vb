@@ -451,6 +451,12 @@ Namespace DevExpress.XtraReports.UI
 
     Public Class XRBindingCollection
         Inherits System.Collections.ObjectModel.Collection(Of XRBinding)
+        Public Overloads Sub Add(propertyName As String, dataSource As Object, dataMember As String)
+            Add(New XRBinding(propertyName, dataSource, dataMember))
+        End Sub
+        Public Overloads Sub Add(propertyName As String, dataSource As Object, dataMember As String, formatString As String)
+            Add(New XRBinding(propertyName, dataSource, dataMember, formatString))
+        End Sub
         Default Public Overloads ReadOnly Property Item(propertyName As String) As XRBinding
             Get
                 Return Me.FirstOrDefault(Function(b) b.PropertyName = propertyName)
