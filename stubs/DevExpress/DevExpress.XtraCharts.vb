@@ -584,13 +584,13 @@ Namespace DevExpress.XtraCharts
             DevExpress.XtraPrinting.PdfWriter.Write(PointsTable(), path, Name)
         End Sub
         Public Sub ExportToXlsx(path As String)
-            DevExpress.XtraPrinting.ExportWriter.Placeholder(PointsTable(), path, "XLSX")
+            DevExpress.XtraPrinting.ExportWriter.Xlsx(PointsTable(), path, Name)
         End Sub
         Public Sub ExportToXls(path As String)
             DevExpress.XtraPrinting.ExportWriter.Placeholder(PointsTable(), path, "XLS")
         End Sub
         Public Sub ExportToRtf(path As String)
-            DevExpress.XtraPrinting.ExportWriter.Placeholder(PointsTable(), path, "RTF")
+            DevExpress.XtraPrinting.ExportWriter.Rtf(PointsTable(), path)
         End Sub
         ''' <summary>Draws the chart window into a bitmap file.</summary>
         Public Sub ExportToImage(path As String, format As Imaging.ImageFormat)

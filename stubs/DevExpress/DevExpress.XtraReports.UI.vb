@@ -1292,7 +1292,7 @@ Namespace DevExpress.XtraReports.UI
             ExportToMht(stream)
         End Sub
         Public Sub ExportToXlsx(path As String)
-            ExportWriter.Placeholder(ExportTable(), path, "XLSX")
+            ExportWriter.Xlsx(ExportTable(), path, ExportOptions.Xlsx.SheetName)
         End Sub
         Public Sub ExportToXlsx(path As String, options As XlsxExportOptions)
             ExportToXlsx(path)
@@ -1328,7 +1328,7 @@ Namespace DevExpress.XtraReports.UI
             ExportToPdf(stream)
         End Sub
         Public Sub ExportToRtf(path As String)
-            ExportWriter.Placeholder(ExportTable(), path, "RTF")
+            ExportWriter.Rtf(ExportTable(), path)
         End Sub
         Public Sub ExportToRtf(path As String, options As RtfExportOptions)
             ExportToRtf(path)
@@ -1352,7 +1352,7 @@ Namespace DevExpress.XtraReports.UI
             ExportToDocx(stream)
         End Sub
         Public Sub ExportToImage(path As String)
-            ExportWriter.Placeholder(ExportTable(), path, "image")
+            ExportWriter.Image(ExportTable(), path, Nothing)
         End Sub
         Public Sub ExportToImage(path As String, options As ImageExportOptions)
             ExportToImage(path)
