@@ -120,7 +120,10 @@ Namespace DevExpress.XtraGrid.Views.Base
             Columns = New GridColumnCollection(Me)
             SortInfo = New GridColumnSortInfoCollection(Me)
             DataController = New BaseGridController(AddressOf GetRow)
+            ActiveFilter.Changed = AddressOf Resort
         End Sub
+
+        Public Property ActiveFilterEnabled As Boolean = True
 
         Public Property ActiveFilterString As String
             Get
@@ -176,6 +179,14 @@ Namespace DevExpress.XtraGrid.Views.Base
             _source = src
             _sourceCount = src.Count
             Dim idx = Enumerable.Range(0, src.Count).ToList()
+            If ActiveFilterEnabled AndAlso ActiveFilterString <> "" Then
+                ' A filter that can't be read or evaluated leaves the rows unfiltered.
+                Try
+                    Dim ev As New DevExpress.Data.Filtering.Helpers.ExpressionEvaluator(Nothing, DevExpress.Data.Filtering.CriteriaOperator.Parse(ActiveFilterString), False)
+                    idx = idx.Where(Function(i) ev.Fit(src(i))).ToList()
+                Catch ex As Exception
+                End Try
+            End If
             Dim keys = SortInfo.Keys().Where(Function(s) s.Key IsNot Nothing AndAlso s.Value <> ColumnSortOrder.None).ToList()
             If keys.Count > 0 Then
                 Dim ordered = idx.OrderBy(Function(i) 0)
@@ -610,11 +621,26 @@ Namespace DevExpress.XtraGrid.Views.Base
     End Class
 
     Public Class ViewFilter
-        Public Property FilterString As String = ""
+        Private _text As String = ""
+        Friend Changed As Action
+
+        Public Property FilterString As String
+            Get
+                Return _text
+            End Get
+            Set(value As String)
+                _text = If(value, "")
+                If Changed IsNot Nothing Then Changed()
+            End Set
+        End Property
 
         Public Sub Clear()
             FilterString = ""
         End Sub
+
+        Public Function Clone() As ViewFilter
+            Return New ViewFilter() With {._text = _text}
+        End Function
 
         Public Property Criteria As DevExpress.Data.Filtering.CriteriaOperator
             Get

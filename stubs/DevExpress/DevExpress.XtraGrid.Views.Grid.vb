@@ -196,6 +196,7 @@ Namespace DevExpress.XtraGrid.Views.Grid
         Public Property AllowCellMerge As Boolean
         Public Property ColumnHeaderAutoHeight As Object
         Public Property BestFitMaxRowCount As Integer = -1
+        Public Property ShowPreviewRowLines As Object
     End Class
 
     Public Class GridOptionsBehavior
@@ -207,6 +208,7 @@ Namespace DevExpress.XtraGrid.Views.Grid
         Public Property AllowIncrementalSearch As Boolean
         Public Property AutoExpandAllGroups As Boolean
         Public Property AlignGroupSummaryInGroupRow As Object
+        Public Property EditorShowMode As Object
     End Class
 
     Public Class GridOptionsCustomization

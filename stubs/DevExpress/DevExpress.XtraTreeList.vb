@@ -86,6 +86,31 @@ Namespace DevExpress.XtraTreeList
             If node IsNot Nothing AndAlso node.Owner IsNot Nothing Then node.Owner.Remove(node)
         End Sub
 
+        Public Function GetNodeIndex(node As TreeListNode) As Integer
+            Return If(node Is Nothing, -1, node.Index)
+        End Function
+
+        ' Moves the node to the given place among its siblings.
+        Public Sub SetNodeIndex(node As TreeListNode, index As Integer)
+            If node Is Nothing OrElse node.Owner Is Nothing Then Return
+            Dim owner = node.Owner
+            Dim focused = FocusedNode Is node
+            owner.Remove(node)
+            owner.Insert(Math.Max(0, Math.Min(index, owner.Count)), node)
+            If focused Then FocusedNode = node
+        End Sub
+
+        ' Makes the node the last child of the destination (Nothing: a root node); a node can't move under itself.
+        Public Function MoveNode(sourceNode As TreeListNode, destinationNode As TreeListNode) As Boolean
+            If sourceNode Is Nothing OrElse sourceNode Is destinationNode Then Return False
+            If destinationNode IsNot Nothing AndAlso destinationNode.HasAsParent(sourceNode) Then Return False
+            Dim focused = FocusedNode Is sourceNode
+            sourceNode.Owner.Remove(sourceNode)
+            If destinationNode Is Nothing Then _nodes.Add(sourceNode) Else destinationNode.Nodes.Add(sourceNode)
+            If focused Then FocusedNode = sourceNode
+            Return True
+        End Function
+
         Public Sub ClearNodes()
             _nodes.Clear()
         End Sub
