@@ -301,6 +301,7 @@ Namespace DevExpress.DashboardCommon
     End Class
 
     Public Class DashboardObjectDataSource
+        Inherits DevExpress.DataAccess.ObjectBinding.ObjectDataSource
         Implements IDashboardDataSource
         Public Sub New()
         End Sub
@@ -311,9 +312,15 @@ Namespace DevExpress.DashboardCommon
             Me.Name = name
             Me.DataSource = dataSource
         End Sub
-        Public Property Name As String Implements Native.IDashboardComponent.Name
+        Private Property IDashboardComponent_Name As String Implements Native.IDashboardComponent.Name
+            Get
+                Return Name
+            End Get
+            Set(value As String)
+                Name = value
+            End Set
+        End Property
         Public Property ComponentName As String Implements Native.IDashboardComponent.ComponentName
-        Public Property DataSource As Object
         Public Property Data As Object Implements IDashboardDataSource.Data
             Get
                 Return DataSource
@@ -322,7 +329,6 @@ Namespace DevExpress.DashboardCommon
                 DataSource = value
             End Set
         End Property
-        Public Property DataMember As String
         Public Property Filter As String
         Public ReadOnly Property CalculatedFields As New DashboardCollection(Of CalculatedField)
     End Class
