@@ -137,21 +137,19 @@ Namespace DevExpress.XtraRichEdit
             Document.EndUpdate()
         End Sub
 
-        ''' <summary>Before a separator is typed, the word before the caret goes to the AutoCorrect handlers.</summary>
+        ''' <summary>A typed character goes in, then the AutoCorrect handlers see it; they may widen the range backwards and give a replacement.</summary>
         Protected Overrides Sub OnKeyPress(e As KeyPressEventArgs)
-            Dim separator = e.KeyChar = ChrW(13) OrElse (Not Char.IsLetterOrDigit(e.KeyChar) AndAlso e.KeyChar <> "_"c AndAlso Not Char.IsControl(e.KeyChar))
-            If Not Me.ReadOnly AndAlso separator Then
-                Dim caret = SelectionStart
-                If caret > 0 Then
-                    Dim args As New AutoCorrectEventArgs With {.AutoCorrectInfo = New AutoCorrectInfo(Me, caret)}
-                    RaiseEvent AutoCorrect(Me, args)
-                    Dim info = args.AutoCorrectInfo
-                    If info IsNot Nothing AndAlso info.ReplaceWith IsNot Nothing Then
-                        Document.Replace(Document.CreateRange(info.StartPosition, caret - info.StartPosition), info.ReplaceWith)
-                    End If
-                End If
-            End If
             MyBase.OnKeyPress(e)
+            If e.Handled OrElse Me.ReadOnly OrElse Char.IsControl(e.KeyChar) Then Return
+            e.Handled = True
+            SelectedText = e.KeyChar.ToString()
+            Dim caret = SelectionStart
+            Dim args As New AutoCorrectEventArgs With {.AutoCorrectInfo = New AutoCorrectInfo(Me, caret)}
+            RaiseEvent AutoCorrect(Me, args)
+            Dim info = args.AutoCorrectInfo
+            If info IsNot Nothing AndAlso info.ReplaceWith IsNot Nothing Then
+                Document.Replace(Document.CreateRange(info.StartPosition, caret - info.StartPosition), info.ReplaceWith)
+            End If
         End Sub
     End Class
 
@@ -162,7 +160,7 @@ Namespace DevExpress.XtraRichEdit
         Public Property AutoCorrectInfo As AutoCorrectInfo
     End Class
 
-    ''' <summary>The word that ends at the caret; its start moves back one character at a time.</summary>
+    ''' <summary>The text just typed, ending at the caret; its start moves back one character at a time.</summary>
     Public Class AutoCorrectInfo
         Private ReadOnly editor As RichEditControl
         Private ReadOnly endPosition As Integer
@@ -171,7 +169,7 @@ Namespace DevExpress.XtraRichEdit
         Friend Sub New(editor As RichEditControl, caret As Integer)
             Me.editor = editor
             endPosition = caret
-            StartPosition = caret
+            StartPosition = Math.Max(0, caret - 1)
         End Sub
 
         Public Property ReplaceWith As String
