@@ -270,6 +270,13 @@ Namespace DevExpress.DashboardWin
     Public Class DashboardViewer
         Inherits DashboardControlBase
 
+        Public Sub New()
+        End Sub
+
+        Public Sub New(container As System.ComponentModel.IContainer)
+            container?.Add(Me)
+        End Sub
+
         Public Sub MaximizeDashboardItem(componentName As String)
             MaximizedItem = componentName
             Invalidate()
@@ -325,17 +332,6 @@ Namespace DevExpress.DashboardWin.Native
         Inherits System.ComponentModel.Component
         Public ReadOnly Property LookAndFeel As New DevExpress.LookAndFeel.UserLookAndFeel(Me)
     End Class
-
-    Public Interface IVisualizeDesignerPreviewHost
-    End Interface
-    Public Interface IVisualizeDesignerCancellableHost
-    End Interface
-    Public Interface IVisualizeDesignerRequestPublicationHost
-    End Interface
-    Public Interface IVisualizeDesignerProgressHost
-    End Interface
-    Public Interface IVisualizeDesignerBridgitHost
-    End Interface
 End Namespace
 
 Namespace DevExpress.DashboardWin.Bars

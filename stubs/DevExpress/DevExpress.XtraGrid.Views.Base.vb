@@ -51,6 +51,39 @@ Namespace DevExpress.XtraGrid.Views.Base
             If _grid IsNot Nothing AndAlso _grid.MainView Is Me Then _grid.RefreshGrid()
         End Sub
 
+        Public Overridable ReadOnly Property DataSource As Object
+            Get
+                Return If(_grid Is Nothing, Nothing, _grid.DataSource)
+            End Get
+        End Property
+
+        Public Overridable ReadOnly Property DataRowCount As Integer
+            Get
+                Return 0
+            End Get
+        End Property
+
+        Public Overridable Sub PopulateColumns()
+        End Sub
+
+        Public Overridable Sub SaveLayoutToStream(stream As Stream)
+        End Sub
+
+        Public Overridable Sub RestoreLayoutFromStream(stream As Stream)
+        End Sub
+
+        Public Function CalcHitInfo(pt As Point) As ViewInfo.BaseHitInfo
+            Return CalcHitInfoCore(pt)
+        End Function
+
+        Friend Overridable Function CalcHitInfoCore(pt As Point) As ViewInfo.BaseHitInfo
+            Return New ViewInfo.BaseHitInfo()
+        End Function
+
+        Public Function CalcHitInfo(x As Integer, y As Integer) As ViewInfo.BaseHitInfo
+            Return CalcHitInfo(New Point(x, y))
+        End Function
+
         Public Sub LayoutChanged()
             RefreshData()
         End Sub
@@ -81,10 +114,16 @@ Namespace DevExpress.XtraGrid.Views.Base
         Public Event FocusedRowChanged As DevExpress.XtraGrid.Views.Base.FocusedRowChangedEventHandler
         Public Event SelectionChanged As EventHandler
 
+        Public ReadOnly Property DataController As BaseGridController
+
         Public Sub New()
             Columns = New GridColumnCollection(Me)
             SortInfo = New GridColumnSortInfoCollection(Me)
+            DataController = New BaseGridController(AddressOf GetRow)
+            ActiveFilter.Changed = AddressOf Resort
         End Sub
+
+        Public Property ActiveFilterEnabled As Boolean = True
 
         Public Property ActiveFilterString As String
             Get
@@ -95,11 +134,6 @@ Namespace DevExpress.XtraGrid.Views.Base
             End Set
         End Property
 
-        Public ReadOnly Property DataSource As Object
-            Get
-                Return If(GridControl Is Nothing, Nothing, GridControl.DataSource)
-            End Get
-        End Property
 
         Friend Sub OnDataSourceChanged()
             _rows = Nothing
@@ -145,12 +179,20 @@ Namespace DevExpress.XtraGrid.Views.Base
             _source = src
             _sourceCount = src.Count
             Dim idx = Enumerable.Range(0, src.Count).ToList()
-            Dim keys = SortInfo.Cast(Of GridColumnSortInfo)().Where(Function(s) s.Column IsNot Nothing AndAlso s.SortOrder <> ColumnSortOrder.None).ToList()
+            If ActiveFilterEnabled AndAlso ActiveFilterString <> "" Then
+                ' A filter that can't be read or evaluated leaves the rows unfiltered.
+                Try
+                    Dim ev As New DevExpress.Data.Filtering.Helpers.ExpressionEvaluator(Nothing, DevExpress.Data.Filtering.CriteriaOperator.Parse(ActiveFilterString), False)
+                    idx = idx.Where(Function(i) ev.Fit(src(i))).ToList()
+                Catch ex As Exception
+                End Try
+            End If
+            Dim keys = SortInfo.Keys().Where(Function(s) s.Key IsNot Nothing AndAlso s.Value <> ColumnSortOrder.None).ToList()
             If keys.Count > 0 Then
                 Dim ordered = idx.OrderBy(Function(i) 0)
                 For Each k In keys
-                    Dim col = k.Column
-                    If k.SortOrder = ColumnSortOrder.Descending Then
+                    Dim col = k.Key
+                    If k.Value = ColumnSortOrder.Descending Then
                         ordered = ordered.ThenByDescending(Function(i) ValueOf(src(i), col), ValueComparer.Instance)
                     Else
                         ordered = ordered.ThenBy(Function(i) ValueOf(src(i), col), ValueComparer.Instance)
@@ -186,7 +228,7 @@ Namespace DevExpress.XtraGrid.Views.Base
             End Get
         End Property
 
-        Public ReadOnly Property DataRowCount As Integer
+        Public Overrides ReadOnly Property DataRowCount As Integer
             Get
                 Return RowCount
             End Get
@@ -220,8 +262,18 @@ Namespace DevExpress.XtraGrid.Views.Base
             Return GetRowCellValue(rowHandle, column.FieldName)
         End Function
 
+        ' Unbound columns give their expression's value on the row.
         Public Function GetRowCellValue(rowHandle As Integer, fieldName As String) As Object
-            Return ValueOf(GetRow(rowHandle), fieldName)
+            Dim row = GetRow(rowHandle)
+            Dim col = Columns.ColumnByFieldName(fieldName)
+            If row IsNot Nothing AndAlso col IsNot Nothing AndAlso col.UnboundType <> UnboundColumnType.Bound AndAlso col.UnboundExpression <> "" Then
+                Try
+                    Return New DevExpress.Data.Filtering.Helpers.ExpressionEvaluator(Nothing, DevExpress.Data.Filtering.CriteriaOperator.Parse(col.UnboundExpression)).Evaluate(row)
+                Catch ex As Exception
+                    Return Nothing
+                End Try
+            End If
+            Return ValueOf(row, fieldName)
         End Function
 
         Public Function GetRowCellDisplayText(rowHandle As Integer, column As GridColumn) As String
@@ -347,12 +399,12 @@ Namespace DevExpress.XtraGrid.Views.Base
             ActiveFilter.Clear()
         End Sub
 
-        Public Sub PopulateColumns()
+        Public Overrides Sub PopulateColumns()
             Columns.Clear()
             PopulateColumnsCore()
         End Sub
 
-        Public Sub PopulateColumns(dataSource As Object)
+        Public Overloads Sub PopulateColumns(dataSource As Object)
             PopulateColumns()
         End Sub
 
@@ -499,7 +551,7 @@ Namespace DevExpress.XtraGrid.Views.Base
         End Sub
 
         ' Layouts keep the columns: field, caption, visibility, order, width, sorting and grouping.
-        Public Sub SaveLayoutToStream(stream As Stream)
+        Public Overrides Sub SaveLayoutToStream(stream As Stream)
             Dim x As New XElement("Layout", Columns.Cast(Of GridColumn)().Select(Function(c) New XElement("Column",
                 New XAttribute("FieldName", c.FieldName), New XAttribute("Name", c.Name), New XAttribute("Caption", c.Caption),
                 New XAttribute("Visible", c.Visible), New XAttribute("VisibleIndex", c.VisibleIndex), New XAttribute("Width", c.Width),
@@ -507,11 +559,11 @@ Namespace DevExpress.XtraGrid.Views.Base
             x.Save(stream)
         End Sub
 
-        Public Sub SaveLayoutToStream(stream As Stream, options As Object)
+        Public Overloads Sub SaveLayoutToStream(stream As Stream, options As Object)
             SaveLayoutToStream(stream)
         End Sub
 
-        Public Sub RestoreLayoutFromStream(stream As Stream)
+        Public Overrides Sub RestoreLayoutFromStream(stream As Stream)
             Dim x = XElement.Load(stream)
             BeginUpdate()
             Dim sorts As New List(Of Tuple(Of Integer, GridColumn, ColumnSortOrder))()
@@ -537,7 +589,7 @@ Namespace DevExpress.XtraGrid.Views.Base
             EndUpdate()
         End Sub
 
-        Public Sub RestoreLayoutFromStream(stream As Stream, options As Object)
+        Public Overloads Sub RestoreLayoutFromStream(stream As Stream, options As Object)
             RestoreLayoutFromStream(stream)
         End Sub
 
@@ -569,11 +621,26 @@ Namespace DevExpress.XtraGrid.Views.Base
     End Class
 
     Public Class ViewFilter
-        Public Property FilterString As String = ""
+        Private _text As String = ""
+        Friend Changed As Action
+
+        Public Property FilterString As String
+            Get
+                Return _text
+            End Get
+            Set(value As String)
+                _text = If(value, "")
+                If Changed IsNot Nothing Then Changed()
+            End Set
+        End Property
 
         Public Sub Clear()
             FilterString = ""
         End Sub
+
+        Public Function Clone() As ViewFilter
+            Return New ViewFilter() With {._text = _text}
+        End Function
 
         Public Property Criteria As DevExpress.Data.Filtering.CriteriaOperator
             Get
@@ -598,6 +665,7 @@ Namespace DevExpress.XtraGrid.Views.Base
 
     Public Class ColumnViewOptionsPrint
         Public Property AutoWidth As Boolean = True
+        Public Property ShowPrintExportProgress As Boolean = True
         Public Property ExpandAllDetails As Boolean
         Public Property PrintDetails As Boolean
         Public Property PrintHeader As Boolean = True
@@ -641,5 +709,12 @@ Namespace DevExpress.XtraGrid.Views.Base
         ShowForFocusedRow
         ShowOnlyInEditor
     End Enum
+
+End Namespace
+
+Namespace DevExpress.XtraGrid.Views.Base.ViewInfo
+
+    Public Class BaseHitInfo
+    End Class
 
 End Namespace

@@ -14,6 +14,7 @@ Namespace DevExpress.XtraGrid.Views.Grid
         Public ReadOnly Property OptionsLayout As New GridOptionsLayout()
         Public ReadOnly Property OptionsFind As New GridOptionsFind()
         Public ReadOnly Property GroupSummary As New List(Of Object)()
+        Public ReadOnly Property Appearance As New GridViewAppearances()
         Public Property HorzScrollVisibility As ScrollVisibility
         Public Property VertScrollVisibility As ScrollVisibility
         Public Property RowHeight As Integer = -1
@@ -81,7 +82,19 @@ Namespace DevExpress.XtraGrid.Views.Grid
             _cells.RemoveAll(Function(c) c.RowHandle = rowHandle AndAlso c.Column Is column)
         End Sub
 
-        Public Function CalcHitInfo(pt As Point) As ViewInfo.GridHitInfo
+        Friend Overrides Function CalcHitInfoCore(pt As Point) As DevExpress.XtraGrid.Views.Base.ViewInfo.BaseHitInfo
+            Return CalcGridHitInfo(pt)
+        End Function
+
+        Public Shadows Function CalcHitInfo(pt As Point) As ViewInfo.GridHitInfo
+            Return CalcGridHitInfo(pt)
+        End Function
+
+        Public Shadows Function CalcHitInfo(x As Integer, y As Integer) As ViewInfo.GridHitInfo
+            Return CalcGridHitInfo(New Point(x, y))
+        End Function
+
+        Private Function CalcGridHitInfo(pt As Point) As ViewInfo.GridHitInfo
             Dim info As New ViewInfo.GridHitInfo()
             If GridControl IsNot Nothing AndAlso GridControl.MainView Is Me Then
                 Dim t = GridControl.Table
@@ -94,10 +107,6 @@ Namespace DevExpress.XtraGrid.Views.Grid
                 info.InColumn = h.Type = DataGridViewHitTestType.ColumnHeader
             End If
             Return info
-        End Function
-
-        Public Function CalcHitInfo(x As Integer, y As Integer) As ViewInfo.GridHitInfo
-            Return CalcHitInfo(New Point(x, y))
         End Function
 
         Friend Sub RaiseRowCellClick(rowHandle As Integer, columnIndex As Integer, button As MouseButtons, clicks As Integer, x As Integer, y As Integer)
@@ -133,6 +142,15 @@ Namespace DevExpress.XtraGrid.Views.Grid
             Return True
         End Function
 
+        Public Sub ShowFilterEditor(column As GridColumn)
+        End Sub
+
+        Public Sub ColumnsCustomization()
+        End Sub
+
+        Public Sub DestroyCustomization()
+        End Sub
+
         Public Sub HideFindPanel()
             FindFilterText = ""
         End Sub
@@ -143,6 +161,20 @@ Namespace DevExpress.XtraGrid.Views.Grid
         Public Sub ApplyFindFilter(text As String)
             FindFilterText = If(text, "")
         End Sub
+    End Class
+
+    Public Class GridViewAppearances
+        Public ReadOnly Property Row As New DevExpress.Utils.AppearanceObject()
+        Public ReadOnly Property EvenRow As New DevExpress.Utils.AppearanceObject()
+        Public ReadOnly Property OddRow As New DevExpress.Utils.AppearanceObject()
+        Public ReadOnly Property SelectedRow As New DevExpress.Utils.AppearanceObject()
+        Public ReadOnly Property FocusedRow As New DevExpress.Utils.AppearanceObject()
+        Public ReadOnly Property FocusedCell As New DevExpress.Utils.AppearanceObject()
+        Public ReadOnly Property HeaderPanel As New DevExpress.Utils.AppearanceObject()
+        Public ReadOnly Property FooterPanel As New DevExpress.Utils.AppearanceObject()
+        Public ReadOnly Property GroupRow As New DevExpress.Utils.AppearanceObject()
+        Public ReadOnly Property GroupPanel As New DevExpress.Utils.AppearanceObject()
+        Public ReadOnly Property Empty As New DevExpress.Utils.AppearanceObject()
     End Class
 
     Public Class GridOptionsView
@@ -164,6 +196,7 @@ Namespace DevExpress.XtraGrid.Views.Grid
         Public Property AllowCellMerge As Boolean
         Public Property ColumnHeaderAutoHeight As Object
         Public Property BestFitMaxRowCount As Integer = -1
+        Public Property ShowPreviewRowLines As Object
     End Class
 
     Public Class GridOptionsBehavior
@@ -175,6 +208,7 @@ Namespace DevExpress.XtraGrid.Views.Grid
         Public Property AllowIncrementalSearch As Boolean
         Public Property AutoExpandAllGroups As Boolean
         Public Property AlignGroupSummaryInGroupRow As Object
+        Public Property EditorShowMode As Object
     End Class
 
     Public Class GridOptionsCustomization
@@ -243,6 +277,7 @@ End Namespace
 Namespace DevExpress.XtraGrid.Views.Grid.ViewInfo
 
     Public Class GridHitInfo
+        Inherits DevExpress.XtraGrid.Views.Base.ViewInfo.BaseHitInfo
         Public Property RowHandle As Integer = DevExpress.XtraGrid.GridControl.InvalidRowHandle
         Public Property Column As GridColumn
         Public Property InRow As Boolean

@@ -62,6 +62,12 @@ Namespace DevExpress.XtraReports.UI
         None
         [String]
         [DateTime]
+        [Date]
+        Time
+        TimeOffset
+        DateTimeOffset
+        DateOnly
+        [Single]
         [TimeSpan]
         [Byte]
         Int16
@@ -89,10 +95,27 @@ Namespace DevExpress.XtraReports.UI
     End Enum
 
     Public Enum RestrictionLevel
-        None
-        Level1
-        Level2
+        UnrestrictedLoading
+        RestrictedLoading
     End Enum
+
+    Public Enum DefaultCrossTabControl
+        XRCrossTab
+        XRPivotGrid
+        CrossTabControl = XRCrossTab
+        PivotGridControl = XRPivotGrid
+    End Enum
+
+    Public Class DataSourceRowEventArgs
+        Inherits EventArgs
+        Public Sub New(currentRow As Integer, rowCount As Integer)
+            Me.CurrentRow = currentRow : Me.RowCount = rowCount
+        End Sub
+        Public ReadOnly Property CurrentRow As Integer
+        Public ReadOnly Property RowCount As Integer
+    End Class
+
+    Public Delegate Sub DataSourceRowEventHandler(sender As Object, e As DataSourceRowEventArgs)
 
     Public Enum ScriptLanguage
         CSharp
@@ -428,6 +451,12 @@ Namespace DevExpress.XtraReports.UI
 
     Public Class XRBindingCollection
         Inherits System.Collections.ObjectModel.Collection(Of XRBinding)
+        Public Overloads Sub Add(propertyName As String, dataSource As Object, dataMember As String)
+            Add(New XRBinding(propertyName, dataSource, dataMember))
+        End Sub
+        Public Overloads Sub Add(propertyName As String, dataSource As Object, dataMember As String, formatString As String)
+            Add(New XRBinding(propertyName, dataSource, dataMember, formatString))
+        End Sub
         Default Public Overloads ReadOnly Property Item(propertyName As String) As XRBinding
             Get
                 Return Me.FirstOrDefault(Function(b) b.PropertyName = propertyName)
@@ -440,7 +469,13 @@ Namespace DevExpress.XtraReports.UI
         End Sub
     End Class
 
+    Public Class BasicExpressionBinding
+        Public Property PropertyName As String
+        Public Property Expression As String
+    End Class
+
     Public Class ExpressionBinding
+        Inherits BasicExpressionBinding
         Public Sub New()
         End Sub
         Public Sub New(propertyName As String, expression As String)
@@ -450,8 +485,6 @@ Namespace DevExpress.XtraReports.UI
             Me.EventName = eventName : Me.PropertyName = propertyName : Me.Expression = expression
         End Sub
         Public Property EventName As String = "BeforePrint"
-        Public Property PropertyName As String
-        Public Property Expression As String
     End Class
 
     Public Class ExpressionBindingCollection
@@ -748,7 +781,36 @@ Namespace DevExpress.XtraReports.UI
         Public Property Multiline As Boolean
         Public Property AutoWidth As Boolean
         Public Property Angle As Single
-        Public Event SummaryCalculated As EventHandler
+        Public Event SummaryCalculated As TextFormatEventHandler
+    End Class
+
+    Public Class TextFormatEventArgs
+        Inherits EventArgs
+        Public Sub New(format As String, value As Object)
+            Me.Format = format : Me.Value = value
+        End Sub
+        Public Property Format As String
+        Public Property Value As Object
+        Public Property Text As String
+    End Class
+
+    Public Delegate Sub TextFormatEventHandler(sender As Object, e As TextFormatEventArgs)
+
+    Public Class XRControlParameter
+        Public Sub New()
+        End Sub
+        Public Sub New(name As String, parameter As Parameter)
+            Me.Name = name : Me.Parameter = parameter
+        End Sub
+        Public Property Name As String = ""
+        Public Property Parameter As Parameter
+        Public Property DataMember As String = ""
+        Public Property Value As Object
+    End Class
+
+    Public Class SubreportBase
+        Inherits XRControl
+        Public Property ReportSource As XtraReport
     End Class
 
     Public Class XRRichText
@@ -788,6 +850,24 @@ Namespace DevExpress.XtraReports.UI
         Inherits XRControl
     End Class
 
+    ''' <summary>A line or box drawn from one band to another.</summary>
+    Public Class XRCrossBandControl
+        Inherits XRControl
+        Public Property StartBand As Band
+        Public Property EndBand As Band
+        Public Property StartPointF As PointF
+        Public Property EndPointF As PointF
+    End Class
+
+    Public Class XRCrossBandLine
+        Inherits XRCrossBandControl
+        Public Property LineStyle As Drawing2D.DashStyle = Drawing2D.DashStyle.Solid
+    End Class
+
+    Public Class XRCrossBandBox
+        Inherits XRCrossBandControl
+    End Class
+
     Public Class XRBarCode
         Inherits XRControl
         Public Property ShowText As Boolean = True
@@ -804,11 +884,61 @@ Namespace DevExpress.XtraReports.UI
         Public Property Weight As Double = 1
     End Class
 
+    ''' <summary>A typed view of a control's children (a table's rows, a row's cells).</summary>
+    Public Class TypedControls(Of T As XRControl)
+        Implements IEnumerable(Of T)
+        Private ReadOnly inner As XRControlCollection
+        Public Sub New(inner As XRControlCollection)
+            Me.inner = inner
+        End Sub
+        Default Public ReadOnly Property Item(index As Integer) As T
+            Get
+                Return CType(inner(index), T)
+            End Get
+        End Property
+        Default Public ReadOnly Property Item(name As String) As T
+            Get
+                Return CType(inner(name), T)
+            End Get
+        End Property
+        Public ReadOnly Property Count As Integer
+            Get
+                Return inner.Count
+            End Get
+        End Property
+        Public Sub Add(item As T)
+            inner.Add(item)
+        End Sub
+        Public Sub AddRange(items As IEnumerable(Of T))
+            For Each i In items
+                inner.Add(i)
+            Next
+        End Sub
+        Public Sub Insert(index As Integer, item As T)
+            inner.Insert(index, item)
+        End Sub
+        Public Sub Remove(item As T)
+            inner.Remove(item)
+        End Sub
+        Public Function IndexOf(item As T) As Integer
+            Return inner.IndexOf(item)
+        End Function
+        Public Sub Clear()
+            inner.Clear()
+        End Sub
+        Public Function GetEnumerator() As IEnumerator(Of T) Implements IEnumerable(Of T).GetEnumerator
+            Return inner.Cast(Of T)().GetEnumerator()
+        End Function
+        Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return GetEnumerator()
+        End Function
+    End Class
+
     Public Class XRTableRow
         Inherits XRControl
-        Public ReadOnly Property Cells As XRControlCollection
+        Public ReadOnly Property Cells As TypedControls(Of XRTableCell)
             Get
-                Return Controls
+                Return New TypedControls(Of XRTableCell)(Controls)
             End Get
         End Property
         Public Property Weight As Double = 1
@@ -816,9 +946,9 @@ Namespace DevExpress.XtraReports.UI
 
     Public Class XRTable
         Inherits XRControl
-        Public ReadOnly Property Rows As XRControlCollection
+        Public ReadOnly Property Rows As TypedControls(Of XRTableRow)
             Get
-                Return Controls
+                Return New TypedControls(Of XRTableRow)(Controls)
             End Get
         End Property
         Public Sub BeginInitTable()
@@ -828,21 +958,12 @@ Namespace DevExpress.XtraReports.UI
     End Class
 
     Public Class XRSubreport
-        Inherits XRControl
-        Private _source As XtraReport
-        Public Property ReportSource As XtraReport
-            Get
-                Return _source
-            End Get
-            Set(value As XtraReport)
-                _source = value
-            End Set
-        End Property
+        Inherits SubreportBase
         Public Property ReportSourceUrl As String = ""
         Public Property GenerateOwnPages As Boolean
         Friend Overrides Sub RenderPass()
             MyBase.RenderPass()
-            If _source IsNot Nothing Then _source.RenderPass()
+            If ReportSource IsNot Nothing Then ReportSource.RenderPass()
         End Sub
     End Class
 
@@ -855,9 +976,6 @@ Namespace DevExpress.XtraReports.UI
         Public ReadOnly Property DataFields As New List(Of Object)
     End Class
 
-    Public Class DefaultCrossTabControl
-        Inherits XRControl
-    End Class
 
     Public Class XRPivotGrid
         Inherits XRControl
@@ -894,7 +1012,7 @@ Namespace DevExpress.XtraReports.UI
         Public Property PaletteName As String = ""
         Public ReadOnly Property Series As New DevExpress.XtraCharts.SeriesCollection()
         Public Property Diagram As DevExpress.XtraCharts.Diagram = New DevExpress.XtraCharts.XYDiagram()
-        Public ReadOnly Property Parameters As New ParameterCollection()
+        Public ReadOnly Property Parameters As New List(Of XRControlParameter)
         Public ReadOnly Property Legend As New DevExpress.XtraCharts.Legend()
         Public ReadOnly Property Titles As New List(Of DevExpress.XtraCharts.ChartTitle)
         Public Property SeriesTemplate As New DevExpress.XtraCharts.Series()
@@ -993,13 +1111,13 @@ Namespace DevExpress.XtraReports.UI
         Public Property Bookmark As String = ""
         Public Property ShowPrintMarginsWarning As Boolean = True
 
-        Public Event DataSourceRowChanged As EventHandler
+        Public Event DataSourceRowChanged As DataSourceRowEventHandler
         Public Shadows Event Disposed As EventHandler
 
         Private _ps As PrintingSystem
         Public ReadOnly Property PrintingSystem As PrintingSystem
             Get
-                If _ps Is Nothing Then _ps = New PrintingSystem() With {.Source = Me}
+                If _ps Is Nothing Then _ps = New PrintingSystem()
                 Return _ps
             End Get
         End Property
@@ -1026,7 +1144,7 @@ Namespace DevExpress.XtraReports.UI
             For Each c In AllChildren().OfType(Of XRChart)().ToList()
                 c.DrawPoints()
             Next
-            PrintingSystem.Source = Me
+            PrintingSystem.Source = ExportTable()
             PrintingSystem.BuildPages()
         End Sub
 
@@ -1174,7 +1292,7 @@ Namespace DevExpress.XtraReports.UI
             ExportToMht(stream)
         End Sub
         Public Sub ExportToXlsx(path As String)
-            ExportWriter.Placeholder(ExportTable(), path, "XLSX")
+            ExportWriter.Xlsx(ExportTable(), path, ExportOptions.Xlsx.SheetName)
         End Sub
         Public Sub ExportToXlsx(path As String, options As XlsxExportOptions)
             ExportToXlsx(path)
@@ -1198,7 +1316,7 @@ Namespace DevExpress.XtraReports.UI
             ExportToXls(stream)
         End Sub
         Public Sub ExportToPdf(path As String)
-            ExportWriter.Placeholder(ExportTable(), path, "PDF")
+            PdfWriter.Write(ExportTable(), path, DisplayName)
         End Sub
         Public Sub ExportToPdf(path As String, options As PdfExportOptions)
             ExportToPdf(path)
@@ -1210,7 +1328,7 @@ Namespace DevExpress.XtraReports.UI
             ExportToPdf(stream)
         End Sub
         Public Sub ExportToRtf(path As String)
-            ExportWriter.Placeholder(ExportTable(), path, "RTF")
+            ExportWriter.Rtf(ExportTable(), path)
         End Sub
         Public Sub ExportToRtf(path As String, options As RtfExportOptions)
             ExportToRtf(path)
@@ -1234,7 +1352,7 @@ Namespace DevExpress.XtraReports.UI
             ExportToDocx(stream)
         End Sub
         Public Sub ExportToImage(path As String)
-            ExportWriter.Placeholder(ExportTable(), path, "image")
+            ExportWriter.Image(ExportTable(), path, Nothing)
         End Sub
         Public Sub ExportToImage(path As String, options As ImageExportOptions)
             ExportToImage(path)

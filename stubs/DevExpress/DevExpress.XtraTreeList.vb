@@ -20,6 +20,7 @@ Namespace DevExpress.XtraTreeList
         Public ReadOnly Property OptionsFilter As New TreeListOptionsFilter()
         Public ReadOnly Property OptionsSelection As New TreeListOptionsSelection()
         Public Property FocusedColumn As TreeListColumn
+        Public ReadOnly Property Appearance As New TreeListAppearanceCollection()
         Public Property SelectImageList As Object
         Public Property KeyFieldName As String = ""
         Public Property ParentFieldName As String = ""
@@ -75,10 +76,6 @@ Namespace DevExpress.XtraTreeList
             Return n
         End Function
 
-        Public Function AppendNode(nodeData As Object, parentNodeId As Integer) As TreeListNode
-            Return AppendNode(nodeData, If(parentNodeId < 0, Nothing, FindNodeByID(parentNodeId)))
-        End Function
-
         Public Function AppendNode(nodeData As Object, parentNode As TreeListNode, tag As Object) As TreeListNode
             Dim n = AppendNode(nodeData, parentNode)
             n.Tag = tag
@@ -88,6 +85,31 @@ Namespace DevExpress.XtraTreeList
         Public Sub DeleteNode(node As TreeListNode)
             If node IsNot Nothing AndAlso node.Owner IsNot Nothing Then node.Owner.Remove(node)
         End Sub
+
+        Public Function GetNodeIndex(node As TreeListNode) As Integer
+            Return If(node Is Nothing, -1, node.Index)
+        End Function
+
+        ' Moves the node to the given place among its siblings.
+        Public Sub SetNodeIndex(node As TreeListNode, index As Integer)
+            If node Is Nothing OrElse node.Owner Is Nothing Then Return
+            Dim owner = node.Owner
+            Dim focused = FocusedNode Is node
+            owner.Remove(node)
+            owner.Insert(Math.Max(0, Math.Min(index, owner.Count)), node)
+            If focused Then FocusedNode = node
+        End Sub
+
+        ' Makes the node the last child of the destination (Nothing: a root node); a node can't move under itself.
+        Public Function MoveNode(sourceNode As TreeListNode, destinationNode As TreeListNode) As Boolean
+            If sourceNode Is Nothing OrElse sourceNode Is destinationNode Then Return False
+            If destinationNode IsNot Nothing AndAlso destinationNode.HasAsParent(sourceNode) Then Return False
+            Dim focused = FocusedNode Is sourceNode
+            sourceNode.Owner.Remove(sourceNode)
+            If destinationNode Is Nothing Then _nodes.Add(sourceNode) Else destinationNode.Nodes.Add(sourceNode)
+            If focused Then FocusedNode = sourceNode
+            Return True
+        End Function
 
         Public Sub ClearNodes()
             _nodes.Clear()
@@ -340,6 +362,18 @@ Namespace DevExpress.XtraTreeList
             If tp Is Nothing Then Return v.Value
             Return Convert.ChangeType(v.Value, tp, Globalization.CultureInfo.InvariantCulture)
         End Function
+    End Class
+
+    Public Class TreeListAppearanceCollection
+        Public ReadOnly Property Row As New DevExpress.Utils.AppearanceObject()
+        Public ReadOnly Property SelectedRow As New DevExpress.Utils.AppearanceObject()
+        Public ReadOnly Property FocusedRow As New DevExpress.Utils.AppearanceObject()
+        Public ReadOnly Property FocusedCell As New DevExpress.Utils.AppearanceObject()
+        Public ReadOnly Property Empty As New DevExpress.Utils.AppearanceObject()
+        Public ReadOnly Property FilterPanel As New DevExpress.Utils.AppearanceObject()
+        Public ReadOnly Property HeaderPanel As New DevExpress.Utils.AppearanceObject()
+        Public ReadOnly Property EvenRow As New DevExpress.Utils.AppearanceObject()
+        Public ReadOnly Property OddRow As New DevExpress.Utils.AppearanceObject()
     End Class
 
     Public Class TreeListMultiSelection
@@ -894,6 +928,15 @@ Namespace DevExpress.XtraTreeList.Columns
         Public Overrides Function ToString() As String
             Return GetCaption()
         End Function
+    End Class
+
+    Public Class TreeListBand
+        Inherits Component
+        Public Property Caption As String = ""
+        Public Property Name As String = ""
+        Public Property Width As Integer = 75
+        Public Property Visible As Boolean = True
+        Public ReadOnly Property Columns As New List(Of TreeListColumn)()
     End Class
 
     Public Class TreeListOptionsColumn
