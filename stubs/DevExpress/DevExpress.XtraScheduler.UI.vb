@@ -36,12 +36,21 @@ Namespace DevExpress.XtraScheduler.UI
     Public Class SwitchTimeScalesCaptionItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
     Public Class ViewZoomInItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
     Public Class ViewZoomOutItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
-    Public Class ActionsRibbonPageGroup : Inherits DevExpress.XtraBars.Ribbon.RibbonPageGroup : End Class
+    Public Class ActionsRibbonPageGroup
+        Inherits DevExpress.XtraBars.Ribbon.RibbonPageGroup
+        Public Shadows Property Visible As Boolean = True
+    End Class
     Public Class ActiveViewRibbonPageGroup : Inherits DevExpress.XtraBars.Ribbon.RibbonPageGroup : End Class
-    Public Class AppointmentRibbonPageGroup : Inherits DevExpress.XtraBars.Ribbon.RibbonPageGroup : End Class
+    Public Class AppointmentRibbonPageGroup
+        Inherits DevExpress.XtraBars.Ribbon.RibbonPageGroup
+        Public Shadows Property Visible As Boolean = True
+    End Class
     Public Class LayoutRibbonPageGroup : Inherits DevExpress.XtraBars.Ribbon.RibbonPageGroup : End Class
     Public Class NavigatorRibbonPageGroup : Inherits DevExpress.XtraBars.Ribbon.RibbonPageGroup : End Class
-    Public Class OptionsRibbonPageGroup : Inherits DevExpress.XtraBars.Ribbon.RibbonPageGroup : End Class
+    Public Class OptionsRibbonPageGroup
+        Inherits DevExpress.XtraBars.Ribbon.RibbonPageGroup
+        Public Shadows Property Visible As Boolean = True
+    End Class
     Public Class TimeScaleRibbonPageGroup : Inherits DevExpress.XtraBars.Ribbon.RibbonPageGroup : End Class
     ''' <summary>Ties the scheduler's bar items to a SchedulerControl.</summary>
     Public Class SchedulerBarController

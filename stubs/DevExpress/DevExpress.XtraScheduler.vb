@@ -1185,33 +1185,30 @@ Namespace DevExpress.XtraScheduler
     End Enum
 
     Public Class SchedulerMenuItem
-        Inherits ToolStripMenuItem
+        Inherits DevExpress.Utils.Menu.DXMenuItem
         Public Sub New()
         End Sub
         Public Sub New(caption As String)
             MyBase.New(caption)
         End Sub
         Public Sub New(caption As String, click As EventHandler)
-            MyBase.New(caption, Nothing, click)
+            MyBase.New(caption, click)
         End Sub
         Public Property Id As SchedulerMenuItemId = SchedulerMenuItemId.Custom
     End Class
 
-    ''' <summary>The scheduler's context menu: a ContextMenuStrip whose items the handler can remove or add.</summary>
+    ''' <summary>The scheduler's context menu; the handler can remove items by id or add its own.</summary>
     Public Class SchedulerPopupMenu
-        Inherits ContextMenuStrip
+        Inherits DevExpress.Utils.Menu.DXPopupMenu
         Public Sub New(id As SchedulerMenuItemId)
             Me.Id = id
         End Sub
         Public Property Id As SchedulerMenuItemId
         Public Function RemoveMenuItem(id As SchedulerMenuItemId) As Boolean
-            For Each item In Items.OfType(Of SchedulerMenuItem)().ToList()
-                If item.Id = id Then
-                    Items.Remove(item)
-                    Return True
-                End If
-            Next
-            Return False
+            Dim item = Items.OfType(Of SchedulerMenuItem)().FirstOrDefault(Function(i) i.Id = id)
+            If item Is Nothing Then Return False
+            Items.Remove(item)
+            Return True
         End Function
     End Class
 
@@ -1414,7 +1411,7 @@ Namespace DevExpress.XtraScheduler
             End If
             Dim args As New PopupMenuShowingEventArgs(menu)
             RaiseEvent PopupMenuShowing(Me, args)
-            If args.Menu IsNot Nothing AndAlso args.Menu.Items.Count > 0 Then args.Menu.Show(list, e.Location)
+            If args.Menu IsNot Nothing AndAlso args.Menu.Items.Count > 0 Then args.Menu.ShowPopup(list, e.Location)
         End Sub
 
         Private Sub DeleteSelected()
