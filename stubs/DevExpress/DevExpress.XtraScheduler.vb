@@ -74,8 +74,6 @@ Namespace DevExpress.XtraScheduler
     Public Class TimeInterval
         Public Property Start As DateTime
         Public Property [End] As DateTime
-        Public Sub New()
-        End Sub
         Public Sub New(start As DateTime, [end] As DateTime)
             Me.Start = start : Me.End = [end]
         End Sub
@@ -120,16 +118,6 @@ Namespace DevExpress.XtraScheduler
                 values(name) = value
                 If Changed IsNot Nothing Then Changed()
             End Set
-        End Property
-        Public ReadOnly Property Count As Integer
-            Get
-                Return values.Count
-            End Get
-        End Property
-        Public ReadOnly Property Names As ICollection(Of String)
-            Get
-                Return values.Keys
-            End Get
         End Property
         Friend Sub CopyFrom(other As CustomFieldCollection)
             For Each pair In other.values
@@ -521,12 +509,6 @@ Namespace DevExpress.XtraScheduler
             End Get
         End Property
 
-        Public ReadOnly Property HasExceptions As Boolean
-            Get
-                Return exceptionList.Count > 0
-            End Get
-        End Property
-
         Friend ReadOnly Property Exceptions As List(Of Appointment)
             Get
                 Return exceptionList
@@ -584,11 +566,6 @@ Namespace DevExpress.XtraScheduler
             Return e
         End Function
 
-        Public Sub Delete()
-            RaiseEvent DeleteRequested(Me, EventArgs.Empty)
-        End Sub
-        Friend Event DeleteRequested As EventHandler
-
         Public Overrides Function ToString() As String
             Return Subject
         End Function
@@ -603,14 +580,6 @@ Namespace DevExpress.XtraScheduler
                 Add(value)
             Next
         End Sub
-        Public Sub AddRange(values As IEnumerable(Of Appointment))
-            For Each value In values
-                Add(value)
-            Next
-        End Sub
-        Public Function ToArray() As Appointment()
-            Return Me.Items.ToArray()
-        End Function
     End Class
 
     Public Class AppointmentCollection
@@ -641,24 +610,9 @@ Namespace DevExpress.XtraScheduler
         Public Sub New(name As String, member As String)
             Me.Name = name : Me.Member = member
         End Sub
-        Public Sub New(name As String, member As String, valueType As FieldValueType)
-            Me.New(name, member)
-            Me.ValueType = valueType
-        End Sub
         Public Property Name As String
         Public Property Member As String
-        Public Property ValueType As FieldValueType
     End Class
-
-    Public Enum FieldValueType
-        [Object] = 0
-        [String] = 1
-        [Integer] = 2
-        [Decimal] = 3
-        DateTime = 4
-        [Boolean] = 5
-        Duration = 6
-    End Enum
 
     Public Class AppointmentCustomFieldMappingCollection
         Inherits List(Of AppointmentCustomFieldMapping)
@@ -760,12 +714,6 @@ Namespace DevExpress.XtraScheduler
             Return list.Count - 1
         End Function
 
-        Public Sub AddRange(appointments As Appointment())
-            For Each a In appointments
-                Add(a)
-            Next
-        End Sub
-
         Public Sub Remove(appointment As Appointment)
             If Not owner.OnDeleting(appointment) Then Return
             list.Remove(appointment)
@@ -774,14 +722,6 @@ Namespace DevExpress.XtraScheduler
             If row IsNot Nothing Then row.Row.Delete()
             owner.OnDeleted(appointment)
         End Sub
-
-        Public Sub Clear()
-            list.Clear()
-        End Sub
-
-        Public Function GetAppointmentById(id As Object) As Appointment
-            Return list.FirstOrDefault(Function(a) Object.Equals(a.Id, id) OrElse (a.Id IsNot Nothing AndAlso id IsNot Nothing AndAlso a.Id.ToString() = id.ToString()))
-        End Function
 
         Private Function NextId() As Object
             Dim max = 0
@@ -1075,8 +1015,6 @@ Namespace DevExpress.XtraScheduler
 
         Public ReadOnly Property Appointments As AppointmentStorage
         Public Property TimeZoneId As String = ""
-        Public Property EnableReminders As Boolean
-        Public Property EnableTimeZones As Boolean
 
         Public Event AppointmentsInserted As PersistentObjectsEventHandler
         Public Event AppointmentsChanged As PersistentObjectsEventHandler
