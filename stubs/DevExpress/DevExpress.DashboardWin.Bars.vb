@@ -123,7 +123,9 @@ Namespace DevExpress.DashboardWin.Bars
     Public Class EditVisibleDataFilterBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
     Public Class FileNewBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
     Public Class FileOpenBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
-    Public Class FileRibbonPageGroup : Inherits DevExpress.XtraBars.Ribbon.RibbonPageGroup : End Class
+    Public Class FileRibbonPageGroup : Inherits DevExpress.XtraBars.Ribbon.RibbonPageGroup
+        Public Property ShowCaptionButtonMode As DevExpress.XtraBars.Commands.Ribbon.ShowCaptionButtonMode
+    End Class
     Public Class FileSaveBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
     Public Class FilterElementEnableSearchBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
     Public Class FilterElementItemOptionsRibbonPageGroup : Inherits DevExpress.XtraBars.Ribbon.RibbonPageGroup : End Class
@@ -180,7 +182,9 @@ Namespace DevExpress.DashboardWin.Bars
     Public Class GroupToolsRibbonPageCategory : Inherits DevExpress.XtraBars.Ribbon.RibbonPageCategory
         Public Property Control As Object
     End Class
-    Public Class HistoryRibbonPageGroup : Inherits DevExpress.XtraBars.Ribbon.RibbonPageGroup : End Class
+    Public Class HistoryRibbonPageGroup : Inherits DevExpress.XtraBars.Ribbon.RibbonPageGroup
+        Public Property ShowCaptionButtonMode As DevExpress.XtraBars.Commands.Ribbon.ShowCaptionButtonMode
+    End Class
     Public Class HomeRibbonPage : Inherits DevExpress.XtraBars.Ribbon.RibbonPage : End Class
     Public Class IgnoreMasterFiltersBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
     Public Class ImageAlignmentBottomCenterBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
@@ -324,7 +328,9 @@ Namespace DevExpress.DashboardWin.Bars
     Public Class PivotValuesPositionBarItem : Inherits DevExpress.XtraBars.BarSubItem : End Class
     Public Class PivotValuesPositionColumnsBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
     Public Class PivotValuesPositionRowsBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
-    Public Class QuickAccessHistoryRibbonPageGroup : Inherits DevExpress.XtraBars.Ribbon.RibbonPageGroup : End Class
+    Public Class QuickAccessHistoryRibbonPageGroup : Inherits DevExpress.XtraBars.Ribbon.RibbonPageGroup
+        Public Property ShowCaptionButtonMode As DevExpress.XtraBars.Commands.Ribbon.ShowCaptionButtonMode
+    End Class
     Public Class QuickAccessRedoBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
     Public Class QuickAccessUndoBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
     Public Class RangeFilterEditDateTimePeriodsBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class

@@ -56,7 +56,13 @@ Namespace DevExpress.XtraRichEdit.UI
     Public Class FontSizeDecreaseItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
     Public Class FontSizeIncreaseItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
     Public Class GalleryChangeStyleItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
-    Public Class GalleryChangeTableStyleItem : Inherits DevExpress.XtraBars.RibbonGalleryBarItem : End Class
+    Public Class GalleryChangeTableStyleItem : Inherits DevExpress.XtraBars.RibbonGalleryBarItem
+        Public Property CurrentItem As DevExpress.XtraBars.Ribbon.GalleryItem
+        Public Property NewItemLink As DevExpress.XtraBars.BarItemLink
+        Public Property ModifyItemLink As DevExpress.XtraBars.BarItemLink
+        Public Property DeleteItemLink As DevExpress.XtraBars.BarItemLink
+        Public Property PopupGallery As Object
+    End Class
     Public Class HomeRibbonPage : Inherits DevExpress.XtraBars.Ribbon.RibbonPage : End Class
     Public Class IllustrationsRibbonPageGroup : Inherits DevExpress.XtraBars.Ribbon.RibbonPageGroup : End Class
     Public Class IncreaseIndentItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
