@@ -212,11 +212,11 @@ Namespace DevExpress.DashboardWin
         End Sub
 
         Public Sub ExportToPdf(stream As Stream)
-            DevExpress.XtraPrinting.ExportWriter.ToStream(stream, Sub(p) DevExpress.XtraPrinting.ExportWriter.Placeholder(ItemTable(), p, "PDF"))
+            DevExpress.XtraPrinting.ExportWriter.ToStream(stream, Sub(p) DevExpress.XtraPrinting.PdfWriter.Write(ItemTable(), p, If(_dashboard?.Title.Text, "")))
         End Sub
 
         Public Sub ExportToExcel(stream As Stream)
-            DevExpress.XtraPrinting.ExportWriter.ToStream(stream, Sub(p) DevExpress.XtraPrinting.ExportWriter.Placeholder(ItemTable(), p, "XLSX"))
+            DevExpress.XtraPrinting.ExportWriter.ToStream(stream, Sub(p) DevExpress.XtraPrinting.ExportWriter.Xlsx(ItemTable(), p, "Dashboard"))
         End Sub
 
         ''' <summary>One row per measure value of each item's dimension combination.</summary>
