@@ -1,4 +1,4 @@
-' Stands in for DevExpress DashboardWin.Bars: the dashboard designer's ribbon items, pages and groups (plain bar items).
+' Stands in for DevExpress DashboardWin.Bars: the dashboard designer's ribbon items, pages, groups and backstage items (plain bar items) and the bar controller.
 Namespace DevExpress.DashboardWin.Bars
     Public Class AddCalculatedFieldBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
     Public Class BoundImageToolsRibbonPageCategory : Inherits DevExpress.XtraBars.Ribbon.RibbonPageCategory
@@ -425,4 +425,40 @@ Namespace DevExpress.DashboardWin.Bars
     Public Class WeightedLegendNestedBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
     Public Class WeightedLegendNoneBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
     Public Class WeightedLegendPageGroup : Inherits DevExpress.XtraBars.Ribbon.RibbonPageGroup : End Class
+    Public Class DashboardBarController
+        Inherits System.ComponentModel.Component
+        Implements System.ComponentModel.ISupportInitialize
+        Public Sub New()
+        End Sub
+        Public Sub New(container As System.ComponentModel.IContainer)
+            container?.Add(Me)
+        End Sub
+        Public ReadOnly Property BarItems As New List(Of DevExpress.XtraBars.BarItem)
+        Public Property Control As DashboardDesigner
+        Public Sub BeginInit() Implements System.ComponentModel.ISupportInitialize.BeginInit
+        End Sub
+        Public Sub EndInit() Implements System.ComponentModel.ISupportInitialize.EndInit
+        End Sub
+    End Class
+
+    Public Class TextBoxEditorBarController
+        Inherits DashboardBarController
+        Public Sub New()
+        End Sub
+        Public Sub New(container As System.ComponentModel.IContainer)
+            MyBase.New(container)
+        End Sub
+        Public Property Designer As DashboardDesigner
+    End Class
+
+    Public Class RecentDashboardsControl
+        Inherits UserControl
+        Public ReadOnly Property Appearance As New DevExpress.Utils.AppearanceObject
+        Public Property ServiceProvider As IServiceProvider
+    End Class
+
+    Public Class DashboardBackstageRecentTab
+        Inherits DevExpress.XtraBars.Ribbon.BackstageViewTabItem
+        Public Property RecentDashboardsControl As RecentDashboardsControl
+    End Class
 End Namespace

@@ -1,4 +1,4 @@
-' Stands in for DevExpress XtraRichEdit.UI: the rich edit ribbon's items, pages and groups (plain bar items).
+' Stands in for DevExpress XtraRichEdit.UI: the rich edit ribbon's items, pages and groups (plain bar items) and the bar controller.
 Namespace DevExpress.XtraRichEdit.UI
     Public Class AddSpacingAfterParagraphItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
     Public Class AddSpacingBeforeParagraphItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
@@ -214,4 +214,23 @@ Namespace DevExpress.XtraRichEdit.UI
     Public Class ToggleTextCaseItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
     Public Class UndoItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
     Public Class WatermarkItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
+    Public Class RichEditBarController
+        Inherits System.ComponentModel.Component
+        Implements System.ComponentModel.ISupportInitialize
+        Public Sub New()
+        End Sub
+        Public Sub New(container As System.ComponentModel.IContainer)
+            container?.Add(Me)
+        End Sub
+        Public ReadOnly Property BarItems As New List(Of DevExpress.XtraBars.BarItem)
+        Public Property Control As RichEditControl
+        Public Sub BeginInit() Implements System.ComponentModel.ISupportInitialize.BeginInit
+        End Sub
+        Public Sub EndInit() Implements System.ComponentModel.ISupportInitialize.EndInit
+        End Sub
+    End Class
+
+    Public Class RepositoryItemFontEditRichEdit
+        Inherits DevExpress.XtraEditors.Repository.RepositoryItemFontEdit
+    End Class
 End Namespace

@@ -283,25 +283,3 @@ Namespace DevExpress.XtraRichEdit.Forms.Design
         Public Property Control As RichEditControl
     End Class
 End Namespace
-
-Namespace DevExpress.XtraRichEdit.UI
-    Public Class RichEditBarController
-        Inherits System.ComponentModel.Component
-        Implements System.ComponentModel.ISupportInitialize
-        Public Sub New()
-        End Sub
-        Public Sub New(container As System.ComponentModel.IContainer)
-            container?.Add(Me)
-        End Sub
-        Public ReadOnly Property BarItems As New List(Of DevExpress.XtraBars.BarItem)
-        Public Property Control As RichEditControl
-        Public Sub BeginInit() Implements System.ComponentModel.ISupportInitialize.BeginInit
-        End Sub
-        Public Sub EndInit() Implements System.ComponentModel.ISupportInitialize.EndInit
-        End Sub
-    End Class
-
-    Public Class RepositoryItemFontEditRichEdit
-        Inherits DevExpress.XtraEditors.Repository.RepositoryItemFontEdit
-    End Class
-End Namespace
