@@ -285,7 +285,7 @@ Namespace DevExpress.XtraPivotGrid
         Public ReadOnly Property ActiveFilter As New DevExpress.XtraGrid.Views.Base.ViewFilter()
 
         Public Shadows Event CellDoubleClick As PivotCellEventHandler
-        Public Event CustomColumnWidth As EventHandler
+        Public Event CustomColumnWidth As PivotCustomColumnWidthEventHandler
 
         Public Sub New()
             Fields = New PivotGridFieldCollection(Me)
@@ -524,10 +524,15 @@ Namespace DevExpress.XtraPivotGrid
             Next
             Dim colKeys = l.ColKeys.Select(Function(k) CType(k, Object())).ToList()
             colKeys.Add(Nothing)
+            Dim dataIndex = 0
             For Each ck In colKeys
                 For Each df In l.DataFields
                     Dim head = If(ck Is Nothing, "Grand Total", String.Join(" | ", ck.Select(Function(v, i) l.ColFields(i).GetDisplayText(v))))
-                    Columns.Add("c" & Columns.Count, head & If(l.DataFields.Count > 1, " - " & df.GetCaption(), ""))
+                    Dim col = Columns(Columns.Add("c" & Columns.Count, head & If(l.DataFields.Count > 1, " - " & df.GetCaption(), "")))
+                    Dim args As New PivotCustomColumnWidthEventArgs(Me, l, df, ck, dataIndex, col.Width)
+                    RaiseEvent CustomColumnWidth(Me, args)
+                    If args.ColumnWidth > 0 Then col.Width = args.ColumnWidth
+                    dataIndex += 1
                 Next
             Next
             If Columns.Count = 0 Then Return
@@ -714,6 +719,61 @@ Namespace DevExpress.XtraPivotGrid
             i = Array.IndexOf(GetColumnFields(), field)
             If i >= 0 Then Return If(_colKey Is Nothing, Nothing, _colKey(i))
             Return Nothing
+        End Function
+    End Class
+
+    Public Delegate Sub PivotCustomColumnWidthEventHandler(sender As Object, e As PivotCustomColumnWidthEventArgs)
+
+    ' Asks a handler for the width of one data column; it sees the column's field values and cells.
+    Public Class PivotCustomColumnWidthEventArgs
+        Inherits EventArgs
+        Private ReadOnly _owner As PivotGridControl
+        Private ReadOnly _layout As PivotGridControl.PivotLayout
+        Private ReadOnly _colKey As Object()
+        Public ReadOnly Property DataField As PivotGridField
+        Public ReadOnly Property ColumnIndex As Integer
+        Public Property ColumnWidth As Integer
+
+        Friend Sub New(owner As PivotGridControl, layout As PivotGridControl.PivotLayout, dataField As PivotGridField, colKey As Object(), columnIndex As Integer, width As Integer)
+            _owner = owner
+            _layout = layout
+            _colKey = colKey
+            Me.DataField = dataField
+            Me.ColumnIndex = columnIndex
+            ColumnWidth = width
+        End Sub
+
+        Public ReadOnly Property Field As PivotGridField
+            Get
+                Return If(_colKey Is Nothing OrElse _layout.ColFields.Count = 0, Nothing, _layout.ColFields.Last())
+            End Get
+        End Property
+
+        Public ReadOnly Property Value As Object
+            Get
+                Return If(_colKey Is Nothing OrElse _colKey.Length = 0, Nothing, _colKey.Last())
+            End Get
+        End Property
+
+        Public ReadOnly Property ColumnLineCount As Integer
+            Get
+                Return _layout.RowKeys.Count + 1
+            End Get
+        End Property
+
+        Public Function GetColumnCellValue(lineIndex As Integer) As Object
+            Dim rowKey = If(lineIndex >= 0 AndAlso lineIndex < _layout.RowKeys.Count, _layout.RowKeys(lineIndex), Nothing)
+            Return _owner.Summary(_layout, DataField, rowKey, _colKey)
+        End Function
+
+        Public Function GetHigherLevelFields() As PivotGridField()
+            If _colKey Is Nothing OrElse _layout.ColFields.Count < 2 Then Return New PivotGridField() {}
+            Return _layout.ColFields.Take(_layout.ColFields.Count - 1).ToArray()
+        End Function
+
+        Public Function GetHigherLevelFieldValue(field As PivotGridField) As Object
+            Dim i = _layout.ColFields.IndexOf(field)
+            Return If(_colKey Is Nothing OrElse i < 0, Nothing, _colKey(i))
         End Function
     End Class
 
