@@ -1222,6 +1222,10 @@ Namespace DevExpress.XtraReports.UI
             LoadLayout(stream)
         End Sub
 
+        Public Sub LoadLayoutFromXml(stream As Stream, loadState As Boolean)
+            LoadLayout(stream)
+        End Sub
+
         Public Sub LoadLayoutFromXml(path As String)
             LoadLayout(path)
         End Sub

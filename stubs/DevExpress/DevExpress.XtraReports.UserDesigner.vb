@@ -494,9 +494,46 @@ Namespace DevExpress.XtraReports.UserDesigner
         End Sub
     End Class
 
-    ''' <summary>Keeps the designer's dock panels.</summary>
+    Public Enum DesignDockPanelType
+        FieldList
+        PropertyGrid
+        ReportExplorer
+        ToolBox
+        GroupAndSort
+        ErrorList
+        ReportGallery
+    End Enum
+
+    ''' <summary>Keeps the designer's dock panels; finds one by its kind among the root panels and their children.</summary>
     Public Class XRDesignDockManager
         Inherits DevExpress.XtraBars.Docking.DockManager
+
+        Default Public ReadOnly Property Item(kind As DesignDockPanelType) As DesignDockPanel
+            Get
+                Dim roots As IEnumerable = Nothing
+                Try
+                    roots = TryCast(CObj(Me).RootPanels, IEnumerable)
+                Catch ex As MissingMemberException
+                End Try
+                If roots Is Nothing Then Return Nothing
+                For Each c In roots
+                    Dim found = Find(TryCast(c, Control), kind)
+                    If found IsNot Nothing Then Return found
+                Next
+                Return Nothing
+            End Get
+        End Property
+
+        Private Shared Function Find(c As Control, kind As DesignDockPanelType) As DesignDockPanel
+            If c Is Nothing Then Return Nothing
+            Dim d = TryCast(c, DesignDockPanel)
+            If d IsNot Nothing AndAlso d.Kind = kind Then Return d
+            For Each child As Control In c.Controls
+                Dim f = Find(child, kind)
+                If f IsNot Nothing Then Return f
+            Next
+            Return Nothing
+        End Function
         Public Sub New()
         End Sub
         Public Sub New(container As IContainer)
@@ -512,34 +549,42 @@ Namespace DevExpress.XtraReports.UserDesigner
         Inherits Panel
     End Class
 
-    Public Class DesignDockPanel
+    Public MustInherit Class DesignDockPanel
         Inherits DevExpress.XtraBars.Docking.DockPanel
         Public Property XRDesignPanel As XRDesignPanel
         Public Property DesignControl As Object
+        Public MustOverride ReadOnly Property Kind As DesignDockPanelType
     End Class
 
     Public Class FieldListDockPanel
         Inherits DesignDockPanel
+        Public Overrides ReadOnly Property Kind As DesignDockPanelType = DesignDockPanelType.FieldList
         Public Sub UpdateDataSource(host As IDesignerHost)
         End Sub
     End Class
     Public Class ErrorListDockPanel
         Inherits DesignDockPanel
+        Public Overrides ReadOnly Property Kind As DesignDockPanelType = DesignDockPanelType.ErrorList
     End Class
     Public Class GroupAndSortDockPanel
         Inherits DesignDockPanel
+        Public Overrides ReadOnly Property Kind As DesignDockPanelType = DesignDockPanelType.GroupAndSort
     End Class
     Public Class PropertyGridDockPanel
         Inherits DesignDockPanel
+        Public Overrides ReadOnly Property Kind As DesignDockPanelType = DesignDockPanelType.PropertyGrid
     End Class
     Public Class ReportExplorerDockPanel
         Inherits DesignDockPanel
+        Public Overrides ReadOnly Property Kind As DesignDockPanelType = DesignDockPanelType.ReportExplorer
     End Class
     Public Class ReportGalleryDockPanel
         Inherits DesignDockPanel
+        Public Overrides ReadOnly Property Kind As DesignDockPanelType = DesignDockPanelType.ReportGallery
     End Class
     Public Class ToolBoxDockPanel
         Inherits DesignDockPanel
+        Public Overrides ReadOnly Property Kind As DesignDockPanelType = DesignDockPanelType.ToolBox
     End Class
 
     ''' <summary>Ties the designer to a ribbon and status bar.</summary>
