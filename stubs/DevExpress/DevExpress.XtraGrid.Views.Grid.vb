@@ -105,6 +105,7 @@ Namespace DevExpress.XtraGrid.Views.Grid
                 info.InRow = h.RowIndex >= 0
                 info.InRowCell = h.Type = DataGridViewHitTestType.Cell
                 info.InColumn = h.Type = DataGridViewHitTestType.ColumnHeader
+                info.InColumnPanel = info.InColumn
             End If
             Return info
         End Function
@@ -283,6 +284,7 @@ Namespace DevExpress.XtraGrid.Views.Grid.ViewInfo
         Public Property InRow As Boolean
         Public Property InRowCell As Boolean
         Public Property InColumn As Boolean
+        Public Property InColumnPanel As Boolean
         Public Property InGroupRow As Boolean
     End Class
 

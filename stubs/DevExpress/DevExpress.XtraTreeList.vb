@@ -68,7 +68,10 @@ Namespace DevExpress.XtraTreeList
             CheckBoxes = OptionsView.ShowCheckBoxes
         End Sub
 
-        Public Function AppendNode(nodeData As Object, parentNode As TreeListNode) As TreeListNode
+        ' The parent is a node, or a node id (-1 or Nothing: a root node).
+        Public Function AppendNode(nodeData As Object, parent As Object) As TreeListNode
+            Dim parentNode = TryCast(parent, TreeListNode)
+            If parentNode Is Nothing AndAlso parent IsNot Nothing AndAlso Not TypeOf parent Is TreeListNode AndAlso CInt(parent) >= 0 Then parentNode = FindNodeByID(CInt(parent))
             Dim owner = If(parentNode Is Nothing, _nodes, parentNode.Nodes)
             Dim n As New TreeListNode(NextId(), owner)
             n.SetData(nodeData)
@@ -76,8 +79,8 @@ Namespace DevExpress.XtraTreeList
             Return n
         End Function
 
-        Public Function AppendNode(nodeData As Object, parentNode As TreeListNode, tag As Object) As TreeListNode
-            Dim n = AppendNode(nodeData, parentNode)
+        Public Function AppendNode(nodeData As Object, parent As Object, tag As Object) As TreeListNode
+            Dim n = AppendNode(nodeData, parent)
             n.Tag = tag
             Return n
         End Function
@@ -454,6 +457,7 @@ Namespace DevExpress.XtraTreeList
         StateImage
         SelectImage
         Row
+        RowPreview
     End Enum
 
     Public Class TreeListHitInfo
