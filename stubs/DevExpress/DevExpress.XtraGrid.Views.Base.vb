@@ -72,6 +72,14 @@ Namespace DevExpress.XtraGrid.Views.Base
         Public Overridable Sub RestoreLayoutFromStream(stream As Stream)
         End Sub
 
+        Public Sub SaveLayoutToStream(stream As Stream, options As Object)
+            SaveLayoutToStream(stream)
+        End Sub
+
+        Public Sub RestoreLayoutFromStream(stream As Stream, options As Object)
+            RestoreLayoutFromStream(stream)
+        End Sub
+
         Public Function CalcHitInfo(pt As Point) As ViewInfo.BaseHitInfo
             Return CalcHitInfoCore(pt)
         End Function
@@ -559,10 +567,6 @@ Namespace DevExpress.XtraGrid.Views.Base
             x.Save(stream)
         End Sub
 
-        Public Overloads Sub SaveLayoutToStream(stream As Stream, options As Object)
-            SaveLayoutToStream(stream)
-        End Sub
-
         Public Overrides Sub RestoreLayoutFromStream(stream As Stream)
             Dim x = XElement.Load(stream)
             BeginUpdate()
@@ -587,10 +591,6 @@ Namespace DevExpress.XtraGrid.Views.Base
                 s.Item2.SortOrder = s.Item3
             Next
             EndUpdate()
-        End Sub
-
-        Public Overloads Sub RestoreLayoutFromStream(stream As Stream, options As Object)
-            RestoreLayoutFromStream(stream)
         End Sub
 
         Public Sub SaveLayoutToXml(path As String)
