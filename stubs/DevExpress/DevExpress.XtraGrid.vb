@@ -15,6 +15,7 @@ Namespace DevExpress.XtraGrid
         Private _dataSource As Object
         Private _dataMember As String = ""
         Private _filling As Boolean
+        Private _shown As New List(Of DevExpress.XtraGrid.Columns.GridColumn)()
         Friend ReadOnly Property Table As DataGridView
             Get
                 Return Me
@@ -30,6 +31,8 @@ Namespace DevExpress.XtraGrid
             Me.RowHeadersVisible = False
             Me.SelectionMode = DataGridViewSelectionMode.FullRowSelect
             Me.AutoGenerateColumns = False
+            VirtualMode = True
+            AddHandler Me.CellValueNeeded, AddressOf TableCellValueNeeded
             AddHandler Me.CurrentCellChanged, AddressOf TableCurrentChanged
             AddHandler Me.SelectionChanged, AddressOf TableSelectionChanged
             AddHandler Me.CellMouseClick, AddressOf TableCellClick
@@ -44,6 +47,7 @@ Namespace DevExpress.XtraGrid
                 If value IsNot Nothing Then
                     value.GridControl = Me
                     If Not ViewCollection.Contains(value) Then ViewCollection.Add(value)
+                    If _dataSource IsNot Nothing AndAlso TypeOf value Is ColumnView Then DirectCast(value, ColumnView).OnDataSourceChanged()
                 End If
                 RefreshGrid()
             End Set
@@ -102,24 +106,16 @@ Namespace DevExpress.XtraGrid
             If cv Is Nothing OrElse cv.UpdateLocked Then Return
             _filling = True
             Try
-                Rows.Clear()
+                RowCount = 0
                 Me.Columns.Clear()
-                Dim cols = cv.VisibleColumnsInOrder()
-                For Each c In cols
-                    Dim tc As New DataGridViewTextBoxColumn() With {.HeaderText = c.GetCaption(), .Name = c.FieldName}
+                _shown = cv.VisibleColumnsInOrder()
+                For Each c In _shown
+                    Dim tc As New DataGridViewTextBoxColumn() With {.HeaderText = c.GetCaption(), .Name = c.FieldName, .SortMode = DataGridViewColumnSortMode.NotSortable}
                     If c.Width > 0 Then tc.Width = c.Width
                     Me.Columns.Add(tc)
                 Next
-                If cols.Count > 0 Then
-                    For h = 0 To cv.RowCount - 1
-                        Dim vals(cols.Count - 1) As Object
-                        For i = 0 To cols.Count - 1
-                            vals(i) = cv.GetRowCellDisplayText(h, cols(i))
-                        Next
-                        Me.Rows.Add(vals)
-                    Next
-                End If
-                If cv.FocusedRowHandle >= 0 AndAlso cv.FocusedRowHandle < Me.Rows.Count AndAlso cols.Count > 0 Then
+                If _shown.Count > 0 Then RowCount = cv.RowCount
+                If cv.FocusedRowHandle >= 0 AndAlso cv.FocusedRowHandle < Me.Rows.Count AndAlso _shown.Count > 0 Then
                     Me.CurrentCell = Me.Rows(cv.FocusedRowHandle).Cells(0)
                 End If
                 Me.ClearSelection()
@@ -129,6 +125,13 @@ Namespace DevExpress.XtraGrid
             Finally
                 _filling = False
             End Try
+        End Sub
+
+        ' Cells are read from the view when shown.
+        Private Sub TableCellValueNeeded(sender As Object, e As DataGridViewCellValueEventArgs)
+            Dim cv = TryCast(_mainView, ColumnView)
+            If cv Is Nothing OrElse e.ColumnIndex >= _shown.Count Then Return
+            e.Value = cv.GetRowCellDisplayText(e.RowIndex, _shown(e.ColumnIndex))
         End Sub
 
         Private Sub TableCurrentChanged(sender As Object, e As EventArgs)
