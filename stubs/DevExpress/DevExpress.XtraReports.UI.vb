@@ -1604,7 +1604,14 @@ Namespace DevExpress.XtraReports.UI
             Dim rep = TryCast(c, XtraReport)
             If rep IsNot Nothing Then
                 For Each i In Children(e, "Parameters")
-                    Dim p As New Parameter() : SetProperties(p, i) : rep.Parameters.Add(p)
+                    Dim p As New Parameter() : SetProperties(p, i)
+                    If TypeOf p.Value Is String AndAlso p.Type IsNot Nothing AndAlso p.Type IsNot GetType(String) Then
+                        Try
+                            p.Value = Convert.ChangeType(p.Value, p.Type, Globalization.CultureInfo.InvariantCulture)
+                        Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is InvalidCastException
+                        End Try
+                    End If
+                    rep.Parameters.Add(p)
                 Next
                 For Each i In Children(e, "CalculatedFields")
                     Dim p As New CalculatedField() : SetProperties(p, i) : rep.CalculatedFields.Add(p)
@@ -1632,6 +1639,8 @@ Namespace DevExpress.XtraReports.UI
         Private ReadOnly SetRx As New Regex("this(?:\.(\w+))?\.(\w+)\s*=\s*(""(?:[^""\\]|\\.)*""|-?[\d\.]+[FfDdMm]?|true|false|[\w\.]+|new\s+[\w\.]+\s*\(([^()]*)\))\s*;")
         Private ReadOnly AddRx As New Regex("this(?:\.(\w+))?\.(Controls|Bands|Parameters|SubBands|Rows|Cells|CalculatedFields)\.AddRange\(\s*new\s+[\w\.]+\s*\[\]\s*\{([^}]*)\}\s*\)\s*;")
         Private ReadOnly ClassRx As New Regex("class\s+(\w+)\s*:")
+        Private ReadOnly BindingRx As New Regex("this\.(\w+)\.DataBindings\.(?:Add|AddRange)\(([^;]*)\)\s*;")
+        Private ReadOnly NewBindingRx As New Regex("new\s+[\w\.]*XRBinding\(\s*""([^""]*)""\s*,\s*(?:null|this\.\w+)\s*,\s*""([^""]*)""(?:\s*,\s*""([^""]*)"")?\s*\)")
 
         Public Sub Read(report As XtraReport, code As String)
             Dim objects As New Dictionary(Of String, Object)(StringComparer.Ordinal)
@@ -1686,7 +1695,8 @@ Namespace DevExpress.XtraReports.UI
                 If owner Is Nothing Then Continue For
                 Dim members = m.Groups(3).Value.Split(","c).Select(Function(s) s.Trim()).Where(Function(s) s.StartsWith("this.")).
                     Select(Function(s) s.Substring(5)).Where(Function(s) objects.ContainsKey(s)).Select(Function(s) objects(s))
-                Dim listProp = owner.GetType().GetProperty(m.Groups(2).Value, BindingFlags.Public Or BindingFlags.Instance)
+                Dim listName = If(m.Groups(2).Value = "Rows" OrElse m.Groups(2).Value = "Cells", "Controls", m.Groups(2).Value)
+                Dim listProp = owner.GetType().GetProperty(listName, BindingFlags.Public Or BindingFlags.Instance)
                 Dim list = TryCast(listProp?.GetValue(owner), IList)
                 If list Is Nothing Then Continue For
                 For Each o In members
@@ -1694,6 +1704,14 @@ Namespace DevExpress.XtraReports.UI
                         list.Add(o)
                     Catch ex As ArgumentException
                     End Try
+                Next
+            Next
+
+            For Each m As Match In BindingRx.Matches(code)
+                Dim c = TryCast(If(objects.ContainsKey(m.Groups(1).Value), objects(m.Groups(1).Value), Nothing), XRControl)
+                If c Is Nothing Then Continue For
+                For Each b As Match In NewBindingRx.Matches(m.Groups(2).Value)
+                    c.DataBindings.Add(New XRBinding(b.Groups(1).Value, Nothing, b.Groups(2).Value, b.Groups(3).Value))
                 Next
             Next
         End Sub
