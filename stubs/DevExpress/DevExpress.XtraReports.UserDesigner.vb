@@ -294,8 +294,18 @@ Namespace DevExpress.XtraReports.UserDesigner
         Public Event ComponentChanged As ComponentChangedEventHandler
         Public Event ReportStateChanged As EventHandler
 
+        Private designContainer As Container
+
+        ''' <summary>Opens a report: the report and its controls are sited in the panel's container, as on a design surface.</summary>
         Public Sub OpenReport(report As XtraReport)
+            If Me.Report IsNot Nothing Then CloseReport()
             Me.Report = report
+            designContainer = New Container()
+            Dim names As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+            For Each c In New XRControl() {report}.Concat(report.AllControls(Of XRControl)())
+                If c.Site IsNot Nothing Then Continue For
+                If Not String.IsNullOrEmpty(c.Name) AndAlso names.Add(c.Name) Then designContainer.Add(c, c.Name) Else designContainer.Add(c)
+            Next
             ReportState = ReportState.Opened
             ShowStructure()
         End Sub
@@ -306,6 +316,12 @@ Namespace DevExpress.XtraReports.UserDesigner
         End Sub
 
         Public Sub CloseReport()
+            If designContainer IsNot Nothing Then
+                For Each c As IComponent In designContainer.Components.Cast(Of IComponent)().ToList()
+                    designContainer.Remove(c)
+                Next
+                designContainer = Nothing
+            End If
             Report = Nothing
             ReportState = ReportState.None
             tree.Nodes.Clear()
@@ -440,7 +456,7 @@ Namespace DevExpress.XtraReports.UserDesigner
         Public Property Form As Form
         Public Property ContainerControl As Control
         Public Property ActiveDesignPanel As XRDesignPanel
-        Public Property XtraTabbedMdiManager As DevExpress.XtraBars.Docking2010.DocumentManager
+        Public Property XtraTabbedMdiManager As New DevExpress.XtraBars.Docking2010.DocumentManager()
         Public Property DesignDockManager As XRDesignDockManager
         Public ReadOnly Property DesignPanelListeners As New List(Of XRDesignPanelListener)
 
