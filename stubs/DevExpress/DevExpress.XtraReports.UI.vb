@@ -1406,7 +1406,13 @@ Namespace DevExpress.XtraReports.UI
         Private Function FromText(text As String, t As Type) As Object
             If t.IsEnum Then Return [Enum].Parse(t, text.Split("."c).Last(), True)
             If t Is GetType(Color) Then Return If(text = "", Color.Empty, ColorTranslator.FromHtml(text))
-            If t Is GetType(Type) Then Return Type.GetType(text, False)
+            If t Is GetType(Type) Then Return If(Type.GetType(text, False), GetType(String))
+            If t Is GetType(SizeF) OrElse t Is GetType(PointF) OrElse t Is GetType(System.Drawing.Printing.Margins) Then
+                Dim n = text.Split(","c).Select(Function(x) Single.Parse(x.Trim(), Globalization.CultureInfo.InvariantCulture)).ToArray()
+                If t Is GetType(SizeF) Then Return New SizeF(n(0), n(1))
+                If t Is GetType(PointF) Then Return New PointF(n(0), n(1))
+                Return New System.Drawing.Printing.Margins(CInt(n(0)), CInt(n(1)), CInt(n(2)), CInt(n(3)))
+            End If
             Return Convert.ChangeType(text, t, Globalization.CultureInfo.InvariantCulture)
         End Function
 
@@ -1519,7 +1525,11 @@ Namespace DevExpress.XtraReports.UI
 
         Friend Sub SetProperties(o As Object, e As XElement)
             For Each a In e.Attributes()
-                Dim p = o.GetType().GetProperty(a.Name.LocalName, BindingFlags.Public Or BindingFlags.Instance)
+                ' Saved names of the same values: LocationFloat is LocationF, ValueInfo a parameter's Value.
+                Dim name = a.Name.LocalName
+                If name = "LocationFloat" Then name = "LocationF"
+                If name = "ValueInfo" Then name = "Value"
+                Dim p = o.GetType().GetProperty(name, BindingFlags.Public Or BindingFlags.Instance)
                 If p Is Nothing OrElse Not p.CanWrite OrElse p.GetIndexParameters().Length > 0 Then Continue For
                 Try
                     If p.PropertyType Is GetType(Object) Then
@@ -1557,7 +1567,7 @@ Namespace DevExpress.XtraReports.UI
                 Apply(b, i)
                 If rb IsNot Nothing Then rb.Bands.Add(b) Else c.Controls.Add(b)
             Next
-            For Each i In Children(e, "Controls")
+            For Each i In Children(e, "Controls").Concat(Children(e, "Rows")).Concat(Children(e, "Cells"))
                 Dim x = CType(Create(CStr(If(i.Attribute("ControlType"), New XAttribute("x", "XRLabel"))), GetType(XRLabel)), XRControl)
                 Apply(x, i)
                 c.Controls.Add(x)
