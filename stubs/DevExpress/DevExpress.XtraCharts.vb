@@ -116,10 +116,6 @@ Namespace DevExpress.XtraCharts
         LessThanOrEqual
     End Enum
 
-    Public Enum ConjunctionTypes
-        [And]
-        [Or]
-    End Enum
 
     Public Class SeriesPoint
         Public Sub New()
@@ -174,7 +170,6 @@ Namespace DevExpress.XtraCharts
 
     Public Class DataFilterCollection
         Inherits List(Of DataFilter)
-        Public Property ConjunctionMode As ConjunctionTypes
     End Class
 
     Public Class SummaryOptionsBase
@@ -237,7 +232,6 @@ Namespace DevExpress.XtraCharts
     Public Class MovingAverage
         Inherits Indicator
         Public Property PointsCount As Integer = 10
-        Public Property ValueLevel As Integer
     End Class
 
     Public Class SimpleMovingAverage
@@ -310,7 +304,6 @@ Namespace DevExpress.XtraCharts
                 Return ScaleType.Qualitative
             End Get
         End Property
-        Public Property ValueScaleType As ScaleType = ScaleType.Numerical
         Public ReadOnly Property DateTimeSummaryOptions As New DateTimeSummaryOptions()
         Public ReadOnly Property NumericSummaryOptions As New NumericSummaryOptions()
         Public ReadOnly Property QualitativeSummaryOptions As New QualitativeSummaryOptions()
@@ -423,9 +416,6 @@ Namespace DevExpress.XtraCharts
         Public Property MinValue As Object
         Public Property MaxValue As Object
         Public Property Auto As Boolean = True
-        Public Sub SetMinMaxValues(min As Object, max As Object)
-            MinValue = min : MaxValue = max : Auto = False
-        End Sub
     End Class
 
     Public Class Axis
@@ -447,7 +437,6 @@ Namespace DevExpress.XtraCharts
         Inherits Diagram
         Public ReadOnly Property AxisX As New Axis()
         Public ReadOnly Property AxisY As New Axis()
-        Public Property Rotated As Boolean
     End Class
 
     Public Class Legend
@@ -460,8 +449,6 @@ Namespace DevExpress.XtraCharts
     End Class
 
     Public Class PivotGridDataSourceOptions
-        Public Property AutoBindingSettingsEnabled As Boolean = True
-        Public Property AutoLayoutSettingsEnabled As Boolean = True
         Public Property SelectionOnly As Boolean = True
         Public Property RetrieveDataByColumns As Boolean = True
     End Class
@@ -486,10 +473,7 @@ Namespace DevExpress.XtraCharts
         Public ReadOnly Property PivotGridDataSourceOptions As New PivotGridDataSourceOptions()
         Public ReadOnly Property OptionsPrint As New ChartOptionsPrint()
         Public Property SeriesDataMember As String = ""
-        Public Property SeriesTemplate As New Series()
         Public Property PaletteName As String = ""
-        Public Property AppearanceNameSerializable As String = ""
-        Public Property RuntimeHitTesting As Boolean
         Public Event CustomDrawSeriesPoint As CustomDrawSeriesPointEventHandler
 
         Private _data As Object
@@ -544,11 +528,6 @@ Namespace DevExpress.XtraCharts
             stream.Write(b, 0, b.Length)
         End Sub
 
-        Public Sub SaveToFile(path As String)
-            Using f = File.Create(path)
-                SaveToStream(f)
-            End Using
-        End Sub
 
         Public Sub LoadFromStream(stream As Stream)
             Dim x = XElement.Load(stream)
@@ -562,17 +541,8 @@ Namespace DevExpress.XtraCharts
             Invalidate()
         End Sub
 
-        Public Sub LoadFromFile(path As String)
-            Using f = File.OpenRead(path)
-                LoadFromStream(f)
-            End Using
-        End Sub
 
         Public Sub ShowRibbonPrintPreview()
-            ShowPrintPreview()
-        End Sub
-
-        Public Sub ShowPrintPreview()
             Dim link As New DevExpress.XtraPrinting.PrintableComponentLink() With {.Component = PointsTable()}
             link.ShowRibbonPreviewDialog()
         End Sub

@@ -32,7 +32,7 @@ Namespace DevExpress.XtraPdfViewer
             End Get
         End Property
 
-        Public Property DocumentFilePath As String = ""
+        Private documentFilePath As String = ""
 
         Public Sub LoadDocument(path As String)
             DocumentFilePath = path
@@ -54,10 +54,6 @@ Namespace DevExpress.XtraPdfViewer
             selected = ""
         End Sub
 
-        Public Sub CloseDocument()
-            pages.Clear()
-            selected = ""
-        End Sub
 
         Public Sub SelectAllText()
             selected = String.Join(vbLf, pages)

@@ -45,8 +45,6 @@ Namespace DevExpress.XtraPrinting.Preview
             End Set
         End Property
 
-        Public Sub InitiateDocumentCreation()
-        End Sub
     End Class
 
     Public Class DocumentViewerRibbonController

@@ -179,21 +179,13 @@ Namespace DevExpress.XtraReports.UI
                 Return Me.FirstOrDefault(Function(b) b.BandKind = kind)
             End Get
         End Property
-        Public Function GetBandByType(t As Type) As Band
-            Return Me.FirstOrDefault(Function(b) t.IsInstanceOfType(b))
-        End Function
     End Class
 
     Public Class StylePriority
         Public Property UseFont As Boolean = True
         Public Property UseForeColor As Boolean = True
         Public Property UseBackColor As Boolean = True
-        Public Property UseBorders As Boolean = True
         Public Property UseBorderColor As Boolean = True
-        Public Property UseBorderWidth As Boolean = True
-        Public Property UsePadding As Boolean = True
-        Public Property UseTextAlignment As Boolean = True
-        Public Property UseTextFormatString As Boolean = True
     End Class
 
     ''' <summary>A report element: position, text, style and child controls.</summary>
@@ -233,8 +225,6 @@ Namespace DevExpress.XtraReports.UI
         Public Property EvenStyleName As String = ""
         Public Property OddStyleName As String = ""
         Public Property WordWrap As Boolean = True
-        Public Property AnchorVertical As Integer
-        Public Property AnchorHorizontal As Integer
         Public ReadOnly Property StylePriority As New StylePriority()
         Public ReadOnly Property DataBindings As New XRBindingCollection()
         Public ReadOnly Property ExpressionBindings As New ExpressionBindingCollection()
@@ -325,7 +315,7 @@ Namespace DevExpress.XtraReports.UI
             End Get
         End Property
 
-        Public Property RootReport As XtraReport
+        Friend ReadOnly Property RootReport As XtraReport
             Get
                 Dim p As XRControl = Me
                 While p.Parent IsNot Nothing
@@ -333,8 +323,6 @@ Namespace DevExpress.XtraReports.UI
                 End While
                 Return TryCast(p, XtraReport)
             End Get
-            Set(value As XtraReport)
-            End Set
         End Property
 
         Public Function GetEffectiveStyle() As XRControlStyle
@@ -393,15 +381,6 @@ Namespace DevExpress.XtraReports.UI
     Public Class XRControlScripts
         Public Property OnBeforePrint As String = ""
         Public Property OnAfterPrint As String = ""
-        Public Property OnPrintOnPage As String = ""
-        Public Property OnDataSourceDemanded As String = ""
-        Public Property OnParametersRequestBeforeShow As String = ""
-        Public Property OnParametersRequestSubmit As String = ""
-        Public Property OnSummaryGetResult As String = ""
-        Public Property OnSummaryReset As String = ""
-        Public Property OnSummaryRowChanged As String = ""
-        Public Property OnCustomDrawSeriesPoint As String = ""
-        Public Property OnCustomDrawSeries As String = ""
     End Class
 
     Public Class XRControlStyle
@@ -613,14 +592,8 @@ Namespace DevExpress.XtraReports.UI
             End Get
         End Property
         Public ReadOnly Property SortFields As New GroupFieldCollection()
-        Public Property MultiColumn As New MultiColumn()
     End Class
 
-    Public Class MultiColumn
-        Public Property ColumnCount As Integer = 1
-        Public Property ColumnWidth As Single
-        Public Property ColumnSpacing As Single
-    End Class
 
     Public Class GroupHeaderBand
         Inherits Band
@@ -715,9 +688,7 @@ Namespace DevExpress.XtraReports.UI
         End Property
         Public Property DataSource As Object
         Public Property DataMember As String = ""
-        Public Property DataAdapter As Object
         Public Property FilterString As String = ""
-        Public Property ReportPrintOptions As New Object()
 
         Friend Overrides Iterator Function AllChildren() As IEnumerable(Of XRControl)
             For Each b In Bands.ToList()
@@ -853,7 +824,6 @@ Namespace DevExpress.XtraReports.UI
     ''' <summary>A line or box drawn from one band to another.</summary>
     Public Class XRCrossBandControl
         Inherits XRControl
-        Public Property StartBand As Band
         Public Property EndBand As Band
         Public Property StartPointF As PointF
         Public Property EndPointF As PointF
@@ -870,8 +840,6 @@ Namespace DevExpress.XtraReports.UI
 
     Public Class XRBarCode
         Inherits XRControl
-        Public Property ShowText As Boolean = True
-        Public Property AutoModule As Boolean
     End Class
 
     Public Class XRShape
@@ -951,16 +919,11 @@ Namespace DevExpress.XtraReports.UI
                 Return New TypedControls(Of XRTableRow)(Controls)
             End Get
         End Property
-        Public Sub BeginInitTable()
-        End Sub
-        Public Sub EndInitTable()
-        End Sub
     End Class
 
     Public Class XRSubreport
         Inherits SubreportBase
         Public Property ReportSourceUrl As String = ""
-        Public Property GenerateOwnPages As Boolean
         Friend Overrides Sub RenderPass()
             MyBase.RenderPass()
             If ReportSource IsNot Nothing Then ReportSource.RenderPass()
@@ -971,9 +934,6 @@ Namespace DevExpress.XtraReports.UI
         Inherits XRControl
         Public Property DataSource As Object
         Public Property DataMember As String = ""
-        Public ReadOnly Property RowFields As New List(Of Object)
-        Public ReadOnly Property ColumnFields As New List(Of Object)
-        Public ReadOnly Property DataFields As New List(Of Object)
     End Class
 
 
@@ -1015,7 +975,6 @@ Namespace DevExpress.XtraReports.UI
         Public ReadOnly Property Parameters As New List(Of XRControlParameter)
         Public ReadOnly Property Legend As New DevExpress.XtraCharts.Legend()
         Public ReadOnly Property Titles As New List(Of DevExpress.XtraCharts.ChartTitle)
-        Public Property SeriesTemplate As New DevExpress.XtraCharts.Series()
         Public Event CustomDrawSeriesPoint As DevExpress.XtraCharts.CustomDrawSeriesPointEventHandler
 
         Private Sub BeginInitI() Implements ISupportInitialize.BeginInit
@@ -1103,13 +1062,11 @@ Namespace DevExpress.XtraReports.UI
         Public Property DisplayName As String = ""
         Public Property ScriptsSource As String = ""
         Public Property ScriptLanguage As ScriptLanguage = ScriptLanguage.CSharp
-        Public Property ScriptReferencesString As String = ""
         Public Property RequestParameters As Boolean = True
         Public Property DrawGrid As Boolean = True
         Public Property SnapToGrid As Boolean = True
         Public Property Version As String = ""
         Public Property Bookmark As String = ""
-        Public Property ShowPrintMarginsWarning As Boolean = True
 
         Public Event DataSourceRowChanged As DataSourceRowEventHandler
         Public Shadows Event Disposed As EventHandler
@@ -1178,9 +1135,6 @@ Namespace DevExpress.XtraReports.UI
             Return r
         End Function
 
-        Public Shared Function FromXmlFile(path As String) As XtraReport
-            Return FromFile(path)
-        End Function
 
         Public Shared Function FromStream(stream As Stream) As XtraReport
             Dim r As New XtraReport()

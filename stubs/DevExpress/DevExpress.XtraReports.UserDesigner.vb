@@ -250,11 +250,9 @@ Namespace DevExpress.XtraReports.UserDesigner
 
     Public Class MenuCommandDescription
         Public Sub New(command As CommandID, invokeHandler As EventHandler(Of DevExpress.XtraReports.Design.Commands.CommandExecuteEventArgs), statusHandler As EventHandler)
-            Me.Command = command : Me.InvokeHandler = invokeHandler : Me.StatusHandler = statusHandler
+            Me.Command = command
         End Sub
         Public ReadOnly Property Command As CommandID
-        Public ReadOnly Property InvokeHandler As EventHandler(Of DevExpress.XtraReports.Design.Commands.CommandExecuteEventArgs)
-        Public ReadOnly Property StatusHandler As EventHandler
     End Class
 
     Public Interface IMenuCreationService
@@ -292,7 +290,6 @@ Namespace DevExpress.XtraReports.UserDesigner
         Public Event ComponentAdded As ComponentEventHandler
         Public Event ComponentRemoved As ComponentEventHandler
         Public Event ComponentChanged As ComponentChangedEventHandler
-        Public Event ReportStateChanged As EventHandler
 
         Private designContainer As Container
 
@@ -334,7 +331,7 @@ Namespace DevExpress.XtraReports.UserDesigner
         End Sub
 
         ''' <summary>Fills the tree: report, bands, controls.</summary>
-        Public Sub ShowStructure()
+        Private Sub ShowStructure()
             tree.Nodes.Clear()
             If Report Is Nothing Then Return
             Dim root = tree.Nodes.Add(If(Report.DisplayName <> "", Report.DisplayName, If(Report.Name, "Report")))
@@ -363,11 +360,6 @@ Namespace DevExpress.XtraReports.UserDesigner
             Return If(c Is Nothing, New Object() {}, New Object() {c})
         End Function
 
-        Public Sub SelectComponent(c As XRControl)
-            For Each n In AllNodes(tree.Nodes)
-                If n.Tag Is c Then tree.SelectedNode = n
-            Next
-        End Sub
 
         Private Iterator Function AllNodes(nodes As TreeNodeCollection) As IEnumerable(Of TreeNode)
             For Each n As TreeNode In nodes
@@ -388,14 +380,7 @@ Namespace DevExpress.XtraReports.UserDesigner
             Next
         End Sub
 
-        Public Function GetCommandVisibility(command As ReportCommand) As CommandVisibility
-            Dim v As CommandVisibility
-            Return If(visibility.TryGetValue(command, v), v, CommandVisibility.All)
-        End Function
 
-        Public Function IsCommandEnabled(command As ReportCommand) As Boolean
-            Return GetCommandVisibility(command) <> CommandVisibility.None
-        End Function
 
         ''' <summary>Offers a command to the added handlers, last added first.</summary>
         Public Sub ExecCommand(command As ReportCommand)
@@ -457,17 +442,11 @@ Namespace DevExpress.XtraReports.UserDesigner
         Public Property ContainerControl As Control
         Public Property ActiveDesignPanel As XRDesignPanel
         Public Property XtraTabbedMdiManager As New DevExpress.XtraBars.Docking2010.DocumentManager()
-        Public Property DesignDockManager As XRDesignDockManager
         Public ReadOnly Property DesignPanelListeners As New List(Of XRDesignPanelListener)
 
         Public Event DesignPanelLoaded As DesignerLoadedEventHandler
         Public Event AnyDocumentActivated As EventHandler(Of DevExpress.XtraBars.Docking2010.Views.DocumentEventArgs)
 
-        Public ReadOnly Property DesignPanels As IList(Of XRDesignPanel)
-            Get
-                Return panels
-            End Get
-        End Property
 
         Public Function OpenReport(report As XtraReport) As XRDesignPanel
             Dim p As New XRDesignPanel() With {.Dock = DockStyle.Fill}
@@ -486,9 +465,6 @@ Namespace DevExpress.XtraReports.UserDesigner
             Return p
         End Function
 
-        Public Function CreateNewReport() As XRDesignPanel
-            Return OpenReport(New XtraReport())
-        End Function
 
         Public Sub AddService(serviceType As Type, service As Object)
             services.Add(New KeyValuePair(Of Type, Object)(serviceType, service))
@@ -621,7 +597,6 @@ Namespace DevExpress.XtraReports.UserDesigner
     Public Class CommandBarItem
         Inherits DevExpress.XtraBars.BarButtonItem
         Public Property Command As ReportCommand
-        Public Property CommandArgs As Object()
     End Class
 
     Public Class CommandBarCheckItem
