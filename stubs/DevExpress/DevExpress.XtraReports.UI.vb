@@ -179,21 +179,13 @@ Namespace DevExpress.XtraReports.UI
                 Return Me.FirstOrDefault(Function(b) b.BandKind = kind)
             End Get
         End Property
-        Public Function GetBandByType(t As Type) As Band
-            Return Me.FirstOrDefault(Function(b) t.IsInstanceOfType(b))
-        End Function
     End Class
 
     Public Class StylePriority
         Public Property UseFont As Boolean = True
         Public Property UseForeColor As Boolean = True
         Public Property UseBackColor As Boolean = True
-        Public Property UseBorders As Boolean = True
         Public Property UseBorderColor As Boolean = True
-        Public Property UseBorderWidth As Boolean = True
-        Public Property UsePadding As Boolean = True
-        Public Property UseTextAlignment As Boolean = True
-        Public Property UseTextFormatString As Boolean = True
     End Class
 
     ''' <summary>A report element: position, text, style and child controls.</summary>
@@ -233,8 +225,6 @@ Namespace DevExpress.XtraReports.UI
         Public Property EvenStyleName As String = ""
         Public Property OddStyleName As String = ""
         Public Property WordWrap As Boolean = True
-        Public Property AnchorVertical As Integer
-        Public Property AnchorHorizontal As Integer
         Public ReadOnly Property StylePriority As New StylePriority()
         Public ReadOnly Property DataBindings As New XRBindingCollection()
         Public ReadOnly Property ExpressionBindings As New ExpressionBindingCollection()
@@ -325,7 +315,7 @@ Namespace DevExpress.XtraReports.UI
             End Get
         End Property
 
-        Public Property RootReport As XtraReport
+        Friend ReadOnly Property RootReport As XtraReport
             Get
                 Dim p As XRControl = Me
                 While p.Parent IsNot Nothing
@@ -333,8 +323,6 @@ Namespace DevExpress.XtraReports.UI
                 End While
                 Return TryCast(p, XtraReport)
             End Get
-            Set(value As XtraReport)
-            End Set
         End Property
 
         Public Function GetEffectiveStyle() As XRControlStyle
@@ -393,15 +381,6 @@ Namespace DevExpress.XtraReports.UI
     Public Class XRControlScripts
         Public Property OnBeforePrint As String = ""
         Public Property OnAfterPrint As String = ""
-        Public Property OnPrintOnPage As String = ""
-        Public Property OnDataSourceDemanded As String = ""
-        Public Property OnParametersRequestBeforeShow As String = ""
-        Public Property OnParametersRequestSubmit As String = ""
-        Public Property OnSummaryGetResult As String = ""
-        Public Property OnSummaryReset As String = ""
-        Public Property OnSummaryRowChanged As String = ""
-        Public Property OnCustomDrawSeriesPoint As String = ""
-        Public Property OnCustomDrawSeries As String = ""
     End Class
 
     Public Class XRControlStyle
@@ -613,14 +592,8 @@ Namespace DevExpress.XtraReports.UI
             End Get
         End Property
         Public ReadOnly Property SortFields As New GroupFieldCollection()
-        Public Property MultiColumn As New MultiColumn()
     End Class
 
-    Public Class MultiColumn
-        Public Property ColumnCount As Integer = 1
-        Public Property ColumnWidth As Single
-        Public Property ColumnSpacing As Single
-    End Class
 
     Public Class GroupHeaderBand
         Inherits Band
@@ -715,9 +688,7 @@ Namespace DevExpress.XtraReports.UI
         End Property
         Public Property DataSource As Object
         Public Property DataMember As String = ""
-        Public Property DataAdapter As Object
         Public Property FilterString As String = ""
-        Public Property ReportPrintOptions As New Object()
 
         Friend Overrides Iterator Function AllChildren() As IEnumerable(Of XRControl)
             For Each b In Bands.ToList()
@@ -853,7 +824,6 @@ Namespace DevExpress.XtraReports.UI
     ''' <summary>A line or box drawn from one band to another.</summary>
     Public Class XRCrossBandControl
         Inherits XRControl
-        Public Property StartBand As Band
         Public Property EndBand As Band
         Public Property StartPointF As PointF
         Public Property EndPointF As PointF
@@ -870,8 +840,6 @@ Namespace DevExpress.XtraReports.UI
 
     Public Class XRBarCode
         Inherits XRControl
-        Public Property ShowText As Boolean = True
-        Public Property AutoModule As Boolean
     End Class
 
     Public Class XRShape
@@ -951,16 +919,11 @@ Namespace DevExpress.XtraReports.UI
                 Return New TypedControls(Of XRTableRow)(Controls)
             End Get
         End Property
-        Public Sub BeginInitTable()
-        End Sub
-        Public Sub EndInitTable()
-        End Sub
     End Class
 
     Public Class XRSubreport
         Inherits SubreportBase
         Public Property ReportSourceUrl As String = ""
-        Public Property GenerateOwnPages As Boolean
         Friend Overrides Sub RenderPass()
             MyBase.RenderPass()
             If ReportSource IsNot Nothing Then ReportSource.RenderPass()
@@ -971,9 +934,6 @@ Namespace DevExpress.XtraReports.UI
         Inherits XRControl
         Public Property DataSource As Object
         Public Property DataMember As String = ""
-        Public ReadOnly Property RowFields As New List(Of Object)
-        Public ReadOnly Property ColumnFields As New List(Of Object)
-        Public ReadOnly Property DataFields As New List(Of Object)
     End Class
 
 
@@ -1015,7 +975,6 @@ Namespace DevExpress.XtraReports.UI
         Public ReadOnly Property Parameters As New List(Of XRControlParameter)
         Public ReadOnly Property Legend As New DevExpress.XtraCharts.Legend()
         Public ReadOnly Property Titles As New List(Of DevExpress.XtraCharts.ChartTitle)
-        Public Property SeriesTemplate As New DevExpress.XtraCharts.Series()
         Public Event CustomDrawSeriesPoint As DevExpress.XtraCharts.CustomDrawSeriesPointEventHandler
 
         Private Sub BeginInitI() Implements ISupportInitialize.BeginInit
@@ -1103,13 +1062,11 @@ Namespace DevExpress.XtraReports.UI
         Public Property DisplayName As String = ""
         Public Property ScriptsSource As String = ""
         Public Property ScriptLanguage As ScriptLanguage = ScriptLanguage.CSharp
-        Public Property ScriptReferencesString As String = ""
         Public Property RequestParameters As Boolean = True
         Public Property DrawGrid As Boolean = True
         Public Property SnapToGrid As Boolean = True
         Public Property Version As String = ""
         Public Property Bookmark As String = ""
-        Public Property ShowPrintMarginsWarning As Boolean = True
 
         Public Event DataSourceRowChanged As DataSourceRowEventHandler
         Public Shadows Event Disposed As EventHandler
@@ -1178,9 +1135,6 @@ Namespace DevExpress.XtraReports.UI
             Return r
         End Function
 
-        Public Shared Function FromXmlFile(path As String) As XtraReport
-            Return FromFile(path)
-        End Function
 
         Public Shared Function FromStream(stream As Stream) As XtraReport
             Dim r As New XtraReport()
@@ -1406,7 +1360,13 @@ Namespace DevExpress.XtraReports.UI
         Private Function FromText(text As String, t As Type) As Object
             If t.IsEnum Then Return [Enum].Parse(t, text.Split("."c).Last(), True)
             If t Is GetType(Color) Then Return If(text = "", Color.Empty, ColorTranslator.FromHtml(text))
-            If t Is GetType(Type) Then Return Type.GetType(text, False)
+            If t Is GetType(Type) Then Return If(Type.GetType(text, False), GetType(String))
+            If t Is GetType(SizeF) OrElse t Is GetType(PointF) OrElse t Is GetType(System.Drawing.Printing.Margins) Then
+                Dim n = text.Split(","c).Select(Function(x) Single.Parse(x.Trim(), Globalization.CultureInfo.InvariantCulture)).ToArray()
+                If t Is GetType(SizeF) Then Return New SizeF(n(0), n(1))
+                If t Is GetType(PointF) Then Return New PointF(n(0), n(1))
+                Return New System.Drawing.Printing.Margins(CInt(n(0)), CInt(n(1)), CInt(n(2)), CInt(n(3)))
+            End If
             Return Convert.ChangeType(text, t, Globalization.CultureInfo.InvariantCulture)
         End Function
 
@@ -1519,7 +1479,11 @@ Namespace DevExpress.XtraReports.UI
 
         Friend Sub SetProperties(o As Object, e As XElement)
             For Each a In e.Attributes()
-                Dim p = o.GetType().GetProperty(a.Name.LocalName, BindingFlags.Public Or BindingFlags.Instance)
+                ' Saved names of the same values: LocationFloat is LocationF, ValueInfo a parameter's Value.
+                Dim name = a.Name.LocalName
+                If name = "LocationFloat" Then name = "LocationF"
+                If name = "ValueInfo" Then name = "Value"
+                Dim p = o.GetType().GetProperty(name, BindingFlags.Public Or BindingFlags.Instance)
                 If p Is Nothing OrElse Not p.CanWrite OrElse p.GetIndexParameters().Length > 0 Then Continue For
                 Try
                     If p.PropertyType Is GetType(Object) Then
@@ -1557,7 +1521,7 @@ Namespace DevExpress.XtraReports.UI
                 Apply(b, i)
                 If rb IsNot Nothing Then rb.Bands.Add(b) Else c.Controls.Add(b)
             Next
-            For Each i In Children(e, "Controls")
+            For Each i In Children(e, "Controls").Concat(Children(e, "Rows")).Concat(Children(e, "Cells"))
                 Dim x = CType(Create(CStr(If(i.Attribute("ControlType"), New XAttribute("x", "XRLabel"))), GetType(XRLabel)), XRControl)
                 Apply(x, i)
                 c.Controls.Add(x)
@@ -1604,7 +1568,14 @@ Namespace DevExpress.XtraReports.UI
             Dim rep = TryCast(c, XtraReport)
             If rep IsNot Nothing Then
                 For Each i In Children(e, "Parameters")
-                    Dim p As New Parameter() : SetProperties(p, i) : rep.Parameters.Add(p)
+                    Dim p As New Parameter() : SetProperties(p, i)
+                    If TypeOf p.Value Is String AndAlso p.Type IsNot Nothing AndAlso p.Type IsNot GetType(String) Then
+                        Try
+                            p.Value = Convert.ChangeType(p.Value, p.Type, Globalization.CultureInfo.InvariantCulture)
+                        Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is InvalidCastException
+                        End Try
+                    End If
+                    rep.Parameters.Add(p)
                 Next
                 For Each i In Children(e, "CalculatedFields")
                     Dim p As New CalculatedField() : SetProperties(p, i) : rep.CalculatedFields.Add(p)
@@ -1632,6 +1603,8 @@ Namespace DevExpress.XtraReports.UI
         Private ReadOnly SetRx As New Regex("this(?:\.(\w+))?\.(\w+)\s*=\s*(""(?:[^""\\]|\\.)*""|-?[\d\.]+[FfDdMm]?|true|false|[\w\.]+|new\s+[\w\.]+\s*\(([^()]*)\))\s*;")
         Private ReadOnly AddRx As New Regex("this(?:\.(\w+))?\.(Controls|Bands|Parameters|SubBands|Rows|Cells|CalculatedFields)\.AddRange\(\s*new\s+[\w\.]+\s*\[\]\s*\{([^}]*)\}\s*\)\s*;")
         Private ReadOnly ClassRx As New Regex("class\s+(\w+)\s*:")
+        Private ReadOnly BindingRx As New Regex("this\.(\w+)\.DataBindings\.(?:Add|AddRange)\(([^;]*)\)\s*;")
+        Private ReadOnly NewBindingRx As New Regex("new\s+[\w\.]*XRBinding\(\s*""([^""]*)""\s*,\s*(?:null|this\.\w+)\s*,\s*""([^""]*)""(?:\s*,\s*""([^""]*)"")?\s*\)")
 
         Public Sub Read(report As XtraReport, code As String)
             Dim objects As New Dictionary(Of String, Object)(StringComparer.Ordinal)
@@ -1686,7 +1659,8 @@ Namespace DevExpress.XtraReports.UI
                 If owner Is Nothing Then Continue For
                 Dim members = m.Groups(3).Value.Split(","c).Select(Function(s) s.Trim()).Where(Function(s) s.StartsWith("this.")).
                     Select(Function(s) s.Substring(5)).Where(Function(s) objects.ContainsKey(s)).Select(Function(s) objects(s))
-                Dim listProp = owner.GetType().GetProperty(m.Groups(2).Value, BindingFlags.Public Or BindingFlags.Instance)
+                Dim listName = If(m.Groups(2).Value = "Rows" OrElse m.Groups(2).Value = "Cells", "Controls", m.Groups(2).Value)
+                Dim listProp = owner.GetType().GetProperty(listName, BindingFlags.Public Or BindingFlags.Instance)
                 Dim list = TryCast(listProp?.GetValue(owner), IList)
                 If list Is Nothing Then Continue For
                 For Each o In members
@@ -1694,6 +1668,14 @@ Namespace DevExpress.XtraReports.UI
                         list.Add(o)
                     Catch ex As ArgumentException
                     End Try
+                Next
+            Next
+
+            For Each m As Match In BindingRx.Matches(code)
+                Dim c = TryCast(If(objects.ContainsKey(m.Groups(1).Value), objects(m.Groups(1).Value), Nothing), XRControl)
+                If c Is Nothing Then Continue For
+                For Each b As Match In NewBindingRx.Matches(m.Groups(2).Value)
+                    c.DataBindings.Add(New XRBinding(b.Groups(1).Value, Nothing, b.Groups(2).Value, b.Groups(3).Value))
                 Next
             Next
         End Sub

@@ -250,11 +250,9 @@ Namespace DevExpress.XtraReports.UserDesigner
 
     Public Class MenuCommandDescription
         Public Sub New(command As CommandID, invokeHandler As EventHandler(Of DevExpress.XtraReports.Design.Commands.CommandExecuteEventArgs), statusHandler As EventHandler)
-            Me.Command = command : Me.InvokeHandler = invokeHandler : Me.StatusHandler = statusHandler
+            Me.Command = command
         End Sub
         Public ReadOnly Property Command As CommandID
-        Public ReadOnly Property InvokeHandler As EventHandler(Of DevExpress.XtraReports.Design.Commands.CommandExecuteEventArgs)
-        Public ReadOnly Property StatusHandler As EventHandler
     End Class
 
     Public Interface IMenuCreationService
@@ -292,10 +290,19 @@ Namespace DevExpress.XtraReports.UserDesigner
         Public Event ComponentAdded As ComponentEventHandler
         Public Event ComponentRemoved As ComponentEventHandler
         Public Event ComponentChanged As ComponentChangedEventHandler
-        Public Event ReportStateChanged As EventHandler
 
+        Private designContainer As Container
+
+        ''' <summary>Opens a report: the report and its controls are sited in the panel's container, as on a design surface.</summary>
         Public Sub OpenReport(report As XtraReport)
+            If Me.Report IsNot Nothing Then CloseReport()
             Me.Report = report
+            designContainer = New Container()
+            Dim names As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+            For Each c In New XRControl() {report}.Concat(report.AllControls(Of XRControl)())
+                If c.Site IsNot Nothing Then Continue For
+                If Not String.IsNullOrEmpty(c.Name) AndAlso names.Add(c.Name) Then designContainer.Add(c, c.Name) Else designContainer.Add(c)
+            Next
             ReportState = ReportState.Opened
             ShowStructure()
         End Sub
@@ -306,6 +313,12 @@ Namespace DevExpress.XtraReports.UserDesigner
         End Sub
 
         Public Sub CloseReport()
+            If designContainer IsNot Nothing Then
+                For Each c As IComponent In designContainer.Components.Cast(Of IComponent)().ToList()
+                    designContainer.Remove(c)
+                Next
+                designContainer = Nothing
+            End If
             Report = Nothing
             ReportState = ReportState.None
             tree.Nodes.Clear()
@@ -318,7 +331,7 @@ Namespace DevExpress.XtraReports.UserDesigner
         End Sub
 
         ''' <summary>Fills the tree: report, bands, controls.</summary>
-        Public Sub ShowStructure()
+        Private Sub ShowStructure()
             tree.Nodes.Clear()
             If Report Is Nothing Then Return
             Dim root = tree.Nodes.Add(If(Report.DisplayName <> "", Report.DisplayName, If(Report.Name, "Report")))
@@ -347,11 +360,6 @@ Namespace DevExpress.XtraReports.UserDesigner
             Return If(c Is Nothing, New Object() {}, New Object() {c})
         End Function
 
-        Public Sub SelectComponent(c As XRControl)
-            For Each n In AllNodes(tree.Nodes)
-                If n.Tag Is c Then tree.SelectedNode = n
-            Next
-        End Sub
 
         Private Iterator Function AllNodes(nodes As TreeNodeCollection) As IEnumerable(Of TreeNode)
             For Each n As TreeNode In nodes
@@ -372,14 +380,7 @@ Namespace DevExpress.XtraReports.UserDesigner
             Next
         End Sub
 
-        Public Function GetCommandVisibility(command As ReportCommand) As CommandVisibility
-            Dim v As CommandVisibility
-            Return If(visibility.TryGetValue(command, v), v, CommandVisibility.All)
-        End Function
 
-        Public Function IsCommandEnabled(command As ReportCommand) As Boolean
-            Return GetCommandVisibility(command) <> CommandVisibility.None
-        End Function
 
         ''' <summary>Offers a command to the added handlers, last added first.</summary>
         Public Sub ExecCommand(command As ReportCommand)
@@ -440,18 +441,12 @@ Namespace DevExpress.XtraReports.UserDesigner
         Public Property Form As Form
         Public Property ContainerControl As Control
         Public Property ActiveDesignPanel As XRDesignPanel
-        Public Property XtraTabbedMdiManager As DevExpress.XtraBars.Docking2010.DocumentManager
-        Public Property DesignDockManager As XRDesignDockManager
+        Public Property XtraTabbedMdiManager As New DevExpress.XtraBars.Docking2010.DocumentManager()
         Public ReadOnly Property DesignPanelListeners As New List(Of XRDesignPanelListener)
 
         Public Event DesignPanelLoaded As DesignerLoadedEventHandler
         Public Event AnyDocumentActivated As EventHandler(Of DevExpress.XtraBars.Docking2010.Views.DocumentEventArgs)
 
-        Public ReadOnly Property DesignPanels As IList(Of XRDesignPanel)
-            Get
-                Return panels
-            End Get
-        End Property
 
         Public Function OpenReport(report As XtraReport) As XRDesignPanel
             Dim p As New XRDesignPanel() With {.Dock = DockStyle.Fill}
@@ -470,9 +465,6 @@ Namespace DevExpress.XtraReports.UserDesigner
             Return p
         End Function
 
-        Public Function CreateNewReport() As XRDesignPanel
-            Return OpenReport(New XtraReport())
-        End Function
 
         Public Sub AddService(serviceType As Type, service As Object)
             services.Add(New KeyValuePair(Of Type, Object)(serviceType, service))
@@ -605,7 +597,6 @@ Namespace DevExpress.XtraReports.UserDesigner
     Public Class CommandBarItem
         Inherits DevExpress.XtraBars.BarButtonItem
         Public Property Command As ReportCommand
-        Public Property CommandArgs As Object()
     End Class
 
     Public Class CommandBarCheckItem
