@@ -1088,26 +1088,6 @@ Namespace DevExpress.DashboardCommon
         Public Property ShowTitle As DevExpress.Utils.DefaultBoolean
     End Class
 
-    ''' <summary>Column-width hook of a pivot item; the values are those of the column being sized.</summary>
-    Public Class PivotCustomColumnWidthEventArgs
-        Inherits EventArgs
-        Public Property Field As Object
-        Public Property DataField As Object
-        Public Property Value As Object
-        Public Property ColumnIndex As Integer
-        Public Property ColumnLineCount As Integer = 1
-        Public Property ColumnWidth As Integer
-        Public Function GetHigherLevelFields() As Object()
-            Return New Object() {}
-        End Function
-        Public Function GetHigherLevelFieldValue(field As Object) As Object
-            Return Nothing
-        End Function
-        Public Function GetColumnCellValue(rowIndex As Integer) As Object
-            Return Nothing
-        End Function
-    End Class
-
     Public Class FormatConditionBase
         Public Overridable ReadOnly Property IsValid As Boolean
             Get
