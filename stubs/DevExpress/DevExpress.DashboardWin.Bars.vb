@@ -1,4 +1,4 @@
-' Stands in for DevExpress DashboardWin.Bars: the dashboard designer's ribbon items, pages and groups (plain bar items).
+' Stands in for DevExpress DashboardWin.Bars: the dashboard designer's ribbon items, pages, groups and backstage items (plain bar items) and the bar controller.
 Namespace DevExpress.DashboardWin.Bars
     Public Class AddCalculatedFieldBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
     Public Class BoundImageToolsRibbonPageCategory : Inherits DevExpress.XtraBars.Ribbon.RibbonPageCategory
@@ -123,7 +123,9 @@ Namespace DevExpress.DashboardWin.Bars
     Public Class EditVisibleDataFilterBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
     Public Class FileNewBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
     Public Class FileOpenBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
-    Public Class FileRibbonPageGroup : Inherits DevExpress.XtraBars.Ribbon.RibbonPageGroup : End Class
+    Public Class FileRibbonPageGroup : Inherits DevExpress.XtraBars.Ribbon.RibbonPageGroup
+        Public Property ShowCaptionButtonMode As DevExpress.XtraBars.Commands.Ribbon.ShowCaptionButtonMode
+    End Class
     Public Class FileSaveBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
     Public Class FilterElementEnableSearchBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
     Public Class FilterElementItemOptionsRibbonPageGroup : Inherits DevExpress.XtraBars.Ribbon.RibbonPageGroup : End Class
@@ -180,7 +182,9 @@ Namespace DevExpress.DashboardWin.Bars
     Public Class GroupToolsRibbonPageCategory : Inherits DevExpress.XtraBars.Ribbon.RibbonPageCategory
         Public Property Control As Object
     End Class
-    Public Class HistoryRibbonPageGroup : Inherits DevExpress.XtraBars.Ribbon.RibbonPageGroup : End Class
+    Public Class HistoryRibbonPageGroup : Inherits DevExpress.XtraBars.Ribbon.RibbonPageGroup
+        Public Property ShowCaptionButtonMode As DevExpress.XtraBars.Commands.Ribbon.ShowCaptionButtonMode
+    End Class
     Public Class HomeRibbonPage : Inherits DevExpress.XtraBars.Ribbon.RibbonPage : End Class
     Public Class IgnoreMasterFiltersBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
     Public Class ImageAlignmentBottomCenterBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
@@ -324,7 +328,9 @@ Namespace DevExpress.DashboardWin.Bars
     Public Class PivotValuesPositionBarItem : Inherits DevExpress.XtraBars.BarSubItem : End Class
     Public Class PivotValuesPositionColumnsBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
     Public Class PivotValuesPositionRowsBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
-    Public Class QuickAccessHistoryRibbonPageGroup : Inherits DevExpress.XtraBars.Ribbon.RibbonPageGroup : End Class
+    Public Class QuickAccessHistoryRibbonPageGroup : Inherits DevExpress.XtraBars.Ribbon.RibbonPageGroup
+        Public Property ShowCaptionButtonMode As DevExpress.XtraBars.Commands.Ribbon.ShowCaptionButtonMode
+    End Class
     Public Class QuickAccessRedoBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
     Public Class QuickAccessUndoBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
     Public Class RangeFilterEditDateTimePeriodsBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
@@ -419,4 +425,40 @@ Namespace DevExpress.DashboardWin.Bars
     Public Class WeightedLegendNestedBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
     Public Class WeightedLegendNoneBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
     Public Class WeightedLegendPageGroup : Inherits DevExpress.XtraBars.Ribbon.RibbonPageGroup : End Class
+    Public Class DashboardBarController
+        Inherits System.ComponentModel.Component
+        Implements System.ComponentModel.ISupportInitialize
+        Public Sub New()
+        End Sub
+        Public Sub New(container As System.ComponentModel.IContainer)
+            container?.Add(Me)
+        End Sub
+        Public ReadOnly Property BarItems As New List(Of DevExpress.XtraBars.BarItem)
+        Public Property Control As DashboardDesigner
+        Public Sub BeginInit() Implements System.ComponentModel.ISupportInitialize.BeginInit
+        End Sub
+        Public Sub EndInit() Implements System.ComponentModel.ISupportInitialize.EndInit
+        End Sub
+    End Class
+
+    Public Class TextBoxEditorBarController
+        Inherits DashboardBarController
+        Public Sub New()
+        End Sub
+        Public Sub New(container As System.ComponentModel.IContainer)
+            MyBase.New(container)
+        End Sub
+        Public Property Designer As DashboardDesigner
+    End Class
+
+    Public Class RecentDashboardsControl
+        Inherits UserControl
+        Public ReadOnly Property Appearance As New DevExpress.Utils.AppearanceObject
+        Public Property ServiceProvider As IServiceProvider
+    End Class
+
+    Public Class DashboardBackstageRecentTab
+        Inherits DevExpress.XtraBars.Ribbon.BackstageViewTabItem
+        Public Property RecentDashboardsControl As RecentDashboardsControl
+    End Class
 End Namespace

@@ -212,11 +212,11 @@ Namespace DevExpress.DashboardWin
         End Sub
 
         Public Sub ExportToPdf(stream As Stream)
-            DevExpress.XtraPrinting.ExportWriter.ToStream(stream, Sub(p) DevExpress.XtraPrinting.ExportWriter.Placeholder(ItemTable(), p, "PDF"))
+            DevExpress.XtraPrinting.ExportWriter.ToStream(stream, Sub(p) DevExpress.XtraPrinting.PdfWriter.Write(ItemTable(), p, If(_dashboard?.Title.Text, "")))
         End Sub
 
         Public Sub ExportToExcel(stream As Stream)
-            DevExpress.XtraPrinting.ExportWriter.ToStream(stream, Sub(p) DevExpress.XtraPrinting.ExportWriter.Placeholder(ItemTable(), p, "XLSX"))
+            DevExpress.XtraPrinting.ExportWriter.ToStream(stream, Sub(p) DevExpress.XtraPrinting.ExportWriter.Xlsx(ItemTable(), p, "Dashboard"))
         End Sub
 
         ''' <summary>One row per measure value of each item's dimension combination.</summary>
@@ -331,44 +331,5 @@ Namespace DevExpress.DashboardWin.Native
     Public Class DashboardBarAndDockingController
         Inherits System.ComponentModel.Component
         Public ReadOnly Property LookAndFeel As New DevExpress.LookAndFeel.UserLookAndFeel(Me)
-    End Class
-End Namespace
-
-Namespace DevExpress.DashboardWin.Bars
-    Public Class DashboardBarController
-        Inherits System.ComponentModel.Component
-        Implements System.ComponentModel.ISupportInitialize
-        Public Sub New()
-        End Sub
-        Public Sub New(container As System.ComponentModel.IContainer)
-            container?.Add(Me)
-        End Sub
-        Public ReadOnly Property BarItems As New List(Of DevExpress.XtraBars.BarItem)
-        Public Property Control As DashboardDesigner
-        Public Sub BeginInit() Implements System.ComponentModel.ISupportInitialize.BeginInit
-        End Sub
-        Public Sub EndInit() Implements System.ComponentModel.ISupportInitialize.EndInit
-        End Sub
-    End Class
-
-    Public Class TextBoxEditorBarController
-        Inherits DashboardBarController
-        Public Sub New()
-        End Sub
-        Public Sub New(container As System.ComponentModel.IContainer)
-            MyBase.New(container)
-        End Sub
-        Public Property Designer As DashboardDesigner
-    End Class
-
-    Public Class RecentDashboardsControl
-        Inherits UserControl
-        Public ReadOnly Property Appearance As New DevExpress.Utils.AppearanceObject
-        Public Property ServiceProvider As IServiceProvider
-    End Class
-
-    Public Class DashboardBackstageRecentTab
-        Inherits DevExpress.XtraBars.Ribbon.BackstageViewTabItem
-        Public Property RecentDashboardsControl As RecentDashboardsControl
     End Class
 End Namespace

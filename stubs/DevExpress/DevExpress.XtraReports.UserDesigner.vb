@@ -250,11 +250,9 @@ Namespace DevExpress.XtraReports.UserDesigner
 
     Public Class MenuCommandDescription
         Public Sub New(command As CommandID, invokeHandler As EventHandler(Of DevExpress.XtraReports.Design.Commands.CommandExecuteEventArgs), statusHandler As EventHandler)
-            Me.Command = command : Me.InvokeHandler = invokeHandler : Me.StatusHandler = statusHandler
+            Me.Command = command
         End Sub
         Public ReadOnly Property Command As CommandID
-        Public ReadOnly Property InvokeHandler As EventHandler(Of DevExpress.XtraReports.Design.Commands.CommandExecuteEventArgs)
-        Public ReadOnly Property StatusHandler As EventHandler
     End Class
 
     Public Interface IMenuCreationService
@@ -292,10 +290,19 @@ Namespace DevExpress.XtraReports.UserDesigner
         Public Event ComponentAdded As ComponentEventHandler
         Public Event ComponentRemoved As ComponentEventHandler
         Public Event ComponentChanged As ComponentChangedEventHandler
-        Public Event ReportStateChanged As EventHandler
 
+        Private designContainer As Container
+
+        ''' <summary>Opens a report: the report and its controls are sited in the panel's container, as on a design surface.</summary>
         Public Sub OpenReport(report As XtraReport)
+            If Me.Report IsNot Nothing Then CloseReport()
             Me.Report = report
+            designContainer = New Container()
+            Dim names As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+            For Each c In New XRControl() {report}.Concat(report.AllControls(Of XRControl)())
+                If c.Site IsNot Nothing Then Continue For
+                If Not String.IsNullOrEmpty(c.Name) AndAlso names.Add(c.Name) Then designContainer.Add(c, c.Name) Else designContainer.Add(c)
+            Next
             ReportState = ReportState.Opened
             ShowStructure()
         End Sub
@@ -306,6 +313,12 @@ Namespace DevExpress.XtraReports.UserDesigner
         End Sub
 
         Public Sub CloseReport()
+            If designContainer IsNot Nothing Then
+                For Each c As IComponent In designContainer.Components.Cast(Of IComponent)().ToList()
+                    designContainer.Remove(c)
+                Next
+                designContainer = Nothing
+            End If
             Report = Nothing
             ReportState = ReportState.None
             tree.Nodes.Clear()
@@ -318,7 +331,7 @@ Namespace DevExpress.XtraReports.UserDesigner
         End Sub
 
         ''' <summary>Fills the tree: report, bands, controls.</summary>
-        Public Sub ShowStructure()
+        Private Sub ShowStructure()
             tree.Nodes.Clear()
             If Report Is Nothing Then Return
             Dim root = tree.Nodes.Add(If(Report.DisplayName <> "", Report.DisplayName, If(Report.Name, "Report")))
@@ -347,11 +360,6 @@ Namespace DevExpress.XtraReports.UserDesigner
             Return If(c Is Nothing, New Object() {}, New Object() {c})
         End Function
 
-        Public Sub SelectComponent(c As XRControl)
-            For Each n In AllNodes(tree.Nodes)
-                If n.Tag Is c Then tree.SelectedNode = n
-            Next
-        End Sub
 
         Private Iterator Function AllNodes(nodes As TreeNodeCollection) As IEnumerable(Of TreeNode)
             For Each n As TreeNode In nodes
@@ -372,14 +380,7 @@ Namespace DevExpress.XtraReports.UserDesigner
             Next
         End Sub
 
-        Public Function GetCommandVisibility(command As ReportCommand) As CommandVisibility
-            Dim v As CommandVisibility
-            Return If(visibility.TryGetValue(command, v), v, CommandVisibility.All)
-        End Function
 
-        Public Function IsCommandEnabled(command As ReportCommand) As Boolean
-            Return GetCommandVisibility(command) <> CommandVisibility.None
-        End Function
 
         ''' <summary>Offers a command to the added handlers, last added first.</summary>
         Public Sub ExecCommand(command As ReportCommand)
@@ -440,18 +441,12 @@ Namespace DevExpress.XtraReports.UserDesigner
         Public Property Form As Form
         Public Property ContainerControl As Control
         Public Property ActiveDesignPanel As XRDesignPanel
-        Public Property XtraTabbedMdiManager As DevExpress.XtraBars.Docking2010.DocumentManager
-        Public Property DesignDockManager As XRDesignDockManager
+        Public Property XtraTabbedMdiManager As New DevExpress.XtraBars.Docking2010.DocumentManager()
         Public ReadOnly Property DesignPanelListeners As New List(Of XRDesignPanelListener)
 
         Public Event DesignPanelLoaded As DesignerLoadedEventHandler
         Public Event AnyDocumentActivated As EventHandler(Of DevExpress.XtraBars.Docking2010.Views.DocumentEventArgs)
 
-        Public ReadOnly Property DesignPanels As IList(Of XRDesignPanel)
-            Get
-                Return panels
-            End Get
-        End Property
 
         Public Function OpenReport(report As XtraReport) As XRDesignPanel
             Dim p As New XRDesignPanel() With {.Dock = DockStyle.Fill}
@@ -470,9 +465,6 @@ Namespace DevExpress.XtraReports.UserDesigner
             Return p
         End Function
 
-        Public Function CreateNewReport() As XRDesignPanel
-            Return OpenReport(New XtraReport())
-        End Function
 
         Public Sub AddService(serviceType As Type, service As Object)
             services.Add(New KeyValuePair(Of Type, Object)(serviceType, service))
@@ -494,9 +486,46 @@ Namespace DevExpress.XtraReports.UserDesigner
         End Sub
     End Class
 
-    ''' <summary>Keeps the designer's dock panels.</summary>
+    Public Enum DesignDockPanelType
+        FieldList
+        PropertyGrid
+        ReportExplorer
+        ToolBox
+        GroupAndSort
+        ErrorList
+        ReportGallery
+    End Enum
+
+    ''' <summary>Keeps the designer's dock panels; finds one by its kind among the root panels and their children.</summary>
     Public Class XRDesignDockManager
         Inherits DevExpress.XtraBars.Docking.DockManager
+
+        Default Public ReadOnly Property Item(kind As DesignDockPanelType) As DesignDockPanel
+            Get
+                Dim roots As IEnumerable = Nothing
+                Try
+                    roots = TryCast(CObj(Me).RootPanels, IEnumerable)
+                Catch ex As MissingMemberException
+                End Try
+                If roots Is Nothing Then Return Nothing
+                For Each c In roots
+                    Dim found = Find(TryCast(c, Control), kind)
+                    If found IsNot Nothing Then Return found
+                Next
+                Return Nothing
+            End Get
+        End Property
+
+        Private Shared Function Find(c As Control, kind As DesignDockPanelType) As DesignDockPanel
+            If c Is Nothing Then Return Nothing
+            Dim d = TryCast(c, DesignDockPanel)
+            If d IsNot Nothing AndAlso d.Kind = kind Then Return d
+            For Each child As Control In c.Controls
+                Dim f = Find(child, kind)
+                If f IsNot Nothing Then Return f
+            Next
+            Return Nothing
+        End Function
         Public Sub New()
         End Sub
         Public Sub New(container As IContainer)
@@ -512,34 +541,42 @@ Namespace DevExpress.XtraReports.UserDesigner
         Inherits Panel
     End Class
 
-    Public Class DesignDockPanel
+    Public MustInherit Class DesignDockPanel
         Inherits DevExpress.XtraBars.Docking.DockPanel
         Public Property XRDesignPanel As XRDesignPanel
         Public Property DesignControl As Object
+        Public MustOverride ReadOnly Property Kind As DesignDockPanelType
     End Class
 
     Public Class FieldListDockPanel
         Inherits DesignDockPanel
+        Public Overrides ReadOnly Property Kind As DesignDockPanelType = DesignDockPanelType.FieldList
         Public Sub UpdateDataSource(host As IDesignerHost)
         End Sub
     End Class
     Public Class ErrorListDockPanel
         Inherits DesignDockPanel
+        Public Overrides ReadOnly Property Kind As DesignDockPanelType = DesignDockPanelType.ErrorList
     End Class
     Public Class GroupAndSortDockPanel
         Inherits DesignDockPanel
+        Public Overrides ReadOnly Property Kind As DesignDockPanelType = DesignDockPanelType.GroupAndSort
     End Class
     Public Class PropertyGridDockPanel
         Inherits DesignDockPanel
+        Public Overrides ReadOnly Property Kind As DesignDockPanelType = DesignDockPanelType.PropertyGrid
     End Class
     Public Class ReportExplorerDockPanel
         Inherits DesignDockPanel
+        Public Overrides ReadOnly Property Kind As DesignDockPanelType = DesignDockPanelType.ReportExplorer
     End Class
     Public Class ReportGalleryDockPanel
         Inherits DesignDockPanel
+        Public Overrides ReadOnly Property Kind As DesignDockPanelType = DesignDockPanelType.ReportGallery
     End Class
     Public Class ToolBoxDockPanel
         Inherits DesignDockPanel
+        Public Overrides ReadOnly Property Kind As DesignDockPanelType = DesignDockPanelType.ToolBox
     End Class
 
     ''' <summary>Ties the designer to a ribbon and status bar.</summary>
@@ -560,7 +597,6 @@ Namespace DevExpress.XtraReports.UserDesigner
     Public Class CommandBarItem
         Inherits DevExpress.XtraBars.BarButtonItem
         Public Property Command As ReportCommand
-        Public Property CommandArgs As Object()
     End Class
 
     Public Class CommandBarCheckItem

@@ -1,4 +1,4 @@
-' Stands in for DevExpress XtraRichEdit.UI: the rich edit ribbon's items, pages and groups (plain bar items).
+' Stands in for DevExpress XtraRichEdit.UI: the rich edit ribbon's items, pages and groups (plain bar items) and the bar controller.
 Namespace DevExpress.XtraRichEdit.UI
     Public Class AddSpacingAfterParagraphItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
     Public Class AddSpacingBeforeParagraphItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
@@ -56,7 +56,13 @@ Namespace DevExpress.XtraRichEdit.UI
     Public Class FontSizeDecreaseItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
     Public Class FontSizeIncreaseItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
     Public Class GalleryChangeStyleItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
-    Public Class GalleryChangeTableStyleItem : Inherits DevExpress.XtraBars.RibbonGalleryBarItem : End Class
+    Public Class GalleryChangeTableStyleItem : Inherits DevExpress.XtraBars.RibbonGalleryBarItem
+        Public Property CurrentItem As DevExpress.XtraBars.Ribbon.GalleryItem
+        Public Property NewItemLink As DevExpress.XtraBars.BarItemLink
+        Public Property ModifyItemLink As DevExpress.XtraBars.BarItemLink
+        Public Property DeleteItemLink As DevExpress.XtraBars.BarItemLink
+        Public Property PopupGallery As Object
+    End Class
     Public Class HomeRibbonPage : Inherits DevExpress.XtraBars.Ribbon.RibbonPage : End Class
     Public Class IllustrationsRibbonPageGroup : Inherits DevExpress.XtraBars.Ribbon.RibbonPageGroup : End Class
     Public Class IncreaseIndentItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
@@ -208,4 +214,23 @@ Namespace DevExpress.XtraRichEdit.UI
     Public Class ToggleTextCaseItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
     Public Class UndoItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
     Public Class WatermarkItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
+    Public Class RichEditBarController
+        Inherits System.ComponentModel.Component
+        Implements System.ComponentModel.ISupportInitialize
+        Public Sub New()
+        End Sub
+        Public Sub New(container As System.ComponentModel.IContainer)
+            container?.Add(Me)
+        End Sub
+        Public ReadOnly Property BarItems As New List(Of DevExpress.XtraBars.BarItem)
+        Public Property Control As RichEditControl
+        Public Sub BeginInit() Implements System.ComponentModel.ISupportInitialize.BeginInit
+        End Sub
+        Public Sub EndInit() Implements System.ComponentModel.ISupportInitialize.EndInit
+        End Sub
+    End Class
+
+    Public Class RepositoryItemFontEditRichEdit
+        Inherits DevExpress.XtraEditors.Repository.RepositoryItemFontEdit
+    End Class
 End Namespace
