@@ -41,6 +41,7 @@ Namespace DevExpress.XtraTreeList
         Public Sub New()
             _nodes = New TreeListNodes(Me, Nothing)
             Columns = New TreeListColumnCollection(Me)
+            OptionsView.Owner = Me
             HideSelection = False
         End Sub
 
@@ -392,8 +393,20 @@ Namespace DevExpress.XtraTreeList
     End Class
 
     Public Class TreeListOptionsView
+        Friend Owner As TreeList
+        Private _checkBoxes As Boolean
         Public Property ShowColumns As Boolean = True
+
         Public Property ShowCheckBoxes As Boolean
+            Get
+                Return _checkBoxes
+            End Get
+            Set(value As Boolean)
+                _checkBoxes = value
+                If Owner IsNot Nothing Then Owner.CheckBoxes = value
+            End Set
+        End Property
+
         Public Property ShowIndicator As Boolean = True
         Public Property ShowHorzLines As Boolean = True
         Public Property ShowVertLines As Boolean = True
