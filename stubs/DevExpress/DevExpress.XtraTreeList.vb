@@ -21,7 +21,19 @@ Namespace DevExpress.XtraTreeList
         Public ReadOnly Property OptionsSelection As New TreeListOptionsSelection()
         Public Property FocusedColumn As TreeListColumn
         Public ReadOnly Property Appearance As New TreeListAppearanceCollection()
+        Private _selectImages As Object
+        Public Shadows Property StateImageList As Object
+
+        ' Node images come from the list when it is a Windows Forms image list.
         Public Property SelectImageList As Object
+            Get
+                Return _selectImages
+            End Get
+            Set(value As Object)
+                _selectImages = value
+                If TypeOf value Is ImageList Then ImageList = DirectCast(value, ImageList)
+            End Set
+        End Property
         Public Property KeyFieldName As String = ""
         Public Property ParentFieldName As String = ""
         Public Property TreeLevelWidth As Integer = 18
