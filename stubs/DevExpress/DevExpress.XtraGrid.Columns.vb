@@ -334,10 +334,15 @@ Namespace DevExpress.XtraGrid.Columns
             _view = view
         End Sub
 
-        Public Overloads Function Add(column As GridColumn, sortOrder As ColumnSortOrder) As GridColumnSortInfo
+        Public Shadows Function Add(column As GridColumn, sortOrder As ColumnSortOrder) As GridColumnSortInfo
             Dim s As New GridColumnSortInfo(column, sortOrder)
             Add(s)
             Return s
+        End Function
+
+        Public Shadows Function Add(info As GridColumnSortInfo) As GridColumnSortInfo
+            MyBase.Add(info)
+            Return info
         End Function
 
         ' Each column with its order, merged entries opened up.
@@ -371,7 +376,7 @@ Namespace DevExpress.XtraGrid.Columns
         Public Sub ClearAndAddRange(infos As GridColumnSortInfo())
             Clear()
             For Each s In infos
-                Add(s)
+                MyBase.Add(s)
             Next
         End Sub
 
