@@ -119,7 +119,13 @@ Namespace DevExpress.XtraVerticalGrid
             Dim pd = e.ChangedItem.PropertyDescriptor
             Dim row = If(pd Is Nothing, Nothing, GetRowByFieldName(pd.Name))
             If row Is Nothing AndAlso pd IsNot Nothing Then row = New EditorRow(pd.Name) With {.Name = "row" & pd.Name}
-            RaiseEvent CellValueChanged(Me, New CellValueChangedEventArgs(row, e.ChangedItem.Value))
+            Dim args As New CellValueChangedEventArgs(row, e.ChangedItem.Value)
+            RaiseEvent CellValueChanged(Me, args)
+            ' A handler that puts another value in the event gives the property that value.
+            If pd IsNot Nothing AndAlso Not pd.IsReadOnly AndAlso Not Object.Equals(args.Value, e.ChangedItem.Value) AndAlso _selected IsNot Nothing Then
+                pd.SetValue(_selected, args.Value)
+                Refresh()
+            End If
             If row IsNot Nothing Then RaiseEvent RowChanged(Me, New RowChangedEventArgs(row))
         End Sub
 
@@ -266,7 +272,7 @@ Namespace DevExpress.XtraVerticalGrid.Events
     Public Class CellValueChangedEventArgs
         Inherits EventArgs
         Public ReadOnly Property Row As BaseRow
-        Public ReadOnly Property Value As Object
+        Public Property Value As Object
         Public Property RecordIndex As Integer
 
         Public Sub New(row As BaseRow, value As Object)
