@@ -122,7 +122,7 @@ Namespace DevExpress.XtraVerticalGrid
             Dim args As New CellValueChangedEventArgs(row, e.ChangedItem.Value)
             RaiseEvent CellValueChanged(Me, args)
             ' A handler that puts another value in the event gives the property that value.
-            If pd IsNot Nothing AndAlso Not pd.IsReadOnly AndAlso Not Object.Equals(args.Value, e.ChangedItem.Value) AndAlso _selected IsNot Nothing Then
+            If pd IsNot Nothing AndAlso Not pd.IsReadOnly AndAlso Not Object.Equals(args.Value, e.ChangedItem.Value) AndAlso _selected IsNot Nothing AndAlso pd.ComponentType.IsInstanceOfType(_selected) Then
                 pd.SetValue(_selected, args.Value)
                 Refresh()
             End If
