@@ -194,7 +194,7 @@ Namespace DevExpress.XtraTreeList
             RaiseFocusChange()
         End Sub
 
-        Private Sub RaiseFocusChange()
+        Friend Sub RaiseFocusChange()
             Dim n = FocusedNode
             If n Is _lastFocused Then Return
             Dim old = _lastFocused
@@ -887,12 +887,14 @@ Namespace DevExpress.XtraTreeList.Nodes
             MyBase.RemoveItem(index)
             item.ViewNode.Remove()
             TreeList.Selection.Remove(item)
+            TreeList.RaiseFocusChange()
         End Sub
 
         Protected Overrides Sub ClearItems()
             MyBase.ClearItems()
             ViewCollection.Clear()
             If ParentNode Is Nothing Then TreeList.Selection.Clear()
+            TreeList.RaiseFocusChange()
         End Sub
     End Class
 
