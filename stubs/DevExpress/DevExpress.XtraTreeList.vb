@@ -21,7 +21,19 @@ Namespace DevExpress.XtraTreeList
         Public ReadOnly Property OptionsSelection As New TreeListOptionsSelection()
         Public Property FocusedColumn As TreeListColumn
         Public ReadOnly Property Appearance As New TreeListAppearanceCollection()
+        Private _selectImages As Object
+        Public Shadows Property StateImageList As Object
+
+        ' Node images come from the list when it is a Windows Forms image list.
         Public Property SelectImageList As Object
+            Get
+                Return _selectImages
+            End Get
+            Set(value As Object)
+                _selectImages = value
+                If TypeOf value Is ImageList Then ImageList = DirectCast(value, ImageList)
+            End Set
+        End Property
         Public Property KeyFieldName As String = ""
         Public Property ParentFieldName As String = ""
         Public Property TreeLevelWidth As Integer = 18
@@ -41,6 +53,7 @@ Namespace DevExpress.XtraTreeList
         Public Sub New()
             _nodes = New TreeListNodes(Me, Nothing)
             Columns = New TreeListColumnCollection(Me)
+            OptionsView.Owner = Me
             HideSelection = False
         End Sub
 
@@ -181,7 +194,7 @@ Namespace DevExpress.XtraTreeList
             RaiseFocusChange()
         End Sub
 
-        Private Sub RaiseFocusChange()
+        Friend Sub RaiseFocusChange()
             Dim n = FocusedNode
             If n Is _lastFocused Then Return
             Dim old = _lastFocused
@@ -392,8 +405,20 @@ Namespace DevExpress.XtraTreeList
     End Class
 
     Public Class TreeListOptionsView
+        Friend Owner As TreeList
+        Private _checkBoxes As Boolean
         Public Property ShowColumns As Boolean = True
+
         Public Property ShowCheckBoxes As Boolean
+            Get
+                Return _checkBoxes
+            End Get
+            Set(value As Boolean)
+                _checkBoxes = value
+                If Owner IsNot Nothing Then Owner.CheckBoxes = value
+            End Set
+        End Property
+
         Public Property ShowIndicator As Boolean = True
         Public Property ShowHorzLines As Boolean = True
         Public Property ShowVertLines As Boolean = True
@@ -862,12 +887,14 @@ Namespace DevExpress.XtraTreeList.Nodes
             MyBase.RemoveItem(index)
             item.ViewNode.Remove()
             TreeList.Selection.Remove(item)
+            TreeList.RaiseFocusChange()
         End Sub
 
         Protected Overrides Sub ClearItems()
             MyBase.ClearItems()
             ViewCollection.Clear()
             If ParentNode Is Nothing Then TreeList.Selection.Clear()
+            TreeList.RaiseFocusChange()
         End Sub
     End Class
 
