@@ -82,9 +82,11 @@ Namespace DevExpress.XtraPrinting.Preview
     Public Class PrintPreviewRibbonPageGroup
         Inherits DevExpress.XtraBars.Ribbon.RibbonPageGroup
         Public Property Kind As PrintPreviewRibbonPageGroupKind
+        Public Property ContextSpecifier As Object
     End Class
 
     Public Class PrintPreviewRibbonPage
         Inherits DevExpress.XtraBars.Ribbon.RibbonPage
+        Public Property ContextSpecifier As Object
     End Class
 End Namespace

@@ -733,7 +733,7 @@ End Namespace
 Namespace DevExpress.XtraReports.Design
     ''' <summary>Edits a format string: a small window with a text box; EditValue holds the result.</summary>
     Public Class XRFormatStringEditorForm
-        Inherits Form
+        Inherits DevExpress.XtraEditors.XtraForm
         Private ReadOnly box As New TextBox() With {.Dock = DockStyle.Top}
         Public Sub New(formatString As String, provider As IServiceProvider, context As Object)
             Text = "Format String"
