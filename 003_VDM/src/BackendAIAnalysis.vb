@@ -19,7 +19,7 @@ Public Module BackendAIAnalysis
     ''' Relative paths such as "v1/files" resolve against this base. The trailing slash keeps them
     ''' appended after the host rather than replacing a path segment.
     ''' </summary>
-    Private Const BaseUrl As String = "https://api.openai.com/"
+    Private ReadOnly BaseUrl As String = GlobalVars.VDMSettings.Bridgit_ApiBaseUrl
     Private Const AnalysisLogAction As String = "BridgitAnalysis"
 
     'Uploads each input file to the Files API, then creates a response with those files as input.

@@ -86,7 +86,7 @@ Partial Public Class BridgeIt_Form
             Dim httpClient As New HttpClient
             httpClient.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", GlobalVars.VDMSettings.Bridgit_APIKey)
             Try
-                Dim response As HttpResponseMessage = Await httpClient.PostAsync("https://api.openai.com/v1/audio/transcriptions", multipart)
+                Dim response As HttpResponseMessage = Await httpClient.PostAsync(GlobalVars.VDMSettings.Bridgit_ApiBaseUrl & "v1/audio/transcriptions", multipart)
                 Dim responseString As String = Await response.Content.ReadAsStringAsync()
                 Dim responseObj As JObject = JObject.Parse(responseString)
                 Dim transcribedText As String = responseObj("text").ToString.Trim

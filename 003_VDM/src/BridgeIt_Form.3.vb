@@ -504,7 +504,7 @@ Conversation:
             client.Timeout = TimeSpan.FromSeconds(30)
             client.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", apiKey)
 
-            Using request As New HttpRequestMessage(HttpMethod.Post, "https://api.openai.com/v1/responses")
+            Using request As New HttpRequestMessage(HttpMethod.Post, GlobalVars.VDMSettings.Bridgit_ApiBaseUrl & "v1/responses")
                 request.Content = New StringContent(requestJson.ToString(), Encoding.UTF8, "application/json")
 
                 ' ConfigureAwait(False) lets the rest of the method run off the UI thread.

@@ -154,7 +154,7 @@ Partial Public Class BridgeIt_Form
         ' in the "model" field.
         form.Add(fileContent, "file", "audio.wav")
         form.Add(New System.Net.Http.StringContent("whisper-1"), "model")
-        Dim response As System.Net.Http.HttpResponseMessage = client.PostAsync("https://api.openai.com/v1/audio/transcriptions", form).Result
+        Dim response As System.Net.Http.HttpResponseMessage = client.PostAsync(GlobalVars.VDMSettings.Bridgit_ApiBaseUrl & "v1/audio/transcriptions", form).Result
         Dim responseText = response.Content.ReadAsStringAsync().Result
         If Not response.IsSuccessStatusCode Then
             GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.CQVFileName, "Error duing transcribe: " & responseText, False, "transcribe_speech", "Error", 11778, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection), Nothing)

@@ -34,8 +34,8 @@ Partial Public Class BridgeIt_Form
     Private Const BridgitChatId As String = "Bridgit_Chat"
     Dim ChatHistoryTable As DataTable
     Private apiKey As String
-    Private Const url As String = "https://api.openai.com/v1/chat/completions"
-    Private Const OpenAiResponsesUrl As String = "https://api.openai.com/v1/responses"
+    Private Shared ReadOnly url As String = GlobalVars.VDMSettings.Bridgit_ApiBaseUrl & "v1/chat/completions"
+    Private Shared ReadOnly OpenAiResponsesUrl As String = GlobalVars.VDMSettings.Bridgit_ApiBaseUrl & "v1/responses"
     Private Const MaxChatTitleSourceCharacters As Integer = 2400
     Private Const MaxChatHistoryNameLength As Integer = 64
     Dim RootGroup As AccordionControlElement

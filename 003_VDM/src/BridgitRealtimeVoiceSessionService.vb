@@ -9,8 +9,8 @@ Imports System.Text.Json.Nodes
 Imports System.Threading
 
 Friend NotInheritable Class BridgitRealtimeVoiceSessionService
-    Private Const OpenAiBaseUrl As String = "https://api.openai.com/"
-    Private Const RealtimeCallsUrl As String = "https://api.openai.com/v1/realtime/calls"
+    Private Shared ReadOnly OpenAiBaseUrl As String = GlobalVars.VDMSettings.Bridgit_ApiBaseUrl
+    Private Shared ReadOnly RealtimeCallsUrl As String = GlobalVars.VDMSettings.Bridgit_ApiBaseUrl & "v1/realtime/calls"
 
     ''' <summary>
     ''' Returns a short-lived client secret plus the call URL. The API key itself is never placed in

@@ -813,7 +813,7 @@ Partial Module GlobalVars
             ' call is served from that cache and makes no request.
             If PELLANIASettings.TempModelNames Is Nothing Then
                 Dim httpClient As New HttpClient()
-                Dim request As New HttpRequestMessage() With {.RequestUri = New Uri("https://api.openai.com/v1/models"), .Method = HttpMethod.Get}
+                Dim request As New HttpRequestMessage() With {.RequestUri = New Uri(VDMSettings.Bridgit_ApiBaseUrl & "v1/models"), .Method = HttpMethod.Get}
                 request.Headers.Add("Authorization", "Bearer " & ApiKey)
 
                 Try

@@ -753,7 +753,7 @@ Partial Module GlobalVars
                     ' times out.
                     Using client As New HttpClient()
                         Dim request As New HttpRequestMessage() With {
-                            .RequestUri = New Uri("https://api.openai.com/v1/models"),
+                            .RequestUri = New Uri(VDMSettings.Bridgit_ApiBaseUrl & "v1/models"),
                             .Method = HttpMethod.Get
                         }
                         request.Headers.Add("Authorization", $"Bearer {apiKey}")

@@ -10,7 +10,7 @@ Imports System.Net.Http.Headers
 ''' </summary>
 Friend NotInheritable Class KnowledgeEmbeddingClient
 
-    Private Const EmbeddingsEndpoint As String = "https://api.openai.com/v1/embeddings"
+    Private Shared ReadOnly EmbeddingsEndpoint As String = GlobalVars.VDMSettings.Bridgit_ApiBaseUrl & "v1/embeddings"
     Private Const DefaultBatchSize As Integer = 32
 
     Private ReadOnly _apiKey As String

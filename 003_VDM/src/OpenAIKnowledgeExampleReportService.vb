@@ -11,7 +11,7 @@ Imports System.Security.Cryptography
 ''' </summary>
 Public Class OpenAIKnowledgeExampleReportService
 
-    Private Const OpenAiApiBase As String = "https://api.openai.com/v1/"
+    Private Shared ReadOnly OpenAiApiBase As String = GlobalVars.VDMSettings.Bridgit_ApiBaseUrl & "v1/"
     Private Const MaxSqlPromptCharacters As Integer = 60000
     Private Const MaxLayoutPromptCharacters As Integer = 40000
     Private Const MaxEmbeddedExpressionsPromptCharacters As Integer = 20000

@@ -4,7 +4,7 @@ Imports System.Text
 Imports System.Text.Json.Nodes
 
 Public Class OpenAISystemCardService
-    Private Const OpenAiApiBase As String = "https://api.openai.com/v1/"
+    Private Shared ReadOnly OpenAiApiBase As String = GlobalVars.VDMSettings.Bridgit_ApiBaseUrl & "v1/"
     Private Const MaxSystemCardPromptCharacters As Integer = 120000
     Private ReadOnly _httpClient As HttpClient = New HttpClient With {.Timeout = TimeSpan.FromMinutes(5)}
 

@@ -7,7 +7,7 @@ Imports System.Text.Json.Nodes
 
 Public Class OpenAIVectorStoreService
 
-    Private Const OpenAiApiBase As String = "https://api.openai.com/v1/"
+    Private Shared ReadOnly OpenAiApiBase As String = GlobalVars.VDMSettings.Bridgit_ApiBaseUrl & "v1/"
     ''' <summary>
     ''' The five-minute limit applies to each request on its own, not to a whole retry sequence.
     ''' </summary>

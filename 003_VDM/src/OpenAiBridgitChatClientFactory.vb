@@ -17,6 +17,7 @@ Public NotInheritable Class OpenAiBridgitChatClientFactory
 
     Public Function CreateClient(model As String, apiKey As String) As IChatClient Implements IBridgitChatClientFactory.CreateClient
         Dim options As New OpenAIClientOptions() With {
+            .Endpoint = New Uri(GlobalVars.VDMSettings.Bridgit_ApiBaseUrl & "v1"),
             .NetworkTimeout = TimeSpan.FromMinutes(DefaultNetworkTimeoutMinutes)
         }
         Return New OpenAIClient(New ApiKeyCredential(apiKey), options _
@@ -32,6 +33,7 @@ Public NotInheritable Class OpenAiBridgitChatClientFactory
         ' Values of zero or below become one minute, so a setting of 0 still gives a 1-minute
         ' timeout. No retries means a failed or timed-out call surfaces at once.
         Dim options As New OpenAIClientOptions() With {
+            .Endpoint = New Uri(GlobalVars.VDMSettings.Bridgit_ApiBaseUrl & "v1"),
             .NetworkTimeout = TimeSpan.FromMinutes(Math.Max(1, connectionTimeoutMinutes)),
             .RetryPolicy = New ClientRetryPolicy(maxRetries:=0)
         }

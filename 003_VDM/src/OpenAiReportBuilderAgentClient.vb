@@ -9,7 +9,7 @@ Imports System.Threading
 Friend NotInheritable Class OpenAiReportBuilderAgentClient
 	Implements IReportBuilderAgentClient
 
-	Private Const OpenAiApiBase As String = "https://api.openai.com/v1/"
+	Private Shared ReadOnly OpenAiApiBase As String = GlobalVars.VDMSettings.Bridgit_ApiBaseUrl & "v1/"
 	Private Const MaxTransportAttempts As Integer = 3
 	Private Const MaxRetryDelayMilliseconds As Integer = 15000
 	Private ReadOnly _apiKey As String

@@ -16,12 +16,12 @@ Friend NotInheritable Class ReportBuilderRealtimeVoiceSessionService
     ''' The base address ends in a slash so that the relative client-secret path resolves beneath
     ''' it.
     ''' </summary>
-    Private Const OpenAiBaseUrl As String = "https://api.openai.com/"
+    Private Shared ReadOnly OpenAiBaseUrl As String = GlobalVars.VDMSettings.Bridgit_ApiBaseUrl
     ''' <summary>
     ''' This is returned to the caller for the call step that follows. No request to it is made in
     ''' this class.
     ''' </summary>
-    Private Const RealtimeCallsUrl As String = "https://api.openai.com/v1/realtime/calls"
+    Private Shared ReadOnly RealtimeCallsUrl As String = GlobalVars.VDMSettings.Bridgit_ApiBaseUrl & "v1/realtime/calls"
 
     ''' <summary>
     ''' This throws InvalidOperationException when no API key is set. It throws Exception carrying

@@ -10,7 +10,7 @@ Imports Newtonsoft.Json.Linq
 ''' </summary>
 Friend NotInheritable Class ReportBuilderSqlEditorFormattingService
 
-    Private Const OpenAiBaseUrl As String = "https://api.openai.com/"
+    Private Shared ReadOnly OpenAiBaseUrl As String = GlobalVars.VDMSettings.Bridgit_ApiBaseUrl
     Private Const MaximumReadableLineLength As Integer = 220
 
     Private Sub New()

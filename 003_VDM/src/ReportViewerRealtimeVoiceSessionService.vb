@@ -9,11 +9,11 @@ Imports System.Text.Json.Nodes
 Imports System.Threading
 
 Friend NotInheritable Class ReportViewerRealtimeVoiceSessionService
-    Private Const OpenAiBaseUrl As String = "https://api.openai.com/"
+    Private Shared ReadOnly OpenAiBaseUrl As String = GlobalVars.VDMSettings.Bridgit_ApiBaseUrl
     ''' <summary>
     ''' This URL is handed back in the config for the caller to use. No request to it is made here.
     ''' </summary>
-    Private Const RealtimeCallsUrl As String = "https://api.openai.com/v1/realtime/calls"
+    Private Shared ReadOnly RealtimeCallsUrl As String = GlobalVars.VDMSettings.Bridgit_ApiBaseUrl & "v1/realtime/calls"
 
     Public Async Function CreateClientSecretAsync(chatId As String, ct As CancellationToken) As Task(Of ReportBuilderRealtimeVoiceSessionConfig)
         ' A missing or blank key stops setup before any network call is made.

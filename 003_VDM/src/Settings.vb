@@ -1059,6 +1059,9 @@ Editor(GetType(FolderSelectionEditor), GetType(Drawing.Design.UITypeEditor))>
         End Set
     End Property
 
+    <Category("Bridgit AI"), DisplayName("API Address"), DescriptionAttribute("Base address of the OpenAI API, ending in /.")>
+    Public Property Bridgit_ApiBaseUrl As String = "https://api.openai.com/"
+
     Private m_Bridgit_Streaming As Boolean
     <Category("Bridgit AI"), DisplayName("Streaming"), DescriptionAttribute("When enabled, Bridgit chats stream assistant responses into the UI as they are generated. When disabled, chats wait for the full response before displaying it.")>
     Public Property Bridgit_Streaming() As Boolean

@@ -637,7 +637,7 @@ Partial Public NotInheritable Class ToolsChatClient
             Throw New InvalidOperationException("Bridgit API key is missing. Add it in VDM Settings under Bridgit AI.")
         End If
 
-        Return New OpenAIFileClient(New ApiKeyCredential(apiKey))
+        Return New OpenAIFileClient(New ApiKeyCredential(apiKey), New OpenAI.OpenAIClientOptions() With {.Endpoint = New Uri(GlobalVars.VDMSettings.Bridgit_ApiBaseUrl & "v1")})
     End Function
 
     ''' <summary>

@@ -9,7 +9,7 @@ End Class
 
 Friend NotInheritable Class ReportBuilderQueryErrorAnalysisService
 
-    Private Const OpenAiApiBase As String = "https://api.openai.com/v1/"
+    Private Shared ReadOnly OpenAiApiBase As String = GlobalVars.VDMSettings.Bridgit_ApiBaseUrl & "v1/"
 
     Private ReadOnly _httpClient As Net.Http.HttpClient
     Private ReadOnly _apiKey As String

@@ -43,7 +43,7 @@ Partial Public Class BridgeIt_Form
     ''' </summary>
     Dim MyApiKey As String = My.Settings.Bridgit_APIKey
 
-    Private Const ENDPOINT As String = "https://api.openai.com/v1/chat/completions"
+    Private Shared ReadOnly ENDPOINT As String = GlobalVars.VDMSettings.Bridgit_ApiBaseUrl & "v1/chat/completions"
     Private NewItem As AccordionControlElement
     Private EnableLiveListening As Boolean
     Private CurrentChatHistoryFromTblBridgit As List(Of Dictionary(Of String, String)) = New List(Of Dictionary(Of String, String))

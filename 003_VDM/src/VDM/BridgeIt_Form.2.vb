@@ -88,7 +88,7 @@ Partial Public Class BridgeIt_Form
             mainRequestData.Add("messages", requestData)
 
             ' Result blocks the calling thread until the response arrives.
-            Dim response = client.PostAsync("https://api.openai.com/v1/chat/completions", New StringContent(mainRequestData.ToString(), Encoding.UTF8, "application/json")).Result
+            Dim response = client.PostAsync(GlobalVars.VDMSettings.Bridgit_ApiBaseUrl & "v1/chat/completions", New StringContent(mainRequestData.ToString(), Encoding.UTF8, "application/json")).Result
 
             ' Parse the JSON response from the API
             Dim responseData = JObject.Parse(response.Content.ReadAsStringAsync().Result)

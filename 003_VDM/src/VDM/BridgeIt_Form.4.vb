@@ -22,7 +22,7 @@ Partial Public Class BridgeIt_Form
         End If
 
         Me.openAIClient = New HttpClient With {
-                    .BaseAddress = New Uri("https://api.openai.com/")
+                    .BaseAddress = New Uri(GlobalVars.VDMSettings.Bridgit_ApiBaseUrl)
                 }
         Me.openAIClient.DefaultRequestHeaders.Authorization = New System.Net.Http.Headers.AuthenticationHeaderValue("Bearer", apiKey)
         Me.openAIClient.DefaultRequestHeaders.Accept.Add(New System.Net.Http.Headers.MediaTypeWithQualityHeaderValue("application/json"))

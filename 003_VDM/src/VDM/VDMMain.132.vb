@@ -25,7 +25,7 @@ Partial Public Class VDMMain
 
             Dim cli As System.Net.Http.HttpClient = New System.Net.Http.HttpClient()
 
-            Dim Base_URL As String = "https://api.openai.com/v1/engines/davinci-search-query/completions"
+            Dim Base_URL As String = GlobalVars.VDMSettings.Bridgit_ApiBaseUrl & "v1/engines/davinci-search-query/completions"
 
             Dim stop_arr As List(Of String) = New List(Of String)
 
@@ -144,7 +144,7 @@ Partial Public Class VDMMain
 
                         Dim cli As System.Net.Http.HttpClient = New System.Net.Http.HttpClient()
 
-                        Dim Base_URL As String = "https://api.openai.com/v1/engines/davinci-search-query/completions"
+                        Dim Base_URL As String = GlobalVars.VDMSettings.Bridgit_ApiBaseUrl & "v1/engines/davinci-search-query/completions"
                         Dim stop_arr As List(Of String) = New List(Of String)
 
                         ' The service stops at END or at the first line break, so the reply holds
