@@ -2,7 +2,7 @@
 ''' Shared record for one workspace. The registry edits it in place under a SyncLock on the
 ''' instance, so every holder sees the same object change.
 ''' </summary>
-Public Class BridgitWorkspaceContext
+Partial Public Class BridgitWorkspaceContext
     Public Property WorkspaceId As String = ""
     Public Property ConnectionName As String = ""
     Public Property ReportName As String = ""
@@ -23,7 +23,7 @@ End Class
 ''' A workspace holds at most one pending handoff. TargetCapability is always "query_builder" when
 ''' built by PublishUserRequestHandoff.
 ''' </summary>
-Public Class BridgitWorkspaceHandoff
+Partial Public Class BridgitWorkspaceHandoff
     Public Property HandoffId As String = ""
     Public Property WorkspaceId As String = ""
     Public Property SourceCapability As String = ""

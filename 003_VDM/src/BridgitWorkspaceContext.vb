@@ -1,13 +1,7 @@
 ''' <summary>
 ''' Shared state across assistant features. The last observation carries metadata only.
 ''' </summary>
-Friend NotInheritable Class BridgitWorkspaceContext
-    Public Property WorkspaceId As String = ""
-    Public Property ConnectionName As String = ""
-    Public Property ReportName As String = ""
-    Public Property Capabilities As New List(Of String)
-    Public Property LastResultObservation As BridgitResultObservation
-    Public Property UpdatedAtUtc As DateTime = DateTime.UtcNow
+Partial Class BridgitWorkspaceContext
 
     Friend Function BuildSafeHandoffSummary() As String
         ' A null or empty capability list is shown as "none".
@@ -27,15 +21,7 @@ Friend NotInheritable Class BridgitWorkspaceContext
     End Function
 End Class
 
-Friend NotInheritable Class BridgitWorkspaceHandoff
-    Public Property HandoffId As String = ""
-    Public Property WorkspaceId As String = ""
-    Public Property SourceCapability As String = ""
-    Public Property TargetCapability As String = "query_builder"
-    Public Property RequestKind As String = ""
-    Public Property UserRequest As String = ""
-    Public Property ContainsArtifactData As Boolean
-    Public Property CreatedAtUtc As DateTime = DateTime.UtcNow
+Partial Class BridgitWorkspaceHandoff
 
     ''' <summary>
     ''' Describes a request passed from another capability. The user's request text is appended as

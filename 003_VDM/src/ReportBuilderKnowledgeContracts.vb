@@ -1,8 +1,3 @@
-Public Enum KnowledgeMaintenanceMode
-    [ReadOnly]
-    ApplySafeRepairs
-End Enum
-
 ''' <summary>
 ''' Outcome of one maintenance pass: whether anything changed, the actions applied, and any
 ''' warnings.
@@ -14,11 +9,6 @@ Public Class KnowledgeMaintenanceResult
     Public Property Warnings As New List(Of String)
     Public Property ValidatedAtUtc As System.Nullable(Of Date)
 End Class
-
-Public Interface IReportBuilderKnowledgeRepository
-    Function LoadProfile(connectionName As String) As ConnectionKnowledgeProfile
-    Sub SaveProfile(connectionName As String, profile As ConnectionKnowledgeProfile, Optional updateRetrievalIndex As Boolean = True)
-End Interface
 
 Friend NotInheritable Class ConnectionKnowledgeRepository
     Implements IReportBuilderKnowledgeRepository
@@ -56,10 +46,6 @@ Friend NotInheritable Class ConnectionKnowledgeRepository
         store.SaveProfile(profile, updateRetrievalIndex)
     End Sub
 End Class
-
-Public Interface IReportBuilderSchemaCatalogProvider
-    Function LoadCatalogAsync(connectionName As String, cancellationToken As System.Threading.CancellationToken, Optional forceRefresh As Boolean = False) As System.Threading.Tasks.Task(Of ReportBuilderSchemaCatalog)
-End Interface
 
 Friend NotInheritable Class ReportBuilderSchemaCatalogProvider
     Implements IReportBuilderSchemaCatalogProvider

@@ -37,7 +37,7 @@ End Class
 ''' The defaults describe a disabled optimizer: Enabled is False and the reason code is
 ''' payload_optimizer_disabled. An unfilled decision therefore reads as off.
 ''' </summary>
-Friend NotInheritable Class ReportBuilderPayloadOptimizationDecision
+Partial Public NotInheritable Class ReportBuilderPayloadOptimizationDecision
     Public Property Enabled As Boolean
     Public Property StageName As String = ""
     Public Property PolicyName As String = "quality_first_active"

@@ -190,7 +190,7 @@ Friend NotInheritable Class ReportBuilderTypeValidationResult
 
 End Class
 
-Friend Module ReportBuilderSchemaMetadataHelpers
+Partial Friend Module ReportBuilderSchemaMetadataHelpers
 
     ''' <summary>
     ''' Anything outside ASCII letters, digits and underscore is removed, so non-ASCII letters
@@ -213,11 +213,6 @@ Friend Module ReportBuilderSchemaMetadataHelpers
             ToList()
 
         Return String.Join(".", normalizedParts)
-    End Function
-
-    Friend Function NormalizeIdentifierToken(value As String) As String
-        ' A null token becomes "". "Order-Items" gives "ORDERITEMS".
-        Return IdentifierPartCleanup.Replace(If(value, ""), "").Trim().ToUpperInvariant()
     End Function
 
     Friend Function StripDelimitedIdentifier(value As String) As String

@@ -6,7 +6,7 @@ Imports System.Text.RegularExpressions
 ''' Helpers that normalize schema names and SQL text for prompts, and read loosely shaped agent
 ''' JSON.
 ''' </summary>
-Module ReportBuilderSchemaMetadataHelpers
+Partial Module ReportBuilderSchemaMetadataHelpers
     Private ReadOnly SingleLineCommentRegex As New System.Text.RegularExpressions.Regex("--[^\r\n]*", System.Text.RegularExpressions.RegexOptions.Compiled)
     Private ReadOnly MultiLineCommentRegex As New System.Text.RegularExpressions.Regex("/\*[\s\S]*?\*/", System.Text.RegularExpressions.RegexOptions.Compiled)
     Private ReadOnly IdentifierNormalizeRegex As New System.Text.RegularExpressions.Regex("[\s_\-/#$]+", System.Text.RegularExpressions.RegexOptions.Compiled)

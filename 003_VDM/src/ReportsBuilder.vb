@@ -58,11 +58,7 @@ Public Class ReportBuilderPayloadOptimizationContext
     Public RequestComplexity As String = ""
 End Class
 
-Public Class ReportBuilderPayloadOptimizationDecision
-    Public Property ReasonCode As String = ""
-    Public Property PolicyName As String = ""
-    Public Property ConfidenceScore As Double
-    Public Property FallbackReason As String = ""
+Partial Public Class ReportBuilderPayloadOptimizationDecision
     Public Property ShouldExpandContext As Boolean
     Public Property ShouldFallbackToFullSchema As Boolean
     ''' <summary>

@@ -79,24 +79,3 @@ Friend NotInheritable Class VdmMcpDiagnosticStore
         End Try
     End Function
 End Class
-
-Friend NotInheritable Class VdmMcpFinishedReportRequest
-    Friend Property ConnectionId As String
-    Friend Property ViewId As String
-    Friend Property ReportId As String
-    Friend Property ExpectedRevision As String
-    Friend Property GuidanceRevision As String
-    Friend Property ViewName As String
-    Friend Property Contract As JsonElement
-    Friend Property ParameterValues As Dictionary(Of String, JsonElement)
-    Friend Property ComponentNames As String()
-    Friend Property AllComponents As Boolean
-    Friend Property MaxRows As Integer = 100
-    Friend Property TimeoutSeconds As Integer = 30
-    Friend Property ReviewNotes As String
-End Class
-
-Friend NotInheritable Class VdmMcpFinishedReportOutput
-    Friend Property Payload As Object
-    Friend Property Images As New List(Of Byte())
-End Class
