@@ -6,65 +6,6 @@ Imports Newtonsoft.Json.Linq
 Partial Public Class BridgeIt_Form
     Inherits DevExpress.XtraBars.Ribbon.RibbonForm
 
-    ''' <summary>
-    ''' Returns "" when there is nothing to summarize or the service gives no usable reply.
-    ''' Otherwise it returns the sanitized title.
-    ''' </summary>
-    Private Async Function GenerateChatHistoryTitleAsync(
-        ByVal messages As BlazorChatMessage(),
-        ByVal context As String,
-        ByVal cancellationToken As CancellationToken) As Task(Of String)
-        Dim source As String = BuildChatTitleSource(messages)
-        If String.IsNullOrWhiteSpace(source) Then Return ""
-
-        Dim model As String = BridgitModelResolver.ResolveModel(BridgitChatType.Bridgit)
-        If String.IsNullOrWhiteSpace(model) Then model = "gpt-5.4"
-
-        Dim prompt As String =
-            "Create a short, specific title for this chat history. Use 2 to 6 words. " &
-            "Prefer the report, dashboard, or view name when it is available. " &
-            "Only include the date if it helps distinguish otherwise similar summaries. " &
-            "Do not include quotes, file extensions, or generic titles like Chat, Dashboard Business Summary, or Business Report Summary. " &
-            "Return only the title." & vbCrLf & vbCrLf &
-            If(String.IsNullOrWhiteSpace(context), "", context & vbCrLf & vbCrLf) &
-            source
-
-        ' The 32-token cap keeps the reply near title length. The prompt asks for 2 to 6 words.
-        Dim body As New JObject From {
-            {"model", model},
-            {"input", prompt},
-            {"max_output_tokens", 32}
-        }
-
-        Using client As New HttpClient()
-            ' The caller passes CancellationToken.None, so this 30-second timeout is the only
-            ' limit on the request.
-            client.Timeout = TimeSpan.FromSeconds(30)
-            client.DefaultRequestHeaders.Authorization =
-                New System.Net.Http.Headers.AuthenticationHeaderValue("Bearer", ResolveOpenAiApiKey())
-
-            Using content As New StringContent(body.ToString(Newtonsoft.Json.Formatting.None), System.Text.Encoding.UTF8, "application/json")
-                Using response = Await client.PostAsync(OpenAiResponsesUrl, content, cancellationToken)
-                    Dim responseText As String = Await response.Content.ReadAsStringAsync()
-                    ' Any non-success status or an empty body gives "", which the caller treats as
-                    ' no title.
-                    If Not response.IsSuccessStatusCode OrElse String.IsNullOrWhiteSpace(responseText) Then Return ""
-
-                    ' JObject.Parse throws on malformed text. The exception goes up to the
-                    ' caller's Try block.
-                    Dim json As JObject = JObject.Parse(responseText)
-                    ' When the response has no top-level output_text, the text is gathered from
-                    ' the structured output instead.
-                    Dim outputText As String = If(TryCast(json("output_text"), JValue)?.Value?.ToString(), "")
-                    If String.IsNullOrWhiteSpace(outputText) Then
-                        outputText = ExtractResponsesOutputText(json)
-                    End If
-                    Return SanitizeChatHistoryName(outputText)
-                End Using
-            End Using
-        End Using
-    End Function
-
     Private Async Sub TryGenerateChatHistoryTitleAsync(
     ByVal chatId As String,
     ByVal messages As BlazorChatMessage())

@@ -47,16 +47,6 @@ Partial Public Class BridgeIt_Form
         End Try
     End Function
 
-    Private Async Function ApplyGeneralChatComposerOptionsAsync(Optional voiceEnabled As Boolean? = Nothing) As Task
-        If aiChat Is Nothing Then Return
-
-        EnsureBridgitChatSettings(BridgitChatId)
-        Await AiChatWebViewEnhancements.AttachAsync(aiChat)
-        Await AiChatWebViewEnhancements.SetGeneralChatComposerOptionsAsync(aiChat, voiceEnabled)
-        Await AiChatWebViewEnhancements.SetStandaloneContextChipAsync(aiChat, "General Chat")
-        Await AiChatWebViewEnhancements.SetStandaloneContextPickerOptionsAsync(aiChat, True)
-    End Function
-
 #End Region
 
 #Region "--- Work Context Execute + Restore Delegates ---"
@@ -129,37 +119,6 @@ Partial Public Class BridgeIt_Form
 #End Region
 
 #Region "--- Bridgit Mode Bar ---"
-
-    ''' <summary>Resets Bridgit back to its static no-context state.</summary>
-    Private Async Function ClearStandaloneContextAsync() As Task
-        If aiChat Is Nothing Then Return
-
-        ' Read before the detach call so the key of the context being left is the one removed from
-        ' _standaloneContextMessages.
-        Dim activeKey = _activeStandaloneContextKey
-        Await DetachStandaloneContextOwnerAsync("standalone_context_cleared", False)
-
-        If Not String.IsNullOrWhiteSpace(activeKey) Then _standaloneContextMessages.Remove(activeKey)
-        _standaloneContextType = BridgitChatType.Bridgit
-        _reportBuilderContextOwner = Nothing
-        _finishedReportContextOwner = Nothing
-        _visualizeContextOwner = Nothing
-        _finishedReportDesignerContextOwner = Nothing
-        _visualizeDesignerContextOwner = Nothing
-        _activeStandaloneContextKey = ""
-        Text = "Bridgit AI"
-
-        ApplyBridgitStreamingSetting()
-        BridgitChatFileUploadSettings.ApplyToBridgitFormChat(aiChat)
-        ' The visible chat is emptied before the log is reset and the system messages are sent
-        ' again.
-        aiChat.LoadMessages(Array.Empty(Of BlazorChatMessage))
-        EnsureBridgitChatSettings(BridgitChatId)
-        ResetBridgitChatLogForNewChat(BridgitChatId)
-        SendInitialSystemMessages(BridgitChatId)
-        Await ApplyGeneralChatComposerOptionsAsync(False)
-        UpdateHostModePanel()
-    End Function
 
     Private Async Sub ClearStandaloneContextNow()
         Await ClearStandaloneContextAsync()

@@ -149,7 +149,6 @@ Partial Public Class BridgeIt_Form
     Private Listening As Boolean = False
     Private chatHistory As BlazorChatMessage() = Array.Empty(Of BlazorChatMessage)()
 
-    Private ReadOnly aiSaveTimer As New System.Windows.Forms.Timer() With {
         .Interval = 300,
         .Enabled = False
     }

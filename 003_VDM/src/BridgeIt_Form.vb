@@ -33,7 +33,6 @@ Partial Public Class BridgeIt_Form
     Private _designerNewChatStarting As Boolean
     Private Const BridgitChatId As String = "Bridgit_Chat"
     Dim ChatHistoryTable As DataTable
-    Private apiKey As String
     Private Const url As String = "https://api.openai.com/v1/chat/completions"
     Private Const OpenAiResponsesUrl As String = "https://api.openai.com/v1/responses"
     Private Const MaxChatTitleSourceCharacters As Integer = 2400

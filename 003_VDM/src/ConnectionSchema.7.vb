@@ -27,20 +27,9 @@ Imports VDM.Core.ConnectionManagerService
 Partial Public Class ConnectionSchema
 
     Private m_ConnectionName As String = ""
-    Private m_SchemaTables As New DataTable
     Private m_SchemaTable As New DataTable
-    Private m_SchemaViews As New DataTable
-    Private m_DConnection As DatabaseConnection = New DatabaseConnection
-    Private m_SchemaColumns As New DataTable
-    ''' <summary>
-    ''' The ordinal comparer makes cache keys case-sensitive. Option Compare Text only changes the =
-    ''' and Like operators, not dictionary lookups.
-    ''' </summary>
-    Private m_AceTypeProbeCache As New Dictionary(Of String, Dictionary(Of String, String))(StringComparer.Ordinal)
 
     'Filtered Schema Objects as specified by connection properties
-    Private m_SchemaTablesFiltered As New DataTable
-    Private m_SchemaViewsFiltered As New DataTable
 
     'Detail Data Table Data Adapter to be DYNAMICALLY CREATED
 
@@ -72,7 +61,6 @@ Partial Public Class ConnectionSchema
     ''' Starts at 1, so the count includes the first attempt.
     ''' </summary>
     Private m_ConnectionAttempts As Integer = 1
-    Private m_SearchQueryActive As Boolean = False
     Private m_Status As Integer = 39
 
     Private m_DataFileInfo As FileTable

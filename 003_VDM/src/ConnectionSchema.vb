@@ -8,12 +8,6 @@ Imports VDM.DeepSea.SeeQueryResults
 Partial Public Class ConnectionSchema
 
     ''' <summary>
-    ''' This name is used to look up this connection in GlobalVars.AppConnections for logging and
-    ''' for storing the parsed groups.
-    ''' </summary>
-    Private m_ConnectionName As String
-
-    ''' <summary>
     ''' WIP - Populate DeepSee Data.
     ''' </summary>
     ''' <param name="QueryResult"></param>

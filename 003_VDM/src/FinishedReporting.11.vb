@@ -84,29 +84,6 @@ Partial Public Class FinishedReporting
         End Try
     End Function
 
-    Public Async Function PublishFinishedDesignerResultAsync(contract As FinishedReportDesignerAssistantContract, result As FinishedReportDesignerApplyResult) As Task
-        ' The outer await gets the Task created on the UI thread; the inner await waits for that
-        ' publish to finish.
-        Await (Await OnFinishedDesignerUiAsync(Of Task)(Function() PublishFinishedDesignerResult(contract, result)).ConfigureAwait(False)).ConfigureAwait(False)
-    End Function
-
-    Public Async Sub AttachStandaloneFinishedReportDesignerChat(chat As AIChatControl, seedOnAttach As Boolean)
-        ' Voice transfer is always enabled through this entry point, since it passes False for
-        ' enableVoice.
-        Await Me.AttachStandaloneFinishedReportDesignerChatAsync(chat, seedOnAttach, False)
-    End Sub
-
-    Private Async Function AttachStandaloneFinishedReportDesignerChatAsync(chat As AIChatControl, seedOnAttach As Boolean, enableVoice As Boolean) As Task
-        Dim candidateChat = chat
-        If candidateChat Is Nothing OrElse IsDisposed OrElse Disposing Then Return
-        ' Called off the UI thread, the attach is re-posted to the UI thread and this call returns
-        ' at once.
-        If InvokeRequired Then
-            BeginInvoke(Sub()
-                            DispatchFinishedDesignerUiAsync(
-                                Function()
-                                    Return Me.AttachStandaloneFinishedReportDesignerChatAsync(candidateChat, seedOnAttach, False)
-                                End Function)
                         End Sub)
             Return
         End If

@@ -6,8 +6,6 @@ Imports System.Xml.Serialization
 
 Partial Public Class SchedulerExecution
 
-    Public Property Version As System.Version
-
     Private Function CheckChartVersion(ByVal Report As Object) As Boolean
         ' Report is late-bound; its Version text must hold two to four numeric parts or this
         ' throws.

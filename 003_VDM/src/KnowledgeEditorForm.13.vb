@@ -145,22 +145,6 @@ Partial Public Class KnowledgeEditorForm
     End Sub
 
     ''' <summary>
-    ''' Exceptions from the operation are shown to the user and not rethrown, so an awaiting caller
-    ''' always completes normally. The Finally block keeps every Begin paired with an End, even when
-    ''' the operation throws.
-    ''' </summary>
-    Private Async Function RunKnowledgeOperationAsync(ByVal statusText As String, ByVal operation As Func(Of Task)) As Task
-        BeginKnowledgeBusyState(statusText)
-        Try
-            Await operation()
-        Catch ex As Exception
-            ShowError(ex.Message)
-        Finally
-            EndKnowledgeBusyState()
-        End Try
-    End Function
-
-    ''' <summary>
     ''' Busy state nests through a counter. Only the first concurrent operation opens the overlay
     ''' and sets the wait cursor, but each call replaces the guidance text with its own status.
     ''' </summary>

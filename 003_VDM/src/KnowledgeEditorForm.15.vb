@@ -130,23 +130,6 @@ Partial Public Class KnowledgeEditorForm
         Await Task.CompletedTask
     End Function
 
-    Private Async Function SaveJoinRuleAsync() As Task
-        Dim joinRule = ReadJoinRuleFromEditor()
-        If String.IsNullOrWhiteSpace(joinRule.FromTable) OrElse String.IsNullOrWhiteSpace(joinRule.ToTable) Then
-            ShowError("Join rules require both source and target tables.")
-            Return
-        End If
-
-        Dim savedJoinRule = ConnectionKnowledgeStore.UpsertJoinRule(_joinRules, joinRule)
-        SaveScalarKnowledge(False, False, True)
-        StartBackgroundRetrievalIndexRefresh("Refreshing retrieval index after saving join rule knowledge.")
-        ' The list is rebuilt from the saved profile so the grid shows what was persisted.
-        _joinRules = _profile.JoinRules.Select(Function(item) ConnectionKnowledgeStore.CloneJoinRule(item)).ToList()
-        RenderJoinRules()
-        BindJoinRule(_joinRules.FirstOrDefault(Function(item) ReferenceEquals(item, savedJoinRule)))
-        Await Task.CompletedTask
-    End Function
-
     Private Async Function DeleteJoinRuleAsync() As Task
         Dim selectedJoinRule = GetSelectedJoinRule()
         If selectedJoinRule Is Nothing Then

@@ -12,49 +12,6 @@ Imports DevExpress.XtraVerticalGrid
 Partial Public Class KnowledgeEditorForm
     Inherits DevExpress.XtraBars.Ribbon.RibbonForm
 
-    Private Async Function SaveMemoryAsync() As Task
-        Dim memory As KnowledgeUserMemory = ReadMemoryFromEditor()
-        If String.IsNullOrWhiteSpace(memory.Content) Then
-            ShowError("Memory content is required.")
-            Return
-        End If
-
-        Dim existingMemory As KnowledgeUserMemory = _userMemories.FirstOrDefault(Function(item As KnowledgeUserMemory) item IsNot Nothing AndAlso String.Equals(item.Id, memory.Id, StringComparison.OrdinalIgnoreCase))
-        Dim isUserScope As Boolean = String.Equals(memory.Scope, "user", StringComparison.OrdinalIgnoreCase)
-        ' A memory moved from user scope to connection scope is removed from the user store, so it
-        ' does not show up in both places.
-        If existingMemory IsNot Nothing AndAlso String.Equals(existingMemory.Scope, "user", StringComparison.OrdinalIgnoreCase) AndAlso Not isUserScope Then
-            BridgitUserMemoryStore.RemoveMemory(existingMemory.Id)
-        End If
-
-        Dim savedMemory As KnowledgeUserMemory
-        If isUserScope Then
-            Dim connectionMemories As List(Of KnowledgeUserMemory) = _userMemories.Where(Function(item As KnowledgeUserMemory) item IsNot Nothing AndAlso Not String.Equals(item.Scope, "user", StringComparison.OrdinalIgnoreCase)).ToList()
-            ' Drops a connection copy with the same id, since a memory moved to user scope must
-            ' leave the connection list.
-            connectionMemories.RemoveAll(Function(item As KnowledgeUserMemory) String.Equals(item.Id, memory.Id, StringComparison.OrdinalIgnoreCase))
-            _userMemories = connectionMemories.Concat(BridgitUserMemoryStore.LoadMemories()).ToList()
-            savedMemory = BridgitUserMemoryStore.UpsertMemory(memory)
-            ' Any earlier copy with the saved id is removed before the clone is added, so the list
-            ' holds it once.
-            _userMemories.RemoveAll(Function(item As KnowledgeUserMemory) item IsNot Nothing AndAlso String.Equals(item.Id, savedMemory.Id, StringComparison.OrdinalIgnoreCase))
-            _userMemories.Add(ConnectionKnowledgeStore.CloneUserMemory(savedMemory))
-        Else
-            Dim connectionMemories As List(Of KnowledgeUserMemory) = _userMemories.Where(Function(item As KnowledgeUserMemory) item IsNot Nothing AndAlso Not String.Equals(item.Scope, "user", StringComparison.OrdinalIgnoreCase)).ToList()
-            savedMemory = ConnectionKnowledgeStore.UpsertUserMemory(connectionMemories, memory)
-            _userMemories = connectionMemories.Concat(BridgitUserMemoryStore.LoadMemories()).ToList()
-        End If
-
-        SaveScalarKnowledge(False, True, True)
-        ' The list is rebuilt from the profile after saving, so the grid shows the stored state
-        ' and not the working list.
-        _userMemories = LoadAllMemories(_profile)
-        RenderMemories(savedMemory.Id)
-        BindMemory(_userMemories.FirstOrDefault(Function(item As KnowledgeUserMemory) item IsNot Nothing AndAlso String.Equals(item.Id, savedMemory.Id, StringComparison.OrdinalIgnoreCase)))
-        ' The body runs synchronously; this await only satisfies the Async signature.
-        Await Task.CompletedTask
-    End Function
-
 
     Private Async Function RefreshMemoriesAsync() As Task
         Dim refreshedProfile As ConnectionKnowledgeProfile = _store.LoadProfile()

@@ -121,10 +121,6 @@ Partial Friend NotInheritable Class ReportBuilderOpenAiOrchestrator
 
 #Region "Schema Result Set Refinement"
 
-	Private Async Function TryBuildSchemaResultSetRefinementAnswerAsync(context As ReportBuilderRequestContext, cancellationToken As Threading.CancellationToken) As Task(Of String)
-		Return Await SchemaResultSetRefinement.TryBuildAnswerAsync(context, cancellationToken)
-	End Function
-
 	Private Shared Function HasCompleteLastSchemaResultSet(context As ReportBuilderRequestContext) As Boolean
 		Return SchemaResultSetRefinement.HasCompleteResultSet(context)
 	End Function

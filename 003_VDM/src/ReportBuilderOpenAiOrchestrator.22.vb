@@ -195,14 +195,4 @@ Partial Friend NotInheritable Class ReportBuilderOpenAiOrchestrator
         Return Nothing
     End Function
 
-    Private Async Function BuildManualRepairFeedbackResponseAsync(context As ReportBuilderRequestContext,
-                                                                 schemaLookupCoordinator As ReportBuilderSchemaLookupCoordinator,
-                                                                 previousResponseId As String,
-                                                                 cancellationToken As System.Threading.CancellationToken) As Task(Of ChatResponse)
-        ' A new repair service is built for each call, with callbacks bound to this schema lookup
-        ' coordinator.
-        Dim repairService As New ReportBuilderSqlRepairService(BuildSqlRepairCallbacks(schemaLookupCoordinator))
-        Return Await repairService.BuildManualRepairFeedbackResponseAsync(context, previousResponseId, cancellationToken).ConfigureAwait(False)
-    End Function
-
 End Class

@@ -5,7 +5,6 @@ Imports System.Text.RegularExpressions
 
 Partial Friend NotInheritable Class ReportBuilderSchemaContextService
 
-    Private Const ProviderSchemaColumnsDiscoveryMarker As String = "__PELLANIA_PROVIDER_SCHEMA_COLUMNS__"
     Private Const BroadTableLimit As Integer = 48
     Private Const FocusedTableLimit As Integer = 24
     Private Const BroadColumnLimitPerTable As Integer = 24

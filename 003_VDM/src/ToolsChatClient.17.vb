@@ -9,59 +9,6 @@ Partial Public NotInheritable Class ToolsChatClient
     Inherits DelegatingChatClient
 
     ''' <summary>
-    ''' Chooses the capability families for a request. A router failure never reaches the caller; it
-    ''' falls back to the complete selection instead.
-    ''' </summary>
-    Private Async Function SelectVisualizeDesignerCapabilitiesAsync(chatId As String, conversationMessages As IEnumerable(Of ChatMessage), cancellationToken As CancellationToken) As Task(Of VisualizeDesignerCapabilitySelection)
-        Dim catalog = VisualizeDesignerCapabilityCatalog.Default
-        Try
-            Dim active = ""
-            VisualizeDesignerBridgitRegistry.TryBuildContext(chatId, New VisualizeDesignerContextRequest With {.SummaryOnly = True}, active)
-            ' A null conversation is treated as empty so the later filtering and lookups do not
-            ' need null checks.
-            Dim visibleConversation = If(conversationMessages, Enumerable.Empty(Of ChatMessage)()).ToList()
-            Dim checkpoint As VisualizeDesignerConversationCheckpoint = Nothing
-            Dim settings = ResolveScopedSettings(chatId)
-            ' With a pending checkpoint and rebase enabled, the checkpoint context is appended to
-            ' the summary. The visible conversation shrinks to the latest user message, or to an
-            ' empty list if there is none.
-            If IsVisualizeDesignerChatType(settings) AndAlso settings.UseCanonicalVisualizeConversationRebase AndAlso
-                    VisualizeDesignerConversationCheckpointRegistry.TryGetPending(chatId, checkpoint) Then
-                active &= vbCrLf & vbCrLf & VisualizeDesignerConversationCheckpointRegistry.ToProviderNeutralContext(checkpoint)
-                Dim latestUserMessage = visibleConversation.LastOrDefault(Function(message) message IsNot Nothing AndAlso message.Role = ChatRole.User)
-                visibleConversation = If(latestUserMessage Is Nothing, New List(Of ChatMessage)(), New List(Of ChatMessage)() From {latestUserMessage})
-            End If
-            Dim request As New VisualizeDesignerOrchestrationRequest With {
-                .ChatId = chatId,
-                .UserRequest = GetLatestVisibleUserText(visibleConversation),
-                .ConversationMessages = visibleConversation,
-                .ActiveDashboardSummary = active
-            }
-            Dim result = Await _visualizeDesignerOrchestrator.SelectCapabilitiesAsync(ResolveInnerClient(chatId), request, cancellationToken).ConfigureAwait(False)
-            ' Normalization also receives a null selection when the router returned no result.
-            Dim selection = catalog.NormalizeSelection(result?.Selection)
-            BridgitChatLogger.LogEvent(chatId, "visualize_designer.capabilities_selected", New With {
-                Key .capabilityIds = selection.capabilityIds,
-                Key .includeFullDashboardXml = selection.includeFullDashboardXml,
-                Key .includeNativeCommands = selection.includeNativeCommands,
-                Key .includeKnowledgeExamples = selection.includeKnowledgeExamples,
-                Key .rationale = selection.rationale,
-                Key .usedCompleteFallback = If(result?.UsedCompleteFallback, False),
-                Key .routerResponse = BridgitChatLogger.DescribeResponse(result?.RouterResponse),
-                Key .tokenUsage = BridgitTokenUsageExtractor.FromChatResponse(result?.RouterResponse)
-            }, "", BridgitChatType.VizDesigner.ToString())
-            Return selection
-        Catch ex As Exception
-            Dim selection = catalog.CreateCompleteSelection()
-            BridgitChatLogger.LogEvent(chatId, "visualize_designer.capability_router_fallback", New With {
-                Key .reason = ex.Message,
-                Key .capabilityIds = selection.capabilityIds
-            }, "", BridgitChatType.VizDesigner.ToString())
-            Return selection
-        End Try
-    End Function
-
-    ''' <summary>
     ''' Runs the stages in order, feeding each one the operations planned so far. Their apply plans
     ''' are merged into one contract. An empty stage list ends in the exception below.
     ''' </summary>

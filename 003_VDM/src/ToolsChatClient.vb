@@ -32,11 +32,6 @@ Partial Public NotInheritable Class ToolsChatClient
     Private Const RetrievalIndexingNotice As String =
         "Knowledge indexing is running in the background to improve future answers. " &
         "You can keep working; until indexing completes, responses may rely on the previous knowledge index and may be less complete."
-    Private Const UploadedFileImmediateAnswerInstruction As String =
-        "Uploaded file rule: when the latest user message includes one or more uploaded files and asks about them, " &
-        "inspect the uploaded files in this same response using the available file/tool capability before answering. " &
-        "Do not respond with a promise, plan, or placeholder such as saying you will read, open, inspect, parse, or summarize the file later. " &
-        "Answer the user's request directly from the uploaded file content."
 
     ' ---------- helpers ----------
     Private Shared ReadOnly _fileIdCache As New Dictionary(Of String, String)(StringComparer.Ordinal)

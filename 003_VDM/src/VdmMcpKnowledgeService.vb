@@ -22,7 +22,6 @@ Partial Friend NotInheritable Class VdmMcpKnowledgeService
     Friend Const MaxDiscoverySqlLength As Integer = 60000
     Private ReadOnly configuration As VdmMcpRuntimeConfiguration
     Private ReadOnly snapshots As Dictionary(Of String, VdmMcpKnowledgeSnapshot)
-    Private Const MaxBytes As Integer = 16 * 1024 * 1024
     Private Const IndexNotice As String = "MCP reads saved evidence from both stores. Edits and votes go to this connection's MCP Knowledge. To embed new or changed MCP content, prepare the external index and upload client-generated vectors. Publish an entry to Bridgit only when the user explicitly requests that destination."
     Friend Const VoteSource As String = "vdm_mcp_validated_execution"
     Friend Shared ReadOnly PrepareForegroundBudget As TimeSpan = TimeSpan.FromSeconds(40)

@@ -150,21 +150,4 @@ Partial Public Class Visualize
         Next
     End Function
 
-    Public Async Function ApplyVisualizeDesignerContractAsync(assistantContract As VisualizeDesignerAssistantContract, cancelToken As CancellationToken, ownershipStillCurrent As Func(Of Boolean)) As Task(Of VisualizeDesignerApplyResult)
-        ' Only one transaction runs at a time. A second caller is told to retry against the
-        ' current state.
-        If designerMutationInProgress Then
-            Return New VisualizeDesignerApplyResult With {.ErrorMessage = "Another Designer transaction is still finishing. Retry against the current dashboard.", .StaleState = True}
-        End If
-        designerMutationInProgress = True
-        designerActiveCancellation = cancelToken
-        designerActiveOwnership = ownershipStillCurrent
-        Try
-            Return Await ApplyVisualizeDesignerContractCoreAsync(assistantContract, cancelToken, ownershipStillCurrent)
-        Finally
-            designerActiveOwnership = Nothing
-            designerActiveCancellation = CancellationToken.None
-            designerMutationInProgress = False
-        End Try
-    End Function
 End Class

@@ -108,18 +108,6 @@ Partial Public Class Visualize
     End Function
 
     ''' <summary>
-    ''' Only the NullReferenceException matched below is swallowed, and only when the result needs
-    ''' no cleanup. Every other failure propagates.
-    ''' </summary>
-    Private Async Function RefreshCommittedVisualizeDesignerAsync(result As VisualizeDesignerApplyResult, refresh As Func(Of Task)) As Task
-        Try
-            Await refresh()
-        Catch ex As Exception When IsSilentVisualizeDesignerRefreshException(ex)
-            If Not result.CleanupRequired Then Throw
-        End Try
-    End Function
-
-    ''' <summary>
     ''' Option Compare Text makes these name comparisons case-insensitive.
     ''' </summary>
     Private Shared Function IsSilentVisualizeDesignerRefreshException(ex As Exception) As Boolean
