@@ -84,50 +84,5 @@ Partial Public Class FinishedReporting
         End Try
     End Function
 
-                        End Sub)
-            Return
-        End If
-        ' Checked again after every await, because another chat context may have become active
-        ' meanwhile.
-        If Not My.Forms.BridgeIt_Form.IsStandaloneContextActive(candidateChat, BridgitChatType.FRDesigner, Me) Then Return
-        designerAiChat = candidateChat
-        designerAiChat.UseStreaming = If(VDMSettings.Bridgit_Streaming, DefaultBoolean.True, DefaultBoolean.False)
-        BridgitChatFileUploadSettings.ApplyToFinishedReportDesignerChat(designerAiChat)
-        ' Captured once so the tag, the settings registry and the seeding all use the same id.
-        Dim attachedChatId = designerChatId
-        Dim settings = BuildFinishedReportDesignerChatSettings()
-        designerAiChat.Tag = attachedChatId
-        ChatSettingsRegistry.Upsert(attachedChatId, settings)
-        designerAttachmentId = Guid.NewGuid().ToString("N")
-        FinishedReportDesignerBridgitRegistry.Register(attachedChatId, Me)
-        Dim restoredPrior = My.Forms.BridgeIt_Form.TryRestoreStandaloneContextMessages(candidateChat, BridgitChatType.FRDesigner, Me, Nothing)
-        ' Failures while attaching, setting the chip or focusing are swallowed, so seeding below
-        ' still runs.
-        Try
-            Await designerAiChat.AttachAsync()
-            If Not My.Forms.BridgeIt_Form.IsStandaloneContextActive(candidateChat, BridgitChatType.FRDesigner, Me) Then Return
-            Await designerAiChat.SetViewerVoiceComposerOptionsAsync(True, True)
-            ' The Designer bridgit conversation identifies itself with a header chip.
-            If Not My.Forms.BridgeIt_Form.IsStandaloneContextActive(candidateChat, BridgitChatType.FRDesigner, Me) Then Return
-            Await designerAiChat.SetStandaloneContextChipAsync("Finished Reports Designer")
-            If Not My.Forms.BridgeIt_Form.IsStandaloneContextActive(candidateChat, BridgitChatType.FRDesigner, Me) Then Return
-            Await designerAiChat.FocusComposerAsync()
-        Catch
-        End Try
-        If Not My.Forms.BridgeIt_Form.IsStandaloneContextActive(candidateChat, BridgitChatType.FRDesigner, Me) Then Return
-        ' Restored messages count as initialized and are not reseeded; otherwise the chat is
-        ' cleared and seeded on request or on first attach.
-        If restoredPrior Then
-            designerChatInitialized = True
-        ElseIf seedOnAttach OrElse Not designerChatInitialized Then
-            designerAiChat.LoadMessages(Array.Empty(Of BlazorChatMessage)())
-            designerChatInitialized = True
-            SeedFinishedReportDesignerChat(attachedChatId, settings, enableVoice)
-        End If
-        If Not enableVoice Then
-            Await AiChatWebViewEnhancements.TransferActiveVoiceToDesignerAsync(candidateChat, attachedChatId)
-        End If
-    End Function
-
 
 End Class

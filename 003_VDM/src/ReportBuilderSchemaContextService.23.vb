@@ -74,35 +74,6 @@ Partial Friend NotInheritable Class ReportBuilderSchemaContextService
         Return loadOutcome.Catalog
     End Function
 
-        Dim lazyLoad = New Lazy(Of Task(Of ReportBuilderSchemaCatalog))(
-            loadFactory,
-            LazyThreadSafetyMode.ExecutionAndPublication
-        )
-
-        ' GetOrAdd lets concurrent forced refreshes for one key share a single load.
-        ' ExecutionAndPublication makes the winning Lazy run its factory only once. If another
-        ' caller's load was already registered, this Lazy is discarded unused.
-        Dim sharedLoad = CatalogLoads.GetOrAdd(cacheKey, lazyLoad)
-        Dim isSharedInFlight = Not ReferenceEquals(sharedLoad, lazyLoad)
-
-        Try
-            ' The shared load never sees this token, so cancelling stops only this caller's wait.
-            ' A catalog that finishes loading is still cached for later callers.
-            Dim catalog = Await sharedLoad.Value.ConfigureAwait(False)
-            cancellationToken.ThrowIfCancellationRequested()
-
-            Return New CatalogLoadResult() With {
-                .Catalog = catalog,
-                .SharedInFlight = isSharedInFlight
-            }
-        Finally
-            Dim removedLoad As Lazy(Of Task(Of ReportBuilderSchemaCatalog)) = Nothing
-            ' Each caller removes the key once its wait ends, so the next forced refresh starts a
-            ' fresh load instead of reusing a finished task.
-            CatalogLoads.TryRemove(cacheKey, removedLoad)
-        End Try
-    End Function
-
     Private Shared Async Function LoadCatalogFromSourceAsync(
         connectionString As String,
         schemaQuery As String,
