@@ -2365,7 +2365,7 @@ Public Class BorderColor
         Private m_LegendVisible As Boolean = True
         Private m_LegendBackGroundColor As Color = Color.White
         Private m_LegendWritingMode As String = "lr-tb"
-        Private m_LegendPosition As RDL2010.ChartLegendType
+        Private m_LegendPosition As VDM.RDL2010.ChartLegendType
         Private m_LegendInsidePlotArea As Boolean = False
         Private m_LegendFont As New Font("Microsoft Sans Serif", 8.25, FontStyle.Bold)
         Private m_LegendBorder As String

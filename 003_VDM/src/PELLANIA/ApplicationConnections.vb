@@ -12,10 +12,7 @@ Imports System.Data.OleDb
 Imports Newtonsoft.Json
 Imports DevExpress.DataAccess.Sql
 
-Namespace PELLANIA
 Partial Public Class ApplicationConnections
-    Dim _ConnectionList As List(Of ConnectionSchema)
-    Dim _connectionName As String
 
 #Region "TestConnection"
     ''' <summary>
@@ -24,7 +21,7 @@ Partial Public Class ApplicationConnections
     ''' logged and reported as failure.
     ''' </summary>
     Public Function TestConnection(ByVal Name As String) As Boolean
-        For Each connectionSchema As ConnectionSchema In _ConnectionList
+        For Each connectionSchema As ConnectionSchema In Connections
             ' Names compare case-insensitively under Option Compare Text. A matching entry that
             ' passes does not return, so later entries with the same name are tested as well.
             If connectionSchema.ConnectionName = Name Then
@@ -269,7 +266,7 @@ Partial Public Class ApplicationConnections
     ''' Returns the setting of the first matching connection, or False when no name matches.
     ''' </summary>
     Public Function PrefixSchema(ByVal Name As String) As Boolean
-        For Each connectionSchema As ConnectionSchema In _ConnectionList
+        For Each connectionSchema As ConnectionSchema In Connections
             If connectionSchema.ConnectionName = Name Then
                 Return connectionSchema.DConnection.PrefixSchema
             End If
@@ -277,7 +274,7 @@ Partial Public Class ApplicationConnections
         Return False
     End Function
     Public Function TableList(ByVal Name As String) As List(Of String)
-        For Each connectionSchema As ConnectionSchema In _ConnectionList
+        For Each connectionSchema As ConnectionSchema In Connections
             If connectionSchema.ConnectionName = Name Then
                 Return connectionSchema.TableList
             End If
@@ -286,11 +283,11 @@ Partial Public Class ApplicationConnections
         Return New List(Of String)
     End Function
     ''' <summary>
-    ''' Matches on _connectionName, so that field must be set before this is called.
+    ''' Matches on SelectedConnection.
     ''' </summary>
     Public Function PrefixSchema() As Boolean
-        For Each connectionSchema As ConnectionSchema In _ConnectionList
-            If connectionSchema.ConnectionName = _connectionName Then
+        For Each connectionSchema As ConnectionSchema In Connections
+            If connectionSchema.ConnectionName = SelectedConnection Then
                 Return connectionSchema.DConnection.PrefixSchema
             End If
         Next
@@ -301,9 +298,9 @@ Partial Public Class ApplicationConnections
     ''' Returns True only when a matching connection is in the Closed state. No match, or any other
     ''' state, gives False because the function ends without a Return.
     ''' </summary>
-    Public Function Closed() As Boolean
-        For Each connectionSchema As ConnectionSchema In _ConnectionList
-            If connectionSchema.ConnectionName = _connectionName Then
+    Public Function Closed(ByVal Name As String) As Boolean
+        For Each connectionSchema As ConnectionSchema In Connections
+            If connectionSchema.ConnectionName = Name Then
                 If connectionSchema.DConnection.Connection.State = ConnectionState.Closed Then Return True
             End If
         Next
@@ -312,4 +309,3 @@ Partial Public Class ApplicationConnections
 #End Region
 
 End Class
-End Namespace

@@ -4,8 +4,6 @@ Imports BRATAREX.Core.AI
 Imports System.Text.RegularExpressions
 Imports BRATAREX.Core.Shared
 
-Namespace BRATAREX.Core.Knowledge
-
 Partial Public Class ConnectionKnowledgeStore
     ''' <summary>
     ''' Merges an incoming retrieval outcome into the stored one. Both inputs are cloned first, so
@@ -471,5 +469,3 @@ Partial Public Class ConnectionKnowledgeStore
     End Function
 
 End Class
-
-End Namespace
