@@ -240,4 +240,35 @@ Partial Public Class BridgeIt_Form
 
 #End Region
 
+
+    ''' <summary>Resets Bridgit back to its static no-context state.</summary>
+    Private Async Function ClearStandaloneContextAsync() As Task
+        If aiChat Is Nothing Then Return
+
+        ' Read before the detach call so the key of the context being left is the one removed from
+        ' _standaloneContextMessages.
+        Dim activeKey = _activeStandaloneContextKey
+        Await DetachStandaloneContextOwnerAsync("standalone_context_cleared", False)
+
+        If Not String.IsNullOrWhiteSpace(activeKey) Then _standaloneContextMessages.Remove(activeKey)
+        _standaloneContextType = BridgitChatType.Bridgit
+        _reportBuilderContextOwner = Nothing
+        _finishedReportContextOwner = Nothing
+        _visualizeContextOwner = Nothing
+        _finishedReportDesignerContextOwner = Nothing
+        _visualizeDesignerContextOwner = Nothing
+        _activeStandaloneContextKey = ""
+        Text = "Bridgit AI"
+
+        ApplyBridgitStreamingSetting()
+        BridgitChatFileUploadSettings.ApplyToBridgitFormChat(aiChat)
+        ' The visible chat is emptied before the log is reset and the system messages are sent
+        ' again.
+        aiChat.LoadMessages(Array.Empty(Of BlazorChatMessage))
+        EnsureBridgitChatSettings(BridgitChatId)
+        ResetBridgitChatLogForNewChat(BridgitChatId)
+        SendInitialSystemMessages(BridgitChatId)
+        Await ApplyGeneralChatComposerOptionsAsync(False)
+        UpdateHostModePanel()
+    End Function
 End Class

@@ -873,14 +873,4 @@ Partial Public Class BridgeIt_Form
         Await aiChat.SetOptionsAsync(options)
     End Function
 
-    ''' <summary>
-    ''' Emptying the active key makes ShouldDetachStandaloneContext return False on the next apply,
-    ''' so nothing is captured or detached for the cleared context.
-    ''' </summary>
-    Private Async Function ClearStandaloneContextAsync() As System.Threading.Tasks.Task
-        Await CancelActiveRequestAndClearUnpinnedFileBufferAsync("Clearing Bridgit context.")
-        ClearActiveStandaloneContextMessages()
-        _activeStandaloneContextKey = ""
-    End Function
-
 End Class

@@ -30,21 +30,6 @@ Partial Public Class FinishedReporting
         finishedDesignerCandidates.Clear()
     End Sub
 
-    Private Async Function PublishFinishedDesignerProgressOnUiAsync(statusText As String, ownsHost As Func(Of Boolean), announce As Boolean) As Task
-        If Not ownsHost() Then
-            Return
-        End If
-
-        Dim optionsMenu As BridgitOptionsMenu = GetBridgitOptionsMenu()
-        If optionsMenu Is Nothing Then
-            Return
-        End If
-        optionsMenu.ShowInfoItems({statusText})
-        If announce Then
-            Await designerAiChat.AnnounceProgressAsync(statusText, ensureUiResponsiveAfterSend:=True)
-        End If
-    End Function
-
     Private Async Function IFinishedReportDesignerBridgitHost_PublishProgressAsync(statusText As String, ownsHost As Func(Of Boolean)) As Task Implements IFinishedReportDesignerBridgitHost.PublishProgressAsync
         Await PublishFinishedDesignerProgressOnUiAsync(statusText, ownsHost, True)
     End Function
@@ -553,31 +538,6 @@ Partial Public Class FinishedReporting
 
     Private Async Function PublishFinishedDesignerResultAsync(contract As FinishedReportDesignerAssistantContract, result As FinishedReportDesignerApplyResult) As Task Implements IFinishedReportDesignerBridgitHost.PublishResultAsync
         Await PublishFinishedDesignerResultOnUiAsync(contract, result)
-    End Function
-
-    Private Async Function PublishFinishedDesignerResultOnUiAsync(contract As FinishedReportDesignerAssistantContract, result As FinishedReportDesignerApplyResult) As Task
-        Dim statusText As String
-        Dim message As String
-        If result.Success Then
-            statusText = My.Resources.FinishedDesignerApplyCompleteStatus
-            message = My.Resources.FinishedDesignerApplyCompleteMessage
-        Else
-            statusText = My.Resources.FinishedDesignerApplyFailedStatus
-            message = My.Resources.FinishedDesignerApplyFailedMessage
-        End If
-        ' Success shows the requested requirements and the plan. Failure shows only the error
-        ' message.
-        Dim assistantMarkdown As String =
-            If(result.Success,
-               message & vbCrLf & vbCrLf &
-               "Requested design: " & vbLf & contract.designBrief?.requirements.ToMultiLineString(True, False).Trim & vbCrLf & vbCrLf & vbCrLf &
-               "Design plan: " & vbLf & result.StatusMarkdown.Trim,
-               result.ErrorMessage)
-        Dim optionsMenu As BridgitOptionsMenu = GetBridgitOptionsMenu()
-        optionsMenu?.ShowInfoItems({statusText})
-        Await designerAiChat.ReportXRProgressAsync(
-           message, ensureUiResponsiveAfterSend:=True)
-        designerAiChat.WriteAssistantMessage(assistantMarkdown, BridgitChatType.FRDesigner.ToString(), GlobalVars.ShowXRProgress)
     End Function
 
 #End Region

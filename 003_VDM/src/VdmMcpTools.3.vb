@@ -296,4 +296,30 @@ Partial Friend NotInheritable Class VdmMcpTools
             Function(token) applicationTools.VisualizeAsync("instructions", New VdmMcpVisualizeRequest(), token), cancellationToken)
     End Function
 
+
+    Public Function SaveQueryView(connection_id As String, sql As String, view_name As String,
+                                  cancellationToken As Threading.CancellationToken, Optional mq_name As String = Nothing) As Task(Of CallToolResult)
+        ' Same approval gate as open_query_view. It runs before a file name or SQL reaches the
+        ' application tools.
+        service.RequireApproval(connection_id)
+        Return ApplicationResultAsync("save_query_view",
+            Function(token) applicationTools.SaveQueryViewAsync(connection_id, sql, view_name, mq_name, token), cancellationToken)
+    End Function
+
+    Public Function SaveView(connection_id As String, view_id As String, view_name As String, cancellationToken As Threading.CancellationToken) As Task(Of CallToolResult)
+        ' Same approval gate as open_query_view, applied before the draft is written under
+        ' view_name.
+        service.RequireApproval(connection_id)
+        Return ApplicationResultAsync("save_view",
+            Function(token) applicationTools.SaveViewAsync(connection_id, view_id, view_name, token), cancellationToken)
+    End Function
+
+    Public Function OpenView(connection_id As String, view_name As String,
+                             cancellationToken As Threading.CancellationToken) As Task(Of CallToolResult)
+        ' Same approval gate as open_query_view, applied to the connection_id the view is opened
+        ' under.
+        service.RequireApproval(connection_id)
+        Return ApplicationResultAsync("open_view",
+            Function(token) applicationTools.OpenViewAsync(connection_id, view_name, token), cancellationToken)
+    End Function
 End Class

@@ -116,13 +116,6 @@ Partial Friend NotInheritable Class VdmMcpTools
         Return applicationTools.OpenQueryViewAsync(connectionId, name, token, sql)
     End Function
 
-    <McpServerTool(Name:="save_query_view"), Description("Saves an opened query view. name is optional and only stored when provided; query error results are structured tool output and are not saved.")>
-    Public Function SaveQueryView(connectionId As String, viewId As String, expectedRevision As String, token As CancellationToken, Optional name As String = Nothing) As Task(Of Object)
-        ' When name is Nothing it is forwarded as Nothing, which by the tool contract leaves the
-        ' stored name unchanged.
-        Return applicationTools.SaveQueryViewAsync(connectionId, viewId, expectedRevision, token, name)
-    End Function
-
     <McpServerTool(Name:="add_query_to_view"), Description("Adds a secondary query to an existing opened query view. parameterValues are query-specific and are persisted alongside view parameters for this query only. databaseObject targets the secondary entry point by schema-local objectId from schema_catalog.")>
     Public Function AddQueryToView(connectionId As String, viewId As String, sql As String, expectedRevision As String, queryName As String, token As CancellationToken, Optional databaseObject As VdmMcpDatabaseObjectTarget = Nothing) As Task(Of Object)
         Return applicationTools.AddQueryToViewAsync(connectionId, viewId, sql, expectedRevision, queryName, token)
@@ -134,16 +127,6 @@ Partial Friend NotInheritable Class VdmMcpTools
     <McpServerTool(Name:="set_query_name"), Description("Renames one query in an opened query view. queryIndex is zero-based.")>
     Public Function SetQueryName(connectionId As String, viewId As String, expectedRevision As String, queryIndex As Integer, name As String, token As CancellationToken) As Task(Of Object)
         Return applicationTools.SetQueryNameAsync(connectionId, viewId, queryIndex, name, token)
-    End Function
-
-    <McpServerTool(Name:="save_view"), Description("Saves an opened editable VDM view, reindexes query entry points, and returns affected database object targets when available.")>
-    Public Function SaveView(connectionId As String, viewId As String, expectedRevision As String, token As CancellationToken) As Task(Of Object)
-        Return applicationTools.SaveViewAsync(connectionId, viewId, expectedRevision, token)
-    End Function
-
-    <McpServerTool(Name:="open_view"), Description("Reopens a saved editable VDM query view into the current VDM shell session and returns viewId, name, and queries.")>
-    Public Function OpenView(connectionId As String, viewId As String, token As CancellationToken) As Task(Of Object)
-        Return applicationTools.OpenViewAsync(connectionId, viewId, token)
     End Function
 
     <McpServerTool(Name:="list_views"), Description("Lists reports and editable query views with stable pageIds.")>
