@@ -139,6 +139,13 @@ Friend Partial NotInheritable Class ReportBuilderOpenAiOrchestrator
                                                                        cancellationToken)
     End Function
 
+    Friend Async Function GeneratePipelineAsync(chatId As String,
+                                                messages As IEnumerable(Of ChatMessage),
+                                                cancellationToken As Threading.CancellationToken) _
+        As Task(Of ReportBuilderPipelineResult)
+        Return Await _dependencies.Pipeline.RunAsync(chatId, messages, cancellationToken)
+    End Function
+
     Private Async Function GenerateResponseCoreAsync(chatId As String,
                                                      messages As IEnumerable(Of ChatMessage),
                                                      cancellationToken As Threading.CancellationToken) _
