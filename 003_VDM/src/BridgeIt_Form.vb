@@ -33,7 +33,6 @@ Partial Public Class BridgeIt_Form
     Private _designerNewChatStarting As Boolean
     Private Const BridgitChatId As String = "Bridgit_Chat"
     Dim ChatHistoryTable As DataTable
-    Private apiKey As String
     Private Shared ReadOnly url As String = GlobalVars.VDMSettings.Bridgit_ApiBaseUrl & "v1/chat/completions"
     Private Shared ReadOnly OpenAiResponsesUrl As String = GlobalVars.VDMSettings.Bridgit_ApiBaseUrl & "v1/responses"
     Private Const MaxChatTitleSourceCharacters As Integer = 2400

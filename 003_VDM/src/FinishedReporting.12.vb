@@ -10,6 +10,19 @@ Partial Public Class FinishedReporting
     Implements IFinishedReportDesignerBridgitHost
     Implements IFinishedReportDesignerAsyncContextHost
 
+    Public Async Function ReportFinishedDesignerProgressAsync(progressText As String, isCurrent As Func(Of Boolean)) As Task
+        Try
+            ' Read before switching to the UI thread and passed along as a plain value.
+            Dim announce As Boolean = FinishedReportDesignerBridgitRegistry.ShouldAnnounceProgress
+            ' The UI helper returns the inner task, so both awaits are needed. Failures are only
+            ' logged.
+            Await (Await OnFinishedDesignerUiAsync(Of Task)(Function() PublishFinishedDesignerProgressOnUiAsync(progressText, isCurrent, announce)).ConfigureAwait(False)).ConfigureAwait(False)
+        Catch ex As Exception
+            BridgitChatLogger.LogEvent(designerChatId, "finished_report_designer.progress_notification_failed", New With {ex.Message}, "", BridgitChatType.FRDesigner.ToString())
+        End Try
+    End Function
+
+
     Private Async Function PublishFinishedDesignerResultOnUiAsync(contract As FinishedReportDesignerAssistantContract, result As FinishedReportDesignerApplyResult) As Task
         ' Returns silently when the chat is gone or its standalone designer context is no longer
         ' active, so a late result never reaches another chat.
@@ -54,18 +67,6 @@ Partial Public Class FinishedReporting
             .ErrorText = If(result?.ErrorMessage, ""),
             .UpdatedAtUtc = DateTime.UtcNow
         })
-    End Function
-
-    Public Async Function ReportFinishedDesignerProgressAsync(progressText As String, isCurrent As Func(Of Boolean)) As Task
-        Try
-            ' Read before switching to the UI thread and passed along as a plain value.
-            Dim announce As Boolean = FinishedReportDesignerBridgitRegistry.ShouldAnnounceProgress
-            ' The UI helper returns the inner task, so both awaits are needed. Failures are only
-            ' logged.
-            Await (Await OnFinishedDesignerUiAsync(Of Task)(Function() PublishFinishedDesignerProgressOnUiAsync(progressText, isCurrent, announce)).ConfigureAwait(False)).ConfigureAwait(False)
-        Catch ex As Exception
-            BridgitChatLogger.LogEvent(designerChatId, "finished_report_designer.progress_notification_failed", New With {ex.Message}, "", BridgitChatType.FRDesigner.ToString())
-        End Try
     End Function
 
     Private Async Function PublishFinishedDesignerProgressOnUiAsync(progressText As String, isCurrent As Func(Of Boolean), announce As Boolean) As Task
