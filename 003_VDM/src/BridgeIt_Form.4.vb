@@ -149,10 +149,6 @@ Partial Public Class BridgeIt_Form
     Private Listening As Boolean = False
     Private chatHistory As BlazorChatMessage() = Array.Empty(Of BlazorChatMessage)()
 
-        .Interval = 300,
-        .Enabled = False
-    }
-
     Private _reportAttachedThisSession As Boolean = False
     Private _internalResendGuard As Boolean = False
     Private _aiFirstShown As Boolean = False

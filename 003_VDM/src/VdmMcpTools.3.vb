@@ -48,6 +48,14 @@ Partial Friend NotInheritable Class VdmMcpTools
 
     <McpServerTool(Name:="save_query_view", [ReadOnly]:=False, Destructive:=False, OpenWorld:=False),
      Description("Save supplied SQL as a new native .vdm query view under Views/MCP. Accepts native multi-query SQL separated by ;; and MQN_As names, including one {MDSQuery} segment that VDM runs over the other results on its MDS SQL Database (for a view going to QuaneVo, write it for QuaneVo' backend database as the user confirms it). Optional mq_name names a single query for future multi-query use. Use save_view to preserve an assembled draft by view_id. view_name is a filename. Never overwrites files, displays a view or executes SQL.")>
+    Public Function SaveQueryView(connection_id As String, sql As String, view_name As String,
+                                  cancellationToken As Threading.CancellationToken, Optional mq_name As String = Nothing) As Task(Of CallToolResult)
+        ' Same approval gate as open_query_view. It runs before a file name or SQL reaches the
+        ' application tools.
+        service.RequireApproval(connection_id)
+        Return ApplicationResultAsync("save_query_view",
+            Function(token) applicationTools.SaveQueryViewAsync(connection_id, sql, view_name, mq_name, token), cancellationToken)
+    End Function
 
     <McpServerTool(Name:="add_query_to_view", [ReadOnly]:=False, Destructive:=False, OpenWorld:=False),
      Description("Append ONE SQL query to an MCP draft. connection_id identifies the view; optional query_connection_id selects another approved profile for the added query. Optional mq_name sets its MQName/result table name (default ResultsN). Returns a NEW unsaved view_id, leaving the original draft/file intact. Automatically adds ;; between queries and connection markers. Start sql with {MDSQuery} to add the view's Advanced Query MDS query; if the view will be uploaded to QuaneVo, first ask the user for QuaneVo' backend database (SQL Server or MySQL) and write it for that database. Does not display or execute SQL.")>
@@ -72,9 +80,24 @@ Partial Friend NotInheritable Class VdmMcpTools
 
     <McpServerTool(Name:="save_view", [ReadOnly]:=False, Destructive:=False, OpenWorld:=False),
      Description("Save an MCP draft to a NEW view_name under Views/MCP. Query drafts preserve SQL, parameters, approved profiles and MQNames. Complete native views loaded with open_view are copied byte-for-byte, preserving every saved section and unknown record; query-only editing tools cannot change them. Never overwrites existing files, displays a view or executes SQL.")>
+    Public Function SaveView(connection_id As String, view_id As String, view_name As String, cancellationToken As Threading.CancellationToken) As Task(Of CallToolResult)
+        ' Same approval gate as open_query_view, applied before the draft is written under
+        ' view_name.
+        service.RequireApproval(connection_id)
+        Return ApplicationResultAsync("save_view",
+            Function(token) applicationTools.SaveViewAsync(connection_id, view_id, view_name, token), cancellationToken)
+    End Function
 
     <McpServerTool(Name:="open_view", [ReadOnly]:=False, Destructive:=False, OpenWorld:=False),
      Description("Load a saved .vdm from Views/MCP into the MCP session. Query-only MCP files expose SQL/typed parameters. Complete native views retain the entire file, including FR, chart, notes, Visualize, grids, saved settings and unknown sections; return native_document, native_revision and sections. Rechecks referenced profile approvals. Does not create forms, deserialize layouts or execute queries/scripts. Use show_view_in_vdm only when the user asks for desktop display. Full native documents support unchanged save_view copies; query-only editing/execution tools reject them to avoid losing sections. Fully embedded .vdmv snapshots are supported; external linked/nested VoVs and encrypted files are unavailable. VoV Finished Report design explicitly selects saved results with use_saved_data=true.")>
+    Public Function OpenView(connection_id As String, view_name As String,
+                             cancellationToken As Threading.CancellationToken) As Task(Of CallToolResult)
+        ' Same approval gate as open_query_view, applied to the connection_id the view is opened
+        ' under.
+        service.RequireApproval(connection_id)
+        Return ApplicationResultAsync("open_view",
+            Function(token) applicationTools.OpenViewAsync(connection_id, view_name, token), cancellationToken)
+    End Function
 
     <McpServerTool(Name:="list_quanevo_profiles", [ReadOnly]:=True, Destructive:=False, OpenWorld:=False),
      Description("List the names of enabled saved VDM QuaneVo profiles. This reads captured configuration only and returns no server address or credentials. For every new request to list, open, pull or publish QuaneVo views, ask which saved VDM QuaneVo profile to use unless the user named it for this request. List eligible names with list_quanevo_profiles. Never default to the current, previous, or only available profile. Confirm the selected profile in the result.")>
@@ -296,30 +319,4 @@ Partial Friend NotInheritable Class VdmMcpTools
             Function(token) applicationTools.VisualizeAsync("instructions", New VdmMcpVisualizeRequest(), token), cancellationToken)
     End Function
 
-
-    Public Function SaveQueryView(connection_id As String, sql As String, view_name As String,
-                                  cancellationToken As Threading.CancellationToken, Optional mq_name As String = Nothing) As Task(Of CallToolResult)
-        ' Same approval gate as open_query_view. It runs before a file name or SQL reaches the
-        ' application tools.
-        service.RequireApproval(connection_id)
-        Return ApplicationResultAsync("save_query_view",
-            Function(token) applicationTools.SaveQueryViewAsync(connection_id, sql, view_name, mq_name, token), cancellationToken)
-    End Function
-
-    Public Function SaveView(connection_id As String, view_id As String, view_name As String, cancellationToken As Threading.CancellationToken) As Task(Of CallToolResult)
-        ' Same approval gate as open_query_view, applied before the draft is written under
-        ' view_name.
-        service.RequireApproval(connection_id)
-        Return ApplicationResultAsync("save_view",
-            Function(token) applicationTools.SaveViewAsync(connection_id, view_id, view_name, token), cancellationToken)
-    End Function
-
-    Public Function OpenView(connection_id As String, view_name As String,
-                             cancellationToken As Threading.CancellationToken) As Task(Of CallToolResult)
-        ' Same approval gate as open_query_view, applied to the connection_id the view is opened
-        ' under.
-        service.RequireApproval(connection_id)
-        Return ApplicationResultAsync("open_view",
-            Function(token) applicationTools.OpenViewAsync(connection_id, view_name, token), cancellationToken)
-    End Function
 End Class
