@@ -13,7 +13,7 @@ Imports VDM.ConnectionManager.ConnectionManagerClient
 Imports System.Net.Http
 Imports System.Net
 Imports System.Text.Json
-Imports VDM.DeepSea
+Imports PELLANIA.DeepSea
 Imports System.Data.Common
 Imports VDM.ConnectionManager
 Imports VDM.Reports
@@ -599,7 +599,7 @@ Partial Public Class ConnectionSchema
     ''' </summary>
     ''' <param name="Members">The array of member info objects to search.</param>
     ''' <param name="Name">The string containing the member caption to look for.</param>
-    Private Function GetMemberInfo(ByVal Members() As VDM.DeepSea.SeeQueryResults.MemberInfo, ByVal Name As String) As VDM.DeepSea.SeeQueryResults.MemberInfo
+    Private Function GetMemberInfo(ByVal Members() As PELLANIA.DeepSea.SeeQueryResults.MemberInfo, ByVal Name As String) As PELLANIA.DeepSea.SeeQueryResults.MemberInfo
 
         Dim I As Integer
 
@@ -647,7 +647,7 @@ Partial Public Class ConnectionSchema
     ''' </summary>
     ''' <param name="Members">The array of member info objects to search.</param>
     ''' <param name="ID">The string containing the member id to look for.</param>
-    Private Function GetMemberInfoByID(ByVal Members() As VDM.DeepSea.SeeQueryResults.MemberInfo, ByVal ID As String) As VDM.DeepSea.SeeQueryResults.MemberInfo
+    Private Function GetMemberInfoByID(ByVal Members() As PELLANIA.DeepSea.SeeQueryResults.MemberInfo, ByVal ID As String) As PELLANIA.DeepSea.SeeQueryResults.MemberInfo
 
         Dim I As Integer
 

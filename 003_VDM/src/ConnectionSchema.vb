@@ -1,8 +1,8 @@
 Option Compare Text
 
 Imports System.Data.SqlClient
-Imports VDM.DeepSea
-Imports VDM.DeepSea.SeeQueryResults
+Imports PELLANIA.DeepSea
+Imports PELLANIA.DeepSea.SeeQueryResults
 
 
 Partial Public Class ConnectionSchema
