@@ -1,0 +1,105 @@
+' Stands in for DevExpress DevExpress.XtraBars.Docking2010: header buttons and document event arguments.
+Imports DevExpress.Utils
+
+Namespace DevExpress.XtraBars.Docking2010
+
+    Public Enum ButtonStyle
+        PushButton
+        CheckButton
+    End Enum
+
+    Public Interface IButton
+        Property Caption As String
+        Property Tag As Object
+    End Interface
+
+    Public Class ButtonImageOptions
+        Public Property Image As Image
+        Public Property SvgImage As DevExpress.Utils.Svg.SvgImage
+        Public Property SvgImageSize As Size
+        Public Property SvgImageColorizationMode As SvgImageColorizationMode
+        Public Property ImageUri As Object
+    End Class
+
+    Public Class WindowsUIButton
+        Implements IButton
+        Public Sub New()
+        End Sub
+        Public Sub New(caption As String, style As ButtonStyle)
+            Me.Caption = caption : Me.Style = style
+        End Sub
+        Public Property Caption As String Implements IButton.Caption
+        Public Property Tag As Object Implements IButton.Tag
+        Public Property Style As ButtonStyle
+        Public Property UseCaption As Boolean = True
+        Public Property ToolTip As String
+        Public Property EnableImageTransparency As Boolean
+        Public Property Checked As Boolean
+        Public Property Visible As Boolean = True
+        Public Property Enabled As Boolean = True
+        Public ReadOnly Property ImageOptions As New ButtonImageOptions()
+    End Class
+
+    Public Class CustomHeaderButton
+        Inherits WindowsUIButton
+    End Class
+
+    Public Class ButtonCollection
+        Inherits List(Of IButton)
+        Public Overloads Sub AddRange(items As IButton())
+            MyBase.AddRange(items)
+        End Sub
+    End Class
+
+    Public Class ButtonEventArgs
+        Inherits EventArgs
+        Public Sub New(button As IButton)
+            Me.Button = button
+        End Sub
+        Public ReadOnly Property Button As IButton
+        Public Property Handled As Boolean
+    End Class
+
+    Public Delegate Sub ButtonEventHandler(sender As Object, e As ButtonEventArgs)
+
+End Namespace
+
+Namespace DevExpress.XtraBars.Docking2010.Views
+
+    Public Class BaseDocument
+        Public Property Caption As String
+        Public Property Control As Control
+        Public Property Form As Form
+        Public Property Tag As Object
+    End Class
+
+    Public Class DocumentEventArgs
+        Inherits EventArgs
+        Public Sub New(document As BaseDocument)
+            Me.Document = document
+        End Sub
+        Public ReadOnly Property Document As BaseDocument
+    End Class
+
+    Public Delegate Sub DocumentEventHandler(sender As Object, e As DocumentEventArgs)
+
+End Namespace
+
+Namespace DevExpress.XtraBars.Docking2010.Views.Tabbed
+
+    Public Class Document
+        Inherits DevExpress.XtraBars.Docking2010.Views.BaseDocument
+    End Class
+
+End Namespace
+
+Namespace DevExpress.Utils
+
+    Public Enum SvgImageColorizationMode
+        [Default]
+        None
+        CommonPalette
+        Full
+    End Enum
+
+End Namespace
