@@ -21,7 +21,23 @@ Namespace DevExpress.LookAndFeel
     End Enum
 
     Public Class SkinSvgPalette
-        Public Property Name As String
+        Public Sub New(name As String)
+            Me.Name = name
+        End Sub
+        Public ReadOnly Property Name As String
+        Public Overrides Function ToString() As String
+            Return Name
+        End Function
+        Public Class WXICompact
+            Public Shared ReadOnly Property Calmness As New SkinSvgPalette("WXI Compact/Calmness")
+            Public Shared ReadOnly Property Clearness As New SkinSvgPalette("WXI Compact/Clearness")
+            Public Shared ReadOnly Property Darkness As New SkinSvgPalette("WXI Compact/Darkness")
+            Public Shared ReadOnly Property OfficeBlack As New SkinSvgPalette("WXI Compact/Office Black")
+            Public Shared ReadOnly Property OfficeColorful As New SkinSvgPalette("WXI Compact/Office Colorful")
+            Public Shared ReadOnly Property OfficeDarkGray As New SkinSvgPalette("WXI Compact/Office Dark Gray")
+            Public Shared ReadOnly Property OfficeWhite As New SkinSvgPalette("WXI Compact/Office White")
+            Public Shared ReadOnly Property Sharpness As New SkinSvgPalette("WXI Compact/Sharpness")
+        End Class
     End Class
 
     Public Class UserLookAndFeel
@@ -70,9 +86,16 @@ Namespace DevExpress.LookAndFeel
         Public Sub SetSkinStyle(skinName As String, paletteName As String)
             SetSkinStyle(skinName) : ActiveSvgPaletteName = paletteName
         End Sub
-        Public Sub SetSkinStyle(skin As Object)
-            SetSkinStyle(Convert.ToString(skin))
+        Public Sub SetSkinStyle(palette As SkinSvgPalette)
+            Dim parts = palette.Name.Split("/"c)
+            SetSkinStyle(parts(0), parts(parts.Length - 1))
         End Sub
+        Public ReadOnly Property ActiveLookAndFeel As UserLookAndFeel
+            Get
+                Return If(UseDefaultLookAndFeel AndAlso Me IsNot [Default], [Default], Me)
+            End Get
+        End Property
+        Public Shared Property ForceCompactUIMode As Boolean
         Public Sub SetFlatStyle()
             Style = LookAndFeelStyle.Flat
         End Sub

@@ -146,20 +146,6 @@ End Namespace
 
 Namespace DevExpress.Utils.Layout
 
-    Public Class LayoutControlRoot
-        Public Property Name As String
-        Public Property Text As String
-        Public Property TextVisible As Boolean
-        Public Property EnableIndentsWithoutBorders As DefaultBoolean
-        Public Property GroupBordersVisible As Boolean = True
-        Public ReadOnly Property Items As New List(Of Object)()
-    End Class
-
-    Public Class LayoutControl
-        Inherits Panel
-        Public ReadOnly Property Root As New LayoutControlRoot()
-    End Class
-
     Public Class TablePanel
         Inherits TableLayoutPanel
     End Class
@@ -195,6 +181,8 @@ Namespace DevExpress.Utils
 
     Public Enum AnchorAlignment
         [Default]
+        Far
+        Near
         Left
         Right
         Top
@@ -227,6 +215,10 @@ Namespace DevExpress.Utils
         Public ReadOnly Property AlignmentOptions As New ContextItemAlignmentOptions()
         Public ReadOnly Property ImageOptionsCollection As New ContextItemImageOptionsCollection()
         Public Property Enabled As Boolean = True
+        Public Event Click As ContextItemClickEventHandler
+        Friend Sub RaiseClick(dataItem As Object)
+            RaiseEvent Click(Me, New ContextItemClickEventArgs(Me, dataItem))
+        End Sub
     End Class
 
     Public Class ContextItemImageOptionsCollection
@@ -266,6 +258,13 @@ Namespace DevExpress.Utils
 
     Public Class DeserializationSettings
         Public Shared Property [Default] As New DeserializationSettings()
+        ' Runs a deserialisation the caller trusts.
+        Public Shared Sub InvokeTrusted(action As Action)
+            action?.Invoke()
+        End Sub
+        Public Shared Function InvokeTrusted(Of T)(func As Func(Of T)) As T
+            Return func()
+        End Function
         Public Shared Sub RegisterTrustedClass(t As Type)
         End Sub
         Public Shared Sub RegisterTrustedAssembly(a As Object)
@@ -300,23 +299,32 @@ Namespace DevExpress.Utils
         End Function
     End Class
 
-    ''' Shows HTML as its text in a browser control.
+    ' Shows HTML as plain text (tags taken out) in a scrolling panel.
     Public Class HtmlContentControl
-        Inherits WebBrowser
+        Inherits Panel
         Private _html As String = ""
+        Private ReadOnly _label As New Label() With {.AutoSize = True, .MaximumSize = New Size(600, 0)}
+        Public Sub New()
+            AutoScroll = True
+            Controls.Add(_label)
+        End Sub
         Public Property HtmlTemplate As New HtmlTemplate()
         Public Property DataContext As Object
         Public Property HtmlImages As Object
+        Public Property UseDirectXPaint As DefaultBoolean
+        Public Property AllowContentSelection As DefaultBoolean
         Public Property Html As String
             Get
                 Return _html
             End Get
             Set(value As String)
-                _html = value : DocumentText = value
+                _html = If(value, "") : RefreshHtml()
             End Set
         End Property
         Public Sub RefreshHtml()
-            DocumentText = If(HtmlTemplate.Template, _html)
+            Dim src = If(String.IsNullOrEmpty(_html), HtmlTemplate.Template, _html)
+            _label.MaximumSize = New Size(Math.Max(100, ClientSize.Width - 8), 0)
+            _label.Text = Net.WebUtility.HtmlDecode(System.Text.RegularExpressions.Regex.Replace(If(src, ""), "<[^>]+>", " "))
         End Sub
     End Class
 

@@ -46,6 +46,12 @@ Namespace DevExpress.Utils
         Custom
     End Enum
 
+    Public Enum ToolTipAnchor
+        [Default]
+        [Object]
+        Cursor
+    End Enum
+
     Public Enum Locations
         [Default]
         Top
@@ -84,6 +90,13 @@ Namespace DevExpress.Utils
         Public Property Image As Image
         Public Property GradientMode As Drawing2D.LinearGradientMode
         Public Property FontSizeDelta As Integer
+        Public Property ImageIndex As Integer = -1
+        Public Property ImageList As Object
+        Public Sub BeginUpdate()
+        End Sub
+        Public Sub EndUpdate()
+            OnChanged()
+        End Sub
         Public Property FontStyleDelta As FontStyle
         Public Property Font As Font
             Get
@@ -179,6 +192,10 @@ Namespace DevExpress.Utils
                 Return _list
             End Get
         End Property
+        Public Sub InsertGalleryImage(name As String, path As String, img As Image, index As Integer)
+            If img Is Nothing Then img = New Bitmap(Math.Max(1, ImageSize.Width), Math.Max(1, ImageSize.Height))
+            _list.Images.Add(name, img)
+        End Sub
         Public Sub AddImage(img As Image)
             _list.Images.Add(img)
         End Sub
@@ -397,6 +414,11 @@ Namespace DevExpress.Utils
     End Class
 
     Public Class ToolTipItemImageOptions
+        Public Property SvgImageSize As Size
+        Public Property ImageScaleMode As Object
+        Public Property ImageAlignment As Object
+        Public Property ImageWidth As Integer
+        Public Property ImageToTextDistance As Integer
         Public Property Image As Image
         Public Property SvgImage As Svg.SvgImage
         Public Property ImageIndex As Integer = -1

@@ -141,6 +141,9 @@ Namespace DevExpress.XtraBars.Docking
             DockStyle = style
             Dock = If(style = DockingStyle.Left, System.Windows.Forms.DockStyle.Left, If(style = DockingStyle.Right, System.Windows.Forms.DockStyle.Right, If(style = DockingStyle.Top, System.Windows.Forms.DockStyle.Top, If(style = DockingStyle.Bottom, System.Windows.Forms.DockStyle.Bottom, If(style = DockingStyle.Fill, System.Windows.Forms.DockStyle.Fill, System.Windows.Forms.DockStyle.None)))))
         End Sub
+        Public Sub DockTo(style As DockingStyle, index As Integer)
+            DockTo(style)
+        End Sub
         Public Sub DockTo(panel As DockPanel)
             If panel?.Parent IsNot Nothing AndAlso panel.Parent IsNot Parent Then panel.Parent.Controls.Add(Me)
             DockTo(panel.DockStyle)

@@ -333,11 +333,19 @@ Namespace DevExpress.XtraBars.Navigation
         Public Property ItemSkinning As Boolean
         Public Property AllowSelectedItem As Boolean = True
         Public ReadOnly Property Appearance As New NavigationBarItemAppearance()
-        Public Property SelectedItem As NavigationBarItem
+        ' An item, or a page of the NavigationClient frame (which is then shown, and its item selected).
+        Public Property SelectedItem As Object
             Get
                 Return _selected
             End Get
-            Set(value As NavigationBarItem)
+            Set(v As Object)
+                Dim page = TryCast(v, NavigationPageBase)
+                If page IsNot Nothing Then
+                    Dim frame = TryCast(NavigationClient, NavigationFrame)
+                    If frame IsNot Nothing Then frame.SelectedPage = page
+                    v = Items.FirstOrDefault(Function(i) i.Text = page.Caption OrElse i.Name = page.Name)
+                End If
+                Dim value = TryCast(v, NavigationBarItem)
                 If value Is _selected Then Return
                 _selected = value
                 Rebuild()

@@ -49,6 +49,12 @@ Namespace DevExpress.XtraBars.Ribbon
         [Default]
         Classic
         Flat
+        Office2019
+        Simple
+        Regular
+        Office
+        Hidden
+        Full
     End Enum
 
     Public Enum RibbonVisibility
@@ -82,6 +88,7 @@ Namespace DevExpress.XtraBars.Ribbon
         Public Property Behavior As ReduceOperationBehavior
         Public Property Group As RibbonPageGroup
         Public Property ItemLinkIndex As Integer
+        Public Property GroupName As String
         Public Property ItemLinksCount As Integer
     End Class
 
@@ -203,7 +210,7 @@ Namespace DevExpress.XtraBars.Ribbon
         End Property
         Public ReadOnly Property ExpandCollapseItem As BarButtonItem
         Public ReadOnly Property SearchEditItem As New BarEditItem()
-        Public ReadOnly Property OptionsMenuMinWidth As New RibbonOptionsMenu()
+        Public Property OptionsMenuMinWidth As Integer
         Public ReadOnly Property EmptyAreaImageOptions As New BarItemImageOptions()
         Public ReadOnly Property OptionsTouch As New RibbonOptionsMenu()
         Public Property StatusBar As RibbonStatusBar
@@ -712,6 +719,9 @@ Namespace DevExpress.XtraBars.Ribbon
 
     Public Class BaseGallery
         Public ReadOnly Property Groups As New GalleryItemGroupCollection()
+        Public Property ScaleImages As DefaultBoolean
+        Public Property ItemImagePadding As DevExpress.Skins.SkinPaddingEdges
+        Public Property FixedHoverImageSize As Boolean
         Public Property ItemCheckMode As ItemCheckMode
         Public Property ColumnCount As Integer
         Public Property RowCount As Integer

@@ -97,6 +97,8 @@ Namespace DevExpress.XtraBars
     End Class
 
     Public Class BarItemImageOptions
+        Public Property SmallImageSize As Size
+        Public Property ImagePadding As Padding
         Public Property Image As Image
         Public Property LargeImage As Image
         Public Property SvgImage As DevExpress.Utils.Svg.SvgImage
@@ -107,6 +109,10 @@ Namespace DevExpress.XtraBars
         Public Property AllowGlyphSkinning As DefaultBoolean
         Public Property ImageUri As Object
         Public Property SvgImageColorizationMode As Integer
+        Public Sub Assign(source As BarItemImageOptions)
+            If source Is Nothing Then Return
+            Image = source.Image : LargeImage = source.LargeImage : SvgImage = source.SvgImage : ImageIndex = source.ImageIndex : LargeImageIndex = source.LargeImageIndex
+        End Sub
     End Class
 
     Public Class BarItemAppearance

@@ -42,6 +42,9 @@ Namespace DevExpress.XtraEditors.Controls
         SpinRight = 16
         SpinLeft = 17
         DropDown = 18
+        OutdentIndent = 19
+        MoveUp = 20
+        MoveDown = 21
     End Enum
 
     Public Enum ProgressViewStyle
@@ -64,19 +67,6 @@ Namespace DevExpress.XtraEditors.Controls
         Squeeze
     End Enum
 
-    Public Enum ImageLocation
-        [Default]
-        TopCenter
-        TopLeft
-        TopRight
-        MiddleCenter
-        MiddleLeft
-        MiddleRight
-        BottomCenter
-        BottomLeft
-        BottomRight
-    End Enum
-
     Public Class EditorButton
         Public Sub New()
         End Sub
@@ -94,6 +84,7 @@ Namespace DevExpress.XtraEditors.Controls
         Public Property ToolTip As String = ""
         Public Property Width As Integer = -1
         Public Property IsDefaultButton As Boolean
+        Public Property IsLeft As Boolean
         Public Property Image As Image
         Public Property ImageOptions As New DevExpress.Utils.ToolTipItemImageOptions()
         Public Property Appearance As New DevExpress.Utils.AppearanceObject()
@@ -311,6 +302,7 @@ Namespace DevExpress.XtraEditors.Controls
         End Sub
         Public Property Description As String
         Public Property CheckState As CheckState
+        Friend Plain As Boolean
         Public Property Enabled As Boolean = True
         Public Overrides Function ToString() As String
             Return If(String.IsNullOrEmpty(Description), MyBase.ToString(), Description)

@@ -11,12 +11,6 @@ Namespace DevExpress.XtraEditors
         Multiple
     End Enum
 
-    Public Enum HitInfoType
-        None
-        Item
-        Client
-    End Enum
-
     Public Class ListBoxDrawItemEventArgs
         Inherits EventArgs
         Public Sub New(g As Graphics, appearance As AppearanceObject, bounds As Rectangle, item As Object, index As Integer, state As DrawItemState)
@@ -104,11 +98,11 @@ Namespace DevExpress.XtraEditors
     Public Class CheckedListBoxItemCollection
         Inherits System.Collections.ObjectModel.Collection(Of CheckedListBoxItem)
         Private ReadOnly _owner As CheckedListBoxControl
-        Friend Sub New(owner As CheckedListBoxControl)
+        Public Sub New(owner As CheckedListBoxControl)
             _owner = owner
         End Sub
         Public Overloads Function Add(value As Object) As Integer
-            MyBase.Add(If(TryCast(value, CheckedListBoxItem), New CheckedListBoxItem(value)))
+            MyBase.Add(If(TryCast(value, CheckedListBoxItem), New CheckedListBoxItem(value) With {.Plain = True}))
             Return Count - 1
         End Function
         Public Overloads Function Add(value As Object, isChecked As Boolean) As Integer
@@ -127,10 +121,10 @@ Namespace DevExpress.XtraEditors
             For Each i In items : Add(i) : Next
         End Sub
         Public Sub BeginUpdate()
-            _owner.BeginUpdate()
+            _owner?.BeginUpdate()
         End Sub
         Public Sub EndUpdate()
-            _owner.EndUpdate()
+            _owner?.EndUpdate()
         End Sub
         Public Overloads Function IndexOf(value As Object) As Integer
             For i = 0 To Count - 1
@@ -147,20 +141,21 @@ Namespace DevExpress.XtraEditors
         End Sub
         Protected Overrides Sub InsertItem(index As Integer, item As CheckedListBoxItem)
             MyBase.InsertItem(index, item)
+            If _owner Is Nothing Then Return
             _owner.BaseItems.Insert(index, item)
             _owner.SetBaseCheck(index, item.CheckState)
         End Sub
         Protected Overrides Sub RemoveItem(index As Integer)
             MyBase.RemoveItem(index)
-            _owner.BaseItems.RemoveAt(index)
+            _owner?.BaseItems.RemoveAt(index)
         End Sub
         Protected Overrides Sub ClearItems()
             MyBase.ClearItems()
-            _owner.BaseItems.Clear()
+            _owner?.BaseItems.Clear()
         End Sub
         Protected Overrides Sub SetItem(index As Integer, item As CheckedListBoxItem)
             MyBase.SetItem(index, item)
-            _owner.BaseItems(index) = item
+            If _owner IsNot Nothing Then _owner.BaseItems(index) = item
         End Sub
         Public Function GetCheckedValues() As List(Of Object)
             Return Me.Where(Function(i) i.CheckState = CheckState.Checked).Select(Function(i) i.Value).ToList()
@@ -203,9 +198,10 @@ Namespace DevExpress.XtraEditors
         Public Property CheckStyle As Integer
         Public Property AllowGrayed As Boolean
         Public Property DataSource2 As Object
-        Public Shadows ReadOnly Property CheckedItems As List(Of CheckedListBoxItem)
+        ' The checked entries: values added plainly come back as those values, items as items.
+        Public Shadows ReadOnly Property CheckedItems As List(Of Object)
             Get
-                Return Items.Where(Function(i) i.CheckState = CheckState.Checked).ToList()
+                Return Items.Where(Function(i) i.CheckState = CheckState.Checked).Select(Function(i) If(i.Plain, i.Value, CObj(i))).ToList()
             End Get
         End Property
         Public Shadows ReadOnly Property CheckedIndices As List(Of Integer)

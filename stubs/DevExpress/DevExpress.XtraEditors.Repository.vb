@@ -250,6 +250,8 @@ Namespace DevExpress.XtraEditors.Repository
         Public Property HighlightedItemStyle As Integer
         Public Property DropDownItemHeight As Integer
         Public Property UseCtrlScroll As Boolean
+        Public ReadOnly Property ContextButtons As New ContextItemCollection()
+        Public ReadOnly Property AppearanceDropDown As New AppearanceObject()
         Public Property AutoComplete As Boolean = True
         Public Overrides Sub Assign(item As RepositoryItem)
             MyBase.Assign(item)
@@ -440,7 +442,7 @@ Namespace DevExpress.XtraEditors.Repository
 
     Public Class RepositoryItemCheckedComboBoxEdit
         Inherits RepositoryItemPopupBase
-        Public ReadOnly Property Items As New System.Collections.ObjectModel.Collection(Of CheckedListBoxItem)()
+        Public ReadOnly Property Items As New DevExpress.XtraEditors.CheckedListBoxItemCollection(Nothing)
         Public Property SeparatorChar As Char = ","c
         Public Property DataSource As Object
         Public Property DisplayMember As String
@@ -573,6 +575,7 @@ Namespace DevExpress.XtraEditors.Repository
         Public Property ScrollThumbStyle As Integer
         Public Property AllowUseMiddleValue As Boolean
         Public Property SnapToMiddle As Integer
+        Public Property Alignment As Integer
     End Class
 
     Public Class RepositoryItemRangeTrackBar

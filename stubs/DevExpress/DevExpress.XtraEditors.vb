@@ -222,6 +222,10 @@ Namespace DevExpress.XtraEditors
                 Return DirectCast(MyBase.Properties, RepositoryItemTextEdit)
             End Get
         End Property
+        ' The height that shows all the lines of the text.
+        Public Function CalcAutoHeight() As Integer
+            Return Math.Max(1, Lines.Length) * Font.Height + 8
+        End Function
         Public Sub DeselectAll()
             SelectionLength = 0
         End Sub
@@ -909,6 +913,60 @@ Namespace DevExpress.XtraEditors
         Public Property ImageToTextIndent As Integer
     End Class
 
+    Public Enum ImageLocation
+        [Default]
+        TopCenter
+        TopLeft
+        TopRight
+        MiddleCenter
+        MiddleLeft
+        MiddleRight
+        BottomCenter
+        BottomLeft
+        BottomRight
+    End Enum
+
+    Public Enum TileItemContentAlignment
+        [Default]
+        TopLeft
+        TopCenter
+        TopRight
+        MiddleLeft
+        MiddleCenter
+        MiddleRight
+        BottomLeft
+        BottomCenter
+        BottomRight
+        Manual
+    End Enum
+
+    Public Enum TileItemImageScaleMode
+        [Default]
+        NoScale
+        Stretch
+        ZoomInside
+        ZoomOutside
+        Squeeze
+    End Enum
+
+    Public Enum ColumnFilterPopupMode
+        [Default]
+        Classic
+        Excel
+    End Enum
+
+    Public Class WindowsFormsSettings
+        Public Shared Property ColumnFilterPopupMode As ColumnFilterPopupMode
+        Public Shared Property DefaultFont As Font
+        Public Shared Property AllowDpiScale As Boolean
+        Public Shared Property TouchUIMode As Integer
+        Public Shared Property ScrollUIMode As Integer
+        Public Shared Sub SetDPIAware()
+        End Sub
+        Public Shared Sub EnableFormSkins()
+        End Sub
+    End Class
+
     Public Enum ImageAlignToText
         None
         LeftTop
@@ -1575,6 +1633,7 @@ Namespace DevExpress.XtraEditors
         End Property
         Public Property Title As String
         Public Property DialogStyle As Integer
+        Public Property Multiselect As Boolean
         Public Function ShowDialog() As DialogResult
             Return _d.ShowDialog()
         End Function

@@ -244,10 +244,20 @@ Namespace DevExpress.XtraNavBar
         Protected Overrides Sub RemoveItem(index As Integer)
             MyBase.RemoveItem(index) : _nav.Invalidate2()
         End Sub
+        Public Shadows Function Add(g As NavBarGroup) As NavBarGroup
+            MyBase.Add(g)
+            Return g
+        End Function
+        Public Sub Move(oldIndex As Integer, newIndex As Integer)
+            Dim g = Me(oldIndex)
+            MyBase.RemoveItem(oldIndex)
+            MyBase.InsertItem(Math.Min(newIndex, Count), g)
+            _nav.Invalidate2()
+        End Sub
         Public Sub AddRange(groups As NavBarGroup())
             For Each g In groups : Add(g) : Next
         End Sub
-        Public Overloads Function Add() As NavBarGroup
+        Public Shadows Function Add() As NavBarGroup
             Dim g As New NavBarGroup()
             Add(g)
             Return g
@@ -258,6 +268,7 @@ Namespace DevExpress.XtraNavBar
         Public ReadOnly Property GroupHeader As New AppearanceObject()
         Public ReadOnly Property Item As New AppearanceObject()
         Public ReadOnly Property ItemHotTracked As New AppearanceObject()
+        Public ReadOnly Property ItemActive As New AppearanceObject()
         Public ReadOnly Property Background As New AppearanceObject()
     End Class
 

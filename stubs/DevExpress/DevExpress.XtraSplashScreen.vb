@@ -4,6 +4,7 @@ Imports System.ComponentModel
 Namespace DevExpress.XtraSplashScreen
 
     Public Interface IOverlaySplashScreenHandle
+        Inherits IDisposable
         Sub Close()
     End Interface
 
@@ -27,6 +28,9 @@ Namespace DevExpress.XtraSplashScreen
             owner.Controls.Add(_label)
             _label.Location = New Point(Math.Max(0, (owner.ClientSize.Width - _label.PreferredWidth) \ 2), Math.Max(0, (owner.ClientSize.Height - _label.PreferredHeight) \ 2))
             _label.BringToFront()
+        End Sub
+        Public Sub Dispose() Implements IDisposable.Dispose
+            Close()
         End Sub
         Public Sub Close() Implements IOverlaySplashScreenHandle.Close
             If _label Is Nothing OrElse _label.IsDisposed Then Return
