@@ -303,6 +303,11 @@ Namespace DevExpress.XtraBars.Ribbon
         Friend Sub RaiseItemClick(e As ItemClickEventArgs)
             RaiseEvent ItemClick(Me, e)
         End Sub
+        ' Shows or hides a page's menu item in place.
+        Friend Sub ShowPage(page As RibbonPage)
+            Dim pi = _menu.Items.OfType(Of ToolStripMenuItem)().FirstOrDefault(Function(i) i.Tag Is page)
+            If pi Is Nothing Then Invalidate2() Else pi.Available = page.Visible AndAlso (page.Category Is Nothing OrElse page.Category.Visible)
+        End Sub
         ''' Asks for the menu to be built again once the current changes are done.
         Friend Sub Invalidate2()
             If _pending OrElse _init > 0 OrElse Not IsHandleCreated Then Return
@@ -319,7 +324,9 @@ Namespace DevExpress.XtraBars.Ribbon
         ''' Builds the menu: application menu, quick access items, one drop-down per visible page, page header items at the right.
         Public Sub Rebuild()
             _pending = False
-            For Each old In _menu.Items.Cast(Of ToolStripItem)().ToList() : old.Dispose() : Next
+            For Each old In _menu.Items.OfType(Of ToolStripDropDownItem)()
+                If old.DropDown.Visible Then old.HideDropDown()
+            Next
             _menu.Items.Clear()
             Dim app = TryCast(ApplicationButtonDropDownControl, PopupMenuBase)
             If app IsNot Nothing AndAlso ShowApplicationButton <> DefaultBoolean.False Then
@@ -450,7 +457,7 @@ Namespace DevExpress.XtraBars.Ribbon
                 Return _visible
             End Get
             Set(value As Boolean)
-                _visible = value : Ribbon?.Invalidate2()
+                _visible = value : Ribbon?.ShowPage(Me)
             End Set
         End Property
         Public ReadOnly Property PageIndex As Integer
@@ -647,15 +654,6 @@ Namespace DevExpress.XtraBars.Ribbon
         Public Property Ribbon As RibbonControl
     End Class
 
-    Public Enum ItemCheckMode
-        None
-        SingleCheck
-        SingleRadio
-        Multiple
-        SingleRadioInGroup
-        SingleCheckInGroup
-    End Enum
-
     Public Class GalleryItem
         Public Sub New()
         End Sub
@@ -722,7 +720,7 @@ Namespace DevExpress.XtraBars.Ribbon
         Public Property ScaleImages As DefaultBoolean
         Public Property ItemImagePadding As DevExpress.Skins.SkinPaddingEdges
         Public Property FixedHoverImageSize As Boolean
-        Public Property ItemCheckMode As ItemCheckMode
+        Public Property ItemCheckMode As DevExpress.XtraBars.Ribbon.Gallery.ItemCheckMode
         Public Property ColumnCount As Integer
         Public Property RowCount As Integer
         Public Property ImageSize As Size
@@ -745,7 +743,7 @@ Namespace DevExpress.XtraBars.Ribbon
             Return Groups.SelectMany(Function(g) g.Items).ToList()
         End Function
         Public Sub SetItemCheck(item As GalleryItem, check As Boolean)
-            If check AndAlso ItemCheckMode <> ItemCheckMode.Multiple Then
+            If check AndAlso ItemCheckMode <> Gallery.ItemCheckMode.Multiple Then
                 For Each i In GetAllItems()
                     If i IsNot item Then i.Checked = False
                 Next
@@ -755,7 +753,7 @@ Namespace DevExpress.XtraBars.Ribbon
         End Sub
         ''' A click on an item: checks it by ItemCheckMode and raises ItemClick.
         Friend Sub ClickItem(item As GalleryItem)
-            If ItemCheckMode <> ItemCheckMode.None Then SetItemCheck(item, If(ItemCheckMode = ItemCheckMode.Multiple OrElse ItemCheckMode = ItemCheckMode.SingleCheck, Not item.Checked, True))
+            If ItemCheckMode <> Gallery.ItemCheckMode.None Then SetItemCheck(item, If(ItemCheckMode = Gallery.ItemCheckMode.Multiple OrElse ItemCheckMode = Gallery.ItemCheckMode.SingleCheck, Not item.Checked, True))
             RaiseEvent ItemClick(Me, New GalleryItemClickEventArgs(item, Me))
         End Sub
     End Class
@@ -781,5 +779,18 @@ Namespace DevExpress.XtraBars.Ribbon
         Inherits PopupMenu
         Public ReadOnly Property Gallery As New GalleryControlGallery()
     End Class
+
+End Namespace
+
+Namespace DevExpress.XtraBars.Ribbon.Gallery
+
+    Public Enum ItemCheckMode
+        None
+        SingleCheck
+        SingleRadio
+        Multiple
+        SingleRadioInGroup
+        SingleCheckInGroup
+    End Enum
 
 End Namespace
