@@ -634,6 +634,11 @@ Namespace DevExpress.XtraBars.Ribbon
         Public Property AllowFormGlass As DefaultBoolean
         Public Property RibbonVisibility As RibbonVisibility
         Public Property AllowMdiBar As Boolean
+        Protected Overridable ReadOnly Property SupportAdvancedTitlePainting As Boolean
+            Get
+                Return True
+            End Get
+        End Property
     End Class
 
     Public Class ApplicationMenu
@@ -652,6 +657,10 @@ Namespace DevExpress.XtraBars.Ribbon
     Public Class BackstageViewControl
         Inherits Panel
         Public Property Ribbon As RibbonControl
+    End Class
+
+    Public Class BackstageViewClientControl
+        Inherits Panel
     End Class
 
     Public Class GalleryItem

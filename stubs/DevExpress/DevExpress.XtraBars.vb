@@ -357,6 +357,9 @@ Namespace DevExpress.XtraBars
         Public Event CheckedChanged As ItemClickEventHandler
         Public Sub New()
         End Sub
+        Public Sub New(manager As BarManager)
+            MyBase.New(manager)
+        End Sub
         Public Sub New(manager As BarManager, check As Boolean)
             MyBase.New(manager) : _checked = check
         End Sub
@@ -557,6 +560,7 @@ Namespace DevExpress.XtraBars
                 UpdateViews()
                 RaiseEvent EditValueChanged(Me, EventArgs.Empty)
                 Edit?.RaiseEditValueChanged(Me, EventArgs.Empty)
+                TryCast(Edit, RepositoryItemCheckEdit)?.RaiseCheckedChanged(Me, EventArgs.Empty)
             End Set
         End Property
         Friend Overrides Function CreateView(link As BarItemLink, inMenu As Boolean) As ToolStripItem
@@ -1166,6 +1170,9 @@ Namespace DevExpress.XtraBars
             _cms = New ContextMenuStrip()
             AddHandler _cms.Closed, Sub() RaiseEvent CloseUp(Me, EventArgs.Empty)
             If FillForShow(_cms.Items) Then _cms.Show(p)
+        End Sub
+        Public Sub ShowPopup(p As Point, activator As Object)
+            ShowPopup(p)
         End Sub
         Public Sub ShowPopup(manager As BarManager, p As Point)
             ShowPopup(p)

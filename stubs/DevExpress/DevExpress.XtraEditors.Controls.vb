@@ -294,6 +294,12 @@ Namespace DevExpress.XtraEditors.Controls
         Public Sub New(value As Object, description As String)
             MyBase.New(value) : Me.Description = description
         End Sub
+        Public Sub New(value As Object, state As CheckState)
+            MyBase.New(value) : CheckState = state
+        End Sub
+        Public Sub New(value As Object, state As CheckState, enabled As Boolean)
+            MyBase.New(value) : CheckState = state : Me.Enabled = enabled
+        End Sub
         Public Sub New(value As Object, description As String, state As CheckState)
             Me.New(value, description) : CheckState = state
         End Sub

@@ -45,6 +45,19 @@ Namespace DevExpress.XtraEditors.Repository
                 _readOnly = value : OnPropertiesChanged()
             End Set
         End Property
+        Private _value As Object
+        ' The value of the editor that uses these settings, or the value last put here.
+        Public Property EditValue As Object
+            Get
+                Dim b = TryCast(Owner, BaseEdit)
+                Return If(b IsNot Nothing, b.EditValue, _value)
+            End Get
+            Set(value As Object)
+                _value = value
+                Dim b = TryCast(Owner, BaseEdit)
+                If b IsNot Nothing Then b.EditValue = value
+            End Set
+        End Property
         Public ReadOnly Property OwnerEdit As BaseEdit
             Get
                 Return TryCast(Owner, BaseEdit)
@@ -471,6 +484,7 @@ Namespace DevExpress.XtraEditors.Repository
     Public Class RepositoryItemCheckEdit
         Inherits RepositoryItem
         Public Event CheckedChanged As EventHandler
+        Public Event CheckStateChanged As EventHandler
         Private _caption As String = ""
         Public Property Caption As String
             Get
@@ -494,6 +508,7 @@ Namespace DevExpress.XtraEditors.Repository
         Public Property AutoWidth As Boolean
         Friend Sub RaiseCheckedChanged(sender As Object, e As EventArgs)
             RaiseEvent CheckedChanged(sender, e)
+            RaiseEvent CheckStateChanged(sender, e)
         End Sub
     End Class
 

@@ -41,12 +41,6 @@ Namespace DevExpress.XtraEditors
         Public ReadOnly Property Appearance As New AppearanceObject()
         Public Property AlwaysScrollActiveControlIntoView As Boolean = True
         Public Property FireScrollEventOnMouseWheel As Boolean
-        Public Overloads Sub OnMouseEnter(e As EventArgs)
-            MyBase.OnMouseEnter(e)
-        End Sub
-        Public Overloads Sub OnSizeChanged(e As EventArgs)
-            MyBase.OnSizeChanged(e)
-        End Sub
     End Class
 
     ''' The editors that type text derive from here (TextBox); EditValue is what the code reads, Text what is shown.

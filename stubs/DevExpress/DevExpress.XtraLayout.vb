@@ -65,7 +65,7 @@ Namespace DevExpress.XtraLayout
         Public Function AddItem() As LayoutControlItem
             Return AddItem("", Nothing)
         End Function
-        Public Function AddGroup(text As String) As LayoutControlGroup
+        Public Function AddGroup(Optional text As String = "") As LayoutControlGroup
             Dim g As New LayoutControlGroup() With {.Text = text, .Owner = Owner}
             Items.Add(g)
             Return g
