@@ -32,8 +32,26 @@ Namespace DevExpress.XtraEditors
         Public ReadOnly Property Appearance As New AppearanceObject()
     End Class
 
+    Public Class XtraScrollEventArgs
+        Inherits ScrollEventArgs
+        Public Sub New(type As ScrollEventType, oldValue As Integer, newValue As Integer, orientation As ScrollOrientation)
+            MyBase.New(type, oldValue, newValue, orientation)
+        End Sub
+    End Class
+
+    Public Delegate Sub XtraScrollEventHandler(sender As Object, e As XtraScrollEventArgs)
+
     Public Class XtraScrollableControl
         Inherits ScrollableControl
+        Public Shadows Event Scroll As XtraScrollEventHandler
+        Protected Overrides Sub OnScroll(se As ScrollEventArgs)
+            MyBase.OnScroll(se)
+            RaiseEvent Scroll(Me, New XtraScrollEventArgs(se.Type, se.OldValue, se.NewValue, se.ScrollOrientation))
+        End Sub
+        Protected Overrides Sub OnMouseWheel(e As MouseEventArgs)
+            MyBase.OnMouseWheel(e)
+            RaiseEvent Scroll(Me, New XtraScrollEventArgs(ScrollEventType.ThumbPosition, 0, -AutoScrollPosition.Y, ScrollOrientation.VerticalScroll))
+        End Sub
         Public Sub New()
             AutoScroll = True
         End Sub
