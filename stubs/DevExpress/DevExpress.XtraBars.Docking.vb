@@ -218,6 +218,7 @@ Namespace DevExpress.XtraBars.Docking
         Public Property DockMode As Integer
         Public Property Images As Object
         Public Property AutoHideSpeed As Integer
+        Public Property ImageStream As Object
         Public Property Form As ContainerControl
             Get
                 Return _form

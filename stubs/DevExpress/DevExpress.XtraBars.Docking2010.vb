@@ -62,6 +62,19 @@ Namespace DevExpress.XtraBars.Docking2010
 
     Public Delegate Sub ButtonEventHandler(sender As Object, e As ButtonEventArgs)
 
+    Public Class DocumentManager
+        Inherits System.ComponentModel.Component
+        Public Sub New()
+        End Sub
+        Public Sub New(container As System.ComponentModel.IContainer)
+            container?.Add(Me)
+        End Sub
+        Public Property MdiParent As Form
+        Public Property ContainerControl As Control
+        Public Property View As Object
+        Public Property MenuManager As DevExpress.Utils.Menu.IDXMenuManager
+    End Class
+
 End Namespace
 
 Namespace DevExpress.XtraBars.Docking2010.Views

@@ -530,6 +530,7 @@ Namespace DevExpress.XtraBars.Ribbon
         Public Property Alignment As Integer
         Public Property ItemsLayout As Integer
         Public Property Enabled As Boolean = True
+        Public Property SuperTip As SuperToolTip
         Public ReadOnly Property ImageOptions As New BarItemImageOptions()
         Public ReadOnly Property Ribbon As RibbonControl
             Get
@@ -593,6 +594,7 @@ Namespace DevExpress.XtraBars.Ribbon
         Public Property Text As String = ""
         Public Property Color As Color
         Public Property Tag As Object
+        Public Property AutoStretchPageHeaders As Boolean
         Public ReadOnly Property Appearance As New AppearanceObject()
         Public Property Visible As Boolean
             Get
@@ -661,6 +663,37 @@ Namespace DevExpress.XtraBars.Ribbon
 
     Public Class BackstageViewClientControl
         Inherits Panel
+    End Class
+
+    Public Class BackstageViewItemImage
+        Public Property Image As Image
+        Public Property SvgImage As DevExpress.Utils.Svg.SvgImage
+    End Class
+
+    Public Class BackstageViewItemImageOptions
+        Public ReadOnly Property ItemNormal As New BackstageViewItemImage()
+    End Class
+
+    Public Class BackstageViewItem
+        Inherits Component
+        Public Property Name As String = ""
+        Public Property Caption As String = ""
+        Public Property Tag As Object
+        Public ReadOnly Property ImageOptions As New BackstageViewItemImageOptions()
+        Public Event ItemPressed As EventHandler
+        Friend Sub RaiseItemPressed()
+            RaiseEvent ItemPressed(Me, EventArgs.Empty)
+        End Sub
+    End Class
+
+    Public Class BackstageViewButtonItem
+        Inherits BackstageViewItem
+    End Class
+
+    Public Class BackstageViewTabItem
+        Inherits BackstageViewItem
+        Public Property ContentControl As Control
+        Public Property Selected As Boolean
     End Class
 
     Public Class GalleryItem

@@ -322,6 +322,7 @@ Namespace DevExpress.XtraBars
         Public Property GroupIndex As Integer
         Public Property RememberLastCommand As Boolean
         Public Property CloseSubMenuOnClick As Boolean = True
+        Public Property CloseSubMenuOnClickMode As DefaultBoolean
         Public Property Down As Boolean
             Get
                 Return _down
@@ -1270,5 +1271,15 @@ Namespace DevExpress.XtraBars
             MyBase.New(item, holder)
         End Sub
     End Class
+
+End Namespace
+
+Namespace DevExpress.XtraBars.Commands.Ribbon
+
+    Public Enum ShowCaptionButtonMode
+        [Default]
+        Show
+        Hide
+    End Enum
 
 End Namespace
