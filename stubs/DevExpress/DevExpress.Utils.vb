@@ -1,4 +1,4 @@
-' Stands in for DevExpress DevExpress.Utils: appearances, image collections, tool tips and the shared enums.
+' Stands in for DevExpress DevExpress.Utils: appearances, image collections, tool tips, context buttons, HTML content and the shared enums.
 Imports System.ComponentModel
 
 Namespace DevExpress.Utils
@@ -479,5 +479,184 @@ Namespace DevExpress.Utils
             Return New DXMouseEventArgs(m.Button, m.Clicks, m.X, m.Y, m.Delta)
         End Function
     End Class
+
+
+    Public Enum ContextItemVisibility
+        [Auto]
+        Visible
+        Hidden
+    End Enum
+
+    Public Enum ContextItemPosition
+        [Default]
+        Near
+        Center
+        Far
+    End Enum
+
+    Public Enum AnchorAlignment
+        [Default]
+        Far
+        Near
+        Left
+        Right
+        Top
+        Bottom
+    End Enum
+
+    Public Class ContextItemAlignmentOptions
+        Public Property Panel As ContextItemPanel
+        Public Property Position As ContextItemPosition
+    End Class
+
+    Public Enum ContextItemPanel
+        Center
+        Top
+        Bottom
+        Left
+        Right
+    End Enum
+
+    Public Class ContextItem
+        Public Property Name As String
+        Public Property Id As Guid = Guid.NewGuid()
+        Public Property Caption As String
+        Public Property Hint As String
+        Public Property Tag As Object
+        Public Property Visibility As ContextItemVisibility
+        Public Property Padding As Padding
+        Public Property AnchorAlignment As AnchorAlignment
+        Public Property AnchorElementId As Guid
+        Public ReadOnly Property AlignmentOptions As New ContextItemAlignmentOptions()
+        Public ReadOnly Property ImageOptionsCollection As New ContextItemImageOptionsCollection()
+        Public Property Enabled As Boolean = True
+        Public Event Click As ContextItemClickEventHandler
+        Friend Sub RaiseClick(dataItem As Object)
+            RaiseEvent Click(Me, New ContextItemClickEventArgs(Me, dataItem))
+        End Sub
+    End Class
+
+    Public Class ContextItemImageOptionsCollection
+        Public ReadOnly Property ItemNormal As New ToolTipItemImageOptions()
+        Public ReadOnly Property ItemHovered As New ToolTipItemImageOptions()
+        Public ReadOnly Property ItemPressed As New ToolTipItemImageOptions()
+    End Class
+
+    Public Class SimpleContextButton
+        Inherits ContextItem
+    End Class
+
+    Public Class ContextButton
+        Inherits ContextItem
+    End Class
+
+    Public Class ContextItemCollection
+        Inherits List(Of ContextItem)
+        Default Public Overloads ReadOnly Property Item(name As String) As ContextItem
+            Get
+                Return Me.FirstOrDefault(Function(c) c.Name = name)
+            End Get
+        End Property
+    End Class
+
+    Public Class ContextItemClickEventArgs
+        Inherits EventArgs
+        Public Sub New(item As ContextItem, dataItem As Object)
+            Me.Item = item : Me.DataItem = dataItem
+        End Sub
+        Public ReadOnly Property Item As ContextItem
+        Public ReadOnly Property DataItem As Object
+        Public Property ScreenBounds As Rectangle
+    End Class
+
+    Public Delegate Sub ContextItemClickEventHandler(sender As Object, e As ContextItemClickEventArgs)
+
+    Public Class DeserializationSettings
+        Public Shared Property [Default] As New DeserializationSettings()
+        ' Runs a deserialisation the caller trusts.
+        Public Shared Sub InvokeTrusted(action As Action)
+            action?.Invoke()
+        End Sub
+        Public Shared Function InvokeTrusted(Of T)(func As Func(Of T)) As T
+            Return func()
+        End Function
+        Public Shared Sub RegisterTrustedClass(t As Type)
+        End Sub
+        Public Shared Sub RegisterTrustedAssembly(a As Object)
+        End Sub
+    End Class
+
+    Public Class OptionsLayoutBase
+        Public Shared ReadOnly Property FullLayout As New OptionsLayoutBase()
+        Public Property LayoutVersion As String
+    End Class
+
+    Public Class WorkspaceManager
+        Inherits Component
+        Public Sub New()
+        End Sub
+        Public Sub New(container As IContainer)
+            container?.Add(Me)
+        End Sub
+        Public Property TargetControl As Control
+        Public Property TransitionType As Object
+        Public Property SaveTargetControlSettings As Boolean
+        Public ReadOnly Property Workspaces As New List(Of Object)()
+        Public Sub CaptureWorkspace(name As String)
+            Workspaces.Add(name)
+        End Sub
+        Public Sub ApplyWorkspace(name As String)
+        End Sub
+        Public Sub SaveWorkspace(name As String, path As String)
+        End Sub
+        Public Function LoadWorkspace(name As String, path As String) As Boolean
+            Return IO.File.Exists(path)
+        End Function
+    End Class
+
+    ' Shows HTML as plain text (tags taken out) in a scrolling panel.
+    Public Class HtmlContentControl
+        Inherits Panel
+        Private _html As String = ""
+        Private ReadOnly _label As New Label() With {.AutoSize = True, .MaximumSize = New Size(600, 0)}
+        Public Sub New()
+            AutoScroll = True
+            Controls.Add(_label)
+        End Sub
+        Public Property HtmlTemplate As New HtmlTemplate()
+        Public Property DataContext As Object
+        Public Property HtmlImages As Object
+        Public Property UseDirectXPaint As DefaultBoolean
+        Public Property AllowContentSelection As DefaultBoolean
+        Public Property Html As String
+            Get
+                Return _html
+            End Get
+            Set(value As String)
+                _html = If(value, "") : RefreshHtml()
+            End Set
+        End Property
+        Public Sub RefreshHtml()
+            Dim src = If(String.IsNullOrEmpty(_html), HtmlTemplate.Template, _html)
+            _label.MaximumSize = New Size(Math.Max(100, ClientSize.Width - 8), 0)
+            _label.Text = Net.WebUtility.HtmlDecode(System.Text.RegularExpressions.Regex.Replace(If(src, ""), "<[^>]+>", " "))
+        End Sub
+    End Class
+
+    Public Class HtmlTemplate
+        Public Property Template As String
+        Public Property Styles As String
+        Public Sub [Set](template As String, styles As String)
+            Me.Template = template : Me.Styles = styles
+        End Sub
+    End Class
+
+
+    Public Enum SvgImageColorizationMode
+        [Default]
+        None
+        CommonPalette
+        Full
+    End Enum
 
 End Namespace

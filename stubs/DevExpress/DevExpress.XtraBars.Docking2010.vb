@@ -1,4 +1,4 @@
-' Stands in for DevExpress DevExpress.XtraBars.Docking2010: header buttons and document event arguments.
+' Stands in for DevExpress DevExpress.XtraBars.Docking2010: header buttons, the document manager and document event arguments.
 Imports DevExpress.Utils
 
 Namespace DevExpress.XtraBars.Docking2010
@@ -103,16 +103,5 @@ Namespace DevExpress.XtraBars.Docking2010.Views.Tabbed
     Public Class Document
         Inherits DevExpress.XtraBars.Docking2010.Views.BaseDocument
     End Class
-
-End Namespace
-
-Namespace DevExpress.Utils
-
-    Public Enum SvgImageColorizationMode
-        [Default]
-        None
-        CommonPalette
-        Full
-    End Enum
 
 End Namespace

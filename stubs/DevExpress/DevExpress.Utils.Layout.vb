@@ -1,0 +1,14 @@
+' Stands in for DevExpress DevExpress.Utils.Layout: table and stack panels on their Windows Forms twins.
+Imports System.ComponentModel
+
+Namespace DevExpress.Utils.Layout
+
+    Public Class TablePanel
+        Inherits TableLayoutPanel
+    End Class
+
+    Public Class StackPanel
+        Inherits FlowLayoutPanel
+    End Class
+
+End Namespace
