@@ -97,11 +97,3 @@ Namespace DevExpress.XtraBars.Docking2010.Views
     Public Delegate Sub DocumentEventHandler(sender As Object, e As DocumentEventArgs)
 
 End Namespace
-
-Namespace DevExpress.XtraBars.Docking2010.Views.Tabbed
-
-    Public Class Document
-        Inherits DevExpress.XtraBars.Docking2010.Views.BaseDocument
-    End Class
-
-End Namespace

@@ -757,6 +757,12 @@ Namespace DevExpress.XtraBars.Ribbon
 
     Public Delegate Sub GalleryItemClickEventHandler(sender As Object, e As GalleryItemClickEventArgs)
 
+    Public Class GalleryAppearances
+        Public ReadOnly Property ItemCaptionAppearance As New BarItemAppearance()
+        Public ReadOnly Property ItemDescriptionAppearance As New BarItemAppearance()
+        Public ReadOnly Property ItemHintAppearance As New BarItemAppearance()
+    End Class
+
     Public Class BaseGallery
         Public ReadOnly Property Groups As New GalleryItemGroupCollection()
         Public Property ScaleImages As DefaultBoolean
@@ -772,7 +778,8 @@ Namespace DevExpress.XtraBars.Ribbon
         Public Property ItemImageLayout As Integer
         Public Property ItemImageLocation As Integer
         Public Property Images As Object
-        Public ReadOnly Property Appearance As New BarItemAppearance()
+        Public Property DistanceBetweenItems As Integer
+        Public ReadOnly Property Appearance As New GalleryAppearances()
         Public Event ItemClick As GalleryItemClickEventHandler
         Public Event ItemCheckedChanged As GalleryItemClickEventHandler
         Public Function GetCheckedItems() As List(Of GalleryItem)

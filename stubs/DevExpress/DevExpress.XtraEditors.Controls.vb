@@ -14,6 +14,11 @@ Namespace DevExpress.XtraEditors.Controls
         Office2003
     End Enum
 
+    Public Enum PaintStyles
+        [Default]
+        Light
+    End Enum
+
     Public Enum TextEditStyles
         Standard
         DisableTextEditor

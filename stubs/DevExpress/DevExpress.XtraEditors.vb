@@ -1009,7 +1009,7 @@ Namespace DevExpress.XtraEditors
         Public Property SuperTip As SuperToolTip
         Public Property AllowFocus As Boolean = True
         Public Property AllowGlyphSkinning As DefaultBoolean
-        Public Property PaintStyle As Integer
+        Public Property PaintStyle As PaintStyles
         Public Property ShowFocusRectangle As DefaultBoolean
         Public Property StyleController As Object
         Public Property ImageLocation As ImageLocation
