@@ -899,7 +899,7 @@ Namespace DevExpress.XtraBars
         End Function
         Friend Sub Rebuild()
             If Strip Is Nothing Then Return
-            BarViews.Fill(Strip.Items, ItemLinks, False)
+            BarViews.Fill(Strip.Items, ItemLinks, TypeOf Strip Is MenuStrip)
         End Sub
     End Class
 

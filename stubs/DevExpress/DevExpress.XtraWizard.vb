@@ -232,7 +232,7 @@ Namespace DevExpress.XtraWizard
         Public Property FinishText As String = "&Finish"
         Public Property SelectedPage As BaseWizardPage
             Get
-                Return If(_selected, Pages.FirstOrDefault(Function(p) p.Visible OrElse p Is _selected))
+                Return If(_selected, Pages.FirstOrDefault())
             End Get
             Set(value As BaseWizardPage)
                 GoTo_(value, If(Pages.IndexOf(value) >= SelectedPageIndex, Direction.Forward, Direction.Backward))
