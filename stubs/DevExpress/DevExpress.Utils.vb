@@ -145,6 +145,30 @@ Namespace DevExpress.Utils
         End Sub
     End Class
 
+    Public Class SerializableAppearanceObject
+        Inherits AppearanceObject
+    End Class
+
+    ''' The images of an ImageCollection as kept in a resource file; read as an empty stream here.
+    <Serializable>
+    Public Class ImageCollectionStreamer
+    End Class
+
+    Public Class KeyShortcut
+        Public Sub New()
+        End Sub
+        Public Sub New(key As Keys)
+            Me.Key = key
+        End Sub
+        Public ReadOnly Property Key As Keys
+        Public ReadOnly Property IsExist As Boolean
+            Get
+                Return Key <> Keys.None
+            End Get
+        End Property
+        Public Shared ReadOnly Property Empty As New KeyShortcut()
+    End Class
+
     Public Class AppearanceDefault
         Inherits AppearanceObject
     End Class

@@ -407,8 +407,13 @@ Namespace DevExpress.XtraBars.Navigation
         End Sub
     End Class
 
-    Public Class AccordionControlElement
+    Public Class AccordionControlElementBase
         Inherits Component
+        Public ReadOnly Property ContextButtons As New ContextItemCollection()
+    End Class
+
+    Public Class AccordionControlElement
+        Inherits AccordionControlElementBase
         Private _text As String = ""
         Private _visible As Boolean = True
         Friend OwnerCollection As AccordionControlElementCollection
@@ -420,7 +425,6 @@ Namespace DevExpress.XtraBars.Navigation
             Me.New() : Me.Style = style
         End Sub
         Public ReadOnly Property Elements As AccordionControlElementCollection
-        Public ReadOnly Property ContextButtons As New ContextItemCollection()
         Public ReadOnly Property ImageOptions As New BarItemImageOptions()
         Public ReadOnly Property Appearance As New NavigationBarItemAppearance()
         Public Property OwnerElement As AccordionControlElement

@@ -81,6 +81,10 @@ Namespace DevExpress.XtraEditors.Controls
         Public Sub New(kind As ButtonPredefines, caption As String)
             Me.New(kind) : Me.Caption = caption
         End Sub
+        Public Sub New(kind As ButtonPredefines, caption As String, width As Integer, enabled As Boolean, visible As Boolean, isLeft As Boolean, imageOptions As EditorButtonImageOptions, shortcut As DevExpress.Utils.KeyShortcut, appearance As DevExpress.Utils.AppearanceObject, appearanceHovered As DevExpress.Utils.AppearanceObject, appearancePressed As DevExpress.Utils.AppearanceObject, appearanceDisabled As DevExpress.Utils.AppearanceObject, toolTip As String, tag As Object, superTip As DevExpress.Utils.SuperToolTip, toolTipAnchor As DevExpress.Utils.ToolTipAnchor)
+            Me.New(kind, caption)
+            Me.Width = width : Me.Enabled = enabled : Me.Visible = visible : Me.IsLeft = isLeft : Me.ToolTip = toolTip : Me.Tag = tag : Me.SuperTip = superTip : Me.Shortcut = shortcut
+        End Sub
         Public Property Kind As ButtonPredefines = ButtonPredefines.Ellipsis
         Public Property Caption As String = ""
         Public Property Tag As Object
@@ -101,6 +105,11 @@ Namespace DevExpress.XtraEditors.Controls
                 Return If(Collection Is Nothing, -1, Collection.IndexOf(Me))
             End Get
         End Property
+    End Class
+
+    Public Class EditorButtonImageOptions
+        Inherits DevExpress.Utils.ToolTipItemImageOptions
+        Public Property Location As Integer
     End Class
 
     Public Class EditorButtonCollection

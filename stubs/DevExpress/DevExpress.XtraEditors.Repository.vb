@@ -553,22 +553,26 @@ Namespace DevExpress.XtraEditors.Repository
         Inherits RepositoryItemPictureEdit
     End Class
 
-    Public Class RepositoryItemProgressBar
+    Public Class RepositoryItemBaseProgressBar
         Inherits RepositoryItem
+        Public Property StartColor As Color
+        Public Property EndColor As Color
+        Public Property ShowTitle As Boolean
+        Public Property ProgressViewStyle As ProgressViewStyle
+    End Class
+
+    Public Class RepositoryItemProgressBar
+        Inherits RepositoryItemBaseProgressBar
         Public Property Minimum As Integer
         Public Property Maximum As Integer = 100
         Public Property [Step] As Integer = 10
-        Public Property ShowTitle As Boolean
         Public Property PercentView As Boolean = True
-        Public Property ProgressViewStyle As ProgressViewStyle
-        Public Property StartColor As Color
-        Public Property EndColor As Color
         Public Property ProgressKind As Integer
         Public Property ShowEmptyBorder As Boolean
     End Class
 
     Public Class RepositoryItemMarqueeProgressBar
-        Inherits RepositoryItemProgressBar
+        Inherits RepositoryItemBaseProgressBar
         Public Property MarqueeAnimationSpeed As Integer = 100
         Public Property Stopped As Boolean
     End Class
