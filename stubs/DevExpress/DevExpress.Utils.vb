@@ -240,6 +240,11 @@ Namespace DevExpress.Utils
     ''' SVG images by name; each is drawn as a blank placeholder bitmap where a picture is needed.
     Public Class SvgImageCollection
         Inherits Component
+        Implements System.ComponentModel.ISupportInitialize
+        Public Sub BeginInit() Implements System.ComponentModel.ISupportInitialize.BeginInit
+        End Sub
+        Public Sub EndInit() Implements System.ComponentModel.ISupportInitialize.EndInit
+        End Sub
         Private ReadOnly _items As New List(Of KeyValuePair(Of String, Svg.SvgImage))
         Public Sub New()
         End Sub

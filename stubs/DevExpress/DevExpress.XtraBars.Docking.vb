@@ -75,6 +75,11 @@ Namespace DevExpress.XtraBars.Docking
     ''' A captioned panel docked to a side of its form; Visibility shows or hides it.
     Public Class DockPanel
         Inherits Panel
+        Implements System.ComponentModel.ISupportInitialize
+        Public Sub BeginInit() Implements System.ComponentModel.ISupportInitialize.BeginInit
+        End Sub
+        Public Sub EndInit() Implements System.ComponentModel.ISupportInitialize.EndInit
+        End Sub
         Private ReadOnly _caption As New Label() With {.Dock = System.Windows.Forms.DockStyle.Top, .Height = 20, .BackColor = SystemColors.ActiveCaption, .ForeColor = SystemColors.ActiveCaptionText, .TextAlign = ContentAlignment.MiddleLeft}
         Private _visibility As DockVisibility = DockVisibility.Visible
         Public Event ClosingPanel As EventHandler(Of DockPanelCancelEventArgs)

@@ -501,6 +501,11 @@ Namespace DevExpress.XtraBars.Navigation
     ''' The accordion as a tree: groups with their items; a node's context menu offers the element's context buttons.
     Public Class AccordionControl
         Inherits TreeView
+        Implements System.ComponentModel.ISupportInitialize
+        Public Sub BeginInit() Implements System.ComponentModel.ISupportInitialize.BeginInit
+        End Sub
+        Public Sub EndInit() Implements System.ComponentModel.ISupportInitialize.EndInit
+        End Sub
         Private _selected As AccordionControlElement
         Private _building As Boolean
         Public Event SelectedElementChanged As SelectedElementChangedEventHandler

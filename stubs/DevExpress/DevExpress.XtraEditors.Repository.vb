@@ -8,6 +8,7 @@ Namespace DevExpress.XtraEditors.Repository
     ''' Settings of one editor; an editor applies them on screen when they change.
     Public Class RepositoryItem
         Inherits Component
+        Implements ISupportInitialize
         Public Event EditValueChanged As EventHandler
         Public Event EditValueChanging As ChangingEventHandler
         Public Event Enter As EventHandler
@@ -73,9 +74,9 @@ Namespace DevExpress.XtraEditors.Repository
         Public Sub EndUpdate()
             OnPropertiesChanged()
         End Sub
-        Public Sub BeginInit()
+        Public Sub BeginInit() Implements ISupportInitialize.BeginInit
         End Sub
-        Public Sub EndInit()
+        Public Sub EndInit() Implements ISupportInitialize.EndInit
         End Sub
         Public Overridable Sub Assign(item As RepositoryItem)
             If item Is Nothing Then Return

@@ -43,6 +43,11 @@ Namespace DevExpress.XtraEditors
 
     Public Class XtraScrollableControl
         Inherits ScrollableControl
+        Implements System.ComponentModel.ISupportInitialize
+        Public Sub BeginInit() Implements System.ComponentModel.ISupportInitialize.BeginInit
+        End Sub
+        Public Sub EndInit() Implements System.ComponentModel.ISupportInitialize.EndInit
+        End Sub
         Public Shadows Event Scroll As XtraScrollEventHandler
         Protected Overrides Sub OnScroll(se As ScrollEventArgs)
             MyBase.OnScroll(se)
@@ -1119,6 +1124,11 @@ Namespace DevExpress.XtraEditors
 
     Public Class PanelControl
         Inherits Panel
+        Implements System.ComponentModel.ISupportInitialize
+        Public Sub BeginInit() Implements System.ComponentModel.ISupportInitialize.BeginInit
+        End Sub
+        Public Sub EndInit() Implements System.ComponentModel.ISupportInitialize.EndInit
+        End Sub
         Private _border As BorderStyles
         Public Sub New()
             Appearance.Bind(Me)
@@ -1149,6 +1159,11 @@ Namespace DevExpress.XtraEditors
 
     Public Class GroupControl
         Inherits GroupBox
+        Implements System.ComponentModel.ISupportInitialize
+        Public Sub BeginInit() Implements System.ComponentModel.ISupportInitialize.BeginInit
+        End Sub
+        Public Sub EndInit() Implements System.ComponentModel.ISupportInitialize.EndInit
+        End Sub
         Public Sub New()
             Appearance.Bind(Me)
         End Sub
@@ -1191,15 +1206,40 @@ Namespace DevExpress.XtraEditors
         Panel2
     End Enum
 
+    ''' One side of a split container: a panel filling the Windows Forms splitter panel.
+    Public Class SplitGroupPanel
+        Inherits PanelControl
+        Public Sub New()
+            Dock = DockStyle.Fill
+            BorderStyle = BorderStyles.NoBorder
+        End Sub
+        Public Property ShowCaption As Boolean
+        Public Property MinSize As Integer
+    End Class
+
     ''' Two panels with a splitter; Horizontal means side by side.
     Public Class SplitContainerControl
         Inherits SplitContainer
+        Private ReadOnly _panel1 As New SplitGroupPanel()
+        Private ReadOnly _panel2 As New SplitGroupPanel()
+        Public Shadows ReadOnly Property Panel1 As SplitGroupPanel
+            Get
+                Return _panel1
+            End Get
+        End Property
+        Public Shadows ReadOnly Property Panel2 As SplitGroupPanel
+            Get
+                Return _panel2
+            End Get
+        End Property
         Private _horizontal As Boolean = True
         Private _position As Integer = -1
         Public Event SplitterPositionChanged As EventHandler
         Public Event SplitGroupPanelCollapsed As EventHandler
         Public Sub New()
             Orientation = Orientation.Vertical
+            MyBase.Panel1.Controls.Add(_panel1)
+            MyBase.Panel2.Controls.Add(_panel2)
         End Sub
         Public ReadOnly Property LookAndFeel As New UserLookAndFeel(Me)
         Public ReadOnly Property Appearance As New AppearanceObject()
@@ -1682,7 +1722,11 @@ Namespace DevExpress.XtraEditors
 
     Public Class ListBoxControl
         Inherits ListBox
-        Public Event DrawItem2 As ListBoxDrawItemEventHandler
+        Implements System.ComponentModel.ISupportInitialize
+        Public Sub BeginInit() Implements System.ComponentModel.ISupportInitialize.BeginInit
+        End Sub
+        Public Sub EndInit() Implements System.ComponentModel.ISupportInitialize.EndInit
+        End Sub
         Public ReadOnly Property Appearance As New AppearanceObject()
         Public ReadOnly Property LookAndFeel As New DevExpress.LookAndFeel.UserLookAndFeel(Me)
         Public Property HotTrackItems As Boolean
@@ -1815,6 +1859,11 @@ Namespace DevExpress.XtraEditors
     ''' A checked list whose items carry Value, Description and CheckState; ItemCheck comes after the change.
     Public Class CheckedListBoxControl
         Inherits CheckedListBox
+        Implements System.ComponentModel.ISupportInitialize
+        Public Sub BeginInit() Implements System.ComponentModel.ISupportInitialize.BeginInit
+        End Sub
+        Public Sub EndInit() Implements System.ComponentModel.ISupportInitialize.EndInit
+        End Sub
         Private _raising As Boolean
         Public Shadows Event ItemCheck As ItemCheckEventHandler
         Public Event ItemChecking As ItemCheckingEventHandler

@@ -75,6 +75,11 @@ Namespace DevExpress.XtraLayout
     ''' Places each item's caption and control in a row, rows one under another.
     Public Class LayoutControl
         Inherits Panel
+        Implements System.ComponentModel.ISupportInitialize
+        Public Sub BeginInit() Implements System.ComponentModel.ISupportInitialize.BeginInit
+        End Sub
+        Public Sub EndInit() Implements System.ComponentModel.ISupportInitialize.EndInit
+        End Sub
         Private _root As New LayoutControlGroup()
         Private ReadOnly _labels As New Dictionary(Of BaseLayoutItem, Label)
         Public Sub New()

@@ -103,6 +103,11 @@ Namespace DevExpress.XtraTab
 
     Public Class XtraTabControl
         Inherits TabControl
+        Implements System.ComponentModel.ISupportInitialize
+        Public Sub BeginInit() Implements System.ComponentModel.ISupportInitialize.BeginInit
+        End Sub
+        Public Sub EndInit() Implements System.ComponentModel.ISupportInitialize.EndInit
+        End Sub
         Private _prev As XtraTabPage
         Public Event SelectedPageChanged As TabPageChangedEventHandler
         Public Event SelectedPageChanging As TabPageChangingEventHandler

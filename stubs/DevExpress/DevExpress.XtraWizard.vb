@@ -167,6 +167,11 @@ Namespace DevExpress.XtraWizard
     ''' The wizard: the selected page fills the control above a row of command buttons.
     Public Class WizardControl
         Inherits Control
+        Implements System.ComponentModel.ISupportInitialize
+        Public Sub BeginInit() Implements System.ComponentModel.ISupportInitialize.BeginInit
+        End Sub
+        Public Sub EndInit() Implements System.ComponentModel.ISupportInitialize.EndInit
+        End Sub
         Private ReadOnly _buttons As New FlowLayoutPanel() With {.Dock = DockStyle.Bottom, .FlowDirection = FlowDirection.RightToLeft, .Height = 36}
         Private ReadOnly _cancel As New Button() With {.Text = "Cancel"}
         Private ReadOnly _next As New Button() With {.Text = "&Next >"}
