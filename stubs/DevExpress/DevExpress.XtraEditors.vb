@@ -230,6 +230,7 @@ Namespace DevExpress.XtraEditors
         Inherits BaseEdit
         Public Sub New()
             EditValue = ""
+            IsModified = False
         End Sub
         Protected Overrides Function CreateRepositoryItem() As RepositoryItem
             Return New RepositoryItemTextEdit()
@@ -284,6 +285,19 @@ Namespace DevExpress.XtraEditors
         Protected Overrides Sub ApplyProperties()
             MyBase.ApplyProperties()
             If Properties.TextEditStyle <> TextEditStyles.Standard Then MyBase.ReadOnly = True
+        End Sub
+        ' Each visible editor button shows as a small button at the right of the box.
+        Protected Overrides Sub OnCreateControl()
+            MyBase.OnCreateControl()
+            If Not Properties.ShowButtons Then Return
+            For Each b In Properties.Buttons.Where(Function(x) x.Visible).Reverse()
+                Dim eb = b
+                Dim glyph = If(b.Kind = ButtonPredefines.Combo OrElse b.Kind = ButtonPredefines.DropDown OrElse b.Kind = ButtonPredefines.Down, "v", If(b.Kind = ButtonPredefines.Ellipsis, "...", If(b.Kind = ButtonPredefines.Plus, "+", If(b.Kind = ButtonPredefines.Minus, "-", If(b.Kind = ButtonPredefines.Up, "^", b.Caption)))))
+                If b.Kind = ButtonPredefines.Glyph AndAlso String.IsNullOrEmpty(glyph) Then glyph = "*"
+                Dim btn As New Button() With {.Text = glyph, .Dock = DockStyle.Right, .Width = If(b.Width > 0, b.Width, 20), .Enabled = b.Enabled, .TabStop = False, .Cursor = Cursors.Default, .FlatStyle = FlatStyle.Flat}
+                AddHandler btn.Click, Sub() PerformClick(eb)
+                Controls.Add(btn)
+            Next
         End Sub
     End Class
 
