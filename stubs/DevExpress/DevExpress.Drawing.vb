@@ -46,10 +46,5 @@ Namespace DevExpress.Drawing.Printing
         A5 = 11
     End Enum
 
-    Public Enum DXPageOrientation
-        [Default]
-        Portrait
-        Landscape
-    End Enum
 
 End Namespace

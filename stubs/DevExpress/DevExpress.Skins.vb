@@ -81,11 +81,6 @@ Namespace DevExpress.Skins
         End Function
     End Class
 
-    Public Class EditorsSkins
-        Public Shared Function GetSkin(provider As Object) As Skin
-            Return Skins.For("Editors", provider)
-        End Function
-    End Class
 
     Public Class SkinContainer
         Public Property SkinName As String

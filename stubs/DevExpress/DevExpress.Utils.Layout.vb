@@ -7,8 +7,5 @@ Namespace DevExpress.Utils.Layout
         Inherits TableLayoutPanel
     End Class
 
-    Public Class StackPanel
-        Inherits FlowLayoutPanel
-    End Class
 
 End Namespace

@@ -40,9 +40,6 @@ Namespace DevExpress.XtraBars.Docking2010
         Public ReadOnly Property ImageOptions As New ButtonImageOptions()
     End Class
 
-    Public Class CustomHeaderButton
-        Inherits WindowsUIButton
-    End Class
 
     Public Class ButtonCollection
         Inherits List(Of IButton)
@@ -94,6 +91,5 @@ Namespace DevExpress.XtraBars.Docking2010.Views
         Public ReadOnly Property Document As BaseDocument
     End Class
 
-    Public Delegate Sub DocumentEventHandler(sender As Object, e As DocumentEventArgs)
 
 End Namespace

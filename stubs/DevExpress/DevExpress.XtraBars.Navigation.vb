@@ -67,7 +67,7 @@ Namespace DevExpress.XtraBars.Navigation
                 Return _caption
             End Get
             Set(value As String)
-                _caption = value : Frame?.RefreshHeaders()
+                _caption = value
             End Set
         End Property
         Public Property PageText As String
@@ -77,17 +77,12 @@ Namespace DevExpress.XtraBars.Navigation
         Public ReadOnly Property ImageOptions As New BarItemImageOptions()
         Public ReadOnly Property Properties As New NavigationPageProperties()
         Public Property BackgroundPadding As Padding
-        Friend ReadOnly Property Frame As NavigationFrame
-            Get
-                Return TryCast(Parent, NavigationFrame)
-            End Get
-        End Property
         Public Property PageVisible As Boolean
             Get
                 Return _visible
             End Get
             Set(value As Boolean)
-                _visible = value : Frame?.RefreshHeaders()
+                _visible = value
             End Set
         End Property
         Friend Sub RaiseButton(b As DevExpress.XtraBars.Docking2010.IButton, check As Boolean?)
@@ -109,9 +104,6 @@ Namespace DevExpress.XtraBars.Navigation
         Inherits NavigationPageBase
     End Class
 
-    Public Class TabNavigationPage
-        Inherits NavigationPage
-    End Class
 
     Public Class NavigationPageCollection
         Inherits System.Collections.ObjectModel.Collection(Of NavigationPageBase)
@@ -147,7 +139,6 @@ Namespace DevExpress.XtraBars.Navigation
     Public Class NavigationFrame
         Inherits Control
         Private _selected As NavigationPageBase
-        Protected HeaderStrip As ToolStrip
         Public Event SelectedPageChanged As SelectedPageChangedEventHandler
         Public Event SelectedPageChanging As SelectedPageChangingEventHandler
         Public Sub New()
@@ -200,15 +191,6 @@ Namespace DevExpress.XtraBars.Navigation
                 p.Visible = (p Is sel)
             Next
             sel?.BringToFront()
-            RefreshHeaders()
-        End Sub
-        Friend Overridable Sub RefreshHeaders()
-            If HeaderStrip Is Nothing Then Return
-            HeaderStrip.Items.Clear()
-            For Each p In Pages
-                Dim pg = p
-                HeaderStrip.Items.Add(New ToolStripButton(If(pg.Caption = "", pg.Name, pg.Caption), Nothing, Sub() SelectedPage = pg) With {.Checked = pg Is SelectedPage, .Available = pg.PageVisible})
-            Next
         End Sub
         Protected Overrides Sub OnControlAdded(e As ControlEventArgs)
             MyBase.OnControlAdded(e)
@@ -217,25 +199,7 @@ Namespace DevExpress.XtraBars.Navigation
         End Sub
     End Class
 
-    Public Class NavigationPane
-        Inherits NavigationFrame
-        Public Sub New()
-            HeaderStrip = New ToolStrip() With {.Dock = DockStyle.Left, .LayoutStyle = ToolStripLayoutStyle.VerticalStackWithOverflow}
-            Controls.Add(HeaderStrip)
-        End Sub
-        Public Property State As Integer
-        Public Property RegularSize As Size
-        Public Property ShowToolTips As DefaultBoolean
-        Public ReadOnly Property PageProperties As New NavigationPageProperties()
-    End Class
 
-    Public Class TabPane
-        Inherits NavigationPane
-        Public Sub New()
-            HeaderStrip.Dock = DockStyle.Top
-            HeaderStrip.LayoutStyle = ToolStripLayoutStyle.HorizontalStackWithOverflow
-        End Sub
-    End Class
 
     Public Class NavigationBarItem
         Private _text As String = ""

@@ -1732,7 +1732,6 @@ Namespace DevExpress.XtraEditors
         End Sub
     End Class
 
-    Public Delegate Sub ListBoxDrawItemEventHandler(sender As Object, e As ListBoxDrawItemEventArgs)
 
     Public Class ListBoxControl
         Inherits ListBox

@@ -33,17 +33,11 @@ Namespace DevExpress.XtraLayout
         Public Property Control As Control
     End Class
 
-    Public Class EmptySpaceItem
-        Inherits BaseLayoutItem
-    End Class
 
     Public Class SimpleSeparator
         Inherits BaseLayoutItem
     End Class
 
-    Public Class SimpleLabelItem
-        Inherits BaseLayoutItem
-    End Class
 
     Public Class LayoutControlGroup
         Inherits BaseLayoutItem
@@ -157,15 +151,4 @@ Namespace DevExpress.XtraLayout.Utils
         Public Property Bottom As Integer
     End Structure
 
-End Namespace
-
-Namespace DevExpress.XtraLayout.Customization
-    Public Class CustomizationForm
-        Inherits Form
-    End Class
-End Namespace
-
-Namespace DevExpress.XtraLayout.Helpers
-    Public Class LayoutHelper
-    End Class
 End Namespace

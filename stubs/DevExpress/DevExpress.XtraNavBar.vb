@@ -13,12 +13,6 @@ Namespace DevExpress.XtraNavBar
         ControlContainer
     End Enum
 
-    Public Class NavElementAppearance
-        Public ReadOnly Property Normal As New AppearanceObject()
-        Public ReadOnly Property Hovered As New AppearanceObject()
-        Public ReadOnly Property Pressed As New AppearanceObject()
-        Public ReadOnly Property Disabled As New AppearanceObject()
-    End Class
 
     Public Class NavElement
         Inherits Component
@@ -408,15 +402,5 @@ Namespace DevExpress.XtraNavBar
         Public Property AllowOptionsMenuItem As Boolean
     End Class
 
-    Public Class NavBarGroupControlContainer
-        Inherits Panel
-    End Class
-
-End Namespace
-
-Namespace DevExpress.XtraNavBar.ViewInfo
-
-    Public Class NavBarViewInfo
-    End Class
 
 End Namespace

@@ -48,10 +48,6 @@ Namespace DevExpress.XtraSplashScreen
         Manual
     End Enum
 
-    Public Enum ParentFormState
-        Locked
-        Unlocked
-    End Enum
 
     ''' Shows wait and splash forms; the caption and description are kept and shown on the wait form.
     Public Class SplashScreenManager
@@ -172,8 +168,5 @@ Namespace DevExpress.XtraSplashScreen
         End Sub
     End Class
 
-    Public Class SplashFormBase
-        Inherits SplashScreen
-    End Class
 
 End Namespace
