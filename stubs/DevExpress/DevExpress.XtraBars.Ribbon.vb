@@ -260,7 +260,9 @@ Namespace DevExpress.XtraBars.Ribbon
                 RaiseEvent SelectedPageChanging(Me, e)
                 If e.Cancel Then Return
                 _selected = value
-                Invalidate2()
+                For Each pi In _menu.Items.OfType(Of ToolStripMenuItem)().Where(Function(i) TypeOf i.Tag Is RibbonPage)
+                    pi.Font = New Font(_menu.Font, If(pi.Tag Is value, FontStyle.Bold, FontStyle.Regular))
+                Next
                 RaiseEvent SelectedPageChanged(Me, EventArgs.Empty)
             End Set
         End Property
