@@ -290,7 +290,6 @@ Namespace DevExpress.XtraBars.Navigation
         End Sub
         Public Shadows ReadOnly Property Items As NavigationBarItemCollection
         Public Property NavigationClient As Object
-        Public Property AutoSize2 As Boolean
         Public Property CustomizationButtonVisibility As Integer
         Public Property ShowPeekFormOnItemHover As DefaultBoolean
         Public Property MaxItemCount As Integer
@@ -556,9 +555,6 @@ Namespace DevExpress.XtraBars.Navigation
             End If
             Return h
         End Function
-        Public Sub ExpandAll2()
-            ExpandAll()
-        End Sub
         Public Function GetElements() As List(Of AccordionControlElement)
             Dim l As New List(Of AccordionControlElement)
             Dim walk As Action(Of AccordionControlElementCollection) = Sub(c)

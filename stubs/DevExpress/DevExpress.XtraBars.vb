@@ -959,7 +959,6 @@ Namespace DevExpress.XtraBars
 
     Public Class StandaloneBarDockControl
         Inherits BarDockControl
-        Public Property AutoSize2 As Boolean
     End Class
 
     Public Class BarDockControls

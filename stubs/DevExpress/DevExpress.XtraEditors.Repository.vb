@@ -363,7 +363,6 @@ Namespace DevExpress.XtraEditors.Repository
         Public Property MaxValue As Decimal
         Public Property Increment As Decimal = 1D
         Public Property IsFloatValue As Boolean = True
-        Public Property AllowNullInput2 As Boolean
         Public Property SpinStyle As Integer
         Public Property ValueMinMaxBounded As Boolean
         ''' Clamps a value to MinValue..MaxValue when a range is set.
@@ -547,7 +546,6 @@ Namespace DevExpress.XtraEditors.Repository
         Public Property PictureStoreMode As Integer
         Public Property ZoomPercent As Double = 100
         Public Property AllowScrollViaMouseDrag As Boolean
-        Public Property NullText2 As String
     End Class
 
     Public Class RepositoryItemImageEdit

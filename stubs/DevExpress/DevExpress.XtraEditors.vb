@@ -1214,11 +1214,6 @@ Namespace DevExpress.XtraEditors
         Panel2
     End Enum
 
-    Public Enum SplitFixedPanel
-        None
-        Panel1
-        Panel2
-    End Enum
 
     ''' One side of a split container: a panel filling the Windows Forms splitter panel.
     Public Class SplitGroupPanel
@@ -1259,7 +1254,6 @@ Namespace DevExpress.XtraEditors
         Public ReadOnly Property Appearance As New AppearanceObject()
         Public Property CollapsePanel As SplitCollapsePanel
         Public Property ShowSplitGlyph As DefaultBoolean
-        Public Property FixedPanel2 As SplitFixedPanel
         Public Property Horizontal As Boolean
             Get
                 Return _horizontal
@@ -1752,7 +1746,6 @@ Namespace DevExpress.XtraEditors
         Public Property AllowHtmlDraw As DefaultBoolean
         Public Property ToolTip As String
         Public Property ShowFocusRect As Boolean = True
-        Public Property BorderStyle2 As BorderStyles
         Public ReadOnly Property Templates As New List(Of DevExpress.XtraEditors.TableLayout.ItemTemplateBase)()
         Public ReadOnly Property ItemCount As Integer
             Get
@@ -1909,7 +1902,6 @@ Namespace DevExpress.XtraEditors
         Public Property ShowFocusRect As Boolean = True
         Public Property CheckStyle As Integer
         Public Property AllowGrayed As Boolean
-        Public Property DataSource2 As Object
         ' The checked entries: values added plainly come back as those values, items as items.
         Public Shadows ReadOnly Property CheckedItems As List(Of Object)
             Get

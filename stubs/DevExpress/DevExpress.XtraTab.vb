@@ -122,7 +122,6 @@ Namespace DevExpress.XtraTab
         Public Property HeaderAutoFill As DevExpress.Utils.DefaultBoolean
         Public Property HeaderOrientation As Integer
         Public Property PageImagePosition As Integer
-        Public Property MultiLine2 As DevExpress.Utils.DefaultBoolean
         Public Property TabPageWidth As Integer
         Public Property Images As Object
         Public Property HeaderLocation As TabHeaderLocation
