@@ -49,6 +49,12 @@ Namespace DevExpress.XtraBars.Ribbon
         [Default]
         Classic
         Flat
+        Office2019
+        Simple
+        Regular
+        Office
+        Hidden
+        Full
     End Enum
 
     Public Enum RibbonVisibility
@@ -82,6 +88,7 @@ Namespace DevExpress.XtraBars.Ribbon
         Public Property Behavior As ReduceOperationBehavior
         Public Property Group As RibbonPageGroup
         Public Property ItemLinkIndex As Integer
+        Public Property GroupName As String
         Public Property ItemLinksCount As Integer
     End Class
 
@@ -203,7 +210,7 @@ Namespace DevExpress.XtraBars.Ribbon
         End Property
         Public ReadOnly Property ExpandCollapseItem As BarButtonItem
         Public ReadOnly Property SearchEditItem As New BarEditItem()
-        Public ReadOnly Property OptionsMenuMinWidth As New RibbonOptionsMenu()
+        Public Property OptionsMenuMinWidth As Integer
         Public ReadOnly Property EmptyAreaImageOptions As New BarItemImageOptions()
         Public ReadOnly Property OptionsTouch As New RibbonOptionsMenu()
         Public Property StatusBar As RibbonStatusBar
@@ -253,7 +260,9 @@ Namespace DevExpress.XtraBars.Ribbon
                 RaiseEvent SelectedPageChanging(Me, e)
                 If e.Cancel Then Return
                 _selected = value
-                Invalidate2()
+                For Each pi In _menu.Items.OfType(Of ToolStripMenuItem)().Where(Function(i) TypeOf i.Tag Is RibbonPage)
+                    pi.Font = New Font(_menu.Font, If(pi.Tag Is value, FontStyle.Bold, FontStyle.Regular))
+                Next
                 RaiseEvent SelectedPageChanged(Me, EventArgs.Empty)
             End Set
         End Property
@@ -296,6 +305,11 @@ Namespace DevExpress.XtraBars.Ribbon
         Friend Sub RaiseItemClick(e As ItemClickEventArgs)
             RaiseEvent ItemClick(Me, e)
         End Sub
+        ' Shows or hides a page's menu item in place.
+        Friend Sub ShowPage(page As RibbonPage)
+            Dim pi = _menu.Items.OfType(Of ToolStripMenuItem)().FirstOrDefault(Function(i) i.Tag Is page)
+            If pi Is Nothing Then Invalidate2() Else pi.Available = page.Visible AndAlso (page.Category Is Nothing OrElse page.Category.Visible)
+        End Sub
         ''' Asks for the menu to be built again once the current changes are done.
         Friend Sub Invalidate2()
             If _pending OrElse _init > 0 OrElse Not IsHandleCreated Then Return
@@ -312,7 +326,9 @@ Namespace DevExpress.XtraBars.Ribbon
         ''' Builds the menu: application menu, quick access items, one drop-down per visible page, page header items at the right.
         Public Sub Rebuild()
             _pending = False
-            For Each old In _menu.Items.Cast(Of ToolStripItem)().ToList() : old.Dispose() : Next
+            For Each old In _menu.Items.OfType(Of ToolStripDropDownItem)()
+                If old.DropDown.Visible Then old.HideDropDown()
+            Next
             _menu.Items.Clear()
             Dim app = TryCast(ApplicationButtonDropDownControl, PopupMenuBase)
             If app IsNot Nothing AndAlso ShowApplicationButton <> DefaultBoolean.False Then
@@ -443,7 +459,7 @@ Namespace DevExpress.XtraBars.Ribbon
                 Return _visible
             End Get
             Set(value As Boolean)
-                _visible = value : Ribbon?.Invalidate2()
+                _visible = value : Ribbon?.ShowPage(Me)
             End Set
         End Property
         Public ReadOnly Property PageIndex As Integer
@@ -516,6 +532,7 @@ Namespace DevExpress.XtraBars.Ribbon
         Public Property Alignment As Integer
         Public Property ItemsLayout As Integer
         Public Property Enabled As Boolean = True
+        Public Property SuperTip As SuperToolTip
         Public ReadOnly Property ImageOptions As New BarItemImageOptions()
         Public ReadOnly Property Ribbon As RibbonControl
             Get
@@ -579,6 +596,7 @@ Namespace DevExpress.XtraBars.Ribbon
         Public Property Text As String = ""
         Public Property Color As Color
         Public Property Tag As Object
+        Public Property AutoStretchPageHeaders As Boolean
         Public ReadOnly Property Appearance As New AppearanceObject()
         Public Property Visible As Boolean
             Get
@@ -620,6 +638,11 @@ Namespace DevExpress.XtraBars.Ribbon
         Public Property AllowFormGlass As DefaultBoolean
         Public Property RibbonVisibility As RibbonVisibility
         Public Property AllowMdiBar As Boolean
+        Protected Overridable ReadOnly Property SupportAdvancedTitlePainting As Boolean
+            Get
+                Return True
+            End Get
+        End Property
     End Class
 
     Public Class ApplicationMenu
@@ -640,14 +663,40 @@ Namespace DevExpress.XtraBars.Ribbon
         Public Property Ribbon As RibbonControl
     End Class
 
-    Public Enum ItemCheckMode
-        None
-        SingleCheck
-        SingleRadio
-        Multiple
-        SingleRadioInGroup
-        SingleCheckInGroup
-    End Enum
+    Public Class BackstageViewClientControl
+        Inherits Panel
+    End Class
+
+    Public Class BackstageViewItemImage
+        Public Property Image As Image
+        Public Property SvgImage As DevExpress.Utils.Svg.SvgImage
+    End Class
+
+    Public Class BackstageViewItemImageOptions
+        Public ReadOnly Property ItemNormal As New BackstageViewItemImage()
+    End Class
+
+    Public Class BackstageViewItem
+        Inherits Component
+        Public Property Name As String = ""
+        Public Property Caption As String = ""
+        Public Property Tag As Object
+        Public ReadOnly Property ImageOptions As New BackstageViewItemImageOptions()
+        Public Event ItemPressed As EventHandler
+        Friend Sub RaiseItemPressed()
+            RaiseEvent ItemPressed(Me, EventArgs.Empty)
+        End Sub
+    End Class
+
+    Public Class BackstageViewButtonItem
+        Inherits BackstageViewItem
+    End Class
+
+    Public Class BackstageViewTabItem
+        Inherits BackstageViewItem
+        Public Property ContentControl As Control
+        Public Property Selected As Boolean
+    End Class
 
     Public Class GalleryItem
         Public Sub New()
@@ -710,9 +759,18 @@ Namespace DevExpress.XtraBars.Ribbon
 
     Public Delegate Sub GalleryItemClickEventHandler(sender As Object, e As GalleryItemClickEventArgs)
 
+    Public Class GalleryAppearances
+        Public ReadOnly Property ItemCaptionAppearance As New BarItemAppearance()
+        Public ReadOnly Property ItemDescriptionAppearance As New BarItemAppearance()
+        Public ReadOnly Property ItemHintAppearance As New BarItemAppearance()
+    End Class
+
     Public Class BaseGallery
         Public ReadOnly Property Groups As New GalleryItemGroupCollection()
-        Public Property ItemCheckMode As ItemCheckMode
+        Public Property ScaleImages As DefaultBoolean
+        Public Property ItemImagePadding As DevExpress.Skins.SkinPaddingEdges
+        Public Property FixedHoverImageSize As Boolean
+        Public Property ItemCheckMode As DevExpress.XtraBars.Ribbon.Gallery.ItemCheckMode
         Public Property ColumnCount As Integer
         Public Property RowCount As Integer
         Public Property ImageSize As Size
@@ -722,7 +780,8 @@ Namespace DevExpress.XtraBars.Ribbon
         Public Property ItemImageLayout As Integer
         Public Property ItemImageLocation As Integer
         Public Property Images As Object
-        Public ReadOnly Property Appearance As New BarItemAppearance()
+        Public Property DistanceBetweenItems As Integer
+        Public ReadOnly Property Appearance As New GalleryAppearances()
         Public Event ItemClick As GalleryItemClickEventHandler
         Public Event ItemCheckedChanged As GalleryItemClickEventHandler
         Public Function GetCheckedItems() As List(Of GalleryItem)
@@ -735,7 +794,7 @@ Namespace DevExpress.XtraBars.Ribbon
             Return Groups.SelectMany(Function(g) g.Items).ToList()
         End Function
         Public Sub SetItemCheck(item As GalleryItem, check As Boolean)
-            If check AndAlso ItemCheckMode <> ItemCheckMode.Multiple Then
+            If check AndAlso ItemCheckMode <> Gallery.ItemCheckMode.Multiple Then
                 For Each i In GetAllItems()
                     If i IsNot item Then i.Checked = False
                 Next
@@ -745,7 +804,7 @@ Namespace DevExpress.XtraBars.Ribbon
         End Sub
         ''' A click on an item: checks it by ItemCheckMode and raises ItemClick.
         Friend Sub ClickItem(item As GalleryItem)
-            If ItemCheckMode <> ItemCheckMode.None Then SetItemCheck(item, If(ItemCheckMode = ItemCheckMode.Multiple OrElse ItemCheckMode = ItemCheckMode.SingleCheck, Not item.Checked, True))
+            If ItemCheckMode <> Gallery.ItemCheckMode.None Then SetItemCheck(item, If(ItemCheckMode = Gallery.ItemCheckMode.Multiple OrElse ItemCheckMode = Gallery.ItemCheckMode.SingleCheck, Not item.Checked, True))
             RaiseEvent ItemClick(Me, New GalleryItemClickEventArgs(item, Me))
         End Sub
     End Class
@@ -771,5 +830,18 @@ Namespace DevExpress.XtraBars.Ribbon
         Inherits PopupMenu
         Public ReadOnly Property Gallery As New GalleryControlGallery()
     End Class
+
+End Namespace
+
+Namespace DevExpress.XtraBars.Ribbon.Gallery
+
+    Public Enum ItemCheckMode
+        None
+        SingleCheck
+        SingleRadio
+        Multiple
+        SingleRadioInGroup
+        SingleCheckInGroup
+    End Enum
 
 End Namespace

@@ -97,6 +97,8 @@ Namespace DevExpress.XtraBars
     End Class
 
     Public Class BarItemImageOptions
+        Public Property SmallImageSize As Size
+        Public Property ImagePadding As Padding
         Public Property Image As Image
         Public Property LargeImage As Image
         Public Property SvgImage As DevExpress.Utils.Svg.SvgImage
@@ -107,6 +109,10 @@ Namespace DevExpress.XtraBars
         Public Property AllowGlyphSkinning As DefaultBoolean
         Public Property ImageUri As Object
         Public Property SvgImageColorizationMode As Integer
+        Public Sub Assign(source As BarItemImageOptions)
+            If source Is Nothing Then Return
+            Image = source.Image : LargeImage = source.LargeImage : SvgImage = source.SvgImage : ImageIndex = source.ImageIndex : LargeImageIndex = source.LargeImageIndex
+        End Sub
     End Class
 
     Public Class BarItemAppearance
@@ -316,6 +322,7 @@ Namespace DevExpress.XtraBars
         Public Property GroupIndex As Integer
         Public Property RememberLastCommand As Boolean
         Public Property CloseSubMenuOnClick As Boolean = True
+        Public Property CloseSubMenuOnClickMode As DefaultBoolean
         Public Property Down As Boolean
             Get
                 Return _down
@@ -350,6 +357,9 @@ Namespace DevExpress.XtraBars
         Private _checked As Boolean
         Public Event CheckedChanged As ItemClickEventHandler
         Public Sub New()
+        End Sub
+        Public Sub New(manager As BarManager)
+            MyBase.New(manager)
         End Sub
         Public Sub New(manager As BarManager, check As Boolean)
             MyBase.New(manager) : _checked = check
@@ -551,6 +561,7 @@ Namespace DevExpress.XtraBars
                 UpdateViews()
                 RaiseEvent EditValueChanged(Me, EventArgs.Empty)
                 Edit?.RaiseEditValueChanged(Me, EventArgs.Empty)
+                TryCast(Edit, RepositoryItemCheckEdit)?.RaiseCheckedChanged(Me, EventArgs.Empty)
             End Set
         End Property
         Friend Overrides Function CreateView(link As BarItemLink, inMenu As Boolean) As ToolStripItem
@@ -888,7 +899,7 @@ Namespace DevExpress.XtraBars
         End Function
         Friend Sub Rebuild()
             If Strip Is Nothing Then Return
-            BarViews.Fill(Strip.Items, ItemLinks, False)
+            BarViews.Fill(Strip.Items, ItemLinks, TypeOf Strip Is MenuStrip)
         End Sub
     End Class
 
@@ -948,7 +959,6 @@ Namespace DevExpress.XtraBars
 
     Public Class StandaloneBarDockControl
         Inherits BarDockControl
-        Public Property AutoSize2 As Boolean
     End Class
 
     Public Class BarDockControls
@@ -1161,6 +1171,9 @@ Namespace DevExpress.XtraBars
             AddHandler _cms.Closed, Sub() RaiseEvent CloseUp(Me, EventArgs.Empty)
             If FillForShow(_cms.Items) Then _cms.Show(p)
         End Sub
+        Public Sub ShowPopup(p As Point, activator As Object)
+            ShowPopup(p)
+        End Sub
         Public Sub ShowPopup(manager As BarManager, p As Point)
             ShowPopup(p)
         End Sub
@@ -1257,5 +1270,15 @@ Namespace DevExpress.XtraBars
             MyBase.New(item, holder)
         End Sub
     End Class
+
+End Namespace
+
+Namespace DevExpress.XtraBars.Commands.Ribbon
+
+    Public Enum ShowCaptionButtonMode
+        [Default]
+        Show
+        Hide
+    End Enum
 
 End Namespace

@@ -14,6 +14,11 @@ Namespace DevExpress.XtraEditors.Controls
         Office2003
     End Enum
 
+    Public Enum PaintStyles
+        [Default]
+        Light
+    End Enum
+
     Public Enum TextEditStyles
         Standard
         DisableTextEditor
@@ -42,6 +47,9 @@ Namespace DevExpress.XtraEditors.Controls
         SpinRight = 16
         SpinLeft = 17
         DropDown = 18
+        OutdentIndent = 19
+        MoveUp = 20
+        MoveDown = 21
     End Enum
 
     Public Enum ProgressViewStyle
@@ -64,19 +72,6 @@ Namespace DevExpress.XtraEditors.Controls
         Squeeze
     End Enum
 
-    Public Enum ImageLocation
-        [Default]
-        TopCenter
-        TopLeft
-        TopRight
-        MiddleCenter
-        MiddleLeft
-        MiddleRight
-        BottomCenter
-        BottomLeft
-        BottomRight
-    End Enum
-
     Public Class EditorButton
         Public Sub New()
         End Sub
@@ -86,6 +81,10 @@ Namespace DevExpress.XtraEditors.Controls
         Public Sub New(kind As ButtonPredefines, caption As String)
             Me.New(kind) : Me.Caption = caption
         End Sub
+        Public Sub New(kind As ButtonPredefines, caption As String, width As Integer, enabled As Boolean, visible As Boolean, isLeft As Boolean, imageOptions As EditorButtonImageOptions, shortcut As DevExpress.Utils.KeyShortcut, appearance As DevExpress.Utils.AppearanceObject, appearanceHovered As DevExpress.Utils.AppearanceObject, appearancePressed As DevExpress.Utils.AppearanceObject, appearanceDisabled As DevExpress.Utils.AppearanceObject, toolTip As String, tag As Object, superTip As DevExpress.Utils.SuperToolTip, toolTipAnchor As DevExpress.Utils.ToolTipAnchor)
+            Me.New(kind, caption)
+            Me.Width = width : Me.Enabled = enabled : Me.Visible = visible : Me.IsLeft = isLeft : Me.ToolTip = toolTip : Me.Tag = tag : Me.SuperTip = superTip : Me.Shortcut = shortcut
+        End Sub
         Public Property Kind As ButtonPredefines = ButtonPredefines.Ellipsis
         Public Property Caption As String = ""
         Public Property Tag As Object
@@ -94,6 +93,7 @@ Namespace DevExpress.XtraEditors.Controls
         Public Property ToolTip As String = ""
         Public Property Width As Integer = -1
         Public Property IsDefaultButton As Boolean
+        Public Property IsLeft As Boolean
         Public Property Image As Image
         Public Property ImageOptions As New DevExpress.Utils.ToolTipItemImageOptions()
         Public Property Appearance As New DevExpress.Utils.AppearanceObject()
@@ -105,6 +105,11 @@ Namespace DevExpress.XtraEditors.Controls
                 Return If(Collection Is Nothing, -1, Collection.IndexOf(Me))
             End Get
         End Property
+    End Class
+
+    Public Class EditorButtonImageOptions
+        Inherits DevExpress.Utils.ToolTipItemImageOptions
+        Public Property Location As Integer
     End Class
 
     Public Class EditorButtonCollection
@@ -303,6 +308,12 @@ Namespace DevExpress.XtraEditors.Controls
         Public Sub New(value As Object, description As String)
             MyBase.New(value) : Me.Description = description
         End Sub
+        Public Sub New(value As Object, state As CheckState)
+            MyBase.New(value) : CheckState = state
+        End Sub
+        Public Sub New(value As Object, state As CheckState, enabled As Boolean)
+            MyBase.New(value) : CheckState = state : Me.Enabled = enabled
+        End Sub
         Public Sub New(value As Object, description As String, state As CheckState)
             Me.New(value, description) : CheckState = state
         End Sub
@@ -311,6 +322,7 @@ Namespace DevExpress.XtraEditors.Controls
         End Sub
         Public Property Description As String
         Public Property CheckState As CheckState
+        Friend Plain As Boolean
         Public Property Enabled As Boolean = True
         Public Overrides Function ToString() As String
             Return If(String.IsNullOrEmpty(Description), MyBase.ToString(), Description)

@@ -8,6 +8,7 @@ Namespace DevExpress.XtraEditors.Repository
     ''' Settings of one editor; an editor applies them on screen when they change.
     Public Class RepositoryItem
         Inherits Component
+        Implements ISupportInitialize
         Public Event EditValueChanged As EventHandler
         Public Event EditValueChanging As ChangingEventHandler
         Public Event Enter As EventHandler
@@ -45,6 +46,19 @@ Namespace DevExpress.XtraEditors.Repository
                 _readOnly = value : OnPropertiesChanged()
             End Set
         End Property
+        Private _value As Object
+        ' The value of the editor that uses these settings, or the value last put here.
+        Public Property EditValue As Object
+            Get
+                Dim b = TryCast(Owner, BaseEdit)
+                Return If(b IsNot Nothing, b.EditValue, _value)
+            End Get
+            Set(value As Object)
+                _value = value
+                Dim b = TryCast(Owner, BaseEdit)
+                If b IsNot Nothing Then b.EditValue = value
+            End Set
+        End Property
         Public ReadOnly Property OwnerEdit As BaseEdit
             Get
                 Return TryCast(Owner, BaseEdit)
@@ -60,9 +74,9 @@ Namespace DevExpress.XtraEditors.Repository
         Public Sub EndUpdate()
             OnPropertiesChanged()
         End Sub
-        Public Sub BeginInit()
+        Public Sub BeginInit() Implements ISupportInitialize.BeginInit
         End Sub
-        Public Sub EndInit()
+        Public Sub EndInit() Implements ISupportInitialize.EndInit
         End Sub
         Public Overridable Sub Assign(item As RepositoryItem)
             If item Is Nothing Then Return
@@ -250,6 +264,8 @@ Namespace DevExpress.XtraEditors.Repository
         Public Property HighlightedItemStyle As Integer
         Public Property DropDownItemHeight As Integer
         Public Property UseCtrlScroll As Boolean
+        Public ReadOnly Property ContextButtons As New ContextItemCollection()
+        Public ReadOnly Property AppearanceDropDown As New AppearanceObject()
         Public Property AutoComplete As Boolean = True
         Public Overrides Sub Assign(item As RepositoryItem)
             MyBase.Assign(item)
@@ -347,7 +363,6 @@ Namespace DevExpress.XtraEditors.Repository
         Public Property MaxValue As Decimal
         Public Property Increment As Decimal = 1D
         Public Property IsFloatValue As Boolean = True
-        Public Property AllowNullInput2 As Boolean
         Public Property SpinStyle As Integer
         Public Property ValueMinMaxBounded As Boolean
         ''' Clamps a value to MinValue..MaxValue when a range is set.
@@ -440,7 +455,7 @@ Namespace DevExpress.XtraEditors.Repository
 
     Public Class RepositoryItemCheckedComboBoxEdit
         Inherits RepositoryItemPopupBase
-        Public ReadOnly Property Items As New System.Collections.ObjectModel.Collection(Of CheckedListBoxItem)()
+        Public ReadOnly Property Items As New DevExpress.XtraEditors.CheckedListBoxItemCollection(Nothing)
         Public Property SeparatorChar As Char = ","c
         Public Property DataSource As Object
         Public Property DisplayMember As String
@@ -469,6 +484,7 @@ Namespace DevExpress.XtraEditors.Repository
     Public Class RepositoryItemCheckEdit
         Inherits RepositoryItem
         Public Event CheckedChanged As EventHandler
+        Public Event CheckStateChanged As EventHandler
         Private _caption As String = ""
         Public Property Caption As String
             Get
@@ -492,6 +508,7 @@ Namespace DevExpress.XtraEditors.Repository
         Public Property AutoWidth As Boolean
         Friend Sub RaiseCheckedChanged(sender As Object, e As EventArgs)
             RaiseEvent CheckedChanged(sender, e)
+            RaiseEvent CheckStateChanged(sender, e)
         End Sub
     End Class
 
@@ -529,29 +546,32 @@ Namespace DevExpress.XtraEditors.Repository
         Public Property PictureStoreMode As Integer
         Public Property ZoomPercent As Double = 100
         Public Property AllowScrollViaMouseDrag As Boolean
-        Public Property NullText2 As String
     End Class
 
     Public Class RepositoryItemImageEdit
         Inherits RepositoryItemPictureEdit
     End Class
 
-    Public Class RepositoryItemProgressBar
+    Public Class RepositoryItemBaseProgressBar
         Inherits RepositoryItem
+        Public Property StartColor As Color
+        Public Property EndColor As Color
+        Public Property ShowTitle As Boolean
+        Public Property ProgressViewStyle As ProgressViewStyle
+    End Class
+
+    Public Class RepositoryItemProgressBar
+        Inherits RepositoryItemBaseProgressBar
         Public Property Minimum As Integer
         Public Property Maximum As Integer = 100
         Public Property [Step] As Integer = 10
-        Public Property ShowTitle As Boolean
         Public Property PercentView As Boolean = True
-        Public Property ProgressViewStyle As ProgressViewStyle
-        Public Property StartColor As Color
-        Public Property EndColor As Color
         Public Property ProgressKind As Integer
         Public Property ShowEmptyBorder As Boolean
     End Class
 
     Public Class RepositoryItemMarqueeProgressBar
-        Inherits RepositoryItemProgressBar
+        Inherits RepositoryItemBaseProgressBar
         Public Property MarqueeAnimationSpeed As Integer = 100
         Public Property Stopped As Boolean
     End Class
@@ -573,6 +593,7 @@ Namespace DevExpress.XtraEditors.Repository
         Public Property ScrollThumbStyle As Integer
         Public Property AllowUseMiddleValue As Boolean
         Public Property SnapToMiddle As Integer
+        Public Property Alignment As Integer
     End Class
 
     Public Class RepositoryItemRangeTrackBar
