@@ -287,7 +287,7 @@ Partial Module GlobalVars
     ''' Error entries increment MajorErrors and Warning entries increment MinorErrors before the
     ''' file is written. Any exception before WriteRawLogEntry loses the entry silently.
     ''' </summary>
-    Public Sub WriteLog(ProcessID As Integer, Job As String, Message As String, ASError As Boolean, Location As String, Type As String, ID As Integer, Connection As ConnectionSchema, Optional SchedulerJobContext As ASQueueJob = Nothing)
+    Public Sub WriteLog(ProcessID As Integer, Optional Job As String = "", Optional Message As String = "", Optional ASError As Boolean = False, Optional Location As String = "", Optional Type As String = "Info", Optional ID As Integer = 0, Optional Connection As ConnectionSchema = Nothing, Optional SchedulerJobContext As ASQueueJob = Nothing)
         Dim EventSource As String
         Dim TypeDescription As String
         Dim LogEntry As String

@@ -62,13 +62,13 @@ Partial Public Class VDMMain
                     GlobalVars.AppConnections.ConnectionsInHeartbeat.Remove(_Con)
                     Dim _success As Boolean = Await ReopenConnectionAsync(_Con)
                     If _success Then
-                        WriteLog(ProcessID, RunInfo.View.ViewName, "Heartbeat successfully re-opened the connection: " & _Con.ConnectionName, entryType:="Warning", eventid:=12598, Con:=_Con)
+                        WriteLog(ProcessID, RunInfo.View.ViewName, "Heartbeat successfully re-opened the connection: " & _Con.ConnectionName, Type:="Warning", ID:=12598, Connection:=_Con)
                         ' Re-applied by name only when this connection is the selected one.
                         If _Con.ConnectionName = GlobalVars.AppConnections.SelectedConnection Then
                             GlobalVars.AppConnections.SetConnection(GlobalVars.AppConnections.SelectedConnection)
                         End If
                     Else
-                        WriteLog(ProcessID, RunInfo.View.ViewName, "Heartbeat failed to re-open the connection: " & _Con.ConnectionName, entryType:="Warning", eventid:=12599, Con:=_Con)
+                        WriteLog(ProcessID, RunInfo.View.ViewName, "Heartbeat failed to re-open the connection: " & _Con.ConnectionName, Type:="Warning", ID:=12599, Connection:=_Con)
                         If _Con.ConnectionName = GlobalVars.AppConnections.SelectedConnection Then
                             GlobalVars.AppConnections.SetConnection(GlobalVars.AppConnections.SelectedConnection)
                         End If
@@ -76,7 +76,7 @@ Partial Public Class VDMMain
                         ' With no connections left, single-database mode clears the file and field
                         ' trees. Multiple-database mode leaves them as they are.
                         If GlobalVars.AppConnections.Connections.Count = 0 Then
-                            WriteLog(ProcessID, RunInfo.View.ViewName, "No active connections remaining.", entryType:="Info", eventid:=13654, Con:=_Con)
+                            WriteLog(ProcessID, RunInfo.View.ViewName, "No active connections remaining.", Type:="Info", ID:=13654, Connection:=_Con)
                             If GlobalVars.VDMSettings.MultipleDatabase Then
                             Else
                                 tvFiles.Nodes.Clear()
@@ -88,7 +88,7 @@ Partial Public Class VDMMain
                     End If
                 Else
                     If GlobalVars.VDMSettings.WriteHeartBeat Then
-                        WriteLog(ProcessID, RunInfo.View.ViewName, "Heartbeat Finished - Connection: " & _Con.ConnectionName, entryType:="Info", eventid:=3158, Con:=_Con)
+                        WriteLog(ProcessID, RunInfo.View.ViewName, "Heartbeat Finished - Connection: " & _Con.ConnectionName, Type:="Info", ID:=3158, Connection:=_Con)
                     Else
                     End If
 
@@ -102,7 +102,7 @@ Partial Public Class VDMMain
 
         Catch ex As Exception
             GlobalVars.AppConnections.ConnectionsInHeartbeat.Remove(_Con)
-            WriteLog(ProcessID, RunInfo.View.ViewName, "Error running Heartbeat. " & ex.Message, entryType:="Error", eventid:=3159, Con:=_Con)
+            WriteLog(ProcessID, RunInfo.View.ViewName, "Error running Heartbeat. " & ex.Message, Type:="Error", ID:=3159, Connection:=_Con)
         End Try
 
 

@@ -95,7 +95,7 @@ Partial Public Class VDMMain
             End Try
 
             GlobalVars.AppConnections.ConnectionsInSearch = New List(Of ConnectionSchema)
-            WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Connections In Search Cleared.", usehtml:=False, EventHeader:="", EventType:="Info", ErrorNumber:=27897, Obj:=GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
+            WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Connections In Search Cleared.", ASError:=False, Location:="", Type:="Info", ID:=27897, Connection:=GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
 
             ' In view-SQL mode, both outcomes hand over to FinishGetSQLQuery after connections in
             ' search are cleared.
@@ -125,7 +125,7 @@ Partial Public Class VDMMain
                     ' no saved data. Every other case binds a copy of the selected connection's
                     ' Result.
                     If (GlobalVars.VDMSettings.MultipleDatabase AndAlso ReportConnections.Count > 1) And GlobalVars.HasSavedData = False Then
-                        WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Prepping for MDS Query", usehtml:=False, EventHeader:="", EventType:="Info", ErrorNumber:=33338, Obj:=GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
+                        WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Prepping for MDS Query", ASError:=False, Location:="", Type:="Info", ID:=33338, Connection:=GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
                         GlobalVars.AppConnections.SetMDSConnection()
                         Dim View As ViewInfo = GlobalVars.RunInfo.ReturnView()
                         ' Local temp tables ("#name") live only in the SQL Server session that
@@ -136,9 +136,9 @@ Partial Public Class VDMMain
                         Using GlobalVars.AppConnections.MDSConnection
                             Dim com As SqlCommand = GlobalVars.AppConnections.MDSConnection.CreateCommand
                             'Create Link Statement and populate Links Tables
-                            WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Opening MDS Connection", usehtml:=False, EventHeader:="", EventType:="Info", ErrorNumber:=33342, Obj:=GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
+                            WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Opening MDS Connection", ASError:=False, Location:="", Type:="Info", ID:=33342, Connection:=GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
                             GlobalVars.AppConnections.MDSConnection.Open()
-                            WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Creating Link Statement", usehtml:=False, EventHeader:="", EventType:="Info", ErrorNumber:=33343, Obj:=GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
+                            WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Creating Link Statement", ASError:=False, Location:="", Type:="Info", ID:=33343, Connection:=GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
                             Dim LinkStatement As String = VDMLinking.CreateMultiDBLinkStatement
                             Dim DatabaseConnections As String = ""
                             For i = 0 To ReportConnections.Count - 1
@@ -158,15 +158,15 @@ Partial Public Class VDMMain
 
                                 End If
 
-                                WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Creating MDS Tables", usehtml:=False, EventHeader:="", EventType:="Info", ErrorNumber:=33339, Obj:=GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
+                                WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Creating MDS Tables", ASError:=False, Location:="", Type:="Info", ID:=33339, Connection:=GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
                                 CreateMDBSQLTable(ActiveDataTable, GlobalVars.AppConnections.MDSConnection, ActiveConnectionName)
-                                WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Inserting data", usehtml:=False, EventHeader:="", EventType:="Info", ErrorNumber:=33340, Obj:=GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
+                                WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Inserting data", ASError:=False, Location:="", Type:="Info", ID:=33340, Connection:=GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
                                 Dim assx As New SqlBulkCopy(GlobalVars.AppConnections.MDSConnection)
                                 ' A timeout of 0 lets the bulk copy run without limit, as
                                 ' CommandTimeout = 0 does for the query below.
                                 assx.BulkCopyTimeout = 0
                                 assx.DestinationTableName = "[#" & ActiveConnectionName.Replace(".", "_") & "]"
-                                WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Writing data to server", usehtml:=False, EventHeader:="", EventType:="Info", ErrorNumber:=33343, Obj:=GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
+                                WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Writing data to server", ASError:=False, Location:="", Type:="Info", ID:=33343, Connection:=GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
                                 ' No column mappings are set, so SqlBulkCopy matches columns by
                                 ' ordinal. The Results table must keep the column order of the
                                 ' table built from ActiveDataTable, which may be the SchemaTable
@@ -181,7 +181,7 @@ Partial Public Class VDMMain
                             Next
                             CreateMDBSQLTableIndexes(GlobalVars.RunInfo.View.ReportTables, GlobalVars.AppConnections.MDSConnection)
                             CreateMDBSQLTableIndexesDestinationTables(GlobalVars.RunInfo.View.ReportTables, GlobalVars.AppConnections.MDSConnection)
-                            WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Checking for Implicit", usehtml:=False, EventHeader:="", EventType:="Info", ErrorNumber:=33341, Obj:=GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
+                            WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Checking for Implicit", ASError:=False, Location:="", Type:="Info", ID:=33341, Connection:=GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
                             Dim HasImplicitReportLinks As Boolean = False
                             ' Exit For leaves only the link loop. For each report table, only its
                             ' first Implicit link is checked, and once HasImplicitReportLinks is
@@ -201,7 +201,7 @@ Partial Public Class VDMMain
                             Dim FilterStatement = ""
                             Dim Statement = ""
                             Dim SortStatement = ""
-                            WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Creating statement", usehtml:=False, EventHeader:="", EventType:="Info", ErrorNumber:=33342, Obj:=GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
+                            WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Creating statement", ASError:=False, Location:="", Type:="Info", ID:=33342, Connection:=GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
                             Dim SelectStatement As String = CreateMDSSelectStatement(GlobalVars.RunInfo.View)
                             ' With implicit links across connections, the temp tables are listed
                             ' in FROM and LinkStatement joins them in WHERE, after any filter.
@@ -250,7 +250,7 @@ Partial Public Class VDMMain
                             Dim StatementMessage As String = "Sending query to MDS:" & Statement
                             ' With RedactQuery, the SQL text is never written to the log.
                             If View.RedactQuery Then StatementMessage = "MDS Query Redacted."
-                            WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, StatementMessage, usehtml:=False, EventHeader:="FillTable", EventType:="Success", ErrorNumber:=1, Obj:=MDSConBase)
+                            WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, StatementMessage, ASError:=False, Location:="FillTable", Type:="Success", ID:=1, Connection:=MDSConBase)
                             Dim dataTable As New DataTable
                             Dim mdscom As SqlCommand = GlobalVars.AppConnections.MDSConnection.CreateCommand
                             mdscom.CommandText = Statement
@@ -309,20 +309,20 @@ Partial Public Class VDMMain
                     ' and the application exits with CloseVDM set, instead of showing a failed
                     ' search.
                     If Not GlobalVars.WebAPISessionID = "" Then
-                        WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, $"MDS execution: {ex.Message}", usehtml:=False, EventHeader:="", EventType:="Error", ErrorNumber:=33347, Obj:=GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
+                        WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, $"MDS execution: {ex.Message}", ASError:=False, Location:="", Type:="Error", ID:=33347, Connection:=GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
                         GlobalVars.CloseVDM = True
                         System.Windows.Forms.Application.Exit()
                     Else
                         Me.BeginInvoke(SearchFailed)
                         CaptureReportBuilderAutoRunExecutionFailure(GlobalVars.AppConnections.SelectedConnection, $"Error searching view: {ex.Message}", ReportBuilderDatabaseFailure.FromException(ex, False, True))
-                        WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, $"Error searching view: {ex.Message}", usehtml:=False, EventHeader:="InitializeSearch", EventType:="Error", ErrorNumber:=60, Obj:=GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
+                        WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, $"Error searching view: {ex.Message}", ASError:=False, Location:="InitializeSearch", Type:="Error", ID:=60, Connection:=GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
                     End If
                 End Try
 
             ElseIf TaskWait.Status = TaskStatus.Faulted Then
                 GlobalVars.ImportSQLQuery = False
                 GlobalVars.ImportCommandFields = False
-                WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Connections In Search Cleared.", usehtml:=False, EventHeader:="", EventType:="Info", ErrorNumber:=27899, Obj:=GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
+                WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Connections In Search Cleared.", ASError:=False, Location:="", Type:="Info", ID:=27899, Connection:=GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
                 GlobalVars.AppConnections.ConnectionsInSearch = New List(Of ConnectionSchema)
                 ' Same headless rule: every failed connection is logged, then the application
                 ' exits.
@@ -333,12 +333,12 @@ Partial Public Class VDMMain
                         ' run evidence is cleared instead of reporting an error.
                         If GlobalVars.AppConnections.SearchAbortRequested Then
                             ReportBuilderRunEvidenceRegistry.Clear(If(TryCast(Me.builderAiChat?.Tag, String), ""))
-                            WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Search aborted by user for the connection " & GlobalVars.QueriesFailed(i).Connection & ".", usehtml:=False, EventHeader:="InitializeSearch", EventType:="Info", ErrorNumber:=62, Obj:=GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
+                            WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Search aborted by user for the connection " & GlobalVars.QueriesFailed(i).Connection & ".", ASError:=False, Location:="InitializeSearch", Type:="Info", ID:=62, Connection:=GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
                         Else
                             CaptureReportBuilderAutoRunExecutionFailure(GlobalVars.QueriesFailed(i).Connection,
                                 "Error searching view for the connection " & GlobalVars.QueriesFailed(i).Connection & ": " & GlobalVars.QueriesFailed(i)._Error,
                                 GlobalVars.QueriesFailed(i).DatabaseFailure)
-                            WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Error searching view for the connection " & GlobalVars.QueriesFailed(i).Connection & ": " & GlobalVars.QueriesFailed(i)._Error, usehtml:=False, EventHeader:="InitializeSearch", EventType:="Error", ErrorNumber:=62, Obj:=GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
+                            WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Error searching view for the connection " & GlobalVars.QueriesFailed(i).Connection & ": " & GlobalVars.QueriesFailed(i)._Error, ASError:=False, Location:="InitializeSearch", Type:="Error", ID:=62, Connection:=GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
                         End If
                     Next
 
@@ -351,19 +351,19 @@ Partial Public Class VDMMain
                     For i = 0 To GlobalVars.QueriesFailed.Count - 1
                         If GlobalVars.AppConnections.SearchAbortRequested Then
                             ReportBuilderRunEvidenceRegistry.Clear(If(TryCast(Me.builderAiChat?.Tag, String), ""))
-                            WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Search aborted by user for the connection " & GlobalVars.QueriesFailed(i).Connection & ".", usehtml:=False, EventHeader:="InitializeSearch", EventType:="Info", ErrorNumber:=62, Obj:=GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
+                            WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Search aborted by user for the connection " & GlobalVars.QueriesFailed(i).Connection & ".", ASError:=False, Location:="InitializeSearch", Type:="Info", ID:=62, Connection:=GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
                         Else
                             CaptureReportBuilderAutoRunExecutionFailure(GlobalVars.QueriesFailed(i).Connection,
                                 "Error searching view for the connection " & GlobalVars.QueriesFailed(i).Connection & ": " & GlobalVars.QueriesFailed(i)._Error,
                                 GlobalVars.QueriesFailed(i).DatabaseFailure)
-                            WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Error searching view for the connection " & GlobalVars.QueriesFailed(i).Connection & ": " & GlobalVars.QueriesFailed(i)._Error, usehtml:=False, EventHeader:="InitializeSearch", EventType:="Error", ErrorNumber:=62, Obj:=GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
+                            WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Error searching view for the connection " & GlobalVars.QueriesFailed(i).Connection & ": " & GlobalVars.QueriesFailed(i)._Error, ASError:=False, Location:="InitializeSearch", Type:="Error", ID:=62, Connection:=GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
                         End If
                     Next
                 End If
 
             End If
             ' Clears the connections in search whatever the outcome.
-            WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Connections In Search Cleared.", usehtml:=False, EventHeader:="", EventType:="Info", ErrorNumber:=27898, Obj:=GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
+            WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Connections In Search Cleared.", ASError:=False, Location:="", Type:="Info", ID:=27898, Connection:=GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
             GlobalVars.AppConnections.ConnectionsInSearch = New List(Of ConnectionSchema)
         End If
 
@@ -435,7 +435,7 @@ Partial Public Class VDMMain
                         Next
                         If TableInfo.RefreshOnViewSearch Then
                             If GlobalVars.VDMSettings.SQLDatabase <> "" Then
-                                WriteLog(GlobalVars.ProcessID, "", "Refresh On View search is enabled for:" & VRun.ReportTables(i).TableName & ". Refreshing table.", usehtml:=False, EventHeader:="", EventType:="Info", ErrorNumber:=50016, Obj:=Con)
+                                WriteLog(GlobalVars.ProcessID, "", "Refresh On View search is enabled for:" & VRun.ReportTables(i).TableName & ". Refreshing table.", ASError:=False, Location:="", Type:="Info", ID:=50016, Connection:=Con)
                                 If TableInfo.Templates <> "" Then
                                     GlobalVars.TemplatesRun.Add(TableInfo.Templates)
                                 End If
@@ -446,7 +446,7 @@ Partial Public Class VDMMain
                                         ' task.
                                         If TableInfo.ValidateStructuredImport Then
                                         Else
-                                            WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, $"Critical database file validation failure during Refresh On View Search for '{VRun.ReportTables(i).TableName}'. " & GlobalVars.DataFileToTableError, usehtml:=False, EventHeader:="RefreshDatabaseFileOnViewSearch", EventType:="Error", ErrorNumber:=51924, Obj:=Con)
+                                            WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, $"Critical database file validation failure during Refresh On View Search for '{VRun.ReportTables(i).TableName}'. " & GlobalVars.DataFileToTableError, ASError:=False, Location:="RefreshDatabaseFileOnViewSearch", Type:="Error", ID:=51924, Connection:=Con)
                                             Throw New InvalidDataException(GlobalVars.DataFileToTableError)
                                         End If
                                     End If
@@ -520,12 +520,12 @@ Partial Public Class VDMMain
                 notavailable = True
                 Exit While
             End If
-            WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Connection in use, waiting for the connection to be available(View Search).", usehtml:=False, EventHeader:="", EventType:="Info", ErrorNumber:=90, Obj:=Con)
+            WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Connection in use, waiting for the connection to be available(View Search).", ASError:=False, Location:="", Type:="Info", ID:=90, Connection:=Con)
             i = i + 1
             Thread.Sleep(2000)
         End While
         If notavailable Then
-            WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "The connection is still being used by another process.  The search has been canceled.  Please verify the connection: " & Con.ConnectionName & " is still available.", usehtml:=False, EventHeader:="", EventType:="Error", ErrorNumber:=11257, Obj:=Con)
+            WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "The connection is still being used by another process.  The search has been canceled.  Please verify the connection: " & Con.ConnectionName & " is still available.", ASError:=False, Location:="", Type:="Error", ID:=11257, Connection:=Con)
         Else
             'If the connection is available, perform a search.
             GlobalVars.AppConnections.ConnectionsInSearch.Add(Con)
@@ -540,8 +540,8 @@ Partial Public Class VDMMain
                 ElseIf GlobalVars.AppConnections.TestConnection(Con.ConnectionName) Then
 
                     GlobalVars.AppConnections.ConnectionsInSearch.Remove(Con)
-                    WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Connection Removed from In Search: " & Con.ConnectionName, usehtml:=False, EventHeader:="", EventType:="Info", ErrorNumber:=27892, Obj:=Con)
-                    WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Connection test failed.", usehtml:=False, EventHeader:="", EventType:="Warning", ErrorNumber:=91, Obj:=Con)
+                    WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Connection Removed from In Search: " & Con.ConnectionName, ASError:=False, Location:="", Type:="Info", ID:=27892, Connection:=Con)
+                    WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Connection test failed.", ASError:=False, Location:="", Type:="Warning", ID:=91, Connection:=Con)
                     Thread.Sleep(3000)
 
                     If GlobalVars.AppConnections.ReOpenConnection(Con.ConnectionName) Then
@@ -551,8 +551,8 @@ Partial Public Class VDMMain
 
                     Else
 
-                        WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Failed to Reopen Connection.", usehtml:=False, EventHeader:="", EventType:="Error", ErrorNumber:=92, Obj:=Con)
-                        WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Canceling View Search.", usehtml:=False, EventHeader:="", EventType:="Warning", ErrorNumber:=11259, Obj:=Con)
+                        WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Failed to Reopen Connection.", ASError:=False, Location:="", Type:="Error", ID:=92, Connection:=Con)
+                        WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Canceling View Search.", ASError:=False, Location:="", Type:="Warning", ID:=11259, Connection:=Con)
 
                     End If
 

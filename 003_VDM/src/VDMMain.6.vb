@@ -462,7 +462,7 @@ Partial Public Class VDMMain
 
 #Region "Other Procedures (Loading, AdvQuery, Appointments)"
 
-    Private ReadOnly tvAdvQueryFiles As New TreeList()
+    Friend ReadOnly tvAdvQueryFiles As New TreeList()
     Private ReadOnly tvAdvQueryFilesColumn As New TreeListColumn()
     Private builderChatHostedInStandalone As Boolean = False
     Private builderChatOpenedFromVdmMainThisSession As Boolean = False

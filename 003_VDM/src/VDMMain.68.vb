@@ -84,7 +84,7 @@ Partial Public Class VDMMain
 
 			GridCategory.Visible = False
 			categoryCharting.Visible = False
-			RbnMainNavigator.SelectedPage = homeRibbonPage
+			RibbonControl.SelectedPage = homeRibbonPage
 
 		ElseIf NavigationFrameMain.SelectedPage Is NavPageStandardChart Then
 			iSave.Enabled = True
@@ -98,7 +98,7 @@ Partial Public Class VDMMain
 			btnSearch.Caption = "Run View"
 			btnSearch.Enabled = True
 
-			RbnMainNavigator.SelectedPage = homeRibbonPage
+			RibbonControl.SelectedPage = homeRibbonPage
 			categoryCharting.Visible = False
 			GridCategory.Visible = False
 			tcCharting.Visible = True
@@ -115,7 +115,7 @@ Partial Public Class VDMMain
 			btnSearch.Caption = "Run View"
 			btnSearch.Enabled = True
 
-			RbnMainNavigator.SelectedPage = homeRibbonPage
+			RibbonControl.SelectedPage = homeRibbonPage
 			tcCharting.Visible = False
 			ChartControl1.Visible = True
 			GridCategory.Visible = False
@@ -175,7 +175,7 @@ Partial Public Class VDMMain
 			GlobalVars.Usage.Detail += 1
 			SetDefaultPageTexts()
 			GridCategory.Visible = True
-			RbnMainNavigator.SelectedPage = RbnPageGridOptions
+			RibbonControl.SelectedPage = RbnPageGridOptions
 			RbnPageGroupGrid.Visible = True
 			RbnPageGridGrouping.Visible = True
 			RbnPageGridColumns.Visible = True
@@ -231,7 +231,7 @@ Partial Public Class VDMMain
 			GlobalVars.Usage.Summary += 1
 			SetDefaultPageTexts()
 			GridCategory.Visible = True
-			RbnMainNavigator.SelectedPage = RbnPageGridOptions
+			RibbonControl.SelectedPage = RbnPageGridOptions
 			RbnPageGroupGrid.Visible = True
 			RbnPageGridGrouping.Visible = True
 			RbnPageGridColumns.Visible = True
@@ -288,7 +288,7 @@ Partial Public Class VDMMain
 			SetDefaultPageTexts()
 			RbnPageCatNotes.Visible = True
 			btnSearch.Enabled = True
-			RbnMainNavigator.SelectedPage = RbnPageNotes
+			RibbonControl.SelectedPage = RbnPageNotes
 		ElseIf NavigationFrameMain.SelectedPage Is NavPageTotals Then
 			btnSearch.Enabled = True
 			SetDefaultPageTexts()
@@ -309,7 +309,7 @@ Partial Public Class VDMMain
 			' When suppressAdvancedQueryRibbonSelection is set, the page opens without moving the
 			' ribbon away from its current page.
 			If Not suppressAdvancedQueryRibbonSelection Then
-				RbnMainNavigator.SelectedPage = homeRibbonPage
+				RibbonControl.SelectedPage = homeRibbonPage
 			End If
 
 			categoryCharting.Visible = False
@@ -317,7 +317,7 @@ Partial Public Class VDMMain
 			rbnPageAdvQueryOptions.Visible = True
 
 			If Not suppressAdvancedQueryRibbonSelection Then
-				RbnMainNavigator.SelectedPage = rbnPageAdvQueryOptions
+				RibbonControl.SelectedPage = rbnPageAdvQueryOptions
 			End If
 		ElseIf NavigationFrameMain.SelectedPage Is NavPageAddOns Then
 			SetDefaultPageTexts()
@@ -397,13 +397,13 @@ Partial Public Class VDMMain
 
 			' The item is created at most once, and only after the ribbon and both popup menus
 			' exist.
-			If Me.editKnowledgeBarItem Is Nothing AndAlso Me.RbnMainNavigator IsNot Nothing AndAlso PMDatabase IsNot Nothing AndAlso PMTable IsNot Nothing Then
+			If Me.editKnowledgeBarItem Is Nothing AndAlso Me.RibbonControl IsNot Nothing AndAlso PMDatabase IsNot Nothing AndAlso PMTable IsNot Nothing Then
 
 				editKnowledgeBarItem = New DevExpress.XtraBars.BarButtonItem()
 				editKnowledgeBarItem.Caption = "Edit Knowledge (Beta)"
 				' The Id is taken from MaxItemId, which is then raised so that the next added item
 				' gets a unique Id.
-				editKnowledgeBarItem.Id = RbnMainNavigator.MaxItemId
+				editKnowledgeBarItem.Id = RibbonControl.MaxItemId
 				editKnowledgeBarItem.Name = "BtnEditKnowledge"
 				editKnowledgeBarItem.Visibility = BarItemVisibility.Never
 
@@ -412,8 +412,8 @@ Partial Public Class VDMMain
 					editKnowledgeBarItem.ImageOptions.Image = ImageCollection1.Images(ParameterLibraryRenameMenuImageIndex)
 				End If
 
-				RbnMainNavigator.MaxItemId += 1
-				RbnMainNavigator.Items.Add(editKnowledgeBarItem)
+				RibbonControl.MaxItemId += 1
+				RibbonControl.Items.Add(editKnowledgeBarItem)
 
 				PMDatabase.ItemLinks.Add(editKnowledgeBarItem, True)
 				PMTable.ItemLinks.Add(editKnowledgeBarItem, True)
@@ -439,7 +439,7 @@ Partial Public Class VDMMain
 		ResetToolStripMenuItem.Hint = "Reset " & GlobalVars.ApplicationName
 		btnSearch.Caption = "Run View"
 
-		RbnMainNavigator.SelectedPage = homeRibbonPage
+		RibbonControl.SelectedPage = homeRibbonPage
 		categoryCharting.Visible = False
 		GridCategory.Visible = False
 
