@@ -8,7 +8,7 @@ Imports DevExpress.XtraEditors
 Imports Microsoft.Extensions.AI
 Imports System.Web
 
-Partial Public Class PELLANIAMain
+Partial Public Class VDMMain
     Inherits DevExpress.XtraBars.Ribbon.RibbonForm
 
     ''' <summary>

@@ -259,13 +259,13 @@ Partial Public Class VDMMain
 
             ' The appointment's own list is read first and replaced by the pattern's list for a
             ' recurring occurrence.
-            Dim failedExecutions As List(Of String) = VDM.Models.Scheduler.SchedulerCustomFieldReader.ReadCustomField(Of List(Of String))(apt.CustomFields("FailedExecutions"))
+            Dim failedExecutions As List(Of String) = SchedulerCustomFieldReader.ReadCustomField(Of List(Of String))(apt.CustomFields("FailedExecutions"))
             Dim hasRecurrance As Boolean = False
             If apt.RecurrencePattern IsNot Nothing AndAlso apt.IsException = False Then
                 hasRecurrance = True
             End If
             If hasRecurrance Then
-                failedExecutions = VDM.Models.Scheduler.SchedulerCustomFieldReader.ReadCustomField(Of List(Of String))(apt.RecurrencePattern.CustomFields("FailedExecutions"))
+                failedExecutions = SchedulerCustomFieldReader.ReadCustomField(Of List(Of String))(apt.RecurrencePattern.CustomFields("FailedExecutions"))
             End If
 
             If failedExecutions IsNot Nothing AndAlso failedExecutions.Count > 0 Then
@@ -337,13 +337,13 @@ Partial Public Class VDMMain
             ' and the Catch below ignores it.
             Dim apt As Appointment = ASScheduler.SelectedAppointments(0)
 
-            Dim failedExecutions As List(Of String) = VDM.Models.Scheduler.SchedulerCustomFieldReader.ReadCustomField(Of List(Of String))(apt.CustomFields("FailedExecutions"))
+            Dim failedExecutions As List(Of String) = SchedulerCustomFieldReader.ReadCustomField(Of List(Of String))(apt.CustomFields("FailedExecutions"))
             Dim hasRecurrance As Boolean = False
             If apt.RecurrencePattern IsNot Nothing AndAlso apt.IsException = False Then
                 hasRecurrance = True
             End If
             If hasRecurrance Then
-                failedExecutions = VDM.Models.Scheduler.SchedulerCustomFieldReader.ReadCustomField(Of List(Of String))(apt.RecurrencePattern.CustomFields("FailedExecutions"))
+                failedExecutions = SchedulerCustomFieldReader.ReadCustomField(Of List(Of String))(apt.RecurrencePattern.CustomFields("FailedExecutions"))
             End If
 
             If failedExecutions IsNot Nothing AndAlso failedExecutions.Count > 0 Then
@@ -384,13 +384,13 @@ Partial Public Class VDMMain
 
             ' RunningFromService holds one time per run; only the times inside this occurrence's
             ' window are cleared.
-            Dim runningExecutions As List(Of Date) = VDM.Models.Scheduler.SchedulerCustomFieldReader.ReadCustomField(Of List(Of Date))(apt.CustomFields("RunningFromService"))
+            Dim runningExecutions As List(Of Date) = SchedulerCustomFieldReader.ReadCustomField(Of List(Of Date))(apt.CustomFields("RunningFromService"))
             Dim hasRecurrance As Boolean = False
             If apt.RecurrencePattern IsNot Nothing AndAlso apt.IsException = False Then
                 hasRecurrance = True
             End If
             If hasRecurrance Then
-                runningExecutions = VDM.Models.Scheduler.SchedulerCustomFieldReader.ReadCustomField(Of List(Of Date))(apt.RecurrencePattern.CustomFields("RunningFromService"))
+                runningExecutions = SchedulerCustomFieldReader.ReadCustomField(Of List(Of Date))(apt.RecurrencePattern.CustomFields("RunningFromService"))
             End If
 
             If runningExecutions IsNot Nothing AndAlso runningExecutions.Count > 0 Then
@@ -429,14 +429,14 @@ Partial Public Class VDMMain
         Dim added As Boolean = False
 
         For Each apt As Appointment In ASScheduler.SelectedAppointments
-            Dim failedExecutions As List(Of String) = VDM.Models.Scheduler.SchedulerCustomFieldReader.ReadCustomField(Of List(Of String))(apt.CustomFields("FailedExecutions"))
+            Dim failedExecutions As List(Of String) = SchedulerCustomFieldReader.ReadCustomField(Of List(Of String))(apt.CustomFields("FailedExecutions"))
             Dim isRunning As Boolean = ScheduleRunning(apt)
             Dim hasRecurrance As Boolean = False
             If apt.RecurrencePattern IsNot Nothing AndAlso apt.IsException = False Then
                 hasRecurrance = True
             End If
             If hasRecurrance Then
-                failedExecutions = VDM.Models.Scheduler.SchedulerCustomFieldReader.ReadCustomField(Of List(Of String))(apt.RecurrencePattern.CustomFields("FailedExecutions"))
+                failedExecutions = SchedulerCustomFieldReader.ReadCustomField(Of List(Of String))(apt.RecurrencePattern.CustomFields("FailedExecutions"))
                 isRunning = ScheduleRunning(apt.RecurrencePattern, apt)
                 Dim fec = apt.CustomFields("FailedExecutions")
                 Dim fects = fec?.GetType().FullName

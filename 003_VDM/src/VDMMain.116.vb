@@ -222,7 +222,7 @@ Partial Public Class VDMMain
         End Try
     End Function
 
-    Private Async Sub AddReportTable(tableName As String)
+    Private Async Sub AddReportTable(tableName As String, Optional addToList As Boolean = False, Optional listView As ViewInfo = Nothing)
         GlobalVars.AppConnections.InThread = True
         GlobalVars.TableAddedForDrag = True
         tableName = GlobalVars.IdentifierLookupName(tableName)
@@ -277,7 +277,7 @@ Partial Public Class VDMMain
             ' Every field of the named table is added as a Data Field and inserted into the field
             ' list.
             If GlobalVars.AppConnections.AddTableToList Then
-                Dim view As ViewInfo = GlobalVars.RunInfo.ReturnView()
+                Dim view As ViewInfo = If(listView, GlobalVars.RunInfo.ReturnView())
                 Dim listTable As VDMTable = ReturnVDMTable(view, GlobalVars.AppConnections.AddTableToListName)
                 Try
                     For i As Integer = 0 To listTable.Fields.Count - 1

@@ -12,7 +12,7 @@ Partial Public Class VDMMain
     Public Sub ExecuteAPIView()
         Try
             Dim CQVName() As String
-            CQVName = Split(CommandLineArgs(0), "/", , vbText)
+            CQVName = Split(CommandLineArgs(0), "/", , vbTextCompare)
             CQVFileName = CQVName(CQVName.Count() - 1)
             OpenView(CQVFileName, False)
             Dim Report As ViewInfo
@@ -26,7 +26,7 @@ Partial Public Class VDMMain
                     Dim WebParameterCount As Integer = WebViewParameters.Count() - 1
                     For i = 0 To WebParameterCount
                         Dim ParameterValue As String()
-                        ParameterValue = Split(WebViewParameters(i), "!!", , vbText)
+                        ParameterValue = Split(WebViewParameters(i), "!!", , vbTextCompare)
                         If ParameterValue.Count() > 0 Then
                             If Report.Parameters(k).Name.Replace("?", "") = ParameterValue(0) Then
                                 Dim wvp As ViewParameter = Report.Parameters(k)
@@ -145,8 +145,8 @@ Partial Public Class VDMMain
     Public Sub ExecuteCommandView()
         Try
             Dim CQVName() As String
-            CQVName = Split(CommandLineArgs(0), "/", , vbText)
-            Dim path() As String = Split(CQVName(CQVName.Count() - 1), "||", , vbText)
+            CQVName = Split(CommandLineArgs(0), "/", , vbTextCompare)
+            Dim path() As String = Split(CQVName(CQVName.Count() - 1), "||", , vbTextCompare)
             Dim JobName As String = path(0)
             Dim SSJobName As String = path(1)
             Dim ViewName As String = path(2)
@@ -177,8 +177,8 @@ Partial Public Class VDMMain
     Public Sub ExecuteCommandViewMS()
         Try
             Dim CQVName() As String
-            CQVName = Split(CommandLineArgs(0), "/", , vbText)
-            Dim path() As String = Split(CQVName(CQVName.Count() - 1), "||", , vbText)
+            CQVName = Split(CommandLineArgs(0), "/", , vbTextCompare)
+            Dim path() As String = Split(CQVName(CQVName.Count() - 1), "||", , vbTextCompare)
             Dim SSJobName As String = path(0)
             Dim vdmJob As New SchedulerJob
             vdmJob.Open(SSJobName)

@@ -77,14 +77,14 @@ Partial Public Class VDMMain
                     ' execution. The value must hold at least two parts separated by "||", or
                     ' fullDate(1) throws.
                     If GlobalVars.RunInfo.SchedulerJob.FailedJobValue <> "" Then
-                        If VDM.Models.Scheduler.SchedulerCustomFieldReader.ReadCustomField(Of List(Of String))(GlobalVars.RunInfo.SchedulerJob.Schedule.CustomFields("FailedExecutions")) IsNot Nothing Then
+                        If SchedulerCustomFieldReader.ReadCustomField(Of List(Of String))(GlobalVars.RunInfo.SchedulerJob.Schedule.CustomFields("FailedExecutions")) IsNot Nothing Then
                             ' The entry is removed from the failed list only when the retry
                             ' finished without errors. A failing retry stays listed.
                             If Not GlobalVars.RunInfo.SchedulerJob.HadErrors Then
                                 Dim fullDate() = Split(GlobalVars.RunInfo.SchedulerJob.FailedJobValue, "||")
                                 GlobalVars.Usage.FailedExecutionsRan += 1
                                 GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Successfully ran failed execution: " & fullDate(1) & "(" & fullDate(0) & "), failed at: " & fullDate(1) & ".  Removing from failed list.", False, "", "Success", 6000, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
-                                Dim FailedExecutions = VDM.Models.Scheduler.SchedulerCustomFieldReader.ReadCustomField(Of List(Of String))(GlobalVars.RunInfo.SchedulerJob.Schedule.CustomFields("FailedExecutions"))
+                                Dim FailedExecutions = SchedulerCustomFieldReader.ReadCustomField(Of List(Of String))(GlobalVars.RunInfo.SchedulerJob.Schedule.CustomFields("FailedExecutions"))
                                 ' List.Remove drops only the first entry equal to FailedJobValue,
                                 ' so the stored text must match it exactly.
                                 FailedExecutions.Remove(GlobalVars.RunInfo.SchedulerJob.FailedJobValue)
@@ -96,7 +96,7 @@ Partial Public Class VDMMain
                                     GetUpdatedCalendar(True)
                                     For i As Integer = 0 To SchedulerDataStorage1.Appointments.Items.Count - 1
                                         If SchedulerDataStorage1.Appointments.Items(i).Id = GlobalVars.RunInfo.SchedulerJob.Schedule.Id Then
-                                            SchedulerDataStorage1.Appointments.Items(i).CustomFields("FailedExecutions") = SchedulerInfo.SetCustomField(VDM.Models.Scheduler.SchedulerCustomFieldReader.ReadCustomField(Of List(Of String))(GlobalVars.RunInfo.SchedulerJob.Schedule.CustomFields("FailedExecutions")))
+                                            SchedulerDataStorage1.Appointments.Items(i).CustomFields("FailedExecutions") = SchedulerInfo.SetCustomField(SchedulerCustomFieldReader.ReadCustomField(Of List(Of String))(GlobalVars.RunInfo.SchedulerJob.Schedule.CustomFields("FailedExecutions")))
                                             Exit For
                                         End If
                                     Next

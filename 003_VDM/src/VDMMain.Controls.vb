@@ -30,5 +30,9 @@ Partial Class VDMMain
     Private workspaceSplitterRefreshDepth As Integer
     Private linkingSplitterRatio As Double
     Private suppressLinkingFieldFilterChanged As Boolean
+    Private parameterInitialSplitterApplied As Boolean
+    Private parameterDescriptionSplitterApplied As Boolean
+    Private parameterLibrarySplitterApplied As Boolean
+    Private variableFilterLibrarySplitterApplied As Boolean
 
 End Class
