@@ -34,7 +34,7 @@ Friend NotInheritable Class ReportBuilderAgentResponse
 
     Public Property ResponseId As String = ""
     Public Property OutputText As String = ""
-    Public Property Usage As BeltalorTokenUsage
+    Public Property Usage As BridgitTokenUsage
     Public Property RawJson As System.Text.Json.Nodes.JsonObject
 
 #End Region

@@ -207,7 +207,7 @@ Friend NotInheritable Class ReportBuilderIntentNormalizationService
         ' Failures while logging are swallowed, so logging can never change or abort the
         ' normalization result.
         Try
-            BeltalorChatLogger.LogEvent(If(context?.ChatId, ""), "reportbuilder.intent_override_applied", New With {
+            BridgitChatLogger.LogEvent(If(context?.ChatId, ""), "reportbuilder.intent_override_applied", New With {
                 .ReasonCode = If(reasonCode, "").Trim(),
                 .Kind = definition.Kind.ToString(),
                 definition.OwnerCategory,
@@ -269,7 +269,7 @@ Friend NotInheritable Class ReportBuilderIntentNormalizationService
                     .HasLastSchemaResultSet = context?.WorkingContext?.LastSchemaResultSet IsNot Nothing,
                     .SlashCommand = If(context?.SlashCommand?.CommandName, "")
                 }
-            }, If(context?.ConnectionName, ""), BeltalorChatType.ReportBuilder.ToString())
+            }, If(context?.ConnectionName, ""), BridgitChatType.ReportBuilder.ToString())
         Catch
         End Try
     End Sub

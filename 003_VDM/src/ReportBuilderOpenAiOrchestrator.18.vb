@@ -97,7 +97,7 @@ Partial Friend NotInheritable Class ReportBuilderOpenAiOrchestrator
             Dim normalized As ReportKnowledgeRetrievalPlanPayload = NormalizeReportKnowledgeRetrievalPlan(invocation?.Payload)
 
             ReportBuilderTraceCollector.RecordKnowledgeRetrievalPlan(contextObj.Trace, normalized, "openai", "")
-            BeltalorChatLogger.LogEvent(contextObj.ChatId,
+            BridgitChatLogger.LogEvent(contextObj.ChatId,
                                        "reportbuilder.report_knowledge_retrieval_planned",
                                        New With {
                                            .searches = normalized.searches.Select(Function(search) New With {
@@ -115,16 +115,16 @@ Partial Friend NotInheritable Class ReportBuilderOpenAiOrchestrator
                                            .reason = normalized.reason
                                        },
                                        contextObj.ConnectionName,
-                                       BeltalorChatType.ReportBuilder.ToString())
+                                       BridgitChatType.ReportBuilder.ToString())
             Return normalized
         Catch ex As Exception
             ' A failure returns the empty default plan, and the trace records that same payload
             ' under ranked_advisory_fallback.
             ReportBuilderTraceCollector.RecordKnowledgeRetrievalPlan(contextObj?.Trace, payload, "ranked_advisory_fallback", $"{ex.GetType().Name}: {ex.Message}")
-            BeltalorChatLogger.LogEvent(contextObj.ChatId, "reportbuilder.report_knowledge_retrieval_plan_failed", New With {
+            BridgitChatLogger.LogEvent(contextObj.ChatId, "reportbuilder.report_knowledge_retrieval_plan_failed", New With {
                 .exceptionType = ex.GetType().FullName,
                 .message = ex.Message
-            }, contextObj.ConnectionName, BeltalorChatType.ReportBuilder.ToString())
+            }, contextObj.ConnectionName, BridgitChatType.ReportBuilder.ToString())
             Return payload
         End Try
     End Function

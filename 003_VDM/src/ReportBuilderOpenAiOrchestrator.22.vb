@@ -30,11 +30,11 @@ Partial Friend NotInheritable Class ReportBuilderOpenAiOrchestrator
         Catch ex As Exception
             ' The reason code is read null-safely because the safety decision may be Nothing; an
             ' empty string is logged then.
-            BeltalorChatLogger.LogEvent(context.ChatId, "reportbuilder.refusal_review_unavailable", New With {
+            BridgitChatLogger.LogEvent(context.ChatId, "reportbuilder.refusal_review_unavailable", New With {
                 .reasonCode = If(safetyDecision?.ReasonCode, ""),
                 .exceptionType = ex.GetType().FullName,
                 .message = ex.Message
-            }, context.ConnectionName, BeltalorChatType.ReportBuilder.ToString())
+            }, context.ConnectionName, BridgitChatType.ReportBuilder.ToString())
             Return Nothing
         End Try
     End Function
@@ -71,10 +71,10 @@ Partial Friend NotInheritable Class ReportBuilderOpenAiOrchestrator
         If IsSelfContainedStructuralRepair(validationResult) Then
             ' Rule codes are logged trimmed, with blanks dropped and duplicates merged
             ' case-insensitively.
-            BeltalorChatLogger.LogEvent(If(context?.ChatId, ""), "reportbuilder.preapply_repair_schema_lookup_skipped", New With {
+            BridgitChatLogger.LogEvent(If(context?.ChatId, ""), "reportbuilder.preapply_repair_schema_lookup_skipped", New With {
                 .reason = "self_contained_structural_repair",
                 .ruleCodes = validationResult.Issues.Where(Function(issue) issue IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(issue.RuleCode)).Select(Function(issue) issue.RuleCode.Trim()).Distinct(StringComparer.OrdinalIgnoreCase).ToList()
-            }, If(context?.ConnectionName, ""), BeltalorChatType.ReportBuilder.ToString())
+            }, If(context?.ConnectionName, ""), BridgitChatType.ReportBuilder.ToString())
             Return ""
         End If
 
@@ -172,10 +172,10 @@ Partial Friend NotInheritable Class ReportBuilderOpenAiOrchestrator
                 ' Clearing comes before Upsert so the registry receives the cleared context.
                 ClearPendingRejectedSqlCorrection(correctionContext, context)
                 BuilderChatContextRegistry.Upsert(correctionContext)
-                BeltalorChatLogger.LogEvent(context.ChatId, "reportbuilder.rejected_query_feedback_cancelled", New With {
+                BridgitChatLogger.LogEvent(context.ChatId, "reportbuilder.rejected_query_feedback_cancelled", New With {
                     .action = "cancel",
                     .userMessage = context.LatestUserMessage
-                }, context.ConnectionName, BeltalorChatType.ReportBuilder.ToString())
+                }, context.ConnectionName, BridgitChatType.ReportBuilder.ToString())
                 Return BuildContractResponse(New ReportBuilderAssistantPayload With {
                     .intent = "answer",
                     .answer = "No changes made.",
@@ -188,10 +188,10 @@ Partial Friend NotInheritable Class ReportBuilderOpenAiOrchestrator
         ' gets Nothing.
         ClearPendingRejectedSqlCorrection(correctionContext, context)
         BuilderChatContextRegistry.Upsert(correctionContext)
-        BeltalorChatLogger.LogEvent(context.ChatId, "reportbuilder.rejected_query_feedback_cleared", New With {
+        BridgitChatLogger.LogEvent(context.ChatId, "reportbuilder.rejected_query_feedback_cleared", New With {
             .action = "none",
             .userMessage = context.LatestUserMessage
-        }, context.ConnectionName, BeltalorChatType.ReportBuilder.ToString())
+        }, context.ConnectionName, BridgitChatType.ReportBuilder.ToString())
         Return Nothing
     End Function
 

@@ -151,8 +151,8 @@ Friend Partial NotInheritable Class ReportBuilderOpenAiOrchestrator
                                                      cancellationToken As Threading.CancellationToken) _
         As Task(Of ChatResponse)
 
-        BeltalorChatLogger.LogEvent(chatId, "reportbuilder.pipeline.started", messages,
-                                   Nothing, BeltalorChatType.ReportBuilder.ToString)
+        BridgitChatLogger.LogEvent(chatId, "reportbuilder.pipeline.started", messages,
+                                   Nothing, BridgitChatType.ReportBuilder.ToString)
         Dim context As ReportBuilderRequestContext = Await _dependencies.Contextual.BuildContextAsync(
             chatId, messages, includeClientSchemaSnapshot:=True, includeHydratedSqlReferences:=True,
             includeHydratedSavedExamples:=True, includeWorkingContextKnowledge:=True,
@@ -238,7 +238,7 @@ Friend Partial NotInheritable Class ReportBuilderOpenAiOrchestrator
             Return Nothing
         End If
 
-        BeltalorChatLogger.LogEvent(context.ChatId,
+        BridgitChatLogger.LogEvent(context.ChatId,
                                   "reportbuilder.lightweight_answer_only",
                                   New _
                                       With {
@@ -247,7 +247,7 @@ Friend Partial NotInheritable Class ReportBuilderOpenAiOrchestrator
                                           .intentSummary = intentPayload.summary
                                       },
                                   context.ConnectionName,
-                                  BeltalorChatType.ReportBuilder.ToString)
+                                  BridgitChatType.ReportBuilder.ToString)
 
         Dim payload As New ReportBuilderAssistantPayload With {
             .intent = "answer",

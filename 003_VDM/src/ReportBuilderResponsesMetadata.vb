@@ -37,7 +37,7 @@ Friend Module ReportBuilderResponsesMetadataExtractor
     ''' Both usage and rawJson may be Nothing. Without usage the token fields stay empty, and
     ''' without an "output" array the counts stay empty.
     ''' </summary>
-    Friend Function ExtractResponsesMetadata(rawJson As JsonObject, usage As BeltalorTokenUsage, compactionThresholdTokens As Integer) As ReportBuilderResponsesMetadata
+    Friend Function ExtractResponsesMetadata(rawJson As JsonObject, usage As BridgitTokenUsage, compactionThresholdTokens As Integer) As ReportBuilderResponsesMetadata
         Dim metadata As New ReportBuilderResponsesMetadata()
 
         If usage IsNot Nothing Then

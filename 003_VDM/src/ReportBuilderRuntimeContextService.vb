@@ -489,7 +489,7 @@ Friend NotInheritable Class ReportBuilderRuntimeContextService
         If context.LastResultObservation IsNot Nothing Then
             ' The table-scope cap of 40 is passed through as the summary's argument.
             lines.Add(context.LastResultObservation.BuildPromptSummary(MaxRenderedWorkingTableScopes))
-            Dim observationIsCurrent = BeltalorResultObservationService.IsCurrentForSql(context.LastResultObservation, context.CurrentOpenedReportSql)
+            Dim observationIsCurrent = BridgitResultObservationService.IsCurrentForSql(context.LastResultObservation, context.CurrentOpenedReportSql)
             ' A result with no value prints "unknown". Only a definite false adds the stale
             ' warning.
             lines.Add($"- Observation currency for current SQL: {If(Not observationIsCurrent.HasValue, "unknown", If(observationIsCurrent.Value, "current", "stale"))}")

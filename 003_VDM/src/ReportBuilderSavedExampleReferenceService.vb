@@ -894,7 +894,7 @@ Friend NotInheritable Class ReportBuilderSavedExampleReferenceService
             GroupBy(Function(item) $"{If(item.SourceKind, "").Trim()}:{If(item.Id, "").Trim()}", StringComparer.OrdinalIgnoreCase).
             Select(Function(group) group.First()).
             ToList()
-        BeltalorChatLogger.LogEvent(
+        BridgitChatLogger.LogEvent(
             context.ChatId,
             "reportbuilder.saved_example_model_selection_resolved",
             New With {
@@ -904,7 +904,7 @@ Friend NotInheritable Class ReportBuilderSavedExampleReferenceService
                 .results = exampleResults.Select(Function(item) If(item.Name, "").Trim()).ToList()
             },
             context.ConnectionName,
-            BeltalorChatType.ReportBuilder.ToString())
+            BridgitChatType.ReportBuilder.ToString())
         Return exampleResults
     End Function
 

@@ -59,7 +59,7 @@ Partial Friend NotInheritable Class ReportBuilderSchemaContextService
         ' Logged only when there is current SQL text and a chat id to attach the event to.
         If Not String.IsNullOrWhiteSpace(currentSqlSchemaSelectionText) AndAlso latestAssistantMessage IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(latestAssistantMessage.ChatId) Then
             Dim scopedColumnTableCount As Integer = currentSqlDependencyColumnMatches.Select(Function(match) match.TableKey).Where(Function(tableKey) Not String.IsNullOrWhiteSpace(tableKey)).Distinct(StringComparer.OrdinalIgnoreCase).Count()
-            BeltalorChatLogger.LogEvent(latestAssistantMessage.ChatId, "reportbuilder.current_sql_dependency_scope", New With {.Reason = "scoped_current_sql_tables", .ScopedTableCount = currentSqlScopedTableKeys.Count, .ScopedColumnCount = currentSqlDependencyColumnMatches.Count, .ScopedColumnTableCount = scopedColumnTableCount}, connectionProfileName, BeltalorChatType.ReportBuilder.ToString())
+            BridgitChatLogger.LogEvent(latestAssistantMessage.ChatId, "reportbuilder.current_sql_dependency_scope", New With {.Reason = "scoped_current_sql_tables", .ScopedTableCount = currentSqlScopedTableKeys.Count, .ScopedColumnCount = currentSqlDependencyColumnMatches.Count, .ScopedColumnTableCount = scopedColumnTableCount}, connectionProfileName, BridgitChatType.ReportBuilder.ToString())
         End If
 
         Dim explicitTableMatches As List(Of ReportBuilderSchemaTableMetadata) = ReportBuilderSchemaContextService.SelectStrictExplicitTableMatches(catalog, schemaDiscoveryTask)
@@ -307,7 +307,7 @@ Partial Friend NotInheritable Class ReportBuilderSchemaContextService
         ' The rendered text can pass the target only through the exemptions above, so this event
         ' marks required content overflowing rather than a sizing miss.
         If schemaBudget IsNot Nothing AndAlso schemaBudget.PromptTargetCharacters > 0 AndAlso schemaContext.Length > schemaBudget.PromptTargetCharacters AndAlso latestAssistantMessage IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(latestAssistantMessage.ChatId) Then
-            BeltalorChatLogger.LogEvent(latestAssistantMessage.ChatId, "reportbuilder.schema_context_render_budget_exceeded", New With {.PromptCharacterCount = schemaContext.Length, .PromptTargetCharacters = schemaBudget.PromptTargetCharacters, .SelectedTableCount = selectedTableCount, .SelectedColumnCount = selectedColumnCount, .OmittedTableCount = omittedTables.Count, .OmittedColumnCount = omittedColumnCount, .Reason = "required_schema_context_exceeded_budget"}, connectionProfileName, BeltalorChatType.ReportBuilder.ToString())
+            BridgitChatLogger.LogEvent(latestAssistantMessage.ChatId, "reportbuilder.schema_context_render_budget_exceeded", New With {.PromptCharacterCount = schemaContext.Length, .PromptTargetCharacters = schemaBudget.PromptTargetCharacters, .SelectedTableCount = selectedTableCount, .SelectedColumnCount = selectedColumnCount, .OmittedTableCount = omittedTables.Count, .OmittedColumnCount = omittedColumnCount, .Reason = "required_schema_context_exceeded_budget"}, connectionProfileName, BridgitChatType.ReportBuilder.ToString())
         End If
 
         Dim schemaResult As ReportBuilderSchemaContextResult = New ReportBuilderSchemaContextResult() With {

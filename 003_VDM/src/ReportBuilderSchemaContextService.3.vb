@@ -161,7 +161,7 @@ Partial Friend NotInheritable Class ReportBuilderSchemaContextService
         consideredActiveState As Boolean)
         ' Nothing is logged without a chat id, because events are keyed by it.
         If context Is Nothing OrElse String.IsNullOrWhiteSpace(context.ChatId) OrElse selection Is Nothing Then Return
-        BeltalorChatLogger.LogEvent(context.ChatId, "reportbuilder.schema_state_relevance_decision", New With {
+        BridgitChatLogger.LogEvent(context.ChatId, "reportbuilder.schema_state_relevance_decision", New With {
                 .include_prior_schema_result_set = includePriorSchemaResultSet,
                 .considered_active_state = consideredActiveState,
                 .selected_mapping_count = selection.MappingKeys.Count,
@@ -172,7 +172,7 @@ Partial Friend NotInheritable Class ReportBuilderSchemaContextService
                 .current_sql_edit_kind = (If(context.CurrentSqlEditKind, "")).Trim(),
                 .pending_state_target = (If(context.Trace?.Routing?.PendingStateTarget, "")).Trim(),
                 .reason = (If(selection.Reason, "")).Trim()
-            }, context.ConnectionName, BeltalorChatType.ReportBuilder.ToString())
+            }, context.ConnectionName, BridgitChatType.ReportBuilder.ToString())
     End Sub
 
     Private Shared Function HasModelDeclaredSchemaEvidence(evidenceNeeds As ReportBuilderEvidenceNeeds) As Boolean

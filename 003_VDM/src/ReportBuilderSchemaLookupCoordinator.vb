@@ -47,12 +47,12 @@ Friend NotInheritable Class ReportBuilderSchemaLookupCoordinator
         ' Flags come from the ambient pipeline scope when one is active, otherwise from the
         ' environment, so log verbosity follows the current pipeline.
         Dim featureFlags = ResolveFeatureFlags()
-        BeltalorChatLogger.LogEvent(
+        BridgitChatLogger.LogEvent(
             context.ChatId,
             "reportbuilder.schema_context_built",
             BuildSchemaContextBuiltLogPayload(reason, schemaResult, featureFlags),
             context.ConnectionName,
-            BeltalorChatType.ReportBuilder.ToString())
+            BridgitChatType.ReportBuilder.ToString())
 
         ' Example: reason " intent ", profile "focused_adaptive" and optimizer code "x" give
         ' "intent;adaptive_schema_budget_expanded;x".
@@ -79,12 +79,12 @@ Friend NotInheritable Class ReportBuilderSchemaLookupCoordinator
         ' The selection snapshot is taken after the recording calls above, so it reflects whatever
         ' they left in the trace.
         If schemaResult IsNot Nothing AndAlso context.Trace IsNot Nothing AndAlso context.Trace.SchemaSelection IsNot Nothing Then
-            BeltalorChatLogger.LogEvent(
+            BridgitChatLogger.LogEvent(
                 context.ChatId,
                 "reportbuilder.schema_context_selection",
                 ReportBuilderTraceLogSnapshotBuilder.BuildSchemaSelectionSnapshot(context.Trace.SchemaSelection),
                 context.ConnectionName,
-                BeltalorChatType.ReportBuilder.ToString())
+                BridgitChatType.ReportBuilder.ToString())
         End If
     End Sub
 
@@ -150,7 +150,7 @@ Friend NotInheritable Class ReportBuilderSchemaLookupCoordinator
 
         ' Null lists and strings are replaced with empty ones so every field is always present in
         ' the logged event.
-        BeltalorChatLogger.LogEvent(
+        BridgitChatLogger.LogEvent(
             context.ChatId,
             "reportbuilder.payload_optimizer_decision",
             New With {
@@ -171,6 +171,6 @@ Friend NotInheritable Class ReportBuilderSchemaLookupCoordinator
                 .payloadDecisionSignature = If(decision.PayloadDecisionSignature, "")
             },
             context.ConnectionName,
-            BeltalorChatType.ReportBuilder.ToString())
+            BridgitChatType.ReportBuilder.ToString())
     End Sub
 End Class

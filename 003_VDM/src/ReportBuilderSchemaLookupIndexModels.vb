@@ -42,3 +42,12 @@ Friend NotInheritable Class SchemaLookupTextProfile
     Public Property Compact As String = ""
     Public Property SeparatorlessCompact As String = ""
 End Class
+
+' One catalog column offered to lookup matching; strings start empty like the records above.
+Friend NotInheritable Class SchemaLookupCandidate
+    Public Property RowId As String = ""
+    Public Property TableName As String = ""
+    Public Property ColumnName As String = ""
+    Public Property DataType As String = ""
+    Public Property Description As String = ""
+End Class

@@ -13,4 +13,6 @@ Friend Enum ReportBuilderSqlSafetyOutcome
     PreviewOnly
     AnswerOnly
     Clarification
+    Allow = Passed
+    Allowed = Passed
 End Enum

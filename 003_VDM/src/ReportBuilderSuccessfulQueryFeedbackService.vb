@@ -182,14 +182,14 @@ Friend NotInheritable Class ReportBuilderSuccessfulQueryFeedbackService
                               issueSummary:="The user declined saving a validated query as successful knowledge.",
                               resultRowCount:=pendingQuery.ResultRowCount,
                               expectedUserRequestRevision:=pendingQuery.UserRequestRevision)
-        BeltalorChatLogger.LogEvent(chatId,
+        BridgitChatLogger.LogEvent(chatId,
                                    "reportbuilder.successful_query_declined",
                                    New With {
                                        .reason = "user_declined_after_execution",
                                        .resultRowCount = pendingQuery.ResultRowCount
                                    },
                                    connectionName,
-                                   BeltalorChatType.ReportBuilder.ToString())
+                                   BridgitChatType.ReportBuilder.ToString())
         Return New ReportBuilderSuccessfulQueryFeedbackResult With {
             .Handled = True,
             .AssistantMessage = "Understood. I will not save that executed query as successful knowledge."
