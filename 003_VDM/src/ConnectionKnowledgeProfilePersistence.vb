@@ -102,14 +102,14 @@ Friend Module ConnectionKnowledgeProfilePersistence
         Next
     End Sub
 
-    ''' <summary>Remembers an item as bound into the editor (keyed by the editor's first field); overrides give values as the editor shows them.</summary>
-    Friend Sub RememberEditorItem(editorKey As Object, item As Object, overrides As IDictionary(Of String, Object))
+    ''' <summary>Remembers an item as bound into the editor (keyed by the editor's first field); editorValues give values as the editor shows them.</summary>
+    Friend Sub RememberEditorItem(editorKey As Object, item As Object, editorValues As IDictionary(Of String, Object))
         If editorKey Is Nothing Then Return
         EditorBaselines.Remove(editorKey)
         If item Is Nothing Then Return
         Dim snapshot = JObject.FromObject(item)
-        If overrides IsNot Nothing Then
-            For Each pair In overrides
+        If editorValues IsNot Nothing Then
+            For Each pair In editorValues
                 snapshot(pair.Key) = If(pair.Value Is Nothing, JValue.CreateNull(), JToken.FromObject(pair.Value))
             Next
         End If

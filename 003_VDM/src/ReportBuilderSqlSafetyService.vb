@@ -30,12 +30,12 @@ Friend NotInheritable Class ReportBuilderSqlSafetyService
             Return decision
         End If
 
-        Dim structure As String = DescribeStructureForEvaluation(trimmed)
-        If structure <> "" Then
+        Dim structureIssues As String = DescribeStructureForEvaluation(trimmed)
+        If structureIssues <> "" Then
             decision.Outcome = ReportBuilderSqlSafetyOutcome.NeedsRepair
             decision.Disposition = "needs_repair"
             decision.ReasonCode = "unbalanced_sql_structure"
-            decision.Explanation = structure
+            decision.Explanation = structureIssues
             Return decision
         End If
 
