@@ -12,8 +12,8 @@ Friend Module BridgitCompactionSettings
     ''' 0.
     ''' </summary>
     Friend Function GetThresholdTokens() As Integer
-        If GlobalVars.PELLANIASettings Is Nothing Then Return 0
-        Return Math.Max(0, GlobalVars.PELLANIASettings.Bridgit_CompactionThresholdTokens)
+        If GlobalVars.VDMSettings Is Nothing Then Return 0
+        Return Math.Max(0, GlobalVars.VDMSettings.Bridgit_CompactionThresholdTokens)
     End Function
 
     Friend Sub ApplyToResponseOptions(options As CreateResponseOptions)

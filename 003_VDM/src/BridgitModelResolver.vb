@@ -3,24 +3,24 @@ Imports Microsoft.Extensions.AI
 Public Module BridgitModelResolver
 
     ''' <summary>
-    ''' GlobalVars.PELLANIASettings is dereferenced without a check and must be set first. A blank
+    ''' GlobalVars.VDMSettings is dereferenced without a check and must be set first. A blank
     ''' setting falls back to the literal default. Unlisted chat types use the chat model.
     ''' </summary>
     Public Function ResolveModel(chatType As BridgitChatType) As String
         Select Case chatType
             Case BridgitChatType.Bridgit
-                Return FirstNonBlank(GlobalVars.PELLANIASettings.Bridgit_ChatModel, "gpt-6.1-sol")
+                Return FirstNonBlank(GlobalVars.VDMSettings.Bridgit_ChatModel, "gpt-6.1-sol")
             Case BridgitChatType.ReportBuilder
-                Return FirstNonBlank(GlobalVars.PELLANIASettings.Bridgit_QueryModel, "gpt-6.1-sol")
+                Return FirstNonBlank(GlobalVars.VDMSettings.Bridgit_QueryModel, "gpt-6.1-sol")
             Case BridgitChatType.FRDesigner
-                Return FirstNonBlank(GlobalVars.PELLANIASettings.Bridgit_FinishedReportsDesignerModel, "gpt-6.1-sol")
+                Return FirstNonBlank(GlobalVars.VDMSettings.Bridgit_FinishedReportsDesignerModel, "gpt-6.1-sol")
             Case BridgitChatType.VizDesigner
-                Return FirstNonBlank(GlobalVars.PELLANIASettings.Bridgit_VisualizeDesignerModel, "gpt-6.1-sol")
+                Return FirstNonBlank(GlobalVars.VDMSettings.Bridgit_VisualizeDesignerModel, "gpt-6.1-sol")
             ' Both viewers and Analysis share the analysis model.
             Case BridgitChatType.FRViewer, BridgitChatType.VizViewer, BridgitChatType.Analysis
-                Return FirstNonBlank(GlobalVars.PELLANIASettings.Bridgit_AnalysisModel, "gpt-6.1-sol")
+                Return FirstNonBlank(GlobalVars.VDMSettings.Bridgit_AnalysisModel, "gpt-6.1-sol")
             Case Else
-                Return FirstNonBlank(GlobalVars.PELLANIASettings.Bridgit_ChatModel, "gpt-6.1-sol")
+                Return FirstNonBlank(GlobalVars.VDMSettings.Bridgit_ChatModel, "gpt-6.1-sol")
         End Select
     End Function
 
@@ -30,10 +30,10 @@ Public Module BridgitModelResolver
 
     Public Function ResolveAnyConfiguredModel() As String
         Return FirstNonBlank(
-            GlobalVars.PELLANIASettings.Bridgit_ChatModel,
-            GlobalVars.PELLANIASettings.Bridgit_AnalysisModel,
-            GlobalVars.PELLANIASettings.Bridgit_QueryModel,
-            GlobalVars.PELLANIASettings.Bridgit_model,
+            GlobalVars.VDMSettings.Bridgit_ChatModel,
+            GlobalVars.VDMSettings.Bridgit_AnalysisModel,
+            GlobalVars.VDMSettings.Bridgit_QueryModel,
+            GlobalVars.VDMSettings.Bridgit_model,
             "gpt-6.1-sol")
     End Function
 
@@ -42,15 +42,15 @@ Public Module BridgitModelResolver
     ''' </summary>
     Public Function ResolveHighCapabilityModel() As String
         Return FirstNonBlank(
-            GlobalVars.PELLANIASettings.Bridgit_AnalysisModel,
-            GlobalVars.PELLANIASettings.Bridgit_ChatModel,
-            GlobalVars.PELLANIASettings.Bridgit_QueryModel,
-            GlobalVars.PELLANIASettings.Bridgit_model,
+            GlobalVars.VDMSettings.Bridgit_AnalysisModel,
+            GlobalVars.VDMSettings.Bridgit_ChatModel,
+            GlobalVars.VDMSettings.Bridgit_QueryModel,
+            GlobalVars.VDMSettings.Bridgit_model,
             "gpt-6.1-sol")
     End Function
 
     Public Sub RegisterDefaultChatClient()
-        Dim apiKey = GlobalVars.PELLANIASettings.Bridgit_APIKey
+        Dim apiKey = GlobalVars.VDMSettings.Bridgit_APIKey
         Dim model = ResolveAnyConfiguredModel()
         If String.IsNullOrWhiteSpace(model) Then model = "gpt-6.1-sol"
 

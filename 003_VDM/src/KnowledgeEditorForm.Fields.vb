@@ -8,5 +8,4 @@ Partial Public Class KnowledgeEditorForm
     Private _knowledgeHealthSplit As DevExpress.XtraEditors.SplitContainerControl
     Private _knowledgeHealthSplitterInitialized As Boolean
     Private _isRefreshingJoinRuleSchemaCatalog As Boolean
-    Private _persistedChanges As Boolean
 End Class

@@ -181,7 +181,7 @@ Partial Friend NotInheritable Class ReportBuilderSchemaContextService
     ''' later candidate beats a loose hit on an earlier one. DBNull skips to the next candidate, but
     ''' a present blank value returns "" at once.
     ''' </summary>
-    Private Shared Function ReadRowValue(row As DataRow, columnNames As IEnumerable(Of String)) As String
+    Private Shared Function ReadRowValue(row As DataRow, ParamArray columnNames As String()) As String
         If row Is Nothing OrElse columnNames Is Nothing Then Return ""
 
         For Each columnName In columnNames
@@ -205,7 +205,7 @@ Partial Friend NotInheritable Class ReportBuilderSchemaContextService
     ''' Treats "true"/"false", any nonzero integer, and "Y" as values. Everything else, including
     ''' "YES" and "1.5", reads as False.
     ''' </summary>
-    Private Shared Function ReadBooleanValue(row As DataRow, columnNames As IEnumerable(Of String)) As Boolean
+    Private Shared Function ReadBooleanValue(row As DataRow, ParamArray columnNames As String()) As Boolean
         Dim value = ReadRowValue(row, columnNames)
         If String.IsNullOrWhiteSpace(value) Then Return False
 
@@ -222,7 +222,7 @@ Partial Friend NotInheritable Class ReportBuilderSchemaContextService
     ''' Unlike ReadBooleanValue, this also accepts YES/NO. It returns Nothing for a missing or
     ''' unrecognised value, so absence stays distinct from False.
     ''' </summary>
-    Private Shared Function ReadNullableBooleanValue(row As DataRow, columnNames As IEnumerable(Of String)) As Boolean?
+    Private Shared Function ReadNullableBooleanValue(row As DataRow, ParamArray columnNames As String()) As Boolean?
         Dim value = ReadRowValue(row, columnNames)
         If String.IsNullOrWhiteSpace(value) Then Return Nothing
 
@@ -246,7 +246,7 @@ Partial Friend NotInheritable Class ReportBuilderSchemaContextService
     ''' <summary>
     ''' Decimals, overflowing numbers and other text return Nothing rather than throwing.
     ''' </summary>
-    Private Shared Function ReadIntegerValue(row As DataRow, columnNames As IEnumerable(Of String)) As Integer?
+    Private Shared Function ReadIntegerValue(row As DataRow, ParamArray columnNames As String()) As Integer?
         Dim value = ReadRowValue(row, columnNames)
         If String.IsNullOrWhiteSpace(value) Then Return Nothing
 

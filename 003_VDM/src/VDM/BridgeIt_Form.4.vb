@@ -114,8 +114,23 @@ Partial Public Class BridgeIt_Form
         Return New ValueTuple(Of String, List(Of ReferenceLink))(reply, links)
     End Function
 
-    Private Async Sub OnSendChatRequested(ByVal sender As Object, ByVal e As EventArgs)
+    Private Async Sub OnSendChatRequested(ByVal sender As Object, ByVal e As EventArgs) Handles BtnSendInput.Click
         Await Me.SendChatMessageAsync()
     End Sub
+
+    ''' <summary>Sends the typed prompt through AskChatGPT (with the chosen disposition) and records the turn in the chat history.</summary>
+    Private Async Function SendChatMessageAsync() As Task
+        Dim prompt As String = TxtUserInput.Text.Trim()
+        If prompt = "" Then Return
+        BtnSendInput.Enabled = False
+        Try
+            Dim reply = Await Task.Run(Function() AskChatGPT(prompt))
+            TxtUserInput.Text = ""
+            AddToMessageList(New BridgitChat With {.Prompt = prompt, .ID = GetChatID() + 1, .Response = reply.Item1})
+            RefreshChatHistoryDatatable()
+        Finally
+            BtnSendInput.Enabled = True
+        End Try
+    End Function
 End Class
 End Namespace

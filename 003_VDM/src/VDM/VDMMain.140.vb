@@ -52,16 +52,16 @@ Partial Public Class VDMMain
         End Try
     End Sub
 
-    Private Async Sub BtnListen_Click(sender As Object, e As EventArgs)
+    Private Async Sub BtnListen_Click(sender As Object, e As EventArgs) Handles BtnListen.Click
         ' A click while already listening does nothing.
-        If Not isListening Then
+        If Not Listening Then
             BtnListen.Visible = False
             BtnListen.SendToBack()
             BtnStopListening.Visible = True
             BtnStopListening.ImageOptions.SvgImage = SvgImageCollection1(1)
             BtnStopListening.Enabled = True
-            isListening = True
-            Dim res As String = Await TranscribeSpeechAsync()
+            Listening = True
+            Dim res As String = Await Task.Run(Of String)(AddressOf BridgeIt_Form.transcribe_speech)
             ' Adding a line break only when text exists keeps an empty editor from starting with a
             ' blank line.
             If RichEditNQL.Text <> "" Then
