@@ -151,7 +151,7 @@ Friend NotInheritable Class DesignerChainedChatClient
                 ' The fallback fingerprint is counted like any sent message, so the committed
                 ' counts cover everything sent.
                 deltaCounts(fallbackFingerprint) = If(deltaCounts.ContainsKey(fallbackFingerprint), deltaCounts(fallbackFingerprint), 0) + 1
-                BeltalorChatLogger.LogEvent(ChatId, "designer.chain_continuation", New With {.Kind = If(review, "review", "design"), .Reason = "no_new_input", .Role = fallback.Role.ToString()}, "", "")
+                BridgitChatLogger.LogEvent(ChatId, "designer.chain_continuation", New With {.Kind = If(review, "review", "design"), .Reason = "no_new_input", .Role = fallback.Role.ToString()}, "", "")
             End If
             Dim requestMessages = DesignerResponseChain.Replay(committedTranscript.Concat(delta))
             If isolatedReview Then
@@ -215,7 +215,7 @@ Friend NotInheritable Class DesignerChainedChatClient
                                                            request.Instructions = If(review, instructions, "# Designer Conversation" & vbCrLf & "## Continuity" & vbCrLf & "- Continue the complete conversation and preserve earlier user requirements." & vbCrLf & "## Native state" & vbCrLf & "- Follow the newest host snapshot and validation feedback; rejected drafts are historical and are not applied." & vbCrLf & "## Output" & vbCrLf & "- Follow the current response schema and retain all requirements across stages and corrections.")
                                                            Return request
                                                        End Function
-                BeltalorChatLogger.LogEvent(ChatId, "designer.chain_request", New With {.Kind = If(review, "review", "design"), .Activity = If(review, ReviewActivityDescription, ActivityDescription), .Parent = head, .Revision = Revision, .SelectedMessages = selectedMessages.Count, .ReplayMessages = requestMessages.Count, .Rebase = rebaseKind, .Stored = Stored}, "", "")
+                BridgitChatLogger.LogEvent(ChatId, "designer.chain_request", New With {.Kind = If(review, "review", "design"), .Activity = If(review, ReviewActivityDescription, ActivityDescription), .Parent = head, .Revision = Revision, .SelectedMessages = selectedMessages.Count, .ReplayMessages = requestMessages.Count, .Rebase = rebaseKind, .Stored = Stored}, "", "")
                 Try
                     If background Is Nothing Then
                         cachedResponse = Await InnerClient.GetResponseAsync(selectedMessages, baseOptions, token).ConfigureAwait(False)
@@ -260,14 +260,14 @@ Friend NotInheritable Class DesignerChainedChatClient
             Next
             If cachedResponse Is Nothing Then Throw New InvalidOperationException("Designer response recovery failed.")
             LogResponse(cachedResponse, head, review, rebaseKind, requestTiming.ElapsedMilliseconds)
-            Dim sent = BeltalorTokenUsageExtractor.FromChatResponse(cachedResponse)?.InputTokens
+            Dim sent = BridgitTokenUsageExtractor.FromChatResponse(cachedResponse)?.InputTokens
             ' Missing usage counts as zero. For a design request this also drops the rebase
             ' threshold input to zero.
             Dim sentTokens As Long = sent.GetValueOrDefault()
             WorkflowInputTokens += sentTokens : WorkflowResponses += 1
             ' Only design requests feed the 60000-token rebase threshold.
             If Not review Then LastDesignInputTokens = sentTokens
-            BeltalorChatLogger.LogEvent(ChatId, "designer.workflow_usage", New With {.InputTokens = sentTokens, .WorkflowInputTokens = WorkflowInputTokens, .WorkflowResponses = WorkflowResponses, .SelectedCharacters = selectedCounts, .IsolatedReview = isolatedReview, .ForceCurrentState = forceCurrentState}, "", "")
+            BridgitChatLogger.LogEvent(ChatId, "designer.workflow_usage", New With {.InputTokens = sentTokens, .WorkflowInputTokens = WorkflowInputTokens, .WorkflowResponses = WorkflowResponses, .SelectedCharacters = selectedCounts, .IsolatedReview = isolatedReview, .ForceCurrentState = forceCurrentState}, "", "")
             ' The session may have been superseded while the provider call was awaited.
             EnsureCurrent(token)
             ' The restored replay replaces the transcript, so counts are recomputed from empty to
@@ -282,7 +282,7 @@ Friend NotInheritable Class DesignerChainedChatClient
     End Function
 
     Private Sub LogResponse(response As ChatResponse, parent As String, review As Boolean, fallback As String, elapsedMilliseconds As Long)
-        BeltalorChatLogger.LogEvent(ChatId, "designer.chain_response", New With {.Kind = If(review, "review", "design"), .Parent = parent, .ResponseId = response.ResponseId, .Revision = Revision, .ElapsedMilliseconds = elapsedMilliseconds, .Fallback = fallback, .Response = BeltalorChatLogger.DescribeResponse(response)}, "", "")
+        BridgitChatLogger.LogEvent(ChatId, "designer.chain_response", New With {.Kind = If(review, "review", "design"), .Parent = parent, .ResponseId = response.ResponseId, .Revision = Revision, .ElapsedMilliseconds = elapsedMilliseconds, .Fallback = fallback, .Response = BridgitChatLogger.DescribeResponse(response)}, "", "")
     End Sub
 
     Private Sub CommitProviderResponse(response As ChatResponse, parent As String, review As Boolean, transcript As List(Of ChatMessage), counts As Dictionary(Of String, Integer), token As Threading.CancellationToken)

@@ -124,7 +124,7 @@ Friend NotInheritable Class FinishedReportDesignerChartVerification
                 ' and value fields.
                 Dim required As IEnumerable(Of String) = If(String.IsNullOrEmpty(valueField), New String() {argumentField}, New String() {argumentField, valueField})
                 If filter IsNot Nothing Then required = required.Concat(FinishedReportDesignerValidator.ReferencedProperties(filter, New HashSet(Of CriteriaOperator)(), False))
-                Dim readableTable = arithmetic.CheckedFloatReadableTable(table, member, required)
+                Dim readableTable = arithmetic.EvaluationRows(report, table, member, required)
                 ' Without a saved logical-point contract, native object access can
                 ' diverge across DevExpress point/data shapes; require a semantically
                 ' equivalent scripted contract rather than accepting this truncated

@@ -849,7 +849,7 @@ Friend NotInheritable Class FinishedReportDesignerExportReview
                     ' Each shared-string reference is replaced by its resolved text plus the raw
                     ' si markup. Two exports that number their shared strings differently still
                     ' hash alike, but a change in string text or run formatting does not.
-                    For Each cell In entryDocument.Descendants(currentNs + "c").Where(Function(item) CStr(item.Attribute("t")) = "s")
+                    For Each cell As XElement In entryDocument.Descendants(currentNs + "c").Where(Function(item) CStr(item.Attribute("t")) = "s")
                         Dim sharedIndex As Integer
                         ' ResolvedCellValue keeps the raw index when a reference cannot be
                         ' resolved; here the same case is an error.

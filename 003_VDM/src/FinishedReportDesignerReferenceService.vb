@@ -64,7 +64,7 @@ Friend NotInheritable Class FinishedReportDesignerReferenceService
                     Dim sheetPath = If(target.StartsWith("/", StringComparison.Ordinal), target.TrimStart("/"c), New Uri(New Uri("https://workbook.local/xl/"), target).AbsolutePath.TrimStart("/"c))
                     Dim worksheet = ReadXml(archive, sheetPath)
                     Dim cells = New List(Of CellReference)()
-                    For Each cell In worksheet.Descendants(Ns + "c")
+                    For Each cell As XElement In worksheet.Descendants(Ns + "c")
                         Dim cellAddress = CStr(cell.Attribute("r"))
                         Dim position = ParseAddress(cellAddress)
                         Dim rawValue = If(cell.Element(Ns + "v")?.Value, "")
@@ -249,7 +249,7 @@ Friend NotInheritable Class FinishedReportDesignerReferenceService
                                                     Dim bounds = value.Split(":"c)
                                                     Return (ParseAddress(bounds(0)), ParseAddress(bounds(bounds.Length - 1)))
                                                 End Function).ToArray()
-                For Each cell In cells.Where(Function(item) item.row >= area.Item1.Row AndAlso item.row <= area.Item2.Row AndAlso item.column >= area.Item1.Column AndAlso item.column <= area.Item2.Column)
+                For Each cell As CellReference In cells.Where(Function(item) item.row >= area.Item1.Row AndAlso item.row <= area.Item2.Row AndAlso item.column >= area.Item1.Column AndAlso item.column <= area.Item2.Column)
                     ' Cells in hidden rows or columns are skipped.
                     If columns(cell.column - area.Item1.Column) = 0 OrElse rows(cell.row - area.Item1.Row) = 0 Then Continue For
                     Dim merge = mergedAreas.FirstOrDefault(Function(item) cell.row >= item.Item1.Row AndAlso cell.row <= item.Item2.Row AndAlso cell.column >= item.Item1.Column AndAlso cell.column <= item.Item2.Column)

@@ -57,7 +57,7 @@ Friend NotInheritable Class FinishedReportDesignerCapabilities
     Private Shared ReadOnly SeriesCapabilities As New Lazy(Of Object())(
         Function()
             Dim views As New List(Of Object)
-            For Each seriesViewType As ViewType In [Enum].GetValues(Of ViewType)()
+            For Each seriesViewType As ViewType In Net48.GetValues(Of ViewType)()
                 Using chart As New DevExpress.XtraReports.UI.XRChart
                     Dim capabilitySeries As New Series("Capability", seriesViewType)
                     chart.Series.Add(capabilitySeries)

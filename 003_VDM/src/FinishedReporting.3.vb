@@ -74,6 +74,7 @@ Implements IFinishedReportDesignerBridgitHost, IFinishedReportDesignerAsyncConte
     Private bridgitDesignerDockContentHost As PanelControl
     Private ReadOnly designerChatId As String = "FRDesigner_" & Guid.NewGuid().ToString("N")
     Private ReadOnly designerAttachmentId As String = Guid.NewGuid().ToString("N")
+    Private designerAiAttachmentId As String = ""
     Private finishedDesignerCandidates As Dictionary(Of String, FinishedDesignerCandidate) = New Dictionary(Of String, FinishedDesignerCandidate)(StringComparer.Ordinal)
     Private finishedDesignerUndo As Stack(Of FinishedDesignerUndoSnapshot) = New Stack(Of FinishedDesignerUndoSnapshot)()
     Private finishedDesignerRequirements As List(Of String) = New List(Of String)()

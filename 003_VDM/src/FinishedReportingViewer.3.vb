@@ -12,6 +12,7 @@ Partial Public Class FinishedReportingViewer
     ''' state at the time the window opened.
     ''' </summary>
     Private IsVoVDataset As Boolean
+    Private _aiFirstShown As Boolean = False
 
     ''' <summary>
     ''' Handles the Load event of the FinishedReportingViewer control.

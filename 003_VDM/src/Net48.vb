@@ -77,6 +77,11 @@ Friend NotInheritable Class Net48
         Return value
     End Function
 
+    ' Enum.GetValues(Of T)
+    Public Shared Function GetValues(Of T As Structure)() As T()
+        Return DirectCast([Enum].GetValues(GetType(T)), T())
+    End Function
+
     ' Char.IsAsciiLetterOrDigit
     Public Shared Function IsAsciiLetterOrDigit(c As Char) As Boolean
         Return (c >= "A"c AndAlso c <= "Z"c) OrElse (c >= "a"c AndAlso c <= "z"c) OrElse (c >= "0"c AndAlso c <= "9"c)
@@ -188,6 +193,18 @@ Friend Module Net48Extensions
     <Runtime.CompilerServices.Extension>
     Public Function CopyToAsync(source As IO.Stream, destination As IO.Stream, cancellationToken As Threading.CancellationToken) As Task
         Return source.CopyToAsync(destination, 81920, cancellationToken)
+    End Function
+
+    <Runtime.CompilerServices.Extension>
+    Public Function ReadAsStringAsync(content As Net.Http.HttpContent, cancellationToken As Threading.CancellationToken) As Task(Of String)
+        cancellationToken.ThrowIfCancellationRequested()
+        Return content.ReadAsStringAsync()
+    End Function
+
+    ' Removes the entry only while the key still maps to this value.
+    <Runtime.CompilerServices.Extension>
+    Public Function TryRemove(Of TKey, TValue)(dictionary As Concurrent.ConcurrentDictionary(Of TKey, TValue), item As KeyValuePair(Of TKey, TValue)) As Boolean
+        Return DirectCast(dictionary, ICollection(Of KeyValuePair(Of TKey, TValue))).Remove(item)
     End Function
 
     <Runtime.CompilerServices.Extension>

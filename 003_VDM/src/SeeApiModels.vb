@@ -65,7 +65,7 @@ Module SeeDimensions
     End Class
 End Module
 
-Module SeeMeasures
+NotInheritable Class SeeMeasures
     Public Class Info
         <JsonProperty("Error")>
         Public Property _Error As String
@@ -91,4 +91,4 @@ Module SeeMeasures
         <JsonProperty("class")>
         Public Property _class As String
     End Class
-End Module
+End Class

@@ -89,12 +89,12 @@ Partial Public Class Visualize : Inherits DevExpress.XtraBars.Ribbon.RibbonForm
             Me.afca = other.afca
         End Sub
 
-        Friend Function afcc(value As Measure) As Boolean
+        Friend Function afcc(value As DevExpress.DashboardCommon.Measure) As Boolean
             ' Exact ID match, case-insensitive under Option Compare Text.
             Return value.ID = Me.afca.ID
         End Function
 
-        Friend Function afcd(value As Measure) As Boolean
+        Friend Function afcd(value As DevExpress.DashboardCommon.Measure) As Boolean
             ' Matches a measure on the same column and summary type even when its ID differs.
             Return value.DataMember = Me.afca.DataMember AndAlso value.SummaryType = Me.afca.SummaryType
         End Function
@@ -533,7 +533,7 @@ Partial Public Class Visualize : Inherits DevExpress.XtraBars.Ribbon.RibbonForm
         Public affi As cpx
 
         Friend Async Sub affj()
-            Await Me.affi.affg.PublishVisualizeDesignerProgressOnUiAsync(Me.affi.afff)
+            Await Me.affi.affg.PublishVisualizeDesignerProgressOnUiAsync(Me.affi.afff, Function() True)
             Me.affh.TrySetResult(True)
         End Sub
     End Class

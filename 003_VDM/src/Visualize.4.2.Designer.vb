@@ -1,6 +1,6 @@
 Partial Class Visualize
     Inherits DevExpress.XtraBars.Ribbon.RibbonForm
-    Implements DevExpress.DashboardWin.Native.IVisualizeDesignerPreviewHost, DevExpress.DashboardWin.Native.IVisualizeDesignerCancellableHost, DevExpress.DashboardWin.Native.IVisualizeDesignerRequestPublicationHost, DevExpress.DashboardWin.Native.IVisualizeDesignerProgressHost, DevExpress.DashboardWin.Native.IVisualizeDesignerBridgitHost
+    Implements IVisualizeDesignerPreviewHost, IVisualizeDesignerCancellableHost, IVisualizeDesignerRequestPublicationHost, IVisualizeDesignerProgressHost, IVisualizeDesignerBridgitHost
     Friend WithEvents ToggleParagraphLeftToRightItem1 As DevExpress.XtraRichEdit.UI.ToggleParagraphLeftToRightItem
     Friend WithEvents ToggleParagraphRightToLeftItem1 As DevExpress.XtraRichEdit.UI.ToggleParagraphRightToLeftItem
     Friend WithEvents ToggleParagraphAlignmentArabicJustifyGroupItem1 As DevExpress.XtraRichEdit.UI.ToggleParagraphAlignmentArabicJustifyGroupItem

@@ -1214,7 +1214,7 @@ Namespace DevExpress.XtraBars
     End Class
 
     Public Class RibbonGalleryBarItem
-        Inherits BarItem
+        Inherits BarButtonItem
         Public ReadOnly Property Gallery As New DevExpress.XtraBars.Ribbon.RibbonGalleryBarItemGallery()
         Public Event GalleryItemClick As DevExpress.XtraBars.Ribbon.GalleryItemClickEventHandler
         Public Event GalleryInitDropDownGallery As EventHandler

@@ -1,0 +1,61 @@
+Partial Public Class Visualize
+
+    ' Fields of the closure classes in Visualize.21.vb that its file reads but does not declare.
+    Partial Friend NotInheritable Class cpg
+        ' afde: the candidate captured for the request; afdf: the one holding the baseline snapshot.
+        Friend afde As VisualizeDesignerCandidate
+        Friend afdf As VisualizeDesignerCandidate
+    End Class
+
+    Partial Friend NotInheritable Class cph
+        Friend afdj As VisualizeDesignerCandidate
+        Friend afdm As New TaskCompletionSource(Of VisualizeDesignerCandidate)()
+    End Class
+
+    ' The row shapes the closures in Visualize.21.vb build: a measure's ID, column, summary and value.
+    Friend NotInheritable Class acl(Of TId, TDataMember, TSummaryType, TValue)
+        Public Sub New(id As TId, dataMember As TDataMember, summaryType As TSummaryType, value As TValue)
+            Me.ID = id : Me.DataMember = dataMember : Me.SummaryType = summaryType : Me.Value = value
+        End Sub
+        Public ReadOnly Property ID As TId
+        Public ReadOnly Property DataMember As TDataMember
+        Public ReadOnly Property SummaryType As TSummaryType
+        Public ReadOnly Property Value As TValue
+    End Class
+
+    ' A dimension column and its value.
+    Friend NotInheritable Class acn(Of TDataMember, TValue)
+        Public Sub New(dataMember As TDataMember, value As TValue)
+            Me.DataMember = dataMember : Me.Value = value
+        End Sub
+        Public ReadOnly Property DataMember As TDataMember
+        Public ReadOnly Property Value As TValue
+    End Class
+
+    ' An axis point's argument and its measures.
+    Friend NotInheritable Class aco(Of TArgument, TMeasures)
+        Public Sub New(argument As TArgument, measures As TMeasures)
+            Me.Argument = argument : Me.Measures = measures
+        End Sub
+        Public ReadOnly Property Argument As TArgument
+        Public ReadOnly Property Measures As TMeasures
+    End Class
+
+    ' A measure ID and its value.
+    Friend NotInheritable Class acp(Of TId, TValue)
+        Public Sub New(id As TId, value As TValue)
+            Me.ID = id : Me.Value = value
+        End Sub
+        Public ReadOnly Property ID As TId
+        Public ReadOnly Property Value As TValue
+    End Class
+
+    ' A command and its parent path in the designer's menus.
+    Friend NotInheritable Class acu(Of TCommand, TParentPath)
+        Public Sub New(command As TCommand, parentPath As TParentPath)
+            Me.Command = command : Me.ParentPath = parentPath
+        End Sub
+        Public ReadOnly Property Command As TCommand
+        Public ReadOnly Property ParentPath As TParentPath
+    End Class
+End Class
