@@ -159,6 +159,11 @@ Friend Module Net48Extensions
     End Function
 
     <Runtime.CompilerServices.Extension>
+    Public Function ReadAsStreamAsync(content As Net.Http.HttpContent, cancellationToken As Threading.CancellationToken) As Task(Of IO.Stream)
+        Return content.ReadAsStreamAsync()
+    End Function
+
+    <Runtime.CompilerServices.Extension>
     Public Sub ReadExactly(stream As IO.Stream, buffer As Byte())
         stream.ReadExactly(buffer, 0, buffer.Length)
     End Sub

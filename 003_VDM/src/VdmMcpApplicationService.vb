@@ -212,16 +212,16 @@ Partial Friend NotInheritable Class VdmMcpApplicationService
     ''' services and state unchanged.
     ''' </summary>
     Friend Sub Configure(value As VdmMcpRuntimeConfiguration)
-        If value.ParameterLibraryAccess < VdmMcpLibraryAccess.None OrElse
+        If value.ParameterLibraryAccess < VdmMcpLibraryAccess.Off OrElse
             value.ParameterLibraryAccess > VdmMcpLibraryAccess.Manage Then _
             Throw New ArgumentException("Invalid parameter library access level.")
-        If value.SchedulerAccess < VdmMcpSchedulerAccess.None OrElse
+        If value.SchedulerAccess < VdmMcpSchedulerAccess.Off OrElse
             value.SchedulerAccess > VdmMcpSchedulerAccess.Manage Then _
             Throw New ArgumentException("Invalid scheduler access level.")
-        If value.CalendarAccess < VdmMcpCalendarAccess.None OrElse
+        If value.CalendarAccess < VdmMcpCalendarAccess.Off OrElse
             value.CalendarAccess > VdmMcpCalendarAccess.Manage Then _
             Throw New ArgumentException("Invalid calendar access level.")
-        If value.KnowledgeAccess < VdmMcpKnowledgeAccess.None OrElse
+        If value.KnowledgeAccess < VdmMcpKnowledgeAccess.Off OrElse
             value.KnowledgeAccess > VdmMcpKnowledgeAccess.Manage Then _
             Throw New ArgumentException("Invalid knowledge access level.")
         ' Old services are cleared before being replaced, so nothing from the previous

@@ -104,7 +104,7 @@ Friend NotInheritable Class VdmMcpArtifactHistory
             ' Records are "!!"-separated. A third field is approved as a connection when the
             ' second names ConnectionProfileName or a DataWarehouse…Connection field. Option
             ' Compare Text makes the "=" test case-insensitive.
-            Dim parts = entry.Split("!!", StringSplitOptions.None)
+            Dim parts = entry.Split({"!!"}, StringSplitOptions.None)
             If parts.Length >= 3 AndAlso
                 (parts(1) = "ConnectionProfileName" OrElse
                  (parts(1).StartsWith("DataWarehouse", StringComparison.Ordinal) AndAlso
@@ -126,7 +126,7 @@ Friend NotInheritable Class VdmMcpArtifactHistory
     Private Function Load(path As String) As Checkpoint
         ' Paths from Files or Selected pass through the same resolution under root.
         path = VdmMcpSchedulerFiles.Resolve(root, Net48.GetRelativePath(root, path), ".json")
-        Dim entry = Json.JsonSerializer.Deserialize(Of Checkpoint)(ReadLocked(path, 16384))
+        Dim entry = JsonSerializer.Deserialize(Of Checkpoint)(ReadLocked(path, 16384))
         ' The Id must equal its folder name, so a checkpoint folder copied under another name is
         ' rejected. Kind is matched by Contains, which ignores Option Compare Text, so only
         ' lowercase "view" or "job" passes.
@@ -192,7 +192,7 @@ Friend NotInheritable Class VdmMcpArtifactHistory
         Dim result As New Checkpoint With {.Id = Guid.NewGuid().ToString("N"), .Kind = kind,
             .Name = storedName, .Root = IO.Path.GetFullPath(SourceRoot(kind)), .Revision = revision,
             .CreatedUtc = Date.UtcNow, .Bytes = bytes, .RestoredFrom = restoredFrom}
-        Dim metadataBytes = Json.JsonSerializer.SerializeToUtf8Bytes(result)
+        Dim metadataBytes = JsonSerializer.SerializeToUtf8Bytes(result)
         ' This runs after the duplicate check, so a duplicate is still returned when history is
         ' full.
         If existing.Length >= MaxEntries OrElse storage + metadataBytes.Length + bytes.Length > MaxStorage Then _
@@ -392,7 +392,7 @@ Friend NotInheritable Class VdmMcpArtifactHistory
     ''' inside the result and never fail the native operation.
     ''' </summary>
     Friend Function ObserveResult(result As Object, kind As String, connectionId As String, Optional knownPath As String = Nothing, Optional restoredFrom As String = Nothing, Optional alreadyLocked As Boolean = False, Optional expectedSourceRevision As String = Nothing) As Object
-        Dim node = Json.JsonSerializer.SerializeToNode(result, New JsonSerializerOptions With {.PropertyNamingPolicy = JsonNamingPolicy.SnakeCaseLower}).AsObject()
+        Dim node = JsonSerializer.SerializeToNode(result, New JsonSerializerOptions With {.PropertyNamingPolicy = JsonNamingPolicy.SnakeCaseLower}).AsObject()
         ' The path comes from knownPath first, then a top-level file_path, then saved.file_path.
         ' When none is present, the result is returned unchanged.
         Dim path = If(knownPath, If(node("file_path")?.GetValue(Of String)(), TryCast(node("saved"), Nodes.JsonObject)?("file_path")?.GetValue(Of String)()))
@@ -419,9 +419,9 @@ Friend NotInheritable Class VdmMcpArtifactHistory
                     checkpointResult = createCheckpoint()
                 End Using
             End If
-            node("artifact_history") = Json.JsonSerializer.SerializeToNode(New With {.status = "checkpointed", .checkpoint = checkpointResult})
+            node("artifact_history") = JsonSerializer.SerializeToNode(New With {.status = "checkpointed", .checkpoint = checkpointResult})
         Catch ex As Exception When TypeOf ex Is McpException OrElse TypeOf ex Is IO.IOException OrElse TypeOf ex Is UnauthorizedAccessException OrElse TypeOf ex Is CryptographicException OrElse TypeOf ex Is JsonException
-            node("artifact_history") = Json.JsonSerializer.SerializeToNode(New With {.status = "unavailable", .native_operation_succeeded = True, .action = "Keep this native result receipt; do not retry the save. History may be unconfigured, locked, full, stale or unavailable. Existing originals/checkpoints were not overwritten."})
+            node("artifact_history") = JsonSerializer.SerializeToNode(New With {.status = "unavailable", .native_operation_succeeded = True, .action = "Keep this native result receipt; do not retry the save. History may be unconfigured, locked, full, stale or unavailable. Existing originals/checkpoints were not overwritten."})
         End Try
         Return node
     End Function

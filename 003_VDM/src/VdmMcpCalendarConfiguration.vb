@@ -21,7 +21,7 @@ Friend NotInheritable Class VdmMcpCalendarConfiguration
             If New FileInfo(filePath).Length > 262144 Then Return Nothing
             Dim values As New Dictionary(Of String, String)(StringComparer.Ordinal)
             For Each line In File.ReadAllLines(filePath)
-                Dim parts = line.Split("!!", StringSplitOptions.None)
+                Dim parts = line.Split({"!!"}, StringSplitOptions.None)
                 ' Each line must split on "!!" into exactly three parts. The second part is the
                 ' key and the third is the encrypted value. One repeated key rejects the whole
                 ' profile.

@@ -60,7 +60,7 @@ Friend NotInheritable Class VdmMcpCalendarNative
             With appointment.RecurrenceInfo
                 ' The lowercase frequency maps to its RecurrenceType member, for example daily to
                 ' Daily.
-                .Type = [Enum].Parse(Of RecurrenceType)(recurrence.Frequency, True)
+                .Type = CType([Enum].Parse(GetType(RecurrenceType), recurrence.Frequency, True), RecurrenceType)
                 ' The range stays open-ended unless a count or an until date narrows it below.
                 .Start = [local] : .Periodicity = recurrence.Interval : .Range = RecurrenceRange.NoEndDate
                 If recurrence.OccurrenceCount.HasValue Then
@@ -77,7 +77,7 @@ Friend NotInheritable Class VdmMcpCalendarNative
                 Dim days As WeekDays = 0
                 For Each day In If(recurrence.WeekDays, Array.Empty(Of String))
                     If Not {"Sunday", "Monday", "Tuesday", "Wednesday", "Thursday", "Friday", "Saturday"}.Contains(day) Then Throw New McpException("week_days must use full English weekday names.")
-                    days = days Or [Enum].Parse(Of WeekDays)(day)
+                    days = days Or CType([Enum].Parse(GetType(WeekDays), day), WeekDays)
                 Next
                 If recurrence.Frequency = "weekly" Then
                     If days = 0 Then Throw New McpException("Weekly recurrence requires week_days.")
@@ -91,7 +91,7 @@ Friend NotInheritable Class VdmMcpCalendarNative
                         ' A relative pattern needs week_of_month together with week_days, and no
                         ' day_of_month.
                         If recurrence.DayOfMonth.HasValue OrElse days = 0 OrElse Not {"First", "Second", "Third", "Fourth", "Last"}.Contains(recurrence.WeekOfMonth) Then Throw New McpException("Relative monthly/yearly recurrence needs week_of_month First/Second/Third/Fourth/Last and week_days; omit day_of_month.")
-                        .WeekOfMonth = [Enum].Parse(Of WeekOfMonth)(recurrence.WeekOfMonth) : .WeekDays = days
+                        .WeekOfMonth = CType([Enum].Parse(GetType(WeekOfMonth), recurrence.WeekOfMonth), WeekOfMonth) : .WeekDays = days
                     Else
                         ' An absolute pattern needs day_of_month and must not have week_days.
                         If Not recurrence.DayOfMonth.HasValue OrElse recurrence.DayOfMonth < 1 OrElse recurrence.DayOfMonth > 31 OrElse days <> 0 Then Throw New McpException("Monthly/yearly recurrence requires day_of_month=1–31, or week_of_month with week_days.")

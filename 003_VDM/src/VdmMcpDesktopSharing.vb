@@ -8,7 +8,7 @@ Friend NotInheritable Class VdmMcpDesktopSharing
 
         ' Every enabled profile is shared read-only, whatever level was saved for it. Keys that
         ' differ only in case make ToDictionary throw.
-        Dim enabledProfiles = settings.Profiles.Where(Function(item) item.Value <> VdmMcpAccessLevel.NoAccess).ToDictionary(Function(item) item.Key, Function(item) VdmMcpAccessLevel.ReadOnlyQueries, StringComparer.OrdinalIgnoreCase)
+        Dim enabledProfiles = settings.Profiles.Where(Function(item) item.Value <> VdmMcpAccessLevel.Off).ToDictionary(Function(item) item.Key, Function(item) VdmMcpAccessLevel.ReadOnlyQueries, StringComparer.OrdinalIgnoreCase)
         If enabledProfiles.Count = 0 Then Throw New InvalidOperationException("Enable at least one connection profile before starting MCP.")
 
         ' The token is checked before any schema capture or server setup happens.

@@ -116,7 +116,7 @@ Friend NotInheritable Class VdmMcpEmailProfileService
                 If lineMatch.Length = 0 Then Continue For
                 Dim raw = lineMatch.Value,
                     ending = If(raw.EndsWith(vbCrLf, StringComparison.Ordinal), vbCrLf, If(raw.EndsWith(vbLf, StringComparison.Ordinal), vbLf, If(raw.EndsWith(vbCr, StringComparison.Ordinal), vbCr, ""))),
-                    fields = raw.Substring(0, raw.Length - ending.Length).Split("!!", StringSplitOptions.None)
+                    fields = raw.Substring(0, raw.Length - ending.Length).Split({"!!"}, StringSplitOptions.None)
                 If fields.Length < 3 OrElse fields(0) <> "" Then Throw New ModelContextProtocol.McpException("The native email-profile layout is unsupported. Review it locally in VDM; no file was changed.")
                 Dim key = fields(1)
                 draft.Lines.Add(New ProfileLine With {.Raw = raw, .Key = key, .Ending = ending})

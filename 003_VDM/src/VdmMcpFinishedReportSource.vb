@@ -23,7 +23,7 @@ Friend NotInheritable Class VdmMcpFinishedReportSource
                 ' "!!StartFoo!!" block. An unclosed block swallows the rest of the file.
                 If line = terminator Then terminator = Nothing
             Else
-                Dim header = line.Split("!!", StringSplitOptions.None)
+                Dim header = line.Split({"!!"}, StringSplitOptions.None)
                 If header.Length >= 3 AndAlso header(1).StartsWith("Start", StringComparison.Ordinal) AndAlso header(2) = "" Then
                     ' "!!StartSavedDataSet!!" splits into "", "StartSavedDataSet", "", and gives
                     ' the terminator "!!EndSavedDataSet!!". Blocks are not nested; an inner start
@@ -56,7 +56,7 @@ Friend NotInheritable Class VdmMcpFinishedReportSource
                     snapshotLines.Add(line)
                 End If
             Else
-                Dim header = line.Split("!!", StringSplitOptions.None)
+                Dim header = line.Split({"!!"}, StringSplitOptions.None)
                 If header.Length >= 3 AndAlso header(1).StartsWith("Start", StringComparison.Ordinal) AndAlso header(2) = "" Then
                     terminator = "!!End" & header(1).Substring(5) & "!!" : capture = header(1) = "StartSavedDataSet"
                     If capture Then
@@ -157,7 +157,7 @@ Friend NotInheritable Class VdmMcpFinishedReportStore
                         If Not outerReport Then lines.Add(line)
                         If line = terminator Then terminator = Nothing : outerReport = False
                     Else
-                        Dim header = line.Split("!!", StringSplitOptions.None)
+                        Dim header = line.Split({"!!"}, StringSplitOptions.None)
                         ' Only the StartFinishedReport block is dropped, including its start and
                         ' end lines; every other block, its delimiters included, is copied
                         ' unchanged.

@@ -379,7 +379,7 @@ Partial Friend NotInheritable Class VdmMcpKnowledgeService
             .BridgitJoins = ""
         }
         ' Without Knowledge access or a root, the defaults are returned and Readable is not set.
-        If configuration.KnowledgeAccess = VdmMcpKnowledgeAccess.None OrElse String.IsNullOrWhiteSpace(configuration.KnowledgeRoot) Then
+        If configuration.KnowledgeAccess = VdmMcpKnowledgeAccess.Off OrElse String.IsNullOrWhiteSpace(configuration.KnowledgeRoot) Then
             Return detail
         End If
         Dim sources = LoadCombined(connectionId)

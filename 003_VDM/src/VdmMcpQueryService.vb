@@ -36,7 +36,7 @@ Friend NotInheritable Class VdmMcpViewQuery
 
         VdmMcpQueryViewStore.ValidateSql(sql)
 
-        Dim sqlList As List(Of String) = sql.Split(";;", StringSplitOptions.None).ToList
+        Dim sqlList As List(Of String) = sql.Split({";;"}, StringSplitOptions.None).ToList
 
         ' Drops blank segments left by a trailing ";;" but always keeps at least one segment.
         While sqlList.Count > 1 AndAlso String.IsNullOrWhiteSpace(sqlList.Last)

@@ -48,7 +48,7 @@ Friend NotInheritable Class VdmMcpQueryViewStore
         Dim records As String() = parameters.Select(Function(item, index) item.NativeRecord(index + 1)).ToArray()
         ' Records are split on "!!" after the prefix; a field holding <br/>, NUL, CR or LF would
         ' break the line-based file, and "!!" in text shifts the fields.
-        If records.Any(Function(record) record.Substring(ParameterPrefix.Length).Split("!!", StringSplitOptions.None).
+        If records.Any(Function(record) record.Substring(ParameterPrefix.Length).Split({"!!"}, StringSplitOptions.None).
             Any(Function(field) field.Contains("<br/>", StringComparison.Ordinal) OrElse field.IndexOfAny({ChrW(0), ChrW(13), ChrW(10)}) >= 0)) OrElse
             parameters.Any(Function(item) item.Description.Contains("!!", StringComparison.Ordinal) OrElse (item.DefaultValue & "").Contains("!!", StringComparison.Ordinal)) Then
             Throw New ModelContextProtocol.McpException("Parameter text cannot contain native !! or <br/> delimiters or line breaks when saving.")

@@ -44,7 +44,7 @@ Partial Friend NotInheritable Class VdmMcpSavedCalendarNative
         End If
 
         ' An empty field yields no names, and "a||b" yields two names.
-        Return raw.Split("|"c, StringSplitOptions.RemoveEmptyEntries)
+        Return raw.Split({"|"c}, StringSplitOptions.RemoveEmptyEntries)
     End Function
 
     Friend Shared Sub RequireIdle(family As VdmMcpSavedCalendarEntry())

@@ -31,7 +31,7 @@ Friend NotInheritable Class VdmMcpSavedReportLayout
                     items.Add(line)
                 End If
             Else
-                Dim parts = line.Split("!!", StringSplitOptions.None)
+                Dim parts = line.Split({"!!"}, StringSplitOptions.None)
                 ' A marker line is exactly "!!Start...!!", so the split gives an empty first part,
                 ' the marker, and an empty third part.
                 If parts.Length >= 3 AndAlso parts(1).StartsWith("Start", StringComparison.Ordinal) AndAlso
@@ -103,8 +103,8 @@ Friend NotInheritable Class VdmMcpSavedReportLayout
         ' the comma, then at the last dot, leaving "XRSubreport".
         If document.Sections.Contains("StartSubReport") OrElse
            report.Descendants().Attributes("ControlType").Any(
-               Function(attribute) attribute.Value.Split(","c, StringSplitOptions.None)(0) _
-                   .Split("."c, StringSplitOptions.None).Last() = "XRSubreport") Then _
+               Function(attribute) attribute.Value.Split({","c}, StringSplitOptions.None)(0) _
+                   .Split({"."c}, StringSplitOptions.None).Last() = "XRSubreport") Then _
             Throw New McpException("Saved subreports need native subreport binding support before detached inspection; their layouts were not dropped or changed.")
         For Each attribute In report.Root.DescendantsAndSelf().Attributes()
             If {"Type", "ControlType"}.Contains(attribute.Name.LocalName) Then
@@ -113,7 +113,7 @@ Friend NotInheritable Class VdmMcpSavedReportLayout
                    attribute.Value.Contains("ObjectDataSource", StringComparison.Ordinal) Then _
                     Throw New McpException("External serialized data sources cannot be loaded during inspection. Use the view's approved query results or native saved dataset.")
                 If attribute.Name.LocalName = "ControlType" Then
-                    Dim name = attribute.Value.Split(","c, StringSplitOptions.None)(0)
+                    Dim name = attribute.Value.Split({","c}, StringSplitOptions.None)(0)
                     ' Unqualified names are taken as XtraReports UI controls. Lookup searches only
                     ' the XtraReports assembly, so types from any other assembly resolve to
                     ' Nothing and are rejected.
@@ -161,7 +161,7 @@ Friend NotInheritable Class VdmMcpSavedReportLayout
         Dim parameters As New List(Of VdmMcpViewParameter)
         For Each line In lines.Where(Function(item) item.StartsWith("!!Parameter!!",
                                                                    StringComparison.Ordinal))
-            Dim fields = line.Substring("!!Parameter!!".Length).Split("!!", StringSplitOptions.None),
+            Dim fields = line.Substring("!!Parameter!!".Length).Split({"!!"}, StringSplitOptions.None),
                 parameter = VdmMcpSchedulerSource.Definition(fields, False)
             ' A non-empty fourth field overrides the default taken from the definition.
             If fields(3) <> "" Then parameter.DefaultValue = fields(3)

@@ -102,7 +102,7 @@ Friend NotInheritable Class VdmMcpSchedulerCatalog
                 Add("execution", output & ".XLSX.Options." & xlsxProperties(index), output & "_XLSX", index + 1, options, xlsxProperties(index), output, "XLSX")
             Next
 
-            For Each format In SupportedFormats(output).Where(Function(item) item <> "XLSX")
+            For Each format As String In SupportedFormats(output).Where(Function(item) item <> "XLSX")
                 Dim outputFormat = export.GetType.GetProperty(format).GetValue(export), xlsx = outputFormat.GetType.GetProperty("Options").GetValue(outputFormat)
                 Add("execution", output & "." & format & ".Enabled", output & "_" & format, 0, outputFormat, "Enabled", output, format)
                 Dim properties = FormatProperties(format).Split(","c)
@@ -115,7 +115,7 @@ Friend NotInheritable Class VdmMcpSchedulerCatalog
                 Next
             Next
 
-            For Each format In SupportedFormats(output)
+            For Each format As String In SupportedFormats(output)
                 Dim exportFormat = export.GetType.GetProperty(format).GetValue(export), formatOptions = exportFormat.GetType.GetProperty("Options").GetValue(exportFormat)
                 ' Metadata groups have their own record, output_format_Document, with slots
                 ' starting at 0 and no Enabled slot.
@@ -131,7 +131,7 @@ Friend NotInheritable Class VdmMcpSchedulerCatalog
             Next
             ' Formats this output cannot export still get an Enabled field so that older saved
             ' records stay readable. DisableOnly limits it to being switched off.
-            For Each format In Formats.Except(SupportedFormats(output))
+            For Each format As String In Formats.Except(SupportedFormats(output))
                 Dim outputFormat = export.GetType.GetProperty(format).GetValue(export)
                 Add("execution", output & "." & format & ".Enabled", output & "_" & format, 0, outputFormat, "Enabled", output, format)
                 Fields(("execution:" & output & "." & format & ".Enabled")).DisableOnly = True

@@ -169,7 +169,7 @@ Friend NotInheritable Class VdmMcpSchedulerEmailProfiles
                 metadata.TryGetValue("MailRecipient", item.DefaultRecipients)
                 metadata.TryGetValue("EmailTransport", value)
                 Dim transport As EmailTransport
-                item.Transport = If([Enum].TryParse(value, True, transport) AndAlso [Enum].IsDefined(transport), transport.ToString(), "Smtp")
+                item.Transport = If([Enum].TryParse(value, True, transport) AndAlso [Enum].IsDefined(GetType(EmailTransport), transport), transport.ToString(), "Smtp")
                 item.MetadataAvailable = True
             Catch
                 item.FromAddress = Nothing

@@ -233,7 +233,7 @@ Friend NotInheritable Class VdmMcpSchedulerService
                         For Each line In runRecords.Where(Function(value) value.StartsWith("!!Parameter!!", StringComparison.Ordinal))
                             ' Parameter records are "!!"-delimited, and field 20 holds the
                             ' execution's value, empty when none was set.
-                            Dim fields = line.Substring("!!Parameter!!".Length).Split("!!", StringSplitOptions.None)
+                            Dim fields = line.Substring("!!Parameter!!".Length).Split({"!!"}, StringSplitOptions.None)
                             Dim definition = VdmMcpSchedulerSource.Definition(fields, True)
                             VdmMcpSchedulerSource.ValidateParameterValue(fields)
                             If Not expectedParameters.Add(definition.Name) Then Throw New McpException($"Duplicate execution parameter: {definition.Name}")
@@ -253,7 +253,7 @@ Friend NotInheritable Class VdmMcpSchedulerService
                             Dim value = runRecords.FirstOrDefault(Function(line) line.StartsWith("!!Parameter!!" & field(0) & "!!", StringComparison.OrdinalIgnoreCase))
                             If value IsNot Nothing Then
                                 Dim sourceType = VdmMcpSchedulerSource.Definition(field, False).DataType
-                                If VdmMcpSchedulerSource.Definition(value.Substring("!!Parameter!!".Length).Split("!!", StringSplitOptions.None), True).DataType <> sourceType Then add($"{executionPath}.parameters.{field(0)}", "parameter_type_mismatch", "The execution parameter type differs from the current saved view.")
+                                If VdmMcpSchedulerSource.Definition(value.Substring("!!Parameter!!".Length).Split({"!!"}, StringSplitOptions.None), True).DataType <> sourceType Then add($"{executionPath}.parameters.{field(0)}", "parameter_type_mismatch", "The execution parameter type differs from the current saved view.")
                             End If
                         Next
                         If expectedParameters.Count <> source.Parameters.Count Then add($"{executionPath}.parameters", "parameter_mismatch", "Execution parameter definitions must match the saved view exactly.")
@@ -357,8 +357,8 @@ Friend NotInheritable Class VdmMcpSchedulerService
         Dim result As New List(Of String)()
         For Each output In VdmMcpSchedulerCatalog.Outputs
             If VdmMcpSchedulerDocument.Value(records, output & "_Enabled") = "True" Then
-                For Each format In VdmMcpSchedulerCatalog.SupportedFormats(output)
-                    If VdmMcpSchedulerDocument.Value(records, output & "_" & format).Split("||", StringSplitOptions.None)(0) = "True" Then result.Add(format)
+                For Each format As String In VdmMcpSchedulerCatalog.SupportedFormats(output)
+                    If VdmMcpSchedulerDocument.Value(records, output & "_" & format).Split({"||"}, StringSplitOptions.None)(0) = "True" Then result.Add(format)
                 Next
             End If
         Next
@@ -482,7 +482,7 @@ Friend NotInheritable Class VdmMcpSchedulerService
             Dim location = VdmMcpSchedulerDocument.Value(records, output & "_ExportLocation")
             ' CombinedExport is always a file. Other outputs count as files when any format flag
             ' is on, even an unsupported one, so a file name is still required.
-            Dim isFileOutput = output = "CombinedExport" OrElse VdmMcpSchedulerCatalog.Formats.Any(Function(item) VdmMcpSchedulerDocument.Value(records, output & "_" & item).Split("||", StringSplitOptions.None)(0) = "True")
+            Dim isFileOutput = output = "CombinedExport" OrElse VdmMcpSchedulerCatalog.Formats.Any(Function(item) VdmMcpSchedulerDocument.Value(records, output & "_" & item).Split({"||"}, StringSplitOptions.None)(0) = "True")
             If isFileOutput Then
                 If String.IsNullOrWhiteSpace(fileName) OrElse fileName.Length > 120 OrElse fileName.IndexOfAny(IO.Path.GetInvalidFileNameChars()) >= 0 OrElse fileName.EndsWith(".", StringComparison.Ordinal) Then add($"{outputPath}.FileName", "missing_filename", "Choose a valid output base filename; the native exporter appends the extension.")
             End If
@@ -513,7 +513,7 @@ Friend NotInheritable Class VdmMcpSchedulerService
             If output = "CombinedExport" Then
                 formats.Add("XLSX")
                 Dim components = {"Details", "Summary", "Pivot", "Chart"}.Where(Function(item) VdmMcpSchedulerDocument.Value(records, "CombinedExport_" & item) = "True").ToArray()
-                Dim order = VdmMcpSchedulerDocument.Value(records, "CombinedExport_Order").Split("||", StringSplitOptions.RemoveEmptyEntries)
+                Dim order = VdmMcpSchedulerDocument.Value(records, "CombinedExport_Order").Split({"||"}, StringSplitOptions.RemoveEmptyEntries)
                 ' Order must list all four components exactly once, whatever is included.
                 ' Inclusion flags choose the sheets; Order only sequences them.
                 If components.Length = 0 OrElse order.Length <> 4 OrElse order.Distinct(StringComparer.Ordinal).Count() <> order.Length OrElse ({"Details", "Summary", "Pivot", "Chart"}.Except(order, StringComparer.Ordinal).Any()) Then
@@ -523,8 +523,8 @@ Friend NotInheritable Class VdmMcpSchedulerService
                     If Not source.Components.Contains(component) Then add($"{outputPath}.{component}", "missing_view_component", $"The view has no saved {component} configuration for this combined workbook.")
                 Next
             Else
-                For Each format In VdmMcpSchedulerCatalog.Formats
-                    Dim config = VdmMcpSchedulerDocument.Value(records, output & "_" & format).Split("||", StringSplitOptions.None)
+                For Each format As String In VdmMcpSchedulerCatalog.Formats
+                    Dim config = VdmMcpSchedulerDocument.Value(records, output & "_" & format).Split({"||"}, StringSplitOptions.None)
                     If config(0) <> "True" Then Continue For
                     If Not VdmMcpSchedulerCatalog.SupportedFormats(output).Contains(format) Then
                         add($"{outputPath}.{format}", "unsupported_export_format", "VDM's native scheduler has no active exporter for this output/format. Disable it and choose a supported format from get_scheduler_capabilities.")
@@ -534,12 +534,12 @@ Friend NotInheritable Class VdmMcpSchedulerService
                     ' record for images, "txt" for Text, and the format name otherwise. It is
                     ' added before the layout checks, so a legacy layout still takes part in
                     ' collision detection.
-                    formats.Add(If(format = "Image", VdmMcpSchedulerDocument.Value(records, output & "_Image").Split("||", StringSplitOptions.None).ElementAtOrDefault(2), If(format = "Text", "txt", format)))
+                    formats.Add(If(format = "Image", VdmMcpSchedulerDocument.Value(records, output & "_Image").Split({"||"}, StringSplitOptions.None).ElementAtOrDefault(2), If(format = "Text", "txt", format)))
                     Dim formatFields = catalog.Fields.Values.Where(Function(item) item.Output = output AndAlso item.Format = format AndAlso item.Index >= 0).ToArray()
                     ' A field count different from the catalog's marks an older or partial layout.
                     ' The fixed-index checks below would read the wrong positions, so this format
                     ' is skipped.
-                    If formatFields.Any(Function(item) VdmMcpSchedulerDocument.Value(records, item.Record).Split("||", StringSplitOptions.None).Length <> item.FieldCount) Then
+                    If formatFields.Any(Function(item) VdmMcpSchedulerDocument.Value(records, item.Record).Split({"||"}, StringSplitOptions.None).Length <> item.FieldCount) Then
                         add($"{outputPath}.{format}", "legacy_export_layout", "This export uses an older or incomplete native option layout. Resave it in VDM before editing/saving through MCP.")
                         Continue For
                     End If
@@ -567,7 +567,7 @@ Friend NotInheritable Class VdmMcpSchedulerService
                     If output <> "FinishedReport" OrElse (VdmMcpSchedulerDocument.Value(records, "FinishedReport_EnablePrint") <> "True" AndAlso VdmMcpSchedulerDocument.Value(records, "EmbedFR") <> "True") Then add(outputPath, "missing_export_format", "Enable a supported file format, or use native Finished Report printing/embedding setup.")
                 End If
             End If
-            For Each format In formats
+            For Each format As String In formats
                 ' Trailing separators are trimmed and the set ignores case, so "D:\Out\" and
                 ' "D:\Out" with name Sales and format PDF both give "D:\Out\Sales.PDF".
                 Dim destination = $"{location.TrimEnd("\"c, "/"c)}\{fileName}.{format}"

@@ -28,7 +28,7 @@ Friend NotInheritable Class VdmMcpSettings
     ''' </summary>
     Public Property ShareKnowledge As Boolean
         Get
-            Return If(KnowledgeAccess, CType(If(legacyShareKnowledge, 1, 0), VdmMcpKnowledgeAccess)) <> VdmMcpKnowledgeAccess.Denied
+            Return If(KnowledgeAccess, CType(If(legacyShareKnowledge, 1, 0), VdmMcpKnowledgeAccess)) <> VdmMcpKnowledgeAccess.Off
         End Get
         Set
             legacyShareKnowledge = Value
@@ -77,29 +77,29 @@ Friend NotInheritable Class VdmMcpSettings
         ' Iterates a snapshot of the keys, so the loop does not enumerate the dictionary it writes
         ' to.
         For Each profileName As String In Profiles.Keys.ToArray()
-            Profiles(profileName) = If(Profiles(profileName) = VdmMcpAccessLevel.Denied, VdmMcpAccessLevel.Denied, VdmMcpAccessLevel.ReadWrite)
+            Profiles(profileName) = If(Profiles(profileName) = VdmMcpAccessLevel.Off, VdmMcpAccessLevel.Off, VdmMcpAccessLevel.ReadWriteSql)
         Next
         ' With no profiles, or all profiles Denied, every feature is switched off.
-        Dim enabled As Boolean = Profiles.Values.Any(Function(level) level <> VdmMcpAccessLevel.Denied)
-        LibraryAccess = If(enabled, VdmMcpLibraryAccess.ReadWrite, VdmMcpLibraryAccess.Denied)
-        SchedulerAccess = If(enabled, VdmMcpSchedulerAccess.ReadWrite, VdmMcpSchedulerAccess.Denied)
-        CalendarAccess = If(enabled, VdmMcpCalendarAccess.ReadWrite, VdmMcpCalendarAccess.Denied)
-        KnowledgeAccess = If(enabled, VdmMcpKnowledgeAccess.ReadWrite, VdmMcpKnowledgeAccess.Denied)
+        Dim enabled As Boolean = Profiles.Values.Any(Function(level) level <> VdmMcpAccessLevel.Off)
+        LibraryAccess = If(enabled, VdmMcpLibraryAccess.Manage, VdmMcpLibraryAccess.Off)
+        SchedulerAccess = If(enabled, VdmMcpSchedulerAccess.Manage, VdmMcpSchedulerAccess.Off)
+        CalendarAccess = If(enabled, VdmMcpCalendarAccess.Manage, VdmMcpCalendarAccess.Off)
+        KnowledgeAccess = If(enabled, VdmMcpKnowledgeAccess.Manage, VdmMcpKnowledgeAccess.Off)
     End Sub
 
     Friend Sub Validate()
         ' Files without KnowledgeAccess fall back to the legacy flag, where true means ReadOnly.
         ' This must run before the range check reads .Value.
-        If Not KnowledgeAccess.HasValue Then KnowledgeAccess = If(legacyShareKnowledge, VdmMcpKnowledgeAccess.ReadOnly, VdmMcpKnowledgeAccess.Denied)
-        If KnowledgeAccess.Value < VdmMcpKnowledgeAccess.Denied OrElse KnowledgeAccess.Value > VdmMcpKnowledgeAccess.ReadWrite Then
+        If Not KnowledgeAccess.HasValue Then KnowledgeAccess = If(legacyShareKnowledge, VdmMcpKnowledgeAccess.Browse, VdmMcpKnowledgeAccess.Off)
+        If KnowledgeAccess.Value < VdmMcpKnowledgeAccess.Off OrElse KnowledgeAccess.Value > VdmMcpKnowledgeAccess.Manage Then
             Throw New InvalidDataException("Invalid knowledge access.")
         End If
         If Version <> 1 OrElse Port < 1024 OrElse Port > 65535 Then
             Throw New InvalidDataException("Unsupported MCP settings version or port.")
         End If
-        If LibraryAccess < VdmMcpLibraryAccess.Denied OrElse LibraryAccess > VdmMcpLibraryAccess.ReadWrite OrElse
-            SchedulerAccess < VdmMcpSchedulerAccess.Denied OrElse SchedulerAccess > VdmMcpSchedulerAccess.ReadWrite OrElse
-            CalendarAccess < VdmMcpCalendarAccess.Denied OrElse CalendarAccess > VdmMcpCalendarAccess.ReadWrite Then
+        If LibraryAccess < VdmMcpLibraryAccess.Off OrElse LibraryAccess > VdmMcpLibraryAccess.Manage OrElse
+            SchedulerAccess < VdmMcpSchedulerAccess.Off OrElse SchedulerAccess > VdmMcpSchedulerAccess.Manage OrElse
+            CalendarAccess < VdmMcpCalendarAccess.Off OrElse CalendarAccess > VdmMcpCalendarAccess.Manage Then
             Throw New InvalidDataException("Invalid MCP tool access.")
         End If
         If Profiles Is Nothing OrElse Profiles.Count > 10000 Then
@@ -109,7 +109,7 @@ Friend NotInheritable Class VdmMcpSettings
         ' this constructor throw ArgumentException.
         Profiles = New Dictionary(Of String, VdmMcpAccessLevel)(Profiles, StringComparer.OrdinalIgnoreCase)
         For Each item As KeyValuePair(Of String, VdmMcpAccessLevel) In Profiles
-            If String.IsNullOrWhiteSpace(item.Key) OrElse item.Value < VdmMcpAccessLevel.Denied OrElse item.Value > VdmMcpAccessLevel.Write Then
+            If String.IsNullOrWhiteSpace(item.Key) OrElse item.Value < VdmMcpAccessLevel.Off OrElse item.Value > VdmMcpAccessLevel.ReadWriteSql Then
                 Throw New InvalidDataException("Invalid MCP profile access.")
             End If
         Next

@@ -234,7 +234,7 @@ Friend NotInheritable Class VdmMcpVisualizeNative
                 Continue For
             End If
 
-            Dim parts = line.Split("!!", StringSplitOptions.None)
+            Dim parts = line.Split({"!!"}, StringSplitOptions.None)
 
             ' The marker "!!StartVisualizeData!!" splits into "", "StartVisualizeData", "", which
             ' gives the end marker "!!EndVisualizeData!!". That end marker must match the whole
@@ -284,7 +284,7 @@ Friend NotInheritable Class VdmMcpVisualizeNative
                         Continue For
                     End If
 
-                    Dim parts = line.Split("!!", StringSplitOptions.None)
+                    Dim parts = line.Split({"!!"}, StringSplitOptions.None)
                     If parts.Length >= 3 AndAlso parts(1).StartsWith("Start", StringComparison.Ordinal) AndAlso parts(2) = "" Then
                         endDelimiter = $"!!End{parts(1).Substring(5)}!!"
                         collectingPayload = parts(1) = "StartVisualizeData"
