@@ -16,5 +16,8 @@ Public Interface IVisualizeCapabilityCatalog
     ''' Returns a selection holding every capability, as opposed to normalizing a chosen one.
     ''' </summary>
     Function CreateCompleteSelection() As VisualizeDesignerCapabilitySelection
+    Function BuildManifestJson() As String
+    Function BuildMutationSchemaJson() As String
+    Function BuildCoverageReport() As String
 
 End Interface

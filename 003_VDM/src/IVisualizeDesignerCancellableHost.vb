@@ -12,4 +12,9 @@ Friend Interface IVisualizeDesignerCancellableHost
         cancellationToken As Threading.CancellationToken,
         ownsHost As Func(Of Boolean)) As Threading.Tasks.Task(Of VisualizeDesignerApplyResult)
 
+    ''' <summary>
+    ''' Tells the voice workflow the result text of a designer request.
+    ''' </summary>
+    Function NotifyVisualizeDesignerVoiceTextAsync(resultText As String, success As Boolean, statusKind As String) As Threading.Tasks.Task
+
 End Interface

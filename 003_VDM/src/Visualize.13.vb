@@ -105,7 +105,7 @@ Partial Public Class Visualize
         Dim tabNames = ResolveVisualizeDesignerTabPageNames(operation)
         ' All items are resolved before the container is added, so a missing item throws without
         ' leaving an empty container in the dashboard.
-        Dim items = fields.Select(Function(field) GetRequiredVisualizeDesignerDashboardItem(dashboard, field)).ToList()
+        Dim items = fields.Select(Function(field) FindVisualizeDesignerDashboardItem(dashboard, field)).ToList()
         If items.Any(Function(item) item Is Nothing) Then
             Throw New InvalidOperationException("One or more tab items are no longer available.")
         End If

@@ -77,7 +77,7 @@ Partial Public Class Visualize
             ' A Nothing binding list is treated as empty. Bindings with no matching object data
             ' source are ignored.
             For Each binding As VisualizeDesignerDataSourceBinding In If(bindings, Enumerable.Empty(Of VisualizeDesignerDataSourceBinding)())
-                Dim dataSource As DashboardObjectDataSource = dashboard.DataSources.Cast(Of IDashboardDataSource)().OfType(Of DashboardObjectDataSource)().FirstOrDefault(Function(source) source.ComponentName = binding.ComponentName)
+                Dim dataSource As DashboardObjectDataSource = dashboard.DataSources.Cast(Of IDashboardDataSource)().OfType(Of DashboardObjectDataSource)().FirstOrDefault(Function(source) source.Name = binding.Name)
                 If dataSource IsNot Nothing Then
                     dataSource.DataSource = binding.Value
                 End If

@@ -166,7 +166,7 @@ Partial Public Class Visualize
             Return False
         End If
 
-        Dim paths As Dictionary(Of BarItem, String) = BuildNativeVisualizeDesignerCommandPaths()
+        Dim paths As Dictionary(Of BarItem, HashSet(Of String)) = BuildNativeVisualizeDesignerCommandPaths()
         ' Matches Name exactly and with case, never the caption.
         command = EnumerateNativeVisualizeDesignerCommands(paths).FirstOrDefault(Function(candidate) String.Equals(candidate.Name, requestedCommand, StringComparison.Ordinal))
         Return command IsNot Nothing
@@ -307,7 +307,7 @@ Partial Public Class Visualize
             Dim completion As New TaskCompletionSource(Of Boolean)(TaskCreationOptions.RunContinuationsAsynchronously)
             BeginInvoke(Async Sub()
                             Try
-                                Await NotifyVisualizeDesignerVoiceResultAsync(contract, result)
+                                Await NotifyVisualizeDesignerApplyResultAsync(contract, result)
                                 completion.TrySetResult(True)
                             Catch ex As OperationCanceledException
                                 completion.TrySetCanceled(ex.CancellationToken)
@@ -318,7 +318,7 @@ Partial Public Class Visualize
             Return completion.Task
         End If
 
-        Return NotifyVisualizeDesignerVoiceResultAsync(contract, result)
+        Return NotifyVisualizeDesignerApplyResultAsync(contract, result)
     End Function
 
     Private Async Function ApplyVisualizeDesignerContractOnUiAsync(contract As VisualizeDesignerAssistantContract,

@@ -158,7 +158,7 @@ Partial Public Class Visualize
         Else
             ' Sources and fields are sorted case-insensitively by ordinal comparison so the
             ' context text stays stable between turns for the same schema.
-            For Each schema In schemas.Values.OrderBy(Function(item) item.Name, StringComparer.OrdinalIgnoreCase)
+            For Each schema As VisualizeDesignerDataSourceSchema In schemas.Values.OrderBy(Function(item) item.Name, StringComparer.OrdinalIgnoreCase)
                 sb.AppendLine()
                 sb.AppendLine($"### `{schema.Name}`")
                 ' A negative RowCount means the count is unknown, so the line is omitted rather

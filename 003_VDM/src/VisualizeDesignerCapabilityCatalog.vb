@@ -61,7 +61,7 @@ Public NotInheritable Class VisualizeDesignerCapabilityCatalog
         End Get
     End Property
 
-    Public ReadOnly Property Manifest As VisualizeDesignerCapabilityManifest
+    Public ReadOnly Property Manifest As VisualizeDesignerCapabilityManifest Implements IVisualizeCapabilityCatalog.Manifest
         Get
             Return _manifest
         End Get
