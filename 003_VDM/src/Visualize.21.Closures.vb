@@ -3,13 +3,14 @@ Partial Public Class Visualize
     ' Fields of the closure classes in Visualize.21.vb that its file reads but does not declare.
     Partial Friend NotInheritable Class cpg
         ' afde: the candidate captured for the request; afdf: the one holding the baseline snapshot.
-        Friend afde As VisualizeDesignerCandidate
-        Friend afdf As VisualizeDesignerCandidate
+        ' Held as Object: VisualizeDesignerCandidate is private to Visualize and these classes are Friend.
+        Friend afde As Object
+        Friend afdf As Object
     End Class
 
     Partial Friend NotInheritable Class cph
-        Friend afdj As VisualizeDesignerCandidate
-        Friend afdm As New TaskCompletionSource(Of VisualizeDesignerCandidate)()
+        Friend afdj As Object
+        Friend afdm As New TaskCompletionSource(Of Object)()
     End Class
 
     ' The row shapes the closures in Visualize.21.vb build: a measure's ID, column, summary and value.
