@@ -26,12 +26,12 @@ Public Class Beltalor_LogInfo
             ' Option Compare Text makes this match case-insensitive; an empty SQLDatabase omits
             ' the connection part.
             If ConnectionName = "Beltalor" Then
-                If SettingCollection.SQLDatabase <> "" Then
-                    connectionInfo = Con1.OpenProfileCon(SettingCollection.SQLDatabase)
+                If GlobalVars.VDMSettings.SQLDatabase <> "" Then
+                    connectionInfo = GlobalVars.AppConnections.OpenProfileCon(GlobalVars.VDMSettings.SQLDatabase)
                     S += String.Format(" Connection info {0} ", connectionInfo.Type)
                 End If
             Else
-                connectionInfo = Con1.OpenProfileCon(ConnectionName)
+                connectionInfo = GlobalVars.AppConnections.OpenProfileCon(ConnectionName)
                 S += String.Format(" Connection info {0} ", connectionInfo.Type)
             End If
         End If

@@ -8,7 +8,7 @@ Public Class SelectASJobs
 
     Private Sub SelectASJobs_Load(sender As System.Object, e As System.EventArgs) Handles MyBase.Load
 
-        For Each filename As String In System.IO.Directory.GetFiles(AppPaths.AutoSchedulerDirectory, "*.xml")
+        For Each filename As String In System.IO.Directory.GetFiles(GlobalVars.VDMSettings.AutoSchedulerDirectory, "*.xml")
             Me.LstASJobs.Items.Add(filename)
         Next
 

@@ -55,7 +55,7 @@ Public Class LineType
     <System.Xml.Serialization.XmlElementAttribute("ActionInfo", GetType(ActionInfoType))>
     <System.Xml.Serialization.XmlElementAttribute("DataElementName", GetType(String))>
     <System.Xml.Serialization.XmlElementAttribute("DocumentMapLabel", GetType(StringLocIDType))>
-    <System.Xml.Serialization.XmlElementAttribute("DataElementOutput", GetType(LineTypeDataElementOutput))>
+    <System.Xml.Serialization.XmlElementAttribute("DataElementOutput", GetType(VDM.RDL2010.LineTypeDataElementOutput))>
     Public Property Items() As Object()
         Get
             Return Me.itemsField
@@ -139,7 +139,7 @@ Public Class RectangleType
     ''' take Items at that index. An element absent from the file has no entry at all. Elements not
     ''' listed here are read into Items as XmlElement objects and written back unchanged.
     ''' </summary>
-    <System.Xml.Serialization.XmlElementAttribute("ReportItems", GetType(ReportItemsType))>
+    <System.Xml.Serialization.XmlElementAttribute("ReportItems", GetType(VDM.RDL2010.ReportItemsType))>
     <System.Xml.Serialization.XmlElementAttribute("DataElementName", GetType(String))>
     <System.Xml.Serialization.XmlElementAttribute("DocumentMapLabel", GetType(StringLocIDType))>
     <System.Xml.Serialization.XmlElementAttribute("DataElementOutput", GetType(RectangleTypeDataElementOutput))>

@@ -995,11 +995,11 @@ Namespace VDM.RDL2010
          System.Xml.Serialization.XmlElement("Rectangle", GetType(RectangleType)),
          System.Xml.Serialization.XmlElement("Subreport", GetType(SubreportType)),
          System.Xml.Serialization.XmlElement("CustomReportItem", GetType(CustomReportItemType)),
-         System.Xml.Serialization.XmlElement("Chart", GetType(ChartType)),
+         System.Xml.Serialization.XmlElement("Chart", GetType(Global.RDL2010.ChartType)),
          System.Xml.Serialization.XmlAnyElement(),
          System.Xml.Serialization.XmlElement("Line", GetType(LineType)),
          System.Xml.Serialization.XmlElement("Image", GetType(ImageType)),
-         System.Xml.Serialization.XmlElement("GaugePanel", GetType(GaugePanelType))>
+         System.Xml.Serialization.XmlElement("GaugePanel", GetType(PELLANIA.RDL2010.GaugePanelType))>
         Public Property Items() As Object()
             Get
                 Return Me.itemsField
