@@ -172,7 +172,7 @@ Public Class RectangleType
      XmlElementAttribute("PageBreak", GetType(PageBreakType)),
      XmlElementAttribute("PageName", GetType(String)),
      XmlElementAttribute("RepeatWith", GetType(String)),
-     XmlElementAttribute("ReportItems", GetType(ReportItemsType)),
+     XmlElementAttribute("ReportItems", GetType(VDM.RDL2010.ReportItemsType)),
      XmlElementAttribute("Style", GetType(StyleType)),
      XmlElementAttribute("ToolTip", GetType(StringLocIDType)),
      XmlElementAttribute("Top", GetType(String), DataType:="normalizedString"),

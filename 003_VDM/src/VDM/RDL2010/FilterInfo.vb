@@ -997,7 +997,7 @@ Namespace VDM.RDL2010
          System.Xml.Serialization.XmlElement("CustomReportItem", GetType(CustomReportItemType)),
          System.Xml.Serialization.XmlElement("Chart", GetType(Global.RDL2010.ChartType)),
          System.Xml.Serialization.XmlAnyElement(),
-         System.Xml.Serialization.XmlElement("Line", GetType(LineType)),
+         System.Xml.Serialization.XmlElement("Line", GetType(PELLANIA.RDL2010.LineType)),
          System.Xml.Serialization.XmlElement("Image", GetType(ImageType)),
          System.Xml.Serialization.XmlElement("GaugePanel", GetType(PELLANIA.RDL2010.GaugePanelType))>
         Public Property Items() As Object()
