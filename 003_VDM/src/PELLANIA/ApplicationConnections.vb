@@ -57,7 +57,7 @@ Partial Public Class ApplicationConnections
                                 Return True
                             End If
                         Case "DataService"
-                            Dim Response As WebServiceResponse
+                            Dim Response As ObreZoWebServiceResponse
                             Response = CType(connectionSchema.DConnection.Connection, ObreZoService.ObreZoWebService).TestCredentials(connectionSchema.DConnection.UserName, connectionSchema.DConnection.Password, connectionSchema.DConnection.DSN)
                             ' Any status other than zero is treated as a failed credential check.
                             If CType(Response.Status, Integer) <> 0 Then Return True
