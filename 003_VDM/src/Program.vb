@@ -10,7 +10,7 @@ Module Program
     <STAThread>
     Sub Main()
 
-        Settings.Default.AllowCodeDomLayoutDeserialization = True
+        DevExpress.XtraReports.Configuration.Settings.Default.AllowCodeDomLayoutDeserialization = True
 
         DeserializationSettings.RegisterTrustedClass(GetType(DataSet))
         DeserializationSettings.RegisterTrustedClass(GetType(DataTable))

@@ -1,0 +1,20 @@
+Partial Module GlobalVars
+
+    ''' <summary>The PELLANIA-named files read the settings under this name; they are the same settings as VDMSettings.</summary>
+    Friend ReadOnly Property PELLANIASettings As Settings
+        Get
+            Return VDMSettings
+        End Get
+    End Property
+
+    ''' <summary>Log lines carry the id of the process that wrote them.</summary>
+    Public Sub SetProcessID()
+        ProcessID = Process.GetCurrentProcess().Id
+    End Sub
+
+    ''' <summary>Start-up after the options are read: the licence is read and checked, and its state decides what the main window offers.</summary>
+    Public Sub LaunchInitialize()
+        ReadLicenseFile()
+    End Sub
+
+End Module
