@@ -7,6 +7,9 @@ Partial Module GlobalVars
         End Get
     End Property
 
+    ''' <summary>The licence web service's client that the registration form calls.</summary>
+    Friend NextApp As New Global.VDM.VDMLicensingService.VDMLicensingService()
+
     ''' <summary>Log lines carry the id of the process that wrote them.</summary>
     Public Sub SetProcessID()
         ProcessID = Process.GetCurrentProcess().Id

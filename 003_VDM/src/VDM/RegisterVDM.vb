@@ -170,7 +170,7 @@ Public Class RegisterVDM
                 End If
             Catch ex As Exception
 
-                LogEntry(AppFolder, kvm.View.ViewName, "Post a Remark for Developer Mode if not working in 60 days unlicense: " & ex.Message, False, "", "Register Zaldatro VDM", 3298, DataConnection.ReturnConnection(DataConnection.SelectedConnection))
+                WriteLog(ProcessID, RunInfo.View.ViewName, "Post a Remark for Developer Mode if not working in 60 days unlicense: " & ex.Message, False, "", "Register Zaldatro VDM", 3298, AppConnections.ReturnConnection(AppConnections.SelectedConnection))
                 Dim p As DialogResult = XtraMessageBox.Show(ex.Message, "Register Zaldatro VDM")
 
             End Try
@@ -271,7 +271,7 @@ Public Class RegisterVDM
                                 ' The order is settings contents first, then loading the license
                                 ' file just written, then enabling the main window, and only then
                                 ' closing this form.
-                                LoadLicense()
+                                LaunchInitialize()
                                 VDMMain.EnableContents()
                                 ' This close runs RegisterVDM_FormClosed, which ends the
                                 ' application if BypassCloseErr is already True.
@@ -280,7 +280,7 @@ Public Class RegisterVDM
                                 ' The service had already accepted the registration when this
                                 ' runs, so a failure while writing or loading the license is
                                 ' reported as a configuration error, not a rejection.
-                                LogEntry(AppFolder, kvm.View.ViewName, "Error when Cheking New Installation: " & ex.Message, False, "", "Register Zaldatro VDM", 3299, DataConnection.ReturnConnection(DataConnection.SelectedConnection))
+                                WriteLog(ProcessID, RunInfo.View.ViewName, "Error when Cheking New Installation: " & ex.Message, False, "", "Register Zaldatro VDM", 3299, AppConnections.ReturnConnection(AppConnections.SelectedConnection))
                                 Dim p As DialogResult = XtraMessageBox.Show("Your VDM Developer Version has been upgraded successfully. " & ProductName & " will work in developer mode Validate with the RegisterVDM file or call zaldatro control center as soon as possible for technical support.  Error on the Configuration data.", "Register Zaldatro VDM")
 
                             End Try
@@ -322,11 +322,11 @@ Public Class RegisterVDM
 
                                 VDMSettings.ImpliedandOption = True
                                 VDMSettings.EnableContents()
-                                LoadLicense()
+                                LaunchInitialize()
                                 VDMMain.EnableContents()
                                 Me.Close()
                             Catch ex As Exception
-                                LogEntry(AppFolder, kvm.View.ViewName, "Error when Cheking New Installation: " & ex.Message, False, "", "Register Zaldatro VDM", 3300, DataConnection.ReturnConnection(DataConnection.SelectedConnection))
+                                WriteLog(ProcessID, RunInfo.View.ViewName, "Error when Cheking New Installation: " & ex.Message, False, "", "Register Zaldatro VDM", 3300, AppConnections.ReturnConnection(AppConnections.SelectedConnection))
                                 Dim p As DialogResult = XtraMessageBox.Show("Your VDM Developer Version has been upgraded successfully. " & ProductName & " will work in developer mode Validate with the RegisterVDM file or call zaldatro control center as soon as possible for technical support.  Error on the Configuration data.", "Register Zaldatro VDM")
 
                             End Try
@@ -335,38 +335,38 @@ Public Class RegisterVDM
 
                     Case "Old"
 
-                        LogEntry(AppFolder, kvm.View.ViewName, retgister, False, "", "RegisterVDM", 3301, DataConnection.ReturnConnection(DataConnection.SelectedConnection))
+                        WriteLog(ProcessID, RunInfo.View.ViewName, retgister, False, "", "RegisterVDM", 3301, AppConnections.ReturnConnection(AppConnections.SelectedConnection))
                         Dim p As DialogResult = XtraMessageBox.Show(retgister, "Register Zaldatro VDM")
 
                     Case "CID"
 
 
-                        LogEntry(AppFolder, kvm.View.ViewName, retgister, False, "", "RegisterVDM", 3302, DataConnection.ReturnConnection(DataConnection.SelectedConnection))
+                        WriteLog(ProcessID, RunInfo.View.ViewName, retgister, False, "", "RegisterVDM", 3302, AppConnections.ReturnConnection(AppConnections.SelectedConnection))
                         Dim p As DialogResult = XtraMessageBox.Show(retgister, "Register Zaldatro VDM")
 
                     Case "Bad"
 
 
-                        LogEntry(AppFolder, kvm.View.ViewName, "The License Key provided does not match this Appliance ID.", False, "", "RegisterVDM", 3303, DataConnection.ReturnConnection(DataConnection.SelectedConnection))
+                        WriteLog(ProcessID, RunInfo.View.ViewName, "The License Key provided does not match this Appliance ID.", False, "", "RegisterVDM", 3303, AppConnections.ReturnConnection(AppConnections.SelectedConnection))
                         Dim p As DialogResult = XtraMessageBox.Show("The License Key provided does not match this Appliance ID.", "Register Zaldatro VDM")
 
 
                     Case "Expired"
 
 
-                        LogEntry(AppFolder, kvm.View.ViewName, "The License for this Appliance ID has expired.", False, "", "RegisterVDM", 3304, DataConnection.ReturnConnection(DataConnection.SelectedConnection))
+                        WriteLog(ProcessID, RunInfo.View.ViewName, "The License for this Appliance ID has expired.", False, "", "RegisterVDM", 3304, AppConnections.ReturnConnection(AppConnections.SelectedConnection))
                         Dim p As DialogResult = XtraMessageBox.Show("The License for this Appliance ID has expired.", "Register Zaldatro VDM")
 
                     Case "Not Found"
 
-                        LogEntry(AppFolder, kvm.View.ViewName, "The Appliance ID " & txtCompanyID.Text & " could not be found.", False, "", "RegisterVDM", 3305, DataConnection.ReturnConnection(DataConnection.SelectedConnection))
+                        WriteLog(ProcessID, RunInfo.View.ViewName, "The Appliance ID " & txtCompanyID.Text & " could not be found.", False, "", "RegisterVDM", 3305, AppConnections.ReturnConnection(AppConnections.SelectedConnection))
                         Dim p As DialogResult = XtraMessageBox.Show("The Appliance ID " & txtCompanyID.Text & " could not be found.", "Not Found")
 
                     Case Else
 
                         ' Replies not matched above are logged and shown as they are, except that
                         ' "Developers Mode" becomes "Express Mode".
-                        LogEntry(AppFolder, kvm.View.ViewName, retgister.Replace("Developers Mode", "Express Mode"), False, "", "RegisterVDM", 3306, DataConnection.ReturnConnection(DataConnection.SelectedConnection))
+                        WriteLog(ProcessID, RunInfo.View.ViewName, retgister.Replace("Developers Mode", "Express Mode"), False, "", "RegisterVDM", 3306, AppConnections.ReturnConnection(AppConnections.SelectedConnection))
 
                         XtraMessageBox.Show(retgister.ToString().Replace("Developers Mode", "Express Mode"), "Register Zaldatro VDM")
                 End Select
@@ -483,11 +483,11 @@ Public Class RegisterVDM
 
 
                                 VDMSettings.EnableContents()
-                                LoadLicense()
+                                LaunchInitialize()
                                 VDMMain.EnableContents()
                                 Me.Close()
                             Catch ex As Exception
-                                LogEntry(AppFolder, kvm.View.ViewName, "Error when Cheking Ready to Upgrade to Full: " & ex.Message, False, "", "Register Zaldatro VDM", 3307, DataConnection.ReturnConnection(DataConnection.SelectedConnection))
+                                WriteLog(ProcessID, RunInfo.View.ViewName, "Error when Cheking Ready to Upgrade to Full: " & ex.Message, False, "", "Register Zaldatro VDM", 3307, AppConnections.ReturnConnection(AppConnections.SelectedConnection))
                                 Dim p As DialogResult = XtraMessageBox.Show("Your VDM Developer Version has been upgraded successfully. " & ProductName & " will work in developer mode Validate with the RegisterVDM file or call zaldatro control center as soon as possible for technical support.  Error on the Configuration data.", "Register Zaldatro VDM")
 
                             End Try
@@ -509,7 +509,7 @@ Public Class RegisterVDM
 
 
         Catch ex As Exception
-            LogEntry(AppFolder, kvm.View.ViewName, "Error on Adding User Info: " & ex.Message, False, "", "Register Zaldatro VDM", 3308, DataConnection.ReturnConnection(DataConnection.SelectedConnection))
+            WriteLog(ProcessID, RunInfo.View.ViewName, "Error on Adding User Info: " & ex.Message, False, "", "Register Zaldatro VDM", 3308, AppConnections.ReturnConnection(AppConnections.SelectedConnection))
             XtraMessageBox.Show("Error on Adding User Info: " & ex.Message & ".", "Register Zaldatro VDM")
         End Try
 
