@@ -807,11 +807,11 @@ Partial Module GlobalVars
         Private Function AlignList() As IList
             ' The key is read before the cache check but is only sent when the cache is empty. A
             ' blank or rejected key gives an empty list.
-            Dim ApiKey As String = PELLANIASettings.Bridgit_APIKey
+            Dim ApiKey As String = VDMSettings.Bridgit_APIKey
 
             ' The model list is fetched once per session and kept in TempModelNames. Every later
             ' call is served from that cache and makes no request.
-            If PELLANIASettings.TempModelNames Is Nothing Then
+            If VDMSettings.TempModelNames Is Nothing Then
                 Dim httpClient As New HttpClient()
                 Dim request As New HttpRequestMessage() With {.RequestUri = New Uri(VDMSettings.Bridgit_ApiBaseUrl & "v1/models"), .Method = HttpMethod.Get}
                 request.Headers.Add("Authorization", "Bearer " & ApiKey)
@@ -834,12 +834,12 @@ Partial Module GlobalVars
                     Dim RecColl As Collection = New Collection
                     ' The cache is created only once the reply has been parsed and filtered, so a
                     ' failed request never leaves a half-filled cache.
-                    PELLANIASettings.TempModelNames = New List(Of String)
+                    VDMSettings.TempModelNames = New List(Of String)
                     With RecColl
                         ' The cache and the returned list are filled in one pass, so both keep the
                         ' same sorted order.
                         For Each modelName As String In embeddingModels
-                            PELLANIASettings.TempModelNames.Add(modelName)
+                            VDMSettings.TempModelNames.Add(modelName)
                             .Add(modelName)
                         Next
                     End With
@@ -854,7 +854,7 @@ Partial Module GlobalVars
                 ' the returned list leaves the cache untouched.
                 Dim RecColl As Collection = New Collection
                 With RecColl
-                    For Each record As String In PELLANIASettings.TempModelNames
+                    For Each record As String In VDMSettings.TempModelNames
                         .Add(record)
                     Next
                 End With

@@ -420,7 +420,7 @@ Partial Module GlobalVars
                 ' printers are enumerated again each time the list opens, so a newly added printer
                 ' appears without a restart.
                 .Add("")
-                For Each printer As Object In Drawing.Printing.PrinterSettings.InstalledPrinters
+                For Each printer As Object In System.Drawing.Printing.PrinterSettings.InstalledPrinters
                     .Add(printer)
                 Next
 

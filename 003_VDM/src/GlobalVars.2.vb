@@ -287,7 +287,7 @@ Partial Module GlobalVars
 
         If Not profile Is Nothing Then
             Context.Append(String.Format("; transport={0}", profile.Transport))
-            If profile.Transport = EmailChannelType.Smtp Then
+            If profile.Transport = EmailTransport.Smtp Then
                 Context.Append(
                     String.Format(
                     "; smtp_host={0}; smtp_port={1}; ssl={2}; delivery_method={3}",

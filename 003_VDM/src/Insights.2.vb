@@ -56,7 +56,7 @@ Partial Public Class Insights
                 Try
                     progressPanel = ShowProgressPanel()
 
-                    Dim InsightsASView As ViewInfo = CustomView.LoadView(GlobalVars.PELLANIASettings.InsightsDirectory & CustomData.InsightsASJob & "\" & CustomData.InsightsASView & "\Layout", False, True, Nothing)
+                    Dim InsightsASView As ViewInfo = CustomView.LoadView(GlobalVars.VDMSettings.InsightsDirectory & CustomData.InsightsASJob & "\" & CustomData.InsightsASView & "\Layout", False, True, Nothing)
 
                     For Each Pane As InsightsPane In Settings.SelectedPage.Panes
                         ' Option Compare Text makes this name match ignore letter case, so "Pane1"
@@ -108,7 +108,7 @@ Partial Public Class Insights
                 Try
                     progressPanel = ShowProgressPanel()
 
-                    Dim InsightsASView As ViewInfo = CustomView.LoadView(GlobalVars.PELLANIASettings.InsightsDirectory & CustomData.InsightsASJob & "\" & CustomData.InsightsASView & "\Layout", False, True, Nothing)
+                    Dim InsightsASView As ViewInfo = CustomView.LoadView(GlobalVars.VDMSettings.InsightsDirectory & CustomData.InsightsASJob & "\" & CustomData.InsightsASView & "\Layout", False, True, Nothing)
 
                     For Each Pane As InsightsPane In Settings.SelectedPage.Panes
                         If Pane.Name = SelectedControl.Name Then
@@ -168,7 +168,7 @@ Partial Public Class Insights
                 Dim progressPanel As DevExpress.XtraSplashScreen.IOverlaySplashScreenHandle = Nothing
                 Try
                     progressPanel = ShowProgressPanel()
-                    Dim InsightsASView As ViewInfo = CustomView.LoadView(GlobalVars.PELLANIASettings.InsightsDirectory & CustomData.InsightsASJob & "\" & CustomData.InsightsASView & "\Layout", False, True, Nothing)
+                    Dim InsightsASView As ViewInfo = CustomView.LoadView(GlobalVars.VDMSettings.InsightsDirectory & CustomData.InsightsASJob & "\" & CustomData.InsightsASView & "\Layout", False, True, Nothing)
 
                     For Each Pane As InsightsPane In Settings.SelectedPage.Panes
                         If Pane.Name = SelectedControl.Name Then
@@ -241,11 +241,11 @@ Partial Public Class Insights
                 Dim progressPanel As DevExpress.XtraSplashScreen.IOverlaySplashScreenHandle = Nothing
                 Try
                     progressPanel = ShowProgressPanel()
-                    Dim InsightsASView As ViewInfo = CustomView.LoadView(GlobalVars.PELLANIASettings.InsightsDirectory & CustomData.InsightsASJob & "\" & CustomData.InsightsASView & "\Layout", False, True, Nothing)
+                    Dim InsightsASView As ViewInfo = CustomView.LoadView(GlobalVars.VDMSettings.InsightsDirectory & CustomData.InsightsASJob & "\" & CustomData.InsightsASView & "\Layout", False, True, Nothing)
 
                     'Identify the Execution
                     Dim InsightsASJob As New SchedulerJob
-                    InsightsASJob.Open(GlobalVars.PELLANIASettings.InsightsDirectory & CustomData.InsightsASJob & "\Layout")
+                    InsightsASJob.Open(GlobalVars.VDMSettings.InsightsDirectory & CustomData.InsightsASJob & "\Layout")
                     Dim InsightsASExecution As New SchedulerExecution()
                     ' The view is matched by file name without its extension. If no view or
                     ' execution matches, the new empty SchedulerExecution is what CreateFR

@@ -47,7 +47,7 @@ Partial Public Class VDMMain
                 Dim approvedQueryCapture As ReportBuilderSuccessfulQueryCapture = pendingQuery
 
                 Try
-                    Dim orchestrator As New ReportBuilderOpenAiOrchestrator(GlobalVars.PELLANIASettings.Bridgit_APIKey)
+                    Dim orchestrator As New ReportBuilderOpenAiOrchestrator(GlobalVars.VDMSettings.Bridgit_APIKey)
                     approvedQueryCapture = Await orchestrator.EnrichApprovedSuccessfulQueryCaptureAsync(chatId, ResolveReportBuilderValidationConnectionName(chatId), pendingQuery, CancellationToken.None)
                 Catch ex As Exception
                     BridgitChatLogger.LogEvent(chatId, "reportbuilder.successful_query_summary_deferred_failed", New With {

@@ -78,8 +78,8 @@ Partial Module PopulateTables
     Private Sub ADOLogon(ByVal Con As ConnectionSchema, ParentNode As DevExpress.XtraTreeList.Nodes.TreeListNode)
         VDMMain.tvColumnDescription.Visible = False
         VDMMain.tvFiles.OptionsView.ShowColumns = True
-        ConnectionADOTables(Con.SchemaTablesFiltered, Con, "Tables", ParentNode)
-        ConnectionADOTables(Con.SchemaViewsFiltered, Con, "Views", ParentNode)
+        ConnectionOLEDBTables(Con.SchemaTablesFiltered, Con, "Tables", ParentNode)
+        ConnectionOLEDBTables(Con.SchemaViewsFiltered, Con, "Views", ParentNode)
         LoadExpressions(Con, ParentNode)
     End Sub
 

@@ -89,7 +89,7 @@ Partial Module PopulateTables
         ' silently.
         For s = 0 To SelectedItems.Count - 1
             Try
-                Dim ConType As ConnectionSchema = AppConnections.OpenProfileCon(SelectedItems(s))
+                Dim ConType As DatabaseConnection = AppConnections.OpenProfileCon(SelectedItems(s))
                 If ConType.Type = "SQL Client" Then
                     AvailableSQLConnections.Add(SelectedItems(s))
                 End If
