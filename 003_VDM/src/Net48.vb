@@ -191,6 +191,16 @@ Friend Module Net48Extensions
     End Function
 
     <Runtime.CompilerServices.Extension>
+    Public Function ReadAsStringAsync(content As Net.Http.HttpContent, cancellationToken As Threading.CancellationToken) As Task(Of String)
+        Return content.ReadAsStringAsync()
+    End Function
+
+    <Runtime.CompilerServices.Extension>
+    Public Function ReadAsStreamAsync(content As Net.Http.HttpContent, cancellationToken As Threading.CancellationToken) As Task(Of IO.Stream)
+        Return content.ReadAsStreamAsync()
+    End Function
+
+    <Runtime.CompilerServices.Extension>
     Public Function LoadIntoBufferAsync(content As Net.Http.HttpContent, maxBufferSize As Long, cancellationToken As Threading.CancellationToken) As Task
         Return content.LoadIntoBufferAsync(maxBufferSize)
     End Function

@@ -307,7 +307,7 @@ Partial Public Class VDMMain
     Private Sub DataBindInstantGroupAndSumToDataGrid()
         '*You must be sure to invoke in this method.
         '*It is being run on another thread.
-        GroupBySpeedFilteringThread = New Thread(AddressOf UpdateGroupBySpeedFilteringThread)
+        GroupBySpeedFilteringThread = New Thread(AddressOf ThreadedGroupBySpeedFiltering)
         ' A background thread does not keep the process alive on exit.
         GroupBySpeedFilteringThread.IsBackground = True
         GroupBySpeedFilteringThread.Name = "UpdateThread"

@@ -34,5 +34,7 @@ Partial Class VDMMain
     Private parameterDescriptionSplitterApplied As Boolean
     Private parameterLibrarySplitterApplied As Boolean
     Private variableFilterLibrarySplitterApplied As Boolean
+    Private CancelDisableAdvFilter As Boolean
+    Private GroupBySpeedFilteringThread As System.Threading.Thread
 
 End Class
