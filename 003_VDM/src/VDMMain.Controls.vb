@@ -10,6 +10,7 @@ Partial Class VDMMain
     Friend WithEvents BtnExpandAllMDX As DevExpress.XtraBars.BarButtonItem
     Friend WithEvents BtnCollapseAllMDX As DevExpress.XtraBars.BarButtonItem
     Friend WithEvents bsSummary As System.Windows.Forms.BindingSource
+    Friend WithEvents BarItemSlideshowInterval As DevExpress.XtraBars.BarEditItem
 
     ' Built in code (e-mail profile page, tables/fields dock, linking panel).
     Private emailProfileLayout As System.Windows.Forms.TableLayoutPanel
