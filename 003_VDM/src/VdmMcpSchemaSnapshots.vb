@@ -7,6 +7,11 @@ Friend NotInheritable Class VdmMcpColumnSnapshot
     ''' </summary>
     Public Property IsNullable As Boolean?
     Public Property IsPrimaryKey As Boolean?
+
+    ''' <summary>A copy of this column whose key status is the given value.</summary>
+    Friend Function WithPrimaryKey(value As Boolean) As VdmMcpColumnSnapshot
+        Return New VdmMcpColumnSnapshot With {.Name = Name, .DataType = DataType, .Description = Description, .IsNullable = IsNullable, .IsPrimaryKey = value}
+    End Function
 End Class
 
 Friend NotInheritable Class VdmMcpRelationshipSnapshot

@@ -29,17 +29,7 @@ Partial Friend NotInheritable Class VdmMcpTools
         ' which differs from this method's parameter order. All of these are Strings passed by
         ' position, so a swap would still compile. Keep the order matched to the callee by hand.
         Return ApplicationResultAsync("retrieve_external_query_knowledge",
-            Function(token) VdmMcpQueryKnowledgeEvidence.ExecuteExternalAsync(service,
-                                                                              connection_id,
-                                                                              source,
-                                                                              expected_revision,
-                                                                              expected_index_revision,
-                                                                              embedding_space_id,
-                                                                              dimensions,
-                                                                              query_vector,
-                                                                              user_request,
-                                                                              limit_per_category,
-                                                                              token),
+            Function(token) applicationTools.KnowledgeAsync("external_search", New VdmMcpKnowledgeRequest With {.ConnectionId = connection_id, .Source = source, .ExpectedRevision = expected_revision, .ExpectedIndexRevision = expected_index_revision, .EmbeddingSpaceId = embedding_space_id, .Dimensions = dimensions, .QueryVector = query_vector, .UserRequest = user_request, .Limit = limit_per_category}, token),
             cancellationToken)
     End Function
     ''' <summary>
@@ -51,7 +41,7 @@ Partial Friend NotInheritable Class VdmMcpTools
     Public Function GetKnowledgeRetrievalStatus(connection_id As String,
                                                 cancellationToken As Threading.CancellationToken) As Task(Of CallToolResult)
         Return ApplicationResultAsync("get_knowledge_retrieval_status",
-            Function(token) VdmMcpQueryKnowledgeEvidence.StatusAsync(service, connection_id, token),
+            Function(token) applicationTools.KnowledgeAsync("retrieval_status", New VdmMcpKnowledgeRequest With {.ConnectionId = connection_id}, token),
             cancellationToken)
     End Function
     ''' <summary>
@@ -70,14 +60,7 @@ Partial Friend NotInheritable Class VdmMcpTools
         ' Arguments follow the callee's order by position. report_context and prior_user_message
         ' are both optional Strings, so swapping them would compile silently.
         Return ApplicationResultAsync("retrieve_query_knowledge",
-            Function(token) VdmMcpQueryKnowledgeEvidence.RetrieveAsync(service,
-                                                                       connection_id,
-                                                                       user_request,
-                                                                       use_embeddings,
-                                                                       report_context,
-                                                                       prior_user_message,
-                                                                       limit_per_category,
-                                                                       token),
+            Function(token) applicationTools.KnowledgeAsync("retrieve", New VdmMcpKnowledgeRequest With {.ConnectionId = connection_id, .UserRequest = user_request, .UseEmbeddings = use_embeddings, .ReportContext = report_context, .PriorUserMessage = prior_user_message, .Limit = limit_per_category}, token),
             cancellationToken)
     End Function
     ''' <summary>
@@ -93,12 +76,7 @@ Partial Friend NotInheritable Class VdmMcpTools
                                                    Optional target_store As String = Nothing) As Task(Of CallToolResult)
         ' target_store is passed after both revisions, unlike the parameter order above.
         Return ApplicationResultAsync("refresh_knowledge_retrieval_index",
-            Function(token) VdmMcpQueryKnowledgeEvidence.RefreshAsync(service,
-                                                                      connection_id,
-                                                                      expected_revision,
-                                                                      expected_index_revision,
-                                                                      target_store,
-                                                                      token),
+            Function(token) applicationTools.KnowledgeAsync("refresh_index", New VdmMcpKnowledgeRequest With {.ConnectionId = connection_id, .ExpectedRevision = expected_revision, .SnapshotRevision = expected_index_revision, .TargetStore = target_store}, token),
             cancellationToken)
     End Function
     <McpServerTool(Name:="get_knowledge_capabilities", ReadOnly:=True, Destructive:=False, OpenWorld:=False), Description("Read Knowledge Browse/Manage access and the exact editable categories/fields, create/curation restrictions, revision requirements and native preservation policy. Read before managing knowledge. MCP edits do not automatically run maintenance, learning, SQL, models or retrieval-index refresh. Use prepare_external_knowledge_index for MCP documents. Publish an entry to Bridgit only on explicit request. No UI or writes.")>
@@ -109,7 +87,7 @@ Partial Friend NotInheritable Class VdmMcpTools
         ' delegate.
         service.RequireApproval(connection_id)
         Return ApplicationResultAsync("get_knowledge_capabilities",
-            Function(token) applicationTools.GetKnowledgeCapabilitiesAsync(connection_id, token),
+            Function(token) applicationTools.KnowledgeAsync("capabilities", New VdmMcpKnowledgeRequest With {.ConnectionId = connection_id}, token),
             cancellationToken)
     End Function
     ''' <summary>
@@ -122,7 +100,7 @@ Partial Friend NotInheritable Class VdmMcpTools
         ' Same approval gate, checked before any host call.
         service.RequireApproval(connection_id)
         Return ApplicationResultAsync("refresh_connection_knowledge",
-            Function(token) applicationTools.RefreshConnectionKnowledgeAsync(connection_id, token),
+            Function(token) applicationTools.KnowledgeAsync("refresh", New VdmMcpKnowledgeRequest With {.ConnectionId = connection_id}, token),
             cancellationToken)
     End Function
     ''' <summary>
@@ -139,11 +117,7 @@ Partial Friend NotInheritable Class VdmMcpTools
         ' Same approval gate, checked before the host sees the changes.
         service.RequireApproval(connection_id)
         Return ApplicationResultAsync("create_knowledge_entry",
-            Function(token) applicationTools.CreateKnowledgeEntryAsync(connection_id,
-                                                                      category,
-                                                                      changes,
-                                                                      expected_revision,
-                                                                      token),
+            Function(token) applicationTools.KnowledgeAsync("create", New VdmMcpKnowledgeRequest With {.ConnectionId = connection_id, .Category = category, .Changes = changes, .ExpectedRevision = expected_revision}, token),
             cancellationToken)
     End Function
     ''' <summary>
@@ -160,12 +134,7 @@ Partial Friend NotInheritable Class VdmMcpTools
         ' Same approval gate, checked before the patch reaches the host.
         service.RequireApproval(connection_id)
         Return ApplicationResultAsync("update_knowledge_entry",
-            Function(token) applicationTools.UpdateKnowledgeEntryAsync(connection_id,
-                                                                      category,
-                                                                      entry_id,
-                                                                      changes,
-                                                                      expected_revision,
-                                                                      token),
+            Function(token) applicationTools.KnowledgeAsync("update", New VdmMcpKnowledgeRequest With {.ConnectionId = connection_id, .Category = category, .EntryId = entry_id, .Changes = changes, .ExpectedRevision = expected_revision}, token),
             cancellationToken)
     End Function
     ''' <summary>
@@ -180,11 +149,7 @@ Partial Friend NotInheritable Class VdmMcpTools
         ' Same approval gate, checked before the delete reaches the host.
         service.RequireApproval(connection_id)
         Return ApplicationResultAsync("delete_knowledge_entry",
-            Function(token) applicationTools.DeleteKnowledgeEntryAsync(connection_id,
-                                                                      category,
-                                                                      entry_id,
-                                                                      expected_revision,
-                                                                      token),
+            Function(token) applicationTools.KnowledgeAsync("delete", New VdmMcpKnowledgeRequest With {.ConnectionId = connection_id, .Category = category, .EntryId = entry_id, .ExpectedRevision = expected_revision}, token),
             cancellationToken)
     End Function
     ''' <summary>
@@ -201,12 +166,7 @@ Partial Friend NotInheritable Class VdmMcpTools
         ' Same approval gate, checked before the host call.
         service.RequireApproval(connection_id)
         Return ApplicationResultAsync("set_knowledge_entry_enabled",
-            Function(token) applicationTools.SetKnowledgeEntryEnabledAsync(connection_id,
-                                                                          category,
-                                                                          entry_id,
-                                                                          enabled,
-                                                                          expected_revision,
-                                                                          token),
+            Function(token) applicationTools.KnowledgeAsync("enable", New VdmMcpKnowledgeRequest With {.ConnectionId = connection_id, .Category = category, .EntryId = entry_id, .Enabled = enabled, .ExpectedRevision = expected_revision}, token),
             cancellationToken)
     End Function
     ''' <summary>
@@ -221,10 +181,7 @@ Partial Friend NotInheritable Class VdmMcpTools
         ' source defaults to "views" here and in the import tool. Preview and import therefore
         ' resolve the same file when both omit it.
         Return ApplicationResultAsync("preview_knowledge_example_report_import",
-            Function(token) applicationTools.PreviewKnowledgeExampleReportImportAsync(connection_id,
-                                                                                     view_name,
-                                                                                     source,
-                                                                                     token),
+            Function(token) applicationTools.KnowledgeAsync("import_example", New VdmMcpKnowledgeRequest With {.ConnectionId = connection_id, .ViewName = view_name, .Source = source, .ReviewAction = "preview"}, token),
             cancellationToken)
     End Function
     ''' <summary>
@@ -241,13 +198,7 @@ Partial Friend NotInheritable Class VdmMcpTools
         ' The callee takes source before the two revisions, and example_request after them. All
         ' are Strings, so keep this order by hand.
         Return ApplicationResultAsync("import_knowledge_example_report",
-            Function(token) applicationTools.ImportKnowledgeExampleReportAsync(connection_id,
-                                                                              view_name,
-                                                                              source,
-                                                                              expected_view_revision,
-                                                                              expected_revision,
-                                                                              example_request,
-                                                                              token),
+            Function(token) applicationTools.KnowledgeAsync("import_example", New VdmMcpKnowledgeRequest With {.ConnectionId = connection_id, .ViewName = view_name, .Source = source, .ExpectedViewRevision = expected_view_revision, .ExpectedRevision = expected_revision, .UserRequest = example_request}, token),
             cancellationToken)
     End Function
     ''' <summary>
@@ -260,10 +211,7 @@ Partial Friend NotInheritable Class VdmMcpTools
                                           expected_revision As String,
                                           cancellationToken As Threading.CancellationToken) As Task(Of CallToolResult)
         Return ApplicationResultAsync("promote_knowledge_query",
-            Function(token) applicationTools.PromoteKnowledgeQueryAsync(connection_id,
-                                                                       entry_id,
-                                                                       expected_revision,
-                                                                       token),
+            Function(token) applicationTools.KnowledgeAsync("promote_query", New VdmMcpKnowledgeRequest With {.ConnectionId = connection_id, .EntryId = entry_id, .ExpectedRevision = expected_revision}, token),
             cancellationToken)
     End Function
     ''' <summary>
@@ -278,12 +226,7 @@ Partial Friend NotInheritable Class VdmMcpTools
                                                     Optional offset As Integer = 0,
                                                     Optional limit As Integer = 25) As Task(Of CallToolResult)
         Return ApplicationResultAsync("list_knowledge_learning_candidates",
-            Function(token) applicationTools.ListKnowledgeLearningCandidatesAsync(connection_id,
-                                                                                 entry_id,
-                                                                                 expected_revision,
-                                                                                 offset,
-                                                                                 limit,
-                                                                                 token),
+            Function(token) applicationTools.KnowledgeAsync("list_learning_candidates", New VdmMcpKnowledgeRequest With {.ConnectionId = connection_id, .EntryId = entry_id, .ExpectedRevision = expected_revision, .Offset = offset, .Limit = limit}, token),
             cancellationToken)
     End Function
     ''' <summary>
@@ -297,11 +240,7 @@ Partial Friend NotInheritable Class VdmMcpTools
                                                      expected_revision As String,
                                                      cancellationToken As Threading.CancellationToken) As Task(Of CallToolResult)
         Return ApplicationResultAsync("review_knowledge_learning_candidate",
-            Function(token) applicationTools.ReviewKnowledgeLearningCandidateAsync(connection_id,
-                                                                                  entry_id,
-                                                                                  action,
-                                                                                  expected_revision,
-                                                                                  token),
+            Function(token) applicationTools.KnowledgeAsync("review_learning_candidate", New VdmMcpKnowledgeRequest With {.ConnectionId = connection_id, .EntryId = entry_id, .ReviewAction = action, .ExpectedRevision = expected_revision}, token),
             cancellationToken)
     End Function
     ''' <summary>
@@ -315,11 +254,7 @@ Partial Friend NotInheritable Class VdmMcpTools
                                        Optional offset As Integer = 0,
                                        Optional limit As Integer = 25) As Task(Of CallToolResult)
         Return ApplicationResultAsync("get_knowledge_health",
-            Function(token) applicationTools.GetKnowledgeHealthAsync(connection_id,
-                                                                    expected_revision,
-                                                                    offset,
-                                                                    limit,
-                                                                    token),
+            Function(token) applicationTools.KnowledgeAsync("knowledge_health", New VdmMcpKnowledgeRequest With {.ConnectionId = connection_id, .ExpectedRevision = expected_revision, .Offset = offset, .Limit = limit}, token),
             cancellationToken)
     End Function
     ''' <summary>
@@ -336,13 +271,7 @@ Partial Friend NotInheritable Class VdmMcpTools
                                                expected_schema_fingerprint As String,
                                                cancellationToken As Threading.CancellationToken) As Task(Of CallToolResult)
         Return ApplicationResultAsync("apply_knowledge_health_action",
-            Function(token) applicationTools.ApplyKnowledgeHealthActionAsync(connection_id,
-                                                                            category,
-                                                                            entry_id,
-                                                                            action,
-                                                                            expected_revision,
-                                                                            expected_schema_fingerprint,
-                                                                            token),
+            Function(token) applicationTools.KnowledgeAsync("change_knowledge_health", New VdmMcpKnowledgeRequest With {.ConnectionId = connection_id, .Category = category, .EntryId = entry_id, .ReviewAction = action, .ExpectedRevision = expected_revision, .ExpectedSchemaFingerprint = expected_schema_fingerprint}, token),
             cancellationToken)
     End Function
     ''' <summary>
@@ -361,13 +290,7 @@ Partial Friend NotInheritable Class VdmMcpTools
         ' Same approval gate, checked before anything is copied to the native store.
         service.RequireApproval(connection_id)
         Return ApplicationResultAsync("publish_knowledge_entry_to_bridgit",
-            Function(token) applicationTools.PublishKnowledgeEntryToBridgitAsync(connection_id,
-                                                                                category,
-                                                                                entry_id,
-                                                                                expected_mcp_revision,
-                                                                                expected_bridgit_revision,
-                                                                                replace_existing,
-                                                                                token),
+            Function(token) applicationTools.KnowledgeAsync("publish", New VdmMcpKnowledgeRequest With {.ConnectionId = connection_id, .Category = category, .EntryId = entry_id, .ExpectedRevision = expected_mcp_revision, .ExpectedBridgitRevision = expected_bridgit_revision, .ReplaceExisting = replace_existing}, token),
             cancellationToken)
     End Function
     ''' <summary>
@@ -401,33 +324,14 @@ Partial Friend NotInheritable Class VdmMcpTools
             ' support, the McpException is raised when ApplicationResultAsync runs the delegate,
             ' not while this method builds the call.
             result = ApplicationResultAsync("execute_query",
-                Function(token) QueryFeedbackHost().ExecuteQueryAsync(connection_id,
-                                                                      sql,
-                                                                      max_rows,
-                                                                      timeout_seconds,
-                                                                      parameters,
-                                                                      parameter_values,
-                                                                      view_id,
-                                                                      query_index,
-                                                                      retrieval_id,
-                                                                      used_knowledge_ids,
-                                                                      repair_of,
-                                                                      token),
+                Function(token) QueryFeedbackHost().ExecuteQueryWithFeedbackAsync(connection_id, sql, max_rows, timeout_seconds, token, parameters, parameter_values, view_id, query_index, retrieval_id, used_knowledge_ids, repair_of),
                 cancellationToken)
         Else
             ' applicationTools.ExecuteQueryAsync has no parameters for retrieval_id,
             ' used_knowledge_ids or repair_of. This path is taken only when all three are Nothing,
             ' so nothing supplied is dropped.
             result = ApplicationResultAsync("execute_query",
-                Function(token) applicationTools.ExecuteQueryAsync(connection_id,
-                                                                   sql,
-                                                                   max_rows,
-                                                                   timeout_seconds,
-                                                                   parameters,
-                                                                   parameter_values,
-                                                                   view_id,
-                                                                   query_index,
-                                                                   token),
+                Function(token) applicationTools.ExecuteQueryAsync(connection_id, sql, max_rows, timeout_seconds, token, parameters, parameter_values, view_id, query_index),
                 cancellationToken)
         End If
         Return result

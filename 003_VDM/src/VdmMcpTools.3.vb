@@ -31,7 +31,7 @@ Partial Friend NotInheritable Class VdmMcpTools
             End Sub)
         ' The first argument must match the Name in the attribute above, as in every tool here.
         Return ApplicationResultAsync("refresh_schema",
-            Async Function(token) Await service.RefreshSchemaAsync(connection_id, session, progress, token), cancellationToken)
+            Async Function(token) Await applicationTools.RefreshSchemaAsync(connection_id, progress, token), cancellationToken)
     End Function
 
     <McpServerTool(Name:="open_query_view", [ReadOnly]:=False, Destructive:=False, OpenWorld:=False),
@@ -43,7 +43,7 @@ Partial Friend NotInheritable Class VdmMcpTools
         ' delegate here and in the other tools that use it.
         service.RequireApproval(connection_id)
         Return ApplicationResultAsync("open_query_view",
-            Function(token) applicationTools.OpenQueryViewAsync(connection_id, sql, mq_name, token), cancellationToken)
+            Function(token) applicationTools.OpenQueryViewAsync(connection_id, sql, token, mq_name), cancellationToken)
     End Function
 
     <McpServerTool(Name:="save_query_view", [ReadOnly]:=False, Destructive:=False, OpenWorld:=False),
@@ -54,7 +54,7 @@ Partial Friend NotInheritable Class VdmMcpTools
         ' application tools.
         service.RequireApproval(connection_id)
         Return ApplicationResultAsync("save_query_view",
-            Function(token) applicationTools.SaveQueryViewAsync(connection_id, sql, view_name, mq_name, token), cancellationToken)
+            Function(token) applicationTools.SaveQueryViewAsync(connection_id, sql, view_name, token, mq_name), cancellationToken)
     End Function
 
     <McpServerTool(Name:="add_query_to_view", [ReadOnly]:=False, Destructive:=False, OpenWorld:=False),
@@ -192,8 +192,7 @@ Partial Friend NotInheritable Class VdmMcpTools
         ' Nothing for either dictionary means no values were supplied. Query values and report
         ' parameter values stay separate arguments.
         Return ApplicationResultAsync("inspect_saved_finished_report",
-            Function(token) applicationTools.InspectSavedFinishedReportAsync(connection_id, view_id, parameter_values, use_saved_data,
-                                                                              allow_scripts, report_parameter_values, max_rows, timeout_seconds, token), cancellationToken)
+            Function(token) applicationTools.FinishedReportAsync("inspect_saved", New VdmMcpFinishedReportRequest With {.ConnectionId = connection_id, .ViewId = view_id, .ParameterValues = parameter_values, .UseSavedData = use_saved_data, .AllowScripts = allow_scripts, .ReportParameterValues = report_parameter_values, .MaxRows = max_rows, .TimeoutSeconds = timeout_seconds}, token), cancellationToken)
     End Function
 
     <McpServerTool(Name:="get_saved_finished_report_pages", [ReadOnly]:=True, Destructive:=False, OpenWorld:=False),
@@ -203,7 +202,7 @@ Partial Friend NotInheritable Class VdmMcpTools
                                                 Optional pages As Integer() = Nothing) As Task(Of CallToolResult)
         ' pages Nothing asks for the original sample rather than specific pages.
         Return ApplicationResultAsync("get_saved_finished_report_pages",
-            Function(token) applicationTools.GetSavedFinishedReportPagesAsync(connection_id, inspection_id, expected_revision, pages, token),
+            Function(token) applicationTools.FinishedReportAsync("inspection_pages", New VdmMcpFinishedReportRequest With {.ConnectionId = connection_id, .InspectionId = inspection_id, .ExpectedRevision = expected_revision, .Pages = pages}, token),
             cancellationToken)
     End Function
 
@@ -217,8 +216,7 @@ Partial Friend NotInheritable Class VdmMcpTools
                                                   artifact_id As String, cancellationToken As Threading.CancellationToken,
                                                   Optional offset_bytes As Integer = 0, Optional max_bytes As Integer = 256 * 1024) As Task(Of CallToolResult)
         Return ApplicationResultAsync("get_saved_finished_report_artifact",
-            Function(token) applicationTools.GetSavedFinishedReportArtifactAsync(connection_id, inspection_id, expected_revision,
-                                                                                  artifact_id, offset_bytes, max_bytes, token), cancellationToken)
+            Function(token) applicationTools.FinishedReportAsync("inspection_artifact", New VdmMcpFinishedReportRequest With {.ConnectionId = connection_id, .InspectionId = inspection_id, .ExpectedRevision = expected_revision, .ArtifactId = artifact_id, .OffsetBytes = offset_bytes, .MaxBytes = max_bytes}, token), cancellationToken)
     End Function
 
     ''' <summary>
@@ -233,8 +231,7 @@ Partial Friend NotInheritable Class VdmMcpTools
                                          Optional max_rows As Integer = 100, Optional timeout_seconds As Integer = 30,
                                          Optional use_saved_data As Boolean = False) As Task(Of CallToolResult)
         Return ApplicationResultAsync("create_finished_report",
-            Function(token) applicationTools.CreateFinishedReportAsync(connection_id, view_id, parameter_values, max_rows,
-                                                                       timeout_seconds, use_saved_data, token), cancellationToken)
+            Function(token) applicationTools.FinishedReportAsync("create", New VdmMcpFinishedReportRequest With {.ConnectionId = connection_id, .ViewId = view_id, .ParameterValues = parameter_values, .MaxRows = max_rows, .TimeoutSeconds = timeout_seconds, .UseSavedData = use_saved_data}, token), cancellationToken)
     End Function
 
     ''' <summary>
@@ -248,7 +245,7 @@ Partial Friend NotInheritable Class VdmMcpTools
                                              Optional component_names As String() = Nothing,
                                              Optional all_components As Boolean = False) As Task(Of CallToolResult)
         Return ApplicationResultAsync("get_finished_report_context",
-            Function(token) applicationTools.GetFinishedReportContextAsync(connection_id, report_id, component_names, all_components, token), cancellationToken)
+            Function(token) applicationTools.FinishedReportAsync("context", New VdmMcpFinishedReportRequest With {.ConnectionId = connection_id, .ReportId = report_id, .ComponentNames = component_names, .AllComponents = all_components}, token), cancellationToken)
     End Function
 
     ''' <summary>
@@ -288,7 +285,7 @@ Partial Friend NotInheritable Class VdmMcpTools
         ' value inside it.
         Dim expectedRevision = revision.GetString()
         Return ApplicationResultAsync("apply_finished_report_design",
-            Function(token) applicationTools.ApplyFinishedReportDesignAsync(connection_id, report_id, guidance_revision, expectedRevision, contract, token), cancellationToken)
+            Function(token) applicationTools.FinishedReportAsync("apply", New VdmMcpFinishedReportRequest With {.ConnectionId = connection_id, .ReportId = report_id, .GuidanceRevision = guidance_revision, .ExpectedRevision = expectedRevision, .Contract = contract}, token), cancellationToken)
     End Function
 
     <McpServerTool(Name:="get_finished_report_preview", [ReadOnly]:=True, Destructive:=False, OpenWorld:=False),
@@ -298,7 +295,7 @@ Partial Friend NotInheritable Class VdmMcpTools
         ' expected_revision is passed through unchecked here. Matching it against the current
         ' revision is left to the application tools.
         Return ApplicationResultAsync("get_finished_report_preview",
-            Function(token) applicationTools.GetFinishedReportPreviewAsync(connection_id, report_id, expected_revision, token), cancellationToken)
+            Function(token) applicationTools.FinishedReportAsync("preview", New VdmMcpFinishedReportRequest With {.ConnectionId = connection_id, .ReportId = report_id, .ExpectedRevision = expected_revision}, token), cancellationToken)
     End Function
 
     <McpServerTool(Name:="save_finished_report", [ReadOnly]:=False, Destructive:=False, OpenWorld:=False),
@@ -307,7 +304,7 @@ Partial Friend NotInheritable Class VdmMcpTools
                                        view_name As String, review_notes As String, cancellationToken As Threading.CancellationToken) As Task(Of CallToolResult)
         ' review_notes is forwarded as given. Nothing here checks that it is nonempty.
         Return ApplicationResultAsync("save_finished_report",
-            Function(token) applicationTools.SaveFinishedReportAsync(connection_id, report_id, expected_revision, view_name, review_notes, token), cancellationToken)
+            Function(token) applicationTools.FinishedReportAsync("save", New VdmMcpFinishedReportRequest With {.ConnectionId = connection_id, .ReportId = report_id, .ExpectedRevision = expected_revision, .ViewName = view_name, .ReviewNotes = review_notes}, token), cancellationToken)
     End Function
 
     <McpServerTool(Name:="get_visualize_instructions", [ReadOnly]:=True, Destructive:=False, OpenWorld:=False),

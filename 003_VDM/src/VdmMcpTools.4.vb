@@ -18,7 +18,7 @@ Partial Friend NotInheritable Class VdmMcpTools
         ' cancellation. When omitted, max_rows is 100 and timeout_seconds is 30. A missing
         ' parameter_values arrives as Nothing, and per the description a query that needs values
         ' then returns needs_parameters before any connection opens.
-        Return ApplicationResultAsync("create_visualize", Function(token) VdmMcpVisualizeService.Instance.Create(connection_id, view_id, parameter_values, max_rows, timeout_seconds, token), cancellationToken)
+        Return ApplicationResultAsync("create_visualize", Function(token) applicationTools.VisualizeAsync("create", New VdmMcpVisualizeRequest With {.ConnectionId = connection_id, .ViewId = view_id, .ParameterValues = parameter_values, .MaxRows = max_rows, .TimeoutSeconds = timeout_seconds}, token), cancellationToken)
     End Function
 
     <McpServerTool(Name:="get_visualize_context", [ReadOnly]:=True, Destructive:=False, OpenWorld:=False), Description("Read a detached dashboard's current expected_revision, complete row-free native XML, exact field types, bounded preview scope and known-good native example XML. Request up to 8 capability_ids from get_visualize_instructions for installed native capability cards. No SQL/model calls/forms; context contains no raw preview rows.")>
@@ -26,7 +26,7 @@ Partial Friend NotInheritable Class VdmMcpTools
         ' GetContext gets no token. Cancellation is only visible to ApplicationResultAsync around
         ' it. A null capability_ids means no capability cards were requested; the description caps
         ' the request at 8 ids.
-        Return ApplicationResultAsync("get_visualize_context", Function(token) VdmMcpVisualizeService.Instance.GetContext(connection_id, dashboard_id, capability_ids), cancellationToken)
+        Return ApplicationResultAsync("get_visualize_context", Function(token) applicationTools.VisualizeAsync("context", New VdmMcpVisualizeRequest With {.ConnectionId = connection_id, .DashboardId = dashboard_id, .CapabilityIds = capability_ids}, token), cancellationToken)
     End Function
 
     <McpServerTool(Name:="apply_visualize_design", [ReadOnly]:=False, Destructive:=False, OpenWorld:=False), Description("Validate and render COMPLETE native dashboard_xml authored by the connected assistant following get_visualize_instructions. Requires current expected_revision and guidance_revision. Preserve the Detail source and exact live fields. Uses an isolated cancellable native renderer, returning a NEW revision plus PNGs and XML for client review. Failed designs retain the previous revision. No SQL, model calls, files saved or forms. No external sources/assets/maps/scripts/custom items/native commands. Review every returned tab image, bindings, formatting, filters and bounded data scope before saving.")>
@@ -34,14 +34,14 @@ Partial Friend NotInheritable Class VdmMcpTools
         ' ApplyDesign receives the token, which the description relies on when it calls the
         ' renderer cancellable. A failed design keeps the previous revision, so a client holding
         ' the old expected_revision can retry against it.
-        Return ApplicationResultAsync("apply_visualize_design", Function(token) VdmMcpVisualizeService.Instance.ApplyDesign(connection_id, dashboard_id, expected_revision, guidance_revision, dashboard_xml, token), cancellationToken)
+        Return ApplicationResultAsync("apply_visualize_design", Function(token) applicationTools.VisualizeAsync("apply", New VdmMcpVisualizeRequest With {.ConnectionId = connection_id, .DashboardId = dashboard_id, .ExpectedRevision = expected_revision, .GuidanceRevision = guidance_revision, .DashboardXml = dashboard_xml}, token), cancellationToken)
     End Function
 
     <McpServerTool(Name:="get_visualize_preview", [ReadOnly]:=True, Destructive:=False, OpenWorld:=False), Description("Retrieve retained native PNGs and complete row-free XML for a validated dashboard's exact expected_revision. No SQL or rendering rerun, model call or form. Images cover each tab individually, not all interactions or full-query results. The connected assistant must inspect this evidence using the shared render-review agent.")>
     Public Function GetVisualizePreview(connection_id As String, dashboard_id As String, expected_revision As String, cancellationToken As Threading.CancellationToken) As Task(Of CallToolResult)
         ' Looks up retained output for the exact expected_revision supplied; no token is passed on
         ' and nothing is re-rendered.
-        Return ApplicationResultAsync("get_visualize_preview", Function(token) VdmMcpVisualizeService.Instance.GetPreview(connection_id, dashboard_id, expected_revision), cancellationToken)
+        Return ApplicationResultAsync("get_visualize_preview", Function(token) applicationTools.VisualizeAsync("preview", New VdmMcpVisualizeRequest With {.ConnectionId = connection_id, .DashboardId = dashboard_id, .ExpectedRevision = expected_revision}, token), cancellationToken)
     End Function
 
     <McpServerTool(Name:="save_visualize", [ReadOnly]:=False, Destructive:=False, OpenWorld:=False), Description("Save a rendered and client-reviewed Visualize dashboard to a NEW native .vdm in Views/MCP. Supply current expected_revision and review_notes describing actual PNG/XML inspection, completeness and unverified scope. Preserves full SQL/native parameter definitions and other source-view sections including Finished Reports, notes and charts; excludes captured preview rows and supplied execution values. Never overwrites. No SQL/model call/forms. Only if explicitly asked to display, use open_view then show_view_in_vdm.")>
@@ -49,7 +49,7 @@ Partial Friend NotInheritable Class VdmMcpTools
         ' Save gets no token, so once the helper starts it, cancellation is not passed on to the
         ' save itself. view_name names a new file, and per the description an existing file is
         ' never overwritten.
-        Return ApplicationResultAsync("save_visualize", Function(token) VdmMcpVisualizeService.Instance.Save(connection_id, dashboard_id, expected_revision, view_name, review_notes), cancellationToken)
+        Return ApplicationResultAsync("save_visualize", Function(token) applicationTools.VisualizeAsync("save", New VdmMcpVisualizeRequest With {.ConnectionId = connection_id, .DashboardId = dashboard_id, .ExpectedRevision = expected_revision, .ViewName = view_name, .ReviewNotes = review_notes}, token), cancellationToken)
     End Function
 
     <McpServerTool(Name:="get_scheduler_instructions", [ReadOnly]:=True, Destructive:=False, OpenWorld:=False), Description("Read the shared MCP scheduler authoring agent/workflow and current access. The connected assistant discovers native settings, asks focused questions, builds detached job/view/execution drafts, validates and saves native .vdmj files. No scheduling, SQL, execution, email, exports, forms or model API calls. Requires Scheduler Browse or Manage.")>

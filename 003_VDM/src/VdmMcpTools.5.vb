@@ -37,11 +37,11 @@ Partial Friend NotInheritable Class VdmMcpTools
     ''' The lambda receives the linked, time-limited token, not the caller's original token.
     ''' </summary>
     Private Function SavedCalendarResultAsync(tool As String, operation As String, request As VdmMcpSavedCalendarRequest, cancellationToken As CancellationToken) As Task(Of CallToolResult)
-        Return ApplicationResultAsync(tool, Function(token) applicationTools.ProcessSavedCalendarAsync(operation, request, token), cancellationToken)
+        Return ApplicationResultAsync(tool, Function(token) DirectCast(applicationTools, IVdmMcpSavedCalendarTools).SavedCalendarAsync(operation, request, token), cancellationToken)
     End Function
 
     Private Function CalendarResultAsync(tool As String, operation As String, request As VdmMcpCalendarRequest, cancellationToken As CancellationToken) As Task(Of CallToolResult)
-        Return ApplicationResultAsync(tool, Function(token) applicationTools.ProcessCalendarAsync(operation, request, token), cancellationToken)
+        Return ApplicationResultAsync(tool, Function(token) applicationTools.CalendarAsync(operation, request, token), cancellationToken)
     End Function
 
 #End Region
@@ -79,13 +79,13 @@ Partial Friend NotInheritable Class VdmMcpTools
     End Function
 
     Private Function ArtifactResultAsync(tool As String, operation As String, request As VdmMcpArtifactRequest, token As CancellationToken) As Task(Of CallToolResult)
-        Return ApplicationResultAsync(tool, Function(t) applicationTools.ProcessArtifactAsync(operation, request, t), token)
+        Return ApplicationResultAsync(tool, Function(t) DirectCast(applicationTools, IVdmMcpArtifactHistoryTools).ArtifactHistoryAsync(operation, request, t), token)
     End Function
 
 #End Region
 
     Private Function SchedulerResultAsync(tool As String, operation As String, request As VdmMcpSchedulerRequest, cancellationToken As CancellationToken) As Task(Of CallToolResult)
-        Return ApplicationResultAsync(tool, Function(token) applicationTools.ProcessSchedulerAsync(operation, request, token), cancellationToken)
+        Return ApplicationResultAsync(tool, Function(token) applicationTools.SchedulerAsync(operation, request, token), cancellationToken)
     End Function
 
 #Region "Schema inspection tools"

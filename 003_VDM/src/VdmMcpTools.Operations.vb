@@ -147,19 +147,19 @@ Partial Friend NotInheritable Class VdmMcpTools
 
     ''' <summary>
     ''' The service call is wrapped in a lambda, so it runs only when ApplicationResultAsync invokes
-    ''' it, not while the arguments are being built. Calling service.ManageEmailProfile directly
+    ''' it, not while the arguments are being built. Calling EmailProfileAsync directly
     ''' here would run it before ApplicationResultAsync gets control.
     ''' </summary>
     Private Function EmailProfileResultAsync(tool As String, operation As String, request As VdmMcpEmailProfileRequest, cancellationToken As CancellationToken) As Task(Of CallToolResult)
-        Return ApplicationResultAsync(tool, Function() service.ManageEmailProfile(operation, request), cancellationToken)
+        Return ApplicationResultAsync(tool, Function(token) DirectCast(applicationTools, IVdmMcpEmailProfileTools).EmailProfileAsync(operation, request, token), cancellationToken)
     End Function
 
     ''' <summary>
     ''' Same deferral pattern as EmailProfileResultAsync. Operation strings such as "get_run" are
-    ''' only meaningful to ManageMasterJob.
+    ''' only meaningful to MasterJobAsync.
     ''' </summary>
     Private Function MasterJobResultAsync(tool As String, operation As String, request As VdmMcpMasterJobRequest, cancellationToken As CancellationToken) As Task(Of CallToolResult)
-        Return ApplicationResultAsync(tool, Function() service.ManageMasterJob(operation, request), cancellationToken)
+        Return ApplicationResultAsync(tool, Function(token) applicationTools.MasterJobAsync(operation, request, token), cancellationToken)
     End Function
 
     ''' <summary>
@@ -167,7 +167,7 @@ Partial Friend NotInheritable Class VdmMcpTools
     ''' because several tools share one operation shape.
     ''' </summary>
     Private Function LogResultAsync(tool As String, operation As String, request As VdmMcpLogRequest, cancellationToken As CancellationToken) As Task(Of CallToolResult)
-        Return ApplicationResultAsync(tool, Function() service.ManageVdmLog(operation, request), cancellationToken)
+        Return ApplicationResultAsync(tool, Function(token) applicationTools.LogAsync(operation, request, token), cancellationToken)
     End Function
 
     <McpServerTool(Name:="get_calendar_status", [ReadOnly]:=True, Destructive:=False, OpenWorld:=False), Description("Discover the captured native calendar backend, separate Calendar Off/Browse/Manage access, revision, default time zone, lock availability and appointment workflow/recurrence capabilities. Does not mutate the calendar. File locks include this VDM session's own editor; never force unlock, stop a service or queue an automatic retry. SQL uses a dedicated native connection. Scheduling saved jobs also requires Scheduler Browse and approved job/query profiles. Status is advisory; locks/revisions are checked again at commit.")>
