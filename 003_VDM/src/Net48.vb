@@ -26,6 +26,12 @@ Friend NotInheritable Class Net48
         End Using
     End Function
 
+    Public Shared Function HashData(source As IO.Stream) As Byte()
+        Using sha = Security.Cryptography.SHA256.Create()
+            Return sha.ComputeHash(source)
+        End Using
+    End Function
+
     ' Net48.GetBytes(count)
     Public Shared Function GetBytes(count As Integer) As Byte()
         Dim result(count - 1) As Byte
