@@ -59,9 +59,11 @@ Friend Module AiChatWebViewEnhancements
         RaiseEvent StandaloneContextSelectionRequested(chat, contextKey)
     End Sub
 
-    Public Function AttachAsync(chat As AIChatControl) As Task
+    ''' <summary>True once the chat control is there to attach to.</summary>
+    Public Function AttachAsync(chat As AIChatControl) As Task(Of Boolean)
+        If chat Is Nothing OrElse chat.IsDisposed Then Return Task.FromResult(False)
         GetState(chat).Attached = True
-        Return Task.CompletedTask
+        Return Task.FromResult(True)
     End Function
 
     Public Function FocusComposerAsync(chat As AIChatControl) As Task

@@ -465,7 +465,7 @@ Partial Public Class BridgeIt_Form
     End Function
 
     ''' <summary>Cancels the pending work-context operation on the UI thread.</summary>
-    Private Sub CancelPending() Implements IBridgitWorkContextHost.CancelPending
+    Private Sub CancelPendingWorkContext() Implements IBridgitWorkContextHost.CancelPending
         ' The generation is bumped on the calling thread before any clearing, so
         ' IsWorkContextCaptureCurrent reports in-flight captures as stale at once, even while the
         ' clear waits in the UI queue or is never queued because the handle is gone.

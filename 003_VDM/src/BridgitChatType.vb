@@ -9,4 +9,7 @@ Public Enum BridgitChatType
     FRDesigner
     VizDesigner
     Analysis
+    General = Bridgit
+    None = Bridgit
+    Control = Bridgit
 End Enum
