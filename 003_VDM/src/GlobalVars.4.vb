@@ -228,7 +228,7 @@ Partial Module GlobalVars
                     appname = "NorvaVel VDM"
             End Select
 
-            LicLines = CStr(LicenseService.ReadLicense()).Split(vbCrLf, StringSplitOptions.None)
+            LicLines = CStr(LicenseService.ReadLicense()).Split({vbCrLf}, StringSplitOptions.None)
             ' These edition flags are cleared before parsing, so values set by ReadLegacyFile just
             ' before a conversion do not carry over into VDMLicense.
             VDMSettings.VDMLicense.Developer = False

@@ -20,4 +20,10 @@ Partial Module GlobalVars
         ReadLicenseFile()
     End Sub
 
+    ' The legacy licence file's lines are encrypted with the maker's key, which this build doesn't
+    ' have: no line can be read, so a legacy licence file is never taken as valid.
+    Private Function Decrypt(line As String) As String
+        Throw New Security.Cryptography.CryptographicException("The legacy licence file can't be decrypted.")
+    End Function
+
 End Module

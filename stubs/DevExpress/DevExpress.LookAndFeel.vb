@@ -95,7 +95,12 @@ Namespace DevExpress.LookAndFeel
                 Return If(UseDefaultLookAndFeel AndAlso Me IsNot [Default], [Default], Me)
             End Get
         End Property
-        Public Shared Property ForceCompactUIMode As Boolean
+        Public Shared Property CompactUIMode As Boolean
+
+        ' Compact mode only sizes controls more tightly; the stand-in keeps the choice.
+        Public Shared Sub ForceCompactUIMode(enabled As Boolean, Optional updateOpenForms As Boolean = False)
+            CompactUIMode = enabled
+        End Sub
         Public Sub SetFlatStyle()
             Style = LookAndFeelStyle.Flat
         End Sub
