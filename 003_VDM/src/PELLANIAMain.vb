@@ -97,38 +97,6 @@ Partial Public Class VDMMain
         End Select
     End Sub
 
-    Public Async Function FocusBuilderChatComposerAsync() As Task
-        If builderAiChat Is Nothing Then
-            Return
-        End If
-
-        ' Failures to reach the chat view are ignored, so callers never fail over focus.
-        Try
-            Await AiChatWebViewEnhancements.FocusComposerAsync(builderAiChat)
-        Catch
-        End Try
-    End Function
-
-    Public Async Sub PromptForReportBuilderRejectedQueryCorrection()
-        If builderAiChat Is Nothing Then
-            Return
-        End If
-
-        Try
-            builderAiChat.SendMessage(GlobalVars.NormalizePromptForChat("What should be corrected?"), ChatRole.Assistant, Nothing)
-            Await AiChatWebViewEnhancements.FocusComposerAsync(builderAiChat)
-        Catch
-        End Try
-    End Sub
-
-    Private Async Sub ShowReportBuilderSuccessfulQueryFeedback()
-        If builderAiChat Is Nothing Then Exit Sub
-        Try
-            Await AiChatWebViewEnhancements.SetReportBuilderSuccessfulQueryFeedbackAsync(builderAiChat, True, "Save query as useful knowledge?", "successfulQuery")
-        Catch
-        End Try
-    End Sub
-
     Private Async Function SetReportBuilderSuccessfulQueryFeedbackVisibilityAsync(ByVal visible As Boolean, ByVal statusText As String, ByVal animationMode As String) As Task
         If builderAiChat Is Nothing Then Exit Function
         Try
@@ -136,17 +104,6 @@ Partial Public Class VDMMain
         Catch
         End Try
     End Function
-
-    ''' <summary>
-    ''' A Nothing status is sent as an empty string; animationMode is passed through unchanged.
-    ''' </summary>
-    Private Async Sub HideReportBuilderSuccessfulQueryFeedback(Optional ByVal statusText As String = Nothing, Optional ByVal animationMode As String = Nothing)
-        If builderAiChat Is Nothing Then Exit Sub
-        Try
-            Await AiChatWebViewEnhancements.SetReportBuilderSuccessfulQueryFeedbackAsync(builderAiChat, False, If(statusText, ""), animationMode)
-        Catch
-        End Try
-    End Sub
 
     Private Async Sub QueueBuilderChatComposerFocusRestore()
         Await RestoreBuilderChatComposerFocusAsync(250)
