@@ -190,6 +190,17 @@ Namespace DevExpress.XtraRichEdit.API.Native
 
         Public ReadOnly Property Sections As List(Of Section)
         Public ReadOnly Property DefaultCharacterProperties As New CharacterProperties(Me)
+        Public ReadOnly Property DefaultParagraphProperties As New ParagraphProperties(Me)
+
+        Public Sub Delete(range As DocumentRange)
+            Replace(range, "")
+        End Sub
+
+        ' The HTML's text is appended; the RichTextBox keeps no HTML formatting.
+        Public Function AppendHtmlText(html As String) As DocumentRange
+            Dim s = System.Text.RegularExpressions.Regex.Replace(If(html, ""), "<br\s*/?>|</p>|</div>|</li>|</h\d>", vbLf, System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+            Return AppendText(Net.WebUtility.HtmlDecode(System.Text.RegularExpressions.Regex.Replace(s, "<[^>]*>", "")))
+        End Function
 
         Public Property Text As String
             Get
@@ -221,12 +232,37 @@ Namespace DevExpress.XtraRichEdit.API.Native
         Friend Sub New(doc As Document)
             Me.doc = doc
         End Sub
+        Public Property BackColor As Color
+            Get
+                Return doc.Owner.BackColor
+            End Get
+            Set(value As Color)
+                If value <> Color.Transparent Then doc.Owner.BackColor = value
+            End Set
+        End Property
         Public Property FontName As String
             Get
                 Return doc.Owner.Font.Name
             End Get
             Set(value As String)
                 doc.Owner.Font = New Font(value, doc.Owner.Font.Size, doc.Owner.Font.Style)
+            End Set
+        End Property
+    End Class
+
+    Public Class ParagraphProperties
+        Private ReadOnly doc As Document
+        Friend Sub New(doc As Document)
+            Me.doc = doc
+        End Sub
+        Public Property Alignment As ParagraphAlignment
+            Get
+                Return If(doc.Owner.SelectionAlignment = HorizontalAlignment.Center, ParagraphAlignment.Center, If(doc.Owner.SelectionAlignment = HorizontalAlignment.Right, ParagraphAlignment.Right, ParagraphAlignment.Left))
+            End Get
+            Set(value As ParagraphAlignment)
+                doc.Owner.SelectAll()
+                doc.Owner.SelectionAlignment = If(value = ParagraphAlignment.Center, HorizontalAlignment.Center, If(value = ParagraphAlignment.Right, HorizontalAlignment.Right, HorizontalAlignment.Left))
+                doc.Owner.Select(0, 0)
             End Set
         End Property
     End Class

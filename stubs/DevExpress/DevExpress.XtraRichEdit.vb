@@ -48,6 +48,14 @@ Namespace DevExpress.XtraRichEdit
         Public ReadOnly Property Options As RichEditControlOptions
         Public ReadOnly Property Views As RichEditViews
         Public Property ActiveViewType As RichEditViewType = RichEditViewType.PrintLayout
+        Public Property ShowCaretInReadOnly As Boolean = True
+        Public ReadOnly Property DocumentLayout As New API.Layout.DocumentLayout(Me)
+
+        Public ReadOnly Property ActiveView As RichEditView
+            Get
+                Return Views.SimpleView
+            End Get
+        End Property
         Public Property SpellChecker As Object
         Public Property MenuManager As Object
         Public Event AutoCorrect As AutoCorrectEventHandler
@@ -193,6 +201,18 @@ Namespace DevExpress.XtraRichEdit
         Public ReadOnly Property HorizontalRuler As New RulerOptions
         Public ReadOnly Property VerticalRuler As New RulerOptions
         Public ReadOnly Property DocumentSaveOptions As New DocumentSaveOptions
+        Public ReadOnly Property HorizontalScrollbar As New ScrollbarOptions
+        Public ReadOnly Property VerticalScrollbar As New ScrollbarOptions
+    End Class
+
+    Public Enum RichEditScrollbarVisibility
+        Auto
+        Visible
+        Hidden
+    End Enum
+
+    Public Class ScrollbarOptions
+        Public Property Visibility As RichEditScrollbarVisibility
     End Class
 
     Public Class RichEditClipboardFormatsOptions
@@ -243,6 +263,7 @@ Namespace DevExpress.XtraRichEdit
         End Sub
         Public Property Padding As DevExpress.Portable.PortablePadding
         Public Property AllowDisplayLineNumbers As Boolean
+        Public Property AdjustColorsToSkins As Boolean
         Public Property WordWrap As Boolean
             Get
                 Return owner Is Nothing OrElse owner.WordWrap
@@ -281,5 +302,34 @@ Namespace DevExpress.XtraRichEdit.Forms.Design
     Public Class RepositoryItemFloatingObjectOutlineWeight
         Inherits DevExpress.XtraEditors.Repository.RepositoryItemComboBox
         Public Property Control As RichEditControl
+    End Class
+End Namespace
+
+' Stands in for DevExpress.XtraRichEdit.API.Layout: the text is laid out by the RichTextBox, one page tall.
+Namespace DevExpress.XtraRichEdit.API.Layout
+    Public Class DocumentLayout
+        Private ReadOnly owner As RichEditControl
+        Friend Sub New(owner As RichEditControl)
+            Me.owner = owner
+            AddHandler owner.TextChanged, Sub() RaiseEvent DocumentFormatted(owner, EventArgs.Empty)
+        End Sub
+        Public Event DocumentFormatted As EventHandler
+
+        Public Function GetPageCount() As Integer
+            Return 1
+        End Function
+
+        ' The page is as tall as the text: the bottom of the last character plus one line.
+        Public Function GetPage(index As Integer) As LayoutPage
+            Dim last = owner.GetPositionFromCharIndex(Math.Max(0, owner.TextLength - 1))
+            Return New LayoutPage(New Rectangle(0, 0, owner.ClientSize.Width, last.Y + owner.Font.Height))
+        End Function
+    End Class
+
+    Public Class LayoutPage
+        Friend Sub New(bounds As Rectangle)
+            Me.Bounds = bounds
+        End Sub
+        Public ReadOnly Property Bounds As Rectangle
     End Class
 End Namespace
