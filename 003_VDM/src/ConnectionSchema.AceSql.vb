@@ -3,8 +3,8 @@ Partial Public Class ConnectionSchema
     ' Top-level SQL text helpers for the ACE datatype detection: "top level" means outside
     ' parentheses, 'strings', "quoted" and [bracketed] names.
 
-    ''' <summary>Index of Keyword as a whole word at top level from StartIndex, or -1.</summary>
-    Private Function FindTopLevelKeyword(ByVal Text As String, ByVal Keyword As String, ByVal StartIndex As Integer) As Integer
+    ''' <summary>The indexes of Text from StartIndex that stand at top level and are no quote or parenthesis.</summary>
+    Private Iterator Function TopLevelIndexes(ByVal Text As String, ByVal StartIndex As Integer) As IEnumerable(Of Integer)
         Dim Depth As Integer = 0
         Dim Quote As Char = Nothing
         For Index As Integer = Math.Max(0, StartIndex) To Text.Length - 1
@@ -19,13 +19,20 @@ Partial Public Class ConnectionSchema
                 Case "("c : Depth += 1
                 Case ")"c : Depth = Math.Max(0, Depth - 1)
                 Case Else
-                    If Depth = 0 AndAlso Index + Keyword.Length <= Text.Length AndAlso
-                       String.Compare(Text, Index, Keyword, 0, Keyword.Length, StringComparison.OrdinalIgnoreCase) = 0 AndAlso
-                       (Index = 0 OrElse Not IsAceIdentifierChar(Text(Index - 1))) AndAlso
-                       (Index + Keyword.Length = Text.Length OrElse Not IsAceIdentifierChar(Text(Index + Keyword.Length))) Then
-                        Return Index
-                    End If
+                    If Depth = 0 Then Yield Index
             End Select
+        Next
+    End Function
+
+    ''' <summary>Index of Keyword as a whole word at top level from StartIndex, or -1.</summary>
+    Private Function FindTopLevelKeyword(ByVal Text As String, ByVal Keyword As String, ByVal StartIndex As Integer) As Integer
+        For Each Index In TopLevelIndexes(Text, StartIndex)
+            If Index + Keyword.Length <= Text.Length AndAlso
+               String.Compare(Text, Index, Keyword, 0, Keyword.Length, StringComparison.OrdinalIgnoreCase) = 0 AndAlso
+               (Index = 0 OrElse Not IsAceIdentifierChar(Text(Index - 1))) AndAlso
+               (Index + Keyword.Length = Text.Length OrElse Not IsAceIdentifierChar(Text(Index + Keyword.Length))) Then
+                Return Index
+            End If
         Next
         Return -1
     End Function
@@ -33,27 +40,13 @@ Partial Public Class ConnectionSchema
     ''' <summary>Splits Text at top-level characters for which IsSeparator is true; empty pieces dropped.</summary>
     Private Function SplitTopLevel(ByVal Text As String, ByVal IsSeparator As Func(Of Char, Boolean)) As List(Of String)
         Dim Parts As New List(Of String)
-        Dim Depth As Integer = 0
-        Dim Quote As Char = Nothing
         Dim Start As Integer = 0
         Text = If(Text, "")
-        For Index As Integer = 0 To Text.Length - 1
-            Dim Ch As Char = Text(Index)
-            If Quote <> Nothing Then
-                If Ch = Quote Then Quote = Nothing
-                Continue For
+        For Each Index In TopLevelIndexes(Text, 0)
+            If IsSeparator(Text(Index)) Then
+                Parts.Add(Text.Substring(Start, Index - Start).Trim())
+                Start = Index + 1
             End If
-            Select Case Ch
-                Case "'"c, """"c : Quote = Ch
-                Case "["c : Quote = "]"c
-                Case "("c : Depth += 1
-                Case ")"c : Depth = Math.Max(0, Depth - 1)
-                Case Else
-                    If Depth = 0 AndAlso IsSeparator(Ch) Then
-                        Parts.Add(Text.Substring(Start, Index - Start).Trim())
-                        Start = Index + 1
-                    End If
-            End Select
         Next
         Parts.Add(Text.Substring(Start).Trim())
         Parts.RemoveAll(Function(Part) Part = "")
