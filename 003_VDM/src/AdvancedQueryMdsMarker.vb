@@ -81,7 +81,7 @@ Friend NotInheritable Class AdvancedQueryMdsMarker
         If String.IsNullOrEmpty(splitter) Then
             segments = {sql}
         Else
-            segments = sql.Split(splitter, StringSplitOptions.None)
+            segments = sql.Split({splitter}, StringSplitOptions.None)
         End If
 
         For Each segment In segments

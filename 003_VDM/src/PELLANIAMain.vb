@@ -106,10 +106,10 @@ Partial Public Class VDMMain
     End Function
 
     Private Async Sub QueueBuilderChatComposerFocusRestore()
-        Await RestoreBuilderChatComposerFocusAsync(250)
+        Await FocusBuilderChatComposerAsync(250)
     End Sub
 
     Private Async Sub QueueBuilderChatComposerFocusRestoreShort()
-        Await RestoreBuilderChatComposerFocusAsync(75)
+        Await FocusBuilderChatComposerAsync(75)
     End Sub
 End Class

@@ -24,4 +24,20 @@ Public Class SqlReferencedTable
     Public Property SchemaName As String = ""
     Public Property TableName As String = ""
     Public Property AliasName As String = ""
+    ''' <summary>The name the SQL refers to the table by: its alias, else its table name.</summary>
+    Public ReadOnly Property EffectiveName As String
+        Get
+            Return If(String.IsNullOrWhiteSpace(AliasName), TableName, AliasName)
+        End Get
+    End Property
+    Public ReadOnly Property NormalizedSchemaName As String
+        Get
+            Return SqlCompletionContextAnalyzer.NormalizeIdentifier(SchemaName)
+        End Get
+    End Property
+    Public ReadOnly Property NormalizedTableName As String
+        Get
+            Return SqlCompletionContextAnalyzer.NormalizeIdentifier(TableName)
+        End Get
+    End Property
 End Class

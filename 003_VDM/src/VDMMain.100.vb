@@ -889,7 +889,7 @@ Partial Public Class VDMMain
                 ' The hit info is stored before the menu opens, so the menu commands can tell what
                 ' was under the cursor.
                 PivotHitInfo = pvtDetails.CalcHitInfo(New Point(e.X, e.Y))
-                PivotMenuStrip.ShowPopup(Control.MousePosition)
+                PivotMenuStrip.ShowPopup(MousePosition)
             End If
         Catch ex As Exception
 

@@ -23,7 +23,7 @@ Partial Public Class VDMMain
             Call Me.ResetForm()
             GlobalVars.RunInfo.View = Me.GetViewFromVoV(GlobalVars.RunInfo.VoVQ.NextJob)
 
-            Call CustomView.PopulateFormFromView(GlobalVars.RunInfo.View)
+            Call CustomView.PopulateFormFromView(GlobalVars.RunInfo.View, True)
             GlobalVars.CQVFileName = GlobalVars.RunInfo.View.ViewName
             If GlobalVars.RunInfo.VoV.ViewConnectionList.Count > 0 Then
                 For q As Integer = 0 To GlobalVars.RunInfo.VoV.ViewConnectionList.Count - 1

@@ -276,7 +276,7 @@ Partial Public Class VDMMain
                             ' The master email is registered once for each job file per check,
                             ' before any of that file's executions are queued.
                             If ScheduleJob.SendMasterEmail = True Then
-                                RunInfo.AddMasterEmail(Job, ScheduleJob.Email, ScheduleJob.EmailTo, ScheduleJob.EmailCC, ScheduleJob.MailSubject, ScheduleJob.MailBody, ScheduleJob.AnalysisBeltalorSettings, ScheduleJob.AIAnalysis)
+                                RunInfo.AddMasterEmail(Job, ScheduleJob.Email, ScheduleJob.EmailTo, ScheduleJob.EmailCC, ScheduleJob.MailSubject, ScheduleJob.MailBody, ScheduleJob.AnalysisBridgitSettings, ScheduleJob.AIAnalysis)
                             End If
                             For Each View In ScheduleJob.Views
                                 If View.Enabled Then
@@ -326,7 +326,7 @@ Partial Public Class VDMMain
                                         Dim ScheduleJob As New SchedulerJob
                                         ScheduleJob.Open(Job)
                                         If ScheduleJob.SendMasterEmail = True Then
-                                            RunInfo.AddMasterEmail(Job, ScheduleJob.Email, ScheduleJob.EmailTo, ScheduleJob.EmailCC, ScheduleJob.MailSubject, ScheduleJob.MailBody, ScheduleJob.AnalysisBeltalorSettings, ScheduleJob.AIAnalysis)
+                                            RunInfo.AddMasterEmail(Job, ScheduleJob.Email, ScheduleJob.EmailTo, ScheduleJob.EmailCC, ScheduleJob.MailSubject, ScheduleJob.MailBody, ScheduleJob.AnalysisBridgitSettings, ScheduleJob.AIAnalysis)
                                         End If
                                         For Each View In ScheduleJob.Views
                                             If View.Enabled AndAlso View.View = FailedExecutionSplit(0) Then

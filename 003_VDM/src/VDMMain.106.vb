@@ -96,7 +96,7 @@ Partial Public Class VDMMain
         RbnPageCategoryCalendar.Visible = True
         NavBarMain.SelectedItem = NavBarItemAutomation
         NavFrameAS.SelectedPage = NavPaneParameters
-        RbnMainVDM.SelectedPage = RbnPageSchedulerJob
+        RibbonControl.SelectedPage = RbnPageSchedulerJob
 
         ' Reset the delta before building the bold font so the scaling is applied once, not on top
         ' of an already scaled size.
@@ -200,7 +200,7 @@ Partial Public Class VDMMain
             If jobs IsNot Nothing Then
                 ' Jobs holds job file paths separated by a single "|", and each one is opened
                 ' fresh below.
-                For Each item As String In jobs.Split("|", StringSplitOptions.None)
+                For Each item As String In jobs.Split({"|"}, StringSplitOptions.None)
                     Dim job As New SchedulerJob
                     job.Open(item)
                     If job.SendMasterEmail Then
@@ -281,7 +281,7 @@ Partial Public Class VDMMain
                         ' inclusive, belong to it.
                         If failedDate <= apt.End AndAlso failedDate >= apt.Start Then
                             Dim jobs As String = apt.CustomFields("Jobs")
-                            For Each item As String In jobs.Split("|", StringSplitOptions.None)
+                            For Each item As String In jobs.Split({"|"}, StringSplitOptions.None)
                                 Dim job As New SchedulerJob
                                 job.Open(item)
                                 If job.SendMasterEmail Then

@@ -120,7 +120,7 @@ Partial Public Class VDMMain
                 Dim aMessage As New System.Text.StringBuilder
                 aMessage.Append("Please provide a written analytical summary of the data in this table:" + ControlChars.CrLf)
                 Dim PreviousRowHandle As Integer = -1
-                For Each cell In GridView1.GetSelectedCells
+                For Each cell As DevExpress.XtraGrid.Views.Base.GridCell In GridView1.GetSelectedCells
                     If PreviousRowHandle = -1 Then
                         PreviousRowHandle = cell.RowHandle
                     End If
@@ -134,7 +134,7 @@ Partial Public Class VDMMain
                 ' one in the last visible column. For example, with visible columns A, B and C and
                 ' only A and B selected on two rows, the output is "A<tab>B<tab>", then
                 ' "a1<tab>b1<tab>" and "a2<tab>b2<tab>".
-                For Each cell In GridView1.GetSelectedCells
+                For Each cell As DevExpress.XtraGrid.Views.Base.GridCell In GridView1.GetSelectedCells
                     If PreviousRowHandle <> -1 AndAlso PreviousRowHandle <> cell.RowHandle Then
                         aMessage.Append(ControlChars.CrLf)
                     End If
@@ -164,7 +164,7 @@ Partial Public Class VDMMain
                 Dim aMessage As New System.Text.StringBuilder
                 aMessage.Append("Please provide a written analytical summary of the data in this table:" + ControlChars.CrLf)
                 Dim PreviousRowHandle As Integer = -1
-                For Each cell In GridView2.GetSelectedCells
+                For Each cell As DevExpress.XtraGrid.Views.Base.GridCell In GridView2.GetSelectedCells
                     If PreviousRowHandle = -1 Then
                         PreviousRowHandle = cell.RowHandle
                     End If
@@ -174,7 +174,7 @@ Partial Public Class VDMMain
                 Next
                 aMessage.Append(ControlChars.CrLf)
                 PreviousRowHandle = -1
-                For Each cell In GridView2.GetSelectedCells
+                For Each cell As DevExpress.XtraGrid.Views.Base.GridCell In GridView2.GetSelectedCells
                     If PreviousRowHandle <> -1 AndAlso PreviousRowHandle <> cell.RowHandle Then
                         aMessage.Append(ControlChars.CrLf)
                     End If

@@ -385,7 +385,7 @@ Partial Public Class VDMMain
         ' dock inside that user control, not across the whole ribbon form.
         tablesFieldsDockManager = New DockManager(components)
         tablesFieldsDockManager.Form = tablesFieldsDockHost
-        tablesFieldsDockManager.MenuManager = barManager
+        tablesFieldsDockManager.MenuManager = RibbonControl
         tablesFieldsDockManager.AutoHiddenPanelShowMode = DevExpress.XtraBars.Docking.AutoHiddenPanelShowMode.MouseClick
         tablesFieldsDockManager.DockingOptions.HidePanelsImmediately = DevExpress.XtraBars.Docking.Helpers.HidePanelsImmediatelyMode.OnDeactivate
         tablesFieldsDockPanel = tablesFieldsDockManager.AddPanel(tablesFieldsBrowserHost, DevExpress.XtraBars.Docking.DockingStyle.Left, "Tables and Fields")

@@ -194,8 +194,8 @@ Partial Public Class VDMMain
         ' A reset always reseeds; otherwise seeding happens only when the messages lack the marker
         ' for the current chat id. Existing messages are cleared only on reset.
         Dim seedNeeded As Boolean = resetConversation OrElse Not BuilderChatContainsChatIdMarker(currentBuilderChatId)
-        EnsureBuilderChatSeeded(clearExistingMessages:=resetConversation,
-                                rememberChatId:=seedNeeded)
+        EnsureBuilderChatSeeded(allowClearForNewSession:=resetConversation,
+                                forceReseed:=seedNeeded)
         ' The dock is shown, and its one-shot focus consumed, before the standalone form attaches
         ' the chat.
         ShowStandaloneBridgitDock()
@@ -205,7 +205,7 @@ Partial Public Class VDMMain
             ResetBuilderChatVoiceBoundaryForCurrentContext("reportbuilder_context_reset")
         Else
 
-            NotifyBuilderChatVoiceRuntimeContextChanged()
+            NotifyBuilderChatVoiceRuntimeContextChanged(boundaryReason)
         End If
 
     End Function
@@ -257,8 +257,8 @@ Partial Public Class VDMMain
         End If
         Dim currentBuilderChatId As String = BuildBuilderChatId()
         Dim seedNeeded As Boolean = Not BuilderChatContainsChatIdMarker(currentBuilderChatId)
-        EnsureBuilderChatSeeded(clearExistingMessages:=forceReset,
-                                rememberChatId:=seedNeeded)
+        EnsureBuilderChatSeeded(allowClearForNewSession:=forceReset,
+                                forceReseed:=seedNeeded)
         My.Forms.BridgeIt_Form.RefreshStandaloneContextBinding(
             builderAiChat,
             BridgitChatType.ReportBuilder,
@@ -468,7 +468,7 @@ Partial Public Class VDMMain
                                            End Sub)
         ReportBuilderVoiceWorkflowDispatchRegistry.Upsert(
             chatId,
-            Sub(envelope) NotifyBuilderChatVoiceWorkflowDispatch(chatId, envelope))
+            Sub(envelope) DispatchQueuedBuilderChatVoiceWorkflow(chatId, envelope))
         ReportBuilderAutoRunRegistry.Upsert(chatId, AddressOf UpdateBuilderChatAutoRunEnabled)
         ReportBuilderPreviewChangesRegistry.Upsert(chatId, AddressOf UpdateBuilderChatPreviewChangesEnabled)
         ReportBuilderVoiceWorkflowContextRegistry.Upsert(chatId, AddressOf NotifyBuilderChatVoiceWorkflowContext)

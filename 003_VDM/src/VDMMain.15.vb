@@ -533,10 +533,10 @@ Partial Public Class VDMMain
 
             ' Only usable entries are counted: examples with a SQL template, enabled join rules,
             ' queries with SQL, and memories with content.
-            Dim exampleCount = exampleReports.Count(Function(exampleReport) exampleReport IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(exampleReport.SqlTemplate))
-            Dim joinRuleCount = joinRules.Count(Function(rule) rule IsNot Nothing AndAlso rule.IsEnabled)
-            Dim successfulQueryCount = successfulQueries.Count(Function(query) query IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(query.Sql))
-            Dim userMemoryCount = userMemories.Count(Function(memory) memory IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(memory.Content))
+            Dim exampleCount = exampleReports.AsEnumerable().Count(Function(exampleReport) exampleReport IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(exampleReport.SqlTemplate))
+            Dim joinRuleCount = joinRules.AsEnumerable().Count(Function(rule) rule IsNot Nothing AndAlso rule.IsEnabled)
+            Dim successfulQueryCount = successfulQueries.AsEnumerable().Count(Function(query) query IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(query.Sql))
+            Dim userMemoryCount = userMemories.AsEnumerable().Count(Function(memory) memory IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(memory.Content))
 
             ' N0 uses the current culture, so 1234 shows as "1,234" under en-US.
             Return $"Saved example reports: {exampleCount:N0}. Saved join rules: {joinRuleCount:N0}. Saved successful queries: {successfulQueryCount:N0}. Saved memories: {userMemoryCount:N0}."

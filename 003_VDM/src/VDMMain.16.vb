@@ -248,7 +248,7 @@ Partial Public Class VDMMain
 
         ' Seed words shorter than 3 characters are dropped and repeats count once. If no words are
         ' left, the result is the same tie score of 1.
-        Dim tokens As List(Of String) = normalizedSeed.Split(" "c, StringSplitOptions.RemoveEmptyEntries) _
+        Dim tokens As List(Of String) = normalizedSeed.Split({" "c}, StringSplitOptions.RemoveEmptyEntries) _
             .Where(Function(token) token.Length >= 3) _
             .Select(Function(token) token.ToLowerInvariant()) _
             .Distinct() _

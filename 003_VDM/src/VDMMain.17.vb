@@ -612,12 +612,12 @@ Partial Public Class VDMMain
 
             ' The handler is called directly with the check button as sender, so its work runs
             ' even when the checked state did not change.
-            customSqlToolStripMenuItem_CheckedChanged(currentMainForm.chkUseAdvancedQuery, New EventArgs())
+            ChkUseAdvancedQuery_CheckedChanged(currentMainForm.chkUseAdvancedQuery, New EventArgs())
             ' The fixed 500 ms pause sits between the handler call and the editor write.
             Await Task.Delay(500)
 
             ' The view property is set before the editor and the run button are updated.
-            currentView.AdvancedQuery = normalizedSql
+            currentView.AdvancedDetails = normalizedSql
             Await UpdateAdvancedQueryEditorWithRetryAsync(currentView, normalizedSql)
             Await UpdateAdvancedQueryRunButtonAsync(currentView)
 
@@ -675,10 +675,10 @@ Partial Public Class VDMMain
                 currentMainForm.NavBarMain.SelectedItem = currentMainForm.NavPageDetails
                 currentMainForm.NavigationFrameMain.SelectedPageIndex = 1
 
-                customSqlToolStripMenuItem_CheckedChanged(currentMainForm.chkUseAdvancedQuery, New EventArgs())
+                ChkUseAdvancedQuery_CheckedChanged(currentMainForm.chkUseAdvancedQuery, New EventArgs())
                 Await Task.Delay(500)
 
-                currentView.AdvancedQuery = sql
+                currentView.AdvancedDetails = sql
                 Await UpdateAdvancedQueryEditorWithRetryAsync(currentView, sql)
                 Await UpdateAdvancedQueryRunButtonAsync(currentView)
 
@@ -771,10 +771,10 @@ Partial Public Class VDMMain
                 Me.NavBarMain.SelectedItem = Me.NavPageDetails
                 Me.NavigationFrameMain.SelectedPageIndex = 1
 
-                customSqlToolStripMenuItem_CheckedChanged(Me.chkUseAdvancedQuery, New EventArgs())
+                ChkUseAdvancedQuery_CheckedChanged(Me.chkUseAdvancedQuery, New EventArgs())
                 Await Task.Delay(500)
 
-                currentView.AdvancedQuery = normalizedSql
+                currentView.AdvancedDetails = normalizedSql
                 Await UpdateAdvancedQueryEditorWithRetryAsync(currentView, normalizedSql)
                 Await UpdateAdvancedQueryRunButtonAsync(currentView)
 

@@ -532,7 +532,7 @@ Partial Public Class VDMMain
             btnSearch.PerformClick()
         End If
 
-        If builderPaneWasVisible Then RestoreBuilderChatFocusAfterAdvancedQueryUpdate()
+        If builderPaneWasVisible Then QueueBuilderChatComposerFocusRestoreShort()
     End Sub
 
 End Class

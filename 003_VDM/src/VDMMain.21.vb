@@ -135,7 +135,7 @@ Partial Public Class VDMMain
             If Not ReportBuilderSqlAuthority.CanAutomaticallyRepair(typeValidation) Then
                 Return
             End If
-        ElseIf databaseFailure Is Nothing OrElse databaseFailure.Kind <> ReportBuilderDatabaseFailureKind.RepairableSql Then
+        ElseIf databaseFailure Is Nothing OrElse databaseFailure.Kind <> ReportBuilderDatabaseFailureKind.DatabaseSql Then
             Return
         End If
 
@@ -469,7 +469,7 @@ Partial Public Class VDMMain
         ' compares to mark a run as programmatic, so they are set before the click.
         PrepareReportBuilderProgrammaticRunContext(chatId, ResolveReportBuilderValidationConnectionName(chatId), sql, validationGeneration)
         btnSearch.PerformClick()
-        RestoreBuilderChatFocusAfterAutoRun()
+        QueueBuilderChatComposerFocusRestore()
         Return True
     End Function
 
@@ -557,7 +557,7 @@ Partial Public Class VDMMain
                 .Source = If(isProgrammaticRun, "programmatic", "manual")
             }
             ReportBuilderRunEvidenceRegistry.RegisterDispatch(evidence, ResolveReportBuilderValidationConnectionName(chatId), ExtractVdmParameterPlaceholders(editorSql))
-            BeltalorChatLogger.LogEvent(chatId, "reportbuilder.run_evidence_dispatched", New With {evidence.RunId, evidence.ConversationInstanceId, evidence.DispatchedSqlSignature, evidence.DispatchGeneration, evidence.Source}, ResolveReportBuilderValidationConnectionName(chatId), BeltalorChatType.ReportBuilder.ToString())
+            BridgitChatLogger.LogEvent(chatId, "reportbuilder.run_evidence_dispatched", New With {evidence.RunId, evidence.ConversationInstanceId, evidence.DispatchedSqlSignature, evidence.DispatchGeneration, evidence.Source}, ResolveReportBuilderValidationConnectionName(chatId), BridgitChatType.ReportBuilder.ToString())
         End If
     End Sub
 End Class

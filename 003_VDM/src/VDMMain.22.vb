@@ -150,7 +150,7 @@ Partial Public Class VDMMain
             Nothing)
         ' Only SQL errors go back to the chat for repair. Connection or availability failures are
         ' published as status only.
-        If failure.Kind = ReportBuilderDatabaseFailureKind.SqlError Then
+        If failure.Kind = ReportBuilderDatabaseFailureKind.DatabaseSql Then
             SendReportBuilderValidationErrorToChat(
                 autoRunChatId,
                 builderChatAutoRunValidationGeneration,
@@ -604,7 +604,7 @@ Partial Public Class VDMMain
                 chatId,
                 connectionName,
                 providerKind,
-                If(failure.Kind = ReportBuilderDatabaseFailureKind.SqlError, "failed", "unavailable"),
+                If(failure.Kind = ReportBuilderDatabaseFailureKind.DatabaseSql, "failed", "unavailable"),
                 failure.Message)
             Return failure
         End Try

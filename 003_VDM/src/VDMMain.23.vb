@@ -36,7 +36,7 @@ Partial Public Class VDMMain
             End If
 
             Dim schemaService As New ReportBuilderSchemaContextService()
-            Dim schemaResult As ReportBuilderSchemaContextResult = schemaService.BuildSchemaContextAsync(connectionName, userRequest, currentReportContext, "", Threading.CancellationToken.None, Nothing, Nothing, Nothing).GetAwaiter().GetResult()
+            Dim schemaResult As ReportBuilderSchemaContextResult = schemaService.BuildSchemaContextAsync(connectionName, userRequest, "", Threading.CancellationToken.None, Nothing, Nothing, userRequest).GetAwaiter().GetResult()
 
             Dim service As New ReportBuilderQueryErrorAnalysisService(VDMSettings.Bridgit_APIKey)
             Dim analysis As ReportBuilderQueryErrorAnalysisResult =
@@ -135,7 +135,7 @@ Partial Public Class VDMMain
             BeginInvoke(New Action(Of String)(AddressOf UpdateBuilderChatAutomationStatus), statusText)
             Return
         End If
-        ApplyBuilderChatAutomationStatusAsync(statusText)
+        SetBuilderChatThinkingStatus(statusText)
     End Sub
 
     Private Sub DispatchQueuedBuilderChatVoiceWorkflow(chatId As String, message As String)
@@ -325,7 +325,7 @@ Partial Public Class VDMMain
             Return
         End If
 
-        NotifyBuilderChatVoiceWorkflowContextAsync(update)
+        NotifyBuilderChatVoiceWorkflowResult(update)
     End Sub
 
     Private Shared Sub LogBuilderChatVoiceContextFreshness(chatId As String, contextKind As String, freshnessState As String, reasonCode As String, Optional userRequest As String = "", Optional userRequestRevision As Long = 0, Optional disposition As String = "", Optional resultLength As Integer = 0, Optional hasSql As Boolean = False, Optional reason As String = "", Optional restartSession As Boolean = False)

@@ -11,7 +11,7 @@ Imports VDM.Models.Scheduler
 Partial Public Class VDMMain
     Inherits DevExpress.XtraBars.Ribbon.RibbonForm
 
-    Private Culture As CultureInfo
+    Private Culture As Globalization.CultureInfo
     Private PreviousSchema As String
 
     Private Sub PrepForm()

@@ -227,7 +227,7 @@ Partial Public Class VDMMain
                             CurParam.Type = "Value"
                             Dim NewParam = CurParam
                             Dim newP As Boolean = True
-                            For p = 0 To Report.Parameters.Count - 1
+                            For p As Integer = 0 To Report.Parameters.Count - 1
                                 If Report.Parameters(p).Name = NewParam.Name Then
                                     newP = False
                                     Exit For

@@ -144,7 +144,7 @@ Partial Public Class VDMMain
 
             ' Select Case also follows Option Compare Text, so "selfpay" matches "Selfpay". Any
             ' other value leaves the three menu checks as they were.
-            Select Case VDMSettings.GaldeVelOption
+            Select Case VDMSettings.ManageMedOption
                 Case "Selfpay"
                     Me.SelfpayToolStripMenuItem.Checked = True
                     Me.InsuranceToolStripMenuItem.Checked = False
@@ -158,8 +158,8 @@ Partial Public Class VDMMain
                     Me.InsuranceToolStripMenuItem.Checked = False
                     Me.BothToolStripMenuItem.Checked = True
             End Select
-            RunInfo.View.Filters.AppendDetail = False
-            RunInfo.View.Filters.AppendSummary = False
+            RunInfo.View.DataWarehouseDetailsAppend = False
+            RunInfo.View.DataWarehouseSummaryAppend = False
             ExpressionFilterStatement = ""
             ViewDBFunctions = New List(Of DBF)
             ResetTLFilter(True)
@@ -243,11 +243,11 @@ Partial Public Class VDMMain
             ReportListReorder = False
             VDMCSGroupedFieldsName = New List(Of VDMGroup)
             VDMCSSummaryFieldsName = New List(Of VDMSummary)
-            VDMMasterDeskSearchString = New StringBuilder
-            VDMLargeListSearchStringArray = New List(Of String)
-            VDMLargeListSearchSummaryStringArray = New List(Of String)
-            VDMLargeListArray = New List(Of String)
-            VDMLargeListSummaryArray = New List(Of String)
+            VDMMasterDeskSearchString = New ArrayList
+            VDMLargeListSearchStringArray = New ArrayList
+            VDMLargeListSearchSummaryStringArray = New ArrayList
+            VDMLargeListArray = New ArrayList
+            VDMLargeListSummaryArray = New ArrayList
             ExpressionFields = New ArrayList
             ExpressionFilters = New ArrayList
             chkSelectDistinct.Checked = False

@@ -81,7 +81,7 @@ Partial Public Class VDMMain
                 DoMouseDouble = True
             End If
         Catch Ex As Exception
-            WriteLog(ProcessID, RunInfo.View.ViewName, "Error removing report field. " & Ex.Message, False, [Event]:="DoubleClick", Status:="Error", Code:=402, DsnConnection:=AppConnections.ReturnConnection(AppConnections.SelectedConnection))
+            WriteLog(ProcessID, RunInfo.View.ViewName, "Error removing report field. " & Ex.Message, False, Location:="DoubleClick", Type:="Error", ID:=402, Connection:=AppConnections.ReturnConnection(AppConnections.SelectedConnection))
         End Try
     End Sub
     Private Sub EditPBField(ByVal Item As String)
@@ -202,7 +202,7 @@ Partial Public Class VDMMain
                         ' DirectCast throws if the selected item is not an ImageListBoxItem.
                         DirectCast(lstReportFields.SelectedItem, DevExpress.XtraEditors.Controls.ImageListBoxItem).Value = CurrentReport.ReportFields(i).Value
                         DirectCast(lstReportFields.SelectedItem, DevExpress.XtraEditors.Controls.ImageListBoxItem).Description = CurrentReport.ReportFields(i).Value
-                        RepopulateFields(CurrentReport)
+                        RepopulateFields(CurrentReport, False)
                         RestoreGridLayout = False
                     Case "Remove"
                         RemoveReportField()

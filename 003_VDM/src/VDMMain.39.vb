@@ -421,7 +421,7 @@ Partial Public Class VDMMain
                         ' Every Open Dialog parameter is applied to each file table; with several
                         ' file tables, Con.DataFileInfo ends as the last one. "Multi" values are
                         ' split on "|".
-                        For Each p In VRun.Parameters
+                        For Each p As ViewParameter In VRun.Parameters
                             If p.Type = "Open Dialog" Then
                                 Select Case p.DialogType
                                     Case "Single"

@@ -754,7 +754,7 @@ Partial Public Class VDMMain
 
             Con.SearchQueryActive = True
             Try
-                Con.FillDetail(GlobalVars.AppConnections.Results(Con.ConnectionName))
+                Con.FillDetail(GlobalVars.AppConnections.Results(Con.ConnectionName), querysendstatement)
             Finally
                 Con.SearchQueryActive = False
             End Try

@@ -31,10 +31,8 @@ Partial Class VDMMain
         nbiGroupSettings.ItemLinks.Add(nbiMcp)
 
         AddHandler nbiMcp.LinkClicked, Async Sub()
-                                           ' The selected tab's text is used as the profile name.
-                                           ' When no tab is open, the active profile is used
-                                           ' instead.
-                                           Dim profileName = If(XtraTabbedMdiManagerMain.SelectedPage?.Text, profiles.Options.ActiveProfileName)
+                                           ' The selected connection is the profile whose knowledge opens.
+                                           Dim profileName = GlobalVars.AppConnections.SelectedConnection
                                            OpenMcpKnowledge(profileName, Me)
                                        End Sub
 
@@ -44,8 +42,8 @@ Partial Class VDMMain
     End Sub
 
     Private Sub OpenMcpKnowledge(profileName As String, owner As Form)
-        ' The delegate lets the editor re-read the current context while it stays open.
-        Using frm As New KnowledgeEditorForm(profileName, Function() If(XtraTabbedMdiManagerMain.SelectedPage?.Text, profiles.Options.ActiveProfileName))
+        ' The delegate lets the editor re-read the profile's report builder instructions while it stays open.
+        Using frm As New KnowledgeEditorForm(profileName, Function() BuildDefaultReportBuilderPipelineInstructions(profileName))
             frm.ConfigureInitialWindowBounds(owner)
             frm.ShowDialog(owner)
             ' The builder chat is refreshed only when the editor saved something.

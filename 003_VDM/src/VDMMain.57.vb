@@ -333,7 +333,7 @@ Partial Public Class VDMMain
                         If Path.GetExtension(GlobalVars.CQVFileName) = ".rpt" Then
                             ImportCrystalReportFile(GlobalVars.CQVFileName)
                         Else
-                            OpenView(GlobalVars.CQVFileName)
+                            OpenView(GlobalVars.CQVFileName, False)
                             ' Only views are counted here; Crystal imports do not add to
                             ' ViewsOpened.
                             GlobalVars.Usage.ViewsOpened += 1
@@ -363,7 +363,7 @@ Partial Public Class VDMMain
                             If Path.GetExtension(GlobalVars.CQVFileName) = ".rpt" Then
                                 ImportCrystalReportFile(GlobalVars.CQVFileName)
                             Else
-                                OpenView(GlobalVars.CQVFileName)
+                                OpenView(GlobalVars.CQVFileName, False)
                                 GlobalVars.Usage.ViewsOpened += 1
                             End If
                         End If
@@ -391,7 +391,7 @@ Partial Public Class VDMMain
                 If Path.GetExtension(GlobalVars.CQVFileName) = ".rpt" Then
                     ImportCrystalReportFile(GlobalVars.CQVFileName)
                 Else
-                    OpenView(GlobalVars.CQVFileName)
+                    OpenView(GlobalVars.CQVFileName, False)
                     GlobalVars.Usage.ViewsOpened += 1
                 End If
             End If

@@ -466,7 +466,7 @@ Partial Public Class VDMMain
 
         Dim advancedQueryText As String = BuildCrystalAdvancedQueryText(importResult, currentReport)
         currentReport.AdvancedDetails = advancedQueryText
-        ApplyBeltalorSqlToAdvancedQueryEditor(advancedQueryText)
+        ApplyBridgitSqlToAdvancedQueryEditor(advancedQueryText)
         If chkUseAdvancedQuery IsNot Nothing Then chkUseAdvancedQuery.Checked = True
         currentReport.UseAdvancedQuery = True
         SearchType = "Advanced"

@@ -336,7 +336,7 @@ Partial Public Class VDMMain
             ' Drop coordinates are in screen space and must be converted to client space before
             ' the row lookup.
             Dim index As Integer = lstJobNames.IndexFromPoint(lstJobNames.PointToClient(New System.Drawing.Point(e.X, e.Y)))
-            If index <> ListBox.NoMatches Then
+            If index <> System.Windows.Forms.ListBox.NoMatches Then
                 Dim item As Object = lstJobNames.Items(draggedIdx)
 
                 ' The item is removed and then inserted at the target index, which is read before
@@ -365,7 +365,7 @@ Partial Public Class VDMMain
                 Dim draggedIdx As Integer = CInt(e.Data.GetData(DataFormats.Text))
 
                 Dim index As Integer = lstJobNames.IndexFromPoint(lstJobNames.PointToClient(New System.Drawing.Point(e.X, e.Y)))
-                If index <> ListBox.NoMatches Then
+                If index <> System.Windows.Forms.ListBox.NoMatches Then
                     lstJobNames.SetSelected(index, True)
                 End If
 
@@ -382,7 +382,7 @@ Partial Public Class VDMMain
         MouseDownPos = e.Location
         Dim index As Integer = lstJobNames.IndexFromPoint(e.Location)
 
-        If index <> ListBox.NoMatches Then
+        If index <> System.Windows.Forms.ListBox.NoMatches Then
             lstJobNames.SelectedIndex = index
             ' A non-empty clicked item is what allows MouseMove to start a drag.
             ReportFieldClicked = CStr(lstJobNames.SelectedItem)
@@ -400,7 +400,7 @@ Partial Public Class VDMMain
             If Math.Abs(distanceX) >= 1 OrElse Math.Abs(distanceY) >= 1 Then
                 Dim index As Integer = lstJobNames.IndexFromPoint(e.Location)
 
-                If index <> ListBox.NoMatches Then
+                If index <> System.Windows.Forms.ListBox.NoMatches Then
                     lstJobNames.DoDragDrop(index.ToString, DragDropEffects.Move)
                 End If
 

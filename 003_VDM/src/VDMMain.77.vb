@@ -125,7 +125,7 @@ Partial Public Class VDMMain
                 RefreshRegisteredBuilderChatCurrentReportContext()
             Case False
                 SearchType = "Standard"
-                RibbonMain.SelectedPage = homeRibbonPage
+                RibbonControl.SelectedPage = homeRibbonPage
                 GlobalVars.RunInfo.View.DVGDetails = Nothing
                 GlobalVars.RunInfo.View.DVGSummary = Nothing
                 GlobalVars.RestoreGridLayout = False

@@ -435,7 +435,7 @@ Partial Public Class VDMMain
                     ' With no category for the click, such as on empty space, the item adds a root
                     ' category.
                     Dim newCategoryItem As New ToolStripMenuItem(If(categoryNode Is Nothing, "Add Category", "Add Subcategory"), GetParameterMenuImage(5))
-                    AddHandler newCategoryItem.Click, AddressOf AddParameterLibraryCategory
+                    AddHandler newCategoryItem.Click, Sub() AddParameterLibraryCategory(categoryNode)
                     menu.Items.Add(newCategoryItem)
                 End If
 
@@ -454,7 +454,7 @@ Partial Public Class VDMMain
                     menu.Items.Add(New ToolStripSeparator())
 
                     Dim addParameterItem As New ToolStripMenuItem("New Parameter", GetParameterMenuImage(5))
-                    AddHandler addParameterItem.Click, AddressOf AddParameterLibraryParameter
+                    AddHandler addParameterItem.Click, Sub() AddParameterLibraryParameter(categoryNode)
                     menu.Items.Add(addParameterItem)
                 End If
 

@@ -290,7 +290,7 @@ Partial Public Class VDMMain
                 KnowledgeEditorForm.ShowDialog(Me)
                 ' The chat context is rebuilt only when the editor saved something. The current
                 ' session stays loaded.
-                If KnowledgeEditorForm.HasPersistedChanges Then RefreshBuilderChatForCurrentContext(unloadCurrentSession:=False, resetReason:="reportbuilder_context_changed")
+                If KnowledgeEditorForm.HasPersistedChanges Then RefreshBuilderChatForCurrentContext(forceReset:=False, boundaryReason:="reportbuilder_context_changed")
             End Using
         Catch ex As Exception
             DevExpress.XtraEditors.XtraMessageBox.Show("Error opening knowledge editor. " & ex.Message, "Knowledge")

@@ -305,7 +305,7 @@ Partial Public Class VDMMain
 
                 AddHandler addToLibraryMenuItem.Click, Sub()
 
-                                                           jig()
+                                                           AddSelectedViewParameterToParameterLibrary()
                                                        End Sub
                 popupMenu.Items.Add(addToLibraryMenuItem)
 

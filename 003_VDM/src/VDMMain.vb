@@ -52,14 +52,12 @@ Partial Public Class VDMMain
             End If
         Next
         tools.ReadSchemaAsync =
-            Function(objectName, args, token) schemaTools.ExecuteAsync("read_schema", objectName, args, token)
+            Function(objectName, args, token) schemaTools.ExecuteAsync(objectName, args, token)
         ' Without a library folder, LibraryAsync stays unset and no library search is offered.
         If Not String.IsNullOrWhiteSpace(libraryFolderPath) Then
             tools.LibraryAsync =
-            Function(view, args, token) SearchParameters(New BridgitLibrarySearchRequest With {
-                .ViewName = view, .SearchText = CStr(args("search")), .SearchType = CStr(args("search_type")), .Area = CStr(args("area")),
-                .Limit = CInt(args("limit")), .IncludeContent = CBool(args("include_content"))
-            }, token)
+            Function(tool, args, token) Task.FromResult(BridgitParameterLibraryTools.Execute(libraryFolderPath, tool, args,
+                liveView.Parameters?.FirstOrDefault(Function(item) item IsNot Nothing AndAlso String.Equals(item.Name.Trim("?"c), If(CStr(args("view_parameter_name")), "").Trim("?"c), StringComparison.OrdinalIgnoreCase)), token))
         End If
         Return tools
     End Function

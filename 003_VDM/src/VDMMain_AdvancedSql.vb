@@ -291,7 +291,7 @@ Partial Public Class VDMMain
             Return
         End If
 
-        HideAdvancedQueryAutocompleteSuggestions()
+        IAdvancedQueryAutocompleteHost_HideSuggestions()
     End Sub
 
     Private Sub IAdvancedQueryAutocompleteHost_HideSuggestions() Implements IAdvancedQueryAutocompleteHost.HideSuggestions
@@ -308,7 +308,7 @@ Partial Public Class VDMMain
     End Sub
 
     Private Sub HideAdvancedQueryAutocompleteDuringTyping()
-        HideAdvancedQueryAutocompleteSuggestions()
+        IAdvancedQueryAutocompleteHost_HideSuggestions()
         ' Focus goes back to the editor only while the advanced query page is selected, so hiding
         ' does not pull focus from another page.
         If txtSQLAdvancedDetails IsNot Nothing AndAlso NavigationFrameMain.SelectedPage Is NavPageAdvQuery Then

@@ -29,6 +29,7 @@ Namespace DevExpress.Skins
         Public ReadOnly Property Color As New SkinColor()
         Public ReadOnly Property ContentMargins As New SkinPaddingEdges()
         Public ReadOnly Property Properties As New Dictionary(Of String, Object)()
+        Public ReadOnly Property Image As New SkinImage()
     End Class
 
     ''' A skin: elements by name, each with the system colours.
@@ -97,6 +98,37 @@ Namespace DevExpress.Skins
         End Sub
         Public Shared Property AllowWindowGhosting As Boolean
         Public Shared Sub EnableFormSkinsIfNotVista()
+        End Sub
+    End Class
+
+    Public Class BarSkins
+        Public Const SkinPopupMenuSeparator As String = "PopupMenuSeparator"
+        Public Shared Function GetSkin(provider As Object) As Skin
+            Return Skins.For("Bars", provider)
+        End Function
+    End Class
+
+    ''' The picture a skin element draws with: a blank two-pixel strip.
+    Public Class SkinImage
+        Public Property Image As Image = New Bitmap(1, 2)
+    End Class
+
+    ''' An element to draw and where.
+    Public Class SkinElementInfo
+        Inherits DevExpress.Utils.Drawing.ObjectInfoArgs
+        Public Sub New(element As SkinElement, bounds As Rectangle)
+            Me.Element = element : Me.Bounds = bounds
+        End Sub
+        Public ReadOnly Property Element As SkinElement
+    End Class
+
+    ''' Draws a skin element as a bar of the element's border colour.
+    Public Class SkinElementPainter
+        Inherits DevExpress.Utils.Drawing.ObjectPainter
+        Public Shared ReadOnly Property [Default] As New SkinElementPainter()
+        Public Overrides Sub DrawObject(info As DevExpress.Utils.Drawing.ObjectInfoArgs)
+            Dim element = TryCast(info, SkinElementInfo)?.Element
+            info.Cache?.FillRectangle(If(element Is Nothing, SystemColors.ControlDark, element.Color.BorderColor), info.Bounds)
         End Sub
     End Class
 

@@ -45,4 +45,19 @@ Namespace DevExpress.Utils.Drawing
         End Sub
     End Class
 
+    ''' What an object painter draws on and where.
+    Public Class ObjectInfoArgs
+        Public Property Bounds As Rectangle
+        Public Property Cache As GraphicsCache
+    End Class
+
+    Public Class ObjectPainter
+        Public Overridable Sub DrawObject(info As ObjectInfoArgs)
+        End Sub
+        Public Shared Sub DrawObject(cache As GraphicsCache, painter As ObjectPainter, info As ObjectInfoArgs)
+            info.Cache = cache
+            painter.DrawObject(info)
+        End Sub
+    End Class
+
 End Namespace

@@ -276,6 +276,9 @@ Namespace DevExpress.Utils
         Public Function GetImage(index As Integer) As Image
             Return New Bitmap(ImageSize.Width, ImageSize.Height)
         End Function
+        Public Function GetImage(index As Integer, size As Size) As Image
+            Return New Bitmap(size.Width, size.Height)
+        End Function
     End Class
 
     Public Class ToolTipControllerShowEventArgs

@@ -244,6 +244,14 @@ Namespace DevExpress.XtraBars.Docking
             p.Text = text
             Return p
         End Function
+        Public Property AutoHiddenPanelShowMode As AutoHiddenPanelShowMode
+        ''' Adds a panel docked by style and moves the control into its container, filling it.
+        Public Function AddPanel(control As Control, style As DockingStyle, text As String) As DockPanel
+            Dim p = AddPanel(style, text)
+            control.Dock = System.Windows.Forms.DockStyle.Fill
+            p.ControlContainer.Controls.Add(control)
+            Return p
+        End Function
         Public Sub RemovePanel(panel As DockPanel)
             Panels.Remove(panel) : RootPanels.Remove(panel)
             panel.Parent?.Controls.Remove(panel)

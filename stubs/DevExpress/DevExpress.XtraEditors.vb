@@ -774,7 +774,7 @@ Namespace DevExpress.XtraEditors
         Public Sub New(description As String)
             Me.Description = description : Value = description
         End Sub
-        Public ReadOnly Property Description As String
+        Public Property Description As String
         Public Property Value As Object
         Public Property IsValid As Boolean
     End Class

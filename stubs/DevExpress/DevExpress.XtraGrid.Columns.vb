@@ -53,10 +53,17 @@ Namespace DevExpress.XtraGrid.Columns
 
         Public Property CustomizationCaption As String = ""
 
-        Public ReadOnly Property AbsoluteIndex As Integer
+        Public Property AbsoluteIndex As Integer
             Get
                 Return If(Collection Is Nothing, -1, Collection.IndexOf(Me))
             End Get
+            Set(value As Integer)
+                ' Moves the column to that position in its view's column collection.
+                Dim owner = Collection
+                If owner Is Nothing OrElse value = owner.IndexOf(Me) Then Return
+                owner.Remove(Me)
+                owner.Insert(Math.Max(0, Math.Min(value, owner.Count)), Me)
+            End Set
         End Property
 
         Public ReadOnly Property ColumnType As Type

@@ -789,6 +789,21 @@ Namespace DevExpress.XtraPivotGrid
         Public Property HitTest As PivotGridHitTest
     End Class
 
+
+    ''' Which parts of a saved pivot layout a restore applies, as the layout restore callers set them.
+    Public Class PivotGridOptionsLayout
+        Inherits DevExpress.Utils.OptionsLayoutBase
+        Public ReadOnly Property Columns As New OptionsColumnLayout()
+        Public Property AddNewGroups As Boolean
+        Public Sub Assign(source As DevExpress.Utils.OptionsLayoutBase)
+            If source IsNot Nothing Then LayoutVersion = source.LayoutVersion
+        End Sub
+    End Class
+
+    Public Class OptionsColumnLayout
+        Public Property AddNewColumns As Boolean
+        Public Property RemoveOldColumns As Boolean = True
+    End Class
 End Namespace
 
 Namespace DevExpress.XtraPivotGrid.Data

@@ -745,6 +745,10 @@ Namespace DevExpress.XtraTreeList.Nodes
         Public Sub Collapse()
             ViewNode.Collapse()
         End Sub
+        ''' recursive also collapses every child node.
+        Public Sub Collapse(recursive As Boolean)
+            If recursive Then ViewNode.Collapse(False) Else ViewNode.Collapse()
+        End Sub
 
         Public Sub Expand()
             ViewNode.Expand()
