@@ -571,7 +571,7 @@ Partial Public Class VDMMain
 
     ''' <summary>
     ''' Opens or reuses the designer for kind and points the assistant at the loaded view. Every
-    ''' refusal returns Opened = False instead of throwing; only cancellation throws.
+    ''' refusal returns a result without an Owner instead of throwing; only cancellation throws.
     ''' </summary>
     Private Async Function OpenBridgitDesignerAsync(ByVal kind As BridgitChatType, ByVal token As CancellationToken, ByVal owns As Func(Of Boolean), Optional ByVal viewFileName As String = Nothing) As Task(Of BridgitWorkContextOpenResult)
         Dim vwInfo = GlobalVars.RunInfo.ReturnView()
@@ -581,14 +581,14 @@ Partial Public Class VDMMain
         ' owns and the assigned-designer check run again here because the view or the request may
         ' have changed since the opener was captured. All of them come before the save, so a stale
         ' request writes nothing.
-        If vwInfo Is Nothing OrElse Not CanOpenBridgitDesigner(kind) OrElse Not owns() OrElse Not IsAssignedBridgitDesigner(kind, vwInfo) Then Return New BridgitWorkContextOpenResult With {.Opened = False}
+        If vwInfo Is Nothing OrElse Not CanOpenBridgitDesigner(kind) OrElse Not owns() OrElse Not IsAssignedBridgitDesigner(kind, vwInfo) Then Return New BridgitWorkContextOpenResult()
         ' A save happens only when a filename was given and the view has no file on disk yet. This
         ' matches RequiresSave in the opener. When a file is already in place, viewFileName is
         ' ignored.
         If Not String.IsNullOrWhiteSpace(viewFileName) AndAlso (String.IsNullOrWhiteSpace(GlobalVars.CQVFileName) OrElse Not IO.File.Exists(GlobalVars.CQVFileName)) Then
             Dim saveBlocker As String = SaveBridgitViewBeforeDesigner(viewFileName)
             If saveBlocker IsNot Nothing Then
-                Return New BridgitWorkContextOpenResult With {.Opened = False, .AdditionalNotice = saveBlocker}
+                Return New BridgitWorkContextOpenResult With {.Message = saveBlocker}
             End If
         End If
         ' A designer that is already open and ready is reused. Only when none is found is a new
@@ -600,14 +600,14 @@ Partial Public Class VDMMain
         End If
         ' If there is still none after opening, the designer did not become ready, and the result
         ' is reported as not opened.
-        If designer Is Nothing Then Return New BridgitWorkContextOpenResult With {.Opened = False}
+        If designer Is Nothing Then Return New BridgitWorkContextOpenResult()
         Select Case kind
             Case BridgitChatType.FRDesigner
                 Return Await CType(designer, FinishedReporting).PointBridgitAtLoadedView(token, owns)
             Case BridgitChatType.VizDesigner
                 Return Await CType(designer, Visualize).PointBridgitAtLoadedView(token, owns)
             Case Else
-                Return New BridgitWorkContextOpenResult With {.Opened = False}
+                Return New BridgitWorkContextOpenResult()
         End Select
     End Function
 

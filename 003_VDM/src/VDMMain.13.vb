@@ -380,10 +380,7 @@ Partial Public Class VDMMain
 
     Private Async Sub ResetBuilderChatVoiceBoundaryForCurrentContextAsync(chatId As String, reason As String)
 
-        Await BridgitChatVoiceManager.ResetConversationBoundaryAsync(
-            chatId,
-            allowTargetWinFormsChat:=True,
-            allowTargetBlazorChat:=True)
+        Await AiChatWebViewEnhancements.ResetReportBuilderVoiceBoundaryAsync(builderAiChat, chatId, reason)
 
     End Sub
 

@@ -361,7 +361,7 @@ Partial Public Class VDMMain
         Await Task.Delay(25)
 
         Try
-            builderChatControl.Panel.FocusInputControl()
+            Await AiChatWebViewEnhancements.FocusComposerAsync(builderAiChat)
         Catch
         End Try
     End Function
@@ -416,8 +416,8 @@ Partial Public Class VDMMain
     Private Async Sub PromptForReportBuilderRejectedQueryCorrection()
         Try
             Await FocusBuilderChatComposerAsync()
-            builderChatControl.Panel.AddChatMessage(ChatMessage.FromAssistant(
-                "Thanks. Please send a corrected version of your request in this chat and I will validate it before it can become a saved training example."))
+            AppendBuilderChatAssistantStatusMessage(TryCast(builderAiChat?.Tag, String), "correction_requested", "",
+                "Thanks. Please send a corrected version of your request in this chat and I will validate it before it can become a saved training example.")
         Catch
         End Try
     End Sub

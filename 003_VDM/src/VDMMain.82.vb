@@ -63,7 +63,6 @@ Partial Public Class VDMMain
         Dim SQLStatement As List(Of String)
 
         Dim Con1 As ConnectionSchema
-        Dim Schema As GlobalVars.Schema
         Dim BraceAdded As Boolean = False
 
         SQLStatement = New List(Of String)
@@ -276,7 +275,6 @@ Partial Public Class VDMMain
         Dim SQLStatement As List(Of String)
 
         Dim Con1 As ConnectionSchema
-        Dim Schema As GlobalVars.Schema
         Dim LinkedToField As Boolean = False
         Dim LinkedToValue As Boolean = False
         SQLStatement = New List(Of String)

@@ -542,13 +542,14 @@ Partial Public Class VDMMain
         GridServiceLogs.DataSource = logs
     End Sub
 
-    ''' <summary>Re-opens a dropped connection off the UI thread, once at a time per connection.</summary>
+    ''' <summary>
+    ''' Re-opens a dropped connection off the UI thread; while it runs the connection stays in
+    ''' ConnectionsTryingToReopen, so the heartbeat asks no second reopen.
+    ''' </summary>
     Private Async Sub StartReopen(connectionName As String)
-        AppConnections.ReopenConnectionQueue.Add(connectionName)
         Try
             Await Task.Run(Function() AppConnections.ReOpenConnection(connectionName))
         Finally
-            AppConnections.ReopenConnectionQueue.Remove(connectionName)
             SetConnectionStatusAndInfo(AppConnections.ReturnConnection(AppConnections.SelectedConnection), False)
         End Try
     End Sub
