@@ -29,7 +29,8 @@ Public Class Licensing
         Return Nothing
     End Function
 
-    Public Sub SendUsage(usage As VDMUsage)
+    ' The usage record (VDMUsage) is never read: the refusing server takes none.
+    Public Sub SendUsage(usage As Object)
         Throw New System.Net.WebException(Refused)
     End Sub
 
