@@ -176,7 +176,7 @@ Partial Public Class LogonWizard
         End Try
     End Sub
     Private Sub LoadDSNList(cmbDSN As DevExpress.XtraEditors.ComboBoxEdit)
-        Dim henv, rc As Integer
+        Dim henv As IntPtr, rc As Integer
         Dim direction As Short = 0
         Dim servername, DESCription As String
         Dim svrNLen, desNLen As Short

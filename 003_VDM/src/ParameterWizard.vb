@@ -59,9 +59,9 @@ Partial Public Class ParameterWizard
 
     Private Function GetScaledParameterFont(Optional large As Boolean = False) As System.Drawing.Font
         If large Then
-            Return New Drawing.Font(Font.FontFamily, Font.Size + GetSchedulerParameterFontPointDelta(True), Font.Style)
+            Return New System.Drawing.Font(Font.FontFamily, Font.Size + GetSchedulerParameterFontPointDelta(True), Font.Style)
         Else
-            Return New Drawing.Font(Font.FontFamily, Font.Size + GetSchedulerParameterFontPointDelta(False), Font.Style)
+            Return New System.Drawing.Font(Font.FontFamily, Font.Size + GetSchedulerParameterFontPointDelta(False), Font.Style)
         End If
     End Function
 

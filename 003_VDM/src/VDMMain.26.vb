@@ -179,7 +179,7 @@ Partial Public Class VDMMain
                                 ' Job names are separated by "|". StringSplitOptions.None keeps
                                 ' empty segments, so "A||B" yields three names, the middle one
                                 ' empty.
-                                For Each jobName As String In jobs.Split("|", StringSplitOptions.None)
+                                For Each jobName As String In jobs.Split("|"c)
                                     Dim schedulerJob As New SchedulerJob
                                     schedulerJob.Open(jobName)
                                     If schedulerJob.SendMasterEmail Then
@@ -258,7 +258,7 @@ Partial Public Class VDMMain
                                                 GlobalVars.RunInfo.ServiceApmnts.Add(appt.RecurrencePattern)
                                             End If
                                             GlobalVars.RunInfo.ScheduleTimes.Add(retryTime)
-                                            For Each jobName As String In jobs.Split("|", StringSplitOptions.None)
+                                            For Each jobName As String In jobs.Split("|"c)
                                                 Dim schedulerJob As New SchedulerJob
                                                 schedulerJob.Open(jobName)
                                                 If schedulerJob.SendMasterEmail Then

@@ -166,6 +166,12 @@ Namespace DevExpress.XtraSplashScreen
         End Sub
         Public Overridable Sub ProcessCommand(cmd As [Enum], arg As Object)
         End Sub
+        ''' <summary>The look and feel the splash screen is painted with; a derived screen may give its own.</summary>
+        Protected Overridable ReadOnly Property TargetLookAndFeel As DevExpress.LookAndFeel.UserLookAndFeel
+            Get
+                Return DevExpress.LookAndFeel.UserLookAndFeel.Default
+            End Get
+        End Property
     End Class
 
 

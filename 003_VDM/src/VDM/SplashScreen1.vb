@@ -31,10 +31,10 @@ Public Class SplashScreen1
         Me.pictureEdit2.Image = My.Resources.norvavel_logo_large
         Me.Icon = My.Resources.VDMv7
 
-        If File.Exists(AppPaths.AppData & "Participants.Branding") Then
+        If File.Exists(VDMSettings.AppData & "Participants.Branding") Then
             Dim i As Integer
             Try
-                Lines = File.ReadAllLines(AppPaths.AppData & "Participants.Branding")
+                Dim Lines() As String = File.ReadAllLines(VDMSettings.AppData & "Participants.Branding")
                 Do While i < Lines.Count - 1
                     Dim Values() As String = Split(Lines(i + 1), vbTab, -1, CompareMethod.Text)
                     Select Case Values(1)
@@ -60,7 +60,7 @@ Public Class SplashScreen1
                     i += 1
                 Loop
             Catch ex As Exception
-                WriteToErrorLogFromAny(BaseObject, CF.View.ViewName, "Error in Branding Procedure: " & ex.Message, False, "", procName, 3308, Connections.ReturnConnection(Connections.SelectedConnection))
+                WriteLog(ProcessID, RunInfo.View.ViewName, "Error in Branding Procedure: " & ex.Message, False, "", "SplashScreen1", 3308, AppConnections.ReturnConnection(AppConnections.SelectedConnection))
             End Try
         End If
     End Sub
