@@ -4291,6 +4291,33 @@ Partial Class VDMMain
         Me.SplitContainerMeasuresAndFilters.Dock = DockStyle.Fill
         Me.NavPageSchedulerConnection.Controls.Add(Me.SplitContainerMeasuresAndFilters)
 
+        ' The controls that VDMMain.Controls.vb declares. The code names the main ribbon RibbonControl as well as l.
+        Me.RibbonControl = Me.l
+        Me.TxtNotes = New DevExpress.XtraRichEdit.RichEditControl()
+        Me.TxtNotes.Name = "TxtNotes"
+        Me.TxtNotes.Dock = DockStyle.Fill
+        Me.NavPageNotes.Controls.Add(Me.TxtNotes)
+        Me.TxtSlideShowInterval = New DevExpress.XtraEditors.Repository.RepositoryItemTextEdit()
+        Me.l.RepositoryItems.Add(Me.TxtSlideShowInterval)
+        Me.BarItemSlideshowInterval = New DevExpress.XtraBars.BarEditItem()
+        Me.BarItemSlideshowInterval.Caption = "Slide Show Interval"
+        Me.BarItemSlideshowInterval.Edit = Me.TxtSlideShowInterval
+        Me.l.Items.Add(Me.BarItemSlideshowInterval)
+        Me.RbnPageGroupDataWarehouse.ItemLinks.Add(Me.BarItemSlideshowInterval)
+        Me.BtnExpandAllMDX = New DevExpress.XtraBars.BarButtonItem()
+        Me.BtnExpandAllMDX.Caption = "Expand All"
+        Me.l.Items.Add(Me.BtnExpandAllMDX)
+        Me.RbnPageGroupDataWarehouse.ItemLinks.Add(Me.BtnExpandAllMDX)
+        Me.BtnCollapseAllMDX = New DevExpress.XtraBars.BarButtonItem()
+        Me.BtnCollapseAllMDX.Caption = "Collapse All"
+        Me.l.Items.Add(Me.BtnCollapseAllMDX)
+        Me.RbnPageGroupDataWarehouse.ItemLinks.Add(Me.BtnCollapseAllMDX)
+        ' The remove buttons of the measure, column-group and row-group lists.
+        Me.BtnRemoveMeasure = New DevExpress.XtraEditors.Repository.RepositoryItemButtonEdit()
+        Me.BtnRemoveColumnGroup = New DevExpress.XtraEditors.Repository.RepositoryItemButtonEdit()
+        Me.BtnRemoveRowGroup = New DevExpress.XtraEditors.Repository.RepositoryItemButtonEdit()
+        Me.bsSummary = New System.Windows.Forms.BindingSource(Me.components)
+
         Me.NavBarControlMain.Dock = DockStyle.Left
         Me.NavBarControlMain.Width = 200
         Me.NavBarMain.Dock = DockStyle.Bottom

@@ -1,0 +1,64 @@
+' The start of 003 up to the licence gate: the OPTIONS file is read, then the licence, which the
+' refusing licence server's client never grants.
+Public Class StartTests
+    Implements IDisposable
+
+    Private ReadOnly configHome As String = Path.Combine(Path.GetTempPath(), "vdm-start-" & Guid.NewGuid().ToString("N"))
+
+    Public Sub New()
+        ' Settings.AppData is under the user's application data folder; each test gets its own.
+        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", configHome)
+        Directory.CreateDirectory(configHome)
+        ' As MainFormLoading does before it reads the options: no command-line arguments.
+        GlobalVars.SetProcessID()
+        GlobalVars.CommandLineArgs = New String() {}
+        GlobalVars.VDMSettings = New Settings()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Nothing)
+        Directory.Delete(configHome, True)
+    End Sub
+
+    Private Sub WriteAppDataFile(name As String, ParamArray lines As String())
+        Dim file = GlobalVars.VDMSettings.AppData & "\" & name
+        Directory.CreateDirectory(Path.GetDirectoryName(file))
+        IO.File.WriteAllLines(file, lines)
+    End Sub
+
+    <Fact>
+    Public Sub StartReadsTheOptionsAndTheLicenceServerLeavesTheLicenceBad()
+        WriteAppDataFile("OPTIONS", "VDM Options", "!!CompanyID!!4711", "!!maxlistsize!!250")
+        ' A licence file named after the install ID makes the start ask the licence server for the licence.
+        WriteAppDataFile(GlobalVars.VDMSettings.ID & ".licx", "licence")
+
+        GlobalVars.GetVDMOptions()
+        GlobalVars.LaunchInitialize()
+
+        Assert.Equal("4711", GlobalVars.VDMSettings.CompanyID)
+        Assert.Equal(250, GlobalVars.VDMSettings.MaxListSize)
+        Assert.True(GlobalVars.VDMSettings.VDMLicense.BadLicense)
+    End Sub
+
+    <Fact>
+    Public Sub WithoutOptionsFileTheDefaultsHoldAndWithoutLicenceTheRegistrationIsMissing()
+        GlobalVars.GetVDMOptions()
+        GlobalVars.LaunchInitialize()
+
+        Assert.Equal(1000, GlobalVars.VDMSettings.MaxListSize)
+        Assert.True(GlobalVars.VDMSettings.ImpliedandOption)
+        Assert.True(GlobalVars.VDMSettings.VDMLicense.BadLicense)
+        Assert.True(GlobalVars.VDMSettings.VDMLicense.BadLicenseNoRegistry)
+    End Sub
+
+    <Fact>
+    Public Sub ALegacyLicenceFileThatCannotBeReadAsksForRegistration()
+        WriteAppDataFile("VDM.lic", "Site=False")
+
+        GlobalVars.LaunchInitialize()
+
+        Assert.True(GlobalVars.VDMSettings.VDMLicense.BadLicense)
+        Assert.True(GlobalVars.VDMSettings.VDMLicense.BadLicenseShowReg)
+    End Sub
+
+End Class
