@@ -423,7 +423,7 @@ Friend NotInheritable Class ReportBuilderContextSelectionContractService
 
         ' The split keeps the last dot segment, so "dbo.Orders" yields "Orders". A key ending in
         ' "." yields an empty name and no match.
-        Dim bareTableName = tableKey.Split("."c, StringSplitOptions.None).LastOrDefault()
+        Dim bareTableName = tableKey.Split({"."c}, StringSplitOptions.None).LastOrDefault()
         Return Not String.IsNullOrWhiteSpace(bareTableName) AndAlso schemaReferenceIdentifiers.Contains(NormalizeSchemaReference(bareTableName))
     End Function
 

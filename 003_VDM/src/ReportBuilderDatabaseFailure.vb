@@ -12,6 +12,9 @@ Friend Enum ReportBuilderDatabaseFailureKind
     DatabaseSql
     Infrastructure
     Cancelled
+    ' The names the main window reads for a SQL failure the chat can repair.
+    SqlError = DatabaseSql
+    RepairableSql = DatabaseSql
 End Enum
 
 ''' <summary>Classifies database-operation failures without regex or keyword fallback.</summary>

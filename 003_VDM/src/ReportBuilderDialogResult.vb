@@ -12,4 +12,7 @@ Friend Enum SavedExampleVisibleSelectionKind
     Example
     Invalid
     Ambiguous
+    ' The names the review service reads for a picked example and a picked category.
+    Query = Example
+    Report = Category
 End Enum

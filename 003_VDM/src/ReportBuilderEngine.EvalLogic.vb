@@ -182,7 +182,7 @@ Partial Module ReportBuilderEvalLogicHelpers
                 Return SchemaIndexTokenLanesSeparated()
 
             Case "schema-knowledge-directives-excluded-from-identifiers"
-                Dim identifiers = ReportBuilderSchemaContextService.BuildModelDeclaredSchemaEvidenceIdentifiersForEvaluation(input, input2)
+                Dim identifiers = ReportBuilderSchemaContextService.BuildModelDeclaredSchemaEvidenceIdentifiersForEvaluation({input, input2})
                 ' To pass, at least one identifier must end in ACCOUNTID. No identifier may
                 ' contain KNOWLEDGE, JOIN_RULE or ABC123, case-insensitively, so directive text
                 ' from input2 must not leak into the identifier list.

@@ -338,7 +338,7 @@ Imports System.Text.Json.Nodes
                     .OrderBy(Function(item) item.Key, StringComparer.OrdinalIgnoreCase)
                 token.ThrowIfCancellationRequested()
                 Dim columns = If(table.Columns, New List(Of ReportBuilderSchemaColumnMetadata))
-                Dim matchingColumns = columns.Count(Function(column) column IsNot Nothing AndAlso
+                Dim matchingColumns = columns.AsEnumerable().Count(Function(column) column IsNot Nothing AndAlso
                     MatchesSearchTerms(terms, column.Name, column.Description))
                 ' With no terms, every object matches and matching_column_count equals the number
                 ' of non-null columns. With terms, an object is listed when its own key or

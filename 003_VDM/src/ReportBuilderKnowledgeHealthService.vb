@@ -70,11 +70,11 @@ Friend NotInheritable Class ReportBuilderKnowledgeHealthService
             report.RetrievalEntryCount = index.Entries.Count
             ' An entry with a null or empty embedding counts as missing, never as stale, so the
             ' sum of the two counts in the warning never counts an entry twice.
-            report.MissingEmbeddingCount = index.Entries.Count(Function(entry) entry IsNot Nothing AndAlso (entry.Embedding Is Nothing OrElse entry.Embedding.Count = 0))
+            report.MissingEmbeddingCount = index.Entries.AsEnumerable().Count(Function(entry) entry IsNot Nothing AndAlso (entry.Embedding Is Nothing OrElse entry.Embedding.Count = 0))
             ' Stale means a non-empty embedding whose source signature differs ordinally
             ' (case-sensitive) from the entry's current signature. Null signatures compare as
             ' empty, so two null signatures match.
-            report.StaleEmbeddingCount = index.Entries.Count(Function(entry) entry IsNot Nothing AndAlso
+            report.StaleEmbeddingCount = index.Entries.AsEnumerable().Count(Function(entry) entry IsNot Nothing AndAlso
                                                                       entry.Embedding IsNot Nothing AndAlso
                                                                       entry.Embedding.Count > 0 AndAlso
                                                                       Not String.Equals(If(entry.EmbeddingSourceSignature, ""), If(entry.SourceSignature, ""), StringComparison.Ordinal))
@@ -104,11 +104,11 @@ Friend NotInheritable Class ReportBuilderKnowledgeHealthService
         ' A null list counts as zero. Null items count toward the totals but never as disabled.
         report.ExampleReportCount = (If(profile.ExampleReports, New List(Of KnowledgeExampleReport)())).Count
         report.SuccessfulQueryCount = (If(profile.SuccessfulQueries, New List(Of KnowledgeSuccessfulQuery)())).Count
-        report.DisabledSuccessfulQueryCount = If(profile.SuccessfulQueries, New List(Of KnowledgeSuccessfulQuery)()).Count(
+        report.DisabledSuccessfulQueryCount = If(profile.SuccessfulQueries, New List(Of KnowledgeSuccessfulQuery)()).AsEnumerable().Count(
             Function(item) item IsNot Nothing AndAlso item.DisabledAtUtc.HasValue)
         report.JoinRuleCount = (If(profile.JoinRules, New List(Of KnowledgeJoinRule)())).Count
         report.RepairLessonCount = (If(profile.RepairLessons, New List(Of KnowledgeRepairLesson)())).Count
-        report.DisabledRepairLessonCount = If(profile.RepairLessons, New List(Of KnowledgeRepairLesson)()).Count(
+        report.DisabledRepairLessonCount = If(profile.RepairLessons, New List(Of KnowledgeRepairLesson)()).AsEnumerable().Count(
             Function(item) item IsNot Nothing AndAlso item.DisabledAtUtc.HasValue)
         report.MemoryCount = (If(profile.UserMemories, New List(Of KnowledgeUserMemory)())).Count
         report.SchemaVocabularyCount = (If(profile.SchemaVocabulary, New List(Of KnowledgeSchemaVocabularyEntry)())).Count
@@ -348,7 +348,7 @@ Friend NotInheritable Class ReportBuilderKnowledgeHealthService
         Dim currentFingerprint As String = (If(catalog?.SchemaFingerprint, "")).Trim()
         If String.IsNullOrWhiteSpace(currentFingerprint) Then Return 0
 
-        Return profile.SuccessfulQueries.Count(
+        Return profile.SuccessfulQueries.AsEnumerable().Count(
             Function(query)
                 If query Is Nothing OrElse query.DisabledAtUtc.HasValue Then Return False
                 Dim itemFingerprint As String = (If(query.SchemaFingerprint, "")).Trim()
@@ -368,7 +368,7 @@ Friend NotInheritable Class ReportBuilderKnowledgeHealthService
         Dim expectedFingerprint As String = (If(currentFingerprint, "")).Trim()
         If String.IsNullOrWhiteSpace(expectedFingerprint) Then Return 0
 
-        Return profile.SuccessfulQueries.Count(
+        Return profile.SuccessfulQueries.AsEnumerable().Count(
             Function(query)
                 If query Is Nothing OrElse query.DisabledAtUtc.HasValue Then Return False
                 Dim itemFingerprint As String = (If(query.SchemaFingerprint, "")).Trim()

@@ -663,7 +663,7 @@ Friend NotInheritable Class ReportBuilderKnowledgeRelevanceService
             If String.IsNullOrWhiteSpace(value) Then Continue For
 
             AddSingleFilterToken(tokens, value)
-            For Each part In value.Split("_"c, StringSplitOptions.RemoveEmptyEntries)
+            For Each part In value.Split({"_"c}, StringSplitOptions.RemoveEmptyEntries)
                 AddSingleFilterToken(tokens, part)
             Next
         Next

@@ -92,7 +92,7 @@ Friend NotInheritable Class ReportBuilderKnowledgeTextScoringService
             Return 1
         End If
 
-        Dim seedTokens = safeSeed.Split(" "c, StringSplitOptions.RemoveEmptyEntries).
+        Dim seedTokens = safeSeed.Split({" "c}, StringSplitOptions.RemoveEmptyEntries).
             Where(Function(token) token.Length >= 3).
             Select(Function(token) token.ToLowerInvariant()).
             Distinct().
@@ -157,7 +157,7 @@ Friend NotInheritable Class ReportBuilderKnowledgeTextScoringService
         ' Underscores are kept, so "order_id" stays one token.
         Return New HashSet(Of String)(
             Regex.Replace(If(text, ""), "[^A-Za-z0-9_]+", " ").
-                Split(" "c, StringSplitOptions.RemoveEmptyEntries).
+                Split({" "c}, StringSplitOptions.RemoveEmptyEntries).
                 Where(Function(token) token.Length >= minimumLength).
                 Select(Function(token) token.ToLowerInvariant()),
             StringComparer.OrdinalIgnoreCase)

@@ -120,8 +120,8 @@ Friend NotInheritable Class ReportBuilderMemoryIntentResponseService
         ' Only "recall" or "list" reach this point, so exactly one of the two flags is True.
         Dim memoryRequest = ReportBuilderMemoryWorkflowService.TryBuildMemoryRecallRequest(
             context,
-            listRequested:=String.Equals(requestedAction, "list", StringComparison.OrdinalIgnoreCase),
-            requestHistoryMemoryContext:=String.Equals(requestedAction, "recall", StringComparison.OrdinalIgnoreCase),
+            forceCatalog:=String.Equals(requestedAction, "list", StringComparison.OrdinalIgnoreCase),
+            forceRecall:=String.Equals(requestedAction, "recall", StringComparison.OrdinalIgnoreCase),
             requestedScope:=If(intentPayload?.memoryScope, ""))
         If memoryRequest Is Nothing Then
             Return BuildContractResponse(New ReportBuilderAssistantPayload With {

@@ -534,7 +534,7 @@ Friend NotInheritable Class ReportBuilderMemoryWorkflowService
         candidate = Regex.Replace(candidate, "\s+", " ").Trim(" "c, "."c, ","c, ";"c, ":"c, "'"c, """"c)
         If String.IsNullOrWhiteSpace(candidate) Then Return ""
 
-        Dim parts = candidate.Split(" "c, StringSplitOptions.RemoveEmptyEntries)
+        Dim parts = candidate.Split({" "c}, StringSplitOptions.RemoveEmptyEntries)
         ' At most four words are allowed, each starting with an ASCII letter and containing only
         ' letters, apostrophes or hyphens. "O'Neil-Smith" passes; "Alex 2" is rejected.
         If parts.Length > 4 Then Return ""

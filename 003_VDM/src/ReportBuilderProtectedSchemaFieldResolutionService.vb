@@ -737,7 +737,7 @@ Friend NotInheritable Class ReportBuilderProtectedSchemaFieldResolutionService
                                        .schemaTableCount = If(catalog?.Tables?.Count, 0),
                                        .schemaColumnCount = If(catalog Is Nothing, 0, If(catalog.Tables?.Sum(Function(table) If(table?.Columns?.Count, 0)), 0)),
                                        .candidateColumnCount = If(candidates?.Count, 0),
-                                       .candidateDescribedColumnCount = If(candidates, New List(Of SchemaLookupCandidate)()).Count(Function(candidate) candidate IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(candidate.Description)),
+                                       .candidateDescribedColumnCount = If(candidates, New List(Of SchemaLookupCandidate)()).AsEnumerable().Count(Function(candidate) candidate IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(candidate.Description)),
                                        .lookupTerms = If(lookupTerms, New List(Of SchemaLookupTerm)()).Select(Function(term) New With {
                                            .Term = If(term?.Term, ""),
                                            .Variants = If(term?.Variants, New List(Of String)()),
@@ -745,8 +745,8 @@ Friend NotInheritable Class ReportBuilderProtectedSchemaFieldResolutionService
                                            .Required = If(term?.Required, False)
                                        }).ToList(),
                                        .matchCount = If(matches, New List(Of SchemaLookupResolvedMatch)()).Count,
-                                       .sqliteIndexMatchCount = If(matches, New List(Of SchemaLookupResolvedMatch)()).Count(Function(match) String.Equals(match.Source, "sqlite_schema_index", StringComparison.OrdinalIgnoreCase)),
-                                       .currentSqlValidatedMatchCount = If(matches, New List(Of SchemaLookupResolvedMatch)()).Count(Function(match) String.Equals(match.Source, "current_sql_schema_validated", StringComparison.OrdinalIgnoreCase)),
+                                       .sqliteIndexMatchCount = If(matches, New List(Of SchemaLookupResolvedMatch)()).AsEnumerable().Count(Function(match) String.Equals(match.Source, "sqlite_schema_index", StringComparison.OrdinalIgnoreCase)),
+                                       .currentSqlValidatedMatchCount = If(matches, New List(Of SchemaLookupResolvedMatch)()).AsEnumerable().Count(Function(match) String.Equals(match.Source, "current_sql_schema_validated", StringComparison.OrdinalIgnoreCase)),
                                        .embeddingFallbackUsed = If(matches, New List(Of SchemaLookupResolvedMatch)()).Any(Function(match) If(match.Reason, "").IndexOf("embedding", StringComparison.OrdinalIgnoreCase) >= 0),
                                        .requiredTermCount = requiredTerms.Count,
                                        .coveredRequiredTerms = coveredRequiredTerms,

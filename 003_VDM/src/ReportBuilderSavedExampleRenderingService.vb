@@ -76,8 +76,8 @@ Friend NotInheritable Class ReportBuilderSavedExampleRenderingService
         ' list.
         If list.Count = 0 AndAlso Not hasDisplayCategories Then list = catalogList.ToList()
 
-        Dim totalExampleReportCount = catalogList.Count(AddressOf IsExampleReportCandidate)
-        Dim totalSuccessfulQueryCount = catalogList.Count(AddressOf IsSuccessfulQueryCandidate)
+        Dim totalExampleReportCount = catalogList.AsEnumerable().Count(AddressOf IsExampleReportCandidate)
+        Dim totalSuccessfulQueryCount = catalogList.AsEnumerable().Count(AddressOf IsSuccessfulQueryCandidate)
         Dim lines As New List(Of String) From {
             BuildAvailableAnswerHeading(searchText, tableUsageSearch, catalogList.Count),
             "",
@@ -552,8 +552,8 @@ Friend NotInheritable Class ReportBuilderSavedExampleRenderingService
         Dim list = If(listedCandidates, Enumerable.Empty(Of SavedExampleQueryCandidate)()).
             Where(Function(candidate) candidate IsNot Nothing).
             ToList()
-        Dim exampleReportCount = catalogList.Count(AddressOf IsExampleReportCandidate)
-        Dim successfulQueryCount = catalogList.Count(AddressOf IsSuccessfulQueryCandidate)
+        Dim exampleReportCount = catalogList.AsEnumerable().Count(AddressOf IsExampleReportCandidate)
+        Dim successfulQueryCount = catalogList.AsEnumerable().Count(AddressOf IsSuccessfulQueryCandidate)
         Dim lines As New List(Of String) From {
             "Use these deterministic saved-example catalog facts. Do not invent examples, categories, filters, row counts, fields, or business meaning.",
             "When category groups are supplied, display those groups as a numbered list starting at 1 so the user can pick a category by number.",

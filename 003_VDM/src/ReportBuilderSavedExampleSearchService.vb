@@ -757,7 +757,7 @@ Friend NotInheritable Class ReportBuilderSavedExampleSearchService
         ' "order_lines".
         For Each match As Match In Regex.Matches(text, "(?i)(?:\[?[A-Za-z][A-Za-z0-9_]*\]?\.)+\[?[A-Za-z][A-Za-z0-9_]*\]?")
             Dim value = match.Value.Trim()
-            Dim parts = NormalizeSqlObjectReference(value).Split("."c, StringSplitOptions.RemoveEmptyEntries)
+            Dim parts = NormalizeSqlObjectReference(value).Split({"."c}, StringSplitOptions.RemoveEmptyEntries)
             If parts.Length < 2 Then Continue For
             If parts.Length = 2 AndAlso IsLikelySqlSchemaName(parts(0)) Then
                 results.Add(value)
@@ -945,8 +945,8 @@ Friend NotInheritable Class ReportBuilderSavedExampleSearchService
     ''' as "id", never matches.
     ''' </summary>
     Private Shared Function IsSqlIdentifierComponentSuffix(shorterValue As String, longerValue As String) As Boolean
-        Dim shorterComponents = NormalizeSqlObjectReference(shorterValue).Split("_"c, StringSplitOptions.RemoveEmptyEntries)
-        Dim longerComponents = NormalizeSqlObjectReference(longerValue).Split("_"c, StringSplitOptions.RemoveEmptyEntries)
+        Dim shorterComponents = NormalizeSqlObjectReference(shorterValue).Split({"_"c}, StringSplitOptions.RemoveEmptyEntries)
+        Dim longerComponents = NormalizeSqlObjectReference(longerValue).Split({"_"c}, StringSplitOptions.RemoveEmptyEntries)
         If shorterComponents.Length = 0 OrElse longerComponents.Length <= shorterComponents.Length Then Return False
         If shorterComponents.Length = 1 AndAlso shorterComponents(0).Length < 4 Then Return False
 

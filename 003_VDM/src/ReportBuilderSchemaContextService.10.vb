@@ -23,7 +23,7 @@ Partial Friend NotInheritable Class ReportBuilderSchemaContextService
             End If
 
             Dim parts() As String = qualifiedIdentifier.
-                Split("."c, StringSplitOptions.None).
+                Split({"."c}, StringSplitOptions.None).
                 Select(Function(part) If(part, "").Trim()).
                 Where(Function(part) Not String.IsNullOrWhiteSpace(part)).
                 ToArray()

@@ -78,7 +78,7 @@ Partial Friend NotInheritable Class ReportBuilderSchemaContextService
     Private Shared Function ResolveJoinTableKey(semanticCatalog As SchemaSemanticCatalog, tableIdentifier As String) As String
         If semanticCatalog Is Nothing OrElse String.IsNullOrWhiteSpace(tableIdentifier) Then Return ""
         Dim normalizedCompositeIdentifier = ReportBuilderSchemaMetadataHelpers.NormalizeCompositeIdentifier(tableIdentifier)
-        Dim normalizedIdentifier = ReportBuilderSchemaMetadataHelpers.NormalizeIdentifierToken(tableIdentifier.Split("."c, StringSplitOptions.None).Last())
+        Dim normalizedIdentifier = ReportBuilderSchemaMetadataHelpers.NormalizeIdentifierToken(tableIdentifier.Split({"."c}, StringSplitOptions.None).Last())
         ' Matches on the composite key or on the last dotted name alone. The first hit wins, so a
         ' table name found in two schemas can resolve to either one.
         Dim table = semanticCatalog.Tables.Values.FirstOrDefault(Function(candidate) String.Equals(candidate.Metadata.CompositeKey, normalizedCompositeIdentifier, StringComparison.OrdinalIgnoreCase) OrElse String.Equals(ReportBuilderSchemaMetadataHelpers.NormalizeIdentifierToken(candidate.Metadata.TableName), normalizedIdentifier, StringComparison.OrdinalIgnoreCase))
@@ -94,7 +94,7 @@ Partial Friend NotInheritable Class ReportBuilderSchemaContextService
         Dim joinsMatch = Regex.Match(signature, "(?:^|\|)joins:(?<joins>[^|]+)", RegexOptions.IgnoreCase)
         If Not joinsMatch.Success Then Return result
 
-        For Each joinToken In joinsMatch.Groups("joins").Value.Split(";"c, StringSplitOptions.None)
+        For Each joinToken In joinsMatch.Groups("joins").Value.Split({";"c}, StringSplitOptions.None)
             Dim normalizedJoinToken = joinToken.Trim()
             ' Tokens without "=" are not joins and are dropped.
             If String.IsNullOrWhiteSpace(normalizedJoinToken) OrElse Not normalizedJoinToken.Contains("=") Then Continue For

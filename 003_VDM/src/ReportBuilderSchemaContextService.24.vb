@@ -7,7 +7,7 @@ Partial Friend NotInheritable Class ReportBuilderSchemaContextService
     ''' Builds the schema prompt and its trace for one request. It returns an empty result when the
     ''' profile name is blank, no knowledge profile loads, or the catalog has no tables.
     ''' </summary>
-    Public Async Function BuildSchemaContextAsync(connectionProfileName As String, schemaDiscoveryTask As String, activeDiscoverySql As String, cancellationToken As CancellationToken, activeWorkingState As ReportBuilderWorkingState, latestAssistantMessage As BeltalorChatMessage, userQuestion As String) As Task(Of ReportBuilderSchemaContextResult)
+    Public Async Function BuildSchemaContextAsync(connectionProfileName As String, schemaDiscoveryTask As String, activeDiscoverySql As String, conversationContext As String, cancellationToken As CancellationToken, activeWorkingState As ReportBuilderWorkingContext, latestAssistantMessage As ReportBuilderRequestContext, userQuestion As IntentAgentPayload) As Task(Of ReportBuilderSchemaContextResult)
         ' Cancellation is checked here and passed to the catalog load only. Later steps run to
         ' completion.
         cancellationToken.ThrowIfCancellationRequested()
@@ -101,7 +101,7 @@ Partial Friend NotInheritable Class ReportBuilderSchemaContextService
 
         Dim tableSelectionTrace As ReportBuilderSchemaContextService.SchemaSelectionTrace = Nothing
         Dim tableSelectionPlan As ReportBuilderSchemaContextService.SchemaSelectionPlan = Nothing
-        Dim necessityCatalog As SemanticSchemaCatalog = Nothing
+        Dim necessityCatalog As SchemaSemanticCatalog = Nothing
         Dim knowledgeSqlDependencyTables As List(Of ReportBuilderSchemaTableMetadata) = New List(Of ReportBuilderSchemaTableMetadata)()
         Dim tableCandidates As List(Of ReportBuilderSchemaTableMetadata)
         If useBroadSchemaCatalog Then

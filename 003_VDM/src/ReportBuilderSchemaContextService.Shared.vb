@@ -78,7 +78,7 @@ Partial Friend NotInheritable Class ReportBuilderSchemaContextService
             .GroupBy(Function(table) table.Key, StringComparer.OrdinalIgnoreCase) _
             .Select(Function(group) group.First()) _
             .ToList()
-        Dim selectedPrimaryKeyTables As Integer = diagnosticTables.Count(Function(table) _
+        Dim selectedPrimaryKeyTables As Integer = diagnosticTables.AsEnumerable().Count(Function(table) _
             If(table.Columns, New List(Of ReportBuilderSchemaColumnMetadata)()) _
                 .Any(Function(column) column IsNot Nothing AndAlso column.IsPrimaryKey))
         Dim selectedSharedGroups As Integer = BuildSelectedSharedKeyGroups(diagnosticTables).Count

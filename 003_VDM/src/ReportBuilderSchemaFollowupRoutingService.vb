@@ -305,7 +305,7 @@ Friend NotInheritable Class ReportBuilderSchemaFollowupRoutingService
         Next
 
         Dim lookups As New List(Of String)()
-        For Each text In source
+        For Each text As String In source
             ' This is case-sensitive, since Regex ignores Option Compare Text. It only takes
             ' all-caps tokens of four or more characters, such as CUST_ID, so mixed-case words
             ' never become field codes.

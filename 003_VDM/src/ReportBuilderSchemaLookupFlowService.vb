@@ -155,7 +155,7 @@ Friend NotInheritable Class ReportBuilderSchemaLookupFlowService
                 _callbacks.ResolveStageModel("Answer Agent"),
                 _callbacks.BuildAnswerBootstrap(schemaLookupRequested),
                 answerInput,
-                _callbacks.BuildAnswerSchema(),
+                _callbacks.BuildAnswerSchema.Invoke(),
                 cancellationToken).ConfigureAwait(False)
         Dim answerPayload As AnswerAgentPayload = _callbacks.EnsureAnswerPayload(answerResult.Payload)
 
@@ -230,7 +230,7 @@ Friend NotInheritable Class ReportBuilderSchemaLookupFlowService
                     _callbacks.ResolveStageModel("Answer Agent"),
                     _callbacks.BuildAnswerBootstrap(True),
                     BuildAmbiguousSchemaAnswerCorrectionInput(answerInput, originalPayload.answer, exposedIdentifiers),
-                    _callbacks.BuildAnswerSchema(),
+                    _callbacks.BuildAnswerSchema.Invoke(),
                     cancellationToken).ConfigureAwait(False)
             Dim correctedPayload As AnswerAgentPayload = _callbacks.EnsureAnswerPayload(correctedResult.Payload)
             Dim remainingIdentifiers As List(Of String) =
@@ -481,7 +481,7 @@ Friend NotInheritable Class ReportBuilderSchemaLookupFlowService
                 _callbacks.ResolveStageModel("Query Planner Agent"),
                 useKnowledgeOverride,
                 _callbacks.BuildPlannerInput(context, intentSummary, querySchema.Prompt),
-                _callbacks.BuildPlannerSchema(),
+                _callbacks.BuildPlannerSchema.Invoke(),
                 cancellationToken).ConfigureAwait(False)
         Dim plannerPayload As QueryPlannerAgentPayload = _callbacks.EnsurePlannerPayload(plannerResult.Payload)
         Dim plannerSelectionContract As ReportBuilderContextSelectionContract =
@@ -570,7 +570,7 @@ Friend NotInheritable Class ReportBuilderSchemaLookupFlowService
                             _callbacks.ResolveStageModel("Query Planner Agent"),
                             useKnowledgeOverride,
                             _callbacks.BuildPlannerInput(context, intentSummary, querySchema.Prompt),
-                            _callbacks.BuildPlannerSchema(),
+                            _callbacks.BuildPlannerSchema.Invoke(),
                             cancellationToken).ConfigureAwait(False)
                         plannerPayload = _callbacks.EnsurePlannerPayload(plannerResult.Payload)
                         plannerSelectionContract =
@@ -1039,7 +1039,7 @@ Friend NotInheritable Class ReportBuilderSchemaLookupFlowService
                     },
                     context.ConnectionName,
                     BridgitChatType.ReportBuilder.ToString)
-                _callbacks.CaptureSchemaLookupTableScope(
+                _callbacks.CaptureSchemaLookupTableScope.Invoke(
                     context,
                     schemaCatalog,
                     tableNameMatches,
@@ -1069,7 +1069,7 @@ Friend NotInheritable Class ReportBuilderSchemaLookupFlowService
                     allSchemaCandidates,
                     requiredLookupTerms,
                     effectiveTaskRequest)
-            _callbacks.LogProtectedSchemaFieldResolution(
+            _callbacks.LogProtectedSchemaFieldResolution.Invoke(
                 context,
                 schemaCatalog,
                 effectiveTaskRequest,
@@ -1085,7 +1085,7 @@ Friend NotInheritable Class ReportBuilderSchemaLookupFlowService
                    protectedMatches.Count > 0 AndAlso
                    Not _callbacks.CaptureMatchedOwnerTableSchemaResultSet Is Nothing AndAlso
                    Not _callbacks.BuildMatchedOwnerTableSchemaResultPrompt Is Nothing Then
-                    _callbacks.CaptureMatchedOwnerTableSchemaResultSet(
+                    _callbacks.CaptureMatchedOwnerTableSchemaResultSet.Invoke(
                     context,
                     schemaCatalog,
                     effectiveTaskRequest,
@@ -1099,8 +1099,8 @@ Friend NotInheritable Class ReportBuilderSchemaLookupFlowService
                         .requestedResultKind = "table_owners",
                         .retainedModelTableCount = If(context?.WorkingContext?.LastSchemaResultSet?.ReturnedColumnCount, 0),
                         .matchedFieldCount = protectedMatches.Count,
-                        .exactOwnerTableCount = protectedMatches.Count(Function(item As SchemaLookupResolvedMatch) Not String.Equals(If(item?.MatchClass, "exact"), "related", StringComparison.OrdinalIgnoreCase)),
-                        .relatedOwnerTableCount = protectedMatches.Count(Function(item As SchemaLookupResolvedMatch) String.Equals(If(item?.MatchClass, "exact"), "related", StringComparison.OrdinalIgnoreCase))
+                        .exactOwnerTableCount = protectedMatches.AsEnumerable().Count(Function(item As SchemaLookupResolvedMatch) Not String.Equals(If(item?.MatchClass, "exact"), "related", StringComparison.OrdinalIgnoreCase)),
+                        .relatedOwnerTableCount = protectedMatches.AsEnumerable().Count(Function(item As SchemaLookupResolvedMatch) String.Equals(If(item?.MatchClass, "exact"), "related", StringComparison.OrdinalIgnoreCase))
                     },
                     context.ConnectionName,
                     BridgitChatType.ReportBuilder.ToString)
@@ -1112,7 +1112,7 @@ Friend NotInheritable Class ReportBuilderSchemaLookupFlowService
                     protectedMatches)
                 End If
 
-                _callbacks.CaptureSchemaLookupWorkingContext(
+                _callbacks.CaptureSchemaLookupWorkingContext.Invoke(
                 context,
                 schemaCatalog,
                 protectedMatches,
@@ -1175,7 +1175,7 @@ Friend NotInheritable Class ReportBuilderSchemaLookupFlowService
                     },
                     context.ConnectionName,
                     BridgitChatType.ReportBuilder.ToString)
-                _callbacks.CaptureSchemaLookupTableScope(
+                _callbacks.CaptureSchemaLookupTableScope.Invoke(
                     context,
                     schemaCatalog,
                     resolvedTables,
@@ -1239,13 +1239,13 @@ Friend NotInheritable Class ReportBuilderSchemaLookupFlowService
             },
             context.ConnectionName,
             BridgitChatType.ReportBuilder.ToString)
-            _callbacks.CaptureSchemaLookupTableScope(
+            _callbacks.CaptureSchemaLookupTableScope.Invoke(
                 context,
                 schemaCatalog,
                 resolvedTables,
                 "schema_lookup_explicit_tables")
             If includeColumns Then
-                _callbacks.CaptureExplicitTableSchemaResultSet(
+                _callbacks.CaptureExplicitTableSchemaResultSet.Invoke(
                 context,
                 schemaCatalog,
                 effectiveTaskRequest,
@@ -1331,7 +1331,7 @@ Friend NotInheritable Class ReportBuilderSchemaLookupFlowService
            schemaMatches.Count > 0 AndAlso
            Not _callbacks.CaptureMatchedOwnerTableSchemaResultSet Is Nothing AndAlso
            Not _callbacks.BuildMatchedOwnerTableSchemaResultPrompt Is Nothing Then
-            _callbacks.CaptureMatchedOwnerTableSchemaResultSet(
+            _callbacks.CaptureMatchedOwnerTableSchemaResultSet.Invoke(
             context,
             schemaCatalog,
             effectiveTaskRequest,
@@ -1346,7 +1346,7 @@ Friend NotInheritable Class ReportBuilderSchemaLookupFlowService
             schemaMatches)
         End If
 
-        _callbacks.CaptureSchemaLookupWorkingContext(
+        _callbacks.CaptureSchemaLookupWorkingContext.Invoke(
         context,
         schemaCatalog,
         schemaMatches,
@@ -1559,7 +1559,7 @@ Friend NotInheritable Class ReportBuilderSchemaLookupFlowService
             If schemaCatalog Is Nothing OrElse
                schemaCatalog.Tables Is Nothing OrElse
                schemaCatalog.Tables.Count = 0 Then
-                _callbacks.LogCurrentSqlRevisionSchemaSearch(
+                _callbacks.LogCurrentSqlRevisionSchemaSearch.Invoke(
                 context,
                 effectiveTaskRequest,
                 Nothing,
@@ -1572,7 +1572,7 @@ Friend NotInheritable Class ReportBuilderSchemaLookupFlowService
 
             Dim allSchemaCandidates As List(Of SchemaLookupCandidate) = _callbacks.BuildSchemaLookupCandidates(schemaCatalog)
             If allSchemaCandidates.Count = 0 Then
-                _callbacks.LogCurrentSqlRevisionSchemaSearch(
+                _callbacks.LogCurrentSqlRevisionSchemaSearch.Invoke(
                 context,
                 effectiveTaskRequest,
                 schemaCatalog,
@@ -1592,7 +1592,7 @@ Friend NotInheritable Class ReportBuilderSchemaLookupFlowService
                 New List(Of String)(),
                 cancellationToken).ConfigureAwait(False)
             If requiredLookupTerms Is Nothing OrElse requiredLookupTerms.Count = 0 Then
-                _callbacks.LogCurrentSqlRevisionSchemaSearch(
+                _callbacks.LogCurrentSqlRevisionSchemaSearch.Invoke(
                 context,
                 effectiveTaskRequest,
                 schemaCatalog,
@@ -1623,7 +1623,7 @@ Friend NotInheritable Class ReportBuilderSchemaLookupFlowService
             .Take(_maxFinalMatches) _
             .ToList()
 
-            _callbacks.LogCurrentSqlRevisionSchemaSearch(
+            _callbacks.LogCurrentSqlRevisionSchemaSearch.Invoke(
             context,
             effectiveTaskRequest,
             schemaCatalog,
@@ -1637,7 +1637,7 @@ Friend NotInheritable Class ReportBuilderSchemaLookupFlowService
                 Return querySchema
             End If
             ' The working context is captured even if the supplemental prompt turns out blank.
-            _callbacks.CaptureSchemaLookupWorkingContext(
+            _callbacks.CaptureSchemaLookupWorkingContext.Invoke(
             context,
             schemaCatalog,
             finalMatches,

@@ -63,7 +63,7 @@ Friend NotInheritable Class ReportBuilderSchemaLookupMatchingService
         Dim requiredTermCount As Integer = If(requiredTermSet.Count > 0, requiredTermSet.Count, lookupTerms.Count)
         Dim matchedRequiredTermCount As Integer =
             If(requiredTermSet.Count > 0,
-               requiredTermSet.Count(Function(lookupTerm) matchedTerms.Contains(lookupTerm.Term, StringComparer.OrdinalIgnoreCase)),
+               requiredTermSet.AsEnumerable().Count(Function(lookupTerm) matchedTerms.Contains(lookupTerm.Term, StringComparer.OrdinalIgnoreCase)),
                matchedTerms.Distinct(StringComparer.OrdinalIgnoreCase).Count())
         Dim requiredCoverageRatio As Double = matchedRequiredTermCount / CDbl(Math.Max(1, requiredTermCount))
 

@@ -195,7 +195,7 @@ Friend NotInheritable Class ReportBuilderSchemaLookupWorkingContextService
         Next
 
         ' Any class other than "related", once normalized, counts as exact or variant.
-        Dim exactOrVariantTableCount As Integer = matchedTables.Count(Function(item) Not String.Equals(item.MatchClass, "related", StringComparison.OrdinalIgnoreCase))
+        Dim exactOrVariantTableCount As Integer = matchedTables.AsEnumerable().Count(Function(item) Not String.Equals(item.MatchClass, "related", StringComparison.OrdinalIgnoreCase))
         Dim relatedTableCount As Integer = matchedTables.Count - exactOrVariantTableCount
         Dim scopeSummary = $"complete metadata for {matchedTables.Count} matched owner table(s): {exactOrVariantTableCount} exact/variant, {relatedTableCount} related"
         ' No column cap applies here. Every column of every matched owner table is stored and the

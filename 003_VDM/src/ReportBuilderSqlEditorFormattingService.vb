@@ -60,7 +60,7 @@ Friend NotInheritable Class ReportBuilderSqlEditorFormattingService
 
         If String.IsNullOrWhiteSpace(text) Then Return False
 
-        Dim lines = text.Split(ControlChars.Lf, StringSplitOptions.None)
+        Dim lines = text.Split({ControlChars.Lf}, StringSplitOptions.None)
 
         ' A single-line response with most of a query's content on one line
         ' is still unreadable when it exceeds our limit.
@@ -303,6 +303,6 @@ Friend NotInheritable Class ReportBuilderSqlEditorFormattingService
         If String.IsNullOrEmpty(text) Then Return 0
 
         ' Example: "ab\r\ncde" gives 3.
-        Return text.Split(ControlChars.Lf, StringSplitOptions.None).Select(Function(line) line.Length).DefaultIfEmpty(0).Max()
+        Return text.Split({ControlChars.Lf}, StringSplitOptions.None).Select(Function(line) line.Length).DefaultIfEmpty(0).Max()
     End Function
 End Class
