@@ -206,7 +206,7 @@ Partial Friend NotInheritable Class ReportBuilderOpenAiOrchestrator
 
         Return Not (If(working.ResolvedSchemaMappings, New List(Of ReportBuilderResolvedSchemaMapping)())) _
             .Any(Function(item) item IsNot Nothing AndAlso
-                 item.ColumnIndex = column.ReportColumnIndex AndAlso
+                 column.Matches(item) AndAlso
                  Not IsActiveSchemaMapping(item))
     End Function
 

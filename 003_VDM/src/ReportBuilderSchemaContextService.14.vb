@@ -197,7 +197,7 @@ Partial Friend NotInheritable Class ReportBuilderSchemaContextService
 
         If table Is Nothing OrElse String.IsNullOrWhiteSpace(columnName) Then Return SchemaColumnRole.Unknown
         Dim column As SchemaSemanticColumn =
-            table.Columns.FirstOrDefault(Function(item) String.Equals(item.Name, columnName, StringComparison.OrdinalIgnoreCase))
+            table.Columns.FirstOrDefault(Function(item) String.Equals(item.Metadata?.Name, columnName, StringComparison.OrdinalIgnoreCase))
         Return If(column Is Nothing, SchemaColumnRole.Unknown, column.Role)
     End Function
 

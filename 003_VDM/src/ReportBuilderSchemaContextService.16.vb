@@ -7,7 +7,7 @@ Partial Friend NotInheritable Class ReportBuilderSchemaContextService
         If semanticCatalog Is Nothing Then Return
 
         Dim sameNameGroups = semanticCatalog.Tables.Values _
-            .SelectMany(Function(table) table.Columns.Where(Function(column) column.Role = SchemaColumnRole.Identifier OrElse column.Role = SchemaColumnRole.ForeignKeyCandidate).Select(Function(column) New With {.Normalized = column.Normalized, .Table = table.Metadata.TableName, .Column = column.Metadata.ColumnName})) _
+            .SelectMany(Function(table) table.Columns.Where(Function(column) column.Role = SchemaColumnRole.Identifier OrElse column.Role = SchemaColumnRole.ForeignKeyCandidate).Select(Function(column) New With {.Normalized = column.Metadata.NormalizedName, .Table = table.Metadata.TableName, .Column = column.Metadata.ColumnName})) _
             .Where(Function(item) Not String.IsNullOrWhiteSpace(item.Normalized)) _
             .GroupBy(Function(item) item.Normalized, StringComparer.OrdinalIgnoreCase) _
             .Where(Function(group) group.Count() > 1 AndAlso group.Count() <= 12)

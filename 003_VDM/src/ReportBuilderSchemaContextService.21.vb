@@ -95,7 +95,7 @@ Partial Friend NotInheritable Class ReportBuilderSchemaContextService
             ' when the top three are taken.
             For Each example In profile.ExampleReports.
                 Where(Function(item) item Is Nothing = False AndAlso Not String.IsNullOrWhiteSpace(item.SqlTemplate)).
-                OrderByDescending(Function(item) ScoreExampleReportForRequest(item, requestText, profile, Nothing)).
+                OrderByDescending(Function(item) ReportBuilderKnowledgeTextScoringService.ScoreExampleCandidate(requestText, item)).
                 Take(3)
                 supportPieces.Add($"{example.Name} {example.Description} {example.UserRequest} {example.SqlTemplate} {example.FinishedReportDescription} {example.VisualizeDescription} {ConnectionKnowledgeStore.BuildEmbeddedExpressionsText(example.EmbeddedExpressions)}")
             Next
@@ -104,7 +104,7 @@ Partial Friend NotInheritable Class ReportBuilderSchemaContextService
         If profile.SuccessfulQueries IsNot Nothing Then
             For Each successful In profile.SuccessfulQueries.
                 Where(Function(item) item Is Nothing = False AndAlso Not String.IsNullOrWhiteSpace(item.Sql)).
-                OrderByDescending(Function(item) ScoreSuccessfulQueryForRequest(item, requestText, profile, Nothing, Nothing)).
+                OrderByDescending(Function(item) ReportBuilderKnowledgeTextScoringService.ScoreSuccessfulQueryCandidate(requestText, item)).
                 Take(3)
                 supportPieces.Add($"{successful.Description} {successful.Explanation} {String.Join(" ", successful.ResultColumns)} {successful.Sql}")
             Next

@@ -435,9 +435,9 @@ Partial Friend NotInheritable Class ReportBuilderSchemaContextService
             row("IsPrimaryKey") = If(primaryKeys.Contains(BuildProviderColumnKey(schemaName, tableName, columnName)), "true", "false")
             row("IsNullable") = NormalizeProviderNullable(ReadRowValue(source, "IsNullable", "NULLABLE", "Nullable", "AllowsNull"))
             ' The candidate list includes "COLUMNSIZE", the underscore-free form of "COLUMN_SIZE".
-            row("MaxLength") = ReadFirstPositiveIntegerValue(source, "MaxLength", "Max Length", "COLUMN_SIZE", "COLUMN_SIZE".Replace("_", ""), "LENGTH", "CHAR_OCTET_LENGTH")
-            row("Precision") = ReadFirstPositiveIntegerValue(source, "Precision", "PRECISION", "NUMERIC_PRECISION")
-            row("Scale") = ReadFirstNonNegativeIntegerValue(source, "Scale", "SCALE", "NUMERIC_SCALE")
+            row("MaxLength") = ReadFirstPositiveIntegerValue(source, {"MaxLength", "Max Length", "COLUMN_SIZE", "COLUMN_SIZE".Replace("_", ""), "LENGTH", "CHAR_OCTET_LENGTH"})
+            row("Precision") = ReadFirstPositiveIntegerValue(source, {"Precision", "PRECISION", "NUMERIC_PRECISION"})
+            row("Scale") = ReadFirstNonNegativeIntegerValue(source, {"Scale", "SCALE", "NUMERIC_SCALE"})
             result.Rows.Add(row)
         Next
 

@@ -85,10 +85,10 @@ Partial Friend NotInheritable Class ReportBuilderSchemaContextService
                                                                                           ' relevance filter below.
                                                                                           Return New With {.Column = column,
                                                                                                            .ColumnScore = ScoreColumn(requestText, attachedValues.Item1, attachedValues.Item2, column, supportIdentifiers, vocabulary),
-                                                                                                           .TemporalMatch = ColumnMatchesTemporal(column),
+                                                                                                           .TemporalMatch = IsTemporalColumn(column),
                                                                                                            .IsSoftDeleteMatch = ColumnIsSoftDeleteIndicator(column, vocabulary),
                                                                                                            .ForcedColumnMatch = IsForcedColumnMatch(column, forcedColumnNames),
-                                                                                                           .RankScore = ScoreColumn(requestText, attachedValues.Item1, attachedValues.Item2, column, supportIdentifiers, vocabulary) + If(hasTemporalCue AndAlso ColumnMatchesTemporal(column), 1000, 0)}
+                                                                                                           .RankScore = ScoreColumn(requestText, attachedValues.Item1, attachedValues.Item2, column, supportIdentifiers, vocabulary) + If(hasTemporalCue AndAlso IsTemporalColumn(column), 1000, 0)}
                                                                                       End Function).
                                 OrderByDescending(Function(item) item.RankScore).
                                 ThenByDescending(Function(item) item.ForcedColumnMatch).

@@ -205,7 +205,7 @@ Partial Friend NotInheritable Class ReportBuilderSchemaContextService
         ' A request with no explicit identifiers selects no tables.
         If explicitIdentifiers.Count = 0 Then Return New List(Of ReportBuilderSchemaTableMetadata)()
         Return catalog.Tables _
-            .Where(Function(table) TableMatchesExplicitIdentifierSelection(table, explicitIdentifiers)) _
+            .Where(Function(table) IsStrictExplicitTableMatch(table, explicitIdentifiers)) _
             .OrderBy(Function(table) table.Key, StringComparer.OrdinalIgnoreCase) _
             .ToList()
     End Function
