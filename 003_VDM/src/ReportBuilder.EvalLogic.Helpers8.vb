@@ -68,13 +68,13 @@ Partial Module ReportBuilderEvalLogicHelpers
         ' Any catalog candidates in the resolution must therefore come from the stored category
         ' references, not from a new search.
         Dim review = New ReportBuilderSavedExampleReviewService(New ReportBuilderSavedExampleReviewCallbacks With {
-            .BuildCandidates = AddressOf BuildSavedExampleCategoryReviewCandidates,
+            .BuildCandidates = Function(profile As ConnectionKnowledgeProfile) candidates,
             .NormalizeMode = Function(value) If(String.IsNullOrWhiteSpace(value), "none", value.Trim().ToLowerInvariant()),
-            .ResolveNumberedCandidates = AddressOf ResolveNumberedSavedExampleReviewCandidates,
-            .ResolveActiveSelectionCandidates = AddressOf ResolveActiveSavedExampleSelectionCandidates,
-            .ResolveCollectiveCandidates = AddressOf ResolveCollectiveSavedExampleReviewCandidates,
-            .ResolveImplicitSingleCandidates = AddressOf ResolveImplicitSingleSavedExampleCandidate,
-            .ResolveCatalogCategoryCandidates = AddressOf ResolveSavedExampleCatalogCategoryCandidates,
+            .ResolveNumberedCandidates = AddressOf service.ResolveNumberedCandidates,
+            .ResolveActiveSelectionCandidates = AddressOf service.ResolveActiveSelectionCandidates,
+            .ResolveCollectiveCandidates = AddressOf service.ResolveCollectiveCandidates,
+            .ResolveImplicitSingleCandidates = AddressOf service.ResolveImplicitSingleCandidates,
+            .ResolveCatalogCategoryCandidates = AddressOf service.ResolveCategoryCandidates,
             .HasLastCategoryReferences = Function(context) service.HasLastCategoryReferences(context),
             .BuildSearchText = Function(context) "Agent and user productivity category",
             .NormalizeSearchCriterion = Function(value) (If(value, "")).Trim(),

@@ -236,7 +236,7 @@ Partial Friend Module ReportBuilderEvalLogicHelpers
                                                    Return callbackService.ResolveImplicitSingleCandidates(requestContext, items)
                                                End Function,
             .ResolveCatalogCategoryCandidates = Function(requestContext, items, criterion)
-                                                    Return callbackService.ResolveCatalogCategoryCandidates(requestContext, items, criterion)
+                                                    Return callbackService.ResolveCategoryCandidates(requestContext, items, criterion)
                                                 End Function,
             .HasLastCategoryReferences = Function(requestContext)
                                              Return callbackService.HasLastCategoryReferences(requestContext)

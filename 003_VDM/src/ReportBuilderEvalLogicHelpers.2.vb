@@ -91,7 +91,7 @@ Partial Module ReportBuilderEvalLogicHelpers
                         "INNER JOIN dbo.AccountBalance bal ON bal.AccountId = ac.AccountId INNER JOIN dbo.AccountStatus st ON st.AccountId = ac.AccountId WHERE bal.CurrentBalance > 0"
                 }
             }
-        }.Where(Function(item) relevanceService.LooksRelevant(ctx, policy, item)).Count()
+        }.Where(Function(item) relevanceService.IsExampleReportRelevantToStage(item, ctx, policy)).Count()
 
         Return $"relevant={relevant}"
     End Function

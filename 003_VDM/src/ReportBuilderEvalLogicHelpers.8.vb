@@ -103,7 +103,7 @@ Partial Module ReportBuilderEvalLogicHelpers
             .ExtractVdmParameterPlaceholders = Function(sql) New ReportBuilderVdmParameterService(New ReportBuilderVdmParameterCallbacks()).ExtractParameterPlaceholders(sql),
             .LoadProfile = Function(connectionName) New ConnectionKnowledgeProfile With {.ConnectionName = connectionName},
             .NormalizeRetrievedSavedExampleSqlForReview = Function(sql) If(sql, ""),
-            .ResolveReview = Function(requestContext, profile) New SavedExampleReviewResolution With {.Candidate = candidate, .Sql = candidate.Sql},
+            .ResolveReview = Function(requestContext, profile) New SavedExampleReviewResolution With {.MatchedCandidates = New List(Of SavedExampleQueryCandidate) From {candidate}, .CandidatesWithSql = New List(Of SavedExampleQueryCandidate) From {candidate}},
             .SaveRetrievedSavedExampleRunContext = Sub(requestContext, selected, sql)
                                                    End Sub,
             .SeedRetrievedSavedExampleForAdaptation = Sub(requestContext, selected, sql)

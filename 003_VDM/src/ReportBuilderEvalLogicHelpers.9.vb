@@ -265,8 +265,8 @@ Partial Friend Module ReportBuilderEvalLogicHelpers
                 .RunRepairAgentAsync = Function(repairContext, prompt, cancellationToken)
                                            repairAttemptCount += 1
                                            Return Task.FromResult(New AgentInvocationResult(Of SqlBuilderAgentPayload) With {
-                                               .RawJson = "{}",
-                                               .ParsedOutput = New SqlBuilderAgentPayload With {
+                                               .ResponseId = "{}",
+                                               .Payload = New SqlBuilderAgentPayload With {
                                                    .Sql = If(recoverOnSecondAttempt AndAlso repairAttemptCount > 1, successSql, invalidSql)}})
                                        End Function,
                 .NormalizeSummary = Function(primary, fallback)

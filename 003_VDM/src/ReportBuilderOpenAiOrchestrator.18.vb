@@ -36,8 +36,8 @@ Partial Friend NotInheritable Class ReportBuilderOpenAiOrchestrator
                                                                           BuildQuerySummaryInput(contextObj, effectiveUserRequest),
                                                                           BuildAnswerSchema(),
                                                                           cancellationToken,
-                                                                          includeHistory:=True,
-                                                                          addToHistory:=True).ConfigureAwait(False)
+                                                                          usePreviousResponse:=True,
+                                                                          storeResponse:=True).ConfigureAwait(False)
 
             Dim payload = EnsurePayload(Of AnswerAgentPayload)(invocation.Payload)
             Dim summary As String = NormalizeSummary(payload.answer, payload.explanation)
@@ -89,8 +89,8 @@ Partial Friend NotInheritable Class ReportBuilderOpenAiOrchestrator
                                                                               inputText,
                                                                               ReportBuilderAgentSchemaFactory.BuildReportKnowledgeRetrievalPlanSchema(),
                                                                               cancellationToken,
-                                                                              includeHistory:=False,
-                                                                              addToHistory:=False).ConfigureAwait(False)
+                                                                              usePreviousResponse:=False,
+                                                                              storeResponse:=False).ConfigureAwait(False)
 
             ' The log below enumerates searches and openedReportEvidenceRequests from the
             ' normalized plan, so both must be non-null after normalization.

@@ -26,8 +26,8 @@ Partial Friend NotInheritable Class ReportBuilderOpenAiOrchestrator
         ' same pending clarification.
         callbacks.ClearPendingQueryClarification = Sub(ctx) ClearPendingQueryClarification(ctx)
         callbacks.BuildContractResponse = Function(payload, responseId, ctx) BuildContractResponse(payload, responseId, ctx)
-        callbacks.BuildManualRepairSchemaPromptAsync = Function(ctx, token) schemaLookupCoordinator.BuildManualRepairSchemaPromptAsync(ctx, token)
-        callbacks.BuildPreApplyRepairSchemaPromptAsync = Function(ctx, validation, latestUserMessage, token) schemaLookupCoordinator.BuildPreApplyRepairSchemaPromptAsync(ctx, validation, latestUserMessage, token)
+        callbacks.BuildManualRepairSchemaPromptAsync = Function(ctx, token) BuildManualRepairSchemaPromptAsync(ctx, schemaLookupCoordinator, token)
+        callbacks.BuildPreApplyRepairSchemaPromptAsync = Function(ctx, validation, latestUserMessage, token) BuildPreApplyRepairSchemaPromptAsync(ctx, schemaLookupCoordinator, validation, latestUserMessage, token)
         ' The repair agent gets its model from the capacity-aware resolver, keyed on both the
         ' stage label and the request context, not from ResolveStageModel. The schema prompt is
         ' folded into the repair input, not passed on its own.

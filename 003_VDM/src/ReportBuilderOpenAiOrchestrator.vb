@@ -565,9 +565,9 @@ Friend Partial NotInheritable Class ReportBuilderOpenAiOrchestrator
                                                             fallback As SuccessfulQuerySummaryAgentPayload) _
                                                             As SuccessfulQuerySummaryAgentPayload
         Dim title As String _
-            = NormalizeDurableSuccessfulQuerySummaryText(If(summary?.title, ""), isTitle:=True)
+            = NormalizeDurableSuccessfulQuerySummaryText(If(summary?.title, ""), titleOnly:=True)
         Dim description As String _
-            = NormalizeDurableSuccessfulQuerySummaryText(If(summary?.description, ""), isTitle:=False)
+            = NormalizeDurableSuccessfulQuerySummaryText(If(summary?.description, ""), titleOnly:=False)
         Return New SuccessfulQuerySummaryAgentPayload With  _
             {
             .title = FirstNonEmpty({title, If(fallback?.title, ""), "Saved query pattern"}),
