@@ -37,7 +37,7 @@ Partial Friend NotInheritable Class ReportBuilderOpenAiOrchestrator
         context As ReportBuilderRequestContext,
         cancellationToken As Threading.CancellationToken
     ) As Task(Of ReportKnowledgeRetrievalPlanPayload)
-        Dim instructions As String = _bootstrap.BuildReportKnowledgeRetrievalPlanningInstructions()
+        Dim instructions As String = ReportBuilderPromptCatalog.ReportKnowledgeRetrievalAgent()
         Dim input As String = BuildReportKnowledgeRetrievalPlanningInput(context)
         ' Blank planning input skips the model call and logging entirely. The returned plan has
         ' schemaRole "primary" and carries no searches.
@@ -50,14 +50,17 @@ Partial Friend NotInheritable Class ReportBuilderOpenAiOrchestrator
             .inputBytes = input.Length
         }, context.ConnectionName, BridgitChatType.ReportBuilder.ToString())
 
-        Dim payload As ReportKnowledgeRetrievalPlanPayload = Await StructuredAgentRunner().RunAsync(
-            context,
-            ReportBuilderOpenAiRequestLabels.ReportKnowledgeRetrievalPlan,
+        Dim payload As ReportKnowledgeRetrievalPlanPayload = (Await InvokeAgentAsync(Of ReportKnowledgeRetrievalPlanPayload)(
+            context.ChatId,
+            "Report Knowledge Retrieval Agent",
+            "report-knowledge-retrieval",
+            ResolveStageModel("Intent Agent"),
             instructions,
             input,
+            ReportBuilderAgentSchemaFactory.BuildReportKnowledgeRetrievalPlanSchema(),
             cancellationToken,
-            context.ConversationModel
-        )
+            usePreviousResponse:=False,
+            storeResponse:=False).ConfigureAwait(False))?.Payload
         ' Counts and logs come from the normalized plan, so they reflect what will actually run,
         ' not what the model proposed.
         Dim normalized As ReportKnowledgeRetrievalPlanPayload = NormalizeReportKnowledgeRetrievalPlan(payload)
@@ -347,37 +350,8 @@ Partial Friend NotInheritable Class ReportBuilderOpenAiOrchestrator
             Return ""
         End If
 
-        Dim plannedTables As List(Of String) = ResolvePlannedTableNamesForSchemaLookup(context)
-        Dim preferredTables As List(Of String) = ResolvePreferredTableNamesForSchemaLookup()
-        ' When no preferred tables are resolved, the tables already present in the request's
-        ' schema context are used instead.
-        If preferredTables.Count = 0 Then
-            preferredTables = ReportBuilderSchemaScopeService.CollectTablesFromSchemaContext(context)
-        End If
-        Dim catalog As ReportBuilderSchemaCatalog = Nothing
-        ' AndAlso short-circuits, so the catalog lookup is attempted only when CachedSchemaCatalog
-        ' is Nothing. When a cached catalog exists, this falls through to the service-backed
-        ' lookup below.
-        Dim hasCatalog As Boolean = CachedSchemaCatalog Is Nothing AndAlso
-            TryGetSchemaCatalogForLookup(context, BuildKeywordSeed(effectiveTaskRequest), plannedTables, preferredTables, catalog)
-        If hasCatalog Then
-            Return BuildFocusedSchemaLookupContext(
-                catalog,
-                plannedTables,
-                BuildKeywordSeed(effectiveTaskRequest),
-                preferredTables,
-                context.ConnectionName
-            )
-        End If
-
-        Dim querySchema As ReportBuilderSchemaContextResult = Await CurrentFocusedSchemaLookupContextResult(context, schemaService, effectiveTaskRequest, plannedTables, preferredTables, cancellationToken)
-        ' A missing or empty schema result returns "" without running the current-SQL revision
-        ' augmentation.
-        If querySchema Is Nothing OrElse Not querySchema.HasContext() Then
-            Return ""
-        End If
-
-        Return Await AugmentCurrentSqlRevisionSchemaContextAsync(context, schemaService, querySchema, effectiveTaskRequest, cancellationToken)
+        ' The schema lookup flow service builds the focused lookup context.
+        Return Await CreateSchemaLookupFlowService().BuildLocalSchemaLookupContextAsync(context, schemaService, effectiveTaskRequest, cancellationToken).ConfigureAwait(False)
     End Function
 
     Private Async Function AugmentCurrentSqlRevisionSchemaContextAsync(
@@ -387,7 +361,7 @@ Partial Friend NotInheritable Class ReportBuilderOpenAiOrchestrator
         effectiveTaskRequest As String,
         cancellationToken As Threading.CancellationToken
     ) As Task(Of ReportBuilderSchemaContextResult)
-        Return Await CurrentSqlRevisionSchemas.AugmentAsync(context, schemaService, querySchema, effectiveTaskRequest, cancellationToken)
+        Return Await CreateSchemaLookupFlowService().AugmentCurrentSqlRevisionSchemaContextAsync(context, schemaService, querySchema, effectiveTaskRequest, cancellationToken).ConfigureAwait(False)
     End Function
 
     Private Shared Function ShouldSearchCurrentSqlRevisionMissingFields(context As ReportBuilderRequestContext, effectiveTaskRequest As String) As Boolean

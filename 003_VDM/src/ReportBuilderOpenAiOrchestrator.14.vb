@@ -82,19 +82,6 @@ Partial Friend NotInheritable Class ReportBuilderOpenAiOrchestrator
             Return New SavedExampleCatalogPresentation() With {.PresentationMode = "clarify"}
         End If
 
-        Dim configurationError = ""
-        Dim visionProvider As IChatVisionProvider = Nothing
-        ' A missing provider configuration is raised as an exception rather than returned as an
-        ' empty result.
-        If Not TryCreateVisionProvider(context?.ChatId, visionProvider, configurationError) Then
-            Throw New InvalidOperationException(configurationError)
-        End If
-
-        Dim instructionsSource = DocumentInstructionsAccessor.GetInstructionsSource()
-        Dim instructionsProvider As IInstructionsProvider = Nothing
-        Dim density As CliDensity = Nothing
-        ' density is set through this call and passed on to the model request.
-        ReportBuilderInstructionsScope.GetInstructionsProvider(instructionsProvider, instructionsSource, density, context?.RequestDensity)
 
         Dim bootstrap = BuildSavedExampleCatalogClassifierBootstrap()
         BridgitChatLogger.LogEvent(
@@ -111,18 +98,17 @@ Partial Friend NotInheritable Class ReportBuilderOpenAiOrchestrator
 
         ' The input prompt is built again here. It matches the logged one only as long as the
         ' builder gives the same output for the same inputs.
-        Dim payload = Await ExecuteStructuredOpenAiTaskAsync(
-            context,
-            stageName:="result_catalog_classification",
-            model:=ResolveStageModel("result_catalog_classification"),
-            bootstrap:=bootstrap,
-            inputPrompt:=BuildSavedExampleCatalogClassifierInput(context, wrappedPrimaryCandidates, wrappedAdvisoryCandidates, searchText),
-            responseFormat:=GetType(SavedExampleCatalogClassificationPayload),
-            visionProvider:=visionProvider,
-            instructionsProvider:=instructionsProvider,
-            cts:=cancellationToken,
-            requestDensity:=density
-        ).ConfigureAwait(False)
+        Dim payload = (Await InvokeAgentAsync(Of SavedExampleCatalogClassificationPayload)(
+            context?.ChatId,
+            "result_catalog_classification",
+            "result_catalog_classification",
+            ResolveStageModel("result_catalog_classification"),
+            bootstrap,
+            BuildSavedExampleCatalogClassifierInput(context, wrappedPrimaryCandidates, wrappedAdvisoryCandidates, searchText),
+            BuildSavedExampleCatalogClassificationSchema(),
+            cancellationToken,
+            False,
+            False).ConfigureAwait(False))?.Payload
 
         ' Passing the primary count keeps unplaced advisory candidates out of the "Other areas"
         ' fallback group.
@@ -207,18 +193,8 @@ Partial Friend NotInheritable Class ReportBuilderOpenAiOrchestrator
             Return Nothing
         End If
 
-        Dim configurationError = ""
-        Dim visionProvider As IChatVisionProvider = Nothing
-        If Not TryCreateVisionProvider(context?.ChatId, visionProvider, configurationError) Then
-            Throw New InvalidOperationException(configurationError)
-        End If
 
-        Dim instructionsSource = DocumentInstructionsAccessor.GetInstructionsSource()
-        Dim instructionsProvider As IInstructionsProvider = Nothing
-        Dim density As CliDensity = Nothing
-        ReportBuilderInstructionsScope.GetInstructionsProvider(instructionsProvider, instructionsSource, density, context?.RequestDensity)
-
-        Dim sourceUserRequestRevision = If(context?.UserRequestRevision, 0L)
+        Dim sourceUserRequestRevision = If(context?.TurnEnvelope Is Nothing, 0L, context.TurnEnvelope.UserRequestRevision)
         ' Uses the same payload type as catalog classification, so the answer goes through the
         ' same normalization.
         Dim bootstrap = BuildVisibleSavedExampleSelectionRecoveryBootstrap()
@@ -235,18 +211,17 @@ Partial Friend NotInheritable Class ReportBuilderOpenAiOrchestrator
             BridgitChatType.ReportBuilder.ToString()
         )
 
-        Dim payload = Await ExecuteStructuredOpenAiTaskAsync(
-            context,
-            stageName:="saved_example_numeric_selection_recovery",
-            model:=ResolveStageModel("saved_example_numeric_selection_recovery"),
-            bootstrap:=bootstrap,
-            inputPrompt:=BuildVisibleSavedExampleSelectionRecoveryInput(context, wrappedCandidates, sourceUserRequestRevision),
-            responseFormat:=GetType(SavedExampleCatalogClassificationPayload),
-            visionProvider:=visionProvider,
-            instructionsProvider:=instructionsProvider,
-            cts:=cancellationToken,
-            requestDensity:=density
-        ).ConfigureAwait(False)
+        Dim payload = (Await InvokeAgentAsync(Of SavedExampleCatalogClassificationPayload)(
+            context?.ChatId,
+            "saved_example_numeric_selection_recovery",
+            "saved_example_numeric_selection_recovery",
+            ResolveStageModel("saved_example_numeric_selection_recovery"),
+            bootstrap,
+            BuildVisibleSavedExampleSelectionRecoveryInput(context, wrappedCandidates, sourceUserRequestRevision),
+            BuildSavedExampleCatalogClassificationSchema(),
+            cancellationToken,
+            False,
+            False).ConfigureAwait(False))?.Payload
 
         ' No primary count is passed, so every visible candidate counts as primary if categories
         ' are ever built.

@@ -219,16 +219,18 @@ Partial Friend NotInheritable Class ReportBuilderOpenAiOrchestrator
                                                             decision As ReportBuilderSqlSafetyDecision,
                                                             cancellationToken As Threading.CancellationToken) As Task(Of RefusalReviewAgentPayload)
         ' ConfigureAwait(False) means the rest of this method may run off the UI thread.
-        Dim jsonText = Await InvokeAgentAsync(
-            RefusalReviewAgentName,
-            RefusalReviewAgentInstructions,
+        Dim invocation = Await InvokeAgentAsync(Of RefusalReviewAgentPayload)(
+            context?.ChatId,
+            "Refusal Review Agent",
+            "refusal-review",
+            ResolveStageModel("Refusal Review Agent"),
+            ReportBuilderPromptCatalog.RefusalReviewAgent(),
             BuildRefusalReviewInput(context, sql, explanation, decision),
-            RefusalReviewSchemaJson,
-            context?.Provider,
+            BuildRefusalReviewSchema(),
             cancellationToken).ConfigureAwait(False)
         ' A null payload becomes an InvalidOperationException, so callers must catch it rather
         ' than test for Nothing.
-        Dim review = DeserializeAgentPayload(Of RefusalReviewAgentPayload)(jsonText)
+        Dim review = invocation?.Payload
         If review IsNot Nothing Then
             Return review
         End If

@@ -115,7 +115,7 @@ Partial Friend NotInheritable Class ReportBuilderOpenAiOrchestrator
         Dim simplifiedWorkflowEnabled As Boolean = IsSimplifiedWorkflowEnabled()
         ' Join rules are refreshed before manual repair, retrieval planning and any agent call in
         ' this turn.
-        Await EnsurePreferredJoinRulesCurrentAsync(requestContext, cancellationToken).ConfigureAwait(False)
+        Await RefreshPreferredJoinRulesAsync(requestContext, cancellationToken).ConfigureAwait(False)
 
         ' Manual repair is eligible when no source revision was recorded (zero or less), when
         ' there is no turn envelope, or when the envelope's revision is not newer than the
