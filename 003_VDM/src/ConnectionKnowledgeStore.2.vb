@@ -446,7 +446,7 @@ Partial Public Class ConnectionKnowledgeStore
             ' source kind and normalized SQL signature.
             matchIndex = existingReports.FindIndex(Function(item)
                                                        Return String.Equals(NormalizeExampleSourceKind(item.SourceKind), sourceKind, StringComparison.OrdinalIgnoreCase) AndAlso
-                                                              String.Equals(NormalizeExampleSqlSignature(item.Sql), NormalizeExampleSqlSignature(exampleReport.Sql), StringComparison.OrdinalIgnoreCase)
+                                                              String.Equals(NormalizeExampleSqlSignature(item.SqlTemplate), NormalizeExampleSqlSignature(exampleReport.SqlTemplate), StringComparison.OrdinalIgnoreCase)
                                                    End Function)
         End If
 

@@ -346,12 +346,12 @@ Partial Public Class KnowledgeEditorForm
             Case "Learning Review"
                 ' The History count is derived as all candidates minus actionable ones. For
                 ' example, 12 candidates with 5 actionable shows 5 and 7.
-                Dim actionableLearningCount = _learningCandidates.Count(Function(candidate) ConnectionKnowledgeMaintenanceService.IsLearningCandidateActionable(candidate))
+                Dim actionableLearningCount = _learningCandidates.Where(Function(candidate) ConnectionKnowledgeMaintenanceService.IsLearningCandidateActionable(candidate)).Count()
                 guidanceText = $"Action Needed contains only candidates with a supported curator action. History retains grouped observations, promoted events, dismissed items, and archived legacy records. Action needed: {actionableLearningCount:N0}; history: {_learningCandidates.Count - actionableLearningCount:N0}."
             Case "Memories"
                 ' Everything not scoped "user" is counted as profile, including any other scope
                 ' value.
-                Dim userCount = _userMemories.Count(Function(memory) String.Equals(memory.Scope, "user", StringComparison.OrdinalIgnoreCase))
+                Dim userCount = _userMemories.Where(Function(memory) String.Equals(memory.Scope, "user", StringComparison.OrdinalIgnoreCase)).Count()
                 Dim profileCount = _userMemories.Count - userCount
                 guidanceText = $"Memories are explicitly managed durable context. User memories follow this Windows user across VDM connection profiles; profile memories contain connection-specific reporting and database knowledge. Use Example Reports for executable SQL and layout patterns. Saved memories: {_userMemories.Count:N0} ({userCount:N0} user, {profileCount:N0} profile). Global user-memory file: {BridgitUserMemoryStore.GetStoragePath()}"
             Case "Agents"

@@ -37,7 +37,7 @@ Partial Public Class KnowledgeEditorForm
             ' The first rule in list order that matches either the issue's id or its From/To table
             ' pair wins, so a table-pair match earlier in the list is taken over a later id match.
             Dim rule = profile.JoinRules.FirstOrDefault(Function(candidate) _
-                String.Equals(candidate.RuleId, issue.ItemId, StringComparison.OrdinalIgnoreCase) OrElse
+                String.Equals(candidate.Id, issue.ItemId, StringComparison.OrdinalIgnoreCase) OrElse
                 (String.Equals(candidate.FromTable, issue.FromTable, StringComparison.OrdinalIgnoreCase) AndAlso
                  String.Equals(candidate.ToTable, issue.ToTable, StringComparison.OrdinalIgnoreCase)))
             ' No matching rule returns without a message.
@@ -72,7 +72,7 @@ Partial Public Class KnowledgeEditorForm
         ElseIf String.Equals(issue.Area, "Successful Queries", StringComparison.OrdinalIgnoreCase) AndAlso
                String.Equals(actionKind, "restore", StringComparison.OrdinalIgnoreCase) Then
             Dim query = profile.SuccessfulQueries.FirstOrDefault(Function(candidate) _
-                String.Equals(candidate.QueryId, issue.ItemId, StringComparison.OrdinalIgnoreCase))
+                String.Equals(candidate.Id, issue.ItemId, StringComparison.OrdinalIgnoreCase))
             If query Is Nothing Then Return
             query.DisabledAtUtc = Nothing
             query.DisabledReason = ""
@@ -113,7 +113,7 @@ Partial Public Class KnowledgeEditorForm
             Case "Repair Lessons"
                 Await RunKnowledgeOperationAsync("Refreshing repair lessons...", AddressOf RefreshRepairLessonsAsync)
             Case "Learning Review"
-                Await RunKnowledgeOperationAsync("Refreshing learning candidates...", AddressOf RefreshLearningReviewAsync)
+                Await RunKnowledgeOperationAsync("Refreshing learning candidates...", AddressOf RefreshLearningCandidates)
             Case "Memories"
                 Await RunKnowledgeOperationAsync("Refreshing memories...", AddressOf RefreshMemoriesAsync)
             Case "Health"

@@ -30,7 +30,7 @@ Partial Public Class KnowledgeEditorForm
     ''' </summary>
     Private Async Sub RibbonBtnViewRepairLessons_ItemClick(sender As Object, e As ItemClickEventArgs)
         Await RunKnowledgeOperationAsync("Refreshing repair lessons...",
-            Function() LoadRepairLessonLearningGridAsync()
+            Function() RefreshRepairLessons()
         )
     End Sub
 
@@ -39,61 +39,61 @@ Partial Public Class KnowledgeEditorForm
     ''' </summary>
     Private Async Sub WRepairLessonRemove_ItemClick(sender As Object, e As ItemClickEventArgs)
         Await RunKnowledgeOperationAsync("Removing repair lesson...",
-            Function() btnRemoveRepairLesson_ClickAsync(sender, e)
+            Function() DeleteRepairLessonAsync()
         )
     End Sub
 
     Private Async Sub WRepairLessonSetState_ItemClick(sender As Object, e As ItemClickEventArgs)
         Await RunKnowledgeOperationAsync("Updating repair lesson state...",
-            Function() btnSetRepairLessonState_ClickAsync(sender, e)
+            Function() ToggleDisableRepairLessonAsync()
         )
     End Sub
 
     Private Async Sub RibbonBtnLearningRefresh_ItemClick(sender As Object, e As ItemClickEventArgs)
         Await RunKnowledgeOperationAsync("Refreshing learning candidates...",
-            Function() LoadLearningKnowledgeGridAsync()
+            Function() RefreshLearningCandidates()
         )
     End Sub
 
     Private Async Sub RibbonBtnLearningPromote_ItemClick(sender As Object, e As ItemClickEventArgs)
         Await RunKnowledgeOperationAsync("Promoting learning candidate...",
-            Function() btnPromoteLearningCandidate_ClickAsync(sender, e)
+            Function() PromoteLearningCandidateAsync()
         )
     End Sub
 
     Private Async Sub RibbonBtnLearningDismiss_ItemClick(sender As Object, e As ItemClickEventArgs)
         Await RunKnowledgeOperationAsync("Dismissing learning candidate...",
-            Function() btnDismissLearningCandidate_ClickAsync(sender, e)
+            Function() DismissLearningCandidateAsync()
         )
     End Sub
 
     Private Async Sub WLearningRemove_ItemClick(sender As Object, e As ItemClickEventArgs)
         Await RunKnowledgeOperationAsync("Removing learning candidate...",
-            Function() btnRemoveLearningCandidate_ClickAsync(sender, e)
+            Function() DeleteLearningCandidateAsync()
         )
     End Sub
 
     Private Async Sub RibbonBtnMemorySave_ItemClick(sender As Object, e As ItemClickEventArgs)
         Await RunKnowledgeOperationAsync("Saving memory...",
-            Function() InsertMemorySpaceAsync()
+            Function() SaveMemoryAsync()
         )
     End Sub
 
     Private Async Sub WMemoryRemove_ItemClick(sender As Object, e As ItemClickEventArgs)
         Await RunKnowledgeOperationAsync("Removing memory...",
-            Function() btnRemoveMemorySpace_ClickAsync(sender, e)
+            Function() DeleteMemoryAsync()
         )
     End Sub
 
     Private Async Sub RibbonBtnRefreshJoinRules_ItemClick(sender As Object, e As EventArgs)
         Await RunKnowledgeOperationAsync("Refreshing discovered join rules...",
-            Function() RefreshDiscoveredJoinRulesGridWorkbenchAsync()
+            Function() RefreshDiscoveredJoinsAsync()
         )
     End Sub
 
     Private Async Sub WJoinRuleRemove_ItemClick(sender As Object, e As EventArgs)
         Await RunKnowledgeOperationAsync("Removing join rule...",
-            Function() btnRemoveDiscoveredJoinRule_ClickAsync(sender, e)
+            Function() DeleteJoinRuleAsync()
         )
     End Sub
 End Class

@@ -14,19 +14,19 @@ Partial Public Class KnowledgeEditorForm
     ''' escapes the awaited call goes to the form's UI thread instead of back to the ribbon.
     ''' </summary>
     Private Async Sub miRefreshMemories_ItemClick(sender As Object, e As ItemClickEventArgs)
-        Await RunKnowledgeOperationAsync("Refreshing memories...", AddressOf miRefreshMemories_ItemClickAsync)
+        Await RunKnowledgeOperationAsync("Refreshing memories...", AddressOf RefreshMemoriesAsync)
     End Sub
 
     Private Async Sub miSaveSchemaVocabulary_ItemClick(sender As Object, e As ItemClickEventArgs)
-        Await RunKnowledgeOperationAsync("Saving schema vocabulary...", AddressOf miSaveSchemaVocabulary_ItemClickAsync)
+        Await RunKnowledgeOperationAsync("Saving schema vocabulary...", AddressOf SaveSchemaVocabularyAsync)
     End Sub
 
     Private Async Sub miRemoveSchemaVocabulary_ItemClick(sender As Object, e As ItemClickEventArgs)
-        Await RunKnowledgeOperationAsync("Removing schema vocabulary...", AddressOf miRemoveSchemaVocabulary_ItemClickAsync)
+        Await RunKnowledgeOperationAsync("Removing schema vocabulary...", AddressOf DeleteSchemaVocabularyAsync)
     End Sub
 
     Private Async Sub miRefreshSchemaVocabulary_ItemClick(sender As Object, e As ItemClickEventArgs)
-        Await RunKnowledgeOperationAsync("Refreshing schema vocabulary...", AddressOf miRefreshSchemaVocabulary_ItemClickAsync)
+        Await RunKnowledgeOperationAsync("Refreshing schema vocabulary...", AddressOf RefreshSchemaVocabularyAsync)
     End Sub
 
     Private Async Sub miValidateAllKnowledgeRevalidate_ItemClick(sender As Object, e As ItemClickEventArgs)
@@ -52,30 +52,30 @@ Partial Public Class KnowledgeEditorForm
     End Sub
 
     Private Async Sub miRemoveReportEx_ItemClick(sender As Object, e As EventArgs)
-        Await RunKnowledgeOperationAsync("Removing example report...", AddressOf miRemoveReportEx_ItemClickAsync)
+        Await RunKnowledgeOperationAsync("Removing example report...", AddressOf DeleteSelectedExampleReport)
     End Sub
 
     Private Async Sub miImportReportExVDM_ItemClick(sender As Object, e As EventArgs)
-        Await RunKnowledgeOperationAsync("Importing VDM example reports...", AddressOf miImportReportExVDM_ItemClickAsync)
+        Await RunKnowledgeOperationAsync("Importing VDM example reports...", AddressOf ImportVdmExampleReports)
     End Sub
 
     Private Async Sub miRefreshSuccessfulQueryHistory_ItemClick(sender As Object, e As EventArgs)
-        Await RunKnowledgeOperationAsync("Refreshing successful query history...", AddressOf miRefreshSuccessfulQueryHistory_ItemClickAsync)
+        Await RunKnowledgeOperationAsync("Refreshing successful query history...", AddressOf RefreshSuccessfulQueries)
     End Sub
 
     Private Async Sub btnRemoveSuccessfulQuery_ItemClick(sender As Object, e As EventArgs)
-        Await RunKnowledgeOperationAsync("Removing successful query...", AddressOf btnRemoveSuccessfulQuery_ItemClickAsync)
+        Await RunKnowledgeOperationAsync("Removing successful query...", AddressOf DeleteSelectedSuccessfulQuery)
     End Sub
 
     Private Async Sub btnPromoteSuccessfulQuery_ItemClick(sender As Object, e As EventArgs)
-        Await RunKnowledgeOperationAsync("Promoting successful query...", AddressOf btnPromoteSuccessfulQuery_ItemClickAsync)
+        Await RunKnowledgeOperationAsync("Promoting successful query...", AddressOf PromoteSelectedSuccessfulQueryToExampleReport)
     End Sub
 
     ''' <summary>
     ''' Every change to the edit value starts an update here, not only changes made by the user.
     ''' </summary>
     Private Async Sub cleSuccessfulQueryReuseEnabled_EditValueChanged(sender As Object, e As EventArgs)
-        Await RunKnowledgeOperationAsync("Updating successful query reuse state...", AddressOf cleSuccessfulQueryReuseEnabled_EditValueChangedAsync)
+        Await RunKnowledgeOperationAsync("Updating successful query reuse state...", AddressOf DisableOrEnableSelectedSuccessfulQuery)
     End Sub
 
 End Class

@@ -13,7 +13,7 @@ Partial Public Class KnowledgeEditorForm
     Inherits DevExpress.XtraBars.Ribbon.RibbonForm
 
     Private Async Sub AddRepairLessonButton_ItemClick()
-        Await RunKnowledgeOperationAsync("Refreshing repair lessons...", AddressOf LoadRepairLessonsAsync)
+        Await RunKnowledgeOperationAsync("Refreshing repair lessons...", AddressOf RefreshRepairLessons)
     End Sub
 
     ''' <summary>
@@ -22,30 +22,30 @@ Partial Public Class KnowledgeEditorForm
     ''' synchronization context, not returned to any caller.
     ''' </summary>
     Private Async Sub RemoveRepairLessonButton_ItemClick(sender As Object, e As EventArgs) Handles RemoveRepairLessonButton.ItemClick
-        Await RunKnowledgeOperationAsync("Removing repair lesson...", AddressOf RemoveSelectedRepairLessonAsync)
+        Await RunKnowledgeOperationAsync("Removing repair lesson...", AddressOf DeleteRepairLessonAsync)
     End Sub
 
     Private Async Sub ToggleRepairLessonActiveButton_ItemClick(sender As Object, e As EventArgs) Handles ToggleRepairLessonActiveButton.ItemClick
-        Await RunKnowledgeOperationAsync("Updating repair lesson state...", AddressOf ToggleSelectedRepairLessonActivationAsync)
+        Await RunKnowledgeOperationAsync("Updating repair lesson state...", AddressOf ToggleDisableRepairLessonAsync)
     End Sub
 
-    Private Async Sub RefreshLearningCandidatesButton_ItemClick(sender As Object, e As EventArgs) Handles RefreshLearningCandidatesButton.ItemClick
-        Await RunKnowledgeOperationAsync("Refreshing learning candidates...", AddressOf LoadLearningCandidatesAsync)
+    Private Async Sub RefreshLearningCandidatesButton_ItemClick(sender As Object, e As EventArgs)
+        Await RunKnowledgeOperationAsync("Refreshing learning candidates...", AddressOf RefreshLearningCandidates)
     End Sub
 
-    Private Async Sub PromoteLearningCandidateButton_ItemClick(sender As Object, e As EventArgs) Handles PromoteLearningCandidateButton.ItemClick
-        Await RunKnowledgeOperationAsync("Promoting learning candidate...", AddressOf PromoteSelectedLearningCandidateAsync)
+    Private Async Sub PromoteLearningCandidateButton_ItemClick(sender As Object, e As EventArgs)
+        Await RunKnowledgeOperationAsync("Promoting learning candidate...", AddressOf PromoteLearningCandidateAsync)
     End Sub
 
-    Private Async Sub DismissLearningCandidateButton_ItemClick(sender As Object, e As EventArgs) Handles DismissLearningCandidateButton.ItemClick
-        Await RunKnowledgeOperationAsync("Dismissing learning candidate...", AddressOf DismissSelectedLearningCandidateAsync)
+    Private Async Sub DismissLearningCandidateButton_ItemClick(sender As Object, e As EventArgs)
+        Await RunKnowledgeOperationAsync("Dismissing learning candidate...", AddressOf DismissLearningCandidateAsync)
     End Sub
 
     Private Async Sub RemoveMemoryButton_ItemClick(sender As Object, e As EventArgs) Handles RemoveMemoryButton.ItemClick
-        Await RunKnowledgeOperationAsync("Removing learning candidate...", AddressOf RemoveSelectedLearningCandidateAsync)
+        Await RunKnowledgeOperationAsync("Removing learning candidate...", AddressOf DeleteLearningCandidateAsync)
     End Sub
 
-    Private Async Sub SaveMemoryButton_ItemClick(sender As Object, e As EventArgs) Handles SaveMemoryButton.ItemClick
+    Private Async Sub SaveMemoryButton_ItemClick(sender As Object, e As EventArgs)
         Await RunKnowledgeOperationAsync("Saving memory...", AddressOf SaveMemoryAsync)
     End Sub
 
@@ -54,23 +54,23 @@ Partial Public Class KnowledgeEditorForm
     ''' learning-candidate removal.
     ''' </summary>
     Private Async Sub RemoveMemoryButtonNotes_ItemClick(sender As Object, e As EventArgs) Handles RemoveMemoryButtonNotes.ItemClick
-        Await RunKnowledgeOperationAsync("Removing memory...", AddressOf RemoveSelectedMemoryAsync)
+        Await RunKnowledgeOperationAsync("Removing memory...", AddressOf DeleteMemoryAsync)
     End Sub
 
-    Private Async Sub RefreshMemoriesButton_ItemClick(sender As Object, e As EventArgs) Handles RefreshMemoriesButton.ItemClick
-        Await RunKnowledgeOperationAsync("Refreshing memories...", AddressOf LoadMemoriesAsync)
+    Private Async Sub RefreshMemoriesButton_ItemClick(sender As Object, e As EventArgs)
+        Await RunKnowledgeOperationAsync("Refreshing memories...", AddressOf RefreshMemoriesAsync)
     End Sub
 
-    Private Async Sub SaveSchemaVocabularyButton_ItemClick(sender As Object, e As EventArgs) Handles SaveSchemaVocabularyButton.ItemClick
-        Await RunKnowledgeOperationAsync("Saving schema vocabulary...", AddressOf SaveSelectedSchemaVocabularyAsync)
+    Private Async Sub SaveSchemaVocabularyButton_ItemClick(sender As Object, e As EventArgs)
+        Await RunKnowledgeOperationAsync("Saving schema vocabulary...", AddressOf SaveSchemaVocabularyAsync)
     End Sub
 
     Private Async Sub RemoveSchemaVocabularyButton_ItemClick(sender As Object, e As EventArgs) Handles RemoveSchemaVocabularyButton.ItemClick
-        Await RunKnowledgeOperationAsync("Removing schema vocabulary...", AddressOf RemoveSelectedSchemaVocabularyAsync)
+        Await RunKnowledgeOperationAsync("Removing schema vocabulary...", AddressOf DeleteSchemaVocabularyAsync)
     End Sub
 
-    Private Async Sub RefreshSchemaVocabularyButton_ItemClick(sender As Object, e As EventArgs) Handles RefreshSchemaVocabularyButton.ItemClick
-        Await RunKnowledgeOperationAsync("Refreshing schema vocabulary...", AddressOf LoadSchemaVocabularyAsync)
+    Private Async Sub RefreshSchemaVocabularyButton_ItemClick(sender As Object, e As EventArgs)
+        Await RunKnowledgeOperationAsync("Refreshing schema vocabulary...", AddressOf RefreshSchemaVocabularyAsync)
     End Sub
 
     ''' <summary>

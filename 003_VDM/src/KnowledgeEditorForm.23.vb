@@ -12,7 +12,7 @@ Partial Public Class KnowledgeEditorForm
     ''' operation instead.
     ''' </summary>
     Private Async Sub SaveJoinRule()
-        Await RunKnowledgeOperationAsync("Saving join rule...", AddressOf SaveJoinRuleCoreAsync)
+        Await RunKnowledgeOperationAsync("Saving join rule...", AddressOf SaveJoinRuleAsync)
     End Sub
 
     ''' <summary>
@@ -21,43 +21,43 @@ Partial Public Class KnowledgeEditorForm
     ''' the event.
     ''' </summary>
     Private Async Sub biJoinRuleAdd_ItemClick(sender As Object, e As ItemClickEventArgs)
-        Await RunKnowledgeOperationAsync("Saving join rule...", AddressOf AddJoinRuleCoreAsync)
+        Await RunKnowledgeOperationAsync("Saving join rule...", AddressOf SaveJoinRuleAsync)
     End Sub
 
     Private Async Sub biJoinRuleRemove_ItemClick(sender As Object, e As ItemClickEventArgs)
-        Await RunKnowledgeOperationAsync("Removing join rule...", AddressOf RemoveJoinRuleCoreAsync)
+        Await RunKnowledgeOperationAsync("Removing join rule...", AddressOf DeleteJoinRuleAsync)
     End Sub
 
     Private Async Sub biJoinRuleRefresh_ItemClick(sender As Object, e As ItemClickEventArgs)
-        Await RunKnowledgeOperationAsync("Refreshing discovered join rules...", AddressOf RefreshDiscoveredJoinRulesCoreAsync)
+        Await RunKnowledgeOperationAsync("Refreshing discovered join rules...", AddressOf RefreshDiscoveredJoinsAsync)
     End Sub
 
     Private Async Sub biExampleReportSave_ItemClick(sender As Object, e As ItemClickEventArgs)
-        Await RunKnowledgeOperationAsync("Saving example report...", AddressOf SaveExampleReportCoreAsync)
+        Await RunKnowledgeOperationAsync("Saving example report...", AddressOf AddExampleReportFromEditor)
     End Sub
 
     Private Async Sub biExampleReportRemove_ItemClick(sender As Object, e As ItemClickEventArgs)
-        Await RunKnowledgeOperationAsync("Removing example report...", AddressOf RemoveExampleReportCoreAsync)
+        Await RunKnowledgeOperationAsync("Removing example report...", AddressOf DeleteSelectedExampleReport)
     End Sub
 
     Private Async Sub biExampleReportImportVDM_ItemClick(sender As Object, e As ItemClickEventArgs)
-        Await RunKnowledgeOperationAsync("Importing VDM example reports...", AddressOf ImportVdmExampleReportsCoreAsync)
+        Await RunKnowledgeOperationAsync("Importing VDM example reports...", AddressOf ImportVdmExampleReports)
     End Sub
 
     Private Async Sub biSuccessfulQueryRefresh_ItemClick(sender As Object, e As ItemClickEventArgs)
-        Await RunKnowledgeOperationAsync("Refreshing successful query history...", AddressOf RefreshSuccessfulQueryHistoryCoreAsync)
+        Await RunKnowledgeOperationAsync("Refreshing successful query history...", AddressOf RefreshSuccessfulQueries)
     End Sub
 
     Private Async Sub biSuccessfulQueryRemove_ItemClick(sender As Object, e As ItemClickEventArgs)
-        Await RunKnowledgeOperationAsync("Removing successful query...", AddressOf RemoveSuccessfulQueryCoreAsync)
+        Await RunKnowledgeOperationAsync("Removing successful query...", AddressOf DeleteSelectedSuccessfulQuery)
     End Sub
 
     Private Async Sub biSuccessfulQueryPromote_ItemClick(sender As Object, e As ItemClickEventArgs)
-        Await RunKnowledgeOperationAsync("Promoting successful query...", AddressOf PromoteSuccessfulQueryCoreAsync)
+        Await RunKnowledgeOperationAsync("Promoting successful query...", AddressOf PromoteSelectedSuccessfulQueryToExampleReport)
     End Sub
 
     Private Async Sub biSuccessfulQueryReuse_ItemClick(sender As Object, e As ItemClickEventArgs)
-        Await RunKnowledgeOperationAsync("Updating successful query reuse state...", AddressOf UpdateSuccessfulQueryReuseCoreAsync)
+        Await RunKnowledgeOperationAsync("Updating successful query reuse state...", AddressOf DisableOrEnableSelectedSuccessfulQuery)
     End Sub
 
 End Class

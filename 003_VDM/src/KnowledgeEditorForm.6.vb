@@ -81,25 +81,25 @@ Partial Public Class KnowledgeEditorForm
         ' responsive while the save runs. An exception thrown after that point is not returned to
         ' the caller. It is raised on the UI synchronization context instead.
         AddHandler _saveJoinRuleButton.Click, Async Sub(sender As Object, e As EventArgs)
-                                                  Await SaveSelectedJoinRuleAsync()
+                                                  Await SaveJoinRuleAsync()
                                               End Sub
         AddHandler _deleteJoinRuleButton.Click, Async Sub(sender As Object, e As EventArgs)
                                                     Await DeleteSelectedJoinRuleAsync()
                                                 End Sub
         AddHandler _refreshJoinRulesButton.Click, Async Sub(sender As Object, e As EventArgs)
-                                                      Await RefreshJoinRulesAsync()
+                                                      Await RefreshDiscoveredJoinsAsync()
                                                   End Sub
         AddHandler _exampleReportsView.FocusedRowChanged, Sub(sender As Object, e As FocusedRowChangedEventArgs)
             BindSelectedExampleReport()
         End Sub
         AddHandler _saveExampleReportButton.Click, Async Sub(sender As Object, e As EventArgs)
-                                                       Await SaveSelectedExampleReportAsync()
+                                                       Await AddExampleReportFromEditor()
                                                    End Sub
         AddHandler _deleteExampleReportButton.Click, Async Sub(sender As Object, e As EventArgs)
                                                          Await DeleteSelectedExampleReportAsync()
                                                      End Sub
         AddHandler _importExampleReportsButton.Click, Async Sub(sender As Object, e As EventArgs)
-                                                          Await ImportWizardMetadataAsync()
+                                                          Await ImportVdmExampleReports()
                                                       End Sub
         AddHandler _successfulQueriesView.FocusedRowChanged, Sub(sender As Object, e As FocusedRowChangedEventArgs)
             BindSelectedSuccessfulQuery()
@@ -110,10 +110,10 @@ Partial Public Class KnowledgeEditorForm
         AddHandler _deleteSuccessfulQueryButton.Click, Async Sub(sender As Object, e As EventArgs)
                                                            Await DeleteSelectedSuccessfulQueryAsync()
                                                        End Sub
-        ' Promote is routed to MarkSelectedSuccessfulQuerySelectedAsync. The panel button and the
+        ' Promote is routed to PromoteSelectedSuccessfulQueryToExampleReport. The panel button and the
         ' ribbon item both use it.
         AddHandler _promoteSuccessfulQueryButton.Click, Async Sub(sender As Object, e As EventArgs)
-                                                            Await MarkSelectedSuccessfulQuerySelectedAsync()
+                                                            Await PromoteSelectedSuccessfulQueryToExampleReport()
                                                         End Sub
         AddHandler _toggleSuccessfulQueryDisabledButton.Click, Async Sub(sender As Object, e As EventArgs)
                                                                    Await ToggleSelectedSuccessfulQueryDisabledAsync()
@@ -173,10 +173,10 @@ Partial Public Class KnowledgeEditorForm
             ClearMemoryEditor()
         End Sub
         AddHandler _saveMemoryButton.Click, Async Sub(sender As Object, e As EventArgs)
-                                                Await SaveSelectedMemoryAsync()
+                                                Await SaveMemoryAsync()
                                             End Sub
         AddHandler _deleteMemoryButton.Click, Async Sub(sender As Object, e As EventArgs)
-                                                  Await DeleteSelectedMemoryAsync()
+                                                  Await DeleteMemoryAsync()
                                               End Sub
         AddHandler _refreshMemoriesButton.Click, Async Sub(sender As Object, e As EventArgs)
                                                      Await RefreshMemoriesAsync()
@@ -188,10 +188,10 @@ Partial Public Class KnowledgeEditorForm
             ClearSchemaVocabularyEditor()
         End Sub
         AddHandler _saveSchemaVocabularyButton.Click, Async Sub(sender As Object, e As EventArgs)
-                                                          Await SaveSelectedSchemaVocabularyAsync()
+                                                          Await SaveSchemaVocabularyAsync()
                                                       End Sub
         AddHandler _deleteSchemaVocabularyButton.Click, Async Sub(sender As Object, e As EventArgs)
-                                                            Await DeleteSelectedSchemaVocabularyAsync()
+                                                            Await DeleteSchemaVocabularyAsync()
                                                         End Sub
         AddHandler _refreshSchemaVocabularyButton.Click, Async Sub(sender As Object, e As EventArgs)
                                                              Await RefreshSchemaVocabularyAsync()
@@ -256,13 +256,13 @@ Partial Public Class KnowledgeEditorForm
             ClearJoinRuleEditor()
         End Sub
         AddHandler _saveJoinRuleBarButton.ItemClick, Async Sub(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs)
-                                                         Await SaveSelectedJoinRuleAsync()
+                                                         Await SaveJoinRuleAsync()
                                                      End Sub
         AddHandler _deleteJoinRuleBarButton.ItemClick, Async Sub(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs)
                                                            Await DeleteSelectedJoinRuleAsync()
                                                        End Sub
         AddHandler _refreshJoinRulesBarButton.ItemClick, Async Sub(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs)
-                                                             Await RefreshJoinRulesAsync()
+                                                             Await RefreshDiscoveredJoinsAsync()
                                                          End Sub
         AddHandler _refreshSchemaBarButton.ItemClick, Sub(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs)
             ' This is a plain Sub that starts the catalog refresh without awaiting it. The ribbon
@@ -271,13 +271,13 @@ Partial Public Class KnowledgeEditorForm
             StartBackgroundSchemaCatalogRefresh()
         End Sub
         AddHandler _saveExampleReportBarButton.ItemClick, Async Sub(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs)
-                                                              Await SaveSelectedExampleReportAsync()
+                                                              Await AddExampleReportFromEditor()
                                                           End Sub
         AddHandler _deleteExampleReportBarButton.ItemClick, Async Sub(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs)
                                                                 Await DeleteSelectedExampleReportAsync()
                                                             End Sub
         AddHandler _importExampleReportsBarButton.ItemClick, Async Sub(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs)
-                                                                 Await ImportWizardMetadataAsync()
+                                                                 Await ImportVdmExampleReports()
                                                              End Sub
         AddHandler _refreshSuccessfulQueriesBarButton.ItemClick, Async Sub(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs)
                                                                      Await RefreshSuccessfulQueriesAsync()
@@ -286,7 +286,7 @@ Partial Public Class KnowledgeEditorForm
                                                                   Await DeleteSelectedSuccessfulQueryAsync()
                                                               End Sub
         AddHandler _promoteSuccessfulQueryBarButton.ItemClick, Async Sub(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs)
-                                                                   Await MarkSelectedSuccessfulQuerySelectedAsync()
+                                                                   Await PromoteSelectedSuccessfulQueryToExampleReport()
                                                                End Sub
         AddHandler _toggleSuccessfulQueryDisabledBarButton.ItemClick, Async Sub(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs)
                                                                           Await ToggleSelectedSuccessfulQueryDisabledAsync()
@@ -319,10 +319,10 @@ Partial Public Class KnowledgeEditorForm
             ClearMemoryEditor()
         End Sub
         AddHandler _saveMemoryBarButton.ItemClick, Async Sub(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs)
-                                                       Await SaveSelectedMemoryAsync()
+                                                       Await SaveMemoryAsync()
                                                    End Sub
         AddHandler _deleteMemoryBarButton.ItemClick, Async Sub(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs)
-                                                         Await DeleteSelectedMemoryAsync()
+                                                         Await DeleteMemoryAsync()
                                                      End Sub
         AddHandler _refreshMemoriesBarButton.ItemClick, Async Sub(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs)
                                                             Await RefreshMemoriesAsync()
@@ -331,10 +331,10 @@ Partial Public Class KnowledgeEditorForm
             ClearSchemaVocabularyEditor()
         End Sub
         AddHandler _saveSchemaVocabularyBarButton.ItemClick, Async Sub(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs)
-                                                                 Await SaveSelectedSchemaVocabularyAsync()
+                                                                 Await SaveSchemaVocabularyAsync()
                                                              End Sub
         AddHandler _deleteSchemaVocabularyBarButton.ItemClick, Async Sub(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs)
-                                                                   Await DeleteSelectedSchemaVocabularyAsync()
+                                                                   Await DeleteSchemaVocabularyAsync()
                                                                End Sub
         AddHandler _refreshSchemaVocabularyBarButton.ItemClick, Async Sub(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs)
                                                                     Await RefreshSchemaVocabularyAsync()
@@ -350,7 +350,7 @@ Partial Public Class KnowledgeEditorForm
         ' Revalidating all stale items is awaited inside the handler. It can be stopped from the
         ' cancel item through _knowledgeRevalidationCancellation.
         AddHandler _revalidateAllStaleKnowledgeBarButton.ItemClick, Async Sub(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs)
-                                                                        Await RevalidateAllStaleAsync()
+                                                                        Await RevalidateStaleSuccessfulQueriesAsync(False)
                                                                     End Sub
         AddHandler _cancelKnowledgeRevalidationBarButton.ItemClick, Sub(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs)
             ' The ?. makes Cancel a no-op when no revalidation has created a cancellation source.
@@ -358,7 +358,7 @@ Partial Public Class KnowledgeEditorForm
             _knowledgeRevalidationCancellation?.Cancel()
         End Sub
         AddHandler _quarantineAllInvalidKnowledgeBarButton.ItemClick, Async Sub(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs)
-                                                                          Await QuarantineAllInvalidAsync()
+                                                                          Await QuarantineInvalidJoinRulesAsync()
                                                                       End Sub
         AddHandler _applySelectedKnowledgeHealthActionBarButton.ItemClick, Async Sub(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs)
                                                                                Await ApplySelectedKnowledgeHealthActionAsync()

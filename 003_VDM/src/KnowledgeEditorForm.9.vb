@@ -58,10 +58,10 @@ Partial Public Class KnowledgeEditorForm
         End If
 
         ' TryCast yields Nothing for a non-string EditValue, and that is treated as empty text.
-        Dim fromTable = If(TryCast(_joinRuleFromTableEdit.EditValue, String), "").Trim()
-        Dim fromColumn = If(TryCast(_joinRuleFromColumnEdit.EditValue, String), "").Trim()
-        Dim toTable = If(TryCast(_joinRuleToTableEdit.EditValue, String), "").Trim()
-        Dim toColumn = If(TryCast(_joinRuleToColumnEdit.EditValue, String), "").Trim()
+        Dim fromTable = If(TryCast(_joinRuleFromTableTextEdit.EditValue, String), "").Trim()
+        Dim fromColumn = If(TryCast(_joinRuleFromColumnTextEdit.EditValue, String), "").Trim()
+        Dim toTable = If(TryCast(_joinRuleToTableTextEdit.EditValue, String), "").Trim()
+        Dim toColumn = If(TryCast(_joinRuleToColumnTextEdit.EditValue, String), "").Trim()
 
         If String.IsNullOrWhiteSpace(fromTable) OrElse String.IsNullOrWhiteSpace(fromColumn) OrElse
            String.IsNullOrWhiteSpace(toTable) OrElse String.IsNullOrWhiteSpace(toColumn) Then
@@ -70,7 +70,7 @@ Partial Public Class KnowledgeEditorForm
         End If
 
         ' The join type is passed as the editor's raw text.
-        Dim joinRule = ConnectionKnowledgeStore.CreateJoinRuleForPaths(_connectionName, fromTable, fromColumn, toTable, toColumn, _joinRuleTypeEdit.Text, _joinRulePrefersPairCheck.Checked)
+        Dim joinRule = ConnectionKnowledgeStore.CreateJoinRuleForPaths(_connectionName, fromTable, fromColumn, toTable, toColumn, _joinRuleTypeCombo.Text, _joinRulePreferredCheckEdit.Checked)
         Await RunPersistenceOperationAsync(Async Function(cancellationToken)
                                                Await ConnectionKnowledgeStore.UpsertJoinRuleAsync(_connectionName, joinRule, cancellationToken).ConfigureAwait(False)
                                            End Function, $"Join rule saved for {_connectionName}.", "Saving join rule...")
@@ -149,7 +149,7 @@ Partial Public Class KnowledgeEditorForm
             Dim catalog = ReportBuilderSchemaContextService.CatalogForSearch(_connectionName)
             Dim tableCount = If(catalog?.Tables?.Count, 0)
             ' A missing catalog, table list or column list counts as zero.
-            Dim columnCount = If(catalog?.Tables, New List(Of TableSchemaInfo)()).Sum(Function(table) If(table.Columns?.Count, 0))
+            Dim columnCount = If(catalog?.Tables, New List(Of ReportBuilderSchemaTableMetadata)()).Sum(Function(table) If(table.Columns?.Count, 0))
             ' Example: "Schema refreshed. 40 tables, 512 columns, 6 inferred joins, 3 reusable
             ' join rules applied."
             Dim statusText = $"Schema refreshed. {tableCount} tables, {columnCount} columns, {inferredRuleCount} inferred joins, {preferredRuleCount} reusable join rules applied."
@@ -205,8 +205,8 @@ Partial Public Class KnowledgeEditorForm
             Return
         End If
 
-        Dim userRequest = If(TryCast(_exampleReportPromptEdit.EditValue, String), "").Trim()
-        Dim sqlTemplate = If(TryCast(_exampleReportSqlEdit.EditValue, String), "").Trim()
+        Dim userRequest = If(TryCast(_exampleReportRequestTextEdit.EditValue, String), "").Trim()
+        Dim sqlTemplate = If(TryCast(_exampleReportSqlTextEdit.EditValue, String), "").Trim()
         Dim existing = GetSelectedExampleReport()
 
         If String.IsNullOrWhiteSpace(userRequest) OrElse String.IsNullOrWhiteSpace(sqlTemplate) Then
@@ -216,13 +216,13 @@ Partial Public Class KnowledgeEditorForm
 
         Dim report As KnowledgeExampleReport
         If existing Is Nothing Then
-            report = ConnectionKnowledgeStore.CreateExampleReport(_connectionName, _exampleReportDescriptionEdit.Text, userRequest, sqlTemplate)
+            report = ConnectionKnowledgeStore.CreateExampleReport(_connectionName, _exampleReportDescriptionTextEdit.Text, userRequest, sqlTemplate)
         Else
             ' Edits go to the object CloneExampleReport returns, not to the selected report.
             report = ConnectionKnowledgeStore.CloneExampleReport(existing)
             ' Name and Description both come from the description box, so a blank box clears both.
-            report.Name = If(_exampleReportDescriptionEdit.Text, "").Trim()
-            report.Description = If(_exampleReportDescriptionEdit.Text, "").Trim()
+            report.Name = If(_exampleReportDescriptionTextEdit.Text, "").Trim()
+            report.Description = If(_exampleReportDescriptionTextEdit.Text, "").Trim()
             report.UserRequest = userRequest
             report.SqlTemplate = sqlTemplate
         End If
@@ -284,9 +284,9 @@ Partial Public Class KnowledgeEditorForm
                 Return
             End If
 
-            ' The unsaved-scalar flag is reset before RefreshView reloads the form.
+            ' The unsaved-scalar flag is reset before LoadKnowledgeProfile reloads the form.
             _scalarDirty = False
-            RefreshView()
+            LoadKnowledgeProfile()
             ' Example: 1 gives "1 example report file imported." and 3 gives "3 example report
             ' files imported."
             _guidanceLabel.Text = $"{imported} example report file{If(imported = 1, "", "s")} imported."
@@ -507,7 +507,7 @@ Partial Public Class KnowledgeEditorForm
             Return
         End If
 
-        Dim content = If(TryCast(_memoryContentEdit.EditValue, String), "").Trim()
+        Dim content = If(TryCast(_memoryContentTextEdit.EditValue, String), "").Trim()
         ' Length is checked after trimming. Surrounding whitespace does not count toward
         ' MaxMemoryLength.
         If String.IsNullOrWhiteSpace(content) OrElse content.Length > ConnectionKnowledgeStore.MaxMemoryLength Then
@@ -518,14 +518,14 @@ Partial Public Class KnowledgeEditorForm
         Dim existing = GetSelectedMemory()
         ' With a selection, If returns the selected memory itself, so the edits below change that
         ' object in place. CreateMemory runs only when nothing is selected.
-        Dim memory = If(existing, ConnectionKnowledgeStore.CreateMemory(_connectionName, content, _memoryKindEdit.Text, _memoryScopeEdit.Text))
+        Dim memory = If(existing, ConnectionKnowledgeStore.CreateMemory(_connectionName, content, _memoryKindCombo.Text, _memoryScopeCombo.Text))
         If existing IsNot Nothing Then
             ' Only the update path clamps content. The new-memory path hands content straight to
             ' CreateMemory.
             memory.Content = ConnectionKnowledgeStore.ClampMemoryContent(content)
             ' Blank kind and scope fall back to "note" and "general".
-            memory.Kind = If(String.IsNullOrWhiteSpace(_memoryKindEdit.Text), "note", _memoryKindEdit.Text.Trim())
-            memory.Scope = If(String.IsNullOrWhiteSpace(_memoryScopeEdit.Text), "general", _memoryScopeEdit.Text.Trim())
+            memory.Kind = If(String.IsNullOrWhiteSpace(_memoryKindCombo.Text), "note", _memoryKindCombo.Text.Trim())
+            memory.Scope = If(String.IsNullOrWhiteSpace(_memoryScopeCombo.Text), "general", _memoryScopeCombo.Text.Trim())
         End If
 
         ' The Id is read from the saved result because the store may assign a different Id from

@@ -21,7 +21,7 @@ Public Class OpenAIVectorStoreService
     ''' and 800 stays 800.
     ''' </summary>
     Private Shared Function ResolveConfiguredChunkSize() As Integer
-        Dim s As Integer = GlobalVars.VDMSettings.Beltalor_KnowledgeChunkSize
+        Dim s As Integer = GlobalVars.VDMSettings.Bridgit_KnowledgeChunkSize
         If s <= 0 Then s = 4096
         Return Math.Min(OpenAiMaxChunkSizeTokens, Math.Max(100, s))
     End Function
@@ -53,8 +53,8 @@ Public Class OpenAIVectorStoreService
     ''' may be Nothing, and CreateRequest then throws.
     ''' </summary>
     Private Shared Function ResolveApiKey() As String
-        If Not String.IsNullOrWhiteSpace(GlobalVars.VDMSettings.Beltalor_APIKey) Then
-            Return GlobalVars.VDMSettings.Beltalor_APIKey
+        If Not String.IsNullOrWhiteSpace(GlobalVars.VDMSettings.Bridgit_APIKey) Then
+            Return GlobalVars.VDMSettings.Bridgit_APIKey
         End If
 
         Return Environment.GetEnvironmentVariable("OPENAI_API_KEY")
@@ -345,16 +345,16 @@ Public Class OpenAIVectorStoreService
                 If itemJson Is Nothing Then Continue For
 
                 Dim item = New OpenAIVectorStoreFileItem() With {
-                    .FileId = GetStringValue(itemJson, "id"),
+                    .Id = GetStringValue(itemJson, "id"),
                     .FileName = GetStringValue(itemJson, "filename"),
                     .VectorStoreId = vectorStoreId,
                     .Status = GetStringValue(itemJson, "status"),
-                    .Size = GetLongValue(itemJson, "bytes", "size"),
+                    .SizeBytes = GetLongValue(itemJson, "bytes", "size"),
                     .CreatedAt = FromUnixTime(itemJson("created_at"))
                 }
 
                 items.Add(item)
-                If Not String.IsNullOrWhiteSpace(item.FileId) Then fileIds.Add(item.FileId)
+                If Not String.IsNullOrWhiteSpace(item.Id) Then fileIds.Add(item.Id)
             Next
         End If
 
@@ -362,9 +362,9 @@ Public Class OpenAIVectorStoreService
 
         For Each item In items
             Dim actualFileName As String = ""
-            ' FileId is never Nothing, because GetStringValue returns "", so TryGetValue is never
+            ' Id is never Nothing, because GetStringValue returns "", so TryGetValue is never
             ' given a null key.
-            If fileNames.TryGetValue(item.FileId, actualFileName) AndAlso Not String.IsNullOrWhiteSpace(actualFileName) Then
+            If fileNames.TryGetValue(item.Id, actualFileName) AndAlso Not String.IsNullOrWhiteSpace(actualFileName) Then
                 item.FileName = actualFileName
             End If
         Next

@@ -101,7 +101,7 @@ Partial Friend NotInheritable Class ReportBuilderSchemaContextService
 
         Dim tableSelectionTrace As ReportBuilderSchemaContextService.SchemaSelectionTrace = Nothing
         Dim tableSelectionPlan As ReportBuilderSchemaContextService.SchemaSelectionPlan = Nothing
-        Dim necessityCatalog As SemanticSchemaCatalog = Nothing
+        Dim necessityCatalog As SchemaSemanticCatalog = Nothing
         Dim knowledgeSqlDependencyTables As List(Of ReportBuilderSchemaTableMetadata) = New List(Of ReportBuilderSchemaTableMetadata)()
         Dim tableCandidates As List(Of ReportBuilderSchemaTableMetadata)
         If useBroadSchemaCatalog Then
