@@ -22,4 +22,15 @@ Partial Public Class KnowledgeEditorForm
             Return GlobalVars.AppConnections.ReturnConnection(_connectionName)
         End Get
     End Property
+
+    ''' <summary>Who health actions run on behalf of: SendUser is the end-user id sent with AI requests.</summary>
+    Private NotInheritable Class KnowledgeRequestContext
+        Public Property SendUser As String = ""
+    End Class
+
+    Private ReadOnly Property Context As KnowledgeRequestContext
+        Get
+            Return New KnowledgeRequestContext With {.SendUser = If(GlobalVars.VDMSettings?.Bridgit_user, "")}
+        End Get
+    End Property
 End Class
