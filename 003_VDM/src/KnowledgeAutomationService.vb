@@ -83,8 +83,8 @@ Public Class KnowledgeAutomationService
         Dim isSaveRequest = Not String.Equals(content, text, StringComparison.Ordinal) OrElse
                             Regex.IsMatch(text, "\b(remember|memorize|keep in mind|save (this|that|my)|note that)\b", RegexOptions.IgnoreCase)
 
-        If isPreference AndAlso (isSaveRequest OrElse Regex.IsMatch(text, "^(i|my)\b", RegexOptions.IgnoreCase)) Then
-            content = Regex.Replace(content, "^(my\s+)?(preference|preferences)\s*(is|are)?\s*[:,-]?\s*", "", RegexOptions.IgnoreCase).Trim()
+        If isPreference AndAlso (isSaveRequest OrElse Regex.IsMatch(text, "^(i|my|always|from now on)\b", RegexOptions.IgnoreCase)) Then
+            content = Regex.Replace(content, "^(my\s+)?preferences?\s*(is|are|:)\s*", "", RegexOptions.IgnoreCase).Trim()
             If content.Length = 0 Then Return result
             Return BuildMemoryResult("preference", "user", CapitalizeSentence(content), True)
         End If

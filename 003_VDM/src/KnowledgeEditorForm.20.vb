@@ -34,9 +34,6 @@ Partial Public Class KnowledgeEditorForm
         )
     End Sub
 
-    ''' <summary>
-    ''' sender and e are passed through unchanged to the click handler.
-    ''' </summary>
     Private Async Sub WRepairLessonRemove_ItemClick(sender As Object, e As ItemClickEventArgs)
         Await RunKnowledgeOperationAsync("Removing repair lesson...",
             Function() DeleteRepairLessonAsync()
