@@ -131,7 +131,7 @@ Friend NotInheritable Class BridgitParameterLibraryTools
                 For Each item In items.Skip(offset).Take(limit) : page.Add(item.DeepClone()) : Next
                 Return New JsonObject From {
                     {"library_revision", snapshot.Revision}, {"category", browseCategory}, {"total", items.Count},
-                    {"next_offset", If(offset + CLng(limit) < items.Count, JsonValue.Create(offset + limit, Nothing), Nothing)},
+                    {"next_offset", If(offset + CLng(limit) < items.Count, JsonValue.Create(offset + limit), Nothing)},
                     {"items", page}, {"contains_parameter_values", False}}
             End If
 

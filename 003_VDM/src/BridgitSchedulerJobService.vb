@@ -31,7 +31,7 @@ Friend NotInheritable Class BridgitSchedulerJobService
         approve = approveProfile
         validateQuery = validateProfileQuery
         ' catalog stays Nothing when scheduler access is None.
-        If session.SchedulerAccess <> VdmMcpSchedulerAccess.None Then catalog = New VdmMcpSchedulerCatalog()
+        If session.SchedulerAccess <> VdmMcpSchedulerAccess.Off Then catalog = New VdmMcpSchedulerCatalog()
     End Sub
 
     Friend Sub Clear()
@@ -47,7 +47,7 @@ Friend NotInheritable Class BridgitSchedulerJobService
             If Not active Then Throw New McpException("The Bridgit job-authoring session changed. Reopen/create the draft in the current conversation.")
         End SyncLock
         ' Access levels are compared by order, so Manage must rank above Read.
-        If session.SchedulerAccess < If(manage, VdmMcpSchedulerAccess.Manage, VdmMcpSchedulerAccess.Read) Then Throw New McpException("Job authoring is unavailable in this captured desktop context.")
+        If session.SchedulerAccess < If(manage, VdmMcpSchedulerAccess.Manage, VdmMcpSchedulerAccess.Browse) Then Throw New McpException("Job authoring is unavailable in this captured desktop context.")
     End Sub
 
     Private Shared Function JobToolset() As Object
@@ -138,7 +138,7 @@ Friend NotInheritable Class BridgitSchedulerJobService
         Dim source = ReadSource(RelativeView(view), VdmMcpSchedulerDocument.Value(run.Records, "ConnectionProfileName"))
         ' "!!Parameter!!" is 13 characters, so Substring(13) leaves only the fields; for example
         ' "!!Parameter!!Region!!X" splits into {"Region", "X"}.
-        Return (source, run.Records.Where(Function(line) line.StartsWith("!!Parameter!!", StringComparison.Ordinal)).Select(Function(line) line.Substring(13).Split("!!", StringSplitOptions.None)).ToList())
+        Return (source, run.Records.Where(Function(line) line.StartsWith("!!Parameter!!", StringComparison.Ordinal)).Select(Function(line) line.Substring(13).Split({"!!"}, StringSplitOptions.None)).ToList())
     End Function
 
     Private Function GetDraft(id As String) As VdmMcpSchedulerDocument
@@ -229,7 +229,7 @@ Friend NotInheritable Class BridgitSchedulerJobService
                     If view.SourceRevision IsNot Nothing AndAlso view.SourceRevision <> source.Document.Revision Then Throw New McpException("The saved source view changed after it was added. Reopen the job or remove/re-add the view before saving.")
                     Dim definedParameterNames As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
                     For Each item In run.Records.Where(Function(line) line.StartsWith("!!Parameter!!", StringComparison.Ordinal))
-                        Dim parts = item.Substring("!!Parameter!!".Length).Split("!!", StringSplitOptions.None)
+                        Dim parts = item.Substring("!!Parameter!!".Length).Split({"!!"}, StringSplitOptions.None)
                         Dim parameter = BridgitSchedulerSource.Definition(parts, True)
                         BridgitSchedulerSource.ValidateParameterValue(parts)
                         If Not definedParameterNames.Add(parameter.Name) Then Throw New McpException("Duplicate execution parameter: " & parameter.Name)
@@ -244,7 +244,7 @@ Friend NotInheritable Class BridgitSchedulerJobService
                         Dim executionParameter = run.Records.FirstOrDefault(Function(line) line.StartsWith("!!Parameter!!" & viewParameter(0) & "!!", StringComparison.OrdinalIgnoreCase))
                         If executionParameter IsNot Nothing Then
                             Dim expectedType = BridgitSchedulerSource.Definition(viewParameter, False).DataType
-                            If BridgitSchedulerSource.Definition(executionParameter.Substring("!!Parameter!!".Length).Split("!!", StringSplitOptions.None), True).DataType <> expectedType Then add($"{executionPath}.parameters.{viewParameter(0)}", "parameter_type_mismatch", "The execution parameter type differs from the current saved view.")
+                            If BridgitSchedulerSource.Definition(executionParameter.Substring("!!Parameter!!".Length).Split({"!!"}, StringSplitOptions.None), True).DataType <> expectedType Then add($"{executionPath}.parameters.{viewParameter(0)}", "parameter_type_mismatch", "The execution parameter type differs from the current saved view.")
                         End If
                     Next
                     ' Catches execution parameters the saved view lacks, which the per-view loop
@@ -325,7 +325,7 @@ Friend NotInheritable Class BridgitSchedulerJobService
         For Each output In VdmMcpSchedulerCatalog.Outputs.Where(Function(item) VdmMcpSchedulerDocument.Value(records, item & "_Enabled") = "True")
             ' A format is enabled when the first "||" field of its option record is "True"; for
             ' example "True||..." counts and "False||..." does not.
-            For Each formatName In VdmMcpSchedulerCatalog.SupportedFormats(output).Where(Function(format) VdmMcpSchedulerDocument.Value(records, output & "_" & format).Split("||", StringSplitOptions.None)(0) = "True")
+            For Each formatName In VdmMcpSchedulerCatalog.SupportedFormats(output).Where(Function(format) VdmMcpSchedulerDocument.Value(records, output & "_" & format).Split({"||"}, StringSplitOptions.None)(0) = "True")
                 result.Add(formatName)
             Next
         Next
@@ -423,7 +423,7 @@ Friend NotInheritable Class BridgitSchedulerJobService
             If VdmMcpSchedulerDocument.Value(records, item & "_Enabled") <> "True" Then Continue For
             Dim exportPath = $"{fieldPath}.{item}", sourceFileName = VdmMcpSchedulerDocument.Value(records, item & "_FileName"), location = VdmMcpSchedulerDocument.Value(records, item & "_ExportLocation")
             ' Non-file outputs may still use the native date-stamp option; file outputs provide the base filename.
-            Dim writesFile = item = "CombinedExport" OrElse VdmMcpSchedulerCatalog.Formats.Any(Function(format) VdmMcpSchedulerDocument.Value(records, item & "_" & format).Split("||", StringSplitOptions.None)(0) = "True")
+            Dim writesFile = item = "CombinedExport" OrElse VdmMcpSchedulerCatalog.Formats.Any(Function(format) VdmMcpSchedulerDocument.Value(records, item & "_" & format).Split({"||"}, StringSplitOptions.None)(0) = "True")
             ' The base name must be nonblank, at most 120 characters, free of invalid filename
             ' characters and not end in a dot; the extension is added later.
             If writesFile AndAlso (String.IsNullOrWhiteSpace(sourceFileName) OrElse sourceFileName.Length > 120 OrElse sourceFileName.IndexOfAny(Path.GetInvalidFileNameChars()) >= 0 OrElse sourceFileName.EndsWith(".", StringComparison.Ordinal)) Then add($"{exportPath}.FileName", "missing_filename", "Choose a valid output base filename; the native exporter appends the extension.")
@@ -451,7 +451,7 @@ Friend NotInheritable Class BridgitSchedulerJobService
             If item = "CombinedExport" Then
                 formats.Add("XLSX")
                 Dim combined = {"Details", "Summary", "Pivot", "Chart"}.Where(Function(component) VdmMcpSchedulerDocument.Value(records, "CombinedExport_" & component) = "True").ToArray()
-                Dim sheetOrder = VdmMcpSchedulerDocument.Value(records, "CombinedExport_Order").Split("||", StringSplitOptions.RemoveEmptyEntries)
+                Dim sheetOrder = VdmMcpSchedulerDocument.Value(records, "CombinedExport_Order").Split({"||"}, StringSplitOptions.RemoveEmptyEntries)
                 ' Order must list Details, Summary, Pivot and Chart exactly once each, for example
                 ' "Details||Summary||Pivot||Chart"; the inclusion flags, not Order, pick the
                 ' sheets, and at least one must be set.
@@ -461,7 +461,7 @@ Friend NotInheritable Class BridgitSchedulerJobService
                 Next
             Else
                 For Each formatName In VdmMcpSchedulerCatalog.Formats
-                    Dim selected = VdmMcpSchedulerDocument.Value(records, $"{item}_{formatName}").Split("||", StringSplitOptions.None)
+                    Dim selected = VdmMcpSchedulerDocument.Value(records, $"{item}_{formatName}").Split({"||"}, StringSplitOptions.None)
                     If selected(0) <> "True" Then Continue For
                     If Not VdmMcpSchedulerCatalog.SupportedFormats(item).Contains(formatName) Then add($"{exportPath}.{formatName}", "unsupported_export_format", "VDM's native scheduler has no active exporter for this output/format. Disable it and choose a supported format from get_scheduler_capabilities.") : Continue For
                     ' This becomes the extension in the collision key: Image uses the image format
@@ -471,7 +471,7 @@ Friend NotInheritable Class BridgitSchedulerJobService
                     Dim imageFormats = catalog.Fields.Values.Where(Function(field) field.Output = item AndAlso field.Format = formatName AndAlso field.Index >= 0).ToArray()
                     ' A wrong field count skips the rest of this format's checks, which read fixed
                     ' option positions.
-                    If imageFormats.Any(Function(field) VdmMcpSchedulerDocument.Value(records, field.Record).Split("||", StringSplitOptions.None).Length <> field.FieldCount) Then add($"{exportPath}.{formatName}", "legacy_export_layout", "This export uses an older or incomplete native option layout. Resave it in VDM before editing/saving through these tools.") : Continue For
+                    If imageFormats.Any(Function(field) VdmMcpSchedulerDocument.Value(records, field.Record).Split({"||"}, StringSplitOptions.None).Length <> field.FieldCount) Then add($"{exportPath}.{formatName}", "legacy_export_layout", "This export uses an older or incomplete native option layout. Resave it in VDM before editing/saving through these tools.") : Continue For
                     For Each imageField In imageFormats.Where(Function(field) field.IsImageFormat)
                         Dim savedImageFormat = TryCast(imageField.Read(records), String)
                         If Not imageField.Choices().Contains(savedImageFormat, StringComparer.OrdinalIgnoreCase) Then add($"{fieldPath}.{imageField.Path}", "invalid_image_format", "Choose a supported native image format from get_scheduler_capabilities; an unknown saved format must not silently fall back to PNG.")

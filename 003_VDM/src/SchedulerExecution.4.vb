@@ -38,7 +38,7 @@ Partial Public Class SchedulerExecution
                 ' Values are assigned as read. Where a member is not a String, the text is
                 ' converted implicitly, and text that does not convert (say "yes" for a Boolean)
                 ' throws.
-                m_Enabled = values(2)
+                _Enabled = values(2)
 
             ElseIf item = "Version" Then
 
@@ -59,11 +59,11 @@ Partial Public Class SchedulerExecution
 
             ElseIf item = "SeparateSession" Then
 
-                m_SeparateSession = values(2)
+                _SeparateSession = values(2)
 
             ElseIf item = "ConnectionProfileName" Then
 
-                m_ConnectionProfileName = values(2)
+                _ConnectionProfileName = values(2)
 
             ElseIf item = "EmailAttachments" Then
 
@@ -148,15 +148,15 @@ Partial Public Class SchedulerExecution
 
             ElseIf item = "InsightsDateLabel" Then
 
-                m_InsightsDateLabel = values(2)
+                _InsightsDateLabel = values(2)
 
             ElseIf item = "InsightsDataDuration" Then
 
-                m_InsightsDataDuration = values(2)
+                _InsightsDataDuration = values(2)
 
             ElseIf item = "InsightsDataLocation" Then
 
-                m_InsightsDataLocation = values(2)
+                _InsightsDataLocation = values(2)
 
             ElseIf item = "AnalysisBridgitSettings" Then
 
@@ -166,39 +166,39 @@ Partial Public Class SchedulerExecution
 
             ElseIf item = "DataStorage" Then
 
-                m_DataStorage = values(2)
+                _DataStorage = values(2)
 
             ElseIf item = "DataWarehouseDetails" Then
 
-                m_DataWarehouseDetails = values(2)
+                _DataWarehouseDetails = values(2)
 
             ElseIf item = "DataWarehouseDetailsAppend" Then
 
-                m_DataWarehouseDetailsAppend = values(2)
+                _DataWarehouseDetailsAppend = values(2)
 
             ElseIf item = "DataWarehouseDetailsConnection" Then
 
-                m_DataWarehouseDetailsConnection = values(2)
+                _DataWarehouseDetailsConnection = values(2)
 
             ElseIf item = "DataWarehouseDetailsTable" Then
 
-                m_DataWarehouseDetailsTable = values(2)
+                _DataWarehouseDetailsTable = values(2)
 
             ElseIf item = "DataWarehouseSummary" Then
 
-                m_DataWarehouseSummary = values(2)
+                _DataWarehouseSummary = values(2)
 
             ElseIf item = "DataWarehouseSummaryAppend" Then
 
-                m_DataWarehouseSummaryAppend = values(2)
+                _DataWarehouseSummaryAppend = values(2)
 
             ElseIf item = "DataWarehouseSummaryConnection" Then
 
-                m_DataWarehouseSummaryConnection = values(2)
+                _DataWarehouseSummaryConnection = values(2)
 
             ElseIf item = "DataWarehouseSummaryTable" Then
 
-                m_DataWarehouseSummaryTable = values(2)
+                _DataWarehouseSummaryTable = values(2)
 
             ElseIf item = "Parameter" Then
 

@@ -25,11 +25,11 @@ Partial Public Class SchedulerExecution
         ' Visual Basic's & turns Boolean members into "True" or "False". Enum-typed values joined
         ' with & become their underlying number, not the member name. Renumbering such an enum
         ' changes the meaning of a saved line.
-        SW.Write("!!Enabled!!" & m_Enabled & vbCrLf)
+        SW.Write("!!Enabled!!" & _Enabled & vbCrLf)
         SW.Write("!!View!!" & m_View & vbCrLf)
         SW.Write("!!JobName!!" & m_JobName & vbCrLf)
         SW.Write("!!NoDataNoExport!!" & m_NoDataNoExport & vbCrLf)
-        SW.Write("!!SeparateSession!!" & m_SeparateSession & vbCrLf)
+        SW.Write("!!SeparateSession!!" & _SeparateSession & vbCrLf)
 
         SW.Write("!!EmailAttachments!!" & m_EmailAttachments & vbCrLf)
         SW.Write("!!AIAnalysis!!" & m_AIAnalysis & vbCrLf)
@@ -63,14 +63,14 @@ Partial Public Class SchedulerExecution
         SW.Write("!!CommandText!!" & m_CommandText.Replace(vbCrLf, "<br///>") & vbCrLf)
         SW.Write("!!PowerShellText!!" & m_PowerShellText.Replace(vbCrLf, "<br///>") & vbCrLf)
 
-        SW.Write("!!ConnectionProfileName!!" & m_ConnectionProfileName & vbCrLf)
+        SW.Write("!!ConnectionProfileName!!" & _ConnectionProfileName & vbCrLf)
 
         ' Insights is read through the Me.Insights property rather than a backing field, so what
         ' gets stored is whatever that getter returns.
         SW.Write("!!Insights!!" & Me.Insights & vbCrLf)
-        SW.Write("!!InsightsDateLabel!!" & m_InsightsDateLabel & vbCrLf)
-        SW.Write("!!InsightsDataDuration!!" & m_InsightsDataDuration & vbCrLf)
-        SW.Write("!!InsightsDataLocation!!" & m_InsightsDataLocation & vbCrLf)
+        SW.Write("!!InsightsDateLabel!!" & _InsightsDateLabel & vbCrLf)
+        SW.Write("!!InsightsDataDuration!!" & _InsightsDataDuration & vbCrLf)
+        SW.Write("!!InsightsDataLocation!!" & _InsightsDataLocation & vbCrLf)
         ' AnalysisBridgitSettings is given the same open writer and the string
         ' "AnalysisBridgitSettings". Whatever it writes lands between the Insights lines and the
         ' DataStorage line. The call must stay before SW.Close and between the start and end
@@ -79,16 +79,16 @@ Partial Public Class SchedulerExecution
 
         ' Data storage is written as two parallel groups, details then summary. Each group has an
         ' on/off line followed by Append, Connection and Table.
-        SW.Write("!!DataStorage!!" & m_DataStorage & vbCrLf)
-        SW.Write("!!DataWarehouseDetails!!" & m_DataWarehouseDetails & vbCrLf)
-        SW.Write("!!DataWarehouseDetailsAppend!!" & m_DataWarehouseDetailsAppend & vbCrLf)
-        SW.Write("!!DataWarehouseDetailsConnection!!" & m_DataWarehouseDetailsConnection & vbCrLf)
-        SW.Write("!!DataWarehouseDetailsTable!!" & m_DataWarehouseDetailsTable & vbCrLf)
+        SW.Write("!!DataStorage!!" & _DataStorage & vbCrLf)
+        SW.Write("!!DataWarehouseDetails!!" & _DataWarehouseDetails & vbCrLf)
+        SW.Write("!!DataWarehouseDetailsAppend!!" & _DataWarehouseDetailsAppend & vbCrLf)
+        SW.Write("!!DataWarehouseDetailsConnection!!" & _DataWarehouseDetailsConnection & vbCrLf)
+        SW.Write("!!DataWarehouseDetailsTable!!" & _DataWarehouseDetailsTable & vbCrLf)
 
-        SW.Write("!!DataWarehouseSummary!!" & m_DataWarehouseSummary & vbCrLf)
-        SW.Write("!!DataWarehouseSummaryAppend!!" & m_DataWarehouseSummaryAppend & vbCrLf)
-        SW.Write("!!DataWarehouseSummaryConnection!!" & m_DataWarehouseSummaryConnection & vbCrLf)
-        SW.Write("!!DataWarehouseSummaryTable!!" & m_DataWarehouseSummaryTable & vbCrLf)
+        SW.Write("!!DataWarehouseSummary!!" & _DataWarehouseSummary & vbCrLf)
+        SW.Write("!!DataWarehouseSummaryAppend!!" & _DataWarehouseSummaryAppend & vbCrLf)
+        SW.Write("!!DataWarehouseSummaryConnection!!" & _DataWarehouseSummaryConnection & vbCrLf)
+        SW.Write("!!DataWarehouseSummaryTable!!" & _DataWarehouseSummaryTable & vbCrLf)
 
         Dim GetParamList As String
 

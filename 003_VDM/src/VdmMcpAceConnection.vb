@@ -92,7 +92,7 @@ Friend NotInheritable Class VdmMcpAceConnection
                     columnTypes(properties.Name) = valueType
                     ' Checked as each new name appears, so a response with too many columns fails
                     ' before the rest of the array is scanned.
-                    If columnTypes.Count > VdmMcpServerOptions.MaxResponseColumns Then Throw New AceReportException()
+                    If columnTypes.Count > MaxResponseColumns Then Throw New AceReportException()
                 End If
             Next
         Next
@@ -110,7 +110,7 @@ Friend NotInheritable Class VdmMcpAceConnection
         For Each row In rows.EnumerateArray()
             token.ThrowIfCancellationRequested()
             Dim record = result.NewRow()
-            For Each cell In row.EnumerateObject()
+            For Each cell As JsonProperty In row.EnumerateObject()
                 ' The first pass recorded every name, so this lookup always finds an ordinal.
                 Dim columnOrdinal = columnOrdinals(cell.Name)
                 Select Case cell.Value.ValueKind

@@ -409,7 +409,7 @@ Partial Friend NotInheritable Class VdmMcpApplicationService
         Return transferPath
     End Function
 
-    Private NotInheritable Class DiscoveryTest
+    Private Partial NotInheritable Class DiscoveryTest
         Friend ConnectionId As String
         Friend SqlHash As String
         Friend Configuration As VdmMcpRuntimeConfiguration

@@ -28,8 +28,8 @@ Partial Friend NotInheritable Class VdmMcpApplicationService
         If schemaOperation Then request.ExternalSchema = schemas.QueryFeedbackSchema(request.ConnectionId)
         ' Validation is handed over as a delegate, so the knowledge service decides when to
         ' authorize it, and only for this operation.
-        If operation = "change_knowledge_health" Then request.AuthorizeValidation = Sub() capability.AuthorizeValidation()
-        Dim activeConfiguration As VdmMcpApplicationConfiguration
+        If operation = "change_knowledge_health" Then request.AuthorizeValidation = Sub() schemas.AuthorizeExecution(request.ConnectionId)
+        Dim activeConfiguration As VdmMcpRuntimeConfiguration
         Dim activeKnowledge As VdmMcpKnowledgeService
         Dim activeQueryFeedback As VdmMcpQueryFeedback
         ' The fields are read together under the lock so that one request uses a single consistent
@@ -40,9 +40,9 @@ Partial Friend NotInheritable Class VdmMcpApplicationService
             activeQueryFeedback = queryFeedback
         End SyncLock
         If activeConfiguration Is Nothing OrElse activeKnowledge Is Nothing Then Throw New McpException("The MCP knowledge session is not configured.")
-        Dim completeSelection As Action = Sub() capability.CompleteSelection()
+        Dim completeSelection As Action = Sub() RequireSameApproval(request.ConnectionId, capability)
         ' The token only stops the work from starting. Once Invoke is running it is not cancelled.
-        Dim result As Object = Await Task.Run(Function() activeKnowledge.Invoke(operation, request, capability), cancellationToken).ConfigureAwait(False)
+        Dim result As Object = Await Task.Run(Function() activeKnowledge.Run(operation, request, completeSelection, cancellationToken), cancellationToken).ConfigureAwait(False)
         If activeConfiguration.KnowledgeAccess = VdmMcpKnowledgeAccess.Manage AndAlso
            (operation = "retrieve" OrElse operation = "external_search") Then
             completeSelection.Invoke()
@@ -56,27 +56,27 @@ Partial Friend NotInheritable Class VdmMcpApplicationService
     End Function
 
     Public Async Function CalendarAsync(operation As String, request As VdmMcpCalendarRequest, cancellationToken As CancellationToken) As Task(Of Object) Implements IVdmMcpApplicationTools.CalendarAsync
-        Dim activeConfiguration As VdmMcpApplicationConfiguration
+        Dim activeConfiguration As VdmMcpRuntimeConfiguration
         Dim activeCalendar As VdmMcpCalendarService
         SyncLock syncRoot
             activeConfiguration = configuration
             activeCalendar = calendar
         End SyncLock
         If activeConfiguration Is Nothing OrElse activeCalendar Is Nothing Then Throw New McpException("The MCP calendar session is not configured.")
-        Dim completeSelection As Action = Sub() request.CompleteSelection()
-        Return Await Task.Run(Function() activeCalendar.InvokeAsync(operation, request), cancellationToken).ConfigureAwait(False)
+        Dim completeSelection As Action = Sub() RequireSession(activeConfiguration)
+        Return Await Task.Run(Function() activeCalendar.RunAsync(operation, request, completeSelection, cancellationToken), cancellationToken).ConfigureAwait(False)
     End Function
 
     Public Async Function SchedulerAsync(operation As String, request As VdmMcpSchedulerRequest, cancellationToken As CancellationToken) As Task(Of Object) Implements IVdmMcpApplicationTools.SchedulerAsync
-        Dim activeConfiguration As VdmMcpApplicationConfiguration
+        Dim activeConfiguration As VdmMcpRuntimeConfiguration
         Dim activeScheduler As VdmMcpSchedulerService
         SyncLock syncRoot
             activeConfiguration = configuration
             activeScheduler = scheduler
         End SyncLock
         If activeConfiguration Is Nothing OrElse activeScheduler Is Nothing Then Throw New McpException("The MCP application session is not configured.")
-        Dim completeSelection As Action = Sub() request.CompleteSelection()
-        Dim result As Object = Await Task.Run(Function() activeScheduler.InvokeAsync(operation, request), cancellationToken).ConfigureAwait(False)
+        Dim completeSelection As Action = Sub() RequireSession(activeConfiguration)
+        Dim result As Object = Await Task.Run(Function() activeScheduler.RunAsync(operation, request, completeSelection, cancellationToken), cancellationToken).ConfigureAwait(False)
         If operation = "open" OrElse operation = "save" Then
             Dim path As String = Nothing
             ' Only "open" resolves a path, and "save" records no path. The extension is added when
@@ -90,27 +90,27 @@ Partial Friend NotInheritable Class VdmMcpApplicationService
     End Function
 
     Public Async Function MasterJobAsync(operation As String, request As VdmMcpMasterJobRequest, cancellationToken As CancellationToken) As Task(Of Object) Implements IVdmMcpApplicationTools.MasterJobAsync
-        Dim activeConfiguration As VdmMcpApplicationConfiguration
+        Dim activeConfiguration As VdmMcpRuntimeConfiguration
         Dim activeMasterJobs As VdmMcpMasterJobService
         SyncLock syncRoot
             activeConfiguration = configuration
             activeMasterJobs = masterJobs
         End SyncLock
         If activeConfiguration Is Nothing OrElse activeMasterJobs Is Nothing Then Throw New McpException("The MCP master-job session is not configured.")
-        Dim completeSelection As Action = Sub() request.CompleteSelection()
-        Return Await Task.Run(Function() activeMasterJobs.InvokeAsync(operation, request), cancellationToken).ConfigureAwait(False)
+        Dim completeSelection As Action = Sub() RequireSession(activeConfiguration)
+        Return Await Task.Run(Function() activeMasterJobs.RunAsync(operation, request, completeSelection, cancellationToken), cancellationToken).ConfigureAwait(False)
     End Function
 
     Public Async Function LogAsync(operation As String, request As VdmMcpLogRequest, cancellationToken As CancellationToken) As Task(Of Object) Implements IVdmMcpApplicationTools.LogAsync
-        Dim activeConfiguration As VdmMcpApplicationConfiguration
+        Dim activeConfiguration As VdmMcpRuntimeConfiguration
         Dim activeLogs As VdmMcpLogService
         SyncLock syncRoot
             activeConfiguration = configuration
             activeLogs = logs
         End SyncLock
         If activeConfiguration Is Nothing OrElse activeLogs Is Nothing Then Throw New McpException("The MCP log session is not configured.")
-        Dim completeSelection As Action = Sub() request.CompleteSelection()
-        Return Await Task.Run(Function() activeLogs.InvokeAsync(operation, request), cancellationToken).ConfigureAwait(False)
+        Dim completeSelection As Action = Sub() RequireSession(activeConfiguration)
+        Return Await Task.Run(Function() activeLogs.RunAsync(operation, request, completeSelection, cancellationToken), cancellationToken).ConfigureAwait(False)
     End Function
 
 #Region "Query draft primitives"

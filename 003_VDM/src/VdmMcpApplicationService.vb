@@ -46,13 +46,13 @@ Partial Friend NotInheritable Class VdmMcpApplicationService
             Throw New McpException("The approved profile has no independent connection factory.")
         Select Case operation
             Case "settings"
-                Return Task.Run(Of Object)(Function() captureKnowledge.GetDiscoverySettings(), cancellationToken)
+                Return Task.Run(Of Object)(Function() captureKnowledge.ReadDiscoverySettingsDetail(connectionId), cancellationToken)
             Case "test"
                 If String.IsNullOrWhiteSpace(schemaSql) Then _
                     Throw New McpException("Supply schema_sql: one catalog SELECT that returns the schema column contract.")
                 CheckDiscoveryLength(schemaSql, joinSql)
                 Dim expectedGeneration = schemas.AuthorizeExecution(connectionId)
-                Dim resetGeneration = Sub() schemas.Add(connectionId, New VdmMcpSchemaProvider(captured.MdsSqlProfile, Nothing, True))
+                Dim resetGeneration = Sub() RequireSession(captured)
                 Return Task.Run(Of Object)(Async Function() As Task(Of Object)
                                                Dim result = Await captureKnowledge.TestDiscoveryQueryAsync(
                                                    connectionId, schemaSql, joinSql, factory, expectedGeneration,
@@ -127,14 +127,13 @@ Partial Friend NotInheritable Class VdmMcpApplicationService
                             "with exactly the same schema_sql and join_sql. Nothing was saved.")
                 End If
                 Dim resetSave = Sub()
-                                    schemas.Add(connectionId,
-                                        New VdmMcpSchemaProvider(captured.MdsSqlProfile, Nothing, True))
+                                    RequireSession(captured)
                                 End Sub
                 ' When clearing, no test exists and Nothing is passed.
                 Dim savedFailingSchemaHash = If(test IsNot Nothing, test.FailingSavedSchemaHash, Nothing)
                 Return Task.Run(Of Object)(Function() _
                     captureKnowledge.SaveDiscoveryOverride(
-                        connectionId, schemaSql, joinSql, expectedRevision, resetSave, savedFailingSchemaHash),
+                        connectionId, schemaSql, joinSql, expectedRevision, savedFailingSchemaHash, resetSave, cancellationToken),
                     cancellationToken)
             Case Else
                 Throw New McpException("Unsupported schema discovery operation.")
@@ -393,8 +392,8 @@ Partial Friend NotInheritable Class VdmMcpApplicationService
             Throw New McpException("The MCP email-profile session is not configured.")
         ' The profile service receives a callback that clears the whole schema service, not just
         ' one connection.
-        Dim resetSchemas = Sub() schemas.Clear()
-        Return Task.Run(Of Object)(Function() profileSession.Execute(operation, request, resetSchemas), cancellationToken)
+        Dim resetSchemas = Sub() RequireSession(captured)
+        Return Task.Run(Of Object)(Function() profileSession.Run(operation, request, resetSchemas, cancellationToken), cancellationToken)
     End Function
 
     Public Function SavedCalendarAsync(
@@ -412,15 +411,15 @@ Partial Friend NotInheritable Class VdmMcpApplicationService
         End SyncLock
         If captured Is Nothing OrElse tool Is Nothing Then _
             Throw New McpException("Saved-calendar tools are not configured in this MCP session.")
-        Dim resetSchemas = Sub() schemas.Clear()
-        Return Task.Run(Function() tool.Execute(operation, request, AddressOf captured.ApplyEmailProfileMutation, resetSchemas),
+        Dim resetSchemas = Sub() RequireSession(captured)
+        Return Task.Run(Function() tool.RunAsync(operation, request, resetSchemas, token),
                         token)
     End Function
 
     Private Function History(captured As VdmMcpRuntimeConfiguration) As VdmMcpArtifactHistory
         Return New VdmMcpArtifactHistory(captured,
             Sub(profile) schemas.RequireApproval(profile),
-            Sub() schemas.Clear)
+            Sub() RequireSession(captured))
     End Function
 
     Public Function ArtifactHistoryAsync(
@@ -431,7 +430,7 @@ Partial Friend NotInheritable Class VdmMcpApplicationService
         ' The history object is built for each call, bound to the configuration captured here. A
         ' null request throws before approval is checked.
         Dim captured = Context(request.ConnectionId)
-        Return Task.Run(Function() History(captured).Execute(operation, request),
+        Return Task.Run(Function() History(captured).Run(operation, request, token),
                         token)
     End Function
 

@@ -19,7 +19,7 @@ Friend NotInheritable Class VdmMcpArtifactHistory
         ''' File content is kept out of version.json. Load refills it from the separate copy and
         ''' checks it against Revision.
         ''' </summary>
-        <Json.Serialization.JsonIgnore>
+        <System.Text.Json.Serialization.JsonIgnore>
         Public Property Bytes As Byte()
     End Class
 

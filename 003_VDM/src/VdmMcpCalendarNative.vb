@@ -9,7 +9,7 @@ Imports DevExpress.XtraScheduler
 ''' <summary>
 ''' Native Scheduler object construction and preview projection.
 ''' </summary>
-Friend NotInheritable Class VdmMcpCalendarNative
+Partial Friend NotInheritable Class VdmMcpCalendarNative
 
     ''' <summary>
     ''' Job names are stored in the appointment's "Jobs" custom field, mapped to DataFieldOne.
@@ -25,7 +25,7 @@ Friend NotInheritable Class VdmMcpCalendarNative
     ''' Throws McpException at the first failed check. The appointment is added to storage only
     ''' after every check passes.
     ''' </summary>
-    Friend Shared Function Build(storage As SchedulerDataStorage, draft As VdmMcpCalendarDraft, jobs As String()) As Appointment
+    Friend Shared Function Build(storage As SchedulerDataStorage, draft As VdmMcpCalendarDraft, jobs As String(), Optional saved As Boolean = False) As Appointment
         Dim definition = draft.Definition
         Text(definition.Subject, 250, True)
         Text(definition.Description, 16384, False)
@@ -36,7 +36,7 @@ Friend NotInheritable Class VdmMcpCalendarNative
         Dim utc = TimeZoneInfo.ConvertTimeToUtc([local], zoneInfo)
         ' The comparison is made in UTC, so the zone's offset cannot move a past time into the
         ' future.
-        If utc <= DateTime.UtcNow.AddSeconds(15) Then Throw New McpException("Choose a future start_local at least 15 seconds from now; missed/past runs are not backfilled.")
+        If Not saved AndAlso utc <= DateTime.UtcNow.AddSeconds(15) Then Throw New McpException("Choose a future start_local at least 15 seconds from now; missed/past runs are not backfilled.")
         Dim recurrence = If(definition.Recurrence, New VdmMcpAppointmentRecurrence)
         ' This list match is case-sensitive, so only lowercase frequency values pass.
         If Not {"none", "daily", "weekly", "monthly", "yearly"}.Contains(recurrence.Frequency) Then Throw New McpException("frequency must be none, daily, weekly, monthly or yearly.")

@@ -28,7 +28,7 @@ Friend NotInheritable Class VdmMcpEmailProfileService
         SyncLock gate
             Dim writes As Boolean = {"create", "update", "save"}.Contains(operation)
             If Not Threading.Volatile.Read(active) Then Throw New ModelContextProtocol.McpException("The MCP email-profile session changed. Reopen the profile in the current session.")
-            If session.SchedulerAccess < If(writes, VdmMcpReminderAccess.Manage, VdmMcpReminderAccess.Browse) Then Throw New ModelContextProtocol.McpException("Email profile setup requires Scheduler Browse/Manage; creation, changes and saving require Manage.")
+            If session.SchedulerAccess < If(writes, VdmMcpSchedulerAccess.Manage, VdmMcpSchedulerAccess.Browse) Then Throw New ModelContextProtocol.McpException("Email profile setup requires Scheduler Browse/Manage; creation, changes and saving require Manage.")
             verify()
             token.ThrowIfCancellationRequested()
             Select Case operation

@@ -57,7 +57,7 @@ Friend NotInheritable Class VdmMcpLogService
         SyncLock stateLock
             If Not active Then Throw New McpException("The MCP log session changed. Discover logs again in the current session.")
         End SyncLock
-        If configuration.SchedulerAccess < VdmMcpAccess.Browse OrElse profiles.Count = 0 Then _
+        If configuration.SchedulerAccess < VdmMcpSchedulerAccess.Browse OrElse profiles.Count = 0 Then _
         Throw New McpException("Log reading requires Scheduler Browse and an enabled connection profile. Only the VDM user can grant access.")
     End Sub
 

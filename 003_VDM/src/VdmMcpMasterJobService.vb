@@ -81,7 +81,7 @@ Friend NotInheritable Class VdmMcpMasterJobService
         SyncLock drafts
             If Not active Then Throw New McpException("The MCP master-job session changed. Reopen/create a draft in the current session.")
         End SyncLock
-        If session.SchedulerAccess < If(manage, SchedulerServiceAccess.Manage, SchedulerServiceAccess.Browse) Then Throw New McpException("Scheduler access is disabled or insufficient. Only the VDM user can enable Scheduler Browse/Manage in MCP settings.")
+        If session.SchedulerAccess < If(manage, VdmMcpSchedulerAccess.Manage, VdmMcpSchedulerAccess.Browse) Then Throw New McpException("Scheduler access is disabled or insufficient. Only the VDM user can enable Scheduler Browse/Manage in MCP settings.")
     End Sub
 
     ''' <summary>

@@ -7,7 +7,7 @@ Imports System.Text.Json
 ''' Stores each view as a native .vdm text file plus base64 JSON metadata lines, and reads it back
 ''' only if the two agree.
 ''' </summary>
-Friend NotInheritable Class VdmMcpQueryViewStore
+Partial Friend NotInheritable Class VdmMcpQueryViewStore
     Private Const CurrentVersion As String = "!!McpQueryView!!3"
     Private Const ParameterPrefix As String = "!!Parameter!!"
     Private Const ParametersPrefix As String = "!!McpParameters!!"

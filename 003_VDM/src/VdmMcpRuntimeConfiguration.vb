@@ -8,7 +8,7 @@ Imports ModelContextProtocol
 ''' Settings and connection factories the tool server uses while sharing, built by Capture from the
 ''' global application settings.
 ''' </summary>
-Friend NotInheritable Class VdmMcpRuntimeConfiguration
+Partial Friend NotInheritable Class VdmMcpRuntimeConfiguration
     Friend Property ViewRoot As String
     Friend Property ApplicationVersion As String
     Friend Property KnowledgeAccess As VdmMcpKnowledgeAccess

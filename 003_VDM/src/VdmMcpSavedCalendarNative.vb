@@ -48,7 +48,7 @@ Partial Friend NotInheritable Class VdmMcpSavedCalendarNative
     End Function
 
     Friend Shared Sub RequireIdle(family As VdmMcpSavedCalendarEntry())
-        For Each current In family
+        For Each current As VdmMcpSavedCalendarEntry In family
             Dim rawActive As Object = Nothing
             If Not current.Values.TryGetValue("DataFieldFive", rawActive) OrElse rawActive Is Nothing Then Continue For
             ' Non-string values get a non-empty placeholder so that only a missing, null or
@@ -108,7 +108,7 @@ Partial Friend NotInheritable Class VdmMcpSavedCalendarNative
 
             ' A Nothing result means the payload could not be read. It is treated like an active
             ' reservation, so only a readable, empty list lets the edit continue.
-            Dim active = VDM.Models.Scheduler.SchedulerCustomFieldReader.ReadCustomField(Of List(Of DateTime))(rawActive)
+            Dim active = PELLANIA.Models.Scheduler.SchedulerCustomFieldReader.ReadCustomField(Of List(Of DateTime))(rawActive)
             If active Is Nothing OrElse active.Count > 0 Then _
                 Throw New McpException("This appointment has active or unverified scheduler reservations. Let its owner finish/release them, then reopen and review. MCP never clears runtime markers or cancels running jobs.")
         Next

@@ -31,6 +31,12 @@ Friend NotInheritable Class VdmMcpSchedulerDocument
         End If
         Dim bytes = File.ReadAllBytes(path)
         If bytes.Length > 4 * 1024 * 1024 Then Throw New ModelContextProtocol.McpException("Native job exceeds the 4 MiB file limit.")
+        Return ReadSnapshot(bytes, path)
+    End Function
+
+    ' Bytes read elsewhere (artifact history) go through the same parse and the same size rule.
+    Friend Shared Function ReadSnapshot(bytes As Byte(), path As String) As VdmMcpSchedulerDocument
+        If bytes Is Nothing OrElse bytes.Length > 4 * 1024 * 1024 Then Throw New ModelContextProtocol.McpException("Native job exceeds the 4 MiB file limit.")
         Dim result As New VdmMcpSchedulerDocument With {.Name = IO.Path.GetFileNameWithoutExtension(path), .SourcePath = path, .SourceRevision = Net48.ToHexString(Net48.HashData(bytes))}
         Dim currentView As VdmMcpSchedulerView = Nothing
         Dim currentRun As VdmMcpSchedulerExecution = Nothing
@@ -76,7 +82,7 @@ Friend NotInheritable Class VdmMcpSchedulerDocument
 
     Private Shared Sub ValidateUnique(records As List(Of String), Optional parameters As Boolean = False)
         Dim keys As New HashSet(Of String)(StringComparer.Ordinal)
-        For Each record In records
+        For Each record As String In records
             Dim parts = record.Split(New String() {"!!"}, StringSplitOptions.None)
             Dim key = parts(1)
             If parameters AndAlso key = "Parameter" Then key &= ":" & parts(2)
@@ -145,7 +151,7 @@ Friend NotInheritable Class VdmMcpSchedulerExecution
     End Function
 End Class
 
-Friend NotInheritable Class VdmMcpSchedulerEmailProfiles
+Partial Friend NotInheritable Class VdmMcpSchedulerEmailProfiles
     Friend Shared Function Capture(profilesDirectory As String) As List(Of VdmMcpSchedulerEmailProfile)
         Dim profiles As New List(Of VdmMcpSchedulerEmailProfile)
         If String.IsNullOrWhiteSpace(profilesDirectory) Then Return profiles

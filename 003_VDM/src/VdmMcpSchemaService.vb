@@ -3,7 +3,7 @@ Option Compare Text
 Imports ModelContextProtocol
 
 ''' <summary>Independent live schema services for enabled provider sessions.</summary>
-Friend NotInheritable Class VdmMcpSchemaService
+Partial Friend NotInheritable Class VdmMcpSchemaService
 	Private ReadOnly syncRoot As New Object()
 	Private connections As New Dictionary(Of String, VdmMcpConnectionSnapshot)(
 		StringComparer.OrdinalIgnoreCase)

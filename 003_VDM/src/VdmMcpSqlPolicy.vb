@@ -4,7 +4,7 @@ Imports Microsoft.SqlServer.TransactSql.ScriptDom
 Imports System.IO
 Imports ModelContextProtocol
 
-Friend NotInheritable Class VdmMcpSqlPolicy
+Partial Friend NotInheritable Class VdmMcpSqlPolicy
 
     Friend Shared Function SupportsReadOnlyProvider(providerType As String) As Boolean
         Return IsSqlServer(providerType) OrElse

@@ -1,0 +1,77 @@
+Option Compare Text
+
+Imports ModelContextProtocol
+
+Partial Friend NotInheritable Class VdmMcpApplicationService
+
+    ''' <summary>
+    ''' Runs before each write or query of a tool call: fails once Configure or ClearSession has
+    ''' replaced the configuration the call captured.
+    ''' </summary>
+    Private Sub RequireSession(captured As VdmMcpRuntimeConfiguration)
+        SyncLock syncRoot
+            If configuration IsNot captured Then Throw New McpException("The MCP application session changed.")
+        End SyncLock
+    End Sub
+
+    ''' <summary>
+    ''' Fails when the profile's sharing approval changed since the request captured its version.
+    ''' </summary>
+    Private Sub RequireSameApproval(connectionId As String, version As Long)
+        If schemas.RequireApproval(connectionId) <> version Then _
+            Throw New McpException("Profile sharing changed during this knowledge request.")
+    End Sub
+
+    Private Partial NotInheritable Class DiscoveryTest
+        ''' <summary>Hash of the trimmed schema and join SQL that the test ran.</summary>
+        Friend SchemaHash As String
+    End Class
+
+    ''' <summary>
+    ''' Hands a prepared master-job run plan to the VDM desktop bridge. Before each job the bridge
+    ''' runs verify, which also re-authorizes every connection the plan executes on.
+    ''' </summary>
+    Private Async Function ExecutePrepared(plan As VdmMcpMasterJobRunPlan, verify As Action, observer As Object,
+                                           token As Threading.CancellationToken) As Task(Of Object)
+        Dim bridge = UserInterface
+        If bridge Is Nothing Then Throw New McpException("No VDM desktop execution bridge is attached. No master job was started.")
+        Return Await bridge.RunMasterJobAsync(plan,
+            Sub()
+                verify()
+                For Each planConnectionId In plan.ConnectionIds
+                    schemas.AuthorizeExecution(planConnectionId)
+                Next
+            End Sub, token).ConfigureAwait(False)
+    End Function
+
+    ''' <summary>
+    ''' The values one feedback-capturing query run (pci) works on, captured when it starts.
+    ''' </summary>
+    Partial Friend NotInheritable Class awq
+        Public pbd As String                                  ' connection id
+        Public pbe As VdmMcpExecutionApproval                 ' execution approval
+        Public pbg As VdmMcpRuntimeConfiguration              ' captured session
+        Public pbh As Action                                  ' verifies the approval still holds
+        Public pbi As Threading.CancellationToken             ' bounded token
+        Public pbj As Func(Of Data.Common.DbConnection)       ' connection factory
+        Public pbk As Boolean                                 ' record feedback
+        Public pbl As VdmMcpKnowledgeService
+        Public pbm As String                                  ' SQL
+        Public pbn As String                                  ' lineage
+        Public pbo As Integer                                 ' query slot (query index)
+        Public pbp As List(Of VdmMcpViewParameter)            ' view parameters
+        Public pbq As VdmMcpQueryFeedback
+        Public pbr As String                                  ' retrieval id
+        Public pbs As List(Of String)                         ' used knowledge ids
+        Public pbt As String                                  ' repair of
+        Public pbu As Boolean                                 ' repair fields were supplied
+        Public pbv As Integer                                 ' max rows
+        Public pbw As Integer                                 ' timeout seconds
+        Public pbx As VdmMcpParameterInput                    ' bound parameter values
+        Public pby As Data.DataSet                            ' report data
+        Public pbz As Func(Of Data.Common.DbConnection, Threading.CancellationToken, Task)
+        Public pca As Threading.CancellationTokenSource       ' timeout scope, disposed at the end
+        Public pcb As VdmMcpApplicationService
+    End Class
+
+End Class
