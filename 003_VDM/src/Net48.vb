@@ -251,6 +251,14 @@ Friend Module Net48Extensions
         End Using
     End Function
 
+    ' Task(Of T).WaitAsync keeps the result type (the untyped one above would hand back a Task
+    ' that a Task(Of T) caller cannot cast).
+    <Runtime.CompilerServices.Extension>
+    Public Async Function WaitAsync(Of T)(task As Task(Of T), cancellationToken As Threading.CancellationToken) As Task(Of T)
+        Await DirectCast(task, Task).WaitAsync(cancellationToken).ConfigureAwait(False)
+        Return Await task.ConfigureAwait(False)
+    End Function
+
     <Runtime.CompilerServices.Extension>
     Public Function TryAdd(Of TKey, TValue)(dictionary As IDictionary(Of TKey, TValue), key As TKey, value As TValue) As Boolean
         If dictionary.ContainsKey(key) Then Return False

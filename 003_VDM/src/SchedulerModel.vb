@@ -76,7 +76,7 @@ Public Class SchedulerModel
             SchedulerCon.Connection.ConnectionString = DBconnection
             SchedulerCon.Connection.Open()
             WriteLog(ProcessID, CQVFileName, "Opened Connection To " & SchedulerCon.Database & ".", False, "OpenCon", "Success", 1, AppConnections.ReturnConnection(AppConnections.SelectedConnection))
-            AppointmentAdaptor = New SqlDataAdapter("SELECT * FROM Appointments", SchedulerCon.Connection)
+            AppointmentAdaptor = New SqlDataAdapter("SELECT * FROM Appointments", CType(SchedulerCon.Connection, SqlConnection))
             AddHandler AppointmentAdaptor.RowUpdated, AddressOf AppointmentDataAdapter_RowUpdated
         Catch ex As Exception
             WriteLog(ProcessID, CQVFileName, "Error opening connection - SQL Client." & ex.Message, False, "OpenConnection", "Error", 2, AppConnections.ReturnConnection(AppConnections.SelectedConnection))

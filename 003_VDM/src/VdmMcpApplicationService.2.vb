@@ -124,23 +124,28 @@ Partial Friend NotInheritable Class VdmMcpApplicationService
         ' Supplying any repair field (retrievalId, usedKnowledgeIds or repairOf) for a query that
         ' cannot record feedback is an error, not a silent ignore.
         If repairRetrieval AndAlso Not recordFeedback Then Throw New McpException("This query is ineligible for Knowledge feedback. Use an executable shared profile, Knowledge Manage and a SELECT template with bound parameters.")
-        Dim openId As Action = Sub() activeQueryFeedback.OpenNewAttempt()
-        Dim verifyAttempt As Func(Of DbConnection, CancellationToken, Task) = Nothing
-        If allSources IsNot Nothing Then verifyAttempt = Function(cn, token) activeQueryFeedback.VerifyAttemptAsync(cn, token)
+        ' Confirms, before connecting and inside the executor, that the approval captured above
+        ' still holds and the session was not replaced.
+        Dim verifyApproval As Action = Sub()
+                                           schemas.VerifyExecutionApproval(connectionId, approval)
+                                           RequireSession(session)
+                                       End Sub
+        ' An MDS run stages every source's result into the MDS database before the MDS query runs.
+        Dim prepareConnection As Func(Of DbConnection, CancellationToken, Task) = Nothing
+        If allSources IsNot Nothing Then prepareConnection = Function(cn, token) VdmMcpMdsRun.StageSourcesAsync(cn, allSources, verifyApproval, token)
         ' Cancels on either the caller's token or the timeout. With timeoutSeconds = 30, the token
         ' fires after 30 s.
         Dim boundedScope = CancellationTokenSource.CreateLinkedTokenSource(cancellationToken)
         boundedScope.CancelAfter(TimeSpan.FromSeconds(timeoutSeconds))
         Dim boundedToken = boundedScope.Token
-        ' The work is started with CancellationToken.None so it always begins, and
-        ' WaitAsync(boundedToken) lets the caller stop waiting on cancel or timeout. CancelAttempt
-        ' goes to VdmMcpToken.Execute for the cancelled path.
-        Return Task.Run(Function() VdmMcpToken.Execute( _
-            Function() New VdmMcpQueryExecutor().ExecuteAsync(databaseFactory, sql, input.Values, maxRows, timeoutSeconds, boundedToken, _
-                session.McpConfiguration.SharedOptimizerLevel, recordFeedback, openId, repairRetrieval, _
-                reportData, activeKnowledge, session, connectionId, activeQueryFeedback.Publish, allSources, verifyAttempt) _
-            .ContinueWith(Function(executed As Task(Of Object)) queryFeedback.SealPersistenceAsync(ToResult(executed), boundedToken), boundedToken).Unwrap(), _
-            activeQueryFeedback.CancelAttempt), CancellationToken.None).WaitAsync(boundedToken)
+        Dim run As New awq With {.pbd = connectionId, .pbe = approval, .pbg = session, .pbh = verifyApproval, .pbi = boundedToken,
+            .pbj = databaseFactory, .pbk = recordFeedback, .pbl = activeKnowledge, .pbm = sql, .pbn = lineage, .pbo = queryIndex,
+            .pbp = parameters, .pbq = activeQueryFeedback, .pbr = retrievalId, .pbs = usedKnowledgeIds, .pbt = repairOf,
+            .pbu = repairRetrieval, .pbv = maxRows, .pbw = timeoutSeconds, .pbx = input, .pby = reportData,
+            .pbz = prepareConnection, .pca = boundedScope, .pcb = Me}
+        ' The work is started with CancellationToken.None so it always begins (and always disposes
+        ' the scope), and WaitAsync(boundedToken) lets the caller stop waiting on cancel or timeout.
+        Return Task.Run(Function() run.pci(), CancellationToken.None).WaitAsync(boundedToken)
     End Function
 
     Public Function SubmitQueryFeedbackAsync(ByVal connectionId As String, ByVal feedbackId As String, ByVal decision As String, ByVal userRequest As String, ByVal cancellationToken As CancellationToken) As Task(Of Object) Implements IVdmMcpQueryFeedbackTools.SubmitQueryFeedbackAsync
@@ -164,8 +169,13 @@ Partial Friend NotInheritable Class VdmMcpApplicationService
         ' present approval.
         Dim ballot = activeQueryFeedback.GetBallot(feedbackId, connectionId, approval.Version)
         Dim missedProposal = ballot.Plan
-        Dim openId As Action = Sub() activeQueryFeedback.OpenNewAttempt()
-        Return Task.Run(Function() activeQueryFeedback.SubmitAsync(activeKnowledge, session, connectionId, feedbackId, decision, userRequest, cancellationToken:=cancellationToken, openNewAttempt:=openId, ballot:=ballot, missedProposal:=missedProposal), cancellationToken)
+        ' The vote is saved once per ballot; verify re-checks the approval and the session before
+        ' and during the save.
+        Dim vote As New awt With {.pcn = cancellationToken, .pco = connectionId, .pcp = approval, .pcq = session,
+            .pcr = activeQueryFeedback, .pcs = ballot, .pcv = missedProposal, .pcw = decision, .pcx = activeKnowledge,
+            .pcy = userRequest, .pcz = Me}
+        vote.pcu = AddressOf vote.pdb
+        Return Task.Run(Function() vote.pdc(), cancellationToken)
     End Function
 
     Public Function OpenQueryViewAsync(ByVal connectionId As String, ByVal sql As String, ByVal cancellationToken As CancellationToken, Optional ByVal mqName As String = Nothing) As Task(Of Object) Implements IVdmMcpApplicationTools.OpenQueryViewAsync

@@ -14,7 +14,7 @@ Partial Friend NotInheritable Class VdmMcpApplicationService
     Public Async Function FinishedReportAsync(operation As String, request As VdmMcpFinishedReportRequest,
             cancellationToken As Threading.CancellationToken) As Task(Of Object) _
         Implements IVdmMcpApplicationTools.FinishedReportAsync
-        Dim materializedConfiguration As VdmMcpConfiguration = Nothing
+        Dim materializedConfiguration As VdmMcpRuntimeConfiguration = Nothing
         Dim reportService As VdmMcpFinishedReportService = Nothing
         ' Configuration and service are read together under the lock so this call uses one
         ' consistent pair.
@@ -77,7 +77,7 @@ Partial Friend NotInheritable Class VdmMcpApplicationService
                 Sub() Context(request.ConnectionId)
             ' The token only prevents Preview from starting; once it is running, cancellation does
             ' not stop it.
-            Dim capture = Await Task.Run(Function() VdmMcpReportExecutionService.Preview(savedReport),
+            Dim capture = Await Task.Run(Function() VdmMcpFinishedReportSource.ReadVoV(savedReport, request.MaxRows, cancellationToken),
                                          cancellationToken).ConfigureAwait(False)
             If inspectsSaved Then Return Await inspections.InspectAsync(
                 savedReport, capture.Item1, capture.Item2, New Dictionary(Of String, VdmMcpBoundValue)(),
@@ -107,8 +107,8 @@ Partial Friend NotInheritable Class VdmMcpApplicationService
         If mdsQueryIndex >= 0 AndAlso materializedConfiguration.MdsSqlFactory Is Nothing _
             Then Throw New McpException("No MDS SQL Database is configured. Select one in VDM Settings > MDS > SQL Database, then restart MCP sharing.")
         Dim upfront = reportQueries.Select(
-            Function(draftQuery) draftQuery.Parameters.BindingFromParameterValues(
-                request.ConnectionId, request.ParameterValues, reportView.Parameters)).ToArray()
+            Function(draftQuery) VdmMcpParameterService.Resolve(
+                draftQuery.Sql, reportView.Parameters, request.ParameterValues)).ToArray()
         ' Authorization and the factory lookup cover every query, including the MDS one, before
         ' any SQL runs.
         For queryIndex = 0 To reportQueries.Count - 1

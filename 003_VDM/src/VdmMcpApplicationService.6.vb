@@ -30,7 +30,7 @@ Partial Friend NotInheritable Class VdmMcpApplicationService
         Dim parameters As List(Of VdmMcpViewParameter) = Me.GetDraft(contextValue, connectionId, viewId, True).Parameters.ToList()
         ' Names match case-insensitively, so "Region" replaces "region". A replacement keeps the
         ' existing position in the list.
-        Dim existingIndex As Integer = parameters.FindIndex(Function(item) String.Equals(item.ParameterName, parameter.ParameterName, StringComparison.OrdinalIgnoreCase))
+        Dim existingIndex As Integer = parameters.FindIndex(Function(item) String.Equals(item.Name, parameter.Name, StringComparison.OrdinalIgnoreCase))
         If existingIndex >= 0 Then
             If Not replaceExisting Then
                 Throw New McpException("The draft already contains that parameter name. Set replace_existing=true only for an explicit replacement, or supply target_name.")
@@ -115,7 +115,7 @@ Partial Friend NotInheritable Class VdmMcpApplicationService
                                                knowledgeReader As VdmMcpKnowledgeService,
                                                progress As VdmMcpSchemaRefreshProgress,
                                                cancellationToken As CancellationToken) As Task(Of VdmMcpConnectionSnapshot)
-        Dim connectionFactory As VdmMcpRecordingConnectionFactory = Nothing
+        Dim connectionFactory As Func(Of Data.Common.DbConnection) = Nothing
         If Not contextValue.ConnectionFactories.TryGetValue(connectionId, connectionFactory) Then
             Throw New McpException("The approved profile has no independent connection factory.")
         End If
@@ -126,16 +126,8 @@ Partial Friend NotInheritable Class VdmMcpApplicationService
         Return Await Task.Run(
             Async Function()
                 cancellationToken.ThrowIfCancellationRequested()
-                connectionFactory.SetCancellationToken(cancellationToken)
-                VdmMcpSchemaInspector.ResetSchemaState(contextValue, connectionFactory)
-                LLMProvider.Invalidate()
-                Return VdmMcpSchemaInspector.Inspect(contextValue,
-                                                     connectionFactory,
-                                                     connectionId,
-                                                     knowledgeReader,
-                                                     progress,
-                                                     True,
-                                                     cancellationToken)
+                Return Await New aww With {.pdt = cancellationToken, .pdu = progress, .pdv = connectionId,
+                                           .pdw = knowledgeReader, .pdx = connectionFactory, .pdy = Me}.pea().ConfigureAwait(False)
             End Function,
             CancellationToken.None).WaitAsync(cancellationToken).ConfigureAwait(False)
     End Function

@@ -15,6 +15,15 @@ Partial Friend NotInheritable Class VdmMcpApplicationService
     End Sub
 
     ''' <summary>
+    ''' Verification of a tool's later steps: the connection is still shared and the session the
+    ''' call captured is still the current one.
+    ''' </summary>
+    Private Sub Connection(captured As VdmMcpRuntimeConfiguration, connectionId As String)
+        Context(connectionId)
+        RequireSession(captured)
+    End Sub
+
+    ''' <summary>
     ''' Fails when the profile's sharing approval changed since the request captured its version.
     ''' </summary>
     Private Sub RequireSameApproval(connectionId As String, version As Long)

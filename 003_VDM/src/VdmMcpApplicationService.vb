@@ -46,7 +46,7 @@ Partial Friend NotInheritable Class VdmMcpApplicationService
             Throw New McpException("The approved profile has no independent connection factory.")
         Select Case operation
             Case "settings"
-                Return Task.Run(Of Object)(Function() captureKnowledge.ReadDiscoverySettingsDetail(connectionId), cancellationToken)
+                Return Task.Run(Of Object)(Function() captureKnowledge.GetDiscoverySettings(connectionId), cancellationToken)
             Case "test"
                 If String.IsNullOrWhiteSpace(schemaSql) Then _
                     Throw New McpException("Supply schema_sql: one catalog SELECT that returns the schema column contract.")

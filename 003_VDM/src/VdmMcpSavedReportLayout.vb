@@ -234,7 +234,7 @@ Friend NotInheritable Class VdmMcpSavedReportLayout
                     ' size-checked. A maxRows of zero or less copies no rows.
                     If copy.Rows.Count >= maxRows Then Exit For
 
-                    For Each cell In row.ItemArray
+                    For Each cell As Object In row.ItemArray
                         If (TypeOf cell Is String AndAlso CStr(cell).Length > 4096) OrElse
                            (TypeOf cell Is Byte() AndAlso CType(cell, Byte()).Length > 2048) Then _
                             Throw New McpException("A saved preview cell exceeds the scalar size limit; values were not clipped.")

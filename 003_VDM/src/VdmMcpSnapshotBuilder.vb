@@ -3,7 +3,7 @@ Imports System.Data
 Imports System.Data.Common
 Imports System.Linq
 
-Friend Module VdmMcpSnapshotBuilder
+Partial Friend Module VdmMcpSnapshotBuilder
 
     Friend Function AvailableProfiles() As String()
         Dim profiles = GlobalVars.GetConnectionProfiles().
