@@ -428,7 +428,7 @@ Friend NotInheritable Class VdmMcpCalendarStore
         End If
         Dim target = selected(0)
         If target.Type = CInt(AppointmentType.Normal) Then Return selected
-        If target.SeriesKey Is Nothing OrElse snapshot.Entries.Count(Function(item) item.Type = CInt(AppointmentType.Pattern) AndAlso item.SeriesKey = target.SeriesKey) <> 1 Then
+        If target.SeriesKey Is Nothing OrElse snapshot.Entries.AsEnumerable().Count(Function(item) item.Type = CInt(AppointmentType.Pattern) AndAlso item.SeriesKey = target.SeriesKey) <> 1 Then
             Throw New McpException("This series has an ambiguous native recurrence identity. No records were changed.")
         End If
         If snapshot.Entries.Any(Function(item) item.SeriesKey = target.SeriesKey AndAlso Not {CInt(AppointmentType.Pattern), CInt(AppointmentType.ChangedOccurrence), CInt(AppointmentType.DeletedOccurrence)}.Contains(item.Type)) Then

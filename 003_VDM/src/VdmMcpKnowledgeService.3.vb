@@ -332,11 +332,11 @@ Partial Friend NotInheritable Class VdmMcpKnowledgeService
     ''' record or property missing from updated is left in document, so this merge never deletes.
     ''' Values are cloned so document shares no tokens with updated.
     ''' </summary>
-    Private Shared Sub ApplyKnowledgeCollectionChanges(document As JObject, baseline As JObject, updated As JObject, names As String())
+    Private Shared Sub ApplyKnowledgeCollectionChanges(document As JObject, baseline As JObject, updated As JObject, ParamArray names As String())
         For Each name In names
             If Not JToken.DeepEquals(baseline(name), updated(name)) Then
                 Dim records = GetCenterRecords(document, name)
-                For Each record In DirectCast(updated(name), JArray).OfType(Of JObject)()
+                For Each record As JObject In DirectCast(updated(name), JArray).OfType(Of JObject)()
                     Dim id = CStr(record("Id"))
                     Dim before = FindKnowledgeRecord(DirectCast(baseline(name), JArray), id)
                     If Not JToken.DeepEquals(before, record) Then

@@ -158,7 +158,7 @@ Partial Friend NotInheritable Class VdmMcpKnowledgeService
     ''' </summary>
     Private Function RetrievalStatus(connectionId As String, sources As VdmMcpKnowledgeSources, indexRevision As String, index As KnowledgeRetrievalIndex, Optional readIssue As String = Nothing) As Object
         Dim entries = If(index?.Entries, New List(Of KnowledgeRetrievalIndexEntry)())
-        Dim indexedEntries = entries.Count(Function(item) item IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(item.RetrievalText))
+        Dim indexedEntries = entries.AsEnumerable().Count(Function(item) item IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(item.RetrievalText))
         Dim missingEmbeddings = MissingEmbeddingCount(index)
         ' The current embedding count is eligible entries minus missing ones. For example, 40
         ' eligible and 3 missing gives 37.
@@ -168,7 +168,7 @@ Partial Friend NotInheritable Class VdmMcpKnowledgeService
     Private Shared Function MissingEmbeddingCount(index As KnowledgeRetrievalIndex) As Integer
         ' Eligibility matches the count in RetrievalStatus: a non-null entry with non-blank
         ' RetrievalText. Only such entries can count as missing.
-        Return If(index?.Entries, New List(Of KnowledgeRetrievalIndexEntry)()).Count(Function(item) item IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(item.RetrievalText) AndAlso item.Embedding Is Nothing)
+        Return If(index?.Entries, New List(Of KnowledgeRetrievalIndexEntry)()).AsEnumerable().Count(Function(item) item IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(item.RetrievalText) AndAlso item.Embedding Is Nothing)
     End Function
 
     ''' <summary>

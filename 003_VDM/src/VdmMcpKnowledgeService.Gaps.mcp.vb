@@ -115,4 +115,65 @@ Partial Friend NotInheritable Class VdmMcpKnowledgeService
         Clear()
     End Sub
 
+    ''' <summary>A missing, null, blank or empty-array value.</summary>
+    Private Shared Function IsNullValue(value As Newtonsoft.Json.Linq.JToken) As Boolean
+        If value Is Nothing OrElse value.Type = Newtonsoft.Json.Linq.JTokenType.Null OrElse value.Type = Newtonsoft.Json.Linq.JTokenType.Undefined Then Return True
+        If value.Type = Newtonsoft.Json.Linq.JTokenType.Array Then Return Not value.HasValues
+        Return value.Type = Newtonsoft.Json.Linq.JTokenType.String AndAlso String.IsNullOrWhiteSpace(CStr(value))
+    End Function
+
+    ''' <summary>
+    ''' Cosine similarity of the query vector and the entry's stored embedding (0 when either has
+    ''' no length).
+    ''' </summary>
+    Private Shared Function Dot(query As List(Of Single), entry As KnowledgeRetrievalIndexEntry, queryNorm As Double) As Double
+        Dim vector = entry.Embedding
+        If vector Is Nothing OrElse vector.Count <> query.Count OrElse queryNorm <= 0 Then Return 0
+        Dim sum As Double = 0, norm As Double = 0
+        For index = 0 To query.Count - 1
+            sum += CDbl(query(index)) * vector(index)
+            norm += CDbl(vector(index)) * vector(index)
+        Next
+        If norm <= 0 Then Return 0
+        Return sum / (queryNorm * Math.Sqrt(norm))
+    End Function
+
+    ''' <summary>One document of the external index as external_documents lists it (the SQLite store's page shape).</summary>
+    Private Shared Function ExternalSummary(entry As KnowledgeRetrievalIndexEntry) As Object
+        Return New With {.document_id = DocumentId(entry), .category = entry.Category, .entry_id = entry.SourceId,
+                         .text_revision = TextRevision(entry), .characters = If(entry.RetrievalText, "").Length,
+                         .has_embedding = entry.Embedding IsNot Nothing AndAlso entry.Embedding.Count > 0}
+    End Function
+
+    ''' <summary>Removes the legacy JSON vector file once the index lives in its SQLite store.</summary>
+    Private Shared Sub RemoveSupportFiles(legacy As String)
+        For Each path In {legacy, legacy & ".tmp"}
+            CheckPaths(path)
+            If IO.File.Exists(path) Then IO.File.Delete(path)
+        Next
+    End Sub
+
+    ''' <summary>The background part of an external index preparation; it takes the gate like every other operation.</summary>
+    Private Function PrepareExternal(operation As String, request As VdmMcpKnowledgeRequest, verify As Action) As Object
+        SyncLock gate
+            Return RunExternalKnowledge(operation, request, verify, Threading.CancellationToken.None)
+        End SyncLock
+    End Function
+
+    ''' <summary>The error object an MCP tool result carries for this failure.</summary>
+    Private Shared Function StructuredErrorPayload(failure As Exception) As Text.Json.JsonElement?
+        Dim result = VdmMcpApplicationErrors.Create("prepare_external_knowledge_index", failure)
+        Dim payload As Text.Json.JsonElement = Nothing
+        If result.StructuredContent.HasValue AndAlso result.StructuredContent.Value.TryGetProperty("error", payload) Then Return payload
+        Return Nothing
+    End Function
+
+    ''' <summary>
+    ''' Only memories scoped to the connection profile reach MCP; session and personal (user)
+    ''' memories stay in VDM.
+    ''' </summary>
+    Private Shared Function CanUseMemoryScope(profile As ConnectionKnowledgeProfile, item As KnowledgeUserMemory) As Boolean
+        Return item IsNot Nothing AndAlso ConnectionKnowledgeStore.NormalizeMemoryScope(item.Scope) = "profile"
+    End Function
+
 End Class
