@@ -130,7 +130,7 @@ Partial Public Class BridgeIt_Form
         ' below.
         If _standaloneContextType = BridgitChatType.FRDesigner OrElse
            _standaloneContextType = BridgitChatType.VizDesigner Then
-            Await StartNewDesignerChatAsync(chat, True)
+            Await StartDesignerNewChatAsync(chat, True)
             Return
         End If
 

@@ -45,7 +45,7 @@ Partial Public Class BridgeIt_Form
             Return
         End If
 
-        Dim targetWorkContext = capture.Snapshot.Contexts.FirstOrDefault(Function(item) Object.ReferenceEquals(item, workContext))
+        Dim targetWorkContext = capture.Snapshot.Contexts.FirstOrDefault(Function(item) String.Equals(item.Id, workContext.ContextId, StringComparison.Ordinal))
         ' An explicit view file name skips the question. Only the selection whose receipt matches
         ' the latest request ID may ask.
         If targetWorkContext Is Nothing OrElse Not targetWorkContext.RequiresSave OrElse Not String.IsNullOrWhiteSpace(capture.Snapshot.RequestedViewFileName) OrElse Not String.Equals(latestSelectionRequestId, BridgitWorkContextRegistry.SelectionReceipt(capture.Snapshot, targetWorkContext), StringComparison.Ordinal) Then

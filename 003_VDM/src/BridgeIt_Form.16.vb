@@ -11,6 +11,7 @@ Partial Public Class BridgeIt_Form
     Private Enum BridgitHostPlacement
         Floating
         Pinned
+        Standalone = Floating
     End Enum
 
 End Class

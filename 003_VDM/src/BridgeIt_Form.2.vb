@@ -19,7 +19,7 @@ Partial Public Class BridgeIt_Form
     '  then adds the style element and loads the chat CSS bundle.
     '
     Private Async Sub InstallChatCssWhenReady()
-        Dim wv = SVs.ModalPrimary.CallView.wvChatWindow
+        Dim wv = FindControlRecursive(Of WebView2)(aiChat) : If wv Is Nothing Then Return
 
         ' The path is built from the startup folder, so the Monaco assets must ship under
         ' Resources\Monaco_Assets beside the executable.

@@ -346,7 +346,7 @@ Partial Public Class BridgeIt_Form
                                       aiChat Is Nothing OrElse Not ReferenceEquals(chat, aiChat) OrElse
                                       Not String.Equals(TryCast(aiChat.Tag, String), chatId, StringComparison.Ordinal) Then Return
 
-                                   ShowStandaloneKnowledgeSelectionPanel(contextKey)
+                                   SelectStandaloneContextFromComposer(contextKey)
                                End Sub))
     End Sub
 

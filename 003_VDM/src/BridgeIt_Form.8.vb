@@ -208,7 +208,7 @@ Partial Public Class BridgeIt_Form
         Friend ReadOnly Id As String = Guid.NewGuid().ToString("N")
     End Class
 
-    Private NotInheritable Class WorkContextCapture
+    Friend NotInheritable Class WorkContextCapture
         Friend Snapshot As BridgitWorkContextSnapshot
         ''' <summary>
         ''' Weak references let captured owner forms be collected while the capture lives. Keys
@@ -224,7 +224,7 @@ Partial Public Class BridgeIt_Form
         Friend SourceRequestTimestamp As DateTimeOffset?
     End Class
 
-    Private NotInheritable Class PendingWorkContext
+    Friend NotInheritable Class PendingWorkContext
         Friend Capture As WorkContextCapture
         Friend Context As BridgitWorkContext
         Friend OriginalRequest As String
@@ -232,7 +232,7 @@ Partial Public Class BridgeIt_Form
         Friend ViewFileName As String
     End Class
 
-    Private NotInheritable Class WorkContextSave
+    Friend NotInheritable Class WorkContextSave
         Friend SourceChatId As String
         Friend ContextId As String
         Friend OriginalRequest As String

@@ -12,4 +12,5 @@ Public Enum BridgitChatType
     General = Bridgit
     None = Bridgit
     Control = Bridgit
+    VDM = Bridgit
 End Enum

@@ -222,7 +222,7 @@ Partial Public Class BridgeIt_Form
             If Not CanRecoverClosedWorkContext(closedOwner, chatId, contextKey) Then
                 Return
             End If
-            Await RecoverClosedWorkContextAsync(closedOwner, chatId, contextKey)
+            Await HandleWorkContextOwnerClosedAsync(closedOwner, chatId, contextKey)
         Catch ex As Exception
             BridgitChatLogger.LogEvent(chatId, "work_context.owner_close_recovery_failed", New With {.ErrorType = ex.GetType().Name}, "", "")
         End Try

@@ -169,6 +169,11 @@ Friend NotInheritable Class BridgitWorkContextOpenResult
 
     Friend Property Message As String
 
+    Friend Property Opened As Boolean
+
+    ''' <summary>Why the designer was not opened, such as a view save that failed.</summary>
+    Friend Property AdditionalNotice As String
+
 End Class
 
 ''' <summary>
