@@ -23,9 +23,9 @@ Partial Public Class BridgeIt_Form
 
     ''' <summary>
     ''' Decides whether the chat may move to the context with the given key. Moving to the context
-    ''' already active is always allowed. While another work-context transition is being prepared, or
-    ''' when a routed request no longer comes from the chat that is shown, the move is refused; the
-    ''' user is told only when showBusyMessage is set.
+    ''' already active is always allowed. While the chat still has Designer work running, the move
+    ''' is refused, unless it is that very request being routed (its source chat and text are given);
+    ''' the user is told only when showBusyMessage is set.
     ''' </summary>
     Private Function CanActivateStandaloneContextKey(nextContextKey As String,
                                                      showBusyMessage As Boolean,
@@ -33,22 +33,12 @@ Partial Public Class BridgeIt_Form
                                                      routingRequestText As String) As Boolean
         If String.Equals(_activeStandaloneContextKey, If(nextContextKey, ""), StringComparison.Ordinal) Then Return True
 
-        ' A routed request must still belong to the chat shown, or it would move somebody else's chat.
-        If routingSourceChatId IsNot Nothing AndAlso
-           Not String.Equals(routingSourceChatId, TryCast(aiChat?.Tag, String), StringComparison.Ordinal) Then
-            BridgitChatLogger.LogEvent(routingSourceChatId, "work_context.activation_refused", New With {.Reason = "chat_changed", .Key = nextContextKey}, "", "")
-            Return False
-        End If
+        Dim chatId As String = TryCast(aiChat?.Tag, String)
+        If Not DesignerVoiceWorkflowQueue.BlocksContextSwitch(chatId, routingSourceChatId, routingRequestText) Then Return True
 
-        ' The open transition disables the chat until it has moved. Only that transition itself
-        ' (it passes its source chat) may move it meanwhile.
-        Dim busy As Boolean = (Not String.IsNullOrWhiteSpace(_workContextTransition) AndAlso routingSourceChatId Is Nothing) OrElse
-                              (aiChat IsNot Nothing AndAlso Not aiChat.IsDisposed AndAlso Not aiChat.Enabled AndAlso routingSourceChatId Is Nothing)
-        If Not busy Then Return True
-
-        BridgitChatLogger.LogEvent(TryCast(aiChat?.Tag, String), "work_context.activation_refused", New With {.Reason = "busy", .Key = nextContextKey, .Request = If(routingRequestText, "")}, "", "")
+        BridgitChatLogger.LogEvent(chatId, "work_context.activation_refused", New With {.Key = nextContextKey, .Routed = routingSourceChatId IsNot Nothing}, "", "")
         If showBusyMessage Then
-            ShowStandaloneContextUnavailableMessage("Bridgit is still moving the current request to another window. Wait until it finishes, then try again.")
+            ShowStandaloneContextUnavailableMessage("Bridgit is still working on a request in this chat. Wait until it finishes, then switch windows.")
         End If
         Return False
     End Function

@@ -13,7 +13,7 @@ Partial Public NotInheritable Class ToolsChatClient
     ''' add messages and ask the model again. Answers, clarifications, stale state, commits and
     ''' documentation failures return. The loop ends only by Return or by an exception.
     ''' </summary>
-    Private Async Function RunFinishedReportPlanningStateMachine(rts As ResponseSettings,
+    Private Async Function RunFinishedReportPlanningStateMachine(rts As PreparedChatRequest,
                                                                  response As ChatResponse,
                                                                  executionClient As IChatClient,
                                                                  cancellationToken As CancellationToken) As Task(Of ChatResponse)

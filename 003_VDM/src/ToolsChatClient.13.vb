@@ -198,7 +198,7 @@ Partial Public NotInheritable Class ToolsChatClient
                 Return WorkContextResponse(parameterReply, snapshot.RequestId, chatId, lastUserMessage.Text)
             End If
 
-            Dim target = snapshot.Contexts.FirstOrDefault(Function(context) context.Id = decision?.RequestedContextId)
+            Dim target = snapshot.Contexts.FirstOrDefault(Function(context) context.Id = decision?.SelectedContextId)
             If target Is Nothing Then
                 If String.IsNullOrWhiteSpace(decision.Clarification) Then
                     Return Nothing

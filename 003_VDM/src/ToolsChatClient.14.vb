@@ -203,7 +203,7 @@ Partial Public NotInheritable Class ToolsChatClient
 
         Dim requestMessages = If(messages, Enumerable.Empty(Of ChatMessage)()).ToList()
         If Not skipWorkContextRouting Then
-            Dim routedResponse = Await TryRouteWorkContextAsync(requestMessages, cancellationToken).ConfigureAwait(False)
+            Dim routedResponse = Await RouteWorkContextAsync(requestMessages, cancellationToken).ConfigureAwait(False)
             If routedResponse IsNot Nothing Then
                 Return routedResponse
             End If

@@ -184,8 +184,8 @@ Partial Public NotInheritable Class ToolsChatClient
         If scopedSettings IsNot Nothing AndAlso scopedSettings.ChatType = BridgitChatType.ReportBuilder Then
             options.ResponseFormat = ChatResponseFormat.ForJsonSchema(
                 GetType(ReportBuilderAssistantContract),
-                name:="assistant_intent_response",
-                description:="Structured database assistant result")
+                schemaName:="assistant_intent_response",
+                schemaDescription:="Structured database assistant result")
         ElseIf IsVisualizeDesignerChatType(scopedSettings) Then
             options.ResponseFormat = VisualizeDesignerSchema.CreateFormat()
         ElseIf IsFinishedReportDesignerChatType(scopedSettings) Then
@@ -193,8 +193,8 @@ Partial Public NotInheritable Class ToolsChatClient
         ElseIf IsViewerChatType(scopedSettings) AndAlso Not viewerInitialAnalysisProcessingTurn Then
             options.ResponseFormat = ChatResponseFormat.ForJsonSchema(
                 GetType(ReportViewerAssistantContract),
-                name:="viewer_assistant_response",
-                description:="Structured report viewer assistant result")
+                schemaName:="viewer_assistant_response",
+                schemaDescription:="Structured report viewer assistant result")
         End If
 
         If canUseWebTools Then

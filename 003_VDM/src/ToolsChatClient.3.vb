@@ -574,9 +574,9 @@ Partial Public NotInheritable Class ToolsChatClient
     ''' contents and author name are carried into each rebuilt message.
     ''' </summary>
     Private Shared Function ReplaceViewerUploadsWithHostedFiles(messages As IEnumerable(Of ChatMessage), uploads As PreparedUploadResult) As IEnumerable(Of ChatMessage)
-        Dim viewerFileIds = (If(uploads?.Files, New List(Of ChatAttachment))).
-            Where(Function(file) file IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(file.FileId)).
-            Select(Function(file) file.FileId).
+        Dim viewerFileIds = (If(uploads?.FileIds, New List(Of String))).
+            Where(Function(fileId) Not String.IsNullOrWhiteSpace(fileId)).
+            Select(Function(fileId) fileId.Trim()).
             Distinct(StringComparer.OrdinalIgnoreCase).
             ToList()
 

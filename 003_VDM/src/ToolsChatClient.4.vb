@@ -607,7 +607,7 @@ Partial Public NotInheritable Class ToolsChatClient
                 sections.Add(failureSummary)
             End If
 
-            Dim answerOnly = LooksLikePellaniaParameterValueRequest(answer, sql)
+            Dim answerOnly = LooksLikeVdmParameterValueRequest(answer, sql)
 
             Dim previewOnly = ShouldPreferReportBuilderAnswerForPreviewOnly(contract.sqlDisposition, answer)
             If warnings.Count > 0 Then

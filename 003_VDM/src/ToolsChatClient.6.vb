@@ -307,21 +307,8 @@ Partial Public NotInheritable Class ToolsChatClient
         cancellationToken As CancellationToken,
         Optional preserveImages As Boolean = False) As Task(Of PreparedUploadResult)
 
-        Dim result = New PreparedUploadResult() With {.Messages = messages}
-        If messages Is Nothing Then Return result
-
-        Dim uploadIndex = 0
-        Dim contentRewriter = Function(content As AIContent, message As ChatMessage, _contentIndex As Integer) As Task(Of AIContent)
-                                  Return CType(Nothing, Task(Of AIContent))
-                              End Function
-
-        result.Messages = AIContentFileStorageRewriter.RewriteMessagesAsync(
-            messages,
-            actualRewriter:=contentRewriter
-        )
-
-
-        Return result
+        If messages Is Nothing Then Return New PreparedUploadResult()
+        Return Await TryCreatePreparedUploadsAsync(messages, captureExtracts, cancellationToken, preserveImages).ConfigureAwait(False)
     End Function
 
     ''' <summary>

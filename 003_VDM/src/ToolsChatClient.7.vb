@@ -178,7 +178,7 @@ Partial Public NotInheritable Class ToolsChatClient
                 Try
                     ' Work-context routing gets the first chance. The delivery hold and the full
                     ' response call happen only when routing returns Nothing.
-                    Dim response = Await _owner.TryRouteWorkContextAsync(_messages, _cancellationToken).ConfigureAwait(False)
+                    Dim response = Await _owner.RouteWorkContextAsync(_messages, _cancellationToken).ConfigureAwait(False)
                     If response Is Nothing Then
                         ' The hold is taken before GetResponseCoreAsync and stays in place until
                         ' DispatchCompletion. A missing scoped setting falls back to the Bridgit
@@ -186,7 +186,7 @@ Partial Public NotInheritable Class ToolsChatClient
                         _designerDelivery = DesignerVoiceWorkflowQueue.HoldChatDelivery(
                             resolvedChatId,
                             If(scopedSettings Is Nothing, BridgitChatType.Bridgit, scopedSettings.ChatType))
-                        response = Await _owner.GetResponseCoreAsync(_messages, _options, _cancellationToken, False, True).ConfigureAwait(False)
+                        response = Await _owner.GetSerializedResponseAsync(_messages, _options, _cancellationToken, False, True).ConfigureAwait(False)
                     End If
                     ' The check is repeated after the awaits because the viewer state may have
                     ' moved on while the response was produced.

@@ -227,7 +227,7 @@ Partial Public NotInheritable Class ToolsChatClient
             If Not _initialized Then
                 ' Routing is decided once, on the first MoveNext. A null result falls back to the
                 ' model stream.
-                Dim routedResponse = Await _owner.TryRouteWorkContextAsync(_messages, _token).ConfigureAwait(False)
+                Dim routedResponse = Await _owner.RouteWorkContextAsync(_messages, _token).ConfigureAwait(False)
                 If routedResponse Is Nothing Then
                     _inner = New PreparedStreamingResponseEnumerable(_owner, _messages, _options, _token).GetAsyncEnumerator(_token)
                 Else
