@@ -58,7 +58,7 @@ Partial Module CustomView
 			Dim tempExpression As VDMExpression
 
 			If Report.SourceTables.Count > 0 Then
-				If InStr(Report.SourceTables(Report.SourceTables.Count - 1), "VDMMASTERDESK", CompareMethod.Text) Then
+				If InStr(Report.SourceTables(Report.SourceTables.Count - 1), "VDMMASTERDESK", Microsoft.VisualBasic.CompareMethod.Text) Then
 					Report.SourceTables.Reverse()
 				End If
 			End If

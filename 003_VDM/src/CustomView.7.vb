@@ -981,7 +981,7 @@ Partial Module CustomView
                             Dim PVV As String() = Split(Values(6), ",", , CompareMethod.Text)
                             Dim j As Integer = 0
                             For j = 0 To PVV.Count - 1
-                                Dim xml As String() = Split(PVV.Item(j), "||", , CompareMethod.Text)
+                                Dim xml As String() = Split(PVV(j), "||", , CompareMethod.Text)
                                 If xml.Count > 1 Then
                                     Val.ValueList.Add(New ParameterValue With {.Value = xml(0), .Description = xml(1)})
                                 Else

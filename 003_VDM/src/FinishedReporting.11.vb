@@ -32,7 +32,7 @@ Partial Public Class FinishedReporting
     ''' thread that the same conversation is still current. Returns Nothing when no context can be
     ''' captured.
     ''' </summary>
-    Public Async Function PrepareFinishedReportDesignerContextAsync(capabilities As IEnumerable(Of String), includeData As Boolean) As Task(Of FinishedReportDesignerSnapshot) Implements IFinishedReportDesignerBridgitHost.PrepareFinishedReportDesignerContextAsync
+    Friend Async Function PrepareFinishedReportDesignerContextAsync(capabilities As IEnumerable(Of String), includeData As Boolean) As Task(Of FinishedReportDesignerSnapshot) Implements IFinishedReportDesignerBridgitHost.PrepareFinishedReportDesignerContextAsync
         Dim context = Await OnFinishedDesignerUiAsync(Function() _
             CaptureFinishedDesignerContext(capabilities)).ConfigureAwait(False)
         If context Is Nothing Then Return Nothing
@@ -53,7 +53,7 @@ Partial Public Class FinishedReporting
         Return snapshot
     End Function
 
-    Public Async Function GenerateFinishedReportDesignCandidateAsync(contract As FinishedReportDesignerAssistantContract,
+    Friend Async Function GenerateFinishedReportDesignCandidateAsync(contract As FinishedReportDesignerAssistantContract,
                                                                      cancellationToken As Threading.CancellationToken,
                                                                      shouldDeliverResult As Func(Of Boolean)) As Task(Of FinishedReportDesignerApplyResult) Implements IFinishedReportDesignerBridgitHost.GenerateFinishedReportDesignCandidateAsync
         ' A blank stage falls back to a generic label for the progress text.
@@ -66,7 +66,7 @@ Partial Public Class FinishedReporting
 
         ' Candidate generation touches the designer, so it runs on the UI thread.
         Dim candidate = Await OnFinishedDesignerUiAsync(Function() _
-            GenerateFinishedDesignerCandidate(contract, cancellationToken, shouldDeliverResult)).ConfigureAwait(False)
+            CreateFinishedDesignerCandidateOnUi(contract, cancellationToken, shouldDeliverResult)).ConfigureAwait(False)
         ' No report means there is nothing to render; the result is passed through as is.
         If candidate.Report Is Nothing Then Return candidate.Result
         Try

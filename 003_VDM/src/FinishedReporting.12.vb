@@ -83,7 +83,7 @@ Partial Public Class FinishedReporting
         finishedDesignerProgressText = If(progressText, "")
         BridgitChatLogger.LogEvent(designerChatId, "finished_report_designer.progress", New With {.Message = finishedDesignerProgressText}, "", BridgitChatType.FRDesigner.ToString())
 
-        Await AiChatWebViewEnhancements.SetFinishedReportDesignerThinkingStatusAsync(chat, finishedDesignerProgressText, stillCurrent)
+        Await AiChatWebViewEnhancements.SetFinishedReportDesignerThinkingStatusAsync(chat, finishedDesignerProgressText, stillCurrent())
 
         ' The thinking status is always set, but the voice workflow only hears non-empty,
         ' announced progress that is still current.

@@ -182,7 +182,7 @@ Implements IFinishedReportDesignerBridgitHost, IFinishedReportDesignerAsyncConte
 
         bridgitDesignerDockContentHost = New PanelControl() With {
             .Dock = DockStyle.Fill,
-            .BorderStyle = BorderStyles.NoBorder,
+            .BorderStyle = DevExpress.XtraEditors.Controls.BorderStyles.NoBorder,
             .Name = "bridgitDesignerDockContentHost"
         }
 
@@ -336,7 +336,7 @@ Implements IFinishedReportDesignerBridgitHost, IFinishedReportDesignerAsyncConte
         If bridgitDesignerDockPanel Is Nothing OrElse bridgitDesignerDockPanel.IsDisposed Then
             SetupBridgitDocking()
             If bridgitDesignerDockPanel IsNot Nothing Then
-                My.Forms.BridgeIt_Form.DockIntoFinishedReportDesigner(Me)
+                My.Forms.BridgeIt_Form.DockIntoFinishedReportDesigner(Me, bridgitDesignerDockContentHost)
                 bridgitDesignerDockPanel.Visibility = DockVisibility.Hidden
                 Await Task.Delay(150)
             End If

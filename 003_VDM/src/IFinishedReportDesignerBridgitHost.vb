@@ -3,6 +3,23 @@
 ''' </summary>
 Friend Interface IFinishedReportDesignerBridgitHost
 
+    ''' <summary>
+    ''' Save steps around writing the report: drop stale subreports first, clear the change flags
+    ''' after.
+    ''' </summary>
+    Sub PrepareFinishedReportSave(CurrentReport As ViewInfo)
+
+    Sub CompleteFinishedReportSave()
+
+    Function PrepareFinishedReportDesignerContextAsync(
+        capabilities As IEnumerable(Of String),
+        includeData As Boolean) As Threading.Tasks.Task(Of FinishedReportDesignerSnapshot)
+
+    Function GenerateFinishedReportDesignCandidateAsync(
+        contract As FinishedReportDesignerAssistantContract,
+        cancellationToken As Threading.CancellationToken,
+        shouldDeliverResult As Func(Of Boolean)) As Threading.Tasks.Task(Of FinishedReportDesignerApplyResult)
+
     Function CaptureContext(
         componentNames As IEnumerable(Of String),
         allComponents As Boolean) As FinishedReportDesignerSnapshot

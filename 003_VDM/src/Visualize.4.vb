@@ -176,7 +176,7 @@ Partial Public Class Visualize
 		' A capture that already reached the ceiling returns before any checkpoint or preview
 		' render.
 		If initialEvidence.Count >= edgeRowLimit Then
-			Return VisualizeDesignerApplyResult.Success("No update required: the native calculated fields already contain the requested data.", True, Product.Bridgit, DashboardTracingIntent.DataReadTool, initialEvidence, candidate.ToCache(), False)
+			Return VisualizeDesignerApplyResult.Succeeded("No update required: the native calculated fields already contain the requested data.", True, Product.Bridgit, DashboardTracingIntent.DataReadTool, initialEvidence, candidate.ToCache(), False)
 		End If
 		' In Visual Basic, Await is not allowed inside a Catch block. The failure is stored, the
 		' checkpoint is rolled back, and the exception is rethrown with ExceptionDispatchInfo so
@@ -207,9 +207,9 @@ Partial Public Class Visualize
 		Dim finalEvidence = candidate.AssistantEvidence
 		' Ownership is checked again on the UI thread before the ceiling result is reported.
 		If finalEvidence.Count >= edgeRowLimit AndAlso Await OnVisualizeDesignerUiAsync(Function() ownsHost()) Then
-			Return VisualizeDesignerApplyResult.Success("Bridgit native completed and found the requested data at the exact 1,048,570-row feasibility ceiling, but no title/color/chart override was proposed. Continue with the next independent requirement; this is inconclusive, not a negative.", True, Product.Bridgit, DashboardTracingIntent.BusinessWork, finalEvidence, candidate.ToCache(), False)
+			Return VisualizeDesignerApplyResult.Succeeded("Bridgit native completed and found the requested data at the exact 1,048,570-row feasibility ceiling, but no title/color/chart override was proposed. Continue with the next independent requirement; this is inconclusive, not a negative.", True, Product.Bridgit, DashboardTracingIntent.BusinessWork, finalEvidence, candidate.ToCache(), False)
 		End If
-		Return VisualizeDesignerApplyResult.Success(If(finalEvidence.Count >= edgeRowLimit, "No safe update exists within the verified UI budget. Immediate feasibility investigation is required before unrelated tasks.", "No update required: the native calculated fields already contain the requested data."), True, Product.Bridgit, If(finalEvidence.Count >= edgeRowLimit, DashboardTracingIntent.TechnicalDebugWork, DashboardTracingIntent.DataReadTool), finalEvidence, candidate.ToCache(), False)
+		Return VisualizeDesignerApplyResult.Succeeded(If(finalEvidence.Count >= edgeRowLimit, "No safe update exists within the verified UI budget. Immediate feasibility investigation is required before unrelated tasks.", "No update required: the native calculated fields already contain the requested data."), True, Product.Bridgit, If(finalEvidence.Count >= edgeRowLimit, DashboardTracingIntent.TechnicalDebugWork, DashboardTracingIntent.DataReadTool), finalEvidence, candidate.ToCache(), False)
 	End Function
 
 	''' <summary>

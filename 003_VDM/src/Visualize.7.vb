@@ -23,8 +23,8 @@ Partial Public Class Visualize
 		sb.AppendLine()
 		sb.AppendLine("## Native Visualize Designer command surface")
 		sb.AppendLine("These are the executable DevExpress commands connected to this DashboardDesigner, including normal ribbon, contextual ribbon, popup-menu, and nested submenu actions. Paths are descriptive; nativeCommandName must be the exact name in backticks. Contextual commands normally need targetItemName. execute_native_command invokes the same native command as the Designer UI and never creates a custom control.")
-		Dim contextualCommandCount = commands.Count(Function(item) commandPaths.ContainsKey(item) AndAlso commandPaths(item).Any(Function(path) path.StartsWith("Context/", StringComparison.Ordinal)))
-		Dim popupCommandCount = commands.Count(Function(item) commandPaths.ContainsKey(item) AndAlso commandPaths(item).Any(Function(path) path.StartsWith("Popup Menu/", StringComparison.Ordinal)))
+		Dim contextualCommandCount = Enumerable.Count(commands, Function(item) commandPaths.ContainsKey(item) AndAlso commandPaths(item).Any(Function(path) path.StartsWith("Context/", StringComparison.Ordinal)))
+		Dim popupCommandCount = Enumerable.Count(commands, Function(item) commandPaths.ContainsKey(item) AndAlso commandPaths(item).Any(Function(path) path.StartsWith("Popup Menu/", StringComparison.Ordinal)))
 		sb.AppendLine($"- Catalog coverage: {commands.Count} executable native commands; {contextualCommandCount} appear on contextual ribbon pages; {popupCommandCount} also appear on the dashboard popup menu.")
 		Dim commandSurface =
 				commands.

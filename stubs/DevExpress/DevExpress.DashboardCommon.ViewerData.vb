@@ -84,6 +84,17 @@ Namespace DevExpress.DashboardCommon.ViewerData
             Return GetDimensionValue(dimension)?.DisplayText
         End Function
 
+        ''' <summary>The value and display text of the point's innermost dimension.</summary>
+        Public ReadOnly Property Value As Object
+            Get
+                Return If(values.Count = 0, Nothing, values.Values.Last())
+            End Get
+        End Property
+
+        Public Function GetDisplayValue() As String
+            Return If(values.Count = 0, "", GetDisplayValue(values.Keys.Last()))
+        End Function
+
         Public Function GetValue(measure As MeasureDescriptor) As Object
             Return owner.GetSlice(Me).GetValue(measure)?.Value
         End Function

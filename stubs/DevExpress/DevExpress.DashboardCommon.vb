@@ -239,6 +239,23 @@ Namespace DevExpress.DashboardCommon
         Public Property Expression As String
         Public Property Calculation As MeasureCalculation
         Public Property WindowDefinition As MeasureCalculationWindowDefinition
+        ''' <summary>The measure's id, as its item data names it.</summary>
+        Public ReadOnly Property ID As String
+            Get
+                Return UniqueId
+            End Get
+        End Property
+        ''' <summary>The data-source column the measure summarizes.</summary>
+        Public ReadOnly Property ColumnName As String
+            Get
+                Return DataMember
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>A parameter's fixed list of look-up values.</summary>
+    Public Class StaticListLookUpSettings
+        Public Property Values As String() = New String() {}
     End Class
 
     Public MustInherit Class MeasureCalculation
@@ -808,6 +825,19 @@ Namespace DevExpress.DashboardCommon
         End Sub
         Public Sub MoveAbove(target As DashboardLayoutNode)
             MoveNextTo(target, False)
+        End Sub
+        ''' <summary>The moves with the share of the group the node takes.</summary>
+        Public Sub MoveRight(target As DashboardLayoutNode, weight As Double)
+            MoveRight(target) : Me.Weight = weight
+        End Sub
+        Public Sub MoveLeft(target As DashboardLayoutNode, weight As Double)
+            MoveLeft(target) : Me.Weight = weight
+        End Sub
+        Public Sub MoveBelow(target As DashboardLayoutNode, weight As Double)
+            MoveBelow(target) : Me.Weight = weight
+        End Sub
+        Public Sub MoveAbove(target As DashboardLayoutNode, weight As Double)
+            MoveAbove(target) : Me.Weight = weight
         End Sub
     End Class
 

@@ -330,6 +330,11 @@ End Namespace
 Namespace DevExpress.DashboardWin.Native
     Public Class DashboardBarAndDockingController
         Inherits System.ComponentModel.Component
+        Public Sub New()
+        End Sub
+        Public Sub New(container As System.ComponentModel.IContainer)
+            container?.Add(Me)
+        End Sub
         Public ReadOnly Property LookAndFeel As New DevExpress.LookAndFeel.UserLookAndFeel(Me)
     End Class
 End Namespace

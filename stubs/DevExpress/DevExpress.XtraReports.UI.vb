@@ -773,6 +773,10 @@ Namespace DevExpress.XtraReports.UI
         Public Sub New(name As String, parameter As Parameter)
             Me.Name = name : Me.Parameter = parameter
         End Sub
+        ''' <summary>Bound to a report parameter or, when that is Nothing, to a data member.</summary>
+        Public Sub New(name As String, parameter As Parameter, dataMember As String)
+            Me.Name = name : Me.Parameter = parameter : Me.DataMember = If(dataMember, "")
+        End Sub
         Public Property Name As String = ""
         Public Property Parameter As Parameter
         Public Property DataMember As String = ""

@@ -355,7 +355,7 @@ Namespace DevExpress.XtraReports.UserDesigner
             Next
         End Sub
 
-        Public Function GetSelectedComponents() As ICollection
+        Public Function GetSelectedComponents() As Object()
             Dim c = TryCast(tree.SelectedNode?.Tag, XRControl)
             Return If(c Is Nothing, New Object() {}, New Object() {c})
         End Function

@@ -51,6 +51,15 @@ Namespace DevExpress.XtraRichEdit.API.Native
         Public ReadOnly Property Start As DocumentPosition
         Public ReadOnly Property [End] As DocumentPosition
         Public ReadOnly Property Length As Integer
+        ''' <summary>The control the range lies in, when it is known.</summary>
+        Friend Property Owner As RichEditControl
+
+        ''' <summary>The range's character formatting.</summary>
+        Public ReadOnly Property CharacterProperties As CharacterProperties
+            Get
+                Return New CharacterProperties(Me)
+            End Get
+        End Property
     End Class
 
     Public Enum SearchOptions
@@ -94,7 +103,7 @@ Namespace DevExpress.XtraRichEdit.API.Native
 
         Public ReadOnly Property Paragraphs As ParagraphCollection
             Get
-                Return New ParagraphCollection(Plain)
+                Return New ParagraphCollection(Plain, Owner)
             End Get
         End Property
 
@@ -197,6 +206,15 @@ Namespace DevExpress.XtraRichEdit.API.Native
         End Sub
 
         ' The HTML's text is appended; the RichTextBox keeps no HTML formatting.
+        ''' <summary>Sets the font the whole text is shown in; Nothing leaves it as it is.</summary>
+        Public Sub SetDefaultCharacterProperties(font As Font)
+            If font Is Nothing Then Return
+            Owner.Font = font
+            Owner.SelectAll()
+            Owner.SelectionFont = font
+            Owner.Select(0, 0)
+        End Sub
+
         Public Function AppendHtmlText(html As String) As DocumentRange
             Dim s = System.Text.RegularExpressions.Regex.Replace(If(html, ""), "<br\s*/?>|</p>|</div>|</li>|</h\d>", vbLf, System.Text.RegularExpressions.RegexOptions.IgnoreCase)
             Return AppendText(Net.WebUtility.HtmlDecode(System.Text.RegularExpressions.Regex.Replace(s, "<[^>]*>", "")))
@@ -229,8 +247,24 @@ Namespace DevExpress.XtraRichEdit.API.Native
 
     Public Class CharacterProperties
         Private ReadOnly doc As Document
+        Private ReadOnly range As DocumentRange
         Friend Sub New(doc As Document)
             Me.doc = doc
+        End Sub
+        Friend Sub New(range As DocumentRange)
+            Me.range = range
+            Me.doc = range.Owner?.Document
+        End Sub
+        ''' <summary>Drops direct formatting: the range (or the whole text) takes the control's font and colours.</summary>
+        Public Sub Reset()
+            If doc Is Nothing Then Return
+            Dim editor = doc.Owner
+            Dim selStart = editor.SelectionStart, selLength = editor.SelectionLength
+            If range Is Nothing Then editor.SelectAll() Else editor.Select(range.Start.ToInt(), range.Length)
+            editor.SelectionFont = editor.Font
+            editor.SelectionColor = editor.ForeColor
+            editor.SelectionBackColor = editor.BackColor
+            editor.Select(selStart, selLength)
         End Sub
         Public Property BackColor As Color
             Get
@@ -294,15 +328,15 @@ Namespace DevExpress.XtraRichEdit.API.Native
     Public Class ParagraphCollection
         Inherits ObjectModel.ReadOnlyCollection(Of Paragraph)
 
-        Friend Sub New(text As String)
-            MyBase.New(Split(text))
+        Friend Sub New(text As String, Optional owner As RichEditControl = Nothing)
+            MyBase.New(Split(text, owner))
         End Sub
 
-        Private Shared Function Split(text As String) As IList(Of Paragraph)
+        Private Shared Function Split(text As String, owner As RichEditControl) As IList(Of Paragraph)
             Dim list As New List(Of Paragraph)
             Dim start = 0
             For Each line In text.Split(ChrW(10))
-                list.Add(New Paragraph(New DocumentRange(start, line.Length)))
+                list.Add(New Paragraph(New DocumentRange(start, line.Length) With {.Owner = owner}))
                 start += line.Length + 1
             Next
             Return list

@@ -141,6 +141,27 @@ Namespace DevExpress.XtraRichEdit
             Document.BeginUpdate()
         End Sub
 
+        ''' <summary>Writes the text to the stream as RTF, HTML or plain text.</summary>
+        Public Sub SaveDocument(stream As IO.Stream, format As DocumentFormat)
+            Dim s = If(format = DocumentFormat.Rtf, Rtf, If(format = DocumentFormat.Html, HtmlText, Text))
+            Dim bytes = System.Text.Encoding.UTF8.GetBytes(s)
+            stream.Write(bytes, 0, bytes.Length)
+        End Sub
+
+        ''' <summary>Reads RTF, HTML or plain text from the stream, from its current position.</summary>
+        Public Sub LoadDocument(stream As IO.Stream, format As DocumentFormat)
+            Using reader As New IO.StreamReader(stream, System.Text.Encoding.UTF8, True, 4096, True)
+                Dim s = reader.ReadToEnd()
+                If format = DocumentFormat.Rtf OrElse (format = DocumentFormat.Undefined AndAlso s.StartsWith("{\rtf")) Then
+                    Rtf = s
+                ElseIf format = DocumentFormat.Html Then
+                    HtmlText = s
+                Else
+                    Text = s
+                End If
+            End Using
+        End Sub
+
         Public Sub EndUpdate()
             Document.EndUpdate()
         End Sub

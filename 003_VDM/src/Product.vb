@@ -1,0 +1,4 @@
+''' <summary>The product a traced piece of work is recorded under.</summary>
+Friend Enum Product
+    Bridgit
+End Enum
