@@ -54,4 +54,20 @@ Partial Public Class FinishedReporting
         Return PublishFinishedDesignerProgressOnUiAsync(statusText, ownsHost, True)
     End Function
 
+    ''' <summary>True while the designer shows a report and can take a Bridgit loaded-view message.</summary>
+    Friend Function CanStartBridgitLoadedViewMessage() As Boolean
+        Return Not IsDisposed AndAlso Not Disposing AndAlso ReportDesigner1?.ActiveDesignPanel?.Report IsNot Nothing
+    End Function
+
+    ''' <summary>
+    ''' Pins Bridgit to this designer for the view it has loaded; not opened when the request no
+    ''' longer owns it or the designer cannot take the message.
+    ''' </summary>
+    Friend Function PointBridgitAtLoadedView(token As Threading.CancellationToken, owns As Func(Of Boolean)) As Task(Of BridgitWorkContextOpenResult)
+        token.ThrowIfCancellationRequested()
+        If Not owns() OrElse Not CanStartBridgitLoadedViewMessage() Then Return Task.FromResult(New BridgitWorkContextOpenResult With {.Opened = False})
+        PinStandaloneBridgitToFinishedReportDesigner()
+        Return Task.FromResult(New BridgitWorkContextOpenResult With {.Opened = True, .Owner = Me})
+    End Function
+
 End Class

@@ -394,4 +394,20 @@ Partial Public Class Visualize
         End Function
     End Class
 
+    ''' <summary>True while the designer shows a dashboard, is healthy and is not applying a change.</summary>
+    Friend Function CanStartBridgitLoadedViewMessage() As Boolean
+        Return Not IsDisposed AndAlso Not Disposing AndAlso DashboardDesigner1?.Dashboard IsNot Nothing AndAlso designerBridgitHostHealthy AndAlso Not designerMutationInProgress
+    End Function
+
+    ''' <summary>
+    ''' Pins Bridgit to this designer for the dashboard it has loaded; not opened when the request
+    ''' no longer owns it or the designer cannot take the message.
+    ''' </summary>
+    Friend Function PointBridgitAtLoadedView(token As Threading.CancellationToken, owns As Func(Of Boolean)) As Task(Of BridgitWorkContextOpenResult)
+        token.ThrowIfCancellationRequested()
+        If Not owns() OrElse Not CanStartBridgitLoadedViewMessage() Then Return Task.FromResult(New BridgitWorkContextOpenResult With {.Opened = False})
+        PinStandaloneBridgitToVisualizeDesigner()
+        Return Task.FromResult(New BridgitWorkContextOpenResult With {.Opened = True, .Owner = Me})
+    End Function
+
 End Class

@@ -1,5 +1,3 @@
-Imports System.Threading
-
 ''' <summary>
 ''' Reads the data a Visualize Designer request rests on from the designer's object data sources.
 ''' </summary>
@@ -13,7 +11,7 @@ Friend NotInheritable Class VisualizeDesignerAssistantRuntime
     ''' the source has, up to rowLimit rows. No sources named means every object data source; no
     ''' fields named means every column. Nothing when the request lost the host.
     ''' </summary>
-    Public Shared Async Function BuildEvidenceAsync(designer As DevExpress.DashboardWin.DashboardDesigner, sources As IEnumerable(Of String), requiredFieldNames As IEnumerable(Of String), session As DashboardDataReuseSession, cancellationToken As CancellationToken, progress As IProgress(Of String), rowLimit As Integer, ownsHost As Func(Of Boolean)) As Task(Of IEnumerable(Of VisualizeDesignerAssistantEvidence))
+    Public Shared Async Function BuildEvidenceAsync(designer As DevExpress.DashboardWin.DashboardDesigner, sources As IEnumerable(Of String), requiredFieldNames As IEnumerable(Of String), session As DashboardDataReuseSession, cancellationToken As Threading.CancellationToken, progress As IProgress(Of String), rowLimit As Integer, ownsHost As Func(Of Boolean)) As Task(Of IEnumerable(Of VisualizeDesignerAssistantEvidence))
         Dim wanted = If(sources, Enumerable.Empty(Of String)()).Where(Function(name) Not String.IsNullOrWhiteSpace(name)).ToList()
         Dim fields = If(requiredFieldNames, Enumerable.Empty(Of String)()).Where(Function(name) Not String.IsNullOrWhiteSpace(name)).ToList()
         Dim evidence As New List(Of VisualizeDesignerAssistantEvidence)()
