@@ -12,7 +12,7 @@ Partial Public Class FinishedReportingViewer
     Inherits DevExpress.XtraBars.Ribbon.RibbonForm
 
     Private bridgitReportConnectionName As String
-    Private Shared ReadOnly MdPipeline As MarkdownPipeline
+    Private Shared ReadOnly MdPipeline As MarkdownPipeline = New MarkdownPipelineBuilder().UseAdvancedExtensions().Build()
     Friend WithEvents DocumentViewer1 As DocumentViewer
 
     ''' <summary>

@@ -37,7 +37,7 @@ Partial Public Class FinishedReportingViewer
     Friend WithEvents BtnAnalyze As DevExpress.XtraBars.BarButtonItem
     Private Report As DevExpress.XtraReports.UI.XtraReport
     Private bridgitDockContentHost As DevExpress.XtraEditors.PanelControl
-    Friend ReadOnly BridgitViewerChatId As String
+    Friend ReadOnly BridgitViewerChatId As String = "FRViewer_Chat:" & Guid.NewGuid().ToString("N")
     Private bridgitRenderGeneration As Long
     Private CurrentReport As ViewInfo
     Friend WithEvents RibbonControl1 As DevExpress.XtraBars.Ribbon.RibbonControl

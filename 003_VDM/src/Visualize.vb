@@ -19,7 +19,7 @@ Partial Public Class Visualize
     ''' created with another comparer, HashSet(Of String) compares strings ordinally and
     ''' case-sensitively, so differently cased entries count as distinct.
     ''' </summary>
-    Private Shared ReadOnly ExtendedVisualizeOperations As HashSet(Of String)
+    Private Shared ReadOnly ExtendedVisualizeOperations As New HashSet(Of String) From {"set_data_source_filter", "upsert_parameter", "remove_parameter", "set_parameter_value", "clear_color_scheme", "add_hidden_dimension", "add_hidden_measure", "remove_hidden_data_item", "set_measure_filter", "set_visible_data_filter", "set_filter_selection", "clear_filter_selection", "set_range_selection", "upsert_format_rule", "remove_format_rule", "set_color_scheme_entry", "configure_measure_calculation"}
     Private visualizeDesignerProgressText As String
     ''' <summary>
     ''' ReadOnly means this field can be assigned only in its declaration or in a constructor of
@@ -28,7 +28,7 @@ Partial Public Class Visualize
     ''' ArgumentNullException on a Nothing key, while indexer assignment replaces an existing entry.
     ''' Reading a missing key through the indexer throws KeyNotFoundException; TryGetValue does not.
     ''' </summary>
-    Private ReadOnly visualizeDesignerCandidates As Dictionary(Of String, VisualizeDesignerCandidate)
+    Private ReadOnly visualizeDesignerCandidates As New Dictionary(Of String, VisualizeDesignerCandidate)
 
 #Region "Windows Form Designer generated code "
 
@@ -477,7 +477,7 @@ Partial Public Class Visualize
     ''' ReadOnly means this id is fixed once the constructor finishes. It stays the same for the
     ''' lifetime of this window.
     ''' </summary>
-    Private ReadOnly designerChatId As String
+    Private ReadOnly designerChatId As String = "VizDesigner_" & Guid.NewGuid().ToString("N")
     Private designerChatInitialized As Boolean
     Private designerIncludeLayout As Boolean
     ''' <summary>
@@ -498,7 +498,7 @@ Partial Public Class Visualize
     ''' Pop and Peek on an empty stack throw InvalidOperationException, so check Count first or use
     ''' TryPop. Stack(Of T) itself imposes no limit on how many snapshots it holds.
     ''' </summary>
-    Private ReadOnly designerUndoSnapshots As Stack(Of VisualizeDesignerDashboardSnapshot)
+    Private ReadOnly designerUndoSnapshots As New Stack(Of VisualizeDesignerDashboardSnapshot)
     ''' <summary>
     ''' A plain Boolean provides no locking. Testing it and then setting it acts as a guard only
     ''' when both steps run on the same thread.
@@ -532,6 +532,6 @@ Partial Public Class Visualize
     ''' has been disposed or replaced on the dashboard. A lookup can therefore return a disposed
     ''' control unless stale entries are removed.
     ''' </summary>
-    Private ReadOnly pivotControlsByDashboardItem As Dictionary(Of String, DevExpress.XtraPivotGrid.PivotGridControl)
+    Private ReadOnly pivotControlsByDashboardItem As New Dictionary(Of String, DevExpress.XtraPivotGrid.PivotGridControl)
 
 End Class
