@@ -99,7 +99,7 @@ Partial Public Class ApplicationConnections
                     Return True
                 Else
                     If Connection.DConnection.UseDataServiceConnector Then
-                        Dim serviceResult As infoResult = GlobalVars.DataServiceConnectionOpen(Connection)
+                        Dim serviceResult As StandardQueryResult = GlobalVars.DataServiceConnectionOpen(Connection)
                         If serviceResult.Message = "Success" Then
                             Return True
                         End If

@@ -13,7 +13,7 @@ Public Class InsightsDataSelection
 
     Private Sub btnLoad_Click(sender As Object, e As EventArgs) Handles btnLoad.Click
         If LstFiles.SelectedIndex < 0 OrElse LstFiles.SelectedIndex >= FileNames.Count Then
-            XtraMessageBox.Show("No data available to load.", "No Data Available")
+            DevExpress.XtraEditors.XtraMessageBox.Show("No data available to load.", "No Data Available")
             UpdateLoadButtonState()
             Return
         End If

@@ -149,7 +149,7 @@ Partial Public Class KnowledgeEditorForm
             Dim catalog = ReportBuilderSchemaContextService.CatalogForSearch(_connectionName)
             Dim tableCount = If(catalog?.Tables?.Count, 0)
             ' A missing catalog, table list or column list counts as zero.
-            Dim columnCount = If(catalog?.Tables, New List(Of TableSchemaInfo)()).Sum(Function(table) If(table.Columns?.Count, 0))
+            Dim columnCount = If(catalog?.Tables, New List(Of ReportBuilderSchemaTableMetadata)()).Sum(Function(table) If(table.Columns?.Count, 0))
             ' Example: "Schema refreshed. 40 tables, 512 columns, 6 inferred joins, 3 reusable
             ' join rules applied."
             Dim statusText = $"Schema refreshed. {tableCount} tables, {columnCount} columns, {inferredRuleCount} inferred joins, {preferredRuleCount} reusable join rules applied."

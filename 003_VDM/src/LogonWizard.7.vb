@@ -183,7 +183,7 @@ Partial Public Class LogonWizard
         Try
             ' A pass requires at least one source. Any exception from the lookup is shown as the
             ' failure message.
-            Dim DataSources As List(Of DataSourceInfo) = DataSent_M.GetSources(TxtDatasentServer.Text)
+            Dim DataSources As List(Of DataSent_M.SourceInfo) = DataSent_M.GetSources(TxtDatasentServer.Text)
             If DataSources.Count > 0 Then
                 XtraMessageBox.Show("Connection Passed")
             Else

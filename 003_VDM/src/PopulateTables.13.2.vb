@@ -8,7 +8,7 @@ Partial Module PopulateTables
     ''' <summary>
     ''' Populates the selected connection's tables with tables and views, stored procedures
     ''' </summary>
-    Public Async Function PopulateTablesAsync(Guid As String, Optional ReOpenConnection As Boolean = True, Optional Create As Boolean = False) As Task
+    Public Async Function PopulateTablesAsync(Guid As String, Optional ReOpenConnection As Boolean = True, Optional Create As DevExpress.XtraTreeList.Nodes.TreeListNode = Nothing) As Task
         ' InThread stays True for the whole run and goes back to False only as the last step,
         ' after the tree images and the selected connection are reset.
         AppConnections.InThread = True

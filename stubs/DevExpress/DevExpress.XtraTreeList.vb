@@ -1042,3 +1042,15 @@ Namespace DevExpress.XtraTreeList.Columns
     End Class
 
 End Namespace
+
+Namespace DevExpress.XtraTreeList.Nodes
+
+    Partial Public Class TreeListNode
+        ''' <summary>A node in no tree yet (PopulateTables' AppendNode starts from one before a tree's AppendNode gives the real one).</summary>
+        Public Sub New()
+            Nodes = New TreeListNodes(Nothing, Me)
+            ViewNode.Tag = Me
+        End Sub
+    End Class
+
+End Namespace

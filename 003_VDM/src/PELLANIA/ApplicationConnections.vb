@@ -118,7 +118,7 @@ Partial Public Class ApplicationConnections
                                 ' The attempt is logged with code 23941 before querying. The log
                                 ' then shows which database was being opened even if the query
                                 ' throws.
-                                pellaniaGetConnection.DBQuery(dbApp, CurrentView.View.ViewName, "Connect To Database : " & dbName, False, "", "", 23941, connectionSchema)
+                                WriteLog(ProcessID, RunInfo.View.ViewName, "Connect To Database : " & dbName, False, "", "", 23941, connectionSchema)
                                 Dim ds As DataTable = connectionSchema.DConnection.Connection.OpenDatabase("SELECT COUNT (*) FROM INFORMATION_SCHEMA.TABLES;", New String() {Nothing, Nothing, dbName})
                                 ' An empty result is the failure signal. A reachable database
                                 ' returns a count row.
@@ -131,14 +131,14 @@ Partial Public Class ApplicationConnections
                             If connectionSchema.DConnection.UseDataServiceConnector = True Then
                             Else
                                 Dim dbName As String = DirectCast(TableList(connectionSchema), DataTable).Rows(0)(2)
-                                pellaniaGetConnection.DBQuery(dbApp, CurrentView.View.ViewName, "Connect To Database : " & dbName, False, "", "", 23941, connectionSchema)
+                                WriteLog(ProcessID, RunInfo.View.ViewName, "Connect To Database : " & dbName, False, "", "", 23941, connectionSchema)
                                 Dim ds As DataTable = connectionSchema.DConnection.Connection.OpenDatabase("SELECT COUNT (*) FROM INFORMATION_SCHEMA.TABLES;", New String() {Nothing, Nothing, dbName})
                                 If ds.Rows.Count = 0 Then
                                     Return True
                                 End If
                             End If
                         Case "InterSystems IRIS"
-                            Dim schema As String = FormgetConnection.GetSchema(connectionSchema)
+                            Dim schema As String = connectionSchema.DConnection.Connection.Database
                             ' Any schema other than USER is reported as failure. The comparison
                             ' ignores letter case under Option Compare Text.
                             If Not schema = "USER" Then Return True
@@ -147,7 +147,7 @@ Partial Public Class ApplicationConnections
                             If connectionSchema.DConnection.UseDataServiceConnector = True Then
                             Else
                                 Dim dbName As String = DirectCast(TableList(connectionSchema), DataTable).Rows(0)(2)
-                                pellaniaGetConnection.DBQuery(dbApp, CurrentView.View.ViewName, "Connect To Database : " & dbName, False, "", "", 23941, connectionSchema)
+                                WriteLog(ProcessID, RunInfo.View.ViewName, "Connect To Database : " & dbName, False, "", "", 23941, connectionSchema)
                                 Dim ds As New DataTable
                                 If Not connectionSchema.DConnection.PostgreSQL Then
                                     ds = connectionSchema.DConnection.Connection.OpenDatabase("SELECT COUNT (*) FROM INFORMATION_SCHEMA.TABLES;", New String() {Nothing, Nothing, dbName})
@@ -173,7 +173,7 @@ Partial Public Class ApplicationConnections
                                 ' column 0 as the database. The other types read column 2 instead.
                                 Dim schema As String = dt.Rows(0)(1)
                                 Dim dbName As String = dt.Rows(0)(0)
-                                pellaniaGetConnection.DBQuery(dbApp, CurrentView.View.ViewName, "Connect To Database : " & schema, False, "", "", 23941, connectionSchema)
+                                WriteLog(ProcessID, RunInfo.View.ViewName, "Connect To Database : " & schema, False, "", "", 23941, connectionSchema)
                                 Dim ds As New DataTable
                                 If Not connectionSchema.DConnection.PostgreSQL Then
                                     ds = connectionSchema.DConnection.Connection.OpenDatabase("SELECT COUNT (*) FROM INFORMATION_SCHEMA.TABLES;", New String() {dbName, schema})
@@ -193,7 +193,7 @@ Partial Public Class ApplicationConnections
                             If connectionSchema.DConnection.UseDataServiceConnector = True Then
                             Else
                                 Dim dbName As String = DirectCast(TableList(connectionSchema), DataTable).Rows(0)(2)
-                                pellaniaGetConnection.DBQuery(dbApp, CurrentView.View.ViewName, "Connect To Database : " & dbName, False, "", "", 23941, connectionSchema)
+                                WriteLog(ProcessID, RunInfo.View.ViewName, "Connect To Database : " & dbName, False, "", "", 23941, connectionSchema)
                                 Dim ds As New DataTable
                                 If Not connectionSchema.DConnection.PostgreSQL Then
                                     ds = connectionSchema.DConnection.Connection.OpenDatabase("SELECT COUNT (*) FROM INFORMATION_SCHEMA.TABLES;", New String() {Nothing, Nothing, dbName})
@@ -214,7 +214,7 @@ Partial Public Class ApplicationConnections
                             If connectionSchema.DConnection.UseDataServiceConnector = True Then
                             Else
                                 Dim dbName As String = DirectCast(TableList(connectionSchema), DataTable).Rows(0)(2)
-                                pellaniaGetConnection.DBQuery(dbApp, CurrentView.View.ViewName, "Connect To Database : " & dbName, False, "", "", 23941, connectionSchema)
+                                WriteLog(ProcessID, RunInfo.View.ViewName, "Connect To Database : " & dbName, False, "", "", 23941, connectionSchema)
                                 Dim ds As New DataTable
                                 If Not connectionSchema.DConnection.PostgreSQL Then
                                     ds = connectionSchema.DConnection.Connection.OpenDatabase("SELECT COUNT (*) FROM INFORMATION_SCHEMA.TABLES;", New String() {Nothing, Nothing, dbName})
@@ -235,14 +235,14 @@ Partial Public Class ApplicationConnections
                                 ' the JSON result is turned into a DataTable. An empty table means
                                 ' failure.
                                 Dim dbName As String = DirectCast(TableList(connectionSchema), DataTable).Rows(0)(2)
-                                Dim rtn As StandardQueryResult = RunSQLStatement(connectionSchema, dbName, "", "SELECT COUNT (*) FROM INFORMATION_SCHEMA.TABLES;")
+                                Dim rtn As StandardQueryResult = DataServiceStandardQuery(connectionSchema.DConnection, "SELECT COUNT (*) FROM INFORMATION_SCHEMA.TABLES;")
                                 Dim dt As DataTable = JsonConvert.DeserializeObject(Of DataTable)(rtn.Result)
                                 If dt.Rows.Count = 0 Then
                                     Return True
                                 End If
                             Else
                                 Dim dbName As String = DirectCast(TableList(connectionSchema), DataTable).Rows(0)(2)
-                                pellaniaGetConnection.DBQuery(dbApp, CurrentView.View.ViewName, "Connect To Database : " & dbName, False, "", "", 23941, connectionSchema)
+                                WriteLog(ProcessID, RunInfo.View.ViewName, "Connect To Database : " & dbName, False, "", "", 23941, connectionSchema)
                                 Dim ds As DataTable = connectionSchema.DConnection.Connection.OpenDatabase("SELECT COUNT (*) FROM INFORMATION_SCHEMA.TABLES;", New String() {Nothing, Nothing, dbName})
                                 If ds.Rows.Count = 0 Then
                                     Return True
@@ -250,10 +250,10 @@ Partial Public Class ApplicationConnections
                             End If
                     End Select
                 Catch Ex As Exception
-                    pellaniaGetConnection.DBQuery(dbApp, CurrentView.View.ViewName, "Connection Test Error : " & Ex.Message, False, "", "", 3869, connectionSchema)
+                    WriteLog(ProcessID, RunInfo.View.ViewName, "Connection Test Error : " & Ex.Message, False, "", "", 3869, connectionSchema)
                     ' Closes the connection only when it is not already reported closed. Either
                     ' way, the test then reports failure.
-                    If xConnections.Closed(connectionSchema.ConnectionName) = False Then connectionSchema.DConnection.Connection.Close()
+                    If Closed(connectionSchema.ConnectionName) = False Then connectionSchema.DConnection.Connection.Close()
                     Return True
                 End Try
             End If
