@@ -182,7 +182,7 @@ Implements IFinishedReportDesignerBridgitHost, IFinishedReportDesignerAsyncConte
 
         bridgitDesignerDockContentHost = New PanelControl() With {
             .Dock = DockStyle.Fill,
-            .BorderStyle = BorderStyles.NoBorder,
+            .BorderStyle = DevExpress.XtraEditors.Controls.BorderStyles.NoBorder,
             .Name = "bridgitDesignerDockContentHost"
         }
 

@@ -254,7 +254,7 @@ Partial Public Class KnowledgeEditorForm
     End Sub
 
     Private Shared Function CreateBorderlessPanel() As PanelControl
-        Return New PanelControl() With {.BorderStyle = BorderStyles.NoBorder}
+        Return New PanelControl() With {.BorderStyle = DevExpress.XtraEditors.Controls.BorderStyles.NoBorder}
     End Function
 
     Private Shared Function CreateHeaderTitleLabel() As LabelControl

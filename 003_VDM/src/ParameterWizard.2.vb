@@ -32,7 +32,7 @@ Partial Public Class ParameterWizard
                 VisualPrompt.LookAndFeel.Style = DevExpress.LookAndFeel.LookAndFeelStyle.Flat
                 VisualPrompt.LookAndFeel.UseDefaultLookAndFeel = False
                 VisualPrompt.LookAndFeel.UseWindowsXPTheme = False
-                VisualPrompt.BorderStyle = BorderStyles.NoBorder
+                VisualPrompt.BorderStyle = DevExpress.XtraEditors.Controls.BorderStyles.NoBorder
                 VisualPrompt.BackColor = skin.Color.BackColor
 
                 Dim PromptPanel As DevExpress.XtraEditors.XtraScrollableControl

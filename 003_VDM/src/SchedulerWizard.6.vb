@@ -1158,7 +1158,7 @@ Partial Public Class SchedulerWizard
                 Dim PageInfo As WizardPageInfo = GetWizardPageInfo(ParameterPage)
                 Dim ScrollableControl As XtraScrollableControl = GetScrollableControl(ParameterPage)
 
-                DatePanelControl.BorderStyle = BorderStyles.NoBorder
+                DatePanelControl.BorderStyle = DevExpress.XtraEditors.Controls.BorderStyles.NoBorder
                 ' The panel's Tag carries the Parameter, so code that only has the panel can reach
                 ' it.
                 DatePanelControl.Tag = Parameter

@@ -79,7 +79,7 @@ Partial Public Class SchedulerWizard
                 Dim Idx As Integer = Me.LstControls.IndexFromPoint(Me.LstControls.PointToClient(New Point(e.X, e.Y)))
 
                 ' Dropping below the last row gives NoMatches, so nothing moves.
-                If Idx <> ListBox.NoMatches Then
+                If Idx <> System.Windows.Forms.ListBox.NoMatches Then
                     Dim obj As Object = LstControls.Items(FromIdx)
                     ' Remove takes the object, so it removes the first item equal to it. The later
                     ' rows then shift up one place before the insert.
@@ -121,7 +121,7 @@ Partial Public Class SchedulerWizard
                 e.Effect = DragDropEffects.Move
                 Dim FromIdx As Integer = e.Data.GetData(DataFormats.Text)
                 Dim Idx As Integer = Me.LstControls.IndexFromPoint(Me.LstControls.PointToClient(New Point(e.X, e.Y)))
-                If Idx <> ListBox.NoMatches Then
+                If Idx <> System.Windows.Forms.ListBox.NoMatches Then
                     ' Moving the selection under the pointer is the only visual cue for where the
                     ' row will land.
                     LstControls.SetSelected(Idx, True)
@@ -148,7 +148,7 @@ Partial Public Class SchedulerWizard
                 ' A fast move can therefore pick the row next to the one pressed.
                 Dim Idx As Integer = Me.LstControls.IndexFromPoint(e.Location)
 
-                If Idx <> ListBox.NoMatches Then
+                If Idx <> System.Windows.Forms.ListBox.NoMatches Then
                     ' The index is sent as text because DragDrop and DragOver accept only
                     ' DataFormats.Text. DoDragDrop does not return until the drop or cancel
                     ' finishes.

@@ -222,7 +222,7 @@ Partial Public Class VDMMain
         End Try
     End Function
 
-    Private Async Sub AddReportTable(tableName As String, Optional addToList As Boolean = False, Optional listView As ViewInfo = Nothing)
+    Friend Async Sub AddReportTable(tableName As String, Optional addToList As Boolean = False, Optional listView As ViewInfo = Nothing)
         GlobalVars.AppConnections.InThread = True
         GlobalVars.TableAddedForDrag = True
         tableName = GlobalVars.IdentifierLookupName(tableName)

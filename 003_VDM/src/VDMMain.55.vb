@@ -482,7 +482,7 @@ Partial Public Class VDMMain
             ltt3.Width = Math.Max(DpiPx(40, gl), gl.Width - DpiPx(54, gl))
             ltt3.Properties.NullValuePrompt = "Filter fields"
             ltt3.Properties.NullValuePromptShowForEmptyValue = True
-            ltt3.Properties.BorderStyle = BorderStyles.Simple
+            ltt3.Properties.BorderStyle = DevExpress.XtraEditors.Controls.BorderStyles.Simple
             ltt3.Properties.ContextImageOptions.SvgImage = SVGCollection("Filter")
             ltt3.Properties.ContextImageOptions.SvgImageSize = New Size(12, 12)
             AddHandler ltt3.EditValueChanged, AddressOf LinkingFieldFilterChanged
@@ -568,7 +568,7 @@ Partial Public Class VDMMain
             gll3.ImageOptions.ImageList = SVGCollectionDatatypes
             gll3.ImageOptions.ImageIndex = 9
             gll3.ToolTip = "Show keys and indexed fields"
-            gll3.ButtonStyle = BorderStyles.Simple
+            gll3.ButtonStyle = DevExpress.XtraEditors.Controls.BorderStyles.Simple
             AddHandler gll3.Click, AddressOf FilterLinkingTableIndexes
 
             ApplyLinkingTableLayout(gl)

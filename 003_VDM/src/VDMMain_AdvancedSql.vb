@@ -294,7 +294,7 @@ Partial Public Class VDMMain
         HideAdvancedQueryAutocompleteSuggestions()
     End Sub
 
-    Private Sub HideAdvancedQueryAutocompleteSuggestions() Implements IAdvancedQueryAutocompleteHost.HideSuggestions
+    Private Sub IAdvancedQueryAutocompleteHost_HideSuggestions() Implements IAdvancedQueryAutocompleteHost.HideSuggestions
         If tvAdvQueryFields IsNot Nothing AndAlso tvAdvQueryFields.Visible Then
             tvAdvQueryFields.Visible = False
         End If

@@ -40,7 +40,7 @@ Friend NotInheritable Class VdmMcpKnowledgeService
     Private ReadOnly snapshots As Dictionary(Of String, VdmMcpKnowledgeSnapshot)
 
     Private Function RunRetrieval(operation As String, request As VdmMcpKnowledgeRequest, verify As Action, token As Threading.CancellationToken) As Object
-        If ConnectionKnowledgePersistenceScope.Mode <> ConnectionKnowledgePersistenceMode.Normal Then
+        If ConnectionKnowledgePersistenceScope.Mode <> KnowledgePersistenceMode.ReadWrite Then
             Throw New McpException("Native MCP retrieval is unavailable in a session overlay. Use saved-knowledge browsing; overlay drafts must not replace persisted profile/index evidence.")
         End If
         Dim filePath = ResolvePath(request.ConnectionId)
@@ -297,7 +297,7 @@ Friend NotInheritable Class VdmMcpKnowledgeService
             ' name is valid; then the operation name; then the persistence mode.
             If configuration.KnowledgeAccess <> VdmMcpKnowledgeAccess.Manage Then Throw New McpException("Knowledge Manage access is required. Browse cannot change saved knowledge.")
             If Not {"create", "update", "delete", "enable"}.Contains(operation) Then Throw New McpException("Unsupported knowledge operation.")
-            If ConnectionKnowledgePersistenceScope.Mode <> ConnectionKnowledgePersistenceMode.Normal Then Throw New McpException("MCP knowledge writes are unavailable in a session overlay.")
+            If ConnectionKnowledgePersistenceScope.Mode <> KnowledgePersistenceMode.ReadWrite Then Throw New McpException("MCP knowledge writes are unavailable in a session overlay.")
             Return Mutate(operation, request, verify, token)
         End SyncLock
     End Function
@@ -430,7 +430,7 @@ Friend NotInheritable Class VdmMcpKnowledgeService
             verify.Invoke()
             ' The persistence mode is checked again right before writing in case it changed during
             ' validation.
-            If ConnectionKnowledgePersistenceScope.Mode <> ConnectionKnowledgePersistenceMode.Normal Then Throw New McpException("Knowledge persistence mode changed; nothing was saved.")
+            If ConnectionKnowledgePersistenceScope.Mode <> KnowledgePersistenceMode.ReadWrite Then Throw New McpException("Knowledge persistence mode changed; nothing was saved.")
             CheckPaths(filePath)
             IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(filePath))
             ' Checked again because CreateDirectory may have just created path components.

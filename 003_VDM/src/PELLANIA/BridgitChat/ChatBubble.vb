@@ -79,7 +79,7 @@ Public Class ChatBubble
 
 
         Dim messagePanel As New PanelControl With {
-            .BorderStyle = BorderStyles.NoBorder,
+            .BorderStyle = DevExpress.XtraEditors.Controls.BorderStyles.NoBorder,
             .Padding = New Padding(6),
             .Width = pBubbleWidth,
             .Dock = DockStyle.None
@@ -94,7 +94,7 @@ Public Class ChatBubble
             .ActiveViewType = RichEditViewType.Simple,    ' Simple mode for word wrap
             .ReadOnly = True,
             .ShowCaretInReadOnly = False,                ' No cursor line
-            .BorderStyle = BorderStyles.NoBorder,
+            .BorderStyle = DevExpress.XtraEditors.Controls.BorderStyles.NoBorder,
             .Font = New Font("Segoe UI", 10),
             .Width = messagePanel.Width - messagePanel.Padding.Left - messagePanel.Padding.Right,
             .Location = New Point(0, 0),                 ' Keep it tight at message
