@@ -290,7 +290,7 @@ Partial Friend NotInheritable Class ReportBuilderOpenAiOrchestrator
             Return Nothing
         End If
 
-        ' Disposition precedence: the intent's rejectedSqlFeedbackAction comes first, then the
+        ' Disposition precedence: the intent's rejectedQueryFeedbackAction comes first, then the
         ' effective explicit query action, then the direct guidance. Each value is normalized, so
         ' only "repair" or "cancel" can win.
         Dim effectiveDisposition = GetEffectiveQueryActionGuidance(context,
@@ -298,7 +298,7 @@ Partial Friend NotInheritable Class ReportBuilderOpenAiOrchestrator
                                                                    AddressOf BuildEffectiveTaskRequest,
                                                                    AddressOf ExtractSelectColumns)
         Dim explicitDisposition = NormalizeRejectedQueryFeedbackAction(
-            If(intentPayload.rejectedSqlFeedbackAction, ""))
+            If(intentPayload.rejectedQueryFeedbackAction, ""))
 
         If String.IsNullOrWhiteSpace(explicitDisposition) Then
             explicitDisposition = NormalizeRejectedQueryFeedbackAction(effectiveDisposition.explicitQueryAction)

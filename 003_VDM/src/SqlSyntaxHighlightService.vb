@@ -9,7 +9,7 @@ Imports DevExpress.XtraRichEdit.API.Native
 Public Class CustomSyntaxHighlightService
     Implements ISyntaxHighlightService
 
-    Private ReadOnly document As Document
+    Private ReadOnly document As DevExpress.XtraRichEdit.API.Native.Document
     Private ReadOnly highlightedWord As String
     Private ReadOnly filterMode As Boolean
 
@@ -30,7 +30,7 @@ Public Class CustomSyntaxHighlightService
     ''' Colours are fixed here from the skin active at construction. The highlighted word and filter
     ''' mode are only passed on to the tokenizer.
     ''' </summary>
-    Public Sub New(document As Document, Optional word As String = "", Optional filterMode As Boolean = False)
+    Public Sub New(document As DevExpress.XtraRichEdit.API.Native.Document, Optional word As String = "", Optional filterMode As Boolean = False)
         Me.document = document
         Me.highlightedWord = word
         Me.filterMode = filterMode
@@ -176,7 +176,7 @@ End Class
 Public Class CustomSyntaxHighlightServiceFilter
     Inherits CustomSyntaxHighlightService
 
-    Public Sub New(document As Document)
+    Public Sub New(document As DevExpress.XtraRichEdit.API.Native.Document)
         MyBase.New(document, "", True)
     End Sub
 End Class

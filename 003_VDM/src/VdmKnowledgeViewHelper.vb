@@ -1997,6 +1997,7 @@ Public NotInheritable Class VdmKnowledgeViewHelper
     End Function
 
     Private Shared Function GetConnectionType(connectionName As String) As String
+        If t_ConnectionTypeOverride IsNot Nothing Then Return t_ConnectionTypeOverride
         ' Returns "" when the connection is unknown, so no connection-specific syntax applies.
         If String.IsNullOrWhiteSpace(connectionName) Then
             Return ""
