@@ -149,7 +149,7 @@ Partial Public Class BridgeIt_Form
                 Exit Sub
 
             Case "reportbuilder"
-                Dim reportBuilder = ResolveOpenForm(Of VDMMain)()
+                Dim reportBuilder = ResolveOpenForm(Of PELLANIAMain)()
                 If reportBuilder Is Nothing Then
                     ShowStandaloneContextUnavailableMessage("Query Building is not available until PELLANIA Main is open.")
                     Exit Sub

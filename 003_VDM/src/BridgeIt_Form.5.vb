@@ -249,8 +249,8 @@ Partial Public Class BridgeIt_Form
     ''' </summary>
     Private Sub PopOutCurrentHost()
         Select Case True
-            Case TypeOf _currentDockOwner Is VDMMain
-                DirectCast(_currentDockOwner, VDMMain).PopOutStandaloneBridgitFromPellaniaMain()
+            Case TypeOf _currentDockOwner Is PELLANIAMain
+                DirectCast(_currentDockOwner, PELLANIAMain).PopOutStandaloneBridgitFromPellaniaMain()
 
             Case TypeOf _currentDockOwner Is FinishedReportingViewer
                 DirectCast(_currentDockOwner, FinishedReportingViewer).PopOutStandaloneBridgitFromFinishedReportViewer()
@@ -276,7 +276,7 @@ Partial Public Class BridgeIt_Form
     Private Function PinToCurrentContextHost() As Boolean
         Select Case _standaloneContextType
             Case BridgitChatType.ReportBuilder
-                Dim owner = If(_reportBuilderContextOwner, ResolveOpenForm(Of VDMMain)())
+                Dim owner = If(_reportBuilderContextOwner, ResolveOpenForm(Of PELLANIAMain)())
                 If owner Is Nothing Then
                     Return False
                 End If
@@ -316,7 +316,7 @@ Partial Public Class BridgeIt_Form
                 owner.PinStandaloneBridgitToVisualizeDesigner()
 
             Case Else
-                Dim owner As VDMMain = ResolveOpenForm(Of VDMMain)()
+                Dim owner As PELLANIAMain = ResolveOpenForm(Of PELLANIAMain)()
                 If owner Is Nothing Then
                     Return False
                 End If
@@ -337,8 +337,8 @@ Partial Public Class BridgeIt_Form
         End If
 
         Select Case True
-            Case TypeOf _currentDockOwner Is VDMMain
-                DirectCast(_currentDockOwner, VDMMain).ShowStandaloneBridgitDock()
+            Case TypeOf _currentDockOwner Is PELLANIAMain
+                DirectCast(_currentDockOwner, PELLANIAMain).ShowStandaloneBridgitDock()
 
             Case TypeOf _currentDockOwner Is FinishedReportingViewer
                 DirectCast(_currentDockOwner, FinishedReportingViewer).ShowStandaloneBridgitDock()
@@ -373,7 +373,7 @@ Partial Public Class BridgeIt_Form
         UpdateHostModePanel()
     End Sub
 
-    Public Async Sub ShowReportBuilderContext(owner As VDMMain)
+    Public Async Sub ShowReportBuilderContext(owner As PELLANIAMain)
         _standaloneContextType = BridgitChatType.ReportBuilder
         _reportBuilderContextOwner = owner
         _finishedReportContextOwner = Nothing
@@ -714,7 +714,7 @@ Partial Public Class BridgeIt_Form
     ''' </summary>
     Private Shared Function BuildStandaloneContextKey(
                 contextType As BridgitChatType,
-                reportBuilderOwner As VDMMain,
+                reportBuilderOwner As PELLANIAMain,
                 finishedReportOwner As FinishedReportingViewer,
                 visualizeOwner As VisualizeViewer,
                 finishedReportDesignerOwner As FinishedReporting,
