@@ -618,4 +618,19 @@ Partial Public Class VDMMain
 
 #End Region
 
+#Region "MCP job runs"
+
+    ' Follows master-job runs started through MCP so their executions and outputs can be read back.
+    Private ReadOnly mcpJobRunObserver As New VdmMcpJobRunObserver()
+
+    Friend Function GetMcpJobRun(runId As String, offset As Integer, limit As Integer) As Object
+        Return mcpJobRunObserver.Describe(runId, offset, limit)
+    End Function
+
+    Friend Function ReadMcpJobOutput(runId As String, outputId As String, offsetBytes As Integer, maxBytes As Integer, cancellationToken As CancellationToken) As Object
+        Return mcpJobRunObserver.ReadOutput(runId, outputId, offsetBytes, maxBytes, cancellationToken)
+    End Function
+
+#End Region
+
 End Class
