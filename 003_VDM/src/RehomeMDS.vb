@@ -34,7 +34,9 @@ Public Class RehomeMDS
         Dim folder = GlobalVars.VDMSettings.DefaultViewDirectory
         If Not Directory.Exists(folder) Then Return
         Dim changedViews = 0
+        ' Loading and saving point the globals at each file in turn; they are put back afterwards.
         Dim previousFileName = GlobalVars.CQVFileName
+        Dim previousLoadedView = GlobalVars.LoadedView
         Try
             For Each viewFile In Directory.GetFiles(folder, "*.vdm")
                 Try
@@ -51,6 +53,7 @@ Public Class RehomeMDS
             Next
         Finally
             GlobalVars.CQVFileName = previousFileName
+            GlobalVars.LoadedView = previousLoadedView
         End Try
         DevExpress.XtraEditors.XtraMessageBox.Show(Me, $"{changedViews} view(s) moved from {fromName} to {toName}.", Text)
     End Sub
