@@ -110,40 +110,36 @@ Friend Partial NotInheritable Class ReportBuilderOpenAiOrchestrator
                                                       cancellationToken As Threading.CancellationToken) _
         As Task(Of ReportBuilderDiscoveryPayload)
         Dim safeChatId As String = If(chatId, "").Trim()
-        ' Enumerable.ToList throws when messages is Nothing. The one list is passed to both the
-        ' control-state load and the workspace build.
+        ' Enumerable.ToList throws when messages is Nothing.
         Dim safeMessages As List(Of ChatMessage) = messages.ToList
-        Dim currentControlState As ReportBuilderControlState = Await LoadCurrentControlStateForChatAsync(safeChatId,
-                                                                                                       safeMessages,
-                                                                                                       cancellationToken)
-        ' Either an opened-report link in the control state or a prepared ending state turns on
-        ' targeted knowledge for discovery.
-        Dim effectiveOpenedReportMode As Boolean =
-            IsOpenedReportModeActive(currentControlState?.OpenedReportLink) OrElse
-            Services.HasPreparedOpenedReportExampleEndingState(safeChatId)
-        Dim discoveryWorkspace As ReportBuilderDraftWorkspace = Await _dependencies.Contextual.BuildDraftWorkspaceAsync _
-            (safeChatId,
-             safeMessages,
-             connectionNameOverride:=currentControlState?.ConnectionName,
-             includeConversationMemory:=True,
-             includeHydratedSavedExamples:=True, includeClientSchemaSnapshot:=True,
-             includeWorkingContextKnowledge:=False,
-             includeHydratedKnowledgeReplay:=False,
-             currentControlState:=currentControlState,
-             includeTargetedKnowledge:=effectiveOpenedReportMode,
-             cancellationToken:=cancellationToken)
-        Return Await _dependencies.Discovery.DiscoverReportRequestAsync(safeChatId,
-                                                                       discoveryWorkspace.ConnectionName,
-                                                                       discoveryWorkspace.LatestUserMessage,
-                                                                       discoveryWorkspace.Messages,
-                                                                       cancellationToken)
+        ' The request context is built from the registered chat and its messages, the same way a
+        ' turn builds it, and the Report Discovery Agent reads that context.
+        Dim context As ReportBuilderRequestContext = _dependencies.RequestContextBuilder.Build(safeChatId, safeMessages, BuildRequestContextBuilderHooks())
+        Dim discovery = Await _dependencies.DiscoveryAgent.DiscoverAsync(safeChatId,
+                                                                      ResolveStageModel("Report Discovery Agent"),
+                                                                      BuildReportDiscoveryInput(context),
+                                                                      BuildReportDiscoverySchema(),
+                                                                      cancellationToken).ConfigureAwait(False)
+        Return If(discovery?.Payload, New ReportBuilderDiscoveryPayload())
     End Function
 
     Friend Async Function GeneratePipelineAsync(chatId As String,
                                                 messages As IEnumerable(Of ChatMessage),
                                                 cancellationToken As Threading.CancellationToken) _
         As Task(Of ReportBuilderPipelineResult)
-        Return Await _dependencies.Pipeline.RunAsync(chatId, messages, cancellationToken)
+        Dim context As ReportBuilderRequestContext = _dependencies.RequestContextBuilder.Build(chatId, messages, BuildRequestContextBuilderHooks())
+        Dim response As ChatResponse = Await ProcessQueryInternalAsync(context, cancellationToken).ConfigureAwait(False)
+        Dim disposition = context.Trace?.FinalDisposition
+        Return New ReportBuilderPipelineResult With {
+            .Intent = If(disposition?.Intent, ""),
+            .QueryAction = If(disposition?.QueryAction, ""),
+            .Disposition = If(disposition?.Disposition, ""),
+            .ReasonCode = If(disposition?.ReasonCode, ""),
+            .ClarificationQuestion = If(disposition?.ClarificationQuestion, ""),
+            .Answer = If(response?.Text, ""),
+            .Trace = context.Trace,
+            .Response = response
+        }
     End Function
 
     Private Async Function GenerateResponseCoreAsync(chatId As String,
@@ -153,10 +149,7 @@ Friend Partial NotInheritable Class ReportBuilderOpenAiOrchestrator
 
         BridgitChatLogger.LogEvent(chatId, "reportbuilder.pipeline.started", messages,
                                    Nothing, BridgitChatType.ReportBuilder.ToString)
-        Dim context As ReportBuilderRequestContext = Await _dependencies.Contextual.BuildContextAsync(
-            chatId, messages, includeClientSchemaSnapshot:=True, includeHydratedSqlReferences:=True,
-            includeHydratedSavedExamples:=True, includeWorkingContextKnowledge:=True,
-            includeHydratedKnowledgeReplay:=True, cancellationToken:=cancellationToken)
+        Dim context As ReportBuilderRequestContext = _dependencies.RequestContextBuilder.Build(chatId, messages, BuildRequestContextBuilderHooks())
         Return Await GenerateResponseWithEvidenceAsync(context, cancellationToken)
     End Function
 
@@ -168,27 +161,7 @@ Friend Partial NotInheritable Class ReportBuilderOpenAiOrchestrator
             Throw New ArgumentNullException(NameOf(context))
         End If
 
-        ' The fallback id is computed up front so a reply still has an id when the pipeline
-        ' returns Nothing or a blank id.
-        Dim fallbackResponseId As String = ResponseText.BuildResponseId(context.ChatId)
-        Await context.Reasoning.RecordStepAsync(
-            ReportBuilderReasoningStepKind.ToolCall,
-            "InitializeTurn",
-            "Preparing the report working state.",
-            "Collecting prior report context, connection details, opened-report state, and tool evidence before deciding the next step.")
-
-        Dim agentResponse As ReportBuilderPipelineResult = Await GeneratePipelineAsync(context.ChatId,
-                                                                                      context.Workspace.Messages,
-                                                                                      cancellationToken)
-        Dim responseId As String = If(agentResponse?.ResponseId, String.Empty).Trim()
-        If responseId = "" Then
-            responseId = fallbackResponseId
-        End If
-
-        ' A Nothing pipeline response is replaced with a fixed error message, so callers always
-        ' get a ChatResponse.
-        Return If(agentResponse?.Response, ResponseText.CreateResponseContent _
-                ("The Report Builder agent pipeline did not return a response.", responseId))
+        Return Await ProcessQueryInternalAsync(context, cancellationToken).ConfigureAwait(False)
     End Function
 
     ''' <summary>

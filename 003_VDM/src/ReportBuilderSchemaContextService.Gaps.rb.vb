@@ -57,7 +57,7 @@ Partial Friend NotInheritable Class ReportBuilderSchemaContextService
         catalog.ConnectionName = If(connectionName, "")
         catalog.Tables = If(catalog.Tables, New List(Of ReportBuilderSchemaTableMetadata)()).
             Where(Function(table) table IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(table.Key)).ToList()
-        For Each table In catalog.Tables
+        For Each table As ReportBuilderSchemaTableMetadata In catalog.Tables
             table.Columns = If(table.Columns, New List(Of ReportBuilderSchemaColumnMetadata)()).
                 Where(Function(column) column IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(column.Name)).ToList()
         Next

@@ -1,0 +1,147 @@
+Imports System.Text.RegularExpressions
+Imports System.Threading
+Imports Microsoft.Extensions.AI
+
+Namespace PELLANIA.Admin.ReportBuilder
+
+''' <summary>
+''' Runs an eval request through the Report Builder and reads the turn's decision back from the
+''' trace the pipeline recorded for the connection.
+''' </summary>
+Public NotInheritable Class ReportBuilderCoordinatorService
+    Private Shared ReadOnly FencedSqlPattern As New Regex("```(?:sql)?\s*(?<sql>[\s\S]*?)```", RegexOptions.IgnoreCase)
+
+    ''' <summary>
+    ''' A blank or "-1" history id starts a new chat; any other id continues that chat. The
+    ''' request's model calls and repair attempts are added to its trace.
+    ''' </summary>
+    Public Async Function RunPlanningPhaseAsync(request As ReportBuilderPhaseRequest) As Task(Of ReportBuilderPlan)
+        If request Is Nothing Then Throw New ArgumentNullException(NameOf(request))
+        Dim historyId = If(request.HistoryId, "").Trim()
+        Dim chatId = If(historyId = "" OrElse historyId = "-1", "eval-" & Guid.NewGuid().ToString("N"), historyId)
+
+        Dim builderContext As BuilderChatContext = Nothing
+        If Not BuilderChatContextRegistry.TryGet(chatId, builderContext) OrElse builderContext Is Nothing Then
+            builderContext = New BuilderChatContext With {.ChatId = chatId, .ConnectionName = If(request.Utility?.ConnectionName, ""), .ViewName = "Default"}
+            BuilderChatContextRegistry.Upsert(builderContext)
+        End If
+
+        Dim orchestrator As New ReportBuilderOpenAiOrchestrator(If(GlobalVars.VDMSettings?.Bridgit_APIKey, ""))
+        Dim response = Await orchestrator.GenerateResponseAsync(chatId, {New ChatMessage(ChatRole.User, If(request.UserInput, ""))}, CancellationToken.None).ConfigureAwait(False)
+
+        Dim trace As ReportBuilderTurnTrace = Nothing
+        If Not ReportBuilderTraceDiagnosticsRegistry.TryGetLatest(builderContext.ConnectionName, trace) OrElse
+           Not String.Equals(trace?.ChatId, chatId, StringComparison.OrdinalIgnoreCase) Then trace = Nothing
+        If trace IsNot Nothing Then
+            request.Trace.SemanticModelCallCount += trace.AgentInvocations.Count
+            request.Trace.ConditionalRepairCallCount += trace.Repair.AttemptCount
+        End If
+        Return BuildPlan(If(response?.Text, ""), trace)
+    End Function
+
+    ''' <summary>
+    ''' Writes the answer for an approved query from the plan's facts, in a fixed order: what was
+    ''' asked, the SQL, the data it returns and the report rule that applies. Adds its own stage
+    ''' to agentStages.
+    ''' </summary>
+    Public Function RunManifestedAnswerComposerAsync(request As ReportBuilderPhaseRequest,
+                                                     intent As String,
+                                                     reasonCode As String,
+                                                     reportMetaData As String,
+                                                     data As String,
+                                                     sql As String,
+                                                     logRule As String,
+                                                     priorAnswer As String,
+                                                     agentStages As List(Of String)) As Task(Of String)
+        agentStages?.Add("AnswerComposer")
+        Dim parts As New List(Of String)
+        If Not String.IsNullOrWhiteSpace(priorAnswer) Then parts.Add(priorAnswer.Trim())
+        parts.Add($"Request: {If(request?.UserInput, "").Trim()}")
+        If Not String.IsNullOrWhiteSpace(intent) Then parts.Add($"Intent: {intent.Trim()} ({If(reasonCode, "").Trim()})")
+        If Not String.IsNullOrWhiteSpace(sql) Then parts.Add("```sql" & vbCrLf & sql.Trim() & vbCrLf & "```")
+        If Not String.IsNullOrWhiteSpace(data) Then parts.Add($"Data: {data.Trim()}")
+        If Not String.IsNullOrWhiteSpace(logRule) Then parts.Add($"Report rule: {logRule.Trim()}")
+        Return Task.FromResult(String.Join(vbCrLf & vbCrLf, parts))
+    End Function
+
+    Private Shared Function BuildPlan(chatText As String, trace As ReportBuilderTurnTrace) As ReportBuilderPlan
+        Dim plan As New ReportBuilderPlan With {.ChatText = chatText}
+        If trace Is Nothing Then Return plan
+
+        Dim sqlMatch = FencedSqlPattern.Match(chatText)
+        Dim schema = trace.SchemaSelection
+        Dim decision As New ReportBuilderPlanDecision With {
+            .Intent = trace.FinalDisposition.Intent,
+            .QueryAction = trace.FinalDisposition.QueryAction,
+            .Disposition = trace.FinalDisposition.Disposition,
+            .ReasonCode = trace.FinalDisposition.ReasonCode,
+            .Answer = chatText,
+            .Sql = If(sqlMatch.Success, sqlMatch.Groups("sql").Value.Trim(), ""),
+            .ClarificationQuestion = trace.FinalDisposition.ClarificationQuestion,
+            .SchemaCoverageGap = schema.CoverageGap,
+            .SchemaBudgetProfile = schema.BudgetProfile,
+            .KnowledgeRetrievalPlanSchemaRole = trace.KnowledgeRetrievalPlan.SchemaRole,
+            .KnowledgeRetrievalPlanDecisionSource = trace.KnowledgeRetrievalPlan.DecisionSource,
+            .KnowledgeCoordinationSchemaRole = trace.KnowledgeCoordination.SchemaRole,
+            .KnowledgeCoordinationDecisionSource = trace.KnowledgeCoordination.DecisionSource,
+            .RoutingReasonCode = trace.Routing.QueryAction,
+            .RetrievalReasonCode = trace.Retrieval.ReasonCode,
+            .SchemaReasonCode = schema.ReasonCode,
+            .PlanningReasonCode = trace.Planning.ReasonCode,
+            .SqlGenerationReasonCode = trace.SqlGeneration.ReasonCode,
+            .RepairReasonCode = trace.Repair.ReasonCode,
+            .PayloadOptimizerReasonCode = trace.PayloadOptimization.ReasonCode,
+            .PayloadOptimizerPolicyName = trace.PayloadOptimization.PolicyName,
+            .PayloadOptimizerFallbackReason = trace.PayloadOptimization.FallbackReason,
+            .FinalReasonCode = trace.FinalDisposition.ReasonCode,
+            .SelectedTables = schema.SelectedTables.Where(Function(table) table IsNot Nothing).Select(Function(table) table.TableKey).ToList(),
+            .SelectedColumns = schema.SelectedTables.Where(Function(table) table IsNot Nothing).SelectMany(Function(table) table.Columns.Select(Function(column) $"{table.TableKey}.{column}")).ToList(),
+            .OmittedTables = schema.OmittedTables.ToList(),
+            .OmittedColumns = schema.OmittedColumns.ToList(),
+            .KnowledgeLanes = trace.PayloadOptimization.ExpandedLanes.Concat(trace.PayloadOptimization.ProtectedLanes).Distinct(StringComparer.OrdinalIgnoreCase).ToList(),
+            .KnowledgeRetrievalPlanSearchLanes = trace.KnowledgeRetrievalPlan.Searches.Where(Function(search) search IsNot Nothing).Select(Function(search) search.Lane).Distinct(StringComparer.OrdinalIgnoreCase).ToList(),
+            .SelectedKnowledgeReferences = trace.KnowledgeCoordination.SelectedKnowledgeReferences.ToList()
+        }
+        plan.Decision = decision
+        plan.ClarificationQuestion = decision.ClarificationQuestion
+        plan.Action = If(decision.Sql <> "", ReportBuilderQueryAction.QueryWithApproval,
+                         If(String.IsNullOrWhiteSpace(decision.ClarificationQuestion), ReportBuilderQueryAction.Answer, ReportBuilderQueryAction.Clarify))
+        plan.TraceReasonCodes = {decision.RoutingReasonCode, decision.RetrievalReasonCode, decision.SchemaReasonCode, decision.PlanningReasonCode,
+                                 decision.SqlGenerationReasonCode, decision.RepairReasonCode, decision.PayloadOptimizerReasonCode, decision.FinalReasonCode}.
+            Where(Function(code) Not String.IsNullOrWhiteSpace(code)).Distinct(StringComparer.OrdinalIgnoreCase).ToList()
+        plan.Actions = trace.AgentInvocations.Where(Function(item) item IsNot Nothing).Select(Function(item) item.StageName).ToList()
+        Return plan
+    End Function
+End Class
+
+''' <summary>
+''' The planning phase's data helpers. Phase 1 does not run the query: the data handed on is the
+''' result shape the SQL declares, and the report rule is the part of the report metadata that
+''' names a table the SQL reads.
+''' </summary>
+Public NotInheritable Class ReportBuilderPhase1Utilities
+    Private Shared ReadOnly TablePattern As New Regex("\b(?:FROM|JOIN)\s+(?<table>[\[\]""\w.]+)", RegexOptions.IgnoreCase)
+
+    Public Function GenerateReportData(sql As String) As String
+        If String.IsNullOrWhiteSpace(sql) Then Return ""
+        Dim columns = New ReportBuilderSqlProjectionService(Nothing).Extract(sql).
+            Select(Function(item) If(String.IsNullOrWhiteSpace(item.AliasName), item.Expression, item.AliasName).Trim()).
+            Where(Function(name) name <> "").ToList()
+        Return If(columns.Count = 0, "", "Columns: " & String.Join(", ", columns))
+    End Function
+
+    Public Function ExtractReportRule(reportMetaData As String, sql As String, routingReasonCode As String) As String
+        Dim tables = TablePattern.Matches(If(sql, "")).Cast(Of Match)().
+            Select(Function(match) match.Groups("table").Value.Replace("[", "").Replace("]", "").Replace("""", "")).
+            Select(Function(table) table.Substring(table.LastIndexOf("."c) + 1)).
+            Where(Function(table) table <> "").Distinct(StringComparer.OrdinalIgnoreCase).ToList()
+        Dim lines = If(reportMetaData, "").Split({vbCr, vbLf}, StringSplitOptions.RemoveEmptyEntries).
+            Where(Function(line) tables.Any(Function(table) line.IndexOf(table, StringComparison.OrdinalIgnoreCase) >= 0)).
+            Select(Function(line) line.Trim()).ToList()
+        If lines.Count = 0 Then Return ""
+        Dim prefix = If(String.IsNullOrWhiteSpace(routingReasonCode), "", $"[{routingReasonCode.Trim()}] ")
+        Return prefix & String.Join(" ", lines)
+    End Function
+End Class
+
+End Namespace

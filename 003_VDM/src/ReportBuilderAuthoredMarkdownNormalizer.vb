@@ -1,0 +1,31 @@
+Imports System.Text.RegularExpressions
+Imports Microsoft.Extensions.AI
+
+''' <summary>
+''' Tidies the markdown the agents author before a reply leaves the Report Builder: line ends are
+''' made uniform, trailing spaces and runs of blank lines are dropped, and a code fence left open
+''' is closed so the rest of the chat does not render as code.
+''' </summary>
+Friend NotInheritable Class ReportBuilderAuthoredMarkdownNormalizer
+    Private Sub New()
+    End Sub
+
+    Friend Shared Function NormalizeChatResponse(response As ChatResponse) As ChatResponse
+        If response Is Nothing Then Return Nothing
+        For Each message As ChatMessage In response.Messages
+            For Each content As TextContent In message.Contents.OfType(Of TextContent)()
+                content.Text = NormalizeMarkdown(content.Text)
+            Next
+        Next
+        Return response
+    End Function
+
+    Friend Shared Function NormalizeMarkdown(value As String) As String
+        If String.IsNullOrEmpty(value) Then Return If(value, "")
+        Dim text = value.Replace(vbCrLf, vbLf).Replace(vbCr, vbLf)
+        text = Regex.Replace(text, "[ \t]+(?=\n)", "")
+        text = Regex.Replace(text, "\n{3,}", vbLf & vbLf).Trim()
+        If Regex.Matches(text, "^\s*```", RegexOptions.Multiline).Count Mod 2 = 1 Then text &= vbLf & "```"
+        Return text.Replace(vbLf, vbCrLf)
+    End Function
+End Class
