@@ -472,154 +472,45 @@ Partial Friend NotInheritable Class VdmMcpApplicationService
         Dim browse = {"categories", "parameters", "get"}.Contains(operation)
         If Not manage AndAlso Not browse Then Throw New McpException("Unknown parameter library operation.")
         Dim captured = LibraryContext(manage)
+        ' The MCP tools send the parameter-library model of VdmMcpParameterLibrary (a parameter,
+        ' its native JSON, changes, categories and the library revision), so every operation runs
+        ' on the shared library file through it.
         Return Task.Run(
             Of Object)(Function()
-                           Select Case operation
-                               Case "save"
-                                   ' Category must be non-null but may be empty. A missing
-                                   ' IsDefault is saved the same as False.
-                                   If String.IsNullOrWhiteSpace(request.Name) OrElse
-                                   String.IsNullOrWhiteSpace(
-                                       request.Sql) OrElse request.Category Is
-                                   Nothing OrElse request.Parameters Is Nothing OrElse
-                                   Not request.Parameters.Any Then _
-                                       Throw New McpException("Save requires a query name, one query SQL and at least one library parameter.")
-                                   Dim saved = captured.ReplaceParameterLibraryEntry(
-                                       request.Name, request.Sql, If(request.IsDefault, 0, 1),
-                                       request.Parameters, If(request.Category, ""))
-                                   Return New With {.action = "save",
-                                                    .name = saved.Name,
-                                                    .category = saved.Category,
-                                                    .[default] = request.IsDefault,
-                                                    .sql = saved.Sql,
-                                                    .parameter_count = saved.Parameters.Count,
-                                                    .parameters = saved.Parameters.
-                                                       Select(Function(parameter) _
-                                                          New With {.name = parameter.Name,
-                                                                    .display_name =
-                                                                    parameter.DisplayName,
-                                                                    .kind = VdmMcpQueryParameterDefinition.
-                                                                    KindCatalogName(parameter.Kind),
-                                                                    .field = parameter.FieldName,
-                                                                    .arity = If(parameter.IsArray, "array", "scalar"),
-                                                                    .required = parameter.IsRequired,
-                                                                    .order = parameter.Order,
-                                                                    .value_sql = parameter.
-                                                                    ValueSql}).
-                                                          ToArray}
-                               Case "update"
-                                   ' request.Sql must be non-null, because it is trimmed before
-                                   ' any check. Exactly one of SQL, default, category or
-                                   ' parameters may be supplied.
-                                   Dim supplied = {request.Sql.Trim.Length > 0, request.IsDefault IsNot Nothing,
-                                       request.Category IsNot Nothing,
-                                       request.Parameters IsNot Nothing}.Count(Function(value) value)
-                                   If String.IsNullOrWhiteSpace(request.Name) OrElse supplied <> 1 Then _
-                                       Throw New McpException("Update requires a name and exactly one change.")
-                                   ' If several fields were supplied they would be tried in this
-                                   ' order, but the check above allows only one.
-                                   Dim saved =
-                                       If(request.Sql.Trim.Length > 0,
-                                          captured.ReplaceParameterLibraryEntry(
-                                              request.Name, request.Sql, 1, Nothing),
-                                          If(request.IsDefault IsNot Nothing,
-                                             captured.SetParameterLibraryDefault(request.Name, request.IsDefault),
-                                             If(request.Category IsNot Nothing,
-                                                captured.MoveParameterLibraryEntry(request.Name, request.Category),
-                                                captured.ReplaceParameterDefinitions(request.Name, request.Parameters))))
-                                   Return New With {.action = "update",
-                                                    .name = saved.Name,
-                                                    .category = saved.Category,
-                                                    .changed = {"sql", "default", "category", "parameters"}.
-                                                       Where(Function(fragment,
-                                                                      index) {request.Sql.Trim.Length > 0,
-                                                                         request.IsDefault IsNot Nothing,
-                                                                         request.Category IsNot Nothing,
-                                                                         request.Parameters IsNot Nothing}(index)).
-                                                       Single,
-                                                    .parameters = saved.Parameters.
-                                                       Select(Function(parameter) _
-                                                          New With {.name = parameter.Name,
-                                                                    .display_name =
-                                                                    parameter.DisplayName,
-                                                                    .kind = VdmMcpQueryParameterDefinition.
-                                                                    KindCatalogName(parameter.Kind),
-                                                                    .field = parameter.FieldName,
-                                                                    .arity = If(parameter.IsArray, "array", "scalar"),
-                                                                    .required = parameter.IsRequired,
-                                                                    .order = parameter.Order,
-                                                                    .value_sql = parameter.
-                                                                    ValueSql}).
-                                                          ToArray}
-                               Case "remove"
-                                   captured.RemoveParameterLibraryEntry(request.Name)
-                                   Return New With {.action = "remove", .name = request.Name}
-                               Case "categories"
-                                   Dim library = captured.GetParameterLibrary
-                                   ' The uncategorized name always comes first. It is followed by
-                                   ' non-empty categories, de-duplicated case-insensitively in
-                                   ' first-seen order.
-                                   Return {"" & VdmMcpParameterLibrary.Uncategorized}.Concat(
-                                        library.Where(Function(item) _
-                                                         item.Category.Length > 0).Select(Function(item) _
-                                                                                           item.Category).Distinct(StringComparer.OrdinalIgnoreCase))
-                               Case "get"
-                                   If String.IsNullOrWhiteSpace(request.Name) Then _
-                                       Throw New McpException("The name is required to read one library SQL.")
-                                   Return captured.FindParameterLibraryEntry(request.Name)
-                               Case "parameters"
-                                   ' A blank category lists uncategorized entries. The =
-                                   ' comparison is case-insensitive under Option Compare Text.
-                                   Return captured.GetParameterLibrary.Where(Function(item) _
-                                                                    If(String.IsNullOrWhiteSpace(request.Category),
-                                                                       item.Category = VdmMcpParameterLibrary.Uncategorized,
-                                                                       item.Category = request.Category)).OrderBy(Function(item) _
-                                                                                                                     item.Name, StringComparer.OrdinalIgnoreCase).
-                                       Select(Function(item) New With {.name = item.Name, .category = item.Category,
-                                                                       .[default] = item.IsDefault,
-                                                                       .parameter_count = item.Parameters.Count,
-                                                                       .parameters =
-                                                                           item.Parameters.Select(Function(parameter) _
-                                                                                                     New With {.name = parameter.Name,
-                                                                                                               .display_name =
-                                                                                                               parameter.DisplayName,
-                                                                                                               .kind = VdmMcpQueryParameterDefinition.
-                                                                                                                KindCatalogName(
-                                                                                                                    parameter.Kind),
-                                                                                                               .field = parameter.FieldName,
-                                                                                                               .arity = If(parameter.IsArray, "array", "scalar"),
-                                                                                                               .required = parameter.IsRequired,
-                                                                                                               .order = parameter.Order,
-                                                                                                               .value_sql = parameter.
-                                                                                                               ValueSql}).
-                                                                    ToArray}).ToArray
-                               Case "rename_category"
-                                   If String.IsNullOrWhiteSpace(request.Category) OrElse
-                                   String.IsNullOrWhiteSpace(request.NewCategory) Then _
-                                       Throw New McpException("Renaming a library category requires category and new_category.")
-                                   Return New With {.action = "rename_category",
-                                                    .category = request.Category,
-                                                    .new_category = request.NewCategory,
-                                                    .items =
-                                                        captured.RenameParameterLibraryCategory(request.Category, request.NewCategory)}
-                               Case "remove_category"
-                                   ' This throws only for a named category that is neither
-                                   ' uncategorized name and has no entries. A blank or
-                                   ' uncategorized name always goes through to the removal.
-                                   If Not String.IsNullOrWhiteSpace(request.Category) AndAlso
-                                       Not {VdmMcpParameterLibrary.Uncategorized, VdmMcpParameterLibrary.LegacyUncategorized}.Any(Function(item) item.Equals(
-                                           request.Category, StringComparison.OrdinalIgnoreCase)) AndAlso
-                                       Not captured.GetParameterLibrary.Any(Function(item) _
-                                                                                item.Category.Equals(request.Category,
-                                                                                       StringComparison.OrdinalIgnoreCase)) _
-                                       Then Throw New McpException("The parameter category does not exist.")
-                                   Return New With {.action = "remove_category",
-                                                    .category = request.Category,
-                                                    .removed_items =
-                                                        captured.RemoveParameterLibraryCategory(request.Category)}
-                               Case Else
-                                   Throw New McpException("Unknown parameter library operation.")
-                           End Select
+                           cancellationToken.ThrowIfCancellationRequested()
+                           Try
+                               Dim snapshot = ParameterLibraryStore.Read(captured.ParameterLibraryRoot)
+                               Dim response As Object
+                               Select Case operation
+                                   Case "categories" : response = VdmMcpParameterLibrary.ListCategories(snapshot, request.Offset, request.Limit)
+                                   Case "parameters" : response = VdmMcpParameterLibrary.ListParameters(snapshot, request.Category, request.Offset, request.Limit)
+                                   Case "get" : response = VdmMcpParameterLibrary.GetParameter(snapshot, request.Category, request.Name)
+                                   Case Else
+                                       ' An edit must quote the revision it read, so newer content is
+                                       ' never overwritten; Commit checks it again as it writes.
+                                       If Not String.Equals(request.ExpectedRevision, snapshot.Revision, StringComparison.Ordinal) Then _
+                                           Throw New McpException("The library revision changed. List/read it again before editing; newer content was not overwritten.")
+                                       Dim change = VdmMcpParameterLibrary.Mutate(snapshot.Document, operation, request)
+                                       cancellationToken.ThrowIfCancellationRequested()
+                                       SyncLock syncRoot
+                                           If configuration IsNot captured OrElse LibraryContext(True) IsNot captured Then _
+                                               Throw New McpException("MCP library permissions changed.")
+                                           response = New With {.revision = ParameterLibraryStore.Commit(captured.ParameterLibraryRoot, snapshot.Document, request.ExpectedRevision),
+                                                                .result = change, .active_editor_changed = False,
+                                                                .note = "Saved to the shared VDM parameter library. The desktop library shows it after its next refresh; the active editor was not changed."}
+                                       End SyncLock
+                               End Select
+                               If LibraryContext(manage) IsNot captured Then Throw New McpException("MCP library permissions changed.")
+                               Return response
+                           Catch ex As IO.InvalidDataException
+                               Throw New McpException(ex.Message)
+                           Catch ex As InvalidOperationException
+                               Throw New McpException(ex.Message)
+                           Catch ex As IO.IOException
+                               Throw New McpException("The parameter library is busy or unavailable. Check its current revision before retrying.")
+                           Catch ex As Newtonsoft.Json.JsonException
+                               Throw New McpException("The parameter library JSON is invalid. Existing content was not replaced; repair it before editing.")
+                           End Try
                        End Function, cancellationToken)
     End Function
 

@@ -382,7 +382,7 @@ Friend NotInheritable Class VdmMcpForm
         enabled.ColumnEdit = New DevExpress.XtraEditors.Repository.RepositoryItemCheckEdit With {.ValueChecked = True, .ValueUnchecked = False}
         ' Posting on each value change commits a checkbox click at once, so ColumnChanged fires
         ' without leaving the cell.
-        AddHandler enabled.ColumnEdit.EditValueChanged, Sub() Me.profileView.PostEditor()
+        AddHandler CType(enabled.ColumnEdit, DevExpress.XtraEditors.Repository.RepositoryItem).EditValueChanged, Sub() Me.profileView.PostEditor()
         Me.profiles.RepositoryItems.Add(enabled.ColumnEdit)
         Me.profileView.Columns.AddVisible("Profile", "Connection profile").OptionsColumn.AllowEdit = False
         layout.Controls.Add(Me.profiles, 0, 0)

@@ -10,7 +10,7 @@ Imports System.Runtime.InteropServices
 Imports ModelContextProtocol
 
 ''' <summary> Read-only native log projection served from an immutable bounded file snapshot. </summary>
-Friend NotInheritable Class VdmMcpLogService
+Partial Friend NotInheritable Class VdmMcpLogService
     ''' <summary>
     ''' MaxSnapshots caps both the snapshot and the catalog dictionaries.
     ''' </summary>

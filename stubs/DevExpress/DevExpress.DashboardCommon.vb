@@ -746,9 +746,19 @@ Namespace DevExpress.DashboardCommon
         Public Property ImageAltText As String
     End Class
 
+    Public Enum DashboardLayoutGroupOrientation
+        Horizontal
+        Vertical
+    End Enum
+
+    ''' <summary>What an item's ParentContainer is: a group or a tab container.</summary>
+    Public Interface IDashboardItemContainer
+    End Interface
+
     ''' <summary>A group or tab page: a container other items name as their ParentContainer.</summary>
     Public Class DashboardItemGroup
         Inherits DashboardItem
+        Implements IDashboardItemContainer
         Public Sub Add(item As DashboardItem)
             item.ParentContainer = Me
         End Sub
@@ -760,6 +770,7 @@ Namespace DevExpress.DashboardCommon
 
     Public Class TabContainerDashboardItem
         Inherits DashboardItem
+        Implements IDashboardItemContainer
         Public ReadOnly Property TabPages As New DashboardCollection(Of DashboardTabPage)
         Public Function CreateTabPage() As DashboardTabPage
             Dim page As New DashboardTabPage With {.ParentContainer = Me, .Name = "Page " & (TabPages.Count + 1)}
@@ -813,11 +824,28 @@ Namespace DevExpress.DashboardCommon
 
     Public Class DashboardLayoutItem
         Inherits DashboardLayoutNode
+        Public Sub New()
+        End Sub
+        Public Sub New(item As DashboardItem, weight As Double)
+            DashboardItem = item
+            Me.Weight = weight
+        End Sub
     End Class
 
     Public Class DashboardLayoutGroup
         Inherits DashboardLayoutNode
         Public ReadOnly Property ChildNodes As New DashboardCollection(Of DashboardLayoutNode)
+        Public Property Orientation As DashboardLayoutGroupOrientation
+        Public Sub New()
+        End Sub
+        Public Sub New(orientation As DashboardLayoutGroupOrientation, weight As Double, ParamArray nodes As DashboardLayoutNode())
+            Me.Orientation = orientation
+            Me.Weight = weight
+            For Each node In nodes
+                node.Parent = Me
+                ChildNodes.Add(node)
+            Next
+        End Sub
 
         Public Function FindRecursive(item As DashboardItem) As DashboardLayoutNode
             For Each n In ChildNodes

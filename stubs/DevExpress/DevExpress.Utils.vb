@@ -3,6 +3,16 @@ Imports System.ComponentModel
 
 Namespace DevExpress.Utils
 
+    ''' <summary>When a grid cell opens its editor.</summary>
+    Public Enum EditorShowMode
+        [Default]
+        MouseDown
+        MouseUp
+        Click
+        MouseDownFocused
+        DoubleClick
+    End Enum
+
     Public Enum DefaultBoolean
         [True] = 0
         [False] = 1
@@ -645,7 +655,7 @@ Namespace DevExpress.Utils
 
     ' Shows HTML as plain text (tags taken out) in a scrolling panel.
     Public Class HtmlContentControl
-        Inherits Panel
+        Inherits DevExpress.XtraEditors.Container.EditorContainer
         Private _html As String = ""
         Private ReadOnly _label As New Label() With {.AutoSize = True, .MaximumSize = New Size(600, 0)}
         Public Sub New()

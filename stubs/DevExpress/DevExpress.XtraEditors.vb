@@ -1974,3 +1974,10 @@ Namespace DevExpress.XtraEditors
     End Class
 
 End Namespace
+
+Namespace DevExpress.XtraEditors.Container
+    ''' <summary>A control that hosts editors (the HTML content control is one).</summary>
+    Public Class EditorContainer
+        Inherits Panel
+    End Class
+End Namespace
