@@ -13,7 +13,6 @@ Imports VDM.Classes.ReservedWords
 Imports VDM.Classes.ReservedWords.GroupInterval
 Imports VDM.Classes.ReservedWords.RangeStart
 
-Namespace VDM.Views
 Partial Public Class SchedulerWizard
     Inherits DevExpress.XtraEditors.XtraForm
 
@@ -515,4 +514,3 @@ Partial Public Class SchedulerWizard
 
 
 End Class
-End Namespace
