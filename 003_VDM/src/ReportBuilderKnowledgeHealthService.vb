@@ -241,7 +241,7 @@ Friend NotInheritable Class ReportBuilderKnowledgeHealthService
         Next
     End Sub
 
-    Private Shared Sub AddMaintenanceIssues(report As ReportBuilderKnowledgeHealthReport,
+    Friend Shared Sub AddMaintenanceIssues(report As ReportBuilderKnowledgeHealthReport,
                                             profile As ConnectionKnowledgeProfile,
                                             catalog As ReportBuilderSchemaCatalog)
         Dim maintenanceReport As KnowledgeMaintenanceReport = New ConnectionKnowledgeMaintenanceService().Maintain(
