@@ -147,7 +147,7 @@ Partial Public NotInheritable Class ToolsChatClient
                             ' The request log is taken before SQL application and normalization,
                             ' so it records the raw orchestrator response.
                             Dim reportBuilderRequestLog = BridgitChatLogger.DescribeResponse(latestResponse)
-                            Await Me.TryApplyReportBuilderSqlAsync(requestChatId, latestResponse).ConfigureAwait(False)
+                            Await Me.TryQueueReportBuilderSqlApplyAsync(requestChatId, latestResponse).ConfigureAwait(False)
                             latestResponse = Me.NormalizeReportBuilderResponse(requestChatId, latestResponse)
                             Dim resultResponse As ChatResponse = latestResponse
                             ' The workflow result is captured from the normalized response before
@@ -267,7 +267,7 @@ Partial Public NotInheritable Class ToolsChatClient
                     End If
                     ' SQL application and ReportBuilder normalization also run for the designer
                     ' and viewer routes.
-                    Await Me.TryApplyReportBuilderSqlAsync(request.ChatId, response).ConfigureAwait(False)
+                    Await Me.TryQueueReportBuilderSqlApplyAsync(request.ChatId, response).ConfigureAwait(False)
                     If IsVisualizeDesignerChatType(scopedSettings) Then
                         ' The visualize designer request is confirmed current both before the turn
                         ' is committed and again just before returning.

@@ -47,7 +47,7 @@ Partial Public NotInheritable Class ToolsChatClient
                         ' The flag is set before the await, so the SQL is applied at most once
                         ' even if applying throws and MoveNext is called again.
                         _reportBuilderSqlApplied = True
-                        Await _owner.TryApplyReportBuilderSqlAsync(_prepared.ChatId, _capturedUpdates.ToChatResponse()).ConfigureAwait(False)
+                        Await _owner.TryQueueReportBuilderSqlApplyAsync(_prepared.ChatId, _capturedUpdates.ToChatResponse()).ConfigureAwait(False)
                     End If
                     ' Commit comes before logging. For Completed, LogOutcome only marks the
                     ' outcome as logged, because the completion event is written here with the

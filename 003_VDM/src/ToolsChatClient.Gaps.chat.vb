@@ -247,4 +247,69 @@ Partial Public NotInheritable Class ToolsChatClient
         Return text.ToString().TrimEnd()
     End Function
 
+    ''' <summary>
+    ''' The finished-report checkpoint state a designer turn carries between passes: the contract
+    ''' and revision it works on, what the checkpoint service handed back, and the hints and
+    ''' verification requests still open.
+    ''' </summary>
+    Partial Private NotInheritable Class PreparedChatRequest
+        Public Property FinishedReportContract As FinishedReportDesignerAssistantContract
+        Public Property FinishedReportRevision As String = ""
+        Public Property FinishedReportProposal As Object
+        Public Property FinishedReportPolicy As Object
+        Public Property FinishedReportAssistantHints As New Dictionary(Of String, String)(StringComparer.Ordinal)
+        Public Property FinishedReportVerificationMessages As New List(Of Object)()
+        Public Property FinishedReportResultMessages As Object
+        Public Property FinishedReportDefinition As Object
+
+        ''' <summary>Shows a line of the designer's thinking as this request's progress in the Finished Reports Designer.</summary>
+        Public ReadOnly Property ThinkingCallback As Action(Of String)
+            Get
+                Return Sub(status) FinishedReportDesignerBridgitRegistry.ReportProgressAsync(ChatId, status, FinishedReportDesignerRequestId)
+            End Get
+        End Property
+    End Class
+
+    Private NotInheritable Class ReportDiscoveryStageResult
+        Public Property Payload As ReportBuilderDiscoveryPayload
+        Public Property ResponseId As String = ""
+        Public Property ResponseDate As DateTimeOffset?
+    End Class
+
+    ''' <summary>
+    ''' Runs report discovery for a ReportBuilder turn that asks for it, or while an earlier
+    ''' discovery in the chat is still open; Nothing otherwise.
+    ''' </summary>
+    Private Async Function RunReportDiscoveryStageAsync(chatId As String,
+                                                        messages As IReadOnlyList(Of Microsoft.Extensions.AI.ChatMessage),
+                                                        settings As BridgeitSettings,
+                                                        cancellationToken As System.Threading.CancellationToken) As Task(Of ReportDiscoveryStageResult)
+        If settings Is Nothing OrElse settings.ChatType <> BridgitChatType.ReportBuilder Then Return Nothing
+        If Not HasReportDiscoveryRequest(messages) AndAlso Not IsReportDiscoveryActive(chatId) Then Return Nothing
+        ReportBuilderStatusRegistry.TrySet(chatId, "Understanding your report request...")
+        Dim payload = Await New ReportBuilderOpenAiOrchestrator(ResolveEffectiveApiKey()).DiscoverReportRequestAsync(chatId, messages, cancellationToken).ConfigureAwait(False)
+        If payload Is Nothing Then Return Nothing
+        Return New ReportDiscoveryStageResult With {
+            .Payload = payload,
+            .ResponseId = "discovery_" & Guid.NewGuid().ToString("N"),
+            .ResponseDate = DateTimeOffset.UtcNow}
+    End Function
+
+    ''' <summary>A Finished Reports Designer request stays owned while the designer hosting the chat is open.</summary>
+    Private Shared Function UseHostedReportDesignerUploads(chatId As String) As Boolean
+        Dim host As IFinishedReportDesignerBridgitHost = Nothing
+        Return FinishedReportDesignerBridgitRegistry.TryGetHost(chatId, host)
+    End Function
+
+    ''' <summary>A Visualize Designer request stays owned while the designer hosting the chat is open.</summary>
+    Private Shared Function UseHostedVisualizeDesignerUploads(chatId As String) As Boolean
+        Dim revision As DashboardStateRevision = Nothing
+        Return VisualizeDesignerBridgitRegistry.TryGetStateRevision(chatId, revision)
+    End Function
+
+    ''' <summary>Shows a stage of the Visualize Designer's work as the request's progress.</summary>
+    Private Shared Function PublishVisualizeSummary(chatId As String, requestId As String, stage As String) As Task
+        Return VisualizeDesignerBridgitRegistry.ReportProgressAsync(chatId, stage, requestId)
+    End Function
+
 End Class
