@@ -259,4 +259,47 @@ Partial Public Class BridgeIt_Form
         Return If(utc.HasValue, FormatHistoryTimestamp(utc.Value.UtcDateTime), "")
     End Function
 
+    ''' <summary>
+    ''' Called by the query window once it has seeded its builder chat: binds the chat to the Query
+    ''' Building context here and labels it, while that context is still the active one.
+    ''' </summary>
+    Friend Async Function AttachStandaloneReportBuilderChatAsync(chat As DevExpress.AIIntegration.WinForms.Chat.AIChatControl, owner As VDMMain) As Task
+        If chat Is Nothing OrElse chat.IsDisposed OrElse Not IsStandaloneContextActive(chat, BridgitChatType.ReportBuilder, owner) Then Return
+        RefreshStandaloneContextBinding(chat, BridgitChatType.ReportBuilder, owner)
+        If Await AiChatWebViewEnhancements.AttachAsync(chat) Then
+            Await AiChatWebViewEnhancements.SetStandaloneContextChipAsync(chat, GetStandaloneContextChipLabel())
+        End If
+    End Function
+
+    ''' <summary>
+    ''' Binds a chat that a designer window shows to Bridgit: the chat takes the designer's chat id
+    ''' and settings, starts empty when the conversation is reset, and is routed through this form
+    ''' while the designer's context is the active one.
+    ''' </summary>
+    Friend Async Function AttachExternalChat(owner As Form,
+                                             chat As DevExpress.AIIntegration.WinForms.Chat.AIChatControl,
+                                             mode As String,
+                                             attachmentId As String,
+                                             targetChat As DevExpress.AIIntegration.WinForms.Chat.AIChatControl,
+                                             targetOwner As Form,
+                                             settings As BridgeitSettings,
+                                             chatId As String,
+                                             resetConversation As Boolean) As Task
+        Dim bound = If(targetChat, chat)
+        If bound Is Nothing OrElse bound.IsDisposed OrElse String.IsNullOrWhiteSpace(chatId) Then Return
+        bound.Tag = chatId
+        If settings IsNot Nothing Then ChatSettingsRegistry.Upsert(chatId, settings)
+        If resetConversation Then
+            ChatTurnState.Clear(chatId)
+            bound.LoadMessages(Array.Empty(Of DevExpress.AIIntegration.Blazor.Chat.BlazorChatMessage)())
+        End If
+
+        Dim contextOwner = If(targetOwner, owner)
+        Dim contextType = If(TypeOf contextOwner Is FinishedReporting, BridgitChatType.FRDesigner,
+                          If(TypeOf contextOwner Is Visualize, BridgitChatType.VizDesigner, _standaloneContextType))
+        RefreshStandaloneContextBinding(bound, contextType, contextOwner, resetConversation)
+        Await AiChatWebViewEnhancements.AttachAsync(bound)
+        BridgitChatLogger.LogEvent(chatId, "chat.external_attached", New With {.Mode = mode, .AttachmentId = attachmentId, .Reset = resetConversation}, "", contextType.ToString())
+    End Function
+
 End Class

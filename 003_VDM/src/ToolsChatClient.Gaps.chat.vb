@@ -255,19 +255,17 @@ Partial Public NotInheritable Class ToolsChatClient
     Partial Private NotInheritable Class PreparedChatRequest
         Public Property FinishedReportContract As FinishedReportDesignerAssistantContract
         Public Property FinishedReportRevision As String = ""
-        Public Property FinishedReportProposal As Object
+        Public Property FinishedReportProposal As String = ""
         Public Property FinishedReportPolicy As Object
         Public Property FinishedReportAssistantHints As New Dictionary(Of String, String)(StringComparer.Ordinal)
         Public Property FinishedReportVerificationMessages As New List(Of Object)()
-        Public Property FinishedReportResultMessages As Object
-        Public Property FinishedReportDefinition As Object
+        Public Property FinishedReportResultMessages As New List(Of String)()
+        Public Property FinishedReportDefinition As String = ""
 
         ''' <summary>Shows a line of the designer's thinking as this request's progress in the Finished Reports Designer.</summary>
-        Public ReadOnly Property ThinkingCallback As Action(Of String)
-            Get
-                Return Sub(status) FinishedReportDesignerBridgitRegistry.ReportProgressAsync(ChatId, status, FinishedReportDesignerRequestId)
-            End Get
-        End Property
+        Public Sub ThinkingCallback(status As String)
+            FinishedReportDesignerBridgitRegistry.ReportProgressAsync(ChatId, status, FinishedReportDesignerRequestId)
+        End Sub
     End Class
 
     Private NotInheritable Class ReportDiscoveryStageResult
