@@ -92,7 +92,7 @@ Friend NotInheritable Class FinishedReportDesignerNativeBuilder
     ''' by the element's Ref. For example, Ref="3" gives "#Ref-3". Malformed XML throws from
     ''' XDocument.Load.
     ''' </summary>
-    Private Shared Function WithoutSerializedQueryData(layout As Byte()) As Byte()
+    Friend Shared Function WithoutSerializedQueryData(layout As Byte()) As Byte()
         Dim document As XDocument
         Using layoutStream As New IO.MemoryStream(layout, False)
             document = XDocument.Load(layoutStream)

@@ -48,7 +48,7 @@ Partial Public Class FinishedReportingViewer
         Await webView.CoreWebView2.ExecuteScriptAsync(script)
     End Function
 
-    Private Async Sub AttachStandaloneFinishedReportViewerChat(
+    Friend Async Sub AttachStandaloneFinishedReportViewerChat(
     chat As DevExpress.AIIntegration.WinForms.Chat.AIChatControl,
     force As Boolean
 )

@@ -84,11 +84,11 @@ Partial Public Class Visualize
         Return candidate
     End Function
 
-    Private Async Sub AttachStandaloneVisualizeDesignerChat(viewChat As AIChatControl, includeLayout As Boolean)
+    Friend Async Sub AttachStandaloneVisualizeDesignerChat(viewChat As AIChatControl, includeLayout As Boolean)
         Await AttachStandaloneVisualizeDesignerChatAsync(viewChat, includeLayout, False)
     End Sub
 
-    Private Async Function AttachStandaloneVisualizeDesignerChatAsync(viewChat As AIChatControl, includeLayout As Boolean, allowOpen As Boolean) As Task
+    Friend Async Function AttachStandaloneVisualizeDesignerChatAsync(viewChat As AIChatControl, includeLayout As Boolean, allowOpen As Boolean) As Task
         If viewChat Is Nothing OrElse IsDisposed OrElse Disposing Then Return
         If InvokeRequired Then
             ' The re-dispatched call goes through the Sub wrapper, so it always runs with
