@@ -92,7 +92,7 @@ Partial Module TemplateProcessing
                     Dim amounts = If(layout = "C"c, FACSCAmountMatches(line), FACSBAmountMatches(line))
                     If amounts.Count = 0 Then
                         ' A short text line under a dated C transaction continues its text.
-                        If layout = "C"c AndAlso current IsNot Nothing AndAlso Not current.IsNull("TransactionDate") AndAlso line.Length < 52 Then AppendFACSCContinuation(m_NewDataTable, line, client, pageIndex + 1, sortNumber)
+                        If layout = "C"c AndAlso current IsNot Nothing AndAlso Not current.IsNull("TransactionDate") AndAlso line.Length < 52 AndAlso Not System.Text.RegularExpressions.Regex.IsMatch(line, "\A\s*\d{6}(?:\s|\z)") Then AppendFACSCContinuation(m_NewDataTable, line, client, pageIndex + 1, sortNumber)
                         Continue For
                     End If
                     sortNumber += 1

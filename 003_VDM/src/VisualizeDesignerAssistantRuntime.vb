@@ -9,7 +9,7 @@ Friend NotInheritable Class VisualizeDesignerAssistantRuntime
     ''' <summary>
     ''' One evidence row per source row that passes the source's filter, holding the required fields
     ''' the source has, up to rowLimit rows. No sources named means every object data source; no
-    ''' fields named means every column. Nothing when the request lost the host.
+    ''' fields named means every column. A request that lost the host is cancelled.
     ''' </summary>
     Public Shared Async Function BuildEvidenceAsync(designer As DevExpress.DashboardWin.DashboardDesigner, sources As IEnumerable(Of String), requiredFieldNames As IEnumerable(Of String), session As DashboardDataReuseSession, cancellationToken As Threading.CancellationToken, progress As IProgress(Of String), rowLimit As Integer, ownsHost As Func(Of Boolean)) As Task(Of IEnumerable(Of VisualizeDesignerAssistantEvidence))
         Dim wanted = If(sources, Enumerable.Empty(Of String)()).Where(Function(name) Not String.IsNullOrWhiteSpace(name)).ToList()
@@ -17,7 +17,7 @@ Friend NotInheritable Class VisualizeDesignerAssistantRuntime
         Dim evidence As New List(Of VisualizeDesignerAssistantEvidence)()
         For Each source In designer.Dashboard.DataSources.OfType(Of DevExpress.DashboardCommon.DashboardObjectDataSource)()
             cancellationToken.ThrowIfCancellationRequested()
-            If ownsHost IsNot Nothing AndAlso Not ownsHost() Then Return Nothing
+            If ownsHost IsNot Nothing AndAlso Not ownsHost() Then Throw New OperationCanceledException("The Visualize Designer request changed.", cancellationToken)
             If wanted.Count > 0 AndAlso Not wanted.Contains(source.Name, StringComparer.OrdinalIgnoreCase) Then Continue For
             Dim table = session.GetTable(source)
             If table Is Nothing Then Continue For
