@@ -151,7 +151,7 @@ Partial Friend NotInheritable Class VdmMcpKnowledgeService
                 ' send.
                 Dim mutateReport = operation = "import_example" AndAlso request.ReviewAction = "preview"
                 If Not mutateReport Then
-                    If Not (configuration.KnowledgeAccess = VdmMcpKnowledgeAccess.Manage AndAlso ConnectionKnowledgePersistenceScope.Mode = KnowledgePersistenceMode.WriteThrough) _
+                    If Not (configuration.KnowledgeAccess = VdmMcpKnowledgeAccess.Manage AndAlso ConnectionKnowledgePersistenceScope.Mode = KnowledgePersistenceMode.ReadWrite) _
                         Then Throw New McpException("This action requires Knowledge Manage and a writable MCP Knowledge store.")
                     If sources.Revision <> request.ExpectedRevision _
                         Then Throw New McpException("Knowledge changed. Review the current combined revision before saving.")

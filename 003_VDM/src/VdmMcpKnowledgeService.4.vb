@@ -25,7 +25,7 @@ Partial Friend NotInheritable Class VdmMcpKnowledgeService
             verify()
             If configuration.KnowledgeAccess <> VdmMcpKnowledgeAccess.Manage Then _
                 Throw New McpException("Knowledge Manage access is required to save discovery SQL.")
-            If ConnectionKnowledgePersistenceScope.Mode <> ConnectionKnowledgePersistenceMode.None _
+            If ConnectionKnowledgePersistenceScope.Mode <> KnowledgePersistenceMode.ReadWrite _
             Then Throw New McpException("Knowledge writes are unavailable in a session overlay.")
             Dim bridgitPath = ResolvePath(connectionId)
             Dim ownedPath = ResolveOwnedPath(connectionId)
@@ -262,7 +262,7 @@ Partial Friend NotInheritable Class VdmMcpKnowledgeService
         token.ThrowIfCancellationRequested()
         verify()
         If configuration.KnowledgeAccess <> VdmMcpKnowledgeAccess.Manage OrElse
-           ConnectionKnowledgePersistenceScope.Mode <> ConnectionKnowledgePersistenceMode.None _
+           ConnectionKnowledgePersistenceScope.Mode <> KnowledgePersistenceMode.ReadWrite _
         Then Throw New McpException("Publishing to Bridgit requires Knowledge Manage and a writable Knowledge session.")
     End Sub
 

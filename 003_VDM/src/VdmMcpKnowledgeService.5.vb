@@ -11,7 +11,7 @@ Partial Friend NotInheritable Class VdmMcpKnowledgeService
     ''' <summary>Unified native MCP retrieval. Ranking is native and deterministic; the MCP assistant retains intent, planning and SQL composition.</summary>
     Private Function RunRetrieval(operation As String, request As VdmMcpKnowledgeRequest, verify As Action, token As CancellationToken) As Object
         ' Native retrieval reads only persisted knowledge; a session overlay must not replace the saved profile/index evidence.
-        If ConnectionKnowledgePersistenceScope.Mode <> ConnectionKnowledgePersistenceMode.Persistent Then _
+        If ConnectionKnowledgePersistenceScope.Mode <> KnowledgePersistenceMode.ReadWrite Then _
             Throw New McpException("Native MCP retrieval is unavailable in a session overlay. Use saved-knowledge browsing; overlay drafts must not replace persisted profile/index evidence.")
         Dim profilePath = ResolvePath(request.ConnectionId)
         ' The profile's extension is replaced, so "sales.json" becomes "sales.index.db".

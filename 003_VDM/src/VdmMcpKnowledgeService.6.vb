@@ -207,7 +207,7 @@ Partial Friend NotInheritable Class VdmMcpKnowledgeService
         Dim changedKnowledge As Boolean
         SyncLock gate
             verify()
-            If configuration.KnowledgeAccess <> VdmMcpKnowledgeAccess.Manage OrElse ConnectionKnowledgePersistenceScope.Mode <> ConnectionKnowledgePersistenceMode.Local Then
+            If configuration.KnowledgeAccess <> VdmMcpKnowledgeAccess.Manage OrElse ConnectionKnowledgePersistenceScope.Mode <> KnowledgePersistenceMode.ReadWrite Then
                 Throw New McpException("Full schema refresh requires writable MCP Knowledge Manage access.")
             End If
             progress.Stage(6, "Updating MCP vocabulary and preferred joins, then maintaining saved Knowledge")

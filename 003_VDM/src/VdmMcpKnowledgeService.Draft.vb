@@ -306,7 +306,7 @@ Partial Friend NotInheritable Class VdmMcpKnowledgeService
         verify()
         ' Also refused while a persistence restore mode is active.
         If configuration.KnowledgeAccess <> VdmMcpKnowledgeAccess.Manage OrElse
-           ConnectionKnowledgePersistenceScope.Mode <> ConnectionKnowledgePersistenceRestoreMode.None Then
+           ConnectionKnowledgePersistenceScope.Mode <> KnowledgePersistenceMode.ReadWrite Then
             Throw New McpException("Saving query feedback requires Knowledge Manage access to the saved profile.")
         End If
     End Sub

@@ -69,7 +69,7 @@ Partial Friend NotInheritable Class VdmMcpKnowledgeService
             ' Everything below writes. Browse access ends here.
             If configuration.KnowledgeAccess <> VdmMcpKnowledgeAccess.Manage Then _
                 Throw New ModelContextProtocol.McpException("Knowledge Manage access is required. Browse cannot change saved knowledge.")
-            If ConnectionKnowledgePersistenceScope.Mode <> ConnectionKnowledgePersistenceMode.Durable Then
+            If ConnectionKnowledgePersistenceScope.Mode <> KnowledgePersistenceMode.ReadWrite Then
                 Throw New ModelContextProtocol.McpException("MCP knowledge writes are unavailable in a session overlay.")
             End If
             If operation = "publish" Then
@@ -276,7 +276,7 @@ Partial Friend NotInheritable Class VdmMcpKnowledgeService
         verify()
         ' Persistence mode is checked again right before writing because it can change after the
         ' earlier check in Run.
-        If ConnectionKnowledgePersistenceScope.Mode <> ConnectionKnowledgePersistenceMode.Durable Then _
+        If ConnectionKnowledgePersistenceScope.Mode <> KnowledgePersistenceMode.ReadWrite Then _
             Throw New ModelContextProtocol.McpException("Knowledge persistence mode changed; nothing was saved.")
         ' Owned knowledge has a revision but no file at this path, so it is migrated before the
         ' atomic write replaces the file.
