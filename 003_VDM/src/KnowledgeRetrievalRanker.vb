@@ -939,7 +939,7 @@ Friend NotInheritable Class KnowledgeRetrievalRanker
     ''' </summary>
     Private Shared Function ExtractTokens(text As String, minimumLength As Integer) As HashSet(Of String)
         Return New HashSet(Of String)(
-            NormalizeText(text).Split(" "c, StringSplitOptions.RemoveEmptyEntries).
+            NormalizeText(text).Split({" "c}, StringSplitOptions.RemoveEmptyEntries).
                 Where(Function(token) token.Length >= minimumLength),
             StringComparer.OrdinalIgnoreCase)
     End Function

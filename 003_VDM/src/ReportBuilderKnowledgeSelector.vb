@@ -78,6 +78,7 @@ Friend NotInheritable Class ReportBuilderKnowledgeSelector
 
                 ' Curated examples are never filtered here, only boosted by a flat +6.
                 item.Score += 6
+                item.CurationAdjustment += 6
             Next
 
             AppendRetrievalReason(trace, "curated_examples_preferred")
@@ -94,6 +95,8 @@ Friend NotInheritable Class ReportBuilderKnowledgeSelector
                 ' 0.75 with 12 uses gives 3 + 4 = 7.
                 item.Score += Math.Min(Math.Max(item.Item.ConfidenceScore, 0R), 1R) * 4
                 item.Score += Math.Min(Math.Max(item.Item.UseCount, 0), 8) * 0.5
+                item.TrustAdjustment += Math.Min(Math.Max(item.Item.ConfidenceScore, 0R), 1R) * 4
+                item.UsageAdjustment += Math.Min(Math.Max(item.Item.UseCount, 0), 8) * 0.5
             Next
 
             ' Sorting happens only under this flag, so the curated +6 changes order only when

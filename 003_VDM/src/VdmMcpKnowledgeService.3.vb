@@ -22,9 +22,9 @@ Partial Friend NotInheritable Class VdmMcpKnowledgeService
 
     Private Shared Function ExternalCounts(saved As ExternalIndex) As (Columns As Integer, Joins As Integer)
         If saved Is Nothing Then Return (0, 0)
-        ' The second count is the number of entries whose Entry is Nothing, and the receipt
+        ' The second count is the number of entries that carry a vector, and the receipt
         ' reports it as embedded_count. A null saved gives (0, 0).
-        Return (saved.Index.Entries.Count, saved.Index.Entries.Where(Function(entry) entry.Entry Is Nothing).Count)
+        Return (saved.Index.Entries.Count, saved.Index.Entries.Where(Function(entry) entry.Embedding?.Count > 0).Count)
     End Function
 
     Private Shared Function ExternalReceipt(saved As ExternalIndex, revision As String, counts As (Columns As Integer, Joins As Integer), Optional changed As Boolean = True) As Object
@@ -151,7 +151,7 @@ Partial Friend NotInheritable Class VdmMcpKnowledgeService
                 ' send.
                 Dim mutateReport = operation = "import_example" AndAlso request.ReviewAction = "preview"
                 If Not mutateReport Then
-                    If Not (configuration.KnowledgeAccess = VdmMcpKnowledgeAccess.Manage AndAlso ConnectionKnowledgePersistenceScope.Mode = KnowledgePersistenceMode.WriteThrough) _
+                    If Not (configuration.KnowledgeAccess = VdmMcpKnowledgeAccess.Manage AndAlso ConnectionKnowledgePersistenceScope.Mode = KnowledgePersistenceMode.ReadWrite) _
                         Then Throw New McpException("This action requires Knowledge Manage and a writable MCP Knowledge store.")
                     If sources.Revision <> request.ExpectedRevision _
                         Then Throw New McpException("Knowledge changed. Review the current combined revision before saving.")
@@ -260,7 +260,7 @@ Partial Friend NotInheritable Class VdmMcpKnowledgeService
         reports.Add(JObject.FromObject(report))
         ' The report is added before joins are learned from it. learned holds the learner's count
         ' of join observations.
-        Dim learned = LearnKnowledgeJoins(sources.OwnedDocument, Function(profile) ConnectionKnowledgeStore.LearnJoinsFromExampleReport(profile, report))
+        Dim learned = LearnKnowledgeJoins(sources.OwnedDocument, Function(profile) ConnectionKnowledgeStore.RecordLearnedJoinsFromExampleReport(profile, report))
         Return New With {Key .entry_id = entryId, Key .embedding_document_id = embeddingId, Key .view_revision = view.Revision, Key .parameter_count = report.Parameters.Count, Key .has_finished_report_layout = HasText(JToken.FromObject(report.FinishedReportXml)), Key .has_visualize_layout = HasText(JToken.FromObject(report.VisualizeXml)), Key .learned_join_observations = learned}
     End Function
 

@@ -353,8 +353,8 @@ Partial Friend NotInheritable Class VdmMcpKnowledgeService
                 ' At least one history event must have a timestamp and a row count above zero. An
                 ' empty history or a history with only zero-row events is rejected.
                 If Not HasText(item("Sql")) OrElse query.ValidationHistory Is Nothing _
-                OrElse Not query.ValidationHistory.Any(Function(validationEvent) validationEvent IsNot Nothing AndAlso validationEvent.ValidatedAtUtc.HasValue _
-                                                       AndAlso validationEvent.RowCount > 0) _
+                OrElse Not query.ValidationHistory.Any(Function(validationEvent) validationEvent IsNot Nothing AndAlso validationEvent.ValidatedAtUtc > Date.MinValue _
+                                                       AndAlso validationEvent.ResultRowCount > 0) _
                 Then Throw New McpException("Publishing a successful query requires its matching nonempty validation history.")
                 RequirePublishedReference(owned, native, "repair_lessons", query.RepairLineage)
                 RequirePublishedReference(owned, native, "example_reports", query.PromotedExampleReportId)

@@ -125,7 +125,7 @@ Partial Friend NotInheritable Class VdmMcpKnowledgeService
             Dim model = If(index?.EmbeddingModel, configuration.KnowledgeEmbeddingModel)
             index = New KnowledgeRetrievalIndexBuilder(discoveryCatalog).Build(request.ConnectionId, model, profile, index, Nothing).Index
             ' Only knowledge_entry items from the rebuilt index are kept for ranking.
-            index.Entries = index.Entries.Where(Function(item) item IsNot Nothing AndAlso item.SourceKind = "knowledge_entry").ToList()
+            index.Entries = index.Entries.Where(Function(item) item IsNot Nothing AndAlso ExternalCategory(item.Category) IsNot Nothing).ToList()
         End If
 
         Dim context = New KnowledgeRetrievalRequestContext With {.ConnectionName = request.ConnectionId, .LatestUserMessage = request.UserRequest, .PriorSubstantiveUserMessage = If(request.PriorUserMessage, ""), .CurrentReportContext = If(request.ReportContext, ""), .ProviderKind = providerType, .SchemaFingerprint = schemaFingerprint}

@@ -51,10 +51,10 @@ Partial Friend NotInheritable Class VdmMcpKnowledgeService
                 Dim queries = Collection(sources.OwnedDocument, "successful_queries")
                 ' Promotion deduplicates on normalized SQL, ignoring case. An existing match
                 ' becomes the target, and joins are not learned from it again.
-                Dim existing = queries.OfType(Of JObject)().FirstOrDefault(Function(item) String.Equals(CStr(item("NormalizedSqlText")), query.NormalizedSqlText, StringComparison.OrdinalIgnoreCase))
+                Dim existing = queries.OfType(Of JObject)().FirstOrDefault(Function(item) String.Equals(ConnectionKnowledgeStore.NormalizeExampleSqlSignature(CStr(item("Sql"))), ConnectionKnowledgeStore.NormalizeExampleSqlSignature(query.Sql), StringComparison.OrdinalIgnoreCase))
                 If existing Is Nothing Then queries.Add(JObject.FromObject(query))
                 targetId = If(existing Is Nothing, query.Id, CStr(existing("Id")))
-                If existing Is Nothing Then LearnKnowledgeJoins(sources.OwnedDocument, Function(profile) AddOrUpdateSuccessfulQueryValidationEvidence(profile, query, Nothing))
+                If existing Is Nothing Then LearnKnowledgeJoins(sources.OwnedDocument, Function(profile) ConnectionKnowledgeStore.RecordLearnedJoinsFromSuccessfulQuery(profile, query))
             Else
                 Dim lesson = ConnectionKnowledgeStore.BuildRepairLessonFromLearningCandidate(candidate, request.ConnectionId, request.ConnectionId)
                 ' A repair lesson needs a validation time and at least one result row. Zero rows
@@ -226,12 +226,12 @@ Partial Friend NotInheritable Class VdmMcpKnowledgeService
                     seeded = automation.SeedSchemaVocabularyFromCatalog(profile, catalog)
                     If snapshot.DiscoveredJoinRules IsNot Nothing Then
                         If profile.JoinRules Is Nothing Then profile.JoinRules = New List(Of KnowledgeJoinRule)()
-                        Dim existingBySource = profile.JoinRules.Where(Function(rule) rule IsNot Nothing).ToLookup(Function(rule) rule.QueryId, StringComparer.OrdinalIgnoreCase)
-                        ' Join rules that already carry an MCP query id pass through as they are.
-                        ' The others are converted, with existing rules looked up by query id
-                        ' ignoring case.
+                        Dim existingBySource = profile.JoinRules.Where(Function(rule) rule IsNot Nothing).ToLookup(Function(rule) JoinRefreshSignature(rule, catalog), StringComparer.OrdinalIgnoreCase)
+                        ' Join rules that already carry an MCP id pass through as they are.
+                        ' The others are converted, with existing rules looked up by canonical
+                        ' join ignoring case.
                         Dim seededDiscoveries = snapshot.DiscoveredJoinRules.Select(Function(rule)
-                                                                                         Return If(ConnectionKnowledgeEvidenceSchema.IsMcp(rule.QueryId),
+                                                                                         Return If(ConnectionKnowledgeEvidenceSchema.IsMcp(rule.Id),
                                                                                                    rule,
                                                                                                    mcpJoinRule(rule, existingBySource, catalog))
                                                                                      End Function).ToList()

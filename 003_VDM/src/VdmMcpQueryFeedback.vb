@@ -164,7 +164,7 @@ Friend NotInheritable Class VdmMcpQueryFeedback
                    .Lineage <> plan.Lineage OrElse
                    .Slot <> plan.Slot OrElse
                    .Sql = plan.Sql Then Throw New McpException("The correction must use changed SQL for the same query source, connection and Knowledge revision.")
-                plan.Repair = New KnowledgeRepairLesson With {.FailedSql = .Sql, .AffectedTable = correction.Lesson.AffectedTable, .AffectedColumn = correction.Lesson.AffectedColumn, .ValidatorIssueSummary = correction.Lesson.ValidatorIssueSummary}
+                plan.Repair = New KnowledgeRepairLesson With {.FailedSql = correction.Plan.Sql, .AffectedTable = correction.Lesson.AffectedTable, .AffectedColumn = correction.Lesson.AffectedColumn, .ValidatorIssueSummary = correction.Lesson.ValidatorIssueSummary}
                 plan.Request = .Request
             End With
         End If
