@@ -13,6 +13,7 @@ Partial Friend NotInheritable Class VdmMcpKnowledgeService
     ''' </summary>
     Private Function RunExternalKnowledge(ByVal operation As String, ByVal request As VdmMcpKnowledgeRequest, ByVal verify As System.Action, ByVal token As System.Threading.CancellationToken) As Object
         ' External knowledge runs only in document-database read mode.
+        ' External knowledge runs only in read-write mode.
         If ConnectionKnowledgePersistenceScope.Mode <> KnowledgePersistenceMode.ReadWrite Then Throw New McpException("External knowledge is unavailable in a session overlay.")
         If request.ExternalSchema Is Nothing Then Throw New McpException("Captured approved schema is required.")
         Dim refreshSchema = (operation = "external_refresh_schema"), preparing = refreshSchema OrElse operation = "external_prepare"
