@@ -248,24 +248,15 @@ Partial Friend NotInheritable Class ReportBuilderOpenAiOrchestrator
             responseId As String,
             cancellationToken As CancellationToken) As Task(Of ChatResponse)
 
-        ' Model-only generation. Structured SQL plans are applied before the safety evaluation, so
-        ' the safety check sees the final SQL.
-        Dim generationPayload As ReportBuilderGenerationAgentPayload = Await GenerateModelPayloadAsync(
-            "reportbuilder.opened_report_schema_validation.model_only",
-            context,
-            intentSummary,
-            cancellationToken,
-            True).ConfigureAwait(False)
-
-        generationPayload = ApplyStructuredSqlPlans(generationPayload)
-        Dim sqlSafetyDecision = ReportBuilderSqlSafetyService.Evaluate(
-            context,
-            generationPayload,
-            AddressOf EvaluateUnboundedQueryForSafety)
-        Return BuildContractResponse(
-            BuildAssistantPayloadFromSqlSafetyDecision(sqlSafetyDecision),
-            responseId,
-            context)
+        ' Model-only generation: no planner, schema context or saved examples. The generation flow
+        ' runs the SQL safety evaluation on the returned SQL before it replies.
+        Return Await CreateSqlGenerationFlowService().GenerateSqlResponseAsync(context,
+                                                                              intentSummary,
+                                                                              New QueryPlannerAgentPayload(),
+                                                                              New ReportBuilderSchemaContextResult(),
+                                                                              New ReportBuilderExampleSelection(),
+                                                                              False,
+                                                                              cancellationToken).ConfigureAwait(False)
     End Function
 
     Private Async Function TryHandleRejectedSqlCorrectionIntentAsync(
@@ -275,78 +266,8 @@ Partial Friend NotInheritable Class ReportBuilderOpenAiOrchestrator
             schemaLookupCoordinator As ReportBuilderSchemaLookupCoordinator,
             cancellationToken As CancellationToken) As Task(Of ChatResponse)
 
-        Dim builderContext = GetBuilderChatContext(context)
-        If context IsNot Nothing AndAlso builderContext IsNot Nothing Then
-            LogEffectiveContextActionPolicy(
-                context,
-                builderContext,
-                If(intentPayload IsNot Nothing, If(intentPayload.queryAction, ""), ""),
-                "conversation_rejected_sql_correction_boundary")
-        End If
-
-        ' Nothing means this request has no rejected-SQL correction boundary, and the caller
-        ' continues its normal flow. The policy log above is written either way.
-        If Not HasRejectedSqlCorrectionBoundaryForIntent(context, intentPayload) Then
-            Return Nothing
-        End If
-
-        ' Disposition precedence: the intent's rejectedSqlFeedbackAction comes first, then the
-        ' effective explicit query action, then the direct guidance. Each value is normalized, so
-        ' only "repair" or "cancel" can win.
-        Dim effectiveDisposition = GetEffectiveQueryActionGuidance(context,
-                                                                   builderContext,
-                                                                   AddressOf BuildEffectiveTaskRequest,
-                                                                   AddressOf ExtractSelectColumns)
-        Dim explicitDisposition = NormalizeRejectedQueryFeedbackAction(
-            If(intentPayload.rejectedSqlFeedbackAction, ""))
-
-        If String.IsNullOrWhiteSpace(explicitDisposition) Then
-            explicitDisposition = NormalizeRejectedQueryFeedbackAction(effectiveDisposition.explicitQueryAction)
-        End If
-
-        Dim disposition = explicitDisposition
-        If String.IsNullOrWhiteSpace(disposition) Then
-            disposition = NormalizeRejectedQueryFeedbackAction(effectiveDisposition.direct)
-        End If
-
-        Select Case disposition
-            Case "repair"
-                PrepareRejectedSqlCorrectionRepairContext(context, builderContext)
-                Return Await BuildManualRepairFeedbackResponseAsync(
-                    context,
-                    schemaLookupCoordinator,
-                    responseId,
-                    cancellationToken).ConfigureAwait(False)
-
-            Case "cancel"
-                ClearPendingRejectedSqlCorrection(builderContext, context)
-                Return BuildContractResponse(
-                    New ReportBuilderAssistantPayload With {
-                        .intent = "answer",
-                        .answer = "I removed the rejected SQL correction state. The current report refinement state and loaded SQL are unchanged.",
-                        .sql = "",
-                        .explanation = "The user declined the rejected-SQL correction."
-                    },
-                    responseId,
-                    context)
-
-            ' Any other disposition, including none, keeps the correction pending. It returns a
-            ' clarification with no SQL, so nothing is rewritten until the user says what to
-            ' change.
-            Case Else
-                context.PendingRejectedSqlCorrectionExists = True
-                Return BuildContractResponse(
-                    New ReportBuilderAssistantPayload With {
-                        .intent = "query",
-                        .answer = "I need your correction before I can safely rewrite the rejected SQL edit.",
-                        .sql = "",
-                        .explanation = "Reply with the change you want instead of the rejected SQL, or reply with 'cancel correction' to keep the previous query unchanged.",
-                        .sqlDisposition = "clarification"
-                    },
-                    responseId,
-                    context)
-        End Select
-
+        ' The pending rejected-SQL correction is handled by TryHandlePendingRejectedSqlCorrectionAsync.
+        Return Await TryHandlePendingRejectedSqlCorrectionAsync(context, intentPayload, responseId, schemaLookupCoordinator, cancellationToken).ConfigureAwait(False)
     End Function
 
     ''' <summary>
@@ -408,35 +329,8 @@ Partial Friend NotInheritable Class ReportBuilderOpenAiOrchestrator
             responseId As String,
             cancellationToken As CancellationToken) As Task(Of ChatResponse)
 
-        Dim failedSql = ExtractFailedSqlFromContext(context)
-        ' With no current SQL to repair, the method answers directly and never calls the model.
-        If String.IsNullOrWhiteSpace(failedSql) Then
-            Return BuildContractResponse(
-                New ReportBuilderAssistantPayload() With {
-                    .intent = "answer",
-                    .answer = "I could not find the current SQL to repair from this chat. Load or generate a query first, then ask for a specific change.",
-                    .sql = "",
-                    .explanation = "No current generated SQL was available for repair feedback."
-                },
-                responseId,
-                context)
-        End If
-
-        Dim prompt = Await BuildManualRepairSchemaPromptAsync(
-            context,
-            schemaLookupCoordinator,
-            cancellationToken
-            ).ConfigureAwait(False)
-
-        Dim chatHost As New ChatClientAgent(
-            GetClient(context.ModelName),
-            instructions:=prompt)
-
-        Dim messages As New List(Of ChatMessage) From {
-            New ChatMessage(ChatRole.User, BuildManualRepairConversationContext(context))
-        }
-
-        Return Await chatHost.RunAsync(messages, cancellationToken:=cancellationToken).ConfigureAwait(False)
+        ' The SQL repair service owns manual repair; it is wired with this request's coordinator.
+        Return Await New ReportBuilderSqlRepairService(BuildSqlRepairCallbacks(schemaLookupCoordinator)).BuildManualRepairFeedbackResponseAsync(context, responseId, cancellationToken).ConfigureAwait(False)
     End Function
 
     Private Shared Function BuildOpenedReportSchemaValidationContext(context As ReportBuilderRequestContext,
@@ -550,23 +444,8 @@ Partial Friend NotInheritable Class ReportBuilderOpenAiOrchestrator
         validation As ReportBuilderTypeValidationResult,
         cancellationToken As CancellationToken) As Task(Of ChatResponse)
 
-        ' Nothing as the coordinator means no fresh schema lookup for this repair. The validation
-        ' diagnostics are sent in the user message instead.
-        Dim manualRepairPrompt = Await BuildManualRepairSchemaPromptAsync(context, Nothing, cancellationToken).ConfigureAwait(False)
-        Dim validationDiagnostics = BuildValidationIssueDetails(validation)
-
-        Dim chatHost As New ChatClientAgent(
-            GetClient(context.ModelName),
-            instructions:=manualRepairPrompt)
-
-        Dim messages As New List(Of ChatMessage) From {
-            New ChatMessage(ChatRole.User, $"{BuildManualRepairConversationContext(context)}{vbCrLf}{vbCrLf}{validationDiagnostics}")
-        }
-
-        Dim response = Await chatHost.RunAsync(
-            messages,
-            cancellationToken:=cancellationToken
-        ).ConfigureAwait(False)
+        ' The SQL repair service repairs the generated query from the validation feedback.
+        Dim response = Await CreateSqlRepairService().TryRepairInvalidGeneratedSqlAsync(context, failedSql, explanation, responseId, validation, cancellationToken).ConfigureAwait(False)
 
         ' The lookup counts as applied only when SchemaLookupSucceeded is exactly True. An
         ' existing non-blank result summary is kept.

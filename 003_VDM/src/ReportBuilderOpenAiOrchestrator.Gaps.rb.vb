@@ -120,4 +120,43 @@ Partial Friend NotInheritable Class ReportBuilderOpenAiOrchestrator
         End Function
     End Class
 
+    ''' <summary>
+    ''' The SQL repair service wired to this orchestrator, using the pipeline's schema lookup
+    ''' coordinator for the fresh lookup a repair runs first.
+    ''' </summary>
+    Private Function CreateSqlRepairService() As ReportBuilderSqlRepairService
+        Return New ReportBuilderSqlRepairService(BuildSqlRepairCallbacks(_dependencies.SchemaLookupCoordinator))
+    End Function
+
+    ''' <summary>
+    ''' The repair agent's instructions: the SQL Repair Agent prompt, then each non-blank part in
+    ''' order - status, what to repair, the failed SQL, validation details, earlier repair notes,
+    ''' the schema lookup summary, the schema context and its guidance - and the request's own
+    ''' repair input.
+    ''' </summary>
+    Private Shared Function BuildRepairPrompt(context As ReportBuilderRequestContext,
+                                              failedSql As String,
+                                              repairInstruction As String,
+                                              status As String,
+                                              schemaLookupSummary As String,
+                                              validationDetails As String,
+                                              repairNotes As String,
+                                              schemaContextPayload As String,
+                                              schemaContextGuidance As String) As String
+        Dim parts As New List(Of String) From {ReportBuilderPromptCatalog.SqlRepairAgent()}
+        Dim add = Sub(title As String, value As String)
+                      If Not String.IsNullOrWhiteSpace(value) Then parts.Add(If(title = "", value.Trim(), title & ":" & vbCrLf & value.Trim()))
+                  End Sub
+        add("", status)
+        add("", repairInstruction)
+        add("Failed SQL", failedSql)
+        add("Validation details", validationDetails)
+        add("Earlier repair notes", repairNotes)
+        add("Schema lookup", schemaLookupSummary)
+        add("Schema context", schemaContextPayload)
+        add("Schema guidance", schemaContextGuidance)
+        If context IsNot Nothing Then add("", AgentInputs.BuildRepairInput(context, ""))
+        Return String.Join(vbCrLf & vbCrLf, parts)
+    End Function
+
 End Class

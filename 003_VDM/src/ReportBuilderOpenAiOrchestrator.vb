@@ -325,8 +325,8 @@ Friend Partial NotInheritable Class ReportBuilderOpenAiOrchestrator
     End Function
 
     ''' <summary>
-    ''' A repaired query re-enters this method with allowRepair False, so it is validated and
-    ''' limited again but never repaired a second time. That caps each request at one repair round
+    ''' A repaired query re-enters this method with allowRepair False, so it is validated
+    ''' again but never repaired a second time. That caps each request at one repair round
     ''' and stops endless repair recursion.
     ''' </summary>
     Private Async Function BuildSafeQueryResponseAsync(context As ReportBuilderRequestContext,
@@ -335,70 +335,21 @@ Friend Partial NotInheritable Class ReportBuilderOpenAiOrchestrator
                                                        responseId As String,
                                                        cancellationToken As Threading.CancellationToken,
                                                        Optional allowRepair As Boolean = True) As Task(Of ChatResponse)
-        Dim validationStage As ReportBuilderSqlValidationStageResult =
-            Await _dependencies.SqlValidationStage.ValidateAsync(context, sql, cancellationToken)
-        ' When validation fails and no repair is produced, the validation stage's own response is
-        ' returned to the user unchanged.
-        If Not validationStage.Accepted Then
-            Dim repairedValidation As ReportBuilderRepairedQuery =
-                Await TryRepairValidationFailureAsync(context, sql, validationStage, cancellationToken, allowRepair)
-            If repairedValidation IsNot Nothing Then
-                Return Await BuildSafeQueryResponseAsync(context,
-                                                         repairedValidation.Sql,
-                                                         repairedValidation.Explanation,
-                                                         responseId,
-                                                         cancellationToken,
-                                                         False)
-            End If
-
-            Return validationStage.Response
+        ' The safety service validates the SQL. A query that needs repair goes once through the
+        ' repair service, which re-enters here with allowRepair False; otherwise the decision
+        ' becomes the reply.
+        Dim decision As ReportBuilderSqlSafetyDecision = New ReportBuilderSqlSafetyService(BuildSqlSafetyCallbacks()).Evaluate(context, sql, explanation, allowRepair)
+        If allowRepair AndAlso decision IsNot Nothing AndAlso decision.Outcome = ReportBuilderSqlSafetyOutcome.NeedsRepair Then
+            Dim repaired As ChatResponse = Await TryBuildReviewedRefusalResponseAsync(context, sql, explanation, responseId, decision, allowRepair, cancellationToken).ConfigureAwait(False)
+            If repaired IsNot Nothing Then Return repaired
         End If
 
-        ' The execution stage gets the already validated SQL plus the repair callback, so it may
-        ' attempt its own repair, but only while allowRepair is still True.
-        Dim executionStage As ReportBuilderSqlExecutionStageResult =
-            Await _dependencies.SqlExecutionStage.EnsureExecutionLimitAsync(context,
-                                                                            validationStage.ValidatedSql,
-                                                                            AddressOf TryRepairRejectedNonRunSqlAsync,
-                                                                            allowRepair,
-                                                                            cancellationToken)
-        ' If the execution limit is still rejected and no repair succeeds, the turn becomes a
-        ' clarify reply. The rejection question is used as both the question and the explanation.
-        If Not executionStage.Accepted Then
-            Dim repairedExecution As ReportBuilderRepairedQuery =
-                Await TryRepairRejectedNonRunSqlAsync(context,
-                                                      validationStage.ValidatedSql,
-                                                      executionStage.RejectionIntent,
-                                                      executionStage.RejectionQuestion,
-                                                      cancellationToken,
-                                                      allowRepair)
-            If repairedExecution IsNot Nothing Then
-                Return Await BuildSafeQueryResponseAsync(context,
-                                                         repairedExecution.Sql,
-                                                         repairedExecution.Explanation,
-                                                         responseId,
-                                                         cancellationToken,
-                                                         False)
-            End If
-
-            Return BuildContractResponse(
-                New ReportBuilderAssistantPayload With {
-                    .intent = "clarify",
-                    .question = executionStage.RejectionQuestion,
-                    .explanation = executionStage.RejectionQuestion
-                },
-                responseId,
-                context)
-        End If
-
-        ' Only the SQL returned by the execution stage is sent out, never the caller's original
-        ' text. The explanation is the caller's, or the repair's on the recursive call.
-        Return AssemblyService.BuildQueryResponse(executionStage.ExecutableSql, explanation, responseId, context)
+        Return BuildContractResponse(BuildAssistantPayloadFromSqlSafetyDecision(decision), responseId, context)
     End Function
 
     ''' <summary>
-    ''' The first reason code is passed on as the refusal reason, or Nothing when there are none. A
-    ''' Nothing return means no repair was made, and the caller must handle the refusal itself.
+    ''' Repairs a query the safety service sent back for repair. A Nothing return means no repair
+    ''' was made, and the caller must handle the refusal itself.
     ''' </summary>
     Private Async Function TryBuildReviewedRefusalResponseAsync(context As ReportBuilderRequestContext,
                                                                 sql As String,
@@ -409,26 +360,11 @@ Friend Partial NotInheritable Class ReportBuilderOpenAiOrchestrator
                                                                 cancellationToken As _
                                                                 Threading.CancellationToken) As  _
         Task(Of ChatResponse)
-        Dim refusalReason As String = decision.ReasonCodes.FirstOrDefault()
-        Dim repaired As ReportBuilderRepairedQuery =
-            Await SqlRevisionSafety.TryApplyRuntimeRepairAgentAsync(context,
-                                                                      sql,
-                                                                      decision,
-                                                                      refusalReason,
-                                                                      allowRepair,
-                                                                      cancellationToken)
-        If repaired Is Nothing Then
-            Return Nothing
-        End If
-
-        ' The repaired SQL takes the full safe path with repairs switched off. A refused query can
-        ' therefore be rewritten only once.
-        Return Await BuildSafeQueryResponseAsync(context,
-                                                 repaired.Sql,
-                                                 repaired.Explanation,
-                                                 responseId,
-                                                 cancellationToken,
-                                                 allowRepair:=False)
+        ' The repair service repairs from the decision's validation and sends the repaired SQL
+        ' back through BuildSafeQueryResponseAsync with repairs switched off, so a refused query
+        ' can be rewritten only once. Nothing means no repair was made.
+        If Not allowRepair OrElse decision Is Nothing Then Return Nothing
+        Return Await CreateSqlRepairService().TryRepairInvalidGeneratedSqlAsync(context, sql, explanation, responseId, decision.Validation, cancellationToken).ConfigureAwait(False)
     End Function
 
     ''' <summary>
