@@ -1,21 +1,24 @@
 ''' <summary>
 ''' The other names the schema code reads a table by: the last dotted part of the key is the table
-''' name, the whole key the full (source) name.
+''' name, the whole key the full (source) name. They stay out of the serialized catalog.
 ''' </summary>
 Partial Friend NotInheritable Class ReportBuilderSchemaTableMetadata
 
+    <System.Text.Json.Serialization.JsonIgnore, Newtonsoft.Json.JsonIgnore>
     Public ReadOnly Property TableKey As String
         Get
             Return Key
         End Get
     End Property
 
+    <System.Text.Json.Serialization.JsonIgnore, Newtonsoft.Json.JsonIgnore>
     Public ReadOnly Property CompositeKey As String
         Get
             Return NormalizedKey
         End Get
     End Property
 
+    <System.Text.Json.Serialization.JsonIgnore, Newtonsoft.Json.JsonIgnore>
     Public ReadOnly Property TableName As String
         Get
             Dim value = If(Key, "")
@@ -23,24 +26,28 @@ Partial Friend NotInheritable Class ReportBuilderSchemaTableMetadata
         End Get
     End Property
 
+    <System.Text.Json.Serialization.JsonIgnore, Newtonsoft.Json.JsonIgnore>
     Public ReadOnly Property Name As String
         Get
             Return TableName
         End Get
     End Property
 
+    <System.Text.Json.Serialization.JsonIgnore, Newtonsoft.Json.JsonIgnore>
     Public ReadOnly Property DisplayName As String
         Get
             Return TableName
         End Get
     End Property
 
+    <System.Text.Json.Serialization.JsonIgnore, Newtonsoft.Json.JsonIgnore>
     Public ReadOnly Property FullName As String
         Get
             Return Key
         End Get
     End Property
 
+    <System.Text.Json.Serialization.JsonIgnore, Newtonsoft.Json.JsonIgnore>
     Public ReadOnly Property SourceName As String
         Get
             Return Key
@@ -54,12 +61,14 @@ End Class
 ''' </summary>
 Partial Friend NotInheritable Class ReportBuilderSchemaColumnMetadata
 
+    <System.Text.Json.Serialization.JsonIgnore, Newtonsoft.Json.JsonIgnore>
     Public ReadOnly Property ColumnName As String
         Get
             Return Name
         End Get
     End Property
 
+    <System.Text.Json.Serialization.JsonIgnore, Newtonsoft.Json.JsonIgnore>
     Public Property Key As String
         Get
             If String.IsNullOrWhiteSpace(TableKey) Then Return Name
