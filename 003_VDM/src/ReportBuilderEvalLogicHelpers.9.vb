@@ -259,7 +259,7 @@ Partial Friend Module ReportBuilderEvalLogicHelpers
             Dim callbacks = New ReportBuilderSqlRepairCallbacks() With {
                 .BuildContractResponse = Function(payload, answer, effectiveContext)
                                              lastContractPayload = payload
-                                             Return AiChatWebViewEnhancements.CreateSqlBuilderContractResponse(payload, answer, effectiveContext)
+                                             Return New ReportBuilderContractResponseService(Nothing, Nothing).Build(payload, answer, effectiveContext)
                                          End Function,
                 .BuildPreApplyRepairSchemaPromptAsync = Function(repairContext, activeValidation, sql, cancellationToken) Task.FromResult("Eval schema prompt"),
                 .RunRepairAgentAsync = Function(repairContext, prompt, cancellationToken)
@@ -293,7 +293,7 @@ Partial Friend Module ReportBuilderEvalLogicHelpers
                                            Return safetyService.Evaluate(repairContext, proposedSql, effectiveExplanation, True)
                                        End Function,
                 .BuildSafeQueryResponseAsync = Function(repairContext, sql, answer, explanation, cancellationToken)
-                                                   Return Task.FromResult(AiChatWebViewEnhancements.CreateSqlBuilderContractResponse(New SqlBuilderAgentPayload() With {
+                                                   Return Task.FromResult(New ReportBuilderContractResponseService(Nothing, Nothing).Build(New ReportBuilderAssistantPayload() With {
                                                        .Sql = sql,
                                                        .Answer = answer,
                                                        .Explanation = explanation}, answer, repairContext))
