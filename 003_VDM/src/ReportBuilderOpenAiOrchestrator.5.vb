@@ -248,24 +248,15 @@ Partial Friend NotInheritable Class ReportBuilderOpenAiOrchestrator
             responseId As String,
             cancellationToken As CancellationToken) As Task(Of ChatResponse)
 
-        ' Model-only generation. Structured SQL plans are applied before the safety evaluation, so
-        ' the safety check sees the final SQL.
-        Dim generationPayload As ReportBuilderGenerationAgentPayload = Await GenerateModelPayloadAsync(
-            "reportbuilder.opened_report_schema_validation.model_only",
-            context,
-            intentSummary,
-            cancellationToken,
-            True).ConfigureAwait(False)
-
-        generationPayload = ApplyStructuredSqlPlans(generationPayload)
-        Dim sqlSafetyDecision = ReportBuilderSqlSafetyService.Evaluate(
-            context,
-            generationPayload,
-            AddressOf EvaluateUnboundedQueryForSafety)
-        Return BuildContractResponse(
-            BuildAssistantPayloadFromSqlSafetyDecision(sqlSafetyDecision),
-            responseId,
-            context)
+        ' Model-only generation: no planner, schema context or saved examples. The generation flow
+        ' runs the SQL safety evaluation on the returned SQL before it replies.
+        Return Await CreateSqlGenerationFlowService().GenerateSqlResponseAsync(context,
+                                                                              intentSummary,
+                                                                              New QueryPlannerAgentPayload(),
+                                                                              New ReportBuilderSchemaContextResult(),
+                                                                              New ReportBuilderExampleSelection(),
+                                                                              False,
+                                                                              cancellationToken).ConfigureAwait(False)
     End Function
 
     Private Async Function TryHandleRejectedSqlCorrectionIntentAsync(
@@ -347,6 +338,8 @@ Partial Friend NotInheritable Class ReportBuilderOpenAiOrchestrator
                     context)
         End Select
 
+        ' The pending rejected-SQL correction is handled by TryHandlePendingRejectedSqlCorrectionAsync.
+        Return Await TryHandlePendingRejectedSqlCorrectionAsync(context, intentPayload, responseId, schemaLookupCoordinator, cancellationToken).ConfigureAwait(False)
     End Function
 
     ''' <summary>
@@ -408,35 +401,8 @@ Partial Friend NotInheritable Class ReportBuilderOpenAiOrchestrator
             responseId As String,
             cancellationToken As CancellationToken) As Task(Of ChatResponse)
 
-        Dim failedSql = ExtractFailedSqlFromContext(context)
-        ' With no current SQL to repair, the method answers directly and never calls the model.
-        If String.IsNullOrWhiteSpace(failedSql) Then
-            Return BuildContractResponse(
-                New ReportBuilderAssistantPayload() With {
-                    .intent = "answer",
-                    .answer = "I could not find the current SQL to repair from this chat. Load or generate a query first, then ask for a specific change.",
-                    .sql = "",
-                    .explanation = "No current generated SQL was available for repair feedback."
-                },
-                responseId,
-                context)
-        End If
-
-        Dim prompt = Await BuildManualRepairSchemaPromptAsync(
-            context,
-            schemaLookupCoordinator,
-            cancellationToken
-            ).ConfigureAwait(False)
-
-        Dim chatHost As New ChatClientAgent(
-            GetClient(context.ModelName),
-            instructions:=prompt)
-
-        Dim messages As New List(Of ChatMessage) From {
-            New ChatMessage(ChatRole.User, BuildManualRepairConversationContext(context))
-        }
-
-        Return Await chatHost.RunAsync(messages, cancellationToken:=cancellationToken).ConfigureAwait(False)
+        ' The SQL repair service owns manual repair; it is wired with this request's coordinator.
+        Return Await New ReportBuilderSqlRepairService(BuildSqlRepairCallbacks(schemaLookupCoordinator)).BuildManualRepairFeedbackResponseAsync(context, responseId, cancellationToken).ConfigureAwait(False)
     End Function
 
     Private Shared Function BuildOpenedReportSchemaValidationContext(context As ReportBuilderRequestContext,
@@ -550,23 +516,8 @@ Partial Friend NotInheritable Class ReportBuilderOpenAiOrchestrator
         validation As ReportBuilderTypeValidationResult,
         cancellationToken As CancellationToken) As Task(Of ChatResponse)
 
-        ' Nothing as the coordinator means no fresh schema lookup for this repair. The validation
-        ' diagnostics are sent in the user message instead.
-        Dim manualRepairPrompt = Await BuildManualRepairSchemaPromptAsync(context, Nothing, cancellationToken).ConfigureAwait(False)
-        Dim validationDiagnostics = BuildValidationIssueDetails(validation)
-
-        Dim chatHost As New ChatClientAgent(
-            GetClient(context.ModelName),
-            instructions:=manualRepairPrompt)
-
-        Dim messages As New List(Of ChatMessage) From {
-            New ChatMessage(ChatRole.User, $"{BuildManualRepairConversationContext(context)}{vbCrLf}{vbCrLf}{validationDiagnostics}")
-        }
-
-        Dim response = Await chatHost.RunAsync(
-            messages,
-            cancellationToken:=cancellationToken
-        ).ConfigureAwait(False)
+        ' The SQL repair service repairs the generated query from the validation feedback.
+        Dim response = Await CreateSqlRepairService().TryRepairInvalidGeneratedSqlAsync(context, failedSql, explanation, responseId, validation, cancellationToken).ConfigureAwait(False)
 
         ' The lookup counts as applied only when SchemaLookupSucceeded is exactly True. An
         ' existing non-blank result summary is kept.
