@@ -292,12 +292,12 @@ Public Class ReportField
    End Sub
 
    Public Sub AddTable(Field As String)
-      Call VDMMain.AddReportTable(DBTable, Field, False)
+      Call VDMMain.AddTableAndFieldToReportDrag(DBTable, Field, False)
 
    End Sub
 
    Public Sub AddTable(Field As String, CommandTable As Boolean)
-      Call VDMMain.AddReportTable(DBTable, Field, CommandTable)
+      Call VDMMain.AddTableAndFieldToReportDrag(DBTable, Field, CommandTable)
 
    End Sub
    Public Property Field As String

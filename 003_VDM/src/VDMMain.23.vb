@@ -36,7 +36,7 @@ Partial Public Class VDMMain
             End If
 
             Dim schemaService As New ReportBuilderSchemaContextService()
-            Dim schemaResult As ReportBuilderSchemaContextResult = schemaService.BuildSchemaContextAsync(connectionName, userRequest, "", Threading.CancellationToken.None, Nothing, Nothing, userRequest).GetAwaiter().GetResult()
+            Dim schemaResult As ReportBuilderSchemaContextResult = schemaService.BuildSchemaContextAsync(connectionName, userRequest, "", "", Threading.CancellationToken.None, Nothing, Nothing, Nothing).GetAwaiter().GetResult()
 
             Dim service As New ReportBuilderQueryErrorAnalysisService(VDMSettings.Bridgit_APIKey)
             Dim analysis As ReportBuilderQueryErrorAnalysisResult =

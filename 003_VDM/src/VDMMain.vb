@@ -59,6 +59,7 @@ Partial Public Class VDMMain
             Function(tool, args, token) Task.FromResult(BridgitParameterLibraryTools.Execute(libraryFolderPath, tool, args,
                 liveView.Parameters?.FirstOrDefault(Function(item) item IsNot Nothing AndAlso String.Equals(item.Name.Trim("?"c), If(CStr(args("view_parameter_name")), "").Trim("?"c), StringComparison.OrdinalIgnoreCase)), token))
         End If
+        AttachBridgitViewParameterHandlers(tools, sessionId, liveView, connectionName, libraryFolderPath, Function() ownsRequest() AndAlso hasCurrentSession())
         Return tools
     End Function
 

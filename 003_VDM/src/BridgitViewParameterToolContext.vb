@@ -1,0 +1,71 @@
+Option Compare Text
+
+Imports System.Text.Json.Nodes
+Imports System.Threading
+
+''' <summary>
+''' What one assistant's view-parameter tool calls work against: the live view, its connection,
+''' the revision last issued to the assistant, and the host callbacks that run on the main window.
+''' </summary>
+Friend NotInheritable Class BridgitViewParameterToolContext
+
+    Friend Property ViewInfo As ViewInfo
+    ''' <summary>The connection profile the view's SQL runs against.</summary>
+    Friend Property DataSource As String
+    ''' <summary>Revision issued by the last read or change; a call naming another one is stale.</summary>
+    Friend RevisionToken As String
+    Friend CurrentSql As String
+    Friend PendingPreviewSql As String
+    Friend ReadOnly Property SessionStore As New ExclusiveStore()
+
+    Friend Property IsCurrentCheck As Func(Of Boolean)
+    Friend Property Dispatch As Func(Of Func(Of JsonObject), CancellationToken, Task(Of JsonObject))
+    Friend Property CompleteParameter As Func(Of String, String, String, ViewParameter, JsonObject)
+    Friend Property CompleteEntity As Func(Of String, String, String, String, JsonObject)
+    ''' <summary>Checks that SQL stored in a definition (lookup, default, fragment) is read-only.</summary>
+    Friend Property IsDefinitionSqlReadOnly As Func(Of String, Boolean)
+
+    ''' <summary>False once the view, the request or the Bridgit session that captured it has gone.</summary>
+    Friend Function IsCurrent() As Boolean
+        Return IsCurrentCheck IsNot Nothing AndAlso IsCurrentCheck.Invoke()
+    End Function
+
+    Friend Function DispatchToMainUiAsync(action As Func(Of JsonObject), token As CancellationToken) As Task(Of JsonObject)
+        Return Dispatch(action, token)
+    End Function
+
+    ''' <summary>Publishes a parameter change and returns its result with a fresh revision.</summary>
+    Friend Function Complete(action As String, name As String, sql As String, parameter As ViewParameter) As JsonObject
+        Return CompleteParameter(action, name, sql, parameter)
+    End Function
+
+    ''' <summary>Publishes a change to another entity (e.g. a variable filter) with a fresh revision.</summary>
+    Friend Function Complete(action As String, entity As String, name As String, sql As String) As JsonObject
+        Return CompleteEntity(action, entity, name, sql)
+    End Function
+
+    ''' <summary>
+    ''' Runs one tool call at a time for this assistant, so a change never interleaves with another
+    ''' call's checks.
+    ''' </summary>
+    Friend NotInheritable Class ExclusiveStore
+        Private ReadOnly gate As New SemaphoreSlim(1, 1)
+        Private ReadOnly lifetime As New CancellationTokenSource()
+
+        Friend Async Function ExecuteExclusive(operationName As String, work As Func(Of CancellationToken, Task(Of JsonObject))) As Task(Of JsonObject)
+            If lifetime.IsCancellationRequested Then Return BridgitViewParameterToolSession.Failure("stale_view", operationName & " ran after its view session ended; restart from the current view.")
+            Await gate.WaitAsync().ConfigureAwait(False)
+            Try
+                Return Await work(lifetime.Token).ConfigureAwait(False)
+            Finally
+                gate.Release()
+            End Try
+        End Function
+
+        ''' <summary>Ends the store: later calls fail as stale.</summary>
+        Friend Sub Close()
+            lifetime.Cancel()
+        End Sub
+    End Class
+
+End Class
