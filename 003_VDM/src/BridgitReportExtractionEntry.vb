@@ -1,14 +1,12 @@
 Option Compare Text
 
-Imports System.Collections.Concurrent
-
 ''' <summary>
 ''' The main window's register of view-parameter tool contexts, one per assistant id. A context is
 ''' registered when Bridgit captures the view's tools and found again by the id on each tool call.
 ''' </summary>
 Friend NotInheritable Class BridgitReportExtractionEntry
 
-    Private ReadOnly contexts As New ConcurrentDictionary(Of String, BridgitViewParameterToolContext)(StringComparer.Ordinal)
+    Private ReadOnly contexts As New System.Collections.Concurrent.ConcurrentDictionary(Of String, BridgitViewParameterToolContext)(StringComparer.Ordinal)
 
     ''' <summary>Adds a context and drops the ones whose view or session is no longer current.</summary>
     Friend Sub Register(assistantId As String, context As BridgitViewParameterToolContext)

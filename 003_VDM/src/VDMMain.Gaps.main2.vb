@@ -1,8 +1,5 @@
 Option Compare Text
 
-Imports System.Text.Json.Nodes
-Imports System.Threading
-
 Partial Public Class VDMMain
     Inherits DevExpress.XtraBars.Ribbon.RibbonForm
 
@@ -13,7 +10,7 @@ Partial Public Class VDMMain
     End Function
 
     ''' <summary>The assistant id the tool session routes with each call.</summary>
-    Private Shared Function RequireAssistantId(arguments As JsonObject) As String
+    Private Shared Function RequireAssistantId(arguments As System.Text.Json.Nodes.JsonObject) As String
         Dim assistantId As String = Nothing
         If arguments Is Nothing OrElse Not BridgitNativeParameterDefinition.TryString(arguments("assistant_id"), assistantId) OrElse String.IsNullOrWhiteSpace(assistantId) Then
             Throw New ArgumentException("The tool call carries no assistant id.")
@@ -58,8 +55,8 @@ Partial Public Class VDMMain
         GetBridgitReportExtractionEntry().Register(assistantId, context)
 
         ' The tool session has already checked the declared fields; the id only routes the call.
-        Dim routed = Function(arguments As JsonObject) As JsonObject
-                         Dim copy = CType(arguments.DeepClone(), JsonObject)
+        Dim routed = Function(arguments As System.Text.Json.Nodes.JsonObject) As System.Text.Json.Nodes.JsonObject
+                         Dim copy = CType(arguments.DeepClone(), System.Text.Json.Nodes.JsonObject)
                          copy("assistant_id") = assistantId
                          Return copy
                      End Function
@@ -67,7 +64,7 @@ Partial Public Class VDMMain
             Function(toolToken) OnBridgitParameterUiRequestedAsync(liveView, connectionName, context.CurrentSql, context.RevisionToken, libraryFolderPath, AddressOf context.IsCurrent, token))
         tools.AddAsync = Function(arguments, token) ExecuteCreateViewParameterTool(routed(arguments), "add_view_parameter", token)
         tools.UpdateAsync = Function(arguments, token) ExecuteUpdateViewParameterTool(routed(arguments), "update_view_parameter", token)
-        tools.CapabilitiesAsync = Function(token) ExecuteDescribeParameterCapabilitiesTool(routed(New JsonObject()), token)
+        tools.CapabilitiesAsync = Function(token) ExecuteDescribeParameterCapabilitiesTool(routed(New System.Text.Json.Nodes.JsonObject()), token)
         tools.ConfigureAsync = Function(arguments, token) ExecuteConfigureViewParameterTool(routed(arguments), "configure_view_parameter", token)
         tools.ConfigureVariableFilterAsync = Function(arguments, token) ExecuteConfigureVariableFilterTool(routed(arguments), "configure_variable_filter", token)
     End Sub
