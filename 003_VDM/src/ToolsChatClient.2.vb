@@ -94,25 +94,7 @@ Partial Public NotInheritable Class ToolsChatClient
             Throw New InvalidOperationException("Visualize Designer planning produced no execution stages.")
         End If
 
-        ' MyBase uses DelegatingChatClient's implementation, which forwards to the inner client.
-        ' Any GetResponseAsync override in this class is not re-entered for each stage request.
-        Return Await _visualizeDesignerOrchestrator.ExecuteStagedPlanAsync(Function(request, stageCancellationToken) _
-            MyBase.GetResponseAsync(
-            request.Messages,
-            VisualizeDesignerOrchestrationMapper.ToOperationPlanChatOptions(
-                options,
-                request.OutputSchema,
-                request.OutputSchemaName,
-                request.Preamble,
-                request.CapabilitySelection,
-                request.StageRequestCount),
-            stageCancellationToken),
-            messages,
-            options,
-            completeSelection,
-            stages,
-            cancellationToken,
-            requestId)
+        Return Await PlanVisualizeDesignerStagesAsync(messages, options, False, False, False, cancellationToken, False, completeSelection, stages, requestId)
     End Function
 
     Private Async Function SelectVisualizeDesignerCapabilitiesAsync(
@@ -121,18 +103,8 @@ Partial Public NotInheritable Class ToolsChatClient
             cancellationToken As CancellationToken) As Task(Of VisualizeDesignerCapabilitySelection)
         ' Selection requests also go through MyBase straight to the inner client, with the
         ' selection schema options in place of the caller's options.
-        Return Await _visualizeDesignerOrchestrator.SelectCapabilitiesAsync(Function(request, stageCancellationToken) _
-            MyBase.GetResponseAsync(
-            request.Messages,
-            VisualizeDesignerOrchestrationMapper.ToSelectionChatOptions(
-                request.ContextCapabilityIds,
-                request.OutputSchema,
-                request.OutputSchemaName,
-                request.Preamble),
-            stageCancellationToken),
-            chatId,
-            messages,
-            cancellationToken)
+        Return (Await _visualizeDesignerOrchestrator.SelectCapabilitiesAsync(InnerClient, New VisualizeDesignerOrchestrationRequest With {
+            .ChatId = chatId, .UserRequest = GetCanonicalVisualizeDesignerUserRequest(messages), .ConversationMessages = messages.ToList()}, cancellationToken)).Selection
     End Function
 
     Private Shared Function BuildVisualizeDesignerContextSystemMessage(

@@ -286,7 +286,7 @@ Partial Public NotInheritable Class ToolsChatClient
                 "")
             Dim runCurrentSqlAfterApply = ShouldRunCurrentSqlRevisionAfterApply(
                 context,
-                MarkLatestUserRequestRevision(latestUserRequestForAppliedCapability),
+                MarkLatestUserRequestRevision(context, latestUserRequestForAppliedCapability),
                 sql)
             TrackReportInfo("Report SQL change detected - schema refresh triggered for row-set name tracking.")
 
@@ -299,7 +299,7 @@ Partial Public NotInheritable Class ToolsChatClient
                 "")
             Dim runCurrentSqlAfterApply = ShouldRunCurrentSqlRevisionAfterApply(
                 context,
-                MarkLatestUserRequestRevision(latestUserRequestForAppliedCapability),
+                MarkLatestUserRequestRevision(context, latestUserRequestForAppliedCapability),
                 sql)
             TrackActiveQueryArtifactFromAppliedSql(
                 context,
@@ -310,7 +310,7 @@ Partial Public NotInheritable Class ToolsChatClient
             Await ReportChange(contract, runCurrentSqlAfterApply, chatId)
             ' The repair counter is reset only on the path where SQL was extracted and applied.
             If context IsNot Nothing Then
-                context.ConsecutiveRepairAttempts = 0
+                context.PendingRepairAttemptCount = 0
             End If
         End If
 

@@ -96,7 +96,7 @@ Partial Public NotInheritable Class ToolsChatClient
         ' example "application/pdf;name=a.pdf;base64".
         Dim header = dataUri.Substring(5, commaIndex - 5)
         Dim data = dataUri.Substring(commaIndex + 1)
-        Dim parts = header.Split(";"c, StringSplitOptions.RemoveEmptyEntries)
+        Dim parts = header.Split({";"c}, StringSplitOptions.RemoveEmptyEntries)
         If parts.Length = 0 Then Return False
         mediaType = parts(0).Trim()
         If Not parts.Any(Function(p) p.Trim().Equals("base64", StringComparison.OrdinalIgnoreCase)) Then Return False

@@ -67,7 +67,7 @@ Partial Public NotInheritable Class ToolsChatClient
                         dataUri = "data:" & mediaType & ";base64,"
                         ' This strips parameters so the comparisons below match. For example,
                         ' "text/plain; charset=utf-8" becomes "text/plain".
-                        mediaType = mediaType.Split(";"c, StringSplitOptions.None)(0).Trim()
+                        mediaType = mediaType.Split({";"c}, StringSplitOptions.None)(0).Trim()
                     ElseIf TryGetDataUriFromContent(content, dataUri) Then
                         TryParseDataUri(dataUri, mediaType, bytes)
                     End If
