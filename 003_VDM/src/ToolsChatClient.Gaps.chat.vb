@@ -258,7 +258,7 @@ Partial Public NotInheritable Class ToolsChatClient
         Public Property FinishedReportProposal As String = ""
         Public Property FinishedReportPolicy As Object
         Public Property FinishedReportAssistantHints As New Dictionary(Of String, String)(StringComparer.Ordinal)
-        Public Property FinishedReportVerificationMessages As New List(Of Object)()
+        Public Property FinishedReportVerificationMessages As New List(Of FinishedReportDesignerVerificationMessage)()
         Public Property FinishedReportResultMessages As New List(Of String)()
         Public Property FinishedReportDefinition As String = ""
 
