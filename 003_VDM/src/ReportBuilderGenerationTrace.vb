@@ -10,7 +10,3 @@ Public NotInheritable Class ReportBuilderGenerationTrace
     Public Property SchemaLookupSucceeded As Boolean?
     Public Property SchemaLookupResultSummary As String = ""
 End Class
-
-Partial Public NotInheritable Class ReportBuilderTurnTrace
-    Public Property Generation As New ReportBuilderGenerationTrace()
-End Class

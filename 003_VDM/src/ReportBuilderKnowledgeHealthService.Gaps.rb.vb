@@ -1,29 +1,5 @@
 Imports System.Net.Http
 
-''' <summary>What a Successful Query revalidation checked and what it did.</summary>
-Public NotInheritable Class ReportBuilderKnowledgeHealthRevalidationSummary
-    Public Property CheckedQueryCount As Integer
-    Public Property ValidCount As Integer
-    Public Property DisabledModelInvalidCount As Integer
-    Public Property SkippedDisabledCount As Integer
-    ''' <summary>Disabled queries whose schema fingerprint no longer matches the catalog.</summary>
-    Public Property DisabledModelStaleCount As Integer
-End Class
-
-''' <summary>What "Quarantine all invalid" changed and what it left for review.</summary>
-Public NotInheritable Class ReportBuilderKnowledgeQuarantineSummary
-    Public Property QuarantinedCount As Integer
-    Public Property JoinRuleQuarantinedCount As Integer
-    Public Property MovedToReviewCount As Integer
-    Public Property AlreadyReviewCount As Integer
-End Class
-
-''' <summary>The outcome of a health issue's action: a status message, or the item to open.</summary>
-Public NotInheritable Class ReportBuilderKnowledgeSelectionResult
-    Public Property Message As String = ""
-    Public Property ShouldOpenItem As Boolean
-End Class
-
 ''' <summary>
 ''' The Knowledge editor's health actions. Saved SQL is checked against the stored schema catalog
 ''' by the type validation service, so no model call is made: the HTTP client and user are taken

@@ -159,34 +159,3 @@ Partial Friend NotInheritable Class ReportBuilderSchemaContextService
     End Function
 
 End Class
-
-''' <summary>
-''' Serializes a schema catalog to the JSON text the schema context reads back.
-''' </summary>
-Friend NotInheritable Class ReportBuilderSchemaSerializationService
-    Friend Shared Function Serialize(catalog As ReportBuilderSchemaCatalog) As String
-        If catalog Is Nothing Then Return ""
-        Return JsonSerializer.Serialize(catalog)
-    End Function
-End Class
-
-''' <summary>
-''' The discovery SQL saved on the connection's knowledge profile.
-''' </summary>
-Friend NotInheritable Class ReportBuilderSchemaDiscoverySqlProvider
-    Friend Shared Function GetDiscoverySql(connectionName As String) As String
-        If String.IsNullOrWhiteSpace(connectionName) Then Return ""
-        Dim profile = New ConnectionKnowledgeStore(connectionName).LoadProfile()
-        Return If(profile?.SchemaDiscoveryQuery, "")
-    End Function
-End Class
-
-Partial Friend Module ReportBuilderProviderMetadataService
-    ''' <summary>
-    ''' The catalog read from the provider's own column metadata (GetSchema "Columns").
-    ''' </summary>
-    Friend Function GetSchema(connectionName As String) As ReportBuilderSchemaCatalog
-        Dim connection = If(String.IsNullOrWhiteSpace(connectionName), Nothing, GlobalVars.AppConnections.ReturnConnection(connectionName))
-        Return ReportBuilderSchemaContextService.LoadProviderSchemaColumnsCatalog(connectionName, connection)
-    End Function
-End Module

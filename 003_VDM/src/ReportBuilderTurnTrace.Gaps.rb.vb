@@ -1,0 +1,3 @@
+Partial Public NotInheritable Class ReportBuilderTurnTrace
+    Public Property Generation As New ReportBuilderGenerationTrace()
+End Class
