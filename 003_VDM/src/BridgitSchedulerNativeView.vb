@@ -34,7 +34,7 @@ Friend Shared Function Read(root As String, connection As String, name As String
             Continue For
         End If
         If String.IsNullOrWhiteSpace(line) Then Continue For
-        Dim fields = line.Split("!!", StringSplitOptions.None)
+        Dim fields = line.Split({"!!"}, StringSplitOptions.None)
         ' "!!Name!!value" splits into "", Name and value, so a valid record needs a leading "!!"
         ' and at least three fields.
         If Not line.StartsWith("!!", StringComparison.Ordinal) OrElse fields.Length < 3 Then Throw New ModelContextProtocol.McpException("The job tools encountered an unsupported native record outside a saved section. The original view was not changed.")
