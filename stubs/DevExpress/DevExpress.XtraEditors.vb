@@ -16,6 +16,13 @@ Namespace DevExpress.XtraEditors
 
     Public Class XtraForm
         Inherits Form
+        ' Mono's Windows Forms has no DpiChangedEventArgs, so a form that overrides OnDpiChanged can't
+        ' load there: the forms take this stand-in's own notification, which nothing raises here.
+        Protected Class DpiChangedEventArgs
+            Inherits EventArgs
+        End Class
+        Protected Overridable Overloads Sub OnDpiChanged(e As DpiChangedEventArgs)
+        End Sub
         Public ReadOnly Property LookAndFeel As New UserLookAndFeel(Me)
         Public ReadOnly Property Appearance As New AppearanceObject()
         Public ReadOnly Property IconOptions As New FormIconOptions()
