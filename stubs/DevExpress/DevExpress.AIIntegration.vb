@@ -149,6 +149,11 @@ Namespace DevExpress.AIIntegration.WinForms.Chat
     ''' <summary>Shows the conversation in a read-only text box; Enter in the input line sends a user message.</summary>
     Public Class AIChatControl
         Inherits UserControl
+        Implements System.ComponentModel.ISupportInitialize
+        Public Sub BeginInit() Implements System.ComponentModel.ISupportInitialize.BeginInit
+        End Sub
+        Public Sub EndInit() Implements System.ComponentModel.ISupportInitialize.EndInit
+        End Sub
 
         Private ReadOnly list As New List(Of Blazor.Chat.BlazorChatMessage)
         Private ReadOnly view As New RichTextBox With {.ReadOnly = True, .Dock = DockStyle.Fill, .BackColor = Color.White}

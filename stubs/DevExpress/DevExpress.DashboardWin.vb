@@ -73,6 +73,11 @@ Namespace DevExpress.DashboardWin
     ''' <summary>What the viewer and designer share: the dashboard, its loaded data, the state and the item events.</summary>
     Public MustInherit Class DashboardControlBase
         Inherits UserControl
+        Implements System.ComponentModel.ISupportInitialize
+        Public Sub BeginInit() Implements System.ComponentModel.ISupportInitialize.BeginInit
+        End Sub
+        Public Sub EndInit() Implements System.ComponentModel.ISupportInitialize.EndInit
+        End Sub
 
         Private _dashboard As Dashboard
         Private ReadOnly loaded As New Dictionary(Of IDashboardDataSource, Object)
@@ -330,6 +335,11 @@ End Namespace
 Namespace DevExpress.DashboardWin.Native
     Public Class DashboardBarAndDockingController
         Inherits System.ComponentModel.Component
+        Implements System.ComponentModel.ISupportInitialize
+        Public Sub BeginInit() Implements System.ComponentModel.ISupportInitialize.BeginInit
+        End Sub
+        Public Sub EndInit() Implements System.ComponentModel.ISupportInitialize.EndInit
+        End Sub
         Public Sub New()
         End Sub
         Public Sub New(container As System.ComponentModel.IContainer)

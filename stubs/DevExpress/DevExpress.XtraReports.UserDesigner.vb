@@ -428,6 +428,11 @@ Namespace DevExpress.XtraReports.UserDesigner
     ''' <summary>Opens reports in design panels inside its form, one at a time, and hands out the active one.</summary>
     Public Class XRDesignMdiController
         Inherits Component
+        Implements System.ComponentModel.ISupportInitialize
+        Public Sub BeginInit() Implements System.ComponentModel.ISupportInitialize.BeginInit
+        End Sub
+        Public Sub EndInit() Implements System.ComponentModel.ISupportInitialize.EndInit
+        End Sub
 
         Private ReadOnly services As New List(Of KeyValuePair(Of Type, Object))
         Private ReadOnly panels As New List(Of XRDesignPanel)
@@ -582,6 +587,11 @@ Namespace DevExpress.XtraReports.UserDesigner
     ''' <summary>Ties the designer to a ribbon and status bar.</summary>
     Public Class XRDesignRibbonController
         Inherits Component
+        Implements System.ComponentModel.ISupportInitialize
+        Public Sub BeginInit() Implements System.ComponentModel.ISupportInitialize.BeginInit
+        End Sub
+        Public Sub EndInit() Implements System.ComponentModel.ISupportInitialize.EndInit
+        End Sub
         Public Sub New()
         End Sub
         Public Sub New(container As IContainer)

@@ -7,6 +7,11 @@ Namespace DevExpress.XtraVerticalGrid
 
     Public Class PropertyGridControl
         Inherits PropertyGrid
+        Implements System.ComponentModel.ISupportInitialize
+        Public Sub BeginInit() Implements System.ComponentModel.ISupportInitialize.BeginInit
+        End Sub
+        Public Sub EndInit() Implements System.ComponentModel.ISupportInitialize.EndInit
+        End Sub
 
         Private _selected As Object
         Private _selectedMany As Object()
