@@ -466,7 +466,7 @@ Namespace DevExpress.XtraReports.UserDesigner
                 host.Controls.Add(p)
                 p.BringToFront()
             End If
-            RaiseEvent DesignPanelLoaded(Me, New DesignerLoadedEventArgs(TryCast(p.GetService(GetType(IDesignerHost)), IDesignerHost)))
+            RaiseEvent DesignPanelLoaded(p, New DesignerLoadedEventArgs(TryCast(p.GetService(GetType(IDesignerHost)), IDesignerHost)))
             Return p
         End Function
 
