@@ -159,9 +159,22 @@ Namespace DevExpress.Utils
         Inherits AppearanceObject
     End Class
 
-    ''' The images of an ImageCollection as kept in a resource file; read as an empty stream here.
-    <Serializable>
+    ''' The images of an ImageCollection as kept in a resource file. The program's images are missing, so a
+    ''' resource holds only the number of blank placeholder images it stands for (as text, e.g. "34").
+    <Serializable, TypeConverter(GetType(ImageCollectionStreamerConverter))>
     Public Class ImageCollectionStreamer
+        Public Property Count As Integer
+    End Class
+
+    Public Class ImageCollectionStreamerConverter
+        Inherits TypeConverter
+        Public Overrides Function CanConvertFrom(context As ITypeDescriptorContext, sourceType As Type) As Boolean
+            Return sourceType Is GetType(String) OrElse MyBase.CanConvertFrom(context, sourceType)
+        End Function
+        Public Overrides Function ConvertFrom(context As ITypeDescriptorContext, culture As Globalization.CultureInfo, value As Object) As Object
+            If TypeOf value Is String Then Return New ImageCollectionStreamer With {.Count = Integer.Parse(CStr(value), Globalization.CultureInfo.InvariantCulture)}
+            Return MyBase.ConvertFrom(context, culture, value)
+        End Function
     End Class
 
     Public Class KeyShortcut
@@ -214,7 +227,20 @@ Namespace DevExpress.Utils
                 _list.ImageSize = value
             End Set
         End Property
+        Private _stream As Object
         Public Property ImageStream As Object
+            Get
+                Return _stream
+            End Get
+            Set(value As Object)
+                _stream = value
+                Dim streamer = TryCast(value, ImageCollectionStreamer)
+                If streamer Is Nothing Then Return
+                For i = 1 To streamer.Count
+                    _list.Images.Add(New Bitmap(Math.Max(1, ImageSize.Width), Math.Max(1, ImageSize.Height)))
+                Next
+            End Set
+        End Property
         Public Property TransparentColor As Color
         Public ReadOnly Property Images As ImageList.ImageCollection
             Get
