@@ -22,7 +22,7 @@ Public Class AddTable
         Dim scale As Double = 1
         ' A DeviceDpi of 0 keeps scale 1. At 144 DPI scale is 1.5, so DpiPx(12) gives 18. Results
         ' never drop below 1.
-        If Me.DeviceDpi > 0 Then scale = Me.DeviceDpi / 96.0
+        If Net48.DeviceDpi(Me) > 0 Then scale = Net48.DeviceDpi(Me) / 96.0
         Return Math.Max(1, CInt(value * scale))
     End Function
 

@@ -188,8 +188,8 @@ Partial Public Class FinishedReportBatchConvertForm
 
   Private Function GetDpiScale() As Double
     ' A DeviceDpi of zero or less is treated as 96, a scale of 1.
-    If DeviceDpi <= 0 Then Return 1
-    Return CDbl(DeviceDpi) / 96.0
+    If Net48.DeviceDpi(Me) <= 0 Then Return 1
+    Return CDbl(Net48.DeviceDpi(Me)) / 96.0
   End Function
 
   Private Sub BtnSelectFiles_Click(sender As Object, e As EventArgs)

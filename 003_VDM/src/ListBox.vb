@@ -278,7 +278,7 @@ Public Class ListBox
         Try
             ' Example: 144 DPI gives a scale of 1.5. If neither source gives a positive value, the
             ' scale is 1.
-            If DeviceDpi > 0 Then Return DeviceDpi / 96.0F
+            If Net48.DeviceDpi(Me) > 0 Then Return Net48.DeviceDpi(Me) / 96.0F
         Catch ex As Exception
         End Try
 

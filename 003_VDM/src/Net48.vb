@@ -152,6 +152,21 @@ Friend NotInheritable Class Net48
         Return False
     End Function
 
+    ' Control.DeviceDpi: mono's Windows Forms lacks it, and a method that reads it directly can't
+    ' even start there; 0 then, which the callers take as "no DPI known".
+    Public Shared Function DeviceDpi(control As Windows.Forms.Control) As Integer
+        Try
+            Return ReadDeviceDpi(control)
+        Catch ex As MissingMethodException
+            Return 0
+        End Try
+    End Function
+
+    <Runtime.CompilerServices.MethodImpl(Runtime.CompilerServices.MethodImplOptions.NoInlining)>
+    Private Shared Function ReadDeviceDpi(control As Windows.Forms.Control) As Integer
+        Return control.DeviceDpi
+    End Function
+
 End Class
 
 Namespace Compat

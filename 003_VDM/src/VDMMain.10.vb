@@ -15,9 +15,9 @@ Partial Public Class VDMMain
     Private Const VariableFilterLibraryFileName As String = "variable-filter-library.json"
     Private Const VariableFilterLibraryFilterImageIndex As Integer = 45
 
-    Friend ReadOnly variableFilterLibraryTree As TreeList
-    Private ReadOnly variableFilterLibraryColumn As TreeListColumn
-    Private ReadOnly variableFilterLibraryToolTipController As ToolTipController
+    Friend ReadOnly variableFilterLibraryTree As New TreeList
+    Private ReadOnly variableFilterLibraryColumn As New TreeListColumn
+    Private ReadOnly variableFilterLibraryToolTipController As New ToolTipController
 
     Private variableFilterLibraryDragNode As TreeListNode
     Private variableFilterLibraryMouseDownLocation As Point

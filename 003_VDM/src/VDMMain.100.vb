@@ -601,8 +601,8 @@ Partial Public Class VDMMain
         End If
 
         Try
-            If DeviceDpi > 0 Then
-                cachedDpiScalingFactor = DeviceDpi / 96.0F
+            If Net48.DeviceDpi(Me) > 0 Then
+                cachedDpiScalingFactor = Net48.DeviceDpi(Me) / 96.0F
                 Return cachedDpiScalingFactor
             End If
         Catch ex As Exception

@@ -419,8 +419,9 @@ Partial Public Class VDMMain
         MainFormLoading()
     End Sub
 
-    Protected Overrides Sub OnDpiChanged(e As DpiChangedEventArgs)
-        MyBase.OnDpiChanged(e)
+    ' Mono's Windows Forms has no DpiChanged (nor DpiChangedEventArgs): an override of it keeps
+    ' the form's type from loading, so this is a plain method; the DPI does not change there.
+    Private Sub OnDpiChanged(e As EventArgs)
         ' The cached factor is zeroed before any layout refresh. The parameter header layout is
         ' refreshed before the global scales are updated, and the linking table after.
         cachedDpiScalingFactor = 0.0F
@@ -449,14 +450,14 @@ Partial Public Class VDMMain
     ''' </summary>
     Private Function CurrentDpiScale(Optional sourceControl As Control = Nothing) As Single
         Try
-            If sourceControl IsNot Nothing AndAlso sourceControl.DeviceDpi > 0 Then
-                Return sourceControl.DeviceDpi / 96.0F
+            If sourceControl IsNot Nothing AndAlso Net48.DeviceDpi(sourceControl) > 0 Then
+                Return Net48.DeviceDpi(sourceControl) / 96.0F
             End If
         Catch ex As Exception
         End Try
         Try
-            If Me.DeviceDpi > 0 Then
-                Return Me.DeviceDpi / 96.0F
+            If Net48.DeviceDpi(Me) > 0 Then
+                Return Net48.DeviceDpi(Me) / 96.0F
             End If
         Catch ex As Exception
         End Try

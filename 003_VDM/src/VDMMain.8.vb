@@ -24,9 +24,9 @@ Partial Public Class VDMMain
     Private parameterPagesHeaderLayout As System.Windows.Forms.TableLayoutPanel
     Private parameterListLibrarySplit As DevExpress.XtraEditors.SplitContainerControl
     Private parameterLibraryGroup As DevExpress.XtraEditors.GroupControl
-    Friend ReadOnly parameterLibraryTree As DevExpress.XtraTreeList.TreeList
-    Private ReadOnly parameterLibraryColumn As DevExpress.XtraTreeList.Columns.TreeListColumn
-    Private ReadOnly parameterLibraryToolTipController As DevExpress.Utils.ToolTipController
+    Friend ReadOnly parameterLibraryTree As New DevExpress.XtraTreeList.TreeList
+    Private ReadOnly parameterLibraryColumn As New DevExpress.XtraTreeList.Columns.TreeListColumn
+    Private ReadOnly parameterLibraryToolTipController As New DevExpress.Utils.ToolTipController
     Private parameterSaveMenuImageIndex As Integer
 #End Region
 

@@ -1269,23 +1269,23 @@ Partial Class VDMMain
         Me.fileRibbonPageGroup.ItemLinks.Add(Me.btnShowAdvancedDetail)
         Me.ProgressBar1.Caption = "Progress Bar1"
         Me.l.Items.Add(Me.ProgressBar1)
-        Me.fileRibbonPageGroup.ItemLinks.Add(Me.ProgressBar1)
+        Me.RibbonStatusBar.ItemLinks.Add(Me.ProgressBar1)
         Me.l.RepositoryItems.Add(Me.RepositoryItemProgressBar1)
         Me.tssRowCount.Caption = "tss Row Count"
         Me.l.Items.Add(Me.tssRowCount)
-        Me.fileRibbonPageGroup.ItemLinks.Add(Me.tssRowCount)
+        Me.RibbonStatusBar.ItemLinks.Add(Me.tssRowCount)
         Me.tssSummary.Caption = "tss Summary"
         Me.l.Items.Add(Me.tssSummary)
-        Me.fileRibbonPageGroup.ItemLinks.Add(Me.tssSummary)
+        Me.RibbonStatusBar.ItemLinks.Add(Me.tssSummary)
         Me.tssClientSideGrouping.Caption = "tss Client Side Grouping"
         Me.l.Items.Add(Me.tssClientSideGrouping)
-        Me.fileRibbonPageGroup.ItemLinks.Add(Me.tssClientSideGrouping)
+        Me.RibbonStatusBar.ItemLinks.Add(Me.tssClientSideGrouping)
         Me.tssClientSideSorting.Caption = "tss Client Side Sorting"
         Me.l.Items.Add(Me.tssClientSideSorting)
-        Me.fileRibbonPageGroup.ItemLinks.Add(Me.tssClientSideSorting)
+        Me.RibbonStatusBar.ItemLinks.Add(Me.tssClientSideSorting)
         Me.tssASJobError.Caption = "tss ASJob Error"
         Me.l.Items.Add(Me.tssASJobError)
-        Me.fileRibbonPageGroup.ItemLinks.Add(Me.tssASJobError)
+        Me.RibbonStatusBar.ItemLinks.Add(Me.tssASJobError)
         Me.AddEqualSpeedFilterToolStripMenuItem.Caption = "Add Equal Speed Filter"
         Me.l.Items.Add(Me.AddEqualSpeedFilterToolStripMenuItem)
         Me.fileRibbonPageGroup.ItemLinks.Add(Me.AddEqualSpeedFilterToolStripMenuItem)
@@ -1450,7 +1450,9 @@ Partial Class VDMMain
         Me.splitContainerTablesFields.Panel1.Controls.Add(Me.gridFormulas)
         Me.gridFormulas.MainView = Me.GridView4
         Me.gridFormulas.ViewCollection.Add(Me.GridView4)
-        Me.TreeListColumn1.Caption = "Tree List Column1"
+        Me.TreeListColumn1.Caption = "Tables/Fields"
+        Me.TreeListColumn1.FieldName = "Tables"
+        Me.TreeListColumn1.Visible = True
         Me.lstReportFields.Name = "lstReportFields"
         Me.lstReportFields.Dock = DockStyle.Fill
         Me.splitContainerTablesFields.Panel2.Controls.Add(Me.lstReportFields)
@@ -2017,7 +2019,7 @@ Partial Class VDMMain
         Me.RibbonPageGroup2.ItemLinks.Add(Me.btnSummaryDateTimeType)
         Me.tssMasterJobName.Caption = "tss Master Job Name"
         Me.l.Items.Add(Me.tssMasterJobName)
-        Me.RibbonPageGroup2.ItemLinks.Add(Me.tssMasterJobName)
+        Me.RibbonStatusBar.ItemLinks.Add(Me.tssMasterJobName)
         Me.btnReleaseNotes.Caption = "Release Notes"
         Me.l.Items.Add(Me.btnReleaseNotes)
         Me.RibbonPageGroup2.ItemLinks.Add(Me.btnReleaseNotes)
@@ -3259,8 +3261,9 @@ Partial Class VDMMain
         Me.BtnCreateEditValueList.Caption = "Create Edit Value List"
         Me.l.Items.Add(Me.BtnCreateEditValueList)
         Me.rbnPageGroupAdvTextOptions.ItemLinks.Add(Me.BtnCreateEditValueList)
-        Me.tvColumnDescription.Caption = "tv Column Description"
-        Me.TLSorting.Columns.Add(Me.tvColumnDescription)
+        Me.tvColumnDescription.Caption = "Description Filter"
+        Me.tvColumnDescription.FieldName = "tvColumnDescription"
+        Me.tvFiles.Columns.AddRange(New DevExpress.XtraTreeList.Columns.TreeListColumn() {Me.TreeListColumn1, Me.tvColumnDescription})
         Me.SplitContainerParameterDescription.Name = "SplitContainerParameterDescription"
         Me.SplitContainerParameterDescription.Dock = DockStyle.Fill
         Me.NavPageViewErrors.Controls.Add(Me.SplitContainerParameterDescription)
@@ -3499,13 +3502,13 @@ Partial Class VDMMain
         Me.l.RepositoryItems.Add(Me.chkFilterEnabled)
         Me.lblConnected.Caption = "Connected"
         Me.l.Items.Add(Me.lblConnected)
-        Me.RibbonPageGroupTablesAndFields.ItemLinks.Add(Me.lblConnected)
+        Me.RibbonStatusBar.ItemLinks.Add(Me.lblConnected)
         Me.lblConnecting.Caption = "Connecting"
         Me.l.Items.Add(Me.lblConnecting)
-        Me.RibbonPageGroupTablesAndFields.ItemLinks.Add(Me.lblConnecting)
+        Me.RibbonStatusBar.ItemLinks.Add(Me.lblConnecting)
         Me.lblDisconnected.Caption = "Disconnected"
         Me.l.Items.Add(Me.lblDisconnected)
-        Me.RibbonPageGroupTablesAndFields.ItemLinks.Add(Me.lblDisconnected)
+        Me.RibbonStatusBar.ItemLinks.Add(Me.lblDisconnected)
         Me.NavBarItemLogs.Text = "Logs"
         Me.NavBarMain.Items.Add(Me.NavBarItemLogs)
         Me.NavPageLogs.Name = "NavPageLogs"
@@ -3837,7 +3840,7 @@ Partial Class VDMMain
         Me.NavBarControlMain.Groups.Add(Me.NbiGroupFinishedReports)
         Me.LblASInfo.Caption = "ASInfo"
         Me.l.Items.Add(Me.LblASInfo)
-        Me.RbnPageGroupExecutions.ItemLinks.Add(Me.LblASInfo)
+        Me.RibbonStatusBar.ItemLinks.Add(Me.LblASInfo)
         Me.PopupMenuSchedulerView.Ribbon = Me.l
         Me.PopupMenuSchedulerExecution.Ribbon = Me.l
         Me.BtnInsights.Caption = "Insights"
