@@ -12,7 +12,7 @@ Imports System.Text.Json
 Partial Public Class BridgeIt_Form
     Inherits DevExpress.XtraBars.Ribbon.RibbonForm
 
-    Private WithEvents aiSaveTimer As System.Windows.Forms.Timer
+    Private WithEvents aiSaveTimer As New System.Windows.Forms.Timer
 
     '
     '  CSS INSTALLER - waits for window.__chatCss to exist,

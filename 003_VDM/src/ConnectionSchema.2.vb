@@ -11,7 +11,7 @@ Imports DevExpress.XtraReports.Native
 Imports Newtonsoft.Json
 Partial Public Class ConnectionSchema
 
-    Private m_DConnection As DatabaseConnection
+    Private m_DConnection As New DatabaseConnection
 
     ''' <summary>
     ''' Created on first probe. Keys are cleaned query text, and values map each output column name

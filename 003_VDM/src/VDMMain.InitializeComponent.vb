@@ -3498,7 +3498,7 @@ Partial Class VDMMain
         Me.CmbVoVViews.Dock = DockStyle.Top
         Me.SplitContainerParameterDescription.Panel2.Controls.Add(Me.CmbVoVViews)
         Me.colEnabled.Caption = "col Enabled"
-        Me.TLSorting.Columns.Add(Me.colEnabled)
+        Me.TLFilter.Columns.Add(Me.colEnabled)
         Me.l.RepositoryItems.Add(Me.chkFilterEnabled)
         Me.lblConnected.Caption = "Connected"
         Me.l.Items.Add(Me.lblConnected)
@@ -3533,7 +3533,7 @@ Partial Class VDMMain
         Me.l.Items.Add(Me.BtnEditExistingConnection)
         Me.RibbonPageGroupTablesAndFields.ItemLinks.Add(Me.BtnEditExistingConnection)
         Me.ColMDSOnly.Caption = "Col MDSOnly"
-        Me.TLSorting.Columns.Add(Me.ColMDSOnly)
+        Me.TLFilter.Columns.Add(Me.ColMDSOnly)
         Me.l.RepositoryItems.Add(Me.ChkMDSOnly)
         Me.BtnChangeViewConnections.Caption = "Change View Connections"
         Me.l.Items.Add(Me.BtnChangeViewConnections)
