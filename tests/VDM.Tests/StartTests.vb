@@ -9,6 +9,8 @@ Public Class StartTests
         ' Settings.AppData is under the user's application data folder; each test gets its own.
         Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", configHome)
         Directory.CreateDirectory(configHome)
+        ' Mono's registry for these tests is an empty one: no installer has written an install ID.
+        Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(Path.GetTempPath(), "vdm-tests-registry"))
         ' As MainFormLoading does before it reads the options: no command-line arguments.
         GlobalVars.SetProcessID()
         GlobalVars.CommandLineArgs = New String() {}
