@@ -419,9 +419,8 @@ Partial Public Class VDMMain
         MainFormLoading()
     End Sub
 
-    ' Mono's Windows Forms has no DpiChanged (nor DpiChangedEventArgs): an override of it keeps
-    ' the form's type from loading, so this is a plain method; the DPI does not change there.
-    Private Sub OnDpiChanged(e As EventArgs)
+    Protected Overrides Sub OnDpiChanged(e As DpiChangedEventArgs)
+        MyBase.OnDpiChanged(e)
         ' The cached factor is zeroed before any layout refresh. The parameter header layout is
         ' refreshed before the global scales are updated, and the linking table after.
         cachedDpiScalingFactor = 0.0F
