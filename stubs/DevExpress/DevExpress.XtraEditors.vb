@@ -24,6 +24,19 @@ Namespace DevExpress.XtraEditors
         Public Property FormBorderEffect As Integer
         Public Property HtmlTemplate As Object
         Public Property MdiChildCaptionFormatString As String = "{1} - {0}"
+        ' Mono's X11 forms make a new window when ShowInTaskbar changes after the window exists, and
+        ' that window stays on screen when the form is hidden: once the window exists the value is
+        ' kept here only (Xvfb has no taskbar).
+        Private _showInTaskbar As Boolean = True
+        Public Shadows Property ShowInTaskbar As Boolean
+            Get
+                Return _showInTaskbar
+            End Get
+            Set(value As Boolean)
+                _showInTaskbar = value
+                If Not IsHandleCreated Then MyBase.ShowInTaskbar = value
+            End Set
+        End Property
     End Class
 
     Public Class XtraUserControl
