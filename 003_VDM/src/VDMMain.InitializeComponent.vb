@@ -1669,11 +1669,11 @@ Partial Class VDMMain
         Me.BtnClearVoVLinks.Text = "Clear Vo VLinks"
         Me.PanelVoVs.Controls.Add(Me.BtnClearVoVLinks)
         Me.PropertyDescriptionSettings.Name = "PropertyDescriptionSettings"
-        Me.PropertyDescriptionSettings.Dock = DockStyle.Top
-        Me.PanelVoVs.Controls.Add(Me.PropertyDescriptionSettings)
+        Me.PropertyDescriptionSettings.Dock = DockStyle.Bottom
+        Me.NavPageSettings.Controls.Add(Me.PropertyDescriptionSettings)
         Me.PropertyGridSettings.Name = "PropertyGridSettings"
         Me.PropertyGridSettings.Dock = DockStyle.Fill
-        Me.PanelVoVs.Controls.Add(Me.PropertyGridSettings)
+        Me.NavPageSettings.Controls.Add(Me.PropertyGridSettings)
         Me.ChkAlternateRowColors.Caption = "Alternate Row Colors"
         Me.l.Items.Add(Me.ChkAlternateRowColors)
         Me.rbnPageGroupRestAbort.ItemLinks.Add(Me.ChkAlternateRowColors)
