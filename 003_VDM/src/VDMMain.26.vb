@@ -449,14 +449,14 @@ Partial Public Class VDMMain
     ''' </summary>
     Private Function CurrentDpiScale(Optional sourceControl As Control = Nothing) As Single
         Try
-            If sourceControl IsNot Nothing AndAlso sourceControl.DeviceDpi > 0 Then
-                Return sourceControl.DeviceDpi / 96.0F
+            If sourceControl IsNot Nothing AndAlso Net48.DeviceDpi(sourceControl) > 0 Then
+                Return Net48.DeviceDpi(sourceControl) / 96.0F
             End If
         Catch ex As Exception
         End Try
         Try
-            If Me.DeviceDpi > 0 Then
-                Return Me.DeviceDpi / 96.0F
+            If Net48.DeviceDpi(Me) > 0 Then
+                Return Net48.DeviceDpi(Me) / 96.0F
             End If
         Catch ex As Exception
         End Try
