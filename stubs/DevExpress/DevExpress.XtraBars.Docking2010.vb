@@ -93,3 +93,17 @@ Namespace DevExpress.XtraBars.Docking2010.Views
 
 
 End Namespace
+
+Namespace DevExpress.XtraBars.Docking2010.Views.Tabbed
+
+    ''' <summary>The tabbed view of an MDI document manager: what its documents allow.</summary>
+    Public Class TabbedView
+        Public ReadOnly Property DocumentProperties As New DocumentProperties()
+    End Class
+
+    Public Class DocumentProperties
+        Public Property AllowClose As Boolean = True
+        Public Property AllowFloat As Boolean = True
+    End Class
+
+End Namespace

@@ -271,6 +271,123 @@ Namespace DevExpress.XtraReports.UserDesigner
     Public Delegate Sub DesignerLoadedEventHandler(sender As Object, e As DesignerLoadedEventArgs)
 
     ''' <summary>A design surface: shows the open report's bands and controls as a tree and keeps its state.</summary>
+    ''' <summary>The design host of an open report: its container holds the report and its controls.
+    ''' There is no design surface here, so transactions only bracket the changes and nothing is undone.</summary>
+    Friend Class DesignPanelHost
+        Implements IDesignerHost
+
+        Private ReadOnly panel As XRDesignPanel
+        Private ReadOnly components As IContainer
+        Private transactions As Integer
+
+        Public Sub New(panel As XRDesignPanel, components As IContainer)
+            Me.panel = panel : Me.components = components
+        End Sub
+
+        Public ReadOnly Property Container As IContainer Implements IDesignerHost.Container
+            Get
+                Return components
+            End Get
+        End Property
+        Public ReadOnly Property RootComponent As IComponent Implements IDesignerHost.RootComponent
+            Get
+                Return panel.Report
+            End Get
+        End Property
+        Public ReadOnly Property RootComponentClassName As String Implements IDesignerHost.RootComponentClassName
+            Get
+                Return panel.Report?.GetType().FullName
+            End Get
+        End Property
+        Public ReadOnly Property Loading As Boolean Implements IDesignerHost.Loading
+        Public ReadOnly Property InTransaction As Boolean Implements IDesignerHost.InTransaction
+            Get
+                Return transactions > 0
+            End Get
+        End Property
+        Public ReadOnly Property TransactionDescription As String Implements IDesignerHost.TransactionDescription
+        Public Event Activated As EventHandler Implements IDesignerHost.Activated
+        Public Event Deactivated As EventHandler Implements IDesignerHost.Deactivated
+        Public Event LoadComplete As EventHandler Implements IDesignerHost.LoadComplete
+        Public Event TransactionClosed As DesignerTransactionCloseEventHandler Implements IDesignerHost.TransactionClosed
+        Public Event TransactionClosing As DesignerTransactionCloseEventHandler Implements IDesignerHost.TransactionClosing
+        Public Event TransactionOpened As EventHandler Implements IDesignerHost.TransactionOpened
+        Public Event TransactionOpening As EventHandler Implements IDesignerHost.TransactionOpening
+
+        Public Sub Activate() Implements IDesignerHost.Activate
+            RaiseEvent Activated(Me, EventArgs.Empty)
+        End Sub
+        Public Function CreateComponent(componentClass As Type) As IComponent Implements IDesignerHost.CreateComponent
+            Return CreateComponent(componentClass, Nothing)
+        End Function
+        Public Function CreateComponent(componentClass As Type, name As String) As IComponent Implements IDesignerHost.CreateComponent
+            Dim component = CType(Activator.CreateInstance(componentClass), IComponent)
+            components.Add(component, name)
+            Return component
+        End Function
+        Public Sub DestroyComponent(component As IComponent) Implements IDesignerHost.DestroyComponent
+            components.Remove(component)
+            component.Dispose()
+        End Sub
+        Public Function CreateTransaction() As DesignerTransaction Implements IDesignerHost.CreateTransaction
+            Return CreateTransaction("")
+        End Function
+        Public Function CreateTransaction(description As String) As DesignerTransaction Implements IDesignerHost.CreateTransaction
+            RaiseEvent TransactionOpening(Me, EventArgs.Empty)
+            transactions += 1
+            RaiseEvent TransactionOpened(Me, EventArgs.Empty)
+            Return New PanelTransaction(Me, description)
+        End Function
+        Private Sub CloseTransaction(commit As Boolean)
+            Dim e As New DesignerTransactionCloseEventArgs(commit, transactions = 1)
+            RaiseEvent TransactionClosing(Me, e)
+            transactions -= 1
+            RaiseEvent TransactionClosed(Me, e)
+        End Sub
+        Public Function GetDesigner(component As IComponent) As IDesigner Implements IDesignerHost.GetDesigner
+            Return Nothing
+        End Function
+        Public Function [GetType](typeName As String) As Type Implements IDesignerHost.GetType
+            Return Type.GetType(typeName)
+        End Function
+        Public Function GetService(serviceType As Type) As Object Implements IServiceProvider.GetService
+            Return panel.GetService(serviceType)
+        End Function
+        Public Sub AddService(serviceType As Type, serviceInstance As Object) Implements IServiceContainer.AddService
+            panel.AddService(serviceType, serviceInstance)
+        End Sub
+        Public Sub AddService(serviceType As Type, serviceInstance As Object, promote As Boolean) Implements IServiceContainer.AddService
+            panel.AddService(serviceType, serviceInstance)
+        End Sub
+        Public Sub AddService(serviceType As Type, callback As ServiceCreatorCallback) Implements IServiceContainer.AddService
+            panel.AddService(serviceType, callback(Me, serviceType))
+        End Sub
+        Public Sub AddService(serviceType As Type, callback As ServiceCreatorCallback, promote As Boolean) Implements IServiceContainer.AddService
+            panel.AddService(serviceType, callback(Me, serviceType))
+        End Sub
+        Public Sub RemoveService(serviceType As Type) Implements IServiceContainer.RemoveService
+            panel.RemoveService(serviceType)
+        End Sub
+        Public Sub RemoveService(serviceType As Type, promote As Boolean) Implements IServiceContainer.RemoveService
+            panel.RemoveService(serviceType)
+        End Sub
+
+        Private Class PanelTransaction
+            Inherits DesignerTransaction
+            Private ReadOnly host As DesignPanelHost
+            Public Sub New(host As DesignPanelHost, description As String)
+                MyBase.New(description)
+                Me.host = host
+            End Sub
+            Protected Overrides Sub OnCommit()
+                host.CloseTransaction(True)
+            End Sub
+            Protected Overrides Sub OnCancel()
+                host.CloseTransaction(False)
+            End Sub
+        End Class
+    End Class
+
     Public Class XRDesignPanel
         Inherits Panel
 
@@ -304,6 +421,7 @@ Namespace DevExpress.XtraReports.UserDesigner
                 If Not String.IsNullOrEmpty(c.Name) AndAlso names.Add(c.Name) Then designContainer.Add(c, c.Name) Else designContainer.Add(c)
             Next
             ReportState = ReportState.Opened
+            AddService(GetType(IDesignerHost), New DesignPanelHost(Me, designContainer))
             ShowStructure()
         End Sub
 
@@ -414,6 +532,10 @@ Namespace DevExpress.XtraReports.UserDesigner
             services.AddService(serviceType, service)
         End Sub
 
+        Friend Sub RemoveService(serviceType As Type)
+            services.RemoveService(serviceType)
+        End Sub
+
         Public Overloads Function GetService(serviceType As Type) As Object
             Return services.GetService(serviceType)
         End Function
@@ -446,7 +568,7 @@ Namespace DevExpress.XtraReports.UserDesigner
         Public Property Form As Form
         Public Property ContainerControl As Control
         Public Property ActiveDesignPanel As XRDesignPanel
-        Public Property XtraTabbedMdiManager As New DevExpress.XtraBars.Docking2010.DocumentManager()
+        Public Property XtraTabbedMdiManager As New DevExpress.XtraBars.Docking2010.DocumentManager() With {.View = New DevExpress.XtraBars.Docking2010.Views.Tabbed.TabbedView()}
         Public ReadOnly Property DesignPanelListeners As New List(Of XRDesignPanelListener)
 
         Public Event DesignPanelLoaded As DesignerLoadedEventHandler

@@ -6,8 +6,12 @@ Namespace DevExpress.XtraReports.Configuration
         Public Shared ReadOnly Property [Default] As New Settings()
         ''' <summary>Off by default: CodeDOM layouts load only when a caller turns this on.</summary>
         Public Property AllowCodeDomLayoutDeserialization As Boolean
-        Public Property StorageOptions As New Object()
+        Public ReadOnly Property StorageOptions As New StorageOptions()
         Public ReadOnly Property UserDesignerOptions As New UserDesignerOptions()
+    End Class
+
+    Public Class StorageOptions
+        Public Property ShouldKeepLoadingFormat As Boolean = True
     End Class
 
     Public Class UserDesignerOptions
