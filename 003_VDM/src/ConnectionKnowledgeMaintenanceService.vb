@@ -467,7 +467,7 @@ Friend NotInheritable Class ConnectionKnowledgeMaintenanceService
     ''' Disabling alone is not enough; IsPreferred is cleared too. The current fingerprint is
     ''' recorded with the quarantine. A Nothing reason or fingerprint is stored as "".
     ''' </summary>
-    Private Shared Sub QuarantineJoinRule(rule As KnowledgeJoinRule, reason As String, fingerprint As String)
+    Friend Shared Sub QuarantineJoinRule(rule As KnowledgeJoinRule, reason As String, fingerprint As String)
         rule.IsEnabled = False
         rule.IsPreferred = False
         rule.QuarantinedAtUtc = DateTime.UtcNow

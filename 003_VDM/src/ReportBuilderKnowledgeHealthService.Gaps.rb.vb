@@ -67,7 +67,7 @@ Partial Friend NotInheritable Class ReportBuilderKnowledgeHealthService
             ElseIf Not issue.IsDefinitive Then
                 summary.MovedToReviewCount += 1
             ElseIf joinRule IsNot Nothing Then
-                QuarantineJoinRule(joinRule, issue.Detail, fingerprint)
+                ConnectionKnowledgeMaintenanceService.QuarantineJoinRule(joinRule, issue.Detail, fingerprint)
                 summary.JoinRuleQuarantinedCount += 1
             ElseIf query IsNot Nothing Then
                 query.DisabledAtUtc = Date.UtcNow
@@ -108,7 +108,7 @@ Partial Friend NotInheritable Class ReportBuilderKnowledgeHealthService
         Select Case action
             Case "quarantine"
                 If joinRule IsNot Nothing Then
-                    QuarantineJoinRule(joinRule, issue.ActionText, fingerprint)
+                    ConnectionKnowledgeMaintenanceService.QuarantineJoinRule(joinRule, issue.ActionText, fingerprint)
                 Else
                     query.DisabledAtUtc = Date.UtcNow
                     query.DisabledReason = If(issue.ActionText, "").Trim()
@@ -164,14 +164,6 @@ Partial Friend NotInheritable Class ReportBuilderKnowledgeHealthService
         End If
         Return outcome
     End Function
-
-    Private Shared Sub QuarantineJoinRule(rule As KnowledgeJoinRule, reason As String, fingerprint As String)
-        rule.IsEnabled = False
-        rule.IsPreferred = False
-        rule.QuarantinedAtUtc = DateTime.UtcNow
-        rule.QuarantineReason = If(reason, "").Trim()
-        rule.QuarantineSchemaFingerprint = If(fingerprint, "")
-    End Sub
 
     Private Shared Function FindJoinRule(profile As ConnectionKnowledgeProfile, id As String) As KnowledgeJoinRule
         If String.IsNullOrWhiteSpace(id) Then Return Nothing
