@@ -1,4 +1,4 @@
-Option Compare Text
+﻿Option Compare Text
 Imports System.IO
 Imports System.Text.RegularExpressions
 Imports DevExpress.XtraTreeList
@@ -424,8 +424,8 @@ Partial Module PopulateTables
         End Try
     End Sub
     Private Function OpenCon(Name As String) As Task(Of Boolean)
-        ' Runs on the thread pool and always completes with True.
         Return Task.Run(Function()
+                            AppConnections.AddConnection(Name)
                             Return True
                         End Function)
     End Function

@@ -1,4 +1,4 @@
-' Stands in for DevExpress DevExpress.XtraBars: bar items, bars, pop-up menus and the bar manager, shown with Windows Forms tool strips.
+﻿' Stands in for DevExpress DevExpress.XtraBars: bar items, bars, pop-up menus and the bar manager, shown with Windows Forms tool strips.
 Imports System.ComponentModel
 Imports DevExpress.Utils
 Imports DevExpress.XtraEditors.Repository
@@ -576,23 +576,34 @@ Namespace DevExpress.XtraBars
                                             For Each i In combo.Items : cb.Items.Add(i) : Next
                                         End Sub
                 AddHandler cb.SelectedIndexChanged, Sub()
-                                                        If cb.SelectedItem IsNot Nothing Then EditValue = If(TypeOf cb.SelectedItem Is DevExpress.XtraEditors.Controls.ComboBoxItem, DirectCast(cb.SelectedItem, DevExpress.XtraEditors.Controls.ComboBoxItem).Value, cb.SelectedItem)
+                                                        If cb.SelectedItem IsNot Nothing AndAlso Not _updating Then EditValue = If(TypeOf cb.SelectedItem Is DevExpress.XtraEditors.Controls.ComboBoxItem, DirectCast(cb.SelectedItem, DevExpress.XtraEditors.Controls.ComboBoxItem).Value, cb.SelectedItem)
                                                     End Sub
                 v = cb
             ElseIf check IsNot Nothing Then
                 Dim m As New ToolStripMenuItem() With {.CheckOnClick = True}
-                AddHandler m.CheckedChanged, Sub() EditValue = If(m.Checked, check.ValueChecked, check.ValueUnchecked)
+                AddHandler m.CheckedChanged, Sub() If Not _updating Then EditValue = If(m.Checked, check.ValueChecked, check.ValueUnchecked)
                 v = m
             ElseIf progress IsNot Nothing Then
                 v = New ToolStripProgressBar() With {.Minimum = progress.Minimum, .Maximum = Math.Max(progress.Maximum, progress.Minimum + 1)}
             Else
                 Dim tb As New ToolStripTextBox() With {.Width = EditWidth}
-                AddHandler tb.TextChanged, Sub() EditValue = tb.Text
+                AddHandler tb.TextChanged, Sub() If Not _updating Then EditValue = tb.Text
                 v = tb
             End If
             Return Track(v, link)
         End Function
         Protected Overrides Sub UpdateView(v As ToolStripItem)
+            ' A view's change handler doesn't write back while the view is being updated (Mono's text box
+            ' reports the change before its text reads back the new value).
+            _updating = True
+            Try
+                UpdateEditView(v)
+            Finally
+                _updating = False
+            End Try
+        End Sub
+        Private _updating As Boolean
+        Private Sub UpdateEditView(v As ToolStripItem)
             MyBase.UpdateView(v)
             If TypeOf v Is ToolStripTextBox AndAlso v.Text <> Convert.ToString(_value) Then v.Text = Convert.ToString(_value)
             If TypeOf v Is ToolStripComboBox Then DirectCast(v, ToolStripComboBox).Text = Convert.ToString(_value)
