@@ -14,9 +14,9 @@ Partial Public Class VDMMain
     ''' These are invoked through BeginInvoke from the search thread, so each must be assigned
     ''' before a search starts.
     ''' </summary>
-    Public FinishGetSQLQuery As MethodInvoker
-    Public CallDataBindToDataGrid As MethodInvoker
-    Public SearchFailed As MethodInvoker
+    Public FinishGetSQLQuery As New MethodInvoker(AddressOf FinishGetData)
+    Public CallDataBindToDataGrid As New MethodInvoker(AddressOf BindingData)
+    Public SearchFailed As New MethodInvoker(AddressOf SearchFailedToExecute)
     ''' <summary>
     ''' When False, StartPrep only prepares the query text and does not send it.
     ''' </summary>
