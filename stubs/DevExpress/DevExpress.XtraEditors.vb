@@ -79,6 +79,8 @@ Namespace DevExpress.XtraEditors
         End Sub
         Public Sub New()
             AutoScroll = True
+            ' Takes a transparent back colour (the linking panel's field lists set one).
+            SetStyle(ControlStyles.SupportsTransparentBackColor, True)
         End Sub
         Public ReadOnly Property LookAndFeel As New UserLookAndFeel(Me)
         Public ReadOnly Property Appearance As New AppearanceObject()
