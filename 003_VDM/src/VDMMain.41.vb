@@ -7,7 +7,7 @@ Partial Public Class VDMMain
     Inherits DevExpress.XtraBars.Ribbon.RibbonForm
     Implements IAdvancedQueryAutocompleteHost
 
-    Private VDMMasterDeskSearchString As ArrayList
+    Private VDMMasterDeskSearchString As New ArrayList
 
     Private Sub ProcessQueryOverrides(con As ConnectionSchema)
         Try
