@@ -17,7 +17,7 @@ Partial Public Class VDMMain
     Inherits DevExpress.XtraBars.Ribbon.RibbonForm
 
     Public SummaryThread As System.Threading.Thread
-    Public SummaryThreadStart As System.Threading.ThreadStart
+    Public SummaryThreadStart As New System.Threading.ThreadStart(AddressOf StartSummary)
     Public SearchType As String
     Dim VoVOption As String
 

@@ -395,8 +395,8 @@ Partial Public Class VDMMain
 
 #Region "Search"
 
-    ' Run at the end of a search thread to bind results on the UI thread.
-    Public SummaryThreadBind As New MethodInvoker(AddressOf BindSummary)
+    ' Run at the end of the summary thread: the detail process then binds the summary on the UI thread.
+    Public SummaryThreadBind As New MethodInvoker(AddressOf FinishBindSummary)
     Private CallGroupBySpeedFilteringBindToDvg As New MethodInvoker(AddressOf DataBindGroupBySpeedFilteringToDataGrid)
     ' Count of rows handled by the current search run.
     Public rj As Integer = 0

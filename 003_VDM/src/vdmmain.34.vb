@@ -8,7 +8,7 @@ Partial Public Class VDMMain
     Inherits DevExpress.XtraBars.Ribbon.RibbonForm
 
     ''Private variables for this partial class
-    Private DetailProcessingFinish As MethodInvoker
+    Private DetailProcessingFinish As New MethodInvoker(AddressOf EndDetailProcess)
 
     Private Sub TvFiles_DoubleClick(sender As Object, e As EventArgs) Handles tvFiles.DoubleClick
         ''Add fields to ReportFields
