@@ -1,0 +1,124 @@
+' A view on a MariaDB database of customers and their orders: built (the SQL statement from tables,
+' fields and links), run (rows and summary totals) and saved and opened back, through VDMMain.
+Public Class ViewRunTests
+    Implements IDisposable
+
+    Private ReadOnly configHome As String = Path.Combine(Path.GetTempPath(), "vdm-run-" & Guid.NewGuid().ToString("N"))
+    ' The window's default instance, the one the program's modules reach as VDMMain.
+    Private ReadOnly Main As VDMMain = DefaultMain()
+
+    Private Shared Function DefaultMain() As VDMMain
+        Dim myProject = GetType(VDMMain).Assembly.GetType("My.MyProject")
+        Dim forms = myProject.GetProperty("Forms", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Public).GetValue(Nothing)
+        Return CType(forms.GetType().GetProperty("VDMMain").GetValue(forms), VDMMain)
+    End Function
+
+    Public Sub New()
+        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", configHome)
+        Directory.CreateDirectory(configHome)
+        Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(Path.GetTempPath(), "vdm-tests-registry"))
+        GlobalVars.SetProcessID()
+        GlobalVars.CommandLineArgs = New String() {}
+        GlobalVars.VDMSettings = New Settings()
+        GlobalVars.GetVDMOptions()
+        MariaDb.CreateDatabase("vdm_viewrun",
+            "CREATE TABLE customers (id INT PRIMARY KEY, name VARCHAR(40), city VARCHAR(40))",
+            "CREATE TABLE orders (id INT PRIMARY KEY, customer_id INT, amount DECIMAL(10,2), FOREIGN KEY (customer_id) REFERENCES customers(id))",
+            "INSERT INTO customers VALUES (1,'Ada','Berlin'),(2,'Bob','Paris'),(3,'Cy','Berlin'),(4,'Di','Rome')",
+            "INSERT INTO orders VALUES (1,1,10.50),(2,1,20.00),(3,2,5.25),(4,2,7.75),(5,2,12.00),(6,3,3.00),(7,3,4.00),(8,4,100.00),(9,4,1.00),(10,1,2.25),(11,3,6.50),(12,4,8.00)")
+        GlobalVars.AppConnections = New ApplicationConnections()
+        GlobalVars.AppConnections.AddConnection("RunDB", "MySQL", "vdm_viewrun", MariaDb.Server, MariaDb.User, MariaDb.Password, False, "3306", "", False, "", False)
+        GlobalVars.AppConnections.SetConnection("RunDB")
+        Assert.True(GlobalVars.AppConnections.OpenConnection("RunDB"))
+        GlobalVars.RunInfo = New CurrentInfo()
+        Dim unused = Main.Handle
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        GlobalVars.AppConnections.CloseConnection("RunDB")
+        GlobalVars.AppConnections = New ApplicationConnections()
+        GlobalVars.RunInfo = New CurrentInfo()
+        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Nothing)
+        Directory.Delete(configHome, True)
+    End Sub
+
+    Private Function Connection() As ConnectionSchema
+        Return GlobalVars.AppConnections.ReturnConnection("RunDB")
+    End Function
+
+    Private Sub CallMain(name As String, ParamArray args As Object())
+        Dim method = GetType(VDMMain).GetMethods(Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Public).First(Function(m) m.Name = name AndAlso m.GetParameters().Length = args.Length)
+        method.Invoke(Main, args)
+    End Sub
+
+    ''' The view a person builds by adding name and city of customers and the orders' amount, and
+    ''' linking orders.customer_id to customers.id.
+    Private Sub BuildView()
+        Dim view = GlobalVars.RunInfo.View
+        For Each table In {"customers", "orders"}
+            view.ReportTables.Add(New VDMTable With {.TableName = table, .TableAlias = table, .Connection = "RunDB"})
+            view.SourceTables.Add(table)
+            VDMLinking.GetTableFields(view, table, table, "", "RunDB")
+        Next
+        For Each field In {"customers.name", "customers.city", "orders.amount"}
+            view.ReportFields.Add(New ReportField With {.Table = field.Split("."c)(0), .Field = field.Split("."c)(1), .Type = "Data Field", .Connection = "RunDB"})
+        Next
+        Dim orders = view.ReportTables(1)
+        orders.Links.Add(New VDMTableLink With {.SourceTable = "orders", .SourceField = "customer_id", .DestinationTable = "customers", .DestinationField = "id", .Type = "Implicit"})
+        view.VDMSourceTables.Add(orders)
+    End Sub
+
+    <Fact>
+    Public Sub BuildingAViewMakesTheSqlStatementFromItsTablesFieldsAndLinks()
+        BuildView()
+        CallMain("ResetTLGroup", True)
+        CallMain("ResetTLSummary", True)
+        Main.TLGrouping.Nodes(0).SetValue(0, "customers.city")
+        Main.TLSummary.Nodes(0).SetValue(0, "orders.amount")
+        Main.TLSummary.Nodes(0).SetValue(1, "Sum")
+
+        CallMain("StartPrep", Connection())
+
+        Assert.Equal("SELECT customers.name, customers.city, orders.amount FROM orders orders,customers customers WHERE  orders.customer_id = customers.id", Connection().Query.Trim())
+        Assert.StartsWith("SELECT customers.city,SUM(orders.amount) FROM orders orders,customers customers  WHERE  orders.customer_id = customers.id Group By customers.city", GlobalVars.SearchStringSummary)
+    End Sub
+
+    <Fact>
+    Public Sub RunningAViewBringsItsRowsAndTheSummaryTotalsOfTheDatabase()
+        BuildView()
+        CallMain("ResetTLGroup", True)
+        CallMain("ResetTLSummary", True)
+        Main.TLGrouping.Nodes(0).SetValue(0, "customers.city")
+        Main.TLSummary.Nodes(0).SetValue(0, "orders.amount")
+        Main.TLSummary.Nodes(0).SetValue(1, "Sum")
+        Main.SearchVDMView()
+        Dim deadline = DateTime.Now.AddSeconds(60)
+        Do While (GlobalVars.AppConnections.SearchInProgress OrElse Not Main.btnSearch.Enabled OrElse Not GlobalVars.DataSearchedBindSummary) AndAlso DateTime.Now < deadline
+            System.Windows.Forms.Application.DoEvents()
+            Threading.Thread.Sleep(20)
+        Loop
+
+        Assert.Equal(12, GlobalVars.AppConnections.BindingTable.Rows.Count)
+        Assert.Equal(12, CType(Main.dvgReportResults.MainView, DevExpress.XtraGrid.Views.Base.ColumnView).RowCount)
+        Dim totals = Main.SummaryBindingTable.AsEnumerable().ToDictionary(Function(r) CStr(r(0)), Function(r) CDec(r(1)))
+        Assert.Equal(New Dictionary(Of String, Decimal) From {{"Berlin", 46.25D}, {"Paris", 25D}, {"Rome", 109D}}, totals)
+    End Sub
+
+    <Fact>
+    Public Sub ASavedViewOpensWithTheSameTablesFieldsLinksAndSql()
+        BuildView()
+        Main.txtSQLAdvancedDetails.Text = "SELECT name FROM customers"
+        GlobalVars.CQVFileName = Path.Combine(configHome, "Orders.vdm")
+
+        CustomView.SaveCustomQuery(GlobalVars.RunInfo.View, True)
+        Main.txtSQLAdvancedDetails.Text = ""
+        Dim opened = CustomView.LoadView(GlobalVars.CQVFileName, False)
+
+        Assert.Equal({"customers", "orders"}, opened.ReportTables.Select(Function(t) t.TableName))
+        Assert.Equal({"customers.name", "customers.city", "orders.amount"}, opened.ReportFields.Select(Function(f) f.Table & "." & f.Field))
+        Dim link = opened.ReportTables.SelectMany(Function(t) t.Links).Single()
+        Assert.Equal("orders.customer_id=customers.id", link.SourceTable & "." & link.SourceField & "=" & link.DestinationTable & "." & link.DestinationField)
+        Assert.Equal("SELECT name FROM customers", Main.txtSQLAdvancedDetails.Text.Trim())
+    End Sub
+
+End Class
