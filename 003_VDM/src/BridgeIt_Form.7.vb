@@ -304,6 +304,10 @@ Partial Public Class BridgeIt_Form
         AddHandler saveTimer.Tick, AddressOf aiSaveTimer_Tick
 
         saveTimer.Start()
+
+        Dim readiness As New ReadinessTimerClosure(Nothing) With {.Owner = Me, .Timer = New System.Windows.Forms.Timer With {.Interval = 500}}
+        AddHandler readiness.Timer.Tick, AddressOf readiness.OnTick
+        readiness.Timer.Start()
     End Sub
     Private Async Sub AiChat_NewChatRequested(chat As AIChatControl)
         If chat Is Nothing Then Return

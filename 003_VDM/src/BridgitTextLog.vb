@@ -41,9 +41,9 @@ Friend Module BridgitTextLog
 
         ' The preview is capped at 120 characters plus "...". It is left out when the message is
         ' blank.
-        Dim preview As String = Preview(requestText)
-        If Not String.IsNullOrWhiteSpace(preview) Then
-            segments.Add($"preview=""{preview}""")
+        Dim previewText As String = Preview(requestText)
+        If Not String.IsNullOrWhiteSpace(previewText) Then
+            segments.Add($"preview=""{previewText}""")
         End If
 
         Write("Turn started. " & String.Join("; ", segments), "Info", EventTurnStarted, chatId)

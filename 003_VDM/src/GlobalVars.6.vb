@@ -243,6 +243,8 @@ Partial Module GlobalVars
                         ' The decryption key includes Environment.MachineName, so a value
                         ' encrypted on one machine is decrypted with a different key on another.
                         SettingsToLoad.Bridgit_APIKey = AES.AES_Decrypt(j(2), Environment.MachineName & "-<KEY_SUFFIX>")
+                    Case "Bridgit_ApiBaseUrl"
+                        SettingsToLoad.Bridgit_ApiBaseUrl = j(2)
                     Case "Bridgit_frequency_penalty"
                         ' CDec parses decimal text. Non-numeric text throws and ends the reading.
                         SettingsToLoad.Bridgit_frequency_penalty = CDec(j(2))

@@ -313,6 +313,8 @@ Partial Module GlobalVars
                             ' value stored under one machine name is not read back the same under
                             ' another.
                             VDMSettings.Bridgit_APIKey = AES.AES_Decrypt(optArray(2), Environment.MachineName.ToString & "-XrO0VtQa*$2")
+                        Case "Bridgit_ApiBaseUrl"
+                            VDMSettings.Bridgit_ApiBaseUrl = optArray(2)
                         Case "Bridgit_frequency_penalty"
                             VDMSettings.Bridgit_frequency_penalty = optArray(2)
                         Case "Bridgit_logit_bias"

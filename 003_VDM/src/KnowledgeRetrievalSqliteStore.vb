@@ -209,7 +209,7 @@ Friend NotInheritable Class KnowledgeRetrievalSqliteStore
         ' Read-only opens use a private cache and no pooling, so disposing them releases the file.
         ' Writable connections are pooled and stay open in the pool after Dispose.
         Dim builder As New SqliteConnectionStringBuilder With {
-            .DataSource = databasePath,
+            .DataSource = databasePath.Replace("\"c, IO.Path.DirectorySeparatorChar),
             .Mode = If(readOnlyAccess, SqliteOpenMode.ReadOnly, SqliteOpenMode.ReadWriteCreate),
             .Cache = If(readOnlyAccess, SqliteCacheMode.Private, SqliteCacheMode.Shared),
             .Pooling = Not readOnlyAccess

@@ -2876,14 +2876,13 @@ Partial Class VDMMain
         Me.PanelControl1.Dock = DockStyle.Top
         Me.NavPageEmail.Controls.Add(Me.PanelControl1)
         Me.PanelControl2.Name = "PanelControl2"
-        Me.PanelControl2.Dock = DockStyle.Top
-        Me.NavPageEmail.Controls.Add(Me.PanelControl2)
+        Me.PanelControl2.Dock = DockStyle.Fill
         Me.PanelControl7.Name = "PanelControl7"
         Me.PanelControl7.Dock = DockStyle.Top
-        Me.NavPageEmail.Controls.Add(Me.PanelControl7)
         Me.PanelControl9.Name = "PanelControl9"
-        Me.PanelControl9.Dock = DockStyle.Top
-        Me.NavPageEmail.Controls.Add(Me.PanelControl9)
+        Me.PanelControl9.Dock = DockStyle.Fill
+        Me.PanelControl2.Controls.Add(Me.PanelControl9)
+        Me.PanelControl2.Controls.Add(Me.PanelControl7)
         Me.lblSelectedPage.Name = "lblSelectedPage"
         Me.lblSelectedPage.Dock = DockStyle.Top
         Me.PanelControl9.Controls.Add(Me.lblSelectedPage)
@@ -4328,7 +4327,9 @@ Partial Class VDMMain
         Me.NavigationFrameMain.Dock = DockStyle.Fill
         Me.NavigationFrameMain.SelectedPage = Me.NavPageDetails
         Me.l.EndInit()
-        Me.Controls.Add(Me.NavigationFrameMain)
+        Me.PanelControl9.Controls.Add(Me.NavigationFrameMain)
+        Me.NavigationFrameMain.BringToFront()
+        Me.Controls.Add(Me.PanelControl2)
         Me.Controls.Add(Me.NavBarControlMain)
         Me.Controls.Add(Me.NavBarMain)
         Me.Controls.Add(Me.RibbonStatusBar)
