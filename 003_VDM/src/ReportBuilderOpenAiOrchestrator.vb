@@ -161,7 +161,9 @@ Friend Partial NotInheritable Class ReportBuilderOpenAiOrchestrator
             Throw New ArgumentNullException(NameOf(context))
         End If
 
-        Return Await ProcessQueryInternalAsync(context, cancellationToken).ConfigureAwait(False)
+        Using ReportBuilderEvidenceToolScope.BeginScope(context, _dependencies)
+            Return Await ProcessQueryInternalAsync(context, cancellationToken).ConfigureAwait(False)
+        End Using
     End Function
 
     ''' <summary>

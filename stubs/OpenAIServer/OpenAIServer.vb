@@ -11,6 +11,8 @@ Public Module OpenAIServer
     Private ReadOnly VectorStores As New Dictionary(Of String, JsonObject)
     Private ReadOnly VectorStoreFiles As New Dictionary(Of String, Dictionary(Of String, JsonObject))
     Private ReadOnly Responses As New Dictionary(Of String, JsonObject)
+    ''' <summary>Each stored response's prompt: a request that continues it (previous_response_id) with tool outputs alone is answered from it.</summary>
+    Private ReadOnly ResponsePrompts As New Dictionary(Of String, String)
     Private ReadOnly Models As New SortedSet(Of String)(StringComparer.Ordinal)
     Private idCounter As Integer
     Private ReadOnly JsonOut As New JsonSerializerOptions With {.Encoder = Encodings.Web.JavaScriptEncoder.UnsafeRelaxedJsonEscaping}
@@ -233,13 +235,25 @@ Public Module OpenAIServer
         Dim messages = If(TryCast(json?("messages"), JsonArray), New JsonArray())
         Dim prompt = LastUserText(messages)
         Dim format = TryCast(json?("response_format"), JsonObject)
-        Dim replyText As String = Reply(prompt, If(TryCast(format?("json_schema"), JsonObject)?("schema"), If(format?("type")?.ToString() = "json_object", New JsonObject From {{"type", "object"}, {"properties", New JsonObject From {{"text", New JsonObject From {{"type", "string"}}}}}}, Nothing)), messages.Count)
+        Dim toolResult = messages.OfType(Of JsonObject)().LastOrDefault()
+        Dim context = String.Join(vbLf, messages.OfType(Of JsonObject)().Where(Function(m) m("role")?.ToString() = "system" OrElse m("role")?.ToString() = "developer").Select(Function(m) ContentText(m("content"))))
+        Dim replyText As String = Reply(prompt, If(TryCast(format?("json_schema"), JsonObject)?("schema"), If(format?("type")?.ToString() = "json_object", New JsonObject From {{"type", "object"}, {"properties", New JsonObject From {{"text", New JsonObject From {{"type", "string"}}}}}}, Nothing)), messages.Count,
+                                        context, If(toolResult?("role")?.ToString() = "tool", ContentText(toolResult("content")), ""))
         Dim model = If(json?("model")?.ToString(), "")
         Dim id = NewId("chatcmpl-")
+        Dim [call] = If(toolResult?("role")?.ToString() = "tool", Nothing, ToolCall(json, prompt, context))
+        Dim callJson = If([call] Is Nothing, Nothing, New JsonArray(New JsonObject From {{"id", NewId("call_")}, {"type", "function"}, {"function", New JsonObject From {{"name", [call]("name").DeepClone()}, {"arguments", [call]("arguments").DeepClone()}}}}))
         If json?("stream")?.GetValue(Of Boolean)() Then
             StartEvents(response)
             Dim chunk = Function(delta As JsonObject, finish As String) New JsonObject From {{"id", id}, {"object", "chat.completion.chunk"}, {"created", Now()}, {"model", model},
                                                                                              {"choices", New JsonArray(New JsonObject From {{"index", 0}, {"delta", delta}, {"finish_reason", finish}})}}
+            If callJson IsNot Nothing Then
+                callJson(0)("index") = 0
+                WriteEvent(response, Nothing, chunk(New JsonObject From {{"role", "assistant"}, {"tool_calls", callJson}}, Nothing))
+                WriteEvent(response, Nothing, chunk(New JsonObject(), "tool_calls"))
+                WriteRaw(response, "data: [DONE]" & vbLf & vbLf)
+                Return
+            End If
             WriteEvent(response, Nothing, chunk(New JsonObject From {{"role", "assistant"}, {"content", ""}}, Nothing))
             For Each piece In Pieces(replyText)
                 WriteEvent(response, Nothing, chunk(New JsonObject From {{"content", piece}}, Nothing))
@@ -250,7 +264,9 @@ Public Module OpenAIServer
         End If
         Dim choices As New JsonArray()
         For index = 0 To Math.Max(1, If(json?("n")?.GetValue(Of Integer)(), 1)) - 1
-            choices.Add(New JsonObject From {{"index", index}, {"message", New JsonObject From {{"role", "assistant"}, {"content", replyText}, {"refusal", Nothing}}}, {"logprobs", Nothing}, {"finish_reason", "stop"}})
+            Dim message As New JsonObject From {{"role", "assistant"}, {"content", If(callJson Is Nothing, replyText, Nothing)}, {"refusal", Nothing}}
+            If callJson IsNot Nothing Then message("tool_calls") = callJson.DeepClone()
+            choices.Add(New JsonObject From {{"index", index}, {"message", message}, {"logprobs", Nothing}, {"finish_reason", If(callJson Is Nothing, "stop", "tool_calls")}})
         Next
         WriteJson(response, 200, New JsonObject From {{"id", id}, {"object", "chat.completion"}, {"created", Now()}, {"model", model}, {"choices", choices},
                                                       {"usage", Usage(String.Join(vbLf, messages.Select(Function(m) ContentText(m?("content")))), replyText, "prompt_tokens", "completion_tokens")}})
@@ -264,6 +280,10 @@ Public Module OpenAIServer
         Dim input = json("input")
         Dim items = If(TryCast(input, JsonArray), New JsonArray())
         Dim prompt = If(TryCast(input, JsonValue) IsNot Nothing, input.ToString(), LastUserText(items))
+        Dim earlier As String = Nothing
+        SyncLock Store
+            If items.Count > 0 AndAlso Not items.OfType(Of JsonObject)().Any(Function(m) m("role")?.ToString() = "user") AndAlso ResponsePrompts.TryGetValue(If(json("previous_response_id")?.ToString(), ""), earlier) Then prompt = earlier
+        End SyncLock
         Dim attachedNames As New List(Of String)
         SyncLock Store
             For Each part In items.OfType(Of JsonObject)().SelectMany(Function(m) If(TryCast(m("content"), JsonArray), New JsonArray()).OfType(Of JsonObject)())
@@ -273,20 +293,24 @@ Public Module OpenAIServer
             Next
         End SyncLock
         If attachedNames.Count > 0 Then prompt &= $" [{attachedNames.Count} file(s): {String.Join(", ", attachedNames)}]"
-        Dim replyText As String = Reply(prompt, TryCast(json("text")?("format"), JsonObject)?("schema"), items.Count)
+        Dim toolOutput = items.OfType(Of JsonObject)().LastOrDefault(Function(i) i("type")?.ToString() = "function_call_output")
+        Dim replyText As String = Reply(prompt, TryCast(json("text")?("format"), JsonObject)?("schema"), items.Count, If(json("instructions")?.ToString(), ""), If(toolOutput?("output")?.ToString(), ""))
+        Dim [call] = If(toolOutput Is Nothing, ToolCall(json, prompt, If(json("instructions")?.ToString(), ""), TryCast(json("text")?("format"), JsonObject)?("schema")), Nothing)
+        If [call] IsNot Nothing Then [call] = New JsonObject From {{"type", "function_call"}, {"id", NewId("fc_")}, {"call_id", NewId("call_")}, {"name", [call]("name").DeepClone()}, {"arguments", [call]("arguments").DeepClone()}, {"status", "completed"}}
         Dim messageId = NewId("msg_")
         Dim outputText = New JsonObject From {{"type", "output_text"}, {"text", replyText}, {"annotations", New JsonArray()}, {"logprobs", New JsonArray()}}
         Dim message = New JsonObject From {{"type", "message"}, {"id", messageId}, {"status", "completed"}, {"role", "assistant"}, {"content", New JsonArray(outputText)}}
         Dim result As New JsonObject From {
             {"id", NewId("resp_")}, {"object", "response"}, {"created_at", Now()}, {"status", "completed"}, {"background", If(json("background")?.GetValue(Of Boolean)(), False)},
             {"error", Nothing}, {"incomplete_details", Nothing}, {"instructions", json("instructions")?.DeepClone()}, {"max_output_tokens", json("max_output_tokens")?.DeepClone()},
-            {"model", If(json("model")?.ToString(), "")}, {"output", New JsonArray(message)}, {"parallel_tool_calls", True},
+            {"model", If(json("model")?.ToString(), "")}, {"output", New JsonArray(If([call], message))}, {"parallel_tool_calls", True},
             {"previous_response_id", json("previous_response_id")?.DeepClone()}, {"reasoning", If(json("reasoning")?.DeepClone(), New JsonObject From {{"effort", Nothing}, {"summary", Nothing}})},
             {"store", If(json("store")?.GetValue(Of Boolean)(), True)}, {"temperature", json("temperature")?.DeepClone()}, {"text", If(json("text")?.DeepClone(), New JsonObject From {{"format", New JsonObject From {{"type", "text"}}}})},
             {"tool_choice", If(json("tool_choice")?.DeepClone(), "auto")}, {"tools", If(json("tools")?.DeepClone(), New JsonArray())}, {"top_p", json("top_p")?.DeepClone()}, {"truncation", "disabled"},
             {"usage", Usage(If(json("instructions")?.ToString(), "") & If(input?.ToJsonString(JsonOut), ""), replyText, "input_tokens", "output_tokens")}, {"metadata", If(json("metadata")?.DeepClone(), New JsonObject())}}
         SyncLock Store
             Responses(result("id").ToString()) = result
+            ResponsePrompts(result("id").ToString()) = prompt
         End SyncLock
         If Not If(json("stream")?.GetValue(Of Boolean)(), False) Then
             WriteJson(response, 200, result)
@@ -303,6 +327,11 @@ Public Module OpenAIServer
         Dim pending = DirectCast(result.DeepClone(), JsonObject)
         pending("status") = "in_progress" : pending("output") = New JsonArray() : pending("usage") = Nothing
         send("response.created", New JsonObject From {{"response", pending}})
+        If [call] IsNot Nothing Then
+            send("response.output_item.done", New JsonObject From {{"output_index", 0}, {"item", [call].DeepClone()}})
+            send("response.completed", New JsonObject From {{"response", result.DeepClone()}})
+            Return
+        End If
         send("response.output_item.added", New JsonObject From {{"output_index", 0}, {"item", New JsonObject From {{"type", "message"}, {"id", messageId}, {"status", "in_progress"}, {"role", "assistant"}, {"content", New JsonArray()}}}})
         send("response.content_part.added", New JsonObject From {{"item_id", messageId}, {"output_index", 0}, {"content_index", 0}, {"part", New JsonObject From {{"type", "output_text"}, {"text", ""}, {"annotations", New JsonArray()}}}})
         For Each piece In Pieces(replyText)
@@ -395,23 +424,66 @@ Public Module OpenAIServer
 
     ' ---- text computed from what was sent ----
 
-    ''' <summary>The replyText: the last user message's first sentence and its size; under a JSON schema, an instance of the schema with that text in its first string.</summary>
-    Private Function Reply(prompt As String, schema As JsonNode, messageCount As Integer) As String
-        Dim text = Answer(prompt, messageCount)
+    ''' <summary>The replyText: the user's request's first sentence and its size; under a JSON schema, an instance of the schema with that text in its first string,
+    ''' enum values chosen by the request's words and SQL fields a SELECT over a table that the context names.</summary>
+    Private Function Reply(prompt As String, schema As JsonNode, messageCount As Integer, Optional context As String = "", Optional toolOutput As String = "") As String
+        Dim text = Answer(prompt, messageCount) & If(toolOutput = "", "", $" The tool returned: {If(toolOutput.Length > 2000, toolOutput.Substring(0, 2000) & "…", toolOutput)}")
         If schema Is Nothing Then Return text
         Dim used = False
-        Return If(Instance(schema, schema, text, used), New JsonObject()).ToJsonString(JsonOut)
+        Return If(Instance(schema, schema, text, used, UserText(prompt), If(context, "") & vbLf & prompt & vbLf & toolOutput), New JsonObject()).ToJsonString(JsonOut)
+    End Function
+
+    ''' <summary>The user's own words in a request that wraps them: the last "Latest user request:", "Latest user message:" or "User:" entry, else the whole text.</summary>
+    Private Function UserText(prompt As String) As String
+        Dim found = RegularExpressions.Regex.Matches(If(prompt, ""), "(?m)^(?:Latest user (?:request|message):|User:)[ \t]*(?:\r?\n)?[ \t]*(\S.*?)\r?$")
+        Return If(found.Count = 0, If(prompt, ""), found(found.Count - 1).Groups(1).Value.Trim())
+    End Function
+
+    ''' <summary>How many of the name's parts (split at _ - . and spaces, 3 letters or more) start a word of the text.</summary>
+    Private Function Score(name As String, text As String) As Integer
+        Return name.Split({"_"c, "-"c, " "c, "."c}, StringSplitOptions.RemoveEmptyEntries).Count(Function(part) part.Length >= 3 AndAlso RegularExpressions.Regex.IsMatch(text, "\b" & RegularExpressions.Regex.Escape(part), RegularExpressions.RegexOptions.IgnoreCase))
+    End Function
+
+    ''' <summary>SELECT * FROM the first table that the context names (after FROM, JOIN or "Table:") and the request mentions (or its singular); else the first table named.</summary>
+    Private Function SelectFor(request As String, context As String) As String
+        Dim tables = RegularExpressions.Regex.Matches(context, "\b(?:FROM|JOIN|[Tt]able:)[ \t]+((?:[`""\[]?\w+[`""\]]?\.)?[`""\[]?[A-Za-z_]\w*[`""\]]?)|""\w*(?:[Tt]able|[Oo]bject)\w*""\s*:\s*""([\w.]+)""").Cast(Of RegularExpressions.Match)().
+            Select(Function(m) m.Groups(1).Value & m.Groups(2).Value).Distinct().ToList()
+        If tables.Count = 0 Then Return ""
+        Dim pick = If(tables.FirstOrDefault(Function(t) RegularExpressions.Regex.IsMatch(request, "\b" & RegularExpressions.Regex.Escape(t.Split("."c).Last().Trim("`"c, """"c, "["c, "]"c).TrimEnd("s"c)), RegularExpressions.RegexOptions.IgnoreCase)), tables(0))
+        Return "SELECT * FROM " & pick
+    End Function
+
+    ''' <summary>Where the request offers tools (and doesn't rule them out), a call of the tool whose name and description share most words with the user's request, none where no tool does;
+    ''' its arguments an instance of the tool's parameter schema (a SQL argument a SELECT over a table that the request's context names). Name and arguments (JSON text).
+    ''' A reply that must hold SQL while the context names no table first calls a tool that reads (searches, where one does) the schema.</summary>
+    Private Function ToolCall(json As JsonObject, prompt As String, context As String, Optional schema As JsonNode = Nothing) As JsonObject
+        Dim tools = If(TryCast(json?("tools"), JsonArray), New JsonArray()).OfType(Of JsonObject)().Select(Function(t) If(TryCast(t("function"), JsonObject), t)).Where(Function(t) t("name") IsNot Nothing).ToList()
+        If tools.Count = 0 OrElse json("tool_choice")?.ToString() = "none" Then Return Nothing
+        Dim request = UserText(prompt)
+        Dim wantsTables = schema?("properties")?("sql") IsNot Nothing AndAlso SelectFor(request, context & vbLf & prompt) = ""
+        Dim rank = Function(t As JsonObject) If(wantsTables AndAlso t("name").ToString().IndexOf("schema", StringComparison.OrdinalIgnoreCase) >= 0, If(t("name").ToString().IndexOf("search", StringComparison.OrdinalIgnoreCase) >= 0, 200, 100), 0) + Score(t("name").ToString() & " " & t("description")?.ToString(), request)
+        Dim chosen = tools.OrderByDescending(rank).First()
+        If rank(chosen) = 0 AndAlso json("tool_choice")?.ToString() <> "required" Then Return Nothing
+        Dim used = False
+        Dim arguments = If(Instance(If(chosen("parameters"), New JsonObject From {{"type", "object"}}), chosen("parameters"), request, used, request, context & vbLf & prompt), New JsonObject())
+        ' A list of words (search terms) holds the request's words of four letters or more.
+        For Each [property] In If(TryCast(chosen("parameters")?("properties"), JsonObject), New JsonObject())
+            If [property].Value?("type")?.ToString() = "array" AndAlso [property].Value("items")?("type")?.ToString() = "string" AndAlso [property].Value("items")("enum") Is Nothing Then
+                DirectCast(arguments, JsonObject)([property].Key) = New JsonArray(RegularExpressions.Regex.Matches(request, "\w{4,}").Cast(Of RegularExpressions.Match)().Select(Function(m) JsonValue.Create(m.Value.ToLowerInvariant())).ToArray())
+            End If
+        Next
+        Return New JsonObject From {{"name", chosen("name").ToString()}, {"arguments", arguments.ToJsonString(JsonOut)}}
     End Function
 
     Private Function Answer(prompt As String, messageCount As Integer) As String
-        Dim trimmed = If(prompt, "").Trim()
+        Dim trimmed = UserText(prompt).Trim()
         Dim words = trimmed.Split({" "c, vbTab(0), vbCr(0), vbLf(0)}, StringSplitOptions.RemoveEmptyEntries).Length
         Dim sentence = RegularExpressions.Regex.Match(trimmed, "^.*?([.!?](\s|$)|$)", RegularExpressions.RegexOptions.Singleline).Value.Trim()
         If sentence.Length > 200 Then sentence = sentence.Substring(0, 200) & "…"
         Return $"You wrote: ""{sentence}"" ({words} words{If(messageCount > 1, $", {messageCount} messages in the conversation", "")})."
     End Function
 
-    Private Function Instance(node As JsonNode, root As JsonNode, text As String, ByRef used As Boolean) As JsonNode
+    Private Function Instance(node As JsonNode, root As JsonNode, text As String, ByRef used As Boolean, request As String, context As String) As JsonNode
         Dim schema = TryCast(node, JsonObject)
         If schema Is Nothing Then Return Nothing
         If schema("$ref") IsNot Nothing Then
@@ -419,24 +491,29 @@ Public Module OpenAIServer
             For Each segment In schema("$ref").ToString().TrimStart("#"c).Split({"/"c}, StringSplitOptions.RemoveEmptyEntries)
                 target = target?(segment)
             Next
-            Return Instance(target, root, text, used)
+            Return Instance(target, root, text, used, request, context)
         End If
-        If TypeOf schema("enum") Is JsonArray AndAlso DirectCast(schema("enum"), JsonArray).Count > 0 Then Return schema("enum")(0)?.DeepClone()
+        If TypeOf schema("enum") Is JsonArray AndAlso DirectCast(schema("enum"), JsonArray).Count > 0 Then Return DirectCast(schema("enum"), JsonArray).OrderByDescending(Function(v) Score(If(v?.ToString(), ""), request)).First()?.DeepClone()
         If schema("const") IsNot Nothing Then Return schema("const").DeepClone()
         Dim choices = If(TryCast(schema("anyOf"), JsonArray), TryCast(schema("oneOf"), JsonArray))
-        If choices IsNot Nothing Then Return Instance(choices.FirstOrDefault(Function(c) c?("type")?.ToString() <> "null"), root, text, used)
+        If choices IsNot Nothing Then Return Instance(choices.FirstOrDefault(Function(c) c?("type")?.ToString() <> "null"), root, text, used, request, context)
         Dim kind = If(TryCast(schema("type"), JsonArray)?.Select(Function(t) t.ToString()).FirstOrDefault(Function(t) t <> "null"), schema("type")?.ToString())
         Select Case If(kind, If(schema("properties") IsNot Nothing, "object", "string"))
             Case "object"
                 Dim result As New JsonObject()
                 For Each [property] In If(TryCast(schema("properties"), JsonObject), New JsonObject())
-                    result([property].Key) = Instance([property].Value, root, text, used)
+                    Dim kinds = If(TryCast([property].Value?("type"), JsonArray)?.Select(Function(t) t.ToString()), {If([property].Value?("type")?.ToString(), "")})
+                    If kinds.Contains("string") AndAlso [property].Value("enum") Is Nothing AndAlso [property].Key.IndexOf("sql", StringComparison.OrdinalIgnoreCase) >= 0 Then
+                        result([property].Key) = SelectFor(request, context)
+                        Continue For
+                    End If
+                    result([property].Key) = Instance([property].Value, root, text, used, request, context)
                 Next
                 Return result
             Case "array"
                 Dim result As New JsonArray()
                 For i = 1 To If(schema("minItems")?.GetValue(Of Integer)(), 0)
-                    result.Add(Instance(schema("items"), root, text, used))
+                    result.Add(Instance(schema("items"), root, text, used, request, context))
                 Next
                 Return result
             Case "integer", "number"
