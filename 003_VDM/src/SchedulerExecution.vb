@@ -95,6 +95,13 @@ Partial Public Class SchedulerExecution
 
     <Browsable(False)>
     Public Property AttachmentsEmail As EmailProfile
+        Get
+            Return m_AttachmentsEmail
+        End Get
+        Set(value As EmailProfile)
+            m_AttachmentsEmail = value
+        End Set
+    End Property
 
 #Region "FR Properties"
     Private FRAttachments As List(Of String)
@@ -193,42 +200,98 @@ Partial Public Class SchedulerExecution
     <TypeConverter(GetType(ExpandableObjectConverter))>
     <EditorBrowsable(EditorBrowsableState.Always)>
     Public Property CombinedExport As ASCombined
+        Get
+            Return m_CombinedExport
+        End Get
+        Set(value As ASCombined)
+            m_CombinedExport = value
+        End Set
+    End Property
 
     <Category("Export Options")>
     <TypeConverter(GetType(ExpandableObjectConverter))>
     <EditorBrowsable(EditorBrowsableState.Always)>
     Public Property Details As ASDetails
+        Get
+            Return m_Details
+        End Get
+        Set(value As ASDetails)
+            m_Details = value
+        End Set
+    End Property
 
     <Category("Export Options")>
     <TypeConverter(GetType(ExpandableObjectConverter))>
     <EditorBrowsable(EditorBrowsableState.Always)>
     Public Property Summary As ASSummary
+        Get
+            Return m_Summary
+        End Get
+        Set(value As ASSummary)
+            m_Summary = value
+        End Set
+    End Property
 
     <Category("Export Options")>
     <TypeConverter(GetType(ExpandableObjectConverter))>
     <EditorBrowsable(EditorBrowsableState.Always)>
     Public Property Pivot As ASPivot
+        Get
+            Return m_Pivot
+        End Get
+        Set(value As ASPivot)
+            m_Pivot = value
+        End Set
+    End Property
 
     <Category("Export Options")>
     <TypeConverter(GetType(ExpandableObjectConverter))>
     <EditorBrowsable(EditorBrowsableState.Always)>
     Public Property Chart As ASChart
+        Get
+            Return m_Chart
+        End Get
+        Set(value As ASChart)
+            m_Chart = value
+        End Set
+    End Property
 
     <Category("Export Options")>
     <TypeConverter(GetType(ExpandableObjectConverter))>
     <EditorBrowsable(EditorBrowsableState.Always)>
     Public Property Gauge As ASGauge
+        Get
+            Return m_Gauge
+        End Get
+        Set(value As ASGauge)
+            m_Gauge = value
+        End Set
+    End Property
 
     <Category("Export Options")>
     <TypeConverter(GetType(ExpandableObjectConverter))>
     <EditorBrowsable(EditorBrowsableState.Always)>
     <DisplayName("Finished Report")>
     Public Property FinishedReport As ASFinishedReport
+        Get
+            Return m_FinishedReport
+        End Get
+        Set(value As ASFinishedReport)
+            m_FinishedReport = value
+        End Set
+    End Property
 
 #End Region
 
     <[ReadOnly](True)>
     Public Property Version As Version
+        Get
+            Return m_Version
+        End Get
+        Set(value As Version)
+            m_Version = value
+        End Set
+    End Property
 
     ''' <summary>
     ''' Hidden from the grid because these values are not user settings, but Clone still copies
@@ -239,9 +302,23 @@ Partial Public Class SchedulerExecution
 
     <Browsable(False)>
     Public Property SuccessEmail As EmailProfile
+        Get
+            Return m_SuccessEmail
+        End Get
+        Set(value As EmailProfile)
+            m_SuccessEmail = value
+        End Set
+    End Property
 
     <Browsable(False)>
     Public Property FailureEmail As EmailProfile
+        Get
+            Return m_FailureEmail
+        End Get
+        Set(value As EmailProfile)
+            m_FailureEmail = value
+        End Set
+    End Property
 
     <Browsable(False)>
     Public Property WRExportType As String
@@ -263,6 +340,13 @@ Partial Public Class SchedulerExecution
 
     <Browsable(False)>
     Public Property Attachments As List(Of String)
+        Get
+            Return m_Attachments
+        End Get
+        Set(value As List(Of String))
+            m_Attachments = value
+        End Set
+    End Property
 
 #Region "Parameters"
     ''' <summary>
@@ -270,6 +354,13 @@ Partial Public Class SchedulerExecution
     ''' </summary>
     <Editor(GetType(ViewParameterListBoxPropertyEditor), GetType(System.Drawing.Design.UITypeEditor))>
     Public Property Parameters As List(Of ViewParameter)
+        Get
+            Return m_Parameters
+        End Get
+        Set(value As List(Of ViewParameter))
+            m_Parameters = value
+        End Set
+    End Property
 
 #End Region
 #End Region

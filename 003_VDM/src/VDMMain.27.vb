@@ -446,6 +446,8 @@ Partial Public Class VDMMain
         Catch ex As Exception
 
         End Try
+        ' Sharing starts once the options and profiles are loaded, when the saved MCP settings ask for it.
+        VdmMcpDesktopSharing.StartSavedAsync(mcpServer, mcpSettingsDirectory).ContinueWith(Sub(t) mcpStartupMessage = If(t.IsFaulted, "MCP did not start with VDM. " & t.Exception.GetBaseException().Message, ""))
 
         AppConnections.MainLoading = False
     End Sub

@@ -30,7 +30,6 @@ Partial Class VDMMain
         NavBarControlMain.Items.Add(nbiMcp)
         nbiGroupSettings.ItemLinks.Add(nbiMcp)
 
-        Dim mcpSettingsDirectory = IO.Path.Combine(GlobalVars.VDMSettings.AppData, "MCP")
         Dim mcpForm As VdmMcpForm = Nothing
         AddHandler nbiMcp.LinkClicked, Sub()
                                            If mcpForm Is Nothing OrElse mcpForm.IsDisposed Then mcpForm = New VdmMcpForm(mcpServer, mcpSettingsDirectory, AddressOf VdmMcpSettingsStore.WriteUserEnvironment) With {.KnowledgeEditorOpener = AddressOf OpenMcpKnowledge}
@@ -41,7 +40,6 @@ Partial Class VDMMain
         ' RunningChanged reports only changes, so a server already running at startup is reflected
         ' once the form is shown.
         AddHandler Shown, Sub() UpdateMcpRunningStatus()
-        VdmMcpDesktopSharing.StartSavedAsync(mcpServer, mcpSettingsDirectory).ContinueWith(Sub(t) mcpStartupMessage = If(t.IsFaulted, "MCP did not start with VDM. " & t.Exception.GetBaseException().Message, ""))
     End Sub
 
     Private Sub OpenMcpKnowledge(profileName As String, owner As Form)

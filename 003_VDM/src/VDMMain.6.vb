@@ -231,6 +231,7 @@ Partial Public Class VDMMain
 
     Private ReadOnly mcpServer As New VdmMcpServer
     Private mcpStartupMessage As String = ""
+    Private ReadOnly mcpSettingsDirectory As String = IO.Path.Combine(GlobalVars.VDMSettings.AppData, "MCP")
     ''' <summary>
     ''' Hidden until something makes it visible.
     ''' </summary>
