@@ -1,0 +1,126 @@
+' Bridgit AI's chat (job 19), the knowledge editor's index (job 20) and the MCP server (job 21), through the
+' program's own code; the chat answers come from the OpenAI stand-in (stubs/OpenAIServer) on a free loopback port.
+Imports System.Net
+Imports Microsoft.Extensions.AI
+
+Public Class BridgitTests
+    Implements IDisposable
+
+    Private ReadOnly configHome As String = Path.Combine(Path.GetTempPath(), "vdm-bridgit-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly savedSettings As Settings = GlobalVars.VDMSettings
+    Private standIn As Process
+
+    Public Sub New()
+        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", configHome)
+        Directory.CreateDirectory(configHome)
+        Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(Path.GetTempPath(), "vdm-tests-registry"))
+        GlobalVars.SetProcessID()
+        GlobalVars.CommandLineArgs = New String() {}
+        GlobalVars.VDMSettings = New Settings()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If standIn IsNot Nothing AndAlso Not standIn.HasExited Then standIn.Kill()
+        GlobalVars.VDMSettings = savedSettings
+        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Nothing)
+        Directory.Delete(configHome, True)
+    End Sub
+
+    Private Shared Function FreePort() As Integer
+        Dim listener As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        Dim port = DirectCast(listener.LocalEndpoint, IPEndPoint).Port
+        listener.Stop()
+        Return port
+    End Function
+
+    ''' Starts the stand-in (built with All.slnx) and returns its address, ending in /.
+    Private Function StartStandIn() As String
+        Dim root = AppContext.BaseDirectory
+        Do Until File.Exists(Path.Combine(root, "All.slnx"))
+            root = Path.GetDirectoryName(root.TrimEnd("/"c))
+        Loop
+        Dim port = FreePort()
+        standIn = Process.Start(New ProcessStartInfo("mono", $"""{Path.Combine(root, "stubs/OpenAIServer/bin/Debug/net48/OpenAIServer.exe")}"" {port}") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        standIn.StandardOutput.ReadLine()
+        Return $"http://127.0.0.1:{port}/"
+    End Function
+
+    ''' The options read, then a saved MySQL-type profile for a MariaDB database, its items encrypted as OpenProfileCon reads them.
+    Private Sub SaveMariaDbProfile(name As String, database As String)
+        GlobalVars.GetVDMOptions()
+        GlobalVars.VDMSettings.ProfilesDirectoryRaw = Path.Combine(configHome, "Profiles") & "/"
+        Dim des As New VDM.Simple3Des(Environment.MachineName & "-KEY-SUFFIX-PLACEHOLDER")
+        Directory.CreateDirectory(Path.Combine(configHome, "Profiles", "Connections"))
+        File.WriteAllLines(Path.Combine(configHome, "Profiles", "Connections", name & ".vdmcp"),
+                           {"!!Server!!" & des.EncryptData(MariaDb.Server), "!!Database!!" & des.EncryptData(database), "!!DatabaseLoginUserName!!" & des.EncryptData(MariaDb.User),
+                            "!!DatabaseLoginPassword!!" & des.EncryptData(MariaDb.Password), "!!TrustedConnection!!False", "!!ConnectionType!!" & des.EncryptData("MySQL")})
+    End Sub
+
+    <Fact>
+    Public Sub AChatQuestionIsAnsweredByTheApiAtTheAddressTheOptionsName()
+        Dim address = StartStandIn()
+        Dim options = GlobalVars.VDMSettings.AppData & "\OPTIONS"
+        Directory.CreateDirectory(Path.GetDirectoryName(options))
+        File.WriteAllLines(options, {"VDM Options", "!!Bridgit_ApiBaseUrl!!" & address})
+        GlobalVars.GetVDMOptions()
+        GlobalVars.VDMSettings.Bridgit_APIKey = "sk-test"
+
+        BridgitModelResolver.RegisterDefaultChatClient()
+        Dim client = DirectCast(DevExpress.AIIntegration.AIExtensionsContainerDesktop.Default.GetService(GetType(IChatClient)), IChatClient)
+        Dim reply = client.GetResponseAsync({New ChatMessage(ChatRole.User, "How many orders were placed last month?")}).Result
+
+        Assert.Equal(address, GlobalVars.VDMSettings.Bridgit_ApiBaseUrl)
+        Assert.Contains("How many orders were placed last month?", reply.Text)
+    End Sub
+
+    <Fact>
+    Public Sub TheKnowledgeEditorOpensOnItsSqliteIndex()
+        GlobalVars.GetVDMOptions()
+        Dim index = Path.Combine(GlobalVars.VDMSettings.KnowledgeDirectory.Replace("\"c, "/"c), "Bridgit_Knowledge", "Bridgit_Knowledge.knowledge.index.db")
+        ' As the MCP settings' Open Knowledge opens it: with the profile's report-builder instructions.
+        Using editor As New KnowledgeEditorForm("Bridgit Knowledge", Function() "Answer from the orders table.")
+            editor.Show()
+            Dim until = DateTime.Now.AddSeconds(10)
+            Do Until File.Exists(index) OrElse DateTime.Now > until
+                Windows.Forms.Application.DoEvents()
+            Loop
+            Assert.Contains("Bridgit Knowledge", editor.Text)
+        End Using
+
+        Assert.True(File.Exists(index))
+    End Sub
+
+    <Fact>
+    Public Sub SavedMcpSettingsStartTheServerAndExecuteQueryReturnsTheRows()
+        MariaDb.CreateDatabase("bridgit_mcp", "CREATE TABLE orders (order_id INT PRIMARY KEY, customer VARCHAR(40))", "INSERT INTO orders VALUES (1, 'Ada'), (2, 'Bo')")
+        SaveMariaDbProfile("BridgitMcp", "bridgit_mcp")
+        Dim port = FreePort()
+        Dim token = VdmMcpSettings.NewToken()
+        Dim settingsDirectory = Path.Combine(configHome, "MCP")
+        Call New VdmMcpSettingsStore(settingsDirectory).Save(New VdmMcpSettings With {.Port = port, .Token = token, .StartWithVdm = True,
+            .Profiles = New Dictionary(Of String, VdmMcpAccessLevel)(StringComparer.OrdinalIgnoreCase) From {{"BridgitMcp", VdmMcpAccessLevel.ReadOnlyQueries}}})
+        Dim server As New VdmMcpServer
+        server.ApplicationTools = New VdmMcpApplicationService(server.SchemaService)
+        Try
+            Assert.True(VdmMcpDesktopSharing.StartSavedAsync(server, settingsDirectory).Result)
+
+            Dim post = Function(body As String)
+                           Using web As New WebClient()
+                               web.Headers("Authorization") = "Bearer " & token
+                               web.Headers("Content-Type") = "application/json"
+                               web.Headers("Accept") = "application/json, text/event-stream"
+                               Return web.UploadString($"http://127.0.0.1:{port}/mcp", body)
+                           End Using
+                       End Function
+            Assert.Contains("""serverInfo""", post("{""jsonrpc"":""2.0"",""id"":1,""method"":""initialize"",""params"":{""protocolVersion"":""2025-06-18"",""capabilities"":{},""clientInfo"":{""name"":""test"",""version"":""1""}}}"))
+            Assert.Contains("""execute_query""", post("{""jsonrpc"":""2.0"",""id"":2,""method"":""tools/list""}"))
+            Dim rows = post("{""jsonrpc"":""2.0"",""id"":3,""method"":""tools/call"",""params"":{""name"":""execute_query"",""arguments"":{""connection_id"":""BridgitMcp"",""sql"":""SELECT customer FROM orders ORDER BY order_id""}}}")
+            Assert.Contains("""returned_rows"":2", rows)
+            Assert.Contains("[""Ada""],[""Bo""]", rows)
+        Finally
+            server.StopAsync().Wait()
+        End Try
+    End Sub
+
+End Class
