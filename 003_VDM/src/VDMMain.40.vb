@@ -36,7 +36,7 @@ Partial Public Class VDMMain
     ''' Set only after a fill finishes without an abort.
     ''' </summary>
     Private TableFilled As Boolean
-    Dim bs As BindingSource
+    Dim bs As New BindingSource
 
     Private Function AddDetailExpressionsToTable(ByVal Table As DataTable, ByVal View As ColumnView) As DataTable
 

@@ -299,9 +299,10 @@ Namespace DevExpress.Utils
                 Return _items.Count
             End Get
         End Property
+        ''' The program's images are missing: an index past the images added is a blank placeholder (as GetImage draws it).
         Default Public ReadOnly Property Item(index As Integer) As Svg.SvgImage
             Get
-                Return _items(index).Value
+                Return If(index < _items.Count, _items(index).Value, New Svg.SvgImage())
             End Get
         End Property
         Default Public ReadOnly Property Item(name As String) As Svg.SvgImage
