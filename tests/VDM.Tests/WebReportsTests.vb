@@ -1,0 +1,62 @@
+' Job 22, web publishing: 003's web client (WRServices) against stubs/WebReports, which each test starts on a free port over a MariaDB database.
+Public Class WebReportsTests
+    Implements IDisposable
+
+    Private ReadOnly data As String = Path.Combine(Path.GetTempPath(), "vdm-web-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly savedSettings As Settings = GlobalVars.VDMSettings
+    Private ReadOnly server As Process
+    Private ReadOnly url As String
+
+    Public Sub New()
+        MariaDb.CreateDatabase("webreports", "CREATE TABLE customers (id INT PRIMARY KEY, name VARCHAR(40), city VARCHAR(40))", "INSERT INTO customers VALUES (1, 'Ada', 'Oslo'), (2, 'Bo', 'Rome')")
+        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        probe.Start()
+        Dim port = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
+        probe.Stop()
+        url = $"http://127.0.0.1:{port}"
+        Dim exe = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../stubs/WebReports/bin/Debug/net48/WebReports.exe"))
+        server = Process.Start(New ProcessStartInfo("mono", $"""{exe}"" {port} --user ada --password s3cret --apikey k1 --data ""{data}"" --connection ""Sales=Server={MariaDb.Server};Uid={MariaDb.User};Pwd={MariaDb.Password};Database=webreports""") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        server.StandardOutput.ReadLine() ' it listens
+        GlobalVars.VDMSettings = New Settings()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        server.Kill()
+        server.WaitForExit()
+        Directory.Delete(data, True)
+        GlobalVars.VDMSettings = savedSettings
+    End Sub
+
+    ''' The web connection as the logon wizard makes it: the service's address, user, password, API key and its connection name.
+    Private Function WebConnection(password As String) As ConnectionSchema
+        Dim con As New ConnectionSchema With {.ConnectionName = "Web"}
+        con.DConnection.Type = "QuaneVo"
+        con.DConnection.Server = url
+        con.DConnection.UserName = "ada"
+        con.DConnection.Password = password
+        con.DConnection.APIKey = "k1"
+        con.DConnection.Database = "Sales"
+        Return con
+    End Function
+
+    <Fact>
+    Public Sub AViewIsPublishedListedAndOpenedAgainOverTheWebConnection()
+        Dim con = WebConnection("s3cret")
+        Assert.Equal("Success", WRServices.WROpenConnection(con, True))
+        Dim tables = Newtonsoft.Json.JsonConvert.DeserializeObject(Of DataTable)(WRServices.WRGetSchema(con, "Tables").Result)
+        Assert.Contains(tables.Rows.Cast(Of DataRow)(), Function(r) r("TABLE_SCHEMA") = "webreports" AndAlso r("TABLE_NAME") = "customers")
+        Assert.Equal("Ada", QuaneVoTableReader.Read(WRServices.WRStandardQuery(con.DConnection, "SELECT name FROM customers WHERE city = 'Oslo'", con.client)).Rows.Cast(Of DataRow)().Single()("name"))
+
+        Dim view = "!!Version!!7.0.0" & vbCrLf & "!!AdvancedDetails!!SELECT name FROM customers" & vbCrLf
+        Assert.Equal("Success", WRServices.WRPublishReport(con, view, "/views/Oslo.vdm"))
+        Assert.Equal("Oslo.vdm", QuaneVoTableReader.Read(WRServices.WRViewReports(con)).Rows.Cast(Of DataRow)().Single()("ViewName"))
+        Assert.Equal(view, WRServices.WROpenReport(con, "Oslo.vdm").Result)
+    End Sub
+
+    <Fact>
+    Public Sub AWrongPasswordIsRefusedWithTheServicesMessageAndNoTokenOpensNothing()
+        Dim con = WebConnection("wrong")
+        Assert.Equal("Invalid user name or password.", WRServices.WROpenConnection(con, True))
+        Assert.Null(WRServices.WROpenReport(con, "Oslo.vdm").Result)
+    End Sub
+End Class
