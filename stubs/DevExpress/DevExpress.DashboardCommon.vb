@@ -368,6 +368,19 @@ Namespace DevExpress.DashboardCommon
         Public Property LookUpSettings As Object
     End Class
 
+    ''' <summary>A dashboard's data sources; one added without a ComponentName gets the next free dashboardObjectDataSourceN.</summary>
+    Public Class DashboardDataSourceCollection
+        Inherits DashboardCollection(Of IDashboardDataSource)
+        Protected Overrides Sub InsertItem(index As Integer, item As IDashboardDataSource)
+            Dim n = Count + 1
+            While String.IsNullOrEmpty(item.ComponentName) AndAlso Me.Any(Function(s) s.ComponentName = "dashboardObjectDataSource" & n)
+                n += 1
+            End While
+            If String.IsNullOrEmpty(item.ComponentName) Then item.ComponentName = "dashboardObjectDataSource" & n
+            MyBase.InsertItem(index, item)
+        End Sub
+    End Class
+
     Public Class DashboardParameterCollection
         Inherits DashboardCollection(Of DashboardParameter)
         Default Public Overloads ReadOnly Property Item(name As String) As DashboardParameter
@@ -964,7 +977,7 @@ Namespace DevExpress.DashboardCommon
 
         Public ReadOnly Property Items As New DashboardItemCollection
         Public ReadOnly Property Groups As New DashboardCollection(Of DashboardItemGroup)
-        Public ReadOnly Property DataSources As New DashboardCollection(Of IDashboardDataSource)
+        Public ReadOnly Property DataSources As New DashboardDataSourceCollection
         Public ReadOnly Property Parameters As New DashboardParameterCollection
         Public ReadOnly Property ColorScheme As New DashboardCollection(Of ColorSchemeEntry)
         Public ReadOnly Property CustomProperties As New CustomProperties
@@ -1164,7 +1177,11 @@ Namespace DevExpress.DashboardCommon.Native
         Property ComponentName As String
     End Interface
 
-    ''' <summary>Writes and reads a dashboard as XML: each object's simple properties as attributes, its parts as child elements.</summary>
+    ''' <summary>
+    ''' Writes and reads a dashboard as the dashboard XML the program checks: ObjectDataSource elements under DataSources,
+    ''' items named by kind (Grid, Chart, TabContainer with Pages/Page) with their DataItems by DefaultId, parts naming
+    ''' data items by DefaultId, Top N as TopN* attributes on the Dimension, and the LayoutTree.
+    ''' </summary>
     Friend Module DashboardXml
         Private ReadOnly Skipped As New HashSet(Of String) From {"ParentContainer", "DataItemRepository", "DataSource", "CustomProperties"}
 
@@ -1193,75 +1210,140 @@ Namespace DevExpress.DashboardCommon.Native
             Return t.GetProperties(BindingFlags.Public Or BindingFlags.Instance).Where(Function(p) p.GetIndexParameters().Length = 0 AndAlso Not Skipped.Contains(p.Name))
         End Function
 
-        Private Function WriteObject(name As String, o As Object) As XElement
-            Dim e As New XElement(name, New XAttribute("Type", o.GetType().Name))
+        ''' <summary>An object's element name: a dashboard item's kind (Grid, Chart, Group), Page for a tab page, else its type name.</summary>
+        Private Function ElementName(t As Type) As String
+            Return If(t Is GetType(DashboardTabPage), "Page", t.Name.Replace("DashboardItem", ""))
+        End Function
+
+        Private Function WriteObject(name As String, o As Object, Optional full As Boolean = False) As XElement
+            Dim e As New XElement(name)
+            Dim dataItem = TryCast(o, DataItem)
+            If dataItem IsNot Nothing AndAlso Not full Then Return New XElement(name, New XAttribute("DefaultId", If(dataItem.UniqueId, "")))
             For Each p In Props(o.GetType())
                 Dim v = p.GetValue(o)
                 If v Is Nothing Then Continue For
                 If IsSimple(p.PropertyType) Then
-                    If p.CanWrite Then e.SetAttributeValue(p.Name, Convert.ToString(v, Globalization.CultureInfo.InvariantCulture))
+                    If p.CanWrite Then e.SetAttributeValue(If(p.Name = "UniqueId", "DefaultId", p.Name), Convert.ToString(v, Globalization.CultureInfo.InvariantCulture))
+                ElseIf TypeOf v Is DimensionTopNOptions Then
+                    Dim t = WriteObject(p.Name, v)
+                    If CType(v, DimensionTopNOptions).Enabled Then
+                        For Each a In t.Attributes().Concat(t.Elements().Attributes("DefaultId"))
+                            e.SetAttributeValue("TopN" & If(a.Name.LocalName = "DefaultId", "Measure", a.Name.LocalName), a.Value)
+                        Next
+                    End If
                 ElseIf TypeOf v Is IEnumerable AndAlso Not TypeOf v Is String Then
                     Dim list = DirectCast(v, IEnumerable).Cast(Of Object)().Where(Function(x) x IsNot Nothing AndAlso Not IsSimple(x.GetType())).ToList()
-                    If list.Count > 0 Then e.Add(New XElement(p.Name, list.Select(Function(x) WriteObject("Item", x))))
+                    If list.Count > 0 Then e.Add(New XElement(If(p.Name = "TabPages", "Pages", p.Name), list.Select(Function(x) WriteObject(ElementName(x.GetType()), x))))
                 ElseIf v.GetType().Namespace?.StartsWith("DevExpress.DashboardCommon") Then
-                    e.Add(WriteObject(p.Name, v))
+                    Dim c = WriteObject(p.Name, v)
+                    If v.GetType() IsNot p.PropertyType AndAlso Not TypeOf v Is DataItem Then c.SetAttributeValue("Type", v.GetType().Name)
+                    e.Add(c)
                 End If
             Next
             Dim di = TryCast(o, DataDashboardItem)
             If di?.DataSource IsNot Nothing Then e.SetAttributeValue("DataSource", di.DataSource.ComponentName)
+            If di IsNot Nothing Then e.AddFirst(New XElement("DataItems", di.DataItemRepository.DataItems.Select(Function(x) WriteObject(x.GetType().Name, x, True))))
             Return e
         End Function
 
-        Private Function CreateInstance(typeName As String) As Object
-            Dim t = GetType(Dashboard).Assembly.GetType("DevExpress.DashboardCommon." & typeName)
-            If t Is Nothing OrElse t.IsAbstract Then Return Nothing
+        ''' <summary>The dashboard type of that name or element name that fits where it stands.</summary>
+        Private Function CreateInstance(name As String, baseType As Type) As Object
+            Dim t = GetType(Dashboard).Assembly.GetTypes().FirstOrDefault(Function(x) x.Namespace = GetType(Dashboard).Namespace AndAlso Not x.IsAbstract AndAlso baseType.IsAssignableFrom(x) AndAlso (x.Name = name OrElse ElementName(x) = name))
+            If t Is Nothing Then Return Nothing
             Return Activator.CreateInstance(t, True)
         End Function
 
-        Private Sub ReadInto(o As Object, e As XElement)
+        ''' <summary>A part read from its element; a data item named by DefaultId is the item's own.</summary>
+        Private Function ReadPart(e As XElement, name As String, baseType As Type, ids As Dictionary(Of String, DataItem)) As Object
+            Dim found As DataItem = Nothing
+            If GetType(DataItem).IsAssignableFrom(baseType) AndAlso ids.TryGetValue(If(CStr(e.Attribute("DefaultId")), ""), found) Then Return found
+            Dim x = CreateInstance(name, baseType)
+            If x IsNot Nothing Then ReadInto(x, e, ids)
+            Return x
+        End Function
+
+        Private Sub ReadInto(o As Object, e As XElement, ids As Dictionary(Of String, DataItem))
             For Each p In Props(o.GetType())
                 If IsSimple(p.PropertyType) Then
-                    Dim a = e.Attribute(p.Name)
+                    Dim a = e.Attribute(If(p.Name = "UniqueId", "DefaultId", p.Name))
                     If a Is Nothing OrElse Not p.CanWrite Then Continue For
                     Dim t = If(Nullable.GetUnderlyingType(p.PropertyType), p.PropertyType)
                     p.SetValue(o, If(t.IsEnum, [Enum].Parse(t, a.Value), Convert.ChangeType(a.Value, t, Globalization.CultureInfo.InvariantCulture)))
                     Continue For
                 End If
-                Dim child = e.Element(p.Name)
-                If child Is Nothing Then Continue For
                 Dim current = p.GetValue(o)
+                If TypeOf current Is DimensionTopNOptions Then
+                    Dim m = e.Attribute("TopNMeasure")
+                    ReadInto(current, New XElement(p.Name, e.Attributes().Where(Function(a) a.Name.LocalName.StartsWith("TopN") AndAlso a IsNot m).Select(Function(a) New XAttribute(a.Name.LocalName.Substring(4), a.Value)),
+                                                   If(m Is Nothing, Nothing, New XElement("Measure", New XAttribute("DefaultId", m.Value)))), ids)
+                    Continue For
+                End If
+                Dim child = e.Element(If(p.Name = "TabPages", "Pages", p.Name))
+                If child Is Nothing Then Continue For
                 If TypeOf current Is IList Then
                     Dim list = DirectCast(current, IList)
+                    Dim itemType = current.GetType().GetProperty("Item", {GetType(Integer)}).PropertyType
                     list.Clear()
-                    For Each ce In child.Elements("Item")
-                        Dim x = CreateInstance(CStr(ce.Attribute("Type")))
-                        If x Is Nothing Then Continue For
-                        ReadInto(x, ce)
-                        list.Add(x)
+                    For Each ce In child.Elements()
+                        Dim x = ReadPart(ce, ce.Name.LocalName, itemType, ids)
+                        If x IsNot Nothing Then list.Add(x)
                     Next
                 ElseIf current IsNot Nothing AndAlso Not p.CanWrite Then
-                    ReadInto(current, child)
+                    ReadInto(current, child, ids)
                 ElseIf p.CanWrite Then
-                    Dim x = CreateInstance(CStr(child.Attribute("Type")))
-                    If x Is Nothing Then Continue For
-                    ReadInto(x, child)
-                    p.SetValue(o, x)
+                    Dim x = ReadPart(child, If(CStr(child.Attribute("Type")), p.PropertyType.Name), p.PropertyType, ids)
+                    If x IsNot Nothing Then p.SetValue(o, x)
                 End If
             Next
         End Sub
 
+        ''' <summary>The layout tree: LayoutGroup, LayoutItem, LayoutTabContainer and LayoutTabPage nodes naming their items.</summary>
+        Private Function WriteLayout(n As DashboardLayoutNode) As XElement
+            Dim g = TryCast(n, DashboardLayoutGroup)
+            Dim e As New XElement(If(g Is Nothing, "LayoutItem", If(TypeOf n.DashboardItem Is TabContainerDashboardItem, "LayoutTabContainer", If(TypeOf n.DashboardItem Is DashboardTabPage, "LayoutTabPage", "LayoutGroup"))),
+                                  If(n.DashboardItem Is Nothing, Nothing, New XAttribute("DashboardItem", If(n.DashboardItem.ComponentName, ""))),
+                                  If(g Is Nothing, Nothing, New XAttribute("Orientation", g.Orientation)), New XAttribute("Weight", Convert.ToString(n.Weight, Globalization.CultureInfo.InvariantCulture)))
+            If g IsNot Nothing Then e.Add(g.ChildNodes.Select(AddressOf WriteLayout))
+            Return e
+        End Function
+
+        Private Function ReadLayout(e As XElement, byName As Dictionary(Of String, DashboardItem)) As DashboardLayoutNode
+            Dim n As DashboardLayoutNode = If(e.Name.LocalName = "LayoutItem", CType(New DashboardLayoutItem(), DashboardLayoutNode), New DashboardLayoutGroup())
+            Dim item As DashboardItem = Nothing
+            If byName.TryGetValue(If(CStr(e.Attribute("DashboardItem")), ""), item) Then n.DashboardItem = item
+            n.Weight = Double.Parse(If(CStr(e.Attribute("Weight")), "1"), Globalization.CultureInfo.InvariantCulture)
+            Dim g = TryCast(n, DashboardLayoutGroup)
+            If g IsNot Nothing Then
+                g.Orientation = CType([Enum].Parse(GetType(DashboardLayoutGroupOrientation), If(CStr(e.Attribute("Orientation")), "Horizontal")), DashboardLayoutGroupOrientation)
+                For Each c In e.Elements()
+                    Dim child = ReadLayout(c, byName)
+                    child.Parent = g
+                    g.ChildNodes.Add(child)
+                Next
+            End If
+            Return n
+        End Function
+
+        Private Function WriteItem(i As DashboardItem) As XElement
+            Dim e = WriteObject(ElementName(i.GetType()), i)
+            If i.ParentContainer IsNot Nothing Then e.SetAttributeValue("ParentContainer", i.ParentContainer.ComponentName)
+            Return e
+        End Function
+
         Friend Function Save(d As Dashboard) As XDocument
             Dim root As New XElement("Dashboard", New XElement("Title", New XAttribute("Text", If(d.Title.Text, "")), New XAttribute("Visible", d.Title.Visible)))
             root.Add(New XElement("CustomProperties", d.CustomProperties.All.Select(Function(p) New XElement("Property", New XAttribute("Name", p.Key), p.Value))))
-            root.Add(New XElement("DataSources", d.DataSources.Select(Function(s) New XElement("DataSource", New XAttribute("ComponentName", If(s.ComponentName, "")), New XAttribute("Name", If(s.Name, ""))))))
+            root.Add(New XElement("DataSources", d.DataSources.Select(Function(s)
+                                                                         Dim o = TryCast(s, DashboardObjectDataSource)
+                                                                         Return New XElement("ObjectDataSource", New XAttribute("ComponentName", If(s.ComponentName, "")), New XAttribute("Name", If(s.Name, "")),
+                                                                             If(String.IsNullOrEmpty(o?.DataMember), Nothing, New XAttribute("DataMember", o.DataMember)),
+                                                                             If(String.IsNullOrEmpty(o?.Filter), Nothing, New XElement("Filter", o.Filter)),
+                                                                             If(o Is Nothing OrElse o.CalculatedFields.Count = 0, Nothing, New XElement("CalculatedFields", o.CalculatedFields.Select(Function(f) WriteObject("CalculatedField", f)))))
+                                                                     End Function)))
             root.Add(New XElement("Parameters", d.Parameters.Select(Function(p) ValueElement("Parameter", p.Value, New XAttribute("Name", If(p.Name, "")), New XAttribute("ParameterType", p.Type.FullName), New XAttribute("Description", If(p.Description, "")), New XAttribute("Visible", p.Visible), New XAttribute("AllowMultiselect", p.AllowMultiselect)))))
-            Dim all = d.Items.Concat(d.Groups).Concat(d.Items.OfType(Of TabContainerDashboardItem)().SelectMany(Function(t) t.TabPages)).Distinct().ToList()
-            root.Add(New XElement("Items", d.Items.Concat(d.Groups).Distinct().Select(Function(i)
-                                                                                        Dim e = WriteObject("Item", i)
-                                                                                        If i.ParentContainer IsNot Nothing Then e.SetAttributeValue("ParentContainer", i.ParentContainer.ComponentName)
-                                                                                        If d.Groups.Contains(TryCast(i, DashboardItemGroup)) Then e.SetAttributeValue("Group", True)
-                                                                                        Return e
-                                                                                    End Function)))
+            root.Add(New XElement("Items", d.Items.Where(Function(i) Not d.Groups.Contains(TryCast(i, DashboardItemGroup))).Select(AddressOf WriteItem)))
+            If d.Groups.Count > 0 Then root.Add(New XElement("Groups", d.Groups.Select(AddressOf WriteItem)))
+            If d.LayoutRoot IsNot Nothing Then root.Add(New XElement("LayoutTree", WriteLayout(d.LayoutRoot)))
             Return New XDocument(root)
         End Function
 
@@ -1276,8 +1358,13 @@ Namespace DevExpress.DashboardCommon.Native
             For Each p In root.Elements("CustomProperties").Elements("Property")
                 d.CustomProperties.SetValue(CStr(p.Attribute("Name")), p.Value)
             Next
-            For Each s In root.Elements("DataSources").Elements("DataSource")
-                d.DataSources.Add(New DashboardObjectDataSource(CStr(s.Attribute("Name"))) With {.ComponentName = CStr(s.Attribute("ComponentName"))})
+            Dim none As New Dictionary(Of String, DataItem)
+            For Each s In root.Elements("DataSources").Elements()
+                Dim o As New DashboardObjectDataSource(CStr(s.Attribute("Name"))) With {.ComponentName = CStr(s.Attribute("ComponentName")), .DataMember = If(CStr(s.Attribute("DataMember")), ""), .Filter = s.Element("Filter")?.Value}
+                For Each f In s.Elements("CalculatedFields").Elements()
+                    o.CalculatedFields.Add(CType(ReadPart(f, "CalculatedField", GetType(CalculatedField), none), CalculatedField))
+                Next
+                d.DataSources.Add(o)
             Next
             For Each p In root.Elements("Parameters").Elements("Parameter")
                 d.Parameters.Add(New DashboardParameter(CStr(p.Attribute("Name")), If(Type.GetType(CStr(p.Attribute("ParameterType"))), GetType(String)), ReadValue(p)) With {
@@ -1285,10 +1372,19 @@ Namespace DevExpress.DashboardCommon.Native
             Next
             Dim byName As New Dictionary(Of String, DashboardItem)
             Dim parents As New List(Of KeyValuePair(Of DashboardItem, String))
-            For Each e In root.Elements("Items").Elements("Item")
-                Dim item = TryCast(CreateInstance(CStr(e.Attribute("Type"))), DashboardItem)
+            For Each e In root.Elements("Items").Elements().Concat(root.Elements("Groups").Elements())
+                Dim item = TryCast(CreateInstance(e.Name.LocalName, GetType(DashboardItem)), DashboardItem)
                 If item Is Nothing Then Continue For
-                ReadInto(item, e)
+                ' The item's data items first, so its parts and Top N measures find them by DefaultId.
+                Dim ids As New Dictionary(Of String, DataItem)(StringComparer.OrdinalIgnoreCase)
+                Dim defined = e.Elements("DataItems").Elements().Select(Function(x) New KeyValuePair(Of XElement, DataItem)(x, TryCast(CreateInstance(x.Name.LocalName, GetType(DataItem)), DataItem))).Where(Function(k) k.Value IsNot Nothing).ToList()
+                For Each k In defined
+                    ids(If(CStr(k.Key.Attribute("DefaultId")), "")) = k.Value
+                Next
+                For Each k In defined
+                    ReadInto(k.Value, k.Key, ids)
+                Next
+                ReadInto(item, e, ids)
                 Dim di = TryCast(item, DataDashboardItem)
                 If di IsNot Nothing AndAlso e.Attribute("DataSource") IsNot Nothing Then di.DataSource = d.DataSources.FirstOrDefault(Function(s) s.ComponentName = CStr(e.Attribute("DataSource")))
                 If e.Attribute("ParentContainer") IsNot Nothing Then parents.Add(New KeyValuePair(Of DashboardItem, String)(item, CStr(e.Attribute("ParentContainer"))))
@@ -1297,13 +1393,14 @@ Namespace DevExpress.DashboardCommon.Native
                     page.ParentContainer = item
                     If page.ComponentName IsNot Nothing Then byName(page.ComponentName) = page
                 Next
-                If e.Attribute("Group") IsNot Nothing Then d.Groups.Add(DirectCast(item, DashboardItemGroup)) Else d.Items.Add(item)
+                If e.Parent.Name.LocalName = "Groups" Then d.Groups.Add(DirectCast(item, DashboardItemGroup)) Else d.Items.Add(item)
             Next
             For Each p In parents
                 Dim parent As DashboardItem = Nothing
                 If byName.TryGetValue(p.Value, parent) Then p.Key.ParentContainer = parent
             Next
-            d.RebuildLayout()
+            Dim tree = root.Element("LayoutTree")?.Elements().FirstOrDefault()
+            If tree Is Nothing Then d.RebuildLayout() Else d.LayoutRoot = CType(ReadLayout(tree, byName), DashboardLayoutGroup)
         End Sub
     End Module
 End Namespace

@@ -217,7 +217,7 @@ Namespace DevExpress.XtraReports.UI
         Public Property BorderWidth As Single = 1
         Public Property Borders As BorderSide = BorderSide.None
         Public Property Font As Font
-        Public Property Padding As PaddingInfo
+        Public Property Padding As New PaddingInfo()
         Public Property TextAlignment As TextAlignment = TextAlignment.TopLeft
         Public Property TextFormatString As String = ""
         Public Property NavigateUrl As String = ""
@@ -1352,12 +1352,13 @@ Namespace DevExpress.XtraReports.UI
             Return t.GetProperties(BindingFlags.Public Or BindingFlags.Instance).Where(
                 Function(p) p.CanRead AndAlso p.CanWrite AndAlso p.GetIndexParameters().Length = 0 AndAlso
                     (SimpleTypes.Contains(p.PropertyType) OrElse p.PropertyType.IsEnum OrElse p.PropertyType Is GetType(Color) OrElse
-                     p.PropertyType Is GetType(Object) OrElse p.PropertyType Is GetType(Type)))
+                     p.PropertyType Is GetType(Object) OrElse p.PropertyType Is GetType(Type) OrElse p.PropertyType Is GetType(Font)))
         End Function
 
         Private Function ToText(v As Object) As String
             If TypeOf v Is Color Then Return ColorTranslator.ToHtml(CType(v, Color))
             If TypeOf v Is Type Then Return CType(v, Type).FullName
+            If TypeOf v Is Font Then Return TypeDescriptor.GetConverter(v).ConvertToInvariantString(v)
             Return Convert.ToString(v, Globalization.CultureInfo.InvariantCulture)
         End Function
 
@@ -1365,6 +1366,7 @@ Namespace DevExpress.XtraReports.UI
             If t.IsEnum Then Return [Enum].Parse(t, text.Split("."c).Last(), True)
             If t Is GetType(Color) Then Return If(text = "", Color.Empty, ColorTranslator.FromHtml(text))
             If t Is GetType(Type) Then Return If(Type.GetType(text, False), GetType(String))
+            If t Is GetType(Font) Then Return TypeDescriptor.GetConverter(t).ConvertFromInvariantString(text)
             If t Is GetType(SizeF) OrElse t Is GetType(PointF) OrElse t Is GetType(System.Drawing.Printing.Margins) Then
                 Dim n = text.Split(","c).Select(Function(x) Single.Parse(x.Trim(), Globalization.CultureInfo.InvariantCulture)).ToArray()
                 If t Is GetType(SizeF) Then Return New SizeF(n(0), n(1))
@@ -1516,6 +1518,16 @@ Namespace DevExpress.XtraReports.UI
             Next
         End Function
 
+        ''' <summary>A parameter's value read as text takes the parameter's type.</summary>
+        Friend Sub TypeValue(p As Parameter)
+            If TypeOf p.Value Is String AndAlso p.Type IsNot Nothing AndAlso p.Type IsNot GetType(String) Then
+                Try
+                    p.Value = Convert.ChangeType(p.Value, p.Type, Globalization.CultureInfo.InvariantCulture)
+                Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is InvalidCastException
+                End Try
+            End If
+        End Sub
+
         Private Sub Apply(c As XRControl, e As XElement)
             SetProperties(c, e)
             Dim rb = TryCast(c, XtraReportBase)
@@ -1573,12 +1585,7 @@ Namespace DevExpress.XtraReports.UI
             If rep IsNot Nothing Then
                 For Each i In Children(e, "Parameters")
                     Dim p As New Parameter() : SetProperties(p, i)
-                    If TypeOf p.Value Is String AndAlso p.Type IsNot Nothing AndAlso p.Type IsNot GetType(String) Then
-                        Try
-                            p.Value = Convert.ChangeType(p.Value, p.Type, Globalization.CultureInfo.InvariantCulture)
-                        Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is InvalidCastException
-                        End Try
-                    End If
+                    TypeValue(p)
                     rep.Parameters.Add(p)
                 Next
                 For Each i In Children(e, "CalculatedFields")
@@ -1599,16 +1606,28 @@ Namespace DevExpress.XtraReports.UI
     ''' <summary>
     ''' Reads an old CodeDOM layout (a C# class whose InitializeComponent builds the report) plainly:
     ''' "this.x = new T();" makes a control, "this.x.P = value;" sets a property,
-    ''' "this.x.Controls.AddRange(...)" / "this.Bands.AddRange(...)" / "this.Parameters.AddRange(...)" place them.
+    ''' "this.x.Controls.AddRange(...)" / "this.Bands.AddRange(...)" / "this.Parameters.AddRange(...)" / "this.StyleSheet.AddRange(...)" place them;
+    ''' group and sort fields, data bindings, scripts and fonts have their own forms. Text with no report class is no layout.
     ''' </summary>
     Friend Module CodeDomLayout
 
         Private ReadOnly NewRx As New Regex("this\.(\w+)\s*=\s*new\s+([\w\.]+)\s*\(\s*\)\s*;")
-        Private ReadOnly SetRx As New Regex("this(?:\.(\w+))?\.(\w+)\s*=\s*(""(?:[^""\\]|\\.)*""|-?[\d\.]+[FfDdMm]?|true|false|[\w\.]+|new\s+[\w\.]+\s*\(([^()]*)\))\s*;")
-        Private ReadOnly AddRx As New Regex("this(?:\.(\w+))?\.(Controls|Bands|Parameters|SubBands|Rows|Cells|CalculatedFields)\.AddRange\(\s*new\s+[\w\.]+\s*\[\]\s*\{([^}]*)\}\s*\)\s*;")
+        Private ReadOnly SetRx As New Regex("this(?:\.(\w+))?\.(\w+)\s*=\s*(""(?:[^""\\]|\\.)*""|-?[\d\.]+[FfDdMm]?|true|false|typeof\([\w\.]+\)|[\w\.]+|new\s+[\w\.]+\s*\(([^()]*)\))\s*;")
+        Private ReadOnly AddRx As New Regex("this(?:\.(\w+))?\.(Controls|Bands|Parameters|SubBands|Rows|Cells|CalculatedFields|StyleSheet)\.AddRange\(\s*new\s+[\w\.]+\s*\[\]\s*\{([^}]*)\}\s*\)\s*;")
         Private ReadOnly ClassRx As New Regex("class\s+(\w+)\s*:")
         Private ReadOnly BindingRx As New Regex("this\.(\w+)\.DataBindings\.(?:Add|AddRange)\(([^;]*)\)\s*;")
         Private ReadOnly NewBindingRx As New Regex("new\s+[\w\.]*XRBinding\(\s*""([^""]*)""\s*,\s*(?:null|this\.\w+)\s*,\s*""([^""]*)""(?:\s*,\s*""([^""]*)"")?\s*\)")
+        Private ReadOnly GroupRx As New Regex("this\.(\w+)\.(GroupFields|SortFields)\.AddRange\(([^;]*)\)\s*;")
+        Private ReadOnly NewGroupRx As New Regex("new\s+[\w\.]*GroupField\(\s*""([^""]*)""(?:\s*,\s*[\w\.]*\.(\w+))?\s*\)")
+        Private ReadOnly ScriptRx As New Regex("this(?:\.(\w+))?\.Scripts\.(\w+)\s*=\s*(""(?:[^""\\]|\\.)*"")\s*;")
+        Private ReadOnly FontRx As New Regex("this(?:\.(\w+))?\.Font\s*=\s*new\s+[\w\.]+\(\s*""([^""]*)""\s*,\s*([\d\.]+)[Ff]?([^;]*)\)\s*;")
+        Private ReadOnly CSharpTypes As New Dictionary(Of String, Type) From {{"int", GetType(Integer)}, {"string", GetType(String)}, {"bool", GetType(Boolean)}, {"decimal", GetType(Decimal)},
+            {"double", GetType(Double)}, {"float", GetType(Single)}, {"long", GetType(Long)}, {"short", GetType(Short)}, {"byte", GetType(Byte)}, {"DateTime", GetType(Date)}}
+
+        ''' <summary>The object "this.x" names, or the report for "this".</summary>
+        Private Function Target(objects As Dictionary(Of String, Object), g As Group, report As XtraReport) As Object
+            Return If(g.Success, If(objects.ContainsKey(g.Value), objects(g.Value), Nothing), report)
+        End Function
 
         Public Sub Read(report As XtraReport, code As String)
             Dim objects As New Dictionary(Of String, Object)(StringComparer.Ordinal)
@@ -1630,16 +1649,23 @@ Namespace DevExpress.XtraReports.UI
                 If p IsNot Nothing AndAlso p.CanWrite Then p.SetValue(o, m.Groups(1).Value)
             Next
             Dim cm = ClassRx.Match(code)
-            If cm.Success Then report.Name = cm.Groups(1).Value
+            If Not cm.Success Then Throw New FormatException("The text is no report layout: it declares no report class.")
+            report.Name = cm.Groups(1).Value
 
             For Each m As Match In SetRx.Matches(code)
-                Dim target As Object = If(m.Groups(1).Success, If(objects.ContainsKey(m.Groups(1).Value), objects(m.Groups(1).Value), Nothing), report)
+                Dim target = CodeDomLayout.Target(objects, m.Groups(1), report)
                 If target Is Nothing Then Continue For
-                Dim p = target.GetType().GetProperty(If(m.Groups(2).Value = "LocationFloat", "LocationF", m.Groups(2).Value), BindingFlags.Public Or BindingFlags.Instance)
+                ' Saved names of the same values: LocationFloat, a parameter's ValueInfo, a page info's Format.
+                Dim name = m.Groups(2).Value
+                name = If(name = "LocationFloat", "LocationF", If(name = "ValueInfo", "Value", If(name = "Format" AndAlso TypeOf target Is XRPageInfo, "TextFormatString", name)))
+                Dim p = target.GetType().GetProperty(name, BindingFlags.Public Or BindingFlags.Instance)
                 If p Is Nothing OrElse Not p.CanWrite OrElse p.GetIndexParameters().Length > 0 Then Continue For
                 Dim raw = m.Groups(3).Value
                 Try
-                    If raw.StartsWith("""") Then
+                    If raw.StartsWith("typeof(") Then
+                        Dim t = raw.Substring(7, raw.Length - 8)
+                        p.SetValue(target, If(CSharpTypes.ContainsKey(t), CSharpTypes(t), If(Type.GetType(t, False), GetType(String))))
+                    ElseIf raw.StartsWith("""") Then
                         If p.PropertyType Is GetType(String) OrElse p.PropertyType Is GetType(Object) Then p.SetValue(target, Regex.Unescape(raw.Substring(1, raw.Length - 2)))
                     ElseIf raw.StartsWith("new ") Then
                         Dim args = m.Groups(4).Value.Split(","c).Select(Function(a) a.Trim().TrimEnd("F"c, "f"c)).ToArray()
@@ -1659,7 +1685,7 @@ Namespace DevExpress.XtraReports.UI
             Next
 
             For Each m As Match In AddRx.Matches(code)
-                Dim owner As Object = If(m.Groups(1).Success, If(objects.ContainsKey(m.Groups(1).Value), objects(m.Groups(1).Value), Nothing), report)
+                Dim owner = Target(objects, m.Groups(1), report)
                 If owner Is Nothing Then Continue For
                 Dim members = m.Groups(3).Value.Split(","c).Select(Function(s) s.Trim()).Where(Function(s) s.StartsWith("this.")).
                     Select(Function(s) s.Substring(5)).Where(Function(s) objects.ContainsKey(s)).Select(Function(s) objects(s))
@@ -1681,6 +1707,34 @@ Namespace DevExpress.XtraReports.UI
                 For Each b As Match In NewBindingRx.Matches(m.Groups(2).Value)
                     c.DataBindings.Add(New XRBinding(b.Groups(1).Value, Nothing, b.Groups(2).Value, b.Groups(3).Value))
                 Next
+            Next
+
+            For Each m As Match In GroupRx.Matches(code)
+                Dim owner = Target(objects, m.Groups(1), report)
+                Dim list = TryCast(owner?.GetType().GetProperty(m.Groups(2).Value)?.GetValue(owner), GroupFieldCollection)
+                If list Is Nothing Then Continue For
+                For Each g As Match In NewGroupRx.Matches(m.Groups(3).Value)
+                    list.Add(New GroupField(g.Groups(1).Value, If(g.Groups(2).Success, CType([Enum].Parse(GetType(XRColumnSortOrder), g.Groups(2).Value), XRColumnSortOrder), XRColumnSortOrder.Ascending)))
+                Next
+            Next
+
+            For Each m As Match In ScriptRx.Matches(code)
+                Dim c = TryCast(Target(objects, m.Groups(1), report), XRControl)
+                Dim p = GetType(XRControlScripts).GetProperty(m.Groups(2).Value)
+                If c IsNot Nothing AndAlso p IsNot Nothing Then p.SetValue(c.Scripts, Regex.Unescape(m.Groups(3).Value.Substring(1, m.Groups(3).Value.Length - 2)))
+            Next
+
+            For Each m As Match In FontRx.Matches(code)
+                Dim o = Target(objects, m.Groups(1), report)
+                Dim style = FontStyle.Regular
+                For Each f As Match In Regex.Matches(m.Groups(4).Value, "FontStyle\.(\w+)")
+                    style = style Or CType([Enum].Parse(GetType(FontStyle), f.Groups(1).Value), FontStyle)
+                Next
+                o?.GetType().GetProperty("Font")?.SetValue(o, New Font(m.Groups(2).Value, Single.Parse(m.Groups(3).Value, Globalization.CultureInfo.InvariantCulture), style))
+            Next
+
+            For Each p In report.Parameters
+                ReportLayout.TypeValue(p)
             Next
         End Sub
     End Module
