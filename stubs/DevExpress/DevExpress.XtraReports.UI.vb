@@ -1358,7 +1358,9 @@ Namespace DevExpress.XtraReports.UI
         Private Function ToText(v As Object) As String
             If TypeOf v Is Color Then Return ColorTranslator.ToHtml(CType(v, Color))
             If TypeOf v Is Type Then Return CType(v, Type).FullName
-            If TypeOf v Is Font Then Return TypeDescriptor.GetConverter(v).ConvertToInvariantString(v)
+            ' A font by the name it was asked for, which stays where this machine lacks it and draws another.
+            Dim f = TryCast(v, Font)
+            If f IsNot Nothing Then Return $"{If(f.OriginalFontName, f.Name)}, {f.Size.ToString(Globalization.CultureInfo.InvariantCulture)}pt, style={f.Style}"
             Return Convert.ToString(v, Globalization.CultureInfo.InvariantCulture)
         End Function
 

@@ -54,6 +54,39 @@ public class ConverterTests
     }
 
     [Fact]
+    public void OldLayoutKeepsGroupStyleFontAndTypedParameterAndTextWithNoLayoutFails()
+    {
+        string old = CodeDom.Replace("   this.xrLabel1.Text = \"Amount\";\n",
+            "   this.GroupHeader1 = new DevExpress.XtraReports.UI.GroupHeaderBand();\n   this.Title = new DevExpress.XtraReports.UI.XRControlStyle();\n" +
+            "   this.pYear = new DevExpress.XtraReports.Parameters.Parameter();\n" +
+            "   this.GroupHeader1.GroupFields.AddRange(new DevExpress.XtraReports.UI.GroupField[] {\n   new DevExpress.XtraReports.UI.GroupField(\"Region\", DevExpress.XtraReports.UI.XRColumnSortOrder.Descending)});\n" +
+            "   this.xrLabel1.Font = new System.Drawing.Font(\"Times New Roman\", 14.25F, System.Drawing.FontStyle.Bold, System.Drawing.GraphicsUnit.Point, ((byte)(0)));\n" +
+            "   this.xrLabel1.StyleName = \"Title\";\n   this.Title.ForeColor = System.Drawing.Color.Maroon;\n   this.Title.Name = \"Title\";\n" +
+            "   this.pYear.Name = \"pYear\";\n   this.pYear.Type = typeof(int);\n   this.pYear.Value = 2024;\n" +
+            "   this.Parameters.AddRange(new DevExpress.XtraReports.Parameters.Parameter[] {\n   this.pYear});\n" +
+            "   this.StyleSheet.AddRange(new DevExpress.XtraReports.UI.XRControlStyle[] {\n   this.Title});\n").Replace("this.Detail});", "this.Detail,\n   this.GroupHeader1});");
+        byte[] payload = Encoding.UTF8.GetBytes(old);
+        var (code, output) = Run(Encoding.ASCII.GetBytes("LEN:" + payload.Length + "\n").Concat(payload).ToArray());
+        string text = Encoding.UTF8.GetString(output);
+        Assert.Equal(0, code);
+        var report = new DevExpress.XtraReports.UI.XtraReport();
+        report.LoadLayout(new MemoryStream(Encoding.UTF8.GetBytes(text.Substring(text.IndexOf('\n') + 1))));
+        var group = (DevExpress.XtraReports.UI.GroupHeaderBand)report.Bands["GroupHeader1"];
+        Assert.Equal("Region", group.GroupFields[0].FieldName);
+        Assert.Equal(DevExpress.XtraReports.UI.XRColumnSortOrder.Descending, group.GroupFields[0].SortOrder);
+        var label = report.Bands["Detail"].Controls["xrLabel1"];
+        Assert.Equal(System.Drawing.Color.Maroon.ToArgb(), report.StyleSheet[label.StyleName].ForeColor.ToArgb());
+        Assert.Equal("Times New Roman", label.Font.OriginalFontName);
+        Assert.Equal(14.25f, label.Font.Size);
+        Assert.Equal(2024, report.Parameters["pYear"].Value);
+
+        payload = Encoding.UTF8.GetBytes("hello, no layout");
+        (code, output) = Run(Encoding.ASCII.GetBytes("LEN:" + payload.Length + "\n").Concat(payload).ToArray());
+        Assert.Equal(1, code);
+        Assert.Empty(output);
+    }
+
+    [Fact]
     public void WrongHeaderExitsWithOne()
     {
         var (code, output) = Run(Encoding.ASCII.GetBytes("SIZE:3\nabc"));
