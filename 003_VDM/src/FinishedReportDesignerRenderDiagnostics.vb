@@ -64,7 +64,8 @@ Friend NotInheritable Class FinishedReportDesignerRenderDiagnostics
         State.Pages = report.Pages.Count
         Using current = Process.GetCurrentProcess()
             State.PrivateBytes = current.PrivateMemorySize64
-            State.GdiHandles = GetGuiResources(current.Handle, 0)
+            ' user32's GDI handle count is had on Windows only; elsewhere it stays 0.
+            If Environment.OSVersion.Platform = PlatformID.Win32NT Then State.GdiHandles = GetGuiResources(current.Handle, 0)
         End Using
         Progress?.Invoke(State)
     End Sub

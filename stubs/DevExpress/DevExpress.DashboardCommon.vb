@@ -1219,6 +1219,9 @@ Namespace DevExpress.DashboardCommon.Native
             Dim e As New XElement(name)
             Dim dataItem = TryCast(o, DataItem)
             If dataItem IsNot Nothing AndAlso Not full Then Return New XElement(name, New XAttribute("DefaultId", If(dataItem.UniqueId, "")))
+            ' An item's data items first: listing them gives each its DefaultId, which its parts then name.
+            Dim di = TryCast(o, DataDashboardItem)
+            If di IsNot Nothing Then e.Add(New XElement("DataItems", di.DataItemRepository.DataItems.Select(Function(x) WriteObject(x.GetType().Name, x, True))))
             For Each p In Props(o.GetType())
                 Dim v = p.GetValue(o)
                 If v Is Nothing Then Continue For
@@ -1240,9 +1243,7 @@ Namespace DevExpress.DashboardCommon.Native
                     e.Add(c)
                 End If
             Next
-            Dim di = TryCast(o, DataDashboardItem)
             If di?.DataSource IsNot Nothing Then e.SetAttributeValue("DataSource", di.DataSource.ComponentName)
-            If di IsNot Nothing Then e.AddFirst(New XElement("DataItems", di.DataItemRepository.DataItems.Select(Function(x) WriteObject(x.GetType().Name, x, True))))
             Return e
         End Function
 
