@@ -1,0 +1,98 @@
+Imports System.Data
+Imports System.Threading
+Imports DevExpress.DashboardCommon
+
+' Job 7: the render worker switches that VDM.exe starts itself with; job 17: a Visualize dashboard kept in
+' a view and shown again in the Visualize viewer.
+Public Class RenderDashboardTests
+    Implements IDisposable
+
+    Private ReadOnly home As String = Path.Combine(Path.GetTempPath(), "vdm-render-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly savedView As ViewInfo = GlobalVars.RunInfo.View
+    Private ReadOnly savedFile As String = GlobalVars.CQVFileName
+
+    Public Sub New()
+        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", home)
+        Directory.CreateDirectory(home)
+        GlobalVars.VDMSettings = New Settings()
+        Directory.CreateDirectory(GlobalVars.VDMSettings.AppData)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        GlobalVars.RunInfo.View = savedView
+        GlobalVars.CQVFileName = savedFile
+        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Nothing)
+        Directory.Delete(home, True)
+    End Sub
+
+    ''' <summary>A view's result: amounts by region, 25.5 in all.</summary>
+    Private Shared Function Sales() As DataTable
+        Dim t As New DataTable("Details")
+        t.Columns.Add("Region", GetType(String))
+        t.Columns.Add("Amount", GetType(Decimal))
+        t.Rows.Add("North", 10D) : t.Rows.Add("North", 5D) : t.Rows.Add("South", 7D) : t.Rows.Add("West", 3.5D)
+        Return t
+    End Function
+
+    <Fact>
+    Public Sub TheRenderSwitchesRunTheirWorkersInVdmExe()
+        Dim data As New DataSet("Data")
+        data.Tables.Add(Sales())
+        Dim dashboard = VdmMcpVisualizeRenderWorker.RenderAsync(VdmMcpVisualizeNative.ExampleLayout(data.Tables(0)), data, CancellationToken.None).Result
+        Assert.True(dashboard.Success, dashboard.ErrorMessage)
+        Assert.Contains("""Item"":""chart1"",""DataSource"":""Detail"",""FilterString"":null,""VisibleDataFilterString"":null,""RootTotals"":[{""DataMember"":""Amount"",""SummaryType"":""Sum"",""Value"":25.5}]", dashboard.Evidence)
+
+        Using report As New DevExpress.XtraReports.UI.XtraReport() With {.DataSource = data, .DataMember = "Details"}
+            Dim detail As New DevExpress.XtraReports.UI.DetailBand() With {.Name = "Detail"}
+            Dim label As New DevExpress.XtraReports.UI.XRLabel() With {.Name = "lblRegion"}
+            label.DataBindings.Add("Text", Nothing, "Details.Region")
+            detail.Controls.Add(label)
+            report.Bands.Add(detail)
+            Dim check = FinishedReportDesignerRenderWorker.ValidateAsync(report, Nothing, CancellationToken.None).Result
+            Assert.True(check.Success, check.ErrorMessage)
+            Assert.Contains("West", check.RenderedText)
+
+            Dim layout As New MemoryStream()
+            report.SaveLayoutToXml(layout)
+            Dim inspection = VdmMcpSavedReportRender.ExecuteAsync(New VdmMcpSavedReportRenderRequest With {.Layout = layout.ToArray(), .Mode = "Details"}, data, Nothing, CancellationToken.None).Result
+            Assert.True(inspection.Success, inspection.Phase & " " & inspection.FailureType)
+            Assert.Equal(1, inspection.NativePageCount)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ADashboardKeptInTheViewShowsTheSameTotalsInTheVisualizeViewer()
+        Dim table = Sales()
+        GlobalVars.AppConnections.BindingTableFiltered = table
+        GlobalVars.CQVFileName = Path.Combine(home, "Sales.vdm")
+        GlobalVars.RunInfo.View = New ViewInfo()
+        ' As the Visualize designer binds the view's result: a source named Detail, a grid and a chart on it.
+        Dim dashboard As New Dashboard()
+        Dim source As New DashboardObjectDataSource() With {.Name = "Detail", .DataSource = table}
+        dashboard.DataSources.Add(source)
+        Dim grid As New GridDashboardItem() With {.ComponentName = "grid1", .DataSource = source}
+        grid.Columns.Add(New GridDimensionColumn(New Dimension("Region")))
+        grid.Columns.Add(New GridMeasureColumn(New Measure("Amount", SummaryType.Sum)))
+        Dim chart As New ChartDashboardItem() With {.ComponentName = "chart1", .DataSource = source}
+        chart.Arguments.Add(New Dimension("Region"))
+        chart.Panes(0).Series.Add(New SimpleSeries(SimpleSeriesType.Bar) With {.Value = New Measure("Amount", SummaryType.Count)})
+        dashboard.Items.AddRange({grid, chart})
+        ' Kept between the view file's Visualize markers as CustomView.SaveCustomQuery writes it, then read back.
+        IO.File.WriteAllText(GlobalVars.CQVFileName, "!!StartVisualizeData!!" & vbCrLf)
+        Using stream As New FileStream(GlobalVars.CQVFileName, FileMode.Append)
+            dashboard.SaveToXml(stream)
+        End Using
+        IO.File.AppendAllText(GlobalVars.CQVFileName, vbCrLf & "!!EndVisualizeData!!" & vbCrLf)
+        CustomView.UpdateVisualizeDataArray(GlobalVars.RunInfo.View)
+
+        Using viewer As New VisualizeViewer()
+            viewer.Show()
+            Dim gridData = viewer.DashboardViewer1.GetItemData("grid1")
+            Dim chartData = viewer.DashboardViewer1.GetItemData("chart1")
+            Assert.Equal(25.5, CDbl(gridData.GetValue(gridData.GetMeasures()(0)).Value))
+            Assert.Equal({"North=15", "South=7", "West=3.5"}, gridData.GetAxisPoints("Default").Select(Function(p) p.Value & "=" & CDbl(gridData.GetSlice(p).GetValue(gridData.GetMeasures()(0)).Value)).ToArray())
+            Assert.Equal(4, CInt(chartData.GetValue(chartData.GetMeasures()(0)).Value))
+        End Using
+    End Sub
+
+End Class
