@@ -259,15 +259,15 @@ namespace CrystalImportBridge_4_8
             string normalizedFilter = ReplaceCrystalFormulaReferences(filterValue, result.Formulas);
 
             HashSet<string> processedParameters = new HashSet<string>(StringComparer.OrdinalIgnoreCase);
-            // Every prompt name in the reduced filter gets a "?" appended, so {?Region} becomes
-            // ?Region?, the same token form ExtractParameters builds. Each name is replaced only
-            // once; a second pass would append another "?".
+            // Every prompt token of the reduced filter becomes the template name ExtractParameters
+            // builds, so {?Region} becomes ?Region? and {?Start Date} ?Start_Date?. Each name is
+            // replaced only once.
             for (int i = 0; i < crystalReport.DataDefinition.ParameterFields.Count; i++)
             {
                 string parameterName = crystalReport.DataDefinition.ParameterFields[i].FormulaName.Replace("{", "").Replace("}", "");
                 if (processedParameters.Add(parameterName))
                 {
-                    normalizedFilter = normalizedFilter.Replace(parameterName, parameterName + "?");
+                    normalizedFilter = normalizedFilter.Replace("{" + parameterName + "}", "{?" + parameterName.Replace("?", "").Replace(" ", "_") + "?}");
                 }
             }
 

@@ -43,6 +43,12 @@ public class CrystalImportBridgeTests
         Assert.Equal(
             "Orders.Region = ?Region? and not Orders.ShippedDate IS NULL and Orders.OrderDate >= '2024-1-1' and (Orders.ShippedDate > Orders.OrderDate + 7)",
             CrystalReportExtractor.Extract(Path.Combine(Reports, "Orders.rpt")).AdvancedFiltering);
+
+        // Its parameter tokens are the parameter list's template names: a space becomes "_", and
+        // ?Min? stays apart from ?MinTotal?.
+        CrystalImportResult weights = CrystalReportExtractor.Extract(Path.Combine(Reports, "Weights.rpt"));
+        Assert.Equal("?Max_Weight? ?Min? ?MinTotal?", string.Join(" ", weights.Parameters.Select(p => p.Name)));
+        Assert.Equal("Orders.Weight <= ?Max_Weight? and Orders.Weight >= ?Min? and Orders.Total >= ?MinTotal?", weights.AdvancedFiltering);
     }
 
     [Fact]
