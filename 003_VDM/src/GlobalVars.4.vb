@@ -518,7 +518,7 @@ Partial Module GlobalVars
 
     Public Sub CheckRegistration()
         Try
-            VDMSettings.VDMLicense.BadLicense = False
+            ReadLicenseFile()
             If VDMSettings.VDMLicense.BadLicense Then
                 If Not File.Exists(VDMSettings.AppData & "\OPTIONS") Then
                     RunInfo.AskForOPTIONS = True

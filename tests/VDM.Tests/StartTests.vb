@@ -63,4 +63,20 @@ Public Class StartTests
         Assert.True(GlobalVars.VDMSettings.VDMLicense.BadLicenseShowReg)
     End Sub
 
+    <Fact>
+    Public Sub ImportingAnOptionsFileOrAnExpiredLicenceLeavesTheLicenceBad()
+        ' As the OPTIONS import at first start does: the file is copied in, read, and the registration checked.
+        WriteAppDataFile("OPTIONS", "VDM Options", "!!CompanyID!!4711")
+        GlobalVars.GetVDMOptions()
+        GlobalVars.LaunchInitialize()
+        GlobalVars.CheckRegistration()
+        Assert.True(GlobalVars.VDMSettings.VDMLicense.BadLicense)
+
+        ' A licence whose expiry date has passed is checked again, and the refusing licence server keeps it bad.
+        GlobalVars.VDMSettings.VDMLicense.BadLicense = False
+        GlobalVars.VDMSettings.VDMLicense.ExpDate = Date.Now.AddDays(-30)
+        GlobalVars.CheckRegistration()
+        Assert.True(GlobalVars.VDMSettings.VDMLicense.BadLicense)
+    End Sub
+
 End Class
