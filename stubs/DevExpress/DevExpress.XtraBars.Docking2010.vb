@@ -99,6 +99,17 @@ Namespace DevExpress.XtraBars.Docking2010.Views.Tabbed
     ''' <summary>The tabbed view of an MDI document manager: what its documents allow.</summary>
     Public Class TabbedView
         Public ReadOnly Property DocumentProperties As New DocumentProperties()
+        Public ReadOnly Property Documents As New List(Of BaseDocument)()
+        Public Property ActiveDocument As BaseDocument
+        Public Event DocumentActivated As EventHandler(Of DocumentEventArgs)
+        ''' Makes the document that shows the control the active one.
+        Public Sub ActivateDocument(control As Control)
+            Dim d = Documents.FirstOrDefault(Function(x) x.Control Is control)
+            If d Is Nothing Then Return
+            ActiveDocument = d
+            control.BringToFront()
+            RaiseEvent DocumentActivated(Me, New DocumentEventArgs(d))
+        End Sub
     End Class
 
     Public Class DocumentProperties

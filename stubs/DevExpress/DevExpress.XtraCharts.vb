@@ -592,7 +592,7 @@ Namespace DevExpress.XtraCharts.Printing
 End Namespace
 
 Namespace DevExpress.XtraCharts.Designer
-    ''' <summary>The chart designer: a window listing the chart's series.</summary>
+    ''' <summary>The chart designer: a window listing the chart's series, where the user adds one (view type, table, argument and value columns) or removes the selected one.</summary>
     Public Class ChartDesigner
         Private ReadOnly chart As Object
         Public Sub New(chart As Object)
@@ -600,15 +600,58 @@ Namespace DevExpress.XtraCharts.Designer
         End Sub
         Public Property Caption As String = "Chart Designer"
         Public Function ShowDialog() As DialogResult
-            Dim series = TryCast(chart.GetType().GetProperty("Series")?.GetValue(chart), IEnumerable)
-            Using f As New Form() With {.Text = Caption, .Width = 400, .Height = 300}
+            Dim c = TryCast(chart, ChartControl)
+            If c Is Nothing Then Return DialogResult.Cancel
+            Using f As New Form() With {.Text = Caption, .Width = 760, .Height = 360}
                 Dim l As New ListBox() With {.Dock = DockStyle.Fill}
-                If series IsNot Nothing Then
-                    For Each s In series
-                        l.Items.Add(s.ToString())
-                    Next
-                End If
+                Dim bar As New FlowLayoutPanel() With {.Dock = DockStyle.Bottom, .Height = 64}
+                Dim combo = Function(items As IEnumerable(Of Object)) As ComboBox
+                                Dim cb As New ComboBox() With {.DropDownStyle = ComboBoxStyle.DropDownList, .Width = 130}
+                                cb.Items.AddRange(items.ToArray())
+                                If cb.Items.Count > 0 Then cb.SelectedIndex = 0
+                                bar.Controls.Add(cb)
+                                Return cb
+                            End Function
+                Dim ds = TryCast(c.DataSource, DataSet)
+                Dim tables = If(ds IsNot Nothing, ds.Tables.Cast(Of DataTable)(), {DevExpress.XtraPrinting.ExportWriter.TableOf(c.DataSource)}).ToList()
+                Dim viewType = combo([Enum].GetValues(GetType(ViewType)).Cast(Of Object)())
+                Dim table = combo(tables.Select(Function(t) CObj(t.TableName)))
+                If tables.Any(Function(t) t.TableName = c.DataMember) Then table.SelectedItem = c.DataMember
+                Dim argument = combo({}), value = combo({})
+                Dim fill = Sub()
+                               For Each cb In {argument, value}
+                                   cb.Items.Clear()
+                                   If table.SelectedIndex >= 0 Then cb.Items.AddRange(tables(table.SelectedIndex).Columns.Cast(Of DataColumn)().Select(Function(col) CObj(col.ColumnName)).ToArray())
+                                   If cb.Items.Count > 0 Then cb.SelectedIndex = If(cb Is value, cb.Items.Count - 1, 0)
+                               Next
+                           End Sub
+                fill()
+                AddHandler table.SelectedIndexChanged, Sub() fill()
+                Dim list = Sub()
+                               l.Items.Clear()
+                               For Each s In c.Series
+                                   l.Items.Add(s)
+                               Next
+                           End Sub
+                list()
+                Dim add As New Button() With {.Text = "Add Series"}
+                AddHandler add.Click, Sub()
+                                          If argument.SelectedItem Is Nothing OrElse value.SelectedItem Is Nothing Then Return
+                                          Dim s As New Series(CStr(value.SelectedItem), CType(viewType.SelectedItem, ViewType)) With {.ArgumentDataMember = CStr(argument.SelectedItem)}
+                                          s.ValueDataMembers.Add(CStr(value.SelectedItem))
+                                          If ds IsNot Nothing Then c.DataMember = CStr(table.SelectedItem)
+                                          c.Series.Add(s)
+                                          list()
+                                      End Sub
+                Dim remove As New Button() With {.Text = "Remove Series"}
+                AddHandler remove.Click, Sub()
+                                             If l.SelectedItem Is Nothing Then Return
+                                             c.Series.Remove(CType(l.SelectedItem, Series))
+                                             list()
+                                         End Sub
+                bar.Controls.AddRange({add, remove})
                 f.Controls.Add(l)
+                f.Controls.Add(bar)
                 Return f.ShowDialog()
             End Using
         End Function

@@ -51,9 +51,11 @@ Namespace DevExpress.XtraGrid.Views.Base
             If _grid IsNot Nothing AndAlso _grid.MainView Is Me Then _grid.RefreshGrid()
         End Sub
 
+        ' A bound table is read through its default view, as the view's list of rows.
         Public Overridable ReadOnly Property DataSource As Object
             Get
-                Return If(_grid Is Nothing, Nothing, _grid.DataSource)
+                Dim ds = If(_grid Is Nothing, Nothing, _grid.DataSource)
+                Return If(TypeOf ds Is DataTable, DirectCast(ds, DataTable).DefaultView, ds)
             End Get
         End Property
 
@@ -460,6 +462,20 @@ Namespace DevExpress.XtraGrid.Views.Base
         Public Sub ShowUnboundExpressionEditor(column As GridColumn)
         End Sub
 
+        ' The visible columns (captions) and rows in view order, as display texts or, for a workbook, as cell values: what prints and exports hold.
+        Friend Function ViewTable(Optional values As Boolean = False) As DataTable
+            Dim cols = VisibleColumnsInOrder()
+            Dim t As New DataTable(Name)
+            For Each c In cols
+                t.Columns.Add(If(t.Columns.Contains(c.GetCaption()), "", c.GetCaption()), GetType(Object)).Caption = c.GetCaption()
+            Next
+            For h = 0 To RowCount - 1
+                Dim hh = h
+                t.Rows.Add(cols.Select(Function(c) If(values, GetRowCellValue(hh, c), GetRowCellDisplayText(hh, c))).ToArray())
+            Next
+            Return t
+        End Function
+
         ' Exports write the visible columns and rows as delimited or marked-up text.
         Friend Sub WriteText(path As String, sep As String, quote As Boolean)
             Dim cols = VisibleColumnsInOrder()
@@ -519,7 +535,7 @@ Namespace DevExpress.XtraGrid.Views.Base
         End Sub
 
         Public Sub ExportToXlsx(filePath As String)
-            WriteText(filePath, vbTab, False)
+            DevExpress.XtraPrinting.ExportWriter.Xlsx(ViewTable(True), filePath, Name)
         End Sub
 
         Public Sub ExportToXlsx(filePath As String, options As Object)
@@ -527,7 +543,7 @@ Namespace DevExpress.XtraGrid.Views.Base
         End Sub
 
         Public Sub ExportToXls(filePath As String)
-            WriteText(filePath, vbTab, False)
+            DevExpress.XtraPrinting.ExportWriter.Placeholder(ViewTable(), filePath, "XLS")
         End Sub
 
         Public Sub ExportToXls(filePath As String, options As Object)
@@ -535,7 +551,7 @@ Namespace DevExpress.XtraGrid.Views.Base
         End Sub
 
         Public Sub ExportToPdf(filePath As String)
-            WriteText(filePath, vbTab, False)
+            DevExpress.XtraPrinting.PdfWriter.Write(ViewTable(), filePath, Name)
         End Sub
 
         Public Sub ExportToPdf(filePath As String, options As Object)
@@ -543,7 +559,7 @@ Namespace DevExpress.XtraGrid.Views.Base
         End Sub
 
         Public Sub ExportToRtf(filePath As String)
-            WriteText(filePath, vbTab, False)
+            DevExpress.XtraPrinting.ExportWriter.Rtf(ViewTable(), filePath)
         End Sub
 
         Public Sub ExportToRtf(filePath As String, options As Object)

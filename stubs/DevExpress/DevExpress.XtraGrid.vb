@@ -94,7 +94,12 @@ Namespace DevExpress.XtraGrid
             RefreshGrid()
         End Sub
 
+        ''' Opens the print preview window with the main view's rows.
         Public Sub ShowRibbonPrintPreview()
+            Dim cv = TryCast(_mainView, ColumnView)
+            If cv Is Nothing Then Return
+            Dim link As New DevExpress.XtraPrinting.PrintableComponentLink() With {.Component = cv.ViewTable()}
+            link.ShowRibbonPreviewDialog()
         End Sub
 
         Public Sub ShowPrintPreview()

@@ -583,6 +583,13 @@ Namespace DevExpress.XtraReports.UserDesigner
             p.OpenReport(report)
             panels.Add(p)
             ActiveDesignPanel = p
+            ' Each open report is a document of the manager's tabbed view; activating one makes its panel the active one.
+            Dim tabs = TryCast(XtraTabbedMdiManager?.View, DevExpress.XtraBars.Docking2010.Views.Tabbed.TabbedView)
+            If tabs IsNot Nothing Then
+                If tabs.Documents.Count = 0 Then AddHandler tabs.DocumentActivated, AddressOf OnDocumentActivated
+                tabs.Documents.Add(New DevExpress.XtraBars.Docking2010.Views.BaseDocument() With {.Control = p, .Caption = report.DisplayName})
+                tabs.ActiveDocument = tabs.Documents.Last()
+            End If
             Dim host = If(ContainerControl, CType(Form, Control))
             If host IsNot Nothing Then
                 host.Controls.Add(p)
@@ -592,6 +599,11 @@ Namespace DevExpress.XtraReports.UserDesigner
             Return p
         End Function
 
+
+        Private Sub OnDocumentActivated(sender As Object, e As DevExpress.XtraBars.Docking2010.Views.DocumentEventArgs)
+            ActiveDesignPanel = TryCast(e.Document.Control, XRDesignPanel)
+            RaiseEvent AnyDocumentActivated(Me, e)
+        End Sub
 
         Public Sub AddService(serviceType As Type, service As Object)
             services.Add(New KeyValuePair(Of Type, Object)(serviceType, service))

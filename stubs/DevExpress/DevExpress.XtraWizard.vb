@@ -255,8 +255,8 @@ Namespace DevExpress.XtraWizard
             Return SelectedPageIndex >= Pages.Count - 1 OrElse TypeOf SelectedPage Is CompletionWizardPage
         End Function
         Private Sub GoTo_(page As BaseWizardPage, direction As Direction)
-            If page Is Nothing OrElse page Is _selected Then Return
-            Dim prev = _selected
+            If page Is Nothing OrElse page Is SelectedPage Then Return
+            Dim prev = SelectedPage
             Dim e As New WizardPageChangingEventArgs(prev, page, direction)
             RaiseEvent SelectedPageChanging(Me, e)
             If e.Cancel OrElse e.Page Is Nothing Then Return
@@ -299,10 +299,21 @@ Namespace DevExpress.XtraWizard
             If i > 0 Then GoTo_(Pages(i - 1), Direction.Backward)
         End Sub
         Public Sub ClickFinish()
-            RaiseEvent FinishClick(Me, New CancelEventArgs())
+            Dim e As New CancelEventArgs()
+            RaiseEvent FinishClick(Me, e)
+            If Not e.Cancel Then CloseForm(DialogResult.OK)
         End Sub
         Public Sub ClickCancel()
-            RaiseEvent CancelClick(Me, New CancelEventArgs())
+            Dim e As New CancelEventArgs()
+            RaiseEvent CancelClick(Me, e)
+            If Not e.Cancel Then CloseForm(DialogResult.Cancel)
+        End Sub
+        ''' Finish and Cancel close the form that holds the wizard, as a modal dialog's result.
+        Private Sub CloseForm(result As DialogResult)
+            Dim f = FindForm()
+            If f Is Nothing Then Return
+            f.DialogResult = result
+            If Not f.Modal Then f.Close()
         End Sub
         Public Function GetPageByName(name As String) As BaseWizardPage
             Return Pages.FirstOrDefault(Function(p) p.Name = name)
