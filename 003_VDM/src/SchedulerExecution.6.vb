@@ -30,9 +30,9 @@ Partial Public Class SchedulerExecution
     Private m_AttachmentsEmail As EmailProfile
     Private m_Insights As Boolean
     Private m_MailSubject As String
-    Private m_MailBody As String
-    Private m_CommandText As String
-    Private m_PowerShellText As String
+    Private m_MailBody As String = ""
+    Private m_CommandText As String = ""
+    Private m_PowerShellText As String = ""
     Private m_EnableCommandPostProcess As Boolean
     Private m_EnablePowerShellPostProcess As Boolean
     Private m_EmailTo As String

@@ -172,8 +172,7 @@ Partial Public Class VDMMain
         End If
         If e.Row.Name = "rowServiceCalendarlocationRaw" Then
             If Not e.Value.ToString.EndsWith("\") Then
-                ' This row updates VDMSettings rather than ServiceVDMSettings.
-                GlobalVars.VDMSettings.ServiceCalendarlocationRaw = e.Value & "\"
+                GlobalVars.ServiceVDMSettings.ServiceCalendarlocationRaw = e.Value & "\"
 
             End If
         End If

@@ -128,8 +128,12 @@ Partial Public Class VDMMain
                         End If
                     End If
                 Next
-                SchedulerDataStorage1 = New SchedulerDataStorage
-                UpdateSchedulerSQL()
+                If VDMSettings.SchedulerUseSQL Then
+                    SchedulerDataStorage1 = New SchedulerDataStorage
+                    UpdateSchedulerSQL()
+                Else
+                    SchedulerVariables.ExportCalendar()
+                End If
             End If
             ' This runs even when the chosen file does not exist, so the scheduler is rebound and
             ' refreshed either way.

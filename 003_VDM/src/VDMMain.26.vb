@@ -21,7 +21,7 @@ Partial Public Class VDMMain
     ''' <summary>
     ''' This holds the adaptor and dataset that the appointment save handlers write through.
     ''' </summary>
-    Public SchedulerInfo As SchedulerModel
+    Public SchedulerInfo As New SchedulerModel
 
 
 #Enable Warning BC42105 ' Function doesn't return a value on all code paths
@@ -83,9 +83,15 @@ Partial Public Class VDMMain
                 Case "JOB"
                     GlobalVars.RunInfo.TaskProcess = True
                     ExecuteCommandViewMS()
-                Case "API"
+                Case "API", "WEB-API", "WEB-VIEW"
                     Me.Visible = False
                     ExecuteAPIView()
+                Case "WEB-EXPORT"
+                    Me.Visible = False
+                    ExecuteAPIASView()
+                Case "API-KEY"
+                    Me.Visible = False
+                    ExecuteAPIKeyView()
                 Case "AS"
                     WindowState = FormWindowState.Maximized
                     Me.BringToFront()

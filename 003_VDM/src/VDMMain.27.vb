@@ -146,7 +146,7 @@ Partial Public Class VDMMain
             SchedulerDataStorage1.Appointments.CustomFieldMappings.Add(New AppointmentCustomFieldMapping("CompletedStartTimes", "DataFieldSeven"))
             ' CalendarLocation is joined directly with CALENDAR, so it must end with a path
             ' separator.
-            If System.IO.File.Exists(VDMSettings.CalendarLocation & "CALENDAR") Then
+            If System.IO.File.Exists(VDMSettings.CalendarLocation & "CALENDAR") OrElse RunInfo.ServiceProcess Then
                 ' The service instance opens the file twice: one stream loads the calendar and one
                 ' is kept for writing. Both share ReadWrite so the desktop instance can still open
                 ' the file. If either open fails, the application exits.
@@ -159,6 +159,7 @@ Partial Public Class VDMMain
                         WriteLog(ProcessID, "", "Scheduler locked, could not read schedule: " & ex.Message,,, "Error", 7021, AppConnections.ReturnConnection(AppConnections.SelectedConnection))
                         CloseVDM = True
                         Application.Exit()
+                        Exit Sub
                     End Try
                 Else
                     ' The service state is captured once at the start of this method. While the
@@ -259,7 +260,13 @@ Partial Public Class VDMMain
                 BothToolStripMenuItem.Checked = True
         End Select
         ChkEmbeddedCTs.Checked = VDMSettings.EmbeddedCommandTables
+        If VDMSettings.VDMLicense.BadLicense AndAlso CommandLineArgs.Count > 0 Then
+            WriteLog(ProcessID, "", "Bad License file. Command line not run: " & String.Join(" ", CommandLineArgs), False, "", "Warning", 10017, AppConnections.ReturnConnection(AppConnections.SelectedConnection))
+            ReDim CommandLineArgs(-1)
+            If RunningAPI Then RunningAPI = False : Visible = True
+        End If
         CommandCheck()
+        If CloseVDM Then Exit Sub
         DisableContents()
         ' Scales the 500 pixel default. For example, a width scale of 1.5 gives 750.
         splitContainerTablesFields.SplitterPosition = Math.Round(500 * widthscale)

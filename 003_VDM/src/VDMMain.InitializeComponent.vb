@@ -3771,6 +3771,7 @@ Partial Class VDMMain
         Me.NavigationFrameMain.Pages.Add(Me.NavPageASSettings)
         Me.ASScheduler.Name = "ASScheduler"
         Me.ASScheduler.Dock = DockStyle.Fill
+        Me.ASScheduler.DataStorage = Me.SchedulerDataStorage1
         Me.NavPageASSettings.Controls.Add(Me.ASScheduler)
         Me.BtnNewASJob.Caption = "New ASJob"
         Me.l.Items.Add(Me.BtnNewASJob)

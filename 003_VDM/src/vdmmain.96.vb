@@ -342,6 +342,8 @@ Partial Public Class VDMMain
     End Sub
 
     Private Sub VDMMain_Shown(sender As Object, e As EventArgs) Handles Me.Shown
+        ' A run that ended during its load (Application.Exit) has closed the window already.
+        If IsDisposed Then Return
         ' BeginInvoke runs the call after the Shown handler has returned and queued messages have
         ' been processed.
         Me.BeginInvoke(New Action(
