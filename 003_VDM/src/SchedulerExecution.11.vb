@@ -9,7 +9,6 @@ Imports DevExpress.XtraRichEdit.Export
 Partial Public Class SchedulerExecution
 
 
-    Private m_Chart As ASChart
 
     ''' <summary>
     ''' Exports the chart once for each enabled format. Each format has its own Try, so a failed
@@ -18,10 +17,10 @@ Partial Public Class SchedulerExecution
     ''' </summary>
     Private Sub ExportChart()
         Try
-            If m_Chart.Enabled = True Then
+            If Chart.Enabled = True Then
                 ' Only an empty run with NoDataNoExport set skips the export. This return comes
                 ' before any file, attachment or e-mail entry is created.
-                If (m_NoDataNoExport = True) AndAlso (GlobalVars.RunInfo.DetailCount = 0) Then
+                If (NoDataNoExport = True) AndAlso (GlobalVars.RunInfo.DetailCount = 0) Then
                     WriteLog(ProcessID, GlobalVars.RunInfo.SchedulerJob.Job.JobName, "No Data No Export (Chart)", False, , "Info", 10053, AppConnections.ReturnConnection(AppConnections.SelectedConnection))
                     Return
                 End If
@@ -40,18 +39,18 @@ Partial Public Class SchedulerExecution
 
                 ' Each format logs with its own pair of codes, success then error: 3070/3031 for
                 ' DOCX, on up to 3076/3037 for XLS.
-                If m_Chart.DOCX.Enabled = True Then
+                If Chart.DOCX.Enabled = True Then
                     Try
                         ' Every format builds its name from the same base, location and date
                         ' settings. Only the extension argument differs.
-                        Dim sOutputfile As String = CreateFileName(m_Chart.FileName, m_Chart.ExportLocation, m_Chart.AddDateBefore, m_Chart.AddDateAfter, m_Chart.DateFormat, ".docx", m_Chart.DateValue)
-                        compositeLink1.ExportToDocx(sOutputfile, m_Chart.DOCX.Options)
+                        Dim sOutputfile As String = CreateFileName(Chart.FileName, Chart.ExportLocation, Chart.AddDateBefore, Chart.AddDateAfter, Chart.DateFormat, ".docx", Chart.DateValue)
+                        compositeLink1.ExportToDocx(sOutputfile, Chart.DOCX.Options)
                         ' FName, the attachment and the e-mail entry are recorded only after the
                         ' export call returns. A failed export leaves FName with whatever value it
                         ' already had.
-                        m_Chart.DOCX.FName = sOutputfile
-                        m_Attachments.Add(sOutputfile)
-                        If m_IncludeInJobEmail = True Then
+                        Chart.DOCX.FName = sOutputfile
+                        Attachments.Add(sOutputfile)
+                        If IncludeInJobEmail = True Then
                             ' The e-mail entry is keyed by SSJobName, while the log entries use
                             ' JobName.
                             GlobalVars.RunInfo.AddMasterEmailFile(GlobalVars.RunInfo.SchedulerJob.Job.SSJobName, sOutputfile)
@@ -64,13 +63,13 @@ Partial Public Class SchedulerExecution
 
                 End If
 
-                If m_Chart.HTML.Enabled = True Then
+                If Chart.HTML.Enabled = True Then
                     Try
-                        Dim sOutputfile As String = CreateFileName(m_Chart.FileName, m_Chart.ExportLocation, m_Chart.AddDateBefore, m_Chart.AddDateAfter, m_Chart.DateFormat, ".html", m_Chart.DateValue)
-                        compositeLink1.ExportToHtml(sOutputfile, m_Chart.HTML.Options)
-                        m_Chart.HTML.FName = sOutputfile
-                        m_Attachments.Add(sOutputfile)
-                        If m_IncludeInJobEmail = True Then
+                        Dim sOutputfile As String = CreateFileName(Chart.FileName, Chart.ExportLocation, Chart.AddDateBefore, Chart.AddDateAfter, Chart.DateFormat, ".html", Chart.DateValue)
+                        compositeLink1.ExportToHtml(sOutputfile, Chart.HTML.Options)
+                        Chart.HTML.FName = sOutputfile
+                        Attachments.Add(sOutputfile)
+                        If IncludeInJobEmail = True Then
                             GlobalVars.RunInfo.AddMasterEmailFile(GlobalVars.RunInfo.SchedulerJob.Job.SSJobName, sOutputfile)
                         End If
                         WriteLog(ProcessID, GlobalVars.RunInfo.SchedulerJob.Job.JobName, "File exported: " + sOutputfile, False, , "Info", 3071, AppConnections.ReturnConnection(AppConnections.SelectedConnection))
@@ -80,13 +79,13 @@ Partial Public Class SchedulerExecution
 
                 End If
 
-                If m_Chart.MHT.Enabled = True Then
+                If Chart.MHT.Enabled = True Then
                     Try
-                        Dim sOutputfile As String = CreateFileName(m_Chart.FileName, m_Chart.ExportLocation, m_Chart.AddDateBefore, m_Chart.AddDateAfter, m_Chart.DateFormat, ".mht", m_Chart.DateValue)
-                        compositeLink1.ExportToMht(sOutputfile, m_Chart.MHT.Options)
-                        m_Chart.MHT.FName = sOutputfile
-                        m_Attachments.Add(sOutputfile)
-                        If m_IncludeInJobEmail = True Then
+                        Dim sOutputfile As String = CreateFileName(Chart.FileName, Chart.ExportLocation, Chart.AddDateBefore, Chart.AddDateAfter, Chart.DateFormat, ".mht", Chart.DateValue)
+                        compositeLink1.ExportToMht(sOutputfile, Chart.MHT.Options)
+                        Chart.MHT.FName = sOutputfile
+                        Attachments.Add(sOutputfile)
+                        If IncludeInJobEmail = True Then
                             GlobalVars.RunInfo.AddMasterEmailFile(GlobalVars.RunInfo.SchedulerJob.Job.SSJobName, sOutputfile)
                         End If
                         WriteLog(ProcessID, GlobalVars.RunInfo.SchedulerJob.Job.JobName, "File exported: " + sOutputfile, False, , "Info", 3072, AppConnections.ReturnConnection(AppConnections.SelectedConnection))
@@ -96,13 +95,13 @@ Partial Public Class SchedulerExecution
 
                 End If
 
-                If m_Chart.PDF.Enabled = True Then
+                If Chart.PDF.Enabled = True Then
                     Try
-                        Dim sOutputfile As String = CreateFileName(m_Chart.FileName, m_Chart.ExportLocation, m_Chart.AddDateBefore, m_Chart.AddDateAfter, m_Chart.DateFormat, ".pdf", m_Chart.DateValue)
-                        compositeLink1.ExportToPdf(sOutputfile, m_Chart.PDF.Options)
-                        m_Chart.PDF.FName = sOutputfile
-                        m_Attachments.Add(sOutputfile)
-                        If m_IncludeInJobEmail = True Then
+                        Dim sOutputfile As String = CreateFileName(Chart.FileName, Chart.ExportLocation, Chart.AddDateBefore, Chart.AddDateAfter, Chart.DateFormat, ".pdf", Chart.DateValue)
+                        compositeLink1.ExportToPdf(sOutputfile, Chart.PDF.Options)
+                        Chart.PDF.FName = sOutputfile
+                        Attachments.Add(sOutputfile)
+                        If IncludeInJobEmail = True Then
                             GlobalVars.RunInfo.AddMasterEmailFile(GlobalVars.RunInfo.SchedulerJob.Job.SSJobName, sOutputfile)
                         End If
                         WriteLog(ProcessID, GlobalVars.RunInfo.SchedulerJob.Job.JobName, "File exported: " + sOutputfile, False, , "Info", 3073, AppConnections.ReturnConnection(AppConnections.SelectedConnection))
@@ -112,15 +111,15 @@ Partial Public Class SchedulerExecution
 
                 End If
 
-                If m_Chart.Image.Enabled = True Then
+                If Chart.Image.Enabled = True Then
                     Try
                         ' The extension comes from the image format's name. For example, a Png
                         ' format gives ".Png", so the extension's case follows the format name.
-                        Dim sOutputfile As String = CreateFileName(m_Chart.FileName, m_Chart.ExportLocation, m_Chart.AddDateBefore, m_Chart.AddDateAfter, m_Chart.DateFormat, "." + m_Chart.Image.Options.Format.ToString, m_Chart.DateValue)
-                        compositeLink1.ExportToImage(sOutputfile, m_Chart.Image.Options)
-                        m_Chart.Image.FName = sOutputfile
-                        m_Attachments.Add(sOutputfile)
-                        If m_IncludeInJobEmail = True Then
+                        Dim sOutputfile As String = CreateFileName(Chart.FileName, Chart.ExportLocation, Chart.AddDateBefore, Chart.AddDateAfter, Chart.DateFormat, "." + Chart.Image.Options.Format.ToString, Chart.DateValue)
+                        compositeLink1.ExportToImage(sOutputfile, Chart.Image.Options)
+                        Chart.Image.FName = sOutputfile
+                        Attachments.Add(sOutputfile)
+                        If IncludeInJobEmail = True Then
                             GlobalVars.RunInfo.AddMasterEmailFile(GlobalVars.RunInfo.SchedulerJob.Job.SSJobName, sOutputfile)
                         End If
                         WriteLog(ProcessID, GlobalVars.RunInfo.SchedulerJob.Job.JobName, "File exported: " + sOutputfile, False, , "Info", 3074, AppConnections.ReturnConnection(AppConnections.SelectedConnection))
@@ -131,22 +130,22 @@ Partial Public Class SchedulerExecution
 
                 End If
 
-                If m_Chart.XLSX.Enabled = True Then
+                If Chart.XLSX.Enabled = True Then
                     Try
-                        Dim sOutputfile As String = CreateFileName(m_Chart.FileName, m_Chart.ExportLocation, m_Chart.AddDateBefore, m_Chart.AddDateAfter, m_Chart.DateFormat, ".xlsx", m_Chart.DateValue)
+                        Dim sOutputfile As String = CreateFileName(Chart.FileName, Chart.ExportLocation, Chart.AddDateBefore, Chart.AddDateAfter, Chart.DateFormat, ".xlsx", Chart.DateValue)
                         ' The stored XLSX options are used as the starting point, and some of
                         ' their settings are overridden below.
-                        Dim Options As XlsxExportOptionsEx = m_Chart.XLSX.Options
+                        Dim Options As XlsxExportOptionsEx = Chart.XLSX.Options
 
-                        Options.EncryptionOptions.Password = m_Chart.XLSX.Options.EncryptionOptions.Password
-                        Options.EncryptionOptions.Type = m_Chart.XLSX.Options.EncryptionOptions.Type
+                        Options.EncryptionOptions.Password = Chart.XLSX.Options.EncryptionOptions.Password
+                        Options.EncryptionOptions.Type = Chart.XLSX.Options.EncryptionOptions.Type
                         ' WYSIWYG is forced, whatever export type is stored with the job.
                         Options.ExportType = DevExpress.Export.ExportType.WYSIWYG
 
                         compositeLink1.ExportToXlsx(sOutputfile, Options)
-                        m_Chart.XLSX.FName = sOutputfile
-                        m_Attachments.Add(sOutputfile)
-                        If m_IncludeInJobEmail = True Then
+                        Chart.XLSX.FName = sOutputfile
+                        Attachments.Add(sOutputfile)
+                        If IncludeInJobEmail = True Then
                             GlobalVars.RunInfo.AddMasterEmailFile(GlobalVars.RunInfo.SchedulerJob.Job.SSJobName, sOutputfile)
                         End If
                         WriteLog(ProcessID, GlobalVars.RunInfo.SchedulerJob.Job.JobName, "File exported: " + sOutputfile, False, , "Info", 3075, AppConnections.ReturnConnection(AppConnections.SelectedConnection))
@@ -157,19 +156,19 @@ Partial Public Class SchedulerExecution
 
                 End If
 
-                If m_Chart.XLS.Enabled = True Then
+                If Chart.XLS.Enabled = True Then
                     Try
-                        Dim sOutputfile As String = CreateFileName(m_Chart.FileName, m_Chart.ExportLocation, m_Chart.AddDateBefore, m_Chart.AddDateAfter, m_Chart.DateFormat, ".xls", m_Chart.DateValue)
+                        Dim sOutputfile As String = CreateFileName(Chart.FileName, Chart.ExportLocation, Chart.AddDateBefore, Chart.AddDateAfter, Chart.DateFormat, ".xls", Chart.DateValue)
                         ' XLS is the only format whose options come from a helper rather than
                         ' straight from the stored settings.
-                        Dim options = XlsOptionsForExport(m_Chart.XLS)
+                        Dim options = XlsOptionsForExport(Chart.XLS)
 
                         ' If adding the attachment or e-mail entry throws after this export
                         ' succeeds, the file stays on disk but the entry is logged as an error.
                         compositeLink1.ExportToXls(sOutputfile, options)
-                        m_Chart.XLS.FName = sOutputfile
-                        m_Attachments.Add(sOutputfile)
-                        If m_IncludeInJobEmail = True Then
+                        Chart.XLS.FName = sOutputfile
+                        Attachments.Add(sOutputfile)
+                        If IncludeInJobEmail = True Then
                             GlobalVars.RunInfo.AddMasterEmailFile(GlobalVars.RunInfo.SchedulerJob.Job.SSJobName, sOutputfile)
                         End If
                         WriteLog(ProcessID, GlobalVars.RunInfo.SchedulerJob.Job.JobName, "File exported: " + sOutputfile, False, , "Info", 3076, AppConnections.ReturnConnection(AppConnections.SelectedConnection))
@@ -180,7 +179,7 @@ Partial Public Class SchedulerExecution
 
                 End If
 
-            End If  ' If m_Chart.Enabled = True Then
+            End If  ' If Chart.Enabled = True Then
 
         Catch ex As Exception
             ' This is reached only by failures outside the per-format Try blocks, such as the

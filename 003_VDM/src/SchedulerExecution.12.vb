@@ -14,12 +14,12 @@ Partial Public Class SchedulerExecution
     ''' </summary>
     Private Sub ExportFinishedReport()
         Try
-            If m_FinishedReport.Enabled Then
+            If FinishedReport.Enabled Then
                 ' The list is recreated on every call, so it only ever holds the finished report
                 ' files of the latest run.
                 FRAttachments = New List(Of String)
 
-                If m_NoDataNoExport Then
+                If NoDataNoExport Then
                     ' Skipping needs both counts to be zero. A run with summary rows but no detail
                     ' rows still exports. On this early return FRAttachments is already a new
                     ' empty list, so it holds no files for this run.
@@ -60,31 +60,31 @@ Partial Public Class SchedulerExecution
                 Report.CreateDocument()
                 ' CreateDirectory also creates any missing parent folders. If it fails, no format
                 ' is exported and the outer handler logs 3099.
-                If Not System.IO.Directory.Exists(m_FinishedReport.ExportLocation) Then System.IO.Directory.CreateDirectory(m_FinishedReport.ExportLocation)
+                If Not System.IO.Directory.Exists(FinishedReport.ExportLocation) Then System.IO.Directory.CreateDirectory(FinishedReport.ExportLocation)
 
                 ' Each format has its own Try, so one failed format does not stop the others. The
                 ' file name, FName and the attachment lists are recorded only after the export
                 ' call returns. A failed format therefore leaves FName as it was and adds no
                 ' attachment. Log codes come in pairs per format, success odd and error even. For
                 ' example, CSV logs 3081/3082, DOCX 3083/3084, and so on up to XLS at 3097/3098.
-                If m_FinishedReport.CSV.Enabled Then
+                If FinishedReport.CSV.Enabled Then
                     Try
-                        Dim UserProvidedFileName As String = CreateFileName(Me.m_FinishedReport.FileName, m_FinishedReport.ExportLocation, Me.m_FinishedReport.AddDateBefore, m_FinishedReport.AddDateAfter, Me.m_FinishedReport.DateFormat, ".csv", m_FinishedReport.DateValue)
+                        Dim UserProvidedFileName As String = CreateFileName(Me.FinishedReport.FileName, FinishedReport.ExportLocation, Me.FinishedReport.AddDateBefore, FinishedReport.AddDateAfter, Me.FinishedReport.DateFormat, ".csv", FinishedReport.DateValue)
                         ' When WebExport is set, the stored options for the format are ignored and
                         ' the library defaults are used.
                         If Not GlobalVars.RunInfo.WebExport Then
-                            Report.ExportToCsv(UserProvidedFileName, m_FinishedReport.CSV.Options)
+                            Report.ExportToCsv(UserProvidedFileName, FinishedReport.CSV.Options)
                         Else
                             Report.ExportToCsv(UserProvidedFileName)
                         End If
-                        m_FinishedReport.CSV.FName = UserProvidedFileName
-                        ' m_Attachments is never reset here and gathers files across steps, so it
+                        FinishedReport.CSV.FName = UserProvidedFileName
+                        ' Attachments is never reset here and gathers files across steps, so it
                         ' must already exist before this method runs. If it is Nothing, the file
                         ' is still written and FName is set, but the error is logged under this
                         ' format's error code.
-                        m_Attachments.Add(UserProvidedFileName)
+                        Attachments.Add(UserProvidedFileName)
                         FRAttachments.Add(UserProvidedFileName)
-                        If Me.m_IncludeInJobEmail Then
+                        If Me.IncludeInJobEmail Then
                             ' The file is registered under SSJobName, not JobName, which is the
                             ' name used in the log entries.
                             GlobalVars.RunInfo.AddMasterEmailFile(GlobalVars.RunInfo.SchedulerJob.Job.SSJobName, UserProvidedFileName)
@@ -95,18 +95,18 @@ Partial Public Class SchedulerExecution
                     End Try
                 End If
 
-                If m_FinishedReport.DOCX.Enabled Then
+                If FinishedReport.DOCX.Enabled Then
                     Try
-                        Dim UserProvidedFileName As String = CreateFileName(m_FinishedReport.FileName, m_FinishedReport.ExportLocation, m_FinishedReport.AddDateBefore, m_FinishedReport.AddDateAfter, m_FinishedReport.DateFormat, ".docx", m_FinishedReport.DateValue)
+                        Dim UserProvidedFileName As String = CreateFileName(FinishedReport.FileName, FinishedReport.ExportLocation, FinishedReport.AddDateBefore, FinishedReport.AddDateAfter, FinishedReport.DateFormat, ".docx", FinishedReport.DateValue)
                         If Not GlobalVars.RunInfo.WebExport Then
-                            Report.ExportToDocx(UserProvidedFileName, m_FinishedReport.DOCX.Options)
+                            Report.ExportToDocx(UserProvidedFileName, FinishedReport.DOCX.Options)
                         Else
                             Report.ExportToDocx(UserProvidedFileName)
                         End If
-                        m_FinishedReport.DOCX.FName = UserProvidedFileName
-                        m_Attachments.Add(UserProvidedFileName)
+                        FinishedReport.DOCX.FName = UserProvidedFileName
+                        Attachments.Add(UserProvidedFileName)
                         FRAttachments.Add(UserProvidedFileName)
-                        If Me.m_IncludeInJobEmail Then
+                        If Me.IncludeInJobEmail Then
                             GlobalVars.RunInfo.AddMasterEmailFile(GlobalVars.RunInfo.SchedulerJob.Job.SSJobName, UserProvidedFileName)
                         End If
                         GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.SchedulerJob.Job.JobName, "File exported: " & UserProvidedFileName, False, "", "Info", 3083, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection), Nothing)
@@ -115,18 +115,18 @@ Partial Public Class SchedulerExecution
                     End Try
                 End If
 
-                If m_FinishedReport.HTML.Enabled Then
+                If FinishedReport.HTML.Enabled Then
                     Try
-                        Dim UserProvidedFileName As String = CreateFileName(m_FinishedReport.FileName, m_FinishedReport.ExportLocation, m_FinishedReport.AddDateBefore, m_FinishedReport.AddDateAfter, m_FinishedReport.DateFormat, ".html", m_FinishedReport.DateValue)
+                        Dim UserProvidedFileName As String = CreateFileName(FinishedReport.FileName, FinishedReport.ExportLocation, FinishedReport.AddDateBefore, FinishedReport.AddDateAfter, FinishedReport.DateFormat, ".html", FinishedReport.DateValue)
                         If Not GlobalVars.RunInfo.WebExport Then
-                            Report.ExportToHtml(UserProvidedFileName, m_FinishedReport.HTML.Options)
+                            Report.ExportToHtml(UserProvidedFileName, FinishedReport.HTML.Options)
                         Else
                             Report.ExportToHtml(UserProvidedFileName)
                         End If
-                        m_FinishedReport.HTML.FName = UserProvidedFileName
-                        m_Attachments.Add(UserProvidedFileName)
+                        FinishedReport.HTML.FName = UserProvidedFileName
+                        Attachments.Add(UserProvidedFileName)
                         FRAttachments.Add(UserProvidedFileName)
-                        If Me.m_IncludeInJobEmail Then
+                        If Me.IncludeInJobEmail Then
                             GlobalVars.RunInfo.AddMasterEmailFile(GlobalVars.RunInfo.SchedulerJob.Job.SSJobName, UserProvidedFileName)
                         End If
                         GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.SchedulerJob.Job.JobName, "File exported: " & UserProvidedFileName, False, "", "Info", 3085, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection), Nothing)
@@ -135,18 +135,18 @@ Partial Public Class SchedulerExecution
                     End Try
                 End If
 
-                If m_FinishedReport.MHT.Enabled Then
+                If FinishedReport.MHT.Enabled Then
                     Try
-                        Dim UserProvidedFileName As String = CreateFileName(m_FinishedReport.FileName, m_FinishedReport.ExportLocation, m_FinishedReport.AddDateBefore, m_FinishedReport.AddDateAfter, m_FinishedReport.DateFormat, ".mht", m_FinishedReport.DateValue)
+                        Dim UserProvidedFileName As String = CreateFileName(FinishedReport.FileName, FinishedReport.ExportLocation, FinishedReport.AddDateBefore, FinishedReport.AddDateAfter, FinishedReport.DateFormat, ".mht", FinishedReport.DateValue)
                         If Not GlobalVars.RunInfo.WebExport Then
-                            Report.ExportToMht(UserProvidedFileName, m_FinishedReport.MHT.Options)
+                            Report.ExportToMht(UserProvidedFileName, FinishedReport.MHT.Options)
                         Else
                             Report.ExportToMht(UserProvidedFileName)
                         End If
-                        m_FinishedReport.MHT.FName = UserProvidedFileName
-                        m_Attachments.Add(UserProvidedFileName)
+                        FinishedReport.MHT.FName = UserProvidedFileName
+                        Attachments.Add(UserProvidedFileName)
                         FRAttachments.Add(UserProvidedFileName)
-                        If Me.m_IncludeInJobEmail Then
+                        If Me.IncludeInJobEmail Then
                             GlobalVars.RunInfo.AddMasterEmailFile(GlobalVars.RunInfo.SchedulerJob.Job.SSJobName, UserProvidedFileName)
                         End If
                         GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.SchedulerJob.Job.JobName, "File exported: " & UserProvidedFileName, False, "", "Info", 3087, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection), Nothing)
@@ -155,18 +155,18 @@ Partial Public Class SchedulerExecution
                     End Try
                 End If
 
-                If m_FinishedReport.PDF.Enabled Then
+                If FinishedReport.PDF.Enabled Then
                     Try
-                        Dim UserProvidedFileName As String = CreateFileName(m_FinishedReport.FileName, m_FinishedReport.ExportLocation, m_FinishedReport.AddDateBefore, m_FinishedReport.AddDateAfter, m_FinishedReport.DateFormat, ".pdf", m_FinishedReport.DateValue)
+                        Dim UserProvidedFileName As String = CreateFileName(FinishedReport.FileName, FinishedReport.ExportLocation, FinishedReport.AddDateBefore, FinishedReport.AddDateAfter, FinishedReport.DateFormat, ".pdf", FinishedReport.DateValue)
                         If Not GlobalVars.RunInfo.WebExport Then
-                            Report.ExportToPdf(UserProvidedFileName, m_FinishedReport.PDF.Options)
+                            Report.ExportToPdf(UserProvidedFileName, FinishedReport.PDF.Options)
                         Else
                             Report.ExportToPdf(UserProvidedFileName)
                         End If
-                        m_FinishedReport.PDF.FName = UserProvidedFileName
-                        m_Attachments.Add(UserProvidedFileName)
+                        FinishedReport.PDF.FName = UserProvidedFileName
+                        Attachments.Add(UserProvidedFileName)
                         FRAttachments.Add(UserProvidedFileName)
-                        If Me.m_IncludeInJobEmail Then
+                        If Me.IncludeInJobEmail Then
                             GlobalVars.RunInfo.AddMasterEmailFile(GlobalVars.RunInfo.SchedulerJob.Job.SSJobName, UserProvidedFileName)
                         End If
                         GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.SchedulerJob.Job.JobName, "File exported: " & UserProvidedFileName, False, "", "Info", 3089, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection), Nothing)
@@ -175,18 +175,18 @@ Partial Public Class SchedulerExecution
                     End Try
                 End If
 
-                If m_FinishedReport.RTF.Enabled Then
+                If FinishedReport.RTF.Enabled Then
                     Try
-                        Dim UserProvidedFileName As String = CreateFileName(m_FinishedReport.FileName, m_FinishedReport.ExportLocation, m_FinishedReport.AddDateBefore, m_FinishedReport.AddDateAfter, m_FinishedReport.DateFormat, ".rtf", m_FinishedReport.DateValue)
+                        Dim UserProvidedFileName As String = CreateFileName(FinishedReport.FileName, FinishedReport.ExportLocation, FinishedReport.AddDateBefore, FinishedReport.AddDateAfter, FinishedReport.DateFormat, ".rtf", FinishedReport.DateValue)
                         If Not GlobalVars.RunInfo.WebExport Then
-                            Report.ExportToRtf(UserProvidedFileName, m_FinishedReport.RTF.Options)
+                            Report.ExportToRtf(UserProvidedFileName, FinishedReport.RTF.Options)
                         Else
                             Report.ExportToRtf(UserProvidedFileName)
                         End If
-                        m_FinishedReport.RTF.FName = UserProvidedFileName
-                        m_Attachments.Add(UserProvidedFileName)
+                        FinishedReport.RTF.FName = UserProvidedFileName
+                        Attachments.Add(UserProvidedFileName)
                         FRAttachments.Add(UserProvidedFileName)
-                        If Me.m_IncludeInJobEmail Then
+                        If Me.IncludeInJobEmail Then
                             GlobalVars.RunInfo.AddMasterEmailFile(GlobalVars.RunInfo.SchedulerJob.Job.SSJobName, UserProvidedFileName)
                         End If
                         GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.SchedulerJob.Job.JobName, "File exported: " & UserProvidedFileName, False, "", "Info", 3091, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection), Nothing)
@@ -195,18 +195,18 @@ Partial Public Class SchedulerExecution
                     End Try
                 End If
 
-                If m_FinishedReport.Text.Enabled Then
+                If FinishedReport.Text.Enabled Then
                     Try
-                        Dim UserProvidedFileName As String = CreateFileName(m_FinishedReport.FileName, m_FinishedReport.ExportLocation, m_FinishedReport.AddDateBefore, m_FinishedReport.AddDateAfter, m_FinishedReport.DateFormat, ".txt", m_FinishedReport.DateValue)
+                        Dim UserProvidedFileName As String = CreateFileName(FinishedReport.FileName, FinishedReport.ExportLocation, FinishedReport.AddDateBefore, FinishedReport.AddDateAfter, FinishedReport.DateFormat, ".txt", FinishedReport.DateValue)
                         If Not GlobalVars.RunInfo.WebExport Then
-                            Report.ExportToText(UserProvidedFileName, m_FinishedReport.Text.Options)
+                            Report.ExportToText(UserProvidedFileName, FinishedReport.Text.Options)
                         Else
                             Report.ExportToText(UserProvidedFileName)
                         End If
-                        m_FinishedReport.Text.FName = UserProvidedFileName
-                        m_Attachments.Add(UserProvidedFileName)
+                        FinishedReport.Text.FName = UserProvidedFileName
+                        Attachments.Add(UserProvidedFileName)
                         FRAttachments.Add(UserProvidedFileName)
-                        If Me.m_IncludeInJobEmail Then
+                        If Me.IncludeInJobEmail Then
                             GlobalVars.RunInfo.AddMasterEmailFile(GlobalVars.RunInfo.SchedulerJob.Job.SSJobName, UserProvidedFileName)
                         End If
                         GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.SchedulerJob.Job.JobName, "File exported: " & UserProvidedFileName, False, "", "Info", 3093, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection), Nothing)
@@ -215,18 +215,18 @@ Partial Public Class SchedulerExecution
                     End Try
                 End If
 
-                If m_FinishedReport.XLSX.Enabled Then
+                If FinishedReport.XLSX.Enabled Then
                     Try
-                        Dim UserProvidedFileName As String = CreateFileName(m_FinishedReport.FileName, m_FinishedReport.ExportLocation, m_FinishedReport.AddDateBefore, m_FinishedReport.AddDateAfter, m_FinishedReport.DateFormat, ".xlsx", m_FinishedReport.DateValue)
+                        Dim UserProvidedFileName As String = CreateFileName(FinishedReport.FileName, FinishedReport.ExportLocation, FinishedReport.AddDateBefore, FinishedReport.AddDateAfter, FinishedReport.DateFormat, ".xlsx", FinishedReport.DateValue)
                         ' Everything under this line runs only when the finished report is
                         ' enabled. If export options are needed for other formats later, note that
                         ' this block applies them only outside web export. A web export writes
                         ' XLSX with library defaults, so no password or encryption type is
                         ' applied.
-                        Dim xlsxOptions As DevExpress.XtraPrinting.XlsxExportOptionsEx = m_FinishedReport.XLSX.Options
+                        Dim xlsxOptions As DevExpress.XtraPrinting.XlsxExportOptionsEx = FinishedReport.XLSX.Options
                         With xlsxOptions
-                            .EncryptionOptions.Password = m_FinishedReport.XLSX.Options.EncryptionOptions.Password
-                            .EncryptionOptions.Type = m_FinishedReport.XLSX.Options.EncryptionOptions.Type
+                            .EncryptionOptions.Password = FinishedReport.XLSX.Options.EncryptionOptions.Password
+                            .EncryptionOptions.Type = FinishedReport.XLSX.Options.EncryptionOptions.Type
                             ' Forces WYSIWYG export, so the workbook follows the printed report
                             ' layout rather than a data-aware table layout.
                             .ExportType = DevExpress.Export.ExportType.WYSIWYG
@@ -236,10 +236,10 @@ Partial Public Class SchedulerExecution
                         Else
                             Report.ExportToXlsx(UserProvidedFileName)
                         End If
-                        m_FinishedReport.XLSX.FName = UserProvidedFileName
-                        m_Attachments.Add(UserProvidedFileName)
+                        FinishedReport.XLSX.FName = UserProvidedFileName
+                        Attachments.Add(UserProvidedFileName)
                         FRAttachments.Add(UserProvidedFileName)
-                        If Me.m_IncludeInJobEmail Then
+                        If Me.IncludeInJobEmail Then
                             GlobalVars.RunInfo.AddMasterEmailFile(GlobalVars.RunInfo.SchedulerJob.Job.SSJobName, UserProvidedFileName)
                         End If
                         GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.SchedulerJob.Job.JobName, "File exported: " & UserProvidedFileName, False, "", "Info", 3095, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection), Nothing)
@@ -248,21 +248,21 @@ Partial Public Class SchedulerExecution
                     End Try
                 End If
 
-                If m_FinishedReport.XLS.Enabled Then
+                If FinishedReport.XLS.Enabled Then
                     Try
-                        Dim UserProvidedFileName As String = CreateFileName(m_FinishedReport.FileName, m_FinishedReport.ExportLocation, Me.m_FinishedReport.AddDateBefore, Me.m_FinishedReport.AddDateAfter, Me.m_FinishedReport.DateFormat, ".xls", m_FinishedReport.DateValue)
+                        Dim UserProvidedFileName As String = CreateFileName(FinishedReport.FileName, FinishedReport.ExportLocation, Me.FinishedReport.AddDateBefore, Me.FinishedReport.AddDateAfter, Me.FinishedReport.DateFormat, ".xls", FinishedReport.DateValue)
                         If Not GlobalVars.RunInfo.WebExport Then
                             ' The XLS options are built only outside web export. A web export uses
                             ' the library defaults.
-                            Dim xlsOptions As DevExpress.XtraPrinting.XlsExportOptions = XlsOptionsForExport(m_FinishedReport.XLS)
+                            Dim xlsOptions As DevExpress.XtraPrinting.XlsExportOptions = XlsOptionsForExport(FinishedReport.XLS)
                             Report.ExportToXls(UserProvidedFileName, xlsOptions)
                         Else
                             Report.ExportToXls(UserProvidedFileName)
                         End If
-                        m_FinishedReport.XLS.FName = UserProvidedFileName
-                        m_Attachments.Add(UserProvidedFileName)
+                        FinishedReport.XLS.FName = UserProvidedFileName
+                        Attachments.Add(UserProvidedFileName)
                         FRAttachments.Add(UserProvidedFileName)
-                        If Me.m_IncludeInJobEmail Then
+                        If Me.IncludeInJobEmail Then
                             GlobalVars.RunInfo.AddMasterEmailFile(GlobalVars.RunInfo.SchedulerJob.Job.SSJobName, UserProvidedFileName)
                         End If
                         GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.SchedulerJob.Job.JobName, "File exported: " & UserProvidedFileName, False, "", "Info", 3097, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection), Nothing)
@@ -271,29 +271,29 @@ Partial Public Class SchedulerExecution
                     End Try
                 End If
 
-                If m_FinishedReport.EnablePrint Then
+                If FinishedReport.EnablePrint Then
                     Try
                         ' Turning off the margins warning and the status dialog keeps printing
                         ' from waiting on a window. A print failure is logged as 6091 and does not
                         ' stop the e-mail step below.
                         Report.PrintingSystem.ShowMarginsWarning = False
                         Report.PrintingSystem.ShowPrintStatusDialog = False
-                        Report.Print(m_FinishedReport.Printer)
+                        Report.Print(FinishedReport.Printer)
                     Catch ex As Exception
                         GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.SchedulerJob.Job.JobName, ex.Message, False, "", "Error", 6091, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection), Nothing)
                     End Try
                 End If
-                If Me.m_EmbedFR Then
+                If Me.EmbedFR Then
                     ' Test safe addressing in case no email is configured
                     ' which it shouldn't ever get here since the form sheet
                     ' won't enabled embed SQL data until an email profile
                     ' with a valid email is selected but leave it for now.
-                    m_AttachmentsEmail = VDMMain.GetEmailProfile(Me.m_EmailAttachmentsProfile)
+                    AttachmentsEmail = VDMMain.GetEmailProfile(Me.EmailAttachmentsProfile)
                     ' The MailAddress constructor throws on a malformed sender address. The step
                     ' then ends in the outer handler, logged with code 3099, before m_FREmail is
                     ' assigned.
-                    Dim frm As New System.Net.Mail.MailAddress(m_AttachmentsEmail.From)
-                    Me.m_FREmail = Report.ExportToMail(m_AttachmentsEmail.From, m_AttachmentsEmail.Recipient, "Test")
+                    Dim frm As New System.Net.Mail.MailAddress(AttachmentsEmail.From)
+                    Me.m_FREmail = Report.ExportToMail(AttachmentsEmail.From, AttachmentsEmail.Recipient, "Test")
                     ' The message keeps the sender and the rendered report as its body, but
                     ' recipients and subject are emptied here. Whoever sends m_FREmail has to set
                     ' both, because a MailMessage with no recipients cannot be sent.
@@ -315,8 +315,8 @@ Partial Public Class SchedulerExecution
     ''' </summary>
     Public Sub Export(TemplateOption As String)
         Try
-            If Me.m_Details.Enabled AndAlso Me.m_Details.XLSX.Enabled Then
-                GlobalVars.DvgReportResultsColumnView.ExportToXlsx(CreateFileName(Me.m_Details.FileName, Me.m_Details.ExportLocation, Me.m_Details.AddDateBefore, Me.m_Details.AddDateAfter, Me.m_Details.DateFormat, ".xlsx", Me.m_Details.DateValue), Me.m_Details.XLSX.Options)
+            If Me.Details.Enabled AndAlso Me.Details.XLSX.Enabled Then
+                GlobalVars.DvgReportResultsColumnView.ExportToXlsx(CreateFileName(Me.Details.FileName, Me.Details.ExportLocation, Me.Details.AddDateBefore, Me.Details.AddDateAfter, Me.Details.DateFormat, ".xlsx", Me.Details.DateValue), Me.Details.XLSX.Options)
             End If
         Catch ex As Exception
         End Try

@@ -3,7 +3,6 @@ Option Compare Text
 Imports DevExpress.XtraReports.UI
 
 Partial Public Class SchedulerExecution
-    Private m_Parameters As List(Of ViewParameter)
 #Region " Properties "
     Public Overloads Sub RefreshData(ByVal UpdateList As Boolean, IsVoVDataSet As Boolean, Report As XtraReport, CurrentReport As ViewInfo)
         Try
@@ -143,7 +142,7 @@ Partial Public Class SchedulerExecution
     End Sub
     ''' <summary>
     ''' This overload takes its data from Datasource, where table 0 is the detail and table 1 is the
-    ''' summary. Its parameters come from m_Parameters rather than CurrentReport.Parameters.
+    ''' summary. Its parameters come from Parameters rather than CurrentReport.Parameters.
     ''' </summary>
     Public Overloads Sub RefreshData(ByVal CurrentReport As ViewInfo, ByVal Datasource As DataSet, ByVal Report As XtraReport)
         '----- Setup the Report Datasources
@@ -216,8 +215,8 @@ Partial Public Class SchedulerExecution
         '----- Set the Parameters
         Try
             For p As Integer = 0 To Report.Parameters.Count - 1
-                For i As Integer = 0 To Me.m_Parameters.Count - 1
-                    Dim vp As ViewParameter = m_Parameters(i)
+                For i As Integer = 0 To Me.Parameters.Count - 1
+                    Dim vp As ViewParameter = Parameters(i)
                     If Report.Parameters(p).Description = "" And VDMMain.CheckFRVersion Then Report.Parameters(p).Description = "View Level Parameter"
                     If Report.Parameters(p).Description = "View Level Parameter" Then
                         If vp.Name.Replace("?", "").Replace(" ", "_") = Report.Parameters(p).Name.Replace("ViewParameter_", "") Then

@@ -199,15 +199,15 @@ Partial Public Class SchedulerExecution
     '更新subreport里面的值已有的parameter的值，不改变可能是数量。
     Private Sub UpdateReportParameterValues(Report As XtraReport)
 
-        ' A single failure, such as an unparsable date or a Nothing m_Parameters, silently stops
+        ' A single failure, such as an unparsable date or a Nothing Parameters, silently stops
         ' all remaining parameter updates. Parameters already set keep their values.
         Try
             For i = 0 To Report.Parameters.Count - 1
-                For j = 0 To m_Parameters.Count - 1
-                    Dim Par As ViewParameter = m_Parameters.Item(j)
+                For j = 0 To Parameters.Count - 1
+                    Dim Par As ViewParameter = Parameters.Item(j)
                     ' A parameter with no description is treated as view-level only when
                     ' CheckFRVersion returns True. Because this runs inside the inner loop, an
-                    ' empty m_Parameters never tags it.
+                    ' empty Parameters never tags it.
                     If Report.Parameters.Item(i).Description = "" And My.Forms.VDMMain.CheckFRVersion() Then
                         Report.Parameters.Item(i).Description = "View Level Parameter"
                     End If

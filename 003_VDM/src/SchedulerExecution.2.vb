@@ -3,7 +3,6 @@ Imports DevExpress.Data
 Imports DevExpress.XtraPrinting
 Partial Public Class SchedulerExecution
 
-    Private m_Version As System.Version
 
     ''' <summary>
     ''' Builds the spreadsheet export options from "||"-separated fields whose order must match the
@@ -18,7 +17,7 @@ Partial Public Class SchedulerExecution
         ' throws InvalidCastException.
         Dim HTML = Split(XLSXSettings, "||")
 
-        If m_Version <= New System.Version("10.0.18.0") Then
+        If Version <= New System.Version("10.0.18.0") Then
 
             'If 10.0.18.0 or less then only previously supported options are here
 

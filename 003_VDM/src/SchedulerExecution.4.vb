@@ -22,7 +22,7 @@ Partial Public Class SchedulerExecution
 
         ' The version always comes from the caller. Setting it before the loop makes it hold even
         ' when the file has no Version line.
-        m_Version = V
+        Version = V
 
         For Each SchedulerExecutionLine As String In Lines
 
@@ -43,19 +43,19 @@ Partial Public Class SchedulerExecution
             ElseIf item = "Version" Then
 
                 ' The saved Version text is ignored here and replaced by the caller's value.
-                m_Version = V
+                Version = V
 
             ElseIf item = "View" Then
 
-                m_View = values(2)
+                View = values(2)
 
             ElseIf item = "JobName" Then
 
-                m_JobName = values(2)
+                JobName = values(2)
 
             ElseIf item = "NoDataNoExport" Then
 
-                m_NoDataNoExport = values(2)
+                NoDataNoExport = values(2)
 
             ElseIf item = "SeparateSession" Then
 
@@ -67,84 +67,84 @@ Partial Public Class SchedulerExecution
 
             ElseIf item = "EmailAttachments" Then
 
-                m_EmailAttachments = values(2)
+                EmailAttachments = values(2)
 
             ElseIf item = "IncludeInJobEmail" Then
 
-                m_IncludeInJobEmail = values(2)
+                IncludeInJobEmail = values(2)
 
             ElseIf item = "EmbedFR" Then
 
-                m_EmbedFR = values(2)
+                EmbedFR = values(2)
 
             ElseIf item = "EmailAttachmentsProfile" Then
 
-                m_EmailAttachmentsProfile = values(2)
+                EmailAttachmentsProfile = values(2)
 
             ElseIf item = "AIAnalysis" Then
 
-                m_AIAnalysis = values(2)
+                AIAnalysis = values(2)
 
             ElseIf item = "EmailOnSuccess" Then
 
-                m_EmailOnSuccess = values(2)
+                EmailOnSuccess = values(2)
 
             ElseIf item = "SuccessEmailProfile" Then
 
-                m_SuccessEmailProfile = values(2)
+                SuccessEmailProfile = values(2)
 
             ElseIf item = "EmailOnFailure" Then
 
-                m_EmailOnFailure = values(2)
+                EmailOnFailure = values(2)
 
             ElseIf item = "FailureEmailProfile" Then
 
-                m_FailureEmailProfile = values(2)
+                FailureEmailProfile = values(2)
 
             ElseIf item = "AttachFile" Then
 
-                m_AttachFile = values(2)
+                AttachFile = values(2)
 
             ElseIf item = "MailTo" Then
 
-                ' The file keys are MailTo and MailCC even though the members are m_EmailTo and
-                ' m_EmailCC. The key text, not the member name, is what saved lines must contain.
-                m_EmailTo = values(2)
+                ' The file keys are MailTo and MailCC even though the members are EmailTo and
+                ' EmailCC. The key text, not the member name, is what saved lines must contain.
+                EmailTo = values(2)
 
             ElseIf item = "MailCC" Then
 
-                m_EmailCC = values(2)
+                EmailCC = values(2)
 
             ElseIf item = "MailSubject" Then
 
-                m_MailSubject = values(2)
+                MailSubject = values(2)
 
             ElseIf item = "MailBody" Then
 
                 ' Multi-line text is saved on one line with "<br///>" in place of each line break,
                 ' and this restores the breaks. Parameter fields use "<br/>" instead, so the two
                 ' markers are not interchangeable.
-                m_MailBody = values(2).Replace("<br///>", vbCrLf)
+                MailBody = values(2).Replace("<br///>", vbCrLf)
 
             ElseIf item = "EnableCommandPostProcess" Then
 
-                m_EnableCommandPostProcess = values(2)
+                EnableCommandPostProcess = values(2)
 
             ElseIf item = "EnablePowerShellPostProcess" Then
 
-                m_EnablePowerShellPostProcess = values(2)
+                EnablePowerShellPostProcess = values(2)
 
             ElseIf item = "CommandText" Then
 
-                m_CommandText = values(2).Replace("<br///>", vbCrLf)
+                CommandText = values(2).Replace("<br///>", vbCrLf)
 
             ElseIf item = "PowerShellText" Then
 
-                m_PowerShellText = values(2).Replace("<br///>", vbCrLf)
+                PowerShellText = values(2).Replace("<br///>", vbCrLf)
 
             ElseIf item = "Insights" Then
 
-                m_Insights = values(2)
+                Insights = values(2)
 
             ElseIf item = "InsightsDateLabel" Then
 
@@ -258,55 +258,55 @@ Partial Public Class SchedulerExecution
                     End If
                 End If
 
-                ' Load never clears m_Parameters. Parameters keep file order, and a repeated
+                ' Load never clears Parameters. Parameters keep file order, and a repeated
                 ' Parameter line or a second Load adds duplicates.
-                m_Parameters.Add(P)
+                Parameters.Add(P)
 
             ElseIf item = "CombinedExport_Enabled" Then
 
-                ' Combined export settings set properties on the existing m_CombinedExport object
+                ' Combined export settings set properties on the existing CombinedExport object
                 ' rather than replacing it.
-                m_CombinedExport.Enabled = values(2)
+                CombinedExport.Enabled = values(2)
 
             ElseIf item = "CombinedExport_ShowGridLines" Then
 
-                m_CombinedExport.ShowGridLines = values(2)
+                CombinedExport.ShowGridLines = values(2)
 
             ElseIf item = "CombinedExport_FileName" Then
 
-                m_CombinedExport.FileName = values(2)
+                CombinedExport.FileName = values(2)
 
             ElseIf item = "CombinedExport_ExportLocation" Then
 
-                m_CombinedExport.ExportLocation = values(2)
+                CombinedExport.ExportLocation = values(2)
 
             ElseIf item = "CombinedExport_AddDateAfter" Then
 
-                m_CombinedExport.AddDateAfter = values(2)
+                CombinedExport.AddDateAfter = values(2)
 
             ElseIf item = "CombinedExport_AddDateBefore" Then
 
-                m_CombinedExport.AddDateBefore = values(2)
+                CombinedExport.AddDateBefore = values(2)
 
             ElseIf item = "CombinedExport_DateFormat" Then
 
-                m_CombinedExport.DateFormat = values(2)
+                CombinedExport.DateFormat = values(2)
 
             ElseIf item = "CombinedExport_Details" Then
 
-                m_CombinedExport.Details = values(2)
+                CombinedExport.Details = values(2)
 
             ElseIf item = "CombinedExport_Summary" Then
 
-                m_CombinedExport.Summary = values(2)
+                CombinedExport.Summary = values(2)
 
             ElseIf item = "CombinedExport_Pivot" Then
 
-                m_CombinedExport.Pivot = values(2)
+                CombinedExport.Pivot = values(2)
 
             ElseIf item = "CombinedExport_Chart" Then
 
-                m_CombinedExport.Chart = values(2)
+                CombinedExport.Chart = values(2)
 
             ElseIf item = "CombinedExport_Order" Then
 
@@ -315,49 +315,49 @@ Partial Public Class SchedulerExecution
                 ' unchanged. The parts are not checked against known names here.
                 Dim values2() As String = Split(values(2), "||")
                 If values2.Count = 4 Then
-                    m_CombinedExport.Order = New List(Of String)
+                    CombinedExport.Order = New List(Of String)
                     For i As Integer = 0 To values2.Count - 1
-                        m_CombinedExport.Order.Add(values2(i))
+                        CombinedExport.Order.Add(values2(i))
                     Next
                 End If
 
             ElseIf item = "FinishedReport_Enabled" Then
 
-                m_FinishedReport.Enabled = values(2)
+                FinishedReport.Enabled = values(2)
 
             ElseIf item = "FinishedReport_FileName" Then
 
-                m_FinishedReport.FileName = values(2)
+                FinishedReport.FileName = values(2)
 
             ElseIf item = "FinishedReport_ExportLocation" Then
 
-                m_FinishedReport.ExportLocation = values(2)
+                FinishedReport.ExportLocation = values(2)
 
             ElseIf item = "FinishedReport_AddDateAfter" Then
 
-                m_FinishedReport.AddDateAfter = values(2)
+                FinishedReport.AddDateAfter = values(2)
 
             ElseIf item = "FinishedReport_AddDateBefore" Then
 
-                m_FinishedReport.AddDateBefore = values(2)
+                FinishedReport.AddDateBefore = values(2)
 
             ElseIf item = "FinishedReport_DateValue" Then
 
-                m_FinishedReport.DateValue = values(2)
+                FinishedReport.DateValue = values(2)
 
             ElseIf item = "FinishedReport_DateFormat" Then
 
-                m_FinishedReport.DateFormat = values(2)
+                FinishedReport.DateFormat = values(2)
 
             ElseIf item = "FinishedReport_CSV" Then
 
                 ' Each format line assigns whatever the matching Read function returns, replacing
                 ' the member's previous object.
-                m_FinishedReport.CSV = ReadCSV(values(2))
+                FinishedReport.CSV = ReadCSV(values(2))
 
             ElseIf item = "FinishedReport_DOCX" Then
 
-                m_FinishedReport.DOCX = ReadDOCX(values(2))
+                FinishedReport.DOCX = ReadDOCX(values(2))
 
             ElseIf item = "FinishedReport_DOCX_Document" Then
 
@@ -365,493 +365,493 @@ Partial Public Class SchedulerExecution
                 ' lines update the object already held in the matching format member. They depend
                 ' on the format line (here FinishedReport_DOCX) coming earlier in the file. If it
                 ' comes later, the member is reassigned from ReadDOCX after these lines have run.
-                ReadDOCXDocument(m_FinishedReport.DOCX, values(2))
+                ReadDOCXDocument(FinishedReport.DOCX, values(2))
 
             ElseIf item = "FinishedReport_HTML" Then
 
-                m_FinishedReport.HTML = ReadHTML(values(2))
+                FinishedReport.HTML = ReadHTML(values(2))
 
             ElseIf item = "FinishedReport_Image" Then
 
-                m_FinishedReport.Image = ReadImage(values(2))
+                FinishedReport.Image = ReadImage(values(2))
 
             ElseIf item = "FinishedReport_MHT" Then
 
-                m_FinishedReport.MHT = ReadMHT(values(2))
+                FinishedReport.MHT = ReadMHT(values(2))
 
             ElseIf item = "FinishedReport_PDF" Then
 
-                m_FinishedReport.PDF = ReadPDF(values(2))
+                FinishedReport.PDF = ReadPDF(values(2))
 
             ElseIf item = "FinishedReport_PDF_Document" Then
 
-                ReadPDFDocument(m_FinishedReport.PDF, values(2))
+                ReadPDFDocument(FinishedReport.PDF, values(2))
 
             ElseIf item = "FinishedReport_PDF_PasswordSecurity" Then
 
-                ReadPDFEncryption(m_FinishedReport.PDF, values(2))
+                ReadPDFEncryption(FinishedReport.PDF, values(2))
 
             ElseIf item = "FinishedReport_PDF_PasswordSecurityPermissions" Then
 
-                ReadPDFPasswordSecurityPermissions(m_FinishedReport.PDF, values(2))
+                ReadPDFPasswordSecurityPermissions(FinishedReport.PDF, values(2))
 
             ElseIf item = "FinishedReport_RTF" Then
 
-                m_FinishedReport.RTF = ReadRTF(values(2))
+                FinishedReport.RTF = ReadRTF(values(2))
 
             ElseIf item = "FinishedReport_Text" Then
 
-                m_FinishedReport.Text = ReadText(values(2))
+                FinishedReport.Text = ReadText(values(2))
 
             ElseIf item = "FinishedReport_XLS" Then
 
-                m_FinishedReport.XLS = ReadXLS(values(2))
+                FinishedReport.XLS = ReadXLS(values(2))
 
             ElseIf item = "FinishedReport_XLS_Document" Then
 
-                ReadXLSDocument(m_FinishedReport.XLS, values(2))
+                ReadXLSDocument(FinishedReport.XLS, values(2))
 
             ElseIf item = "FinishedReport_XLS_Encryption" Then
 
-                ReadXLSEncryption(m_FinishedReport.XLS, values(2))
+                ReadXLSEncryption(FinishedReport.XLS, values(2))
 
             ElseIf item = "FinishedReport_XLSX" Then
 
-                m_FinishedReport.XLSX = ReadXLSX(values(2))
+                FinishedReport.XLSX = ReadXLSX(values(2))
 
             ElseIf item = "FinishedReport_XLSX_Document" Then
 
-                ReadXLSXDocument(m_FinishedReport.XLSX, values(2))
+                ReadXLSXDocument(FinishedReport.XLSX, values(2))
 
             ElseIf item = "FinishedReport_XLSX_Encryption" Then
 
-                ReadXLSXEncryption(m_FinishedReport.XLSX, values(2))
+                ReadXLSXEncryption(FinishedReport.XLSX, values(2))
 
             ElseIf item = "FinishedReport_Printer" Then
 
-                m_FinishedReport.Printer = values(2)
+                FinishedReport.Printer = values(2)
 
             ElseIf item = "FinishedReport_EnablePrint" Then
 
-                m_FinishedReport.EnablePrint = values(2)
+                FinishedReport.EnablePrint = values(2)
 
             ElseIf item = "Details_Enabled" Then
 
-                m_Details.Enabled = values(2)
+                Details.Enabled = values(2)
 
             ElseIf item = "Details_UsePreviewExport" Then
 
-                m_Details.UsePreviewExport = values(2)
+                Details.UsePreviewExport = values(2)
 
             ElseIf item = "Details_FileName" Then
 
-                m_Details.FileName = values(2)
+                Details.FileName = values(2)
 
             ElseIf item = "Details_ExportLocation" Then
 
-                m_Details.ExportLocation = values(2)
+                Details.ExportLocation = values(2)
 
             ElseIf item = "Details_AddDateAfter" Then
 
-                m_Details.AddDateAfter = values(2)
+                Details.AddDateAfter = values(2)
 
             ElseIf item = "Details_AddDateBefore" Then
 
-                m_Details.AddDateBefore = values(2)
+                Details.AddDateBefore = values(2)
 
             ElseIf item = "Details_DateValue" Then
 
-                m_Details.DateValue = values(2)
+                Details.DateValue = values(2)
 
             ElseIf item = "Details_DateFormat" Then
 
-                m_Details.DateFormat = values(2)
+                Details.DateFormat = values(2)
 
             ElseIf item = "Details_CSV" Then
 
-                m_Details.CSV = ReadCSV(values(2))
+                Details.CSV = ReadCSV(values(2))
 
             ElseIf item = "Details_DOCX" Then
 
-                m_Details.DOCX = ReadDOCX(values(2))
+                Details.DOCX = ReadDOCX(values(2))
 
             ElseIf item = "Details_DOCX_Document" Then
 
                 ' Same ordering rule as the finished report: Details_DOCX must precede
                 ' Details_DOCX_Document, and likewise for PDF, XLS and XLSX.
-                ReadDOCXDocument(m_Details.DOCX, values(2))
+                ReadDOCXDocument(Details.DOCX, values(2))
 
             ElseIf item = "Details_HTML" Then
 
-                m_Details.HTML = ReadHTML(values(2))
+                Details.HTML = ReadHTML(values(2))
 
             ElseIf item = "Details_Image" Then
 
-                m_Details.Image = ReadImage(values(2))
+                Details.Image = ReadImage(values(2))
 
             ElseIf item = "Details_MHT" Then
 
-                m_Details.MHT = ReadMHT(values(2))
+                Details.MHT = ReadMHT(values(2))
 
             ElseIf item = "Details_PDF" Then
 
-                m_Details.PDF = ReadPDF(values(2))
+                Details.PDF = ReadPDF(values(2))
 
             ElseIf item = "Details_PDF_Document" Then
 
-                ReadPDFDocument(m_Details.PDF, values(2))
+                ReadPDFDocument(Details.PDF, values(2))
 
             ElseIf item = "Details_PDF_PasswordSecurity" Then
 
-                ReadPDFEncryption(m_Details.PDF, values(2))
+                ReadPDFEncryption(Details.PDF, values(2))
 
             ElseIf item = "Details_PDF_PasswordSecurityPermissions" Then
 
-                ReadPDFPasswordSecurityPermissions(m_Details.PDF, values(2))
+                ReadPDFPasswordSecurityPermissions(Details.PDF, values(2))
 
             ElseIf item = "Details_RTF" Then
 
-                m_Details.RTF = ReadRTF(values(2))
+                Details.RTF = ReadRTF(values(2))
 
             ElseIf item = "Details_Text" Then
 
-                m_Details.Text = ReadText(values(2))
+                Details.Text = ReadText(values(2))
 
             ElseIf item = "Details_XLS" Then
 
-                m_Details.XLS = ReadXLS(values(2))
+                Details.XLS = ReadXLS(values(2))
 
             ElseIf item = "Details_XLS_Document" Then
 
-                ReadXLSDocument(m_Details.XLS, values(2))
+                ReadXLSDocument(Details.XLS, values(2))
 
             ElseIf item = "Details_XLS_Encryption" Then
 
-                ReadXLSEncryption(m_Details.XLS, values(2))
+                ReadXLSEncryption(Details.XLS, values(2))
 
             ElseIf item = "Details_XLSX" Then
 
-                m_Details.XLSX = ReadXLSX(values(2))
+                Details.XLSX = ReadXLSX(values(2))
 
             ElseIf item = "Details_XLSX_Document" Then
 
-                ReadXLSXDocument(m_Details.XLSX, values(2))
+                ReadXLSXDocument(Details.XLSX, values(2))
 
             ElseIf item = "Details_XLSX_Encryption" Then
 
-                ReadXLSXEncryption(m_Details.XLSX, values(2))
+                ReadXLSXEncryption(Details.XLSX, values(2))
 
             ElseIf item = "Summary_Enabled" Then
 
-                m_Summary.Enabled = values(2)
+                Summary.Enabled = values(2)
 
             ElseIf item = "Summary_UsePreviewExport" Then
 
-                m_Summary.UsePreviewExport = values(2)
+                Summary.UsePreviewExport = values(2)
 
             ElseIf item = "Summary_FileName" Then
 
-                m_Summary.FileName = values(2)
+                Summary.FileName = values(2)
 
             ElseIf item = "Summary_ExportLocation" Then
 
-                m_Summary.ExportLocation = values(2)
+                Summary.ExportLocation = values(2)
 
             ElseIf item = "Summary_AddDateAfter" Then
 
-                m_Summary.AddDateAfter = values(2)
+                Summary.AddDateAfter = values(2)
 
             ElseIf item = "Summary_AddDateBefore" Then
 
-                m_Summary.AddDateBefore = values(2)
+                Summary.AddDateBefore = values(2)
 
             ElseIf item = "Summary_DateValue" Then
 
-                m_Summary.DateValue = values(2)
+                Summary.DateValue = values(2)
 
             ElseIf item = "Summary_DateFormat" Then
 
-                m_Summary.DateFormat = values(2)
+                Summary.DateFormat = values(2)
 
             ElseIf item = "Summary_CSV" Then
 
-                m_Summary.CSV = ReadCSV(values(2))
+                Summary.CSV = ReadCSV(values(2))
 
             ElseIf item = "Summary_DOCX" Then
 
-                m_Summary.DOCX = ReadDOCX(values(2))
+                Summary.DOCX = ReadDOCX(values(2))
 
             ElseIf item = "Summary_DOCX_Document" Then
 
                 ' Summary_DOCX must precede Summary_DOCX_Document, and likewise for PDF, XLS and
                 ' XLSX.
-                ReadDOCXDocument(m_Summary.DOCX, values(2))
+                ReadDOCXDocument(Summary.DOCX, values(2))
 
             ElseIf item = "Summary_HTML" Then
 
-                m_Summary.HTML = ReadHTML(values(2))
+                Summary.HTML = ReadHTML(values(2))
 
             ElseIf item = "Summary_Image" Then
 
-                m_Summary.Image = ReadImage(values(2))
+                Summary.Image = ReadImage(values(2))
 
             ElseIf item = "Summary_MHT" Then
 
-                m_Summary.MHT = ReadMHT(values(2))
+                Summary.MHT = ReadMHT(values(2))
 
             ElseIf item = "Summary_PDF" Then
 
-                m_Summary.PDF = ReadPDF(values(2))
+                Summary.PDF = ReadPDF(values(2))
 
             ElseIf item = "Summary_PDF_Document" Then
 
-                ReadPDFDocument(m_Summary.PDF, values(2))
+                ReadPDFDocument(Summary.PDF, values(2))
 
             ElseIf item = "Summary_PDF_PasswordSecurity" Then
 
-                ReadPDFEncryption(m_Summary.PDF, values(2))
+                ReadPDFEncryption(Summary.PDF, values(2))
 
             ElseIf item = "Summary_PDF_PasswordSecurityPermissions" Then
 
-                ReadPDFPasswordSecurityPermissions(m_Summary.PDF, values(2))
+                ReadPDFPasswordSecurityPermissions(Summary.PDF, values(2))
 
             ElseIf item = "Summary_RTF" Then
 
-                m_Summary.RTF = ReadRTF(values(2))
+                Summary.RTF = ReadRTF(values(2))
 
             ElseIf item = "Summary_Text" Then
 
-                m_Summary.Text = ReadText(values(2))
+                Summary.Text = ReadText(values(2))
 
             ElseIf item = "Summary_XLS" Then
 
-                m_Summary.XLS = ReadXLS(values(2))
+                Summary.XLS = ReadXLS(values(2))
 
             ElseIf item = "Summary_XLS_Document" Then
 
-                ReadXLSDocument(m_Summary.XLS, values(2))
+                ReadXLSDocument(Summary.XLS, values(2))
 
             ElseIf item = "Summary_XLS_Encryption" Then
 
-                ReadXLSEncryption(m_Summary.XLS, values(2))
+                ReadXLSEncryption(Summary.XLS, values(2))
 
             ElseIf item = "Summary_XLSX" Then
 
-                m_Summary.XLSX = ReadXLSX(values(2))
+                Summary.XLSX = ReadXLSX(values(2))
 
             ElseIf item = "Summary_XLSX_Document" Then
 
-                ReadXLSXDocument(m_Summary.XLSX, values(2))
+                ReadXLSXDocument(Summary.XLSX, values(2))
 
             ElseIf item = "Summary_XLSX_Encryption" Then
 
-                ReadXLSXEncryption(m_Summary.XLSX, values(2))
+                ReadXLSXEncryption(Summary.XLSX, values(2))
 
             ElseIf item = "Pivot_Enabled" Then
 
-                m_Pivot.Enabled = values(2)
+                Pivot.Enabled = values(2)
 
             ElseIf item = "Pivot_UsePreviewExport" Then
 
-                m_Pivot.UsePreviewExport = values(2)
+                Pivot.UsePreviewExport = values(2)
 
             ElseIf item = "Pivot_FileName" Then
 
-                m_Pivot.FileName = values(2)
+                Pivot.FileName = values(2)
 
             ElseIf item = "Pivot_ExportLocation" Then
 
-                m_Pivot.ExportLocation = values(2)
+                Pivot.ExportLocation = values(2)
 
             ElseIf item = "Pivot_AddDateAfter" Then
 
-                m_Pivot.AddDateAfter = values(2)
+                Pivot.AddDateAfter = values(2)
 
             ElseIf item = "Pivot_AddDateBefore" Then
 
-                m_Pivot.AddDateBefore = values(2)
+                Pivot.AddDateBefore = values(2)
 
             ElseIf item = "Pivot_DateValue" Then
 
-                m_Pivot.DateValue = values(2)
+                Pivot.DateValue = values(2)
 
             ElseIf item = "Pivot_DateFormat" Then
 
-                m_Pivot.DateFormat = values(2)
+                Pivot.DateFormat = values(2)
 
             ElseIf item = "Pivot_CSV" Then
 
-                m_Pivot.CSV = ReadCSV(values(2))
+                Pivot.CSV = ReadCSV(values(2))
 
             ElseIf item = "Pivot_DOCX" Then
 
-                m_Pivot.DOCX = ReadDOCX(values(2))
+                Pivot.DOCX = ReadDOCX(values(2))
 
             ElseIf item = "Pivot_DOCX_Document" Then
 
                 ' Pivot_DOCX must precede Pivot_DOCX_Document, and likewise for PDF, XLS and XLSX.
-                ReadDOCXDocument(m_Pivot.DOCX, values(2))
+                ReadDOCXDocument(Pivot.DOCX, values(2))
 
             ElseIf item = "Pivot_HTML" Then
 
-                m_Pivot.HTML = ReadHTML(values(2))
+                Pivot.HTML = ReadHTML(values(2))
 
             ElseIf item = "Pivot_Image" Then
 
-                m_Pivot.Image = ReadImage(values(2))
+                Pivot.Image = ReadImage(values(2))
 
             ElseIf item = "Pivot_MHT" Then
 
-                m_Pivot.MHT = ReadMHT(values(2))
+                Pivot.MHT = ReadMHT(values(2))
 
             ElseIf item = "Pivot_PDF" Then
 
-                m_Pivot.PDF = ReadPDF(values(2))
+                Pivot.PDF = ReadPDF(values(2))
 
             ElseIf item = "Pivot_PDF_Document" Then
 
-                ReadPDFDocument(m_Pivot.PDF, values(2))
+                ReadPDFDocument(Pivot.PDF, values(2))
 
             ElseIf item = "Pivot_PDF_PasswordSecurity" Then
 
-                ReadPDFEncryption(m_Pivot.PDF, values(2))
+                ReadPDFEncryption(Pivot.PDF, values(2))
 
             ElseIf item = "Pivot_PDF_PasswordSecurityPermissions" Then
 
-                ReadPDFPasswordSecurityPermissions(m_Pivot.PDF, values(2))
+                ReadPDFPasswordSecurityPermissions(Pivot.PDF, values(2))
 
             ElseIf item = "Pivot_RTF" Then
 
-                m_Pivot.RTF = ReadRTF(values(2))
+                Pivot.RTF = ReadRTF(values(2))
 
             ElseIf item = "Pivot_Text" Then
 
-                m_Pivot.Text = ReadText(values(2))
+                Pivot.Text = ReadText(values(2))
 
             ElseIf item = "Pivot_XLS" Then
 
-                m_Pivot.XLS = ReadXLS(values(2))
+                Pivot.XLS = ReadXLS(values(2))
 
             ElseIf item = "Pivot_XLS_Document" Then
 
-                ReadXLSDocument(m_Pivot.XLS, values(2))
+                ReadXLSDocument(Pivot.XLS, values(2))
 
             ElseIf item = "Pivot_XLS_Encryption" Then
 
-                ReadXLSEncryption(m_Pivot.XLS, values(2))
+                ReadXLSEncryption(Pivot.XLS, values(2))
 
             ElseIf item = "Pivot_XLSX" Then
 
-                m_Pivot.XLSX = ReadXLSX(values(2))
+                Pivot.XLSX = ReadXLSX(values(2))
 
             ElseIf item = "Pivot_XLSX_Document" Then
 
-                ReadXLSXDocument(m_Pivot.XLSX, values(2))
+                ReadXLSXDocument(Pivot.XLSX, values(2))
 
             ElseIf item = "Pivot_XLSX_Encryption" Then
 
-                ReadXLSXEncryption(m_Pivot.XLSX, values(2))
+                ReadXLSXEncryption(Pivot.XLSX, values(2))
 
             ElseIf item = "Chart_Enabled" Then
 
-                m_Chart.Enabled = values(2)
+                Chart.Enabled = values(2)
 
             ElseIf item = "Chart_FileName" Then
 
-                m_Chart.FileName = values(2)
+                Chart.FileName = values(2)
 
             ElseIf item = "Chart_ExportLocation" Then
 
-                m_Chart.ExportLocation = values(2)
+                Chart.ExportLocation = values(2)
 
             ElseIf item = "Chart_AddDateAfter" Then
 
-                m_Chart.AddDateAfter = values(2)
+                Chart.AddDateAfter = values(2)
 
             ElseIf item = "Chart_AddDateBefore" Then
 
-                m_Chart.AddDateBefore = values(2)
+                Chart.AddDateBefore = values(2)
 
             ElseIf item = "Chart_DateValue" Then
 
-                m_Chart.DateValue = values(2)
+                Chart.DateValue = values(2)
 
             ElseIf item = "Chart_DateFormat" Then
 
-                m_Chart.DateFormat = values(2)
+                Chart.DateFormat = values(2)
 
             ElseIf item = "Chart_CSV" Then
 
-                m_Chart.CSV = ReadCSV(values(2))
+                Chart.CSV = ReadCSV(values(2))
 
             ElseIf item = "Chart_DOCX" Then
 
-                m_Chart.DOCX = ReadDOCX(values(2))
+                Chart.DOCX = ReadDOCX(values(2))
 
             ElseIf item = "Chart_DOCX_Document" Then
 
                 ' Chart_DOCX must precede Chart_DOCX_Document, and likewise for PDF, XLS and XLSX.
-                ReadDOCXDocument(m_Chart.DOCX, values(2))
+                ReadDOCXDocument(Chart.DOCX, values(2))
 
             ElseIf item = "Chart_HTML" Then
 
-                m_Chart.HTML = ReadHTML(values(2))
+                Chart.HTML = ReadHTML(values(2))
 
             ElseIf item = "Chart_Image" Then
 
-                m_Chart.Image = ReadImage(values(2))
+                Chart.Image = ReadImage(values(2))
 
             ElseIf item = "Chart_MHT" Then
 
-                m_Chart.MHT = ReadMHT(values(2))
+                Chart.MHT = ReadMHT(values(2))
 
             ElseIf item = "Chart_PDF" Then
 
-                m_Chart.PDF = ReadPDF(values(2))
+                Chart.PDF = ReadPDF(values(2))
 
             ElseIf item = "Chart_PDF_Document" Then
 
-                ReadPDFDocument(m_Chart.PDF, values(2))
+                ReadPDFDocument(Chart.PDF, values(2))
 
             ElseIf item = "Chart_PDF_PasswordSecurity" Then
 
-                ReadPDFEncryption(m_Chart.PDF, values(2))
+                ReadPDFEncryption(Chart.PDF, values(2))
 
             ElseIf item = "Chart_PDF_PasswordSecurityPermissions" Then
 
-                ReadPDFPasswordSecurityPermissions(m_Chart.PDF, values(2))
+                ReadPDFPasswordSecurityPermissions(Chart.PDF, values(2))
 
             ElseIf item = "Chart_RTF" Then
 
-                m_Chart.RTF = ReadRTF(values(2))
+                Chart.RTF = ReadRTF(values(2))
 
             ElseIf item = "Chart_Text" Then
 
-                m_Chart.Text = ReadText(values(2))
+                Chart.Text = ReadText(values(2))
 
             ElseIf item = "Chart_XLS" Then
 
-                m_Chart.XLS = ReadXLS(values(2))
+                Chart.XLS = ReadXLS(values(2))
 
             ElseIf item = "Chart_XLS_Document" Then
 
-                ReadXLSDocument(m_Chart.XLS, values(2))
+                ReadXLSDocument(Chart.XLS, values(2))
 
             ElseIf item = "Chart_XLS_Encryption" Then
 
-                ReadXLSEncryption(m_Chart.XLS, values(2))
+                ReadXLSEncryption(Chart.XLS, values(2))
 
             ElseIf item = "Chart_XLSX" Then
 
-                m_Chart.XLSX = ReadXLSX(values(2))
+                Chart.XLSX = ReadXLSX(values(2))
 
             ElseIf item = "Chart_XLSX_Document" Then
 
-                ReadXLSXDocument(m_Chart.XLSX, values(2))
+                ReadXLSXDocument(Chart.XLSX, values(2))
 
             ElseIf item = "Chart_XLSX_Encryption" Then
 
-                ReadXLSXEncryption(m_Chart.XLSX, values(2))
+                ReadXLSXEncryption(Chart.XLSX, values(2))
 
             End If
 

@@ -14,31 +14,6 @@ Partial Public Class SchedulerExecution
 
 #Region " Properties "
     '************************************ Job Properties **********************************
-    Private m_View As String
-    Private m_FinishedReport As ASFinishedReport
-    Private m_Attachments As List(Of String)
-    Private m_EmailOnSuccess As Boolean
-    Private m_EmailOnFailure As Boolean
-    Private m_EmailAttachments As Boolean
-    Private m_EmbedFR As Boolean
-    Private m_SuccessEmailProfile As String
-    Private m_FailureEmailProfile As String
-    Private m_EmailAttachmentsProfile As String
-    Private m_JobName As String
-    Private m_FailureEmail As EmailProfile
-    Private m_SuccessEmail As EmailProfile
-    Private m_AttachmentsEmail As EmailProfile
-    Private m_Insights As Boolean
-    Private m_MailSubject As String
-    Private m_MailBody As String = ""
-    Private m_CommandText As String = ""
-    Private m_PowerShellText As String = ""
-    Private m_EnableCommandPostProcess As Boolean
-    Private m_EnablePowerShellPostProcess As Boolean
-    Private m_EmailTo As String
-    Private m_EmailCC As String
-    Private m_AttachFile As Boolean
-    Private m_AIAnalysis As Boolean
 
 #End Region
 
@@ -51,15 +26,15 @@ Partial Public Class SchedulerExecution
     ''' </summary>
     Public Sub PostCommandProcessing()
         Try
-            If m_EnableCommandPostProcess = True Then
-                Dim strPCommand As String = ProcessCommandText(m_CommandText)
-                WriteLog(ProcessID, m_JobName, "Running command: " & strPCommand, False, "", "Info", 3086, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
+            If EnableCommandPostProcess = True Then
+                Dim strPCommand As String = ProcessCommandText(CommandText)
+                WriteLog(ProcessID, JobName, "Running command: " & strPCommand, False, "", "Info", 3086, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
                 ' /c makes cmd.exe run the text and then exit.
                 System.Diagnostics.Process.Start("cmd.exe", "/c " & ProcessCommandText(strPCommand))
             End If
         Catch ex As Exception
             ' Logs the raw text, not the processed form.
-            WriteLog(ProcessID, m_JobName, "Error running command: " & m_CommandText & ".  " & ex.Message, False, "", "Error", 3087, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
+            WriteLog(ProcessID, JobName, "Error running command: " & CommandText & ".  " & ex.Message, False, "", "Error", 3087, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
         End Try
 
     End Sub
@@ -70,13 +45,13 @@ Partial Public Class SchedulerExecution
     ''' </summary>
     Public Sub PostPowerShellProcessing()
         Try
-            If m_EnablePowerShellPostProcess = True Then
-                Dim strPSText As String = ProcessCommandText(m_PowerShellText)
-                WriteLog(ProcessID, m_JobName, "Running PowerShell: " & strPSText, False, "", "Info", 3088, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
+            If EnablePowerShellPostProcess = True Then
+                Dim strPSText As String = ProcessCommandText(PowerShellText)
+                WriteLog(ProcessID, JobName, "Running PowerShell: " & strPSText, False, "", "Info", 3088, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
                 System.Diagnostics.Process.Start("powershell.exe", ProcessCommandText(strPSText))
             End If
         Catch ex As Exception
-            WriteLog(ProcessID, m_JobName, "Error running command: " & m_PowerShellText & ".  " & ex.Message, False, "", "Error", 3089, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
+            WriteLog(ProcessID, JobName, "Error running command: " & PowerShellText & ".  " & ex.Message, False, "", "Error", 3089, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
         End Try
 
     End Sub
@@ -93,18 +68,18 @@ Partial Public Class SchedulerExecution
         Dim AttachmentOnlyAnalysis As List(Of (FilePath As String, MimeType As String))
         Dim AnalysisHtml As String = ""
         Try
-            If m_EmailAttachments = True Then
+            If EmailAttachments = True Then
                 GeneratedEmail = New System.Net.Mail.MailMessage
                 FilesToSend = New List(Of String)
 
-                m_AttachmentsEmail = VDMMain.GetEmailProfile(m_EmailAttachmentsProfile)
+                AttachmentsEmail = VDMMain.GetEmailProfile(EmailAttachmentsProfile)
 
                 ' Only paths that are not blank and exist on disk go to the analysis. file_count
                 ' and attachment_count are logged side by side so any skipped files show up as a
                 ' gap.
                 AttachmentOnlyAnalysis = New List(Of (FilePath As String, MimeType As String))()
-                If m_AIAnalysis Then
-                    For Each attachmentFile As String In m_Attachments
+                If AIAnalysis Then
+                    For Each attachmentFile As String In Attachments
                         If Not String.IsNullOrWhiteSpace(attachmentFile) AndAlso IO.File.Exists(attachmentFile) Then
                             AttachmentOnlyAnalysis.Add((attachmentFile, GuessMimeTypeFromExtension(attachmentFile)))
                         End If
@@ -120,7 +95,7 @@ Partial Public Class SchedulerExecution
                                     "                                    Responses must end immediately after fulfilling the request."
 
 
-                    WriteLog(ProcessID, m_JobName, $"Starting scheduler AI analysis for attachments email. file_count={AttachmentOnlyAnalysis.Count}; attachment_count={m_Attachments.Count}; embed_fr={m_EmbedFR}; attach_file={m_AttachFile}", False, "SendEmailAttachments", "Info", 11788, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
+                    WriteLog(ProcessID, JobName, $"Starting scheduler AI analysis for attachments email. file_count={AttachmentOnlyAnalysis.Count}; attachment_count={Attachments.Count}; embed_fr={EmbedFR}; attach_file={AttachFile}", False, "SendEmailAttachments", "Info", 11788, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
                     Try
                         AnalysisHtml = BackendAIAnalysis.AnalyzeFilesToHtmlAsync(
                             analysisPrompt,
@@ -129,9 +104,9 @@ Partial Public Class SchedulerExecution
                             AnalysisBridgitSettings)
                         ' If(...) turns a Nothing result into "" so the length can still be
                         ' logged.
-                        WriteLog(ProcessID, m_JobName, $"Completed scheduler AI analysis for attachments email. file_count={AttachmentOnlyAnalysis.Count}; html_length={If(AnalysisHtml, String.Empty).Length}", False, "SendEmailAttachments", "Info", 11789, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
+                        WriteLog(ProcessID, JobName, $"Completed scheduler AI analysis for attachments email. file_count={AttachmentOnlyAnalysis.Count}; html_length={If(AnalysisHtml, String.Empty).Length}", False, "SendEmailAttachments", "Info", 11789, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
                     Catch aiEx As Exception
-                        WriteLog(ProcessID, m_JobName, "Scheduler AI analysis failed during attachments email. " & GetExceptionDetails(aiEx), False, "SendEmailAttachments", "Error", 11790, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
+                        WriteLog(ProcessID, JobName, "Scheduler AI analysis failed during attachments email. " & GetExceptionDetails(aiEx), False, "SendEmailAttachments", "Error", 11790, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
                         ' Rethrown so the outer handler logs it under the same sendLogId. With AI
                         ' analysis on, a failed analysis means no email is sent at all, rather
                         ' than one without the analysis.
@@ -140,28 +115,28 @@ Partial Public Class SchedulerExecution
                 End If
 
                 'Job Properties
-                If m_EmbedFR AndAlso m_FinishedReport.Enabled Then
+                If EmbedFR AndAlso FinishedReport.Enabled Then
                     ' With an embedded finished report, the prebuilt m_FREmail replaces the new
                     ' message. Its body is used as it stands, so the analysis HTML is not added,
                     ' but From, subject, recipients, attachments and HTML settings below are still
                     ' applied to it.
                     GeneratedEmail = m_FREmail
                 Else
-                    GeneratedEmail.Body = ProcessCommandText(CStr(CheckEmailItemForFormat(m_MailBody)))
+                    GeneratedEmail.Body = ProcessCommandText(CStr(CheckEmailItemForFormat(MailBody)))
                     ' The body is sent as HTML, so CRLF becomes <br/> to keep line breaks.
                     ' AnalysisHtml is "" when analysis is off, leaving only a trailing break.
                     GeneratedEmail.Body = GeneratedEmail.Body.Replace(vbCrLf, "<br/>") & "<br/>" & AnalysisHtml
 
                 End If
-                Dim fromAddress As New System.Net.Mail.MailAddress(m_AttachmentsEmail.From)
+                Dim fromAddress As New System.Net.Mail.MailAddress(AttachmentsEmail.From)
                 GeneratedEmail.From = fromAddress
                 ' The subject goes through CheckEmailItemForFormat but not ProcessCommandText,
                 ' unlike the body.
-                GeneratedEmail.Subject = CStr(CheckEmailItemForFormat(m_MailSubject))
+                GeneratedEmail.Subject = CStr(CheckEmailItemForFormat(MailSubject))
 
                 ' FilesToSend only records what was attached, for the send log.
-                If m_Attachments.Count > 0 AndAlso m_AttachFile = True Then
-                    For Each srAttachment As String In m_Attachments
+                If Attachments.Count > 0 AndAlso AttachFile = True Then
+                    For Each srAttachment As String In Attachments
                         GeneratedEmail.Attachments.Add(New System.Net.Mail.Attachment(srAttachment))
                         FilesToSend.Add(srAttachment)
                     Next
@@ -169,37 +144,37 @@ Partial Public Class SchedulerExecution
                 End If
                 ' A job-level To list replaces the profile recipient entirely. The two are never
                 ' combined.
-                If m_EmailTo <> "" Then
-                    If InStr(m_EmailTo, ";", vbTextCompare) <> 0 Then
-                        Dim MailRecipients() As String = m_EmailTo.Split(";"c)
+                If EmailTo <> "" Then
+                    If InStr(EmailTo, ";", vbTextCompare) <> 0 Then
+                        Dim MailRecipients() As String = EmailTo.Split(";"c)
                         For Each strReceipient As String In MailRecipients
                             GeneratedEmail.To.Add(strReceipient)
                         Next
                     Else
-                        GeneratedEmail.To.Add(m_EmailTo)
+                        GeneratedEmail.To.Add(EmailTo)
 
                     End If
                 Else
-                    If InStr(m_AttachmentsEmail.Recipient, ";", vbTextCompare) <> 0 Then
-                        Dim MailRecipients() As String = m_AttachmentsEmail.Recipient.Split(";"c)
+                    If InStr(AttachmentsEmail.Recipient, ";", vbTextCompare) <> 0 Then
+                        Dim MailRecipients() As String = AttachmentsEmail.Recipient.Split(";"c)
                         For Each strReceipient As String In MailRecipients
                             GeneratedEmail.To.Add(strReceipient)
                         Next
                     Else
-                        GeneratedEmail.To.Add(m_AttachmentsEmail.Recipient)
+                        GeneratedEmail.To.Add(AttachmentsEmail.Recipient)
 
                     End If
 
                 End If
                 ' CC comes only from the job. The profile adds no CC.
-                If m_EmailCC <> "" Then
-                    If InStr(m_EmailCC, ";", vbTextCompare) <> 0 Then
-                        Dim MailRecipients() As String = m_EmailCC.Split(";"c)
+                If EmailCC <> "" Then
+                    If InStr(EmailCC, ";", vbTextCompare) <> 0 Then
+                        Dim MailRecipients() As String = EmailCC.Split(";"c)
                         For Each strReceipient As String In MailRecipients
                             GeneratedEmail.CC.Add(strReceipient)
                         Next
                     Else
-                        GeneratedEmail.CC.Add(m_EmailCC)
+                        GeneratedEmail.CC.Add(EmailCC)
 
                     End If
                 End If
@@ -207,23 +182,23 @@ Partial Public Class SchedulerExecution
                 ' m_FREmail.
                 GeneratedEmail.IsBodyHtml = True
                 GeneratedEmail.BodyEncoding = System.Text.Encoding.UTF8
-                WriteLog(ProcessID, m_JobName,
-                         "Sending attachments email. " & GetEmailSendContext(sendLogId, m_EmailAttachmentsProfile, GeneratedEmail, m_AttachmentsEmail, FilesToSend),
+                WriteLog(ProcessID, JobName,
+                         "Sending attachments email. " & GetEmailSendContext(sendLogId, EmailAttachmentsProfile, GeneratedEmail, AttachmentsEmail, FilesToSend),
                          False, "SendEmailAttachments", "Info", 11796, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
                 ' When embedding, the email always goes out. Otherwise it is sent only when the
                 ' run produced at least one export path, even if AttachFile is off, so an empty
                 ' run sends nothing.
                 If EmbedFR Then
-                    Dim result As EmailDeliveryResult = EmailDeliveryService.Send(m_AttachmentsEmail, GeneratedEmail, CancellationToken.None)
-                    WriteLog(ProcessID, m_JobName, "Attachments emailed. " & sendLogId & "; " & result.ToLogContext(), False, "", "Info", 3085, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
-                ElseIf m_Attachments.Count > 0 Then
-                    Dim result As EmailDeliveryResult = EmailDeliveryService.Send(m_AttachmentsEmail, GeneratedEmail, CancellationToken.None)
-                    WriteLog(ProcessID, m_JobName, "Attachments emailed. " & sendLogId & "; " & result.ToLogContext(), False, "", "Info", 3085, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
+                    Dim result As EmailDeliveryResult = EmailDeliveryService.Send(AttachmentsEmail, GeneratedEmail, CancellationToken.None)
+                    WriteLog(ProcessID, JobName, "Attachments emailed. " & sendLogId & "; " & result.ToLogContext(), False, "", "Info", 3085, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
+                ElseIf Attachments.Count > 0 Then
+                    Dim result As EmailDeliveryResult = EmailDeliveryService.Send(AttachmentsEmail, GeneratedEmail, CancellationToken.None)
+                    WriteLog(ProcessID, JobName, "Attachments emailed. " & sendLogId & "; " & result.ToLogContext(), False, "", "Info", 3085, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
                 End If
             End If
 
         Catch ex As Exception
-            WriteLog(ProcessID, m_JobName, "Error Sending Attachments Email. " & sendLogId & ". " & GetExceptionDetails(ex), False, "SendEmailAttachments", "Error", 3086, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
+            WriteLog(ProcessID, JobName, "Error Sending Attachments Email. " & sendLogId & ". " & GetExceptionDetails(ex), False, "SendEmailAttachments", "Error", 3086, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
         End Try
 
     End Sub
@@ -236,51 +211,51 @@ Partial Public Class SchedulerExecution
     Public Sub SendWREmail()
         Try
             Dim GeneratedEmail As New System.Net.Mail.MailMessage
-            m_AttachmentsEmail = VDMMain.GetEmailProfile(m_EmailAttachmentsProfile)
-            Dim fromAddress As New System.Net.Mail.MailAddress(m_AttachmentsEmail.From)
+            AttachmentsEmail = VDMMain.GetEmailProfile(EmailAttachmentsProfile)
+            Dim fromAddress As New System.Net.Mail.MailAddress(AttachmentsEmail.From)
             GeneratedEmail.From = fromAddress
-            GeneratedEmail.Subject = m_MailSubject
-            GeneratedEmail.Body = m_MailBody
-            If m_EmailTo <> "" Then
-                If InStr(m_EmailTo, ";", vbTextCompare) <> 0 Then
-                    Dim MailRecipients() As String = m_EmailTo.Split(";"c)
+            GeneratedEmail.Subject = MailSubject
+            GeneratedEmail.Body = MailBody
+            If EmailTo <> "" Then
+                If InStr(EmailTo, ";", vbTextCompare) <> 0 Then
+                    Dim MailRecipients() As String = EmailTo.Split(";"c)
                     For Each strReceipient As String In MailRecipients
                         GeneratedEmail.To.Add(strReceipient)
                     Next
                 Else
-                    GeneratedEmail.To.Add(m_EmailTo)
+                    GeneratedEmail.To.Add(EmailTo)
 
                 End If
             Else
-                If InStr(m_AttachmentsEmail.Recipient, ";", vbTextCompare) <> 0 Then
-                    Dim MailRecipients() As String = m_AttachmentsEmail.Recipient.Split(";"c)
+                If InStr(AttachmentsEmail.Recipient, ";", vbTextCompare) <> 0 Then
+                    Dim MailRecipients() As String = AttachmentsEmail.Recipient.Split(";"c)
                     For Each strReceipient As String In MailRecipients
                         GeneratedEmail.To.Add(strReceipient)
                     Next
                 Else
-                    GeneratedEmail.To.Add(m_AttachmentsEmail.Recipient)
+                    GeneratedEmail.To.Add(AttachmentsEmail.Recipient)
 
                 End If
 
             End If
-            If m_EmailCC <> "" Then
-                If InStr(m_EmailCC, ";", vbTextCompare) <> 0 Then
-                    Dim MailRecipients() As String = m_EmailCC.Split(";"c)
+            If EmailCC <> "" Then
+                If InStr(EmailCC, ";", vbTextCompare) <> 0 Then
+                    Dim MailRecipients() As String = EmailCC.Split(";"c)
                     For Each strReceipient As String In MailRecipients
                         GeneratedEmail.CC.Add(strReceipient)
                     Next
                 Else
-                    GeneratedEmail.CC.Add(m_EmailCC)
+                    GeneratedEmail.CC.Add(EmailCC)
 
                 End If
             End If
             GeneratedEmail.IsBodyHtml = True
             GeneratedEmail.BodyEncoding = System.Text.Encoding.UTF8
-            Dim result As EmailDeliveryResult = EmailDeliveryService.Send(m_AttachmentsEmail, GeneratedEmail, CancellationToken.None)
-            WriteLog(ProcessID, m_JobName, "WR notification sent. " & result.ToLogContext(), False, "", "Info", 9081, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
+            Dim result As EmailDeliveryResult = EmailDeliveryService.Send(AttachmentsEmail, GeneratedEmail, CancellationToken.None)
+            WriteLog(ProcessID, JobName, "WR notification sent. " & result.ToLogContext(), False, "", "Info", 9081, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
 
         Catch ex As Exception
-            WriteLog(ProcessID, m_JobName, "Error Sending WR Email. " & ex.Message, False, "SendEmailAttachments", "Error", 9082, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
+            WriteLog(ProcessID, JobName, "Error Sending WR Email. " & ex.Message, False, "SendEmailAttachments", "Error", 9082, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
         End Try
 
     End Sub
@@ -292,11 +267,11 @@ Partial Public Class SchedulerExecution
     Public Sub SendEmail(ByVal ScheduleName As String, ByVal ViewName As String, ByVal HadErrors As Boolean, ByVal JobFailures As List(Of String))
 
         If HadErrors Then
-            If m_EmailOnFailure Then
+            If EmailOnFailure Then
                 SendFailureEmail(ScheduleName, JobFailures)
             End If
         Else
-            If m_EmailOnSuccess Then
+            If EmailOnSuccess Then
                 SendSuccessEmail()
             End If
         End If
@@ -311,14 +286,14 @@ Partial Public Class SchedulerExecution
 
         Try
             Dim GeneratedEmail As New System.Net.Mail.MailMessage
-            m_SuccessEmail = VDMMain.GetEmailProfile(m_SuccessEmailProfile)
-            Dim fromAddress As New System.Net.Mail.MailAddress(m_SuccessEmail.From)
+            SuccessEmail = VDMMain.GetEmailProfile(SuccessEmailProfile)
+            Dim fromAddress As New System.Net.Mail.MailAddress(SuccessEmail.From)
             GeneratedEmail.From = fromAddress
-            GeneratedEmail.Subject = m_JobName & " ran successfully."
+            GeneratedEmail.Subject = JobName & " ran successfully."
             Dim FailuresBody As String
-            ' Lists every export path from m_Attachments, whether or not the files were emailed.
-            FailuresBody = "<p>The Execution """ & "<em><strong>" & m_JobName & "</strong></em>" & """ completed successfully during the Schedule """ & "<em><strong>" & ScheduleName & "</strong></em>" & """, for the View """ & "<em><strong>" & m_View & "</strong></em>" & """.&nbsp; The files created during execution are listed below:</p><ol>"
-            For Each strItem As String In m_Attachments
+            ' Lists every export path from Attachments, whether or not the files were emailed.
+            FailuresBody = "<p>The Execution """ & "<em><strong>" & JobName & "</strong></em>" & """ completed successfully during the Schedule """ & "<em><strong>" & ScheduleName & "</strong></em>" & """, for the View """ & "<em><strong>" & View & "</strong></em>" & """.&nbsp; The files created during execution are listed below:</p><ol>"
+            For Each strItem As String In Attachments
                 FailuresBody = FailuresBody & "<li><span style=""color: #339966;"">" & strItem & "</span></li>"
 
             Next
@@ -326,21 +301,21 @@ Partial Public Class SchedulerExecution
             GeneratedEmail.Body = FailuresBody
 
             ' Alerts go only to the profile recipient. The job's To and CC are not used here.
-            If InStr(m_SuccessEmail.Recipient, ";", vbTextCompare) <> 0 Then
-                Dim MailRecipients() As String = m_SuccessEmail.Recipient.Split(";"c)
+            If InStr(SuccessEmail.Recipient, ";", vbTextCompare) <> 0 Then
+                Dim MailRecipients() As String = SuccessEmail.Recipient.Split(";"c)
                 For Each strReceipient As String In MailRecipients
                     GeneratedEmail.To.Add(strReceipient)
                 Next
             Else
-                GeneratedEmail.To.Add(m_SuccessEmail.Recipient)
+                GeneratedEmail.To.Add(SuccessEmail.Recipient)
             End If
             GeneratedEmail.IsBodyHtml = True
             GeneratedEmail.BodyEncoding = System.Text.Encoding.UTF8
-            Dim result As EmailDeliveryResult = EmailDeliveryService.Send(m_SuccessEmail, GeneratedEmail, CancellationToken.None)
-            WriteLog(ProcessID, m_JobName, "Success alert email sent. " & result.ToLogContext(), False, "", "Info", 3083, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
+            Dim result As EmailDeliveryResult = EmailDeliveryService.Send(SuccessEmail, GeneratedEmail, CancellationToken.None)
+            WriteLog(ProcessID, JobName, "Success alert email sent. " & result.ToLogContext(), False, "", "Info", 3083, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
 
         Catch ex As Exception
-            WriteLog(ProcessID, m_JobName, "Error Sending Success Email. " & ex.Message, False, "SendEmailSuccessAlert", "Error", 3084, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
+            WriteLog(ProcessID, JobName, "Error Sending Success Email. " & ex.Message, False, "SendEmailSuccessAlert", "Error", 3084, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
         End Try
 
     End Sub
@@ -349,13 +324,13 @@ Partial Public Class SchedulerExecution
 
         Try
             Dim GeneratedEmail As New System.Net.Mail.MailMessage
-            m_FailureEmail = VDMMain.GetEmailProfile(m_FailureEmailProfile)
-            Dim fromAddress As New System.Net.Mail.MailAddress(m_FailureEmail.From)
+            FailureEmail = VDMMain.GetEmailProfile(FailureEmailProfile)
+            Dim fromAddress As New System.Net.Mail.MailAddress(FailureEmail.From)
             GeneratedEmail.From = fromAddress
-            GeneratedEmail.Subject = m_JobName & " had errors during execution."
+            GeneratedEmail.Subject = JobName & " had errors during execution."
             Dim FailuresBody As String
             ' One list item per failure message, in the order given.
-            FailuresBody = "<p>The Execution """ & "<em><strong>" & m_JobName & "</strong></em>" & """ had errors during the Schedule """ & "<em><strong>" & ScheduleName & "</strong></em>" & """, for the View """ & "<em><strong>" & m_View & "</strong></em>" & """.&nbsp; The Errors received during execution are listed below:</p><ol>"
+            FailuresBody = "<p>The Execution """ & "<em><strong>" & JobName & "</strong></em>" & """ had errors during the Schedule """ & "<em><strong>" & ScheduleName & "</strong></em>" & """, for the View """ & "<em><strong>" & View & "</strong></em>" & """.&nbsp; The Errors received during execution are listed below:</p><ol>"
             For Each strItem As String In JobFailures
                 FailuresBody = FailuresBody & "<li><span style=""color: #ff0000;"">" & strItem & "</span></li>"
 
@@ -363,23 +338,23 @@ Partial Public Class SchedulerExecution
             FailuresBody = FailuresBody & "</ol>"
             GeneratedEmail.Body = FailuresBody
 
-            If InStr(m_FailureEmail.Recipient, ";", vbTextCompare) <> 0 Then
-                Dim MailRecipients() As String = m_FailureEmail.Recipient.Split(";"c)
+            If InStr(FailureEmail.Recipient, ";", vbTextCompare) <> 0 Then
+                Dim MailRecipients() As String = FailureEmail.Recipient.Split(";"c)
                 For Each strReceipient As String In MailRecipients
                     GeneratedEmail.To.Add(strReceipient)
 
                 Next
             Else
-                GeneratedEmail.To.Add(m_FailureEmail.Recipient)
+                GeneratedEmail.To.Add(FailureEmail.Recipient)
 
             End If
             GeneratedEmail.IsBodyHtml = True
             GeneratedEmail.BodyEncoding = System.Text.Encoding.UTF8
-            Dim result As EmailDeliveryResult = EmailDeliveryService.Send(m_FailureEmail, GeneratedEmail, CancellationToken.None)
-            WriteLog(ProcessID, m_JobName, "Failure alert email sent. " & result.ToLogContext(), False, "SendFailureEmail", "Info", 3081, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
+            Dim result As EmailDeliveryResult = EmailDeliveryService.Send(FailureEmail, GeneratedEmail, CancellationToken.None)
+            WriteLog(ProcessID, JobName, "Failure alert email sent. " & result.ToLogContext(), False, "SendFailureEmail", "Info", 3081, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
 
         Catch ex As Exception
-            WriteLog(ProcessID, m_JobName, "Error Sending Failure Email. " & ex.Message, False, "SendEmailFailureAlert", "Error", 3082, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
+            WriteLog(ProcessID, JobName, "Error Sending Failure Email. " & ex.Message, False, "SendEmailFailureAlert", "Error", 3082, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
         End Try
 
     End Sub
@@ -391,7 +366,7 @@ Partial Public Class SchedulerExecution
     Private Sub ExportInsights()
 
         Try
-            If m_Insights Then
+            If Insights Then
                 RunInfo.InsightsDS = New DataSet("Insights")
                 If RunInfo.IsVoV Then
                     ' Each table is copied because a DataTable can belong to only one DataSet, and
@@ -410,7 +385,7 @@ Partial Public Class SchedulerExecution
                     Else
                         Dim dt As System.Data.DataTable
                         'Details Data Table
-                        If RunInfo.InsightsDS.Tables(m_JobName & "_Details") Is Nothing Then
+                        If RunInfo.InsightsDS.Tables(JobName & "_Details") Is Nothing Then
                             ' The grid source is cast to DataView, and ToTable takes a detached
                             ' snapshot with the view's filter and sort applied. A missing source
                             ' gives an empty table, so a table with the expected name still
@@ -421,12 +396,12 @@ Partial Public Class SchedulerExecution
                         Else
                             dt = (If(DvgReportResultsColumnView.DataSource Is Nothing, New DataTable(), DirectCast(DvgReportResultsColumnView.DataSource, DataView).ToTable()))
                             dt.TableName = JobName & "_Details"
-                            RunInfo.InsightsDS.Tables.Remove(m_JobName & "_Details")
+                            RunInfo.InsightsDS.Tables.Remove(JobName & "_Details")
                             RunInfo.InsightsDS.Tables.Add(dt)
 
                         End If
                         'Summary Data Table
-                        If RunInfo.InsightsDS.Tables(m_JobName & "_Summary") Is Nothing Then
+                        If RunInfo.InsightsDS.Tables(JobName & "_Summary") Is Nothing Then
                             ' A summary view may not exist here. An empty table keeps the _Summary
                             ' name present.
                             If DvgSummaryView Is Nothing Then
@@ -441,33 +416,33 @@ Partial Public Class SchedulerExecution
                         Else
                             dt = (If(DvgSummaryView.DataSource Is Nothing, New DataTable(), DirectCast(DvgSummaryView.DataSource, DataView).ToTable()))
                             dt.TableName = JobName & "_Summary"
-                            RunInfo.InsightsDS.Tables.Remove(m_JobName & "_Summary")
+                            RunInfo.InsightsDS.Tables.Remove(JobName & "_Summary")
                             RunInfo.InsightsDS.Tables.Add(dt)
                         End If
                     End If
                 Else
                     Dim dt As System.Data.DataTable
                     'Details Data Table
-                    If RunInfo.InsightsDS.Tables(m_JobName & "_Details") Is Nothing Then
+                    If RunInfo.InsightsDS.Tables(JobName & "_Details") Is Nothing Then
                         dt = (If(DvgReportResultsColumnView.DataSource Is Nothing, New DataTable(), DirectCast(DvgReportResultsColumnView.DataSource, DataView).ToTable()))
                         dt.TableName = JobName & "_Details"
                         RunInfo.InsightsDS.Tables.Add(dt)
                     Else
                         dt = (If(DvgReportResultsColumnView.DataSource Is Nothing, New DataTable(), DirectCast(DvgReportResultsColumnView.DataSource, DataView).ToTable()))
                         dt.TableName = JobName & "_Details"
-                        RunInfo.InsightsDS.Tables.Remove(m_JobName & "_Details")
+                        RunInfo.InsightsDS.Tables.Remove(JobName & "_Details")
                         RunInfo.InsightsDS.Tables.Add(dt)
 
                     End If
                     'Summary Data Table
-                    If RunInfo.InsightsDS.Tables(m_JobName & "_Summary") Is Nothing Then
+                    If RunInfo.InsightsDS.Tables(JobName & "_Summary") Is Nothing Then
                         dt = (If(DvgSummaryView.DataSource Is Nothing, New DataTable(), DirectCast(DvgSummaryView.DataSource, DataView).ToTable()))
                         dt.TableName = JobName & "_Summary"
                         RunInfo.InsightsDS.Tables.Add(dt)
                     Else
                         dt = (If(DvgSummaryView.DataSource Is Nothing, New DataTable(), DirectCast(DvgSummaryView.DataSource, DataView).ToTable()))
                         dt.TableName = JobName & "_Summary"
-                        RunInfo.InsightsDS.Tables.Remove(m_JobName & "_Summary")
+                        RunInfo.InsightsDS.Tables.Remove(JobName & "_Summary")
                         RunInfo.InsightsDS.Tables.Add(dt)
                     End If
                 End If

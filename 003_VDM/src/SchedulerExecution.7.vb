@@ -11,9 +11,7 @@ Partial Public Class SchedulerExecution
 
 #Region "Export Variables"
 
-    Private m_NoDataNoExport As Boolean
 
-    Private m_IncludeInJobEmail As Boolean
 
 #End Region
 
@@ -24,7 +22,6 @@ Partial Public Class SchedulerExecution
 
 #Region "Report Variables"
 
-    Private m_CombinedExport As ASCombined
 
 #End Region
 
@@ -34,14 +31,14 @@ Partial Public Class SchedulerExecution
 
     Private Sub ExportCombined()
         Try
-            If m_CombinedExport.Enabled Then
+            If CombinedExport.Enabled Then
                 ' Only the detail row count decides "no data". A job with summary, pivot or chart
                 ' views still skips the whole workbook when it has no detail rows.
-                If m_NoDataNoExport AndAlso GlobalVars.RunInfo.DetailCount = 0 Then
+                If NoDataNoExport AndAlso GlobalVars.RunInfo.DetailCount = 0 Then
                     WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.SchedulerJob.Job.JobName, "No Data No Export (Combined)", False, "", "Info", 10056, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
                 Else
                     Try
-                        Dim export1 As String = CreateFileName(m_CombinedExport.FileName, m_CombinedExport.ExportLocation, m_CombinedExport.AddDateBefore, m_CombinedExport.AddDateAfter, m_CombinedExport.DateFormat, ".xlsx", "")
+                        Dim export1 As String = CreateFileName(CombinedExport.FileName, CombinedExport.ExportLocation, CombinedExport.AddDateBefore, CombinedExport.AddDateAfter, CombinedExport.DateFormat, ".xlsx", "")
                         ' ExportList and ExportName are reset on every run. ExportList gains
                         ' exactly one entry per link added below, in the same order, so its index
                         ' matches the sheet index.
@@ -51,38 +48,38 @@ Partial Public Class SchedulerExecution
                         AddHandler GlobalVars.RunInfo.ExportLink.PrintingSystem.XlSheetCreated, AddressOf SheetName
                         ' Order sets the sheet sequence. Names other than the four below, and
                         ' views whose flag is off, add no link and no sheet.
-                        For y As Integer = 0 To m_CombinedExport.Order.Count - 1
+                        For y As Integer = 0 To CombinedExport.Order.Count - 1
                             Dim ComponentLink As PrintableComponentLink = New PrintableComponentLink
-                            Select Case m_CombinedExport.Order(y)
+                            Select Case CombinedExport.Order(y)
                                 Case "Details"
-                                    If m_CombinedExport.Details Then
+                                    If CombinedExport.Details Then
                                         ComponentLink.Component = VDMMain.dvgReportResults
-                                        GlobalVars.RunInfo.ExportList.Add(m_CombinedExport.Order(y))
+                                        GlobalVars.RunInfo.ExportList.Add(CombinedExport.Order(y))
                                         GlobalVars.RunInfo.ExportLink.Links.Add(ComponentLink)
                                     End If
                                 Case "Summary"
-                                    If m_CombinedExport.Summary Then
+                                    If CombinedExport.Summary Then
                                         ComponentLink.Component = VDMMain.dvgSummary
-                                        GlobalVars.RunInfo.ExportList.Add(m_CombinedExport.Order(y))
+                                        GlobalVars.RunInfo.ExportList.Add(CombinedExport.Order(y))
                                         GlobalVars.RunInfo.ExportLink.Links.Add(ComponentLink)
                                     End If
                                 Case "Pivot"
-                                    If m_CombinedExport.Pivot Then
+                                    If CombinedExport.Pivot Then
                                         ComponentLink.Component = VDMMain.pvtDetails
-                                        GlobalVars.RunInfo.ExportList.Add(m_CombinedExport.Order(y))
+                                        GlobalVars.RunInfo.ExportList.Add(CombinedExport.Order(y))
                                         GlobalVars.RunInfo.ExportLink.Links.Add(ComponentLink)
                                     End If
                                 Case "Chart"
-                                    If m_CombinedExport.Chart Then
+                                    If CombinedExport.Chart Then
                                         ComponentLink.Component = VDMMain.ChartControl1
-                                        GlobalVars.RunInfo.ExportList.Add(m_CombinedExport.Order(y))
+                                        GlobalVars.RunInfo.ExportList.Add(CombinedExport.Order(y))
                                         GlobalVars.RunInfo.ExportLink.Links.Add(ComponentLink)
                                     End If
                             End Select
                         Next
 
                         Dim XlsxOptionCombined As XlsxExportOptionsEx = New XlsxExportOptionsEx With {.ExportMode = XlsxExportMode.SingleFilePageByPage, .ExportType = DevExpress.Export.ExportType.WYSIWYG}
-                        If m_CombinedExport.ShowGridLines Then XlsxOptionCombined.ShowGridLines = True Else XlsxOptionCombined.ShowGridLines = False
+                        If CombinedExport.ShowGridLines Then XlsxOptionCombined.ShowGridLines = True Else XlsxOptionCombined.ShowGridLines = False
                         ' One page per link plus the SingleFilePageByPage mode puts each view on
                         ' its own worksheet, in the order the links were added.
                         GlobalVars.RunInfo.ExportLink.CreatePageForEachLink()
@@ -90,9 +87,9 @@ Partial Public Class SchedulerExecution
 
                         ' These steps run only after ExportToXlsx returns. A failed export is
                         ' logged under 10058 and is never attached or emailed.
-                        m_CombinedExport.FName = export1
-                        m_Attachments.Add(export1)
-                        If m_IncludeInJobEmail Then GlobalVars.RunInfo.AddMasterEmailFile(GlobalVars.RunInfo.SchedulerJob.Job.SSJobName, export1)
+                        CombinedExport.FName = export1
+                        Attachments.Add(export1)
+                        If IncludeInJobEmail Then GlobalVars.RunInfo.AddMasterEmailFile(GlobalVars.RunInfo.SchedulerJob.Job.SSJobName, export1)
 
                         WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.SchedulerJob.Job.JobName, "File exported: " & export1, False, "", "Info", 10057, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
                     Catch ex As Exception

@@ -15,7 +15,6 @@ Partial Public Class SchedulerExecution
     ''' Holds the per-format settings (Enabled, Options, FName) and the shared file name parts used
     ''' by every export below.
     ''' </summary>
-    Private m_Details As ASDetails
 
     ''' <summary>
     ''' Exports the detail results grid once for each enabled format and records each file that is
@@ -26,25 +25,25 @@ Partial Public Class SchedulerExecution
 
         Try
 
-            If m_Details.Enabled = True Then
+            If Details.Enabled = True Then
                 ' A file is skipped only when both conditions hold. A run with zero rows still
-                ' exports if m_NoDataNoExport is False.
-                If m_NoDataNoExport = True AndAlso GlobalVars.RunInfo.DetailCount = 0 Then
+                ' exports if NoDataNoExport is False.
+                If NoDataNoExport = True AndAlso GlobalVars.RunInfo.DetailCount = 0 Then
                     GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.SchedulerJob.Job.JobName, "No Data No Export (Details)", False, "", "Info", 10050, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
                 Else
                     ' The progress display stays off for the whole batch and is switched back on
                     ' below. Any new format block has to go between these two lines.
                     GlobalVars.DvgReportResultsColumnView.OptionsPrint.ShowPrintExportProgress = False
-                    If m_Details.CSV.Enabled Then
+                    If Details.CSV.Enabled Then
                         Try
                             ' The file name is built from the same base settings for every format.
                             ' Only the extension differs, so one run can produce, for example,
                             ' name.csv and name.pdf side by side.
-                            Dim strFN As String = CreateFileName(m_Details.FileName, m_Details.ExportLocation, m_Details.AddDateBefore, m_Details.AddDateAfter, m_Details.DateFormat, ".csv", m_Details.DateValue)
+                            Dim strFN As String = CreateFileName(Details.FileName, Details.ExportLocation, Details.AddDateBefore, Details.AddDateAfter, Details.DateFormat, ".csv", Details.DateValue)
                             ' With UsePreviewExport, the file comes from a printing-system
                             ' document built over the grid control. Otherwise the column view
                             ' exports directly. Both paths receive the same format options.
-                            If m_Details.UsePreviewExport Then
+                            If Details.UsePreviewExport Then
                                 ' A new PrintingSystem and CompositeLink are built for every
                                 ' format, so no document state is shared between exports.
                                 Dim l As New DevExpress.XtraPrintingLinks.CompositeLink(New DevExpress.XtraPrinting.PrintingSystem())
@@ -54,16 +53,16 @@ Partial Public Class SchedulerExecution
                                 ' path uses.
                                 plink1.Component = VDMMain.dvgReportResults
                                 l.Links.Add(plink1)
-                                l.ExportToCsv(strFN, m_Details.CSV.Options)
+                                l.ExportToCsv(strFN, Details.CSV.Options)
                             Else
-                                GlobalVars.DvgReportResultsColumnView.ExportToCsv(strFN, m_Details.CSV.Options)
+                                GlobalVars.DvgReportResultsColumnView.ExportToCsv(strFN, Details.CSV.Options)
                             End If
                             ' FName, the attachment list and the email are updated only after the
                             ' export call returns. If the export throws, this file is not recorded
                             ' anywhere.
-                            m_Details.CSV.FName = strFN
-                            m_Attachments.Add(strFN)
-                            If m_IncludeInJobEmail = True Then
+                            Details.CSV.FName = strFN
+                            Attachments.Add(strFN)
+                            If IncludeInJobEmail = True Then
                                 GlobalVars.RunInfo.AddMasterEmailFile(GlobalVars.RunInfo.SchedulerJob.Job.SSJobName, strFN)
                             End If
                             ' Each format logs with its own pair of codes: info 3043–3051 and
@@ -75,23 +74,23 @@ Partial Public Class SchedulerExecution
                             GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.SchedulerJob.Job.JobName, ex.Message, False, "", "Error", 3001, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
                         End Try
                     End If
-                    If m_Details.DOCX.Enabled Then
+                    If Details.DOCX.Enabled Then
                         Try
                             ' Same sequence as the CSV block: build the name, export, record
                             ' FName, attach, optionally email, then log.
-                            Dim strFN As String = CreateFileName(m_Details.FileName, m_Details.ExportLocation, m_Details.AddDateBefore, m_Details.AddDateAfter, m_Details.DateFormat, ".docx", m_Details.DateValue)
-                            If m_Details.UsePreviewExport Then
+                            Dim strFN As String = CreateFileName(Details.FileName, Details.ExportLocation, Details.AddDateBefore, Details.AddDateAfter, Details.DateFormat, ".docx", Details.DateValue)
+                            If Details.UsePreviewExport Then
                                 Dim l As New DevExpress.XtraPrintingLinks.CompositeLink(New DevExpress.XtraPrinting.PrintingSystem())
                                 Dim plink1 As New DevExpress.XtraPrinting.PrintableComponentLink()
                                 plink1.Component = VDMMain.dvgReportResults
                                 l.Links.Add(plink1)
-                                l.ExportToDocx(strFN, m_Details.DOCX.Options)
+                                l.ExportToDocx(strFN, Details.DOCX.Options)
                             Else
-                                GlobalVars.DvgReportResultsColumnView.ExportToDocx(strFN, m_Details.DOCX.Options)
+                                GlobalVars.DvgReportResultsColumnView.ExportToDocx(strFN, Details.DOCX.Options)
                             End If
-                            m_Details.DOCX.FName = strFN
-                            m_Attachments.Add(strFN)
-                            If m_IncludeInJobEmail = True Then
+                            Details.DOCX.FName = strFN
+                            Attachments.Add(strFN)
+                            If IncludeInJobEmail = True Then
                                 GlobalVars.RunInfo.AddMasterEmailFile(GlobalVars.RunInfo.SchedulerJob.Job.SSJobName, strFN)
                             End If
                             GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.SchedulerJob.Job.JobName, "File exported: " & strFN, False, "", "Info", 3044, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
@@ -99,22 +98,22 @@ Partial Public Class SchedulerExecution
                             GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.SchedulerJob.Job.JobName, ex.Message, False, "", "Error", 3002, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
                         End Try
                     End If
-                    If m_Details.HTML.Enabled Then
+                    If Details.HTML.Enabled Then
                         Try
                             ' Same sequence as the CSV block, with the .html extension.
-                            Dim strFN As String = CreateFileName(m_Details.FileName, m_Details.ExportLocation, m_Details.AddDateBefore, m_Details.AddDateAfter, m_Details.DateFormat, ".html", m_Details.DateValue)
-                            If m_Details.UsePreviewExport Then
+                            Dim strFN As String = CreateFileName(Details.FileName, Details.ExportLocation, Details.AddDateBefore, Details.AddDateAfter, Details.DateFormat, ".html", Details.DateValue)
+                            If Details.UsePreviewExport Then
                                 Dim l As New DevExpress.XtraPrintingLinks.CompositeLink(New DevExpress.XtraPrinting.PrintingSystem())
                                 Dim plink1 As New DevExpress.XtraPrinting.PrintableComponentLink()
                                 plink1.Component = VDMMain.dvgReportResults
                                 l.Links.Add(plink1)
-                                l.ExportToHtml(strFN, m_Details.HTML.Options)
+                                l.ExportToHtml(strFN, Details.HTML.Options)
                             Else
-                                GlobalVars.DvgReportResultsColumnView.ExportToHtml(strFN, m_Details.HTML.Options)
+                                GlobalVars.DvgReportResultsColumnView.ExportToHtml(strFN, Details.HTML.Options)
                             End If
-                            m_Details.HTML.FName = strFN
-                            m_Attachments.Add(strFN)
-                            If m_IncludeInJobEmail = True Then
+                            Details.HTML.FName = strFN
+                            Attachments.Add(strFN)
+                            If IncludeInJobEmail = True Then
                                 GlobalVars.RunInfo.AddMasterEmailFile(GlobalVars.RunInfo.SchedulerJob.Job.SSJobName, strFN)
                             End If
                             GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.SchedulerJob.Job.JobName, "File exported: " & strFN, False, "", "Info", 3045, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
@@ -122,22 +121,22 @@ Partial Public Class SchedulerExecution
                             GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.SchedulerJob.Job.JobName, ex.Message, False, "", "Error", 3003, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
                         End Try
                     End If
-                    If m_Details.MHT.Enabled Then
+                    If Details.MHT.Enabled Then
                         Try
                             ' Same sequence as the CSV block, with the .mht extension.
-                            Dim strFN As String = CreateFileName(m_Details.FileName, m_Details.ExportLocation, m_Details.AddDateBefore, m_Details.AddDateAfter, m_Details.DateFormat, ".mht", m_Details.DateValue)
-                            If m_Details.UsePreviewExport Then
+                            Dim strFN As String = CreateFileName(Details.FileName, Details.ExportLocation, Details.AddDateBefore, Details.AddDateAfter, Details.DateFormat, ".mht", Details.DateValue)
+                            If Details.UsePreviewExport Then
                                 Dim l As New DevExpress.XtraPrintingLinks.CompositeLink(New DevExpress.XtraPrinting.PrintingSystem())
                                 Dim plink1 As New DevExpress.XtraPrinting.PrintableComponentLink()
                                 plink1.Component = VDMMain.dvgReportResults
                                 l.Links.Add(plink1)
-                                l.ExportToMht(strFN, m_Details.MHT.Options)
+                                l.ExportToMht(strFN, Details.MHT.Options)
                             Else
-                                GlobalVars.DvgReportResultsColumnView.ExportToMht(strFN, m_Details.MHT.Options)
+                                GlobalVars.DvgReportResultsColumnView.ExportToMht(strFN, Details.MHT.Options)
                             End If
-                            m_Details.MHT.FName = strFN
-                            m_Attachments.Add(strFN)
-                            If m_IncludeInJobEmail = True Then
+                            Details.MHT.FName = strFN
+                            Attachments.Add(strFN)
+                            If IncludeInJobEmail = True Then
                                 GlobalVars.RunInfo.AddMasterEmailFile(GlobalVars.RunInfo.SchedulerJob.Job.SSJobName, strFN)
                             End If
                             GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.SchedulerJob.Job.JobName, "File exported: " & strFN, False, "", "Info", 3046, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
@@ -145,22 +144,22 @@ Partial Public Class SchedulerExecution
                             GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.SchedulerJob.Job.JobName, ex.Message, False, "", "Error", 3004, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
                         End Try
                     End If
-                    If m_Details.PDF.Enabled Then
+                    If Details.PDF.Enabled Then
                         Try
                             ' Same sequence as the CSV block, with the .pdf extension.
-                            Dim strFN As String = CreateFileName(m_Details.FileName, m_Details.ExportLocation, m_Details.AddDateBefore, m_Details.AddDateAfter, m_Details.DateFormat, ".pdf", m_Details.DateValue)
-                            If m_Details.UsePreviewExport Then
+                            Dim strFN As String = CreateFileName(Details.FileName, Details.ExportLocation, Details.AddDateBefore, Details.AddDateAfter, Details.DateFormat, ".pdf", Details.DateValue)
+                            If Details.UsePreviewExport Then
                                 Dim l As New DevExpress.XtraPrintingLinks.CompositeLink(New DevExpress.XtraPrinting.PrintingSystem())
                                 Dim plink1 As New DevExpress.XtraPrinting.PrintableComponentLink()
                                 plink1.Component = VDMMain.dvgReportResults
                                 l.Links.Add(plink1)
-                                l.ExportToPdf(strFN, m_Details.PDF.Options)
+                                l.ExportToPdf(strFN, Details.PDF.Options)
                             Else
-                                GlobalVars.DvgReportResultsColumnView.ExportToPdf(strFN, m_Details.PDF.Options)
+                                GlobalVars.DvgReportResultsColumnView.ExportToPdf(strFN, Details.PDF.Options)
                             End If
-                            m_Details.PDF.FName = strFN
-                            m_Attachments.Add(strFN)
-                            If m_IncludeInJobEmail = True Then
+                            Details.PDF.FName = strFN
+                            Attachments.Add(strFN)
+                            If IncludeInJobEmail = True Then
                                 GlobalVars.RunInfo.AddMasterEmailFile(GlobalVars.RunInfo.SchedulerJob.Job.SSJobName, strFN)
                             End If
                             GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.SchedulerJob.Job.JobName, "File exported: " & strFN, False, "", "Info", 3047, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
@@ -168,22 +167,22 @@ Partial Public Class SchedulerExecution
                             GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.SchedulerJob.Job.JobName, ex.Message, False, "", "Error", 3005, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
                         End Try
                     End If
-                    If m_Details.RTF.Enabled Then
+                    If Details.RTF.Enabled Then
                         Try
                             ' Same sequence as the CSV block, with the .rtf extension.
-                            Dim strFN As String = CreateFileName(m_Details.FileName, m_Details.ExportLocation, m_Details.AddDateBefore, m_Details.AddDateAfter, m_Details.DateFormat, ".rtf", m_Details.DateValue)
-                            If m_Details.UsePreviewExport Then
+                            Dim strFN As String = CreateFileName(Details.FileName, Details.ExportLocation, Details.AddDateBefore, Details.AddDateAfter, Details.DateFormat, ".rtf", Details.DateValue)
+                            If Details.UsePreviewExport Then
                                 Dim l As New DevExpress.XtraPrintingLinks.CompositeLink(New DevExpress.XtraPrinting.PrintingSystem())
                                 Dim plink1 As New DevExpress.XtraPrinting.PrintableComponentLink()
                                 plink1.Component = VDMMain.dvgReportResults
                                 l.Links.Add(plink1)
-                                l.ExportToRtf(strFN, m_Details.RTF.Options)
+                                l.ExportToRtf(strFN, Details.RTF.Options)
                             Else
-                                GlobalVars.DvgReportResultsColumnView.ExportToRtf(strFN, m_Details.RTF.Options)
+                                GlobalVars.DvgReportResultsColumnView.ExportToRtf(strFN, Details.RTF.Options)
                             End If
-                            m_Details.RTF.FName = strFN
-                            m_Attachments.Add(strFN)
-                            If m_IncludeInJobEmail = True Then
+                            Details.RTF.FName = strFN
+                            Attachments.Add(strFN)
+                            If IncludeInJobEmail = True Then
                                 GlobalVars.RunInfo.AddMasterEmailFile(GlobalVars.RunInfo.SchedulerJob.Job.SSJobName, strFN)
                             End If
                             GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.SchedulerJob.Job.JobName, "File exported: " & strFN, False, "", "Info", 3048, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
@@ -191,22 +190,22 @@ Partial Public Class SchedulerExecution
                             GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.SchedulerJob.Job.JobName, ex.Message, False, "", "Error", 3006, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
                         End Try
                     End If
-                    If m_Details.Text.Enabled Then
+                    If Details.Text.Enabled Then
                         Try
                             ' Same sequence as the CSV block, with the .txt extension.
-                            Dim strFN As String = CreateFileName(m_Details.FileName, m_Details.ExportLocation, m_Details.AddDateBefore, m_Details.AddDateAfter, m_Details.DateFormat, ".txt", m_Details.DateValue)
-                            If m_Details.UsePreviewExport Then
+                            Dim strFN As String = CreateFileName(Details.FileName, Details.ExportLocation, Details.AddDateBefore, Details.AddDateAfter, Details.DateFormat, ".txt", Details.DateValue)
+                            If Details.UsePreviewExport Then
                                 Dim l As New DevExpress.XtraPrintingLinks.CompositeLink(New DevExpress.XtraPrinting.PrintingSystem())
                                 Dim plink1 As New DevExpress.XtraPrinting.PrintableComponentLink()
                                 plink1.Component = VDMMain.dvgReportResults
                                 l.Links.Add(plink1)
-                                l.ExportToText(strFN, m_Details.Text.Options)
+                                l.ExportToText(strFN, Details.Text.Options)
                             Else
-                                GlobalVars.DvgReportResultsColumnView.ExportToText(strFN, m_Details.Text.Options)
+                                GlobalVars.DvgReportResultsColumnView.ExportToText(strFN, Details.Text.Options)
                             End If
-                            m_Details.Text.FName = strFN
-                            m_Attachments.Add(strFN)
-                            If m_IncludeInJobEmail = True Then
+                            Details.Text.FName = strFN
+                            Attachments.Add(strFN)
+                            If IncludeInJobEmail = True Then
                                 GlobalVars.RunInfo.AddMasterEmailFile(GlobalVars.RunInfo.SchedulerJob.Job.SSJobName, strFN)
                             End If
                             GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.SchedulerJob.Job.JobName, "File exported: " & strFN, False, "", "Info", 3049, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
@@ -214,25 +213,25 @@ Partial Public Class SchedulerExecution
                             GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.SchedulerJob.Job.JobName, ex.Message, False, "", "Error", 3007, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
                         End Try
                     End If
-                    If m_Details.XLSX.Enabled Then
+                    If Details.XLSX.Enabled Then
                         Try
                             ' Same sequence as the CSV block, with the .xlsx extension. The
                             ' options object carries the encryption settings into the export.
-                            Dim strFN As String = CreateFileName(m_Details.FileName, m_Details.ExportLocation, m_Details.AddDateBefore, m_Details.AddDateAfter, m_Details.DateFormat, ".xlsx", m_Details.DateValue)
-                            m_Details.XLSX.Options.EncryptionOptions.Password = m_Details.XLSX.Options.EncryptionOptions.Password
-                            m_Details.XLSX.Options.EncryptionOptions.Type = m_Details.XLSX.Options.EncryptionOptions.Type
-                            If m_Details.UsePreviewExport Then
+                            Dim strFN As String = CreateFileName(Details.FileName, Details.ExportLocation, Details.AddDateBefore, Details.AddDateAfter, Details.DateFormat, ".xlsx", Details.DateValue)
+                            Details.XLSX.Options.EncryptionOptions.Password = Details.XLSX.Options.EncryptionOptions.Password
+                            Details.XLSX.Options.EncryptionOptions.Type = Details.XLSX.Options.EncryptionOptions.Type
+                            If Details.UsePreviewExport Then
                                 Dim l As New DevExpress.XtraPrintingLinks.CompositeLink(New DevExpress.XtraPrinting.PrintingSystem())
                                 Dim plink1 As New DevExpress.XtraPrinting.PrintableComponentLink()
                                 plink1.Component = VDMMain.dvgReportResults
                                 l.Links.Add(plink1)
-                                l.ExportToXlsx(strFN, m_Details.XLSX.Options)
+                                l.ExportToXlsx(strFN, Details.XLSX.Options)
                             Else
-                                GlobalVars.DvgReportResultsColumnView.ExportToXlsx(strFN, m_Details.XLSX.Options)
+                                GlobalVars.DvgReportResultsColumnView.ExportToXlsx(strFN, Details.XLSX.Options)
                             End If
-                            m_Details.XLSX.FName = strFN
-                            m_Attachments.Add(strFN)
-                            If m_IncludeInJobEmail = True Then
+                            Details.XLSX.FName = strFN
+                            Attachments.Add(strFN)
+                            If IncludeInJobEmail = True Then
                                 GlobalVars.RunInfo.AddMasterEmailFile(GlobalVars.RunInfo.SchedulerJob.Job.SSJobName, strFN)
                             End If
                             GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.SchedulerJob.Job.JobName, "File exported: " & strFN, False, "", "Info", 3050, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
@@ -240,16 +239,16 @@ Partial Public Class SchedulerExecution
                             GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.SchedulerJob.Job.JobName, ex.Message, False, "", "Error", 3008, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
                         End Try
                     End If
-                    If m_Details.XLS.Enabled Then
+                    If Details.XLS.Enabled Then
                         Try
                             ' XLS is the only format whose options are not passed straight from
-                            ' m_Details. It uses the object returned by XlsOptionsForExport.
-                            Dim strFN As String = CreateFileName(m_Details.FileName, m_Details.ExportLocation, m_Details.AddDateBefore, m_Details.AddDateAfter, m_Details.DateFormat, ".xls", m_Details.DateValue)
+                            ' Details. It uses the object returned by XlsOptionsForExport.
+                            Dim strFN As String = CreateFileName(Details.FileName, Details.ExportLocation, Details.AddDateBefore, Details.AddDateAfter, Details.DateFormat, ".xls", Details.DateValue)
                             ' These returned options are what both export paths below receive, so
                             ' any change to the XLS settings has to reach them through this call.
-                            Dim ProtectOptions = XlsOptionsForExport(m_Details.XLS)
+                            Dim ProtectOptions = XlsOptionsForExport(Details.XLS)
 
-                            If m_Details.UsePreviewExport Then
+                            If Details.UsePreviewExport Then
                                 Dim l As New DevExpress.XtraPrintingLinks.CompositeLink(New DevExpress.XtraPrinting.PrintingSystem())
                                 Dim plink1 As New DevExpress.XtraPrinting.PrintableComponentLink()
                                 plink1.Component = VDMMain.dvgReportResults
@@ -258,9 +257,9 @@ Partial Public Class SchedulerExecution
                             Else
                                 GlobalVars.DvgReportResultsColumnView.ExportToXls(strFN, ProtectOptions)
                             End If
-                            m_Details.XLS.FName = strFN
-                            m_Attachments.Add(strFN)
-                            If m_IncludeInJobEmail = True Then
+                            Details.XLS.FName = strFN
+                            Attachments.Add(strFN)
+                            If IncludeInJobEmail = True Then
                                 GlobalVars.RunInfo.AddMasterEmailFile(GlobalVars.RunInfo.SchedulerJob.Job.SSJobName, strFN)
                             End If
                             GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.SchedulerJob.Job.JobName, "File exported: " & strFN, False, "", "Info", 3051, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))

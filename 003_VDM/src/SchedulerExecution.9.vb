@@ -8,22 +8,21 @@ Imports System.Text.Json
 Imports DevExpress.XtraRichEdit
 
 Partial Public Class SchedulerExecution
-    Private m_Summary As ASSummary
 
     ''' <summary>
     ''' Saves the summary grid once for each enabled format, in the fixed order CSV, DOCX, HTML,
     ''' MHT, PDF, RTF, Text, XLSX, XLS. Each format has its own Try, so a failure in one is logged
     ''' and the later formats still run. Nothing is saved and nothing is logged when
-    ''' m_Summary.Enabled is False.
+    ''' Summary.Enabled is False.
     ''' </summary>
     Private Sub ExportSummary()
         Try
-            If m_Summary.Enabled Then
+            If Summary.Enabled Then
 
                 ' The job is skipped only when both the option is set and the summary row count is
                 ' zero. It returns before the progress notification is turned off, so there is
                 ' nothing to restore on this path.
-                If m_NoDataNoExport AndAlso RunInfo.SummaryCount = 0 Then
+                If NoDataNoExport AndAlso RunInfo.SummaryCount = 0 Then
                     WriteLog(ProcessID, RunInfo.SchedulerJob.Job.JobName,
                       "No Data No Export (Summary)", False, "",
                       "Info", 10051, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
@@ -33,13 +32,13 @@ Partial Public Class SchedulerExecution
                 'Disable the "Preparing report..." notification - DevExpress 19.2.* and higher
                 GlobalVars.DvgSummaryView.OptionsPrint.ShowPrintExportProgress = False
 
-                If m_Summary.CSV.Enabled Then
+                If Summary.CSV.Enabled Then
                     Try
                         ' Every format passes the same base name, location and date settings to
                         ' CreateFileName, and only the extension differs. Formats in one run
                         ' therefore share a base name and differ by extension alone.
-                        Dim FileName As String = CreateFileName(m_Summary.FileName, m_Summary.ExportLocation, m_Summary.AddDateBefore, m_Summary.AddDateAfter, m_Summary.DateFormat, ".csv", m_Summary.DateValue)
-                        If m_Summary.UsePreviewExport Then
+                        Dim FileName As String = CreateFileName(Summary.FileName, Summary.ExportLocation, Summary.AddDateBefore, Summary.AddDateAfter, Summary.DateFormat, ".csv", Summary.DateValue)
+                        If Summary.UsePreviewExport Then
                             ' With UsePreviewExport set, the grid control is wrapped in a
                             ' PrintableComponentLink on a new PrintingSystem, so the file follows
                             ' the print-preview layout. Otherwise the view's own export is used.
@@ -49,16 +48,16 @@ Partial Public Class SchedulerExecution
                             Dim link1 = New PrintableComponentLink()
                             link1.Component = VDMMain.dvgSummary
                             comp.Links.Add(link1)
-                            comp.ExportToCsv(FileName, m_Summary.CSV.Options)
+                            comp.ExportToCsv(FileName, Summary.CSV.Options)
                         Else
-                            GlobalVars.DvgSummaryView.ExportToCsv(FileName, m_Summary.CSV.Options)
+                            GlobalVars.DvgSummaryView.ExportToCsv(FileName, Summary.CSV.Options)
                         End If
                         ' FName, the attachment list and the job e-mail are updated only after the
                         ' export call returns without an exception. A format that fails is never
                         ' attached or mailed.
-                        m_Summary.CSV.FName = FileName
-                        m_Attachments.Add(FileName)
-                        If m_IncludeInJobEmail Then
+                        Summary.CSV.FName = FileName
+                        Attachments.Add(FileName)
+                        If IncludeInJobEmail Then
                             ' Files are registered for the job e-mail under SSJobName, while the
                             ' log entries use JobName.
                             RunInfo.AddMasterEmailFile(RunInfo.SchedulerJob.Job.SSJobName, FileName)
@@ -74,21 +73,21 @@ Partial Public Class SchedulerExecution
                     End Try
                 End If
 
-                If m_Summary.DOCX.Enabled Then
+                If Summary.DOCX.Enabled Then
                     Try
-                        Dim FileName As String = CreateFileName(m_Summary.FileName, m_Summary.ExportLocation, m_Summary.AddDateBefore, m_Summary.AddDateAfter, m_Summary.DateFormat, ".docx", m_Summary.DateValue)
-                        If m_Summary.UsePreviewExport Then
+                        Dim FileName As String = CreateFileName(Summary.FileName, Summary.ExportLocation, Summary.AddDateBefore, Summary.AddDateAfter, Summary.DateFormat, ".docx", Summary.DateValue)
+                        If Summary.UsePreviewExport Then
                             Dim comp = New CompositeLink(New PrintingSystem())
                             Dim link1 = New PrintableComponentLink()
                             link1.Component = VDMMain.dvgSummary
                             comp.Links.Add(link1)
-                            comp.ExportToDocx(FileName, m_Summary.DOCX.Options)
+                            comp.ExportToDocx(FileName, Summary.DOCX.Options)
                         Else
-                            GlobalVars.DvgSummaryView.ExportToDocx(FileName, m_Summary.DOCX.Options)
+                            GlobalVars.DvgSummaryView.ExportToDocx(FileName, Summary.DOCX.Options)
                         End If
-                        m_Summary.DOCX.FName = FileName
-                        m_Attachments.Add(FileName)
-                        If m_IncludeInJobEmail Then
+                        Summary.DOCX.FName = FileName
+                        Attachments.Add(FileName)
+                        If IncludeInJobEmail Then
                             RunInfo.AddMasterEmailFile(RunInfo.SchedulerJob.Job.SSJobName, FileName)
                         End If
                         WriteLog(ProcessID, RunInfo.SchedulerJob.Job.JobName, "File exported: " & FileName, False, "", "Info", 3053, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
@@ -97,21 +96,21 @@ Partial Public Class SchedulerExecution
                     End Try
                 End If
 
-                If m_Summary.HTML.Enabled Then
+                If Summary.HTML.Enabled Then
                     Try
-                        Dim FileName As String = CreateFileName(m_Summary.FileName, m_Summary.ExportLocation, m_Summary.AddDateBefore, m_Summary.AddDateAfter, m_Summary.DateFormat, ".html", m_Summary.DateValue)
-                        If m_Summary.UsePreviewExport Then
+                        Dim FileName As String = CreateFileName(Summary.FileName, Summary.ExportLocation, Summary.AddDateBefore, Summary.AddDateAfter, Summary.DateFormat, ".html", Summary.DateValue)
+                        If Summary.UsePreviewExport Then
                             Dim comp = New CompositeLink(New PrintingSystem())
                             Dim link1 = New PrintableComponentLink()
                             link1.Component = VDMMain.dvgSummary
                             comp.Links.Add(link1)
-                            comp.ExportToHtml(FileName, m_Summary.HTML.Options)
+                            comp.ExportToHtml(FileName, Summary.HTML.Options)
                         Else
-                            GlobalVars.DvgSummaryView.ExportToHtml(FileName, m_Summary.HTML.Options)
+                            GlobalVars.DvgSummaryView.ExportToHtml(FileName, Summary.HTML.Options)
                         End If
-                        m_Summary.HTML.FName = FileName
-                        m_Attachments.Add(FileName)
-                        If m_IncludeInJobEmail Then
+                        Summary.HTML.FName = FileName
+                        Attachments.Add(FileName)
+                        If IncludeInJobEmail Then
                             RunInfo.AddMasterEmailFile(RunInfo.SchedulerJob.Job.SSJobName, FileName)
                         End If
                         WriteLog(ProcessID, RunInfo.SchedulerJob.Job.JobName, "File exported: " & FileName, False, "", "Info", 3054, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
@@ -120,21 +119,21 @@ Partial Public Class SchedulerExecution
                     End Try
                 End If
 
-                If m_Summary.MHT.Enabled Then
+                If Summary.MHT.Enabled Then
                     Try
-                        Dim FileName As String = CreateFileName(m_Summary.FileName, m_Summary.ExportLocation, m_Summary.AddDateBefore, m_Summary.AddDateAfter, m_Summary.DateFormat, ".mht", m_Summary.DateValue)
-                        If m_Summary.UsePreviewExport Then
+                        Dim FileName As String = CreateFileName(Summary.FileName, Summary.ExportLocation, Summary.AddDateBefore, Summary.AddDateAfter, Summary.DateFormat, ".mht", Summary.DateValue)
+                        If Summary.UsePreviewExport Then
                             Dim comp = New CompositeLink(New PrintingSystem())
                             Dim link1 = New PrintableComponentLink()
                             link1.Component = VDMMain.dvgSummary
                             comp.Links.Add(link1)
-                            comp.ExportToMht(FileName, m_Summary.MHT.Options)
+                            comp.ExportToMht(FileName, Summary.MHT.Options)
                         Else
-                            GlobalVars.DvgSummaryView.ExportToMht(FileName, m_Summary.MHT.Options)
+                            GlobalVars.DvgSummaryView.ExportToMht(FileName, Summary.MHT.Options)
                         End If
-                        m_Summary.MHT.FName = FileName
-                        m_Attachments.Add(FileName)
-                        If m_IncludeInJobEmail Then
+                        Summary.MHT.FName = FileName
+                        Attachments.Add(FileName)
+                        If IncludeInJobEmail Then
                             RunInfo.AddMasterEmailFile(RunInfo.SchedulerJob.Job.SSJobName, FileName)
                         End If
                         WriteLog(ProcessID, RunInfo.SchedulerJob.Job.JobName, "File exported: " & FileName, False, "", "Info", 3055, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
@@ -143,21 +142,21 @@ Partial Public Class SchedulerExecution
                     End Try
                 End If
 
-                If m_Summary.PDF.Enabled Then
+                If Summary.PDF.Enabled Then
                     Try
-                        Dim FileName As String = CreateFileName(m_Summary.FileName, m_Summary.ExportLocation, m_Summary.AddDateBefore, m_Summary.AddDateAfter, m_Summary.DateFormat, ".pdf", m_Summary.DateValue)
-                        If m_Summary.UsePreviewExport Then
+                        Dim FileName As String = CreateFileName(Summary.FileName, Summary.ExportLocation, Summary.AddDateBefore, Summary.AddDateAfter, Summary.DateFormat, ".pdf", Summary.DateValue)
+                        If Summary.UsePreviewExport Then
                             Dim comp = New CompositeLink(New PrintingSystem())
                             Dim link1 = New PrintableComponentLink()
                             link1.Component = VDMMain.dvgSummary
                             comp.Links.Add(link1)
-                            comp.ExportToPdf(FileName, m_Summary.PDF.Options)
+                            comp.ExportToPdf(FileName, Summary.PDF.Options)
                         Else
-                            GlobalVars.DvgSummaryView.ExportToPdf(FileName, m_Summary.PDF.Options)
+                            GlobalVars.DvgSummaryView.ExportToPdf(FileName, Summary.PDF.Options)
                         End If
-                        m_Summary.PDF.FName = FileName
-                        m_Attachments.Add(FileName)
-                        If m_IncludeInJobEmail Then
+                        Summary.PDF.FName = FileName
+                        Attachments.Add(FileName)
+                        If IncludeInJobEmail Then
                             RunInfo.AddMasterEmailFile(RunInfo.SchedulerJob.Job.SSJobName, FileName)
                         End If
                         WriteLog(ProcessID, RunInfo.SchedulerJob.Job.JobName, "File exported: " & FileName, False, "", "Info", 3056, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
@@ -166,21 +165,21 @@ Partial Public Class SchedulerExecution
                     End Try
                 End If
 
-                If m_Summary.RTF.Enabled Then
+                If Summary.RTF.Enabled Then
                     Try
-                        Dim FileName As String = CreateFileName(m_Summary.FileName, m_Summary.ExportLocation, m_Summary.AddDateBefore, m_Summary.AddDateAfter, m_Summary.DateFormat, ".rtf", m_Summary.DateValue)
-                        If m_Summary.UsePreviewExport Then
+                        Dim FileName As String = CreateFileName(Summary.FileName, Summary.ExportLocation, Summary.AddDateBefore, Summary.AddDateAfter, Summary.DateFormat, ".rtf", Summary.DateValue)
+                        If Summary.UsePreviewExport Then
                             Dim comp = New CompositeLink(New PrintingSystem())
                             Dim link1 = New PrintableComponentLink()
                             link1.Component = VDMMain.dvgSummary
                             comp.Links.Add(link1)
-                            comp.ExportToRtf(FileName, m_Summary.RTF.Options)
+                            comp.ExportToRtf(FileName, Summary.RTF.Options)
                         Else
-                            GlobalVars.DvgSummaryView.ExportToRtf(FileName, m_Summary.RTF.Options)
+                            GlobalVars.DvgSummaryView.ExportToRtf(FileName, Summary.RTF.Options)
                         End If
-                        m_Summary.RTF.FName = FileName
-                        m_Attachments.Add(FileName)
-                        If m_IncludeInJobEmail Then
+                        Summary.RTF.FName = FileName
+                        Attachments.Add(FileName)
+                        If IncludeInJobEmail Then
                             RunInfo.AddMasterEmailFile(RunInfo.SchedulerJob.Job.SSJobName, FileName)
                         End If
                         WriteLog(ProcessID, RunInfo.SchedulerJob.Job.JobName, "File exported: " & FileName, False, "", "Info", 3057, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
@@ -189,21 +188,21 @@ Partial Public Class SchedulerExecution
                     End Try
                 End If
 
-                If m_Summary.Text.Enabled Then
+                If Summary.Text.Enabled Then
                     Try
-                        Dim FileName As String = CreateFileName(m_Summary.FileName, m_Summary.ExportLocation, m_Summary.AddDateBefore, m_Summary.AddDateAfter, m_Summary.DateFormat, ".txt", m_Summary.DateValue)
-                        If m_Summary.UsePreviewExport Then
+                        Dim FileName As String = CreateFileName(Summary.FileName, Summary.ExportLocation, Summary.AddDateBefore, Summary.AddDateAfter, Summary.DateFormat, ".txt", Summary.DateValue)
+                        If Summary.UsePreviewExport Then
                             Dim comp = New CompositeLink(New PrintingSystem())
                             Dim link1 = New PrintableComponentLink()
                             link1.Component = VDMMain.dvgSummary
                             comp.Links.Add(link1)
-                            comp.ExportToText(FileName, m_Summary.Text.Options)
+                            comp.ExportToText(FileName, Summary.Text.Options)
                         Else
-                            GlobalVars.DvgSummaryView.ExportToText(FileName, m_Summary.Text.Options)
+                            GlobalVars.DvgSummaryView.ExportToText(FileName, Summary.Text.Options)
                         End If
-                        m_Summary.Text.FName = FileName
-                        m_Attachments.Add(FileName)
-                        If m_IncludeInJobEmail Then
+                        Summary.Text.FName = FileName
+                        Attachments.Add(FileName)
+                        If IncludeInJobEmail Then
                             RunInfo.AddMasterEmailFile(RunInfo.SchedulerJob.Job.SSJobName, FileName)
                         End If
                         WriteLog(ProcessID, RunInfo.SchedulerJob.Job.JobName, "File exported: " & FileName, False, "", "Info", 3058, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
@@ -212,13 +211,13 @@ Partial Public Class SchedulerExecution
                     End Try
                 End If
 
-                If m_Summary.XLSX.Enabled Then
+                If Summary.XLSX.Enabled Then
                     Try
-                        Dim FileName As String = CreateFileName(m_Summary.FileName, m_Summary.ExportLocation, m_Summary.AddDateBefore, m_Summary.AddDateAfter, m_Summary.DateFormat, ".xlsx", m_Summary.DateValue)
-                        Dim ExportOpt = m_Summary.XLSX.Options
-                        ExportOpt.EncryptionOptions.Password = m_Summary.XLSX.Options.EncryptionOptions.Password
-                        ExportOpt.EncryptionOptions.Type = m_Summary.XLSX.Options.EncryptionOptions.Type
-                        If m_Summary.UsePreviewExport Then
+                        Dim FileName As String = CreateFileName(Summary.FileName, Summary.ExportLocation, Summary.AddDateBefore, Summary.AddDateAfter, Summary.DateFormat, ".xlsx", Summary.DateValue)
+                        Dim ExportOpt = Summary.XLSX.Options
+                        ExportOpt.EncryptionOptions.Password = Summary.XLSX.Options.EncryptionOptions.Password
+                        ExportOpt.EncryptionOptions.Type = Summary.XLSX.Options.EncryptionOptions.Type
+                        If Summary.UsePreviewExport Then
                             Dim comp = New CompositeLink(New PrintingSystem())
                             Dim link1 = New PrintableComponentLink()
                             link1.Component = VDMMain.dvgSummary
@@ -229,9 +228,9 @@ Partial Public Class SchedulerExecution
                         Else
                             GlobalVars.DvgSummaryView.ExportToXlsx(FileName, ExportOpt)
                         End If
-                        m_Summary.XLSX.FName = FileName
-                        m_Attachments.Add(FileName)
-                        If m_IncludeInJobEmail Then
+                        Summary.XLSX.FName = FileName
+                        Attachments.Add(FileName)
+                        If IncludeInJobEmail Then
                             RunInfo.AddMasterEmailFile(RunInfo.SchedulerJob.Job.SSJobName, FileName)
                         End If
                         WriteLog(ProcessID, RunInfo.SchedulerJob.Job.JobName, "File exported: " & FileName, False, "", "Info", 3059, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
@@ -240,14 +239,14 @@ Partial Public Class SchedulerExecution
                     End Try
                 End If
 
-                If m_Summary.XLS.Enabled Then
+                If Summary.XLS.Enabled Then
                     Try
-                        Dim FileName As String = CreateFileName(m_Summary.FileName, m_Summary.ExportLocation, m_Summary.AddDateBefore, m_Summary.AddDateAfter, m_Summary.DateFormat, ".xls", m_Summary.DateValue)
+                        Dim FileName As String = CreateFileName(Summary.FileName, Summary.ExportLocation, Summary.AddDateBefore, Summary.AddDateAfter, Summary.DateFormat, ".xls", Summary.DateValue)
                         ' XLS is the only format whose options go through XlsOptionsForExport
-                        ' instead of being passed straight from m_Summary. Both export paths below
+                        ' instead of being passed straight from Summary. Both export paths below
                         ' receive that result.
-                        Dim XLSExpOpt As XlsExportOptions = XlsOptionsForExport(m_Summary.XLS)
-                        If m_Summary.UsePreviewExport Then
+                        Dim XLSExpOpt As XlsExportOptions = XlsOptionsForExport(Summary.XLS)
+                        If Summary.UsePreviewExport Then
                             Dim comp = New CompositeLink(New PrintingSystem())
                             Dim link1 = New PrintableComponentLink()
                             link1.Component = VDMMain.dvgSummary
@@ -256,9 +255,9 @@ Partial Public Class SchedulerExecution
                         Else
                             GlobalVars.DvgSummaryView.ExportToXls(FileName, XLSExpOpt)
                         End If
-                        m_Summary.XLS.FName = FileName
-                        m_Attachments.Add(FileName)
-                        If m_IncludeInJobEmail Then
+                        Summary.XLS.FName = FileName
+                        Attachments.Add(FileName)
+                        If IncludeInJobEmail Then
                             RunInfo.AddMasterEmailFile(RunInfo.SchedulerJob.Job.SSJobName, FileName)
                         End If
                         WriteLog(ProcessID, RunInfo.SchedulerJob.Job.JobName, "File exported: " & FileName, False, "", "Info", 3060, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
@@ -274,7 +273,7 @@ Partial Public Class SchedulerExecution
 
             End If
         Catch ex As Exception
-            ' Catches failures outside the per-format blocks, such as reading m_Summary settings
+            ' Catches failures outside the per-format blocks, such as reading Summary settings
             ' or a logging call that throws. These are logged with code 3020.
             WriteLog(ProcessID, RunInfo.SchedulerJob.Job.JobName, ex.Message, False, "", "Error", 3020, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
         End Try

@@ -7,7 +7,6 @@ Partial Public Class SchedulerExecution
 
 #Region "Fields"
 
-    Private m_Gauge As ASGauge
 
 
 #End Region
@@ -133,23 +132,23 @@ Partial Public Class SchedulerExecution
             set1.Tables.Add(dt)
             set1.Tables.Add(dt2)
 
-            If Directory.Exists(m_Details.ExportLocation & "\Visualize") = False Then
-                Directory.CreateDirectory(m_Details.ExportLocation & "\Visualize")
+            If Directory.Exists(Details.ExportLocation & "\Visualize") = False Then
+                Directory.CreateDirectory(Details.ExportLocation & "\Visualize")
             End If
 
             ' WriteSchema stores the column types with the data, so the file can be read back
             ' typed.
-            set1.WriteXml(m_Details.ExportLocation & "\Visualize\" & System.IO.Path.GetFileNameWithoutExtension(m_View) & dateidentifier & ".xml", XmlWriteMode.WriteSchema)
+            set1.WriteXml(Details.ExportLocation & "\Visualize\" & System.IO.Path.GetFileNameWithoutExtension(View) & dateidentifier & ".xml", XmlWriteMode.WriteSchema)
             ' The raw layout lines are written first so Dashboard.LoadFromXml can read them. The
             ' writer must be closed before loading, and the file is overwritten below with the
             ' edited parameters.
-            Dim sw As New StreamWriter(m_Details.ExportLocation & "\Visualize\Layout_" & System.IO.Path.GetFileNameWithoutExtension(m_View) & dateidentifier & ".xml")
+            Dim sw As New StreamWriter(Details.ExportLocation & "\Visualize\Layout_" & System.IO.Path.GetFileNameWithoutExtension(View) & dateidentifier & ".xml")
             For i As Integer = 0 To GlobalVars.RunInfo.View.Visualize.Count - 1
                 sw.WriteLine(GlobalVars.RunInfo.View.Visualize(i))
             Next
             sw.Close()
             Dim scheduledashboard As New DevExpress.DashboardCommon.Dashboard
-            scheduledashboard.LoadFromXml(m_Details.ExportLocation & "\Visualize\Layout_" & System.IO.Path.GetFileNameWithoutExtension(m_View) & dateidentifier & ".xml")
+            scheduledashboard.LoadFromXml(Details.ExportLocation & "\Visualize\Layout_" & System.IO.Path.GetFileNameWithoutExtension(View) & dateidentifier & ".xml")
             ' Runs backwards because RemoveAt shifts the later indexes. Any layout parameter named
             ' like a view parameter is dropped here, so the loop below adds it back once with this
             ' run's value.
@@ -196,7 +195,7 @@ Partial Public Class SchedulerExecution
                             Dim valueDate As Date = p.Value.Replace("'", "") ' removes single quotes from the value
                             NewParameter.Value = valueDate
                         Catch ex As Exception
-                            GlobalVars.WriteLog(GlobalVars.ProcessID, m_View, "Error setting parameter value. " & ex.Message, False, "", "Error", 3315, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection), Nothing)
+                            GlobalVars.WriteLog(GlobalVars.ProcessID, View, "Error setting parameter value. " & ex.Message, False, "", "Error", 3315, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection), Nothing)
                         End Try
                     Case "Decimal"
                         NewParameter.Type = GetType(Decimal)
@@ -207,7 +206,7 @@ Partial Public Class SchedulerExecution
                 End Select
                 scheduledashboard.Parameters.Add(NewParameter)
             Next
-            scheduledashboard.SaveToXml(m_Details.ExportLocation & "\Visualize\Layout_" & System.IO.Path.GetFileNameWithoutExtension(m_View) & dateidentifier & ".xml")
+            scheduledashboard.SaveToXml(Details.ExportLocation & "\Visualize\Layout_" & System.IO.Path.GetFileNameWithoutExtension(View) & dateidentifier & ".xml")
 
 
         Catch ex As Exception
@@ -332,7 +331,7 @@ Partial Public Class SchedulerExecution
             Case "CombinedExport"
                 Select Case Split(Value, ".")(1)
                     Case "XLSX"
-                        Dim fname As String = m_CombinedExport.FName
+                        Dim fname As String = CombinedExport.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
 
                 End Select
@@ -340,218 +339,218 @@ Partial Public Class SchedulerExecution
             Case "Details"
                 Select Case Split(Value, ".")(1)
                     Case "PDF"
-                        Dim fname As String = m_Details.PDF.FName
+                        Dim fname As String = Details.PDF.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
                     Case "XLSX"
-                        Dim fname As String = m_Details.XLSX.FName
+                        Dim fname As String = Details.XLSX.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
                     Case "XLS"
-                        Dim fname As String = m_Details.XLS.FName
+                        Dim fname As String = Details.XLS.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
                     Case "HTML"
 
-                        Dim fname As String = m_Details.HTML.FName
+                        Dim fname As String = Details.HTML.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
                     Case "MHT"
 
-                        Dim fname As String = m_Details.MHT.FName
+                        Dim fname As String = Details.MHT.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
                     Case "RTF"
 
-                        Dim fname As String = m_Details.RTF.FName
+                        Dim fname As String = Details.RTF.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
                     Case "DOCX"
 
-                        Dim fname As String = m_Details.DOCX.FName
+                        Dim fname As String = Details.DOCX.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
                     Case "CSV"
 
-                        Dim fname As String = m_Details.CSV.FName
+                        Dim fname As String = Details.CSV.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
                     Case "Text"
 
-                        Dim fname As String = m_Details.Text.FName
+                        Dim fname As String = Details.Text.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
                     Case "Image"
 
-                        Dim fname As String = m_Details.Image.FName
+                        Dim fname As String = Details.Image.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
 
                 End Select
             Case "Summary"
                 Select Case Split(Value, ".")(1)
                     Case "PDF"
-                        Dim fname As String = m_Summary.PDF.FName
+                        Dim fname As String = Summary.PDF.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
                     Case "XLSX"
-                        Dim fname As String = m_Summary.XLSX.FName
+                        Dim fname As String = Summary.XLSX.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
                     Case "XLS"
-                        Dim fname As String = m_Summary.XLS.FName
+                        Dim fname As String = Summary.XLS.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
                     Case "HTML"
-                        Dim fname As String = m_Summary.HTML.FName
+                        Dim fname As String = Summary.HTML.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
                     Case "MHT"
-                        Dim fname As String = m_Summary.MHT.FName
+                        Dim fname As String = Summary.MHT.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
                     Case "RTF"
-                        Dim fname As String = m_Summary.RTF.FName
+                        Dim fname As String = Summary.RTF.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
                     Case "DOCX"
-                        Dim fname As String = m_Summary.DOCX.FName
+                        Dim fname As String = Summary.DOCX.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
                     Case "CSV"
-                        Dim fname As String = m_Summary.CSV.FName
+                        Dim fname As String = Summary.CSV.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
                     Case "Text"
-                        Dim fname As String = m_Summary.Text.FName
+                        Dim fname As String = Summary.Text.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
                     Case "Image"
-                        Dim fname As String = m_Summary.Image.FName
+                        Dim fname As String = Summary.Image.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
 
                 End Select
             Case "Pivot"
                 Select Case Split(Value, ".")(1)
                     Case "PDF"
-                        Dim fname As String = m_Pivot.PDF.FName
+                        Dim fname As String = Pivot.PDF.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
                     Case "XLSX"
-                        Dim fname As String = m_Pivot.XLSX.FName
+                        Dim fname As String = Pivot.XLSX.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
                     Case "XLS"
-                        Dim fname As String = m_Pivot.XLS.FName
+                        Dim fname As String = Pivot.XLS.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
                     Case "HTML"
-                        Dim fname As String = m_Pivot.HTML.FName
+                        Dim fname As String = Pivot.HTML.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
                     Case "MHT"
-                        Dim fname As String = m_Pivot.MHT.FName
+                        Dim fname As String = Pivot.MHT.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
                     Case "RTF"
-                        Dim fname As String = m_Pivot.RTF.FName
+                        Dim fname As String = Pivot.RTF.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
                     Case "DOCX"
-                        Dim fname As String = m_Pivot.DOCX.FName
+                        Dim fname As String = Pivot.DOCX.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
                     Case "CSV"
-                        Dim fname As String = m_Pivot.CSV.FName
+                        Dim fname As String = Pivot.CSV.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
                     Case "Text"
-                        Dim fname As String = m_Pivot.Text.FName
+                        Dim fname As String = Pivot.Text.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
                     Case "Image"
-                        Dim fname As String = m_Pivot.Image.FName
+                        Dim fname As String = Pivot.Image.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
 
                 End Select
             Case "Chart"
                 Select Case Split(Value, ".")(1)
                     Case "PDF"
-                        Dim fname As String = m_Chart.PDF.FName
+                        Dim fname As String = Chart.PDF.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
                     Case "XLSX"
-                        Dim fname As String = m_Chart.XLSX.FName
+                        Dim fname As String = Chart.XLSX.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
                     Case "XLS"
-                        Dim fname As String = m_Chart.XLS.FName
+                        Dim fname As String = Chart.XLS.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
                     Case "HTML"
-                        Dim fname As String = m_Chart.HTML.FName
+                        Dim fname As String = Chart.HTML.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
                     Case "MHT"
-                        Dim fname As String = m_Chart.MHT.FName
+                        Dim fname As String = Chart.MHT.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
                     Case "RTF"
-                        Dim fname As String = m_Chart.RTF.FName
+                        Dim fname As String = Chart.RTF.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
                     Case "DOCX"
-                        Dim fname As String = m_Chart.DOCX.FName
+                        Dim fname As String = Chart.DOCX.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
                     Case "CSV"
-                        Dim fname As String = m_Chart.CSV.FName
+                        Dim fname As String = Chart.CSV.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
                     Case "Text"
-                        Dim fname As String = m_Chart.Text.FName
+                        Dim fname As String = Chart.Text.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
                     Case "Image"
-                        Dim fname As String = m_Chart.Image.FName
+                        Dim fname As String = Chart.Image.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
 
                 End Select
             Case "Gauge"
                 Select Case Split(Value, ".")(1)
                     Case "PDF"
-                        Dim fname As String = m_Gauge.PDF.FName
+                        Dim fname As String = Gauge.PDF.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
                     Case "XLSX"
-                        Dim fname As String = m_Gauge.XLSX.FName
+                        Dim fname As String = Gauge.XLSX.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
                     Case "XLS"
-                        Dim fname As String = m_Gauge.XLS.FName
+                        Dim fname As String = Gauge.XLS.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
                     Case "HTML"
-                        Dim fname As String = m_Gauge.HTML.FName
+                        Dim fname As String = Gauge.HTML.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
                     Case "MHT"
-                        Dim fname As String = m_Gauge.MHT.FName
+                        Dim fname As String = Gauge.MHT.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
                     Case "RTF"
-                        Dim fname As String = m_Gauge.RTF.FName
+                        Dim fname As String = Gauge.RTF.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
                     Case "DOCX"
-                        Dim fname As String = m_Gauge.DOCX.FName
+                        Dim fname As String = Gauge.DOCX.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
                     Case "CSV"
-                        Dim fname As String = m_Gauge.CSV.FName
+                        Dim fname As String = Gauge.CSV.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
                     Case "Text"
-                        Dim fname As String = m_Gauge.Text.FName
+                        Dim fname As String = Gauge.Text.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
                     Case "Image"
-                        Dim fname As String = m_Gauge.Image.FName
+                        Dim fname As String = Gauge.Image.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
                 End Select
             Case "FR"
                 Select Case Split(Value, ".")(1)
                     Case "PDF"
-                        Dim fname As String = m_FinishedReport.PDF.FName
+                        Dim fname As String = FinishedReport.PDF.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
 
                     Case "XLSX"
-                        Dim fname As String = m_FinishedReport.XLSX.FName
+                        Dim fname As String = FinishedReport.XLSX.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
 
                     Case "XLS"
-                        Dim fname As String = m_FinishedReport.XLS.FName
+                        Dim fname As String = FinishedReport.XLS.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
 
                     Case "HTML"
-                        Dim fname As String = m_FinishedReport.HTML.FName
+                        Dim fname As String = FinishedReport.HTML.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
 
                     Case "MHT"
-                        Dim fname As String = m_FinishedReport.MHT.FName
+                        Dim fname As String = FinishedReport.MHT.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
 
                     Case "RTF"
-                        Dim fname As String = m_FinishedReport.RTF.FName
+                        Dim fname As String = FinishedReport.RTF.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
 
                     Case "DOCX"
-                        Dim fname As String = m_FinishedReport.DOCX.FName
+                        Dim fname As String = FinishedReport.DOCX.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
 
                     Case "CSV"
-                        Dim fname As String = m_FinishedReport.CSV.FName
+                        Dim fname As String = FinishedReport.CSV.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
 
                     Case "Text"
-                        Dim fname As String = m_FinishedReport.Text.FName
+                        Dim fname As String = FinishedReport.Text.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
                     Case "Image"
-                        Dim fname As String = m_FinishedReport.Image.FName
+                        Dim fname As String = FinishedReport.Image.FName
                         NewValue = ReturnFname(Split(Value, ".")(2), fname)
 
                 End Select
@@ -567,7 +566,7 @@ Partial Public Class SchedulerExecution
             Case "FullName"
                 Return Fname
             Case "FilePath"
-                Return m_Details.ExportLocation
+                Return Details.ExportLocation
             Case "FileName"
                 Return Path.GetFileName(Fname)
             Case Else

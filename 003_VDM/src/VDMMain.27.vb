@@ -266,7 +266,7 @@ Partial Public Class VDMMain
             If RunningAPI Then RunningAPI = False : Visible = True
         End If
         CommandCheck()
-        If CloseVDM Then Exit Sub
+        If IsDisposed Then Exit Sub
         DisableContents()
         ' Scales the 500 pixel default. For example, a width scale of 1.5 gives 750.
         splitContainerTablesFields.SplitterPosition = Math.Round(500 * widthscale)

@@ -1,0 +1,102 @@
+' The scheduler's jobs (JOBS.md 8, 18, 26) through the program's own classes, and the licence gate
+' of a command-line start (issue 33) through the program's own start.
+Public Class SchedulerTests
+    Implements IDisposable
+
+    Private ReadOnly dir As String = Path.Combine(Path.GetTempPath(), "vdm-sched-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly savedArgs As String() = GlobalVars.CommandLineArgs
+    Private ReadOnly savedRunInfo As CurrentInfo = GlobalVars.RunInfo
+
+    Public Sub New()
+        Directory.CreateDirectory(dir)
+        GlobalVars.RunInfo = New CurrentInfo()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        GlobalVars.CommandLineArgs = savedArgs
+        GlobalVars.RunInfo = savedRunInfo
+        Directory.Delete(dir, True)
+    End Sub
+
+    Private Shared Sub CallPrivate(form As VDMMain, name As String)
+        Dim method = GetType(VDMMain).GetMethod(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        method.Invoke(form, method.GetParameters().Select(Function(p) p.DefaultValue).ToArray())
+    End Sub
+
+    ' A job as the execution screens build it: a view and an execution added by Add Execution.
+    Private Function SaveJob(name As String) As String
+        Dim file = Path.Combine(dir, name & ".vdmj")
+        Dim job As New SchedulerJob With {.Name = file}
+        Dim view As New SchedulerView With {.View = Path.Combine(dir, "Orders.vdm"), .Enabled = True}
+        view.Executions.Add(New SchedulerExecution With {.JobName = "Execution1", .View = view.View, .SeparateSession = True, .ConnectionProfileName = "Database Files"})
+        job.Views.Add(view)
+        job.Save()
+        Return file
+    End Function
+
+    <Fact>
+    Public Sub AJobWithANewExecutionIsSavedAndReadBack()
+        Dim back As New SchedulerJob
+        back.Open(SaveJob("Nightly"))
+
+        Dim execution = back.Views.Single().Executions.Single()
+        Assert.Equal("Execution1", execution.JobName)
+        Assert.Equal("", execution.MailBody)
+    End Sub
+
+    <Fact>
+    Public Sub TheSchedulerCheckQueuesTheJobOfADueAppointment()
+        Dim form As New VDMMain()
+        Dim appointment = form.SchedulerDataStorage1.CreateAppointment(DevExpress.XtraScheduler.AppointmentType.Normal, Date.Now.AddMinutes(-1), Date.Now.AddMinutes(5), "Every morning")
+        appointment.CustomFields("Jobs") = SaveJob("Morning")
+        form.SchedulerDataStorage1.Appointments.Add(appointment)
+        GlobalVars.RunInfo.SchedulerLastRun = Date.Now
+
+        CallPrivate(form, "SchedulerProc")
+
+        ' The job's separate-session execution was queued and handed to its own process.
+        Assert.Contains(appointment, GlobalVars.RunInfo.SchedulesThatRan)
+    End Sub
+
+    <Fact>
+    Public Sub WebExportOnTheCommandLineReachesItsHandler()
+        Dim form As New VDMMain()
+        GlobalVars.CommandLineArgs = {"Demo", "WEB-EXPORT", "View", "session"}
+
+        CallPrivate(form, "CommandCheck")
+
+        ' ExecuteAPIASView ran the (empty) master-job queue to its end, which resets the job.
+        Assert.NotNull(GlobalVars.RunInfo.SchedulerJob)
+    End Sub
+
+    <Fact>
+    Public Sub ABadLicenceRunsNoCommandLineJob()
+        Dim home = Path.Combine(dir, "home")
+        For Each folder In {Path.Combine(home, ".config", "NorvaVel VDM"), Path.Combine(home, "NorvaVel VDM")}
+            Directory.CreateDirectory(folder)
+            File.WriteAllText(Path.Combine(folder, "OPTIONS"), "VDM Options" & vbCrLf)
+        Next
+        Dim exe = New Uri(GetType(VDMMain).Assembly.CodeBase).LocalPath
+        Dim start As New ProcessStartInfo("mono", $"""{exe}"" ""Execution1||Separate.vdmj||Orders.vdm"" SS") With {.UseShellExecute = False, .WorkingDirectory = dir}
+        start.EnvironmentVariables("HOME") = home
+        start.EnvironmentVariables("XDG_CONFIG_HOME") = Path.Combine(home, ".config")
+        start.EnvironmentVariables("MONO_REGISTRY_PATH") = Path.Combine(dir, "registry")
+        start.EnvironmentVariables("MONO_IOMAP") = "all"
+        Dim logs = Path.Combine(home, "NorvaVel VDM", "Logs")
+        Dim readLog = Function() If(Directory.Exists(logs), String.Concat(Directory.GetFiles(logs).Select(AddressOf File.ReadAllText)), "")
+        Using vdm = Process.Start(start)
+            ' The licence check and the command line come a moment after the form is prepared.
+            Dim until = Date.Now.AddSeconds(90)
+            While Date.Now < until AndAlso Not readLog().Contains("Preparing Form")
+                Threading.Thread.Sleep(500)
+            End While
+            Threading.Thread.Sleep(5000)
+            If Not vdm.HasExited Then vdm.Kill()
+        End Using
+        Dim log = readLog()
+
+        Assert.Contains("Bad License file. Command line not run", log)
+        Assert.DoesNotContain("Initializing Commands", log)
+    End Sub
+
+End Class
