@@ -30,6 +30,8 @@ Module SchedulerVariables
             ' Outside the service, an export while SchedulerInUse is skipped silently. Write
             ' access with FileShare.Read admits readers but blocks other writers.
             If Not SchedulerInUse Then
+                ' Mono refuses the write below while the read handle of the load is still open.
+                SchedulerFile?.Close()
                 SchedulerWriteFile.Close()
                 SchedulerWriteFile = New FileStream(VDMSettings.CalendarLocation & "CALENDAR", FileMode.Create, FileAccess.Write, FileShare.Read)
                 VDMMain.ASScheduler.DataStorage.Appointments.SaveToXml(SchedulerWriteFile)
