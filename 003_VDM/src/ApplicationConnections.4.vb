@@ -196,17 +196,17 @@ Partial Public Class ApplicationConnections
         GlobalVars.VDMConnectionProfile = New ConnectionProfile
         ' Instance is always empty here, so the server is either Con.Server alone or
         ' "Server:Port", e.g. "HOST" with port "1433" gives "HOST:1433".
-        PasswordEncodingProfiles(SetServerName(Con.Server, "", Con.Port), Environment.MachineName & "-PROFILE_KEY_PLACEHOLDER", "Server")
-        PasswordEncodingProfiles(Name, Environment.MachineName & "-PROFILE_KEY_PLACEHOLDER", "Database")
-        PasswordEncodingProfiles(Con.UserName, Environment.MachineName & "-PROFILE_KEY_PLACEHOLDER", "DatabaseLoginUserName")
-        PasswordEncodingProfiles(Con.Password, Environment.MachineName & "-PROFILE_KEY_PLACEHOLDER", "DatabaseLoginPassword")
-        PasswordEncodingProfiles(Con.Trusted.ToString, Environment.MachineName & "-PROFILE_KEY_PLACEHOLDER", "TrustedConnection")
-        PasswordEncodingProfiles(Con.Type, Environment.MachineName & "-PROFILE_KEY_PLACEHOLDER", "ConnectionType")
-        PasswordEncodingProfiles(Con.DSN, Environment.MachineName & "-PROFILE_KEY_PLACEHOLDER", "DSN")
-        PasswordEncodingProfiles(Con.SelectedProduct, Environment.MachineName & "-PROFILE_KEY_PLACEHOLDER", "SelectProduct")
-        PasswordEncodingProfiles(Con.PrefixSchema, Environment.MachineName & "-PROFILE_KEY_PLACEHOLDER", "PrefixSchema")
+        PasswordEncodingProfiles(SetServerName(Con.Server, "", Con.Port), Environment.MachineName & "-XrO0VtQa*$2", "Server")
+        PasswordEncodingProfiles(Name, Environment.MachineName & "-XrO0VtQa*$2", "Database")
+        PasswordEncodingProfiles(Con.UserName, Environment.MachineName & "-XrO0VtQa*$2", "DatabaseLoginUserName")
+        PasswordEncodingProfiles(Con.Password, Environment.MachineName & "-XrO0VtQa*$2", "DatabaseLoginPassword")
+        PasswordEncodingProfiles(Con.Trusted.ToString, Environment.MachineName & "-XrO0VtQa*$2", "TrustedConnection")
+        PasswordEncodingProfiles(Con.Type, Environment.MachineName & "-XrO0VtQa*$2", "ConnectionType")
+        PasswordEncodingProfiles(Con.DSN, Environment.MachineName & "-XrO0VtQa*$2", "DSN")
+        PasswordEncodingProfiles(Con.SelectedProduct, Environment.MachineName & "-XrO0VtQa*$2", "SelectProduct")
+        PasswordEncodingProfiles(Con.PrefixSchema, Environment.MachineName & "-XrO0VtQa*$2", "PrefixSchema")
         ' QuickLogon is always written as "True" for the snapshot profile.
-        PasswordEncodingProfiles("True", Environment.MachineName & "-PROFILE_KEY_PLACEHOLDER", "QuickLogon")
+        PasswordEncodingProfiles("True", Environment.MachineName & "-XrO0VtQa*$2", "QuickLogon")
 
         WriteProfile("Snapshots")
     End Sub

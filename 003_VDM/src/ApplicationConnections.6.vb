@@ -194,21 +194,21 @@ Partial Public Class ApplicationConnections
                     End If
 
                 Case "Server"
-                    oDBCon.Server = DecodeItem(items(2), MachineName & "-KEY-SUFFIX-PLACEHOLDER")
+                    oDBCon.Server = DecodeItem(items(2), MachineName & "-XrO0VtQa*$2")
                 Case "Database"
                     If items(2) = "" Then
                         oDBCon.Database = ""
                     Else
-                        oDBCon.Database = DecodeItem(items(2), MachineName & "-KEY-SUFFIX-PLACEHOLDER")
+                        oDBCon.Database = DecodeItem(items(2), MachineName & "-XrO0VtQa*$2")
                     End If
                 Case "DatabaseLoginUserName"
-                    oDBCon.UserName = DecodeItem(items(2), MachineName & "-KEY-SUFFIX-PLACEHOLDER")
+                    oDBCon.UserName = DecodeItem(items(2), MachineName & "-XrO0VtQa*$2")
                 Case "DatabaseLoginPassword"
-                    oDBCon.Password = DecodeItem(items(2), MachineName & "-KEY-SUFFIX-PLACEHOLDER")
+                    oDBCon.Password = DecodeItem(items(2), MachineName & "-XrO0VtQa*$2")
                 Case "TrustedConnection"
                     oDBCon.Trusted = items(2)
                 Case "ConnectionType"
-                    oDBCon.Type = DecodeItem(items(2), MachineName & "-KEY-SUFFIX-PLACEHOLDER")
+                    oDBCon.Type = DecodeItem(items(2), MachineName & "-XrO0VtQa*$2")
                     If oDBCon.Type = "Cache Client" Or oDBCon.Type = "Cache" Then
                         oDBCon.Type = "InterSystems Caché"
                     End If
@@ -225,17 +225,17 @@ Partial Public Class ApplicationConnections
                     oDBCon.UseDataServiceConnector = items(2)
                 Case "DataServiceConnector"
                     Try
-                        oDBCon.DataServiceConnector = DecodeItem(items(2), MachineName & "-KEY-SUFFIX-PLACEHOLDER")
+                        oDBCon.DataServiceConnector = DecodeItem(items(2), MachineName & "-XrO0VtQa*$2")
                     Catch ex As Exception
                     End Try
                 Case "DSCXValue"
                     If items(2) <> "" Then
-                        oDBCon.APIKey = DecodeItem(items(2), MachineName & "-KEY-SUFFIX-PLACEHOLDER")
+                        oDBCon.APIKey = DecodeItem(items(2), MachineName & "-XrO0VtQa*$2")
                     End If
                 Case "DSN"
-                    oDBCon.DSN = DecodeItem(items(2), MachineName & "-KEY-SUFFIX-PLACEHOLDER")
+                    oDBCon.DSN = DecodeItem(items(2), MachineName & "-XrO0VtQa*$2")
                 Case "SelectProduct"
-                    Dim product As String = DecodeItem(items(2), MachineName & "-KEY-SUFFIX-PLACEHOLDER")
+                    Dim product As String = DecodeItem(items(2), MachineName & "-XrO0VtQa*$2")
                     If Not product = "" Then
                         oDBCon.SelectedProduct = product
                     End If

@@ -242,7 +242,7 @@ Partial Module GlobalVars
                     Case "Bridgit_APIKey"
                         ' The decryption key includes Environment.MachineName, so a value
                         ' encrypted on one machine is decrypted with a different key on another.
-                        SettingsToLoad.Bridgit_APIKey = AES.AES_Decrypt(j(2), Environment.MachineName & "-<KEY_SUFFIX>")
+                        SettingsToLoad.Bridgit_APIKey = AES.AES_Decrypt(j(2), Environment.MachineName & "-XrO0VtQa*$2")
                     Case "Bridgit_frequency_penalty"
                         ' CDec parses decimal text. Non-numeric text throws and ends the reading.
                         SettingsToLoad.Bridgit_frequency_penalty = CDec(j(2))

@@ -602,7 +602,7 @@ Partial Module GlobalVars
                 If citem(1) <> "Version" Then
                     ' The key depends on the seed, so the outcome varies with the domain, or for
                     ' local accounts the user, running the code.
-                    Dim EncryptionKey As String = seed & "-ROAMING_KEY_PLACEHOLDER"
+                    Dim EncryptionKey As String = seed & "-XrO0VtQa*$2"
                     Dim Des As Simple3Des = New Simple3Des(EncryptionKey)
                     Try
                         If Des.DecryptData(citem(2)) <> "" Then

@@ -152,7 +152,7 @@ Module UpdateOptionsFile
                                    "!!InsightsLayoutDirectory!!" & GlobalVars.VDMSettings.InsightsLayoutDirectoryRaw & vbCrLf &
                                    "!!DefaultInsightsLayoutFile!!" & GlobalVars.VDMSettings.DefaultInsightsLayoutFileRaw & vbCrLf &
                                    "!!BridgitChatHistoryDirectory!!" & GlobalVars.VDMSettings.BridgitChatHistoryDirectoryRaw & vbCrLf &
-                                   "!!Bridgit_APIKey!!" & AES.AES_Encrypt(GlobalVars.VDMSettings.Bridgit_APIKey, Environment.MachineName & "-OPTIONS_KEY_PLACEHOLDER") & vbCrLf &
+                                   "!!Bridgit_APIKey!!" & AES.AES_Encrypt(GlobalVars.VDMSettings.Bridgit_APIKey, Environment.MachineName & "-XrO0VtQa*$2") & vbCrLf &
                                    "!!Bridgit_frequency_penalty!!" & GlobalVars.VDMSettings.Bridgit_frequency_penalty & vbCrLf &
                                    "!!Bridgit_logit_bias!!" & GlobalVars.VDMSettings.Bridgit_logit_bias & vbCrLf &
                                    "!!Bridgit_max_tokens!!" & GlobalVars.VDMSettings.Bridgit_max_tokens & vbCrLf &
@@ -293,7 +293,7 @@ Module UpdateOptionsFile
                                    "!!InsightsLayoutDirectory!!" & GlobalVars.GlobalVDMSettings.InsightsLayoutDirectoryRaw & vbCrLf &
                                    "!!DefaultInsightsLayoutFile!!" & GlobalVars.GlobalVDMSettings.DefaultInsightsLayoutFileRaw & vbCrLf &
                                    "!!BridgitChatHistoryDirectory!!" & GlobalVars.GlobalVDMSettings.BridgitChatHistoryDirectoryRaw & vbCrLf &
-                                   "!!Bridgit_APIKey!!" & AES.AES_Encrypt(GlobalVars.GlobalVDMSettings.Bridgit_APIKey, Environment.MachineName & "-OPTIONS_KEY_PLACEHOLDER") & vbCrLf &
+                                   "!!Bridgit_APIKey!!" & AES.AES_Encrypt(GlobalVars.GlobalVDMSettings.Bridgit_APIKey, Environment.MachineName & "-XrO0VtQa*$2") & vbCrLf &
                                    "!!Bridgit_frequency_penalty!!" & GlobalVars.GlobalVDMSettings.Bridgit_frequency_penalty & vbCrLf &
                                    "!!Bridgit_logit_bias!!" & GlobalVars.GlobalVDMSettings.Bridgit_logit_bias & vbCrLf &
                                    "!!Bridgit_max_tokens!!" & GlobalVars.GlobalVDMSettings.Bridgit_max_tokens & vbCrLf &
@@ -430,7 +430,7 @@ Module UpdateOptionsFile
                                    "!!InsightsLayoutDirectory!!" & GlobalVars.ServiceVDMSettings.InsightsLayoutDirectoryRaw & vbCrLf &
                                    "!!DefaultInsightsLayoutFile!!" & GlobalVars.ServiceVDMSettings.DefaultInsightsLayoutFileRaw & vbCrLf &
                                    "!!BridgitChatHistoryDirectory!!" & GlobalVars.ServiceVDMSettings.BridgitChatHistoryDirectoryRaw & vbCrLf &
-                                   "!!Bridgit_APIKey!!" & AES.AES_Encrypt(GlobalVars.ServiceVDMSettings.Bridgit_APIKey, Environment.MachineName & "-OPTIONS_KEY_PLACEHOLDER") & vbCrLf &
+                                   "!!Bridgit_APIKey!!" & AES.AES_Encrypt(GlobalVars.ServiceVDMSettings.Bridgit_APIKey, Environment.MachineName & "-XrO0VtQa*$2") & vbCrLf &
                                    "!!Bridgit_frequency_penalty!!" & GlobalVars.ServiceVDMSettings.Bridgit_frequency_penalty & vbCrLf &
                                    "!!Bridgit_logit_bias!!" & GlobalVars.ServiceVDMSettings.Bridgit_logit_bias & vbCrLf &
                                    "!!Bridgit_max_tokens!!" & GlobalVars.ServiceVDMSettings.Bridgit_max_tokens & vbCrLf &

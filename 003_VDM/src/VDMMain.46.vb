@@ -288,16 +288,16 @@ Partial Public Class VDMMain
                         ' lines before it were already decoded with the machine or roaming seed,
                         ' so its position in the file matters.
                         Seed = System.Environment.UserDomainName & VDMSettings.CompanyID
-                    Case "Server" : ConnectionProfileDecoding(Command(2), Seed & "<ConnectionProfileKey>", "Server")
-                    Case "Database" : ConnectionProfileDecoding(Command(2), Seed & "<ConnectionProfileKey>", "Database")
-                    Case "DatabaseLoginUserName" : ConnectionProfileDecoding(Command(2), Seed & "<ConnectionProfileKey>", "DatabaseLoginUserName")
-                    Case "DatabaseLoginPassword" : ConnectionProfileDecoding(Command(2), Seed & "<ConnectionProfileKey>", "DatabaseLoginPassword")
-                    Case "TrustedConnection" : ConnectionProfileDecoding(Command(2), Seed & "<ConnectionProfileKey>", "TrustedConnection")
-                    Case "ConnectionType" : ConnectionProfileDecoding(Command(2), Seed & "<ConnectionProfileKey>", "ConnectionType")
-                    Case "DSN" : ConnectionProfileDecoding(Command(2), Seed & "<ConnectionProfileKey>", "DSN")
-                    Case "SelectProduct" : ConnectionProfileDecoding(Command(2), Seed & "<ConnectionProfileKey>", "SelectProduct")
-                    Case "PrefixSchema" : ConnectionProfileDecoding(Command(2), Seed & "<ConnectionProfileKey>", "PrefixSchema")
-                    Case "QuickLogon" : ConnectionProfileDecoding(Command(2), Seed & "<ConnectionProfileKey>", "QuickLogon")
+                    Case "Server" : ConnectionProfileDecoding(Command(2), Seed & "-XrO0VtQa*$2", "Server")
+                    Case "Database" : ConnectionProfileDecoding(Command(2), Seed & "-XrO0VtQa*$2", "Database")
+                    Case "DatabaseLoginUserName" : ConnectionProfileDecoding(Command(2), Seed & "-XrO0VtQa*$2", "DatabaseLoginUserName")
+                    Case "DatabaseLoginPassword" : ConnectionProfileDecoding(Command(2), Seed & "-XrO0VtQa*$2", "DatabaseLoginPassword")
+                    Case "TrustedConnection" : ConnectionProfileDecoding(Command(2), Seed & "-XrO0VtQa*$2", "TrustedConnection")
+                    Case "ConnectionType" : ConnectionProfileDecoding(Command(2), Seed & "-XrO0VtQa*$2", "ConnectionType")
+                    Case "DSN" : ConnectionProfileDecoding(Command(2), Seed & "-XrO0VtQa*$2", "DSN")
+                    Case "SelectProduct" : ConnectionProfileDecoding(Command(2), Seed & "-XrO0VtQa*$2", "SelectProduct")
+                    Case "PrefixSchema" : ConnectionProfileDecoding(Command(2), Seed & "-XrO0VtQa*$2", "PrefixSchema")
+                    Case "QuickLogon" : ConnectionProfileDecoding(Command(2), Seed & "-XrO0VtQa*$2", "QuickLogon")
                 End Select
             Next
         Catch ex As Exception
@@ -314,15 +314,15 @@ Partial Public Class VDMMain
                 For x = 0 To Contents.Count - 1
                     Dim Command = Microsoft.VisualBasic.Split(Contents(x), "!!")
                     Select Case Command(1)
-                        Case "MailServer" : .MailServer = CustomView.PasswordDecoding(Command(2), "<EmailProfileKey>")
-                        Case "MailServerPort" : .Port = CustomView.PasswordDecoding(Command(2), "<EmailProfileKey>")
-                        Case "MailServerUserName" : .UserName = CustomView.PasswordDecoding(Command(2), "<EmailProfileKey>")
-                        Case "MailServerPassword" : .Password = CustomView.PasswordDecoding(Command(2), "<EmailProfileKey>")
-                        Case "MailRecipient" : .Recipient = CustomView.PasswordDecoding(Command(2), "<EmailProfileKey>")
-                        Case "MailFrom" : .From = CustomView.PasswordDecoding(Command(2), "<EmailProfileKey>")
-                        Case "MailSSL" : .SSL = CustomView.PasswordDecoding(Command(2), "<EmailProfileKey>")
+                        Case "MailServer" : .MailServer = CustomView.PasswordDecoding(Command(2), "NorvaVel")
+                        Case "MailServerPort" : .Port = CustomView.PasswordDecoding(Command(2), "NorvaVel")
+                        Case "MailServerUserName" : .UserName = CustomView.PasswordDecoding(Command(2), "NorvaVel")
+                        Case "MailServerPassword" : .Password = CustomView.PasswordDecoding(Command(2), "NorvaVel")
+                        Case "MailRecipient" : .Recipient = CustomView.PasswordDecoding(Command(2), "NorvaVel")
+                        Case "MailFrom" : .From = CustomView.PasswordDecoding(Command(2), "NorvaVel")
+                        Case "MailSSL" : .SSL = CustomView.PasswordDecoding(Command(2), "NorvaVel")
                         Case "EmailTransport"
-                            Dim TransportText As String = CustomView.PasswordDecoding(Command(2), "<EmailProfileKey>")
+                            Dim TransportText As String = CustomView.PasswordDecoding(Command(2), "NorvaVel")
                             Dim Transport As EmailTransport
                             ' TryParse also accepts numeric text, so "7" parses even when no
                             ' member has that value; IsDefined rejects it and the transport falls
@@ -332,9 +332,9 @@ Partial Public Class VDMMain
                             Else
                                 .Transport = EmailTransport.Smtp
                             End If
-                        Case "GraphTenantId" : .GraphTenantId = CustomView.PasswordDecoding(Command(2), "<EmailProfileKey>")
-                        Case "GraphClientId" : .GraphClientId = CustomView.PasswordDecoding(Command(2), "<EmailProfileKey>")
-                        Case "GraphClientSecret" : .GraphClientSecret = CustomView.PasswordDecoding(Command(2), "<EmailProfileKey>")
+                        Case "GraphTenantId" : .GraphTenantId = CustomView.PasswordDecoding(Command(2), "NorvaVel")
+                        Case "GraphClientId" : .GraphClientId = CustomView.PasswordDecoding(Command(2), "NorvaVel")
+                        Case "GraphClientSecret" : .GraphClientSecret = CustomView.PasswordDecoding(Command(2), "NorvaVel")
                     End Select
                 Next
                 Return Profile

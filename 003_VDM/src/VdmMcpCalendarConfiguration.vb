@@ -27,7 +27,7 @@ Friend NotInheritable Class VdmMcpCalendarConfiguration
                 ' profile.
                 If parts.Length <> 3 OrElse Not values.TryAdd(parts(1), parts(2)) Then Return Nothing
             Next
-            Dim crypto As New Simple3Des(Environment.MachineName & "-ENCRYPTION_KEY_PLACEHOLDER")
+            Dim crypto As New Simple3Des(Environment.MachineName & "-PLACEHOLDER_KEY")
             Dim decode = Function(key As String) If(values.ContainsKey(key), crypto.DecryptData(values(key)), "")
             Dim builder As New SqlConnectionStringBuilder With {
                 .DataSource = decode("Server"),

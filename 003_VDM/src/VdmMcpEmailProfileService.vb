@@ -123,7 +123,7 @@ Friend NotInheritable Class VdmMcpEmailProfileService
                 If VdmMcpEmailProfileFields.NativeNames.Values.Contains(key) OrElse {"MailServerPassword", "GraphClientSecret"}.Contains(key) Then
                     If fields.Length <> 3 OrElse Not names.Add(key) Then Throw New ModelContextProtocol.McpException("The email profile contains ambiguous native records. Review it locally in VDM; no file was changed.")
                 End If
-                If VdmMcpEmailProfileFields.NativeNames.Values.Contains(key) Then draft.Values(key) = If(fields(2) = "", "", New Simple3Des("ENCRYPTION_KEY_PLACEHOLDER").DecryptData(fields(2)))
+                If VdmMcpEmailProfileFields.NativeNames.Values.Contains(key) Then draft.Values(key) = If(fields(2) = "", "", New Simple3Des("NorvaVel").DecryptData(fields(2)))
             Next
             If Not draft.Values.ContainsKey("EmailTransport") OrElse String.IsNullOrWhiteSpace(draft.Values("EmailTransport")) Then draft.Values("EmailTransport") = "Smtp"
             If Not {"Smtp", "MicrosoftGraph", "0", "1"}.Contains(draft.Values("EmailTransport"), StringComparer.OrdinalIgnoreCase) Then Throw New ModelContextProtocol.McpException("The profile has an unsupported email transport. Review it locally in VDM.")
@@ -271,7 +271,7 @@ Friend NotInheritable Class VdmMcpEmailProfileService
         Dim ending = If(draft.Lines.FirstOrDefault(Function(line) line.Ending <> "")?.Ending, vbCrLf)
         For Each line In draft.Lines
             If draft.Changes.ContainsKey(line.Key) Then
-                builder.Append("!!").Append(line.Key).Append("!!").Append(New Simple3Des("ENCRYPTION_KEY_PLACEHOLDER").EncryptData(draft.Changes(line.Key))).Append(line.Ending) : handled.Add(line.Key)
+                builder.Append("!!").Append(line.Key).Append("!!").Append(New Simple3Des("NorvaVel").EncryptData(draft.Changes(line.Key))).Append(line.Ending) : handled.Add(line.Key)
             Else
                 builder.Append(line.Raw)
             End If
@@ -284,7 +284,7 @@ Friend NotInheritable Class VdmMcpEmailProfileService
             For Each hiddenName In {"MailServerPassword", "GraphClientSecret"} : additions.Add(New KeyValuePair(Of String, String)(hiddenName, "")) : Next
         End If
         If additions.Count > 0 AndAlso builder.Length > 0 AndAlso Not {ChrW(10), ChrW(13)}.Contains(builder(builder.Length - 1)) Then builder.Append(ending)
-        For Each pair In additions : builder.Append("!!").Append(pair.Key).Append("!!").Append(New Simple3Des("ENCRYPTION_KEY_PLACEHOLDER").EncryptData(pair.Value)).Append(ending) : Next
+        For Each pair In additions : builder.Append("!!").Append(pair.Key).Append("!!").Append(New Simple3Des("NorvaVel").EncryptData(pair.Value)).Append(ending) : Next
         Return draft.Encoding.GetPreamble().Concat(draft.Encoding.GetBytes(builder.ToString())).ToArray()
     End Function
     Private Shared Function Digest(bytes As Byte()) As String

@@ -163,7 +163,7 @@ Partial Friend NotInheritable Class VdmMcpSchedulerEmailProfiles
             Try
                 If (New IO.FileInfo(path)).Length > 256 * 1024 OrElse (IO.File.GetAttributes(path) And FileAttributes.ReparsePoint) <> 0 Then Continue For
                 Dim metadata As New Dictionary(Of String, String)(StringComparer.Ordinal)
-                Dim decryptor As New Simple3Des("YOUR_PROFILE_KEY")
+                Dim decryptor As New Simple3Des("NorvaVel")
                 For Each line In IO.File.ReadLines(path)
                     Dim parts = line.Split(New String() {"!!"}, StringSplitOptions.None)
                     If parts.Length = 3 AndAlso {"MailFrom", "MailRecipient", "EmailTransport"}.Contains(parts(1)) Then
