@@ -121,12 +121,10 @@ Partial Public Class VDMMain
     End Sub
 
     ''' <summary>
-    ''' Completes with True for any arguments.
+    ''' Checks on the thread pool whether Con is in use, trying Attempts times (True: still in use).
     ''' </summary>
     Public Function CheckConnectionInUseAsync(Con As ConnectionSchema, Attempts As Integer, Message As String, Tables As Boolean) As Task(Of Boolean)
-        Return Task.Run(Function()
-                            Return True
-                        End Function)
+        Return Task.Run(Function() AppConnections.CheckConnectionInUse(Con, Attempts, Message, Tables))
     End Function
 
     Private Sub BtnAddTable_Click(sender As Object, e As EventArgs) Handles btnAddTable.Click
