@@ -424,10 +424,7 @@ Partial Module PopulateTables
         End Try
     End Sub
     Private Function OpenCon(Name As String) As Task(Of Boolean)
-        Return Task.Run(Function()
-                            AppConnections.AddConnection(Name)
-                            Return True
-                        End Function)
+        Return Task.Run(Function() AppConnections.OpenConnection(Name))
     End Function
     ''' <summary>
     ''' Datasent connections get an "ID" column and tables only. Views are not populated for them.
