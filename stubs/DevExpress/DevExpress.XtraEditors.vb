@@ -79,6 +79,8 @@ Namespace DevExpress.XtraEditors
         End Sub
         Public Sub New()
             AutoScroll = True
+            ' A scrollable panel takes a transparent background (the program's ListBox sets one).
+            SetStyle(ControlStyles.SupportsTransparentBackColor, True)
         End Sub
         Public ReadOnly Property LookAndFeel As New UserLookAndFeel(Me)
         Public ReadOnly Property Appearance As New AppearanceObject()
