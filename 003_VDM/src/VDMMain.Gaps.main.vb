@@ -504,12 +504,12 @@ Partial Public Class VDMMain
         Next
     End Sub
 
-    ''' <summary>Lists the view's tables with their connections and the report fields taken from each.</summary>
+    ''' <summary>Lists the view's tables (report tables and the source tables Add Table adds) with their connections and the report fields taken from each.</summary>
     Private Sub ViewSchema()
         Dim view = RunInfo.ReturnView()
         If view Is Nothing Then Return
         Dim text As New System.Text.StringBuilder()
-        For Each table In view.ReportTables
+        For Each table In view.ReportTables.Union(view.VDMSourceTables)
             text.AppendLine($"{table.TableName} ({table.Connection})")
             For Each field In view.ReportFields
                 Dim fieldText = Convert.ToString(field.Value)
