@@ -1,0 +1,70 @@
+' 003 jobs 9 and 10 against MariaDB: a MySQL connection made in the logon wizard, read back and opened;
+' the tables and fields of a connection loaded from the server.
+Public Class ConnectionTests
+    Implements IDisposable
+
+    Private ReadOnly home As String = Path.Combine(Path.GetTempPath(), "vdm-conn-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly savedSettings = GlobalVars.VDMSettings
+    Private ReadOnly savedConnections = GlobalVars.AppConnections
+
+    Public Sub New()
+        Directory.CreateDirectory(Path.Combine(home, "Connections"))
+        GlobalVars.VDMSettings = New Settings() With {.ProfilesDirectoryRaw = home & "/"}
+        GlobalVars.AppConnections = New ApplicationConnections()
+        MariaDb.CreateDatabase("conn_tests",
+            "CREATE TABLE customers (id INT PRIMARY KEY, name VARCHAR(40))",
+            "CREATE TABLE orders (id INT PRIMARY KEY, customer_id INT, amount DECIMAL(10,2), FOREIGN KEY (customer_id) REFERENCES customers(id))")
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        GlobalVars.VDMSettings = savedSettings
+        GlobalVars.AppConnections = savedConnections
+        Directory.Delete(home, True)
+    End Sub
+
+    <Fact>
+    Public Sub AConnectionMadeInTheWizardIsReadBackAndOpens()
+        Using wizard As New LogonWizard()
+            wizard.Show() ' its Load prepares the connection it fills
+            wizard.cmbConnectionType.Text = "MySQL"
+            wizard.WizardControl1.ClickNext()
+            wizard.txtServerKatabat.Text = MariaDb.Server
+            wizard.txtPortKatabat.Text = "3306"
+            wizard.txtDatabaseKatabat.Text = "conn_tests"
+            wizard.txtUsernameKatabat.Text = MariaDb.User
+            wizard.txtPasswordKatabat.Text = MariaDb.Password
+            wizard.WizardControl1.ClickNext()
+            wizard.chkSaveAsConnectionProfile.Checked = True
+            wizard.TxtConnectionProfileName.Text = "ConnTests"
+            wizard.WizardControl1.ClickFinish()
+        End Using
+
+        Dim con = GlobalVars.AppConnections.ReturnDBConnection("ConnTests")
+        Assert.Equal("MySQL", con.Type)
+        Assert.Equal(MariaDb.Server, con.Server)
+        Assert.Equal("3306", con.Port)
+        Assert.Equal("conn_tests", con.Database)
+        Assert.Equal(MariaDb.User, con.UserName)
+        Assert.Equal(MariaDb.Password, con.Password)
+
+        GlobalVars.AppConnections.AddConnection("ConnTests")
+        Assert.True(GlobalVars.AppConnections.OpenConnection("ConnTests"))
+    End Sub
+
+    <Fact>
+    Public Sub TheTablesAndFieldsOfAConnectionLoadFromTheServer()
+        GlobalVars.AppConnections.AddConnection("ConnTests", "MySQL", "conn_tests", MariaDb.Server, MariaDb.User, MariaDb.Password, False, "3306", "", False, "", False)
+        Assert.True(GlobalVars.AppConnections.OpenConnection("ConnTests"))
+        GlobalVars.AppConnections.LoadTables("ConnTests")
+        Dim schema = GlobalVars.AppConnections.ReturnConnection("ConnTests")
+        Dim tables = schema.SchemaTables.Rows.Cast(Of DataRow)().Select(Function(r) r("TABLE_NAME").ToString()).ToList()
+        Assert.Contains("customers", tables)
+        Assert.Contains("orders", tables)
+
+        Dim view As New ViewInfo()
+        view.ReportTables.Add(New VDMTable With {.TableName = "orders", .TableAlias = "orders"})
+        VDMLinking.GetTableFields(view, "orders", "orders", "", "ConnTests")
+        Assert.Equal({"id", "customer_id", "amount"}, view.ReportTables(0).Fields.Select(Function(f) f.FieldName))
+    End Sub
+
+End Class
