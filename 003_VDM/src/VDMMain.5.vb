@@ -30,10 +30,11 @@ Partial Class VDMMain
         NavBarControlMain.Items.Add(nbiMcp)
         nbiGroupSettings.ItemLinks.Add(nbiMcp)
 
-        AddHandler nbiMcp.LinkClicked, Async Sub()
-                                           ' The selected connection is the profile whose knowledge opens.
-                                           Dim profileName = GlobalVars.AppConnections.SelectedConnection
-                                           OpenMcpKnowledge(profileName, Me)
+        Dim mcpForm As VdmMcpForm = Nothing
+        AddHandler nbiMcp.LinkClicked, Sub()
+                                           If mcpForm Is Nothing OrElse mcpForm.IsDisposed Then mcpForm = New VdmMcpForm(mcpServer, mcpSettingsDirectory, AddressOf VdmMcpSettingsStore.WriteUserEnvironment) With {.KnowledgeEditorOpener = AddressOf OpenMcpKnowledge}
+                                           If mcpStartupMessage <> "" Then mcpForm.ShowStartupMessage(mcpStartupMessage)
+                                           mcpForm.OpenCentered(Me)
                                        End Sub
 
         ' RunningChanged reports only changes, so a server already running at startup is reflected
