@@ -8,6 +8,8 @@ Public Class ConnectionTests
     Private ReadOnly savedConnections = GlobalVars.AppConnections
 
     Public Sub New()
+        ' The wizard reads ODBC data sources from mono's registry: the tests' empty one, as StartTests uses.
+        Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(Path.GetTempPath(), "vdm-tests-registry"))
         Directory.CreateDirectory(Path.Combine(home, "Connections"))
         GlobalVars.VDMSettings = New Settings() With {.ProfilesDirectoryRaw = home & "/"}
         GlobalVars.AppConnections = New ApplicationConnections()
