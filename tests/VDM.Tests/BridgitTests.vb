@@ -50,7 +50,7 @@ Public Class BridgitTests
     Private Sub SaveMariaDbProfile(name As String, database As String)
         GlobalVars.GetVDMOptions()
         GlobalVars.VDMSettings.ProfilesDirectoryRaw = Path.Combine(configHome, "Profiles") & "/"
-        Dim des As New VDM.Simple3Des(Environment.MachineName & "-KEY-SUFFIX-PLACEHOLDER")
+        Dim des As New VDM.Simple3Des(Environment.MachineName & "-XrO0VtQa*$2")
         Directory.CreateDirectory(Path.Combine(configHome, "Profiles", "Connections"))
         File.WriteAllLines(Path.Combine(configHome, "Profiles", "Connections", name & ".vdmcp"),
                            {"!!Server!!" & des.EncryptData(MariaDb.Server), "!!Database!!" & des.EncryptData(database), "!!DatabaseLoginUserName!!" & des.EncryptData(MariaDb.User),
