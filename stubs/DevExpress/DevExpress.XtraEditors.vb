@@ -79,7 +79,7 @@ Namespace DevExpress.XtraEditors
         End Sub
         Public Sub New()
             AutoScroll = True
-            ' Takes a transparent back colour (the linking panel's field lists set one).
+            ' A scrollable panel takes a transparent background (the program's ListBox sets one).
             SetStyle(ControlStyles.SupportsTransparentBackColor, True)
         End Sub
         Public ReadOnly Property LookAndFeel As New UserLookAndFeel(Me)
