@@ -413,6 +413,7 @@ Partial Public Class VDMMain
         If GlobalVars.ViewSQLQuery = False Then
             VDMError = 0
             ClearDvgs()
+            ResetDS()
         End If
         If CQVFileName <> "" Then LoadedView = CQVFileName
 
