@@ -26,7 +26,7 @@ Partial Public Class Insights
     ''' <summary>
     ''' Pages built so far, oldest first; ClearOldestPage frees from the front.
     ''' </summary>
-    Dim CreatedPages As List(Of InsightsPage)
+    Dim CreatedPages As New List(Of InsightsPage)
 
     Private Sub CreateViz(ByVal UseLayout As Boolean, ByVal Layout As ArrayList, ByVal Datasource As DataSet, ByVal CurrentReport As ViewInfo)
         Dim sw As StreamWriter

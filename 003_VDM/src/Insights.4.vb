@@ -7,7 +7,7 @@ Imports DevExpress.Utils
 Partial Public Class Insights
     Inherits DevExpress.XtraBars.Ribbon.RibbonForm
 
-    Dim LoadedJobs As List(Of SchedulerJob)
+    Dim LoadedJobs As New List(Of SchedulerJob)
 #Region "Functions"
     ''' <summary>
     ''' The settings folder is joined without a separator, so it must end with a backslash. DataFile

@@ -396,7 +396,7 @@ Partial Public Class Insights
         ChangesSaved()
     End Sub
 
-    Private Sub BtnNewLayout_ItemClick(sender As Object, e As ItemClickEventArgs)
+    Private Sub BtnNewLayout_ItemClick(sender As Object, e As ItemClickEventArgs) Handles BtnNewLayout.ItemClick
         If ChangesMade Then
             ' Cancel leaves everything as is. No discards the changes, and Yes saves before
             ' starting the new layout.
