@@ -14,7 +14,7 @@ Partial Public Class VDMMain
     Private EndControl As System.Windows.Forms.Control
     Private PreviousBGColor As Color
     Private PreviousTxtColor As Color
-    Private ReadOnly pendingLinkingFieldFilters As HashSet(Of TextEdit)
+    Private ReadOnly pendingLinkingFieldFilters As New HashSet(Of TextEdit)
     Private LinkingTableBulkLoadDepth As Integer
     Private LinkingTableBulkOverlayHandle As IOverlaySplashScreenHandle
 #End Region
