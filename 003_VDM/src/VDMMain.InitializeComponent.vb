@@ -2345,6 +2345,7 @@ Partial Class VDMMain
         Me.dvgSummary.Name = "dvgSummary"
         Me.dvgSummary.Dock = DockStyle.Fill
         Me.NavPageSummary.Controls.Add(Me.dvgSummary)
+        Me.GridView2.Name = "GridView2"
         Me.dvgSummary.MainView = Me.GridView2
         Me.dvgSummary.ViewCollection.Add(Me.GridView2)
         Me.NavPagePivot.Name = "NavPagePivot"
@@ -3989,6 +3990,7 @@ Partial Class VDMMain
         Me.dvgReportResults.Name = "dvgReportResults"
         Me.dvgReportResults.Dock = DockStyle.Fill
         Me.GroupControl4.Controls.Add(Me.dvgReportResults)
+        Me.GridView1.Name = "GridView1"
         Me.dvgReportResults.MainView = Me.GridView1
         Me.dvgReportResults.ViewCollection.Add(Me.GridView1)
         Me.dvgReportResults.ViewCollection.Add(Me.CardView1)

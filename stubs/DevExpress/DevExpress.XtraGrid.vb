@@ -164,6 +164,11 @@ Namespace DevExpress.XtraGrid
     Public Class ViewRepositoryCollection
         Inherits System.Collections.ObjectModel.Collection(Of BaseView)
 
+        ' A view is held once: the designer code sets a grid's main view (which adds it) and then adds it again.
+        Protected Overrides Sub InsertItem(index As Integer, item As BaseView)
+            If Not Contains(item) Then MyBase.InsertItem(index, item)
+        End Sub
+
         Public Sub AddRange(views As BaseView())
             For Each v In views
                 Add(v)
