@@ -1,0 +1,57 @@
+' Job 16: a finished report kept in the view file's finished-report section, shown in the finished-report viewer with the view's rows.
+Public Class FinishedReportTests
+    Implements IDisposable
+
+    Private ReadOnly home As String = Path.Combine(Path.GetTempPath(), "vdm-fr-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly savedView As ViewInfo = GlobalVars.RunInfo.View
+    Private ReadOnly savedFile As String = GlobalVars.CQVFileName
+    Private ReadOnly savedRows As DataTable = GlobalVars.AppConnections.BindingTableFiltered
+
+    Public Sub New()
+        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", home)
+        Directory.CreateDirectory(home)
+        GlobalVars.VDMSettings = New Settings()
+        Directory.CreateDirectory(GlobalVars.VDMSettings.AppData)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        GlobalVars.RunInfo.View = savedView
+        GlobalVars.CQVFileName = savedFile
+        GlobalVars.AppConnections.BindingTableFiltered = savedRows
+        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Nothing)
+        Directory.Delete(home, True)
+    End Sub
+
+    <Fact>
+    Public Sub AFinishedReportKeptInTheViewShowsTheViewsRowsInTheViewer()
+        Dim rows As New DataTable("Results")
+        rows.Columns.Add("Customer")
+        rows.Columns.Add("Amount", GetType(Decimal))
+        rows.Rows.Add("Alder Co", 120.5D) : rows.Rows.Add("Birch Ltd", 75D) : rows.Rows.Add("Cedar plc", 310.25D)
+        GlobalVars.AppConnections.BindingTableFiltered = rows
+        GlobalVars.CQVFileName = Path.Combine(home, "Orders.vdm")
+        GlobalVars.RunInfo.View = New ViewInfo()
+        ' As the designer's Save keeps it: the report's layout between the view file's finished-report markers, then read back.
+        Using report As New DevExpress.XtraReports.UI.XtraReport() With {.DisplayName = "Orders", .DataMember = "Details"}
+            Dim detail As New DevExpress.XtraReports.UI.DetailBand() With {.Name = "Detail"}
+            Dim label As New DevExpress.XtraReports.UI.XRLabel() With {.Name = "lblCustomer"}
+            label.ExpressionBindings.Add(New DevExpress.XtraReports.UI.ExpressionBinding("BeforePrint", "Text", "[Customer]"))
+            detail.Controls.Add(label)
+            report.Bands.Add(detail)
+            IO.File.WriteAllText(GlobalVars.CQVFileName, "!!StartFinishedReport!!" & vbCrLf)
+            Using stream As New FileStream(GlobalVars.CQVFileName, FileMode.Append)
+                report.SaveLayoutToXml(stream)
+            End Using
+            IO.File.AppendAllText(GlobalVars.CQVFileName, vbCrLf & "!!EndFinishedReport!!" & vbCrLf)
+        End Using
+        CustomView.UpdateFinishedReportArray(GlobalVars.RunInfo.View)
+
+        Using viewer As New FinishedReportingViewer()
+            viewer.Show()
+            Dim shown = DirectCast(viewer.DocumentViewer1.Controls.OfType(Of DataGridView)().Single().DataSource, DataTable)
+            Assert.Equal({"Alder Co", "Birch Ltd", "Cedar plc"}, shown.Rows.Cast(Of DataRow)().Select(Function(r) r("Customer").ToString()).ToArray())
+            Assert.Equal({"lblCustomer"}, DirectCast(viewer.DocumentViewer1.DocumentSource, DevExpress.XtraReports.UI.XtraReport).AllControls(Of DevExpress.XtraReports.UI.XRLabel)().Select(Function(c) c.Name).ToArray())
+        End Using
+    End Sub
+
+End Class
