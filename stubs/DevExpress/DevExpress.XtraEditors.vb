@@ -1261,6 +1261,12 @@ Namespace DevExpress.XtraEditors
                 Return _panel2
             End Get
         End Property
+        ''' Its two panels, first then second, as the container's controls are listed.
+        Public Shadows ReadOnly Property Controls As Control()
+            Get
+                Return {_panel1, _panel2}
+            End Get
+        End Property
         Private _horizontal As Boolean = True
         Private _position As Integer = -1
         Public Event SplitterPositionChanged As EventHandler
