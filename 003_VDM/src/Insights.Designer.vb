@@ -155,14 +155,6 @@ Partial Class Insights
         Me.RibbonStatusBar.ItemLinks.Add(Me.PrintPreviewStaticItem1)
         Me.RibbonControl.EndInit()
 
-        ' The page type images (ReturnImage's indexes 0 to 6) and the column data type images (up to 26): blank placeholders.
-        For i = 0 To 6
-            Me.SvgImageCollection1.Add("Image" & i, New DevExpress.Utils.Svg.SvgImage())
-        Next
-        For i = 0 To 26
-            Me.SVGCollectionDatatypes.Add("Image" & i, New DevExpress.Utils.Svg.SvgImage())
-        Next
-
         Me.NavBarControlInsights.Name = "NavBarControlInsights"
         Me.NavBarControlInsights.Dock = DockStyle.Left
         Me.NavBarControlInsights.Width = 220
