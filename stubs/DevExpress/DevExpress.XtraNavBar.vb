@@ -234,6 +234,8 @@ Namespace DevExpress.XtraNavBar
         Protected Overrides Sub InsertItem(index As Integer, item As NavBarGroup)
             item.NavBar = _nav
             MyBase.InsertItem(index, item) : _nav.Invalidate2()
+            ' The first group becomes the active one (ActiveGroupChanged tells the form).
+            If Count = 1 Then _nav.ActiveGroup = item
         End Sub
         Protected Overrides Sub RemoveItem(index As Integer)
             MyBase.RemoveItem(index) : _nav.Invalidate2()
