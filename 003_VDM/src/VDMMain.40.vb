@@ -754,7 +754,7 @@ Partial Public Class VDMMain
 
             Con.SearchQueryActive = True
             Try
-                Con.FillDetail(GlobalVars.AppConnections.Results(Con.ConnectionName), querysendstatement)
+                Con.FillDetail(GlobalVars.AppConnections.Results(Con.ConnectionName), Con.Query)
             Finally
                 Con.SearchQueryActive = False
             End Try

@@ -395,8 +395,8 @@ Partial Public Class VDMMain
 
 #Region "Search"
 
-    ' Run at the end of a search thread to bind results on the UI thread.
-    Public SummaryThreadBind As New MethodInvoker(AddressOf BindSummary)
+    ' Run at the end of the summary thread: the detail process then binds the summary on the UI thread.
+    Public SummaryThreadBind As New MethodInvoker(AddressOf FinishBindSummary)
     Private CallGroupBySpeedFilteringBindToDvg As New MethodInvoker(AddressOf DataBindGroupBySpeedFilteringToDataGrid)
     ' Count of rows handled by the current search run.
     Public rj As Integer = 0
@@ -413,6 +413,7 @@ Partial Public Class VDMMain
         If GlobalVars.ViewSQLQuery = False Then
             VDMError = 0
             ClearDvgs()
+            ResetDS()
         End If
         If CQVFileName <> "" Then LoadedView = CQVFileName
 
@@ -441,6 +442,7 @@ Partial Public Class VDMMain
             RecentToolStripMenuItem.Enabled = False
             ResetToolStripMenuItem.Enabled = False
             btnAbortSearch.Visibility = DevExpress.XtraBars.BarItemVisibility.Always
+            AdvancedSearchString = ReadAdvancedQueryEditorSqlText()
             ProgressBar1.EditValue = 0
             ProgressBar1.Visibility = DevExpress.XtraBars.BarItemVisibility.Always
             tmrVDM.Enabled = True
