@@ -665,7 +665,7 @@ Partial Public Class VDMMain
     End Sub
 
     Private Sub BindTablesAndFieldsToTv()
-        PopulateTables.PopulateTVConnections()
+        If AppConnections.OpenedByOpenConnection And Not VDMSettings.MultipleDatabase Then PopulateTables.PopulateTVTables() Else PopulateTables.PopulateTVConnections()
 
         ' These commands stay disabled while the tree is filled and are enabled again at the end.
         btnSearch.Enabled = False
