@@ -1,5 +1,5 @@
 ' 003 jobs 9 and 10 against MariaDB: a MySQL connection made in the logon wizard, read back and opened;
-' the tables and fields of a connection loaded from the server.
+' the tables and fields of a connection loaded from the server; Open Connection lists its tables.
 Public Class ConnectionTests
     Implements IDisposable
 
@@ -67,6 +67,29 @@ Public Class ConnectionTests
         view.ReportTables.Add(New VDMTable With {.TableName = "orders", .TableAlias = "orders"})
         VDMLinking.GetTableFields(view, "orders", "orders", "", "ConnTests")
         Assert.Equal({"id", "customer_id", "amount"}, view.ReportTables(0).Fields.Select(Function(f) f.FieldName))
+    End Sub
+
+    <Fact>
+    Public Sub OpenConnectionListsTheConnectionsTablesInTheTree()
+        ' As VDMMain's Open Connection leaves it: one connection, single-database mode.
+        Dim main = ViewRunTests.DefaultMain()
+        Dim unused = main.Handle
+        GlobalVars.CommandLineArgs = New String() {}
+        GlobalVars.RunInfo = New CurrentInfo()
+        GlobalVars.VDMSettings.MultipleDatabase = False
+        GlobalVars.AppConnections.OpenedByOpenConnection = True
+        GlobalVars.AppConnections.AddConnection("ConnTests", "MySQL", "conn_tests", MariaDb.Server, MariaDb.User, MariaDb.Password, False, "3306", "", False, "", False)
+        Assert.True(GlobalVars.AppConnections.OpenConnection("ConnTests"))
+        GlobalVars.AppConnections.SetConnection("ConnTests")
+        main.PrepareToPopulateTablesAndFields()
+        Dim names = Function() main.tvFiles.Nodes.Cast(Of DevExpress.XtraTreeList.Nodes.TreeListNode)().Select(Function(n) CStr(n.GetValue(0))).ToList()
+        Dim until = DateTime.Now.AddSeconds(20)
+        While Not names().Contains("orders") AndAlso DateTime.Now < until
+            Application.DoEvents()
+            Threading.Thread.Sleep(30)
+        End While
+        Assert.Contains("customers", names())
+        Assert.Contains("orders", names())
     End Sub
 
 End Class

@@ -7,7 +7,7 @@ Public Class ViewRunTests
     ' The window's default instance, the one the program's modules reach as VDMMain.
     Private ReadOnly Main As VDMMain = DefaultMain()
 
-    Private Shared Function DefaultMain() As VDMMain
+    Friend Shared Function DefaultMain() As VDMMain
         Dim myProject = GetType(VDMMain).Assembly.GetType("My.MyProject")
         Dim forms = myProject.GetProperty("Forms", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Public).GetValue(Nothing)
         Return CType(forms.GetType().GetProperty("VDMMain").GetValue(forms), VDMMain)
