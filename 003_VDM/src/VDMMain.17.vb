@@ -606,6 +606,7 @@ Partial Public Class VDMMain
             If Not currentView.UseAdvancedQuery Then
                 currentView.UseAdvancedQuery = True
             End If
+            currentMainForm.chkUseAdvancedQuery.Checked = True
 
             currentMainForm.NavBarMain.SelectedItem = currentMainForm.NavPageDetails
             currentMainForm.NavigationFrameMain.SelectedPageIndex = 1
@@ -671,6 +672,7 @@ Partial Public Class VDMMain
                 If Not currentView.UseAdvancedQuery Then
                     currentView.UseAdvancedQuery = True
                 End If
+                currentMainForm.chkUseAdvancedQuery.Checked = True
 
                 currentMainForm.NavBarMain.SelectedItem = currentMainForm.NavPageDetails
                 currentMainForm.NavigationFrameMain.SelectedPageIndex = 1
