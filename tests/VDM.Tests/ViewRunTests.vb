@@ -46,10 +46,10 @@ Public Class ViewRunTests
         Return GlobalVars.AppConnections.ReturnConnection("RunDB")
     End Function
 
-    Private Sub CallMain(name As String, ParamArray args As Object())
+    Private Function CallMain(name As String, ParamArray args As Object()) As Object
         Dim method = GetType(VDMMain).GetMethods(Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Public).First(Function(m) m.Name = name AndAlso m.GetParameters().Length = args.Length)
-        method.Invoke(Main, args)
-    End Sub
+        Return method.Invoke(Main, args)
+    End Function
 
     ''' The view a person builds by adding name and city of customers and the orders' amount, and
     ''' linking orders.customer_id to customers.id.
@@ -102,6 +102,22 @@ Public Class ViewRunTests
         Assert.Equal(12, CType(Main.dvgReportResults.MainView, DevExpress.XtraGrid.Views.Base.ColumnView).RowCount)
         Dim totals = Main.SummaryBindingTable.AsEnumerable().ToDictionary(Function(r) CStr(r(0)), Function(r) CDec(r(1)))
         Assert.Equal(New Dictionary(Of String, Decimal) From {{"Berlin", 46.25D}, {"Paris", 25D}, {"Rome", 109D}}, totals)
+    End Sub
+
+    ' The SQL the report-builder chat applies is what the next search runs, not the view's standard query.
+    <Fact>
+    Public Sub SqlAppliedFromTheReportBuilderChatIsWhatTheViewRuns()
+        BuildView()
+        Dim applied = CType(CallMain("ApplyReportBuilderSqlToAdvancedQueryAsync", "SELECT name FROM customers WHERE city = 'Berlin'"), Task)
+        Do Until applied.IsCompleted
+            System.Windows.Forms.Application.DoEvents()
+        Loop
+        Main.SearchVDMView()
+        Do While GlobalVars.AppConnections.SearchInProgress OrElse Not Main.btnSearch.Enabled
+            System.Windows.Forms.Application.DoEvents()
+        Loop
+
+        Assert.Equal({"Ada", "Cy"}, GlobalVars.AppConnections.BindingTable.AsEnumerable().Select(Function(r) CStr(r(0))))
     End Sub
 
     <Fact>
