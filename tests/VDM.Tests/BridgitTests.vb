@@ -26,23 +26,10 @@ Public Class BridgitTests
         Directory.Delete(configHome, True)
     End Sub
 
-    Private Shared Function FreePort() As Integer
-        Dim listener As New Sockets.TcpListener(IPAddress.Loopback, 0)
-        listener.Start()
-        Dim port = DirectCast(listener.LocalEndpoint, IPEndPoint).Port
-        listener.Stop()
-        Return port
-    End Function
-
     ''' Starts the stand-in (built with All.slnx) and returns its address, ending in /.
     Private Function StartStandIn() As String
-        Dim root = AppContext.BaseDirectory
-        Do Until File.Exists(Path.Combine(root, "All.slnx"))
-            root = Path.GetDirectoryName(root.TrimEnd("/"c))
-        Loop
         Dim port = FreePort()
-        standIn = Process.Start(New ProcessStartInfo("mono", $"""{Path.Combine(root, "stubs/OpenAIServer/bin/Debug/net48/OpenAIServer.exe")}"" {port}") With {.UseShellExecute = False, .RedirectStandardOutput = True})
-        standIn.StandardOutput.ReadLine()
+        standIn = StandIns.StartStandIn("stubs/OpenAIServer/bin/Debug/net48/OpenAIServer.exe", port)
         Return $"http://127.0.0.1:{port}/"
     End Function
 

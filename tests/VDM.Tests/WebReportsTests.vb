@@ -9,14 +9,9 @@ Public Class WebReportsTests
 
     Public Sub New()
         MariaDb.CreateDatabase("webreports", "CREATE TABLE customers (id INT PRIMARY KEY, name VARCHAR(40), city VARCHAR(40))", "INSERT INTO customers VALUES (1, 'Ada', 'Oslo'), (2, 'Bo', 'Rome')")
-        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        probe.Start()
-        Dim port = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
-        probe.Stop()
+        Dim port = FreePort()
         url = $"http://127.0.0.1:{port}"
-        Dim exe = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../stubs/WebReports/bin/Debug/net48/WebReports.exe"))
-        server = Process.Start(New ProcessStartInfo("mono", $"""{exe}"" {port} --user ada --password s3cret --apikey k1 --data ""{data}"" --connection ""Sales=Server={MariaDb.Server};Uid={MariaDb.User};Pwd={MariaDb.Password};Database=webreports""") With {.UseShellExecute = False, .RedirectStandardOutput = True})
-        server.StandardOutput.ReadLine() ' it listens
+        server = StartStandIn("stubs/WebReports/bin/Debug/net48/WebReports.exe", port, $"--user ada --password s3cret --apikey k1 --data ""{data}"" --connection ""Sales=Server={MariaDb.Server};Uid={MariaDb.User};Pwd={MariaDb.Password};Database=webreports""")
         GlobalVars.VDMSettings = New Settings()
     End Sub
 
