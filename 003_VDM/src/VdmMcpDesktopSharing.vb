@@ -3,6 +3,8 @@ Imports System.IO
 Friend NotInheritable Class VdmMcpDesktopSharing
 
     Friend Shared Async Function StartAsync(server As VdmMcpServer, settings As VdmMcpSettings, Optional diagnosticDirectory As String = Nothing) As Task
+        ' Serving queries runs views, which a bad licence keeps off, as it does in the main window.
+        If GlobalVars.VDMSettings.VDMLicense.BadLicense Then Throw New InvalidOperationException("MCP needs a valid license. Register VDM before starting MCP.")
         settings.Validate()
         settings.UseEnabledProfiles()
 

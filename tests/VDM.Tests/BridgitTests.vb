@@ -78,15 +78,23 @@ Public Class BridgitTests
         Assert.True(File.Exists(index))
     End Sub
 
-    <Fact>
-    Public Sub SavedMcpSettingsStartTheServerAndExecuteQueryReturnsTheRows()
+    ''' MCP settings saved as Settings > MCP saves them: the MariaDB profile enabled, started with VDM.
+    Private Function SaveMcpSettings(port As Integer, token As String) As String
         MariaDb.CreateDatabase("bridgit_mcp", "CREATE TABLE orders (order_id INT PRIMARY KEY, customer VARCHAR(40))", "INSERT INTO orders VALUES (1, 'Ada'), (2, 'Bo')")
         SaveMariaDbProfile("BridgitMcp", "bridgit_mcp")
-        Dim port = FreePort()
-        Dim token = VdmMcpSettings.NewToken()
         Dim settingsDirectory = Path.Combine(configHome, "MCP")
         Call New VdmMcpSettingsStore(settingsDirectory).Save(New VdmMcpSettings With {.Port = port, .Token = token, .StartWithVdm = True,
             .Profiles = New Dictionary(Of String, VdmMcpAccessLevel)(StringComparer.OrdinalIgnoreCase) From {{"BridgitMcp", VdmMcpAccessLevel.ReadOnlyQueries}}})
+        Return settingsDirectory
+    End Function
+
+    <Fact>
+    Public Sub SavedMcpSettingsStartTheServerAndExecuteQueryReturnsTheRows()
+        Dim port = FreePort()
+        Dim token = VdmMcpSettings.NewToken()
+        Dim settingsDirectory = SaveMcpSettings(port, token)
+        ' Behind the licence check, as a try steps behind it: a good licence in memory.
+        GlobalVars.VDMSettings.VDMLicense.BadLicense = False
         Dim server As New VdmMcpServer
         server.ApplicationTools = New VdmMcpApplicationService(server.SchemaService)
         Try
@@ -105,6 +113,21 @@ Public Class BridgitTests
             Dim rows = post("{""jsonrpc"":""2.0"",""id"":3,""method"":""tools/call"",""params"":{""name"":""execute_query"",""arguments"":{""connection_id"":""BridgitMcp"",""sql"":""SELECT customer FROM orders ORDER BY order_id""}}}")
             Assert.Contains("""returned_rows"":2", rows)
             Assert.Contains("[""Ada""],[""Bo""]", rows)
+        Finally
+            server.StopAsync().Wait()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub OnTheStartsBadLicenceSavedMcpSettingsStartNoServer()
+        Dim settingsDirectory = SaveMcpSettings(FreePort(), VdmMcpSettings.NewToken())
+        ' The start's licence check, which the refusing licence server leaves bad.
+        GlobalVars.LaunchInitialize()
+        Dim server As New VdmMcpServer
+        Try
+            Dim failure = Assert.Throws(Of AggregateException)(Sub() VdmMcpDesktopSharing.StartSavedAsync(server, settingsDirectory).Wait())
+            Assert.Contains("valid license", failure.GetBaseException().Message)
+            Assert.False(server.IsRunning)
         Finally
             server.StopAsync().Wait()
         End Try
