@@ -62,6 +62,8 @@ Partial Public Class ApplicationConnections
                             ' Any status other than zero is treated as a failed credential check.
                             If CType(Response.Status, Integer) <> 0 Then Return True
                         Case "Dremio"
+                        Case "QuaneVo"
+                            If WRServices.WRTestConnection(connectionSchema) <> "Success" Then Return True
                         Case "API"
                             ' The response body is read but not inspected. Only an exception from
                             ' the request marks this connection as failed, for example a
