@@ -48,6 +48,27 @@ Public Class WebReportsTests
         Assert.Equal(view, WRServices.WROpenReport(con, "Oslo.vdm").Result)
     End Sub
 
+    ''' A view's search on the web connection: the connection test and the query go through the service, its rows reach the results.
+    <Fact>
+    Public Sub AViewOnTheWebConnectionSearchesThroughTheService()
+        Dim main = ViewRunTests.DefaultMain()
+        Dim unused = main.Handle
+        GlobalVars.CommandLineArgs = New String() {}
+        GlobalVars.RunInfo = New CurrentInfo()
+        GlobalVars.AppConnections = New ApplicationConnections()
+        GlobalVars.AppConnections.AddConnection(WebConnection("s3cret"))
+        Assert.True(GlobalVars.AppConnections.OpenConnection("Web"))
+        GlobalVars.AppConnections.SetConnection("Web")
+        main.txtSQLAdvancedDetails.Text = "SELECT name, city FROM customers"
+        main.chkUseAdvancedQuery.Checked = True
+        main.SearchVDMView()
+        Do While GlobalVars.AppConnections.SearchInProgress OrElse Not main.btnSearch.Enabled
+            Application.DoEvents()
+        Loop
+
+        Assert.Equal({"Ada|Oslo", "Bo|Rome"}, GlobalVars.AppConnections.BindingTable.AsEnumerable().Select(Function(r) r("name") & "|" & r("city")))
+    End Sub
+
     <Fact>
     Public Sub AWrongPasswordIsRefusedWithTheServicesMessageAndNoTokenOpensNothing()
         Dim con = WebConnection("wrong")
