@@ -1515,6 +1515,26 @@ Namespace DevExpress.XtraEditors
         End Function
     End Class
 
+    ''' <summary>The modal expression editor of unbound grid columns and pivot fields: the expression, the field names it can use beside it (a double click puts one in), OK and Cancel.</summary>
+    Friend NotInheritable Class ExpressionEditorForm
+        ''' Gives the expression as edited on OK, Nothing on Cancel.
+        Friend Shared Function Edit(expression As String, fieldNames As IEnumerable(Of String)) As String
+            Using f As New Form() With {.Text = "Expression Editor", .Width = 560, .Height = 320, .StartPosition = FormStartPosition.CenterParent, .MinimizeBox = False, .MaximizeBox = False, .ShowInTaskbar = False}
+                Dim box As New TextBox() With {.Name = "Expression", .Multiline = True, .Dock = DockStyle.Fill, .Text = expression}
+                Dim fields As New ListBox() With {.Name = "Fields", .Dock = DockStyle.Right, .Width = 200}
+                fields.Items.AddRange(fieldNames.Cast(Of Object)().ToArray())
+                AddHandler fields.DoubleClick, Sub() If fields.SelectedItem IsNot Nothing Then box.SelectedText = "[" & fields.SelectedItem.ToString() & "]"
+                Dim ok As New Button() With {.Text = "OK", .DialogResult = DialogResult.OK}
+                Dim cancel As New Button() With {.Text = "Cancel", .DialogResult = DialogResult.Cancel}
+                Dim buttons As New FlowLayoutPanel() With {.Dock = DockStyle.Bottom, .Height = 36, .FlowDirection = FlowDirection.RightToLeft}
+                buttons.Controls.AddRange({cancel, ok})
+                f.Controls.AddRange({box, fields, buttons})
+                f.AcceptButton = ok : f.CancelButton = cancel
+                Return If(f.ShowDialog() = DialogResult.OK, box.Text, Nothing)
+            End Using
+        End Function
+    End Class
+
     Public Class XtraMessageBoxArgs
         Public Sub New()
         End Sub

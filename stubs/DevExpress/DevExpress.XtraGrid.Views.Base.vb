@@ -459,7 +459,10 @@ Namespace DevExpress.XtraGrid.Views.Base
             Return If(visibleIndex >= 0 AndAlso visibleIndex < v.Count, v(visibleIndex), Nothing)
         End Function
 
+        ' The column's expression in the modal editor, the view's other columns listed beside it; OK sets it.
         Public Sub ShowUnboundExpressionEditor(column As GridColumn)
+            Dim expression = DevExpress.XtraEditors.ExpressionEditorForm.Edit(column.UnboundExpression, Columns.Cast(Of GridColumn)().Where(Function(c) c IsNot column).Select(Function(c) c.FieldName))
+            If expression IsNot Nothing Then column.UnboundExpression = expression
         End Sub
 
         ' The visible columns (captions) and rows in view order, as display texts or, for a workbook, as cell values: what prints and exports hold.

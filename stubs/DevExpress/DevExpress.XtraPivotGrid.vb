@@ -563,7 +563,10 @@ Namespace DevExpress.XtraPivotGrid
         Public Sub BestFit()
         End Sub
 
+        ' The field's expression in the modal editor, the pivot's other fields listed beside it; OK sets it and refreshes the totals.
         Public Sub ShowUnboundExpressionEditor(field As PivotGridField)
+            Dim expression = DevExpress.XtraEditors.ExpressionEditorForm.Edit(field.UnboundExpression, Fields.Where(Function(f) f IsNot field).Select(Function(f) f.FieldName))
+            If expression IsNot Nothing Then field.UnboundExpression = expression : RefreshData()
         End Sub
 
         Public Sub ShowRibbonPrintPreview()
