@@ -22,7 +22,9 @@ Namespace InterSystems.Data.IRISClient
         Public Overrides ReadOnly Property ServerVersion As String = ""
         Public Overrides ReadOnly Property State As ConnectionState = ConnectionState.Closed
         Public Overrides Sub Open()
-            Throw New IRISException("Cannot connect to the IRIS server: no server answers (" & ConnectionString & ").")
+            ' Names the server and port only: the connection string holds the password.
+            Dim b As New DbConnectionStringBuilder() With {.ConnectionString = ConnectionString}
+            Throw New IRISException("Cannot connect to the IRIS server " & If(b.ContainsKey("Server"), b("Server"), "") & ":" & If(b.ContainsKey("Port"), b("Port"), "") & ": no server answers.")
         End Sub
         Public Overrides Sub Close()
         End Sub

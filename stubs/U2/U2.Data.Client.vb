@@ -22,7 +22,8 @@ Namespace U2.Data.Client
         Public Overrides ReadOnly Property ServerVersion As String = ""
         Public Overrides ReadOnly Property State As ConnectionState = ConnectionState.Closed
         Public Overrides Sub Open()
-            Throw New U2Exception("U2 server is not reachable (" & ConnectionString & ").")
+            ' Names the server only: the connection string holds the password.
+            Throw New U2Exception("U2 server " & (New U2ConnectionStringBuilder() With {.ConnectionString = ConnectionString}).Server & " is not reachable.")
         End Sub
         Public Overrides Sub Close()
         End Sub
