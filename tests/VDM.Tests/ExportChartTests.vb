@@ -74,4 +74,30 @@ Public Class ExportChartTests
         Assert.Equal("Customer  Amount" & vbLf & "Acme  12.5" & vbLf & "Globex  99" & vbLf & "Initech  7.25", DevExpress.XtraPrinting.PdfWriter.ReadPages(pdf).Single())
     End Sub
 
+
+    ' A scheduled job's combined export (ExportCombined) puts Details and Summary in one workbook, a sheet each with its own captions and rows.
+    <Fact>
+    Public Sub CombinedExportOfDetailsAndSummaryWritesASheetForEach()
+        Dim shown = ViewRunTests.DefaultMain()
+        shown.dvgReportResults.DataSource = main.dvgReportResults.DataSource
+        Dim totals As New DataTable("Totals")
+        totals.Columns.Add("Customer")
+        totals.Columns.Add("Orders", GetType(Integer))
+        totals.Rows.Add("Acme", 3)
+        shown.dvgSummary.DataSource = totals
+        Dim job As New SchedulerExecution With {.JobName = "Combined"}
+        job.CombinedExport = New ASCombined With {.Enabled = True, .Details = True, .Summary = True, .Order = New List(Of String) From {"Details", "Summary"}, .FileName = "combined", .ExportLocation = home}
+        GlobalVars.AppConnections = New ApplicationConnections()
+        GlobalVars.RunInfo = New CurrentInfo() With {.SchedulerJob = New ASQueueJob With {.Job = job}}
+
+        GetType(SchedulerExecution).GetMethod("ExportCombined", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(job, Nothing)
+
+        Using zip = IO.Compression.ZipFile.OpenRead(Path.Combine(home, "combined.xlsx"))
+            Dim texts = Function(part As String) Xml.Linq.XDocument.Load(zip.GetEntry(part).Open()).Descendants().Where(Function(x) x.Name.LocalName = "t" OrElse x.Name.LocalName = "v" OrElse x.Name.LocalName = "sheet").Select(Function(x) If(x.Attribute("name")?.Value, x.Value)).ToArray()
+            Assert.Equal({"Details", "Summary"}, texts("xl/workbook.xml"))
+            Assert.Equal({"Customer", "Amount", "Acme", "12.5", "Globex", "99", "Initech", "7.25"}, texts("xl/worksheets/sheet1.xml"))
+            Assert.Equal({"Customer", "Orders", "Acme", "3"}, texts("xl/worksheets/sheet2.xml"))
+        End Using
+    End Sub
+
 End Class
