@@ -445,6 +445,7 @@ Partial Public Class VDMMain
             DirectCast(e.Objects(0), IIdProvider).SetId((CType(e.Objects(0), Appointment).Subject & Now.ToString("yyyyMMddhhssmmSSS")))
 
         End If
+        If Not GlobalVars.VDMSettings.SchedulerUseSQL Then SchedulerVariables.ExportCalendar()
 
 
         Try

@@ -210,6 +210,7 @@ Partial Public Class VDMMain
         If GlobalVars.VDMSettings.SchedulerUseSQL = False Then
             ' The calendar is read with FileShare.ReadWrite so the open still succeeds while
             ' another process holds it for writing.
+            SchedulerVariables.SchedulerFile?.Close()
             SchedulerVariables.SchedulerFile = New FileStream(GlobalVars.VDMSettings.CalendarLocation & "CALENDAR", FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
             ' The old storage is disposed and a new one built, so appointments from the previous
             ' load are not kept when the XML is read again.
@@ -298,6 +299,7 @@ Partial Public Class VDMMain
             Try
                 ' If this read open fails, the error is logged and the write attempt below still
                 ' runs.
+                SchedulerVariables.SchedulerFile?.Close()
                 SchedulerVariables.SchedulerFile = New FileStream(GlobalVars.VDMSettings.CalendarLocation & "CALENDAR", FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
             Catch ex As Exception
                 GlobalVars.WriteLog(GlobalVars.ProcessID, "", "Error loading calendar", False, "", "Error", 6047, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection), Nothing)

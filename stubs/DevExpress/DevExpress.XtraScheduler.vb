@@ -1214,8 +1214,8 @@ Namespace DevExpress.XtraScheduler
 
     ''' <summary>
     ''' Shows the storage's appointments as rows of a list (subject, start, end, recurrence); the
-    ''' selected rows are the selected appointments, a double click opens the edit form, a right
-    ''' click the appointment menu.
+    ''' selected rows are the selected appointments, a double click opens the edit form (the one the
+    ''' EditAppointmentFormShowing handler shows; no handler, no edit), a right click the appointment menu.
     ''' </summary>
     Public Class SchedulerControl
         Inherits UserControl
@@ -1326,10 +1326,7 @@ Namespace DevExpress.XtraScheduler
         Private Function ShowEditForm(a As Appointment, openRecurrenceForm As Boolean) As DialogResult
             Dim e As New AppointmentFormEventArgs(a, openRecurrenceForm)
             RaiseEvent EditAppointmentFormShowing(Me, e)
-            If e.Handled Then Return e.DialogResult
-            Using form As New OutlookAppointmentForm(Me, a, openRecurrenceForm)
-                Return form.ShowDialog(Me)
-            End Using
+            Return e.DialogResult
         End Function
 
         Private Sub ListMouseUp(sender As Object, e As MouseEventArgs)
@@ -1369,48 +1366,6 @@ Namespace DevExpress.XtraScheduler
                 e.DrawBackground()
             End If
             e.DrawText()
-        End Sub
-    End Class
-
-    ''' <summary>The appointment editor: subject, location, start, end, description.</summary>
-    Public Class OutlookAppointmentForm
-        Inherits Form
-        Private ReadOnly target As Appointment
-        Private ReadOnly subjectBox As New TextBox With {.Width = 300}
-        Private ReadOnly locationBox As New TextBox With {.Width = 300}
-        Private ReadOnly startPicker As New DateTimePicker With {.Format = DateTimePickerFormat.Custom, .CustomFormat = "yyyy-MM-dd HH:mm", .Width = 300}
-        Private ReadOnly endPicker As New DateTimePicker With {.Format = DateTimePickerFormat.Custom, .CustomFormat = "yyyy-MM-dd HH:mm", .Width = 300}
-        Private ReadOnly descriptionBox As New TextBox With {.Width = 300, .Height = 80, .Multiline = True}
-
-        Public Sub New(control As SchedulerControl, appointment As Appointment, openRecurrenceForm As Boolean)
-            target = appointment
-            Text = "Appointment"
-            Dim layout As New FlowLayoutPanel With {.Dock = DockStyle.Fill, .FlowDirection = FlowDirection.TopDown, .AutoScroll = True}
-            For Each part In New Object() {"Subject", subjectBox, "Location", locationBox, "Start", startPicker, "End", endPicker, "Description", descriptionBox}
-                If TypeOf part Is String Then layout.Controls.Add(New Label With {.Text = CStr(part), .AutoSize = True}) Else layout.Controls.Add(DirectCast(part, Control))
-            Next
-            Dim ok As New Button With {.Text = "OK", .DialogResult = DialogResult.OK}
-            Dim cancel As New Button With {.Text = "Cancel", .DialogResult = DialogResult.Cancel}
-            layout.Controls.Add(ok) : layout.Controls.Add(cancel)
-            Controls.Add(layout)
-            AcceptButton = ok : CancelButton = cancel
-            ClientSize = New Size(330, 420)
-            subjectBox.Text = appointment.Subject
-            locationBox.Text = appointment.Location
-            If appointment.Start > startPicker.MinDate Then startPicker.Value = appointment.Start
-            If appointment.End > endPicker.MinDate Then endPicker.Value = appointment.End
-            descriptionBox.Text = appointment.Description
-        End Sub
-
-        Protected Overrides Sub OnFormClosing(e As FormClosingEventArgs)
-            If DialogResult = DialogResult.OK Then
-                target.Subject = subjectBox.Text
-                target.Location = locationBox.Text
-                target.Start = startPicker.Value
-                target.End = endPicker.Value
-                target.Description = descriptionBox.Text
-            End If
-            MyBase.OnFormClosing(e)
         End Sub
     End Class
 
