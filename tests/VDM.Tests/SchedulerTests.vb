@@ -10,11 +10,15 @@ Public Class SchedulerTests
     Public Sub New()
         Directory.CreateDirectory(dir)
         GlobalVars.RunInfo = New CurrentInfo()
+        ' The file calendar as the page's load leaves it: CALENDAR in the calendar folder, held for writing.
+        GlobalVars.VDMSettings.CalendarLocation = dir & Path.DirectorySeparatorChar
+        SchedulerVariables.SchedulerWriteFile = New FileStream(Path.Combine(dir, "CALENDAR"), FileMode.Create)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         GlobalVars.CommandLineArgs = savedArgs
         GlobalVars.RunInfo = savedRunInfo
+        SchedulerVariables.SchedulerWriteFile.Close()
         Directory.Delete(dir, True)
     End Sub
 
@@ -54,8 +58,29 @@ Public Class SchedulerTests
 
         CallPrivate(form, "SchedulerProc")
 
-        ' The job's separate-session execution was queued and handed to its own process.
-        Assert.Contains(appointment, GlobalVars.RunInfo.SchedulesThatRan)
+        ' The job's separate-session execution was queued and handed to its own process, and the
+        ' appointment stamped as run.
+        Assert.NotNull(appointment.CustomFields("CompletedTimes"))
+    End Sub
+
+    <Fact>
+    Public Sub AnAppointmentMadeWithItsFormTakesItsJobsToTheCalendar()
+        Dim form = ViewRunTests.DefaultMain()
+        form.SchedulerDataStorage1.Appointments.CustomFieldMappings.Add(New DevExpress.XtraScheduler.AppointmentCustomFieldMapping("Jobs", "DataFieldOne"))
+        Dim job = SaveJob("Morning")
+        ' The appointment form the page opens for a new appointment: a job added, then OK.
+        Dim fill As New Timer With {.Interval = 100, .Enabled = True}
+        AddHandler fill.Tick, Sub()
+                                  Dim editor = Application.OpenForms.OfType(Of OutlookAppointmentForm)().FirstOrDefault()
+                                  If editor Is Nothing Then Return
+                                  fill.Stop()
+                                  editor.lstJobs.Items.Add(job)
+                                  editor.btnOK.PerformClick()
+                              End Sub
+
+        form.ASScheduler.CreateNewAppointment(Date.Now)
+
+        Assert.Contains(job, File.ReadAllText(Path.Combine(dir, "CALENDAR")))
     End Sub
 
     <Fact>
