@@ -298,11 +298,12 @@ Partial Public Class ApplicationConnections
 
     ''' <summary>
     ''' Returns True only when a matching connection is in the Closed state. No match, or any other
-    ''' state, gives False because the function ends without a Return.
+    ''' state, gives False because the function ends without a Return, as does a web connection (QuaneVo).
     ''' </summary>
     Public Function Closed(ByVal Name As String) As Boolean
         For Each connectionSchema As ConnectionSchema In Connections
             If connectionSchema.ConnectionName = Name Then
+                If connectionSchema.DConnection.Type = "QuaneVo" Then Return False
                 If connectionSchema.DConnection.Connection.State = ConnectionState.Closed Then Return True
             End If
         Next
