@@ -48,7 +48,7 @@ Public Class WebReportsTests
         Assert.Equal(view, WRServices.WROpenReport(con, "Oslo.vdm").Result)
     End Sub
 
-    ''' A view's search on the web connection: the connection test and the query go through the service, its rows reach the results.
+    ''' A view's search on the web connection: the table's fields, the connection test and the query go through the service, its rows reach the results.
     <Fact>
     Public Sub AViewOnTheWebConnectionSearchesThroughTheService()
         Dim main = ViewRunTests.DefaultMain()
@@ -59,6 +59,9 @@ Public Class WebReportsTests
         GlobalVars.AppConnections.AddConnection(WebConnection("s3cret"))
         Assert.True(GlobalVars.AppConnections.OpenConnection("Web"))
         GlobalVars.AppConnections.SetConnection("Web")
+        Dim customers = main.tvFiles.AppendNode(New Object() {"customers"}, Nothing)
+        If Not GlobalVars.AppConnections.Closed("Web") Then PopulateTables.PopulateTableColumns(GlobalVars.AppConnections.ReturnConnection("Web"), customers, "", "customers")
+        Assert.Equal({"""id""", """name""", """city"""}, customers.Nodes.Cast(Of DevExpress.XtraTreeList.Nodes.TreeListNode)().Select(Function(n) CStr(n.GetValue(0))))
         main.txtSQLAdvancedDetails.Text = "SELECT name, city FROM customers"
         main.chkUseAdvancedQuery.Checked = True
         main.SearchVDMView()
