@@ -442,7 +442,7 @@ Partial Public Class VDMMain
             RecentToolStripMenuItem.Enabled = False
             ResetToolStripMenuItem.Enabled = False
             btnAbortSearch.Visibility = DevExpress.XtraBars.BarItemVisibility.Always
-            AdvancedSearchString = ReadAdvancedQueryEditorSqlText()
+            If Not ImportCommandFields Then AdvancedSearchString = ReadAdvancedQueryEditorSqlText()
             ProgressBar1.EditValue = 0
             ProgressBar1.Visibility = DevExpress.XtraBars.BarItemVisibility.Always
             tmrVDM.Enabled = True

@@ -1,5 +1,5 @@
 ' 003 jobs 9 and 10 against MariaDB: a MySQL connection made in the logon wizard, read back and opened;
-' the tables and fields of a connection loaded from the server; Open Connection lists its tables.
+' the tables and fields of a connection loaded from the server; Open Connection lists its tables; a command table's Import Fields.
 Public Class ConnectionTests
     Implements IDisposable
 
@@ -90,6 +90,27 @@ Public Class ConnectionTests
         End While
         Assert.Contains("customers", names())
         Assert.Contains("orders", names())
+    End Sub
+
+    ' Import Fields of a command table runs its SELECT and lists the columns; OK writes them to the .vdmct.
+    <Fact>
+    Public Sub ImportFieldsOfACommandTableListsItsColumnsAndOkSavesThem()
+        Dim unused = ViewRunTests.DefaultMain().Handle
+        GlobalVars.RunInfo = New CurrentInfo()
+        GlobalVars.VDMSettings.CommandTablesDirectoryRaw = home & "/"
+        GlobalVars.AppConnections.AddConnection("ConnTests", "MySQL", "conn_tests", MariaDb.Server, MariaDb.User, MariaDb.Password, False, "3306", "", False, "", False)
+        Assert.True(GlobalVars.AppConnections.OpenConnection("ConnTests"))
+        GlobalVars.AppConnections.SetConnection("ConnTests")
+        GlobalVars.CmdTable = New CommandTable With {.TableName = "Names"}
+        GlobalVars.CmdTable.Show()
+        GlobalVars.CmdTable.TxtCommandText.Text = "SELECT id, name FROM customers"
+        GlobalVars.CmdTable.BtnImportFields.PerformClick()
+        Dim until = DateTime.Now.AddSeconds(20)
+        While GlobalVars.CmdTable.LstValues.Items.Count = 0 AndAlso DateTime.Now < until
+            Application.DoEvents()
+        End While
+        GlobalVars.CmdTable.BtnOkay.PerformClick()
+        Assert.Equal({"!!CommandField!!id||||||Integer||", "!!CommandField!!name||||||String||"}, File.ReadLines(Path.Combine(home, "Command Tables", "ConnTests", "Names.vdmct")).Take(2))
     End Sub
 
 End Class
