@@ -3989,7 +3989,7 @@ Partial Class VDMMain
         Me.RbnPageSchedulerJob.Groups.Add(Me.NavigatorRibbonPageGroup1)
         Me.dvgReportResults.Name = "dvgReportResults"
         Me.dvgReportResults.Dock = DockStyle.Fill
-        Me.GroupControl4.Controls.Add(Me.dvgReportResults)
+        Me.NavPageDetails.Controls.Add(Me.dvgReportResults)
         Me.GridView1.Name = "GridView1"
         Me.dvgReportResults.MainView = Me.GridView1
         Me.dvgReportResults.ViewCollection.Add(Me.GridView1)
@@ -4149,11 +4149,13 @@ Partial Class VDMMain
         Me.RibbonPageGroup3.ItemLinks.Add(Me.ChkTransposeSummary)
         Me.l.RepositoryItems.Add(Me.RepositoryItemCheckEdit2)
         Me.CmbTransposedSummary.Name = "CmbTransposedSummary"
+        Me.CmbTransposedSummary.Properties.Items.AddRange(New Object() {"Summary", "Summary_Transposed"})
         Me.CmbTransposedSummary.Dock = DockStyle.Top
-        Me.GroupControl6.Controls.Add(Me.CmbTransposedSummary)
+        Me.NavPageSummary.Controls.Add(Me.CmbTransposedSummary)
         Me.CmbTransposedDetails.Name = "CmbTransposedDetails"
+        Me.CmbTransposedDetails.Properties.Items.AddRange(New Object() {"Details", "Details_Transposed"})
         Me.CmbTransposedDetails.Dock = DockStyle.Top
-        Me.GroupControl6.Controls.Add(Me.CmbTransposedDetails)
+        Me.NavPageDetails.Controls.Add(Me.CmbTransposedDetails)
         Me.DTPLogEndDate.Name = "DTPLogEndDate"
         Me.DTPLogEndDate.Dock = DockStyle.Top
         Me.GroupControl6.Controls.Add(Me.DTPLogEndDate)
