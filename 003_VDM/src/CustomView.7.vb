@@ -1060,7 +1060,7 @@ Partial Module CustomView
                         Case "StartDetailData"
                             step1 = "StartDetailData"
                             i = i + 1
-                            Dim TempFileName As String = Split(FileName.ToUpper, ".VDM", , CompareMethod.Text)(0) & DateTime.Now.ToString("yyyyMMdd_hh%m%s") & ".vdmtemp"
+                            Dim TempFileName As String = Split(FileName, ".VDM", , CompareMethod.Text)(0) & DateTime.Now.ToString("yyyyMMdd_hh%m%s") & ".vdmtemp"
                             Dim tw As New StreamWriter(TempFileName)
                             While VVDM.Item(i) <> "!!EndDetailData!!"
                                 tw.Write(VVDM.Item(i) & vbNewLine)

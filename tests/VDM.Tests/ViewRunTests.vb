@@ -1,5 +1,5 @@
 ' A view on a MariaDB database of customers and their orders: built (the SQL statement from tables,
-' fields and links), run (rows and summary totals) and saved and opened back, through VDMMain.
+' fields and links), run (rows and summary totals, transposed details) and saved (also with its data) and opened back, through VDMMain.
 Public Class ViewRunTests
     Implements IDisposable
 
@@ -38,6 +38,7 @@ Public Class ViewRunTests
         GlobalVars.AppConnections.CloseConnection("RunDB")
         GlobalVars.AppConnections = New ApplicationConnections()
         GlobalVars.RunInfo = New CurrentInfo()
+        GlobalVars.HasSavedData = False
         Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Nothing)
         Directory.Delete(configHome, True)
     End Sub
@@ -62,6 +63,7 @@ Public Class ViewRunTests
         Next
         For Each field In {"customers.name", "customers.city", "orders.amount"}
             view.ReportFields.Add(New ReportField With {.Table = field.Split("."c)(0), .Field = field.Split("."c)(1), .Type = "Data Field", .Connection = "RunDB"})
+            view.ReportFields.Last().InsertToList(True, view)
         Next
         Dim orders = view.ReportTables(1)
         orders.Links.Add(New VDMTableLink With {.SourceTable = "orders", .SourceField = "customer_id", .DestinationTable = "customers", .DestinationField = "id", .Type = "Implicit"})
@@ -83,9 +85,8 @@ Public Class ViewRunTests
         Assert.StartsWith("SELECT customers.city,SUM(orders.amount) FROM orders orders,customers customers  WHERE  orders.customer_id = customers.id Group By customers.city", GlobalVars.SearchStringSummary)
     End Sub
 
-    <Fact>
-    Public Sub RunningAViewBringsItsRowsAndTheSummaryTotalsOfTheDatabase()
-        BuildView()
+    ''' Runs the built view grouped by city with the sum of the amounts, until its summary is bound.
+    Private Sub RunView()
         CallMain("ResetTLGroup", True)
         CallMain("ResetTLSummary", True)
         Main.TLGrouping.Nodes(0).SetValue(0, "customers.city")
@@ -97,6 +98,12 @@ Public Class ViewRunTests
             System.Windows.Forms.Application.DoEvents()
             Threading.Thread.Sleep(20)
         Loop
+    End Sub
+
+    <Fact>
+    Public Sub RunningAViewBringsItsRowsAndTheSummaryTotalsOfTheDatabase()
+        BuildView()
+        RunView()
 
         Assert.Equal(12, GlobalVars.AppConnections.BindingTable.Rows.Count)
         Assert.Equal(12, CType(Main.dvgReportResults.MainView, DevExpress.XtraGrid.Views.Base.ColumnView).RowCount)
@@ -135,6 +142,30 @@ Public Class ViewRunTests
         Dim link = opened.ReportTables.SelectMany(Function(t) t.Links).Single()
         Assert.Equal("orders.customer_id=customers.id", link.SourceTable & "." & link.SourceField & "=" & link.DestinationTable & "." & link.DestinationField)
         Assert.Equal("SELECT name FROM customers", Main.txtSQLAdvancedDetails.Text.Trim())
+    End Sub
+
+    ' After a run with Transpose Detail ticked, the details page's drop-down switches the grid between the
+    ' transposed and the plain table; a view saved with data opens again with its rows.
+    <Fact>
+    Public Sub ATransposedRunShowsEitherTableAndAViewSavedWithDataOpensWithItsRows()
+        BuildView()
+        Main.ChkTransposeDetail.Checked = True
+        RunView()
+        Dim grid = CType(Main.dvgReportResults.MainView, DevExpress.XtraGrid.Views.Base.ColumnView)
+        Assert.Equal({Main.NavPageDetails, Main.NavPageDetails}, {Main.CmbTransposedDetails.Parent, Main.dvgReportResults.Parent})
+        Main.CmbTransposedDetails.SelectedIndex = 1
+        Assert.Equal({"city", "amount"}, Enumerable.Range(0, grid.RowCount).Select(Function(r) CStr(grid.GetRowCellValue(r, "name"))))
+        Main.CmbTransposedDetails.SelectedIndex = 0
+        Assert.Equal(12, grid.RowCount)
+
+        GlobalVars.CQVFileName = Path.Combine(configHome, "Orders.vdm")
+        GlobalVars.SaveViewWithData = True
+        CustomView.SaveCustomQuery(GlobalVars.RunInfo.View, True)
+        GlobalVars.SaveViewWithData = False
+        Using closer As New System.Windows.Forms.Timer With {.Interval = 500, .Enabled = True} ' a failed open shows its error in a message box
+            AddHandler closer.Tick, Sub() System.Windows.Forms.Application.OpenForms.Cast(Of System.Windows.Forms.Form)().Where(Function(f) f.Modal).ToList().ForEach(Sub(f) f.Close())
+            Assert.Equal(12, CustomView.LoadView(GlobalVars.CQVFileName, False).SavedDetailData.Rows.Count)
+        End Using
     End Sub
 
 End Class
