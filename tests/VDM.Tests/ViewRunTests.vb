@@ -32,6 +32,7 @@ Public Class ViewRunTests
         Assert.True(GlobalVars.AppConnections.OpenConnection("RunDB"))
         GlobalVars.RunInfo = New CurrentInfo()
         Dim unused = Main.Handle
+        Main.chkUseAdvancedQuery.Checked = False ' the window is shared: a test run before may have left its advanced query ticked
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
