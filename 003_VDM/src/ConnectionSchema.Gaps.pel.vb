@@ -13,4 +13,13 @@ Partial Public Class ConnectionSchema
 
     Public Property SharedFolder As Boolean
 
+    ''' <summary>
+    ''' The "Columns" schema of a table: from the provider connection, or for a web connection
+    ''' (QuaneVo) from the web reports service.
+    ''' </summary>
+    Public Function ColumnsSchema(ByVal SchemaName As String, ByVal TableName As String) As DataTable
+        If DConnection.Type = "QuaneVo" Then Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of DataTable)(WRServices.WRGetSchema(Me, "Columns", TableName, SchemaName).Result)
+        Return DConnection.Connection.GetSchema("Columns", New String() {Nothing, SchemaName, TableName})
+    End Function
+
 End Class

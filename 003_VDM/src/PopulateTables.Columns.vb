@@ -9,8 +9,7 @@ Partial Module PopulateTables
         Dim Before As String = ControlChars.Quote, After As String = ControlChars.Quote
         If VDMSettings.SCSBrackets Then Before = "[" : After = "]"
         Dim SchemaName As String = If(String.IsNullOrEmpty(Schema), Nothing, SchemaLookupName(Schema))
-        Dim Columns As DataTable = If(Connection.DConnection.Type = "QuaneVo", Newtonsoft.Json.JsonConvert.DeserializeObject(Of DataTable)(WRServices.WRGetSchema(Connection, "Columns", SchemaLookupName(TableName), SchemaName).Result),
-                                      Connection.DConnection.Connection.GetSchema("Columns", New String() {Nothing, SchemaName, SchemaLookupName(TableName)}))
+        Dim Columns As DataTable = Connection.ColumnsSchema(SchemaName, SchemaLookupName(TableName))
         Dim TypeColumn As String = If(Columns.Columns.Contains("TYPE_NAME"), "TYPE_NAME", "DATA_TYPE")
         TableNode.TreeList.BeginUpdate()
         Try

@@ -22,8 +22,7 @@ Partial Module VDMLinking
         Else
             Dim Name As String = IdentifierLookupName(TableName)
             If TablePrefix <> "" AndAlso Name.StartsWith(TablePrefix & ".") Then Name = Name.Substring(TablePrefix.Length + 1)
-            Dim Columns As DataTable = If(Con.DConnection.Type = "QuaneVo", Newtonsoft.Json.JsonConvert.DeserializeObject(Of DataTable)(WRServices.WRGetSchema(Con, "Columns", Name, If(TablePrefix = "", Nothing, IdentifierLookupName(TablePrefix))).Result),
-                                          Con.DConnection.Connection.GetSchema("Columns", New String() {Nothing, If(TablePrefix = "", Nothing, IdentifierLookupName(TablePrefix)), Name}))
+            Dim Columns As DataTable = Con.ColumnsSchema(If(TablePrefix = "", Nothing, IdentifierLookupName(TablePrefix)), Name)
             Dim TypeColumn As String = If(Columns.Columns.Contains("TYPE_NAME"), "TYPE_NAME", "DATA_TYPE")
             For Each Row As DataRow In Columns.Rows
                 Fields.Add(New VDMField With {.FieldName = Row("COLUMN_NAME").ToString(), .DataTypeIndex = ReturnImageFromDatatype(Row(TypeColumn))})
