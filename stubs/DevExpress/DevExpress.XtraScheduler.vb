@@ -1216,6 +1216,8 @@ Namespace DevExpress.XtraScheduler
     ''' Shows the storage's appointments as rows of a list (subject, start, end, recurrence); the
     ''' selected rows are the selected appointments, a double click opens the edit form (the one the
     ''' EditAppointmentFormShowing handler shows; no handler, no edit), a right click the appointment menu.
+    ''' Where OptionsCustomization's AllowAppointmentCreate, Edit or Delete is None, nothing is created,
+    ''' opened for edit or deleted.
     ''' </summary>
     Public Class SchedulerControl
         Inherits UserControl
@@ -1310,14 +1312,14 @@ Namespace DevExpress.XtraScheduler
 
         ''' <summary>Starts a new appointment at the given time, lets the handler set it up, and opens the edit form.</summary>
         Public Sub CreateNewAppointment(start As DateTime)
-            If m_DataStorage Is Nothing Then Return
+            If m_DataStorage Is Nothing OrElse OptionsCustomization.AllowAppointmentCreate = UsedAppointmentType.None Then Return
             Dim a = m_DataStorage.CreateAppointment(AppointmentType.Normal, start, start.AddMinutes(30))
             RaiseEvent InitNewAppointment(Me, New AppointmentEventArgs(a))
             If ShowEditForm(a, False) = DialogResult.OK Then m_DataStorage.Appointments.Add(a)
         End Sub
 
         Private Sub EditSelected()
-            If list.SelectedItems.Count = 0 Then Return
+            If list.SelectedItems.Count = 0 OrElse OptionsCustomization.AllowAppointmentEdit = UsedAppointmentType.None Then Return
             Dim a = DirectCast(list.SelectedItems(0).Tag, Appointment)
             Dim target = If(a.Type = AppointmentType.Occurrence, a.RecurrencePattern, a)
             If ShowEditForm(target, False) = DialogResult.OK Then m_DataStorage.Appointments.NotifyChanged(target)
@@ -1350,6 +1352,7 @@ Namespace DevExpress.XtraScheduler
         End Sub
 
         Private Sub DeleteSelected()
+            If OptionsCustomization.AllowAppointmentDelete = UsedAppointmentType.None Then Return
             For Each a In SelectedAppointments
                 Dim target = If(a.Type = AppointmentType.Occurrence, a.RecurrencePattern, a)
                 If target IsNot Nothing AndAlso m_DataStorage.Appointments.Items.Contains(target) Then m_DataStorage.Appointments.Remove(target)
