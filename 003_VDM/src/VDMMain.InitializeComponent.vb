@@ -3772,7 +3772,7 @@ Partial Class VDMMain
         Me.ASScheduler.Name = "ASScheduler"
         Me.ASScheduler.Dock = DockStyle.Fill
         Me.ASScheduler.DataStorage = Me.SchedulerDataStorage1
-        Me.NavPageASSettings.Controls.Add(Me.ASScheduler)
+        Me.NavPaneASSetup.Controls.Add(Me.ASScheduler)
         Me.BtnNewASJob.Caption = "New ASJob"
         Me.l.Items.Add(Me.BtnNewASJob)
         Me.EditingRibbonPageGroup1.ItemLinks.Add(Me.BtnNewASJob)
