@@ -273,6 +273,7 @@ Partial Public Class VDMMain
     ''' </summary>
     Private Sub RefreshCalendar()
         If GlobalVars.VDMSettings.SchedulerUseSQL = False Then
+            SchedulerVariables.SchedulerFile?.Close()
             SchedulerVariables.SchedulerFile = New FileStream(GlobalVars.VDMSettings.CalendarLocation & "CALENDAR", FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
             SchedulerDataStorage1.Dispose()
             SchedulerDataStorage1 = New DevExpress.XtraScheduler.SchedulerDataStorage()

@@ -18,7 +18,7 @@ Public Class SchedulerTests
     Public Sub Dispose() Implements IDisposable.Dispose
         GlobalVars.CommandLineArgs = savedArgs
         GlobalVars.RunInfo = savedRunInfo
-        SchedulerVariables.SchedulerWriteFile.Close()
+        SchedulerVariables.SchedulerWriteFile?.Close()
         Directory.Delete(dir, True)
     End Sub
 
@@ -81,6 +81,21 @@ Public Class SchedulerTests
         form.ASScheduler.CreateNewAppointment(Date.Now)
 
         Assert.Contains(job, File.ReadAllText(Path.Combine(dir, "CALENDAR")))
+    End Sub
+
+    <Fact>
+    Public Sub TheCalendarIsEditableAgainWhenTheServiceStopsAfterThePageWasOpened()
+        Dim form As New VDMMain()
+        form.SchedulerDataStorage1.Appointments.SaveToXml(SchedulerVariables.SchedulerWriteFile)
+        CallPrivate(form, "DisableScheduleEdit")   ' Start Service
+        ' The read handle the page's refresh replaces, kept here so the collector can't close it.
+        Dim replaced = SchedulerVariables.SchedulerFile
+        CallPrivate(form, "RefreshCalendar")   ' the Scheduler page while the service runs
+
+        CallPrivate(form, "EnableScheduleEdit")   ' Stop Service
+
+        GC.KeepAlive(replaced)
+        Assert.False(SchedulerVariables.SchedulerInUse)
     End Sub
 
     <Fact>
