@@ -569,10 +569,14 @@ Namespace DevExpress.XtraPivotGrid
             If expression IsNot Nothing Then field.UnboundExpression = expression : RefreshData()
         End Sub
 
+        ' Opens the print preview window the grid's opens, with the shown totals.
         Public Sub ShowRibbonPrintPreview()
+            Dim link As New DevExpress.XtraPrinting.PrintableComponentLink() With {.Component = Me}
+            link.ShowRibbonPreviewDialog()
         End Sub
 
         Public Sub ShowPrintPreview()
+            ShowRibbonPrintPreview()
         End Sub
 
         ' Layouts keep each field's name, caption, area, order, visibility, interval and summary.
@@ -612,7 +616,7 @@ Namespace DevExpress.XtraPivotGrid
             RestoreLayoutFromStream(stream)
         End Sub
 
-        ' Exports write the shown table as delimited text, or as an HTML table.
+        ' Exports write the shown totals: delimited text or an HTML table here, a workbook, PDF and RTF through the grid's writers, XLS and DOCX as their placeholder.
         Private Sub WriteText(path As String, sep As String)
             Using w As New StreamWriter(path)
                 w.WriteLine(String.Join(sep, Columns.Cast(Of DataGridViewColumn)().Select(Function(c) c.HeaderText)))
@@ -631,23 +635,23 @@ Namespace DevExpress.XtraPivotGrid
         End Sub
 
         Public Sub ExportToXls(filePath As String, Optional options As Object = Nothing)
-            WriteText(filePath, vbTab)
+            DevExpress.XtraPrinting.ExportWriter.Placeholder(DevExpress.XtraPrinting.ExportWriter.TableOf(Me), filePath, "XLS")
         End Sub
 
         Public Sub ExportToXlsx(filePath As String, Optional options As Object = Nothing)
-            WriteText(filePath, vbTab)
+            DevExpress.XtraPrinting.ExportWriter.Xlsx(DevExpress.XtraPrinting.ExportWriter.TableOf(Me), filePath, Name)
         End Sub
 
         Public Sub ExportToPdf(filePath As String, Optional options As Object = Nothing)
-            WriteText(filePath, vbTab)
+            DevExpress.XtraPrinting.PdfWriter.Write(DevExpress.XtraPrinting.ExportWriter.TableOf(Me), filePath, Name)
         End Sub
 
         Public Sub ExportToRtf(filePath As String, Optional options As Object = Nothing)
-            WriteText(filePath, vbTab)
+            DevExpress.XtraPrinting.ExportWriter.Rtf(DevExpress.XtraPrinting.ExportWriter.TableOf(Me), filePath)
         End Sub
 
         Public Sub ExportToDocx(filePath As String, Optional options As Object = Nothing)
-            WriteText(filePath, vbTab)
+            DevExpress.XtraPrinting.ExportWriter.Placeholder(DevExpress.XtraPrinting.ExportWriter.TableOf(Me), filePath, "DOCX")
         End Sub
 
         Public Sub ExportToHtml(filePath As String, Optional options As Object = Nothing)

@@ -57,23 +57,44 @@ Public Class ExportChartTests
         Assert.Equal({"Amount"}, main.cmbSeries.Items.Cast(Of Object)().Select(Function(o) o.ToString()).ToArray())
     End Sub
 
-    <Fact>
-    Public Sub ExportDetailsToPdfWritesAPdfOfTheGridRows()
-        Dim file = Path.Combine(home, "details.pdf")
-        ' The save dialog takes the file name as a user types it and presses Save.
-        Click("BtnExportDetailsPDF_ItemClick", Function(f) f.GetType().Name = "DialogForm",
+    ' Runs an export item's handler; its save dialog takes the file name as a user types it and presses Save.
+    Private Sub ExportTo(handler As String, file As String)
+        Click(handler, Function(f) f.GetType().Name = "DialogForm",
               Sub(f)
                   Dim dialog = main.SaveFileDialog1
                   Dim field = Function(name As String) GetType(FileDialog).GetField(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(dialog)
                   CType(field("fileNameComboBox"), Control).Text = file
                   CType(field("openSaveButton"), Button).PerformClick()
               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub ExportDetailsToPdfWritesAPdfOfTheGridRows()
+        Dim file = Path.Combine(home, "details.pdf")
+        ExportTo("BtnExportDetailsPDF_ItemClick", file)
 
         Dim pdf = IO.File.ReadAllText(file, Text.Encoding.GetEncoding(28591))
         Assert.StartsWith("%PDF-", pdf)
         Assert.Equal("Customer  Amount" & vbLf & "Acme  12.5" & vbLf & "Globex  99" & vbLf & "Initech  7.25", DevExpress.XtraPrinting.PdfWriter.ReadPages(pdf).Single())
     End Sub
 
+
+    ' Export Pivot XLSX writes a workbook of the totals the pivot shows, a customer a row.
+    <Fact>
+    Public Sub ExportPivotToXlsxWritesAWorkbookOfItsTotals()
+        Dim file = Path.Combine(home, "pivot.xlsx")
+        main.pvtDetails.DataSource = main.dvgReportResults.DataSource
+        main.pvtDetails.RetrieveFields()
+        main.pvtDetails.Fields("Customer").Area = DevExpress.XtraPivotGrid.PivotArea.RowArea
+        main.pvtDetails.Fields("Amount").Area = DevExpress.XtraPivotGrid.PivotArea.DataArea
+        main.pvtDetails.RefreshData()
+        ExportTo("BtnExportPivotXLSX_ItemClick", file)
+
+        Using zip = IO.Compression.ZipFile.OpenRead(file)
+            Dim cells = Xml.Linq.XDocument.Load(zip.GetEntry("xl/worksheets/sheet1.xml").Open()).Descendants().Where(Function(x) x.Name.LocalName = "t").Select(Function(x) x.Value)
+            Assert.Equal({"Customer", "Grand Total", "Acme", "12.5", "Globex", "99", "Initech", "7.25", "Grand Total", "118.75"}, cells)
+        End Using
+    End Sub
 
     ' A scheduled job's combined export (ExportCombined) puts Details and Summary in one workbook, a sheet each with its own captions and rows.
     <Fact>
