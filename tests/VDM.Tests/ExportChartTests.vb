@@ -100,6 +100,8 @@ Public Class ExportChartTests
     <Fact>
     Public Sub CombinedExportOfDetailsAndSummaryWritesASheetForEach()
         Dim shown = ViewRunTests.DefaultMain()
+        ' The shared window's grids are cleared as a new search clears them (an earlier test's columns stay otherwise).
+        GetType(VDMMain).GetMethod("ClearDvgs", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(shown, Nothing)
         shown.dvgReportResults.DataSource = main.dvgReportResults.DataSource
         Dim totals As New DataTable("Totals")
         totals.Columns.Add("Customer")
