@@ -4155,7 +4155,6 @@ Partial Class VDMMain
         Me.CmbTransposedDetails.Name = "CmbTransposedDetails"
         Me.CmbTransposedDetails.Properties.Items.AddRange(New Object() {"Details", "Details_Transposed"})
         Me.CmbTransposedDetails.Dock = DockStyle.Top
-        Me.NavPageDetails.Controls.Add(Me.CmbTransposedDetails)
         Me.DTPLogEndDate.Name = "DTPLogEndDate"
         Me.DTPLogEndDate.Dock = DockStyle.Top
         Me.GroupControl6.Controls.Add(Me.DTPLogEndDate)
@@ -4167,7 +4166,6 @@ Partial Class VDMMain
         Me.GroupControl6.Controls.Add(Me.LblLogsTo)
         Me.CmbMultiQuery.Name = "CmbMultiQuery"
         Me.CmbMultiQuery.Dock = DockStyle.Top
-        Me.GroupControl6.Controls.Add(Me.CmbMultiQuery)
         Me.BtnEditMultiQuerySplitter.Caption = "Edit Multi Query Splitter"
         Me.l.Items.Add(Me.BtnEditMultiQuerySplitter)
         Me.RibbonPageGroup3.ItemLinks.Add(Me.BtnEditMultiQuerySplitter)
@@ -4331,6 +4329,9 @@ Partial Class VDMMain
         Me.RibbonStatusBar.Dock = DockStyle.Bottom
         Me.NavigationFrameMain.Dock = DockStyle.Fill
         Me.NavigationFrameMain.SelectedPage = Me.NavPageDetails
+        ' The details page's drop-downs join it once it is selected: one added before gets under Mono a native window of its own, which stays off the page once hidden.
+        Me.NavPageDetails.Controls.Add(Me.CmbTransposedDetails)
+        Me.NavPageDetails.Controls.Add(Me.CmbMultiQuery)
         Me.l.EndInit()
         Me.PanelControl9.Controls.Add(Me.NavigationFrameMain)
         Me.NavigationFrameMain.BringToFront()

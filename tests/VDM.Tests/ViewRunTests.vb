@@ -149,11 +149,17 @@ Public Class ViewRunTests
     ' transposed and the plain table; a view saved with data opens again with its rows.
     <Fact>
     Public Sub ATransposedRunShowsEitherTableAndAViewSavedWithDataOpensWithItsRows()
+        Dim page As New List(Of System.Windows.Forms.Control) From {Main.NavPageDetails}
+        Do While page(0).Parent IsNot Nothing : page.Insert(0, page(0).Parent) : Loop
+        page.ForEach(Sub(c) GC.KeepAlive(c.Handle)) ' the window shown: its native windows made from the window down to the Details page
         BuildView()
         Main.ChkTransposeDetail.Checked = True
         RunView()
         Dim grid = CType(Main.dvgReportResults.MainView, DevExpress.XtraGrid.Views.Base.ColumnView)
         Assert.Equal({Main.NavPageDetails, Main.NavPageDetails}, {Main.CmbTransposedDetails.Parent, Main.dvgReportResults.Parent})
+        Main.nbiDetails.Links(0).PerformClick() ' a person opens the Details page: the drop-down shows on it, in the window
+        Dim onScreen = Function(c As System.Windows.Forms.Control) c.RectangleToScreen(c.ClientRectangle)
+        Assert.True(onScreen(Main).Contains(onScreen(Main.NavPageDetails)) AndAlso onScreen(Main.NavPageDetails).Contains(onScreen(Main.CmbTransposedDetails)), onScreen(Main.CmbTransposedDetails).ToString() & " not on the page at " & onScreen(Main.NavPageDetails).ToString())
         Main.CmbTransposedDetails.SelectedIndex = 1
         Assert.Equal({"city", "amount"}, Enumerable.Range(0, grid.RowCount).Select(Function(r) CStr(grid.GetRowCellValue(r, "name"))))
         Main.CmbTransposedDetails.SelectedIndex = 0
