@@ -3987,6 +3987,10 @@ Partial Class VDMMain
         Me.NavigatorRibbonPageGroup1.Name = "NavigatorRibbonPageGroup1"
         Me.NavigatorRibbonPageGroup1.Text = "Navigator1"
         Me.RbnPageSchedulerJob.Groups.Add(Me.NavigatorRibbonPageGroup1)
+        Me.SchedulerBarController1.BarItems.AddRange(New DevExpress.XtraBars.BarItem() {Me.SwitchToDayViewItem1, Me.SwitchToWorkWeekViewItem1, Me.SwitchToWeekViewItem1, Me.SwitchToFullWeekViewItem1, Me.SwitchToMonthViewItem1, Me.SwitchToTimelineViewItem1, Me.SwitchToGanttViewItem1, Me.SwitchToAgendaViewItem1, Me.SwitchTimeScalesItem1, Me.ChangeScaleWidthItem1, Me.SwitchTimeScalesCaptionItem1, Me.SwitchCompressWeekendItem1,
+            Me.SwitchShowWorkTimeOnlyItem1, Me.SwitchCellsAutoHeightItem1, Me.ChangeSnapToCellsUIItem1, Me.EditAppointmentQueryItem1, Me.EditOccurrenceUICommandItem1, Me.EditSeriesUICommandItem1, Me.DeleteAppointmentsItem1, Me.DeleteOccurrenceItem1, Me.DeleteSeriesItem1, Me.SplitAppointmentItem1, Me.ChangeAppointmentStatusItem1, Me.ChangeAppointmentLabelItem1,
+            Me.ToggleRecurrenceItem1, Me.ChangeAppointmentReminderItem1, Me.NewAppointmentItem1, Me.NewRecurringAppointmentItem1, Me.NavigateViewBackwardItem1, Me.NavigateViewForwardItem1, Me.GotoTodayItem1, Me.ViewZoomInItem1, Me.ViewZoomOutItem1, Me.GroupByNoneItem1, Me.GroupByDateItem1, Me.GroupByResourceItem1})
+        Me.SchedulerBarController1.Control = Me.ASScheduler
         Me.dvgReportResults.Name = "dvgReportResults"
         Me.dvgReportResults.Dock = DockStyle.Fill
         Me.NavPageDetails.Controls.Add(Me.dvgReportResults)

@@ -1318,7 +1318,7 @@ Namespace DevExpress.XtraScheduler
             If ShowEditForm(a, False) = DialogResult.OK Then m_DataStorage.Appointments.Add(a)
         End Sub
 
-        Private Sub EditSelected()
+        Friend Sub EditSelected()
             If list.SelectedItems.Count = 0 OrElse OptionsCustomization.AllowAppointmentEdit = UsedAppointmentType.None Then Return
             Dim a = DirectCast(list.SelectedItems(0).Tag, Appointment)
             Dim target = If(a.Type = AppointmentType.Occurrence, a.RecurrencePattern, a)
@@ -1351,7 +1351,7 @@ Namespace DevExpress.XtraScheduler
             If args.Menu IsNot Nothing AndAlso args.Menu.Items.Count > 0 Then args.Menu.ShowPopup(list, e.Location)
         End Sub
 
-        Private Sub DeleteSelected()
+        Friend Sub DeleteSelected()
             If OptionsCustomization.AllowAppointmentDelete = UsedAppointmentType.None Then Return
             For Each a In SelectedAppointments
                 Dim target = If(a.Type = AppointmentType.Occurrence, a.RecurrencePattern, a)
