@@ -3787,10 +3787,10 @@ Partial Class VDMMain
         Me.RbnPageGroupSchedulerJobs.ItemLinks.Add(Me.BtnOpenASJob)
         Me.PropertyGridAll.Name = "PropertyGridAll"
         Me.PropertyGridAll.Dock = DockStyle.Fill
-        Me.NavPageASSettings.Controls.Add(Me.PropertyGridAll)
+        Me.GroupControl4.Controls.Add(Me.PropertyGridAll)
         Me.LstSchedulerViews.Name = "LstSchedulerViews"
         Me.LstSchedulerViews.Dock = DockStyle.Fill
-        Me.NavPageASSettings.Controls.Add(Me.LstSchedulerViews)
+        Me.SplitContainerASViewsExecutions.Panel1.Controls.Add(Me.LstSchedulerViews)
         Me.RbnPageSchedulerJob.Name = "RbnPageSchedulerJob"
         Me.RbnPageSchedulerJob.Text = "Scheduler Job"
         Me.RbnPageCategoryCalendar.Pages.Add(Me.RbnPageSchedulerJob)
@@ -3802,7 +3802,7 @@ Partial Class VDMMain
         Me.RbnPageSchedulerJob.Groups.Add(Me.RibbonPageGroupSchedulerView)
         Me.LstExecutions.Name = "LstExecutions"
         Me.LstExecutions.Dock = DockStyle.Fill
-        Me.NavPageASSettings.Controls.Add(Me.LstExecutions)
+        Me.SplitContainerASViewsExecutions.Panel2.Controls.Add(Me.LstExecutions)
         Me.RbnPageGroupExecutions.Name = "RbnPageGroupExecutions"
         Me.RbnPageGroupExecutions.Text = "Executions"
         Me.RbnPageSchedulerJob.Groups.Add(Me.RbnPageGroupExecutions)
@@ -3814,15 +3814,15 @@ Partial Class VDMMain
         Me.RbnPageGroupExecutions.ItemLinks.Add(Me.BtnSaveASJob)
         Me.SplitContainerASViewsExecutions.Name = "SplitContainerASViewsExecutions"
         Me.SplitContainerASViewsExecutions.Dock = DockStyle.Fill
-        Me.NavPageASSettings.Controls.Add(Me.SplitContainerASViewsExecutions)
+        Me.GroupControl3.Controls.Add(Me.SplitContainerASViewsExecutions)
         Me.GroupControl3.Name = "GroupControl3"
-        Me.GroupControl3.Dock = DockStyle.Top
+        Me.GroupControl3.Dock = DockStyle.Fill
         Me.GroupControl3.Text = "Group Control3"
-        Me.NavPageASSettings.Controls.Add(Me.GroupControl3)
+        Me.NavPaneParameters.Controls.Add(Me.GroupControl3)
         Me.GroupControl4.Name = "GroupControl4"
-        Me.GroupControl4.Dock = DockStyle.Top
+        Me.GroupControl4.Dock = DockStyle.Right
         Me.GroupControl4.Text = "Group Control4"
-        Me.NavPageASSettings.Controls.Add(Me.GroupControl4)
+        Me.NavPaneParameters.Controls.Add(Me.GroupControl4)
         Me.BtnAddSchedulerExecution.Caption = "Add Scheduler Execution"
         Me.l.Items.Add(Me.BtnAddSchedulerExecution)
         Me.RbnPageGroupExecutions.ItemLinks.Add(Me.BtnAddSchedulerExecution)
