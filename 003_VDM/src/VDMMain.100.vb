@@ -566,8 +566,8 @@ Partial Public Class VDMMain
 
             ' The left side gets 35% of PanelJob's width, so a 1000 px panel gives 350.
             SplitterASViewsExecutionsParameters.SplitPosition = (PanelJob.Width - (PanelJob.Width * 0.65))
-            ' The split views get 60% of the width, and the properties panel below gets 70% of the
-            ' height.
+            ' The split views get 60% of the width, and the job's properties, above the selected
+            ' view's or execution's, get 70% of the height.
             SplitContainerASViewsExecutions.SplitterPosition = (SplitContainerASViewsExecutions.Width - (SplitContainerASViewsExecutions.Width * 0.4))
             SplitContainerJobViewExecutionProperties.SplitterPosition = (SplitContainerJobViewExecutionProperties.Height - (SplitContainerJobViewExecutionProperties.Height * 0.3))
         Catch ex As Exception

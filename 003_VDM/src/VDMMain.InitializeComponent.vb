@@ -2191,7 +2191,8 @@ Partial Class VDMMain
         Me.RbnPageGroupMasterEmail.ItemLinks.Add(Me.BtnJobEmail)
         Me.SplitContainerJobViewExecutionProperties.Name = "SplitContainerJobViewExecutionProperties"
         Me.SplitContainerJobViewExecutionProperties.Dock = DockStyle.Fill
-        Me.NavPageServiceSettings.Controls.Add(Me.SplitContainerJobViewExecutionProperties)
+        Me.SplitContainerJobViewExecutionProperties.Horizontal = False
+        Me.PanelJob.Controls.Add(Me.SplitContainerJobViewExecutionProperties)
         Me.PropertyGridASJob.Name = "PropertyGridASJob"
         Me.PropertyGridASJob.Dock = DockStyle.Fill
         Me.SplitContainerJobViewExecutionProperties.Panel1.Controls.Add(Me.PropertyGridASJob)
@@ -2941,8 +2942,8 @@ Partial Class VDMMain
         Me.ParameterScrollableControl.Dock = DockStyle.Top
         Me.NavPageEmail.Controls.Add(Me.ParameterScrollableControl)
         Me.PanelJob.Name = "PanelJob"
-        Me.PanelJob.Dock = DockStyle.Top
-        Me.NavPageEmail.Controls.Add(Me.PanelJob)
+        Me.PanelJob.Dock = DockStyle.Fill
+        Me.NavPaneParameters.Controls.Add(Me.PanelJob)
         Me.l.RepositoryItems.Add(Me.cmbDefaultControls)
         Me.l.RepositoryItems.Add(Me.RepositoryItemTextEdit3)
         Me.baritemDefaultControl.Caption = "baritem Default Control"
@@ -2987,7 +2988,7 @@ Partial Class VDMMain
         Me.nbiGroupSettings.ItemLinks.Add(Me.nbiFinishedReportingDesigner)
         Me.txtSQLAdvancedDetails.Name = "txtSQLAdvancedDetails"
         Me.txtSQLAdvancedDetails.Dock = DockStyle.Fill
-        Me.PanelJob.Controls.Add(Me.txtSQLAdvancedDetails)
+        Me.SplitContainerControl11.Panel2.Controls.Add(Me.txtSQLAdvancedDetails)
         Me.SplitContainerControl11.Name = "SplitContainerControl11"
         Me.SplitContainerControl11.Dock = DockStyle.Fill
         Me.NavPageEmail.Controls.Add(Me.SplitContainerControl11)
@@ -3775,13 +3776,13 @@ Partial Class VDMMain
         Me.NavPaneASSetup.Controls.Add(Me.ASScheduler)
         Me.BtnNewASJob.Caption = "New ASJob"
         Me.l.Items.Add(Me.BtnNewASJob)
-        Me.EditingRibbonPageGroup1.ItemLinks.Add(Me.BtnNewASJob)
+        Me.RbnPageGroupSchedulerJobs.ItemLinks.Add(Me.BtnNewASJob)
         Me.RbnPageCalendarOptions.Name = "RbnPageCalendarOptions"
         Me.RbnPageCalendarOptions.Text = "Calendar Options"
         Me.RbnPageCategoryCalendar.Pages.Add(Me.RbnPageCalendarOptions)
         Me.RbnPageGroupSchedulerJobs.Name = "RbnPageGroupSchedulerJobs"
         Me.RbnPageGroupSchedulerJobs.Text = "Scheduler Jobs"
-        Me.RbnPageCalendarOptions.Groups.Add(Me.RbnPageGroupSchedulerJobs)
+        Me.RbnPageSchedulerJob.Groups.Add(Me.RbnPageGroupSchedulerJobs)
         Me.BtnOpenASJob.Caption = "Open ASJob"
         Me.l.Items.Add(Me.BtnOpenASJob)
         Me.RbnPageGroupSchedulerJobs.ItemLinks.Add(Me.BtnOpenASJob)
@@ -3816,13 +3817,12 @@ Partial Class VDMMain
         Me.SplitContainerASViewsExecutions.Dock = DockStyle.Fill
         Me.GroupControl3.Controls.Add(Me.SplitContainerASViewsExecutions)
         Me.GroupControl3.Name = "GroupControl3"
-        Me.GroupControl3.Dock = DockStyle.Fill
+        Me.GroupControl3.Dock = DockStyle.Left
         Me.GroupControl3.Text = "Group Control3"
-        Me.NavPaneParameters.Controls.Add(Me.GroupControl3)
         Me.GroupControl4.Name = "GroupControl4"
-        Me.GroupControl4.Dock = DockStyle.Right
+        Me.GroupControl4.Dock = DockStyle.Fill
         Me.GroupControl4.Text = "Group Control4"
-        Me.NavPaneParameters.Controls.Add(Me.GroupControl4)
+        Me.SplitContainerJobViewExecutionProperties.Panel2.Controls.Add(Me.GroupControl4)
         Me.BtnAddSchedulerExecution.Caption = "Add Scheduler Execution"
         Me.l.Items.Add(Me.BtnAddSchedulerExecution)
         Me.RbnPageGroupExecutions.ItemLinks.Add(Me.BtnAddSchedulerExecution)
@@ -3909,8 +3909,9 @@ Partial Class VDMMain
         Me.LayoutRibbonPageGroup1.Text = "Layout1"
         Me.RbnPageSchedulerJob.Groups.Add(Me.LayoutRibbonPageGroup1)
         Me.SplitterASViewsExecutionsParameters.Name = "SplitterASViewsExecutionsParameters"
-        Me.SplitterASViewsExecutionsParameters.Dock = DockStyle.Top
-        Me.GroupControl4.Controls.Add(Me.SplitterASViewsExecutionsParameters)
+        Me.SplitterASViewsExecutionsParameters.Dock = DockStyle.Left
+        Me.PanelJob.Controls.Add(Me.SplitterASViewsExecutionsParameters)
+        Me.PanelJob.Controls.Add(Me.GroupControl3)
         Me.EditAppointmentQueryItem1.Caption = "Edit Appointment Query Item1"
         Me.l.Items.Add(Me.EditAppointmentQueryItem1)
         Me.LayoutRibbonPageGroup1.ItemLinks.Add(Me.EditAppointmentQueryItem1)

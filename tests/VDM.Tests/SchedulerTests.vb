@@ -46,10 +46,10 @@ Public Class SchedulerTests
         Dim execution = back.Views.Single().Executions.Single()
         Assert.Equal("Execution1", execution.JobName)
         Assert.Equal("", execution.MailBody)
-        ' The lists and the grid a job is made in stand on the pane the Scheduler Job page shows.
+        ' The lists and the grids a job is made in stand on the pane the Scheduler Job page shows.
         Dim form As New VDMMain()
         form.RibbonControl.SelectedPage = form.RbnPageSchedulerJob
-        Assert.True({form.LstSchedulerViews, form.LstExecutions, form.PropertyGridAll}.All(Function(c) form.NavFrameAS.SelectedPage.Contains(c)))
+        Assert.True({form.LstSchedulerViews, form.LstExecutions, form.PropertyGridAll, form.PropertyGridASJob}.All(Function(c) form.NavFrameAS.SelectedPage.Contains(c)))
     End Sub
 
     <Fact>
