@@ -3901,13 +3901,13 @@ Partial Class VDMMain
         Me.RbnPageGroupExecutions.ItemLinks.Add(Me.ChangeSnapToCellsUIItem1)
         Me.ActiveViewRibbonPageGroup1.Name = "ActiveViewRibbonPageGroup1"
         Me.ActiveViewRibbonPageGroup1.Text = "Active View1"
-        Me.RbnPageSchedulerJob.Groups.Add(Me.ActiveViewRibbonPageGroup1)
+        Me.RbnPageCalendarOptions.Groups.Add(Me.ActiveViewRibbonPageGroup1)
         Me.TimeScaleRibbonPageGroup1.Name = "TimeScaleRibbonPageGroup1"
         Me.TimeScaleRibbonPageGroup1.Text = "Time Scale1"
-        Me.RbnPageSchedulerJob.Groups.Add(Me.TimeScaleRibbonPageGroup1)
+        Me.RbnPageCalendarOptions.Groups.Add(Me.TimeScaleRibbonPageGroup1)
         Me.LayoutRibbonPageGroup1.Name = "LayoutRibbonPageGroup1"
         Me.LayoutRibbonPageGroup1.Text = "Layout1"
-        Me.RbnPageSchedulerJob.Groups.Add(Me.LayoutRibbonPageGroup1)
+        Me.RbnPageCalendarOptions.Groups.Add(Me.LayoutRibbonPageGroup1)
         Me.SplitterASViewsExecutionsParameters.Name = "SplitterASViewsExecutionsParameters"
         Me.SplitterASViewsExecutionsParameters.Dock = DockStyle.Left
         Me.PanelJob.Controls.Add(Me.SplitterASViewsExecutionsParameters)
@@ -3948,10 +3948,10 @@ Partial Class VDMMain
         Me.l.RepositoryItems.Add(Me.RepositoryItemDuration1)
         Me.ActionsRibbonPageGroup1.Name = "ActionsRibbonPageGroup1"
         Me.ActionsRibbonPageGroup1.Text = "Actions1"
-        Me.RbnPageSchedulerJob.Groups.Add(Me.ActionsRibbonPageGroup1)
+        Me.RbnPageCalendarOptions.Groups.Add(Me.ActionsRibbonPageGroup1)
         Me.OptionsRibbonPageGroup1.Name = "OptionsRibbonPageGroup1"
         Me.OptionsRibbonPageGroup1.Text = "Options1"
-        Me.RbnPageSchedulerJob.Groups.Add(Me.OptionsRibbonPageGroup1)
+        Me.RbnPageCalendarOptions.Groups.Add(Me.OptionsRibbonPageGroup1)
         Me.NewAppointmentItem1.Caption = "New Appointment Item1"
         Me.l.Items.Add(Me.NewAppointmentItem1)
         Me.OptionsRibbonPageGroup1.ItemLinks.Add(Me.NewAppointmentItem1)
@@ -3984,10 +3984,10 @@ Partial Class VDMMain
         Me.OptionsRibbonPageGroup1.ItemLinks.Add(Me.GroupByResourceItem1)
         Me.AppointmentRibbonPageGroup1.Name = "AppointmentRibbonPageGroup1"
         Me.AppointmentRibbonPageGroup1.Text = "Appointment1"
-        Me.RbnPageSchedulerJob.Groups.Add(Me.AppointmentRibbonPageGroup1)
+        Me.RbnPageCalendarOptions.Groups.Add(Me.AppointmentRibbonPageGroup1)
         Me.NavigatorRibbonPageGroup1.Name = "NavigatorRibbonPageGroup1"
         Me.NavigatorRibbonPageGroup1.Text = "Navigator1"
-        Me.RbnPageSchedulerJob.Groups.Add(Me.NavigatorRibbonPageGroup1)
+        Me.RbnPageCalendarOptions.Groups.Add(Me.NavigatorRibbonPageGroup1)
         Me.SchedulerBarController1.BarItems.AddRange(New DevExpress.XtraBars.BarItem() {Me.SwitchToDayViewItem1, Me.SwitchToWorkWeekViewItem1, Me.SwitchToWeekViewItem1, Me.SwitchToFullWeekViewItem1, Me.SwitchToMonthViewItem1, Me.SwitchToTimelineViewItem1, Me.SwitchToGanttViewItem1, Me.SwitchToAgendaViewItem1, Me.SwitchTimeScalesItem1, Me.ChangeScaleWidthItem1, Me.SwitchTimeScalesCaptionItem1, Me.SwitchCompressWeekendItem1,
             Me.SwitchShowWorkTimeOnlyItem1, Me.SwitchCellsAutoHeightItem1, Me.ChangeSnapToCellsUIItem1, Me.EditAppointmentQueryItem1, Me.EditOccurrenceUICommandItem1, Me.EditSeriesUICommandItem1, Me.DeleteAppointmentsItem1, Me.DeleteOccurrenceItem1, Me.DeleteSeriesItem1, Me.SplitAppointmentItem1, Me.ChangeAppointmentStatusItem1, Me.ChangeAppointmentLabelItem1,
             Me.ToggleRecurrenceItem1, Me.ChangeAppointmentReminderItem1, Me.NewAppointmentItem1, Me.NewRecurringAppointmentItem1, Me.NavigateViewBackwardItem1, Me.NavigateViewForwardItem1, Me.GotoTodayItem1, Me.ViewZoomInItem1, Me.ViewZoomOutItem1, Me.GroupByNoneItem1, Me.GroupByDateItem1, Me.GroupByResourceItem1})
