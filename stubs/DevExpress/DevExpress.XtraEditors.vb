@@ -82,6 +82,14 @@ Namespace DevExpress.XtraEditors
             ' A scrollable panel takes a transparent background (the program's ListBox sets one).
             SetStyle(ControlStyles.SupportsTransparentBackColor, True)
         End Sub
+        ' Mono's ScrollableControl, made smaller than a scroll bar while its content overflows, leaves its
+        ' scroll bars in a state where every later resize sets a Value out of range, and that error takes
+        ' the whole window down (the e-mail profile page, shown while its frame is still small): such a
+        ' size is not laid out until the panel grows again.
+        Protected Overrides Sub OnSizeChanged(e As EventArgs)
+            If ClientSize.Width <= SystemInformation.VerticalScrollBarWidth OrElse ClientSize.Height <= SystemInformation.HorizontalScrollBarHeight Then Return
+            MyBase.OnSizeChanged(e)
+        End Sub
         Public ReadOnly Property LookAndFeel As New UserLookAndFeel(Me)
         Public ReadOnly Property Appearance As New AppearanceObject()
         Public Property AlwaysScrollActiveControlIntoView As Boolean = True
