@@ -1854,7 +1854,7 @@ Partial Class VDMMain
         Me.BtnCreateGlobalOptions.Name = "BtnCreateGlobalOptions"
         Me.BtnCreateGlobalOptions.Dock = DockStyle.Top
         Me.BtnCreateGlobalOptions.Text = "Create Global Options"
-        Me.NavPageServiceSettings.Controls.Add(Me.BtnCreateGlobalOptions)
+        Me.NavPageGlobalSettings.Controls.Add(Me.BtnCreateGlobalOptions)
         Me.BtnStartService.Caption = "Start Service"
         Me.l.Items.Add(Me.BtnStartService)
         Me.RbnPageGroupService.ItemLinks.Add(Me.BtnStartService)
@@ -2113,17 +2113,17 @@ Partial Class VDMMain
         Me.ChkTrustServerCertificateScheduler.Name = "ChkTrustServerCertificateScheduler"
         Me.ChkTrustServerCertificateScheduler.Dock = DockStyle.Top
         Me.ChkTrustServerCertificateScheduler.Text = "Trust Server Certificate Scheduler"
-        Me.XtraTabPage4.Controls.Add(Me.ChkTrustServerCertificateScheduler)
+        Me.GroupControl6.Controls.Add(Me.ChkTrustServerCertificateScheduler)
         Me.ChkSQLEncryptConnectionScheduler.Name = "ChkSQLEncryptConnectionScheduler"
         Me.ChkSQLEncryptConnectionScheduler.Dock = DockStyle.Top
         Me.ChkSQLEncryptConnectionScheduler.Text = "SQLEncrypt Connection Scheduler"
-        Me.XtraTabPage4.Controls.Add(Me.ChkSQLEncryptConnectionScheduler)
+        Me.GroupControl6.Controls.Add(Me.ChkSQLEncryptConnectionScheduler)
         Me.XtraScrollableControl1.Name = "XtraScrollableControl1"
         Me.XtraScrollableControl1.Dock = DockStyle.Top
         Me.NavPageServiceSettings.Controls.Add(Me.XtraScrollableControl1)
         Me.XtraScrollableControl2.Name = "XtraScrollableControl2"
-        Me.XtraScrollableControl2.Dock = DockStyle.Top
-        Me.NavPageServiceSettings.Controls.Add(Me.XtraScrollableControl2)
+        Me.XtraScrollableControl2.Dock = DockStyle.Fill
+        Me.NavPageEmail.Controls.Add(Me.XtraScrollableControl2)
         Me.PanelControl14.Name = "PanelControl14"
         Me.PanelControl14.Dock = DockStyle.Top
         Me.NavPageServiceSettings.Controls.Add(Me.PanelControl14)
@@ -2335,7 +2335,7 @@ Partial Class VDMMain
         Me.btnResetTables.Name = "btnResetTables"
         Me.btnResetTables.Dock = DockStyle.Top
         Me.btnResetTables.Text = "Reset Tables"
-        Me.SplitContainerControlBridgitSettings.Panel2.Controls.Add(Me.btnResetTables)
+        Me.PanelControl7.Controls.Add(Me.btnResetTables)
         Me.NavPageDetails.Name = "NavPageDetails"
         Me.NavPageDetails.Caption = "Details"
         Me.NavigationFrameMain.Pages.Add(Me.NavPageDetails)
@@ -2381,16 +2381,16 @@ Partial Class VDMMain
         Me.SplitContainterParameters.Dock = DockStyle.Fill
         Me.NavPageViewParameters.Controls.Add(Me.SplitContainterParameters)
         Me.ViewParameterExampleGroup.Name = "ViewParameterExampleGroup"
-        Me.ViewParameterExampleGroup.Dock = DockStyle.Top
+        Me.ViewParameterExampleGroup.Dock = DockStyle.Fill
         Me.ViewParameterExampleGroup.Text = "View Parameter Example Group"
-        Me.NavPageViewParameters.Controls.Add(Me.ViewParameterExampleGroup)
+        Me.SplitContainterParameters.Panel2.Controls.Add(Me.ViewParameterExampleGroup)
         Me.GroupControl5.Name = "GroupControl5"
         Me.GroupControl5.Dock = DockStyle.Top
         Me.GroupControl5.Text = "Group Control5"
         Me.NavPageViewParameters.Controls.Add(Me.GroupControl5)
         Me.splitContainerParameters.Name = "splitContainerParameters"
         Me.splitContainerParameters.Dock = DockStyle.Fill
-        Me.NavPageViewParameters.Controls.Add(Me.splitContainerParameters)
+        Me.TabPageParameters.Controls.Add(Me.splitContainerParameters)
         Me.ViewParameterListbox.Name = "ViewParameterListbox"
         Me.ViewParameterListbox.Dock = DockStyle.Fill
         Me.splitContainerParameters.Panel1.Controls.Add(Me.ViewParameterListbox)
@@ -2401,9 +2401,9 @@ Partial Class VDMMain
         Me.ParameterGrid.Dock = DockStyle.Fill
         Me.splitContainerParameters.Panel2.Controls.Add(Me.ParameterGrid)
         Me.grpVDMVariableFilters.Name = "grpVDMVariableFilters"
-        Me.grpVDMVariableFilters.Dock = DockStyle.Top
+        Me.grpVDMVariableFilters.Dock = DockStyle.Fill
         Me.grpVDMVariableFilters.Text = "VDMVariable Filters"
-        Me.NavPageViewParameters.Controls.Add(Me.grpVDMVariableFilters)
+        Me.TabPageVariableFilters.Controls.Add(Me.grpVDMVariableFilters)
         Me.NavPageStandardChart.Name = "NavPageStandardChart"
         Me.NavPageStandardChart.Caption = "Standard Chart"
         Me.NavigationFrameMain.Pages.Add(Me.NavPageStandardChart)
@@ -2847,7 +2847,7 @@ Partial Class VDMMain
         Me.NavPageProfiles.Caption = "Profiles"
         Me.NavigationFrameMain.Pages.Add(Me.NavPageProfiles)
         Me.NavBarProfiles.Name = "NavBarProfiles"
-        Me.NavBarProfiles.Dock = DockStyle.Fill
+        Me.NavBarProfiles.Dock = DockStyle.Bottom
         Me.NavPageProfiles.Controls.Add(Me.NavBarProfiles)
         Me.NavFrameProfiles.Name = "NavFrameProfiles"
         Me.NavFrameProfiles.Dock = DockStyle.Fill
@@ -2927,10 +2927,10 @@ Partial Class VDMMain
         Me.PanelControl9.Controls.Add(Me.btnAddItems)
         Me.nbiParameters.Caption = "Parameters"
         Me.NavBarControlMain.Items.Add(Me.nbiParameters)
-        Me.nbiGroupSettings.ItemLinks.Add(Me.nbiParameters)
+        Me.nbiGroupStandard.ItemLinks.Add(Me.nbiParameters)
         Me.PanelControl10.Name = "PanelControl10"
         Me.PanelControl10.Dock = DockStyle.Top
-        Me.NavPageEmail.Controls.Add(Me.PanelControl10)
+        Me.ViewParameterExampleGroup.Controls.Add(Me.PanelControl10)
         Me.txtNumberOfParameterPages.Name = "txtNumberOfParameterPages"
         Me.txtNumberOfParameterPages.Dock = DockStyle.Top
         Me.PanelControl10.Controls.Add(Me.txtNumberOfParameterPages)
@@ -2938,8 +2938,8 @@ Partial Class VDMMain
         Me.LabelControl17.Dock = DockStyle.Top
         Me.PanelControl10.Controls.Add(Me.LabelControl17)
         Me.ParameterScrollableControl.Name = "ParameterScrollableControl"
-        Me.ParameterScrollableControl.Dock = DockStyle.Top
-        Me.NavPageEmail.Controls.Add(Me.ParameterScrollableControl)
+        Me.ParameterScrollableControl.Dock = DockStyle.Fill
+        Me.ViewParameterExampleGroup.Controls.Add(Me.ParameterScrollableControl)
         Me.PanelJob.Name = "PanelJob"
         Me.PanelJob.Dock = DockStyle.Top
         Me.NavPageEmail.Controls.Add(Me.PanelJob)
@@ -2987,10 +2987,10 @@ Partial Class VDMMain
         Me.nbiGroupSettings.ItemLinks.Add(Me.nbiFinishedReportingDesigner)
         Me.txtSQLAdvancedDetails.Name = "txtSQLAdvancedDetails"
         Me.txtSQLAdvancedDetails.Dock = DockStyle.Fill
-        Me.PanelJob.Controls.Add(Me.txtSQLAdvancedDetails)
+        Me.SplitContainerControl11.Panel2.Controls.Add(Me.txtSQLAdvancedDetails)
         Me.SplitContainerControl11.Name = "SplitContainerControl11"
         Me.SplitContainerControl11.Dock = DockStyle.Fill
-        Me.NavPageEmail.Controls.Add(Me.SplitContainerControl11)
+        Me.NavPageAdvQuery.Controls.Add(Me.SplitContainerControl11)
         Me.tvAdvQueryFields.Name = "tvAdvQueryFields"
         Me.tvAdvQueryFields.Dock = DockStyle.Fill
         Me.SplitContainerControl11.Panel1.Controls.Add(Me.tvAdvQueryFields)
@@ -3030,7 +3030,7 @@ Partial Class VDMMain
         Me.rbnPageGroupAdvTextOptions.ItemLinks.Add(Me.btnAdvQueryCut)
         Me.PanelControl12.Name = "PanelControl12"
         Me.PanelControl12.Dock = DockStyle.Top
-        Me.NavPageEmail.Controls.Add(Me.PanelControl12)
+        Me.NavPageAdvQuery.Controls.Add(Me.PanelControl12)
         Me.lblAdvQueryStatus.Name = "lblAdvQueryStatus"
         Me.lblAdvQueryStatus.Dock = DockStyle.Top
         Me.PanelControl12.Controls.Add(Me.lblAdvQueryStatus)
@@ -3048,13 +3048,13 @@ Partial Class VDMMain
         Me.rbnPageGroupAdvTextOptions.ItemLinks.Add(Me.btnViewSqlQuery)
         Me.SplitContainerControl8.Name = "SplitContainerControl8"
         Me.SplitContainerControl8.Dock = DockStyle.Fill
-        Me.NavPageEmail.Controls.Add(Me.SplitContainerControl8)
+        Me.grpVDMVariableFilters.Controls.Add(Me.SplitContainerControl8)
         Me.lstVariableFilters.Name = "lstVariableFilters"
         Me.lstVariableFilters.Dock = DockStyle.Fill
         Me.SplitContainerControl8.Panel1.Controls.Add(Me.lstVariableFilters)
         Me.PanelControl13.Name = "PanelControl13"
-        Me.PanelControl13.Dock = DockStyle.Top
-        Me.NavPageEmail.Controls.Add(Me.PanelControl13)
+        Me.PanelControl13.Dock = DockStyle.Fill
+        Me.SplitContainerControl8.Panel2.Controls.Add(Me.PanelControl13)
         Me.btnNewVariableFilter.Name = "btnNewVariableFilter"
         Me.btnNewVariableFilter.Dock = DockStyle.Top
         Me.btnNewVariableFilter.Text = "New Variable Filter"
@@ -3069,24 +3069,24 @@ Partial Class VDMMain
         Me.btnAddParameter.Name = "btnAddParameter"
         Me.btnAddParameter.Dock = DockStyle.Top
         Me.btnAddParameter.Text = "Add Parameter"
-        Me.PanelControl13.Controls.Add(Me.btnAddParameter)
+        Me.PanelControl7.Controls.Add(Me.btnAddParameter)
         Me.btnRemoveParameter.Name = "btnRemoveParameter"
         Me.btnRemoveParameter.Dock = DockStyle.Top
         Me.btnRemoveParameter.Text = "Remove Parameter"
-        Me.PanelControl13.Controls.Add(Me.btnRemoveParameter)
+        Me.PanelControl7.Controls.Add(Me.btnRemoveParameter)
         Me.PanelLinking.Name = "PanelLinking"
-        Me.PanelLinking.Dock = DockStyle.Top
-        Me.NavPageEmail.Controls.Add(Me.PanelLinking)
+        Me.PanelLinking.Dock = DockStyle.Fill
+        Me.SplitContainerControl12.Panel1.Controls.Add(Me.PanelLinking)
         Me.SplitContainerControl12.Name = "SplitContainerControl12"
         Me.SplitContainerControl12.Dock = DockStyle.Fill
-        Me.NavPageEmail.Controls.Add(Me.SplitContainerControl12)
+        Me.NavPageLinking.Controls.Add(Me.SplitContainerControl12)
         Me.PropertyGridTable.Name = "PropertyGridTable"
         Me.PropertyGridTable.Dock = DockStyle.Fill
-        Me.SplitContainerControl12.Panel1.Controls.Add(Me.PropertyGridTable)
+        Me.SplitContainerControl12.Panel2.Controls.Add(Me.PropertyGridTable)
         Me.btnAddTable.Name = "btnAddTable"
-        Me.btnAddTable.Dock = DockStyle.Top
+        Me.btnAddTable.Dock = DockStyle.Right
         Me.btnAddTable.Text = "Add Table"
-        Me.SplitContainerControl12.Panel2.Controls.Add(Me.btnAddTable)
+        Me.PanelControl7.Controls.Add(Me.btnAddTable)
         Me.btnAtFirstDayThisMonth.Caption = "At First Day This Month"
         Me.l.Items.Add(Me.btnAtFirstDayThisMonth)
         Me.rbnPageGroupAdvTextOptions.ItemLinks.Add(Me.btnAtFirstDayThisMonth)
@@ -3104,7 +3104,7 @@ Partial Class VDMMain
         Me.SplitContainerControl12.Panel2.Controls.Add(Me.tvFiles)
         Me.tbFSGS.Name = "tbFSGS"
         Me.tbFSGS.Dock = DockStyle.Fill
-        Me.NavPageEmail.Controls.Add(Me.tbFSGS)
+        Me.NavPageFSGS.Controls.Add(Me.tbFSGS)
         Me.tbPageFilter.Name = "tbPageFilter"
         Me.tbPageFilter.Text = "Page Filter"
         Me.tbFSGS.TabPages.Add(Me.tbPageFilter)
@@ -3117,7 +3117,7 @@ Partial Class VDMMain
         Me.l.RepositoryItems.Add(Me.RepositoryItemPopupContainerEdit1)
         Me.TLFilter.Name = "TLFilter"
         Me.TLFilter.Dock = DockStyle.Fill
-        Me.XtraTabPage3.Controls.Add(Me.TLFilter)
+        Me.tbPageFilter.Controls.Add(Me.TLFilter)
         Me.colFilter.Caption = "col Filter"
         Me.TLFilter.Columns.Add(Me.colFilter)
         Me.ColOp.Caption = "Col Op"
@@ -3156,22 +3156,22 @@ Partial Class VDMMain
         Me.rbnPageGroupAdvTextOptions.ItemLinks.Add(Me.BarSubParameters)
         Me.PanelControl4.Name = "PanelControl4"
         Me.PanelControl4.Dock = DockStyle.Top
-        Me.NavPageEmail.Controls.Add(Me.PanelControl4)
+        Me.tbPageFilter.Controls.Add(Me.PanelControl4)
         Me.PanelExpressionFilter.Name = "PanelExpressionFilter"
         Me.PanelExpressionFilter.Dock = DockStyle.Top
-        Me.NavPageEmail.Controls.Add(Me.PanelExpressionFilter)
+        Me.tbPageFilter.Controls.Add(Me.PanelExpressionFilter)
         Me.SplitterControl1.Name = "SplitterControl1"
         Me.SplitterControl1.Dock = DockStyle.Top
         Me.PanelExpressionFilter.Controls.Add(Me.SplitterControl1)
         Me.PanelControl15.Name = "PanelControl15"
         Me.PanelControl15.Dock = DockStyle.Top
-        Me.NavPageEmail.Controls.Add(Me.PanelControl15)
+        Me.tbPageFilter.Controls.Add(Me.PanelControl15)
         Me.SplitterControl2.Name = "SplitterControl2"
         Me.SplitterControl2.Dock = DockStyle.Top
         Me.PanelControl15.Controls.Add(Me.SplitterControl2)
         Me.PanelControl5.Name = "PanelControl5"
         Me.PanelControl5.Dock = DockStyle.Top
-        Me.NavPageEmail.Controls.Add(Me.PanelControl5)
+        Me.XtraTabPage3.Controls.Add(Me.PanelControl5)
         Me.btnAddmasterDeskList.Caption = "Addmaster Desk List"
         Me.l.Items.Add(Me.btnAddmasterDeskList)
         Me.rbnPageGroupAdvTextOptions.ItemLinks.Add(Me.btnAddmasterDeskList)
@@ -3190,7 +3190,7 @@ Partial Class VDMMain
         Me.l.RepositoryItems.Add(Me.cmbGroup)
         Me.TLSummary.Name = "TLSummary"
         Me.TLSummary.Dock = DockStyle.Fill
-        Me.PanelControl5.Controls.Add(Me.TLSummary)
+        Me.PanelControl16.Controls.Add(Me.TLSummary)
         Me.ColSummaryField.Caption = "Col Summary Field"
         Me.TLSummary.Columns.Add(Me.ColSummaryField)
         Me.l.RepositoryItems.Add(Me.CmbSummaryField)
@@ -3205,10 +3205,10 @@ Partial Class VDMMain
         Me.PanelControl5.Controls.Add(Me.SplitterControl3)
         Me.PanelControl16.Name = "PanelControl16"
         Me.PanelControl16.Dock = DockStyle.Top
-        Me.NavPageEmail.Controls.Add(Me.PanelControl16)
+        Me.XtraTabPage3.Controls.Add(Me.PanelControl16)
         Me.PanelControl3.Name = "PanelControl3"
         Me.PanelControl3.Dock = DockStyle.Top
-        Me.NavPageEmail.Controls.Add(Me.PanelControl3)
+        Me.XtraTabPage3.Controls.Add(Me.PanelControl3)
         Me.SplitterControl4.Name = "SplitterControl4"
         Me.SplitterControl4.Dock = DockStyle.Top
         Me.PanelControl3.Controls.Add(Me.SplitterControl4)
@@ -3232,13 +3232,13 @@ Partial Class VDMMain
         Me.btnApplyFilterGroup.Name = "btnApplyFilterGroup"
         Me.btnApplyFilterGroup.Dock = DockStyle.Top
         Me.btnApplyFilterGroup.Text = "Apply Filter Group"
-        Me.PanelControl3.Controls.Add(Me.btnApplyFilterGroup)
+        Me.PanelControl7.Controls.Add(Me.btnApplyFilterGroup)
         Me.BtnUpdateFilterGroupMenu.Caption = "Update Filter Group Menu"
         Me.l.Items.Add(Me.BtnUpdateFilterGroupMenu)
         Me.rbnPageGroupAdvTextOptions.ItemLinks.Add(Me.BtnUpdateFilterGroupMenu)
         Me.txtFilterStatement.Name = "txtFilterStatement"
         Me.txtFilterStatement.Dock = DockStyle.Fill
-        Me.PanelControl3.Controls.Add(Me.txtFilterStatement)
+        Me.tbPageFilter.Controls.Add(Me.txtFilterStatement)
         Me.NbiViewErrors.Caption = "View Errors"
         Me.NavBarControlMain.Items.Add(Me.NbiViewErrors)
         Me.nbiGroupSettings.ItemLinks.Add(Me.NbiViewErrors)
@@ -3253,7 +3253,7 @@ Partial Class VDMMain
         Me.GridViewErrors.ViewCollection.Add(Me.CardView2)
         Me.txtDataSetFilter.Name = "txtDataSetFilter"
         Me.txtDataSetFilter.Dock = DockStyle.Fill
-        Me.NavPageViewErrors.Controls.Add(Me.txtDataSetFilter)
+        Me.PanelExpressionFilter.Controls.Add(Me.txtDataSetFilter)
         Me.l.RepositoryItems.Add(Me.txtReturnedNameGroup)
         Me.chkReplaceNumericNulls.Caption = "Replace Numeric Nulls"
         Me.l.Items.Add(Me.chkReplaceNumericNulls)
@@ -3289,7 +3289,7 @@ Partial Class VDMMain
         Me.BtnRebuildVoV.Name = "BtnRebuildVoV"
         Me.BtnRebuildVoV.Dock = DockStyle.Top
         Me.BtnRebuildVoV.Text = "Rebuild Vo V"
-        Me.SplitContainerParameterDescription.Panel1.Controls.Add(Me.BtnRebuildVoV)
+        Me.PanelVoVs.Controls.Add(Me.BtnRebuildVoV)
         Me.btnAtWRUsername.Caption = "At WRUsername"
         Me.l.Items.Add(Me.btnAtWRUsername)
         Me.rbnPageGroupAdvTextOptions.ItemLinks.Add(Me.btnAtWRUsername)
@@ -3472,19 +3472,19 @@ Partial Class VDMMain
         Me.SplitContainerParameterDescription.Panel2.Controls.Add(Me.LabelControl84)
         Me.lblAppInfoNextCheck.Name = "lblAppInfoNextCheck"
         Me.lblAppInfoNextCheck.Dock = DockStyle.Top
-        Me.SplitContainerParameterDescription.Panel2.Controls.Add(Me.lblAppInfoNextCheck)
+        Me.NavPageSettings.Controls.Add(Me.lblAppInfoNextCheck)
         Me.lblAppInfoRegisterDAte.Name = "lblAppInfoRegisterDAte"
         Me.lblAppInfoRegisterDAte.Dock = DockStyle.Top
-        Me.SplitContainerParameterDescription.Panel2.Controls.Add(Me.lblAppInfoRegisterDAte)
+        Me.NavPageSettings.Controls.Add(Me.lblAppInfoRegisterDAte)
         Me.lblAppInfoSite.Name = "lblAppInfoSite"
         Me.lblAppInfoSite.Dock = DockStyle.Top
-        Me.SplitContainerParameterDescription.Panel2.Controls.Add(Me.lblAppInfoSite)
+        Me.NavPageSettings.Controls.Add(Me.lblAppInfoSite)
         Me.lblAppInfoType.Name = "lblAppInfoType"
         Me.lblAppInfoType.Dock = DockStyle.Top
-        Me.SplitContainerParameterDescription.Panel2.Controls.Add(Me.lblAppInfoType)
+        Me.NavPageSettings.Controls.Add(Me.lblAppInfoType)
         Me.lblAppInfoInstallationID.Name = "lblAppInfoInstallationID"
         Me.lblAppInfoInstallationID.Dock = DockStyle.Top
-        Me.SplitContainerParameterDescription.Panel2.Controls.Add(Me.lblAppInfoInstallationID)
+        Me.NavPageSettings.Controls.Add(Me.lblAppInfoInstallationID)
         Me.LabelControl89.Name = "LabelControl89"
         Me.LabelControl89.Dock = DockStyle.Top
         Me.SplitContainerParameterDescription.Panel2.Controls.Add(Me.LabelControl89)
@@ -3516,7 +3516,7 @@ Partial Class VDMMain
         Me.NavigationFrameMain.Pages.Add(Me.NavPageLogs)
         Me.GridSessionLogs.Name = "GridSessionLogs"
         Me.GridSessionLogs.Dock = DockStyle.Fill
-        Me.NavPageLogs.Controls.Add(Me.GridSessionLogs)
+        Me.XtraTabPage2.Controls.Add(Me.GridSessionLogs)
         Me.GridSessionLogs.MainView = Me.GridView7
         Me.GridSessionLogs.ViewCollection.Add(Me.GridView7)
         Me.GridSessionLogs.ViewCollection.Add(Me.CardView4)
@@ -3568,22 +3568,22 @@ Partial Class VDMMain
         Me.BtnReactivate.Name = "BtnReactivate"
         Me.BtnReactivate.Dock = DockStyle.Top
         Me.BtnReactivate.Text = "Reactivate"
-        Me.XtraTabPage2.Controls.Add(Me.BtnReactivate)
+        Me.NavPageSettings.Controls.Add(Me.BtnReactivate)
         Me.BtnDeactivateLicense.Name = "BtnDeactivateLicense"
         Me.BtnDeactivateLicense.Dock = DockStyle.Top
         Me.BtnDeactivateLicense.Text = "Deactivate License"
-        Me.XtraTabPage2.Controls.Add(Me.BtnDeactivateLicense)
+        Me.NavPageSettings.Controls.Add(Me.BtnDeactivateLicense)
         Me.LabelControl90.Name = "LabelControl90"
         Me.LabelControl90.Dock = DockStyle.Top
-        Me.XtraTabPage2.Controls.Add(Me.LabelControl90)
+        Me.NavPageSettings.Controls.Add(Me.LabelControl90)
         Me.BtnConvertLicense.Name = "BtnConvertLicense"
         Me.BtnConvertLicense.Dock = DockStyle.Top
         Me.BtnConvertLicense.Text = "Convert License"
-        Me.XtraTabPage2.Controls.Add(Me.BtnConvertLicense)
+        Me.NavPageSettings.Controls.Add(Me.BtnConvertLicense)
         Me.BtnViewLicenses.Name = "BtnViewLicenses"
         Me.BtnViewLicenses.Dock = DockStyle.Top
         Me.BtnViewLicenses.Text = "View Licenses"
-        Me.XtraTabPage2.Controls.Add(Me.BtnViewLicenses)
+        Me.NavPageSettings.Controls.Add(Me.BtnViewLicenses)
         Me.RbnPageQueryOptions.Name = "RbnPageQueryOptions"
         Me.RbnPageQueryOptions.Text = "Page Query Options"
         Me.rbnOptions.Groups.Add(Me.RbnPageQueryOptions)
@@ -3605,7 +3605,7 @@ Partial Class VDMMain
         Me.BtnRefreshLogs.Name = "BtnRefreshLogs"
         Me.BtnRefreshLogs.Dock = DockStyle.Top
         Me.BtnRefreshLogs.Text = "Refresh Logs"
-        Me.XtraTabPage2.Controls.Add(Me.BtnRefreshLogs)
+        Me.PanelControl7.Controls.Add(Me.BtnRefreshLogs)
         Me.lblNETVersion.Name = "lblNETVersion"
         Me.lblNETVersion.Dock = DockStyle.Top
         Me.XtraTabPage2.Controls.Add(Me.lblNETVersion)
@@ -4065,12 +4065,12 @@ Partial Class VDMMain
         Me.l.Items.Add(Me.BtnImportCalendarFile1)
         Me.NavigatorRibbonPageGroup1.ItemLinks.Add(Me.BtnImportCalendarFile1)
         Me.NavBarItemSchedulerSQL.Text = "Scheduler SQL"
-        Me.NavBarMain.Items.Add(Me.NavBarItemSchedulerSQL)
+        Me.NavBarProfiles.Items.Add(Me.NavBarItemSchedulerSQL)
         Me.NavPageSchedulerConnection.Name = "NavPageSchedulerConnection"
         Me.NavPageSchedulerConnection.Caption = "Scheduler Connection"
-        Me.NavigationFrameMain.Pages.Add(Me.NavPageSchedulerConnection)
+        Me.NavFrameProfiles.Pages.Add(Me.NavPageSchedulerConnection)
         Me.GroupControl6.Name = "GroupControl6"
-        Me.GroupControl6.Dock = DockStyle.Top
+        Me.GroupControl6.Dock = DockStyle.Fill
         Me.GroupControl6.Text = "Group Control6"
         Me.NavPageSchedulerConnection.Controls.Add(Me.GroupControl6)
         Me.txtServerSQLScheduler.Name = "txtServerSQLScheduler"
@@ -4161,10 +4161,10 @@ Partial Class VDMMain
         Me.CmbTransposedDetails.Dock = DockStyle.Top
         Me.DTPLogEndDate.Name = "DTPLogEndDate"
         Me.DTPLogEndDate.Dock = DockStyle.Top
-        Me.GroupControl6.Controls.Add(Me.DTPLogEndDate)
+        Me.PanelControl7.Controls.Add(Me.DTPLogEndDate)
         Me.DTPLogStartDate.Name = "DTPLogStartDate"
         Me.DTPLogStartDate.Dock = DockStyle.Top
-        Me.GroupControl6.Controls.Add(Me.DTPLogStartDate)
+        Me.PanelControl7.Controls.Add(Me.DTPLogStartDate)
         Me.LblLogsTo.Name = "LblLogsTo"
         Me.LblLogsTo.Dock = DockStyle.Top
         Me.GroupControl6.Controls.Add(Me.LblLogsTo)
@@ -4196,7 +4196,7 @@ Partial Class VDMMain
         Me.RibbonPageGroup3.ItemLinks.Add(Me.BtnEditMultiQueryNameSplitter)
         Me.TabControlParameters.Name = "TabControlParameters"
         Me.TabControlParameters.Dock = DockStyle.Fill
-        Me.NavPageSchedulerConnection.Controls.Add(Me.TabControlParameters)
+        Me.SplitContainterParameters.Panel1.Controls.Add(Me.TabControlParameters)
         Me.TabPageParameters.Name = "TabPageParameters"
         Me.TabPageParameters.Text = "Tab Page Parameters"
         Me.TabControlParameters.TabPages.Add(Me.TabPageParameters)
@@ -4225,8 +4225,8 @@ Partial Class VDMMain
         Me.RibbonPageGroup3.ItemLinks.Add(Me.BtnDeleteExpression)
         Me.PMExpressions.Ribbon = Me.l
         Me.PropertyGridLink.Name = "PropertyGridLink"
-        Me.PropertyGridLink.Dock = DockStyle.Fill
-        Me.TabPageVariableFilters.Controls.Add(Me.PropertyGridLink)
+        Me.PropertyGridLink.Dock = DockStyle.Bottom
+        Me.SplitContainerControl12.Panel2.Controls.Add(Me.PropertyGridLink)
         Me.BtnDeleteDBF.Caption = "Delete DBF"
         Me.l.Items.Add(Me.BtnDeleteDBF)
         Me.RibbonPageGroup3.ItemLinks.Add(Me.BtnDeleteDBF)

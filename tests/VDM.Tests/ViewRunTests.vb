@@ -84,6 +84,7 @@ Public Class ViewRunTests
 
         Assert.Equal("SELECT customers.name, customers.city, orders.amount FROM orders orders,customers customers WHERE  orders.customer_id = customers.id", Connection().Query.Trim())
         Assert.StartsWith("SELECT customers.city,SUM(orders.amount) FROM orders orders,customers customers  WHERE  orders.customer_id = customers.id Group By customers.city", GlobalVars.SearchStringSummary)
+        Assert.True(Main.NavPageFSGS.Contains(Main.TLGrouping) AndAlso Main.NavPageFSGS.Contains(Main.TLSummary), "the grouping and summary lists stand on the Filter, Sort, Group And Sum page")
     End Sub
 
     ''' Runs the built view grouped by city with the sum of the amounts, until its summary is bound.
@@ -143,6 +144,7 @@ Public Class ViewRunTests
         Dim link = opened.ReportTables.SelectMany(Function(t) t.Links).Single()
         Assert.Equal("orders.customer_id=customers.id", link.SourceTable & "." & link.SourceField & "=" & link.DestinationTable & "." & link.DestinationField)
         Assert.Equal("SELECT name FROM customers", Main.txtSQLAdvancedDetails.Text.Trim())
+        Assert.True(Main.NavPageAdvQuery.Contains(Main.txtSQLAdvancedDetails), "the SQL editor stands on the Adv Query page")
     End Sub
 
     ' After a run with Transpose Detail ticked, the details page's drop-down switches the grid between the
