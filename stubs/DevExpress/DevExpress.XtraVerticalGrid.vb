@@ -84,12 +84,22 @@ Namespace DevExpress.XtraVerticalGrid
             Return Rows.FirstOrDefault(Function(r) r.Properties.FieldName = fieldName)
         End Function
 
+        ' The in-place editor is the grid's text box while it has the keyboard and holds a value the row does not have yet; else no edit is under way.
         Public ReadOnly Property EditingValue As Object
             Get
                 Dim item = SelectedGridItem
-                Return If(item Is Nothing, Nothing, item.Value)
+                Dim box = FocusedBox(Me)
+                Return If(item Is Nothing OrElse box Is Nothing OrElse box.Text = Convert.ToString(item.Value), Nothing, box.Text)
             End Get
         End Property
+
+        Private Shared Function FocusedBox(c As Control) As TextBox
+            If TypeOf c Is TextBox AndAlso c.Focused Then Return CType(c, TextBox)
+            For Each k As Control In c.Controls
+                If k.ContainsFocus Then Return FocusedBox(k)
+            Next
+            Return Nothing
+        End Function
 
         Public Property FocusedRow As BaseRow
             Get
