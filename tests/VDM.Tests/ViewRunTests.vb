@@ -177,4 +177,24 @@ Public Class ViewRunTests
         End Using
     End Sub
 
+    ' On the Linking page, a row of the table grid that a person only clicked is no edit under way: a click on the
+    ' other table's box selects that table (GLControlAction reads the grid's EditingValue for a pending alias edit).
+    <Fact>
+    Public Sub AClickOnALinkingTableBoxSelectsItAfterARowOfTheTableGridWasClicked()
+        BuildView()
+        Dim view = GlobalVars.RunInfo.View
+        Main.BeginLinkingTableBulkLoad()
+        view.ReportTables.ForEach(Sub(t) Main.CreateTable(view, t.TableAlias, False))
+        Main.EndLinkingTableBulkLoad(view, False)
+        Dim click = Sub(name As String) CallMain("GLControlAction", Main.PanelLinking.Controls(name), New MouseEventArgs(MouseButtons.Left, 1, 100, 58, 0))
+        click("orders")
+        Dim row = Main.PropertyGridTable.SelectedGridItem ' a person clicks the Width row of the orders table
+        Do While row.Parent IsNot Nothing : row = row.Parent : Loop
+        Do While row.GridItems.Count > 0 : row = row.GridItems.Cast(Of GridItem)().FirstOrDefault(Function(r) r.Label = "Width" OrElse r.GridItems.Count > 0) : Loop
+        row.Select()
+        click("customers")
+        Assert.Equal("customers", CType(Main.PropertyGridTable.SelectedObject, VDMTable).TableAlias)
+        Assert.Equal({"customers", "orders"}, view.ReportTables.Select(Function(t) t.TableAlias))
+    End Sub
+
 End Class
