@@ -188,6 +188,9 @@ Namespace DevExpress.XtraBars.Navigation
             Dim sel = SelectedPage
             For Each p In Pages
                 p.Dock = DockStyle.Fill
+                ' A hidden page is not laid out: the one shown takes the frame's size first, so its
+                ' controls are made at that size, not squeezed to nothing while the page grows.
+                If p Is sel Then p.Bounds = DisplayRectangle
                 p.Visible = (p Is sel)
             Next
             sel?.BringToFront()

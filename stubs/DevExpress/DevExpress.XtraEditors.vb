@@ -1830,6 +1830,13 @@ Namespace DevExpress.XtraEditors
         Public Sub MakeItemVisible(index As Integer)
             If index >= 0 AndAlso index < Items.Count Then TopIndex = index
         End Sub
+        ' Mono's ListBox leaves its top row where it was when rows at the end are removed (the last
+        ' one, scrolled to), and its paint then asks for a row past the end and the error ends the
+        ' window; the list shows its last rows instead, as DevExpress's list does.
+        Protected Overrides Sub WndProc(ByRef m As Message)
+            If m.Msg = &HF AndAlso TopIndex >= Items.Count AndAlso Items.Count > 0 Then TopIndex = Items.Count - 1
+            MyBase.WndProc(m)
+        End Sub
     End Class
 
     Public Class ImageListBoxControl
