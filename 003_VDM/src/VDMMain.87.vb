@@ -18,7 +18,7 @@ Partial Public Class VDMMain
   ''' <summary>
   ''' Paths of the views in the view of views, in rebuild order.
   ''' </summary>
-  Dim VDMViewArray As ArrayList
+  Dim VDMViewArray As New ArrayList
   Dim VoVChecked As Boolean
 
   ''' <summary>

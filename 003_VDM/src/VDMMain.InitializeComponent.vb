@@ -3497,7 +3497,6 @@ Partial Class VDMMain
         Me.SplitContainerParameterDescription.Panel2.Controls.Add(Me.LabelControl87)
         Me.CmbVoVViews.Name = "CmbVoVViews"
         Me.CmbVoVViews.Dock = DockStyle.Top
-        Me.SplitContainerParameterDescription.Panel2.Controls.Add(Me.CmbVoVViews)
         Me.colEnabled.Caption = "col Enabled"
         Me.TLFilter.Columns.Add(Me.colEnabled)
         Me.l.RepositoryItems.Add(Me.chkFilterEnabled)
@@ -4337,6 +4336,7 @@ Partial Class VDMMain
         ' The details page's drop-downs join it once it is selected: one added before gets under Mono a native window of its own, which stays off the page once hidden.
         Me.NavPageDetails.Controls.Add(Me.CmbTransposedDetails)
         Me.NavPageDetails.Controls.Add(Me.CmbMultiQuery)
+        Me.NavPageDetails.Controls.Add(Me.CmbVoVViews)
         Me.l.EndInit()
         Me.PanelControl9.Controls.Add(Me.NavigationFrameMain)
         Me.NavigationFrameMain.BringToFront()
