@@ -197,4 +197,13 @@ Public Class ViewRunTests
         Assert.Equal({"customers", "orders"}, view.ReportTables.Select(Function(t) t.TableAlias))
     End Sub
 
+    ' A person leaves the View Of Views page: its builder is cleared for the next view of views.
+    <Fact>
+    Public Sub LeavingTheViewOfViewsPageClearsItsBuilder()
+        Main.NavigationFrameMain.SelectedPage = Main.NavPageViewOfViews
+        GlobalVars.CurrentVoVBuilder.VoVJobs.Add(New ViewInfo)
+        Main.NavigationFrameMain.SelectedPage = Main.NavPageDetails
+        Assert.Empty(GlobalVars.CurrentVoVBuilder.VoVJobs)
+    End Sub
+
 End Class
