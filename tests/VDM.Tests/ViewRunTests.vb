@@ -200,6 +200,7 @@ Public Class ViewRunTests
     ' A person leaves the View Of Views page: its builder is cleared for the next view of views.
     <Fact>
     Public Sub LeavingTheViewOfViewsPageClearsItsBuilder()
+        GlobalVars.CQVFileName = "" : GlobalVars.ViewChangesMade = False ' no view open (a test before may have left one): no prompt to close it
         Main.NavigationFrameMain.SelectedPage = Main.NavPageViewOfViews
         GlobalVars.CurrentVoVBuilder.VoVJobs.Add(New ViewInfo)
         Main.NavigationFrameMain.SelectedPage = Main.NavPageDetails
