@@ -616,53 +616,41 @@ Namespace DevExpress.XtraPivotGrid
             RestoreLayoutFromStream(stream)
         End Sub
 
-        ' Exports write the shown totals: delimited text or an HTML table here, a workbook, PDF and RTF through the grid's writers, XLS and DOCX as their placeholder.
-        Private Sub WriteText(path As String, sep As String)
-            Using w As New StreamWriter(path)
-                w.WriteLine(String.Join(sep, Columns.Cast(Of DataGridViewColumn)().Select(Function(c) c.HeaderText)))
-                For Each r As DataGridViewRow In Rows
-                    w.WriteLine(String.Join(sep, r.Cells.Cast(Of DataGridViewCell)().Select(Function(c) Convert.ToString(c.Value))))
-                Next
-            End Using
-        End Sub
+        ' Exports write the shown totals through the grid's writers (XLS and DOCX as their placeholder).
+        Private Function Shown() As DataTable
+            Return DevExpress.XtraPrinting.ExportWriter.TableOf(Me)
+        End Function
 
         Public Sub ExportToCsv(filePath As String, Optional options As Object = Nothing)
-            WriteText(filePath, ",")
+            DevExpress.XtraPrinting.ExportWriter.Csv(Shown(), filePath, Nothing)
         End Sub
 
         Public Sub ExportToText(filePath As String, Optional options As Object = Nothing)
-            WriteText(filePath, vbTab)
+            DevExpress.XtraPrinting.ExportWriter.Text(Shown(), filePath, Nothing)
         End Sub
 
         Public Sub ExportToXls(filePath As String, Optional options As Object = Nothing)
-            DevExpress.XtraPrinting.ExportWriter.Placeholder(DevExpress.XtraPrinting.ExportWriter.TableOf(Me), filePath, "XLS")
+            DevExpress.XtraPrinting.ExportWriter.Placeholder(Shown(), filePath, "XLS")
         End Sub
 
         Public Sub ExportToXlsx(filePath As String, Optional options As Object = Nothing)
-            DevExpress.XtraPrinting.ExportWriter.Xlsx(DevExpress.XtraPrinting.ExportWriter.TableOf(Me), filePath, Name)
+            DevExpress.XtraPrinting.ExportWriter.Xlsx(Shown(), filePath, Name)
         End Sub
 
         Public Sub ExportToPdf(filePath As String, Optional options As Object = Nothing)
-            DevExpress.XtraPrinting.PdfWriter.Write(DevExpress.XtraPrinting.ExportWriter.TableOf(Me), filePath, Name)
+            DevExpress.XtraPrinting.PdfWriter.Write(Shown(), filePath, Name)
         End Sub
 
         Public Sub ExportToRtf(filePath As String, Optional options As Object = Nothing)
-            DevExpress.XtraPrinting.ExportWriter.Rtf(DevExpress.XtraPrinting.ExportWriter.TableOf(Me), filePath)
+            DevExpress.XtraPrinting.ExportWriter.Rtf(Shown(), filePath)
         End Sub
 
         Public Sub ExportToDocx(filePath As String, Optional options As Object = Nothing)
-            DevExpress.XtraPrinting.ExportWriter.Placeholder(DevExpress.XtraPrinting.ExportWriter.TableOf(Me), filePath, "DOCX")
+            DevExpress.XtraPrinting.ExportWriter.Placeholder(Shown(), filePath, "DOCX")
         End Sub
 
         Public Sub ExportToHtml(filePath As String, Optional options As Object = Nothing)
-            Using w As New StreamWriter(filePath)
-                w.WriteLine("<html><body><table>")
-                w.WriteLine("<tr>" & String.Concat(Columns.Cast(Of DataGridViewColumn)().Select(Function(c) "<th>" & Net.WebUtility.HtmlEncode(c.HeaderText) & "</th>")) & "</tr>")
-                For Each r As DataGridViewRow In Rows
-                    w.WriteLine("<tr>" & String.Concat(r.Cells.Cast(Of DataGridViewCell)().Select(Function(c) "<td>" & Net.WebUtility.HtmlEncode(Convert.ToString(c.Value)) & "</td>")) & "</tr>")
-                Next
-                w.WriteLine("</table></body></html>")
-            End Using
+            DevExpress.XtraPrinting.ExportWriter.Html(Shown(), filePath, "")
         End Sub
 
         Public Sub ExportToMht(filePath As String, Optional options As Object = Nothing)
