@@ -435,7 +435,7 @@ Partial Public Class VDMMain
             Return
         End If
 
-        If lstReportFields.Items.Count <> 0 OrElse ReadAdvancedQueryEditorSqlText() <> "" OrElse AppConnections.DeepSeeEngaged OrElse ImportCommandFields Then
+        If lstReportFields.Items.Count <> 0 OrElse (RunInfo.Type = "VoV" AndAlso RunInfo.View.ReportFields.Count <> 0) OrElse ReadAdvancedQueryEditorSqlText() <> "" OrElse AppConnections.DeepSeeEngaged OrElse ImportCommandFields Then
             btnSearch.Enabled = False
             btnViewSqlQuery.Enabled = False
             iOpen.Enabled = False

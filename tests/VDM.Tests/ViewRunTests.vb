@@ -40,6 +40,7 @@ Public Class ViewRunTests
         GlobalVars.AppConnections = New ApplicationConnections()
         GlobalVars.RunInfo = New CurrentInfo()
         GlobalVars.HasSavedData = False
+        GlobalVars.CQVFileName = "" ' a view of views run leaves its .vdmv here, and a search of a .vdmv runs it again
         Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Nothing)
         Directory.Delete(configHome, True)
     End Sub
@@ -195,6 +196,38 @@ Public Class ViewRunTests
         click("customers")
         Assert.Equal("customers", CType(Main.PropertyGridTable.SelectedObject, VDMTable).TableAlias)
         Assert.Equal({"customers", "orders"}, view.ReportTables.Select(Function(t) t.TableAlias))
+    End Sub
+
+    ' A view of views of two saved views, opened from its .vdmv and run from the ribbon's Run: picking each
+    ' view in CmbVoVViews shows that view's rows (its fields never reach lstReportFields, the search gate's list).
+    <Fact>
+    Public Sub AViewOfViewsOpenedAndRunShowsTheRowsOfEachOfItsViews()
+        Dim vov As New ViewInfo With {.ViewName = Path.Combine(configHome, "Both.vdmv"), .VoVOption = "BuildDataSet"}
+        For Each field In {"customers.name", "orders.amount"}
+            GlobalVars.RunInfo.View = New ViewInfo
+            Dim table = field.Split("."c)(0)
+            GlobalVars.RunInfo.View.ReportTables.Add(New VDMTable With {.TableName = table, .TableAlias = table, .Connection = "RunDB"})
+            GlobalVars.RunInfo.View.ReportFields.Add(New ReportField With {.Table = table, .Field = field.Split("."c)(1), .Type = "Data Field", .Connection = "RunDB"})
+            GlobalVars.CQVFileName = Path.Combine(configHome, table & ".vdm")
+            CustomView.SaveCustomQuery(GlobalVars.RunInfo.View, True)
+            vov.VoVJobs.Add(CustomView.LoadView(GlobalVars.CQVFileName, False)) ' as Add VoV View loads it
+            vov.VoVJobs.Last().VoVSummaryType = "Details" ' as Save gives it from the view's VoV type
+        Next
+        CustomView.SaveVoVQuery(vov, True)
+
+        Main.OpenView(vov.ViewName, False)
+        Main.btnSearch.PerformClick()
+        Dim deadline = DateTime.Now.AddSeconds(60)
+        Do While (GlobalVars.AppConnections.SearchInProgress OrElse Not Main.btnSearch.Enabled OrElse Main.CmbVoVViews.Properties.Items.Count < 2) AndAlso DateTime.Now < deadline
+            System.Windows.Forms.Application.DoEvents()
+            Threading.Thread.Sleep(20)
+        Loop
+
+        Dim grid = CType(Main.dvgReportResults.MainView, DevExpress.XtraGrid.Views.Base.ColumnView)
+        Main.CmbVoVViews.SelectedIndex = 0
+        Assert.Equal({"Ada", "Bob", "Cy", "Di"}, Enumerable.Range(0, grid.RowCount).Select(Function(r) CStr(grid.GetRowCellValue(r, "name"))))
+        Main.CmbVoVViews.SelectedIndex = 1
+        Assert.Equal(12, grid.RowCount)
     End Sub
 
     ' A person leaves the View Of Views page: its builder is cleared for the next view of views.
