@@ -24,6 +24,7 @@ Partial Public Class VDMMain
             NbiScheduleJob.Appearance.FontSizeDelta = 0
             NbiScheduleJob.Appearance.Font = New Font(NbiScheduleJob.Appearance.Font, FontStyle.Bold)
             NbiScheduleJob.Appearance.FontSizeDelta = GetFontSizeDelta(heightscale)
+            SetASJobSplitter()
         ElseIf RibbonControl.SelectedPage Is RbnPageCalendarOptions Then
             HideButtons()
             NavigationFrameMain.SelectedPage = NavPageAutoScheduler

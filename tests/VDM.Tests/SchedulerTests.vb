@@ -46,10 +46,23 @@ Public Class SchedulerTests
         Dim execution = back.Views.Single().Executions.Single()
         Assert.Equal("Execution1", execution.JobName)
         Assert.Equal("", execution.MailBody)
-        ' The lists and the grids a job is made in stand on the pane the Scheduler Job page shows.
-        Dim form As New VDMMain()
+        ' The lists and the grids a job is made in stand on the pane the Scheduler Job page shows. Opened from its ribbon tab
+        ' in a 1600x1000 window (its native windows made from the window down), the four lie on the window, inside the
+        ' pane, wide and tall enough to use, and none overlaps another.
+        Dim form As New VDMMain() With {.Bounds = New Drawing.Rectangle(0, 0, 1600, 1000)}
+        Dim controls As Control() = {form.LstSchedulerViews, form.LstExecutions, form.PropertyGridAll, form.PropertyGridASJob}
+        For Each c In controls
+            Dim chain As New List(Of Control) From {c}
+            Do While chain(0).Parent IsNot Nothing : chain.Insert(0, chain(0).Parent) : Loop
+            chain.ForEach(Sub(x) GC.KeepAlive(x.Handle))
+        Next
         form.RibbonControl.SelectedPage = form.RbnPageSchedulerJob
-        Assert.True({form.LstSchedulerViews, form.LstExecutions, form.PropertyGridAll, form.PropertyGridASJob}.All(Function(c) form.NavFrameAS.SelectedPage.Contains(c)))
+        Assert.True(controls.All(Function(c) form.NavFrameAS.SelectedPage.Contains(c)))
+        Dim onScreen = Function(c As Control) c.RectangleToScreen(c.ClientRectangle)
+        For Each c In controls
+            Assert.True(onScreen(form).Contains(onScreen(form.NavPaneParameters)) AndAlso onScreen(form.NavPaneParameters).Contains(onScreen(c)) AndAlso c.Width >= 40 AndAlso c.Height >= 40, c.Name & " at " & onScreen(c).ToString() & " on the pane at " & onScreen(form.NavPaneParameters).ToString())
+        Next
+        Assert.False(controls.Any(Function(a) controls.Any(Function(b) a IsNot b AndAlso onScreen(a).IntersectsWith(onScreen(b)))))
     End Sub
 
     <Fact>
