@@ -164,12 +164,12 @@ Namespace DevExpress.XtraBars.Ribbon
         Public ReadOnly Property Page As RibbonPage
     End Class
 
-    ''' The ribbon: a menu strip whose top items are the pages; a page's drop-down lists its groups' items.
+    ''' The ribbon: a menu strip whose top items are the pages, on as many rows as the width needs; a page's drop-down lists its groups' items.
     Public Class RibbonControl
         Inherits Control
         Implements ISupportInitialize
         Implements DevExpress.Utils.Menu.IDXMenuManager
-        Private ReadOnly _menu As New MenuStrip() With {.Dock = DockStyle.Fill}
+        Private ReadOnly _menu As New MenuStrip() With {.Dock = DockStyle.Fill, .LayoutStyle = ToolStripLayoutStyle.Flow}
         Private _selected As RibbonPage
         Private _pending As Boolean
         Private _init As Integer
@@ -321,7 +321,7 @@ Namespace DevExpress.XtraBars.Ribbon
             Rebuild()
         End Sub
         Protected Overrides Sub SetBoundsCore(x As Integer, y As Integer, width As Integer, height As Integer, specified As BoundsSpecified)
-            MyBase.SetBoundsCore(x, y, width, _menu.PreferredSize.Height, specified)
+            MyBase.SetBoundsCore(x, y, width, _menu.GetPreferredSize(New Size(width, 0)).Height, specified)
         End Sub
         ''' Builds the menu: application menu, quick access items, one drop-down per visible page, page header items at the right.
         Public Sub Rebuild()
@@ -361,7 +361,7 @@ Namespace DevExpress.XtraBars.Ribbon
                 h.Alignment = ToolStripItemAlignment.Right
                 _menu.Items.Add(h)
             Next
-            MyBase.SetBoundsCore(Left, Top, Width, _menu.PreferredSize.Height, BoundsSpecified.Height)
+            Height = _menu.GetPreferredSize(New Size(Width, 0)).Height
         End Sub
         Private Shared Sub BarViewsFill(target As List(Of ToolStripItem), links As BarItemLinkCollection)
             Dim tmp As New ToolStripDropDownMenu()
