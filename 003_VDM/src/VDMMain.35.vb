@@ -243,6 +243,7 @@ Partial Public Class VDMMain
         'Update the status to indicate a search has been completed for a view save 
         GlobalVars.ViewSearched = True
         BindViewErrors()
+        ProcessTotalsUpdate()
         SetAstrics()
         If GlobalVars.RunInfo.View.Visualize.Count > 0 Then
             ' The Visualize ribbon shows only when the view defines at least one visualization.

@@ -312,14 +312,9 @@ Module VDMTotals
 
                             Case "Search"
 
-                                ' The position in the summary field list is used as the grid
-                                ' column index, so the list must follow the grid's column order.
-                                For columncounter As Integer = 0 To GlobalVars.VDMCSSummaryFieldsName.Count - 1
-                                    ' InStr does a substring match, and any nonzero position
-                                    ' counts as True. The loop does not stop at the first hit, so
-                                    ' every entry containing the name adds its column into the
-                                    ' same Total.
-                                    If InStr(GlobalVars.VDMCSSummaryFieldsName(columncounter).Value.ToString, SelectedColumnName) Then
+                                ' The column is located by FieldName, as for SUM.
+                                For columncounter As Integer = 0 To GlobalVars.DvgReportResultsColumnView.Columns.Count - 1
+                                    If GlobalVars.DvgReportResultsColumnView.Columns(columncounter).FieldName.ToString = SelectedColumnName Then
 
                                         For rowhandle As Integer = 0 To GlobalVars.DvgReportResultsColumnView.DataRowCount - 1
                                             If GlobalVars.DvgReportResultsColumnView.GetRowCellValue(rowhandle, GlobalVars.DvgReportResultsColumnView.Columns(columncounter)) Is Nothing = False AndAlso

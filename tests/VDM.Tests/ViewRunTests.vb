@@ -88,13 +88,15 @@ Public Class ViewRunTests
         Assert.True(Main.NavPageFSGS.Contains(Main.TLGrouping) AndAlso Main.NavPageFSGS.Contains(Main.TLSummary), "the grouping and summary lists stand on the Filter, Sort, Group And Sum page")
     End Sub
 
-    ''' Runs the built view grouped by city with the sum of the amounts, until its summary is bound.
-    Private Sub RunView()
+    ''' Runs the built view grouped by city with the sum of the amounts (and another function of
+    ''' them when given), until its summary is bound.
+    Private Sub RunView(Optional otherFunction As String = "")
         CallMain("ResetTLGroup", True)
         CallMain("ResetTLSummary", True)
         Main.TLGrouping.Nodes(0).SetValue(0, "customers.city")
         Main.TLSummary.Nodes(0).SetValue(0, "orders.amount")
         Main.TLSummary.Nodes(0).SetValue(1, "Sum")
+        If otherFunction <> "" Then Main.TLSummary.AppendNode(New Object() {"orders.amount", otherFunction}, Nothing)
         Main.SearchVDMView()
         Dim deadline = DateTime.Now.AddSeconds(60)
         Do While (GlobalVars.AppConnections.SearchInProgress OrElse Not Main.btnSearch.Enabled OrElse Not GlobalVars.DataSearchedBindSummary) AndAlso DateTime.Now < deadline
@@ -112,6 +114,17 @@ Public Class ViewRunTests
         Assert.Equal(12, CType(Main.dvgReportResults.MainView, DevExpress.XtraGrid.Views.Base.ColumnView).RowCount)
         Dim totals = Main.SummaryBindingTable.AsEnumerable().ToDictionary(Function(r) CStr(r(0)), Function(r) CDec(r(1)))
         Assert.Equal(New Dictionary(Of String, Decimal) From {{"Berlin", 46.25D}, {"Paris", 25D}, {"Rome", 109D}}, totals)
+    End Sub
+
+    ' The Totals page holds each summed and averaged column of the run's details.
+    <Fact>
+    Public Sub ARunPutsTheTotalsOfItsSummaryFieldsOnTheTotalsPage()
+        BuildView()
+        RunView("Avg")
+
+        Dim totals = CType(Main.dvgSumDetail.DataSource, DataTable).AsEnumerable().Select(Function(r) String.Join(" ", r.ItemArray))
+        Assert.Equal({"amount SUM " & 180.25D.ToString("C"), "amount AVG " & (180.25D / 12).ToString("C")}, totals)
+        Assert.Equal("Totals *", Main.NavPageTotals.Caption)
     End Sub
 
     ' The SQL the report-builder chat applies is what the next search runs, not the view's standard query.
