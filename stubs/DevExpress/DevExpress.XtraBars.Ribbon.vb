@@ -341,7 +341,7 @@ Namespace DevExpress.XtraBars.Ribbon
             BarViewsFill(qat, Toolbar.ItemLinks)
             For Each q In qat : _menu.Items.Add(q) : Next
             For Each page In AllPages()
-                Dim pi As New ToolStripMenuItem(page.Text) With {.Tag = page, .Available = page.Visible}
+                Dim pi As New ToolStripMenuItem(page.Text) With {.Tag = page, .Available = page.Visible, .DropDown = New PageDropDown()}
                 If page Is _selected Then pi.Font = New Font(pi.Font, FontStyle.Bold)
                 Dim p = page
                 AddHandler pi.DropDownOpening, Sub() If _selected IsNot p Then SelectedPage = p
@@ -369,6 +369,27 @@ Namespace DevExpress.XtraBars.Ribbon
             target.AddRange(tmp.Items.Cast(Of ToolStripItem)().ToList())
             tmp.Items.Clear()
         End Sub
+        ''' A page's drop-down; where its items stand taller than the screen they go on in more columns,
+        ''' as Mono's drop-down doesn't scroll and an item below the screen's foot can't be reached.
+        Private Class PageDropDown
+            Inherits ToolStripDropDownMenu
+            Protected Overrides Sub OnLayout(e As LayoutEventArgs)
+                MyBase.OnLayout(e)
+                Dim max = Screen.FromPoint(Location).WorkingArea.Height
+                If Height <= max Then Return
+                Dim x = Padding.Left, y = Padding.Top, w = 0, bottom = 0
+                For Each i As ToolStripItem In Items
+                    If Not i.Available Then Continue For
+                    w = i.Width
+                    If y > Padding.Top AndAlso y + i.Margin.Vertical + i.Height + Padding.Bottom > max Then x += w : y = Padding.Top
+                    y += i.Margin.Top
+                    SetItemLocation(i, New Point(x, y))
+                    y += i.Height + i.Margin.Bottom
+                    bottom = Math.Max(bottom, y)
+                Next
+                Size = New Size(x + w + Padding.Right, bottom + Padding.Bottom)
+            End Sub
+        End Class
     End Class
 
     Public Class RibbonHitInfo
