@@ -1464,7 +1464,6 @@ Partial Class VDMMain
         Me.NavigationFrameMain.Pages.Add(Me.NavPageLinking)
         Me.pnlLinkingLegend.Name = "pnlLinkingLegend"
         Me.pnlLinkingLegend.Dock = DockStyle.Top
-        Me.NavPageLinking.Controls.Add(Me.pnlLinkingLegend)
         Me.LabelControl49.Name = "LabelControl49"
         Me.LabelControl49.Dock = DockStyle.Top
         Me.pnlLinkingLegend.Controls.Add(Me.LabelControl49)
@@ -3081,6 +3080,7 @@ Partial Class VDMMain
         Me.SplitContainerControl12.Name = "SplitContainerControl12"
         Me.SplitContainerControl12.Dock = DockStyle.Fill
         Me.NavPageLinking.Controls.Add(Me.SplitContainerControl12)
+        Me.NavPageLinking.Controls.Add(Me.pnlLinkingLegend)
         Me.PropertyGridTable.Name = "PropertyGridTable"
         Me.PropertyGridTable.Dock = DockStyle.Fill
         Me.SplitContainerControl12.Panel2.Controls.Add(Me.PropertyGridTable)

@@ -179,6 +179,7 @@ Public Class ViewRunTests
 
     ' On the Linking page, a row of the table grid that a person only clicked is no edit under way: a click on the
     ' other table's box selects that table (GLControlAction reads the grid's EditingValue for a pending alias edit).
+    ' The boxes stand below the page's legend, which covered their captions.
     <Fact>
     Public Sub AClickOnALinkingTableBoxSelectsItAfterARowOfTheTableGridWasClicked()
         BuildView()
@@ -186,6 +187,13 @@ Public Class ViewRunTests
         Main.BeginLinkingTableBulkLoad()
         view.ReportTables.ForEach(Sub(t) Main.CreateTable(view, t.TableAlias, False))
         Main.EndLinkingTableBulkLoad(view, False)
+        Main.nbiLinking.Links(0).PerformClick() ' a person opens the Linking page: the customers box's caption shows below the legend
+        Dim shown As New List(Of System.Windows.Forms.Control) From {Main.PanelLinking.Controls("customers").Controls.OfType(Of CustomLabel)().Single()}
+        Do While shown(0).Parent IsNot Nothing : shown.Insert(0, shown(0).Parent) : Loop
+        shown.ForEach(Sub(c) GC.KeepAlive(c.Handle))
+        Dim onScreen = Function(c As System.Windows.Forms.Control) c.RectangleToScreen(c.ClientRectangle)
+        Dim page = onScreen(Main.NavPageLinking), legend = onScreen(Main.pnlLinkingLegend), boxes = onScreen(Main.SplitContainerControl12), caption = onScreen(shown.Last())
+        Assert.True(onScreen(Main).Contains(page) AndAlso page.Contains(legend) AndAlso page.Contains(caption) AndAlso legend.Bottom <= boxes.Top, $"caption {caption}, legend {legend}, boxes {boxes}, page {page}")
         Dim click = Sub(name As String) CallMain("GLControlAction", Main.PanelLinking.Controls(name), New MouseEventArgs(MouseButtons.Left, 1, 100, 58, 0))
         click("orders")
         Dim row = Main.PropertyGridTable.SelectedGridItem ' a person clicks the Width row of the orders table
