@@ -284,10 +284,10 @@ Partial Public Class VDMMain
         ' The parent is reached late bound, and it must be the list type that carries MouseIsDown.
         Dim ParentList As ListBox = sender.parent
         If ParentList.MouseIsDown Then
-            ' DoDragDrop blocks until the drop ends. Clearing the flag afterwards stops the next
-            ' mouse move from starting a second drag.
-            DoDragDrop(sender, DragDropEffects.All)
+            ' Cleared before DoDragDrop, which handles waiting messages before it returns (mono's
+            ' does): a mouse move among them would otherwise start a second drag.
             ParentList.MouseIsDown = False
+            DoDragDrop(sender, DragDropEffects.All)
         End If
     End Sub
 
