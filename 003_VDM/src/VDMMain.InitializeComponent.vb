@@ -1447,6 +1447,7 @@ Partial Class VDMMain
         Me.NavPageTablesAndFields.Controls.Add(Me.splitContainerTablesFields)
         Me.gridFormulas.Name = "gridFormulas"
         Me.gridFormulas.Dock = DockStyle.Fill
+        Me.gridFormulas.Visible = False
         Me.splitContainerTablesFields.Panel1.Controls.Add(Me.gridFormulas)
         Me.gridFormulas.MainView = Me.GridView4
         Me.gridFormulas.ViewCollection.Add(Me.GridView4)

@@ -90,6 +90,10 @@ Public Class ConnectionTests
         End While
         Assert.Contains("customers", names())
         Assert.Contains("orders", names())
+        ' and the tree is the front control its host shows, so a person can click its tables (the window isn't shown
+        ' here, so Visible reads False for all; mono's is_visible is each control's own setting)
+        Dim shown = GetType(Control).GetField("is_visible", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
+        Assert.Same(main.tvFiles, main.tvFiles.Parent.Controls.Cast(Of Control)().First(Function(c) CBool(shown.GetValue(c))))
     End Sub
 
     ' Import Fields of a command table runs its SELECT and lists the columns; OK writes them to the .vdmct.
