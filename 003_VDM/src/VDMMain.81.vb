@@ -106,9 +106,9 @@ Partial Public Class VDMMain
 
 #Region "Saving/Loading/Building Filters"
     ''' <summary>
-    ''' The list item and source table are added only after the connection check completes, and its
-    ''' Boolean result is not read. The item's Tag carries the connection name for
-    ''' GetVDMTableFromListBox.
+    ''' The list item and report table are added only after the connection check completes, and its
+    ''' Boolean result is not read. The item's Tag carries the connection name. AddReportTable adds
+    ''' the table as the tables tree does: its fields, its box on the Linking page, its historical links.
     ''' </summary>
     Private Async Sub WaitForTable(Con As ConnectionSchema, Attempts As Integer, Message As String, TableName As String)
         Await CheckConnectionInUseAsync(Con, Attempts, Message, True)
@@ -116,7 +116,7 @@ Partial Public Class VDMMain
                       Dim li As ListViewItem
                       li = Me.lstReportTables.Items.Add(TableName) 'Set Name
                       li.Tag = Con.ConnectionName
-                      GlobalVars.RunInfo.View.VDMSourceTables.Add(GetVDMTableFromListBox(Con, li))
+                      AddReportTable(TableName)
                   End Sub)
     End Sub
 

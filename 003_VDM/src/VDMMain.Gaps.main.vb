@@ -506,7 +506,7 @@ Partial Public Class VDMMain
         Next
     End Sub
 
-    ''' <summary>Lists the view's tables (report tables and the source tables Add Table adds) with their connections and the report fields taken from each.</summary>
+    ''' <summary>Lists the view's tables (report tables and the source tables that own links) with their connections and the report fields taken from each.</summary>
     Private Sub ViewSchema()
         Dim view = RunInfo.ReturnView()
         If view Is Nothing Then Return
@@ -608,15 +608,6 @@ Partial Public Class VDMMain
 
     ' The tables added to the view, one item per table with its connection name in Tag.
     Friend WithEvents lstReportTables As New ListView With {.Name = "lstReportTables", .View = View.List, .Visible = False}
-
-    ''' <summary>The view's source table for a list item: the item's text names it and is its alias.</summary>
-    Private Function GetVDMTableFromListBox(connection As ConnectionSchema, item As ListViewItem) As VDMTable
-        Return New VDMTable With {
-            .TableName = item.Text,
-            .TableAlias = item.Text,
-            .Connection = If(TryCast(item.Tag, String), connection.ConnectionName)
-        }
-    End Function
 
 #End Region
 

@@ -24,6 +24,7 @@ Public Class ViewRunTests
         MariaDb.CreateDatabase("vdm_viewrun",
             "CREATE TABLE customers (id INT PRIMARY KEY, name VARCHAR(40), city VARCHAR(40))",
             "CREATE TABLE orders (id INT PRIMARY KEY, customer_id INT, amount DECIMAL(10,2), FOREIGN KEY (customer_id) REFERENCES customers(id))",
+            "CREATE TABLE cities (name VARCHAR(40) PRIMARY KEY, country VARCHAR(40))",
             "INSERT INTO customers VALUES (1,'Ada','Berlin'),(2,'Bob','Paris'),(3,'Cy','Berlin'),(4,'Di','Rome')",
             "INSERT INTO orders VALUES (1,1,10.50),(2,1,20.00),(3,2,5.25),(4,2,7.75),(5,2,12.00),(6,3,3.00),(7,3,4.00),(8,4,100.00),(9,4,1.00),(10,1,2.25),(11,3,6.50),(12,4,8.00)")
         GlobalVars.AppConnections = New ApplicationConnections()
@@ -217,6 +218,33 @@ Public Class ViewRunTests
         click("customers")
         Assert.Equal("customers", CType(Main.PropertyGridTable.SelectedObject, VDMTable).TableAlias)
         Assert.Equal({"customers", "orders"}, view.ReportTables.Select(Function(t) t.TableAlias))
+    End Sub
+
+    ' Add Table on the Linking page puts the chosen table in the view's tables with its box, so a person can link it
+    ' (it went to VDMSourceTables alone: no box, and with no link of its own the SQL took its FROM from that table).
+    <Fact>
+    Public Sub AddTableOnTheLinkingPageGivesTheTableABoxToLink()
+        BuildView()
+        GlobalVars.AppConnections.OpenedByOpenConnection = True : GlobalVars.VDMSettings.MultipleDatabase = False ' as Open Connection leaves it
+        Main.PrepareToPopulateTablesAndFields() ' the tables tree loads, and with it the tables the dialog lists
+        Dim deadline = DateTime.Now.AddSeconds(30)
+        Do While Not Connection().TableList.Contains("cities") AndAlso DateTime.Now < deadline : Application.DoEvents() : Threading.Thread.Sleep(20) : Loop
+        Main.nbiLinking.Links(0).PerformClick()
+        Dim pick As New Timer With {.Interval = 100} ' a person picks cities in the dialog and clicks its Add Table
+        AddHandler pick.Tick, Sub()
+                                  Dim dialog = Application.OpenForms.OfType(Of AddTable)().FirstOrDefault(Function(f) f.Visible)
+                                  If dialog Is Nothing Then Return
+                                  pick.Stop()
+                                  dialog.lstTables.SelectedItem = "cities"
+                                  dialog.btnAddTable.PerformClick()
+                                  dialog.Close()
+                              End Sub
+        pick.Start()
+        CallMain("BtnAddTable_Click", Main.btnAddTable, EventArgs.Empty)
+        deadline = DateTime.Now.AddSeconds(30)
+        Do While Main.PanelLinking.Controls("cities") Is Nothing AndAlso DateTime.Now < deadline : Application.DoEvents() : Threading.Thread.Sleep(20) : Loop
+        Assert.Equal({"customers", "orders", "cities"}, GlobalVars.RunInfo.View.ReportTables.Select(Function(t) t.TableAlias))
+        Assert.Equal({"name", "country"}, Main.PanelLinking.Controls("cities").Controls("cities-Fields").Controls.Cast(Of Control)().Select(Function(c) c.Text))
     End Sub
 
     ' A view of views of two saved views, opened from its .vdmv and run from the ribbon's Run: picking each
