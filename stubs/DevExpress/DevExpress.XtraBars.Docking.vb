@@ -1,4 +1,4 @@
-' Stands in for DevExpress DevExpress.XtraBars.Docking: dock panels as docked Windows Forms panels with a caption.
+' Stands in for DevExpress DevExpress.XtraBars.Docking: dock panels as docked Windows Forms panels with a caption and an auto-hide button.
 Imports System.ComponentModel
 Imports DevExpress.Utils
 
@@ -72,7 +72,7 @@ Namespace DevExpress.XtraBars.Docking
         Public ReadOnly Property Panel As DockPanel
     End Class
 
-    ''' A captioned panel docked to a side of its form; Visibility shows or hides it.
+    ''' A captioned panel docked to a side of its form; Visibility shows or hides it, and AutoHide shrinks it to a strip of its caption.
     Public Class DockPanel
         Inherits Panel
         Implements System.ComponentModel.ISupportInitialize
@@ -81,7 +81,9 @@ Namespace DevExpress.XtraBars.Docking
         Public Sub EndInit() Implements System.ComponentModel.ISupportInitialize.EndInit
         End Sub
         Private ReadOnly _caption As New Label() With {.Dock = System.Windows.Forms.DockStyle.Top, .Height = 20, .BackColor = SystemColors.ActiveCaption, .ForeColor = SystemColors.ActiveCaptionText, .TextAlign = ContentAlignment.MiddleLeft}
+        Private ReadOnly _autoHideButton As New Button() With {.Dock = System.Windows.Forms.DockStyle.Right, .Width = 20, .Font = New Font(Control.DefaultFont.FontFamily, 7.0F), .TabStop = False, .Cursor = Cursors.Default, .FlatStyle = FlatStyle.Flat}
         Private _visibility As DockVisibility = DockVisibility.Visible
+        Private _dockedSize As Size
         Public Event ClosingPanel As EventHandler(Of DockPanelCancelEventArgs)
         Public Event ClosedPanel As EventHandler(Of DockPanelEventArgs)
         Public Event VisibilityChanged As EventHandler
@@ -94,6 +96,12 @@ Namespace DevExpress.XtraBars.Docking
             AddHandler _caption.DoubleClick, Sub()
                                                  If Options.ShowCloseButton Then Close()
                                              End Sub
+            ' The auto-hide button toggles Visible and AutoHide; a click on the strip brings the panel back.
+            _caption.Controls.Add(_autoHideButton)
+            AddHandler _autoHideButton.Click, Sub() Visibility = If(_visibility = DockVisibility.AutoHide, DockVisibility.Visible, DockVisibility.AutoHide)
+            AddHandler _caption.Click, Sub()
+                                           If _visibility = DockVisibility.AutoHide Then Visibility = DockVisibility.Visible
+                                       End Sub
         End Sub
         Public Sub New(manager As DockManager, dock As DockingStyle)
             Me.New()
@@ -136,11 +144,36 @@ Namespace DevExpress.XtraBars.Docking
                 Return _visibility
             End Get
             Set(value As DockVisibility)
+                Dim wasAutoHidden = _visibility = DockVisibility.AutoHide
                 _visibility = value
+                If value = DockVisibility.AutoHide AndAlso Not wasAutoHidden Then
+                    _dockedSize = Size
+                    ShowStrip(True)
+                ElseIf value <> DockVisibility.AutoHide AndAlso wasAutoHidden Then
+                    ShowStrip(False)
+                End If
                 Visible = value <> DockVisibility.Hidden
                 RaiseEvent VisibilityChanged(Me, EventArgs.Empty)
             End Set
         End Property
+        ' Auto-hidden, only the caption shows, as a strip 24 pixels across at the panel's side; shown again, the panel gets its docked size back.
+        Private Sub ShowStrip(strip As Boolean)
+            Dim sideways = DockStyle = DockingStyle.Left OrElse DockStyle = DockingStyle.Right
+            ControlContainer.Visible = Not strip
+            _caption.Dock = If(strip, System.Windows.Forms.DockStyle.Fill, System.Windows.Forms.DockStyle.Top)
+            _autoHideButton.Dock = If(strip AndAlso sideways, System.Windows.Forms.DockStyle.Top, System.Windows.Forms.DockStyle.Right)
+            If sideways Then
+                Width = If(strip, 24, _dockedSize.Width)
+            Else
+                Height = If(strip, 24, _dockedSize.Height)
+            End If
+        End Sub
+        Protected Overrides Sub OnLayout(e As LayoutEventArgs)
+            _autoHideButton.Visible = Options.ShowAutoHideButton
+            ' The glyph points the way the panel goes on a click: to its side, or back out of the strip.
+            _autoHideButton.Text = If((_visibility = DockVisibility.AutoHide) Xor (DockStyle = DockingStyle.Right), ">", "<")
+            MyBase.OnLayout(e)
+        End Sub
         Public Property DockStyle As DockingStyle
         Public Sub DockTo(style As DockingStyle)
             DockStyle = style
@@ -165,7 +198,9 @@ Namespace DevExpress.XtraBars.Docking
         Public Sub Restore()
             Visibility = DockVisibility.Visible
         End Sub
+        ' An auto-hidden panel folds back to its strip (here it is one already); any other is hidden.
         Public Sub HideImmediately()
+            If _visibility = DockVisibility.AutoHide Then Return
             Visibility = DockVisibility.Hidden
         End Sub
         Public Shadows Sub Show()
