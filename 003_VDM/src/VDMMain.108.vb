@@ -297,7 +297,7 @@ Partial Public Class VDMMain
             End Try
 
         End If
-        If e.Row.Name = "rowDefaultViewDirectory" Then
+        If e.Row.Name = "rowDefaultViewDirectoryRaw" Then
             ' Folder paths are stored with a trailing backslash so file names can be appended
             ' directly. A value that already ends in one is left as entered.
             If Not e.Value.ToString.EndsWith("\") Then
@@ -369,7 +369,7 @@ Partial Public Class VDMMain
                 GlobalVars.GlobalVDMSettings.TemplatesDirectoryRaw = e.Value & "\"
             End If
         End If
-        If e.Row.Name = "rowCommandTablesDirectory" Then
+        If e.Row.Name = "rowCommandTablesDirectoryRaw" Then
             If Not e.Value.ToString.EndsWith("\") Then
                 GlobalVars.GlobalVDMSettings.CommandTablesDirectoryRaw = e.Value & "\"
             End If

@@ -62,7 +62,7 @@ Partial Public Class VDMMain
         ' Every path row gets a trailing backslash so later concatenation lands inside the folder,
         ' for example "C:\Reports" becomes "C:\Reports\". An empty value becomes "\". A value
         ' already ending in "\" is left as the grid stored it.
-        If e.Row.Name = "rowDefaultViewDirectory" Then
+        If e.Row.Name = "rowDefaultViewDirectoryRaw" Then
             If Not e.Value.ToString.EndsWith("\") Then
                 GlobalVars.ServiceVDMSettings.DefaultViewDirectoryRaw = e.Value & "\"
 
@@ -146,7 +146,7 @@ Partial Public Class VDMMain
 
             End If
         End If
-        If e.Row.Name = "rowCommandTablesDirectory" Then
+        If e.Row.Name = "rowCommandTablesDirectoryRaw" Then
             If Not e.Value.ToString.EndsWith("\") Then
                 GlobalVars.ServiceVDMSettings.CommandTablesDirectoryRaw = e.Value & "\"
 

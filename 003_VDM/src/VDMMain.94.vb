@@ -148,7 +148,7 @@ Partial Public Class VDMMain
         ' A trailing backslash is added so file names can be joined straight onto the path, as the
         ' calendar code does with "CALENDAR". For example, C:\Views becomes C:\Views\. The Raw
         ' property is written, not e.Value.
-        If e.Row.Name = "rowDefaultViewDirectory" Then
+        If e.Row.Name = "rowDefaultViewDirectoryRaw" Then
             If Not e.Value.ToString.EndsWith("\") Then
                 GlobalVars.VDMSettings.DefaultViewDirectoryRaw = e.Value & "\"
             End If
@@ -242,7 +242,7 @@ Partial Public Class VDMMain
             End If
         End If
 
-        If e.Row.Name = "rowCommandTablesDirectory" Then
+        If e.Row.Name = "rowCommandTablesDirectoryRaw" Then
             If Not e.Value.ToString.EndsWith("\") Then
                 GlobalVars.VDMSettings.CommandTablesDirectoryRaw = e.Value & "\"
             End If
@@ -543,7 +543,7 @@ Partial Public Class VDMMain
             DevExpress.XtraReports.Configuration.Settings.Default.UserDesignerOptions.DefaultCrossTabControl = DevExpress.XtraReports.UI.DefaultCrossTabControl.XRCrossTab
         End If
 
-        If e.Row.Name = "rowProfilesDirectory" Then
+        If e.Row.Name = "rowProfilesDirectoryRaw" Then
             'Check for Email, if no create and write on log
             If Not System.IO.Directory.Exists(e.Value & "\Email") Then
                 Try

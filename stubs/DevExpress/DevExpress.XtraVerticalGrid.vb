@@ -134,10 +134,11 @@ Namespace DevExpress.XtraVerticalGrid
             Dim pd = e.ChangedItem.PropertyDescriptor
             Dim row = If(pd Is Nothing, Nothing, GetRowByFieldName(pd.Name))
             If row Is Nothing AndAlso pd IsNot Nothing Then row = New EditorRow(pd.Name) With {.Name = "row" & pd.Name}
-            Dim args As New CellValueChangedEventArgs(row, e.ChangedItem.Value)
+            Dim typed = e.ChangedItem.Value
+            Dim args As New CellValueChangedEventArgs(row, typed)
             RaiseEvent CellValueChanged(Me, args)
-            ' A handler that puts another value in the event gives the property that value.
-            If pd IsNot Nothing AndAlso Not pd.IsReadOnly AndAlso Not Object.Equals(args.Value, e.ChangedItem.Value) AndAlso _selected IsNot Nothing AndAlso pd.ComponentType.IsInstanceOfType(_selected) Then
+            ' A handler that puts another value in the event gives the property that value (one that sets the property itself keeps it).
+            If pd IsNot Nothing AndAlso Not pd.IsReadOnly AndAlso Not Object.Equals(args.Value, typed) AndAlso _selected IsNot Nothing AndAlso pd.ComponentType.IsInstanceOfType(_selected) Then
                 pd.SetValue(_selected, args.Value)
                 Refresh()
             End If

@@ -79,4 +79,19 @@ Public Class StartTests
         Assert.True(GlobalVars.VDMSettings.VDMLicense.BadLicense)
     End Sub
 
+    ' A folder typed into User Settings is kept with its closing backslash, as file names are joined straight onto it,
+    ' and a Profiles folder gets its Email and Connections folders (job 24).
+    <Fact>
+    Public Sub AFolderTypedIntoUserSettingsEndsInABackslashAndProfilesGetTheirFolders()
+        Dim main = ViewRunTests.DefaultMain()
+        main.PropertyGridSettings.SelectedObject = GlobalVars.VDMSettings
+        Dim handler = GetType(VDMMain).GetMethod("PropertyGridSettings_CellValueChanged", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
+        Dim type = Sub(field As String, value As String) handler.Invoke(main, {main.PropertyGridSettings, New DevExpress.XtraVerticalGrid.Events.CellValueChangedEventArgs(main.PropertyGridSettings.GetRowByFieldName(field), value)})
+        Dim folder = Path.Combine(configHome, "tables"), profiles = Path.Combine(configHome, "profiles")
+        type("CommandTablesDirectoryRaw", folder)
+        type("ProfilesDirectoryRaw", profiles)
+        Assert.Equal(folder & "\", GlobalVars.VDMSettings.CommandTablesDirectoryRaw)
+        Assert.True(Directory.Exists(Path.Combine(profiles, "Email")) AndAlso Directory.Exists(Path.Combine(profiles, "Connections")))
+    End Sub
+
 End Class
