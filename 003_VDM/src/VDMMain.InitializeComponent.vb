@@ -1668,12 +1668,12 @@ Partial Class VDMMain
         Me.BtnClearVoVLinks.Dock = DockStyle.Top
         Me.BtnClearVoVLinks.Text = "Clear Vo VLinks"
         Me.PanelVoVs.Controls.Add(Me.BtnClearVoVLinks)
-        Me.PropertyDescriptionSettings.Name = "PropertyDescriptionSettings"
-        Me.PropertyDescriptionSettings.Dock = DockStyle.Bottom
-        Me.NavPageSettings.Controls.Add(Me.PropertyDescriptionSettings)
         Me.PropertyGridSettings.Name = "PropertyGridSettings"
         Me.PropertyGridSettings.Dock = DockStyle.Fill
         Me.NavPageSettings.Controls.Add(Me.PropertyGridSettings)
+        Me.PropertyDescriptionSettings.Name = "PropertyDescriptionSettings"
+        Me.PropertyDescriptionSettings.Dock = DockStyle.Bottom
+        Me.NavPageSettings.Controls.Add(Me.PropertyDescriptionSettings)
         Me.ChkAlternateRowColors.Caption = "Alternate Row Colors"
         Me.l.Items.Add(Me.ChkAlternateRowColors)
         Me.rbnPageGroupRestAbort.ItemLinks.Add(Me.ChkAlternateRowColors)

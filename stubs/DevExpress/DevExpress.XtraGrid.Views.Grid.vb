@@ -57,7 +57,9 @@ Namespace DevExpress.XtraGrid.Views.Grid
         Public Sub CollapseAllGroups()
         End Sub
 
+        ' Sizes the shown columns to their captions and cells.
         Public Sub BestFitColumns()
+            If GridControl IsNot Nothing AndAlso GridControl.MainView Is Me Then GridControl.Table.AutoResizeColumns(DataGridViewAutoSizeColumnsMode.AllCells)
         End Sub
 
         Public Sub BestFitColumns(applyToAll As Boolean)

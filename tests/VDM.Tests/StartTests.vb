@@ -94,4 +94,18 @@ Public Class StartTests
         Assert.True(Directory.Exists(Path.Combine(profiles, "Email")) AndAlso Directory.Exists(Path.Combine(profiles, "Connections")))
     End Sub
 
+    ' In User Settings the grid stands above its description, which covered the grid's last row: a row scrolled to
+    ' (Best Fit On Search) or the last one took no clicks, so a True/False row could not be switched (job 24).
+    <Fact>
+    Public Sub TheUserSettingsGridStandsAboveItsDescription()
+        Dim main = ViewRunTests.DefaultMain()
+        main.nbiOptions.Links(0).PerformClick()
+        Dim shown As New List(Of Control) From {main.PropertyGridSettings}
+        Do While shown(0).Parent IsNot Nothing : shown.Insert(0, shown(0).Parent) : Loop
+        shown.ForEach(Sub(c) GC.KeepAlive(c.Handle))
+        Dim onScreen = Function(c As Control) c.RectangleToScreen(c.ClientRectangle)
+        Dim grid = onScreen(main.PropertyGridSettings), description = onScreen(main.PropertyDescriptionSettings)
+        Assert.True(grid.Height > 0 AndAlso grid.Bottom <= description.Top, $"grid {grid}, description {description}")
+    End Sub
+
 End Class
