@@ -3287,7 +3287,7 @@ Partial Class VDMMain
         Me.rbnPageGroupAdvTextOptions.ItemLinks.Add(Me.chkINORDER)
         Me.BtnSaveEncrypted.Caption = "Save Encrypted"
         Me.l.Items.Add(Me.BtnSaveEncrypted)
-        Me.rbnPageGroupAdvTextOptions.ItemLinks.Add(Me.BtnSaveEncrypted)
+        Me.fileRibbonPageGroup.ItemLinks.Add(Me.BtnSaveEncrypted)
         Me.BtnRebuildVoV.Name = "BtnRebuildVoV"
         Me.BtnRebuildVoV.Dock = DockStyle.Top
         Me.BtnRebuildVoV.Text = "Rebuild Vo V"
@@ -3760,7 +3760,7 @@ Partial Class VDMMain
         Me.EditingRibbonPageGroup1.ItemLinks.Add(Me.BtnEditCommandTableDescription)
         Me.BtnDeleteDatabase.Caption = "Delete Database"
         Me.l.Items.Add(Me.BtnDeleteDatabase)
-        Me.EditingRibbonPageGroup1.ItemLinks.Add(Me.BtnDeleteDatabase)
+        Me.RibbonPageGroupTablesAndFields.ItemLinks.Add(Me.BtnDeleteDatabase)
         Me.BtnImportCommandTable.Caption = "Import Command Table"
         Me.l.Items.Add(Me.BtnImportCommandTable)
         Me.EditingRibbonPageGroup1.ItemLinks.Add(Me.BtnImportCommandTable)
