@@ -1643,19 +1643,20 @@ Partial Class VDMMain
         Me.NavPageViewOfViews.Caption = "View Of Views"
         Me.NavigationFrameMain.Pages.Add(Me.NavPageViewOfViews)
         Me.PnlVoVGrids.Name = "PnlVoVGrids"
-        Me.PnlVoVGrids.Dock = DockStyle.Top
+        Me.PnlVoVGrids.Dock = DockStyle.Fill
         Me.NavPageViewOfViews.Controls.Add(Me.PnlVoVGrids)
-        Me.PropertyGridDescView.Name = "PropertyGridDescView"
-        Me.PropertyGridDescView.Dock = DockStyle.Top
-        Me.PnlVoVGrids.Controls.Add(Me.PropertyGridDescView)
         Me.PropertyGridView.Name = "PropertyGridView"
         Me.PropertyGridView.Dock = DockStyle.Fill
         Me.PnlVoVGrids.Controls.Add(Me.PropertyGridView)
+        Me.PropertyGridDescView.Name = "PropertyGridDescView"
+        Me.PropertyGridDescView.Dock = DockStyle.Bottom
+        Me.PnlVoVGrids.Controls.Add(Me.PropertyGridDescView)
         Me.PropertyGridDescVoV.Name = "PropertyGridDescVoV"
         Me.PropertyGridDescVoV.Dock = DockStyle.Top
         Me.PnlVoVGrids.Controls.Add(Me.PropertyGridDescVoV)
         Me.PropertyGridVoV.Name = "PropertyGridVoV"
-        Me.PropertyGridVoV.Dock = DockStyle.Fill
+        Me.PropertyGridVoV.Dock = DockStyle.Top
+        Me.PropertyGridVoV.Height = 100
         Me.PnlVoVGrids.Controls.Add(Me.PropertyGridVoV)
         Me.BtnAddVoVView.Name = "BtnAddVoVView"
         Me.BtnAddVoVView.Dock = DockStyle.Top

@@ -279,11 +279,16 @@ Public Class ViewRunTests
         Assert.Equal(12, grid.RowCount)
     End Sub
 
-    ' A person leaves the View Of Views page: its builder is cleared for the next view of views.
+    ' A person leaves the View Of Views page: its builder is cleared for the next view of views. On the page the view's
+    ' grid and the view of views' own grid both lie clear of the other controls of their panel (the VoV grid lay under the rest).
     <Fact>
     Public Sub LeavingTheViewOfViewsPageClearsItsBuilder()
         GlobalVars.CQVFileName = "" : GlobalVars.ViewChangesMade = False ' no view open (a test before may have left one): no prompt to close it
         Main.NavigationFrameMain.SelectedPage = Main.NavPageViewOfViews
+        For Each grid As Control In {Main.PropertyGridView, Main.PropertyGridVoV}
+            Dim covering = Main.PnlVoVGrids.Controls.Cast(Of Control)().Where(Function(c) c IsNot grid AndAlso c.Bounds.IntersectsWith(grid.Bounds))
+            Assert.True(grid.Height > 0 AndAlso Not covering.Any(), $"{grid.Name} {grid.Bounds} under {String.Join(", ", covering.Select(Function(c) c.Name & " " & c.Bounds.ToString()))}")
+        Next
         GlobalVars.CurrentVoVBuilder.VoVJobs.Add(New ViewInfo)
         Main.NavigationFrameMain.SelectedPage = Main.NavPageDetails
         Assert.Empty(GlobalVars.CurrentVoVBuilder.VoVJobs)
