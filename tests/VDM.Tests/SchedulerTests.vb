@@ -51,14 +51,10 @@ Public Class SchedulerTests
         ' pane, wide and tall enough to use, and none overlaps another.
         Dim form As New VDMMain() With {.Bounds = New Drawing.Rectangle(0, 0, 1600, 1000)}
         Dim controls As Control() = {form.LstSchedulerViews, form.LstExecutions, form.PropertyGridAll, form.PropertyGridASJob}
-        For Each c In controls
-            Dim chain As New List(Of Control) From {c}
-            Do While chain(0).Parent IsNot Nothing : chain.Insert(0, chain(0).Parent) : Loop
-            chain.ForEach(Sub(x) GC.KeepAlive(x.Handle))
-        Next
+        Array.ForEach(controls, AddressOf ViewRunTests.MakeWindows)
         form.RibbonControl.SelectedPage = form.RbnPageSchedulerJob
         Assert.True(controls.All(Function(c) form.NavFrameAS.SelectedPage.Contains(c)))
-        Dim onScreen = Function(c As Control) c.RectangleToScreen(c.ClientRectangle)
+        Dim onScreen = Function(c As Control) ViewRunTests.OnScreen(c)
         For Each c In controls
             Assert.True(onScreen(form).Contains(onScreen(form.NavPaneParameters)) AndAlso onScreen(form.NavPaneParameters).Contains(onScreen(c)) AndAlso c.Width >= 40 AndAlso c.Height >= 40, c.Name & " at " & onScreen(c).ToString() & " on the pane at " & onScreen(form.NavPaneParameters).ToString())
         Next

@@ -100,11 +100,8 @@ Public Class StartTests
     Public Sub TheUserSettingsGridStandsAboveItsDescription()
         Dim main = ViewRunTests.DefaultMain()
         main.nbiOptions.Links(0).PerformClick()
-        Dim shown As New List(Of Control) From {main.PropertyGridSettings}
-        Do While shown(0).Parent IsNot Nothing : shown.Insert(0, shown(0).Parent) : Loop
-        shown.ForEach(Sub(c) GC.KeepAlive(c.Handle))
-        Dim onScreen = Function(c As Control) c.RectangleToScreen(c.ClientRectangle)
-        Dim grid = onScreen(main.PropertyGridSettings), description = onScreen(main.PropertyDescriptionSettings)
+        ViewRunTests.MakeWindows(main.PropertyGridSettings)
+        Dim grid = ViewRunTests.OnScreen(main.PropertyGridSettings), description = ViewRunTests.OnScreen(main.PropertyDescriptionSettings)
         Assert.True(grid.Height > 0 AndAlso grid.Bottom <= description.Top, $"grid {grid}, description {description}")
     End Sub
 

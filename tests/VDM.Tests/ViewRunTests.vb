@@ -46,6 +46,17 @@ Public Class ViewRunTests
         Directory.Delete(configHome, True)
     End Sub
 
+    ''' Makes the native windows from the window down to c, as the shown window has them, so places on screen can be read.
+    Friend Shared Sub MakeWindows(c As System.Windows.Forms.Control)
+        Dim chain As New List(Of System.Windows.Forms.Control)
+        Do While c IsNot Nothing : chain.Insert(0, c) : c = c.Parent : Loop
+        chain.ForEach(Sub(x) GC.KeepAlive(x.Handle))
+    End Sub
+
+    Friend Shared Function OnScreen(c As System.Windows.Forms.Control) As Drawing.Rectangle
+        Return c.RectangleToScreen(c.ClientRectangle)
+    End Function
+
     Private Function Connection() As ConnectionSchema
         Return GlobalVars.AppConnections.ReturnConnection("RunDB")
     End Function
@@ -166,17 +177,14 @@ Public Class ViewRunTests
     ' transposed and the plain table; a view saved with data opens again with its rows.
     <Fact>
     Public Sub ATransposedRunShowsEitherTableAndAViewSavedWithDataOpensWithItsRows()
-        Dim page As New List(Of System.Windows.Forms.Control) From {Main.NavPageDetails}
-        Do While page(0).Parent IsNot Nothing : page.Insert(0, page(0).Parent) : Loop
-        page.ForEach(Sub(c) GC.KeepAlive(c.Handle)) ' the window shown: its native windows made from the window down to the Details page
+        MakeWindows(Main.NavPageDetails) ' the window shown: its native windows made from the window down to the Details page
         BuildView()
         Main.ChkTransposeDetail.Checked = True
         RunView()
         Dim grid = CType(Main.dvgReportResults.MainView, DevExpress.XtraGrid.Views.Base.ColumnView)
         Assert.Equal({Main.NavPageDetails, Main.NavPageDetails}, {Main.CmbTransposedDetails.Parent, Main.dvgReportResults.Parent})
         Main.nbiDetails.Links(0).PerformClick() ' a person opens the Details page: the drop-down shows on it, in the window
-        Dim onScreen = Function(c As System.Windows.Forms.Control) c.RectangleToScreen(c.ClientRectangle)
-        Assert.True(onScreen(Main).Contains(onScreen(Main.NavPageDetails)) AndAlso onScreen(Main.NavPageDetails).Contains(onScreen(Main.CmbTransposedDetails)), onScreen(Main.CmbTransposedDetails).ToString() & " not on the page at " & onScreen(Main.NavPageDetails).ToString())
+        Assert.True(OnScreen(Main).Contains(OnScreen(Main.NavPageDetails)) AndAlso OnScreen(Main.NavPageDetails).Contains(OnScreen(Main.CmbTransposedDetails)), OnScreen(Main.CmbTransposedDetails).ToString() & " not on the page at " & OnScreen(Main.NavPageDetails).ToString())
         Main.CmbTransposedDetails.SelectedIndex = 1
         Assert.Equal({"city", "amount"}, Enumerable.Range(0, grid.RowCount).Select(Function(r) CStr(grid.GetRowCellValue(r, "name"))))
         Main.CmbTransposedDetails.SelectedIndex = 0
@@ -203,12 +211,10 @@ Public Class ViewRunTests
         view.ReportTables.ForEach(Sub(t) Main.CreateTable(view, t.TableAlias, False))
         Main.EndLinkingTableBulkLoad(view, False)
         Main.nbiLinking.Links(0).PerformClick() ' a person opens the Linking page: the customers box's caption shows below the legend
-        Dim shown As New List(Of System.Windows.Forms.Control) From {Main.PanelLinking.Controls("customers").Controls.OfType(Of CustomLabel)().Single()}
-        Do While shown(0).Parent IsNot Nothing : shown.Insert(0, shown(0).Parent) : Loop
-        shown.ForEach(Sub(c) GC.KeepAlive(c.Handle))
-        Dim onScreen = Function(c As System.Windows.Forms.Control) c.RectangleToScreen(c.ClientRectangle)
-        Dim page = onScreen(Main.NavPageLinking), legend = onScreen(Main.pnlLinkingLegend), boxes = onScreen(Main.SplitContainerControl12), caption = onScreen(shown.Last())
-        Assert.True(onScreen(Main).Contains(page) AndAlso page.Contains(legend) AndAlso page.Contains(caption) AndAlso legend.Bottom <= boxes.Top, $"caption {caption}, legend {legend}, boxes {boxes}, page {page}")
+        Dim customersCaption = Main.PanelLinking.Controls("customers").Controls.OfType(Of CustomLabel)().Single()
+        MakeWindows(customersCaption)
+        Dim page = OnScreen(Main.NavPageLinking), legend = OnScreen(Main.pnlLinkingLegend), boxes = OnScreen(Main.SplitContainerControl12), caption = OnScreen(customersCaption)
+        Assert.True(OnScreen(Main).Contains(page) AndAlso page.Contains(legend) AndAlso page.Contains(caption) AndAlso legend.Bottom <= boxes.Top, $"caption {caption}, legend {legend}, boxes {boxes}, page {page}")
         Dim click = Sub(name As String) CallMain("GLControlAction", Main.PanelLinking.Controls(name), New MouseEventArgs(MouseButtons.Left, 1, 100, 58, 0))
         click("orders")
         Dim row = Main.PropertyGridTable.SelectedGridItem ' a person clicks the Width row of the orders table
