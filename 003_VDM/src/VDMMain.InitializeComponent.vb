@@ -1642,8 +1642,12 @@ Partial Class VDMMain
         Me.NavPageViewOfViews.Name = "NavPageViewOfViews"
         Me.NavPageViewOfViews.Caption = "View Of Views"
         Me.NavigationFrameMain.Pages.Add(Me.NavPageViewOfViews)
+        Me.PanelVoVs.Name = "PanelVoVs"
+        Me.PanelVoVs.Dock = DockStyle.Fill
+        Me.NavPageViewOfViews.Controls.Add(Me.PanelVoVs)
         Me.PnlVoVGrids.Name = "PnlVoVGrids"
-        Me.PnlVoVGrids.Dock = DockStyle.Fill
+        Me.PnlVoVGrids.Dock = DockStyle.Right
+        Me.PnlVoVGrids.Width = 200
         Me.NavPageViewOfViews.Controls.Add(Me.PnlVoVGrids)
         Me.PropertyGridView.Name = "PropertyGridView"
         Me.PropertyGridView.Dock = DockStyle.Fill
@@ -1662,11 +1666,8 @@ Partial Class VDMMain
         Me.BtnAddVoVView.Dock = DockStyle.Top
         Me.BtnAddVoVView.Text = "Add Vo VView"
         Me.PnlVoVGrids.Controls.Add(Me.BtnAddVoVView)
-        Me.PanelVoVs.Name = "PanelVoVs"
-        Me.PanelVoVs.Dock = DockStyle.Top
-        Me.NavPageViewOfViews.Controls.Add(Me.PanelVoVs)
         Me.BtnClearVoVLinks.Name = "BtnClearVoVLinks"
-        Me.BtnClearVoVLinks.Dock = DockStyle.Top
+        Me.BtnClearVoVLinks.Dock = DockStyle.Bottom
         Me.BtnClearVoVLinks.Text = "Clear Vo VLinks"
         Me.PanelVoVs.Controls.Add(Me.BtnClearVoVLinks)
         Me.PropertyGridSettings.Name = "PropertyGridSettings"
@@ -3290,7 +3291,7 @@ Partial Class VDMMain
         Me.l.Items.Add(Me.BtnSaveEncrypted)
         Me.fileRibbonPageGroup.ItemLinks.Add(Me.BtnSaveEncrypted)
         Me.BtnRebuildVoV.Name = "BtnRebuildVoV"
-        Me.BtnRebuildVoV.Dock = DockStyle.Top
+        Me.BtnRebuildVoV.Dock = DockStyle.Bottom
         Me.BtnRebuildVoV.Text = "Rebuild Vo V"
         Me.PanelVoVs.Controls.Add(Me.BtnRebuildVoV)
         Me.btnAtWRUsername.Caption = "At WRUsername"

@@ -286,14 +286,23 @@ Public Class ViewRunTests
     End Sub
 
     ' A person leaves the View Of Views page: its builder is cleared for the next view of views. On the page the view's
-    ' grid and the view of views' own grid both lie clear of the other controls of their panel (the VoV grid lay under the rest).
+    ' grid and the view of views' own grid both lie clear of the other controls of their panel (the VoV grid lay under the rest),
+    ' and the panels of two added views lie inside the canvas, clear of its buttons, of each other and of the page's other
+    ' panels (the canvas was 100 high under its two buttons, and the 200-high panels lay outside it).
     <Fact>
     Public Sub LeavingTheViewOfViewsPageClearsItsBuilder()
         GlobalVars.CQVFileName = "" : GlobalVars.ViewChangesMade = False ' no view open (a test before may have left one): no prompt to close it
+        Main.NavigationFrameMain.SelectedPage = Main.NavPageDetails ' the page entered afresh: no panels of a test before
         Main.NavigationFrameMain.SelectedPage = Main.NavPageViewOfViews
         For Each grid As Control In {Main.PropertyGridView, Main.PropertyGridVoV}
             Dim covering = Main.PnlVoVGrids.Controls.Cast(Of Control)().Where(Function(c) c IsNot grid AndAlso c.Bounds.IntersectsWith(grid.Bounds))
             Assert.True(grid.Height > 0 AndAlso Not covering.Any(), $"{grid.Name} {grid.Bounds} under {String.Join(", ", covering.Select(Function(c) c.Name & " " & c.Bounds.ToString()))}")
+        Next
+        CallMain("RefreshCurrentDpiScale") ' the view panels' scale, as the window's load sets it
+        Main.CreateVoVView(New ViewInfo With {.ViewName = "A.vdm"}) : Main.CreateVoVView(New ViewInfo With {.ViewName = "B.vdm"}) ' as Add VoV View draws each picked view
+        For Each panel In {Main.PanelVoVs.Controls("A.vdm"), Main.PanelVoVs.Controls("B.vdm")}
+            Dim covering = Main.PanelVoVs.Controls.Cast(Of Control)().Where(Function(c) c IsNot panel AndAlso c.Bounds.IntersectsWith(panel.Bounds)).Concat(Main.NavPageViewOfViews.Controls.Cast(Of Control)().Where(Function(c) c IsNot Main.PanelVoVs AndAlso c.Bounds.IntersectsWith(Main.PanelVoVs.Bounds)))
+            Assert.True(Main.PanelVoVs.ClientRectangle.Contains(panel.Bounds) AndAlso panel.Height > 0 AndAlso Not covering.Any(), $"{panel.Name} {panel.Bounds} in {Main.PanelVoVs.ClientRectangle} under {String.Join(", ", covering.Select(Function(c) c.Name & " " & c.Bounds.ToString()))}")
         Next
         GlobalVars.CurrentVoVBuilder.VoVJobs.Add(New ViewInfo)
         Main.NavigationFrameMain.SelectedPage = Main.NavPageDetails
