@@ -405,7 +405,7 @@ Partial Public Class VDMMain
                     If CurrentVoVBuilder.VDMSourceTables(i).Links(j).DestinationTable = ControlName.Name Then
                         ' The highlight of the source field that pointed at the removed view is
                         ' cleared before the link is dropped.
-                        PanelVoVs.Controls(CurrentVoVBuilder.VDMSourceTables(i).Links(j).SourceTable).Controls(3).Controls(CurrentVoVBuilder.VDMSourceTables(i).Links(j).SourceField).BackColor = Color.Transparent
+                        PanelVoVs.Controls(CurrentVoVBuilder.VDMSourceTables(i).Links(j).SourceTable).Controls(1).Controls(CurrentVoVBuilder.VDMSourceTables(i).Links(j).SourceField).BackColor = Color.Transparent
                         CurrentVoVBuilder.VDMSourceTables(i).Links.RemoveAt(j)
                     End If
                 Next
@@ -416,7 +416,7 @@ Partial Public Class VDMMain
                     ' the table leaves the list together with its links.
                     If CurrentVoVBuilder.VDMSourceTables.Contains(CurrentVoVBuilder.ReportTables(i)) Then
                         For j As Integer = 0 To CurrentVoVBuilder.ReportTables(i).Links.Count - 1
-                            PanelVoVs.Controls(CurrentVoVBuilder.ReportTables(i).Links(j).DestinationTable).Controls(3).Controls(CurrentVoVBuilder.ReportTables(i).Links(j).DestinationField).BackColor = Color.Transparent
+                            PanelVoVs.Controls(CurrentVoVBuilder.ReportTables(i).Links(j).DestinationTable).Controls(1).Controls(CurrentVoVBuilder.ReportTables(i).Links(j).DestinationField).BackColor = Color.Transparent
                         Next
                         CurrentVoVBuilder.VDMSourceTables.Remove(CurrentVoVBuilder.ReportTables(i))
                     Else
