@@ -197,6 +197,7 @@ Namespace DevExpress.XtraGrid.Views.Base
                 Catch ex As Exception
                 End Try
             End If
+            idx = FitRows(src, idx)
             Dim keys = SortInfo.Keys().Where(Function(s) s.Key IsNot Nothing AndAlso s.Value <> ColumnSortOrder.None).ToList()
             If keys.Count > 0 Then
                 Dim ordered = idx.OrderBy(Function(i) 0)
@@ -211,6 +212,11 @@ Namespace DevExpress.XtraGrid.Views.Base
                 idx = ordered.ToList()
             End If
             _rows = idx
+            Return idx
+        End Function
+
+        ' The rows the view's own boxes keep (a grid view's find box and auto filter row); all here.
+        Friend Overridable Function FitRows(src As IList, idx As List(Of Integer)) As List(Of Integer)
             Return idx
         End Function
 
@@ -274,7 +280,10 @@ Namespace DevExpress.XtraGrid.Views.Base
 
         ' Unbound columns give their expression's value on the row.
         Public Function GetRowCellValue(rowHandle As Integer, fieldName As String) As Object
-            Dim row = GetRow(rowHandle)
+            Return CellValue(GetRow(rowHandle), fieldName)
+        End Function
+
+        Friend Function CellValue(row As Object, fieldName As String) As Object
             Dim col = Columns.ColumnByFieldName(fieldName)
             If row IsNot Nothing AndAlso col IsNot Nothing AndAlso col.UnboundType <> UnboundColumnType.Bound AndAlso col.UnboundExpression <> "" Then
                 Try
@@ -405,7 +414,7 @@ Namespace DevExpress.XtraGrid.Views.Base
             SortInfo.ClearSorting()
         End Sub
 
-        Public Sub ClearColumnsFilter()
+        Public Overridable Sub ClearColumnsFilter()
             ActiveFilter.Clear()
         End Sub
 

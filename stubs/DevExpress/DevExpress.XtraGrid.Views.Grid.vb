@@ -7,7 +7,7 @@ Namespace DevExpress.XtraGrid.Views.Grid
     Public Class GridView
         Inherits ColumnView
 
-        Public ReadOnly Property OptionsView As New GridOptionsView()
+        Public ReadOnly Property OptionsView As New GridOptionsView() With {.Changed = AddressOf AutoFilterRowChanged}
         Public ReadOnly Property OptionsBehavior As New GridOptionsBehavior()
         Public ReadOnly Property OptionsCustomization As New GridOptionsCustomization()
         Public ReadOnly Property OptionsMenu As New GridOptionsMenu()
@@ -19,7 +19,7 @@ Namespace DevExpress.XtraGrid.Views.Grid
         Public Property VertScrollVisibility As ScrollVisibility
         Public Property RowHeight As Integer = -1
         Public Property Images As Object
-        Public Property FindFilterText As String = ""
+        Private _findText As String = ""
         Private ReadOnly _cells As New List(Of GridCell)()
 
         Public Event RowCellClick As RowCellClickEventHandler
@@ -154,16 +154,69 @@ Namespace DevExpress.XtraGrid.Views.Grid
         Public Sub DestroyCustomization()
         End Sub
 
+        ' The find box stands above the grid while shown (GridControl.ShowFilterBoxes); its text keeps the rows in which a shown cell contains it.
+        Friend Property FindPanelVisible As Boolean
+
+        Public Property FindFilterText As String
+            Get
+                Return _findText
+            End Get
+            Set(value As String)
+                _findText = If(value, "")
+                Resort()
+            End Set
+        End Property
+
         Public Sub HideFindPanel()
+            FindPanelVisible = False
             FindFilterText = ""
         End Sub
 
         Public Sub ShowFindPanel()
+            FindPanelVisible = True
+            RefreshData()
         End Sub
 
         Public Sub ApplyFindFilter(text As String)
             FindFilterText = If(text, "")
         End Sub
+
+        ' The auto filter row's texts by field name: each keeps the rows whose cell in that column contains it.
+        Friend ReadOnly AutoFilterTexts As New Dictionary(Of String, String)()
+
+        Friend Sub SetAutoFilterText(fieldName As String, text As String)
+            If text = "" Then AutoFilterTexts.Remove(fieldName) Else AutoFilterTexts(fieldName) = text
+            Resort()
+        End Sub
+
+        ' Hiding the auto filter row drops its filters.
+        Private Sub AutoFilterRowChanged()
+            If Not OptionsView.ShowAutoFilterRow Then AutoFilterTexts.Clear()
+            Resort()
+        End Sub
+
+        Public Overrides Sub ClearColumnsFilter()
+            AutoFilterTexts.Clear()
+            MyBase.ClearColumnsFilter()
+        End Sub
+
+        Friend Overrides Function FitRows(src As IList, idx As List(Of Integer)) As List(Of Integer)
+            If FindFilterText <> "" Then
+                Dim cols = VisibleColumnsInOrder()
+                idx = idx.Where(Function(i) cols.Any(Function(c) Has(src(i), c, FindFilterText))).ToList()
+            End If
+            For Each f In AutoFilterTexts.ToList()
+                Dim col = Columns.ColumnByFieldName(f.Key)
+                If col IsNot Nothing Then idx = idx.Where(Function(i) Has(src(i), col, f.Value)).ToList()
+            Next
+            Return idx
+        End Function
+
+        ' The row's cell as shown holds the text, in any letter case.
+        Private Function Has(row As Object, col As GridColumn, text As String) As Boolean
+            Dim v = CellValue(row, col.FieldName)
+            Return v IsNot Nothing AndAlso Not IsDBNull(v) AndAlso col.FormatValue(v).IndexOf(text, StringComparison.CurrentCultureIgnoreCase) >= 0
+        End Function
     End Class
 
     Public Class GridViewAppearances
@@ -189,7 +242,18 @@ Namespace DevExpress.XtraGrid.Views.Grid
         Public Property ShowHorizontalLines As Object
         Public Property ShowVerticalLines As Object
         Public Property ShowIndicator As Boolean = True
+        Private _autoFilterRow As Boolean
+        Friend Changed As Action
+
         Public Property ShowAutoFilterRow As Boolean
+            Get
+                Return _autoFilterRow
+            End Get
+            Set(value As Boolean)
+                _autoFilterRow = value
+                If Changed IsNot Nothing Then Changed()
+            End Set
+        End Property
         Public Property ShowColumnHeaders As Boolean = True
         Public Property RowAutoHeight As Boolean
         Public Property EnableAppearanceEvenRow As Boolean

@@ -127,9 +127,61 @@ Namespace DevExpress.XtraGrid
                 For Each h In cv.SelectedHandles
                     If h >= 0 AndAlso h < Me.Rows.Count Then Me.Rows(h).Selected = True
                 Next
+                ShowFilterBoxes(TryCast(cv, Views.Grid.GridView))
             Finally
                 _filling = False
             End Try
+        End Sub
+
+        ' The main grid view's find box and auto filter row (a box over each shown column) stand above the grid while the view shows them; what is typed filters the view.
+        Private _findBox As TextBox
+        Private _filterRow As Panel
+
+        Private Sub ShowFilterBoxes(gv As Views.Grid.GridView)
+            Dim find = gv IsNot Nothing AndAlso gv.FindPanelVisible, autoFilter = gv IsNot Nothing AndAlso gv.OptionsView.ShowAutoFilterRow
+            If Parent Is Nothing OrElse (_findBox Is Nothing AndAlso Not find AndAlso Not autoFilter) Then Return
+            If _findBox Is Nothing Then
+                _filterRow = New Panel() With {.Dock = DockStyle.Top, .Height = New TextBox().Height}
+                _findBox = New TextBox() With {.Dock = DockStyle.Top}
+                Parent.Controls.Add(_filterRow)
+                Parent.Controls.SetChildIndex(_filterRow, Parent.Controls.GetChildIndex(Me) + 1)
+                Parent.Controls.Add(_findBox)
+                Parent.Controls.SetChildIndex(_findBox, Parent.Controls.GetChildIndex(_filterRow) + 1)
+                AddHandler _findBox.TextChanged, Sub() If Not _filling AndAlso TypeOf _mainView Is Views.Grid.GridView Then DirectCast(_mainView, Views.Grid.GridView).FindFilterText = _findBox.Text
+                AddHandler ColumnWidthChanged, Sub() PlaceFilterBoxes()
+                AddHandler Scroll, Sub() PlaceFilterBoxes()
+            End If
+            _findBox.Visible = find
+            If find AndAlso _findBox.Text <> gv.FindFilterText Then _findBox.Text = gv.FindFilterText
+            _filterRow.Visible = autoFilter
+            If Not autoFilter Then Return
+            Dim fields = _shown.Select(Function(c) c.FieldName).ToList()
+            If Not _filterRow.Controls.Cast(Of Control)().Select(Function(b) CStr(b.Tag)).SequenceEqual(fields) Then
+                For Each b In _filterRow.Controls.Cast(Of Control)().ToList()
+                    b.Dispose()
+                Next
+                For Each f In fields
+                    Dim box As New TextBox() With {.Tag = f}
+                    AddHandler box.TextChanged, Sub() If Not _filling AndAlso TypeOf _mainView Is Views.Grid.GridView Then DirectCast(_mainView, Views.Grid.GridView).SetAutoFilterText(CStr(box.Tag), box.Text)
+                    _filterRow.Controls.Add(box)
+                Next
+            End If
+            For Each box As Control In _filterRow.Controls
+                Dim text As String = ""
+                gv.AutoFilterTexts.TryGetValue(CStr(box.Tag), text)
+                If box.Text <> text Then box.Text = text
+            Next
+            PlaceFilterBoxes()
+        End Sub
+
+        ' Each box of the auto filter row stands over its column.
+        Private Sub PlaceFilterBoxes()
+            If _filterRow Is Nothing OrElse _filterRow.Controls.Count <> Me.Columns.Count Then Return
+            Dim x = If(RowHeadersVisible, RowHeadersWidth, 0) - HorizontalScrollingOffset
+            For i = 0 To Me.Columns.Count - 1
+                _filterRow.Controls(i).SetBounds(x, 0, Me.Columns(i).Width, _filterRow.Height)
+                x += Me.Columns(i).Width
+            Next
         End Sub
 
         ' Cells are read from the view when shown.

@@ -300,4 +300,36 @@ Public Class ViewRunTests
         Assert.Empty(GlobalVars.CurrentVoVBuilder.VoVJobs)
     End Sub
 
+    ' On the Details page, Show Find Panel puts a box above the grid and Show Auto Filter a row with a box over each
+    ' column; what is typed in them keeps the rows that hold it, in what the view reads back, and Clear Filter brings all back.
+    <Fact>
+    Public Sub TheGridOptionsFilterCommandsFilterTheRowsTheViewReads()
+        BuildView()
+        RunView()
+        Main.nbiDetails.Links(0).PerformClick()
+        Dim grid = Main.dvgReportResults, view = CType(grid.MainView, DevExpress.XtraGrid.Views.Grid.GridView)
+        Dim rows = Function() Enumerable.Range(0, view.DataRowCount).Select(Function(r) view.GetRowCellValue(r, "name") & " " & view.GetRowCellValue(r, "city")).Distinct()
+        Dim before = Main.NavPageDetails.Controls.Cast(Of Control)().ToList()
+
+        CallMain("BtnShowFindPanel_ItemClick", Nothing, Nothing)
+        Dim findBox = Main.NavPageDetails.Controls.Cast(Of Control)().Except(before).OfType(Of TextBox)().Single()
+        Assert.Equal(grid.Top, findBox.Bottom)
+        findBox.Text = "ada"
+        Assert.Equal({"Ada Berlin"}, rows())
+        Assert.Equal(3, view.DataRowCount)
+        CallMain("BtnHideFindPanel_ItemClick", Nothing, Nothing)
+        Assert.Equal(12, view.DataRowCount)
+
+        CallMain("BtnShowAutoFilter_ItemClick", Nothing, Nothing)
+        Dim filterRow = Main.NavPageDetails.Controls.Cast(Of Control)().Except(before).Single(Function(c) c.Controls.Count = 3)
+        Assert.Equal(grid.Top, filterRow.Bottom)
+        filterRow.Controls(1).Text = "Berlin" ' the box over the city column
+        Assert.Equal({"Ada Berlin", "Cy Berlin"}, rows())
+        Assert.Equal(6, view.DataRowCount)
+        CallMain("BtnClearFilter_ItemClick", Nothing, Nothing)
+        Assert.Equal(12, view.DataRowCount)
+        Assert.Equal("", filterRow.Controls(1).Text)
+        CallMain("BtnHideAutoFilter_ItemClick", Nothing, Nothing)
+    End Sub
+
 End Class
