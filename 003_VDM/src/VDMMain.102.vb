@@ -65,7 +65,7 @@ Partial Public Class VDMMain
         End Try
     End Sub
 
-    Private Sub TxtNotes_KeyPress(sender As Object, e As KeyPressEventArgs)
+    Private Sub TxtNotes_KeyPress(sender As Object, e As KeyPressEventArgs) Handles TxtNotes.KeyPress
         ChangesMade()
     End Sub
 

@@ -57,6 +57,16 @@ Public Class ExportChartTests
         Assert.Equal({"Amount"}, main.cmbSeries.Items.Cast(Of Object)().Select(Function(o) o.ToString()).ToArray())
     End Sub
 
+    ' A note typed on the Notes page marks the view changed, as other edits of the view do, so the window's title shows it and leaving asks to save.
+    <Fact>
+    Public Sub TypingANoteMarksTheViewChanged()
+        GlobalVars.RunInfo = New CurrentInfo()
+        GlobalVars.ViewChangesMade = False
+        GetType(Control).GetMethod("OnKeyPress", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(main.TxtNotes, {New KeyPressEventArgs("R"c)})
+        Assert.True(GlobalVars.ViewChangesMade)
+        GlobalVars.ViewChangesMade = False
+    End Sub
+
     ' Runs an export item's handler; its save dialog takes the file name as a user types it and presses Save.
     Private Sub ExportTo(handler As String, file As String)
         Click(handler, Function(f) f.GetType().Name = "DialogForm",
