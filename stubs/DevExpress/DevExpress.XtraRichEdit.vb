@@ -141,9 +141,11 @@ Namespace DevExpress.XtraRichEdit
             Document.BeginUpdate()
         End Sub
 
-        ''' <summary>Writes the text to the stream as RTF, HTML or plain text.</summary>
+        ''' <summary>Writes the text to the stream as RTF (on one line, as a view file's notes are read back line by line and joined), HTML or plain text.</summary>
         Public Sub SaveDocument(stream As IO.Stream, format As DocumentFormat)
             Dim s = If(format = DocumentFormat.Rtf, Rtf, If(format = DocumentFormat.Html, HtmlText, Text))
+            ' A line break that ends a control word becomes the space that ends it; the others carry nothing in RTF.
+            If format = DocumentFormat.Rtf Then s = System.Text.RegularExpressions.Regex.Replace(System.Text.RegularExpressions.Regex.Replace(s, "(\\[a-zA-Z]+-?\d*)\r?\n", "$1 "), "\r?\n", "")
             Dim bytes = System.Text.Encoding.UTF8.GetBytes(s)
             stream.Write(bytes, 0, bytes.Length)
         End Sub
