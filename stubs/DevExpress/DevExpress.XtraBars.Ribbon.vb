@@ -341,7 +341,8 @@ Namespace DevExpress.XtraBars.Ribbon
             BarViewsFill(qat, Toolbar.ItemLinks)
             For Each q In qat : _menu.Items.Add(q) : Next
             For Each page In AllPages()
-                Dim pi As New ToolStripMenuItem(page.Text) With {.Tag = page, .Available = page.Visible, .DropDown = New PageDropDown()}
+                ' A page whose designer left its caption empty shows its name, so a person can find and click it.
+                Dim pi As New ToolStripMenuItem(If(String.IsNullOrEmpty(page.Text), page.Name, page.Text)) With {.Tag = page, .Available = page.Visible, .DropDown = New PageDropDown()}
                 If page Is _selected Then pi.Font = New Font(pi.Font, FontStyle.Bold)
                 Dim p = page
                 AddHandler pi.DropDownOpening, Sub() If _selected IsNot p Then SelectedPage = p
