@@ -180,7 +180,13 @@ Namespace DevExpress.XtraGrid.Columns
             Return DisplayFormat.GetDisplayText(v)
         End Function
 
+        ' Sizes this shown column alone to its caption and cells; the column keeps the width.
         Public Sub BestFit()
+            Dim grid = If(View Is Nothing, Nothing, View.GridControl)
+            If grid Is Nothing OrElse grid.MainView IsNot View OrElse Not grid.Table.Columns.Contains(FieldName) Then Return
+            Dim shown = grid.Table.Columns(FieldName)
+            grid.Table.AutoResizeColumn(shown.Index, DataGridViewAutoSizeColumnMode.AllCells)
+            Width = shown.Width
         End Sub
 
         Private Sub Changed()

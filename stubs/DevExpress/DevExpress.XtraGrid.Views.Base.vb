@@ -347,7 +347,7 @@ Namespace DevExpress.XtraGrid.Views.Base
                 _focused = value
                 If GridControl IsNot Nothing AndAlso GridControl.MainView Is Me AndAlso value >= 0 AndAlso value < GridControl.Table.Rows.Count AndAlso GridControl.Table.Columns.Count > 0 Then
                     Dim cell = GridControl.Table.Rows(value).Cells(0)
-                    If GridControl.Table.CurrentCell IsNot cell Then GridControl.Table.CurrentCell = cell
+                    If GridControl.Table.CurrentCell Is Nothing OrElse GridControl.Table.CurrentCell.RowIndex <> value Then GridControl.Table.CurrentCell = cell
                 End If
                 RaiseEvent FocusedRowChanged(Me, New FocusedRowChangedEventArgs(prev, value))
             End Set

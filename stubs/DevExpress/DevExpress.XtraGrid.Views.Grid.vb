@@ -59,7 +59,9 @@ Namespace DevExpress.XtraGrid.Views.Grid
 
         ' Sizes the shown columns to their captions and cells.
         Public Sub BestFitColumns()
-            If GridControl IsNot Nothing AndAlso GridControl.MainView Is Me Then GridControl.Table.AutoResizeColumns(DataGridViewAutoSizeColumnsMode.AllCells)
+            For Each c In VisibleColumnsInOrder()
+                c.BestFit()
+            Next
         End Sub
 
         Public Sub BestFitColumns(applyToAll As Boolean)
@@ -145,13 +147,49 @@ Namespace DevExpress.XtraGrid.Views.Grid
             Return True
         End Function
 
+        ' The view's filter criteria in a modal editor opened on the column (its field begins an empty filter); OK sets what was typed, Cancel nothing. Criteria that don't parse are refused with a message.
         Public Sub ShowFilterEditor(column As GridColumn)
+            Using f As New Form() With {.Text = "Filter Editor", .Width = 480, .Height = 140, .StartPosition = FormStartPosition.CenterParent, .MinimizeBox = False, .MaximizeBox = False, .ShowInTaskbar = False}
+                Dim box As New TextBox() With {.Name = "Criteria", .Dock = DockStyle.Top, .Text = If(ActiveFilterString = "" AndAlso column IsNot Nothing, "[" & column.FieldName & "] ", ActiveFilterString)}
+                Dim ok As New Button() With {.Text = "OK", .DialogResult = DialogResult.OK}
+                Dim cancel As New Button() With {.Text = "Cancel", .DialogResult = DialogResult.Cancel}
+                Dim buttons As New FlowLayoutPanel() With {.Dock = DockStyle.Bottom, .Height = 36, .FlowDirection = FlowDirection.RightToLeft}
+                buttons.Controls.AddRange({cancel, ok})
+                f.Controls.AddRange({box, buttons})
+                f.AcceptButton = ok : f.CancelButton = cancel
+                AddHandler f.FormClosing, Sub(s, e)
+                                              If f.DialogResult <> DialogResult.OK Then Return
+                                              Try
+                                                  DevExpress.Data.Filtering.CriteriaOperator.Parse(box.Text)
+                                              Catch ex As Exception
+                                                  MessageBox.Show(f, ex.Message, "Filter Editor", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                                                  e.Cancel = True
+                                              End Try
+                                          End Sub
+                AddHandler f.Shown, Sub() box.Select(box.TextLength, 0)
+                If f.ShowDialog(If(GridControl Is Nothing, Nothing, GridControl.FindForm())) = DialogResult.OK Then ActiveFilterString = box.Text.Trim()
+            End Using
         End Sub
 
+        Private _customization As Form
+
+        ' The view's columns in a small window beside the grid: a ticked column is shown, an unticked one hidden.
         Public Sub ColumnsCustomization()
+            DestroyCustomization()
+            Dim list As New CheckedListBox() With {.Name = "Columns", .Dock = DockStyle.Fill, .CheckOnClick = True, .IntegralHeight = False}
+            For Each c In Columns
+                list.Items.Add(c, c.Visible)
+            Next
+            AddHandler list.ItemCheck, Sub(s, e) DirectCast(list.Items(e.Index), GridColumn).Visible = (e.NewValue = CheckState.Checked)
+            _customization = New Form() With {.Text = "Customization", .Width = 200, .Height = 260, .FormBorderStyle = FormBorderStyle.SizableToolWindow, .ShowInTaskbar = False, .StartPosition = FormStartPosition.Manual}
+            If GridControl IsNot Nothing Then _customization.Location = GridControl.PointToScreen(New Point(Math.Max(0, GridControl.Width - 200), 0))
+            _customization.Controls.Add(list)
+            _customization.Show(If(GridControl Is Nothing, Nothing, GridControl.FindForm()))
         End Sub
 
         Public Sub DestroyCustomization()
+            If _customization IsNot Nothing Then _customization.Close()
+            _customization = Nothing
         End Sub
 
         Public Sub HideFindPanel()

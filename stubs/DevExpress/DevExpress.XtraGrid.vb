@@ -143,6 +143,7 @@ Namespace DevExpress.XtraGrid
             If _filling OrElse Me.CurrentCell Is Nothing Then Return
             Dim cv = TryCast(_mainView, ColumnView)
             If cv IsNot Nothing Then cv.FocusedRowHandle = Me.CurrentCell.RowIndex
+            If cv IsNot Nothing AndAlso Me.CurrentCell.ColumnIndex < _shown.Count Then cv.FocusedColumn = _shown(Me.CurrentCell.ColumnIndex)
         End Sub
 
         Private Sub TableSelectionChanged(sender As Object, e As EventArgs)

@@ -300,4 +300,24 @@ Public Class ViewRunTests
         Assert.Empty(GlobalVars.CurrentVoVBuilder.VoVJobs)
     End Sub
 
+    ' Show Filter Editor on the Grid Options page: the criteria a person types in the editor and OKs leave the rows that fit them.
+    <Fact>
+    Public Sub TheFilterEditorLeavesTheRowsOfTheCriteriaTypedInIt()
+        BuildView()
+        RunView()
+        Main.nbiDetails.Links(0).PerformClick()
+        Using typing As New Timer With {.Interval = 100, .Enabled = True}
+            AddHandler typing.Tick, Sub()
+                                        Dim editor = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Modal AndAlso f.Controls.ContainsKey("Criteria"))
+                                        If editor Is Nothing Then Return
+                                        typing.Stop()
+                                        editor.Controls("Criteria").Text = "[amount] > 10"
+                                        editor.AcceptButton.PerformClick()
+                                    End Sub
+            CallMain("BtnShowFilterEditor_ItemClick", Nothing, Nothing)
+        End Using
+        Dim grid = CType(Main.dvgReportResults.MainView, DevExpress.XtraGrid.Views.Base.ColumnView)
+        Assert.Equal({10.5D, 12D, 20D, 100D}, Enumerable.Range(0, grid.DataRowCount).Select(Function(r) CDec(grid.GetRowCellValue(r, "amount"))).OrderBy(Function(a) a))
+    End Sub
+
 End Class
