@@ -311,6 +311,7 @@ Public Class ViewRunTests
 
     ' On the Details page, Show Find Panel puts a box above the grid and Show Auto Filter a row with a box over each
     ' column; what is typed in them keeps the rows that hold it, in what the view reads back, and Clear Filter brings all back.
+    ' The criteria typed in the Filter Editor and OKed leave the rows that fit them.
     <Fact>
     Public Sub TheGridOptionsFilterCommandsFilterTheRowsTheViewReads()
         BuildView()
@@ -339,6 +340,17 @@ Public Class ViewRunTests
         Assert.Equal(12, view.DataRowCount)
         Assert.Equal("", filterRow.Controls(1).Text)
         CallMain("BtnHideAutoFilter_ItemClick", Nothing, Nothing)
+        Using typing As New Timer With {.Interval = 100, .Enabled = True}
+            AddHandler typing.Tick, Sub()
+                                        Dim editor = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Modal AndAlso f.Controls.ContainsKey("Criteria"))
+                                        If editor Is Nothing Then Return
+                                        typing.Stop()
+                                        editor.Controls("Criteria").Text = "[amount] > 10"
+                                        editor.AcceptButton.PerformClick()
+                                    End Sub
+            CallMain("BtnShowFilterEditor_ItemClick", Nothing, Nothing)
+        End Using
+        Assert.Equal({10.5D, 12D, 20D, 100D}, Enumerable.Range(0, view.DataRowCount).Select(Function(r) CDec(view.GetRowCellValue(r, "amount"))).OrderBy(Function(a) a))
     End Sub
 
 End Class
