@@ -125,12 +125,46 @@ Public Class ExportChartTests
 
         GetType(SchedulerExecution).GetMethod("ExportCombined", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(job, Nothing)
 
-        Using zip = IO.Compression.ZipFile.OpenRead(Path.Combine(home, "combined.xlsx"))
+        AssertDetailsAndSummarySheets(Path.Combine(home, "combined.xlsx"))
+    End Sub
+
+    ' The workbook has a Details sheet of the result rows and a Summary sheet of the totals, each with its captions.
+    Private Shared Sub AssertDetailsAndSummarySheets(file As String)
+        Using zip = IO.Compression.ZipFile.OpenRead(file)
             Dim texts = Function(part As String) Xml.Linq.XDocument.Load(zip.GetEntry(part).Open()).Descendants().Where(Function(x) x.Name.LocalName = "t" OrElse x.Name.LocalName = "v" OrElse x.Name.LocalName = "sheet").Select(Function(x) If(x.Attribute("name")?.Value, x.Value)).ToArray()
             Assert.Equal({"Details", "Summary"}, texts("xl/workbook.xml"))
             Assert.Equal({"Customer", "Amount", "Acme", "12.5", "Globex", "99", "Initech", "7.25"}, texts("xl/worksheets/sheet1.xml"))
             Assert.Equal({"Customer", "Orders", "Acme", "3"}, texts("xl/worksheets/sheet2.xml"))
         End Using
+    End Sub
+
+    ' Export Together on the Service page: its save dialog takes the file, its pick dialog Details and Summary, and the workbook has a sheet for each.
+    <Fact>
+    Public Sub ExportTogetherWritesASheetForEachPickedPart()
+        Dim file = Path.Combine(home, "together.xlsx")
+        Dim totals As New DataTable("Totals")
+        totals.Columns.Add("Customer")
+        totals.Columns.Add("Orders", GetType(Integer))
+        totals.Rows.Add("Acme", 3)
+        main.dvgSummary.DataSource = totals
+        GlobalVars.RunInfo = New CurrentInfo()
+        AddHandler timer.Tick, Sub()
+                                   Dim f = Windows.Forms.Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(x) x.Visible AndAlso x.Modal)
+                                   If TypeOf f Is CombinedExportForm Then
+                                       Dim pick = CType(f, CombinedExportForm)
+                                       pick.LstControls.SetItemChecked(1, True) ' Summary; Details comes ticked
+                                       pick.BtnFinish.PerformClick()
+                                   ElseIf f IsNot Nothing AndAlso f.GetType().Name = "DialogForm" Then
+                                       Dim field = Function(name As String) GetType(FileDialog).GetField(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(main.SaveFileDialog1)
+                                       CType(field("fileNameComboBox"), Control).Text = file
+                                       CType(field("openSaveButton"), Button).PerformClick()
+                                   End If
+                               End Sub
+        timer.Start()
+        GetType(VDMMain).GetMethod("BtnExportTogether_ItemClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(main, {Nothing, Nothing})
+        timer.Stop()
+
+        AssertDetailsAndSummarySheets(file)
     End Sub
 
 End Class
