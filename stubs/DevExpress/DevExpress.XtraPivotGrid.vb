@@ -187,6 +187,11 @@ Namespace DevExpress.XtraPivotGrid
             item.Owner = _owner
             MyBase.InsertItem(index, item)
         End Sub
+
+        Protected Overrides Sub ClearItems()
+            MyBase.ClearItems()
+            _owner.ShowHeaders()
+        End Sub
     End Class
 
     Public Class PivotGridGroup
@@ -213,7 +218,19 @@ Namespace DevExpress.XtraPivotGrid
     End Class
 
     Public Class PivotGridOptionsView
-        Public Property ShowFilterHeaders As Boolean = True
+        Friend Changed As Action
+        Private _showFilterHeaders As Boolean = True
+
+        Public Property ShowFilterHeaders As Boolean
+            Get
+                Return _showFilterHeaders
+            End Get
+            Set(value As Boolean)
+                _showFilterHeaders = value
+                If Changed IsNot Nothing Then Changed()
+            End Set
+        End Property
+
         Public Property ShowColumnHeaders As Boolean = True
         Public Property ShowRowHeaders As Boolean = True
         Public Property ShowDataHeaders As Boolean = True
@@ -295,6 +312,7 @@ Namespace DevExpress.XtraPivotGrid
             [ReadOnly] = True
             RowHeadersVisible = False
             AutoGenerateColumns = False
+            OptionsView.Changed = AddressOf ShowHeaders
         End Sub
 
         Public Shadows Property DataSource As Object
@@ -516,6 +534,7 @@ Namespace DevExpress.XtraPivotGrid
         Public Sub RefreshData()
             _layout = Nothing
             If _lock > 0 Then Return
+            ShowHeaders()
             Dim l = PivotResult()
             Rows.Clear()
             Columns.Clear()
@@ -550,6 +569,66 @@ Namespace DevExpress.XtraPivotGrid
                 Next
                 Rows.Add(cells.ToArray())
             Next
+        End Sub
+
+        ' Each area's visible fields stand as headers in a strip above the totals (the filter strip only while OptionsView.ShowFilterHeaders), in AreaIndex order; a header dragged onto another area's strip moves its field to the end of that area.
+        Private _strips As Dictionary(Of PivotArea, FlowLayoutPanel)
+        Private ReadOnly _headers As New Dictionary(Of PivotGridField, Button)()
+
+        Protected Overrides Sub OnParentChanged(e As EventArgs)
+            MyBase.OnParentChanged(e)
+            ShowHeaders()
+        End Sub
+
+        Friend Sub ShowHeaders()
+            If Parent Is Nothing Then Return
+            If _strips Is Nothing Then
+                _strips = New Dictionary(Of PivotArea, FlowLayoutPanel)()
+                For Each area In {PivotArea.FilterArea, PivotArea.ColumnArea, PivotArea.RowArea, PivotArea.DataArea}
+                    Dim strip As New FlowLayoutPanel() With {.Dock = DockStyle.Top, .AutoSize = True, .BorderStyle = BorderStyle.FixedSingle}
+                    strip.Controls.Add(New Label() With {.Text = area.ToString().Replace("Area", "") & ":", .AutoSize = True, .Margin = New Padding(3, 7, 3, 0)})
+                    _strips(area) = strip
+                    Parent.Controls.Add(strip)
+                    Parent.Controls.SetChildIndex(strip, Parent.Controls.GetChildIndex(Me) + 1)
+                Next
+            End If
+            ' A field's header is kept while the field is, and only moves between strips.
+            For Each gone In _headers.Keys.Where(Function(f) Not Fields.Contains(f) OrElse Not f.Visible).ToList()
+                _headers(gone).Dispose()
+                _headers.Remove(gone)
+            Next
+            For Each strip In _strips
+                Dim shown = GetFieldsByArea(strip.Key)
+                For i = 0 To shown.Count - 1
+                    Dim header As Button = Nothing
+                    If Not _headers.TryGetValue(shown(i), header) Then
+                        header = New Button() With {.Tag = shown(i), .AutoSize = True, .AutoSizeMode = AutoSizeMode.GrowAndShrink, .Margin = New Padding(2)}
+                        AddHandler header.MouseUp, AddressOf HeaderDropped
+                        _headers(shown(i)) = header
+                    End If
+                    header.Text = shown(i).GetCaption()
+                    If header.Parent IsNot strip.Value Then strip.Value.Controls.Add(header)
+                    strip.Value.Controls.SetChildIndex(header, i + 1)
+                Next
+                strip.Value.Visible = strip.Key <> PivotArea.FilterArea OrElse OptionsView.ShowFilterHeaders
+            Next
+        End Sub
+
+        Private Sub HeaderDropped(sender As Object, e As MouseEventArgs)
+            Dim header = DirectCast(sender, Control)
+            Dim field = DirectCast(header.Tag, PivotGridField)
+            Dim at = header.PointToScreen(e.Location)
+            Dim target = _strips.FirstOrDefault(Function(s) s.Value.Visible AndAlso s.Value.RectangleToScreen(s.Value.ClientRectangle).Contains(at))
+            If e.Button <> MouseButtons.Left OrElse target.Value Is Nothing OrElse target.Key = field.Area OrElse Not Fields.Contains(field) Then Return
+            BeginInvoke(New Action(Sub()
+                                       Dim order = GetFieldsByArea(target.Key)
+                                       order.Add(field)
+                                       field.Area = target.Key
+                                       For i = 0 To order.Count - 1
+                                           order(i).AreaIndex = i
+                                       Next
+                                       RefreshData()
+                                   End Sub))
         End Sub
 
         Public Overrides Sub Refresh()
