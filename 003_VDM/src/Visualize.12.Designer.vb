@@ -154,6 +154,14 @@ Partial Class Visualize
         Me.DashboardBackstageNewButton1.Name = "DashboardBackstageNewButton1"
         Me.DashboardBackstageNewButton1.ServiceProvider = Me.DashboardDesigner1
         '
+        'RibbonControl1
+        '
+        Me.RibbonControl1.Pages.AddRange(New DevExpress.XtraBars.Ribbon.RibbonPage() {Me.HomeRibbonPage1, Me.DataSourceRibbonPage1})
+        '
+        'DashboardDesigner1
+        '
+        Me.DashboardDesigner1.Dock = System.Windows.Forms.DockStyle.Fill
+        '
         'Visualize
         '
         Me.AutoScaleDimensions = New System.Drawing.SizeF(96.0!, 96.0!)

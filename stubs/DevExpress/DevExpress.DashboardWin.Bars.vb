@@ -85,7 +85,11 @@ Namespace DevExpress.DashboardWin.Bars
     Public Class DashboardTitleBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
     Public Class DataRibbonPage : Inherits DevExpress.XtraBars.Ribbon.RibbonPage : End Class
     Public Class DataSourceFilteringRibbonPageGroup : Inherits DevExpress.XtraBars.Ribbon.RibbonPageGroup : End Class
-    Public Class DataSourceRibbonPage : Inherits DevExpress.XtraBars.Ribbon.RibbonPage : End Class
+    Public Class DataSourceRibbonPage : Inherits DevExpress.XtraBars.Ribbon.RibbonPage
+        Public Sub New()
+            MyBase.New("Data Source")
+        End Sub
+    End Class
     Public Class DataSourceRibbonPageGroup : Inherits DevExpress.XtraBars.Ribbon.RibbonPageGroup : End Class
     Public Class DateFilterArrangementModeBarItem : Inherits DevExpress.XtraBars.BarSubItem : End Class
     Public Class DateFilterAutoHeightArrangementModeBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
@@ -185,7 +189,11 @@ Namespace DevExpress.DashboardWin.Bars
     Public Class HistoryRibbonPageGroup : Inherits DevExpress.XtraBars.Ribbon.RibbonPageGroup
         Public Property ShowCaptionButtonMode As DevExpress.XtraBars.Commands.Ribbon.ShowCaptionButtonMode
     End Class
-    Public Class HomeRibbonPage : Inherits DevExpress.XtraBars.Ribbon.RibbonPage : End Class
+    Public Class HomeRibbonPage : Inherits DevExpress.XtraBars.Ribbon.RibbonPage
+        Public Sub New()
+            MyBase.New("Home")
+        End Sub
+    End Class
     Public Class IgnoreMasterFiltersBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
     Public Class ImageAlignmentBottomCenterBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class
     Public Class ImageAlignmentBottomLeftBarItem : Inherits DevExpress.XtraBars.BarButtonItem : End Class

@@ -95,4 +95,13 @@ Public Class RenderDashboardTests
         End Using
     End Sub
 
+    ''' The Visualize designer's ribbon shows its Home page with the program's Save (which keeps the dashboard in the view file), and the designer fills the window below it.
+    <Fact>
+    Public Sub TheVisualizeDesignersSaveStandsOnItsRibbonAndTheDesignerFillsTheWindow()
+        Using designer As New Visualize()
+            Assert.Same(designer.btnSave, designer.RibbonControl1.Pages.Cast(Of DevExpress.XtraBars.Ribbon.RibbonPage)().Single(Function(p) p.Text = "Home").Groups(0).ItemLinks(0).Item)
+            Assert.Equal(DockStyle.Fill, designer.DashboardDesigner1.Dock)
+        End Using
+    End Sub
+
 End Class
