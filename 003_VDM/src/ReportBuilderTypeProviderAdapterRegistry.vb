@@ -54,6 +54,8 @@ Friend Module ReportBuilderTypeProviderAdapterRegistry
            normalized.Contains("UNIDATA") OrElse
            normalized.Contains("ROCKET U2") OrElse
            normalized.Contains("ROCKET") Then Return RocketU2Adapter
+        ' MySQL's client (MySql.Data.MySqlClient) holds "SQLCLIENT" too; it is no SQL Server.
+        If normalized.Contains("MYSQL") Then Return GenericAdapter
         If normalized.Contains("SQL SERVER") OrElse
            normalized.Contains("MICROSOFT SQL") OrElse
            normalized.Contains("SQL CLIENT") OrElse

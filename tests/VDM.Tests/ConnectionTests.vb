@@ -54,6 +54,14 @@ Public Class ConnectionTests
     End Sub
 
     <Fact>
+    Public Sub AskBridgitsSqlDialectForAMySqlConnectionIsMySql()
+        ' Job 19: the report builder chat's prompt names the dialect of the open connection.
+        GlobalVars.AppConnections.AddConnection("ConnTests", "MySQL", "conn_tests", MariaDb.Server, MariaDb.User, MariaDb.Password, False, "3306", "", False, "", False)
+        Assert.True(GlobalVars.AppConnections.OpenConnection("ConnTests"))
+        Assert.Equal("generic-sql", ReportBuilderProviderMetadataService.ResolveProviderInfo("ConnTests").ProviderKind)
+    End Sub
+
+    <Fact>
     Public Sub TheTablesAndFieldsOfAConnectionLoadFromTheServer()
         GlobalVars.AppConnections.AddConnection("ConnTests", "MySQL", "conn_tests", MariaDb.Server, MariaDb.User, MariaDb.Password, False, "3306", "", False, "", False)
         Assert.True(GlobalVars.AppConnections.OpenConnection("ConnTests"))
