@@ -230,8 +230,8 @@ Partial Public Class VDMMain
             ' A table with no columns is never bound, and the grid is left with no data source.
             If SummaryBindingTable.Columns.Count > 0 Then dvgSummary.DataSource = SummaryBindingTable
 
-            GlobalVars.DvgSummaryView = dvgSummary.MainView
             FinishFormatingSummary()
+            GlobalVars.DvgSummaryView = dvgSummary.MainView
             If GlobalVars.RunInfo.View.TransposeSummary = True Then
                 GlobalVars.WriteLog(GlobalVars.ProcessID, "", "Transposing summary", False, "", "Info", 11008, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection), Nothing)
                 ' The transposed copy is built from the same table after formatting and stored

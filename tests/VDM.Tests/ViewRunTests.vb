@@ -353,4 +353,25 @@ Public Class ViewRunTests
         Assert.Equal({10.5D, 12D, 20D, 100D}, Enumerable.Range(0, view.DataRowCount).Select(Function(r) CDec(view.GetRowCellValue(r, "amount"))).OrderBy(Function(a) a))
     End Sub
 
+    ' After a run, a click on a cell of the Summary grid's SUM column selects that column (not the one a Details click
+    ' left), so Grid Options > Best Fit Column sizes it alone.
+    <Fact>
+    Public Sub AClickOnTheSummaryGridSelectsItsColumnForBestFitColumn()
+        BuildView()
+        RunView()
+        Main.nbiDetails.Links(0).PerformClick()
+        Main.dvgReportResults.CurrentCell = Main.dvgReportResults.Rows(1).Cells(0)
+        CallMain("DvgReportResults_MouseClick", Main.dvgReportResults, New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0))
+        Main.nbiSummary.Links(0).PerformClick()
+        Dim grid = Main.dvgSummary, view = CType(grid.MainView, DevExpress.XtraGrid.Views.Grid.GridView)
+        grid.CurrentCell = grid.Rows(1).Cells(1)
+        CallMain("DvgSummary_Click", grid, New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0))
+        Dim widths = view.Columns.Cast(Of DevExpress.XtraGrid.Columns.GridColumn)().Select(Function(c) c.Width).ToList()
+
+        CallMain("BtnBestFitColumn_ItemClick", Nothing, Nothing)
+
+        Assert.Equal(widths(0), view.Columns(0).Width)
+        Assert.NotEqual(widths(1), view.Columns(1).Width)
+    End Sub
+
 End Class
