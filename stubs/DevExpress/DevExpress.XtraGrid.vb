@@ -121,7 +121,10 @@ Namespace DevExpress.XtraGrid
                 Next
                 If _shown.Count > 0 Then RowCount = cv.RowCount
                 If cv.FocusedRowHandle >= 0 AndAlso cv.FocusedRowHandle < Me.Rows.Count AndAlso _shown.Count > 0 Then
-                    Me.CurrentCell = Me.Rows(cv.FocusedRowHandle).Cells(0)
+                    ' The current cell stands in the view's focused column (the first when none is shown), and the view is told so.
+                    Dim ci = Math.Max(0, _shown.IndexOf(cv.FocusedColumn))
+                    Me.CurrentCell = Me.Rows(cv.FocusedRowHandle).Cells(ci)
+                    cv.FocusedColumn = _shown(ci)
                 End If
                 Me.ClearSelection()
                 For Each h In cv.SelectedHandles
