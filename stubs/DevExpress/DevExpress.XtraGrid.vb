@@ -109,6 +109,12 @@ Namespace DevExpress.XtraGrid
         Friend Sub RefreshGrid()
             Dim cv = TryCast(_mainView, ColumnView)
             If cv Is Nothing OrElse cv.UpdateLocked Then Return
+            Dim list = TryCast(cv.SourceList(), IBindingList)
+            If list IsNot _boundList Then
+                If _boundList IsNot Nothing Then RemoveHandler _boundList.ListChanged, AddressOf SourceListChanged
+                _boundList = list
+                If list IsNot Nothing Then AddHandler list.ListChanged, AddressOf SourceListChanged
+            End If
             _filling = True
             Try
                 RowCount = 0
@@ -131,6 +137,27 @@ Namespace DevExpress.XtraGrid
             Finally
                 _filling = False
             End Try
+        End Sub
+
+        ' Rows added to, removed from or reset in the bound list show at once, or once after a run of changes where the grid has a window.
+        Private _boundList As IBindingList
+        Private _rowsPending As Boolean
+
+        Private Sub SourceListChanged(sender As Object, e As ListChangedEventArgs)
+            If _rowsPending OrElse IsDisposed OrElse e.ListChangedType = ListChangedType.ItemChanged Then Return
+            If Not IsHandleCreated Then
+                RowsChanged()
+            Else
+                _rowsPending = True
+                BeginInvoke(New MethodInvoker(AddressOf RowsChanged))
+            End If
+        End Sub
+
+        Private Sub RowsChanged()
+            _rowsPending = False
+            Dim cv = TryCast(_mainView, ColumnView)
+            If cv IsNot Nothing Then cv.OnDataSourceChanged()
+            RefreshGrid()
         End Sub
 
         ' The main grid view's find box and auto filter row (a box over each shown column) stand above the grid while the view shows them; what is typed filters the view.
