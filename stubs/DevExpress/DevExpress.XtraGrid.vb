@@ -238,6 +238,12 @@ Namespace DevExpress.XtraGrid
         Private Sub TableCellClick(sender As Object, e As DataGridViewCellMouseEventArgs)
             Dim gv = TryCast(_mainView, Views.Grid.GridView)
             If gv IsNot Nothing AndAlso e.RowIndex >= 0 Then gv.RaiseRowCellClick(e.RowIndex, e.ColumnIndex, e.Button, e.Clicks, e.X, e.Y)
+            ' A click on a check box column's cell ticks or clears it where the view and the column are editable.
+            Dim col = If(gv Is Nothing OrElse e.RowIndex < 0 OrElse e.ColumnIndex < 0 OrElse e.ColumnIndex >= _shown.Count, Nothing, _shown(e.ColumnIndex))
+            Dim check = TryCast(col?.ColumnEdit, DevExpress.XtraEditors.Repository.RepositoryItemCheckEdit)
+            If check Is Nothing OrElse e.Button <> MouseButtons.Left OrElse Not gv.OptionsBehavior.Editable OrElse gv.OptionsBehavior.ReadOnly OrElse Not col.OptionsColumn.AllowEdit OrElse col.OptionsColumn.ReadOnly Then Return
+            gv.SetRowCellValue(e.RowIndex, col, If(Equals(gv.GetRowCellValue(e.RowIndex, col), check.ValueChecked), check.ValueUnchecked, check.ValueChecked))
+            check.RaiseEditValueChanged(check, EventArgs.Empty)
         End Sub
     End Class
 
