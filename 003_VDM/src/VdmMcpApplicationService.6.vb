@@ -47,7 +47,7 @@ Partial Friend NotInheritable Class VdmMcpApplicationService
     Public Async Function RefreshSchemaAsync(connectionId As String,
                                              progress As VdmMcpSchemaRefreshProgress,
                                              cancellationToken As CancellationToken) As Task(Of Object) Implements IVdmMcpApplicationTools.RefreshSchemaAsync
-        Dim requiresApproval As Boolean = Me.schemas.RequireApproval(connectionId)
+        Dim requiresApproval As Long = Me.schemas.RequireApproval(connectionId)
         Dim contextValue As VdmMcpRuntimeConfiguration = Me.Context(connectionId)
         Dim knowledgeReader As VdmMcpKnowledgeService
         SyncLock Me.syncRoot

@@ -119,6 +119,28 @@ Public Class BridgitTests
     End Sub
 
     <Fact>
+    Public Sub RefreshSchemaOnAnEnabledProfileListsItsTables()
+        Dim port = FreePort()
+        Dim token = VdmMcpSettings.NewToken()
+        Dim settingsDirectory = SaveMcpSettings(port, token)
+        GlobalVars.VDMSettings.VDMLicense.BadLicense = False
+        Dim server As New VdmMcpServer
+        server.ApplicationTools = New VdmMcpApplicationService(server.SchemaService)
+        Try
+            Assert.True(VdmMcpDesktopSharing.StartSavedAsync(server, settingsDirectory).Result)
+            Using web As New WebClient()
+                web.Headers("Authorization") = "Bearer " & token
+                web.Headers("Content-Type") = "application/json"
+                web.Headers("Accept") = "application/json, text/event-stream"
+                Dim refreshed = web.UploadString($"http://127.0.0.1:{port}/mcp", "{""jsonrpc"":""2.0"",""id"":1,""method"":""tools/call"",""params"":{""name"":""refresh_schema"",""arguments"":{""connection_id"":""BridgitMcp""}}}")
+                Assert.Contains("\u0022schema_source\u0022:\u0022live_provider_schema\u0022", refreshed)
+            End Using
+        Finally
+            server.StopAsync().Wait()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub OnTheStartsBadLicenceSavedMcpSettingsStartNoServer()
         Dim settingsDirectory = SaveMcpSettings(FreePort(), VdmMcpSettings.NewToken())
         ' The start's licence check, which the refusing licence server leaves bad.
