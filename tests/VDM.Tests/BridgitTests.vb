@@ -134,6 +134,8 @@ Public Class BridgitTests
                 web.Headers("Accept") = "application/json, text/event-stream"
                 Dim refreshed = web.UploadString($"http://127.0.0.1:{port}/mcp", "{""jsonrpc"":""2.0"",""id"":1,""method"":""tools/call"",""params"":{""name"":""refresh_schema"",""arguments"":{""connection_id"":""BridgitMcp""}}}")
                 Assert.Contains("\u0022schema_source\u0022:\u0022live_provider_schema\u0022", refreshed)
+                ' Its MCP retrieval index is prepared, awaiting a client embedding model.
+                Assert.Contains("\u0022status\u0022:\u0022awaiting_embedding_model\u0022", refreshed)
             End Using
         Finally
             server.StopAsync().Wait()
