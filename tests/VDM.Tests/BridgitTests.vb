@@ -143,6 +143,22 @@ Public Class BridgitTests
     End Sub
 
     <Fact>
+    Public Sub SettingsMcpShowsTheSavedProfilesInItsGrid()
+        SaveMariaDbProfile("BridgitMcp", "bridgit_mcp")
+        Using form As New VdmMcpForm(New VdmMcpServer, Path.Combine(configHome, "MCP"), Sub(name, value) Return)
+            Dim grids As New List(Of DevExpress.XtraGrid.GridControl)
+            Dim walk As Action(Of Windows.Forms.Control) = Sub(c)
+                                                              If TypeOf c Is DevExpress.XtraGrid.GridControl Then grids.Add(DirectCast(c, DevExpress.XtraGrid.GridControl))
+                                                              For Each child As Windows.Forms.Control In c.Controls
+                                                                  walk(child)
+                                                              Next
+                                                          End Sub
+            walk(form)
+            Assert.Contains("BridgitMcp", grids.Single().Rows.Cast(Of Windows.Forms.DataGridViewRow)().Select(Function(r) CStr(r.Cells("Profile").Value)))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub OnTheStartsBadLicenceSavedMcpSettingsStartNoServer()
         Dim settingsDirectory = SaveMcpSettings(FreePort(), VdmMcpSettings.NewToken())
         ' The start's licence check, which the refusing licence server leaves bad.
