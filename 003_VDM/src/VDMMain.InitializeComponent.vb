@@ -3458,7 +3458,24 @@ Partial Class VDMMain
         Me.l.Items.Add(Me.BtnViewSchema)
         Me.RbnPageGridFormat.ItemLinks.Add(Me.BtnViewSchema)
         Me.PMDatabase.Ribbon = Me.l
+        Me.PMDatabase.ItemLinks.Add(Me.BtnConnect)
+        Me.PMDatabase.ItemLinks.Add(Me.BtnDisconnect)
+        Me.PMDatabase.ItemLinks.Add(Me.BtnLoadAllTables)
+        Me.PMDatabase.ItemLinks.Add(Me.BtnExpandAllTables)
+        Me.PMDatabase.ItemLinks.Add(Me.BtnCollapseAllTables)
+        Me.PMDatabase.ItemLinks.Add(Me.BtnShowFavoriteDBTables)
+        Me.PMDatabase.ItemLinks.Add(Me.BtnShowAllTables)
+        Me.PMDatabase.ItemLinks.Add(Me.BtnFindTable)
+        Me.PMDatabase.ItemLinks.Add(Me.BtnEditConnection)
         Me.PMTable.Ribbon = Me.l
+        Me.PMTable.ItemLinks.Add(Me.BtnAddFavorite)
+        Me.PMTable.ItemLinks.Add(Me.BtnRemoveFromFavorites)
+        Me.PMTable.ItemLinks.Add(Me.BtnLoadAllTables)
+        Me.PMTable.ItemLinks.Add(Me.BtnExpandAllTables)
+        Me.PMTable.ItemLinks.Add(Me.BtnCollapseAllTables)
+        Me.PMTable.ItemLinks.Add(Me.BtnShowFavoriteDBTables)
+        Me.PMTable.ItemLinks.Add(Me.BtnShowAllTables)
+        Me.PMTable.ItemLinks.Add(Me.BtnFindTable)
         Me.BtnConnect.Caption = "Connect"
         Me.l.Items.Add(Me.BtnConnect)
         Me.RbnPageGridFormat.ItemLinks.Add(Me.BtnConnect)
@@ -3646,6 +3663,13 @@ Partial Class VDMMain
         Me.l.Items.Add(Me.BtnDeleteDatabaseFile)
         Me.RbnPageGroupSpecialInfo.ItemLinks.Add(Me.BtnDeleteDatabaseFile)
         Me.PMDatabaseFiles.Ribbon = Me.l
+        Me.PMDatabaseFiles.ItemLinks.Add(Me.AddDBFileTextSubMenu)
+        Me.PMDatabaseFiles.ItemLinks.Add(Me.BtnEditDatabaseFile)
+        Me.PMDatabaseFiles.ItemLinks.Add(Me.BtnDeleteDatabaseFile)
+        Me.PMDatabaseFiles.ItemLinks.Add(Me.BtnRefreshDatabaseFile)
+        Me.PMDatabaseFiles.ItemLinks.Add(Me.BtnAppend)
+        Me.PMDatabaseFiles.ItemLinks.Add(Me.BtnAddFavorite)
+        Me.PMDatabaseFiles.ItemLinks.Add(Me.BtnRemoveFromFavorites)
         Me.ToggleParagraphAlignmentThaiDistributeItem1.Caption = "Toggle Paragraph Alignment Thai Distribute Item1"
         Me.l.Items.Add(Me.ToggleParagraphAlignmentThaiDistributeItem1)
         Me.RbnPageGroupSpecialInfo.ItemLinks.Add(Me.ToggleParagraphAlignmentThaiDistributeItem1)
@@ -3754,6 +3778,12 @@ Partial Class VDMMain
         Me.EditingRibbonPageGroup1.ItemLinks.Add(Me.BtnDeleteCommandTable)
         Me.PopupMenu1.Ribbon = Me.l
         Me.PMCommandTables.Ribbon = Me.l
+        Me.PMCommandTables.ItemLinks.Add(Me.BtnAddCommandTable)
+        Me.PMCommandTables.ItemLinks.Add(Me.BtnImportCommandTable)
+        Me.PMCommandTables.ItemLinks.Add(Me.BtnDeleteCommandTable)
+        Me.PMCommandTables.ItemLinks.Add(Me.BtnEditCommandTable)
+        Me.PMCommandTables.ItemLinks.Add(Me.BtnEditCommandTableDescription)
+        Me.PMCommandTables.ItemLinks.Add(Me.BtnRenameCommandTable)
         Me.BtnRenameCommandTable.Caption = "Rename Command Table"
         Me.l.Items.Add(Me.BtnRenameCommandTable)
         Me.EditingRibbonPageGroup1.ItemLinks.Add(Me.BtnRenameCommandTable)
@@ -4227,6 +4257,7 @@ Partial Class VDMMain
         Me.l.Items.Add(Me.BtnDeleteExpression)
         Me.RibbonPageGroup3.ItemLinks.Add(Me.BtnDeleteExpression)
         Me.PMExpressions.Ribbon = Me.l
+        Me.PMExpressions.ItemLinks.Add(Me.BtnDeleteExpression)
         Me.PropertyGridLink.Name = "PropertyGridLink"
         Me.PropertyGridLink.Dock = DockStyle.Bottom
         Me.SplitContainerControl12.Panel2.Controls.Add(Me.PropertyGridLink)
@@ -4234,6 +4265,7 @@ Partial Class VDMMain
         Me.l.Items.Add(Me.BtnDeleteDBF)
         Me.RibbonPageGroup3.ItemLinks.Add(Me.BtnDeleteDBF)
         Me.PMDBFs.Ribbon = Me.l
+        Me.PMDBFs.ItemLinks.Add(Me.BtnDeleteDBF)
         Me.ChkDataWarehouseDetails.Caption = "Data Warehouse Details"
         Me.l.Items.Add(Me.ChkDataWarehouseDetails)
         Me.RibbonPageGroup3.ItemLinks.Add(Me.ChkDataWarehouseDetails)
