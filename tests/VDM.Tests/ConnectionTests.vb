@@ -104,6 +104,30 @@ Public Class ConnectionTests
         Assert.Same(main.tvFiles, main.tvFiles.Parent.Controls.Cast(Of Control)().First(Function(c) CBool(shown.GetValue(c))))
     End Sub
 
+    ' A right-click on a connection in Tables and Fields opens its menu (PMDatabase) with the commands the tree's MouseUp turns on there.
+    <Fact>
+    Public Sub RightClickOnAConnectionShowsItsCommandsInItsMenu()
+        Dim main = ViewRunTests.DefaultMain()
+        Dim unused = main.Handle
+        GlobalVars.CommandLineArgs = New String() {}
+        GlobalVars.RunInfo = New CurrentInfo()
+        GlobalVars.VDMSettings.MultipleDatabase = True
+        File.WriteAllText(Path.Combine(home, "Connections", "ConnTests.vdmcp"), "") ' a saved profile: the tree lists it as a connection
+        main.PrepareToPopulateTablesAndFields()
+        Dim node = Function() DirectCast(main.tvFiles, TreeView).Nodes.Cast(Of TreeNode)().FirstOrDefault(Function(n) n.Text = "ConnTests")
+        Dim until = DateTime.Now.AddSeconds(20)
+        While node() Is Nothing AndAlso DateTime.Now < until
+            Application.DoEvents()
+        End While
+        Dim at = node().Bounds.Location + New Drawing.Size(5, 5)
+        For Each handler In {"TvFiles_MouseDown", "TvFiles_MouseUp"}
+            GetType(VDMMain).GetMethod(handler, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(main, {main.tvFiles, New MouseEventArgs(MouseButtons.Right, 1, at.X, at.Y, 0)})
+        Next
+        Assert.True(main.PMDatabase.Visible)
+        Dim shown = main.PMDatabase.ItemLinks.Cast(Of DevExpress.XtraBars.BarItemLink)().Where(Function(l) l.Item.Visibility = DevExpress.XtraBars.BarItemVisibility.Always).Select(Function(l) l.Item.Caption)
+        Assert.Equal({"Connect", "Disconnect", "Load All Tables", "Expand All Tables", "Collapse All Tables", "Show Favorite DBTables", "Show All Tables", "Find Table", "Edit Connection"}, shown.Take(9))
+    End Sub
+
     ' Import Fields of a command table runs its SELECT and lists the columns; OK writes them to the .vdmct.
     <Fact>
     Public Sub ImportFieldsOfACommandTableListsItsColumnsAndOkSavesThem()
