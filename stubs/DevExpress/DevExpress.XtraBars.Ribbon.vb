@@ -309,6 +309,8 @@ Namespace DevExpress.XtraBars.Ribbon
         Friend Sub ShowPage(page As RibbonPage)
             Dim pi = _menu.Items.OfType(Of ToolStripMenuItem)().FirstOrDefault(Function(i) i.Tag Is page)
             If pi Is Nothing Then Invalidate2() Else pi.Available = page.Visible AndAlso (page.Category Is Nothing OrElse page.Category.Visible)
+            ' Mono lays out an item made available only with its strip, so the strip is laid out again to show it.
+            _menu.PerformLayout()
         End Sub
         ''' Asks for the menu to be built again once the current changes are done.
         Friend Sub Invalidate2()
