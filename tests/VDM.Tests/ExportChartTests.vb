@@ -113,11 +113,7 @@ Public Class ExportChartTests
         ' The shared window's grids are cleared as a new search clears them (an earlier test's columns stay otherwise).
         GetType(VDMMain).GetMethod("ClearDvgs", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(shown, Nothing)
         shown.dvgReportResults.DataSource = main.dvgReportResults.DataSource
-        Dim totals As New DataTable("Totals")
-        totals.Columns.Add("Customer")
-        totals.Columns.Add("Orders", GetType(Integer))
-        totals.Rows.Add("Acme", 3)
-        shown.dvgSummary.DataSource = totals
+        shown.dvgSummary.DataSource = Totals()
         Dim job As New SchedulerExecution With {.JobName = "Combined"}
         job.CombinedExport = New ASCombined With {.Enabled = True, .Details = True, .Summary = True, .Order = New List(Of String) From {"Details", "Summary"}, .FileName = "combined", .ExportLocation = home}
         GlobalVars.AppConnections = New ApplicationConnections()
@@ -127,6 +123,15 @@ Public Class ExportChartTests
 
         AssertDetailsAndSummarySheets(Path.Combine(home, "combined.xlsx"))
     End Sub
+
+    ' The summary totals both combined-export tests put in the Summary grid.
+    Private Shared Function Totals() As DataTable
+        Dim table As New DataTable("Totals")
+        table.Columns.Add("Customer")
+        table.Columns.Add("Orders", GetType(Integer))
+        table.Rows.Add("Acme", 3)
+        Return table
+    End Function
 
     ' The workbook has a Details sheet of the result rows and a Summary sheet of the totals, each with its captions.
     Private Shared Sub AssertDetailsAndSummarySheets(file As String)
@@ -142,27 +147,19 @@ Public Class ExportChartTests
     <Fact>
     Public Sub ExportTogetherWritesASheetForEachPickedPart()
         Dim file = Path.Combine(home, "together.xlsx")
-        Dim totals As New DataTable("Totals")
-        totals.Columns.Add("Customer")
-        totals.Columns.Add("Orders", GetType(Integer))
-        totals.Rows.Add("Acme", 3)
-        main.dvgSummary.DataSource = totals
+        main.dvgSummary.DataSource = Totals()
         GlobalVars.RunInfo = New CurrentInfo()
-        AddHandler timer.Tick, Sub()
-                                   Dim f = Windows.Forms.Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(x) x.Visible AndAlso x.Modal)
-                                   If TypeOf f Is CombinedExportForm Then
-                                       Dim pick = CType(f, CombinedExportForm)
-                                       pick.LstControls.SetItemChecked(1, True) ' Summary; Details comes ticked
-                                       pick.BtnFinish.PerformClick()
-                                   ElseIf f IsNot Nothing AndAlso f.GetType().Name = "DialogForm" Then
-                                       Dim field = Function(name As String) GetType(FileDialog).GetField(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(main.SaveFileDialog1)
-                                       CType(field("fileNameComboBox"), Control).Text = file
-                                       CType(field("openSaveButton"), Button).PerformClick()
-                                   End If
-                               End Sub
-        timer.Start()
-        GetType(VDMMain).GetMethod("BtnExportTogether_ItemClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(main, {Nothing, Nothing})
-        timer.Stop()
+        ' After the save dialog, the pick dialog: Summary is ticked beside Details, which comes ticked, and Finish clicked.
+        Using picking As New Windows.Forms.Timer With {.Interval = 100, .Enabled = True}
+            AddHandler picking.Tick, Sub()
+                                         Dim pick = Windows.Forms.Application.OpenForms.OfType(Of CombinedExportForm)().FirstOrDefault(Function(x) x.Visible)
+                                         If pick Is Nothing Then Return
+                                         picking.Stop()
+                                         pick.LstControls.SetItemChecked(1, True)
+                                         pick.BtnFinish.PerformClick()
+                                     End Sub
+            ExportTo("BtnExportTogether_ItemClick", file)
+        End Using
 
         AssertDetailsAndSummarySheets(file)
     End Sub
