@@ -156,7 +156,7 @@ Partial Friend NotInheritable Class VdmMcpKnowledgeService
                         Dim metadataCatalog = BuildMetadataCatalog(request.ExternalSchema, schemaHash)
                         Dim executionProfile = New ConnectionKnowledgeProfile With {.ConnectionName = request.ConnectionId, .SchemaDiscoveryQuery = "__VDM_PROVIDER_SCHEMA_COLUMNS__"}
                         Dim metadataIndex = New KnowledgeRetrievalIndexBuilder(metadataCatalog).Build(request.ConnectionId, request.EmbeddingSpaceId, executionProfile, Nothing, Nothing).Index
-                        texts.Entries.AddRange(metadataIndex.Entries.Where(Function(item) item.Category = "schema"))
+                        texts.Entries.AddRange(metadataIndex.Entries.Where(Function(item) item.Scope = "schema"))
                     End If
                     texts.Entries = texts.Entries.Where(Function(entry) Not String.IsNullOrWhiteSpace(entry.RetrievalText)).ToList()
                     Dim schemaGranularity = "column"

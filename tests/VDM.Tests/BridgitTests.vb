@@ -143,6 +143,41 @@ Public Class BridgitTests
     End Sub
 
     <Fact>
+    Public Sub RefreshSchemaPutsTheCapturedTablesAndColumnsInTheExternalKnowledgeDocuments()
+        Dim port = FreePort()
+        Dim token = VdmMcpSettings.NewToken()
+        Dim settingsDirectory = SaveMcpSettings(port, token)
+        ' Knowledge shared with Browse, as Settings > MCP saves it.
+        Dim store As New VdmMcpSettingsStore(settingsDirectory)
+        Dim settings = store.Load()
+        settings.KnowledgeAccess = VdmMcpKnowledgeAccess.Browse
+        store.Save(settings)
+        GlobalVars.VDMSettings.VDMLicense.BadLicense = False
+        Dim server As New VdmMcpServer
+        server.ApplicationTools = New VdmMcpApplicationService(server.SchemaService)
+        Try
+            Assert.True(VdmMcpDesktopSharing.StartSavedAsync(server, settingsDirectory).Result)
+            Dim post = Function(name As String, arguments As String)
+                           Using web As New WebClient()
+                               web.Headers("Authorization") = "Bearer " & token
+                               web.Headers("Content-Type") = "application/json"
+                               web.Headers("Accept") = "application/json, text/event-stream"
+                               Return web.UploadString($"http://127.0.0.1:{port}/mcp", "{""jsonrpc"":""2.0"",""id"":1,""method"":""tools/call"",""params"":{""name"":""" & name & """,""arguments"":{""connection_id"":""BridgitMcp""" & arguments & "}}}")
+                           End Using
+                       End Function
+            post("refresh_schema", "")
+            Dim revision = Text.RegularExpressions.Regex.Match(post("get_external_knowledge_status", ""), "expected_index_revision\\u0022:\\u0022(\w+)").Groups(1).Value
+            Dim listed = post("list_external_knowledge_documents", ",""expected_index_revision"":""" & revision & """")
+            ' The live capture's table and each of its columns, from the captured metadata.
+            Assert.Contains("bridgit_mcp.orders\u0022", listed)
+            Assert.Contains("bridgit_mcp.orders|order_id", listed)
+            Assert.Contains("bridgit_mcp.orders|customer", listed)
+        Finally
+            server.StopAsync().Wait()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub SettingsMcpShowsTheSavedProfilesInItsGrid()
         SaveMariaDbProfile("BridgitMcp", "bridgit_mcp")
         Using form As New VdmMcpForm(New VdmMcpServer, Path.Combine(configHome, "MCP"), Sub(name, value) Return)
