@@ -143,6 +143,30 @@ Public Class BridgitTests
     End Sub
 
     <Fact>
+    Public Sub TheFinishedReportInstructionsToolAnswersWithItsCapabilities()
+        Dim port = FreePort()
+        Dim token = VdmMcpSettings.NewToken()
+        Dim settingsDirectory = SaveMcpSettings(port, token)
+        GlobalVars.VDMSettings.VDMLicense.BadLicense = False
+        Dim server As New VdmMcpServer
+        server.ApplicationTools = New VdmMcpApplicationService(server.SchemaService)
+        Try
+            Assert.True(VdmMcpDesktopSharing.StartSavedAsync(server, settingsDirectory).Result)
+            Using web As New WebClient()
+                web.Headers("Authorization") = "Bearer " & token
+                web.Headers("Content-Type") = "application/json"
+                web.Headers("Accept") = "application/json, text/event-stream"
+                Dim instructions = web.UploadString($"http://127.0.0.1:{port}/mcp", "{""jsonrpc"":""2.0"",""id"":1,""method"":""tools/call"",""params"":{""name"":""get_finished_report_instructions"",""arguments"":{}}}")
+                ' The capabilities read XRLabel's Padding from "0, 0, 0, 0" through its TypeConverter.
+                Assert.Contains("# Native Report Capabilities", instructions)
+                Assert.Contains("paddingValues", instructions)
+            End Using
+        Finally
+            server.StopAsync().Wait()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub SettingsMcpShowsTheSavedProfilesInItsGrid()
         SaveMariaDbProfile("BridgitMcp", "bridgit_mcp")
         Using form As New VdmMcpForm(New VdmMcpServer, Path.Combine(configHome, "MCP"), Sub(name, value) Return)
