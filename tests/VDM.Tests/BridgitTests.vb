@@ -157,17 +157,9 @@ Public Class BridgitTests
         server.ApplicationTools = New VdmMcpApplicationService(server.SchemaService)
         Try
             Assert.True(VdmMcpDesktopSharing.StartSavedAsync(server, settingsDirectory).Result)
-            Dim post = Function(name As String, arguments As String)
-                           Using web As New WebClient()
-                               web.Headers("Authorization") = "Bearer " & token
-                               web.Headers("Content-Type") = "application/json"
-                               web.Headers("Accept") = "application/json, text/event-stream"
-                               Return web.UploadString($"http://127.0.0.1:{port}/mcp", "{""jsonrpc"":""2.0"",""id"":1,""method"":""tools/call"",""params"":{""name"":""" & name & """,""arguments"":{""connection_id"":""BridgitMcp""" & arguments & "}}}")
-                           End Using
-                       End Function
-            post("refresh_schema", "")
-            Dim revision = Text.RegularExpressions.Regex.Match(post("get_external_knowledge_status", ""), "expected_index_revision\\u0022:\\u0022(\w+)").Groups(1).Value
-            Dim listed = post("list_external_knowledge_documents", ",""expected_index_revision"":""" & revision & """")
+            CallTool(port, token, "refresh_schema", "")
+            Dim revision = Text.RegularExpressions.Regex.Match(CallTool(port, token, "get_external_knowledge_status", ""), "expected_index_revision\\u0022:\\u0022(\w+)").Groups(1).Value
+            Dim listed = CallTool(port, token, "list_external_knowledge_documents", ",""expected_index_revision"":""" & revision & """")
             ' The live capture's table and each of its columns, from the captured metadata.
             Assert.Contains("bridgit_mcp.orders\u0022", listed)
             Assert.Contains("bridgit_mcp.orders|order_id", listed)
@@ -176,6 +168,35 @@ Public Class BridgitTests
             server.StopAsync().Wait()
         End Try
     End Sub
+
+    <Fact>
+    Public Sub TheFinishedReportInstructionsToolAnswersWithItsCapabilities()
+        Dim port = FreePort()
+        Dim token = VdmMcpSettings.NewToken()
+        Dim settingsDirectory = SaveMcpSettings(port, token)
+        GlobalVars.VDMSettings.VDMLicense.BadLicense = False
+        Dim server As New VdmMcpServer
+        server.ApplicationTools = New VdmMcpApplicationService(server.SchemaService)
+        Try
+            Assert.True(VdmMcpDesktopSharing.StartSavedAsync(server, settingsDirectory).Result)
+            Dim instructions = CallTool(port, token, "get_finished_report_instructions", "")
+            ' The capabilities read XRLabel's Padding from "0, 0, 0, 0" through its TypeConverter.
+            Assert.Contains("# Native Report Capabilities", instructions)
+            Assert.Contains("paddingValues", instructions)
+        Finally
+            server.StopAsync().Wait()
+        End Try
+    End Sub
+
+    ' Calls one MCP tool of the running server with the saved profile BridgitMcp and more JSON arguments.
+    Private Shared Function CallTool(port As Integer, token As String, name As String, arguments As String) As String
+        Using web As New WebClient()
+            web.Headers("Authorization") = "Bearer " & token
+            web.Headers("Content-Type") = "application/json"
+            web.Headers("Accept") = "application/json, text/event-stream"
+            Return web.UploadString($"http://127.0.0.1:{port}/mcp", "{""jsonrpc"":""2.0"",""id"":1,""method"":""tools/call"",""params"":{""name"":""" & name & """,""arguments"":{""connection_id"":""BridgitMcp""" & arguments & "}}}")
+        End Using
+    End Function
 
     <Fact>
     Public Sub SettingsMcpShowsTheSavedProfilesInItsGrid()
