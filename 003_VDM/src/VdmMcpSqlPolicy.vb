@@ -46,7 +46,7 @@ Partial Friend NotInheritable Class VdmMcpSqlPolicy
             ValidateSqlServerReport(sql, True, executesProcedure)
             Exit Sub
         End If
-        VdmMcpPortableSqlReadOnly.Validate(sql, provider.FullName)
+        VdmMcpPortableSqlReadOnly.Validate(sql, provider.FullName, executesProcedure)
     End Sub
 
     Friend Shared Sub ValidateSqlServerSelect(sql As String)

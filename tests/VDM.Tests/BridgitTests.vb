@@ -143,6 +143,14 @@ Public Class BridgitTests
     End Sub
 
     <Fact>
+    Public Sub AStoredProcedureCallOnAMySqlConnectionIsReportedAsAProcedure()
+        ' execute_query's policy check, as VdmMcpQueryExecutor makes it: its flag gives stored_procedure_executed and access_level.
+        Dim procedure As Boolean
+        VdmMcpSqlPolicy.ValidateReport(GetType(MySql.Data.MySqlClient.MySqlConnection), "CALL region_orders('North')", VdmMcpAccessLevel.ReadOnlyQueries, procedure)
+        Assert.True(procedure)
+    End Sub
+
+    <Fact>
     Public Sub SettingsMcpShowsTheSavedProfilesInItsGrid()
         SaveMariaDbProfile("BridgitMcp", "bridgit_mcp")
         Using form As New VdmMcpForm(New VdmMcpServer, Path.Combine(configHome, "MCP"), Sub(name, value) Return)
