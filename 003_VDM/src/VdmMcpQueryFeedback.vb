@@ -139,7 +139,7 @@ Friend NotInheritable Class VdmMcpQueryFeedback
                 selection.Items(item.Key & ":" & id) = New KnowledgeRetrievalOutcomeRecord With {
                     .CandidateKind = kind,
                     .CandidateId = id,
-                    .LastScore = entry("score").GetValue(Of Double)()}
+                    .LastScore = entry("final_score").GetValue(Of Double)()}
             Next
         Next
 

@@ -151,6 +151,33 @@ Public Class BridgitTests
     End Sub
 
     <Fact>
+    Public Sub RetrieveQueryKnowledgeRanksASavedExampleAndGivesARetrievalId()
+        Dim port = FreePort()
+        Dim token = VdmMcpSettings.NewToken()
+        Dim settingsDirectory = SaveMcpSettings(port, token)
+        GlobalVars.VDMSettings.VDMLicense.BadLicense = False
+        Dim server As New VdmMcpServer
+        server.ApplicationTools = New VdmMcpApplicationService(server.SchemaService)
+        Try
+            Assert.True(VdmMcpDesktopSharing.StartSavedAsync(server, settingsDirectory).Result)
+            Dim callTool = Function(name As String, arguments As String)
+                               Using web As New WebClient()
+                                   web.Headers("Authorization") = "Bearer " & token
+                                   web.Headers("Content-Type") = "application/json"
+                                   web.Headers("Accept") = "application/json, text/event-stream"
+                                   Return web.UploadString($"http://127.0.0.1:{port}/mcp", "{""jsonrpc"":""2.0"",""id"":1,""method"":""tools/call"",""params"":{""name"":""" & name & """,""arguments"":" & arguments & "}}")
+                               End Using
+                           End Function
+            Dim revision = Text.RegularExpressions.Regex.Match(callTool("refresh_connection_knowledge", "{""connection_id"":""BridgitMcp""}"), "\\u0022expected_revision\\u0022:\\u0022(\w+)").Groups(1).Value
+            Assert.Contains("\u0022saved\u0022:true", callTool("create_knowledge_entry", "{""connection_id"":""BridgitMcp"",""category"":""example_reports"",""expected_revision"":""" & revision & """,""changes"":{""Name"":""Orders by customer"",""UserRequest"":""orders by customer"",""SqlTemplate"":""SELECT customer FROM orders""}}"))
+
+            Assert.Contains("\u0022retrieval_id\u0022", callTool("retrieve_query_knowledge", "{""connection_id"":""BridgitMcp"",""user_request"":""orders by customer"",""use_embeddings"":false}"))
+        Finally
+            server.StopAsync().Wait()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub SettingsMcpShowsTheSavedProfilesInItsGrid()
         SaveMariaDbProfile("BridgitMcp", "bridgit_mcp")
         Using form As New VdmMcpForm(New VdmMcpServer, Path.Combine(configHome, "MCP"), Sub(name, value) Return)
