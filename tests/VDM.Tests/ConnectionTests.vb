@@ -62,6 +62,15 @@ Public Class ConnectionTests
     End Sub
 
     <Fact>
+    Public Sub AConnectionAddedButNotOpenedCountsAsClosed()
+        ' As show_view_in_vdm adds an approved profile's connection (VDMMain.EnsureMcpViewConnection): closed, so it is opened.
+        GlobalVars.AppConnections.AddConnection("ConnTests", "MySQL", "conn_tests", MariaDb.Server, MariaDb.User, MariaDb.Password, False, "3306", "", False, "", False)
+        Assert.True(GlobalVars.AppConnections.Closed("ConnTests"))
+        Assert.True(GlobalVars.AppConnections.OpenConnection("ConnTests"))
+        Assert.False(GlobalVars.AppConnections.Closed("ConnTests"))
+    End Sub
+
+    <Fact>
     Public Sub TheTablesAndFieldsOfAConnectionLoadFromTheServer()
         GlobalVars.AppConnections.AddConnection("ConnTests", "MySQL", "conn_tests", MariaDb.Server, MariaDb.User, MariaDb.Password, False, "3306", "", False, "", False)
         Assert.True(GlobalVars.AppConnections.OpenConnection("ConnTests"))

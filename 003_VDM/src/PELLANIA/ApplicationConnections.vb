@@ -297,14 +297,16 @@ Partial Public Class ApplicationConnections
     End Function
 
     ''' <summary>
-    ''' Returns True only when a matching connection is in the Closed state. No match, or any other
-    ''' state, gives False because the function ends without a Return, as does a web connection (QuaneVo).
+    ''' Returns True only when a matching connection is in the Closed state or holds no database
+    ''' connection yet (the placeholder Object of a profile just added). No match, or any other state,
+    ''' gives False because the function ends without a Return, as does a web connection (QuaneVo).
     ''' </summary>
     Public Function Closed(ByVal Name As String) As Boolean
         For Each connectionSchema As ConnectionSchema In Connections
             If connectionSchema.ConnectionName = Name Then
                 If connectionSchema.DConnection.Type = "QuaneVo" Then Return False
-                If connectionSchema.DConnection.Connection.State = ConnectionState.Closed Then Return True
+                Dim DbConnection = TryCast(connectionSchema.DConnection.Connection, IDbConnection)
+                If DbConnection Is Nothing OrElse DbConnection.State = ConnectionState.Closed Then Return True
             End If
         Next
     End Function
