@@ -199,6 +199,33 @@ Public Class BridgitTests
     End Function
 
     <Fact>
+    Public Sub AStoredProcedureCallOnAMySqlConnectionIsReportedAsAProcedure()
+        ' execute_query's policy check, as VdmMcpQueryExecutor makes it: its flag gives stored_procedure_executed and access_level.
+        Dim procedure As Boolean
+        VdmMcpSqlPolicy.ValidateReport(GetType(MySql.Data.MySqlClient.MySqlConnection), "CALL region_orders('North')", VdmMcpAccessLevel.ReadOnlyQueries, procedure)
+        Assert.True(procedure)
+    End Sub
+
+    <Fact>
+    Public Sub RetrieveQueryKnowledgeRanksASavedExampleAndGivesARetrievalId()
+        Dim port = FreePort()
+        Dim token = VdmMcpSettings.NewToken()
+        Dim settingsDirectory = SaveMcpSettings(port, token)
+        GlobalVars.VDMSettings.VDMLicense.BadLicense = False
+        Dim server As New VdmMcpServer
+        server.ApplicationTools = New VdmMcpApplicationService(server.SchemaService)
+        Try
+            Assert.True(VdmMcpDesktopSharing.StartSavedAsync(server, settingsDirectory).Result)
+            Dim revision = Text.RegularExpressions.Regex.Match(CallTool(port, token, "refresh_connection_knowledge", ""), "\\u0022expected_revision\\u0022:\\u0022(\w+)").Groups(1).Value
+            Assert.Contains("\u0022saved\u0022:true", CallTool(port, token, "create_knowledge_entry", ",""category"":""example_reports"",""expected_revision"":""" & revision & """,""changes"":{""Name"":""Orders by customer"",""UserRequest"":""orders by customer"",""SqlTemplate"":""SELECT customer FROM orders""}"))
+
+            Assert.Contains("\u0022retrieval_id\u0022", CallTool(port, token, "retrieve_query_knowledge", ",""user_request"":""orders by customer"",""use_embeddings"":false"))
+        Finally
+            server.StopAsync().Wait()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub SettingsMcpShowsTheSavedProfilesInItsGrid()
         SaveMariaDbProfile("BridgitMcp", "bridgit_mcp")
         Using form As New VdmMcpForm(New VdmMcpServer, Path.Combine(configHome, "MCP"), Sub(name, value) Return)
