@@ -861,7 +861,7 @@ Namespace DevExpress.XtraScheduler
             End Using
         End Sub
 
-        ''' <summary>Reads &lt;Appointments&gt;&lt;Appointment .../&gt;&lt;/Appointments&gt;: one attribute a value, the recurrence as a RecurrenceInfo child.</summary>
+        ''' <summary>Reads &lt;Items&gt;&lt;Appointment .../&gt;&lt;/Items&gt;: one attribute a value, the recurrence as a RecurrenceInfo child.</summary>
         Public Sub LoadFromXml(stream As Stream)
             Dim doc = XDocument.Load(stream)
             list.Clear()
@@ -910,7 +910,7 @@ Namespace DevExpress.XtraScheduler
         End Sub
 
         Public Sub SaveToXml(stream As Stream)
-            Dim root As New XElement("Appointments")
+            Dim root As New XElement("Items")
             For Each a In list
                 root.Add(ToElement(a, Nothing))
                 For Each ex In a.Exceptions

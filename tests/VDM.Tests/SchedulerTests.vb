@@ -97,6 +97,23 @@ Public Class SchedulerTests
     End Sub
 
     <Fact>
+    Public Sub TheCalendarTheProgramSavesIsReadByTheMcpCalendarStore()
+        Dim form = ViewRunTests.DefaultMain()
+        form.SchedulerDataStorage1.Appointments.CustomFieldMappings.Add(New DevExpress.XtraScheduler.AppointmentCustomFieldMapping("Jobs", "DataFieldOne"))
+        Dim job = SaveJob("Morning")
+        Dim appointment = form.SchedulerDataStorage1.CreateAppointment(DevExpress.XtraScheduler.AppointmentType.Normal, Date.Today.AddHours(9), Date.Today.AddHours(10), "Every morning")
+        appointment.CustomFields("Jobs") = job
+
+        ' Added to the page's storage, the program writes CALENDAR (its insert handler).
+        form.SchedulerDataStorage1.Appointments.Add(appointment)
+
+        ' MCP's calendar tools read CALENDAR through this store, as sharing captures it from the settings.
+        Dim store As New VdmMcpCalendarStore(VdmMcpRuntimeConfiguration.Capture({}, calendarAccess:=VdmMcpCalendarAccess.Browse))
+        Dim row = store.Read().Rows.Single(Function(r) CStr(r("Subject")) = "Every morning")
+        Assert.Equal(job, row("DataFieldOne"))
+    End Sub
+
+    <Fact>
     Public Sub TheCalendarIsEditableAgainWhenTheServiceStopsAfterThePageWasOpened()
         Dim form As New VDMMain()
         form.SchedulerDataStorage1.Appointments.SaveToXml(SchedulerVariables.SchedulerWriteFile)
