@@ -39,7 +39,7 @@ Friend NotInheritable Class BridgitSchedulerSource
 
             ' Lines begin with the delimiter, so fields(0) is empty, fields(1) is the tag and
             ' fields(2) is the first value.
-            Dim fields = line.Split("!!")
+            Dim fields = line.Split({"!!"}, StringSplitOptions.None)
             If fields.Length < 3 Then Continue For
 
             ' A Start tag with an empty value opens a nested section. Its lines are skipped up to
@@ -111,7 +111,7 @@ Friend NotInheritable Class BridgitSchedulerSource
             Dim name = item.Key.Trim("?"c)
             Dim index = records.FindIndex(Function(line) line.StartsWith("!!Parameter!!?" & name & "?!!", StringComparison.OrdinalIgnoreCase))
             If index < 0 Then Throw New ModelContextProtocol.McpException("Choose an actual execution parameter name from its metadata.")
-            Dim fields = records(index).Substring("!!Parameter!!".Length).Split("!!")
+            Dim fields = records(index).Substring("!!Parameter!!".Length).Split({"!!"}, StringSplitOptions.None)
             Definition(fields, True)
 
             Dim value = item.Value
@@ -229,7 +229,7 @@ Friend NotInheritable Class BridgitSchedulerSource
         If fields(17) = "" Then Return fields(11) = "True"
         Dim controller = records.FirstOrDefault(Function(line) line.StartsWith("!!Parameter!!?" & fields(17).Trim("?"c) & "?!!", StringComparison.OrdinalIgnoreCase))
         If controller Is Nothing Then Return True
-        Dim controllerFields = controller.Substring("!!Parameter!!".Length).Split("!!")
+        Dim controllerFields = controller.Substring("!!Parameter!!".Length).Split({"!!"}, StringSplitOptions.None)
         Dim controllingValue = controllerFields(20)
         ' The controller's quote characters are removed before comparing to fields(18). The
         ' comparison ignores case under Option Compare Text.
@@ -239,7 +239,7 @@ Friend NotInheritable Class BridgitSchedulerSource
 
     Friend Shared Function DescribeParameters(records As List(Of String)) As Object()
         Return records.Where(Function(line) line.StartsWith("!!Parameter!!", StringComparison.Ordinal)).Select(Function(line) As Object
-                                                                                                                       Dim fields = line.Substring("!!Parameter!!".Length).Split("!!")
+                                                                                                                       Dim fields = line.Substring("!!Parameter!!".Length).Split({"!!"}, StringSplitOptions.None)
                                                                                                                        Dim parameter = Definition(fields, True)
                                                                                                                        Return New With {.name = parameter.Name, .native_type = parameter.DataType, .kind = fields(1), .required = parameter.Required, .value_configured = fields(20) <> "", .dynamic = fields(2) = "True", .variable_filter = fields(12) = "True", .enabled_by_parameter = fields(17), .applies = ParameterApplies(records, fields), .prompt_page = fields(9)}
                                                                                                                    End Function).ToArray

@@ -110,8 +110,8 @@ Friend NotInheritable Class VdmMcpArtifactComparison
         Next
         ' Each record is expected to hold "!!". The text between the first and second marker is
         ' the record key used to match catalog fields.
-        Dim beforeUnknown = before.Where(Function(line) Not recognized.Contains(line.Split("!!")(1))).ToArray()
-        Dim afterUnknown = after.Where(Function(line) Not recognized.Contains(line.Split("!!")(1))).ToArray()
+        Dim beforeUnknown = before.Where(Function(line) Not recognized.Contains(line.Split({"!!"}, StringSplitOptions.None)(1))).ToArray()
+        Dim afterUnknown = after.Where(Function(line) Not recognized.Contains(line.Split({"!!"}, StringSplitOptions.None)(1))).ToArray()
         If Not beforeUnknown.SequenceEqual(afterUnknown, StringComparer.Ordinal) Then
             changes.Add(New With {.path = location & ".parameters_or_opaque_native_records",
                     .change = "changed",
@@ -162,7 +162,7 @@ Friend NotInheritable Class VdmMcpArtifactComparison
                     ' the file.
                     If line = ender Then name = Nothing
                 Else
-                    Dim parts = line.Split("!!")
+                    Dim parts = line.Split({"!!"}, StringSplitOptions.None)
                     ' Lines with fewer than two "!!" markers are pooled under "opaque". Repeated
                     ' section names append to the same list.
                     Dim sectionName = If(parts.Length >= 3, parts(1), "opaque")

@@ -201,7 +201,7 @@ Friend NotInheritable Class VdmMcpSchedulerCatalog
             ' Effects are reported only when the component is enabled and slot 0 of its format
             ' record is "True".
             If VdmMcpSchedulerDocument.Value(records, $"{field.Output}_Enabled") <> "True" OrElse
-                VdmMcpSchedulerDocument.Value(records, $"{field.Output}_{field.Format}").Split("||")(0) <> "True" Then Continue For
+                VdmMcpSchedulerDocument.Value(records, $"{field.Output}_{field.Format}").Split({"||"}, StringSplitOptions.None)(0) <> "True" Then Continue For
             Dim value = field.Read(records)
             If value Is Nothing Then Continue For
             ' Read-only fields are reported only when the saved value differs from what the SDK
@@ -315,10 +315,10 @@ Friend NotInheritable Class VdmMcpSchedulerCatalog
         ' Index is a slot in the "||"-separated record, so the template record must already have
         ' that slot. If the native serializer writes fewer slots, this throws while the catalog is
         ' built rather than reading or writing the wrong option later.
-        If index >= 0 AndAlso defaults.Split("||").Length <= index Then Throw New InvalidOperationException("Native scheduler serialization changed: " & path)
+        If index >= 0 AndAlso defaults.Split({"||"}, StringSplitOptions.None).Length <= index Then Throw New InvalidOperationException("Native scheduler serialization changed: " & path)
         ' FieldCount is the slot count of the template record for indexed fields, and 0 for fields
         ' that own the whole record.
-        field.FieldCount = If(index < 0, 0, defaults.Split("||").Length)
+        field.FieldCount = If(index < 0, 0, defaults.Split({"||"}, StringSplitOptions.None).Length)
         field.DefaultValue = field.Read(template)
         Dim xlsxDefault As Object = Nothing
         If format = "XLSX" Then

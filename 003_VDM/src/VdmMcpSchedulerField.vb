@@ -79,7 +79,7 @@ Friend NotInheritable Class VdmMcpSchedulerField
             ' This splits on the whole two-character "||" delimiter. A field count other than
             ' FieldCount comes from another layout, so it yields Nothing rather than a misplaced
             ' field.
-            Dim fields = value.Split("||")
+            Dim fields = value.Split({"||"}, StringSplitOptions.None)
             If fields.Length <> FieldCount Then Return Nothing
             value = fields(Index)
         End If
@@ -94,7 +94,7 @@ Friend NotInheritable Class VdmMcpSchedulerField
         End If
         If ValueType Is GetType(List(Of String)) Then
             ' An empty record gives an empty array, not one empty name.
-            Return If(value = "", Array.Empty(Of String)(), value.Split("||"))
+            Return If(value = "", Array.Empty(Of String)(), value.Split({"||"}, StringSplitOptions.None))
         End If
         If ValueType.IsEnum Then
             Try
@@ -219,7 +219,7 @@ Friend NotInheritable Class VdmMcpSchedulerField
                     ToString(Globalization.CultureInfo.InvariantCulture)
         End If
         If Index >= 0 Then
-            Dim fields = VdmMcpSchedulerDocument.Value(records, Record).Split("||")
+            Dim fields = VdmMcpSchedulerDocument.Value(records, Record).Split({"||"}, StringSplitOptions.None)
             ' Rewriting only works when the layout matches. Otherwise the other fields would be
             ' overwritten by position.
             If fields.Length <> FieldCount Then _

@@ -60,7 +60,7 @@ Friend NotInheritable Class VdmMcpNativeViewDocument
             Else
                 ' A record such as "!!Version!!3!!" splits into {"", "Version", "3", ""}. Field 1
                 ' is the section name and field 2 is its value.
-                Dim fields = line.Split("!!")
+                Dim fields = line.Split({"!!"}, StringSplitOptions.None)
                 If fields.Length < 3 Then Throw New McpException("Invalid native view record.")
                 ' The section is recorded before the Start test, so block names like
                 ' "StartVoVView" also land in sections. That makes QueryOnly false for any file
@@ -91,7 +91,7 @@ Friend NotInheritable Class VdmMcpNativeViewDocument
                     Case "VoVConnection"
                         ' A VoVConnection value holds "||"-separated parts, and only the last one
                         ' is taken as the profile.
-                        Dim label = fields(2).Split("||").Last()
+                        Dim label = fields(2).Split({"||"}, StringSplitOptions.None).Last()
                         If Not String.IsNullOrWhiteSpace(label) Then profiles.Add(label)
                 End Select
             End If
@@ -111,7 +111,7 @@ Friend NotInheritable Class VdmMcpNativeViewDocument
             ' This only ever sets the flag. A true value from the embedded VoV check is never
             ' cleared here.
             If AdvancedQueryMdsMarker.ContainsMdsSegment(value, separator) Then document.HasMdsQuery = True
-            For Each part In If(String.IsNullOrEmpty(separator), {value}, value.Split(separator))
+            For Each part In If(String.IsNullOrEmpty(separator), {value}, value.Split({separator}, StringSplitOptions.None))
                 ' The profile prefix is matched only at the start of each query part. For example,
                 ' "{ConPro: Sales} select 1" adds "Sales".
                 Dim profile = Regex.Match(part, "^\s*\{\s*(?:ConnectionProfile|ConPro|Connection)\s*:(?<profile>[^{}]*)\}\s*", RegexOptions.IgnoreCase Or RegexOptions.CultureInvariant)
@@ -149,7 +149,7 @@ Friend NotInheritable Class VdmMcpNativeViewDocument
                 End If
                 Continue For
             End If
-            Dim fields = line.Split("!!")
+            Dim fields = line.Split({"!!"}, StringSplitOptions.None)
             ' Unlike ReadSnapshot, lines that are not records are skipped here rather than
             ' rejected.
             If fields.Length < 3 Then Continue For
@@ -164,7 +164,7 @@ Friend NotInheritable Class VdmMcpNativeViewDocument
             Select Case fields(1)
                 Case "VoVJob" : jobCount += 1
                 Case "VoVConnection"
-                    Dim profile = fields(2).Split("||").Last()
+                    Dim profile = fields(2).Split({"||"}, StringSplitOptions.None).Last()
                     If Not String.IsNullOrWhiteSpace(profile) Then profiles.Add(profile)
                 Case "McpConnection"
                     If Not String.IsNullOrWhiteSpace(fields(2)) Then profiles.Add(fields(2))
@@ -203,7 +203,7 @@ Friend NotInheritable Class VdmMcpNativeViewDocument
             If expectedEndTag IsNot Nothing Then
                 If line = expectedEndTag Then expectedEndTag = Nothing
             Else
-                Dim fields = line.Split("!!") : If fields.Length < 3 Then Continue For
+                Dim fields = line.Split({"!!"}, StringSplitOptions.None) : If fields.Length < 3 Then Continue For
                 If fields(1).StartsWith("Start", StringComparison.Ordinal) AndAlso fields(2) = "" Then
                     expectedEndTag = "!!End" & fields(1).Substring(5) & "!!"
                 ElseIf operationalSections.Contains(fields(1)) Then
