@@ -143,6 +143,17 @@ Public Class BridgitTests
     End Sub
 
     <Fact>
+    Public Sub AViewSavedBySaveQueryViewIsReadWithItsSections()
+        Dim root = Path.Combine(configHome, "Views", "MCP")
+        VdmMcpQueryViewStore.Save(root, "BridgitMcp", "SELECT region, SUM(amount) AS total FROM orders GROUP BY region", "Totals", "2026.11.10.0")
+
+        Dim view = VdmMcpNativeViewDocument.Read(root, "BridgitMcp", "Totals.vdm")
+        Assert.Equal({"AdvancedDetails", "McpConnection", "McpParameters", "McpQueries", "McpQueryView", "MultiQueryNameSplitter", "MultiQuerySplitter", "TableCount", "UseAdvancedQuery", "Version"}, view.Sections)
+        Assert.True(view.QueryOnly)
+        Assert.Equal({"BridgitMcp"}, view.ConnectionIds)
+    End Sub
+
+    <Fact>
     Public Sub SettingsMcpShowsTheSavedProfilesInItsGrid()
         SaveMariaDbProfile("BridgitMcp", "bridgit_mcp")
         Using form As New VdmMcpForm(New VdmMcpServer, Path.Combine(configHome, "MCP"), Sub(name, value) Return)
