@@ -928,8 +928,8 @@ Namespace DevExpress.XtraScheduler
                       End Sub
             put("Id", a.Id)
             put("Type", CInt(a.Type))
-            put("StartDate", a.Start)
-            put("EndDate", a.End)
+            put("Start", a.Start)
+            put("End", a.End)
             put("AllDay", a.AllDay)
             put("Subject", a.Subject)
             put("Location", a.Location)

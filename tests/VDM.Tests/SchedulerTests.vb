@@ -111,6 +111,9 @@ Public Class SchedulerTests
         Dim store As New VdmMcpCalendarStore(VdmMcpRuntimeConfiguration.Capture({}, calendarAccess:=VdmMcpCalendarAccess.Browse))
         Dim row = store.Read().Rows.Single(Function(r) CStr(r("Subject")) = "Every morning")
         Assert.Equal(job, row("DataFieldOne"))
+        ' Its saved-appointment tools read the times of a file entry.
+        Dim saved = store.ReadSaved().Entries.Single(Function(entry) VdmMcpSavedCalendarNative.Value(entry, "Subject") = "Every morning")
+        Assert.Equal(Date.Today.AddHours(9), VdmMcpSavedCalendarNative.Time(saved, "StartDate"))
     End Sub
 
     <Fact>
