@@ -285,6 +285,14 @@ Namespace DevExpress.XtraGrid.Columns
         End Sub
 
         Protected Overrides Sub InsertItem(index As Integer, item As GridColumn)
+            ' The real grid makes no columns from the data source before it is initialized, nor then where the code has added its own.
+            If View IsNot Nothing AndAlso View.AutoColumns AndAlso Not Updating Then
+                View.AutoColumns = False
+                Updating = True
+                Clear()
+                Updating = False
+                index = 0
+            End If
             item.Collection = Me
             MyBase.InsertItem(index, item)
             If View IsNot Nothing AndAlso Not Updating Then View.RefreshData()

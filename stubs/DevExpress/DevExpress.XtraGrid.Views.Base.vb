@@ -145,9 +145,15 @@ Namespace DevExpress.XtraGrid.Views.Base
         End Property
 
 
+        ' Columns made from the data source before the grid is initialized give way to the first column the code adds (GridColumnCollection.InsertItem).
+        Friend AutoColumns As Boolean
+
         Friend Sub OnDataSourceChanged()
             _rows = Nothing
-            If Columns.Count = 0 Then PopulateColumnsCore()
+            If Columns.Count = 0 Then
+                PopulateColumnsCore()
+                AutoColumns = GridControl IsNot Nothing AndAlso Not GridControl.Initialized
+            End If
             If RowCount > 0 AndAlso _focused < 0 Then _focused = 0
             If _focused >= RowCount Then _focused = RowCount - 1
         End Sub
@@ -421,6 +427,7 @@ Namespace DevExpress.XtraGrid.Views.Base
         Public Overrides Sub PopulateColumns()
             Columns.Clear()
             PopulateColumnsCore()
+            AutoColumns = False
         End Sub
 
         Public Overloads Sub PopulateColumns(dataSource As Object)
@@ -597,6 +604,7 @@ Namespace DevExpress.XtraGrid.Views.Base
 
         Public Overrides Sub RestoreLayoutFromStream(stream As Stream)
             Dim x = XElement.Load(stream)
+            AutoColumns = False
             BeginUpdate()
             Dim sorts As New List(Of Tuple(Of Integer, GridColumn, ColumnSortOrder))()
             SortInfo.ClearSorting()

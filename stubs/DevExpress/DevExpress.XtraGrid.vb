@@ -16,6 +16,8 @@ Namespace DevExpress.XtraGrid
         Private _dataMember As String = ""
         Private _filling As Boolean
         Private _shown As New List(Of DevExpress.XtraGrid.Columns.GridColumn)()
+        ' Set once the grid is initialized (its handle made or ForceInitialize called), when the real grid makes its view's columns from the data source.
+        Friend Initialized As Boolean
         Friend ReadOnly Property Table As DataGridView
             Get
                 Return Me
@@ -91,7 +93,20 @@ Namespace DevExpress.XtraGrid
         End Sub
 
         Public Sub ForceInitialize()
+            Initialize()
             RefreshGrid()
+        End Sub
+
+        Protected Overrides Sub OnHandleCreated(e As EventArgs)
+            Initialize()
+            MyBase.OnHandleCreated(e)
+        End Sub
+
+        ' The main view's columns made from the data source before now stay as the grid's own.
+        Private Sub Initialize()
+            Initialized = True
+            Dim cv = TryCast(_mainView, ColumnView)
+            If cv IsNot Nothing Then cv.AutoColumns = False
         End Sub
 
         ''' Opens the print preview window with the main view's rows.

@@ -210,7 +210,20 @@ Public Class BridgitTests
                                                               Next
                                                           End Sub
             walk(form)
-            Assert.Contains("BridgitMcp", grids.Single().Rows.Cast(Of Windows.Forms.DataGridViewRow)().Select(Function(r) CStr(r.Cells("Profile").Value)))
+            Dim grid = grids.Single()
+            Assert.Contains("BridgitMcp", grid.Rows.Cast(Of Windows.Forms.DataGridViewRow)().Select(Function(r) CStr(r.Cells("Profile").Value)))
+            ' One Enabled column, the form's own with its check box; a click on its cell enables the profile in the saved settings.
+            Dim enabled = CType(grid.MainView, DevExpress.XtraGrid.Views.Base.ColumnView).Columns.Cast(Of DevExpress.XtraGrid.Columns.GridColumn)().Where(Function(c) c.FieldName = "Enabled").Single()
+            Assert.IsType(Of DevExpress.XtraEditors.Repository.RepositoryItemCheckEdit)(enabled.ColumnEdit)
+            Dim row = grid.Rows.Cast(Of Windows.Forms.DataGridViewRow)().First(Function(r) CStr(r.Cells("Profile").Value) = "BridgitMcp").Index
+            GetType(Windows.Forms.DataGridView).GetMethod("OnCellMouseClick", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(grid,
+                {New Windows.Forms.DataGridViewCellMouseEventArgs(grid.Columns("Enabled").Index, row, 5, 5, New Windows.Forms.MouseEventArgs(Windows.Forms.MouseButtons.Left, 1, 5, 5, 0))})
+            Dim store As New VdmMcpSettingsStore(Path.Combine(configHome, "MCP"))
+            Dim until = DateTime.Now.AddSeconds(5)
+            Do Until (File.Exists(store.SettingsPath) AndAlso store.Load().Profiles.ContainsKey("BridgitMcp")) OrElse DateTime.Now > until
+                Windows.Forms.Application.DoEvents()
+            Loop
+            Assert.NotEqual(VdmMcpAccessLevel.Off, store.Load().Profiles("BridgitMcp"))
         End Using
     End Sub
 
