@@ -77,6 +77,11 @@ Partial Friend NotInheritable Class VdmMcpApplicationService
             Dim persistenceEnabled As Boolean = contextValue.KnowledgeAccess = VdmMcpKnowledgeAccess.Manage AndAlso
                 Net48.IsPathFullyQualified(If(contextValue.KnowledgeRoot, String.Empty)) AndAlso
                 ConnectionKnowledgePersistenceScope.Mode = KnowledgePersistenceMode.ReadWrite
+            ' Stages 4 and 5: with persistence the snapshot is saved under the Knowledge root and
+            ' verified before it is published, while sharing is still the one this refresh began with.
+            Dim refresh As New awu With {.pde = cancellationToken, .pdg = contextValue, .pdh = connectionId, .pdi = requiresApproval, .pdk = progress, .pdl = Me}
+            refresh.pdj = AddressOf refresh.pdn
+            Call New awv With {.pdp = persistenceEnabled, .pdq = snapshot, .pdr = refresh}.pds()
             ' The hook carries the choice between starting a knowledge refresh and clearing
             ' knowledge along with the snapshot into UpdateLiveSnapshot.
             snapshot.BeforePublish = Sub()

@@ -24,6 +24,8 @@ Friend NotInheritable Class VdmMcpDesktopSharing
         runtime.KnowledgeAccess = settings.KnowledgeAccess.Value
         runtime.KnowledgeEmbeddingCalls = settings.KnowledgeEmbeddingCalls
         runtime.DiagnosticDirectory = diagnosticDirectory
+        ' A schema that refresh_schema saved under the Knowledge root stands in for the captured one.
+        If Net48.IsPathFullyQualified(runtime.KnowledgeRoot) Then snapshots = snapshots.Select(Function(item) If(VdmMcpSchemaCache.Load(runtime.KnowledgeRoot, item.ConnectionId, item.ProviderType), item)).ToList()
         TryCast(server.ApplicationTools, VdmMcpApplicationService)?.Configure(runtime)
         ' Snapshots and runtime settings are installed before the listener starts.
         server.SchemaService.ReplaceSnapshots(snapshots, enabledProfiles)

@@ -170,6 +170,26 @@ Public Class BridgitTests
     End Sub
 
     <Fact>
+    Public Sub ASchemaRefreshedBeforeARestartIsServedAfterItWithoutANewRefresh()
+        Dim port = FreePort()
+        Dim token = VdmMcpSettings.NewToken()
+        Dim settingsDirectory = SaveMcpSettings(port, token)
+        GlobalVars.VDMSettings.VDMLicense.BadLicense = False
+        ' The first start refreshes; the second, as after VDM is started again, only reads.
+        For Each refresh In {True, False}
+            Dim server As New VdmMcpServer
+            server.ApplicationTools = New VdmMcpApplicationService(server.SchemaService)
+            Try
+                Assert.True(VdmMcpDesktopSharing.StartSavedAsync(server, settingsDirectory).Result)
+                If refresh Then CallTool(port, token, "refresh_schema", "")
+                Assert.Contains("\u0022schema_source\u0022:\u0022live_provider_schema\u0022", CallTool(port, token, "get_connection_info", ""))
+            Finally
+                server.StopAsync().Wait()
+            End Try
+        Next
+    End Sub
+
+    <Fact>
     Public Sub TheFinishedReportInstructionsToolAnswersWithItsCapabilities()
         Dim port = FreePort()
         Dim token = VdmMcpSettings.NewToken()
