@@ -160,7 +160,8 @@ Public Module WebReports
                     WriteText(response, 200, "Success")
                 End If
             Case "Reports"
-                Dim rows = New DirectoryInfo(ReportsFolder).GetFiles().OrderBy(Function(f) f.Name, StringComparer.OrdinalIgnoreCase).Select(Function(f) New With {.ViewName = f.Name, .Published = f.LastWriteTimeUtc, .Size = f.Length})
+                ' The Open dialog (WRServices.WRViewReports) reads ViewName; MCP's QuaneVo client reads Name and Category. The stand-in keeps no categories.
+                Dim rows = New DirectoryInfo(ReportsFolder).GetFiles().OrderBy(Function(f) f.Name, StringComparer.OrdinalIgnoreCase).Select(Function(f) New With {.ViewName = f.Name, .Published = f.LastWriteTimeUtc, .Size = f.Length, .Name = f.Name, .Category = CStr(Nothing)})
                 WriteJson(response, 200, TableResult(JsonConvert.SerializeObject(rows)))
             Case "OpenReport"
                 Dim view = Path.Combine(ReportsFolder, Path.GetFileName(If(body.Value(Of String)("ViewName"), "")))

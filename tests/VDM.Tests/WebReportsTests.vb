@@ -48,6 +48,21 @@ Public Class WebReportsTests
         Assert.Equal(view, WRServices.WROpenReport(con, "Oslo.vdm").Result)
     End Sub
 
+    ''' MCP's QuaneVo client (list_quanevo_views, pull_quanevo_view) lists a published view by a name that OpenReport opens.
+    <Fact>
+    Public Sub McpsQuaneVoClientListsAPublishedViewByTheNameItOpens()
+        Dim con = WebConnection("s3cret")
+        Assert.Equal("Success", WRServices.WROpenConnection(con, True))
+        Dim view = "!!Version!!7.0.0" & vbCrLf & "!!AdvancedDetails!!SELECT name FROM customers" & vbCrLf
+        Assert.Equal("Success", WRServices.WRPublishReport(con, view, "/views/Oslo.vdm"))
+
+        Dim client As New VdmMcpQuaneVoClient(con.DConnection, "")
+        Dim catalog = client.ListAsync("", 0, 25, Sub() Return, Threading.CancellationToken.None).Result
+        Assert.Equal(1, CInt(catalog.total))
+        Assert.Equal("Oslo.vdm", catalog.views(0).report_name)
+        Assert.Equal(view, client.OpenAsync(catalog.views(0).report_name, Sub() Return, Threading.CancellationToken.None).Result)
+    End Sub
+
     ''' A view's search on the web connection: the table's fields, the connection test and the query go through the service, its rows reach the results.
     <Fact>
     Public Sub AViewOnTheWebConnectionSearchesThroughTheService()
