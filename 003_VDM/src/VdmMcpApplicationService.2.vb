@@ -207,9 +207,7 @@ Partial Friend NotInheritable Class VdmMcpApplicationService
     Public Function OpenViewAsync(ByVal connectionId As String, ByVal viewName As String, ByVal cancellationToken As CancellationToken) As Task(Of Object) Implements IVdmMcpApplicationTools.OpenViewAsync
         Dim session = Context(connectionId)
         Return Task.Run(Function() As Object
-                            cancellationToken.ThrowIfCancellationRequested()
-                            Dim view = VdmMcpQueryViewStore.Open(session, connectionId, viewName)
-                            Return CreateDraft(session, connectionId, view.Queries, view.SavedPath, view.Parameters)
+                            Return OpenView(session, connectionId, viewName, cancellationToken)
                         End Function, cancellationToken)
     End Function
 

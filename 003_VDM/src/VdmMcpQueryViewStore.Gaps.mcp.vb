@@ -13,16 +13,6 @@ Partial Friend NotInheritable Class VdmMcpQueryViewStore
     End Function
 
     ''' <summary>
-    ''' Reads a saved view of the session's Views folder: its queries, parameter definitions and
-    ''' path.
-    ''' </summary>
-    Friend Shared Function Open(session As VdmMcpRuntimeConfiguration, connectionId As String, viewName As String) _
-        As (Queries As List(Of VdmMcpViewQuery), SavedPath As String, Parameters As List(Of VdmMcpViewParameter))
-        Dim document = ReadDocument(session.ViewRoot, connectionId, viewName)
-        Return (document.Queries, ResolvePath(session.ViewRoot, viewName), document.Parameters)
-    End Function
-
-    ''' <summary>
     ''' As ResolvePath, for a view that may be a VoV view (.vdmv): a name given with .vdm or .vdmv
     ''' keeps it; a bare name of a VoV view gets .vdmv.
     ''' </summary>

@@ -257,6 +257,29 @@ Public Class BridgitTests
     End Sub
 
     <Fact>
+    Public Sub OpenViewKeepsACompleteNativeViewWithItsSections()
+        Dim port = FreePort()
+        Dim token = VdmMcpSettings.NewToken()
+        Dim settingsDirectory = SaveMcpSettings(port, token)
+        ' A view the desktop saved, with its notes beside the query.
+        GlobalVars.VDMSettings.DefaultViewDirectory = Path.Combine(configHome, "Views")
+        Dim root = Path.Combine(configHome, "Views", "MCP")
+        Directory.CreateDirectory(root)
+        File.WriteAllLines(Path.Combine(root, "Desk.vdm"), {"!!Version!!2026.11.10.0", "!!AdvancedDetails!!SELECT customer FROM orders", "!!Notes!!Monthly"})
+        GlobalVars.VDMSettings.VDMLicense.BadLicense = False
+        Dim server As New VdmMcpServer
+        server.ApplicationTools = New VdmMcpApplicationService(server.SchemaService)
+        Try
+            Assert.True(VdmMcpDesktopSharing.StartSavedAsync(server, settingsDirectory).Result)
+            Dim opened = CallTool(port, token, "open_view", ",""view_name"":""Desk.vdm""")
+            Assert.Contains("\u0022native_document\u0022:true", opened)
+            Assert.Contains("\u0022Notes\u0022", opened)
+        Finally
+            server.StopAsync().Wait()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub SettingsMcpShowsTheSavedProfilesInItsGrid()
         SaveMariaDbProfile("BridgitMcp", "bridgit_mcp")
         Using form As New VdmMcpForm(New VdmMcpServer, Path.Combine(configHome, "MCP"), Sub(name, value) Return)
