@@ -595,13 +595,26 @@ Namespace DevExpress.XtraEditors
                 EditValue = Properties.Clamp(value)
             End Set
         End Property
+        ' A number typed within MinValue..MaxValue becomes the value as it is typed; any other
+        ' text stays as typed until the edit is left or Enter pressed.
         Protected Overrides Function ParseText(text As String) As Object
             Dim d As Decimal
-            Return If(Decimal.TryParse(text, d), CObj(Properties.Clamp(d)), EditValue)
+            Return If(Decimal.TryParse(text, d) AndAlso Properties.Clamp(d) = d, CObj(d), EditValue)
         End Function
+        ' Leaving the edit or Enter takes the typed number as the value, clamped to MinValue..MaxValue, and shows it.
+        Private Sub TakeTypedValue()
+            Dim d As Decimal
+            If Decimal.TryParse(Text, d) AndAlso Properties.Clamp(d) <> Value Then Value = d
+            ShowValue()
+        End Sub
+        Protected Overrides Sub OnLeave(e As EventArgs)
+            TakeTypedValue()
+            MyBase.OnLeave(e)
+        End Sub
         Protected Overrides Sub OnKeyDown(e As KeyEventArgs)
             MyBase.OnKeyDown(e)
             If Properties.ReadOnly Then Return
+            If e.KeyCode = Keys.Enter Then TakeTypedValue()
             If e.KeyCode = Keys.Up Then Value += Properties.Increment : e.Handled = True
             If e.KeyCode = Keys.Down Then Value -= Properties.Increment : e.Handled = True
         End Sub

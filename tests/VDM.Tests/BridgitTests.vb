@@ -242,6 +242,23 @@ Public Class BridgitTests
     End Sub
 
     <Fact>
+    Public Sub APortTypedInSettingsMcpIsTheSavedPort()
+        Using form As New VdmMcpForm(New VdmMcpServer, Path.Combine(configHome, "MCP"), Sub(name, value) Return)
+            form.Show()
+            Dim connection = form.Controls.Find("McpConnectionPanel", True).Single().Controls.OfType(Of TableLayoutPanel)().Single()
+            Dim port = DirectCast(connection.GetControlFromPosition(1, 0), DevExpress.XtraEditors.SpinEdit)
+            ' Typed over the whole box as a person types: each key puts its digit at the caret.
+            port.SelectAll()
+            For Each key In "5191"
+                port.SelectedText = key
+            Next
+            form.Close()
+            Assert.Equal("5191", port.Text)
+            Assert.Equal(5191, New VdmMcpSettingsStore(Path.Combine(configHome, "MCP")).Load().Port)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub OnTheStartsBadLicenceSavedMcpSettingsStartNoServer()
         Dim settingsDirectory = SaveMcpSettings(FreePort(), VdmMcpSettings.NewToken())
         ' The start's licence check, which the refusing licence server leaves bad.
