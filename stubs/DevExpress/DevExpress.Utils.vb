@@ -691,6 +691,7 @@ Namespace DevExpress.Utils
         Public Sub New()
             AutoScroll = True
             Controls.Add(_label)
+            AddHandler HtmlTemplate.Changed, Sub() RefreshHtml()
         End Sub
         Public Property HtmlTemplate As New HtmlTemplate()
         Public Property DataContext As Object
@@ -710,10 +711,26 @@ Namespace DevExpress.Utils
             _label.MaximumSize = New Size(Math.Max(100, ClientSize.Width - 8), 0)
             _label.Text = Net.WebUtility.HtmlDecode(System.Text.RegularExpressions.Regex.Replace(If(src, ""), "<[^>]+>", " "))
         End Sub
+        ' The text wraps at the control's width.
+        Protected Overrides Sub OnSizeChanged(e As EventArgs)
+            MyBase.OnSizeChanged(e)
+            RefreshHtml()
+        End Sub
     End Class
 
     Public Class HtmlTemplate
+        Private _template As String
+        ' A new template is shown at once by the control that holds it.
+        Friend Event Changed As EventHandler
         Public Property Template As String
+            Get
+                Return _template
+            End Get
+            Set(value As String)
+                _template = value
+                RaiseEvent Changed(Me, EventArgs.Empty)
+            End Set
+        End Property
         Public Property Styles As String
         Public Sub [Set](template As String, styles As String)
             Me.Template = template : Me.Styles = styles

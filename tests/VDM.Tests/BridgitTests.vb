@@ -259,6 +259,20 @@ Public Class BridgitTests
     End Sub
 
     <Fact>
+    Public Sub SettingsMcpsFirstTimeSetupShowsItsSteps()
+        Using form As New VdmMcpForm(New VdmMcpServer, Path.Combine(configHome, "MCP"), Sub(name, value) Return)
+            form.Show()
+            Dim step2 = form.Controls.Find("McpSetupStep2", True).Single()
+            Assert.Contains("2. Enable Profiles", step2.Controls.OfType(Of Label)().Single().Text)
+            Dim step4 = form.Controls.Find("McpSetupStep4", True).Single()
+            Dim shown = step4.Controls.OfType(Of Label)().Single()
+            Assert.Contains("restart your agent", shown.Text)
+            ' Its long text runs across the step's width, not in a narrow column cut off below.
+            Assert.InRange(shown.Width, step4.ClientSize.Width \ 2, step4.ClientSize.Width)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub OnTheStartsBadLicenceSavedMcpSettingsStartNoServer()
         Dim settingsDirectory = SaveMcpSettings(FreePort(), VdmMcpSettings.NewToken())
         ' The start's licence check, which the refusing licence server leaves bad.
