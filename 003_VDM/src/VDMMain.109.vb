@@ -208,6 +208,13 @@ Partial Public Class VDMMain
     ''' </summary>
     Private Sub DisableScheduleEdit()
         If GlobalVars.VDMSettings.SchedulerUseSQL = False Then
+            ' Closing the write handle releases this session's edit lock, so a later write open
+            ' elsewhere is no longer refused on its account. It goes before the read open below:
+            ' under Mono a handle opened beside it keeps its FileShare.Read for the file.
+            If Not SchedulerVariables.SchedulerWriteFile Is Nothing Then
+                SchedulerVariables.SchedulerWriteFile.Close()
+                SchedulerVariables.SchedulerWriteFile = Nothing
+            End If
             ' The calendar is read with FileShare.ReadWrite so the open still succeeds while
             ' another process holds it for writing.
             SchedulerVariables.SchedulerFile?.Close()
@@ -252,12 +259,6 @@ Partial Public Class VDMMain
                 LblASInfo.Caption = "Calendar is Read Only (Service)"
             Else
                 LblASInfo.Caption = "Calendar is Read Only (User)"
-            End If
-            ' Closing the write handle releases this session's edit lock, so a later write open
-            ' elsewhere is no longer refused on its account.
-            If Not SchedulerVariables.SchedulerWriteFile Is Nothing Then
-                SchedulerVariables.SchedulerWriteFile.Close()
-                SchedulerVariables.SchedulerWriteFile = Nothing
             End If
         Else
             Threading.Thread.Sleep(2000)

@@ -132,6 +132,16 @@ Public Class SchedulerTests
     End Sub
 
     <Fact>
+    Public Sub McpCanWriteTheCalendarOnceStartServiceMadeItReadOnly()
+        Dim form As New VDMMain()
+        form.SchedulerDataStorage1.Appointments.SaveToXml(SchedulerVariables.SchedulerWriteFile)
+        CallPrivate(form, "DisableScheduleEdit")   ' Start Service
+
+        ' save_calendar_appointment writes CALENDAR through this store where it can take the file for writing.
+        Assert.True(New VdmMcpCalendarStore(VdmMcpRuntimeConfiguration.Capture({}, calendarAccess:=VdmMcpCalendarAccess.Manage)).Writable())
+    End Sub
+
+    <Fact>
     Public Sub WebExportOnTheCommandLineReachesItsHandler()
         Dim form As New VDMMain()
         GlobalVars.CommandLineArgs = {"Demo", "WEB-EXPORT", "View", "session"}
