@@ -517,7 +517,8 @@ Namespace DevExpress.XtraGrid.Views.Base
         End Sub
 
         Public Sub ExportToCsv(filePath As String, options As Object)
-            ExportToCsv(filePath)
+            Dim csv = TryCast(options, DevExpress.XtraPrinting.CsvExportOptions)
+            WriteText(filePath, If(csv Is Nothing OrElse String.IsNullOrEmpty(csv.Separator), ",", csv.Separator), True)
         End Sub
 
         Public Sub ExportToText(filePath As String)
