@@ -252,6 +252,6 @@ Friend NotInheritable Class VdmMcpSchedulerFiles
         Finally
             If File.Exists(temp) Then File.Delete(temp)
         End Try
-        Return New With {.file = Path.GetFileName(resolved), .path = resolved, .overwritten = False, .made_active = False}
+        Return New With {.file = Path.GetFileName(resolved), .file_path = resolved, .overwritten = False, .made_active = False}
     End Function
 End Class

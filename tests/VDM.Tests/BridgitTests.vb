@@ -309,6 +309,31 @@ Public Class BridgitTests
     End Sub
 
     <Fact>
+    Public Sub ASavedSchedulerJobIsCheckpointedInItsArtifactHistory()
+        Dim port = FreePort()
+        Dim token = VdmMcpSettings.NewToken()
+        Dim settingsDirectory = SaveMcpSettings(port, token)
+        GlobalVars.VDMSettings.DefaultViewDirectory = Path.Combine(configHome, "Views")
+        GlobalVars.VDMSettings.AutoSchedulerDirectory = Path.Combine(configHome, "Jobs")
+        GlobalVars.VDMSettings.VDMLicense.BadLicense = False
+        Dim server As New VdmMcpServer
+        server.ApplicationTools = New VdmMcpApplicationService(server.SchemaService)
+        Dim value = Function(answer As String, name As String) Text.RegularExpressions.Regex.Match(answer, "\\u0022" & name & "\\u0022:\\u0022(\w+)").Groups(1).Value
+        Try
+            Assert.True(VdmMcpDesktopSharing.StartSavedAsync(server, settingsDirectory).Result)
+            CallTool(port, token, "save_query_view", ",""sql"":""SELECT customer FROM orders"",""view_name"":""Customers.vdm""")
+            Dim job = CallTool(port, token, "create_scheduler_job", ",""job_name"":""Nightly""")
+            job = CallTool(port, token, "add_scheduler_job_view", ",""job_id"":""" & value(job, "job_id") & """,""expected_revision"":""" & value(job, "expected_revision") & """,""view_name"":""MCP/Customers.vdm""")
+            job = CallTool(port, token, "add_scheduler_job_execution", ",""job_id"":""" & value(job, "job_id") & """,""expected_revision"":""" & value(job, "expected_revision") & """,""view_id"":""" & value(job, "view_id") & """,""execution_name"":""Run""")
+
+            Dim saved = CallTool(port, token, "save_scheduler_job", ",""job_id"":""" & value(job, "job_id") & """,""expected_revision"":""" & value(job, "expected_revision") & """,""job_name"":""Nightly""")
+            Assert.Contains("\u0022artifact_history\u0022:{\u0022status\u0022:\u0022checkpointed\u0022", saved)
+        Finally
+            server.StopAsync().Wait()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub APortTypedInSettingsMcpIsTheSavedPort()
         Using form As New VdmMcpForm(New VdmMcpServer, Path.Combine(configHome, "MCP"), Sub(name, value) Return)
             form.Show()
