@@ -236,8 +236,11 @@ Partial Public Class VDMMain
             Dim ti As ASQueueJob = GlobalVars.RunInfo.SchedulerJob
             GlobalVars.RunInfo.SchedulerJob = CType(GlobalVars.RunInfo.SchedulerQueue.NextJob, ASQueueJob)
             If GlobalVars.RunInfo.SchedulerJob Is Nothing Then
+                mcpJobRunObserver.Finished(ti)
                 CloseProcess(Reset)
             Else
+                ' The job before has run; an MCP run's observer records it and the job starting.
+                mcpJobRunObserver.Advanced(ti)
                 ' The finished job's email is sent only when a job with a different SSJobName
                 ' starts. Consecutive queue entries with the same name therefore produce one
                 ' email, with ti as the previous job.
@@ -254,6 +257,7 @@ Partial Public Class VDMMain
                 End If
                 GlobalVars.RunInfo.LastJobRan = GlobalVars.RunInfo.SchedulerJob.Job.SSJobName
                 LblASInfo.Caption = "Current Job: " & GlobalVars.RunInfo.SchedulerJob.Job.JobName & " Jobs in Queue: " & GlobalVars.RunInfo.SchedulerQueue.Jobs.Count
+                mcpJobRunObserver.Started(GlobalVars.RunInfo.SchedulerJob)
                 RunASJob(GlobalVars.RunInfo.SchedulerJob)
             End If
         Else
@@ -271,6 +275,7 @@ Partial Public Class VDMMain
                     End If
                 Next
             End If
+            mcpJobRunObserver.Finished(GlobalVars.RunInfo.SchedulerJob)
             CloseProcess(Reset)
         End If
     End Sub

@@ -326,9 +326,12 @@ Partial Public Class VDMMain
                 RunInfo.MasterJob = True
                 ' Counted before ProcASJob, so a failed handoff is still counted.
                 Usage.MasterJobsRan += 1
+                ' The observer follows this run's queue jobs as ProcASJob starts and finishes them.
+                mcpJobRunObserver.Register(plan, queue.Jobs)
                 ProcASJob(False)
                 receipt.status = "invoked"
             Catch ex As Exception
+                mcpJobRunObserver.Uncertain(plan.RunId)
                 receipt.status = "outcome_unknown"
                 receipt.message = "VDM's native handoff encountered an error. Work may have started; inspect VDM and its logs before taking further action. Do not retry automatically."
             End Try

@@ -139,6 +139,37 @@ Public Class ViewRunTests
         Assert.Equal("Totals *", Main.NavPageTotals.Caption)
     End Sub
 
+    ' A master job that MCP hands to the desktop is followed through the queue: get_master_job_run reads its executions.
+    <Fact>
+    Public Sub AMasterJobRunHandedToTheDesktopIsObservedToItsEnd()
+        Dim view = Path.Combine(configHome, "Views", "MCP", "Cities.vdm")
+        VdmMcpQueryViewStore.Save(Path.GetDirectoryName(view), "RunDB", "SELECT city, COUNT(*) AS n FROM customers GROUP BY city", "Cities.vdm", "2026.11.10.0")
+        Dim job As New SchedulerJob With {.Name = Path.Combine(configHome, "Cities.vdmj")}
+        job.Views.Add(New SchedulerView With {.View = view, .Enabled = True})
+        job.Views(0).Executions.Add(New SchedulerExecution With {.JobName = "Run", .View = view, .ConnectionProfileName = "RunDB"})
+        job.Save()
+        Dim master = Path.Combine(configHome, "Cities.vdmmj")
+        File.WriteAllText(master, "!!MasterJobs!!" & job.Name & vbCrLf)
+        Dim hash = Function(file As String) BitConverter.ToString(Security.Cryptography.SHA256.Create().ComputeHash(IO.File.ReadAllBytes(file))).Replace("-", "")
+        Dim plan As New VdmMcpMasterJobRunPlan With {.MasterPath = master, .MasterRevision = hash(master), .ConnectionIds = {"RunDB"}, .ExecutionCount = 1}
+        plan.Jobs.Add(New KeyValuePair(Of String, String)(job.Name, hash(job.Name)))
+        For Each file In {master, job.Name, view}
+            plan.Files(file) = hash(file)
+        Next
+
+        Main.StartMcpMasterJob(plan, Sub() Return)
+        Dim run As Object = Nothing
+        Dim deadline = DateTime.Now.AddSeconds(60)
+        Do
+            System.Windows.Forms.Application.DoEvents()
+            Threading.Thread.Sleep(20)
+            run = Main.GetMcpJobRun(plan.RunId, 0, 50)
+        Loop While run.status <> "completed" AndAlso DateTime.Now < deadline
+
+        Assert.Equal("completed", run.status)
+        Assert.Equal("Run", run.executions(0).execution_name)
+    End Sub
+
     ' A scheduled execution exports the run's details as CSV with the separator its job names.
     <Fact>
     Public Sub AnExecutionExportsTheDetailsAsCsvWithItsSeparator()
