@@ -526,7 +526,8 @@ Namespace DevExpress.XtraGrid.Views.Base
         End Sub
 
         Public Sub ExportToText(filePath As String, options As Object)
-            ExportToText(filePath)
+            Dim text = TryCast(options, DevExpress.XtraPrinting.TextExportOptionsBase)
+            WriteText(filePath, If(text Is Nothing OrElse String.IsNullOrEmpty(text.Separator), vbTab, text.Separator), False)
         End Sub
 
         Public Sub ExportToHtml(filePath As String)

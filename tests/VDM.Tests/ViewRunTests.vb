@@ -172,17 +172,19 @@ Public Class ViewRunTests
 
     ' A scheduled execution exports the run's details as CSV with the separator its job names.
     <Fact>
-    Public Sub AnExecutionExportsTheDetailsAsCsvWithItsSeparator()
+    Public Sub AnExecutionExportsTheDetailsAsCsvAndTextWithTheirSeparators()
         BuildView()
         RunView()
         Dim execution As New SchedulerExecution With {.JobName = "Semicolons"}
         execution.Details.Enabled = True : execution.Details.FileName = "orders" : execution.Details.ExportLocation = configHome
         execution.Details.CSV.Enabled = True : execution.Details.CSV.Options.Separator = ";"
+        execution.Details.Text.Enabled = True : execution.Details.Text.Options.Separator = "|"
         GlobalVars.RunInfo.SchedulerJob = New ASQueueJob With {.Job = execution}
 
         GetType(SchedulerExecution).GetMethod("ExportDetail", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(execution, Nothing)
 
         Assert.Equal("""Ada"";""Berlin"";""10.50""", File.ReadLines(execution.Details.CSV.FName).ElementAt(1))
+        Assert.Equal("Ada|Berlin|10.50", File.ReadLines(execution.Details.Text.FName).ElementAt(1))
     End Sub
 
     ' The SQL the report-builder chat applies is what the next search runs, not the view's standard query.
