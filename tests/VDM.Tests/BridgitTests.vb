@@ -94,12 +94,7 @@ Public Class BridgitTests
         Dim token = VdmMcpSettings.NewToken()
         Dim settingsDirectory = SaveMcpSettings(port, token)
         ' Behind the licence check, as a try steps behind it: a good licence in memory.
-        GlobalVars.VDMSettings.VDMLicense.BadLicense = False
-        Dim server As New VdmMcpServer
-        server.ApplicationTools = New VdmMcpApplicationService(server.SchemaService)
-        Try
-            Assert.True(VdmMcpDesktopSharing.StartSavedAsync(server, settingsDirectory).Result)
-
+        WithMcpServer(settingsDirectory, Sub()
             Dim post = Function(body As String)
                            Using web As New WebClient()
                                web.Headers("Authorization") = "Bearer " & token
@@ -113,9 +108,7 @@ Public Class BridgitTests
             Dim rows = post("{""jsonrpc"":""2.0"",""id"":3,""method"":""tools/call"",""params"":{""name"":""execute_query"",""arguments"":{""connection_id"":""BridgitMcp"",""sql"":""SELECT customer FROM orders ORDER BY order_id""}}}")
             Assert.Contains("""returned_rows"":2", rows)
             Assert.Contains("[""Ada""],[""Bo""]", rows)
-        Finally
-            server.StopAsync().Wait()
-        End Try
+        End Sub)
     End Sub
 
     <Fact>
@@ -123,23 +116,12 @@ Public Class BridgitTests
         Dim port = FreePort()
         Dim token = VdmMcpSettings.NewToken()
         Dim settingsDirectory = SaveMcpSettings(port, token)
-        GlobalVars.VDMSettings.VDMLicense.BadLicense = False
-        Dim server As New VdmMcpServer
-        server.ApplicationTools = New VdmMcpApplicationService(server.SchemaService)
-        Try
-            Assert.True(VdmMcpDesktopSharing.StartSavedAsync(server, settingsDirectory).Result)
-            Using web As New WebClient()
-                web.Headers("Authorization") = "Bearer " & token
-                web.Headers("Content-Type") = "application/json"
-                web.Headers("Accept") = "application/json, text/event-stream"
-                Dim refreshed = web.UploadString($"http://127.0.0.1:{port}/mcp", "{""jsonrpc"":""2.0"",""id"":1,""method"":""tools/call"",""params"":{""name"":""refresh_schema"",""arguments"":{""connection_id"":""BridgitMcp""}}}")
-                Assert.Contains("\u0022schema_source\u0022:\u0022live_provider_schema\u0022", refreshed)
-                ' Its MCP retrieval index is prepared, awaiting a client embedding model.
-                Assert.Contains("\u0022status\u0022:\u0022awaiting_embedding_model\u0022", refreshed)
-            End Using
-        Finally
-            server.StopAsync().Wait()
-        End Try
+        WithMcpServer(settingsDirectory, Sub()
+            Dim refreshed = CallTool(port, token, "refresh_schema", "")
+            Assert.Contains("\u0022schema_source\u0022:\u0022live_provider_schema\u0022", refreshed)
+            ' Its MCP retrieval index is prepared, awaiting a client embedding model.
+            Assert.Contains("\u0022status\u0022:\u0022awaiting_embedding_model\u0022", refreshed)
+        End Sub)
     End Sub
 
     <Fact>
@@ -152,11 +134,7 @@ Public Class BridgitTests
         Dim settings = store.Load()
         settings.KnowledgeAccess = VdmMcpKnowledgeAccess.Browse
         store.Save(settings)
-        GlobalVars.VDMSettings.VDMLicense.BadLicense = False
-        Dim server As New VdmMcpServer
-        server.ApplicationTools = New VdmMcpApplicationService(server.SchemaService)
-        Try
-            Assert.True(VdmMcpDesktopSharing.StartSavedAsync(server, settingsDirectory).Result)
+        WithMcpServer(settingsDirectory, Sub()
             CallTool(port, token, "refresh_schema", "")
             Dim revision = Text.RegularExpressions.Regex.Match(CallTool(port, token, "get_external_knowledge_status", ""), "expected_index_revision\\u0022:\\u0022(\w+)").Groups(1).Value
             Dim listed = CallTool(port, token, "list_external_knowledge_documents", ",""expected_index_revision"":""" & revision & """")
@@ -164,9 +142,7 @@ Public Class BridgitTests
             Assert.Contains("bridgit_mcp.orders\u0022", listed)
             Assert.Contains("bridgit_mcp.orders|order_id", listed)
             Assert.Contains("bridgit_mcp.orders|customer", listed)
-        Finally
-            server.StopAsync().Wait()
-        End Try
+        End Sub)
     End Sub
 
     <Fact>
@@ -174,18 +150,12 @@ Public Class BridgitTests
         Dim port = FreePort()
         Dim token = VdmMcpSettings.NewToken()
         Dim settingsDirectory = SaveMcpSettings(port, token)
-        GlobalVars.VDMSettings.VDMLicense.BadLicense = False
         ' The first start refreshes; the second, as after VDM is started again, only reads.
         For Each refresh In {True, False}
-            Dim server As New VdmMcpServer
-            server.ApplicationTools = New VdmMcpApplicationService(server.SchemaService)
-            Try
-                Assert.True(VdmMcpDesktopSharing.StartSavedAsync(server, settingsDirectory).Result)
+            WithMcpServer(settingsDirectory, Sub()
                 If refresh Then CallTool(port, token, "refresh_schema", "")
                 Assert.Contains("\u0022schema_source\u0022:\u0022live_provider_schema\u0022", CallTool(port, token, "get_connection_info", ""))
-            Finally
-                server.StopAsync().Wait()
-            End Try
+            End Sub)
         Next
     End Sub
 
@@ -194,15 +164,22 @@ Public Class BridgitTests
         Dim port = FreePort()
         Dim token = VdmMcpSettings.NewToken()
         Dim settingsDirectory = SaveMcpSettings(port, token)
+        WithMcpServer(settingsDirectory, Sub()
+            Dim instructions = CallTool(port, token, "get_finished_report_instructions", "")
+            ' The capabilities read XRLabel's Padding from "0, 0, 0, 0" through its TypeConverter.
+            Assert.Contains("# Native Report Capabilities", instructions)
+            Assert.Contains("paddingValues", instructions)
+        End Sub)
+    End Sub
+
+    ' Starts the program's MCP server on the saved settings as Start MCP does, behind a good licence, runs the test and stops it.
+    Private Shared Sub WithMcpServer(settingsDirectory As String, test As Action)
         GlobalVars.VDMSettings.VDMLicense.BadLicense = False
         Dim server As New VdmMcpServer
         server.ApplicationTools = New VdmMcpApplicationService(server.SchemaService)
         Try
             Assert.True(VdmMcpDesktopSharing.StartSavedAsync(server, settingsDirectory).Result)
-            Dim instructions = CallTool(port, token, "get_finished_report_instructions", "")
-            ' The capabilities read XRLabel's Padding from "0, 0, 0, 0" through its TypeConverter.
-            Assert.Contains("# Native Report Capabilities", instructions)
-            Assert.Contains("paddingValues", instructions)
+            test()
         Finally
             server.StopAsync().Wait()
         End Try
@@ -231,18 +208,12 @@ Public Class BridgitTests
         Dim port = FreePort()
         Dim token = VdmMcpSettings.NewToken()
         Dim settingsDirectory = SaveMcpSettings(port, token)
-        GlobalVars.VDMSettings.VDMLicense.BadLicense = False
-        Dim server As New VdmMcpServer
-        server.ApplicationTools = New VdmMcpApplicationService(server.SchemaService)
-        Try
-            Assert.True(VdmMcpDesktopSharing.StartSavedAsync(server, settingsDirectory).Result)
+        WithMcpServer(settingsDirectory, Sub()
             Dim revision = Text.RegularExpressions.Regex.Match(CallTool(port, token, "refresh_connection_knowledge", ""), "\\u0022expected_revision\\u0022:\\u0022(\w+)").Groups(1).Value
             Assert.Contains("\u0022saved\u0022:true", CallTool(port, token, "create_knowledge_entry", ",""category"":""example_reports"",""expected_revision"":""" & revision & """,""changes"":{""Name"":""Orders by customer"",""UserRequest"":""orders by customer"",""SqlTemplate"":""SELECT customer FROM orders""}"))
 
             Assert.Contains("\u0022retrieval_id\u0022", CallTool(port, token, "retrieve_query_knowledge", ",""user_request"":""orders by customer"",""use_embeddings"":false"))
-        Finally
-            server.StopAsync().Wait()
-        End Try
+        End Sub)
     End Sub
 
     <Fact>
@@ -266,17 +237,11 @@ Public Class BridgitTests
         Dim root = Path.Combine(configHome, "Views", "MCP")
         Directory.CreateDirectory(root)
         File.WriteAllLines(Path.Combine(root, "Desk.vdm"), {"!!Version!!2026.11.10.0", "!!AdvancedDetails!!SELECT customer FROM orders", "!!Notes!!Monthly"})
-        GlobalVars.VDMSettings.VDMLicense.BadLicense = False
-        Dim server As New VdmMcpServer
-        server.ApplicationTools = New VdmMcpApplicationService(server.SchemaService)
-        Try
-            Assert.True(VdmMcpDesktopSharing.StartSavedAsync(server, settingsDirectory).Result)
+        WithMcpServer(settingsDirectory, Sub()
             Dim opened = CallTool(port, token, "open_view", ",""view_name"":""Desk.vdm""")
             Assert.Contains("\u0022native_document\u0022:true", opened)
             Assert.Contains("\u0022Notes\u0022", opened)
-        Finally
-            server.StopAsync().Wait()
-        End Try
+        End Sub)
     End Sub
 
     <Fact>
@@ -315,12 +280,8 @@ Public Class BridgitTests
         Dim settingsDirectory = SaveMcpSettings(port, token)
         GlobalVars.VDMSettings.DefaultViewDirectory = Path.Combine(configHome, "Views")
         GlobalVars.VDMSettings.AutoSchedulerDirectory = Path.Combine(configHome, "Jobs")
-        GlobalVars.VDMSettings.VDMLicense.BadLicense = False
-        Dim server As New VdmMcpServer
-        server.ApplicationTools = New VdmMcpApplicationService(server.SchemaService)
         Dim value = Function(answer As String, name As String) Text.RegularExpressions.Regex.Match(answer, "\\u0022" & name & "\\u0022:\\u0022(\w+)").Groups(1).Value
-        Try
-            Assert.True(VdmMcpDesktopSharing.StartSavedAsync(server, settingsDirectory).Result)
+        WithMcpServer(settingsDirectory, Sub()
             CallTool(port, token, "save_query_view", ",""sql"":""SELECT customer FROM orders"",""view_name"":""Customers.vdm""")
             Dim job = CallTool(port, token, "create_scheduler_job", ",""job_name"":""Nightly""")
             job = CallTool(port, token, "add_scheduler_job_view", ",""job_id"":""" & value(job, "job_id") & """,""expected_revision"":""" & value(job, "expected_revision") & """,""view_name"":""MCP/Customers.vdm""")
@@ -328,9 +289,7 @@ Public Class BridgitTests
 
             Dim saved = CallTool(port, token, "save_scheduler_job", ",""job_id"":""" & value(job, "job_id") & """,""expected_revision"":""" & value(job, "expected_revision") & """,""job_name"":""Nightly""")
             Assert.Contains("\u0022artifact_history\u0022:{\u0022status\u0022:\u0022checkpointed\u0022", saved)
-        Finally
-            server.StopAsync().Wait()
-        End Try
+        End Sub)
     End Sub
 
     <Fact>
