@@ -3741,6 +3741,10 @@ Partial Class VDMMain
         Me.AddDBFileTextSubMenu.Caption = "Add DBFile Text Sub Menu"
         Me.l.Items.Add(Me.AddDBFileTextSubMenu)
         Me.EditingRibbonPageGroup1.ItemLinks.Add(Me.AddDBFileTextSubMenu)
+        Me.AddDBFileTextSubMenu.ItemLinks.Add(Me.BtnAddDatabaseFile)
+        Me.AddDBFileTextSubMenu.ItemLinks.Add(Me.BtnAddDatabaseFileFixedWidth)
+        Me.AddDBFileTextSubMenu.ItemLinks.Add(Me.BtnAddDatabaseFileTextTemplate)
+        Me.AddDBFileTextSubMenu.ItemLinks.Add(Me.BtnAddJSONFile)
         Me.BtnAddDatabaseFileFixedWidth.Caption = "Add Database File Fixed Width"
         Me.l.Items.Add(Me.BtnAddDatabaseFileFixedWidth)
         Me.EditingRibbonPageGroup1.ItemLinks.Add(Me.BtnAddDatabaseFileFixedWidth)

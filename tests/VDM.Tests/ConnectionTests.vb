@@ -137,6 +137,31 @@ Public Class ConnectionTests
         Assert.Equal({"Connect", "Disconnect", "Load All Tables", "Expand All Tables", "Collapse All Tables", "Show Favorite DBTables", "Show All Tables", "Find Table", "Edit Connection"}, shown.Take(9))
     End Sub
 
+    ' A right-click on Database Files opens its menu (PMDatabaseFiles), where the one command MouseUp turns on is the
+    ' sub-menu that adds a database file: it offers each kind of file (delimited, fixed width, text template, JSON).
+    <Fact>
+    Public Sub RightClickOnDatabaseFilesOffersEachKindOfFileToAdd()
+        Dim main = ViewRunTests.DefaultMain()
+        Dim unused = main.Handle
+        GlobalVars.CommandLineArgs = New String() {}
+        GlobalVars.RunInfo = New CurrentInfo()
+        GlobalVars.VDMSettings.MultipleDatabase = True
+        main.PrepareToPopulateTablesAndFields()
+        Dim node = Function() DirectCast(main.tvFiles, TreeView).Nodes.Cast(Of TreeNode)().FirstOrDefault(Function(n) n.Text = "Database Files")
+        Dim until = DateTime.Now.AddSeconds(20)
+        While node() Is Nothing AndAlso DateTime.Now < until
+            Application.DoEvents()
+        End While
+        Dim at = node().Bounds.Location + New Drawing.Size(5, 5)
+        For Each handler In {"TvFiles_MouseDown", "TvFiles_MouseUp"}
+            GetType(VDMMain).GetMethod(handler, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(main, {main.tvFiles, New MouseEventArgs(MouseButtons.Right, 1, at.X, at.Y, 0)})
+        Next
+        Assert.True(main.PMDatabaseFiles.Visible)
+        Dim addMenu = main.PMDatabaseFiles.ItemLinks.Cast(Of DevExpress.XtraBars.BarItemLink)().Select(Function(l) l.Item).Single(Function(i) i.Visibility = DevExpress.XtraBars.BarItemVisibility.Always)
+        Dim offered = CType(addMenu, DevExpress.XtraBars.BarSubItem).ItemLinks.Cast(Of DevExpress.XtraBars.BarItemLink)().Select(Function(l) l.Item)
+        Assert.Equal({main.BtnAddDatabaseFile, main.BtnAddDatabaseFileFixedWidth, main.BtnAddDatabaseFileTextTemplate, main.BtnAddJSONFile}, offered)
+    End Sub
+
     ' Import Fields of a command table runs its SELECT and lists the columns; OK writes them to the .vdmct.
     <Fact>
     Public Sub ImportFieldsOfACommandTableListsItsColumnsAndOkSavesThem()
