@@ -1690,18 +1690,18 @@ Partial Class VDMMain
         Me.RbnPageGridRows.Name = "RbnPageGridRows"
         Me.RbnPageGridRows.Text = "Page Grid Rows"
         Me.RbnPageGridOptions.Groups.Add(Me.RbnPageGridRows)
-        Me.BtnOpenConnection.Caption = "Open Connection"
-        Me.l.Items.Add(Me.BtnOpenConnection)
-        Me.RbnPageGridRows.ItemLinks.Add(Me.BtnOpenConnection)
-        Me.BtnNewConnection.Caption = "New Connection"
-        Me.l.Items.Add(Me.BtnNewConnection)
-        Me.RbnPageGridRows.ItemLinks.Add(Me.BtnNewConnection)
         Me.DatabaseRibbonPage.Name = "DatabaseRibbonPage"
         Me.DatabaseRibbonPage.Text = "Database"
         Me.l.Pages.Add(Me.DatabaseRibbonPage)
         Me.RibbonPageGroupConnections.Name = "RibbonPageGroupConnections"
         Me.RibbonPageGroupConnections.Text = "Connections"
         Me.DatabaseRibbonPage.Groups.Add(Me.RibbonPageGroupConnections)
+        Me.BtnOpenConnection.Caption = "Open Connection"
+        Me.l.Items.Add(Me.BtnOpenConnection)
+        Me.RibbonPageGroupConnections.ItemLinks.Add(Me.BtnOpenConnection)
+        Me.BtnNewConnection.Caption = "New Connection"
+        Me.l.Items.Add(Me.BtnNewConnection)
+        Me.RibbonPageGroupConnections.ItemLinks.Add(Me.BtnNewConnection)
         Me.BtnLoadAllConnections.Caption = "Load All Connections"
         Me.l.Items.Add(Me.BtnLoadAllConnections)
         Me.RibbonPageGroupConnections.ItemLinks.Add(Me.BtnLoadAllConnections)

@@ -162,6 +162,16 @@ Public Class ConnectionTests
         Assert.Equal({main.BtnAddDatabaseFile, main.BtnAddDatabaseFileFixedWidth, main.BtnAddDatabaseFileTextTemplate, main.BtnAddJSONFile}, offered)
     End Sub
 
+    ' A new user finds New Connection and Open Connection on the Database page shown at start.
+    <Fact>
+    Public Sub NewAndOpenConnectionStandInTheDatabasePagesConnectionsGroup()
+        Dim main = ViewRunTests.DefaultMain()
+        Dim group = main.RibbonPageGroupConnections.ItemLinks.Cast(Of DevExpress.XtraBars.BarItemLink)().Select(Function(l) l.Item).ToList()
+        Assert.Contains(main.BtnNewConnection, group)
+        Assert.Contains(main.BtnOpenConnection, group)
+        Assert.True(main.DatabaseRibbonPage.Visible)
+    End Sub
+
     ' Import Fields of a command table runs its SELECT and lists the columns; OK writes them to the .vdmct.
     <Fact>
     Public Sub ImportFieldsOfACommandTableListsItsColumnsAndOkSavesThem()
