@@ -156,6 +156,7 @@ Public Class ViewRunTests
         For Each file In {master, job.Name, view}
             plan.Files(file) = hash(file)
         Next
+        GlobalVars.ViewChangesMade = False ' the desktop's view saved (a test before may have changed it): MCP may hand it the run
 
         Main.StartMcpMasterJob(plan, Sub() Return)
         Dim run As Object = Nothing
