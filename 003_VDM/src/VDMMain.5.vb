@@ -32,7 +32,7 @@ Partial Class VDMMain
 
         Dim mcpForm As VdmMcpForm = Nothing
         AddHandler nbiMcp.LinkClicked, Sub()
-                                           If mcpForm Is Nothing OrElse mcpForm.IsDisposed Then mcpForm = New VdmMcpForm(mcpServer, mcpSettingsDirectory, AddressOf VdmMcpSettingsStore.WriteUserEnvironment) With {.KnowledgeEditorOpener = AddressOf OpenMcpKnowledge}
+                                           If mcpForm Is Nothing OrElse mcpForm.IsDisposed Then mcpForm = New VdmMcpForm(mcpServer, mcpSettingsDirectory, AddressOf VdmMcpSettingsStore.WriteUserEnvironment, AddressOf VdmMcpSettingsStore.ReadUserEnvironment) With {.KnowledgeEditorOpener = AddressOf OpenMcpKnowledge}
                                            If mcpStartupMessage <> "" Then mcpForm.ShowStartupMessage(mcpStartupMessage)
                                            mcpForm.OpenCentered(Me)
                                        End Sub

@@ -147,6 +147,10 @@ Friend NotInheritable Class VdmMcpSettingsStore
         If changed Then QueueEnvironmentNotification()
     End Sub
 
+    Friend Shared Function ReadUserEnvironment(name As String) As String
+        Return TryCast(Registry.GetValue("HKEY_CURRENT_USER\Environment", name, Nothing), String)
+    End Function
+
     Friend Shared Function ReadClientApiKey(reader As Func(Of String, String), hash As String) As String
         Dim value As String = reader(ApiKeyVariable)
         If VdmMcpSettings.MatchesToken(value, hash) Then Return value

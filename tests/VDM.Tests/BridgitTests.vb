@@ -338,4 +338,26 @@ Public Class BridgitTests
         End Try
     End Sub
 
+    ' Settings > MCP opened from the window after a restart: the URL and key that Set Environment wrote to the user's
+    ' Environment key are read back, so it shows Ready with the saved key (issue 65). The user's own values are put back.
+    <Fact>
+    Public Sub SettingsMcpReadsTheUserEnvironmentThatSetEnvironmentWrote()
+        Dim port = FreePort(), token = VdmMcpSettings.NewToken(), names = {"VDM_MCP_URL", "VDM_MCP_API_KEY"}
+        Dim before = names.Select(Function(name) TryCast(Microsoft.Win32.Registry.GetValue("HKEY_CURRENT_USER\Environment", name, Nothing), String)).ToArray()
+        Call New VdmMcpSettingsStore(Path.Combine(GlobalVars.VDMSettings.AppData, "MCP")).Save(New VdmMcpSettings With {.Port = port, .Token = token})
+        Try
+            VdmMcpSettingsStore.WriteUserEnvironment(names(0), VdmMcpSettingsStore.Address(port))
+            VdmMcpSettingsStore.WriteUserEnvironment(names(1), token)
+            Dim main As New VDMMain()
+            main.NavBarControlMain.Items.Cast(Of DevExpress.XtraNavBar.NavBarItem)().Single(Function(i) i.Name = "nbiMcp").Links(0).PerformClick()
+            Using form = Windows.Forms.Application.OpenForms.OfType(Of VdmMcpForm)().Single()
+                Dim status = form.Controls.OfType(Of DevExpress.XtraBars.Ribbon.RibbonStatusBar)().Single().Items.Cast(Of ToolStripItem)().Single(Function(i) i.Text.StartsWith("Windows user environment")).Text
+                Assert.StartsWith("Windows user environment: Ready", status)
+            End Using
+        Finally
+            VdmMcpSettingsStore.WriteUserEnvironment(names(0), before(0))
+            VdmMcpSettingsStore.WriteUserEnvironment(names(1), before(1))
+        End Try
+    End Sub
+
 End Class
