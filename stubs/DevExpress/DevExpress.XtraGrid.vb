@@ -183,9 +183,17 @@ Namespace DevExpress.XtraGrid
         Private _filterRow As Panel
 
         Private Sub ShowFilterBoxes(gv As Views.Grid.GridView)
-            Dim find = gv IsNot Nothing AndAlso gv.FindPanelVisible, autoFilter = gv IsNot Nothing AndAlso gv.OptionsView.ShowAutoFilterRow
+            Dim find = gv IsNot Nothing AndAlso (gv.FindPanelVisible OrElse gv.OptionsFind.AlwaysVisible), autoFilter = gv IsNot Nothing AndAlso gv.OptionsView.ShowAutoFilterRow
             If Parent Is Nothing OrElse (_findBox Is Nothing AndAlso Not find AndAlso Not autoFilter) Then Return
             If _findBox Is Nothing Then
+                ' In a table layout's cell the grid and its boxes share one panel in that cell, so the boxes stand above the grid.
+                Dim table = TryCast(Parent, TableLayoutPanel)
+                If table IsNot Nothing Then
+                    Dim cell = table.GetCellPosition(Me), host As New Panel() With {.Dock = Dock, .Margin = Margin}
+                    table.Controls.Remove(Me)
+                    host.Controls.Add(Me)
+                    table.Controls.Add(host, cell.Column, cell.Row)
+                End If
                 _filterRow = New Panel() With {.Dock = DockStyle.Top, .Height = New TextBox().Height}
                 _findBox = New TextBox() With {.Dock = DockStyle.Top}
                 Parent.Controls.Add(_filterRow)

@@ -274,6 +274,27 @@ Public Class BridgitTests
     End Sub
 
     <Fact>
+    Public Sub SettingsMcpsSearchBoxAboveTheProfilesKeepsTheProfilesTyped()
+        SaveMariaDbProfile("BridgitMcp", "bridgit_mcp")
+        SaveMariaDbProfile("Warehouse", "warehouse")
+        Using form As New VdmMcpForm(New VdmMcpServer, Path.Combine(configHome, "MCP"), Sub(name, value) Return)
+            form.Show()
+            Dim all As Func(Of Control, IEnumerable(Of Control)) = Function(c) c.Controls.Cast(Of Control)().SelectMany(Function(k) all(k).Concat({k}))
+            Dim grid = all(form).OfType(Of DevExpress.XtraGrid.GridControl)().Single()
+            Dim profiles = Function() grid.Rows.Cast(Of DataGridViewRow)().Select(Function(r) CStr(r.Cells("Profile").Value)).ToArray()
+            ' The profile grid's search box (OptionsFind.AlwaysVisible) stands above it at once; typing keeps the rows naming what is typed.
+            Dim box = grid.Parent.Controls.OfType(Of TextBox)().Single()
+            Assert.True(box.Visible AndAlso box.Bottom <= grid.Top)
+            For Each key In "Bridg"
+                box.SelectedText = key
+            Next
+            Assert.Equal({"BridgitMcp"}, profiles())
+            box.Clear()
+            Assert.Equal({"BridgitMcp", "Warehouse"}, profiles())
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ASavedSchedulerJobIsCheckpointedInItsArtifactHistory()
         Dim port = FreePort()
         Dim token = VdmMcpSettings.NewToken()
