@@ -258,7 +258,7 @@ Public Class KnowledgeAutomationService
         End Try
     End Function
 
-    Private Shared Function MapJoinRuleRow(row As DataRow) As KnowledgeJoinRule
+    Friend Shared Function MapJoinRuleRow(row As DataRow) As KnowledgeJoinRule
         Dim fromTable = ReadRowText(row, "ForeignTable", "FromTable", "SourceTable", "ChildTable", "LeftTable")
         Dim fromColumn = ReadRowText(row, "ForeignKey", "FromColumn", "SourceColumn", "ChildColumn", "LeftColumn")
         Dim toTable = ReadRowText(row, "PrimaryTable", "ToTable", "TargetTable", "DestinationTable", "ParentTable", "RightTable")

@@ -227,7 +227,7 @@ Partial Friend NotInheritable Class ReportBuilderSchemaContextService
     ''' Returns Nothing for a null or zero-row table, so callers must handle Nothing. Rows without a
     ''' table or column name are skipped.
     ''' </summary>
-    Private Shared Function MapCatalog(connectionName As String,
+    Friend Shared Function MapCatalog(connectionName As String,
                                        table As DataTable,
                                        adapter As IReportBuilderTypeProviderAdapter,
                                        Optional progress As IProgress(Of KnowledgeSchemaRefreshProgress) = Nothing,

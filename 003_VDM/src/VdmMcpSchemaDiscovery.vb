@@ -50,7 +50,12 @@ Friend Module VdmMcpSchemaDiscovery
                             authorize As Action, token As Threading.CancellationToken) As VdmMcpConnectionSnapshot
         Dim rows = Run(connection, queries.Schema, authorize, token)
         Dim snapshot = Map(connectionId, rows)
-        If Not String.IsNullOrWhiteSpace(queries.Joins) Then AddJoins(snapshot, Run(connection, queries.Joins, authorize, token))
+        snapshot.DiscoveryCatalog = ReportBuilderSchemaContextService.MapCatalog(connectionId, rows, ReportBuilderTypeProviderAdapterRegistry.Resolve(connection.GetType().FullName, False), Nothing, "discovery_sql")
+        If Not String.IsNullOrWhiteSpace(queries.Joins) Then
+            Dim joins = Run(connection, queries.Joins, authorize, token)
+            AddJoins(snapshot, joins)
+            snapshot.DiscoveredJoinRules = joins.Rows.Cast(Of DataRow)().Select(AddressOf KnowledgeAutomationService.MapJoinRuleRow).Where(Function(rule) rule IsNot Nothing).ToList()
+        End If
         snapshot.Source = "saved_discovery_query"
         snapshot.ProviderType = connection.GetType().FullName
         snapshot.StateAtCapture = "open_for_schema_request"

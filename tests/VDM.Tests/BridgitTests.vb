@@ -160,6 +160,28 @@ Public Class BridgitTests
     End Sub
 
     <Fact>
+    Public Sub ARefreshThroughTheSavedDiscoveryQueryGivesKnowledgeItsCatalogAndJoinRules()
+        Dim port = FreePort()
+        Dim token = VdmMcpSettings.NewToken()
+        Dim settingsDirectory = SaveMcpSettings(port, token)
+        ' Knowledge Manage, as Start MCP in Settings > MCP gives an enabled profile.
+        Dim store As New VdmMcpSettingsStore(settingsDirectory)
+        Dim settings = store.Load()
+        settings.UseEnabledProfiles()
+        store.Save(settings)
+        Dim value = Function(answer As String, name As String) Text.RegularExpressions.Regex.Match(answer, "\\u0022" & name & "\\u0022:\\u0022(\w+)").Groups(1).Value
+        Dim sql = ",""schema_sql"":""SELECT TABLE_NAME AS TableName, COLUMN_NAME AS ColumnName FROM information_schema.COLUMNS WHERE TABLE_SCHEMA = 'bridgit_mcp'"",""join_sql"":""SELECT 'orders' AS FromTable, 'customer' AS FromColumn, 'orders' AS ToTable, 'order_id' AS ToColumn"""
+        WithMcpServer(settingsDirectory, Sub()
+            Dim revision = value(CallTool(port, token, "get_schema_discovery_settings", ""), "expected_revision")
+            Dim test = value(CallTool(port, token, "test_schema_discovery_query", sql), "test_id")
+            CallTool(port, token, "save_schema_discovery_query", sql & ",""expected_revision"":""" & revision & """,""test_id"":""" & test & """")
+            Dim refreshed = CallTool(port, token, "refresh_schema", "")
+            Assert.Contains("\u0022preferred_join_rules_processed\u0022:1", refreshed)
+            Assert.Contains("\u0022maintenance_has_discovery_catalog\u0022:true", refreshed)
+        End Sub)
+    End Sub
+
+    <Fact>
     Public Sub TheFinishedReportInstructionsToolAnswersWithItsCapabilities()
         Dim port = FreePort()
         Dim token = VdmMcpSettings.NewToken()
