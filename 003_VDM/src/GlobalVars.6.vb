@@ -322,6 +322,12 @@ Partial Module GlobalVars
                         SettingsToLoad.Bridgit_EnableChatLogging = CBool(j(2))
                     Case "Bridgit_CompactionThresholdTokens"
                         SettingsToLoad.Bridgit_CompactionThresholdTokens = CInt(j(2))
+                    Case "Bridgit_ResultObservationEnabled"
+                        SettingsToLoad.Bridgit_ResultObservationEnabled = CBool(j(2))
+                    Case "Bridgit_ResultCardinalityEnabled"
+                        SettingsToLoad.Bridgit_ResultCardinalityEnabled = CBool(j(2))
+                    Case "Bridgit_ResultProfileMaxRows"
+                        SettingsToLoad.Bridgit_ResultProfileMaxRows = CInt(j(2))
                 End Select
 
                 ' The counter advances for every line, including unmatched keys, so unknown keys

@@ -391,6 +391,12 @@ Partial Module GlobalVars
                             VDMSettings.Bridgit_EnableChatLogging = optArray(2)
                         Case "Bridgit_CompactionThresholdTokens"
                             VDMSettings.Bridgit_CompactionThresholdTokens = optArray(2)
+                        Case "Bridgit_ResultObservationEnabled"
+                            VDMSettings.Bridgit_ResultObservationEnabled = optArray(2)
+                        Case "Bridgit_ResultCardinalityEnabled"
+                            VDMSettings.Bridgit_ResultCardinalityEnabled = optArray(2)
+                        Case "Bridgit_ResultProfileMaxRows"
+                            VDMSettings.Bridgit_ResultProfileMaxRows = optArray(2)
 
                     End Select
                 Next

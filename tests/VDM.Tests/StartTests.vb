@@ -42,6 +42,22 @@ Public Class StartTests
         Assert.True(GlobalVars.VDMSettings.VDMLicense.BadLicense)
     End Sub
 
+    ' The Bridgit Privacy rows of the settings grids are written to OPTIONS (UpdateOptionsFile) and read back at the next
+    ' start, from the user file and from a global or service file (job 24).
+    <Fact>
+    Public Sub TheBridgitPrivacySettingsAreReadBackFromOptions()
+        WriteAppDataFile("OPTIONS", "VDM Options", "!!Bridgit_ResultObservationEnabled!!False", "!!Bridgit_ResultCardinalityEnabled!!True", "!!Bridgit_ResultProfileMaxRows!!250")
+        GlobalVars.GetVDMOptions()
+        Assert.False(GlobalVars.VDMSettings.Bridgit_ResultObservationEnabled)
+        Assert.True(GlobalVars.VDMSettings.Bridgit_ResultCardinalityEnabled)
+        Assert.Equal(250, GlobalVars.VDMSettings.Bridgit_ResultProfileMaxRows)
+
+        Dim service As New Settings()
+        GetType(GlobalVars).GetMethod("LoadOptions", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).Invoke(Nothing, {service, GlobalVars.VDMSettings.AppData & "\OPTIONS"})
+        Assert.True(service.Bridgit_ResultCardinalityEnabled)
+        Assert.Equal(250, service.Bridgit_ResultProfileMaxRows)
+    End Sub
+
     <Fact>
     Public Sub WithoutOptionsFileTheDefaultsHoldAndWithoutLicenceTheRegistrationIsMissing()
         GlobalVars.GetVDMOptions()
