@@ -2133,7 +2133,6 @@ Partial Class VDMMain
         Me.lblEmailDesc.Dock = DockStyle.Top
         Me.PanelControl14.Controls.Add(Me.lblEmailDesc)
         Me.btnSendTestEmail.Name = "btnSendTestEmail"
-        Me.btnSendTestEmail.Dock = DockStyle.Top
         Me.btnSendTestEmail.Text = "Send Test Email"
         Me.PanelControl14.Controls.Add(Me.btnSendTestEmail)
         Me.txtProfileMailServer.Name = "txtProfileMailServer"

@@ -121,4 +121,13 @@ Public Class StartTests
         Assert.True(grid.Height > 0 AndAlso grid.Bottom <= description.Top, $"grid {grid}, description {description}")
     End Sub
 
+    ' Profiles > Email shows its Send Test Email button at the 142 x 30 its setup gives it, so it can be clicked (job 24).
+    <Fact>
+    Public Sub TheSendTestEmailButtonOfTheEmailProfileKeepsItsWidth()
+        Dim main = ViewRunTests.DefaultMain()
+        main.nbiProfiles.Links(0).PerformClick()
+        ViewRunTests.MakeWindows(main.btnSendTestEmail)
+        Assert.Equal(142, ViewRunTests.OnScreen(main.btnSendTestEmail).Width)
+    End Sub
+
 End Class
