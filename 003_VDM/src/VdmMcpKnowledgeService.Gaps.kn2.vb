@@ -7,6 +7,8 @@ Partial Friend NotInheritable Class VdmMcpKnowledgeService
         Dim copy = ConnectionKnowledgeStore.CloneJoinRule(rule)
         Dim saved = existingBySignature(JoinRefreshSignature(rule, catalog)).FirstOrDefault()
         If saved IsNot Nothing Then copy.Id = saved.Id
+        ' The saved rule carries the catalog spelling, so the copy takes it too and the merge finds that rule.
+        ConnectionKnowledgeMaintenanceService.TryCanonicalizeJoinRule(copy, catalog, Nothing)
         Return copy
     End Function
 End Class

@@ -170,7 +170,7 @@ Public Class BridgitTests
         settings.UseEnabledProfiles()
         store.Save(settings)
         Dim value = Function(answer As String, name As String) Text.RegularExpressions.Regex.Match(answer, "\\u0022" & name & "\\u0022:\\u0022(\w+)").Groups(1).Value
-        Dim sql = ",""schema_sql"":""SELECT TABLE_NAME AS TableName, COLUMN_NAME AS ColumnName FROM information_schema.COLUMNS WHERE TABLE_SCHEMA = 'bridgit_mcp'"",""join_sql"":""SELECT 'orders' AS FromTable, 'customer' AS FromColumn, 'orders' AS ToTable, 'order_id' AS ToColumn"""
+        Dim sql = ",""schema_sql"":""SELECT TABLE_SCHEMA AS SchemaName, TABLE_NAME AS TableName, COLUMN_NAME AS ColumnName FROM information_schema.COLUMNS WHERE TABLE_SCHEMA = 'bridgit_mcp'"",""join_sql"":""SELECT 'orders' AS FromTable, 'customer' AS FromColumn, 'orders' AS ToTable, 'order_id' AS ToColumn"""
         WithMcpServer(settingsDirectory, Sub()
             Dim revision = value(CallTool(port, token, "get_schema_discovery_settings", ""), "expected_revision")
             Dim test = value(CallTool(port, token, "test_schema_discovery_query", sql), "test_id")
@@ -178,6 +178,9 @@ Public Class BridgitTests
             Dim refreshed = CallTool(port, token, "refresh_schema", "")
             Assert.Contains("\u0022preferred_join_rules_processed\u0022:1", refreshed)
             Assert.Contains("\u0022maintenance_has_discovery_catalog\u0022:true", refreshed)
+            ' A second refresh updates the rule it found before, rather than adding a duplicate that is quarantined.
+            CallTool(port, token, "refresh_schema", "")
+            Assert.Contains("\u0022total_issues\u0022:0", CallTool(port, token, "get_knowledge_health", ""))
         End Sub)
     End Sub
 
