@@ -105,6 +105,20 @@ Namespace DevExpress.XtraWizard
             End Set
         End Property
         Public Property AutoScaleMode As AutoScaleMode
+        Private _visible As Boolean = True
+        ''' Whether the page takes part in the wizard: Next and Back pass over a hidden page. Only the selected page is shown.
+        Public Shadows Property Visible As Boolean
+            Get
+                Return _visible
+            End Get
+            Set(value As Boolean)
+                _visible = value
+                Wizard?.UpdateButtons()
+            End Set
+        End Property
+        Friend Sub ShowPage(shown As Boolean)
+            MyBase.Visible = shown
+        End Sub
         Friend Sub RaisePageInit()
             RaiseEvent PageInit(Me, EventArgs.Empty)
         End Sub
@@ -252,7 +266,15 @@ Namespace DevExpress.XtraWizard
             End Set
         End Property
         Private Function IsLastPage() As Boolean
-            Return SelectedPageIndex >= Pages.Count - 1 OrElse TypeOf SelectedPage Is CompletionWizardPage
+            Return NextShown(SelectedPageIndex, 1) < 0 OrElse TypeOf SelectedPage Is CompletionWizardPage
+        End Function
+        ''' The index of the next page that takes part (Visible) from i in the direction step, or -1.
+        Private Function NextShown(i As Integer, [step] As Integer) As Integer
+            Do
+                i += [step]
+                If i < 0 OrElse i >= Pages.Count Then Return -1
+            Loop Until Pages(i).Visible
+            Return i
         End Function
         Private Sub GoTo_(page As BaseWizardPage, direction As Direction)
             If page Is Nothing OrElse page Is SelectedPage Then Return
@@ -269,7 +291,7 @@ Namespace DevExpress.XtraWizard
             Dim sel = SelectedPage
             For Each p In Pages
                 p.Dock = DockStyle.Fill
-                p.Visible = (p Is sel)
+                p.ShowPage(p Is sel)
             Next
             sel?.BringToFront()
             UpdateButtons()
@@ -288,15 +310,15 @@ Namespace DevExpress.XtraWizard
             Dim e As New WizardCommandButtonClickEventArgs(SelectedPage)
             RaiseEvent NextClick(Me, e)
             If e.Handled OrElse Not SelectedPage.RaisePageValidating(Direction.Forward) Then Return
-            Dim i = SelectedPageIndex
-            If i + 1 < Pages.Count Then GoTo_(Pages(i + 1), Direction.Forward)
+            Dim i = NextShown(SelectedPageIndex, 1)
+            If i >= 0 Then GoTo_(Pages(i), Direction.Forward)
         End Sub
         Public Sub ClickPrev()
             Dim e As New WizardCommandButtonClickEventArgs(SelectedPage)
             RaiseEvent PrevClick(Me, e)
             If e.Handled Then Return
-            Dim i = SelectedPageIndex
-            If i > 0 Then GoTo_(Pages(i - 1), Direction.Backward)
+            Dim i = NextShown(SelectedPageIndex, -1)
+            If i >= 0 Then GoTo_(Pages(i), Direction.Backward)
         End Sub
         Public Sub ClickFinish()
             Dim e As New CancelEventArgs()
@@ -321,7 +343,7 @@ Namespace DevExpress.XtraWizard
         Protected Overrides Sub OnControlAdded(e As ControlEventArgs)
             MyBase.OnControlAdded(e)
             Dim p = TryCast(e.Control, BaseWizardPage)
-            If p IsNot Nothing Then p.Visible = (p Is SelectedPage) : p.Dock = DockStyle.Fill : p.BringToFront()
+            If p IsNot Nothing Then p.ShowPage(p Is SelectedPage) : p.Dock = DockStyle.Fill : p.BringToFront()
         End Sub
         Protected Overrides Sub OnCreateControl()
             MyBase.OnCreateControl()

@@ -61,6 +61,23 @@ Public Class SchedulerTests
         Assert.False(controls.Any(Function(a) controls.Any(Function(b) a IsNot b AndAlso onScreen(a).IntersectsWith(onScreen(b)))))
     End Sub
 
+    ' Next on the execution wizard's first page goes to the page of the export ticked there, past the unticked ones.
+    <Fact>
+    Public Sub TheExecutionWizardGoesToThePageOfTheTickedExport()
+        VdmMcpQueryViewStore.Save(dir, "Database Files", "SELECT 1", "Orders.vdm", "2026.11.10.0")
+        SchedulerVariables.SelectedASView = New SchedulerView With {.View = Path.Combine(dir, "Orders.vdm")}
+        Using wizard As New SchedulerWizard
+            wizard.Show()
+            wizard.TxtJobName.Text = "Nightly"
+            wizard.CmbConnection.Text = "Database Files"
+            wizard.ChkExportDetails.Checked = True
+
+            wizard.WizardControl1.ClickNext()
+
+            Assert.Same(wizard.WizardPageDetails, wizard.WizardControl1.SelectedPage)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub TheSchedulerCheckQueuesTheJobOfADueAppointment()
         Dim form As New VDMMain()
