@@ -161,7 +161,8 @@ Namespace DevExpress.XtraEditors
                 _properties.RaiseEditValueChanging(Me, ce)
                 If ce.Cancel Then ShowValue() : Return
                 _editValue = ce.NewValue
-                ShowValue()
+                ' Text a person is typing stays as typed (a date box parsed "12/1" on the way to "12/15/2026 15:36").
+                If Not _settingText Then ShowValue()
                 OnEditValueChanged()
             End Set
         End Property

@@ -78,6 +78,25 @@ Public Class SchedulerTests
         End Using
     End Sub
 
+    ' A start typed into the appointment form key by key is the appointment's start.
+    <Fact>
+    Public Sub AStartTypedIntoTheAppointmentFormIsTheAppointmentsStart()
+        Dim form As New VDMMain()
+        Dim appointment = form.SchedulerDataStorage1.CreateAppointment(DevExpress.XtraScheduler.AppointmentType.Normal, Date.Today, Date.Today.AddMinutes(10), "Nightly")
+        Dim start = Date.Today.AddMinutes(5)
+        Using editor As New OutlookAppointmentForm(form.ASScheduler, appointment, False)
+            editor.Show()
+            editor.dteStart.Text = ""
+            For Each key In start.ToString("g")
+                editor.dteStart.Text &= key
+            Next
+
+            editor.btnOK.PerformClick()
+        End Using
+
+        Assert.Equal(start, appointment.Start)
+    End Sub
+
     <Fact>
     Public Sub TheSchedulerCheckQueuesTheJobOfADueAppointment()
         Dim form As New VDMMain()
