@@ -560,7 +560,8 @@ Namespace DevExpress.XtraGrid.Views.Base
         End Sub
 
         Public Sub ExportToXlsx(filePath As String, options As Object)
-            ExportToXlsx(filePath)
+            Dim xl = TryCast(options, DevExpress.XtraPrinting.XlExportOptionsBase)
+            DevExpress.XtraPrinting.ExportWriter.Xlsx(ViewTable(True), filePath, If(xl Is Nothing, Name, xl.SheetName))
         End Sub
 
         Public Sub ExportToXls(filePath As String)

@@ -106,6 +106,27 @@ Public Class ExportChartTests
         End Using
     End Sub
 
+    ' Export Details XLSX and Export Summary XLSX name their sheet as their options give it.
+    <Fact>
+    Public Sub ExportDetailsToXlsxNamesItsSheetDetails()
+        Assert.Equal("Details", XlsxSheetOf("BtnExportDetailsXLSX_ItemClick"))
+    End Sub
+
+    <Fact>
+    Public Sub ExportSummaryToXlsxNamesItsSheetSummary()
+        main.dvgSummary.DataSource = Totals()
+        Assert.Equal("Summary", XlsxSheetOf("BtnExportSummaryXLSX_ItemClick"))
+    End Sub
+
+    Private Function XlsxSheetOf(handler As String) As String
+        Dim file = Path.Combine(home, "sheet.xlsx")
+        GlobalVars.RunInfo = New CurrentInfo()
+        ExportTo(handler, file)
+        Using zip = IO.Compression.ZipFile.OpenRead(file)
+            Return Xml.Linq.XDocument.Load(zip.GetEntry("xl/workbook.xml").Open()).Descendants().Single(Function(x) x.Name.LocalName = "sheet").Attribute("name").Value
+        End Using
+    End Function
+
     ' A scheduled job's combined export (ExportCombined) puts Details and Summary in one workbook, a sheet each with its own captions and rows.
     <Fact>
     Public Sub CombinedExportOfDetailsAndSummaryWritesASheetForEach()
