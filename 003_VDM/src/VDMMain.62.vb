@@ -411,7 +411,7 @@ Partial Public Class VDMMain
                     ExpoptionsXL.ExportType = DevExpress.Export.ExportType.WYSIWYG
                     ExpoptionsXL.RawDataMode = True
                 End If
-                GlobalVars.DvgSummaryView.ExportToXlsx(strFile)
+                GlobalVars.DvgSummaryView.ExportToXlsx(strFile, ExpoptionsXL)
             End If
         Catch ex As Exception
             GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Error exporting to XLSX (quick export). " & ex.Message, False, "", "Error", 3119, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection), Nothing)
