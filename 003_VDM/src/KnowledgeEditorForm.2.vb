@@ -278,6 +278,7 @@ Partial Public Class KnowledgeEditorForm
         _ribbonStatusBar.ItemLinks.Add(_statusConnectionItem)
         _ribbonStatusBar.ItemLinks.Add(_statusSummaryItem)
         _ribbonStatusBar.ItemLinks.Add(_statusStateItem)
+        _ribbonStatusBar.ItemLinks.Add(_schemaRefreshStatusBarButton)
     End Sub
 
     ''' <summary>

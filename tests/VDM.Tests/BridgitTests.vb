@@ -78,6 +78,16 @@ Public Class BridgitTests
         Assert.True(File.Exists(index))
     End Sub
 
+    ' The Schema Refresh status item that Refresh Schema's prompt points to stands in the editor's status bar.
+    <Fact>
+    Public Sub TheKnowledgeEditorsStatusBarHoldsTheSchemaRefreshItem()
+        GlobalVars.GetVDMOptions()
+        Using editor As New KnowledgeEditorForm("Bridgit Status")
+            Dim bar = DirectCast(editor.StatusBar, DevExpress.XtraBars.Ribbon.RibbonStatusBar)
+            Assert.Contains(bar.ItemLinks.Cast(Of DevExpress.XtraBars.BarItemLink)(), Function(link) link.Item.Caption = "Knowledge Refresh: Ready")
+        End Using
+    End Sub
+
     ''' MCP settings saved as Settings > MCP saves them: the MariaDB profile enabled, started with VDM.
     Private Function SaveMcpSettings(port As Integer, token As String) As String
         MariaDb.CreateDatabase("bridgit_mcp", "CREATE TABLE orders (order_id INT PRIMARY KEY, customer VARCHAR(40))", "INSERT INTO orders VALUES (1, 'Ada'), (2, 'Bo')")
