@@ -80,7 +80,7 @@ Partial Public Class KnowledgeEditorForm
         Try
             Await operation(scope.Cancellation.Token).ConfigureAwait(True)
             CompletePersistenceOperationAfterProgress(scope, successMessage)
-            Await RefreshCurrentSectionAsync().ConfigureAwait(True)
+            LoadKnowledgeProfile()
             _guidanceLabel.Text = If(successMessage, "")
         Catch ex As Exception
             FailPersistenceOperation(scope, ex.Message)
@@ -89,10 +89,9 @@ Partial Public Class KnowledgeEditorForm
         End Try
     End Function
 
-    ''' <summary>Reloads the profile from the store into the editors; afterRefresh runs last.</summary>
-    Private Function RefreshCurrentSectionAsync(Optional afterRefresh As Action = Nothing) As Task
-        LoadKnowledgeProfile()
+    ''' <summary>Runs the active section's refresh (the one its Refresh caption names); afterRefresh runs last.</summary>
+    Private Async Function RefreshCurrentSectionAsync(Optional afterRefresh As Action = Nothing) As Task
+        Await RefreshCurrentKnowledgeSectionAsync()
         afterRefresh?.Invoke()
-        Return Task.CompletedTask
     End Function
 End Class

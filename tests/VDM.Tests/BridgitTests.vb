@@ -88,6 +88,22 @@ Public Class BridgitTests
         End Using
     End Sub
 
+    ' The quick toolbar's Refresh on Schema Vocabulary ("Refresh Terms") refreshes the terms, and keeps Discovery SQL typed but not saved.
+    <Fact>
+    Public Sub TheKnowledgeEditorsRefreshTermsKeepsTheUnsavedDiscoverySql()
+        GlobalVars.GetVDMOptions()
+        Using editor As New KnowledgeEditorForm("Bridgit Terms")
+            editor.Show()
+            Dim field = Function(name As String) GetType(KnowledgeEditorForm).GetField(name, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(editor)
+            DirectCast(field("_schemaDiscoveryQueryTextEdit"), Control).Text = "SELECT 1"
+            Dim tabs = DirectCast(field("_knowledgeTabs"), DevExpress.XtraTab.XtraTabControl)
+            tabs.SelectedTabPage = tabs.TabPages.Cast(Of DevExpress.XtraTab.XtraTabPage)().First(Function(page) page.Text = "Schema Vocabulary")
+            editor.Ribbon.QuickToolbarItemLinks.Cast(Of DevExpress.XtraBars.BarItemLink)().First(Function(link) link.Item.Caption = "Refresh Terms").Item.PerformClick()
+            Windows.Forms.Application.DoEvents()
+            Assert.Equal("SELECT 1", DirectCast(field("_schemaDiscoveryQueryTextEdit"), Control).Text)
+        End Using
+    End Sub
+
     ''' MCP settings saved as Settings > MCP saves them: the MariaDB profile enabled, started with VDM.
     Private Function SaveMcpSettings(port As Integer, token As String) As String
         MariaDb.CreateDatabase("bridgit_mcp", "CREATE TABLE orders (order_id INT PRIMARY KEY, customer VARCHAR(40))", "INSERT INTO orders VALUES (1, 'Ada'), (2, 'Bo')")
