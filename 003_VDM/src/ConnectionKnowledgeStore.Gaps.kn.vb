@@ -2,19 +2,14 @@ Partial Public Class ConnectionKnowledgeStore
 
     ''' <summary>
     ''' The key two join rules share when they describe the same relationship: join type plus both
-    ''' endpoints. An inner join reads the same either way round, so its endpoints are ordered;
-    ''' outer joins keep their direction. Blank parts keep their position.
+    ''' endpoints, each in its place (UpsertJoinRule merges a match From with From and To with To).
+    ''' Blank parts keep their position.
     ''' </summary>
     Friend Shared Function GetEffectiveJoinRuleScopeSignature(rule As KnowledgeJoinRule) As String
         If rule Is Nothing Then Return ""
         Dim joinType = NormalizeJoinType(rule.JoinType)
         Dim fromEnd = NormalizeRequestSignature(rule.FromTable) & "." & NormalizeRequestSignature(rule.FromColumn)
         Dim toEnd = NormalizeRequestSignature(rule.ToTable) & "." & NormalizeRequestSignature(rule.ToColumn)
-        If joinType = "INNER JOIN" AndAlso String.CompareOrdinal(fromEnd, toEnd) > 0 Then
-            Dim swap = fromEnd
-            fromEnd = toEnd
-            toEnd = swap
-        End If
         Return String.Join("|", {joinType, fromEnd, toEnd})
     End Function
 

@@ -104,6 +104,14 @@ Public Class BridgitTests
         End Using
     End Sub
 
+    ' A join rule saved the other way round from a stored one is a rule of its own, not merged into it.
+    <Fact>
+    Public Sub AJoinRuleSavedTheOtherWayRoundIsAddedBesideTheStoredOne()
+        Dim rules As New List(Of KnowledgeJoinRule) From {ConnectionKnowledgeStore.CreateJoinRuleForPaths("Shop", "orders", "customer_id", "customers", "customer_id", "INNER JOIN", True)}
+        ConnectionKnowledgeStore.UpsertJoinRule(rules, ConnectionKnowledgeStore.CreateJoinRuleForPaths("Shop", "customers", "customer_id", "orders", "customer_id", "INNER JOIN", False))
+        Assert.Equal({"orders>customers", "customers>orders"}, rules.Select(Function(rule) rule.FromTable & ">" & rule.ToTable))
+    End Sub
+
     ''' MCP settings saved as Settings > MCP saves them: the MariaDB profile enabled, started with VDM.
     Private Function SaveMcpSettings(port As Integer, token As String) As String
         MariaDb.CreateDatabase("bridgit_mcp", "CREATE TABLE orders (order_id INT PRIMARY KEY, customer VARCHAR(40))", "INSERT INTO orders VALUES (1, 'Ada'), (2, 'Bo')")
