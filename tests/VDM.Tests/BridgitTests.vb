@@ -78,6 +78,40 @@ Public Class BridgitTests
         Assert.True(File.Exists(index))
     End Sub
 
+    ' The Schema Refresh status item that Refresh Schema's prompt points to stands in the editor's status bar.
+    <Fact>
+    Public Sub TheKnowledgeEditorsStatusBarHoldsTheSchemaRefreshItem()
+        GlobalVars.GetVDMOptions()
+        Using editor As New KnowledgeEditorForm("Bridgit Status")
+            Dim bar = DirectCast(editor.StatusBar, DevExpress.XtraBars.Ribbon.RibbonStatusBar)
+            Assert.Contains(bar.ItemLinks.Cast(Of DevExpress.XtraBars.BarItemLink)(), Function(link) link.Item.Caption = "Knowledge Refresh: Ready")
+        End Using
+    End Sub
+
+    ' The quick toolbar's Refresh on Schema Vocabulary ("Refresh Terms") refreshes the terms, and keeps Discovery SQL typed but not saved.
+    <Fact>
+    Public Sub TheKnowledgeEditorsRefreshTermsKeepsTheUnsavedDiscoverySql()
+        GlobalVars.GetVDMOptions()
+        Using editor As New KnowledgeEditorForm("Bridgit Terms")
+            editor.Show()
+            Dim field = Function(name As String) GetType(KnowledgeEditorForm).GetField(name, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(editor)
+            DirectCast(field("_schemaDiscoveryQueryTextEdit"), Control).Text = "SELECT 1"
+            Dim tabs = DirectCast(field("_knowledgeTabs"), DevExpress.XtraTab.XtraTabControl)
+            tabs.SelectedTabPage = tabs.TabPages.Cast(Of DevExpress.XtraTab.XtraTabPage)().First(Function(page) page.Text = "Schema Vocabulary")
+            editor.Ribbon.QuickToolbarItemLinks.Cast(Of DevExpress.XtraBars.BarItemLink)().First(Function(link) link.Item.Caption = "Refresh Terms").Item.PerformClick()
+            Windows.Forms.Application.DoEvents()
+            Assert.Equal("SELECT 1", DirectCast(field("_schemaDiscoveryQueryTextEdit"), Control).Text)
+        End Using
+    End Sub
+
+    ' A join rule saved the other way round from a stored one is a rule of its own, not merged into it.
+    <Fact>
+    Public Sub AJoinRuleSavedTheOtherWayRoundIsAddedBesideTheStoredOne()
+        Dim rules As New List(Of KnowledgeJoinRule) From {ConnectionKnowledgeStore.CreateJoinRuleForPaths("Shop", "orders", "customer_id", "customers", "customer_id", "INNER JOIN", True)}
+        ConnectionKnowledgeStore.UpsertJoinRule(rules, ConnectionKnowledgeStore.CreateJoinRuleForPaths("Shop", "customers", "customer_id", "orders", "customer_id", "INNER JOIN", False))
+        Assert.Equal({"orders>customers", "customers>orders"}, rules.Select(Function(rule) rule.FromTable & ">" & rule.ToTable))
+    End Sub
+
     ''' MCP settings saved as Settings > MCP saves them: the MariaDB profile enabled, started with VDM.
     Private Function SaveMcpSettings(port As Integer, token As String) As String
         MariaDb.CreateDatabase("bridgit_mcp", "CREATE TABLE orders (order_id INT PRIMARY KEY, customer VARCHAR(40))", "INSERT INTO orders VALUES (1, 'Ada'), (2, 'Bo')")
