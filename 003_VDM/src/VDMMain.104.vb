@@ -193,7 +193,7 @@ Partial Public Class VDMMain
             Application.Exit()
         Else
             'Do this if the process was called from the user interface.
-            If GlobalVars.RunInfo.MasterJob = True Then
+            If GlobalVars.RunInfo.MasterJob = True AndAlso GlobalVars.RunInfo.WebExport = False Then
                 GlobalVars.RunInfo.MasterJob = False
                 GlobalVars.RunInfo.SchedulerJob = New ASQueueJob
                 GlobalVars.RunInfo.Type = ""

@@ -152,6 +152,27 @@ Public Class SchedulerTests
         Assert.NotNull(GlobalVars.RunInfo.SchedulerJob)
     End Sub
 
+    ' A WEB-EXPORT run ends its process once its queue is done; run in a domain of its own, as the process it ends.
+    <Fact>
+    Public Sub AWebExportRunEndsItsProcessOnceItsQueueIsDone()
+        Dim domain = AppDomain.CreateDomain("web-export", Nothing, AppDomain.CurrentDomain.SetupInformation)
+        Try
+            domain.DoCallBack(AddressOf RunWebExport)
+            Assert.True(CBool(domain.GetData("closed")))
+        Finally
+            AppDomain.Unload(domain)
+        End Try
+    End Sub
+
+    Private Shared Sub RunWebExport()
+        Dim form As New VDMMain()
+        GlobalVars.RunInfo.WebExport = True ' as ProcessCommandLines sets it for WEB-EXPORT
+        GlobalVars.CommandLineArgs = {"Demo", "WEB-EXPORT", "View", "session"}
+        GlobalVars.CloseVDM = False
+        CallPrivate(form, "CommandCheck")
+        AppDomain.CurrentDomain.SetData("closed", GlobalVars.CloseVDM)
+    End Sub
+
     <Fact>
     Public Sub ABadLicenceRunsNoCommandLineJob()
         Dim home = Path.Combine(dir, "home")
