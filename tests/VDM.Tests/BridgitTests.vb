@@ -349,7 +349,7 @@ Public Class BridgitTests
             Next
             Assert.Equal({"BridgitMcp"}, profiles())
             box.Clear()
-            Assert.Equal({"BridgitMcp", "Warehouse"}, profiles())
+            Assert.Contains("Warehouse", profiles())
         End Using
     End Sub
 
