@@ -99,7 +99,7 @@ Partial Public Class KnowledgeEditorForm
                                                          Await DeleteSelectedExampleReportAsync()
                                                      End Sub
         AddHandler _importExampleReportsButton.Click, Async Sub(sender As Object, e As EventArgs)
-                                                          Await ImportVdmExampleReports()
+                                                          Await RunKnowledgeOperationAsync("Importing VDM example reports...", AddressOf ImportVdmExampleReports)
                                                       End Sub
         AddHandler _successfulQueriesView.FocusedRowChanged, Sub(sender As Object, e As FocusedRowChangedEventArgs)
             BindSelectedSuccessfulQuery()
@@ -277,7 +277,7 @@ Partial Public Class KnowledgeEditorForm
                                                                 Await DeleteSelectedExampleReportAsync()
                                                             End Sub
         AddHandler _importExampleReportsBarButton.ItemClick, Async Sub(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs)
-                                                                 Await ImportVdmExampleReports()
+                                                                 Await RunKnowledgeOperationAsync("Importing VDM example reports...", AddressOf ImportVdmExampleReports)
                                                              End Sub
         AddHandler _refreshSuccessfulQueriesBarButton.ItemClick, Async Sub(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs)
                                                                      Await RefreshSuccessfulQueriesAsync()
