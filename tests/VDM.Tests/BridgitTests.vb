@@ -112,6 +112,35 @@ Public Class BridgitTests
         Assert.Equal({"orders>customers", "customers>orders"}, rules.Select(Function(rule) rule.FromTable & ">" & rule.ToTable))
     End Sub
 
+    ' Import From VDM with no OpenAI key says why it imported nothing: a person picks a view in its dialog and reads the message.
+    <Fact>
+    Public Sub ImportFromVdmWithoutAnApiKeySaysWhy()
+        GlobalVars.GetVDMOptions()
+        Dim root = Path.Combine(configHome, "Views")
+        VdmMcpQueryViewStore.Save(root, "Bridgit Import", "SELECT name FROM customers", "Names", "2026.11.10.0")
+        Dim said As String = Nothing
+        Using editor As New KnowledgeEditorForm("Bridgit Import"), person As New Timer With {.Interval = 100, .Enabled = True}
+            AddHandler person.Tick, Sub()
+                                        For Each f In Application.OpenForms.Cast(Of Form)().Where(Function(x) x.Visible).ToList()
+                                            If f.GetType().Name = "DialogForm" Then
+                                                f.Controls.OfType(Of ComboBox)().First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = Path.Combine(root, "Names.vdm")
+                                                f.Controls.OfType(Of Button)().First(Function(b) b.Text = "Open").PerformClick()
+                                            ElseIf f.Text = "Knowledge" Then
+                                                said = CStr(f.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f))
+                                                f.Close()
+                                            End If
+                                        Next
+                                    End Sub
+            editor.Show()
+            DirectCast(GetType(KnowledgeEditorForm).GetField("_importExampleReportsBarButton", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(editor), DevExpress.XtraBars.BarItem).PerformClick()
+            Dim until = DateTime.Now.AddSeconds(10)
+            Do While said Is Nothing AndAlso DateTime.Now < until
+                Application.DoEvents()
+            Loop
+        End Using
+        Assert.Equal("Add an OpenAI API key in VDM Settings under Bridgit AI before importing example reports.", said)
+    End Sub
+
     ''' MCP settings saved as Settings > MCP saves them: the MariaDB profile enabled, started with VDM.
     Private Function SaveMcpSettings(port As Integer, token As String) As String
         MariaDb.CreateDatabase("bridgit_mcp", "CREATE TABLE orders (order_id INT PRIMARY KEY, customer VARCHAR(40))", "INSERT INTO orders VALUES (1, 'Ada'), (2, 'Bo')")
