@@ -576,18 +576,18 @@ Namespace DevExpress.XtraBars
                                             For Each i In combo.Items : cb.Items.Add(i) : Next
                                         End Sub
                 AddHandler cb.SelectedIndexChanged, Sub()
-                                                        If cb.SelectedItem IsNot Nothing AndAlso Not _updating Then EditValue = If(TypeOf cb.SelectedItem Is DevExpress.XtraEditors.Controls.ComboBoxItem, DirectCast(cb.SelectedItem, DevExpress.XtraEditors.Controls.ComboBoxItem).Value, cb.SelectedItem)
+                                                        If cb.SelectedItem IsNot Nothing AndAlso Not _updating Then EnterValue(cb, If(TypeOf cb.SelectedItem Is DevExpress.XtraEditors.Controls.ComboBoxItem, DirectCast(cb.SelectedItem, DevExpress.XtraEditors.Controls.ComboBoxItem).Value, cb.SelectedItem))
                                                     End Sub
                 v = cb
             ElseIf check IsNot Nothing Then
                 Dim m As New ToolStripMenuItem() With {.CheckOnClick = True}
-                AddHandler m.CheckedChanged, Sub() If Not _updating Then EditValue = If(m.Checked, check.ValueChecked, check.ValueUnchecked)
+                AddHandler m.CheckedChanged, Sub() If Not _updating Then EnterValue(m, If(m.Checked, check.ValueChecked, check.ValueUnchecked))
                 v = m
             ElseIf progress IsNot Nothing Then
                 v = New ToolStripProgressBar() With {.Minimum = progress.Minimum, .Maximum = Math.Max(progress.Maximum, progress.Minimum + 1)}
             Else
                 Dim tb As New ToolStripTextBox() With {.Width = EditWidth}
-                AddHandler tb.TextChanged, Sub() If Not _updating Then EditValue = tb.Text
+                AddHandler tb.TextChanged, Sub() If Not _updating Then EnterValue(tb, tb.Text)
                 v = tb
             End If
             Return Track(v, link)
@@ -603,6 +603,12 @@ Namespace DevExpress.XtraBars
             End Try
         End Sub
         Private _updating As Boolean
+        ''' A value a person enters in view v goes through the editor's EditValueChanging first, which may change or cancel it.
+        Private Sub EnterValue(v As ToolStripItem, value As Object)
+            Dim ce As New DevExpress.XtraEditors.Controls.ChangingEventArgs(_value, value)
+            Edit?.RaiseEditValueChanging(Me, ce)
+            If ce.Cancel Then UpdateView(v) Else EditValue = ce.NewValue
+        End Sub
         Private Sub UpdateEditView(v As ToolStripItem)
             MyBase.UpdateView(v)
             If TypeOf v Is ToolStripTextBox AndAlso v.Text <> Convert.ToString(_value) Then v.Text = Convert.ToString(_value)

@@ -95,6 +95,19 @@ Public Class RenderDashboardTests
         End Using
     End Sub
 
+    ' Visualize > Slide Show Interval: the seconds typed on the ribbon are those the viewer's slideshow waits.
+    <Fact>
+    Public Sub TheSlideShowIntervalTypedOnTheRibbonIsTheViewersSlideshowInterval()
+        GlobalVars.RunInfo.View = New ViewInfo() With {.VisualizeSlideShow = True}
+        Dim unused = ViewRunTests.DefaultMain().Handle
+        ViewRunTests.OnRibbon(ViewRunTests.DefaultMain().BarItemSlideshowInterval).Text = "45"
+
+        Using viewer As New VisualizeViewer()
+            viewer.Show()
+            Assert.Equal(45000, viewer.TmrVisualizeSlideshow.Interval)
+        End Using
+    End Sub
+
     ''' The Visualize designer's ribbon shows its Home page with the program's Save (which keeps the dashboard in the view file), and the designer fills the window below it.
     <Fact>
     Public Sub TheVisualizeDesignersSaveStandsOnItsRibbonAndTheDesignerFillsTheWindow()

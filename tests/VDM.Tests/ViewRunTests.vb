@@ -57,6 +57,13 @@ Public Class ViewRunTests
         Return c.RectangleToScreen(c.ClientRectangle)
     End Function
 
+    ''' The tool strip item that shows a ribbon item in its page's drop-down, where a person types in it or picks from it.
+    Friend Shared Function OnRibbon(item As DevExpress.XtraBars.BarItem) As ToolStripItem
+        Dim ribbon = DefaultMain().l
+        ribbon.ForceInitialize()
+        Return ribbon.MenuStrip.Items.OfType(Of ToolStripMenuItem)().SelectMany(Function(p) p.DropDownItems.Cast(Of ToolStripItem)()).First(Function(v) item.Links.Contains(TryCast(v.Tag, DevExpress.XtraBars.BarItemLink)))
+    End Function
+
     Private Function Connection() As ConnectionSchema
         Return GlobalVars.AppConnections.ReturnConnection("RunDB")
     End Function
