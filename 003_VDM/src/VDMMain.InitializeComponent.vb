@@ -2105,10 +2105,12 @@ Partial Class VDMMain
         Me.l.RepositoryItems.Add(Me.cmbGaugeValues)
         Me.l.RepositoryItems.Add(Me.TxtDatawarehouseDetailsTable)
         Me.EditItemDatawarehouseSummaryConnection.Caption = "Edit Item Datawarehouse Summary Connection"
+        Me.EditItemDatawarehouseSummaryConnection.Edit = Me.CmbDatawarehouseSummaryConnection
         Me.l.Items.Add(Me.EditItemDatawarehouseSummaryConnection)
         Me.helpRibbonPageGroup.ItemLinks.Add(Me.EditItemDatawarehouseSummaryConnection)
         Me.l.RepositoryItems.Add(Me.CmbDatawarehouseSummaryConnection)
         Me.EditItemDatawarehouseSummaryTable.Caption = "Edit Item Datawarehouse Summary Table"
+        Me.EditItemDatawarehouseSummaryTable.Edit = Me.TxtDatawarehouseSummaryTable
         Me.l.Items.Add(Me.EditItemDatawarehouseSummaryTable)
         Me.helpRibbonPageGroup.ItemLinks.Add(Me.EditItemDatawarehouseSummaryTable)
         Me.l.RepositoryItems.Add(Me.TxtDatawarehouseSummaryTable)
@@ -4285,10 +4287,12 @@ Partial Class VDMMain
         Me.l.Items.Add(Me.ChkDatawarehouseAppendSummary)
         Me.RbnPageGroupDataWarehouse.ItemLinks.Add(Me.ChkDatawarehouseAppendSummary)
         Me.EditItemDataWarehouseDetailsConnection.Caption = "Edit Item Data Warehouse Details Connection"
+        Me.EditItemDataWarehouseDetailsConnection.Edit = Me.CmbDatawarehouseDetailsConnection
         Me.l.Items.Add(Me.EditItemDataWarehouseDetailsConnection)
         Me.RbnPageGroupDataWarehouse.ItemLinks.Add(Me.EditItemDataWarehouseDetailsConnection)
         Me.l.RepositoryItems.Add(Me.CmbDatawarehouseDetailsConnection)
         Me.EditItemDatawarehouseDetailsTable.Caption = "Edit Item Datawarehouse Details Table"
+        Me.EditItemDatawarehouseDetailsTable.Edit = Me.TxtDatawarehouseDetailsTable
         Me.l.Items.Add(Me.EditItemDatawarehouseDetailsTable)
         Me.RbnPageGroupDataWarehouse.ItemLinks.Add(Me.EditItemDatawarehouseDetailsTable)
         Me.BtnSendToPivotTab.Name = "BtnSendToPivotTab"

@@ -229,6 +229,30 @@ Public Class ViewRunTests
         Assert.True(Main.NavPageAdvQuery.Contains(Main.txtSQLAdvancedDetails), "the SQL editor stands on the Adv Query page")
     End Sub
 
+    ' Database > Data Warehouse: the connection picked from the saved SQL Server profiles and the table typed beside it
+    ' are the view's, kept in its file and shown again when it is opened.
+    <Fact>
+    Public Sub TheDataWarehouseConnectionAndTableSetOnTheRibbonAreKeptInTheViewFile()
+        GlobalVars.AvailableSQLConnections = New List(Of String) From {"Warehouse"}
+        Main.ResetForm()
+        BuildView()
+        Dim connection = CType(OnRibbon(Main.EditItemDataWarehouseDetailsConnection), ToolStripComboBox)
+        connection.DroppedDown = True
+        connection.SelectedItem = "Warehouse"
+        connection.DroppedDown = False
+        OnRibbon(Main.EditItemDatawarehouseDetailsTable).Text = "dw_orders"
+        Dim file = Path.Combine(configHome, "Orders.vdm")
+        GlobalVars.CQVFileName = file
+
+        CustomView.SaveCustomQuery(GlobalVars.RunInfo.View, True)
+        Main.ResetForm()
+        Dim opened = CustomView.LoadView(file, False)
+
+        Assert.Contains("!!DataWarehouseDetailsConnection!!Warehouse" & vbCrLf & "!!DataWarehouseDetailsTable!!dw_orders", IO.File.ReadAllText(file))
+        Assert.Equal("Warehouse dw_orders", opened.DataWarehouseDetailsConnection & " " & opened.DataWarehouseDetailsTable)
+        Assert.Equal("Warehouse", OnRibbon(Main.EditItemDataWarehouseDetailsConnection).Text)
+    End Sub
+
     ' After a run with Transpose Detail ticked, the details page's drop-down switches the grid between the
     ' transposed and the plain table; a view saved with data opens again with its rows.
     <Fact>
