@@ -2107,12 +2107,12 @@ Partial Class VDMMain
         Me.EditItemDatawarehouseSummaryConnection.Caption = "Edit Item Datawarehouse Summary Connection"
         Me.EditItemDatawarehouseSummaryConnection.Edit = Me.CmbDatawarehouseSummaryConnection
         Me.l.Items.Add(Me.EditItemDatawarehouseSummaryConnection)
-        Me.helpRibbonPageGroup.ItemLinks.Add(Me.EditItemDatawarehouseSummaryConnection)
+        Me.RbnPageGroupDataWarehouse.ItemLinks.Add(Me.EditItemDatawarehouseSummaryConnection)
         Me.l.RepositoryItems.Add(Me.CmbDatawarehouseSummaryConnection)
         Me.EditItemDatawarehouseSummaryTable.Caption = "Edit Item Datawarehouse Summary Table"
         Me.EditItemDatawarehouseSummaryTable.Edit = Me.TxtDatawarehouseSummaryTable
         Me.l.Items.Add(Me.EditItemDatawarehouseSummaryTable)
-        Me.helpRibbonPageGroup.ItemLinks.Add(Me.EditItemDatawarehouseSummaryTable)
+        Me.RbnPageGroupDataWarehouse.ItemLinks.Add(Me.EditItemDatawarehouseSummaryTable)
         Me.l.RepositoryItems.Add(Me.TxtDatawarehouseSummaryTable)
         Me.ChkTrustServerCertificateScheduler.Name = "ChkTrustServerCertificateScheduler"
         Me.ChkTrustServerCertificateScheduler.Dock = DockStyle.Top
@@ -3564,10 +3564,11 @@ Partial Class VDMMain
         Me.RibbonPageGroupTablesAndFields.ItemLinks.Add(Me.BtnLoadAllTables)
         Me.ChkAutoRefreshVisualize.Caption = "Auto Refresh Visualize"
         Me.l.Items.Add(Me.ChkAutoRefreshVisualize)
-        Me.RibbonPageGroupTablesAndFields.ItemLinks.Add(Me.ChkAutoRefreshVisualize)
+        Me.RbnPageGroupVisualizeSettings.ItemLinks.Add(Me.ChkAutoRefreshVisualize)
         Me.BarItemRefreshInterval.Caption = "Item Refresh Interval"
+        Me.BarItemRefreshInterval.Edit = Me.TxtRefreshInterval
         Me.l.Items.Add(Me.BarItemRefreshInterval)
-        Me.RibbonPageGroupTablesAndFields.ItemLinks.Add(Me.BarItemRefreshInterval)
+        Me.RbnPageGroupVisualizeSettings.ItemLinks.Add(Me.BarItemRefreshInterval)
         Me.l.RepositoryItems.Add(Me.TxtRefreshInterval)
         Me.BarStaticItem2.Caption = "Static Item2"
         Me.l.Items.Add(Me.BarStaticItem2)
@@ -4273,7 +4274,7 @@ Partial Class VDMMain
         Me.PMDBFs.ItemLinks.Add(Me.BtnDeleteDBF)
         Me.ChkDataWarehouseDetails.Caption = "Data Warehouse Details"
         Me.l.Items.Add(Me.ChkDataWarehouseDetails)
-        Me.RibbonPageGroup3.ItemLinks.Add(Me.ChkDataWarehouseDetails)
+        Me.RbnPageGroupDataWarehouse.ItemLinks.Add(Me.ChkDataWarehouseDetails)
         Me.RbnPageGroupDataWarehouse.Name = "RbnPageGroupDataWarehouse"
         Me.RbnPageGroupDataWarehouse.Text = "Data Warehouse"
         Me.DatabaseRibbonPage.Groups.Add(Me.RbnPageGroupDataWarehouse)
@@ -4331,10 +4332,10 @@ Partial Class VDMMain
         Me.SplitContainerDeepSee.Panel1.Controls.Add(Me.TLMDXFields)
         Me.ChkEnableSlideShow.Caption = "Enable Slide Show"
         Me.l.Items.Add(Me.ChkEnableSlideShow)
-        Me.RbnPageGroupDataWarehouse.ItemLinks.Add(Me.ChkEnableSlideShow)
+        Me.RbnPageGroupVisualizeSettings.ItemLinks.Add(Me.ChkEnableSlideShow)
         Me.ChkRestoreBetweenSlides.Caption = "Restore Between Slides"
         Me.l.Items.Add(Me.ChkRestoreBetweenSlides)
-        Me.RbnPageGroupDataWarehouse.ItemLinks.Add(Me.ChkRestoreBetweenSlides)
+        Me.RbnPageGroupVisualizeSettings.ItemLinks.Add(Me.ChkRestoreBetweenSlides)
         Me.SplitContainerColumnsAndRows.Name = "SplitContainerColumnsAndRows"
         Me.SplitContainerColumnsAndRows.Dock = DockStyle.Fill
         Me.NavPageSchedulerConnection.Controls.Add(Me.SplitContainerColumnsAndRows)
@@ -4354,7 +4355,7 @@ Partial Class VDMMain
         Me.BarItemSlideshowInterval.Caption = "Slide Show Interval"
         Me.BarItemSlideshowInterval.Edit = Me.TxtSlideShowInterval
         Me.l.Items.Add(Me.BarItemSlideshowInterval)
-        Me.RbnPageGroupDataWarehouse.ItemLinks.Add(Me.BarItemSlideshowInterval)
+        Me.RbnPageGroupVisualizeSettings.ItemLinks.Add(Me.BarItemSlideshowInterval)
         Me.BtnExpandAllMDX = New DevExpress.XtraBars.BarButtonItem()
         Me.BtnExpandAllMDX.Caption = "Expand All"
         Me.l.Items.Add(Me.BtnExpandAllMDX)

@@ -95,16 +95,20 @@ Public Class RenderDashboardTests
         End Using
     End Sub
 
-    ' Visualize > Slide Show Interval: the seconds typed on the ribbon are those the viewer's slideshow waits.
+    ' The Visualize page's Slide Show Interval and Refresh Interval: the seconds and minutes typed there are those the
+    ' viewer's slideshow and refresh wait.
     <Fact>
-    Public Sub TheSlideShowIntervalTypedOnTheRibbonIsTheViewersSlideshowInterval()
-        GlobalVars.RunInfo.View = New ViewInfo() With {.VisualizeSlideShow = True}
-        Dim unused = ViewRunTests.DefaultMain().Handle
-        ViewRunTests.OnRibbon(ViewRunTests.DefaultMain().BarItemSlideshowInterval).Text = "45"
+    Public Sub TheIntervalsTypedOnTheVisualizeRibbonAreTheViewersSlideshowAndRefreshIntervals()
+        GlobalVars.RunInfo.View = New ViewInfo() With {.VisualizeSlideShow = True, .VisualizeAutoRefresh = True}
+        Dim main = ViewRunTests.DefaultMain(), unused = main.Handle
+        Assert.Equal({"Visualize", "Visualize"}, {ViewRunTests.PageOf(main.BarItemSlideshowInterval), ViewRunTests.PageOf(main.BarItemRefreshInterval)})
+        ViewRunTests.OnRibbon(main.BarItemSlideshowInterval).Text = "45"
+        ViewRunTests.OnRibbon(main.BarItemRefreshInterval).Text = "2"
 
         Using viewer As New VisualizeViewer()
             viewer.Show()
             Assert.Equal(45000, viewer.TmrVisualizeSlideshow.Interval)
+            Assert.Equal(120000, viewer.TmrVisualizeRefresh.Interval)
         End Using
     End Sub
 

@@ -64,6 +64,11 @@ Public Class ViewRunTests
         Return ribbon.MenuStrip.Items.OfType(Of ToolStripMenuItem)().SelectMany(Function(p) p.DropDownItems.Cast(Of ToolStripItem)()).First(Function(v) item.Links.Contains(TryCast(v.Tag, DevExpress.XtraBars.BarItemLink)))
     End Function
 
+    ''' The ribbon page whose drop-down shows the item.
+    Friend Shared Function PageOf(item As DevExpress.XtraBars.BarItem) As String
+        Return CType(OnRibbon(item).Owner, ToolStripDropDown).OwnerItem.Text
+    End Function
+
     Private Function Connection() As ConnectionSchema
         Return GlobalVars.AppConnections.ReturnConnection("RunDB")
     End Function
@@ -251,6 +256,8 @@ Public Class ViewRunTests
         Assert.Contains("!!DataWarehouseDetailsConnection!!Warehouse" & vbCrLf & "!!DataWarehouseDetailsTable!!dw_orders", IO.File.ReadAllText(file))
         Assert.Equal("Warehouse dw_orders", opened.DataWarehouseDetailsConnection & " " & opened.DataWarehouseDetailsTable)
         Assert.Equal("Warehouse", OnRibbon(Main.EditItemDataWarehouseDetailsConnection).Text)
+        ' The Data Warehouse tick and the summary's connection and table stand on the same page.
+        Assert.Equal({"Database", "Database", "Database", "Database"}, {Main.EditItemDataWarehouseDetailsConnection, Main.ChkDataWarehouseDetails, Main.EditItemDatawarehouseSummaryConnection, Main.EditItemDatawarehouseSummaryTable}.Select(AddressOf PageOf))
     End Sub
 
     ' After a run with Transpose Detail ticked, the details page's drop-down switches the grid between the
