@@ -101,6 +101,7 @@ Public Class RenderDashboardTests
     Public Sub TheIntervalsTypedOnTheVisualizeRibbonAreTheViewersSlideshowAndRefreshIntervals()
         GlobalVars.RunInfo.View = New ViewInfo() With {.VisualizeSlideShow = True, .VisualizeAutoRefresh = True}
         Dim main = ViewRunTests.DefaultMain(), unused = main.Handle
+        main.VisualizeCategory.Visible = True : main.RbnPageVisualize.Visible = True ' as a run of a view with a dashboard shows its page
         Assert.Equal({"Visualize", "Visualize"}, {ViewRunTests.PageOf(main.BarItemSlideshowInterval), ViewRunTests.PageOf(main.BarItemRefreshInterval)})
         ViewRunTests.OnRibbon(main.BarItemSlideshowInterval).Text = "45"
         ViewRunTests.OnRibbon(main.BarItemRefreshInterval).Text = "2"
