@@ -2105,12 +2105,14 @@ Partial Class VDMMain
         Me.l.RepositoryItems.Add(Me.cmbGaugeValues)
         Me.l.RepositoryItems.Add(Me.TxtDatawarehouseDetailsTable)
         Me.EditItemDatawarehouseSummaryConnection.Caption = "Edit Item Datawarehouse Summary Connection"
+        Me.EditItemDatawarehouseSummaryConnection.Edit = Me.CmbDatawarehouseSummaryConnection
         Me.l.Items.Add(Me.EditItemDatawarehouseSummaryConnection)
-        Me.helpRibbonPageGroup.ItemLinks.Add(Me.EditItemDatawarehouseSummaryConnection)
+        Me.RbnPageGroupDataWarehouse.ItemLinks.Add(Me.EditItemDatawarehouseSummaryConnection)
         Me.l.RepositoryItems.Add(Me.CmbDatawarehouseSummaryConnection)
         Me.EditItemDatawarehouseSummaryTable.Caption = "Edit Item Datawarehouse Summary Table"
+        Me.EditItemDatawarehouseSummaryTable.Edit = Me.TxtDatawarehouseSummaryTable
         Me.l.Items.Add(Me.EditItemDatawarehouseSummaryTable)
-        Me.helpRibbonPageGroup.ItemLinks.Add(Me.EditItemDatawarehouseSummaryTable)
+        Me.RbnPageGroupDataWarehouse.ItemLinks.Add(Me.EditItemDatawarehouseSummaryTable)
         Me.l.RepositoryItems.Add(Me.TxtDatawarehouseSummaryTable)
         Me.ChkTrustServerCertificateScheduler.Name = "ChkTrustServerCertificateScheduler"
         Me.ChkTrustServerCertificateScheduler.Dock = DockStyle.Top
@@ -3562,10 +3564,11 @@ Partial Class VDMMain
         Me.RibbonPageGroupTablesAndFields.ItemLinks.Add(Me.BtnLoadAllTables)
         Me.ChkAutoRefreshVisualize.Caption = "Auto Refresh Visualize"
         Me.l.Items.Add(Me.ChkAutoRefreshVisualize)
-        Me.RibbonPageGroupTablesAndFields.ItemLinks.Add(Me.ChkAutoRefreshVisualize)
+        Me.RbnPageGroupVisualizeSettings.ItemLinks.Add(Me.ChkAutoRefreshVisualize)
         Me.BarItemRefreshInterval.Caption = "Item Refresh Interval"
+        Me.BarItemRefreshInterval.Edit = Me.TxtRefreshInterval
         Me.l.Items.Add(Me.BarItemRefreshInterval)
-        Me.RibbonPageGroupTablesAndFields.ItemLinks.Add(Me.BarItemRefreshInterval)
+        Me.RbnPageGroupVisualizeSettings.ItemLinks.Add(Me.BarItemRefreshInterval)
         Me.l.RepositoryItems.Add(Me.TxtRefreshInterval)
         Me.BarStaticItem2.Caption = "Static Item2"
         Me.l.Items.Add(Me.BarStaticItem2)
@@ -4271,7 +4274,7 @@ Partial Class VDMMain
         Me.PMDBFs.ItemLinks.Add(Me.BtnDeleteDBF)
         Me.ChkDataWarehouseDetails.Caption = "Data Warehouse Details"
         Me.l.Items.Add(Me.ChkDataWarehouseDetails)
-        Me.RibbonPageGroup3.ItemLinks.Add(Me.ChkDataWarehouseDetails)
+        Me.RbnPageGroupDataWarehouse.ItemLinks.Add(Me.ChkDataWarehouseDetails)
         Me.RbnPageGroupDataWarehouse.Name = "RbnPageGroupDataWarehouse"
         Me.RbnPageGroupDataWarehouse.Text = "Data Warehouse"
         Me.DatabaseRibbonPage.Groups.Add(Me.RbnPageGroupDataWarehouse)
@@ -4285,10 +4288,12 @@ Partial Class VDMMain
         Me.l.Items.Add(Me.ChkDatawarehouseAppendSummary)
         Me.RbnPageGroupDataWarehouse.ItemLinks.Add(Me.ChkDatawarehouseAppendSummary)
         Me.EditItemDataWarehouseDetailsConnection.Caption = "Edit Item Data Warehouse Details Connection"
+        Me.EditItemDataWarehouseDetailsConnection.Edit = Me.CmbDatawarehouseDetailsConnection
         Me.l.Items.Add(Me.EditItemDataWarehouseDetailsConnection)
         Me.RbnPageGroupDataWarehouse.ItemLinks.Add(Me.EditItemDataWarehouseDetailsConnection)
         Me.l.RepositoryItems.Add(Me.CmbDatawarehouseDetailsConnection)
         Me.EditItemDatawarehouseDetailsTable.Caption = "Edit Item Datawarehouse Details Table"
+        Me.EditItemDatawarehouseDetailsTable.Edit = Me.TxtDatawarehouseDetailsTable
         Me.l.Items.Add(Me.EditItemDatawarehouseDetailsTable)
         Me.RbnPageGroupDataWarehouse.ItemLinks.Add(Me.EditItemDatawarehouseDetailsTable)
         Me.BtnSendToPivotTab.Name = "BtnSendToPivotTab"
@@ -4327,10 +4332,10 @@ Partial Class VDMMain
         Me.SplitContainerDeepSee.Panel1.Controls.Add(Me.TLMDXFields)
         Me.ChkEnableSlideShow.Caption = "Enable Slide Show"
         Me.l.Items.Add(Me.ChkEnableSlideShow)
-        Me.RbnPageGroupDataWarehouse.ItemLinks.Add(Me.ChkEnableSlideShow)
+        Me.RbnPageGroupVisualizeSettings.ItemLinks.Add(Me.ChkEnableSlideShow)
         Me.ChkRestoreBetweenSlides.Caption = "Restore Between Slides"
         Me.l.Items.Add(Me.ChkRestoreBetweenSlides)
-        Me.RbnPageGroupDataWarehouse.ItemLinks.Add(Me.ChkRestoreBetweenSlides)
+        Me.RbnPageGroupVisualizeSettings.ItemLinks.Add(Me.ChkRestoreBetweenSlides)
         Me.SplitContainerColumnsAndRows.Name = "SplitContainerColumnsAndRows"
         Me.SplitContainerColumnsAndRows.Dock = DockStyle.Fill
         Me.NavPageSchedulerConnection.Controls.Add(Me.SplitContainerColumnsAndRows)
@@ -4350,7 +4355,7 @@ Partial Class VDMMain
         Me.BarItemSlideshowInterval.Caption = "Slide Show Interval"
         Me.BarItemSlideshowInterval.Edit = Me.TxtSlideShowInterval
         Me.l.Items.Add(Me.BarItemSlideshowInterval)
-        Me.RbnPageGroupDataWarehouse.ItemLinks.Add(Me.BarItemSlideshowInterval)
+        Me.RbnPageGroupVisualizeSettings.ItemLinks.Add(Me.BarItemSlideshowInterval)
         Me.BtnExpandAllMDX = New DevExpress.XtraBars.BarButtonItem()
         Me.BtnExpandAllMDX.Caption = "Expand All"
         Me.l.Items.Add(Me.BtnExpandAllMDX)

@@ -95,6 +95,24 @@ Public Class RenderDashboardTests
         End Using
     End Sub
 
+    ' The Visualize page's Slide Show Interval and Refresh Interval: the seconds and minutes typed there are those the
+    ' viewer's slideshow and refresh wait.
+    <Fact>
+    Public Sub TheIntervalsTypedOnTheVisualizeRibbonAreTheViewersSlideshowAndRefreshIntervals()
+        GlobalVars.RunInfo.View = New ViewInfo() With {.VisualizeSlideShow = True, .VisualizeAutoRefresh = True}
+        Dim main = ViewRunTests.DefaultMain(), unused = main.Handle
+        main.VisualizeCategory.Visible = True : main.RbnPageVisualize.Visible = True ' as a run of a view with a dashboard shows its page
+        Assert.Equal({"Visualize", "Visualize"}, {ViewRunTests.PageOf(main.BarItemSlideshowInterval), ViewRunTests.PageOf(main.BarItemRefreshInterval)})
+        ViewRunTests.OnRibbon(main.BarItemSlideshowInterval).Text = "45"
+        ViewRunTests.OnRibbon(main.BarItemRefreshInterval).Text = "2"
+
+        Using viewer As New VisualizeViewer()
+            viewer.Show()
+            Assert.Equal(45000, viewer.TmrVisualizeSlideshow.Interval)
+            Assert.Equal(120000, viewer.TmrVisualizeRefresh.Interval)
+        End Using
+    End Sub
+
     ''' The Visualize designer's ribbon shows its Home page with the program's Save (which keeps the dashboard in the view file), and the designer fills the window below it.
     <Fact>
     Public Sub TheVisualizeDesignersSaveStandsOnItsRibbonAndTheDesignerFillsTheWindow()

@@ -57,6 +57,18 @@ Public Class ViewRunTests
         Return c.RectangleToScreen(c.ClientRectangle)
     End Function
 
+    ''' The tool strip item that shows a ribbon item in its page's drop-down, where a person types in it or picks from it.
+    Friend Shared Function OnRibbon(item As DevExpress.XtraBars.BarItem) As ToolStripItem
+        Dim ribbon = DefaultMain().l
+        ribbon.ForceInitialize()
+        Return ribbon.MenuStrip.Items.OfType(Of ToolStripMenuItem)().SelectMany(Function(p) p.DropDownItems.Cast(Of ToolStripItem)()).First(Function(v) item.Links.Contains(TryCast(v.Tag, DevExpress.XtraBars.BarItemLink)))
+    End Function
+
+    ''' The ribbon page whose drop-down shows the item.
+    Friend Shared Function PageOf(item As DevExpress.XtraBars.BarItem) As String
+        Return CType(OnRibbon(item).Owner, ToolStripDropDown).OwnerItem.Text
+    End Function
+
     Private Function Connection() As ConnectionSchema
         Return GlobalVars.AppConnections.ReturnConnection("RunDB")
     End Function
@@ -220,6 +232,32 @@ Public Class ViewRunTests
         Assert.Equal("orders.customer_id=customers.id", link.SourceTable & "." & link.SourceField & "=" & link.DestinationTable & "." & link.DestinationField)
         Assert.Equal("SELECT name FROM customers", Main.txtSQLAdvancedDetails.Text.Trim())
         Assert.True(Main.NavPageAdvQuery.Contains(Main.txtSQLAdvancedDetails), "the SQL editor stands on the Adv Query page")
+    End Sub
+
+    ' Database > Data Warehouse: the connection picked from the saved SQL Server profiles and the table typed beside it
+    ' are the view's, kept in its file and shown again when it is opened.
+    <Fact>
+    Public Sub TheDataWarehouseConnectionAndTableSetOnTheRibbonAreKeptInTheViewFile()
+        GlobalVars.AvailableSQLConnections = New List(Of String) From {"Warehouse"}
+        Main.ResetForm()
+        BuildView()
+        Dim connection = CType(OnRibbon(Main.EditItemDataWarehouseDetailsConnection), ToolStripComboBox)
+        connection.DroppedDown = True
+        connection.SelectedItem = "Warehouse"
+        connection.DroppedDown = False
+        OnRibbon(Main.EditItemDatawarehouseDetailsTable).Text = "dw_orders"
+        Dim file = Path.Combine(configHome, "Orders.vdm")
+        GlobalVars.CQVFileName = file
+
+        CustomView.SaveCustomQuery(GlobalVars.RunInfo.View, True)
+        Main.ResetForm()
+        Dim opened = CustomView.LoadView(file, False)
+
+        Assert.Contains("!!DataWarehouseDetailsConnection!!Warehouse" & vbCrLf & "!!DataWarehouseDetailsTable!!dw_orders", IO.File.ReadAllText(file))
+        Assert.Equal("Warehouse dw_orders", opened.DataWarehouseDetailsConnection & " " & opened.DataWarehouseDetailsTable)
+        Assert.Equal("Warehouse", OnRibbon(Main.EditItemDataWarehouseDetailsConnection).Text)
+        ' The Data Warehouse tick and the summary's connection and table stand on the same page.
+        Assert.Equal({"Database", "Database", "Database", "Database"}, {Main.EditItemDataWarehouseDetailsConnection, Main.ChkDataWarehouseDetails, Main.EditItemDatawarehouseSummaryConnection, Main.EditItemDatawarehouseSummaryTable}.Select(AddressOf PageOf))
     End Sub
 
     ' After a run with Transpose Detail ticked, the details page's drop-down switches the grid between the
