@@ -349,25 +349,25 @@ Partial Public Class VDMMain
     ''' <summary>
     ''' Update CmbDatawarehouseDetailsConnection.
     ''' </summary>
-    Private Sub CmbDatawarehouseDetailsConnection_EditValueChanging(sender As Object, e As DevExpress.XtraEditors.Controls.ChangingEventArgs) Handles CmbDatawarehouseDetailsConnection.EditValueChanging
+    Private Sub CmbDatawarehouseDetailsConnection_EditValueChanged(sender As Object, e As DevExpress.XtraEditors.Controls.ChangingEventArgs) Handles CmbDatawarehouseDetailsConnection.EditValueChanging
         GlobalVars.RunInfo.ReturnView.DataWarehouseDetailsConnection = e.NewValue
     End Sub
     ''' <summary>
     ''' Update CmbDatawarehouseSummaryConnection.
     ''' </summary>
-    Private Sub CmbDatawarehouseSummaryConnection_EditValueChanging(sender As Object, e As DevExpress.XtraEditors.Controls.ChangingEventArgs) Handles CmbDatawarehouseSummaryConnection.EditValueChanging
+    Private Sub CmbDatawarehouseSummaryConnection_EditValueChanged(sender As Object, e As DevExpress.XtraEditors.Controls.ChangingEventArgs) Handles CmbDatawarehouseSummaryConnection.EditValueChanging
         GlobalVars.RunInfo.ReturnView.DataWarehouseSummaryConnection = e.NewValue
     End Sub
     ''' <summary>
     ''' Update TxtDatawarehouseDetailsTable.
     ''' </summary>
-    Private Sub TxtDatawarehouseDetailsTable_EditValueChanging(sender As Object, e As DevExpress.XtraEditors.Controls.ChangingEventArgs) Handles TxtDatawarehouseDetailsTable.EditValueChanging
+    Private Sub TxtDatawarehouseDetailsTable_EditValueChanged(sender As Object, e As DevExpress.XtraEditors.Controls.ChangingEventArgs) Handles TxtDatawarehouseDetailsTable.EditValueChanging
         GlobalVars.RunInfo.ReturnView.DataWarehouseDetailsTable = e.NewValue
     End Sub
     ''' <summary>
     ''' Update TxtDatawarehouseSummaryTable.
     ''' </summary>
-    Private Sub TxtDatawarehouseSummaryTable_EditValueChanging(sender As Object, e As DevExpress.XtraEditors.Controls.ChangingEventArgs) Handles TxtDatawarehouseSummaryTable.EditValueChanging
+    Private Sub TxtDatawarehouseSummaryTable_EditValueChanged(sender As Object, e As DevExpress.XtraEditors.Controls.ChangingEventArgs) Handles TxtDatawarehouseSummaryTable.EditValueChanging
         GlobalVars.RunInfo.ReturnView.DataWarehouseSummaryTable = e.NewValue
     End Sub
     ''' <summary>
