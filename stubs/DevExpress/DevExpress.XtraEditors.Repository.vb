@@ -97,7 +97,8 @@ Namespace DevExpress.XtraEditors.Repository
             Return e.DisplayText
         End Function
         Public Function CreateEditor() As BaseEdit
-            Dim t = GetType(BaseEdit).Assembly.GetType("DevExpress.XtraEditors." & EditorTypeName)
+            ' RepositoryItemImageComboBox's editor is ImageComboBoxEdit, RepositoryItemButtonEdit's ButtonEdit.
+            Dim t = If(GetType(BaseEdit).Assembly.GetType("DevExpress.XtraEditors." & EditorTypeName & "Edit"), GetType(BaseEdit).Assembly.GetType("DevExpress.XtraEditors." & EditorTypeName))
             Dim ed = TryCast(If(t Is Nothing, Nothing, Activator.CreateInstance(t)), BaseEdit)
             If ed Is Nothing Then ed = New TextEdit()
             Return ed

@@ -101,7 +101,7 @@ Namespace DevExpress.XtraEditors
         Inherits TextBox
         Private _editValue As Object
         Private _settingText As Boolean
-        Private ReadOnly _properties As RepositoryItem
+        Private _properties As RepositoryItem
         Public Event EditValueChanged As EventHandler
         Public Event EditValueChanging As ChangingEventHandler
         Public Event CustomDisplayText As EventHandler(Of CustomDisplayTextEventArgs)
@@ -113,6 +113,11 @@ Namespace DevExpress.XtraEditors
         Protected Overridable Function CreateRepositoryItem() As RepositoryItem
             Return New RepositoryItemTextEdit()
         End Function
+        ' An in-place editor (a tree list's cell) works with its column's settings (ColumnEdit), so their handlers hear it.
+        Friend Sub UseProperties(item As RepositoryItem)
+            _properties = item : item.Owner = Me
+            AddHandler item.PropertiesChanged, Sub() ApplyProperties()
+        End Sub
         <Browsable(False)>
         Public ReadOnly Property Properties As RepositoryItem
             Get
@@ -323,7 +328,7 @@ Namespace DevExpress.XtraEditors
             If Not Properties.ShowButtons Then Return
             For Each b In Properties.Buttons.Where(Function(x) x.Visible).Reverse()
                 Dim eb = b
-                Dim glyph = If(b.Kind = ButtonPredefines.Combo OrElse b.Kind = ButtonPredefines.DropDown OrElse b.Kind = ButtonPredefines.Down, "v", If(b.Kind = ButtonPredefines.Ellipsis, "...", If(b.Kind = ButtonPredefines.Plus, "+", If(b.Kind = ButtonPredefines.Minus, "-", If(b.Kind = ButtonPredefines.Up, "^", b.Caption)))))
+                Dim glyph = If(b.Kind = ButtonPredefines.Combo OrElse b.Kind = ButtonPredefines.DropDown OrElse b.Kind = ButtonPredefines.Down, "v", If(b.Kind = ButtonPredefines.Ellipsis, "...", If(b.Kind = ButtonPredefines.Plus, "+", If(b.Kind = ButtonPredefines.Minus, "-", If(b.Kind = ButtonPredefines.Up, "^", If(b.Kind = ButtonPredefines.OK, "+", If(b.Kind = ButtonPredefines.Close, "x", b.Caption)))))))
                 If b.Kind = ButtonPredefines.Glyph AndAlso String.IsNullOrEmpty(glyph) Then glyph = "*"
                 Dim btn As New Button() With {.Text = glyph, .Dock = DockStyle.Right, .Width = If(b.Width > 0, b.Width, 20), .Enabled = b.Enabled, .TabStop = False, .Cursor = Cursors.Default, .FlatStyle = FlatStyle.Flat}
                 AddHandler btn.Click, Sub() PerformClick(eb)

@@ -199,7 +199,37 @@ Namespace DevExpress.XtraTreeList
             If n Is _lastFocused Then Return
             Dim old = _lastFocused
             _lastFocused = n
+            If IsHandleCreated Then BeginInvoke(New MethodInvoker(AddressOf ShowEditors))
             RaiseEvent FocusedNodeChanged(Me, New FocusedNodeChangedEventArgs(old, n))
+        End Sub
+
+        Private ReadOnly _editors As New List(Of Control)()
+
+        ' The focused row shows the editor (ColumnEdit) of each shown column over its cell, the row shared by the columns'
+        ' widths. What is chosen or typed goes into the node at once; the editor raises its settings' events
+        ' (SelectedValueChanged, ButtonClick, EditValueChanged) as a cell's editor does.
+        Private Sub ShowEditors()
+            For Each c In _editors : c.Dispose() : Next
+            _editors.Clear()
+            Dim n = FocusedNode
+            If n Is Nothing OrElse IsDisposed OrElse Not OptionsBehavior.Editable OrElse OptionsBehavior.ReadOnly Then Return
+            Dim cols = Columns.Where(Function(c) c.Visible).OrderBy(Function(c) c.VisibleIndex).ToList()
+            If cols.Any(Function(c) c.ColumnEdit IsNot Nothing) Then ItemHeight = Math.Max(ItemHeight, 22)
+            Dim r = n.ViewNode.Bounds, x = r.Left, total = Math.Max(1, cols.Sum(Function(c) c.Width))
+            For Each c In cols
+                Dim w = c.Width * (ClientSize.Width - r.Left) \ total, col = c
+                Dim item = TryCast(c.ColumnEdit, DevExpress.XtraEditors.Repository.RepositoryItem)
+                If item IsNot Nothing AndAlso c.OptionsColumn.AllowEdit AndAlso Not c.OptionsColumn.ReadOnly Then
+                    Dim ed = item.CreateEditor()
+                    ed.EditValue = n.GetValue(c)
+                    ed.UseProperties(item)
+                    ed.SetBounds(x, r.Top, w, ItemHeight)
+                    AddHandler ed.EditValueChanged, Sub() n.SetValue(col, ed.EditValue)
+                    AddHandler ed.Enter, Sub() FocusedColumn = col
+                    Controls.Add(ed) : _editors.Add(ed)
+                End If
+                x += w
+            Next
         End Sub
 
         Protected Overrides Sub OnAfterCheck(e As TreeViewEventArgs)
