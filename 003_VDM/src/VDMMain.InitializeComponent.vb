@@ -3181,27 +3181,55 @@ Partial Class VDMMain
         Me.TLGrouping.Name = "TLGrouping"
         Me.TLGrouping.Dock = DockStyle.Fill
         Me.PanelControl5.Controls.Add(Me.TLGrouping)
-        Me.ColGroup.Caption = "Col Group"
+        Me.ColGroup.Caption = "Group"
+        Me.ColGroup.ColumnEdit = Me.cmbGroup
+        Me.ColGroup.Visible = True
         Me.TLGrouping.Columns.Add(Me.ColGroup)
-        Me.ColAddRemoveGroup.Caption = "Col Add Remove Group"
-        Me.TLGrouping.Columns.Add(Me.ColAddRemoveGroup)
         Me.l.RepositoryItems.Add(Me.btnAddRemoveGroup)
         Me.l.RepositoryItems.Add(Me.RepositoryItemImageComboBox1)
-        Me.colOption.Caption = "col Option"
+        Me.colOption.Caption = "Option"
+        Me.colOption.ColumnEdit = Me.cmbGroupOption
+        Me.colOption.Visible = True
         Me.TLGrouping.Columns.Add(Me.colOption)
+        Me.cmbGroupOption.Items.AddRange(New DevExpress.XtraEditors.Controls.ImageComboBoxItem() {New DevExpress.XtraEditors.Controls.ImageComboBoxItem("None", "None", -1), New DevExpress.XtraEditors.Controls.ImageComboBoxItem("Quarter", "Quarter", -1), New DevExpress.XtraEditors.Controls.ImageComboBoxItem("Year/Quarter", "Year/Quarter", -1), New DevExpress.XtraEditors.Controls.ImageComboBoxItem("Month", "Month", -1), New DevExpress.XtraEditors.Controls.ImageComboBoxItem("Month/Year", "Month/Year", -1), New DevExpress.XtraEditors.Controls.ImageComboBoxItem("Year", "Year", -1)})
+        Me.colGroupReturnedName.Caption = "Returned Name"
+        Me.colGroupReturnedName.ColumnEdit = Me.txtReturnedNameGroup
+        Me.colGroupReturnedName.Visible = True
+        Me.TLGrouping.Columns.Add(Me.colGroupReturnedName)
+        Me.ColAddRemoveGroup.Caption = "Col Add Remove Group"
+        Me.ColAddRemoveGroup.ColumnEdit = Me.btnAddRemoveGroup
+        Me.ColAddRemoveGroup.Visible = True
+        Me.TLGrouping.Columns.Add(Me.ColAddRemoveGroup)
+        Me.btnAddRemoveGroup.TextEditStyle = DevExpress.XtraEditors.Controls.TextEditStyles.HideTextEditor
+        Me.btnAddRemoveGroup.Buttons.Clear()
+        Me.btnAddRemoveGroup.Buttons.AddRange(New DevExpress.XtraEditors.Controls.EditorButton() {New DevExpress.XtraEditors.Controls.EditorButton(DevExpress.XtraEditors.Controls.ButtonPredefines.OK), New DevExpress.XtraEditors.Controls.EditorButton(DevExpress.XtraEditors.Controls.ButtonPredefines.Close), New DevExpress.XtraEditors.Controls.EditorButton(DevExpress.XtraEditors.Controls.ButtonPredefines.Up), New DevExpress.XtraEditors.Controls.EditorButton(DevExpress.XtraEditors.Controls.ButtonPredefines.Down)})
         Me.l.RepositoryItems.Add(Me.cmbGroupOption)
         Me.l.RepositoryItems.Add(Me.cmbGroup)
         Me.TLSummary.Name = "TLSummary"
         Me.TLSummary.Dock = DockStyle.Fill
         Me.PanelControl16.Controls.Add(Me.TLSummary)
-        Me.ColSummaryField.Caption = "Col Summary Field"
+        Me.ColSummaryField.Caption = "Summary Field"
+        Me.ColSummaryField.ColumnEdit = Me.CmbSummaryField
+        Me.ColSummaryField.Visible = True
         Me.TLSummary.Columns.Add(Me.ColSummaryField)
         Me.l.RepositoryItems.Add(Me.CmbSummaryField)
-        Me.ColFunction.Caption = "Col Function"
+        Me.ColFunction.Caption = "Function"
+        Me.ColFunction.ColumnEdit = Me.CmbFunction
+        Me.ColFunction.Visible = True
         Me.TLSummary.Columns.Add(Me.ColFunction)
+        Me.CmbFunction.Items.AddRange(New DevExpress.XtraEditors.Controls.ImageComboBoxItem() {New DevExpress.XtraEditors.Controls.ImageComboBoxItem("Sum", "Sum", -1), New DevExpress.XtraEditors.Controls.ImageComboBoxItem("Count", "Count", -1), New DevExpress.XtraEditors.Controls.ImageComboBoxItem("Avg", "Avg", -1), New DevExpress.XtraEditors.Controls.ImageComboBoxItem("Min", "Min", -1), New DevExpress.XtraEditors.Controls.ImageComboBoxItem("Max", "Max", -1)})
         Me.l.RepositoryItems.Add(Me.CmbFunction)
+        Me.ColReturnedName.Caption = "Returned Name"
+        Me.ColReturnedName.ColumnEdit = Me.txtReturnedNameSummary
+        Me.ColReturnedName.Visible = True
+        Me.TLSummary.Columns.Add(Me.ColReturnedName)
         Me.ColAddRemoveSummary.Caption = "Col Add Remove Summary"
+        Me.ColAddRemoveSummary.ColumnEdit = Me.BtnAddRemoveSummary
+        Me.ColAddRemoveSummary.Visible = True
         Me.TLSummary.Columns.Add(Me.ColAddRemoveSummary)
+        Me.BtnAddRemoveSummary.TextEditStyle = DevExpress.XtraEditors.Controls.TextEditStyles.HideTextEditor
+        Me.BtnAddRemoveSummary.Buttons.Clear()
+        Me.BtnAddRemoveSummary.Buttons.AddRange(New DevExpress.XtraEditors.Controls.EditorButton() {New DevExpress.XtraEditors.Controls.EditorButton(DevExpress.XtraEditors.Controls.ButtonPredefines.OK), New DevExpress.XtraEditors.Controls.EditorButton(DevExpress.XtraEditors.Controls.ButtonPredefines.Close), New DevExpress.XtraEditors.Controls.EditorButton(DevExpress.XtraEditors.Controls.ButtonPredefines.Up), New DevExpress.XtraEditors.Controls.EditorButton(DevExpress.XtraEditors.Controls.ButtonPredefines.Down)})
         Me.l.RepositoryItems.Add(Me.BtnAddRemoveSummary)
         Me.SplitterControl3.Name = "SplitterControl3"
         Me.SplitterControl3.Dock = DockStyle.Top
@@ -3218,20 +3246,26 @@ Partial Class VDMMain
         Me.TLSorting.Name = "TLSorting"
         Me.TLSorting.Dock = DockStyle.Fill
         Me.PanelControl3.Controls.Add(Me.TLSorting)
-        Me.colSortField.Caption = "col Sort Field"
+        Me.colSortField.Caption = "Sort Field"
+        Me.colSortField.ColumnEdit = Me.cmbSortFields
+        Me.colSortField.Visible = True
         Me.TLSorting.Columns.Add(Me.colSortField)
         Me.l.RepositoryItems.Add(Me.cmbSortFields)
         Me.ColSortType.Caption = "Col Sort Type"
+        Me.ColSortType.ColumnEdit = Me.cmbSortTypes
+        Me.ColSortType.Visible = True
         Me.TLSorting.Columns.Add(Me.ColSortType)
+        Me.cmbSortTypes.Items.AddRange(New DevExpress.XtraEditors.Controls.ImageComboBoxItem() {New DevExpress.XtraEditors.Controls.ImageComboBoxItem("ASC", "ASC", -1), New DevExpress.XtraEditors.Controls.ImageComboBoxItem("DESC", "DESC", -1)})
         Me.l.RepositoryItems.Add(Me.cmbSortTypes)
         Me.ColAddRemoveSort.Caption = "Col Add Remove Sort"
+        Me.ColAddRemoveSort.ColumnEdit = Me.btnAddRemoveSort
+        Me.ColAddRemoveSort.Visible = True
         Me.TLSorting.Columns.Add(Me.ColAddRemoveSort)
+        Me.btnAddRemoveSort.TextEditStyle = DevExpress.XtraEditors.Controls.TextEditStyles.HideTextEditor
+        Me.btnAddRemoveSort.Buttons.Clear()
+        Me.btnAddRemoveSort.Buttons.AddRange(New DevExpress.XtraEditors.Controls.EditorButton() {New DevExpress.XtraEditors.Controls.EditorButton(DevExpress.XtraEditors.Controls.ButtonPredefines.Plus), New DevExpress.XtraEditors.Controls.EditorButton(DevExpress.XtraEditors.Controls.ButtonPredefines.Minus), New DevExpress.XtraEditors.Controls.EditorButton(DevExpress.XtraEditors.Controls.ButtonPredefines.Up), New DevExpress.XtraEditors.Controls.EditorButton(DevExpress.XtraEditors.Controls.ButtonPredefines.Down)})
         Me.l.RepositoryItems.Add(Me.btnAddRemoveSort)
-        Me.ColReturnedName.Caption = "Col Returned Name"
-        Me.TLSorting.Columns.Add(Me.ColReturnedName)
         Me.l.RepositoryItems.Add(Me.txtReturnedNameSummary)
-        Me.colGroupReturnedName.Caption = "col Group Returned Name"
-        Me.TLSorting.Columns.Add(Me.colGroupReturnedName)
         Me.btnApplyFilterGroup.Name = "btnApplyFilterGroup"
         Me.btnApplyFilterGroup.Dock = DockStyle.Top
         Me.btnApplyFilterGroup.Text = "Apply Filter Group"

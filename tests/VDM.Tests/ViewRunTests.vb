@@ -100,6 +100,38 @@ Public Class ViewRunTests
         Assert.True(Main.NavPageFSGS.Contains(Main.TLGrouping) AndAlso Main.NavPageFSGS.Contains(Main.TLSummary), "the grouping and summary lists stand on the Filter, Sort, Group And Sum page")
     End Sub
 
+    ''' The editors the focused row of a Filter, Sort, Group And Sum list shows over its cells, once its last row is clicked.
+    Private Function CellEditors(list As DevExpress.XtraTreeList.TreeList) As List(Of DevExpress.XtraEditors.BaseEdit)
+        MakeWindows(list)
+        list.FocusedNode = list.Nodes(list.Nodes.Count - 1)
+        System.Windows.Forms.Application.DoEvents()
+        Return list.Controls.OfType(Of DevExpress.XtraEditors.BaseEdit)().ToList()
+    End Function
+
+    ' A person types or picks the group field, the summed fields and their functions and the sort in the lists' cells,
+    ' and adds the second summary row with the row's + button.
+    <Fact>
+    Public Sub TheGroupSumAndSortListsCellsTakeWhatAPersonPicks()
+        BuildView()
+        CallMain("ResetTLGroup", False) : CallMain("ResetTLSummary", False) : CallMain("ResetTLSort", False)
+        Assert.StartsWith("<select field>  None", CType(Main.TLGrouping, System.Windows.Forms.TreeView).Nodes(0).Text)
+        CellEditors(Main.TLGrouping)(0).Text = "customers.city"
+        Dim summary = CellEditors(Main.TLSummary)
+        summary(0).Text = "orders.amount" : summary(1).Text = "Sum"
+        Dim plus = CType(summary(3), DevExpress.XtraEditors.ButtonEdit)
+        plus.PerformClick(plus.Properties.Buttons.First(Function(b) b.Kind = DevExpress.XtraEditors.Controls.ButtonPredefines.OK))
+        summary = CellEditors(Main.TLSummary)
+        summary(0).Text = "orders.amount" : summary(1).Text = "Max"
+        Dim sort = CellEditors(Main.TLSorting)
+        sort(0).Text = "customers.city" : sort(1).Text = "DESC"
+        GlobalVars.RunInfo.View.CSSorting = False ' Client Side Sorting unticked: the database sorts
+
+        CallMain("StartPrep", Connection())
+
+        Assert.StartsWith("SELECT customers.city,SUM(orders.amount),MAX(orders.amount) FROM orders orders,customers customers  WHERE  orders.customer_id = customers.id Group By customers.city", GlobalVars.SearchStringSummary)
+        Assert.EndsWith("WHERE  orders.customer_id = customers.id Order By  customers.city DESC", Connection().Query.Trim())
+    End Sub
+
     ''' Runs the built view grouped by city with the sum of the amounts (and another function of
     ''' them when given), until its summary is bound.
     Private Sub RunView(Optional otherFunction As String = "")
