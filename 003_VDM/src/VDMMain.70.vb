@@ -599,7 +599,7 @@ Partial Public Class VDMMain
     ''' In the search-string branch each statement is appended to the existing text, followed by a
     ''' blank line. Otherwise the text is replaced by the connection's query.
     ''' </summary>
-    Private Sub BtnAdvDetails_Click(sender As Object, e As EventArgs)
+    Private Sub BtnAdvDetails_Click(sender As Object, e As EventArgs) Handles btnShowAdvancedDetail.ItemClick
 
         ExecuteQuery = False
         Dim SQLConnectionDefault As ConnectionSchema = GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection)
