@@ -112,6 +112,17 @@ Public Class ViewRunTests
         Assert.True(Main.NavPageFSGS.Contains(Main.TLGrouping) AndAlso Main.NavPageFSGS.Contains(Main.TLSummary), "the grouping and summary lists stand on the Filter, Sort, Group And Sum page")
     End Sub
 
+    ' Show Advanced Detail in the home menu puts the statement the view runs into the advanced SQL editor.
+    <Fact>
+    Public Sub ShowAdvancedDetailShowsTheSqlStatementOfTheView()
+        BuildView()
+        Main.txtSQLAdvancedDetails.Text = ""
+
+        Main.btnShowAdvancedDetail.PerformClick()
+
+        Assert.Equal("SELECT customers.name, customers.city, orders.amount FROM orders orders,customers customers WHERE  orders.customer_id = customers.id", Main.txtSQLAdvancedDetails.Text.Trim())
+    End Sub
+
     ''' The editors the focused row of a Filter, Sort, Group And Sum list shows over its cells, once its last row is clicked.
     Private Function CellEditors(list As DevExpress.XtraTreeList.TreeList) As List(Of DevExpress.XtraEditors.BaseEdit)
         MakeWindows(list)
