@@ -119,6 +119,7 @@ Public Class ViewRunTests
         Main.txtSQLAdvancedDetails.Text = ""
 
         Main.btnShowAdvancedDetail.PerformClick()
+        System.Windows.Forms.Application.DoEvents() ' the end of the search it ran without a query, posted to the window
 
         Assert.Equal("SELECT customers.name, customers.city, orders.amount FROM orders orders,customers customers WHERE  orders.customer_id = customers.id", Main.txtSQLAdvancedDetails.Text.Trim())
     End Sub
