@@ -3123,16 +3123,33 @@ Partial Class VDMMain
         Me.TLFilter.Name = "TLFilter"
         Me.TLFilter.Dock = DockStyle.Fill
         Me.tbPageFilter.Controls.Add(Me.TLFilter)
-        Me.colFilter.Caption = "col Filter"
+        Me.colFilter.Caption = "Field"
+        Me.colFilter.ColumnEdit = Me.cmbFilterFields
+        Me.colFilter.Visible = True
         Me.TLFilter.Columns.Add(Me.colFilter)
-        Me.ColOp.Caption = "Col Op"
+        Me.ColOp.Caption = "Operator"
+        Me.ColOp.ColumnEdit = Me.cmbOperators
+        Me.ColOp.Visible = True
         Me.TLFilter.Columns.Add(Me.ColOp)
-        Me.ColFilterValue.Caption = "Col Filter Value"
+        Me.cmbOperators.Items.AddRange(New DevExpress.XtraEditors.Controls.ImageComboBoxItem() {New DevExpress.XtraEditors.Controls.ImageComboBoxItem("Equals", "Equals", -1), New DevExpress.XtraEditors.Controls.ImageComboBoxItem("Does not equal", "Does not equal", -1), New DevExpress.XtraEditors.Controls.ImageComboBoxItem("Less than", "Less than", -1), New DevExpress.XtraEditors.Controls.ImageComboBoxItem("Less than or equal to", "Less than or equal to", -1), New DevExpress.XtraEditors.Controls.ImageComboBoxItem("Greater than", "Greater than", -1), New DevExpress.XtraEditors.Controls.ImageComboBoxItem("Greater than or equal to", "Greater than or equal to", -1), New DevExpress.XtraEditors.Controls.ImageComboBoxItem("Is any of", "Is any of", -1), New DevExpress.XtraEditors.Controls.ImageComboBoxItem("Is none of", "Is none of", -1), New DevExpress.XtraEditors.Controls.ImageComboBoxItem("Starts with", "Starts with", -1), New DevExpress.XtraEditors.Controls.ImageComboBoxItem("Ends with", "Ends with", -1), New DevExpress.XtraEditors.Controls.ImageComboBoxItem("Contains", "Contains", -1), New DevExpress.XtraEditors.Controls.ImageComboBoxItem("Does not start with", "Does not start with", -1), New DevExpress.XtraEditors.Controls.ImageComboBoxItem("Does not end with", "Does not end with", -1), New DevExpress.XtraEditors.Controls.ImageComboBoxItem("Does not contain", "Does not contain", -1), New DevExpress.XtraEditors.Controls.ImageComboBoxItem("Is null", "Is null", -1), New DevExpress.XtraEditors.Controls.ImageComboBoxItem("Is not null", "Is not null", -1), New DevExpress.XtraEditors.Controls.ImageComboBoxItem("Is between", "Is between", -1), New DevExpress.XtraEditors.Controls.ImageComboBoxItem("Is not between", "Is not between", -1)})
+        Me.ColFilterValue.Caption = "Value"
+        Me.ColFilterValue.ColumnEdit = Me.btnValueText
+        Me.ColFilterValue.Visible = True
         Me.TLFilter.Columns.Add(Me.ColFilterValue)
-        Me.ColFilterAndOr.Caption = "Col Filter And Or"
+        Me.btnValueText.Buttons.Clear()
+        Me.btnValueText.Buttons.Add(New DevExpress.XtraEditors.Controls.EditorButton(DevExpress.XtraEditors.Controls.ButtonPredefines.Plus))
+        Me.ColFilterAndOr.Caption = "And/Or"
+        Me.ColFilterAndOr.ColumnEdit = Me.cmbAndOr
+        Me.ColFilterAndOr.Visible = True
         Me.TLFilter.Columns.Add(Me.ColFilterAndOr)
+        Me.cmbAndOr.Items.AddRange(New Object() {"And", "Or"})
         Me.colAddFilter.Caption = "col Add Filter"
+        Me.colAddFilter.ColumnEdit = Me.btnAddFilter
+        Me.colAddFilter.Visible = True
         Me.TLFilter.Columns.Add(Me.colAddFilter)
+        Me.btnAddFilter.TextEditStyle = DevExpress.XtraEditors.Controls.TextEditStyles.HideTextEditor
+        Me.btnAddFilter.Buttons.Clear()
+        Me.btnAddFilter.Buttons.AddRange(New DevExpress.XtraEditors.Controls.EditorButton() {New DevExpress.XtraEditors.Controls.EditorButton(DevExpress.XtraEditors.Controls.ButtonPredefines.Plus), New DevExpress.XtraEditors.Controls.EditorButton(DevExpress.XtraEditors.Controls.ButtonPredefines.Minus), New DevExpress.XtraEditors.Controls.EditorButton(DevExpress.XtraEditors.Controls.ButtonPredefines.OutdentIndent), New DevExpress.XtraEditors.Controls.EditorButton(DevExpress.XtraEditors.Controls.ButtonPredefines.MoveUp)})
         Me.l.RepositoryItems.Add(Me.btnAddFilter)
         Me.l.RepositoryItems.Add(Me.txtFilterValue)
         Me.l.RepositoryItems.Add(Me.cmbAndOr)
@@ -3553,6 +3570,8 @@ Partial Class VDMMain
         Me.CmbVoVViews.Name = "CmbVoVViews"
         Me.CmbVoVViews.Dock = DockStyle.Top
         Me.colEnabled.Caption = "col Enabled"
+        Me.colEnabled.ColumnEdit = Me.chkFilterEnabled
+        Me.colEnabled.Visible = True
         Me.TLFilter.Columns.Add(Me.colEnabled)
         Me.l.RepositoryItems.Add(Me.chkFilterEnabled)
         Me.lblConnected.Caption = "Connected"
