@@ -144,6 +144,23 @@ Public Class ViewRunTests
         Assert.EndsWith("WHERE  orders.customer_id = customers.id Order By  customers.city DESC", Connection().Query.Trim())
     End Sub
 
+    ' A person picks the field and operator and types the value of two filter rows, the second added with the row's + button.
+    <Fact>
+    Public Sub TheFilterListsCellsTakeWhatAPersonPicks()
+        BuildView()
+        CallMain("ResetTLFilter", False)
+        Dim filter = CellEditors(Main.TLFilter)
+        filter(0).Text = "customers.city" : filter(2).Text = "Berlin"
+        Dim plus = CType(filter(4), DevExpress.XtraEditors.ButtonEdit)
+        plus.PerformClick(plus.Properties.Buttons.First(Function(b) b.Kind = DevExpress.XtraEditors.Controls.ButtonPredefines.Plus))
+        filter = CellEditors(Main.TLFilter)
+        filter(0).Text = "orders.amount" : filter(1).Text = "Greater than" : filter(2).Text = "5"
+
+        CallMain("StartPrep", Connection())
+
+        Assert.EndsWith("WHERE  (customers.city = 'Berlin' And  orders.amount > 5) AND orders.customer_id = customers.id", Connection().Query.Trim())
+    End Sub
+
     ''' Runs the built view grouped by city with the sum of the amounts (and another function of
     ''' them when given), until its summary is bound.
     Private Sub RunView(Optional otherFunction As String = "")
