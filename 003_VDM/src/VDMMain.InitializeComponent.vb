@@ -3173,6 +3173,8 @@ Partial Class VDMMain
         Me.l.Items.Add(Me.btnAddList)
         Me.rbnPageGroupAdvTextOptions.ItemLinks.Add(Me.btnAddList)
         Me.TLFilterMenu.Ribbon = Me.l
+        Me.TLFilterMenu.ItemLinks.Add(Me.BarSubFields)
+        Me.TLFilterMenu.ItemLinks.Add(Me.BarSubParameters)
         Me.BarSubParameters.Caption = "Sub Parameters"
         Me.l.Items.Add(Me.BarSubParameters)
         Me.rbnPageGroupAdvTextOptions.ItemLinks.Add(Me.BarSubParameters)
