@@ -161,6 +161,20 @@ Public Class ViewRunTests
         Assert.EndsWith("WHERE  (customers.city = 'Berlin' And  orders.amount > 5) AND orders.customer_id = customers.id", Connection().Query.Trim())
     End Sub
 
+    ' A person picks a parameter of the view as a filter's value in the menu the value box's + button opens.
+    <Fact>
+    Public Sub TheFilterValuesPlusButtonOffersTheViewsParameters()
+        BuildView()
+        GlobalVars.RunInfo.View.Parameters.Add(New ViewParameter With {.Name = "?City?"})
+        CallMain("ResetTLFilter", False)
+        Dim value = CType(CellEditors(Main.TLFilter)(2), DevExpress.XtraEditors.ButtonEdit)
+        value.PerformClick(value.Properties.Buttons(0))
+        Main.TLFilterMenu.HidePopup()
+        Dim parameters = Main.TLFilterMenu.ItemLinks.Select(Function(l) l.Item).OfType(Of DevExpress.XtraBars.BarSubItem)().Single(Function(s) s.ItemLinks.Any(Function(l) l.Item.Caption = "?City?"))
+        parameters.ItemLinks.First(Function(l) l.Item.Caption = "?City?").Item.PerformClick()
+        Assert.Equal("?City?", Main.TLFilter.Nodes(0).GetValue(2))
+    End Sub
+
     ''' Runs the built view grouped by city with the sum of the amounts (and another function of
     ''' them when given), until its summary is bound.
     Private Sub RunView(Optional otherFunction As String = "")
