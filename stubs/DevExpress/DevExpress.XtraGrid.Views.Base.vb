@@ -556,7 +556,7 @@ Namespace DevExpress.XtraGrid.Views.Base
         End Sub
 
         Public Sub ExportToXlsx(filePath As String)
-            DevExpress.XtraPrinting.ExportWriter.Xlsx(ViewTable(True), filePath, Name)
+            ExportToXlsx(filePath, Nothing)
         End Sub
 
         Public Sub ExportToXlsx(filePath As String, options As Object)

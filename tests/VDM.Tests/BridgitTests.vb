@@ -452,7 +452,7 @@ Public Class BridgitTests
     <Fact>
     Public Sub SettingsMcpReadsTheUserEnvironmentThatSetEnvironmentWrote()
         Dim port = FreePort(), token = VdmMcpSettings.NewToken(), names = {"VDM_MCP_URL", "VDM_MCP_API_KEY"}
-        Dim before = names.Select(Function(name) TryCast(Microsoft.Win32.Registry.GetValue("HKEY_CURRENT_USER\Environment", name, Nothing), String)).ToArray()
+        Dim before = names.Select(AddressOf VdmMcpSettingsStore.ReadUserEnvironment).ToArray()
         Call New VdmMcpSettingsStore(Path.Combine(GlobalVars.VDMSettings.AppData, "MCP")).Save(New VdmMcpSettings With {.Port = port, .Token = token})
         Try
             VdmMcpSettingsStore.WriteUserEnvironment(names(0), VdmMcpSettingsStore.Address(port))
