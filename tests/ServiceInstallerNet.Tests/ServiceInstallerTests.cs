@@ -41,7 +41,7 @@ public class ServiceInstallerTests
             Assert.Equal(Path.Combine(appData, "SERVICEOPTIONS"), json.RootElement.GetProperty("OPTIONS").GetString());
             Assert.Equal(Path.Combine(target, "BRATAREX.exe"), json.RootElement.GetProperty("Name").GetString());
             Assert.Equal(app + " Scheduler Service", json.RootElement.GetProperty("Service").GetProperty("Name").GetString());
-            Assert.StartsWith(app + " Scheduler Service\tRunning\t" + Path.Combine(service, "AutoScheduler.exe"), File.ReadAllText(table));
+            Assert.StartsWith(app + " Scheduler Service\tRunning\t\"" + Path.Combine(service, "AutoScheduler.exe") + "\"\t", File.ReadAllText(table));
             Assert.True(File.Exists(Path.Combine(tmp, "Desktop", app + ".lnk")));
 
             Assert.Equal(0, Run(tmp, "/TargetDirectory=" + target, "/AppName=" + app, "/Mode=Uninstall").Code);

@@ -590,7 +590,7 @@ namespace ServiceInstaller_Net
             var psi = new ProcessStartInfo
             {
                 FileName = "sc.exe",
-                ArgumentList = { "create", serviceName, "binPath=", exePath, "start=", "auto" },
+                ArgumentList = { "create", serviceName, "binPath=", "\"" + exePath + "\"", "start=", "auto" },
                 UseShellExecute = false,
                 CreateNoWindow = true
             };
