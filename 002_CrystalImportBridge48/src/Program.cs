@@ -284,15 +284,19 @@ namespace CrystalImportBridge_4_8
         {
             string sourceName = Path.GetFileNameWithoutExtension(reportSourceUrl ?? "");
             // Matching by control name is tried first; only if none matches is the file name
-            // tried, exactly or as a substring. An empty ReportName matches any non-empty file
-            // name through IndexOf returning 0.
+            // tried, first exactly and then as a substring, the longest contained name first. An empty
+            // ReportName matches any non-empty file name through IndexOf returning 0.
             return importResult.SubReports.FirstOrDefault(subreport =>
                     !string.IsNullOrWhiteSpace(controlName)
                     && StringComparer.OrdinalIgnoreCase.Equals(subreport.ControlName, controlName))
                 ?? importResult.SubReports.FirstOrDefault(subreport =>
                     !string.IsNullOrWhiteSpace(sourceName)
-                    && (StringComparer.OrdinalIgnoreCase.Equals(subreport.ReportName, sourceName)
-                        || sourceName.IndexOf(subreport.ReportName ?? "", StringComparison.OrdinalIgnoreCase) >= 0));
+                    && StringComparer.OrdinalIgnoreCase.Equals(subreport.ReportName, sourceName))
+                ?? importResult.SubReports.Where(subreport =>
+                    !string.IsNullOrWhiteSpace(sourceName)
+                    && sourceName.IndexOf(subreport.ReportName ?? "", StringComparison.OrdinalIgnoreCase) >= 0)
+                    .OrderByDescending(subreport => (subreport.ReportName ?? "").Length)
+                    .FirstOrDefault();
         }
 
         private static string ResolveReportSourcePath(string reportSourceUrl, string sourceFile)

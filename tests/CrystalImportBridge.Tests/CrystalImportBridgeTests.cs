@@ -90,6 +90,16 @@ public class CrystalImportBridgeTests
     }
 
     [Fact]
+    public void LayoutJob_GivesASubreportWhoseNameHoldsAnothersItsOwnLayout()
+    {
+        // Lines is listed before LinesDetail, and the control DetailAgain shows LinesDetail again.
+        CrystalImportResult result = RunJob("Pair", "/layoutOut:" + Path.Combine(Temp, "layout", "Pair.xml"));
+
+        Assert.Equal(new[] { "Lines Product1 LinesSubreport", "LinesDetail Note1 DetailAgain" },
+            result.SubReports.Select(s => s.ReportName + " " + (s.LayoutXml.Contains("Name=\"Note1\"") ? "Note1" : "Product1") + " " + s.ControlName));
+    }
+
+    [Fact]
     public void MissingIn_GivesUsageMessageAndExitCode1()
     {
         TextWriter error = Console.Error;
