@@ -57,14 +57,14 @@ public sealed class SchedulerAppointmentRepository
                 Location = reader["Location"] as string,
                 ResourceIds = reader["ResourceIDs"],
                 RecurrenceInfoXml = reader["RecurrenceInfo"] as string,
-                ReminderInfo = reader["ReminderInfo"] == DBNull.Value ? null : (byte[])reader["ReminderInfo"],
-                DataFieldOne = reader["DataFieldOne"] == DBNull.Value ? null : (byte[])reader["DataFieldOne"],
-                DataFieldTwo = reader["DataFieldTwo"] == DBNull.Value ? null : (byte[])reader["DataFieldTwo"],
-                DataFieldThree = reader["DataFieldThree"] == DBNull.Value ? null : (byte[])reader["DataFieldThree"],
-                DataFieldFour = reader["DataFieldFour"] == DBNull.Value ? null : (byte[])reader["DataFieldFour"],
-                DataFieldFive = reader["DataFieldFive"] == DBNull.Value ? null : (byte[])reader["DataFieldFive"],
-                DataFieldSix = reader["DataFieldSix"] == DBNull.Value ? null : (byte[])reader["DataFieldSix"],
-                DataFieldSeven = reader["DataFieldSeven"] == DBNull.Value ? null : (byte[])reader["DataFieldSeven"]
+                ReminderInfo = reader["ReminderInfo"] as byte[],
+                DataFieldOne = reader["DataFieldOne"] as byte[],
+                DataFieldTwo = reader["DataFieldTwo"] as byte[],
+                DataFieldThree = reader["DataFieldThree"] as byte[],
+                DataFieldFour = reader["DataFieldFour"] as byte[],
+                DataFieldFive = reader["DataFieldFive"] as byte[],
+                DataFieldSix = reader["DataFieldSix"] as byte[],
+                DataFieldSeven = reader["DataFieldSeven"] as byte[]
             });
         }
 
