@@ -107,15 +107,15 @@ namespace AutoScheduler.Models.Scheduler
                 {
                     var json = TryReadJson<T>(text);
                     // For a value type T, default(T) is never null, so a JSON parse failure cannot
-                    // be told apart from a real zero or false. In that case the result is returned
-                    // and the scalar and legacy paths are skipped.
-                    if (json != null) return json;
+                    // be told apart from a real zero or false. In that case the scalar and legacy
+                    // paths are tried before the default is returned.
+                    if (json != null && !EqualityComparer<T>.Default.Equals(json, default)) return json;
 
                     // Scalar fallback: column contains raw text without JSON wrapping (e.g. 'sernum', 'true')
                     var scalar = TryReadScalar<T>(text);
-                    // When T is string, every non-blank decoded text comes back here, so the
-                    // legacy branch below only runs for non-string T or when the text is blank.
-                    if (scalar != null) return scalar;
+                    // Text decoded from a legacy binary payload is returned here only when the
+                    // legacy branch below reads nothing from it.
+                    if (scalar != null && !(LooksLikeLegacyBinary(value) && TryReadLegacyBinary<T>(value) != null)) return scalar;
                 }
 
                 // Continuation path: BinaryFormatter binary payload from historical rows.
