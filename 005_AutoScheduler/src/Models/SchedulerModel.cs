@@ -94,7 +94,7 @@ namespace AutoScheduler.Models {
 
         private string BuildConnectionString() {
             var style = new SqlConnectionStringBuilder {
-                DataSource = SchedulerCon.Server,
+                DataSource = string.IsNullOrEmpty(SchedulerCon.Port) ? SchedulerCon.Server : $"{SchedulerCon.Server},{SchedulerCon.Port}",
                 InitialCatalog = SchedulerCon.Database,
                 ConnectTimeout = 30,
                 TrustServerCertificate = SchedulerCon.TrustServerCertificate,
@@ -116,7 +116,7 @@ namespace AutoScheduler.Models {
         private void AppointmentDataAdapter_RowUpdated(object sender, SqlRowUpdatedEventArgs e) {
             try {
                 if (e.Status == UpdateStatus.Continue && e.StatementType == StatementType.Insert) {
-                    using (SqlCommand cmd = new("SELECT IDENT_CURRENT('Appointments')", SchedulerCon.Connection)) {
+                    using (SqlCommand cmd = new("SELECT @@IDENTITY", SchedulerCon.Connection)) {
                         int id = Convert.ToInt32(cmd.ExecuteScalar());
                         e.Row["UniqueID"] = id;
                     }
@@ -128,12 +128,14 @@ namespace AutoScheduler.Models {
             try {
                 _lastLoadData = DateTime.Now;
 
-                SchedulerCon.Connection!.Open();
+                if (SchedulerCon.Connection!.State != ConnectionState.Open) SchedulerCon.Connection!.Open();
 
-                SchedulerData = new();
-                AppointmentAdaptor?.Fill(SchedulerData, "Appointments");
-
-                SchedulerCon.Connection!.Close();
+                try {
+                    SchedulerData = new();
+                    AppointmentAdaptor?.Fill(SchedulerData, "Appointments");
+                } finally {
+                    SchedulerCon.Connection!.Close();
+                }
             } catch { }
         }
 
