@@ -849,9 +849,16 @@ namespace AutoScheduler
             // periodicity is 3. Then 7 − 7 % 3 = 6, so scanning starts at month 6. A negative
             // span, where the window is before the anchor, clamps to 0.
             var monthOffset = Math.Max(0, monthSpan - monthSpan % periodicity);
-            // This count starts at the first scanned month, not at the anchor. Months skipped by
-            // monthOffset are not counted toward OccurrenceCount.
+            // Grid months skipped by monthOffset are replayed only to count their occurrences
+            // toward OccurrenceCount, without testing them against the window.
             var occurrenceCount = 0;
+            for (var skippedOffset = 0; skippedOffset < monthOffset; skippedOffset += periodicity)
+            {
+                var skippedOccurrence = buildOccurrence(monthAnchor.AddMonths(skippedOffset));
+                if (skippedOccurrence != null && skippedOccurrence.Value >= rangeStart)
+                    occurrenceCount++;
+            }
+
             var monthCursor = monthAnchor.AddMonths(monthOffset);
 
             // One extra month past windowEnd is allowed so that the month containing the window
