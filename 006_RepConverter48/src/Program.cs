@@ -27,26 +27,30 @@ namespace RepConverter_4_8
                 Stream stdin = Console.OpenStandardInput();
                 Stream stdout = Console.OpenStandardOutput();
 
-                string header = ReadLineAscii(stdin);
-                if (header == null)
-                    return 0; // parent closed stdin
+                do
+                {
+                    string header = ReadLineAscii(stdin);
+                    if (header == null)
+                        return 0; // parent closed stdin
 
-                if (!header.StartsWith("LEN:", StringComparison.OrdinalIgnoreCase))
-                    throw new Exception("Bad header: " + header);
+                    if (!header.StartsWith("LEN:", StringComparison.OrdinalIgnoreCase))
+                        throw new Exception("Bad header: " + header);
 
-                int len = int.Parse(header.Substring(4).Trim());
-                byte[] inBytes = ReadExactBytes(stdin, len);
+                    int len = int.Parse(header.Substring(4).Trim());
+                    byte[] inBytes = ReadExactBytes(stdin, len);
 
-                string codeDomText = Encoding.UTF8.GetString(inBytes);
+                    string codeDomText = Encoding.UTF8.GetString(inBytes);
 
-                string xtraReportXml = ConvertToXml(codeDomText);
+                    string xtraReportXml = ConvertToXml(codeDomText);
 
-                byte[] outBytes = Encoding.UTF8.GetBytes(xtraReportXml);
-                byte[] outHeader = Encoding.ASCII.GetBytes($"OKLEN:{outBytes.Length}\n");
+                    byte[] outBytes = Encoding.UTF8.GetBytes(xtraReportXml);
+                    byte[] outHeader = Encoding.ASCII.GetBytes($"OKLEN:{outBytes.Length}\n");
 
-                stdout.Write(outHeader, 0, outHeader.Length);
-                stdout.Write(outBytes, 0, outBytes.Length);
-                stdout.Flush();
+                    stdout.Write(outHeader, 0, outHeader.Length);
+                    stdout.Write(outBytes, 0, outBytes.Length);
+                    stdout.Flush();
+                }
+                while (!once);
 
                 return 0;
             }

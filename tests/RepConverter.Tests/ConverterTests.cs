@@ -16,12 +16,12 @@ public class ConverterTests
         "   this.xrLabel1.Text = \"Amount\";\n" +
         "   this.Bands.AddRange(new DevExpress.XtraReports.UI.Band[] {\n   this.Detail});\n  }\n }\n}\n";
 
-    // Runs RepConverter_4_8.exe --once as 003's RepXConversion.ConvertOnce does.
-    static (int code, byte[] output) Run(byte[] input)
+    // Runs RepConverter_4_8.exe --once as 003's RepXConversion.ConvertOnce does, or with the flags given.
+    static (int code, byte[] output) Run(byte[] input, string flags = "--once")
     {
         string exe = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "RepConverter_4_8.exe");
         bool mono = Type.GetType("Mono.Runtime") != null;
-        var psi = new ProcessStartInfo(mono ? "mono" : exe, (mono ? "\"" + exe + "\" " : "") + "--once")
+        var psi = new ProcessStartInfo(mono ? "mono" : exe, (mono ? "\"" + exe + "\" " : "") + flags)
         {
             UseShellExecute = false, RedirectStandardInput = true, RedirectStandardOutput = true, RedirectStandardError = true
         };
@@ -84,6 +84,16 @@ public class ConverterTests
         (code, output) = Run(Encoding.ASCII.GetBytes("LEN:" + payload.Length + "\n").Concat(payload).ToArray());
         Assert.Equal(1, code);
         Assert.Empty(output);
+    }
+
+    [Fact]
+    public void WithoutOnceEachRequestIsAnsweredUntilStdinCloses()
+    {
+        byte[] payload = Encoding.UTF8.GetBytes(CodeDom);
+        var request = Encoding.ASCII.GetBytes("LEN:" + payload.Length + "\n").Concat(payload).ToArray();
+        var (code, output) = Run(request.Concat(request).ToArray(), "");
+        Assert.Equal(0, code);
+        Assert.Equal(2, Encoding.UTF8.GetString(output).Split(new[] { "OKLEN:" }, StringSplitOptions.None).Length - 1);
     }
 
     [Fact]
