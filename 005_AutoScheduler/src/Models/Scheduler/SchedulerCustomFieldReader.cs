@@ -71,8 +71,8 @@ namespace AutoScheduler.Models.Scheduler
                     var json = TryReadJson<T>(text);
                     // A successful deserialize that yields null (for example the literal "null")
                     // also falls through to the scalar path. For T = string, text that is not JSON
-                    // is returned as it stands.
-                    if (json != null) return json;
+                    // is returned as it stands. A value-type default also goes on to the scalar path.
+                    if (json != null && !EqualityComparer<T>.Default.Equals(json, default)) return json;
 
                     // Scalar fallback: string column contains raw text (no JSON wrapping)
                     var scalar = TryReadScalar<T>(text);
