@@ -51,7 +51,7 @@ public sealed class SchedulerAppointmentRepository
                 Type = reader.GetInt32(reader.GetOrdinal("Type")),
                 StartDate = reader.GetDateTime(reader.GetOrdinal("StartDate")),
                 EndDate = reader.GetDateTime(reader.GetOrdinal("EndDate")),
-                AllDay = reader["AllDay"] != DBNull.Value && Convert.ToBoolean(reader["AllDay"]),
+                AllDay = reader["AllDay"] is var allDay && allDay != DBNull.Value && Convert.ToBoolean(allDay),
                 Subject = reader["Subject"] as string,
                 Description = reader["Description"] as string,
                 Location = reader["Location"] as string,
