@@ -135,7 +135,7 @@ Public Class SchedulerModel
             If e.Status = UpdateStatus.Continue AndAlso e.StatementType = StatementType.Insert Then
                 ' Get the Identity value from the newly added row.
                 Dim newKey As Integer = 0
-                Using connectIdent As SqlCommand = New SqlCommand("SELECT IDENT_CURRENT('Appointments')", SchedulerCon.Connection)
+                Using connectIdent As SqlCommand = New SqlCommand("SELECT @@IDENTITY", SchedulerCon.Connection)
                     newKey = Convert.ToInt32(connectIdent.ExecuteScalar())
                 End Using
                 ' Set the row's primary key to the newly generated appointment ID. 
