@@ -152,9 +152,12 @@ Public Class SchedulerModel
             WriteLog(ProcessID, "", "Loading Calendar Data.", False, , "Info", 15367, AppConnections.ReturnConnection(AppConnections.SelectedConnection))
             LastLoadData = DateTime.Now
             SchedulerCon.Connection.Open()
-            SchedulerData = New DataSet
-            AppointmentAdaptor.Fill(SchedulerData, "Appointments")
-            SchedulerCon.Connection.Close()
+            Try
+                SchedulerData = New DataSet
+                AppointmentAdaptor.Fill(SchedulerData, "Appointments")
+            Finally
+                SchedulerCon.Connection.Close()
+            End Try
         Catch ex As Exception
             WriteLog(ProcessID, "", "Error loading Calendar data. " & ex.Message, False, , "Error", 15265, AppConnections.ReturnConnection(AppConnections.SelectedConnection))
         End Try
