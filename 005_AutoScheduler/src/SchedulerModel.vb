@@ -116,7 +116,7 @@ Public Class SchedulerModel
     Public Sub LoadData(SkipCheck As Boolean)
         Try
             dtStart = DateTime.Now
-            SchedulerCon.Connection.Open()
+            If SchedulerCon.Connection.State <> ConnectionState.Open Then SchedulerCon.Connection.Open()
             SchedulerData = New DataSet()
             Dim cnt As Integer = AppointmentAdaptor.Fill(SchedulerData, "SchedulerData")
             SchedulerCon.Connection.Close()

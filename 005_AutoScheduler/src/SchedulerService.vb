@@ -218,7 +218,7 @@ Public Class SchedulerService
                 AddHandler Mydata.AppointmentsChanged, AddressOf Appointments_AppointmentsInserted
                 AddHandler Mydata.AppointmentsDeleted, AddressOf Appointments_AppointmentsInserted
                 cSchedulerModel.LoadConnection(oSettings.SchedulerConnection, True)
-                cSchedulerModel.SchedulerCon.Connection.Open()
+                If cSchedulerModel.SchedulerCon.Connection.State <> ConnectionState.Open Then cSchedulerModel.SchedulerCon.Connection.Open()
                 cSchedulerModel.LoadData(False)
                 cSchedulerModel.BuildCommands()
 
