@@ -83,6 +83,8 @@ public class WorkerTests : IDisposable
     [InlineData("Type=\"2\" DayNumber=\"15\"", "2026-04-15 09:30", true)]            // monthly on the 15th
     [InlineData("Type=\"2\" DayNumber=\"15\"", "2026-04-16 09:30", false)]
     [InlineData("Type=\"2\" WeekOfMonth=\"5\" WeekDays=\"32\"", "2026-04-24 09:30", true)] // the last Friday
+    [InlineData("Type=\"2\" DayNumber=\"15\" Range=\"1\" OccurrenceCount=\"3\"", "2026-03-15 09:30", true)]  // monthly 3 times
+    [InlineData("Type=\"2\" DayNumber=\"15\" Range=\"1\" OccurrenceCount=\"3\"", "2026-07-15 09:30", false)]
     [InlineData("Type=\"3\" Month=\"7\" DayNumber=\"4\"", "2027-07-04 09:30", true)] // yearly
     [InlineData("Type=\"3\" Month=\"7\" DayNumber=\"4\"", "2027-08-04 09:30", false)]
     [InlineData("Type=\"4\" Periodicity=\"15\"", "2026-01-05 10:00", true)]           // every 15 minutes
