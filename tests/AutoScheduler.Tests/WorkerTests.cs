@@ -134,4 +134,12 @@ public class WorkerTests : IDisposable
         Assert.Equal(new[] { "Job1", "Job2" }, SchedulerCustomFieldReader.ReadCustomField<List<string>>(legacy));
         Assert.Null(SchedulerCustomFieldReader.ReadCustomField<List<string>>(new byte[] { 1, 2, 3 }));
     }
+
+    [Fact]
+    public void AStringInTheOldBinaryFormReadsAsItsText()
+    {
+        // The string "Job1" as the old service wrote it with BinaryFormatter.
+        var legacy = Convert.FromBase64String("AAEAAAD/////AQAAAAAAAAAGAQAAAARKb2IxCw==");
+        Assert.Equal("Job1", SchedulerCustomFieldReader.ReadString(legacy));
+    }
 }
