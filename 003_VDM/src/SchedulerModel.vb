@@ -135,7 +135,7 @@ Public Class SchedulerModel
             If e.Status = UpdateStatus.Continue AndAlso e.StatementType = StatementType.Insert Then
                 ' Get the Identity value from the newly added row.
                 Dim newKey As Integer = 0
-                Using connectIdent As SqlCommand = New SqlCommand("SELECT IDENT_CURRENT('Appointments')", SchedulerCon.Connection)
+                Using connectIdent As SqlCommand = New SqlCommand("SELECT @@IDENTITY", SchedulerCon.Connection)
                     newKey = Convert.ToInt32(connectIdent.ExecuteScalar())
                 End Using
                 ' Set the row's primary key to the newly generated appointment ID. 
@@ -152,9 +152,12 @@ Public Class SchedulerModel
             WriteLog(ProcessID, "", "Loading Calendar Data.", False, , "Info", 15367, AppConnections.ReturnConnection(AppConnections.SelectedConnection))
             LastLoadData = DateTime.Now
             SchedulerCon.Connection.Open()
-            SchedulerData = New DataSet
-            AppointmentAdaptor.Fill(SchedulerData, "Appointments")
-            SchedulerCon.Connection.Close()
+            Try
+                SchedulerData = New DataSet
+                AppointmentAdaptor.Fill(SchedulerData, "Appointments")
+            Finally
+                SchedulerCon.Connection.Close()
+            End Try
         Catch ex As Exception
             WriteLog(ProcessID, "", "Error loading Calendar data. " & ex.Message, False, , "Error", 15265, AppConnections.ReturnConnection(AppConnections.SelectedConnection))
         End Try

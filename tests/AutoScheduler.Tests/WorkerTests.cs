@@ -83,6 +83,8 @@ public class WorkerTests : IDisposable
     [InlineData("Type=\"2\" DayNumber=\"15\"", "2026-04-15 09:30", true)]            // monthly on the 15th
     [InlineData("Type=\"2\" DayNumber=\"15\"", "2026-04-16 09:30", false)]
     [InlineData("Type=\"2\" WeekOfMonth=\"5\" WeekDays=\"32\"", "2026-04-24 09:30", true)] // the last Friday
+    [InlineData("Type=\"2\" DayNumber=\"15\" Range=\"1\" OccurrenceCount=\"3\"", "2026-03-15 09:30", true)]  // monthly 3 times
+    [InlineData("Type=\"2\" DayNumber=\"15\" Range=\"1\" OccurrenceCount=\"3\"", "2026-07-15 09:30", false)]
     [InlineData("Type=\"3\" Month=\"7\" DayNumber=\"4\"", "2027-07-04 09:30", true)] // yearly
     [InlineData("Type=\"3\" Month=\"7\" DayNumber=\"4\"", "2027-08-04 09:30", false)]
     [InlineData("Type=\"4\" Periodicity=\"15\"", "2026-01-05 10:00", true)]           // every 15 minutes
@@ -131,5 +133,13 @@ public class WorkerTests : IDisposable
         Assert.True(SchedulerCustomFieldReader.IsLegacyBinaryPayload(legacy));
         Assert.Equal(new[] { "Job1", "Job2" }, SchedulerCustomFieldReader.ReadCustomField<List<string>>(legacy));
         Assert.Null(SchedulerCustomFieldReader.ReadCustomField<List<string>>(new byte[] { 1, 2, 3 }));
+    }
+
+    [Fact]
+    public void AStringInTheOldBinaryFormReadsAsItsText()
+    {
+        // The string "Job1" as the old service wrote it with BinaryFormatter.
+        var legacy = Convert.FromBase64String("AAEAAAD/////AQAAAAAAAAAGAQAAAARKb2IxCw==");
+        Assert.Equal("Job1", SchedulerCustomFieldReader.ReadString(legacy));
     }
 }
