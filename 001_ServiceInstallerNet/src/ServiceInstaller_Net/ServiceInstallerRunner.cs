@@ -639,12 +639,12 @@ namespace ServiceInstaller_Net
                 ? Environment.GetFolderPath(Environment.SpecialFolder.CommonDesktopDirectory)
                 : Environment.GetFolderPath(Environment.SpecialFolder.Desktop);
 
-            string avxPath = Path.Combine(desktop, appName + ".lnk");
+            string shortcutPath = Path.Combine(desktop, appName + ".lnk");
 
             try
             {
-                if (File.Exists(avxPath))
-                    File.Delete(avxPath);
+                if (File.Exists(shortcutPath))
+                    File.Delete(shortcutPath);
             }
             catch
             {
