@@ -1551,7 +1551,7 @@ namespace AutoScheduler
                 // profile only decrypts on the machine whose name is part of that key.
                 var filePath = Path.Combine(_vdmSettings.ProfilesDirectory, "Scheduler_Connections", name + ".vdmsp");
                 var profile = File.ReadAllLines(filePath);
-                var userName = Environment.MachineName;
+                var machineName = Environment.MachineName;
 
                 foreach (var item in profile)
                 {
@@ -1562,28 +1562,28 @@ namespace AutoScheduler
                     switch (connectionInfo[1])
                     {
                         case "Server":
-                            con.Server = DecodeItem(connectionInfo[2], userName + "-PROFILE_KEY_PLACEHOLDER");
+                            con.Server = DecodeItem(connectionInfo[2], machineName + "-PROFILE_KEY_PLACEHOLDER");
                             break;
                         case "Database":
-                            con.Database = DecodeItem(connectionInfo[2], userName + "-PROFILE_KEY_PLACEHOLDER");
+                            con.Database = DecodeItem(connectionInfo[2], machineName + "-PROFILE_KEY_PLACEHOLDER");
                             break;
                         case "DatabaseLoginUserName":
-                            con.UserName = DecodeItem(connectionInfo[2], userName + "-PROFILE_KEY_PLACEHOLDER");
+                            con.UserName = DecodeItem(connectionInfo[2], machineName + "-PROFILE_KEY_PLACEHOLDER");
                             break;
                         case "DatabaseLoginPassword":
-                            con.Password = DecodeItem(connectionInfo[2], userName + "-PROFILE_KEY_PLACEHOLDER");
+                            con.Password = DecodeItem(connectionInfo[2], machineName + "-PROFILE_KEY_PLACEHOLDER");
                             break;
                         case "TrustedConnection":
-                            con.Trusted = bool.TryParse(DecodeItem(connectionInfo[2], userName + "-PROFILE_KEY_PLACEHOLDER"), out var trusted) && trusted;
+                            con.Trusted = bool.TryParse(DecodeItem(connectionInfo[2], machineName + "-PROFILE_KEY_PLACEHOLDER"), out var trusted) && trusted;
                             break;
                         case "TLSSSL":
-                            con.TLSSSL = bool.TryParse(DecodeItem(connectionInfo[2], userName + "-PROFILE_KEY_PLACEHOLDER"), out var tlssl) && tlssl;
+                            con.TLSSSL = bool.TryParse(DecodeItem(connectionInfo[2], machineName + "-PROFILE_KEY_PLACEHOLDER"), out var tlssl) && tlssl;
                             break;
                         case "Encrypted":
-                            con.Encrypted = bool.TryParse(DecodeItem(connectionInfo[2], userName + "-PROFILE_KEY_PLACEHOLDER"), out var encrypted) && encrypted;
+                            con.Encrypted = bool.TryParse(DecodeItem(connectionInfo[2], machineName + "-PROFILE_KEY_PLACEHOLDER"), out var encrypted) && encrypted;
                             break;
                         case "TrustServerCertificate":
-                            con.TrustServerCertificate = bool.TryParse(DecodeItem(connectionInfo[2], userName + "-PROFILE_KEY_PLACEHOLDER"), out var trustServerCertificate) && trustServerCertificate;
+                            con.TrustServerCertificate = bool.TryParse(DecodeItem(connectionInfo[2], machineName + "-PROFILE_KEY_PLACEHOLDER"), out var trustServerCertificate) && trustServerCertificate;
                             break;
                     }
                 }
