@@ -69,10 +69,10 @@ namespace AutoScheduler.Models {
             SchedulerCon.Connection = new SqlConnection();
 
             try {
-                var style = BuildConnectionString();
+                var connectionString = BuildConnectionString();
 
-                SchedulerCon.ConnectionString = style;
-                SchedulerCon.Connection.ConnectionString = style;
+                SchedulerCon.ConnectionString = connectionString;
+                SchedulerCon.Connection.ConnectionString = connectionString;
 
                 SchedulerCon.Connection.Open();
 
@@ -85,10 +85,10 @@ namespace AutoScheduler.Models {
             SchedulerCon.Connection = new SqlConnection();
 
             try {
-                var style = BuildConnectionString();
+                var connectionString = BuildConnectionString();
 
-                SchedulerCon.ConnectionString = style;
-                SchedulerCon.Connection.ConnectionString = style;
+                SchedulerCon.ConnectionString = connectionString;
+                SchedulerCon.Connection.ConnectionString = connectionString;
             } catch { }
         }
 
