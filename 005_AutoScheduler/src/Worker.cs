@@ -1,11 +1,5 @@
 using Microsoft.Data.SqlClient;
 using System.Data;
-using System.Reflection;
-using System.Globalization;
-using System.Text;
-using System.Xml.Linq;
-using Microsoft.Data.SqlClient;
-using System.Data;
 using System.Data.Common;
 using System.Globalization;
 using System.Diagnostics;
