@@ -119,7 +119,7 @@ namespace CrystalImportBridge_4_8
         /// </summary>
         private static string MakeUniqueQueryTableName(string name, HashSet<string> usedNames)
         {
-            string baseName = RegexSafeName(name, "Subreport");
+            string baseName = CleanIdentifierName(name, "Subreport");
             string uniqueName = baseName;
             int duplicateIndex = 2;
             while (!usedNames.Add(uniqueName))
@@ -135,7 +135,7 @@ namespace CrystalImportBridge_4_8
         /// underscores are dropped. For example, "Order - Lines!" becomes "Order_Lines". When
         /// nothing is left, the fallback is used.
         /// </summary>
-        private static string RegexSafeName(string name, string fallback)
+        private static string CleanIdentifierName(string name, string fallback)
         {
             string safe = new string((name ?? "").Select(ch => char.IsLetterOrDigit(ch) || ch == '_' ? ch : '_').ToArray());
             safe = string.Join("_", safe.Split(new char[] { '_' }, StringSplitOptions.RemoveEmptyEntries));
