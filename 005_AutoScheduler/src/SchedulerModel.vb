@@ -55,20 +55,20 @@ Public Class SchedulerModel
     Private Sub connectdb()
         SchedulerCon.Connection = New SqlConnection()
         Try
-            Dim mystring As String = ""
+            Dim connectionString As String = ""
             If SchedulerCon.Trusted Then
-                mystring = "Data Source=" & SchedulerCon.Server & ";Initial Catalog=" & SchedulerCon.Database & ";integrated security=True;"
+                connectionString = "Data Source=" & SchedulerCon.Server & ";Initial Catalog=" & SchedulerCon.Database & ";integrated security=True;"
             Else
-                mystring = "User Id=" & SchedulerCon.UserName & ";Password=" & SchedulerCon.Password & ";Initial Catalog=" & SchedulerCon.Database & ";Data Source=" & SchedulerCon.Server & ";"
+                connectionString = "User Id=" & SchedulerCon.UserName & ";Password=" & SchedulerCon.Password & ";Initial Catalog=" & SchedulerCon.Database & ";Data Source=" & SchedulerCon.Server & ";"
             End If
             If SchedulerCon.Encrypted Then
-                mystring = mystring + "Encrypt=True;"
+                connectionString = connectionString + "Encrypt=True;"
             End If
             If SchedulerCon.TrustServerCertificate Then
-                mystring = mystring + "Trust Server Certificate=true;"
+                connectionString = connectionString + "Trust Server Certificate=true;"
             End If
-            SchedulerCon.ConnectionString = mystring
-            SchedulerCon.Connection.ConnectionString = mystring
+            SchedulerCon.ConnectionString = connectionString
+            SchedulerCon.Connection.ConnectionString = connectionString
             SchedulerCon.Connection.Open()
 
             AppointmentAdaptor = New SqlDataAdapter("SELECT * FROM Appointment", DirectCast(SchedulerCon.Connection, SqlConnection))
@@ -81,20 +81,20 @@ Public Class SchedulerModel
     Private Sub loaddb()
         SchedulerCon.Connection = New SqlConnection()
         Try
-            Dim mystring As String = ""
+            Dim connectionString As String = ""
             If SchedulerCon.Trusted Then
-                mystring = "Data Source=" & SchedulerCon.Server & ";Initial Catalog=" & SchedulerCon.Database & ";integrated security=True;"
+                connectionString = "Data Source=" & SchedulerCon.Server & ";Initial Catalog=" & SchedulerCon.Database & ";integrated security=True;"
             Else
-                mystring = "User Id=" & SchedulerCon.UserName & ";Password=" & SchedulerCon.Password & ";Initial Catalog=" & SchedulerCon.Database & ";Data Source=" & SchedulerCon.Server & ";"
+                connectionString = "User Id=" & SchedulerCon.UserName & ";Password=" & SchedulerCon.Password & ";Initial Catalog=" & SchedulerCon.Database & ";Data Source=" & SchedulerCon.Server & ";"
             End If
             If SchedulerCon.Encrypted Then
-                mystring = mystring + "Encrypt=True;"
+                connectionString = connectionString + "Encrypt=True;"
             End If
             If SchedulerCon.TrustServerCertificate Then
-                mystring = mystring + "Trust Server Certificate=true;"
+                connectionString = connectionString + "Trust Server Certificate=true;"
             End If
-            SchedulerCon.ConnectionString = mystring
-            SchedulerCon.Connection.ConnectionString = mystring
+            SchedulerCon.ConnectionString = connectionString
+            SchedulerCon.Connection.ConnectionString = connectionString
 
         Catch ex As Exception
 
