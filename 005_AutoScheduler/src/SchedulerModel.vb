@@ -118,7 +118,7 @@ Public Class SchedulerModel
             dtStart = DateTime.Now
             If SchedulerCon.Connection.State <> ConnectionState.Open Then SchedulerCon.Connection.Open()
             SchedulerData = New DataSet()
-            Dim cnt As Integer = AppointmentAdaptor.Fill(SchedulerData, "SchedulerData")
+            AppointmentAdaptor.Fill(SchedulerData, "SchedulerData")
             SchedulerCon.Connection.Close()
         Catch ex As Exception
         End Try
@@ -188,13 +188,11 @@ Public Class SchedulerModel
     End Sub
     Private Function Decrypt(ByVal ToDecrypt As String, ByVal sKey As String) As String
         Dim DES As New Simple3Des(sKey)
-        Dim decrypted As String = DES.DecryptData(ToDecrypt)
-        Return decrypted
+        Return DES.DecryptData(ToDecrypt)
     End Function
     Private Function Encrypt(ByVal ToEncrypt As String, ByVal sKey As String)
         Dim DES As New Simple3Des(sKey)
-        Dim Encrypted As String = DES.EncryptData(ToEncrypt)
-        Return Encrypted
+        Return DES.EncryptData(ToEncrypt)
     End Function
 End Class
 End Namespace
