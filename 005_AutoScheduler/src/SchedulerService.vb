@@ -110,7 +110,7 @@ Public Class SchedulerService
     Private Sub Appointments_AppointmentsInserted(ByVal sender As Object, ByVal e As PersistentObjectsEventArgs)
 
 
-        Dim rowseffected As Integer = cSchedulerModel.AppointmentAdaptor.Update(cSchedulerModel.SchedulerData.Tables("SchedulerData"))
+        cSchedulerModel.AppointmentAdaptor.Update(cSchedulerModel.SchedulerData.Tables("SchedulerData"))
 
         cSchedulerModel.SchedulerData.AcceptChanges()
 
@@ -195,16 +195,15 @@ Public Class SchedulerService
         Try
             Dim MyTimer As Timers.Timer = CType(sender, Timers.Timer)
             MyTimer.Stop()
-            Dim FriendlyKeyNames As New List(Of String)
             Dim cSharedEventData As New SchedulerControl
             Dim Mydata As New SchedulerDataStorage
-            Dim oCAppsHistorical As Integer = Mydata.Appointments.CustomFieldMappings.Add(New AppointmentCustomFieldMapping("CAppsHistorical", "CAppNames"))
+            Mydata.Appointments.CustomFieldMappings.Add(New AppointmentCustomFieldMapping("CAppsHistorical", "CAppNames"))
             Mydata.Appointments.CustomFieldMappings.Add(New AppointmentCustomFieldMapping("VAppsHistorical", "VAppNames"))
-            Dim oDateamp As Integer = Mydata.Appointments.CustomFieldMappings.Add(New AppointmentCustomFieldMapping("Date", "Date"))
+            Mydata.Appointments.CustomFieldMappings.Add(New AppointmentCustomFieldMapping("Date", "Date"))
             Mydata.Appointments.CustomFieldMappings.Add(New AppointmentCustomFieldMapping("CAppsIDs", "CAppIDs"))
-            Dim oReadonlyamp As Integer = Mydata.Appointments.CustomFieldMappings.Add(New AppointmentCustomFieldMapping("Readonly", "ReadonlyDates"))
+            Mydata.Appointments.CustomFieldMappings.Add(New AppointmentCustomFieldMapping("Readonly", "ReadonlyDates"))
             Mydata.Appointments.CustomFieldMappings.Add(New AppointmentCustomFieldMapping("VAppsIDs", "VAppIDs"))
-            Dim oFappsamp As Integer = Mydata.Appointments.CustomFieldMappings.Add(New AppointmentCustomFieldMapping("FAppsIDs", "FAppIDs"))
+            Mydata.Appointments.CustomFieldMappings.Add(New AppointmentCustomFieldMapping("FAppsIDs", "FAppIDs"))
 
 
             If oSettings.SchedulerUseSQL Then
@@ -241,7 +240,6 @@ Public Class SchedulerService
             cSharedEventData.DataStorage = Mydata
             WriteLog(pMyProc, "", "Processing Appointments", False, "", "Verbose", 6053, oSettings.EnableServiceTimerLogging)
 
-            Dim dt As DateTime = DateTime.Now
             Dim StartOfHour As New DateTime(DateTime.Now.Year, DateTime.Now.Month, DateTime.Now.Day, DateTime.Now.Hour, DateTime.Now.Minute, 0)
             Dim Minute As New DevExpress.XtraScheduler.TimeInterval(StartOfHour, New TimeSpan(0, 1, 0))
 
@@ -282,7 +280,6 @@ Public Class SchedulerService
 
             If RunExeCall Then
                 Dim sRunName As String = ""
-                Dim sRunTitle As String = ""
                 sRunName = CStr(My.Settings("MonitorEventsLocation"))
                 Dim procSendEventsOut As New System.Diagnostics.Process
                 procSendEventsOut.StartInfo.FileName = sRunName
@@ -377,8 +374,7 @@ Public Class SchedulerService
 
     Private Function DecryptData(ByVal stringToDecrypt As String, ByVal key As String) As String
         Dim des As Simple3Des = New Simple3Des(key)
-        Dim myData As String = des.DecryptData(stringToDecrypt)
-        Return myData
+        Return des.DecryptData(stringToDecrypt)
     End Function
 
     Private Function GetSchedulerConnectionData(ByVal ProfileName As String) As SchedulerConnectionModel
@@ -484,7 +480,7 @@ Public Class SchedulerService
 
             '' IF the Data Folder doesn't exist, create it!
             If Not (Directory.Exists(oSettings.ServiceCalendarLocation & "Scripts")) Then
-                Dim RetDir As DirectoryInfo = Directory.CreateDirectory(oSettings.ServiceCalendarLocation & "Scripts")
+                Directory.CreateDirectory(oSettings.ServiceCalendarLocation & "Scripts")
             End If
 
             Dim ScriptFilesDir As String
@@ -501,7 +497,7 @@ ALTER TABLE [dbo].[RecurrenceInfo] CHECK CONSTRAINT [FK_RecurrenceInfo_Scheduler
                 Try
                     connection.Open()
                     Using command As SqlCommand = New SqlCommand(sql_command, connection)
-                        Dim sqlresponse As Integer = command.ExecuteNonQuery()
+                        command.ExecuteNonQuery()
                         WriteLog(pMyProc, "", "Ran FixConstraint", False, "", "Verbose", 6076, oSettings.EnableServiceTimerLogging)
 
                     End Using
@@ -553,7 +549,7 @@ where UPerform = '0' order by UID asc
                 Try
                     connection.Open()
                     Using command As SqlCommand = New SqlCommand(sqlNonQueryText, connection)
-                        Dim UpdateResults As Integer = command.ExecuteNonQuery()
+                        command.ExecuteNonQuery()
                         WriteLog(pMyProc, "", "Ran CheckForUpdates", False, "", "Verbose", 6176, oSettings.EnableServiceTimerLogging)
 
                     End Using
@@ -651,13 +647,12 @@ where UPerform = '0' order by UID asc
             If WriteLogs = True Then
                 ' If the LogsDirectory directory doesn't exist, create it.
                 If Not (Directory.Exists(oSettings.LogsDirectory)) Then
-                    Dim RetDir As DirectoryInfo = Directory.CreateDirectory(oSettings.LogsDirectory)
+                    Directory.CreateDirectory(oSettings.LogsDirectory)
                 End If
 
                 Message = Message.Replace(Chr(13), "")
                 Dim OutMsg As String = ""
                 Dim MsgTxt As String = ""
-                Dim strComp As String = System.Environment.MachineName
                 MsgTxt = "Type: " & Type & ", Version: " & My.Application.Info.Version.ToString & ", "
                 MsgTxt = MsgTxt & "Service: SchedulerService, "
                 Dim myproc As Process = Process.GetCurrentProcess
