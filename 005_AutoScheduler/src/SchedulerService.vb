@@ -383,7 +383,7 @@ Public Class SchedulerService
             Dim newProfile = New SchedulerConnectionModel
             Dim connList As String() = File.ReadAllLines(oSettings.ProfilesDirectory & "\" & ProfileName & ".Connection")
             Dim CurrentMachineName As String = System.Environment.MachineName
-            For i As Integer = 0 To CInt(connList.Count) - 1
+            For i As Integer = 0 To connList.Count - 1
                 Dim swVariable() As String = Split(connList(i), "|")
                 Select Case swVariable(1)
 
