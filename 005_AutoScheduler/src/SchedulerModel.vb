@@ -55,20 +55,20 @@ Public Class SchedulerModel
     Private Sub connectdb()
         SchedulerCon.Connection = New SqlConnection()
         Try
-            Dim mystring As String = ""
+            Dim connectionString As String = ""
             If SchedulerCon.Trusted Then
-                mystring = "Data Source=" & SchedulerCon.Server & ";Initial Catalog=" & SchedulerCon.Database & ";integrated security=True;"
+                connectionString = "Data Source=" & SchedulerCon.Server & ";Initial Catalog=" & SchedulerCon.Database & ";integrated security=True;"
             Else
-                mystring = "User Id=" & SchedulerCon.UserName & ";Password=" & SchedulerCon.Password & ";Initial Catalog=" & SchedulerCon.Database & ";Data Source=" & SchedulerCon.Server & ";"
+                connectionString = "User Id=" & SchedulerCon.UserName & ";Password=" & SchedulerCon.Password & ";Initial Catalog=" & SchedulerCon.Database & ";Data Source=" & SchedulerCon.Server & ";"
             End If
             If SchedulerCon.Encrypted Then
-                mystring = mystring + "Encrypt=True;"
+                connectionString = connectionString + "Encrypt=True;"
             End If
             If SchedulerCon.TrustServerCertificate Then
-                mystring = mystring + "Trust Server Certificate=true;"
+                connectionString = connectionString + "Trust Server Certificate=true;"
             End If
-            SchedulerCon.ConnectionString = mystring
-            SchedulerCon.Connection.ConnectionString = mystring
+            SchedulerCon.ConnectionString = connectionString
+            SchedulerCon.Connection.ConnectionString = connectionString
             SchedulerCon.Connection.Open()
 
             AppointmentAdaptor = New SqlDataAdapter("SELECT * FROM Appointment", DirectCast(SchedulerCon.Connection, SqlConnection))
@@ -81,20 +81,20 @@ Public Class SchedulerModel
     Private Sub loaddb()
         SchedulerCon.Connection = New SqlConnection()
         Try
-            Dim mystring As String = ""
+            Dim connectionString As String = ""
             If SchedulerCon.Trusted Then
-                mystring = "Data Source=" & SchedulerCon.Server & ";Initial Catalog=" & SchedulerCon.Database & ";integrated security=True;"
+                connectionString = "Data Source=" & SchedulerCon.Server & ";Initial Catalog=" & SchedulerCon.Database & ";integrated security=True;"
             Else
-                mystring = "User Id=" & SchedulerCon.UserName & ";Password=" & SchedulerCon.Password & ";Initial Catalog=" & SchedulerCon.Database & ";Data Source=" & SchedulerCon.Server & ";"
+                connectionString = "User Id=" & SchedulerCon.UserName & ";Password=" & SchedulerCon.Password & ";Initial Catalog=" & SchedulerCon.Database & ";Data Source=" & SchedulerCon.Server & ";"
             End If
             If SchedulerCon.Encrypted Then
-                mystring = mystring + "Encrypt=True;"
+                connectionString = connectionString + "Encrypt=True;"
             End If
             If SchedulerCon.TrustServerCertificate Then
-                mystring = mystring + "Trust Server Certificate=true;"
+                connectionString = connectionString + "Trust Server Certificate=true;"
             End If
-            SchedulerCon.ConnectionString = mystring
-            SchedulerCon.Connection.ConnectionString = mystring
+            SchedulerCon.ConnectionString = connectionString
+            SchedulerCon.Connection.ConnectionString = connectionString
 
         Catch ex As Exception
 
@@ -118,7 +118,7 @@ Public Class SchedulerModel
             dtStart = DateTime.Now
             If SchedulerCon.Connection.State <> ConnectionState.Open Then SchedulerCon.Connection.Open()
             SchedulerData = New DataSet()
-            Dim cnt As Integer = AppointmentAdaptor.Fill(SchedulerData, "SchedulerData")
+            AppointmentAdaptor.Fill(SchedulerData, "SchedulerData")
             SchedulerCon.Connection.Close()
         Catch ex As Exception
         End Try
@@ -188,13 +188,11 @@ Public Class SchedulerModel
     End Sub
     Private Function Decrypt(ByVal ToDecrypt As String, ByVal sKey As String) As String
         Dim DES As New Simple3Des(sKey)
-        Dim decrypted As String = DES.DecryptData(ToDecrypt)
-        Return decrypted
+        Return DES.DecryptData(ToDecrypt)
     End Function
     Private Function Encrypt(ByVal ToEncrypt As String, ByVal sKey As String)
         Dim DES As New Simple3Des(sKey)
-        Dim Encrypted As String = DES.EncryptData(ToEncrypt)
-        Return Encrypted
+        Return DES.EncryptData(ToEncrypt)
     End Function
 End Class
 End Namespace
