@@ -1,4 +1,4 @@
-' State fields that the KnowledgeEditorForm partial files read and set but no file declared.
+' State fields that the KnowledgeEditorForm partial files read and set.
 Partial Public Class KnowledgeEditorForm
     Private _profile As ConnectionKnowledgeProfile
     Private _lastKnowledgeHealthReport As ReportBuilderKnowledgeHealthReport

@@ -7,7 +7,7 @@ Imports DevExpress.XtraEditors
 Imports DevExpress.AIIntegration.WinForms.Chat
 Imports DevExpress.XtraTreeList.Nodes
 
-' Members of VDMMain that its pieces use and no file declared, written from their callers.
+' Members of VDMMain that its other pieces use.
 Partial Public Class VDMMain
 
 #Region "View reset state"

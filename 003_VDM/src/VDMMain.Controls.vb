@@ -1,6 +1,6 @@
 Partial Class VDMMain
 
-    ' Controls and state that VDMMain's code uses and no file declared.
+    ' Controls and state that VDMMain's code uses.
     Friend WithEvents RibbonControl As DevExpress.XtraBars.Ribbon.RibbonControl
     Friend WithEvents TxtNotes As DevExpress.XtraRichEdit.RichEditControl
     Friend WithEvents TxtSlideShowInterval As DevExpress.XtraEditors.Repository.RepositoryItemTextEdit

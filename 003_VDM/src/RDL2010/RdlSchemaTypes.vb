@@ -1,6 +1,6 @@
-' Schema classes and choice lists of the 2010/01 report definition that the RDL2010 files of all three versions name
-' but no file declares. Choice lists take their members from the elements of the Items they tag; the classes keep
-' every child element and attribute as read, so a layout read and written again loses nothing.
+' Schema classes and choice lists of the 2010/01 report definition that the RDL2010 files of all three versions name.
+' Choice lists take their members from the elements of the Items they tag; the classes keep every child element and
+' attribute as read, so a layout read and written again loses nothing.
 Imports System.Xml
 Imports System.Xml.Serialization
 
