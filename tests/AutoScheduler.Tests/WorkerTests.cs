@@ -1,4 +1,4 @@
-// Jobs 28 and 30: the C# worker's minute pass, its recurrence and due-job rules, the options file, and the custom fields.
+// The C# worker's minute pass, its recurrence and due-job rules, the options file, and the custom fields.
 using System.Reflection;
 using System.Text;
 using AutoScheduler;

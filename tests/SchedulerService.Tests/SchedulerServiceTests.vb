@@ -1,4 +1,4 @@
-' Job 29: the older VB service's timer pass over Calendar.xml and its "|" settings file.
+' The older VB service's timer pass over Calendar.xml and its "|" settings file.
 Imports System.Reflection
 Imports System.Runtime.Serialization.Formatters.Binary
 

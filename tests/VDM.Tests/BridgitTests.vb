@@ -1,4 +1,4 @@
-' Bridgit AI's chat (job 19), the knowledge editor's index (job 20) and the MCP server (job 21), through the
+' Bridgit AI's chat, the knowledge editor's index and the MCP server, through the
 ' program's own code; the chat answers come from the OpenAI stand-in (stubs/OpenAIServer) on a free loopback port.
 Imports System.Net
 Imports Microsoft.Extensions.AI
@@ -448,7 +448,7 @@ Public Class BridgitTests
     End Sub
 
     ' Settings > MCP opened from the window after a restart: the URL and key that Set Environment wrote to the user's
-    ' Environment key are read back, so it shows Ready with the saved key (issue 65). The user's own values are put back.
+    ' Environment key are read back, so it shows Ready with the saved key. The user's own values are put back.
     <Fact>
     Public Sub SettingsMcpReadsTheUserEnvironmentThatSetEnvironmentWrote()
         Dim port = FreePort(), token = VdmMcpSettings.NewToken(), names = {"VDM_MCP_URL", "VDM_MCP_API_KEY"}

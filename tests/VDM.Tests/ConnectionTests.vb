@@ -1,4 +1,4 @@
-' 003 jobs 9 and 10 against MariaDB: a MySQL connection made in the logon wizard, read back and opened;
+' 003's connections and schema against MariaDB: a MySQL connection made in the logon wizard, read back and opened;
 ' the tables and fields of a connection loaded from the server; Open Connection lists its tables; a command table's Import Fields.
 Public Class ConnectionTests
     Implements IDisposable
@@ -55,7 +55,7 @@ Public Class ConnectionTests
 
     <Fact>
     Public Sub AskBridgitsSqlDialectForAMySqlConnectionIsMySql()
-        ' Job 19: the report builder chat's prompt names the dialect of the open connection.
+        ' The report builder chat's prompt names the dialect of the open connection.
         GlobalVars.AppConnections.AddConnection("ConnTests", "MySQL", "conn_tests", MariaDb.Server, MariaDb.User, MariaDb.Password, False, "3306", "", False, "", False)
         Assert.True(GlobalVars.AppConnections.OpenConnection("ConnTests"))
         Assert.Equal("generic-sql", ReportBuilderProviderMetadataService.ResolveProviderInfo("ConnTests").ProviderKind)

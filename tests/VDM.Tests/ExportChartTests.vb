@@ -1,4 +1,4 @@
-' Charts (job 14) and export (job 15) on a result in the details grid of 003's main window, through its own handlers.
+' Charts and export on a result in the details grid of 003's main window, through its own handlers.
 Public Class ExportChartTests
     Implements IDisposable
 

@@ -1,4 +1,4 @@
-' Job 16: a finished report kept in the view file's finished-report section, shown in the finished-report viewer with the view's rows.
+' A finished report kept in the view file's finished-report section, shown in the finished-report viewer with the view's rows.
 Public Class FinishedReportTests
     Implements IDisposable
 

@@ -2,7 +2,7 @@ Imports System.Data
 Imports System.Threading
 Imports DevExpress.DashboardCommon
 
-' Job 7: the render worker switches that VDM.exe starts itself with; job 17: a Visualize dashboard kept in
+' The render worker switches that VDM.exe starts itself with; a Visualize dashboard kept in
 ' a view and shown again in the Visualize viewer.
 Public Class RenderDashboardTests
     Implements IDisposable

@@ -1,5 +1,5 @@
-' The scheduler's jobs (JOBS.md 8, 18, 26) through the program's own classes, and the licence gate
-' of a command-line start (issue 33) through the program's own start.
+' The scheduler, command-line runs and timers through the program's own classes, and the licence gate
+' of a command-line start through the program's own start.
 Public Class SchedulerTests
     Implements IDisposable
 

@@ -43,7 +43,7 @@ Public Class StartTests
     End Sub
 
     ' The Bridgit Privacy rows of the settings grids are written to OPTIONS (UpdateOptionsFile) and read back at the next
-    ' start, from the user file and from a global or service file (job 24).
+    ' start, from the user file and from a global or service file.
     <Fact>
     Public Sub TheBridgitPrivacySettingsAreReadBackFromOptions()
         WriteAppDataFile("OPTIONS", "VDM Options", "!!Bridgit_ResultObservationEnabled!!False", "!!Bridgit_ResultCardinalityEnabled!!True", "!!Bridgit_ResultProfileMaxRows!!250")
@@ -96,7 +96,7 @@ Public Class StartTests
     End Sub
 
     ' A folder typed into User Settings is kept with its closing backslash, as file names are joined straight onto it,
-    ' and a Profiles folder gets its Email and Connections folders (job 24).
+    ' and a Profiles folder gets its Email and Connections folders.
     <Fact>
     Public Sub AFolderTypedIntoUserSettingsEndsInABackslashAndProfilesGetTheirFolders()
         Dim main = ViewRunTests.DefaultMain()
@@ -111,7 +111,7 @@ Public Class StartTests
     End Sub
 
     ' In User Settings the grid stands above its description, which covered the grid's last row: a row scrolled to
-    ' (Best Fit On Search) or the last one took no clicks, so a True/False row could not be switched (job 24).
+    ' (Best Fit On Search) or the last one took no clicks, so a True/False row could not be switched.
     <Fact>
     Public Sub TheUserSettingsGridStandsAboveItsDescription()
         Dim main = ViewRunTests.DefaultMain()
@@ -121,7 +121,7 @@ Public Class StartTests
         Assert.True(grid.Height > 0 AndAlso grid.Bottom <= description.Top, $"grid {grid}, description {description}")
     End Sub
 
-    ' Profiles > Email shows its Send Test Email button at the 142 x 30 its setup gives it, so it can be clicked (job 24).
+    ' Profiles > Email shows its Send Test Email button at the 142 x 30 its setup gives it, so it can be clicked.
     <Fact>
     Public Sub TheSendTestEmailButtonOfTheEmailProfileKeepsItsWidth()
         Dim main = ViewRunTests.DefaultMain()

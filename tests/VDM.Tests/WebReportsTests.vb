@@ -1,4 +1,4 @@
-' Job 22, web publishing: 003's web client (WRServices) against stubs/WebReports, which each test starts on a free port over a MariaDB database.
+' Web publishing: 003's web client (WRServices) against stubs/WebReports, which each test starts on a free port over a MariaDB database.
 Public Class WebReportsTests
     Implements IDisposable
 
