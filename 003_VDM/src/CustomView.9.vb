@@ -467,7 +467,7 @@ Partial Module CustomView
                                 ' never throws. Any text other than "True" in any case gives
                                 ' False.
                                 sViewInfo.AutoDetectAceDataTypes = If(viewFields(2) = "True", True, False)
-                                If VDMMain.ChkAutoDetectAceDataTypes IsNot Nothing Then   'GitHub Defect Log Issue #5
+                                If VDMMain.ChkAutoDetectAceDataTypes IsNot Nothing Then
                                     VDMMain.ChkAutoDetectAceDataTypes.Checked = sViewInfo.AutoDetectAceDataTypes
                                 End If
                             Case "VDMNotes"

@@ -314,7 +314,7 @@ Partial Public Class ParameterWizard
                 Dim temporary As String
                 temporary = Parameter.DefaultValue
                 Dim NRRsvd As New GlobalVars.NonRangedReservedWords
-                'Issue #739 fix for reserved words repeating
+                'Fix for reserved words repeating
                 For ReservedWordNumber As Integer = 0 To NRRsvd.ReservedWords.Count - 1
                     ' A replacement can still leave text the pattern matches, so matching repeats
                     ' until none remain. The loop only ends once NonRangeReservedWords stops
