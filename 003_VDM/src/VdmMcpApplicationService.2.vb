@@ -138,14 +138,14 @@ Partial Friend NotInheritable Class VdmMcpApplicationService
         Dim boundedScope = CancellationTokenSource.CreateLinkedTokenSource(cancellationToken)
         boundedScope.CancelAfter(TimeSpan.FromSeconds(timeoutSeconds))
         Dim boundedToken = boundedScope.Token
-        Dim run As New awq With {.pbd = connectionId, .pbe = approval, .pbg = session, .pbh = verifyApproval, .pbi = boundedToken,
-            .pbj = databaseFactory, .pbk = recordFeedback, .pbl = activeKnowledge, .pbm = sql, .pbn = lineage, .pbo = queryIndex,
-            .pbp = parameters, .pbq = activeQueryFeedback, .pbr = retrievalId, .pbs = usedKnowledgeIds, .pbt = repairOf,
-            .pbu = repairRetrieval, .pbv = maxRows, .pbw = timeoutSeconds, .pbx = input, .pby = reportData,
-            .pbz = prepareConnection, .pca = boundedScope, .pcb = Me}
+        Dim run As New QueryRun With {.connectionId = connectionId, .approval = approval, .session = session, .verifyApproval = verifyApproval, .boundedToken = boundedToken,
+            .databaseFactory = databaseFactory, .recordFeedback = recordFeedback, .activeKnowledge = activeKnowledge, .sql = sql, .lineage = lineage, .queryIndex = queryIndex,
+            .parameters = parameters, .activeQueryFeedback = activeQueryFeedback, .retrievalId = retrievalId, .usedKnowledgeIds = usedKnowledgeIds, .repairOf = repairOf,
+            .repairRetrieval = repairRetrieval, .maxRows = maxRows, .timeoutSeconds = timeoutSeconds, .input = input, .reportData = reportData,
+            .prepareConnection = prepareConnection, .boundedScope = boundedScope, .service = Me}
         ' The work is started with CancellationToken.None so it always begins (and always disposes
         ' the scope), and WaitAsync(boundedToken) lets the caller stop waiting on cancel or timeout.
-        Return Task.Run(Function() run.pci(), CancellationToken.None).WaitAsync(boundedToken)
+        Return Task.Run(Function() run.RunAsync(), CancellationToken.None).WaitAsync(boundedToken)
     End Function
 
     Public Function SubmitQueryFeedbackAsync(ByVal connectionId As String, ByVal feedbackId As String, ByVal decision As String, ByVal userRequest As String, ByVal cancellationToken As CancellationToken) As Task(Of Object) Implements IVdmMcpQueryFeedbackTools.SubmitQueryFeedbackAsync
@@ -171,11 +171,11 @@ Partial Friend NotInheritable Class VdmMcpApplicationService
         Dim missedProposal = ballot.Plan
         ' The vote is saved once per ballot; verify re-checks the approval and the session before
         ' and during the save.
-        Dim vote As New awt With {.pcn = cancellationToken, .pco = connectionId, .pcp = approval, .pcq = session,
-            .pcr = activeQueryFeedback, .pcs = ballot, .pcv = missedProposal, .pcw = decision, .pcx = activeKnowledge,
-            .pcy = userRequest, .pcz = Me}
-        vote.pcu = AddressOf vote.pdb
-        Return Task.Run(Function() vote.pdc(), cancellationToken)
+        Dim vote As New QueryFeedbackVote With {.cancellationToken = cancellationToken, .connectionId = connectionId, .approval = approval, .session = session,
+            .activeQueryFeedback = activeQueryFeedback, .ballot = ballot, .missedProposal = missedProposal, .decision = decision, .activeKnowledge = activeKnowledge,
+            .userRequest = userRequest, .service = Me}
+        vote.verify = AddressOf vote.VerifyApprovalAndSession
+        Return Task.Run(Function() vote.SaveVote(), cancellationToken)
     End Function
 
     Public Function OpenQueryViewAsync(ByVal connectionId As String, ByVal sql As String, ByVal cancellationToken As CancellationToken, Optional ByVal mqName As String = Nothing) As Task(Of Object) Implements IVdmMcpApplicationTools.OpenQueryViewAsync

@@ -79,9 +79,9 @@ Partial Friend NotInheritable Class VdmMcpApplicationService
                 ConnectionKnowledgePersistenceScope.Mode = KnowledgePersistenceMode.ReadWrite
             ' Stages 4 and 5: with persistence the snapshot is saved under the Knowledge root and
             ' verified before it is published, while sharing is still the one this refresh began with.
-            Dim refresh As New awu With {.pde = cancellationToken, .pdg = contextValue, .pdh = connectionId, .pdi = requiresApproval, .pdk = progress, .pdl = Me}
-            refresh.pdj = AddressOf refresh.pdn
-            Call New awv With {.pdp = persistenceEnabled, .pdq = snapshot, .pdr = refresh}.pds()
+            Dim refresh As New SchemaRefresh With {.cancellationToken = cancellationToken, .session = contextValue, .connectionId = connectionId, .requiresApproval = requiresApproval, .progress = progress, .service = Me}
+            refresh.verify = AddressOf refresh.VerifySharingUnchanged
+            Call New SchemaCatalogSave With {.persistenceEnabled = persistenceEnabled, .snapshot = snapshot, .refresh = refresh}.SaveCatalog()
             ' The hook carries the choice between starting a knowledge refresh and clearing
             ' knowledge along with the snapshot into UpdateLiveSnapshot.
             snapshot.BeforePublish = Sub()
@@ -131,8 +131,8 @@ Partial Friend NotInheritable Class VdmMcpApplicationService
         Return Await Task.Run(
             Async Function()
                 cancellationToken.ThrowIfCancellationRequested()
-                Return Await New aww With {.pdt = cancellationToken, .pdu = progress, .pdv = connectionId,
-                                           .pdw = knowledgeReader, .pdx = connectionFactory, .pdy = Me}.pea().ConfigureAwait(False)
+                Return Await New SchemaDiscovery With {.cancellationToken = cancellationToken, .progress = progress, .connectionId = connectionId,
+                                           .knowledgeReader = knowledgeReader, .connectionFactory = connectionFactory, .service = Me}.DiscoverAsync().ConfigureAwait(False)
             End Function,
             CancellationToken.None).WaitAsync(cancellationToken).ConfigureAwait(False)
     End Function

@@ -8,57 +8,57 @@ Partial Friend NotInheritable Class VdmMcpApplicationService
         IVdmMcpSavedCalendarTools, IVdmMcpArtifactHistoryTools, IVdmMcpQueryFeedbackTools,
         IVdmMcpQuaneVoTools
 
-    Partial Friend NotInheritable Class awq
+    Partial Friend NotInheritable Class QueryRun
         ''' <summary>
         ''' Executes one query and, when feedback capture is enabled, offers
         ''' the successful result for query feedback.
         ''' </summary>
-        Friend Async Function pci() As Task(Of Object)
+        Friend Async Function RunAsync() As Task(Of Object)
             Try
                 ' The slot is taken before the inner Try, so Release runs only after a slot was
                 ' actually acquired. A wait that is cancelled skips the Release but still disposes
-                ' pca.
-                Await pcb.querySlots.WaitAsync(pbi).ConfigureAwait(False)
+                ' boundedScope.
+                Await service.querySlots.WaitAsync(boundedToken).ConfigureAwait(False)
                 Try
-                    pbi.ThrowIfCancellationRequested()
-                    pbh.Invoke()
-                    Using connection = pbj.Invoke()
+                    boundedToken.ThrowIfCancellationRequested()
+                    verifyApproval.Invoke()
+                    Using connection = databaseFactory.Invoke()
                         Dim qfEvidence As VdmMcpQueryFeedback.Evidence = Nothing
-                        If pbk Then
+                        If recordFeedback Then
                             Try
                                 Dim kind = VdmMcpQueryFeedback.ProviderKind(connection)
-                                Dim context = pbl.CaptureQueryFeedbackContext(
-                                    pbd, kind, pbh, pbi, pcb.schemas.QueryFeedbackSchema(pbd))
+                                Dim context = activeKnowledge.CaptureQueryFeedbackContext(
+                                    connectionId, kind, verifyApproval, boundedToken, service.schemas.QueryFeedbackSchema(connectionId))
                                 qfEvidence = New VdmMcpQueryFeedback.Evidence With {
-                                    .Sql = pbm.Trim(),
+                                    .Sql = sql.Trim(),
                                     .Provider = kind,
                                     .Target = VdmMcpQueryFeedback.SourceTarget(connection),
                                     .Revision = context.Item1,
                                     .Fingerprint = context.Item2,
-                                    .Lineage = pbn,
-                                    .Slot = pbo,
+                                    .Lineage = lineage,
+                                    .Slot = queryIndex,
                                     .Selected = Array.Empty(Of KnowledgeRetrievalOutcomeRecord)()
                                 }
                                 ' Only parameters that the SQL actually references are kept,
                                 ' matched by name ignoring case. An empty reference set yields an
                                 ' empty array.
-                                If pbp IsNot Nothing Then
+                                If parameters IsNot Nothing Then
                                     Dim referenced =
                                         New HashSet(Of String)(
-                                            VdmMcpParameterService.References(pbm),
+                                            VdmMcpParameterService.References(sql),
                                             StringComparer.OrdinalIgnoreCase)
                                     qfEvidence.Parameters =
-                                        pbp.Where(Function(p) referenced.Contains(p.Name)).
+                                        parameters.Where(Function(p) referenced.Contains(p.Name)).
                                             Select(Function(p) New VdmMcpViewParameter With {
                                                 .Name = p.Name, .DataType = p.DataType,
                                                 .Required = p.Required, .IsList = p.IsList,
                                                 .ListParentheses = p.ListParentheses
                                             }).ToArray()
                                 End If
-                                pbq.Link(
-                                    qfEvidence, pbd, pbe.Version,
-                                    pbr, pbs, pbt)
-                            Catch ex As Exception When Not pbu AndAlso Not TypeOf ex Is OperationCanceledException
+                                activeQueryFeedback.Link(
+                                    qfEvidence, connectionId, approval.Version,
+                                    retrievalId, usedKnowledgeIds, repairOf)
+                            Catch ex As Exception When Not repairRetrieval AndAlso Not TypeOf ex Is OperationCanceledException
                                 qfEvidence = Nothing
                             End Try
                         End If
@@ -66,25 +66,25 @@ Partial Friend NotInheritable Class VdmMcpApplicationService
                         Dim data As Object
                         Try
                             data = Await VdmMcpQueryExecutor.ExecuteAsync(
-                            connection, pbd, pbm, pbv, pbw, pbe,
-                            pbh, pbi, pbx.Values, pby, New VdmMcpDiagnosticStore(pbg.DiagnosticDirectory),
-                            pbz).ConfigureAwait(False)
-                        Catch ex As DbException When qfEvidence IsNot Nothing AndAlso Not pbi.IsCancellationRequested
-                            pbh.Invoke()
-                            SyncLock pcb.syncRoot
+                            connection, connectionId, sql, maxRows, timeoutSeconds, approval,
+                            verifyApproval, boundedToken, input.Values, reportData, New VdmMcpDiagnosticStore(session.DiagnosticDirectory),
+                            prepareConnection).ConfigureAwait(False)
+                        Catch ex As DbException When qfEvidence IsNot Nothing AndAlso Not boundedToken.IsCancellationRequested
+                            verifyApproval.Invoke()
+                            SyncLock service.syncRoot
                                 ' The repair is attached only if the feedback object is still the
                                 ' service's current one. A replaced session's feedback object gets
                                 ' nothing.
-                                If pbq Is pcb.queryFeedback Then
-                                    pbq.AttachRepair(pbd, pbe.Version, qfEvidence, ex)
+                                If activeQueryFeedback Is service.queryFeedback Then
+                                    activeQueryFeedback.AttachRepair(connectionId, approval.Version, qfEvidence, ex)
                                 End If
                             End SyncLock
                             Throw
                         End Try
 
                         If qfEvidence Is Nothing Then Return data
-                        pbi.ThrowIfCancellationRequested()
-                        pbh.Invoke()
+                        boundedToken.ThrowIfCancellationRequested()
+                        verifyApproval.Invoke()
                         Try
                             Try
                                 ' Some providers do not report ServerVersion. In that case the
@@ -93,8 +93,8 @@ Partial Friend NotInheritable Class VdmMcpApplicationService
                             Catch ex As NotSupportedException
                                 qfEvidence.Version = ""
                             End Try
-                            SyncLock pcb.syncRoot
-                                If pbq Is pcb.queryFeedback Then Return pbq.Offer(pbd, pbe.Version, qfEvidence, data)
+                            SyncLock service.syncRoot
+                                If activeQueryFeedback Is service.queryFeedback Then Return activeQueryFeedback.Offer(connectionId, approval.Version, qfEvidence, data)
                             End SyncLock
                             Return data
                         Catch ex As Exception When Not TypeOf ex Is OperationCanceledException
@@ -102,207 +102,207 @@ Partial Friend NotInheritable Class VdmMcpApplicationService
                         End Try
                     End Using
                 Finally
-                    pcb.querySlots.Release()
+                    service.querySlots.Release()
                 End Try
             Finally
-                pca.Dispose()
+                boundedScope.Dispose()
             End Try
         End Function
 
     End Class
 
-    Friend NotInheritable Class awr
-        Public pcj As VdmMcpViewParameter
+    Friend NotInheritable Class ParameterNameMatch
+        Public parameter As VdmMcpViewParameter
 
         ''' <summary>
-        ''' A Nothing source leaves pcj unset.
+        ''' A Nothing source leaves parameter unset.
         ''' </summary>
-        Public Sub New(other As awr)
+        Public Sub New(other As ParameterNameMatch)
             If other IsNot Nothing Then
-                pcj = other.pcj
+                parameter = other.parameter
             End If
         End Sub
 
-        Friend Function pck(known As VdmMcpViewParameter) As Boolean
-            ' pcj must be set before this is called. Names match ignoring case.
-            Return String.Equals(known.Name, pcj.Name, StringComparison.OrdinalIgnoreCase)
+        Friend Function HasSameName(known As VdmMcpViewParameter) As Boolean
+            ' parameter must be set before this is called. Names match ignoring case.
+            Return String.Equals(known.Name, parameter.Name, StringComparison.OrdinalIgnoreCase)
         End Function
     End Class
 
-    Friend NotInheritable Class aws
-        Public pcl As HashSet(Of String)
+    Friend NotInheritable Class ParameterNameFilter
+        Public names As HashSet(Of String)
 
-        Public Sub New(other As aws)
+        Public Sub New(other As ParameterNameFilter)
             If other IsNot Nothing Then
-                pcl = other.pcl
+                names = other.names
             End If
         End Sub
 
-        Friend Function pcm(p As VdmMcpViewParameter) As Boolean
-            ' Matching uses pcl's own comparer. pcl must be set before this is called.
-            Return pcl.Contains(p.Name)
+        Friend Function IsNamed(p As VdmMcpViewParameter) As Boolean
+            ' Matching uses the comparer of names, which must be set before this is called.
+            Return names.Contains(p.Name)
         End Function
     End Class
 
-    Friend NotInheritable Class awt
-        Public pcn As CancellationToken
-        Public pco As String
-        Public pcp As VdmMcpExecutionApproval
-        Public pcq As VdmMcpRuntimeConfiguration
-        Public pcr As VdmMcpQueryFeedback
-        Public pcs As VdmMcpQueryFeedback.Ballot
-        Public pcu As Action
-        Public pcv As VdmMcpQueryFeedback.Evidence
-        Public pcw As String
-        Public pcx As VdmMcpKnowledgeService
-        Public pcy As String
-        Public pcz As VdmMcpApplicationService
-        Public pda As Func(Of VdmMcpConnectionSnapshot)
+    Friend NotInheritable Class QueryFeedbackVote
+        Public cancellationToken As CancellationToken
+        Public connectionId As String
+        Public approval As VdmMcpExecutionApproval
+        Public session As VdmMcpRuntimeConfiguration
+        Public activeQueryFeedback As VdmMcpQueryFeedback
+        Public ballot As VdmMcpQueryFeedback.Ballot
+        Public verify As Action
+        Public missedProposal As VdmMcpQueryFeedback.Evidence
+        Public decision As String
+        Public activeKnowledge As VdmMcpKnowledgeService
+        Public userRequest As String
+        Public service As VdmMcpApplicationService
+        Public readFeedbackSchema As Func(Of VdmMcpConnectionSnapshot)
 
-        Friend Sub pdb()
-            pcn.ThrowIfCancellationRequested()
+        Friend Sub VerifyApprovalAndSession()
+            cancellationToken.ThrowIfCancellationRequested()
             ' Confirm the execution approval still holds and the session has not changed.
-            pcz.schemas.VerifyExecutionApproval(pco, pcp)
-            SyncLock pcz.syncRoot
+            service.schemas.VerifyExecutionApproval(connectionId, approval)
+            SyncLock service.syncRoot
                 ' Reference comparison means that a configuration or feedback instance that was
                 ' replaced fails the check, even if its contents are equal.
-                If Not ReferenceEquals(pcz.configuration, pcq) OrElse
-                    Not ReferenceEquals(pcz.queryFeedback, pcr) Then
+                If Not ReferenceEquals(service.configuration, session) OrElse
+                    Not ReferenceEquals(service.queryFeedback, activeQueryFeedback) Then
                     Throw New McpException(
                         "The MCP feedback grant or session changed.")
                 End If
             End SyncLock
         End Sub
 
-        Friend Function pdc() As Object
+        Friend Function SaveVote() As Object
             ' Locking on the ballot serializes concurrent votes on the same query result, so only
             ' one save can happen per ballot.
-            SyncLock pcs
-                pcu()
-                Using connection = pcq.ConnectionFactories(pco).Invoke()
+            SyncLock ballot
+                verify()
+                Using connection = session.ConnectionFactories(connectionId).Invoke()
                     ' The vote is refused if the connection now points somewhere other than the
                     ' target recorded when the query ran.
-                    If VdmMcpQueryFeedback.SourceTarget(connection) <> pcv.Target Then
+                    If VdmMcpQueryFeedback.SourceTarget(connection) <> missedProposal.Target Then
                         Throw New McpException(
                             "This connection changed after execution.")
                     End If
                 End Using
                 ' Repeating the same vote is idempotent and returns the earlier save. A different
                 ' choice on the same result is rejected.
-                If pcs.Choice IsNot Nothing Then
-                    If pcs.Choice <> pcw Then
+                If ballot.Choice IsNot Nothing Then
+                    If ballot.Choice <> decision Then
                         Throw New McpException(
                             "This query result already has a different vote.")
                     End If
-                    If pcs.Saved Is Nothing Then
+                    If ballot.Saved Is Nothing Then
                         Throw New McpException(
                             "The previous vote was not confirmed. Inspect the connection Knowledge before continuing.")
                     End If
-                    Return pcs.Saved
+                    Return ballot.Saved
                 End If
 
                 ' Choice is recorded before the save. If SaveQueryFeedback throws, Choice stays
                 ' set while Saved stays Nothing, and every later vote on this result is refused
                 ' until the Knowledge is inspected.
-                pcs.Choice = pcw
-                If pda Is Nothing Then
-                    pda = Function() pcz.schemas.QueryFeedbackSchema(pco)
+                ballot.Choice = decision
+                If readFeedbackSchema Is Nothing Then
+                    readFeedbackSchema = Function() service.schemas.QueryFeedbackSchema(connectionId)
                 End If
-                pcs.Saved = pcx.SaveQueryFeedback(
-                        pco, pcw, pcv.Sql,
-                        If(Not String.IsNullOrWhiteSpace(pcv.Request),
-                           pcv.Request, pcy?.Trim()),
-                        pcs.Columns, pcs.Rows, pcv.Provider, pcv.Version,
-                        pcv.Fingerprint, pcv.Revision, pcv.Selected,
-                        pcv.Repair, pcu, pcn, pcv.Parameters,
-                        pda)
-                Return pcs.Saved
+                ballot.Saved = activeKnowledge.SaveQueryFeedback(
+                        connectionId, decision, missedProposal.Sql,
+                        If(Not String.IsNullOrWhiteSpace(missedProposal.Request),
+                           missedProposal.Request, userRequest?.Trim()),
+                        ballot.Columns, ballot.Rows, missedProposal.Provider, missedProposal.Version,
+                        missedProposal.Fingerprint, missedProposal.Revision, missedProposal.Selected,
+                        missedProposal.Repair, verify, cancellationToken, missedProposal.Parameters,
+                        readFeedbackSchema)
+                Return ballot.Saved
             End SyncLock
         End Function
 
     End Class
 
-    Friend NotInheritable Class awu
-        Public pde As CancellationToken
-        Public pdg As VdmMcpRuntimeConfiguration
-        Public pdh As String
-        Public pdi As Long
-        Public pdj As Action
-        Public pdk As VdmMcpSchemaRefreshProgress
-        Public pdl As VdmMcpApplicationService
-        Public pdm As Action
+    Friend NotInheritable Class SchemaRefresh
+        Public cancellationToken As CancellationToken
+        Public session As VdmMcpRuntimeConfiguration
+        Public connectionId As String
+        Public requiresApproval As Long
+        Public verify As Action
+        Public progress As VdmMcpSchemaRefreshProgress
+        Public service As VdmMcpApplicationService
+        Public reportVerifying As Action
 
-        Friend Sub pdn()
-            pde.ThrowIfCancellationRequested()
-            ' pdi is the approval value captured when the refresh started. Any change to it, or a
+        Friend Sub VerifySharingUnchanged()
+            cancellationToken.ThrowIfCancellationRequested()
+            ' requiresApproval is the approval value captured when the refresh started. Any change to it, or a
             ' swapped configuration, aborts the refresh.
-            If Not ReferenceEquals(Volatile.Read(pdl.configuration), pdg) OrElse
-               pdl.schemas.RequireApproval(pdh) <> pdi Then
+            If Not ReferenceEquals(Volatile.Read(service.configuration), session) OrElse
+               service.schemas.RequireApproval(connectionId) <> requiresApproval Then
                 Throw New McpException("MCP sharing changed during schema refresh.")
             End If
         End Sub
     End Class
 
-    Friend NotInheritable Class awv
-        Public pdp As Boolean
-        Public pdq As VdmMcpConnectionSnapshot
-        Public pdr As VdmMcpApplicationService.awu
+    Friend NotInheritable Class SchemaCatalogSave
+        Public persistenceEnabled As Boolean
+        Public snapshot As VdmMcpConnectionSnapshot
+        Public refresh As VdmMcpApplicationService.SchemaRefresh
 
-        Friend Sub pds()
-            pdr.pdj()
-            ' Nothing is written when pdp is False, although pdj still runs.
-            If pdp Then
-                pdr.pdk.Stage(4, "Saving the MCP schema catalog")
+        Friend Sub SaveCatalog()
+            refresh.verify()
+            ' Nothing is written when persistenceEnabled is False, although verify still runs.
+            If persistenceEnabled Then
+                refresh.progress.Stage(4, "Saving the MCP schema catalog")
                 ' The stage 5 callback is created once and reused. Saving reports stage 4 first
                 ' and then stage 5 through this callback.
-                If pdr.pdm Is Nothing Then
-                    pdr.pdm = Sub()
-                                  pdr.pdj()
-                                  pdr.pdk.Stage(5, "Verifying the saved MCP schema catalog")
-                              End Sub
+                If refresh.reportVerifying Is Nothing Then
+                    refresh.reportVerifying = Sub()
+                                                  refresh.verify()
+                                                  refresh.progress.Stage(5, "Verifying the saved MCP schema catalog")
+                                              End Sub
                 End If
                 VdmMcpSchemaCache.Save(
-                        pdr.pdg.KnowledgeRoot, pdq,
-                        pdr.pdm)
+                        refresh.session.KnowledgeRoot, snapshot,
+                        refresh.reportVerifying)
             End If
         End Sub
     End Class
 
-    Friend NotInheritable Class aww
-        Public pdt As CancellationToken
-        Public pdu As VdmMcpSchemaRefreshProgress
-        Public pdv As String
-        Public pdw As VdmMcpKnowledgeService
-        Public pdx As Func(Of DbConnection)
-        Public pdy As VdmMcpApplicationService
-        Public pdz As Action
+    Friend NotInheritable Class SchemaDiscovery
+        Public cancellationToken As CancellationToken
+        Public progress As VdmMcpSchemaRefreshProgress
+        Public connectionId As String
+        Public knowledgeReader As VdmMcpKnowledgeService
+        Public connectionFactory As Func(Of DbConnection)
+        Public service As VdmMcpApplicationService
+        Public authorize As Action
 
-        Friend Sub peb()
-            pdy.schemas.AuthorizeExecution(pdv)
+        Friend Sub AuthorizeExecution()
+            service.schemas.AuthorizeExecution(connectionId)
         End Sub
 
-        Friend Async Function pea() As Task(Of VdmMcpConnectionSnapshot)
-            pdt.ThrowIfCancellationRequested()
-            pdu.Stage(1, "Running provider discovery for " & pdv)
-            Dim discovery = pdw.ReadDiscoverySettingsDetail(pdv)
-            Using connectionToDispose = pdx()
-                Await connectionToDispose.OpenAsync(pdt).ConfigureAwait(False)
-                pdt.ThrowIfCancellationRequested()
+        Friend Async Function DiscoverAsync() As Task(Of VdmMcpConnectionSnapshot)
+            cancellationToken.ThrowIfCancellationRequested()
+            progress.Stage(1, "Running provider discovery for " & connectionId)
+            Dim discovery = knowledgeReader.ReadDiscoverySettingsDetail(connectionId)
+            Using connectionToDispose = connectionFactory()
+                Await connectionToDispose.OpenAsync(cancellationToken).ConfigureAwait(False)
+                cancellationToken.ThrowIfCancellationRequested()
                 Dim discoveryFailure = ""
                 ' The authorization delegate is created once and cached for reuse across calls.
-                If pdz Is Nothing Then
-                    pdz = AddressOf peb
+                If authorize Is Nothing Then
+                    authorize = AddressOf AuthorizeExecution
                 End If
                 Dim discovered = VdmMcpSchemaDiscovery.Discover(
-                    pdv, connectionToDispose,
-                    (discovery.Schema, discovery.Joins), pdz,
-                    pdt, pdu, discoveryFailure,
+                    connectionId, connectionToDispose,
+                    (discovery.Schema, discovery.Joins), authorize,
+                    cancellationToken, progress, discoveryFailure,
                     If(discovery.Source = "mcp_override", "saved MCP", "saved Beltalor Knowledge"))
                 ' Discover returns Nothing when it falls back. In that case discoveryFailure may
                 ' describe the saved query that failed, and generic provider metadata is read
                 ' next.
                 If discovered IsNot Nothing Then Return discovered
-                pdu.Stage(2, "Reading provider table, view and column metadata")
+                progress.Stage(2, "Reading provider table, view and column metadata")
                 Dim tables As DataTable
                 Try
                     ' Without tables there is no snapshot, so this failure is fatal, while views
@@ -311,9 +311,9 @@ Partial Friend NotInheritable Class VdmMcpApplicationService
                 Catch ex As Exception When TypeOf ex Is DbException OrElse TypeOf ex Is NotSupportedException OrElse
                     TypeOf ex Is ArgumentException OrElse TypeOf ex Is InvalidOperationException
                     ' Cancellation takes priority over reporting a schema error.
-                    pdt.ThrowIfCancellationRequested()
+                    cancellationToken.ThrowIfCancellationRequested()
                     Throw New McpException(
-                        "Schema discovery failed for " & pdv & ". " &
+                        "Schema discovery failed for " & connectionId & ". " &
                         If(discoveryFailure.Length > 0,
                            discoveryFailure.Replace(
                                " MCP used the provider's generic metadata instead, so field descriptions, keys and joins may be incomplete. To improve discovery, use get_schema_discovery_settings, test_schema_discovery_query and, with the user's approval, save_schema_discovery_query.",
@@ -334,7 +334,7 @@ Partial Friend NotInheritable Class VdmMcpApplicationService
                 Catch ex As ArgumentException
                     unsupported.Add("views")
                 End Try
-                pdt.ThrowIfCancellationRequested()
+                cancellationToken.ThrowIfCancellationRequested()
                 Try
                     columns = connectionToDispose.GetSchema("Columns")
                 Catch ex As NotSupportedException
@@ -342,10 +342,10 @@ Partial Friend NotInheritable Class VdmMcpApplicationService
                 Catch ex As ArgumentException
                     unsupported.Add("columns")
                 End Try
-                pdt.ThrowIfCancellationRequested()
+                cancellationToken.ThrowIfCancellationRequested()
                 Dim snapshot = VdmMcpSchemaMapper.FromCachedMetadata(
-                    pdv, tables, views, columns)
-                pdu.Stage(3, "Capturing the current provider schema")
+                    connectionId, tables, views, columns)
+                progress.Stage(3, "Capturing the current provider schema")
                 snapshot.Source = "live_provider_schema"
                 snapshot.ProviderType = connectionToDispose.GetType().FullName
                 snapshot.StateAtCapture = "open_for_schema_request"
@@ -368,42 +368,42 @@ Partial Friend NotInheritable Class VdmMcpApplicationService
 
     End Class
 
-    Friend NotInheritable Class awx
-        Public pec As CancellationToken
-        Public ped As VdmMcpRuntimeConfiguration
-        Public pee As String
-        Public pef As String
-        Public peg As String
-        Public peh As VdmMcpApplicationService
+    Friend NotInheritable Class ViewDraft
+        Public cancellationToken As CancellationToken
+        Public session As VdmMcpRuntimeConfiguration
+        Public connectionId As String
+        Public sql As String
+        Public mqName As String
+        Public service As VdmMcpApplicationService
 
-        Friend Function pei() As Object
-            pec.ThrowIfCancellationRequested()
-            Return peh.CreateDraft(
-                ped, pee, VdmMcpViewQuery.Parse(pee, pef, peg, False), Nothing, Nothing, Nothing)
+        Friend Function CreateDraft() As Object
+            cancellationToken.ThrowIfCancellationRequested()
+            Return service.CreateDraft(
+                session, connectionId, VdmMcpViewQuery.Parse(connectionId, sql, mqName, False), Nothing, Nothing, Nothing)
         End Function
     End Class
 
-    Friend NotInheritable Class awy
-        Public pej As CancellationToken
-        Public pek As String
-        Public pel As String
-        Public pem As String
-        Public peo As VdmMcpRuntimeConfiguration
-        Public pep As String
-        Public peq As VdmMcpApplicationService
+    Friend NotInheritable Class ViewSave
+        Public cancellationToken As CancellationToken
+        Public connectionId As String
+        Public sql As String
+        Public mqName As String
+        Public session As VdmMcpRuntimeConfiguration
+        Public viewName As String
+        Public service As VdmMcpApplicationService
 
-        Friend Function per() As Object
-            pej.ThrowIfCancellationRequested()
-            Dim queries = VdmMcpViewQuery.Parse(pek, pel, pem, False)
+        Friend Function SaveView() As Object
+            cancellationToken.ThrowIfCancellationRequested()
+            Dim queries = VdmMcpViewQuery.Parse(connectionId, sql, mqName, False)
             ' Queries are validated before saving, so an invalid set is never written to the view
             ' store.
-            peq.RequireQueries(pek, queries)
-            Return peq.History(peo).ObserveResult(
+            service.RequireQueries(connectionId, queries)
+            Return service.History(session).ObserveResult(
                 VdmMcpQueryViewStore.Save(
-                    peo.ViewRoot, pek, pel, pep,
-                    peo.ApplicationVersion,
-                    pej, queries, Nothing),
-                "view", pek, Nothing, Nothing, False, Nothing)
+                    session.ViewRoot, connectionId, sql, viewName,
+                    session.ApplicationVersion,
+                    cancellationToken, queries, Nothing),
+                "view", connectionId, Nothing, Nothing, False, Nothing)
         End Function
     End Class
 

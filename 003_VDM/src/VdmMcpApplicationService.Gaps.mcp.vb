@@ -54,33 +54,33 @@ Partial Friend NotInheritable Class VdmMcpApplicationService
     End Function
 
     ''' <summary>
-    ''' The values one feedback-capturing query run (pci) works on, captured when it starts.
+    ''' The values one feedback-capturing query run (RunAsync) works on, captured when it starts.
     ''' </summary>
-    Partial Friend NotInheritable Class awq
-        Public pbd As String                                  ' connection id
-        Public pbe As VdmMcpExecutionApproval                 ' execution approval
-        Public pbg As VdmMcpRuntimeConfiguration              ' captured session
-        Public pbh As Action                                  ' verifies the approval still holds
-        Public pbi As Threading.CancellationToken             ' bounded token
-        Public pbj As Func(Of Data.Common.DbConnection)       ' connection factory
-        Public pbk As Boolean                                 ' record feedback
-        Public pbl As VdmMcpKnowledgeService
-        Public pbm As String                                  ' SQL
-        Public pbn As String                                  ' lineage
-        Public pbo As Integer                                 ' query slot (query index)
-        Public pbp As List(Of VdmMcpViewParameter)            ' view parameters
-        Public pbq As VdmMcpQueryFeedback
-        Public pbr As String                                  ' retrieval id
-        Public pbs As List(Of String)                         ' used knowledge ids
-        Public pbt As String                                  ' repair of
-        Public pbu As Boolean                                 ' repair fields were supplied
-        Public pbv As Integer                                 ' max rows
-        Public pbw As Integer                                 ' timeout seconds
-        Public pbx As VdmMcpParameterInput                    ' bound parameter values
-        Public pby As Data.DataSet                            ' report data
-        Public pbz As Func(Of Data.Common.DbConnection, Threading.CancellationToken, Task)
-        Public pca As Threading.CancellationTokenSource       ' timeout scope, disposed at the end
-        Public pcb As VdmMcpApplicationService
+    Partial Friend NotInheritable Class QueryRun
+        Public connectionId As String
+        Public approval As VdmMcpExecutionApproval
+        Public session As VdmMcpRuntimeConfiguration                ' captured session
+        Public verifyApproval As Action                             ' verifies the approval still holds
+        Public boundedToken As Threading.CancellationToken
+        Public databaseFactory As Func(Of Data.Common.DbConnection) ' connection factory
+        Public recordFeedback As Boolean
+        Public activeKnowledge As VdmMcpKnowledgeService
+        Public sql As String
+        Public lineage As String
+        Public queryIndex As Integer                                ' query slot (query index)
+        Public parameters As List(Of VdmMcpViewParameter)           ' view parameters
+        Public activeQueryFeedback As VdmMcpQueryFeedback
+        Public retrievalId As String
+        Public usedKnowledgeIds As List(Of String)
+        Public repairOf As String
+        Public repairRetrieval As Boolean                           ' repair fields were supplied
+        Public maxRows As Integer
+        Public timeoutSeconds As Integer
+        Public input As VdmMcpParameterInput                        ' bound parameter values
+        Public reportData As Data.DataSet
+        Public prepareConnection As Func(Of Data.Common.DbConnection, Threading.CancellationToken, Task)
+        Public boundedScope As Threading.CancellationTokenSource    ' timeout scope, disposed at the end
+        Public service As VdmMcpApplicationService
     End Class
 
 End Class
