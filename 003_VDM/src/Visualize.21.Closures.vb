@@ -1,20 +1,20 @@
 Partial Public Class Visualize
 
     ' Fields of the closure classes in Visualize.21.vb that its file reads but does not declare.
-    Partial Friend NotInheritable Class cpg
-        ' afde: the candidate captured for the request; afdf: the one holding the baseline snapshot.
+    Partial Friend NotInheritable Class CandidateCapture
+        ' candidate: the candidate captured for the request; baselineCandidate: the one holding the baseline snapshot.
         ' Held as Object: VisualizeDesignerCandidate is private to Visualize and these classes are Friend.
-        Friend afde As Object
-        Friend afdf As Object
+        Friend candidate As Object
+        Friend baselineCandidate As Object
     End Class
 
-    Partial Friend NotInheritable Class cph
-        Friend afdj As Object
-        Friend afdm As New TaskCompletionSource(Of Object)()
+    Partial Friend NotInheritable Class DetachedCandidateRender
+        Friend candidate As Object
+        Friend completion As New TaskCompletionSource(Of Object)()
     End Class
 
     ' The row shapes the closures in Visualize.21.vb build: a measure's ID, column, summary and value.
-    Friend NotInheritable Class acl(Of TId, TDataMember, TSummaryType, TValue)
+    Friend NotInheritable Class MeasureRow(Of TId, TDataMember, TSummaryType, TValue)
         Public Sub New(id As TId, dataMember As TDataMember, summaryType As TSummaryType, value As TValue)
             Me.ID = id : Me.DataMember = dataMember : Me.SummaryType = summaryType : Me.Value = value
         End Sub
@@ -25,7 +25,7 @@ Partial Public Class Visualize
     End Class
 
     ' A dimension column and its value.
-    Friend NotInheritable Class acn(Of TDataMember, TValue)
+    Friend NotInheritable Class DimensionRow(Of TDataMember, TValue)
         Public Sub New(dataMember As TDataMember, value As TValue)
             Me.DataMember = dataMember : Me.Value = value
         End Sub
@@ -34,7 +34,7 @@ Partial Public Class Visualize
     End Class
 
     ' An axis point's argument and its measures.
-    Friend NotInheritable Class aco(Of TArgument, TMeasures)
+    Friend NotInheritable Class AxisPointRow(Of TArgument, TMeasures)
         Public Sub New(argument As TArgument, measures As TMeasures)
             Me.Argument = argument : Me.Measures = measures
         End Sub
@@ -43,7 +43,7 @@ Partial Public Class Visualize
     End Class
 
     ' A measure ID and its value.
-    Friend NotInheritable Class acp(Of TId, TValue)
+    Friend NotInheritable Class MeasureValueRow(Of TId, TValue)
         Public Sub New(id As TId, value As TValue)
             Me.ID = id : Me.Value = value
         End Sub
@@ -52,7 +52,7 @@ Partial Public Class Visualize
     End Class
 
     ' A command and its parent path in the designer's menus.
-    Friend NotInheritable Class acu(Of TCommand, TParentPath)
+    Friend NotInheritable Class CommandParentPath(Of TCommand, TParentPath)
         Public Sub New(command As TCommand, parentPath As TParentPath)
             Me.Command = command : Me.ParentPath = parentPath
         End Sub
