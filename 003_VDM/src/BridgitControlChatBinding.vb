@@ -48,7 +48,7 @@ Friend NotInheritable Class BridgitControlChatBinding
             Dim keyedFallback = TryCast(_fallback, IKeyedServiceProvider)
             ' A fallback without keyed support yields Nothing, and the required variant then
             ' throws.
-            Return CType(If(keyedFallback?.GetKeyedService(serviceType, serviceKey), Nothing), Object)
+            Return If(keyedFallback?.GetKeyedService(serviceType, serviceKey), Nothing)
         End Function
 
         Public Overloads Function GetRequiredKeyedService(serviceType As Type, serviceKey As Object) As Object Implements IKeyedServiceProvider.GetRequiredKeyedService

@@ -302,7 +302,7 @@ Friend NotInheritable Class BridgitParameterLibraryTools
             current = FindCategory(categories, candidate)
             ' The category string and its empty parameter list are added together, so the two
             ' collections stay paired.
-            If current Is Nothing Then current = candidate : categories.Add(CStr(current)) : parameters.Add(current, New JArray())
+            If current Is Nothing Then current = candidate : categories.Add(current) : parameters.Add(current, New JArray())
         Next
         Return current
     End Function

@@ -174,8 +174,8 @@ Friend NotInheritable Class BridgitSchedulerWorkspace
             .Scope = If(CStr(args("scope")), "execution"), .Output = CStr(args("output")), .Format = CStr(args("format")),
             .Resource = If(CStr(args("resource")), "jobs"),
             .ProfileName = CStr(args("profile_name")),
-            .Offset = CInt(If(args("offset") Is Nothing, 0, args("offset").GetValue(Of Integer))),
-            .Limit = CInt(If(args("limit") Is Nothing, 50, args("limit").GetValue(Of Integer))),
+            .Offset = If(args("offset") Is Nothing, 0, args("offset").GetValue(Of Integer)),
+            .Limit = If(args("limit") Is Nothing, 50, args("limit").GetValue(Of Integer)),
             .Settings = Values(args("settings"), False),
             .ParameterValues = Values(args("parameter_values"), True)}
     End Function
@@ -201,7 +201,7 @@ Friend NotInheritable Class BridgitSchedulerWorkspace
             ' Add throws ArgumentException on a duplicate key. Because keys are case-insensitive,
             ' names that differ only in case count as duplicates, and the caller reports
             ' invalid_arguments.
-            result.Add(key, JsonSerializer.SerializeToElement(CType(value, JsonNode)))
+            result.Add(key, JsonSerializer.SerializeToElement(value))
         Next
         ' An empty array is treated the same as an absent field.
         Return If(result.Count = 0, Nothing, result)

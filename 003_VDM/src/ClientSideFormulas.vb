@@ -433,9 +433,9 @@ Module ClientSideFormulas
                                         ' date and time text is quoted.
                                         If Expression.Contains("@Date") Then
                                             If VDMSettings.NLSDates = True Then
-                                                Expression = Expression.Replace("@Date", "'" & CStr(Date.Now.Date.ToString("yyyy-MM-dd")) & "'")
+                                                Expression = Expression.Replace("@Date", "'" & Date.Now.Date.ToString("yyyy-MM-dd") & "'")
                                             Else
-                                                Expression = Expression.Replace("@Date", "'" & CStr(Date.Now.Date.ToString) & "'")
+                                                Expression = Expression.Replace("@Date", "'" & Date.Now.Date.ToString & "'")
                                             End If
                                         End If
                                         If (TypeOf TempVal Is DataTable) Then

@@ -8,7 +8,7 @@ Public Class CombinedExportForm
         ' fully checked items are appended.
         For i = 0 To LstControls.Items.Count - 1
             If LstControls.Items(i).CheckState = CheckState.Checked Then
-                GlobalVars.RunInfo.ExportList.Add(CType(LstControls.Items(i).Value, Object).ToString)
+                GlobalVars.RunInfo.ExportList.Add(LstControls.Items(i).Value.ToString)
             End If
         Next i
         Close()

@@ -44,14 +44,14 @@ Partial Public Class FinishedReportBatchConvertForm
 
     btnSelectFiles.Text = "Select Views"
     btnSelectFiles.SetBounds(12, 12, 160, 36)
-    btnSelectFiles.Anchor = CType(AnchorStyles.Top Or AnchorStyles.Left, AnchorStyles)
+    btnSelectFiles.Anchor = AnchorStyles.Top Or AnchorStyles.Left
     AddHandler btnSelectFiles.Click, AddressOf BtnSelectFiles_Click
 
     lblOutput.Text = "Output Folder"
     lblOutput.SetBounds(12, 56, 160, 20)
 
     txtOutputFolder.SetBounds(12, 80, 864, 36)
-    txtOutputFolder.Anchor = CType(AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right, AnchorStyles)
+    txtOutputFolder.Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right
     ' The folder can only be changed through the folder browser or by the default path, so the
     ' text always comes from a folder that existed at the time it was chosen.
     txtOutputFolder.Properties.ReadOnly = True
@@ -63,22 +63,22 @@ Partial Public Class FinishedReportBatchConvertForm
 
     btnConvert.Text = "Upgrade"
     btnConvert.SetBounds(760, 584, 116, 36)
-    btnConvert.Anchor = CType(AnchorStyles.Bottom Or AnchorStyles.Right, AnchorStyles)
+    btnConvert.Anchor = AnchorStyles.Bottom Or AnchorStyles.Right
     AddHandler btnConvert.Click, AddressOf BtnConvert_Click
 
     btnCancel.Text = "Cancel"
     btnCancel.SetBounds(636, 584, 116, 36)
-    btnCancel.Anchor = CType(AnchorStyles.Bottom Or AnchorStyles.Right, AnchorStyles)
+    btnCancel.Anchor = AnchorStyles.Bottom Or AnchorStyles.Right
     AddHandler btnCancel.Click, Sub() Close()
 
     lblFiles.Text = "Selected Views"
     lblFiles.SetBounds(12, 128, 160, 20)
 
     lstFiles.SetBounds(12, 152, 864, 380)
-    lstFiles.Anchor = CType(AnchorStyles.Top Or AnchorStyles.Bottom Or AnchorStyles.Left Or AnchorStyles.Right, AnchorStyles)
+    lstFiles.Anchor = AnchorStyles.Top Or AnchorStyles.Bottom Or AnchorStyles.Left Or AnchorStyles.Right
 
     lblStatus.SetBounds(12, 544, 864, 28)
-    lblStatus.Anchor = CType(AnchorStyles.Bottom Or AnchorStyles.Left Or AnchorStyles.Right, AnchorStyles)
+    lblStatus.Anchor = AnchorStyles.Bottom Or AnchorStyles.Left Or AnchorStyles.Right
     lblStatus.AutoSizeMode = DevExpress.XtraEditors.LabelAutoSizeMode.None
 
     Controls.Add(lblFiles)

@@ -331,7 +331,7 @@ Friend NotInheritable Class FinishedReportDesignerArithmetic
         If func IsNot Nothing Then
             ' Non-custom functions get an empty name, so they fall through and are rebuilt with
             ' reduced operands.
-            Dim functionName As String = If(func.OperatorType = FunctionOperatorType.Custom, TryCast(TryCast(func.Operands.FirstOrDefault(), OperandValue)?.Value?.ToString(), String), "")
+            Dim functionName As String = If(func.OperatorType = FunctionOperatorType.Custom, TryCast(func.Operands.FirstOrDefault(), OperandValue)?.Value?.ToString(), "")
             If functionName IsNot Nothing AndAlso functionName.StartsWith("sum", StringComparison.Ordinal) Then
                 ' A supported aggregate has exactly two operands, its name and its argument
                 ' expression. The name check here is ordinal.
@@ -370,7 +370,7 @@ Friend NotInheritable Class FinishedReportDesignerArithmetic
                         ' With nulls not ignored, null rows count in the denominator as zeros. For
                         ' example, values 10, null and 20 give 30 / 3 = 10, or 15 when nulls are
                         ' ignored.
-                        Dim denominator As Integer = If(Not ignoreNulls, CInt(rows.Count), CInt(values.Count))
+                        Dim denominator As Integer = If(Not ignoreNulls, rows.Count, values.Count)
                         Return New OperandValue(values.Sum() / denominator)
                     Case "sumMin"
                         Return New OperandValue(values.Min())

@@ -31,7 +31,7 @@ Friend NotInheritable Class FinishedReportDesignerScriptSymbols
                 ' Wrapping lets top-level script methods parse as class members. Only methods
                 ' directly in this class count as handlers.
                 Dim wrapper = CSharpSyntaxTree.ParseText("class __BridgitScriptSymbols {" & vbCrLf & normalizedSource & vbCrLf & "}")
-                Dim classDeclaration = DirectCast(wrapper.GetRoot().ChildNodes().OfType(Of ClassDeclarationSyntax)().Single(), ClassDeclarationSyntax)
+                Dim classDeclaration = wrapper.GetRoot().ChildNodes().OfType(Of ClassDeclarationSyntax)().Single()
                 declaredMethods = New HashSet(Of String)(classDeclaration.Members.OfType(Of MethodDeclarationSyntax)().Select(Function(method) method.Identifier.ValueText), StringComparer.Ordinal)
             Case "VisualBasic"
                 Dim compilation = DirectCast(VisualBasicSyntaxTree.ParseText(normalizedSource).GetRoot(), Global.Microsoft.CodeAnalysis.VisualBasic.Syntax.CompilationUnitSyntax)
@@ -41,7 +41,7 @@ Friend NotInheritable Class FinishedReportDesignerScriptSymbols
                     normalizedSource = normalizedSource.Remove(importsStatement.SpanStart, importsStatement.Span.Length)
                 Next
                 Dim wrapper = VisualBasicSyntaxTree.ParseText("Class __BridgitScriptSymbols" & vbCrLf & normalizedSource & vbCrLf & "End Class")
-                Dim classBlock = DirectCast(wrapper.GetRoot().ChildNodes().OfType(Of ClassBlockSyntax)().Single(), ClassBlockSyntax)
+                Dim classBlock = wrapper.GetRoot().ChildNodes().OfType(Of ClassBlockSyntax)().Single()
                 ' VB identifiers are case-insensitive, so handler names match ignoring case,
                 ' unlike the ordinal C# set.
                 declaredMethods = New HashSet(Of String)(classBlock.Members.OfType(Of MethodBlockSyntax)().Select(Function(method) method.SubOrFunctionStatement.Identifier.ValueText), StringComparer.OrdinalIgnoreCase)

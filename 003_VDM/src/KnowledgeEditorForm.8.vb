@@ -119,7 +119,7 @@ Partial Public Class KnowledgeEditorForm
         ' list does not share instances with the profile.
         Dim memories = connectionMemories _
             .Where(Function(memory) memory IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(memory.Content)) _
-            .Select(Function(memory) CType(ConnectionKnowledgeStore.CloneUserMemory(memory), KnowledgeUserMemory)) _
+            .Select(Function(memory) ConnectionKnowledgeStore.CloneUserMemory(memory)) _
             .ToList()
 
         memories.AddRange(BridgitUserMemoryStore.LoadMemories())

@@ -90,7 +90,7 @@ Public Class MapFilesDownload
         Dim FileToCopy = DirectCast(shellobj.NameSpace(VDMSettings.AppData & "\Maps.Zip"), Shell32.Folder)
         ' Flag 16 answers Yes to All for any shell prompt, so existing files are overwritten
         ' without asking.
-        intoFolder.CopyHere(FileToCopy.Items, DirectCast(16, Integer))
+        intoFolder.CopyHere(FileToCopy.Items, 16)
     End Sub
 
     Private Sub DownloadProgressChanged(Sender As Object, e As DownloadProgressChangedEventArgs)

@@ -50,11 +50,11 @@ Module ProcessViewOfViews
                             Dim intVIDRun As Integer = Path.GetExtension(GlobalVars.RunInfo.View.ViewName).Substring(5)
                             ' Namespace is set to the same text as TableName. A DataSet tells
                             ' tables apart by name and namespace together.
-                            dtBuildVoVDetails.TableName = CStr(Path.GetFileNameWithoutExtension(GlobalVars.RunInfo.View.ViewName).Replace(".", "_") & "_" & intVIDRun & "_Details")
-                            dtBuildVoVDetails.Namespace = CStr(Path.GetFileNameWithoutExtension(GlobalVars.RunInfo.View.ViewName).Replace(".", "_") & "_" & intVIDRun & "_Details")
+                            dtBuildVoVDetails.TableName = Path.GetFileNameWithoutExtension(GlobalVars.RunInfo.View.ViewName).Replace(".", "_") & "_" & intVIDRun & "_Details"
+                            dtBuildVoVDetails.Namespace = Path.GetFileNameWithoutExtension(GlobalVars.RunInfo.View.ViewName).Replace(".", "_") & "_" & intVIDRun & "_Details"
                         Else
-                            dtBuildVoVDetails.TableName = CStr(Path.GetFileNameWithoutExtension(GlobalVars.RunInfo.View.ViewName).Replace(".", "_") & "_Details")
-                            dtBuildVoVDetails.Namespace = CStr(Path.GetFileNameWithoutExtension(GlobalVars.RunInfo.View.ViewName).Replace(".", "_") & "_Details")
+                            dtBuildVoVDetails.TableName = Path.GetFileNameWithoutExtension(GlobalVars.RunInfo.View.ViewName).Replace(".", "_") & "_Details"
+                            dtBuildVoVDetails.Namespace = Path.GetFileNameWithoutExtension(GlobalVars.RunInfo.View.ViewName).Replace(".", "_") & "_Details"
                         End If
 
                         VDMMain.ResetDS()
@@ -78,11 +78,11 @@ Module ProcessViewOfViews
                         dtBuildVoVSummary = GlobalVars.dtSummaryFiltered
                         If GlobalVars.RunInfo.View.ViewName.ToUpper.Contains(".VDM_") Then
                             Dim intVIDRun As Integer = Path.GetExtension(GlobalVars.RunInfo.View.ViewName).Substring(5)
-                            dtBuildVoVSummary.TableName = CStr(Path.GetFileNameWithoutExtension(GlobalVars.RunInfo.View.ViewName).Replace(".", "_") & "_" & intVIDRun & "_Summary")
-                            dtBuildVoVSummary.Namespace = CStr(Path.GetFileNameWithoutExtension(GlobalVars.RunInfo.View.ViewName).Replace(".", "_") & "_" & intVIDRun & "_Summary")
+                            dtBuildVoVSummary.TableName = Path.GetFileNameWithoutExtension(GlobalVars.RunInfo.View.ViewName).Replace(".", "_") & "_" & intVIDRun & "_Summary"
+                            dtBuildVoVSummary.Namespace = Path.GetFileNameWithoutExtension(GlobalVars.RunInfo.View.ViewName).Replace(".", "_") & "_" & intVIDRun & "_Summary"
                         Else
-                            dtBuildVoVSummary.TableName = CStr(Path.GetFileNameWithoutExtension(GlobalVars.RunInfo.View.ViewName).Replace(".", "_") & "_Summary")
-                            dtBuildVoVSummary.Namespace = CStr(Path.GetFileNameWithoutExtension(GlobalVars.RunInfo.View.ViewName).Replace(".", "_") & "_Summary")
+                            dtBuildVoVSummary.TableName = Path.GetFileNameWithoutExtension(GlobalVars.RunInfo.View.ViewName).Replace(".", "_") & "_Summary"
+                            dtBuildVoVSummary.Namespace = Path.GetFileNameWithoutExtension(GlobalVars.RunInfo.View.ViewName).Replace(".", "_") & "_Summary"
                         End If
 
                         VDMMain.ResetDS()
@@ -104,11 +104,11 @@ Module ProcessViewOfViews
 
                         If GlobalVars.RunInfo.View.ViewName.ToUpper.Contains(".VDM_") Then
                             Dim intVIDRun As Integer = Path.GetExtension(GlobalVars.RunInfo.View.ViewName).Substring(5)
-                            dtBuildVoVDetails.TableName = CStr(Path.GetFileNameWithoutExtension(GlobalVars.RunInfo.View.ViewName).Replace(".", "_") & "_" & intVIDRun & "_Details")
-                            dtBuildVoVDetails.Namespace = CStr(Path.GetFileNameWithoutExtension(GlobalVars.RunInfo.View.ViewName).Replace(".", "_") & "_" & intVIDRun & "_Details")
+                            dtBuildVoVDetails.TableName = Path.GetFileNameWithoutExtension(GlobalVars.RunInfo.View.ViewName).Replace(".", "_") & "_" & intVIDRun & "_Details"
+                            dtBuildVoVDetails.Namespace = Path.GetFileNameWithoutExtension(GlobalVars.RunInfo.View.ViewName).Replace(".", "_") & "_" & intVIDRun & "_Details"
                         Else
-                            dtBuildVoVDetails.TableName = CStr(Path.GetFileNameWithoutExtension(GlobalVars.RunInfo.View.ViewName).Replace(".", "_") & "_Details")
-                            dtBuildVoVDetails.Namespace = CStr(Path.GetFileNameWithoutExtension(GlobalVars.RunInfo.View.ViewName).Replace(".", "_") & "_Details")
+                            dtBuildVoVDetails.TableName = Path.GetFileNameWithoutExtension(GlobalVars.RunInfo.View.ViewName).Replace(".", "_") & "_Details"
+                            dtBuildVoVDetails.Namespace = Path.GetFileNameWithoutExtension(GlobalVars.RunInfo.View.ViewName).Replace(".", "_") & "_Details"
                         End If
                         ' Same name check as above, so that re-running the view replaces its
                         ' details table rather than adding a second one.
@@ -125,11 +125,11 @@ Module ProcessViewOfViews
                         dtBuildVoVSummary = GlobalVars.dtSummaryFiltered
                         If GlobalVars.RunInfo.View.ViewName.ToUpper.Contains(".VDM_") Then
                             Dim intVIDRun As Integer = Path.GetExtension(GlobalVars.RunInfo.View.ViewName).Substring(5)
-                            dtBuildVoVSummary.TableName = CStr(Path.GetFileNameWithoutExtension(GlobalVars.RunInfo.View.ViewName).Replace(".", "_") & "_" & intVIDRun & "_Summary")
-                            dtBuildVoVSummary.Namespace = CStr(Path.GetFileNameWithoutExtension(GlobalVars.RunInfo.View.ViewName).Replace(".", "_") & "_" & intVIDRun & "_Summary")
+                            dtBuildVoVSummary.TableName = Path.GetFileNameWithoutExtension(GlobalVars.RunInfo.View.ViewName).Replace(".", "_") & "_" & intVIDRun & "_Summary"
+                            dtBuildVoVSummary.Namespace = Path.GetFileNameWithoutExtension(GlobalVars.RunInfo.View.ViewName).Replace(".", "_") & "_" & intVIDRun & "_Summary"
                         Else
-                            dtBuildVoVSummary.TableName = CStr(Path.GetFileNameWithoutExtension(GlobalVars.RunInfo.View.ViewName).Replace(".", "_") & "_Summary")
-                            dtBuildVoVSummary.Namespace = CStr(Path.GetFileNameWithoutExtension(GlobalVars.RunInfo.View.ViewName).Replace(".", "_") & "_Summary")
+                            dtBuildVoVSummary.TableName = Path.GetFileNameWithoutExtension(GlobalVars.RunInfo.View.ViewName).Replace(".", "_") & "_Summary"
+                            dtBuildVoVSummary.Namespace = Path.GetFileNameWithoutExtension(GlobalVars.RunInfo.View.ViewName).Replace(".", "_") & "_Summary"
                         End If
 
                         VDMMain.ResetDS()
@@ -203,8 +203,8 @@ Module ProcessViewOfViews
                         Dim intID As Integer = Path.GetExtension(GlobalVars.RunInfo.View.ViewName).Substring(5)
                         ' Unlike the BuildDataSet branch, the name gets no "_Details" or
                         ' "_Summary" suffix.
-                        dtBuildVoVSummary.TableName = CStr(Path.GetFileNameWithoutExtension(GlobalVars.RunInfo.View.ViewName).Replace(".", "_") & "_" & intID)
-                        dtBuildVoVSummary.Namespace = CStr(Path.GetFileNameWithoutExtension(GlobalVars.RunInfo.View.ViewName).Replace(".", "_") & "_" & intID)
+                        dtBuildVoVSummary.TableName = Path.GetFileNameWithoutExtension(GlobalVars.RunInfo.View.ViewName).Replace(".", "_") & "_" & intID
+                        dtBuildVoVSummary.Namespace = Path.GetFileNameWithoutExtension(GlobalVars.RunInfo.View.ViewName).Replace(".", "_") & "_" & intID
                     Else
                         ' For a view name without ".VDM_", the table is named after CQVFileName
                         ' rather than the view name.

@@ -449,13 +449,13 @@ Friend NotInheritable Class ReportBuilderTargetedKnowledgeContextService
                 .selectionMode = "model_selected_only",
                 .sections = sectionMetrics,
                 .selected = New With {
-                    .joinRules = (If(selectedJoinRules, Enumerable.Empty(Of KnowledgeRetrievalRankedItem(Of KnowledgeJoinRule)))).Select(Function(item) CObj(ReportBuilderKnowledgeTraceService.DescribeJoinRuleTrace(item))).ToList(),
-                    .repairLessons = (If(selectedRepairLessons, Enumerable.Empty(Of KnowledgeRetrievalRankedItem(Of KnowledgeRepairLesson)))).Select(Function(item) CObj(ReportBuilderKnowledgeTraceService.DescribeRepairLessonTrace(item))).ToList(),
-                    .successfulQueries = (If(selectedSuccessfulQueries, Enumerable.Empty(Of KnowledgeRetrievalRankedItem(Of KnowledgeSuccessfulQuery)))).Select(Function(item) CObj(ReportBuilderKnowledgeTraceService.DescribeSuccessfulQueryTrace(item))).ToList(),
-                    .joinSkeletonSupport = (If(selectedJoinSkeletonSupport, Enumerable.Empty(Of KnowledgeRetrievalRankedItem(Of KnowledgeSuccessfulQuery)))).Select(Function(item) CObj(ReportBuilderKnowledgeTraceService.DescribeJoinSkeletonSupportTrace(item))).ToList(),
-                    .successfulQuerySummaries = (If(selectedSuccessfulQuerySummaries, Enumerable.Empty(Of KnowledgeRetrievalRankedItem(Of KnowledgeSuccessfulQuery)))).Select(Function(item) CObj(ReportBuilderKnowledgeTraceService.DescribeSuccessfulQueryTrace(item))).ToList(),
-                    .exampleReports = (If(selectedExampleReports, Enumerable.Empty(Of KnowledgeRetrievalRankedItem(Of KnowledgeExampleReport)))).Select(Function(item) CObj(ReportBuilderKnowledgeTraceService.DescribeExampleReportTrace(item))).ToList(),
-                    .memories = (If(selectedMemories, Enumerable.Empty(Of KnowledgeRetrievalRankedItem(Of KnowledgeUserMemory)))).Select(Function(item) CObj(ReportBuilderKnowledgeTraceService.DescribeMemoryTrace(item))).ToList()
+                    .joinRules = (If(selectedJoinRules, Enumerable.Empty(Of KnowledgeRetrievalRankedItem(Of KnowledgeJoinRule)))).Select(Function(item) ReportBuilderKnowledgeTraceService.DescribeJoinRuleTrace(item)).ToList(),
+                    .repairLessons = (If(selectedRepairLessons, Enumerable.Empty(Of KnowledgeRetrievalRankedItem(Of KnowledgeRepairLesson)))).Select(Function(item) ReportBuilderKnowledgeTraceService.DescribeRepairLessonTrace(item)).ToList(),
+                    .successfulQueries = (If(selectedSuccessfulQueries, Enumerable.Empty(Of KnowledgeRetrievalRankedItem(Of KnowledgeSuccessfulQuery)))).Select(Function(item) ReportBuilderKnowledgeTraceService.DescribeSuccessfulQueryTrace(item)).ToList(),
+                    .joinSkeletonSupport = (If(selectedJoinSkeletonSupport, Enumerable.Empty(Of KnowledgeRetrievalRankedItem(Of KnowledgeSuccessfulQuery)))).Select(Function(item) ReportBuilderKnowledgeTraceService.DescribeJoinSkeletonSupportTrace(item)).ToList(),
+                    .successfulQuerySummaries = (If(selectedSuccessfulQuerySummaries, Enumerable.Empty(Of KnowledgeRetrievalRankedItem(Of KnowledgeSuccessfulQuery)))).Select(Function(item) ReportBuilderKnowledgeTraceService.DescribeSuccessfulQueryTrace(item)).ToList(),
+                    .exampleReports = (If(selectedExampleReports, Enumerable.Empty(Of KnowledgeRetrievalRankedItem(Of KnowledgeExampleReport)))).Select(Function(item) ReportBuilderKnowledgeTraceService.DescribeExampleReportTrace(item)).ToList(),
+                    .memories = (If(selectedMemories, Enumerable.Empty(Of KnowledgeRetrievalRankedItem(Of KnowledgeUserMemory)))).Select(Function(item) ReportBuilderKnowledgeTraceService.DescribeMemoryTrace(item)).ToList()
                 },
                 .omitted = (If(omittedKnowledge, Enumerable.Empty(Of Object))).ToList()
             },

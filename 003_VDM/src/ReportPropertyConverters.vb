@@ -180,7 +180,7 @@ Module ReportPropertyConverters
                 ' And evaluates all four checks. With every side empty only the default is
                 ' written, e.g. "2".
                 If TL.Left = "" And TL.Right = "" And TL.Top = "" And TL.Bottom = "" Then
-                    Return CStr(TL.DefaultWidth)
+                    Return TL.DefaultWidth
                 Else
                     ' Otherwise all five are written, e.g. "2,1,,," when Left is 1 and the other
                     ' sides are empty.
@@ -235,7 +235,7 @@ Module ReportPropertyConverters
             If (destinationType Is GetType(String)) AndAlso (TypeOf value Is ReportProperties.BorderStyles) Then
                 Dim TL As ReportProperties.BorderStyles = CType(value, ReportProperties.BorderStyles)
                 If TL.Left = "" And TL.Right = "" And TL.Top = "" And TL.Bottom = "" Then
-                    Return CStr(TL.DefaultStyle)
+                    Return TL.DefaultStyle
                 Else
                     Return TL.DefaultStyle & "," & TL.Left & "," & TL.Right & "," & TL.Top & "," & TL.Bottom
                 End If

@@ -179,7 +179,7 @@ Module ReservedWords
                 ' AddMonths clamps the day, so 2024-03-31 back one month is 2024-02-29, which is
                 ' still in the wanted month; its last day is 2024-02-29. Stepping back first keeps
                 ' month-end dates from skipping a month.
-                Dim lastDay As Date = GetLastDayOfMonth(CDate(dtNow.AddMonths(-1)))
+                Dim lastDay As Date = GetLastDayOfMonth(dtNow.AddMonths(-1))
                 Dim lastDayStr As String = lastDay.ToString("yyyy-MM-dd")
                 If DoNotSetValue = True Then
                     If GlobalVars.VDMSettings.NLSDates = True Then
@@ -1167,8 +1167,8 @@ Module ReservedWords
         Dim dtReturn As Date
         dtReturn = dtDate
         Dim intYear As Integer = DatePart(DateInterval.Year, dtReturn)
-        dtReturn = CStr("1/1/" & CStr(intYear))
-        GetFirstDayOfYear = CDate(dtReturn)
+        dtReturn = "1/1/" & CStr(intYear)
+        GetFirstDayOfYear = dtReturn
     End Function
 
     ''' <summary>
@@ -1179,8 +1179,8 @@ Module ReservedWords
         Dim dtReturn As Date
         dtReturn = dtDate
         Dim intYear As Integer = DatePart(DateInterval.Year, dtReturn)
-        dtReturn = CStr("12/31/" & CStr(intYear))
-        GetLastDayOfYear = CDate(dtReturn)
+        dtReturn = "12/31/" & CStr(intYear)
+        GetLastDayOfYear = dtReturn
     End Function
 
     '   Purpose: Return the first date of the month that contains dtDate.
@@ -1193,7 +1193,7 @@ Module ReservedWords
         ' Subtracts Day - 1 days, so any time of day is kept: 2024-03-15 14:00 gives 2024-03-01
         ' 14:00. The first of a month gives itself back.
         dtReturn = dtReturn.AddDays(-(dtReturn.Day - 1))
-        GetFirstDayOfMonth = CDate(dtReturn)
+        GetFirstDayOfMonth = dtReturn
     End Function
 
     '   Purpose: Return the first date of the week that contains dtDate.
@@ -1208,7 +1208,7 @@ Module ReservedWords
         ' moves back 3 days to 2024-03-10. A Sunday gives itself back, with its time kept.
         Dim intWeekday As Integer = DatePart(DateInterval.Weekday, dtReturn)
         dtReturn = dtReturn.AddDays(-intWeekday + 1)
-        GetFirstDayOfWeek = CDate(dtReturn)
+        GetFirstDayOfWeek = dtReturn
     End Function
 
     '   Purpose: Return the last date of the month that contains dtDate.
@@ -1225,7 +1225,7 @@ Module ReservedWords
         ' goes 2024-02-01, then 2024-03-01, then 2024-02-29. December rolls into January of the
         ' next year and back to 31 December.
         dtReturn = dtReturn.AddDays(-dtReturn.Day)
-        GetLastDayOfMonth = CDate(dtReturn)
+        GetLastDayOfMonth = dtReturn
     End Function
 
     '   Purpose: Return the last date of the week that contains dtDate.
@@ -1239,7 +1239,7 @@ Module ReservedWords
         ' Moves forward to Saturday: weekday 1 (Sunday) moves 6 days, 7 (Saturday) stays put, and
         ' Wednesday 2024-03-13 gives 2024-03-16. The time of day is kept.
         dtReturn = dtReturn.AddDays(7 - intWeekday)
-        GetLastDayOfWeek = CDate(dtReturn)
+        GetLastDayOfWeek = dtReturn
     End Function
 
 #End Region 'DATE FILTER ADV QUERY FUNCTIONS 20140212

@@ -72,7 +72,7 @@ Partial Public Class SchedulerWizard
 
         Dim IsAccess As Boolean = AppConnections.IsAccess
         If QueryConnection IsNot Nothing AndAlso QueryConnection.DConnection IsNot Nothing Then
-            IsAccess = CBool(String.Equals(QueryConnection.DConnection.Type, "MS Access", StringComparison.OrdinalIgnoreCase))
+            IsAccess = String.Equals(QueryConnection.DConnection.Type, "MS Access", StringComparison.OrdinalIgnoreCase)
         End If
 
         For i As Integer = 0 To Report.Parameters.Count - 1

@@ -7,12 +7,12 @@ Partial Public Class SchedulerWizardbulk
 
     Private Sub AddListBoxItemBound(sender As Object, e As EventArgs)
         Try
-            Dim SelectedList As DevExpress.XtraEditors.ListBoxControl = CType(CType(CType(CType(sender, Object).Parent, Object).Controls("SelectedList"), Object), DevExpress.XtraEditors.ListBoxControl)
+            Dim SelectedList As DevExpress.XtraEditors.ListBoxControl = CType(sender.Parent.Controls("SelectedList"), DevExpress.XtraEditors.ListBoxControl)
 
-            Dim gridControl As DevExpress.XtraGrid.GridControl = CType(CType(CType(CType(sender, Object).Parent, Object).Controls("ValueList"), Object), DevExpress.XtraGrid.GridControl)
+            Dim gridControl As DevExpress.XtraGrid.GridControl = CType(sender.Parent.Controls("ValueList"), DevExpress.XtraGrid.GridControl)
             Dim view As DevExpress.XtraGrid.Views.Base.ColumnView = CType(gridControl.MainView, DevExpress.XtraGrid.Views.Base.ColumnView)
 
-            Dim rowHandleArray As Integer() = CType(view.GetSelectedRows(), Integer())
+            Dim rowHandleArray As Integer() = view.GetSelectedRows()
             ' The row after the first selected row gets focus once the items are added. With
             ' nothing selected, indexing element 0 throws, and the empty Catch ends the method
             ' with nothing added.
@@ -38,12 +38,12 @@ Partial Public Class SchedulerWizardbulk
 
     Private Sub AddListBoxItem(sender As Object, e As EventArgs)
         Try
-            Dim SelectedList As DevExpress.XtraEditors.ListBoxControl = CType(CType(CType(CType(sender, Object).Parent, Object).Controls("SelectedList"), Object), DevExpress.XtraEditors.ListBoxControl)
+            Dim SelectedList As DevExpress.XtraEditors.ListBoxControl = CType(sender.Parent.Controls("SelectedList"), DevExpress.XtraEditors.ListBoxControl)
 
-            Dim gridControl As DevExpress.XtraGrid.GridControl = CType(CType(CType(CType(sender, Object).Parent, Object).Controls("ValueList"), Object), DevExpress.XtraGrid.GridControl)
+            Dim gridControl As DevExpress.XtraGrid.GridControl = CType(sender.Parent.Controls("ValueList"), DevExpress.XtraGrid.GridControl)
             Dim view As DevExpress.XtraGrid.Views.Base.ColumnView = CType(gridControl.MainView, DevExpress.XtraGrid.Views.Base.ColumnView)
 
-            Dim rowHandleArray As Integer() = CType(view.GetSelectedRows(), Integer())
+            Dim rowHandleArray As Integer() = view.GetSelectedRows()
             ' The row after the first selected row gets focus once the items are added. With
             ' nothing selected, indexing element 0 throws, and the empty Catch ends the method
             ' with nothing added.
@@ -67,9 +67,9 @@ Partial Public Class SchedulerWizardbulk
 
     Private Sub AddAllListBoxItem(sender As Object, e As EventArgs)
         Try
-            Dim SelectedList As DevExpress.XtraEditors.ListBoxControl = CType(CType(CType(CType(sender, Object).Parent, Object).Controls("SelectedList"), Object), DevExpress.XtraEditors.ListBoxControl)
+            Dim SelectedList As DevExpress.XtraEditors.ListBoxControl = CType(sender.Parent.Controls("SelectedList"), DevExpress.XtraEditors.ListBoxControl)
 
-            Dim gridControl As DevExpress.XtraGrid.GridControl = CType(CType(CType(CType(sender, Object).Parent, Object).Controls("ValueList"), Object), DevExpress.XtraGrid.GridControl)
+            Dim gridControl As DevExpress.XtraGrid.GridControl = CType(sender.Parent.Controls("ValueList"), DevExpress.XtraGrid.GridControl)
             Dim view As DevExpress.XtraGrid.Views.Base.ColumnView = CType(gridControl.MainView, DevExpress.XtraGrid.Views.Base.ColumnView)
             view.SelectAll()
 
@@ -109,9 +109,9 @@ Partial Public Class SchedulerWizardbulk
 
     Private Sub AddAllListBoxItemBound(sender As Object, e As EventArgs)
         Try
-            Dim SelectedList As DevExpress.XtraEditors.ListBoxControl = CType(CType(CType(CType(sender, Object).Parent, Object).Controls("SelectedList"), Object), DevExpress.XtraEditors.ListBoxControl)
+            Dim SelectedList As DevExpress.XtraEditors.ListBoxControl = CType(sender.Parent.Controls("SelectedList"), DevExpress.XtraEditors.ListBoxControl)
 
-            Dim gridControl As DevExpress.XtraGrid.GridControl = CType(CType(CType(CType(sender, Object).Parent, Object).Controls("ValueList"), Object), DevExpress.XtraGrid.GridControl)
+            Dim gridControl As DevExpress.XtraGrid.GridControl = CType(sender.Parent.Controls("ValueList"), DevExpress.XtraGrid.GridControl)
             Dim view As DevExpress.XtraGrid.Views.Base.ColumnView = CType(gridControl.MainView, DevExpress.XtraGrid.Views.Base.ColumnView)
             view.SelectAll()
 
@@ -149,9 +149,9 @@ Partial Public Class SchedulerWizardbulk
 
     Private Sub DynamicDoubleClickAddListBoxItem(sender As Object, e As EventArgs)
         Try
-            Dim SelectedList As DevExpress.XtraEditors.ListBoxControl = CType(CType(CType(CType(sender, Object).Parent, Object).Controls("SelectedList"), Object), DevExpress.XtraEditors.ListBoxControl)
+            Dim SelectedList As DevExpress.XtraEditors.ListBoxControl = CType(sender.Parent.Controls("SelectedList"), DevExpress.XtraEditors.ListBoxControl)
 
-            Dim gridControl As DevExpress.XtraGrid.GridControl = CType(CType(CType(CType(sender, Object).Parent, Object).Controls("ValueList"), Object), DevExpress.XtraGrid.GridControl)
+            Dim gridControl As DevExpress.XtraGrid.GridControl = CType(sender.Parent.Controls("ValueList"), DevExpress.XtraGrid.GridControl)
             Dim view As DevExpress.XtraGrid.Views.Base.ColumnView = CType(gridControl.MainView, DevExpress.XtraGrid.Views.Base.ColumnView)
 
             ' First throws when no row is selected, and the Catch swallows it. A null cell adds
@@ -171,7 +171,7 @@ Partial Public Class SchedulerWizardbulk
             For Each param As ViewParameter In Report.Parameters
                 ' Button "BtnX" is matched to the parameter X, with "?" removed, and writes into
                 ' the sibling control named X.
-                If param.Name.Replace("?", "") = DirectCast(CType(sender, Object), DevExpress.XtraEditors.SimpleButton).Name.Replace("Btn", "") Then
+                If param.Name.Replace("?", "") = DirectCast(sender, DevExpress.XtraEditors.SimpleButton).Name.Replace("Btn", "") Then
                     Select Case param.DialogType
                         Case "Single"
                             Dim OFD As New OpenFileDialog
@@ -223,7 +223,7 @@ Partial Public Class SchedulerWizardbulk
     End Sub
 
     Private Sub RemoveListboxItem(sender As Object, e As EventArgs)
-        Dim SelectedList As DevExpress.XtraEditors.ListBoxControl = CType(CType(CType(sender, Object).parent, Object).Controls("SelectedList"), Object)
+        Dim SelectedList As DevExpress.XtraEditors.ListBoxControl = sender.parent.Controls("SelectedList")
         'remove in reverse
         For i = SelectedList.SelectedItems.Count - 1 To 0 Step -1
             ' Going backwards keeps the remaining indexes in SelectedItems valid while each
@@ -233,11 +233,11 @@ Partial Public Class SchedulerWizardbulk
     End Sub
 
     Private Sub RemoveAllListboxItem(sender As Object, e As EventArgs)
-        CType(CType(CType(sender, Object).parent, Object).Controls("SelectedList"), DevExpress.XtraEditors.ListBoxControl).Items.Clear()
+        CType(sender.parent.Controls("SelectedList"), DevExpress.XtraEditors.ListBoxControl).Items.Clear()
     End Sub
 
     Private Sub DoubleClickRemoveListboxItem(sender As Object, e As EventArgs)
-        Dim SelectedList As DevExpress.XtraEditors.ListBoxControl = CType(CType(CType(sender, Object).parent, Object).Controls("SelectedList"), Object)
+        Dim SelectedList As DevExpress.XtraEditors.ListBoxControl = sender.parent.Controls("SelectedList")
         'remove in reverse
         For i = SelectedList.SelectedItems.Count - 1 To 0 Step -1
             ' Going backwards keeps the remaining indexes in SelectedItems valid while each

@@ -58,7 +58,7 @@ Partial Public NotInheritable Class ToolsChatClient
         For Each message In sourceMessages
             ' Contents are replaced on the clone, so the caller's messages keep their own content
             ' lists.
-            Dim sanitizedMessage = DirectCast(message.Clone(), ChatMessage)
+            Dim sanitizedMessage = message.Clone()
             Dim sanitizedContents = New List(Of AIContent)()
 
             For Each content In sanitizedMessage.Contents

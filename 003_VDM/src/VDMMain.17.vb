@@ -572,7 +572,7 @@ Partial Public Class VDMMain
             Exit Function
         End If
 
-        Dim currentMainForm As VDMMain = DirectCast(Me, VDMMain)
+        Dim currentMainForm As VDMMain = Me
         Dim currentView As ViewInfo = GlobalVars.RunInfo.ReturnView()
         If currentView Is Nothing Then
             Throw New InvalidOperationException("No current view is available.")
@@ -644,7 +644,7 @@ Partial Public Class VDMMain
             Exit Sub
         End If
 
-        Dim currentMainForm As VDMMain = DirectCast(Me, VDMMain)
+        Dim currentMainForm As VDMMain = Me
         Dim currentView As ViewInfo = GlobalVars.RunInfo.ReturnView()
         If currentView Is Nothing Then
             Exit Sub

@@ -53,7 +53,7 @@ Partial Public Class VDMMain
 
                     Dim xyz As String = child.GetValue(0)
 
-                    If CStr(xyz).ToUpper = "ACCOUNT_ID" Then
+                    If xyz.ToUpper = "ACCOUNT_ID" Then
                         bFoundAccount_PFS = True
                         bFoundAccount_ID_PFS = True
                         Exit For

@@ -455,7 +455,7 @@ Partial Public Class VDMMain
     Private Sub GLDragDrop(sender As LabelControl, e As DragEventArgs)
         Dim GLabel = CType(sender, Object)
 
-        Dim ParentList = CType(CType(sender, LabelControl).Parent, ListBox)
+        Dim ParentList = CType(sender.Parent, ListBox)
         ' Lists are compared by Name, so a drop onto any list with the same name as the drag
         ' source is ignored.
         If ParentList.Name = StartControl.Parent.Name Then
@@ -483,7 +483,7 @@ Partial Public Class VDMMain
     Private Sub VoVDragDrop(sender As LabelControl, e As DragEventArgs)
         Dim GLabel = CType(sender, Object)
 
-        Dim ParentList = CType(CType(sender, LabelControl).Parent, ListBox)
+        Dim ParentList = CType(sender.Parent, ListBox)
         If ParentList.Name = StartControl.Parent.Name Then
             Exit Sub
         End If

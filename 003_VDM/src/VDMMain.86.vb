@@ -67,7 +67,7 @@ Partial Public Class VDMMain
             BarSubDefinedFields.ClearLinks()
             ' A null result leaves the submenu empty. A result of another type makes DirectCast
             ' throw, and the catch also leaves it empty.
-            Dim UDFList As List(Of String) = DirectCast(WRServices.WRViewUDFS(GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection)), List(Of String))
+            Dim UDFList As List(Of String) = WRServices.WRViewUDFS(GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
 
             If UDFList IsNot Nothing Then
                 For i As Integer = 0 To UDFList.Count - 1

@@ -214,7 +214,7 @@ Partial Public Class VDMMain
                         Dim theVP = theVR.Parameters(ii)
                         ' Option Compare Text makes this comparison case-insensitive, and "?" is
                         ' stripped so list text matches the parameter name.
-                        If CType(ViewParameterListbox.Items.Item(i), Object).ToString = theVP.Name.Replace("?", "") Then
+                        If ViewParameterListbox.Items.Item(i).ToString = theVP.Name.Replace("?", "") Then
                             theVP.Order = i + 1
                             Exit For
                         End If

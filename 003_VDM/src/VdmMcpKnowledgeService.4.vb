@@ -294,14 +294,14 @@ Partial Friend NotInheritable Class VdmMcpKnowledgeService
     Private Shared Function PublishRecord(owned As JObject, native As JObject, category As String, id As String, replace As Boolean) As Boolean
         If Not Collections.ContainsKey(If(category, "")) _
         Then Throw New McpException("Select one publishable Knowledge category.")
-        Dim ownedItem = CType(Collection(owned, category).OfType(Of JObject)().
-            SingleOrDefault(Function([record]) [record]("Id")?.Value(Of String)() = id), JObject)
+        Dim ownedItem = Collection(owned, category).OfType(Of JObject)().
+            SingleOrDefault(Function([record]) [record]("Id")?.Value(Of String)() = id)
         If ownedItem Is Nothing Then Throw New McpException("The selected entry does not exist in this connection's MCP Knowledge.")
         ' A missing Scope reads as "" and counts as connection scope. The match is case-sensitive.
         If category = "memories" AndAlso Not {"", "profile"}.Contains(CStr(ownedItem("Scope")) & "") _
         Then Throw New McpException("Only connection-scoped memories may be published.")
         Dim target = Collection(native, category)
-        Dim nativeItem = CType(target.OfType(Of JObject)().SingleOrDefault(Function([record]) [record]("Id")?.Value(Of String)() = id), JObject)
+        Dim nativeItem = target.OfType(Of JObject)().SingleOrDefault(Function([record]) [record]("Id")?.Value(Of String)() = id)
         If nativeItem IsNot Nothing Then
             If category = "memories" AndAlso Not {"", "profile"}.Contains(CStr(nativeItem("Scope")) & "") _
             Then Throw New McpException("Publishing cannot modify a global memory.")

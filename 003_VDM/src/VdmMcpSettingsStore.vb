@@ -178,7 +178,7 @@ Friend NotInheritable Class VdmMcpSettingsStore
                              notificationPending = False
                          End SyncLock
                          Try
-                             SendMessageTimeout(New IntPtr(CInt(&HFFFF)), 26UI, UIntPtr.Zero, "Environment", 2UI, 100UI, result)
+                             SendMessageTimeout(New IntPtr(&HFFFF), 26UI, UIntPtr.Zero, "Environment", 2UI, 100UI, result)
                          Catch
                          End Try
                          SyncLock notificationLock

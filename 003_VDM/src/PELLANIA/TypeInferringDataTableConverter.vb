@@ -182,7 +182,7 @@ Public Class DataSetConverter(Of TypeInferringDataTableConverter As {New, JsonCo
 
     Public Overrides Function ReadJson(reader As JsonReader, objectType As Type, existingValue As Object, serializer As JsonSerializer) As Object
         If reader.TokenType = JsonToken.Null Then Return Nothing
-        Dim ds As DataSet = CType(If(objectType = GetType(DataSet), New DataSet(), DirectCast(Activator.CreateInstance(objectType), DataSet)), DataSet)
+        Dim ds As DataSet = If(objectType = GetType(DataSet), New DataSet(), DirectCast(Activator.CreateInstance(objectType), DataSet))
         ' The data set is read as a JSON object keyed by table name.
         reader.Read()
         While reader.TokenType = JsonToken.PropertyName
