@@ -1226,7 +1226,7 @@ Namespace DevExpress.XtraBars
             host.Show(p)
         End Sub
         Public Sub HidePopup()
-            TryCast(TryCast(Parent, ToolStripDropDown), ToolStripDropDown)?.Close()
+            TryCast(Parent, ToolStripDropDown)?.Close()
         End Sub
     End Class
 

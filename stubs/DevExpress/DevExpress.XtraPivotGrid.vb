@@ -541,7 +541,7 @@ Namespace DevExpress.XtraPivotGrid
             For Each f In l.RowFields
                 Columns.Add("r" & Columns.Count, f.GetCaption())
             Next
-            Dim colKeys = l.ColKeys.Select(Function(k) CType(k, Object())).ToList()
+            Dim colKeys = l.ColKeys.ToList()
             colKeys.Add(Nothing)
             Dim dataIndex = 0
             For Each ck In colKeys
@@ -555,7 +555,7 @@ Namespace DevExpress.XtraPivotGrid
                 Next
             Next
             If Columns.Count = 0 Then Return
-            Dim rowKeys = l.RowKeys.Select(Function(k) CType(k, Object())).ToList()
+            Dim rowKeys = l.RowKeys.ToList()
             rowKeys.Add(Nothing)
             For Each rk In rowKeys
                 Dim cells As New List(Of Object)()
