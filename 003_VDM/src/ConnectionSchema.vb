@@ -588,15 +588,14 @@ Partial Public Class ConnectionSchema
                     Dim TargetRow As DataRow = Table.NewRow
                     Dim ItemNumber As Integer = 0
                     For Each Item In SourceRow.ItemArray
-                        Dim CurrentItem = Item
                         If ColumnsToDelete.Contains(ItemNumber) Then
                             If Item.ToString <> "" Then
                                 ' When several dropped columns are non-empty in the same row, the
                                 ' last of them wins.
-                                TargetRow(MergedColumn) = CurrentItem
+                                TargetRow(MergedColumn) = Item
                             End If
                         Else
-                            TargetRow(Table.Columns(Result.Columns.Item(ItemNumber).ColumnName).Ordinal) = CurrentItem
+                            TargetRow(Table.Columns(Result.Columns.Item(ItemNumber).ColumnName).Ordinal) = Item
                         End If
                         ItemNumber += 1
                     Next

@@ -244,9 +244,8 @@ Partial Public Class FinishedReporting
                 For i = 0 To CurrentView.Parameters.Count - 1
                     Dim ViewParameter = CurrentView.Parameters(i)
                     Dim newparam As New Parameter
-                    Dim o = ViewParameter
                     Dim objvalue As String = ViewParameter.Value
-                    Dim objtype As String = o.DataType
+                    Dim objtype As String = ViewParameter.DataType
                     Select Case objtype
                         Case "None"
                             If ViewParameter.ObjectIdentifier <> "" Then

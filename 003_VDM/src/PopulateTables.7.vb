@@ -348,13 +348,12 @@ Partial Module PopulateTables
             Dim TableSchemaName As String = SetNodeValue(Table.Rows(p)(1).ToString) 'INFORMATION_SCHEMA.COLUMNS Schema Name
             Dim TableName As String = SetNodeValue(Table.Rows(p)(2).ToString)
 
-            Dim ParN = ParentNode
 
             If (Connection.DConnection.Schemas.Count = 0 Or Connection.DConnection.Schemas.Contains(TableSchemaName)) AndAlso (TableFilterLocate = "" Or Schema.ToUpper.Contains(TableFilterLocate.ToUpper)) Then
                 ' Only the bare table name is listed, and a single node goes to the TLMDXFields
                 ' tree, with no schema node even when PrefixSchema is set.
                 AppConnections.TableList(AppConnections.SelectedConnection).Add(TableName)
-                AppendNode(TableName, "TLMDXFields", Type, ParN)
+                AppendNode(TableName, "TLMDXFields", Type, ParentNode)
             End If
         Next
     End Sub

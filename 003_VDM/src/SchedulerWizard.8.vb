@@ -410,10 +410,9 @@ Partial Public Class SchedulerWizard
 
             ' Sizes are scaled by hand through widthscale, so automatic scaling stays off.
             newpage.AutoScaleMode = System.Windows.Forms.AutoScaleMode.None
-            Dim page = newpage
-            WizardControl1.Pages.Insert(WizardControl1.Pages.Count - 1, page)
-            page.Text = "Prompt Page " + CStr(i)
-            page.DescriptionText = "Please enter or select your parameter value(s)."
+            WizardControl1.Pages.Insert(WizardControl1.Pages.Count - 1, newpage)
+            newpage.Text = "Prompt Page " + CStr(i)
+            newpage.DescriptionText = "Please enter or select your parameter value(s)."
 
             ' The left strip takes its color from the current ribbon skin's status bar background.
             Dim skin As DevExpress.Skins.SkinElement = DevExpress.Skins.RibbonSkins.GetSkin(DevExpress.LookAndFeel.UserLookAndFeel.Default)(DevExpress.Skins.RibbonSkins.SkinStatusBarBackground)
@@ -424,8 +423,8 @@ Partial Public Class SchedulerWizard
             ' area fills only what remains. Swapping the two adds would put the panel over the
             ' scroll area.
             Dim ApplicationPanel As New DevExpress.XtraEditors.XtraScrollableControl With {.Name = "ScrollControl", .Dock = DockStyle.Fill, .AutoScroll = True}
-            page.Controls.Add(ApplicationPanel)
-            page.Controls.Add(VisualPanel)
+            newpage.Controls.Add(ApplicationPanel)
+            newpage.Controls.Add(VisualPanel)
 
             VisualPanel.Dock = System.Windows.Forms.DockStyle.Left
             VisualPanel.LookAndFeel.Style = DevExpress.LookAndFeel.LookAndFeelStyle.Flat
@@ -435,15 +434,15 @@ Partial Public Class SchedulerWizard
             VisualPanel.BackColor = skin.Color.BackColor
 
             ' Every prompt page starts with zero controls added.
-            Dim wizInf = New WizardPageInfo With {.Page = page, .ControlsAdded = 0}
+            Dim wizInf = New WizardPageInfo With {.Page = newpage, .ControlsAdded = 0}
             PageInfo.Add(wizInf)
-            page.AutoScaleMode = System.Windows.Forms.AutoScaleMode.None
+            newpage.AutoScaleMode = System.Windows.Forms.AutoScaleMode.None
 
             ' Prompt pages cannot finish the wizard.
-            page.AllowFinish = False
-            page.AllowNext = True
-            page.AllowBack = True
-            page.AllowCancel = True
+            newpage.AllowFinish = False
+            newpage.AllowNext = True
+            newpage.AllowBack = True
+            newpage.AllowCancel = True
 
 
         Next

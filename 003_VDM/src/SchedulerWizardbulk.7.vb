@@ -299,12 +299,11 @@ Partial Public Class SchedulerWizardbulk
             Dim Page As New DevExpress.XtraWizard.WizardPage
             Page.Name = "Page" & (i + 9)
             Page.AutoScaleMode = AutoScaleMode.None
-            Dim NewPage As DevExpress.XtraWizard.WizardPage = Page
             ' Each prompt page goes just before the last page, so prompt pages stay in order ahead
             ' of it. Page names start at Page10.
-            WizardControl1.Pages.Insert(WizardControl1.Pages.Count - 1, NewPage)
-            NewPage.Text = "Prompt Page " & i
-            NewPage.DescriptionText = "Please enter or select your parameter value(s)."
+            WizardControl1.Pages.Insert(WizardControl1.Pages.Count - 1, Page)
+            Page.Text = "Prompt Page " & i
+            Page.DescriptionText = "Please enter or select your parameter value(s)."
 
             Dim SkinInfo As DevExpress.Skins.SkinElement = DevExpress.Skins.RibbonSkins.GetSkin(DevExpress.LookAndFeel.UserLookAndFeel.Default)(DevExpress.Skins.RibbonSkins.SkinStatusBarBackground)
 
@@ -317,8 +316,8 @@ Partial Public Class SchedulerWizardbulk
 
             ' Docking is laid out from the back of the z-order. Adding the fill control first lets
             ' the left panel claim its strip before the fill takes the rest.
-            NewPage.Controls.Add(ScrollControl)
-            NewPage.Controls.Add(VisualPanel)
+            Page.Controls.Add(ScrollControl)
+            Page.Controls.Add(VisualPanel)
 
             VisualPanel.Dock = DockStyle.Left
             VisualPanel.LookAndFeel.Style = DevExpress.LookAndFeel.LookAndFeelStyle.Flat
@@ -327,10 +326,10 @@ Partial Public Class SchedulerWizardbulk
             VisualPanel.BorderStyle = DevExpress.XtraEditors.Controls.BorderStyles.NoBorder
             VisualPanel.BackColor = SkinInfo.Color.BackColor
 
-            Dim NewWizardPageInfo As New WizardPageInfo With {.Page = NewPage}
+            Dim NewWizardPageInfo As New WizardPageInfo With {.Page = Page}
             NewWizardPageInfo.ControlsAdded = 0
             PageInfo.Add(NewWizardPageInfo)
-            With NewPage
+            With Page
                 .AutoScaleMode = AutoScaleMode.None
                 .AllowFinish = False
                 .AllowNext = True

@@ -135,8 +135,7 @@ Partial Public Class VDMMain
             ssvJob.Parameters.Add(viewparam.Clone)
         Next
         For Each iparam As String In ASJob.LegacyParameters
-            Dim myString As String = iparam
-            Dim list As String() = myString.Split(New String() {"!!"}, StringSplitOptions.RemoveEmptyEntries)
+            Dim list As String() = iparam.Split(New String() {"!!"}, StringSplitOptions.RemoveEmptyEntries)
             Dim pname As String = ""
             Dim pvalue As String = ""
             Select Case list.Count

@@ -225,16 +225,15 @@ Partial Public Class VDMMain
                             Dim CurParam As New ViewParameter
                             CurParam.Name = "?" & RunInfo.View.ViewExpressions(i).Name & "- Exp " & j + 1 & "?"
                             CurParam.Type = "Value"
-                            Dim NewParam = CurParam
                             Dim newP As Boolean = True
                             For p As Integer = 0 To Report.Parameters.Count - 1
-                                If Report.Parameters(p).Name = NewParam.Name Then
+                                If Report.Parameters(p).Name = CurParam.Name Then
                                     newP = False
                                     Exit For
                                 End If
                             Next
                             If newP = True Then
-                                Report.Parameters.Add(NewParam)
+                                Report.Parameters.Add(CurParam)
                             End If
 
                         Next

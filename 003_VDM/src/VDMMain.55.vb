@@ -453,17 +453,16 @@ Partial Public Class VDMMain
                 .Height = DpiPx(26, gl)
             }
             llx.Font = New Font(llx.Font.FontFamily, 10)
-            Dim lll As CustomLabel = llx
-            gl.Controls.Add(lll)
-            lll.Width = Math.Max(40, lll.Parent.Width - 40)
-            lll.Anchor = AnchorStyles.Left Or AnchorStyles.Top Or AnchorStyles.Right
-            lll.Padding = New Padding(10, 0, 4, 0)
-            lll.Appearance.Font = New Font(lll.Font, FontStyle.Bold)
-            lll.Appearance.Options.UseFont = True
-            lll.Appearance.Options.UseTextOptions = True
-            lll.Appearance.TextOptions.Trimming = DevExpress.Utils.Trimming.EllipsisCharacter
-            lll.Appearance.TextOptions.VAlignment = VertAlignment.Center
-            lll.Appearance.FontSizeDelta = 0
+            gl.Controls.Add(llx)
+            llx.Width = Math.Max(40, llx.Parent.Width - 40)
+            llx.Anchor = AnchorStyles.Left Or AnchorStyles.Top Or AnchorStyles.Right
+            llx.Padding = New Padding(10, 0, 4, 0)
+            llx.Appearance.Font = New Font(llx.Font, FontStyle.Bold)
+            llx.Appearance.Options.UseFont = True
+            llx.Appearance.Options.UseTextOptions = True
+            llx.Appearance.TextOptions.Trimming = DevExpress.Utils.Trimming.EllipsisCharacter
+            llx.Appearance.TextOptions.VAlignment = VertAlignment.Center
+            llx.Appearance.FontSizeDelta = 0
 
 
             ' The "-FieldFilter" suffix is how ReturnLinkingFilterText finds this edit.
@@ -476,17 +475,16 @@ Partial Public Class VDMMain
             tst3.Height = Math.Max(DpiPx(22, gl), System.Windows.Forms.TextRenderer.MeasureText("Filter fields", gl.Font).Height + DpiPx(6, gl))
 
             tst3.Anchor = AnchorStyles.Left Or AnchorStyles.Top Or AnchorStyles.Right
-            Dim ltt3 As TextEdit = tst3
             ' The filter box and index button share the top row. With a 230-wide panel the filter
             ' spans 10 to 186 and the button spans 196 to 220, leaving a 10-pixel gap.
-            ltt3.Width = Math.Max(DpiPx(40, gl), gl.Width - DpiPx(54, gl))
-            ltt3.Properties.NullValuePrompt = "Filter fields"
-            ltt3.Properties.NullValuePromptShowForEmptyValue = True
-            ltt3.Properties.BorderStyle = DevExpress.XtraEditors.Controls.BorderStyles.Simple
-            ltt3.Properties.ContextImageOptions.SvgImage = SVGCollection("Filter")
-            ltt3.Properties.ContextImageOptions.SvgImageSize = New Size(12, 12)
-            AddHandler ltt3.EditValueChanged, AddressOf LinkingFieldFilterChanged
-            gl.Controls.Add(ltt3)
+            tst3.Width = Math.Max(DpiPx(40, gl), gl.Width - DpiPx(54, gl))
+            tst3.Properties.NullValuePrompt = "Filter fields"
+            tst3.Properties.NullValuePromptShowForEmptyValue = True
+            tst3.Properties.BorderStyle = DevExpress.XtraEditors.Controls.BorderStyles.Simple
+            tst3.Properties.ContextImageOptions.SvgImage = SVGCollection("Filter")
+            tst3.Properties.ContextImageOptions.SvgImageSize = New Size(12, 12)
+            AddHandler tst3.EditValueChanged, AddressOf LinkingFieldFilterChanged
+            gl.Controls.Add(tst3)
 
             GlobalVars.GraphicalLinkPanelCount = GlobalVars.GraphicalLinkPanelCount + 1
 
@@ -558,9 +556,9 @@ Partial Public Class VDMMain
             ' Added before sizing so its left edge is measured from the panel's width.
             gl.Controls.Add(gll3)
             gll3.Left = gl.Width - DpiPx(34, gl)
-            gll3.Top = ltt3.Top
+            gll3.Top = tst3.Top
             gll3.Width = DpiPx(24, gl)
-            gll3.Height = ltt3.Height
+            gll3.Height = tst3.Height
             gll3.Anchor = AnchorStyles.Top Or AnchorStyles.Right
             gll3.ImageOptions.ImageToTextAlignment = ImageAlignToText.TopCenter
             ' Brought in front so the fill-docked list does not cover it.
