@@ -492,10 +492,10 @@ Partial Public Class VDMMain
             ' Tables are taken from index 0 until none remain, and a table is removed only when
             ' CanRemove allows it. Reset then clears whatever else the DataSet still holds.
             While dsDrillDown.Tables.Count > 0
-                Dim DeepseekAILeftOversTable As DataTable = dsDrillDown.Tables(0)
+                Dim leftOverTable As DataTable = dsDrillDown.Tables(0)
 
-                If dsDrillDown.Tables.CanRemove(DeepseekAILeftOversTable) Then
-                    dsDrillDown.Tables.Remove(DeepseekAILeftOversTable)
+                If dsDrillDown.Tables.CanRemove(leftOverTable) Then
+                    dsDrillDown.Tables.Remove(leftOverTable)
                 End If
 
             End While
@@ -505,9 +505,9 @@ Partial Public Class VDMMain
         If (dsMTMDVG.BetterTypeName = "DataSet") Then
 
             While dsMTMDVG.Tables.Count > 0
-                Dim DeepseekAILeftOversTable As DataTable = dsMTMDVG.Tables(0)
-                If dsMTMDVG.Tables.CanRemove(DeepseekAILeftOversTable) Then
-                    dsMTMDVG.Tables.Remove(DeepseekAILeftOversTable)
+                Dim leftOverTable As DataTable = dsMTMDVG.Tables(0)
+                If dsMTMDVG.Tables.CanRemove(leftOverTable) Then
+                    dsMTMDVG.Tables.Remove(leftOverTable)
                 End If
             End While
             dsMTMDVG.Reset()
@@ -524,9 +524,9 @@ Partial Public Class VDMMain
             If dsVoV.BetterTypeName = "DataSet" Then
 
                 While dsVoV.Tables.Count > 0
-                    Dim deeoseekaivoagainlefoverstable As DataTable = dsVoV.Tables(0)
-                    If dsVoV.Tables.CanRemove(deeoseekaivoagainlefoverstable) Then
-                        dsVoV.Tables.Remove(deeoseekaivoagainlefoverstable)
+                    Dim leftOverTable As DataTable = dsVoV.Tables(0)
+                    If dsVoV.Tables.CanRemove(leftOverTable) Then
+                        dsVoV.Tables.Remove(leftOverTable)
                     End If
                 End While
                 dsVoV.Reset()

@@ -392,21 +392,21 @@ Partial Public Class VDMMain
     End Function
 
     Private Sub CreateTableProc(Report As ViewInfo, TableName As String, RepopList As Boolean)
-        Dim tbx As VDMTable = Nothing
-        tbx = ReturnVDMTableByAlias(Report, TableName)
+        Dim viewTable As VDMTable = Nothing
+        viewTable = ReturnVDMTableByAlias(Report, TableName)
 
-        Dim gl As New PanelControl
+        Dim tablePanel As New PanelControl
         Dim AddPanel As Boolean
-        If Not tbx Is Nothing Then
-            If Not HasSavedLinkingBounds(tbx) Then
-                ApplyInitialLinkingTableBounds(tbx, gl)
+        If Not viewTable Is Nothing Then
+            If Not HasSavedLinkingBounds(viewTable) Then
+                ApplyInitialLinkingTableBounds(viewTable, tablePanel)
             Else
-                gl.Name = tbx.TableAlias
-                gl.Width = tbx.Width
-                gl.Height = tbx.Height
-                gl.Top = tbx.Top
-                gl.Left = tbx.Left
-                GlobalVars.LastPanelLeftValue = gl.Left + gl.Width + LinkingTableGap().Width
+                tablePanel.Name = viewTable.TableAlias
+                tablePanel.Width = viewTable.Width
+                tablePanel.Height = viewTable.Height
+                tablePanel.Top = viewTable.Top
+                tablePanel.Left = viewTable.Left
+                GlobalVars.LastPanelLeftValue = tablePanel.Left + tablePanel.Width + LinkingTableGap().Width
             End If
         End If
 
@@ -417,162 +417,162 @@ Partial Public Class VDMMain
         End If
 
         Dim TableBg As Color = LinkingTableBackColor()
-        ApplyLinkingTableLayout(gl)
+        ApplyLinkingTableLayout(tablePanel)
 
-        gl.Text = tbx.TableAlias
-        gl.Tag = gl
-        gl.BackColor = TableBg
+        tablePanel.Text = viewTable.TableAlias
+        tablePanel.Tag = tablePanel
+        tablePanel.BackColor = TableBg
         Try
             ' DoubleBuffered is not public, so it is set by reflection. A failure leaves the panel
             ' unbuffered rather than stopping table creation.
-            GetType(PanelControl).InvokeMember("DoubleBuffered", BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.SetProperty, Nothing, gl, New Object() {True})
+            GetType(PanelControl).InvokeMember("DoubleBuffered", BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.SetProperty, Nothing, tablePanel, New Object() {True})
         Catch ex As Exception
 
         End Try
 
-        rc = New AdvDashResizeControl(gl)
+        rc = New AdvDashResizeControl(tablePanel)
 
         ' With Option Compare Text this match is case-insensitive. If a panel with this name
         ' already exists, AddPanel is True and nothing is added. The model bounds set above are
         ' still kept.
         For Each ctl As Control In PanelLinking.Controls
-            If ctl.Name = gl.Name Then
+            If ctl.Name = tablePanel.Name Then
                 AddPanel = True
             End If
         Next
 
         If Not AddPanel Then
-            PanelLinking.Controls.Add(gl)
-            AddHandler gl.MouseDown, AddressOf GLControlAction
+            PanelLinking.Controls.Add(tablePanel)
+            AddHandler tablePanel.MouseDown, AddressOf GLControlAction
 
-            Dim llx As New CustomLabel With {
+            Dim tableLabel As New CustomLabel With {
                 .AutoSize = False,
-                .Text = tbx.TableAlias,
-                .Location = New Point(DpiPx(1, gl), DpiPx(3, gl)),
+                .Text = viewTable.TableAlias,
+                .Location = New Point(DpiPx(1, tablePanel), DpiPx(3, tablePanel)),
                 .Enabled = False,
-                .Height = DpiPx(26, gl)
+                .Height = DpiPx(26, tablePanel)
             }
-            llx.Font = New Font(llx.Font.FontFamily, 10)
-            gl.Controls.Add(llx)
-            llx.Width = Math.Max(40, llx.Parent.Width - 40)
-            llx.Anchor = AnchorStyles.Left Or AnchorStyles.Top Or AnchorStyles.Right
-            llx.Padding = New Padding(10, 0, 4, 0)
-            llx.Appearance.Font = New Font(llx.Font, FontStyle.Bold)
-            llx.Appearance.Options.UseFont = True
-            llx.Appearance.Options.UseTextOptions = True
-            llx.Appearance.TextOptions.Trimming = DevExpress.Utils.Trimming.EllipsisCharacter
-            llx.Appearance.TextOptions.VAlignment = VertAlignment.Center
-            llx.Appearance.FontSizeDelta = 0
+            tableLabel.Font = New Font(tableLabel.Font.FontFamily, 10)
+            tablePanel.Controls.Add(tableLabel)
+            tableLabel.Width = Math.Max(40, tableLabel.Parent.Width - 40)
+            tableLabel.Anchor = AnchorStyles.Left Or AnchorStyles.Top Or AnchorStyles.Right
+            tableLabel.Padding = New Padding(10, 0, 4, 0)
+            tableLabel.Appearance.Font = New Font(tableLabel.Font, FontStyle.Bold)
+            tableLabel.Appearance.Options.UseFont = True
+            tableLabel.Appearance.Options.UseTextOptions = True
+            tableLabel.Appearance.TextOptions.Trimming = DevExpress.Utils.Trimming.EllipsisCharacter
+            tableLabel.Appearance.TextOptions.VAlignment = VertAlignment.Center
+            tableLabel.Appearance.FontSizeDelta = 0
 
 
             ' The "-FieldFilter" suffix is how ReturnLinkingFilterText finds this edit.
-            Dim tst3 As New TextEdit With {
-                .Name = tbx.TableAlias & "-FieldFilter",
-                .Location = New Point(DpiPx(10, gl), DpiPx(32, gl))
+            Dim filterEdit As New TextEdit With {
+                .Name = viewTable.TableAlias & "-FieldFilter",
+                .Location = New Point(DpiPx(10, tablePanel), DpiPx(32, tablePanel))
             }
             ' At least 22 high, or taller when the font needs it, so the "Filter fields" prompt is
             ' not clipped.
-            tst3.Height = Math.Max(DpiPx(22, gl), System.Windows.Forms.TextRenderer.MeasureText("Filter fields", gl.Font).Height + DpiPx(6, gl))
+            filterEdit.Height = Math.Max(DpiPx(22, tablePanel), System.Windows.Forms.TextRenderer.MeasureText("Filter fields", tablePanel.Font).Height + DpiPx(6, tablePanel))
 
-            tst3.Anchor = AnchorStyles.Left Or AnchorStyles.Top Or AnchorStyles.Right
+            filterEdit.Anchor = AnchorStyles.Left Or AnchorStyles.Top Or AnchorStyles.Right
             ' The filter box and index button share the top row. With a 230-wide panel the filter
             ' spans 10 to 186 and the button spans 196 to 220, leaving a 10-pixel gap.
-            tst3.Width = Math.Max(DpiPx(40, gl), gl.Width - DpiPx(54, gl))
-            tst3.Properties.NullValuePrompt = "Filter fields"
-            tst3.Properties.NullValuePromptShowForEmptyValue = True
-            tst3.Properties.BorderStyle = DevExpress.XtraEditors.Controls.BorderStyles.Simple
-            tst3.Properties.ContextImageOptions.SvgImage = SVGCollection("Filter")
-            tst3.Properties.ContextImageOptions.SvgImageSize = New Size(12, 12)
-            AddHandler tst3.EditValueChanged, AddressOf LinkingFieldFilterChanged
-            gl.Controls.Add(tst3)
+            filterEdit.Width = Math.Max(DpiPx(40, tablePanel), tablePanel.Width - DpiPx(54, tablePanel))
+            filterEdit.Properties.NullValuePrompt = "Filter fields"
+            filterEdit.Properties.NullValuePromptShowForEmptyValue = True
+            filterEdit.Properties.BorderStyle = DevExpress.XtraEditors.Controls.BorderStyles.Simple
+            filterEdit.Properties.ContextImageOptions.SvgImage = SVGCollection("Filter")
+            filterEdit.Properties.ContextImageOptions.SvgImageSize = New Size(12, 12)
+            AddHandler filterEdit.EditValueChanged, AddressOf LinkingFieldFilterChanged
+            tablePanel.Controls.Add(filterEdit)
 
             GlobalVars.GraphicalLinkPanelCount = GlobalVars.GraphicalLinkPanelCount + 1
 
-            Dim gll2 As New ListBox With {
-                .Text = tbx.TableAlias & "-Fields"
+            Dim fieldList As New ListBox With {
+                .Text = viewTable.TableAlias & "-Fields"
             }
-            gll2.Tag = gll2
-            gll2.Name = tbx.TableAlias & "-Fields"
+            fieldList.Tag = fieldList
+            fieldList.Name = viewTable.TableAlias & "-Fields"
 
             ' give label the hover back color after mouse enter event
-            gll2.bgEnterColor = LinkingFieldHoverBackColor()
+            fieldList.bgEnterColor = LinkingFieldHoverBackColor()
 
             ' assume label color transparent after mouse leave event
-            gll2.bgLeaveColor = Color.Transparent
+            fieldList.bgLeaveColor = Color.Transparent
 
             ' give label the hover fore color after mouse enter event
-            gll2.txtEnterColor = LinkingFieldHoverForeColor()
+            fieldList.txtEnterColor = LinkingFieldHoverForeColor()
 
             ' assume label field fore color after mouse leave event
-            gll2.txtLeaveColor = LinkingFieldForeColor()
+            fieldList.txtLeaveColor = LinkingFieldForeColor()
 
-            GetType(ListBox).InvokeMember("DoubleBuffered", BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.SetProperty, Nothing, gll2, New Object() {True})
+            GetType(ListBox).InvokeMember("DoubleBuffered", BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.SetProperty, Nothing, fieldList, New Object() {True})
 
             ' add each field into ItemCollection
             Dim x As Integer
             ' A missing field list becomes empty, so a table with no fields still gets a panel.
-            If tbx.Fields Is Nothing Then tbx.Fields = New List(Of VDMField)
-            For x = 0 To tbx.Fields.Count - 1
-                gll2.ItemCollection.Add(tbx.Fields(x), Nothing, Nothing, Nothing)
+            If viewTable.Fields Is Nothing Then viewTable.Fields = New List(Of VDMField)
+            For x = 0 To viewTable.Fields.Count - 1
+                fieldList.ItemCollection.Add(viewTable.Fields(x), Nothing, Nothing, Nothing)
             Next x
 
             ' dock listbox
-            gll2.Dock = DockStyle.Fill
-            gll2.AllowDrop = True
-            gll2.ListBox_Load(gll2)
+            fieldList.Dock = DockStyle.Fill
+            fieldList.AllowDrop = True
+            fieldList.ListBox_Load(fieldList)
             ' set the event handler of each label event in Me listbox
 
             ' call mouse down method
-            AddHandler gll2.item_Clicked, AddressOf GLMouseDown
+            AddHandler fieldList.item_Clicked, AddressOf GLMouseDown
 
             ' call dragenter method
-            AddHandler gll2.item_DragEnter, AddressOf GLDragEnter
+            AddHandler fieldList.item_DragEnter, AddressOf GLDragEnter
 
             ' call mouse move method
-            AddHandler gll2.item_MouseMove, AddressOf GLMouseMove
+            AddHandler fieldList.item_MouseMove, AddressOf GLMouseMove
 
             ' call drop method
-            AddHandler gll2.item_DragDrop, AddressOf GLDragDrop
+            AddHandler fieldList.item_DragDrop, AddressOf GLDragDrop
 
             ' call scrolling method
-            AddHandler gll2.listbox_Scrolling, AddressOf GLScroll
+            AddHandler fieldList.listbox_Scrolling, AddressOf GLScroll
 
             ' call scroll wheel method
-            AddHandler gll2.MouseWheel, AddressOf MouseScroll
+            AddHandler fieldList.MouseWheel, AddressOf MouseScroll
 
             ' call mouse leave method
-            AddHandler gll2.item_MouseLeave, AddressOf GLMouseLeave
+            AddHandler fieldList.item_MouseLeave, AddressOf GLMouseLeave
 
             ' call mouse enter method
-            AddHandler gll2.item_MouseEnter, AddressOf GLMouseEnter
+            AddHandler fieldList.item_MouseEnter, AddressOf GLMouseEnter
 
-            gl.Controls.Add(gll2)
+            tablePanel.Controls.Add(fieldList)
 
             ' The "-IndexFilter" suffix is how SetLinkingIndexFilterButton finds this button.
             ' Image index 9 starts it in the all-fields state.
-            Dim gll3 As New SimpleButton With {
-                .Name = tbx.TableAlias & "-IndexFilter"
+            Dim indexFilterButton As New SimpleButton With {
+                .Name = viewTable.TableAlias & "-IndexFilter"
             }
             ' Added before sizing so its left edge is measured from the panel's width.
-            gl.Controls.Add(gll3)
-            gll3.Left = gl.Width - DpiPx(34, gl)
-            gll3.Top = tst3.Top
-            gll3.Width = DpiPx(24, gl)
-            gll3.Height = tst3.Height
-            gll3.Anchor = AnchorStyles.Top Or AnchorStyles.Right
-            gll3.ImageOptions.ImageToTextAlignment = ImageAlignToText.TopCenter
+            tablePanel.Controls.Add(indexFilterButton)
+            indexFilterButton.Left = tablePanel.Width - DpiPx(34, tablePanel)
+            indexFilterButton.Top = filterEdit.Top
+            indexFilterButton.Width = DpiPx(24, tablePanel)
+            indexFilterButton.Height = filterEdit.Height
+            indexFilterButton.Anchor = AnchorStyles.Top Or AnchorStyles.Right
+            indexFilterButton.ImageOptions.ImageToTextAlignment = ImageAlignToText.TopCenter
             ' Brought in front so the fill-docked list does not cover it.
-            gll3.BringToFront()
-            gll3.ImageOptions.ImageList = SVGCollectionDatatypes
-            gll3.ImageOptions.ImageIndex = 9
-            gll3.ToolTip = "Show keys and indexed fields"
-            gll3.ButtonStyle = DevExpress.XtraEditors.Controls.BorderStyles.Simple
-            AddHandler gll3.Click, AddressOf FilterLinkingTableIndexes
+            indexFilterButton.BringToFront()
+            indexFilterButton.ImageOptions.ImageList = SVGCollectionDatatypes
+            indexFilterButton.ImageOptions.ImageIndex = 9
+            indexFilterButton.ToolTip = "Show keys and indexed fields"
+            indexFilterButton.ButtonStyle = DevExpress.XtraEditors.Controls.BorderStyles.Simple
+            AddHandler indexFilterButton.Click, AddressOf FilterLinkingTableIndexes
 
-            ApplyLinkingTableLayout(gl)
-            gll2.UpdateItems()
+            ApplyLinkingTableLayout(tablePanel)
+            fieldList.UpdateItems()
 
-            ApplyLinkingTableTheme(gl)
+            ApplyLinkingTableTheme(tablePanel)
 
             GlobalVars.GraphicalLinkListBoxCount = GlobalVars.GraphicalLinkListBoxCount + 1
             ' Skipped during bulk loading so each table created does not repopulate the fields

@@ -346,7 +346,7 @@ Module WRServices
 
         End If
 
-        Dim jkljk = New WROpenParameter With {
+        Dim pub = New WROpenParameter With {
 .UserName = AES.AES_Encrypt(Con.DConnection.UserName, Con.DConnection.APIKey),
 .Password = AES.AES_Encrypt(Con.DConnection.Password + GlobalVars.SplitString + GlobalVars.VDMSettings.CompanyID, Con.DConnection.APIKey)
 }
@@ -365,8 +365,8 @@ Module WRServices
         End If
 
 
-        Dim jsonString = JsonConvert.SerializeObject(jkljk, Formatting.Indented)
-        Dim content = New StringContent(JsonConvert.SerializeObject(jkljk, Formatting.Indented), System.Text.Encoding.UTF8, "application/json")
+        Dim jsonString = JsonConvert.SerializeObject(pub, Formatting.Indented)
+        Dim content = New StringContent(JsonConvert.SerializeObject(pub, Formatting.Indented), System.Text.Encoding.UTF8, "application/json")
 
         ' Login seeds the state every later call in this module relies on. The bearer header is
         ' set on Con.client.DefaultRequestHeaders, and session cookies go into
@@ -405,7 +405,7 @@ Module WRServices
 
         ' Schema and information requests name the data source by the connection's Database value,
         ' not by server or user.
-        Dim jkljk = New WRParameter With {
+        Dim pub = New WRParameter With {
         .ConnectionName = Con.DConnection.Database
         }
         Dim putURI As String = ""
@@ -416,7 +416,7 @@ Module WRServices
             putURI = (Con.DConnection.Server + "/api/VDM/GetDataSourceInformation")
 
         End If
-        Dim content = New StringContent(JsonConvert.SerializeObject(jkljk, Formatting.Indented), System.Text.Encoding.UTF8, "application/json")
+        Dim content = New StringContent(JsonConvert.SerializeObject(pub, Formatting.Indented), System.Text.Encoding.UTF8, "application/json")
         Dim response As HttpResponseMessage = Con.client.PostAsync(putURI, content).GetAwaiter().GetResult()
         Dim msgout As Boolean = response.IsSuccessStatusCode
 
@@ -424,7 +424,7 @@ Module WRServices
 
     End Function
     Public Function WRGetWRInformation(ByVal Con As ConnectionSchema) As TableResult
-        Dim jkljk = New WRParameter With {
+        Dim pub = New WRParameter With {
         .ConnectionName = Con.DConnection.Database
         }
         Dim putURI As String = ""
@@ -434,7 +434,7 @@ Module WRServices
         Else
             putURI = (Con.DConnection.Server + "/api/VDM/GetWRInformation")
         End If
-        Dim content = New StringContent(JsonConvert.SerializeObject(jkljk, Formatting.Indented), System.Text.Encoding.UTF8, "application/json")
+        Dim content = New StringContent(JsonConvert.SerializeObject(pub, Formatting.Indented), System.Text.Encoding.UTF8, "application/json")
         Dim response As HttpResponseMessage = Con.client.PostAsync(putURI, content).GetAwaiter().GetResult()
         Dim msgout As Boolean = response.IsSuccessStatusCode
         Return JsonConvert.DeserializeObject(Of TableResult)(response.Content.ReadAsStringAsync().GetAwaiter().GetResult())
@@ -442,7 +442,7 @@ Module WRServices
     End Function
 
     Public Function WRGetSelectPlatformType(ByVal Con As ConnectionSchema) As String
-        Dim jkljk = New WRParameter With {
+        Dim pub = New WRParameter With {
         .ConnectionName = Con.DConnection.Database
         }
         Dim putURI As String = ""
@@ -452,7 +452,7 @@ Module WRServices
         Else
             putURI = (Con.DConnection.Server + "/api/VDM/GetSelectPlatformType")
         End If
-        Dim content = New StringContent(JsonConvert.SerializeObject(jkljk, Formatting.Indented), System.Text.Encoding.UTF8, "application/json")
+        Dim content = New StringContent(JsonConvert.SerializeObject(pub, Formatting.Indented), System.Text.Encoding.UTF8, "application/json")
         Dim response As HttpResponseMessage = Con.client.PostAsync(putURI, content).GetAwaiter().GetResult()
         If response.IsSuccessStatusCode Then
             ' On the /extapi product this always returns "True", whatever the status code. Only
@@ -473,7 +473,7 @@ Module WRServices
 
     End Function
     Public Function WRGetSchema(ByVal Con As ConnectionSchema, TableType As String, TableName As String, TableSchema As String) As TableResult
-        Dim jkljk = New WRParameter With {
+        Dim pub = New WRParameter With {
         .TableType = TableType,
         .TableName = TableName,
         .TableSchema = TableSchema,
@@ -486,7 +486,7 @@ Module WRServices
         Else
             putURI = (Con.DConnection.Server + "/api/VDM/GetSchema")
         End If
-        Dim content = New StringContent(JsonConvert.SerializeObject(jkljk, Formatting.Indented), System.Text.Encoding.UTF8, "application/json")
+        Dim content = New StringContent(JsonConvert.SerializeObject(pub, Formatting.Indented), System.Text.Encoding.UTF8, "application/json")
         Dim response As HttpResponseMessage = Con.client.PostAsync(putURI, content).GetAwaiter().GetResult()
         Dim msgout As Boolean = response.IsSuccessStatusCode
         Return JsonConvert.DeserializeObject(Of TableResult)(response.Content.ReadAsStringAsync().GetAwaiter().GetResult())
@@ -499,7 +499,7 @@ Module WRServices
     ''' is asked about the whole TableType rather than one table.
     ''' </summary>
     Public Function WRGetSchema(ByVal Con As ConnectionSchema, TableType As String) As TableResult
-        Dim jkljk = New WRParameter With {
+        Dim pub = New WRParameter With {
         .TableType = TableType,
         .ConnectionName = Con.DConnection.Database
         }
@@ -510,7 +510,7 @@ Module WRServices
         Else
             putURI = (Con.DConnection.Server + "/api/VDM/GetSchema")
         End If
-        Dim content = New StringContent(JsonConvert.SerializeObject(jkljk, Formatting.Indented), System.Text.Encoding.UTF8, "application/json")
+        Dim content = New StringContent(JsonConvert.SerializeObject(pub, Formatting.Indented), System.Text.Encoding.UTF8, "application/json")
         Dim response As HttpResponseMessage = Con.client.PostAsync(putURI, content).GetAwaiter().GetResult()
         Dim msgout As Boolean = response.IsSuccessStatusCode
         Return JsonConvert.DeserializeObject(Of TableResult)(response.Content.ReadAsStringAsync().GetAwaiter().GetResult())

@@ -117,10 +117,10 @@ Partial Public Class VDMMain
 
 
         ' The panel colour comes from the active skin, so panels follow the current look and feel.
-        Dim asdaasdasdasdsdafsasd As DevExpress.Skins.Skin = CommonSkins.GetSkin(UserLookAndFeel.Default)
-        Dim asdasd As DevExpress.Skins.SkinElement = asdaasdasdasdsdafsasd(CommonSkins.SkinGroupPanelLight)
-        Dim panelColor As Color = asdasd.Color.ForeColor
-        panelColor = asdaasdasdasdsdafsasd.TranslateColor(panelColor)
+        Dim currentSkin As DevExpress.Skins.Skin = CommonSkins.GetSkin(UserLookAndFeel.Default)
+        Dim panelElement As DevExpress.Skins.SkinElement = currentSkin(CommonSkins.SkinGroupPanelLight)
+        Dim panelColor As Color = panelElement.Color.ForeColor
+        panelColor = currentSkin.TranslateColor(panelColor)
         ' The top padding of 30 keeps the docked field list below the header. At scale 1 that is
         ' the label at y=3, 25 high, plus a 2 gap.
         dashboarditem.Padding = New Padding(5, 30, 3, 4)
@@ -147,29 +147,29 @@ Partial Public Class VDMMain
             PanelLinking.Controls.Add(dashboarditem)
             AddHandler dashboarditem.MouseDown, AddressOf dashboarditem_MouseMove
 
-            Dim aaaaaaKryptonLabel4 As New CustomLabel
-            aaaaaaKryptonLabel4.AutoSize = False
-            aaaaaaKryptonLabel4.Text = t.TableAlias
-            aaaaaaKryptonLabel4.Location = New System.Drawing.Point(1, 3)
-            aaaaaaKryptonLabel4.Enabled = False
-            aaaaaaKryptonLabel4.Height = 25 * DefaultItemSizeY
-            aaaaaaKryptonLabel4.Font = New Font(aaaaaaKryptonLabel4.Font.FontFamily, 10)
+            Dim tableLabel As New CustomLabel
+            tableLabel.AutoSize = False
+            tableLabel.Text = t.TableAlias
+            tableLabel.Location = New System.Drawing.Point(1, 3)
+            tableLabel.Enabled = False
+            tableLabel.Height = 25 * DefaultItemSizeY
+            tableLabel.Font = New Font(tableLabel.Font.FontFamily, 10)
 
 
-            dashboarditem.Controls.Add(aaaaaaKryptonLabel4)
+            dashboarditem.Controls.Add(tableLabel)
 
             ' Parent is only set by the Controls.Add above, so this must stay after it. The label
             ' runs past the right edge so long aliases are not clipped.
-            aaaaaaKryptonLabel4.Width = aaaaaaKryptonLabel4.Parent.Width + 200 * DefaultItemSizeX
+            tableLabel.Width = tableLabel.Parent.Width + 200 * DefaultItemSizeX
 
-            aaaaaaKryptonLabel4.Padding = New Padding(10, 0, 0, 0)
+            tableLabel.Padding = New Padding(10, 0, 0, 0)
 
             Dim CloseTable As New SimpleButton()
             dashboarditem.Controls.Add(CloseTable)
 
             ' The button sits 5 from the right edge. The anchor keeps it pinned there when the
             ' panel is resized.
-            CloseTable.Left = aaaaaaKryptonLabel4.Parent.Width - 30
+            CloseTable.Left = tableLabel.Parent.Width - 30
             CloseTable.Width = 25
             CloseTable.Height = 25
             CloseTable.Anchor = AnchorStyles.Right Or AnchorStyles.Top
@@ -226,7 +226,7 @@ Partial Public Class VDMMain
             Dim addJoin As New SimpleButton
             dashboarditem.Controls.Add(addJoin)
             ' Placed directly left of the close button (55 = 30 + 25).
-            addJoin.Left = aaaaaaKryptonLabel4.Parent.Width - 55
+            addJoin.Left = tableLabel.Parent.Width - 55
             addJoin.Width = 25
             addJoin.Height = 25
             addJoin.Anchor = AnchorStyles.Right Or AnchorStyles.Top
