@@ -22,7 +22,7 @@ Public Class OpenAIVectorStoreService
     ''' </summary>
     Private Shared Function ResolveConfiguredChunkSize() As Integer
         Dim s As Integer = GlobalVars.VDMSettings.Bridgit_KnowledgeChunkSize
-        If s <= 0 Then s = 4096
+        If s <= 0 Then s = OpenAiMaxChunkSizeTokens
         Return Math.Min(OpenAiMaxChunkSizeTokens, Math.Max(100, s))
     End Function
 
