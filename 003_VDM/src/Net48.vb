@@ -32,7 +32,7 @@ Friend NotInheritable Class Net48
         End Using
     End Function
 
-    ' Net48.GetBytes(count)
+    ' RandomNumberGenerator.GetBytes(count)
     Public Shared Function GetBytes(count As Integer) As Byte()
         Dim result(count - 1) As Byte
         Using rng = Security.Cryptography.RandomNumberGenerator.Create()
