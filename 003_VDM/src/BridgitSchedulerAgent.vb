@@ -91,8 +91,8 @@ Friend NotInheritable Class BridgitSchedulerAgent
 				ReportBuilderTraceCollector.RecordAgentInvocation(chatId, "Scheduler Job Tools", "scheduler-jobs", model, invokedAt, watch.ElapsedMilliseconds, False, False, True, "",
 				  response?.Usage,
 				  CStr(payload("reasoning")?("effort")))
-			Catch ouch As Exception
-				ReportBuilderTraceCollector.RecordAgentInvocation(chatId, "Scheduler Job Tools", "scheduler-jobs", model, invokedAt, watch.ElapsedMilliseconds, False, False, False, ouch.GetType().FullName,
+			Catch ex As Exception
+				ReportBuilderTraceCollector.RecordAgentInvocation(chatId, "Scheduler Job Tools", "scheduler-jobs", model, invokedAt, watch.ElapsedMilliseconds, False, False, False, ex.GetType().FullName,
 				  Nothing,
 				  CStr(payload("reasoning")?("effort")))
 				Throw

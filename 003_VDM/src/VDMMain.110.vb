@@ -326,7 +326,7 @@ Partial Public Class VDMMain
             ' The same settings are used to read the completed data set and the parameter list.
             Dim serializerSettings = New JsonSerializerSettings With {.Converters = {New DataSetConverter(Of TypeInferringDataTableConverter)()}}
             Dim completedData As DataSet = DeserializeCompletedDataSet(completedReport, serializerSettings)
-            Dim weirdReturn As List(Of WRCompletedParameters) = JsonConvert.DeserializeObject(Of List(Of WRCompletedParameters))(completedReport.Parameters, serializerSettings)
+            Dim completedParameters As List(Of WRCompletedParameters) = JsonConvert.DeserializeObject(Of List(Of WRCompletedParameters))(completedReport.Parameters, serializerSettings)
             VoVJobName = ""
             RunInfo.View = CustomView.LoadView(completedResults.SelectedReport, False, False, strSplitResult)
             SetAndCreateStatement()
@@ -336,9 +336,9 @@ Partial Public Class VDMMain
             ' the first match wins. A parameter with no returned match keeps the value loaded from
             ' the view text.
             For paras = 0 To RunInfo.View.Parameters.Count - 1
-                For viewParas = 0 To weirdReturn.Count - 1
-                    If RunInfo.View.Parameters(paras).Name = weirdReturn(viewParas).Name Then
-                        RunInfo.View.Parameters(paras).Value = weirdReturn(viewParas).QueryValue
+                For viewParas = 0 To completedParameters.Count - 1
+                    If RunInfo.View.Parameters(paras).Name = completedParameters(viewParas).Name Then
+                        RunInfo.View.Parameters(paras).Value = completedParameters(viewParas).QueryValue
                         Exit For
                     End If
                 Next
