@@ -3491,26 +3491,26 @@ Partial Class VDMMain
         Me.RbnPageGridFormat.ItemLinks.Add(Me.BtnP3)
         Me.BtnRemoveFromFavorites.Caption = "Remove From Favorites"
         Me.l.Items.Add(Me.BtnRemoveFromFavorites)
-        Me.RbnPageGridFormat.ItemLinks.Add(Me.BtnRemoveFromFavorites)
+        Me.RibbonPageGroupTablesAndFields.ItemLinks.Add(Me.BtnRemoveFromFavorites)
         Me.BarEditItem1.Caption = "Edit Item1"
         Me.l.Items.Add(Me.BarEditItem1)
         Me.RbnPageGridFormat.ItemLinks.Add(Me.BarEditItem1)
         Me.l.RepositoryItems.Add(Me.RepositoryItemTextEdit6)
         Me.BtnFindTable.Caption = "Find Table"
         Me.l.Items.Add(Me.BtnFindTable)
-        Me.RbnPageGridFormat.ItemLinks.Add(Me.BtnFindTable)
+        Me.RibbonPageGroupTablesAndFields.ItemLinks.Add(Me.BtnFindTable)
         Me.BtnShowAllTables.Caption = "Show All Tables"
         Me.l.Items.Add(Me.BtnShowAllTables)
-        Me.RbnPageGridFormat.ItemLinks.Add(Me.BtnShowAllTables)
+        Me.RibbonPageGroupTablesAndFields.ItemLinks.Add(Me.BtnShowAllTables)
         Me.BtnExpandAllTables.Caption = "Expand All Tables"
         Me.l.Items.Add(Me.BtnExpandAllTables)
-        Me.RbnPageGridFormat.ItemLinks.Add(Me.BtnExpandAllTables)
+        Me.RibbonPageGroupTablesAndFields.ItemLinks.Add(Me.BtnExpandAllTables)
         Me.BtnCollapseAllTables.Caption = "Collapse All Tables"
         Me.l.Items.Add(Me.BtnCollapseAllTables)
-        Me.RbnPageGridFormat.ItemLinks.Add(Me.BtnCollapseAllTables)
+        Me.RibbonPageGroupTablesAndFields.ItemLinks.Add(Me.BtnCollapseAllTables)
         Me.BtnViewSchema.Caption = "View Schema"
         Me.l.Items.Add(Me.BtnViewSchema)
-        Me.RbnPageGridFormat.ItemLinks.Add(Me.BtnViewSchema)
+        Me.RibbonPageGroupTablesAndFields.ItemLinks.Add(Me.BtnViewSchema)
         Me.PMDatabase.Ribbon = Me.l
         Me.PMDatabase.ItemLinks.Add(Me.BtnConnect)
         Me.PMDatabase.ItemLinks.Add(Me.BtnDisconnect)
@@ -3532,10 +3532,10 @@ Partial Class VDMMain
         Me.PMTable.ItemLinks.Add(Me.BtnFindTable)
         Me.BtnConnect.Caption = "Connect"
         Me.l.Items.Add(Me.BtnConnect)
-        Me.RbnPageGridFormat.ItemLinks.Add(Me.BtnConnect)
+        Me.RibbonPageGroupTablesAndFields.ItemLinks.Add(Me.BtnConnect)
         Me.BtnShowFavoriteDBTables.Caption = "Show Favorite DBTables"
         Me.l.Items.Add(Me.BtnShowFavoriteDBTables)
-        Me.RbnPageGridFormat.ItemLinks.Add(Me.BtnShowFavoriteDBTables)
+        Me.RibbonPageGroupTablesAndFields.ItemLinks.Add(Me.BtnShowFavoriteDBTables)
         Me.RibbonPageGroupTablesAndFields.Name = "RibbonPageGroupTablesAndFields"
         Me.RibbonPageGroupTablesAndFields.Text = "Tables And Fields"
         Me.homeRibbonPage.Groups.Add(Me.RibbonPageGroupTablesAndFields)

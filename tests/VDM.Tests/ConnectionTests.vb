@@ -162,6 +162,33 @@ Public Class ConnectionTests
         Assert.Equal({main.BtnAddDatabaseFile, main.BtnAddDatabaseFileFixedWidth, main.BtnAddDatabaseFileTextTemplate, main.BtnAddJSONFile}, offered)
     End Sub
 
+    ' A left click on a connection in Tables and Fields shows the home page's Tables And Fields group with the tree's commands,
+    ' among them Find Table and View Schema.
+    <Fact>
+    Public Sub AClickOnAConnectionShowsFindTableAndViewSchemaInTheTablesAndFieldsGroup()
+        Dim main = ViewRunTests.DefaultMain()
+        Dim unused = main.tvFiles.Handle ' the tree's window, which selects the node a click focuses
+        GlobalVars.CommandLineArgs = New String() {}
+        GlobalVars.RunInfo = New CurrentInfo()
+        GlobalVars.VDMSettings.MultipleDatabase = True
+        File.WriteAllText(Path.Combine(home, "Connections", "ConnTests.vdmcp"), "")
+        main.PrepareToPopulateTablesAndFields()
+        Dim node = Function() DirectCast(main.tvFiles, TreeView).Nodes.Cast(Of TreeNode)().FirstOrDefault(Function(n) n.Text = "ConnTests")
+        Dim until = DateTime.Now.AddSeconds(20)
+        While node() Is Nothing AndAlso DateTime.Now < until
+            Application.DoEvents()
+        End While
+        Dim at = node().Bounds.Location + New Drawing.Size(5, 5)
+        For Each handler In {"TvFiles_MouseDown", "TvFiles_NodeMouseClick"}
+            GetType(VDMMain).GetMethod(handler, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(main, {main.tvFiles, New MouseEventArgs(MouseButtons.Left, 1, at.X, at.Y, 0)})
+        Next
+        Assert.True(main.RibbonPageGroupTablesAndFields.Visible)
+        Assert.Contains(main.RibbonPageGroupTablesAndFields, main.homeRibbonPage.Groups.Cast(Of DevExpress.XtraBars.Ribbon.RibbonPageGroup)())
+        Dim shown = main.RibbonPageGroupTablesAndFields.ItemLinks.Cast(Of DevExpress.XtraBars.BarItemLink)().Where(Function(l) l.Item.Visibility = DevExpress.XtraBars.BarItemVisibility.Always).Select(Function(l) l.Item.Caption).ToList()
+        Assert.Contains("Find Table", shown)
+        Assert.Contains("View Schema", shown)
+    End Sub
+
     ' A new user finds New Connection and Open Connection on the Database page shown at start.
     <Fact>
     Public Sub NewAndOpenConnectionStandInTheDatabasePagesConnectionsGroup()
