@@ -29,12 +29,12 @@ Namespace DevExpress.XtraGrid
         Public Sub New()
             AllowUserToAddRows = False
             Me.AllowUserToDeleteRows = False
-            Me.ReadOnly = True
             Me.RowHeadersVisible = False
             Me.SelectionMode = DataGridViewSelectionMode.FullRowSelect
             Me.AutoGenerateColumns = False
             VirtualMode = True
             AddHandler Me.CellValueNeeded, AddressOf TableCellValueNeeded
+            AddHandler Me.CellValuePushed, AddressOf TableCellValuePushed
             AddHandler Me.CurrentCellChanged, AddressOf TableCurrentChanged
             AddHandler Me.SelectionChanged, AddressOf TableSelectionChanged
             AddHandler Me.CellMouseClick, AddressOf TableCellClick
@@ -135,8 +135,11 @@ Namespace DevExpress.XtraGrid
                 RowCount = 0
                 Me.Columns.Clear()
                 _shown = cv.VisibleColumnsInOrder()
+                Dim gv = TryCast(cv, Views.Grid.GridView)
                 For Each c In _shown
-                    Dim tc As New DataGridViewTextBoxColumn() With {.HeaderText = c.GetCaption(), .Name = c.FieldName, .SortMode = DataGridViewColumnSortMode.NotSortable}
+                    ' A cell takes typing where the view and its column are editable (a check box column is ticked by its click, an unbound one shows its expression).
+                    Dim editable = gv IsNot Nothing AndAlso gv.OptionsBehavior.Editable AndAlso Not gv.OptionsBehavior.ReadOnly AndAlso c.OptionsColumn.AllowEdit AndAlso Not c.OptionsColumn.ReadOnly AndAlso c.UnboundType = DevExpress.Data.UnboundColumnType.Bound AndAlso Not TypeOf c.ColumnEdit Is DevExpress.XtraEditors.Repository.RepositoryItemCheckEdit
+                    Dim tc As New DataGridViewTextBoxColumn() With {.HeaderText = c.GetCaption(), .Name = c.FieldName, .SortMode = DataGridViewColumnSortMode.NotSortable, .ReadOnly = Not editable}
                     If c.Width > 0 Then tc.Width = c.Width
                     Me.Columns.Add(tc)
                 Next
@@ -242,6 +245,19 @@ Namespace DevExpress.XtraGrid
             Dim cv = TryCast(_mainView, ColumnView)
             If cv Is Nothing OrElse e.ColumnIndex >= _shown.Count Then Return
             e.Value = cv.GetRowCellDisplayText(e.RowIndex, _shown(e.ColumnIndex))
+        End Sub
+
+        ' What is typed in a cell goes into its row's field.
+        Private Sub TableCellValuePushed(sender As Object, e As DataGridViewCellValueEventArgs)
+            Dim cv = TryCast(_mainView, ColumnView)
+            If cv Is Nothing OrElse e.ColumnIndex >= _shown.Count Then Return
+            Dim item = cv.GetRow(e.RowIndex), field = _shown(e.ColumnIndex).FieldName
+            Dim drv = TryCast(item, DataRowView)
+            If drv IsNot Nothing Then
+                drv(field) = If(e.Value, DBNull.Value)
+            ElseIf item IsNot Nothing Then
+                TypeDescriptor.GetProperties(item).Find(field, True)?.SetValue(item, e.Value)
+            End If
         End Sub
 
         Private Sub TableCurrentChanged(sender As Object, e As EventArgs)

@@ -189,6 +189,42 @@ Public Class ConnectionTests
         Assert.Contains("View Schema", shown)
     End Sub
 
+    ' Job 10: a fixed-width database file's fields are typed into the Database File dialog's grid (name, type, length),
+    ' and its lines are read by those widths.
+    <Fact>
+    Public Sub AFixedWidthFilesFieldsTypedIntoTheDatabaseFileDialogReadItsLines()
+        Dim unused = ViewRunTests.DefaultMain().Handle
+        Dim people = Path.Combine(home, "people.txt")
+        File.WriteAllText(people, "001Ada       Berlin    " & vbCrLf & "002Bob       Paris     " & vbCrLf)
+        Using dialog As New AddDatabaseFile()
+            dialog.DBFile.Delimited = False ' as Add Database File Fixed Width sets it
+            dialog.Show()
+            Application.DoEvents() ' the grid shows the dialog's first field, Column1
+            dialog.DBFile.Location = people
+            dialog.DBFile.Name = "People"
+            Dim grid = dialog.GridControl1
+            Dim type = Sub(row As Integer, values As String())
+                           For c = 0 To values.Length - 1
+                               grid.CurrentCell = grid.Rows(row).Cells(c)
+                               Assert.True(grid.BeginEdit(True)) ' the cell takes typing
+                               grid.EditingControl.Text = values(c)
+                               grid.EndEdit()
+                           Next
+                       End Sub
+            type(0, {"id", "Int", "3"})
+            dialog.BtnAddField.PerformClick()
+            Application.DoEvents() ' the grid shows the added row
+            type(1, {"name", "Varchar(10)", "10"})
+            dialog.BtnAddField.PerformClick()
+            Application.DoEvents()
+            type(2, {"city", "Varchar(10)", "10"})
+            dialog.BtnFinish.PerformClick()
+            Assert.False(dialog.ClosedEarly)
+            dialog.DBFile.ImportFileToTable()
+            Assert.Equal({"001|Ada|Berlin", "002|Bob|Paris"}, dialog.DBFile.Table.Rows.Cast(Of DataRow)().Select(Function(r) String.Join("|", r.ItemArray)))
+        End Using
+    End Sub
+
     ' A new user finds New Connection and Open Connection on the Database page shown at start.
     <Fact>
     Public Sub NewAndOpenConnectionStandInTheDatabasePagesConnectionsGroup()
