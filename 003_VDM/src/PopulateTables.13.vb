@@ -85,6 +85,10 @@ Partial Module PopulateTables
 
             If DConn IsNot Nothing Then
 
+                ' The logon routines below list the tables again in the selected connection's table
+                ' list, the one Add Table offers.
+                GlobalVars.AppConnections.TableList(GlobalVars.AppConnections.SelectedConnection).Clear()
+
                 ' Option Compare Text makes these Case labels case-insensitive. A ReturnType not
                 ' listed builds no tree but still gets the image reset and SetConnection at the
                 ' end.

@@ -225,6 +225,38 @@ Public Class ConnectionTests
         End Using
     End Sub
 
+    ' Add Table offers each table of the connection once, also after the tables tree was filled again (Show All Tables).
+    <Fact>
+    Public Sub AddTableOffersEachTableOnceAfterTheTablesAreShownAgain()
+        Dim main = ViewRunTests.DefaultMain()
+        Dim unused = main.Handle
+        GlobalVars.CommandLineArgs = New String() {}
+        GlobalVars.RunInfo = New CurrentInfo()
+        GlobalVars.VDMSettings.MultipleDatabase = False
+        GlobalVars.AppConnections.OpenedByOpenConnection = True
+        Dim quickLogon = GlobalVars.QuickLogon
+        GlobalVars.QuickLogon = True ' as the window's start sets it (PopulateTVConnections)
+        Try
+            GlobalVars.AppConnections.AddConnection("ConnTests", "MySQL", "conn_tests", MariaDb.Server, MariaDb.User, MariaDb.Password, False, "3306", "", False, "", False)
+            Assert.True(GlobalVars.AppConnections.OpenConnection("ConnTests"))
+            GlobalVars.AppConnections.SetConnection("ConnTests")
+            For Each fill In {"Open Connection", "Show All Tables"}
+                main.ShowAllTables()
+                Dim until = DateTime.Now.AddSeconds(20)
+                While Not main.tvFiles.Nodes.Cast(Of DevExpress.XtraTreeList.Nodes.TreeListNode)().Any(Function(n) CStr(n.GetValue(0)) = "orders") AndAlso DateTime.Now < until
+                    Application.DoEvents()
+                    Threading.Thread.Sleep(30)
+                End While
+            Next
+            Using dialog As New AddTable()
+                dialog.Show()
+                Assert.Equal({"customers", "orders"}, dialog.lstTables.Items.Cast(Of Object)().Select(Function(t) t.ToString()))
+            End Using
+        Finally
+            GlobalVars.QuickLogon = quickLogon
+        End Try
+    End Sub
+
     ' A new user finds New Connection and Open Connection on the Database page shown at start.
     <Fact>
     Public Sub NewAndOpenConnectionStandInTheDatabasePagesConnectionsGroup()
