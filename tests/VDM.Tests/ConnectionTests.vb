@@ -162,6 +162,101 @@ Public Class ConnectionTests
         Assert.Equal({main.BtnAddDatabaseFile, main.BtnAddDatabaseFileFixedWidth, main.BtnAddDatabaseFileTextTemplate, main.BtnAddJSONFile}, offered)
     End Sub
 
+    ' A left click on a connection in Tables and Fields shows the home page's Tables And Fields group with the tree's commands,
+    ' among them Find Table and View Schema.
+    <Fact>
+    Public Sub AClickOnAConnectionShowsFindTableAndViewSchemaInTheTablesAndFieldsGroup()
+        Dim main = ViewRunTests.DefaultMain()
+        Dim unused = main.tvFiles.Handle ' the tree's window, which selects the node a click focuses
+        GlobalVars.CommandLineArgs = New String() {}
+        GlobalVars.RunInfo = New CurrentInfo()
+        GlobalVars.VDMSettings.MultipleDatabase = True
+        File.WriteAllText(Path.Combine(home, "Connections", "ConnTests.vdmcp"), "")
+        main.PrepareToPopulateTablesAndFields()
+        Dim node = Function() DirectCast(main.tvFiles, TreeView).Nodes.Cast(Of TreeNode)().FirstOrDefault(Function(n) n.Text = "ConnTests")
+        Dim until = DateTime.Now.AddSeconds(20)
+        While node() Is Nothing AndAlso DateTime.Now < until
+            Application.DoEvents()
+        End While
+        Dim at = node().Bounds.Location + New Drawing.Size(5, 5)
+        For Each handler In {"TvFiles_MouseDown", "TvFiles_NodeMouseClick"}
+            GetType(VDMMain).GetMethod(handler, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(main, {main.tvFiles, New MouseEventArgs(MouseButtons.Left, 1, at.X, at.Y, 0)})
+        Next
+        Assert.True(main.RibbonPageGroupTablesAndFields.Visible)
+        Assert.Contains(main.RibbonPageGroupTablesAndFields, main.homeRibbonPage.Groups.Cast(Of DevExpress.XtraBars.Ribbon.RibbonPageGroup)())
+        Dim shown = main.RibbonPageGroupTablesAndFields.ItemLinks.Cast(Of DevExpress.XtraBars.BarItemLink)().Where(Function(l) l.Item.Visibility = DevExpress.XtraBars.BarItemVisibility.Always).Select(Function(l) l.Item.Caption).ToList()
+        Assert.Contains("Find Table", shown)
+        Assert.Contains("View Schema", shown)
+    End Sub
+
+    ' Job 10: a fixed-width database file's fields are typed into the Database File dialog's grid (name, type, length),
+    ' and its lines are read by those widths.
+    <Fact>
+    Public Sub AFixedWidthFilesFieldsTypedIntoTheDatabaseFileDialogReadItsLines()
+        Dim unused = ViewRunTests.DefaultMain().Handle
+        Dim people = Path.Combine(home, "people.txt")
+        File.WriteAllText(people, "001Ada       Berlin    " & vbCrLf & "002Bob       Paris     " & vbCrLf)
+        Using dialog As New AddDatabaseFile()
+            dialog.DBFile.Delimited = False ' as Add Database File Fixed Width sets it
+            dialog.Show()
+            Application.DoEvents() ' the grid shows the dialog's first field, Column1
+            dialog.DBFile.Location = people
+            dialog.DBFile.Name = "People"
+            Dim grid = dialog.GridControl1
+            Dim type = Sub(row As Integer, values As String())
+                           For c = 0 To values.Length - 1
+                               grid.CurrentCell = grid.Rows(row).Cells(c)
+                               Assert.True(grid.BeginEdit(True)) ' the cell takes typing
+                               grid.EditingControl.Text = values(c)
+                               grid.EndEdit()
+                           Next
+                       End Sub
+            type(0, {"id", "Int", "3"})
+            dialog.BtnAddField.PerformClick()
+            Application.DoEvents() ' the grid shows the added row
+            type(1, {"name", "Varchar(10)", "10"})
+            dialog.BtnAddField.PerformClick()
+            Application.DoEvents()
+            type(2, {"city", "Varchar(10)", "10"})
+            dialog.BtnFinish.PerformClick()
+            Assert.False(dialog.ClosedEarly)
+            dialog.DBFile.ImportFileToTable()
+            Assert.Equal({"001|Ada|Berlin", "002|Bob|Paris"}, dialog.DBFile.Table.Rows.Cast(Of DataRow)().Select(Function(r) String.Join("|", r.ItemArray)))
+        End Using
+    End Sub
+
+    ' Add Table offers each table of the connection once, also after the tables tree was filled again (Show All Tables).
+    <Fact>
+    Public Sub AddTableOffersEachTableOnceAfterTheTablesAreShownAgain()
+        Dim main = ViewRunTests.DefaultMain()
+        Dim unused = main.Handle
+        GlobalVars.CommandLineArgs = New String() {}
+        GlobalVars.RunInfo = New CurrentInfo()
+        GlobalVars.VDMSettings.MultipleDatabase = False
+        GlobalVars.AppConnections.OpenedByOpenConnection = True
+        Dim quickLogon = GlobalVars.QuickLogon
+        GlobalVars.QuickLogon = True ' as the window's start sets it (PopulateTVConnections)
+        Try
+            GlobalVars.AppConnections.AddConnection("ConnTests", "MySQL", "conn_tests", MariaDb.Server, MariaDb.User, MariaDb.Password, False, "3306", "", False, "", False)
+            Assert.True(GlobalVars.AppConnections.OpenConnection("ConnTests"))
+            GlobalVars.AppConnections.SetConnection("ConnTests")
+            For Each fill In {"Open Connection", "Show All Tables"}
+                main.ShowAllTables()
+                Dim until = DateTime.Now.AddSeconds(20)
+                While Not main.tvFiles.Nodes.Cast(Of DevExpress.XtraTreeList.Nodes.TreeListNode)().Any(Function(n) CStr(n.GetValue(0)) = "orders") AndAlso DateTime.Now < until
+                    Application.DoEvents()
+                    Threading.Thread.Sleep(30)
+                End While
+            Next
+            Using dialog As New AddTable()
+                dialog.Show()
+                Assert.Equal({"customers", "orders"}, dialog.lstTables.Items.Cast(Of Object)().Select(Function(t) t.ToString()))
+            End Using
+        Finally
+            GlobalVars.QuickLogon = quickLogon
+        End Try
+    End Sub
+
     ' A new user finds New Connection and Open Connection on the Database page shown at start.
     <Fact>
     Public Sub NewAndOpenConnectionStandInTheDatabasePagesConnectionsGroup()
