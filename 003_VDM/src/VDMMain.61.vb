@@ -49,7 +49,7 @@ Partial Public Class VDMMain
         ' Turns not Table.Field into a NULL-tolerant false test, so a NULL field counts as false.
         ' Example: not T.Done becomes (T.Done = 0 OR T.Done IS NULL).
         Return Regex.Replace(filter,
-            "\bnot\s+(?<field>(?:\[[^\]]+\]|[A-Za-z_][A-Za-z0-9_]*)\.(?:\[[^\]]+\]|[A-Za-z_][A-Za-z0-9_]*))(?!\s*(?:=|<>|!=|<|>|<=|>=|\bIN\b|\bLIKE\b|\bIS\b|\bBETWEEN\b))",
+            "\bnot\s+(?<field>(?:\[[^\]]+\]|[A-Za-z_][A-Za-z0-9_]*)\.(?:\[[^\]]+\]|[A-Za-z_][A-Za-z0-9_]*))(?!\w)(?!\s*(?:=|<>|!=|<|>|<=|>=|\bIN\b|\bLIKE\b|\bIS\b|\bBETWEEN\b))",
             Function(match)
                 Dim fieldReference As String = match.Groups("field").Value
                 Return $"({fieldReference} = 0 OR {fieldReference} IS NULL)"
