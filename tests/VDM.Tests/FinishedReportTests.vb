@@ -54,4 +54,20 @@ Public Class FinishedReportTests
         End Using
     End Sub
 
+    ' A Crystal report's "not isnull({Orders.ShippedDate})", as 002 hands it over, stays whole in the imported view's SQL.
+    <Fact>
+    Public Sub ACrystalNotIsNullFilterStaysWholeInTheImportedQuery()
+        Dim main = ViewRunTests.DefaultMain()
+        Dim unused = main.Handle
+        GlobalVars.RunInfo.View = New ViewInfo()
+        Dim import = Newtonsoft.Json.JsonConvert.DeserializeObject(Of CrystalImportResult)(
+            "{""SqlQueryString"":""SELECT [Orders].[OrderID] AS [OrderID] FROM [dbo].[Orders] AS [Orders]"",""AdvancedFiltering"":""Orders.Region = 'North' and not Orders.ShippedDate IS NULL""," &
+            """Tables"":[{""TableAlias"":""Orders"",""TableName"":""dbo.Orders"",""TablePrefix"":""dbo"",""QualifiedName"":""Sales.dbo.Orders""}]}")
+
+        GetType(VDMMain).GetMethod("ApplyCrystalImportResult", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(main, {import, False})
+        main.chkUseAdvancedQuery.Checked = False
+
+        Assert.EndsWith("WHERE [Orders].Region = 'North' and not [Orders].ShippedDate IS NULL", GlobalVars.RunInfo.View.AdvancedDetails)
+    End Sub
+
 End Class
