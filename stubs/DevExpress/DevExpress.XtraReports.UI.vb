@@ -169,6 +169,17 @@ Namespace DevExpress.XtraReports.UI
         End Sub
     End Class
 
+    ''' <summary>A report's bands read through its Controls; the bands keep their parent.</summary>
+    Friend Class BandsAsControls
+        Inherits XRControlCollection
+        Public Sub New(bands As BandCollection)
+            MyBase.New(Nothing)
+            For Each b In bands
+                Items.Add(b)
+            Next
+        End Sub
+    End Class
+
     Public Class BandCollection
         Inherits OwnedCollection(Of Band)
         Public Sub New(owner As XRControl)
@@ -690,24 +701,12 @@ Namespace DevExpress.XtraReports.UI
         Public Property DataMember As String = ""
         Public Property FilterString As String = ""
 
-        Friend Overrides Iterator Function AllChildren() As IEnumerable(Of XRControl)
-            For Each b In Bands.ToList()
-                Yield b
-                For Each d In b.AllChildren()
-                    Yield d
-                Next
-            Next
-            For Each c In MyBase.AllChildren()
-                Yield c
-            Next
-        End Function
-
-        Friend Overrides Sub RenderPass()
-            MyBase.RenderPass()
-            For Each b In Bands.ToList()
-                b.RenderPass()
-            Next
-        End Sub
+        ''' <summary>As in DevExpress, the controls of a report or detail report are its bands.</summary>
+        Public Overrides ReadOnly Property Controls As XRControlCollection
+            Get
+                Return New BandsAsControls(Bands)
+            End Get
+        End Property
 
         ''' <summary>The value of a column in the data member's first row (the stand-in has no row cursor).</summary>
         Public Function GetCurrentColumnValue(columnName As String) As Object
@@ -1418,8 +1417,7 @@ Namespace DevExpress.XtraReports.UI
             Dim c = TryCast(o, XRControl)
             If c Is Nothing Then Return r
             Dim rb = TryCast(c, XtraReportBase)
-            If rb IsNot Nothing Then r.Add(Items("Bands", rb.Bands, AddressOf ControlChildren))
-            r.Add(Items("Controls", c.Controls, AddressOf ControlChildren))
+            If rb IsNot Nothing Then r.Add(Items("Bands", rb.Bands, AddressOf ControlChildren)) Else r.Add(Items("Controls", c.Controls, AddressOf ControlChildren))
             Dim b = TryCast(c, Band)
             If b IsNot Nothing Then r.Add(Items("SubBands", b.SubBands, AddressOf ControlChildren))
             Dim gh = TryCast(c, GroupHeaderBand)

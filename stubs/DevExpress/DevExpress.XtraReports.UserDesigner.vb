@@ -462,12 +462,6 @@ Namespace DevExpress.XtraReports.UserDesigner
         Private Sub AddNode(nodes As TreeNodeCollection, c As XRControl)
             Dim n = nodes.Add(c.GetType().Name & " " & c.Name & If(String.IsNullOrEmpty(c.Text), "", ": " & c.Text))
             n.Tag = c
-            Dim rb = TryCast(c, XtraReportBase)
-            If rb IsNot Nothing Then
-                For Each b In rb.Bands
-                    AddNode(n.Nodes, b)
-                Next
-            End If
             For Each child In c.Controls
                 AddNode(n.Nodes, child)
             Next
