@@ -70,4 +70,43 @@ Public Class FinishedReportTests
         Assert.EndsWith("WHERE [Orders].Region = 'North' and not [Orders].ShippedDate IS NULL", GlobalVars.RunInfo.View.AdvancedDetails)
     End Sub
 
+    ' A subreport kept in the view (its layout and link) is loaded into the viewer's report and given the view's rows.
+    <Fact>
+    Public Sub ASubreportKeptInTheViewGetsItsLayoutAndTheViewsRowsInTheViewer()
+        Dim rows As New DataTable("Results")
+        rows.Columns.Add("Product")
+        rows.Rows.Add("Bolts") : rows.Rows.Add("Nuts")
+        GlobalVars.AppConnections.BindingTableFiltered = rows
+        GlobalVars.RunInfo.View = New ViewInfo()
+        Dim view = GlobalVars.RunInfo.View
+        Using report As New DevExpress.XtraReports.UI.XtraReport() With {.DataMember = "Details"}, lines As New DevExpress.XtraReports.UI.XtraReport()
+            Dim detail As New DevExpress.XtraReports.UI.DetailBand() With {.Name = "Detail"}
+            detail.Controls.Add(New DevExpress.XtraReports.UI.XRSubreport() With {.Name = "LinesSubreport"})
+            report.Bands.Add(detail)
+            Dim linesDetail As New DevExpress.XtraReports.UI.DetailBand() With {.Name = "Detail"}
+            Dim product As New DevExpress.XtraReports.UI.XRLabel() With {.Name = "lblProduct"}
+            product.ExpressionBindings.Add(New DevExpress.XtraReports.UI.ExpressionBinding("BeforePrint", "Text", "[Product]"))
+            linesDetail.Controls.Add(product)
+            lines.Bands.Add(linesDetail)
+            view.FinishedReport = LayoutLines(report)
+            view.SubReports.Add(New FRSubReport() With {.Name = "Lines", .Report = LayoutLines(lines)})
+            view.SubReportLinks.Add(New SubReportLink() With {.SubReport = "LinesSubreport", .Report = "Lines"})
+        End Using
+
+        Using viewer As New FinishedReportingViewer()
+            viewer.Show()
+            Dim shown = DirectCast(viewer.DocumentViewer1.DocumentSource, DevExpress.XtraReports.UI.XtraReport)
+            Dim subreport = shown.AllControls(Of DevExpress.XtraReports.UI.XRSubreport)().Single().ReportSource
+            Assert.Equal({"lblProduct"}, subreport.AllControls(Of DevExpress.XtraReports.UI.XRLabel)().Select(Function(c) c.Name).ToArray())
+            Assert.Equal({"Bolts", "Nuts"}, DirectCast(subreport.DataSource, DataSet).Tables(subreport.DataMember).Rows.Cast(Of DataRow)().Select(Function(r) r("Product").ToString()).ToArray())
+        End Using
+    End Sub
+
+    Private Shared Function LayoutLines(report As DevExpress.XtraReports.UI.XtraReport) As ArrayList
+        Using stream As New MemoryStream()
+            report.SaveLayoutToXml(stream)
+            Return New ArrayList(Text.Encoding.UTF8.GetString(stream.ToArray()).Split({vbCrLf, vbLf}, StringSplitOptions.None))
+        End Using
+    End Function
+
 End Class
