@@ -129,6 +129,33 @@ Namespace DevExpress.XtraVerticalGrid
         Public Sub PostEditor()
         End Sub
 
+        ' Mono's grid files a category's rows under a row whose caption is that category's name (Folder Locations' "Bridgit AI"
+        ' took the Bridgit AI rows, API Key among them, where no value can be read or typed); such rows get their own category back.
+        Protected Overrides Sub OnSelectedObjectsChanged(e As EventArgs)
+            Const f = Reflection.BindingFlags.Public Or Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+            Dim root = TryCast(GetType(PropertyGrid).GetField("root_grid_item", f)?.GetValue(Me), GridItem)
+            For Each item In If(root Is Nothing OrElse (PropertySort And System.Windows.Forms.PropertySort.Categorized) = 0, New GridItem() {}, root.GridItems.Cast(Of GridItem)().SelectMany(Function(c) c.GridItems.Cast(Of GridItem)()).ToArray())
+                Dim kept = CType(GetType(PropertyGrid).Assembly.GetType("System.Windows.Forms.PropertyGridInternal.GridEntry").GetField("grid_items", f).GetValue(item), GridItemCollection)
+                Dim strays = kept.Cast(Of GridItem)().Where(Function(k) k.PropertyDescriptor?.Category = item.Label AndAlso Not k.PropertyDescriptor.ComponentType.IsInstanceOfType(item.Value)).ToArray()
+                If strays.Length = 0 Then Continue For
+                Dim category = CType(Activator.CreateInstance(GetType(PropertyGrid).Assembly.GetType("System.Windows.Forms.PropertyGridInternal.CategoryGridEntry"), f, Nothing, {Me, item.Label, root}, Nothing), GridItem)
+                category.Expanded = True
+                Dim add = GetType(GridItemCollection).GetMethod("Add", f)
+                Dim others = kept.Cast(Of GridItem)().Except(strays).ToArray()
+                GetType(GridItemCollection).GetMethod("Clear", f).Invoke(kept, Nothing)
+                For Each k In others
+                    add.Invoke(kept, {k})
+                Next
+                For Each k In strays
+                    add.Invoke(category.GridItems, {k})
+                    k.GetType().GetMethod("SetParent", f).Invoke(k, {category})
+                Next
+                add.Invoke(root.GridItems, {category})
+            Next
+            Invalidate(True)
+            MyBase.OnSelectedObjectsChanged(e)
+        End Sub
+
         Protected Overrides Sub OnPropertyValueChanged(e As PropertyValueChangedEventArgs)
             MyBase.OnPropertyValueChanged(e)
             Dim pd = e.ChangedItem.PropertyDescriptor
