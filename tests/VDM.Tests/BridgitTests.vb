@@ -469,4 +469,20 @@ Public Class BridgitTests
         End Try
     End Sub
 
+    ' Settings > Options: the settings grid shows the Bridgit AI rows in their own category, where a person types the API
+    ' Key and the API Address, beside Folder Locations' row of the same caption (the Bridgit AI chat folder).
+    <Fact>
+    Public Sub SettingsOptionsShowsTheApiKeyInTheBridgitAiCategory()
+        GlobalVars.VDMSettings.Bridgit_APIKey = "sk-test"
+        Using main As New VDMMain()
+            main.nbiOptions.Links(0).PerformClick()
+            Dim root = main.PropertyGridSettings.SelectedGridItem
+            Do While root.Parent IsNot Nothing
+                root = root.Parent
+            Loop
+            Dim bridgit = root.GridItems.Cast(Of GridItem)().Single(Function(c) c.GridItemType = GridItemType.Category AndAlso c.Label = "Bridgit AI")
+            Assert.Equal("sk-test", bridgit.GridItems.Cast(Of GridItem)().Single(Function(r) r.Label = "API Key").Value)
+        End Using
+    End Sub
+
 End Class
