@@ -335,7 +335,31 @@ Namespace DevExpress.XtraVerticalGrid.Events
         Public Sub New(properties As PropertyDescriptorCollection, source As Object)
             Me.Properties = properties
             Me.Source = source
+            Me.Context = New TopLevelContext(source)
         End Sub
+
+        ' The grid asks for the selected object's own rows: a context with no parent property, as DevExpress gives at the top level.
+        Private Class TopLevelContext
+            Implements ITypeDescriptorContext
+            Public ReadOnly Property Instance As Object Implements ITypeDescriptorContext.Instance
+            Public ReadOnly Property Container As IContainer Implements ITypeDescriptorContext.Container
+            Public ReadOnly Property PropertyDescriptor As PropertyDescriptor Implements ITypeDescriptorContext.PropertyDescriptor
+
+            Public Sub New(instance As Object)
+                Me.Instance = instance
+            End Sub
+
+            Public Sub OnComponentChanged() Implements ITypeDescriptorContext.OnComponentChanged
+            End Sub
+
+            Public Function OnComponentChanging() As Boolean Implements ITypeDescriptorContext.OnComponentChanging
+                Return True
+            End Function
+
+            Public Function GetService(serviceType As Type) As Object Implements IServiceProvider.GetService
+                Return Nothing
+            End Function
+        End Class
     End Class
 
     Public Delegate Sub RowChangedEventHandler(sender As Object, e As RowChangedEventArgs)
