@@ -485,4 +485,22 @@ Public Class BridgitTests
         End Using
     End Sub
 
+    ' Nav Bar Bridgit > Bridgit View Settings: the view's Bridgit settings grid shows the view's chat settings (its handler keeps
+    ' the top level to the four settings objects) rather than ending the program.
+    <Fact>
+    Public Sub BridgitViewSettingsShowsTheViewsChatSettings()
+        GlobalVars.RunInfo = New CurrentInfo()
+        Using main As New VDMMain()
+            main.NbiBridgitViewSettings.Links(0).PerformClick()
+            Dim root = main.PropertyGridBridgit.SelectedGridItem
+            Do While root.Parent IsNot Nothing
+                root = root.Parent
+            Loop
+            Dim rows = root.GridItems.Cast(Of GridItem)().SelectMany(Function(c) c.GridItems.Cast(Of GridItem)()).Select(Function(r) r.PropertyDescriptor.Name).ToArray()
+            Assert.Contains("FRViewerBridgitSettings", rows)
+            Assert.Contains("VizViewerBridgitSettings", rows)
+            Assert.DoesNotContain("SourceTables", rows)
+        End Using
+    End Sub
+
 End Class
