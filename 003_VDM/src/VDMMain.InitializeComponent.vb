@@ -4304,6 +4304,7 @@ Partial Class VDMMain
         Me.l.Items.Add(Me.BtnAskBridgitAI_Logs)
         Me.RibbonPageGroup3.ItemLinks.Add(Me.BtnAskBridgitAI_Logs)
         Me.PMLogs.Ribbon = Me.l
+        Me.PMLogs.ItemLinks.Add(Me.BtnAskBridgitAI_Logs)
         Me.BtnAskBridgit_Detail_Summary.Caption = "Ask Bridgit Detail Summary"
         Me.l.Items.Add(Me.BtnAskBridgit_Detail_Summary)
         Me.RibbonPageGroup3.ItemLinks.Add(Me.BtnAskBridgit_Detail_Summary)
@@ -4314,6 +4315,7 @@ Partial Class VDMMain
         Me.l.Items.Add(Me.BtnAskBridgitAI_LogsService)
         Me.RibbonPageGroup3.ItemLinks.Add(Me.BtnAskBridgitAI_LogsService)
         Me.PMServiceLogs.Ribbon = Me.l
+        Me.PMServiceLogs.ItemLinks.Add(Me.BtnAskBridgitAI_LogsService)
         Me.BtnDeleteExpression.Caption = "Delete Expression"
         Me.l.Items.Add(Me.BtnDeleteExpression)
         Me.RibbonPageGroup3.ItemLinks.Add(Me.BtnDeleteExpression)
