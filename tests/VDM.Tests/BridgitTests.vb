@@ -503,4 +503,14 @@ Public Class BridgitTests
         End Using
     End Sub
 
+    ' Logs: the menu that a right-click on a session or service log's Message shows holds Ask Bridgit AI Logs (Service), whose
+    ' handlers act on that right-click's grid.
+    <Fact>
+    Public Sub TheLogsRightClickMenusHoldAskBridgit()
+        Using main As New VDMMain()
+            Assert.Contains(main.BtnAskBridgitAI_Logs, main.PMLogs.ItemLinks.Select(Function(l) l.Item))
+            Assert.Contains(main.BtnAskBridgitAI_LogsService, main.PMServiceLogs.ItemLinks.Select(Function(l) l.Item))
+        End Using
+    End Sub
+
 End Class
