@@ -469,4 +469,48 @@ Public Class BridgitTests
         End Try
     End Sub
 
+    ' Settings > Options: the settings grid shows the Bridgit AI rows in their own category, where a person types the API
+    ' Key and the API Address, beside Folder Locations' row of the same caption (the Bridgit AI chat folder).
+    <Fact>
+    Public Sub SettingsOptionsShowsTheApiKeyInTheBridgitAiCategory()
+        GlobalVars.VDMSettings.Bridgit_APIKey = "sk-test"
+        Using main As New VDMMain()
+            main.nbiOptions.Links(0).PerformClick()
+            Dim root = main.PropertyGridSettings.SelectedGridItem
+            Do While root.Parent IsNot Nothing
+                root = root.Parent
+            Loop
+            Dim bridgit = root.GridItems.Cast(Of GridItem)().Single(Function(c) c.GridItemType = GridItemType.Category AndAlso c.Label = "Bridgit AI")
+            Assert.Equal("sk-test", bridgit.GridItems.Cast(Of GridItem)().Single(Function(r) r.Label = "API Key").Value)
+        End Using
+    End Sub
+
+    ' Nav Bar Bridgit > Bridgit View Settings: the view's Bridgit settings grid shows the view's chat settings (its handler keeps
+    ' the top level to the four settings objects) rather than ending the program.
+    <Fact>
+    Public Sub BridgitViewSettingsShowsTheViewsChatSettings()
+        GlobalVars.RunInfo = New CurrentInfo()
+        Using main As New VDMMain()
+            main.NbiBridgitViewSettings.Links(0).PerformClick()
+            Dim root = main.PropertyGridBridgit.SelectedGridItem
+            Do While root.Parent IsNot Nothing
+                root = root.Parent
+            Loop
+            Dim rows = root.GridItems.Cast(Of GridItem)().SelectMany(Function(c) c.GridItems.Cast(Of GridItem)()).Select(Function(r) r.PropertyDescriptor.Name).ToArray()
+            Assert.Contains("FRViewerBridgitSettings", rows)
+            Assert.Contains("VizViewerBridgitSettings", rows)
+            Assert.DoesNotContain("SourceTables", rows)
+        End Using
+    End Sub
+
+    ' Logs: the menu that a right-click on a session or service log's Message shows holds Ask Bridgit AI Logs (Service), whose
+    ' handlers act on that right-click's grid.
+    <Fact>
+    Public Sub TheLogsRightClickMenusHoldAskBridgit()
+        Using main As New VDMMain()
+            Assert.Contains(main.BtnAskBridgitAI_Logs, main.PMLogs.ItemLinks.Select(Function(l) l.Item))
+            Assert.Contains(main.BtnAskBridgitAI_LogsService, main.PMServiceLogs.ItemLinks.Select(Function(l) l.Item))
+        End Using
+    End Sub
+
 End Class
