@@ -115,11 +115,11 @@ Namespace DevExpress.DashboardWin
                 _dashboard = value
                 loaded.Clear()
                 If value Is Nothing Then Return
-                RaiseEvent DashboardLoaded(Me, New DashboardLoadedEventArgs(value))
                 Dim e As New SetInitialDashboardStateEventArgs(value)
                 RaiseEvent SetInitialDashboardState(Me, e)
                 state = If(e.InitialState, New DashboardState)
                 ReloadData()
+                RaiseEvent DashboardLoaded(Me, New DashboardLoadedEventArgs(value))
                 RaiseEvent DashboardChanged(Me, EventArgs.Empty)
             End Set
         End Property
