@@ -113,6 +113,36 @@ Public Class RenderDashboardTests
         End Using
     End Sub
 
+    ' A dashboard kept in the view, opened again in the Visualize designer and left as it is: the item controls built
+    ' while it loads are no change, so the view is not marked changed and closing asks nothing.
+    <Fact>
+    Public Sub ADashboardKeptInTheViewOpensInTheDesignerWithNoChangeMarked()
+        Dim table = Sales()
+        GlobalVars.AppConnections.BindingTableFiltered = table
+        GlobalVars.CQVFileName = Path.Combine(home, "Sales.vdm")
+        GlobalVars.RunInfo.View = New ViewInfo()
+        GlobalVars.ViewChangesMade = False
+        Dim dashboard As New Dashboard()
+        Dim source As New DashboardObjectDataSource() With {.Name = "Detail", .DataSource = table}
+        dashboard.DataSources.Add(source)
+        Dim card As New CardDashboardItem() With {.ComponentName = "card1", .DataSource = source}
+        card.Cards.Add(New Card(New Measure("Amount", SummaryType.Sum)))
+        dashboard.Items.Add(card)
+        IO.File.WriteAllText(GlobalVars.CQVFileName, "!!StartVisualizeData!!" & vbCrLf)
+        Using stream As New FileStream(GlobalVars.CQVFileName, FileMode.Append)
+            dashboard.SaveToXml(stream)
+        End Using
+        IO.File.AppendAllText(GlobalVars.CQVFileName, vbCrLf & "!!EndVisualizeData!!" & vbCrLf)
+        CustomView.UpdateVisualizeDataArray(GlobalVars.RunInfo.View)
+
+        Using designer As New Visualize()
+            designer.Show()
+            Assert.Equal("card1", designer.DashboardDesigner1.Dashboard.Items.Single().ComponentName)
+            Assert.Equal("Visualize", designer.Text)
+            Assert.False(GlobalVars.ViewChangesMade)
+        End Using
+    End Sub
+
     ''' The Visualize designer's ribbon shows its Home page with the program's Save (which keeps the dashboard in the view file), and the designer fills the window below it.
     <Fact>
     Public Sub TheVisualizeDesignersSaveStandsOnItsRibbonAndTheDesignerFillsTheWindow()
