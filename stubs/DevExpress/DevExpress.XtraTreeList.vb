@@ -204,6 +204,7 @@ Namespace DevExpress.XtraTreeList
         End Sub
 
         Private ReadOnly _editors As New List(Of Control)()
+        Private ReadOnly _editorColumns As New List(Of TreeListColumn)()
 
         ' The focused row shows the editor (ColumnEdit) of each shown column over its cell, the row shared by the columns'
         ' widths. What is chosen or typed goes into the node at once; the editor raises its settings' events
@@ -211,25 +212,42 @@ Namespace DevExpress.XtraTreeList
         Private Sub ShowEditors()
             For Each c In _editors : c.Dispose() : Next
             _editors.Clear()
+            _editorColumns.Clear()
             Dim n = FocusedNode
             If n Is Nothing OrElse IsDisposed OrElse Not OptionsBehavior.Editable OrElse OptionsBehavior.ReadOnly Then Return
             Dim cols = Columns.Where(Function(c) c.Visible).OrderBy(Function(c) c.VisibleIndex).ToList()
             If cols.Any(Function(c) c.ColumnEdit IsNot Nothing) Then ItemHeight = Math.Max(ItemHeight, 22)
-            Dim r = n.ViewNode.Bounds, x = r.Left, total = Math.Max(1, cols.Sum(Function(c) c.Width))
             For Each c In cols
-                Dim w = c.Width * (ClientSize.Width - r.Left) \ total, col = c
+                Dim col = c
                 Dim item = TryCast(c.ColumnEdit, DevExpress.XtraEditors.Repository.RepositoryItem)
                 If item IsNot Nothing AndAlso c.OptionsColumn.AllowEdit AndAlso Not c.OptionsColumn.ReadOnly Then
                     Dim ed = item.CreateEditor()
                     ed.EditValue = n.GetValue(c)
                     ed.UseProperties(item)
-                    ed.SetBounds(x, r.Top, w, ItemHeight)
                     AddHandler ed.EditValueChanged, Sub() n.SetValue(col, ed.EditValue)
                     AddHandler ed.Enter, Sub() FocusedColumn = col
-                    Controls.Add(ed) : _editors.Add(ed)
+                    Controls.Add(ed) : _editors.Add(ed) : _editorColumns.Add(c)
                 End If
+            Next
+            PlaceEditors()
+        End Sub
+
+        ' Puts each editor over its cell; again when the list is resized, so the editors follow the cells.
+        Private Sub PlaceEditors()
+            Dim n = FocusedNode
+            If n Is Nothing OrElse _editors.Count = 0 Then Return
+            Dim cols = Columns.Where(Function(c) c.Visible).OrderBy(Function(c) c.VisibleIndex).ToList()
+            Dim r = n.ViewNode.Bounds, x = r.Left, total = Math.Max(1, cols.Sum(Function(c) c.Width))
+            For Each c In cols
+                Dim w = c.Width * (ClientSize.Width - r.Left) \ total, i = _editorColumns.IndexOf(c)
+                If i >= 0 Then _editors(i).SetBounds(x, r.Top, w, ItemHeight)
                 x += w
             Next
+        End Sub
+
+        Protected Overrides Sub OnClientSizeChanged(e As EventArgs)
+            MyBase.OnClientSizeChanged(e)
+            PlaceEditors()
         End Sub
 
         Protected Overrides Sub OnAfterCheck(e As TreeViewEventArgs)
