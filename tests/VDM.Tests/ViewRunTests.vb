@@ -156,6 +156,22 @@ Public Class ViewRunTests
         Assert.EndsWith("WHERE  orders.customer_id = customers.id Order By  customers.city DESC", Connection().Query.Trim())
     End Sub
 
+    ' The filter row's editors follow their cells when the list widens (a person hides the Tables and Fields panel
+    ' to make room), so the value box is wide enough to type in.
+    <Fact>
+    Public Sub TheFilterRowsEditorsWidenWithTheList()
+        CallMain("ResetTLFilter", False)
+        Main.nbiFSGS.Links(0).PerformClick() ' a person opens the Filter, Sort, Group And Sum page
+        Dim value = CellEditors(Main.TLFilter)(2)
+        Dim narrow = value.Width, list = Main.TLFilter.Width
+
+        Main.Width += 400
+        Dim wide = value.Width, widened = Main.TLFilter.Width
+        Main.Width -= 400 ' the window is shared
+
+        Assert.True(wide > narrow + 50, $"value box {narrow} px wide in a {list} px list, {wide} px in a {widened} px one")
+    End Sub
+
     ' A person picks the field and operator and types the value of two filter rows, the second added with the row's + button.
     <Fact>
     Public Sub TheFilterListsCellsTakeWhatAPersonPicks()
