@@ -155,7 +155,8 @@ Namespace DevExpress.XtraRichEdit
             Using reader As New IO.StreamReader(stream, System.Text.Encoding.UTF8, True, 4096, True)
                 Dim s = reader.ReadToEnd()
                 If format = DocumentFormat.Rtf OrElse (format = DocumentFormat.Undefined AndAlso s.StartsWith("{\rtf")) Then
-                    Rtf = s
+                    ' The \par before the closing braces ends the last paragraph; Mono's reader would make it a line of its own.
+                    Rtf = System.Text.RegularExpressions.Regex.Replace(s, "\\par(?![a-zA-Z])\s*(?=(\}\s*)+$)", "")
                 ElseIf format = DocumentFormat.Html Then
                     HtmlText = s
                 Else
