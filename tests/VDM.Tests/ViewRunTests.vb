@@ -325,6 +325,22 @@ Public Class ViewRunTests
         Assert.True(Main.NavPageAdvQuery.Contains(Main.txtSQLAdvancedDetails), "the SQL editor stands on the Adv Query page")
     End Sub
 
+    ' The view's notes open as they were saved, however often the view is saved and opened again.
+    <Fact>
+    Public Sub TheNotesOfASavedViewOpenAsTheyWereTyped()
+        BuildView()
+        Main.TxtNotes.Text = "Check the totals"
+        GlobalVars.CQVFileName = Path.Combine(configHome, "Orders.vdm")
+
+        For Each round In {1, 2}
+            CustomView.SaveCustomQuery(GlobalVars.RunInfo.View, True)
+            Main.TxtNotes.Text = ""
+            GlobalVars.RunInfo.View = CustomView.LoadView(GlobalVars.CQVFileName, False)
+        Next
+
+        Assert.Equal("Check the totals", Main.TxtNotes.Text)
+    End Sub
+
     ' Database > Data Warehouse: the connection picked from the saved SQL Server profiles and the table typed beside it
     ' are the view's, kept in its file and shown again when it is opened.
     <Fact>
