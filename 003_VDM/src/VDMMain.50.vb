@@ -306,7 +306,10 @@ Partial Public Class VDMMain
             ' In multiple-database mode only the clicked connection's subtree is rebuilt. In
             ' single mode the whole tree is rebuilt.
             If GlobalVars.VDMSettings.MultipleDatabase Then
-                PopulateTables.ShowFavorites(GlobalVars.AppConnections.SelectedConnection, NodeClicked.ParentNode)
+                ' The table's node goes when the list is rebuilt; its connection's node is the one clicked from here on,
+                ' as ShowAllTables reads it when no favourite is left.
+                NodeClicked = NodeClicked.ParentNode
+                PopulateTables.ShowFavorites(GlobalVars.AppConnections.SelectedConnection, NodeClicked)
             Else
                 PopulateTables.ShowFavorites(GlobalVars.AppConnections.SelectedConnection, Nothing)
             End If
