@@ -341,6 +341,40 @@ Public Class ViewRunTests
         Assert.Equal("Check the totals", Main.TxtNotes.Text)
     End Sub
 
+    ' Database > Load All Connections: a table added to the connection's favourites, shown with Show Favorite DBTables
+    ' and removed again. With no favourite left the connection's node lists all its tables, as it does in one-connection mode.
+    <Fact>
+    Public Sub RemovingTheLastFavouriteTableListsTheConnectionsTablesAgain()
+        GlobalVars.VDMSettings.FavoriteTablesDirectoryRaw = configHome & "/"
+        GlobalVars.VDMSettings.MultipleDatabase = True
+        GlobalVars.QuickLogon = True ' as Load All Connections leaves it (PopulateTVTables): tables listed without their fields
+        Dim rightClickOn = Sub(node As DevExpress.XtraTreeList.Nodes.TreeListNode)
+                               Main.tvFiles.FocusedNode = node
+                               Main.tvFiles.Selection.Set(node)
+                               GetType(VDMMain).GetField("NodeClicked", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(Main, node)
+                           End Sub
+        Dim tables = Function(node As DevExpress.XtraTreeList.Nodes.TreeListNode) node.Nodes.Select(Function(n) CStr(n.GetValue(0))).ToList()
+        Try
+            Main.tvFiles.Nodes.Clear()
+            Dim connection = Main.tvFiles.AppendNode(New Object() {"RunDB"}, Nothing)
+            rightClickOn(connection) : CallMain("BtnConnect_ItemClick", Nothing, Nothing)
+            rightClickOn(connection.Nodes.First(Function(n) CStr(n.GetValue(0)) = "orders")) : CallMain("BtnAddFavorite_ItemClick", Nothing, Nothing)
+            rightClickOn(connection) : CallMain("BtnShowFavoriteDBTables_ItemClick", Nothing, Nothing)
+            Assert.Equal({"orders"}, tables(connection))
+
+            rightClickOn(connection.Nodes(0)) : CallMain("BtnRemoveFromFavorites_ItemClick", Nothing, Nothing)
+
+            Assert.Equal("", File.ReadAllText(Path.Combine(configHome, "RunDB_FAVORITES")))
+            Assert.Contains("customers", tables(connection))
+            Assert.Contains("orders", tables(connection))
+        Finally
+            GlobalVars.VDMSettings.MultipleDatabase = False
+            GlobalVars.QuickLogon = False
+            GlobalVars.UseFavoriteTables = False
+            Main.tvFiles.Nodes.Clear()
+        End Try
+    End Sub
+
     ' Database > Data Warehouse: the connection picked from the saved SQL Server profiles and the table typed beside it
     ' are the view's, kept in its file and shown again when it is opened.
     <Fact>
