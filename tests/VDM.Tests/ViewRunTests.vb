@@ -156,6 +156,22 @@ Public Class ViewRunTests
         Assert.EndsWith("WHERE  orders.customer_id = customers.id Order By  customers.city DESC", Connection().Query.Trim())
     End Sub
 
+    ' The filter row's editors follow their cells when the list widens (a person hides the Tables and Fields panel
+    ' to make room), so the value box is wide enough to type in.
+    <Fact>
+    Public Sub TheFilterRowsEditorsWidenWithTheList()
+        CallMain("ResetTLFilter", False)
+        Main.nbiFSGS.Links(0).PerformClick() ' a person opens the Filter, Sort, Group And Sum page
+        Dim value = CellEditors(Main.TLFilter)(2)
+        Dim narrow = value.Width, list = Main.TLFilter.Width
+
+        Main.Width += 400
+        Dim wide = value.Width, widened = Main.TLFilter.Width
+        Main.Width -= 400 ' the window is shared
+
+        Assert.True(wide > narrow + 50, $"value box {narrow} px wide in a {list} px list, {wide} px in a {widened} px one")
+    End Sub
+
     ' A person picks the field and operator and types the value of two filter rows, the second added with the row's + button.
     <Fact>
     Public Sub TheFilterListsCellsTakeWhatAPersonPicks()
@@ -307,6 +323,56 @@ Public Class ViewRunTests
         Assert.Equal("orders.customer_id=customers.id", link.SourceTable & "." & link.SourceField & "=" & link.DestinationTable & "." & link.DestinationField)
         Assert.Equal("SELECT name FROM customers", Main.txtSQLAdvancedDetails.Text.Trim())
         Assert.True(Main.NavPageAdvQuery.Contains(Main.txtSQLAdvancedDetails), "the SQL editor stands on the Adv Query page")
+    End Sub
+
+    ' The view's notes open as they were saved, however often the view is saved and opened again.
+    <Fact>
+    Public Sub TheNotesOfASavedViewOpenAsTheyWereTyped()
+        BuildView()
+        Main.TxtNotes.Text = "Check the totals"
+        GlobalVars.CQVFileName = Path.Combine(configHome, "Orders.vdm")
+
+        For Each round In {1, 2}
+            CustomView.SaveCustomQuery(GlobalVars.RunInfo.View, True)
+            Main.TxtNotes.Text = ""
+            GlobalVars.RunInfo.View = CustomView.LoadView(GlobalVars.CQVFileName, False)
+        Next
+
+        Assert.Equal("Check the totals", Main.TxtNotes.Text)
+    End Sub
+
+    ' Database > Load All Connections: a table added to the connection's favourites, shown with Show Favorite DBTables
+    ' and removed again. With no favourite left the connection's node lists all its tables, as it does in one-connection mode.
+    <Fact>
+    Public Sub RemovingTheLastFavouriteTableListsTheConnectionsTablesAgain()
+        GlobalVars.VDMSettings.FavoriteTablesDirectoryRaw = configHome & "/"
+        GlobalVars.VDMSettings.MultipleDatabase = True
+        GlobalVars.QuickLogon = True ' as Load All Connections leaves it (PopulateTVTables): tables listed without their fields
+        Dim rightClickOn = Sub(node As DevExpress.XtraTreeList.Nodes.TreeListNode)
+                               Main.tvFiles.FocusedNode = node
+                               Main.tvFiles.Selection.Set(node)
+                               GetType(VDMMain).GetField("NodeClicked", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(Main, node)
+                           End Sub
+        Dim tables = Function(node As DevExpress.XtraTreeList.Nodes.TreeListNode) node.Nodes.Select(Function(n) CStr(n.GetValue(0))).ToList()
+        Try
+            Main.tvFiles.Nodes.Clear()
+            Dim connection = Main.tvFiles.AppendNode(New Object() {"RunDB"}, Nothing)
+            rightClickOn(connection) : CallMain("BtnConnect_ItemClick", Nothing, Nothing)
+            rightClickOn(connection.Nodes.First(Function(n) CStr(n.GetValue(0)) = "orders")) : CallMain("BtnAddFavorite_ItemClick", Nothing, Nothing)
+            rightClickOn(connection) : CallMain("BtnShowFavoriteDBTables_ItemClick", Nothing, Nothing)
+            Assert.Equal({"orders"}, tables(connection))
+
+            rightClickOn(connection.Nodes(0)) : CallMain("BtnRemoveFromFavorites_ItemClick", Nothing, Nothing)
+
+            Assert.Equal("", File.ReadAllText(Path.Combine(configHome, "RunDB_FAVORITES")))
+            Assert.Contains("customers", tables(connection))
+            Assert.Contains("orders", tables(connection))
+        Finally
+            GlobalVars.VDMSettings.MultipleDatabase = False
+            GlobalVars.QuickLogon = False
+            GlobalVars.UseFavoriteTables = False
+            Main.tvFiles.Nodes.Clear()
+        End Try
     End Sub
 
     ' Database > Data Warehouse: the connection picked from the saved SQL Server profiles and the table typed beside it
