@@ -36,6 +36,7 @@ Namespace DevExpress.XtraRichEdit
 
         Private ReadOnly services As New Dictionary(Of Type, Object)
         Private highlighting As Boolean
+        Private typedCaret As Integer = -1
 
         Public Sub New()
             Document = New Document(Me)
@@ -125,6 +126,7 @@ Namespace DevExpress.XtraRichEdit
         End Sub
 
         Protected Overrides Sub OnTextChanged(e As EventArgs)
+            If typedCaret >= 0 Then Me.Select(typedCaret, 0)
             If Not highlighting AndAlso Document.UpdateLevel = 0 Then ForceSyntaxHighlight()
             MyBase.OnTextChanged(e)
             RaiseEvent ContentChanged(Me, e)
@@ -173,7 +175,11 @@ Namespace DevExpress.XtraRichEdit
             MyBase.OnKeyPress(e)
             If e.Handled OrElse Me.ReadOnly OrElse Char.IsControl(e.KeyChar) Then Return
             e.Handled = True
+            ' Mono's RichTextBox can leave the caret before the character just put in (where colouring split the text);
+            ' the caret goes after it before the text's handlers see it.
+            typedCaret = SelectionStart + 1
             SelectedText = e.KeyChar.ToString()
+            typedCaret = -1
             Dim caret = SelectionStart
             Dim args As New AutoCorrectEventArgs With {.AutoCorrectInfo = New AutoCorrectInfo(Me, caret)}
             RaiseEvent AutoCorrect(Me, args)
