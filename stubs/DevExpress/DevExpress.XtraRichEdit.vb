@@ -126,7 +126,7 @@ Namespace DevExpress.XtraRichEdit
         End Sub
 
         Protected Overrides Sub OnTextChanged(e As EventArgs)
-            If typedCaret >= 0 Then Me.Select(typedCaret, 0)
+            If typedCaret >= 0 Then Me.Select(typedCaret, 0) : typedCaret = -1
             If Not highlighting AndAlso Document.UpdateLevel = 0 Then ForceSyntaxHighlight()
             MyBase.OnTextChanged(e)
             RaiseEvent ContentChanged(Me, e)
