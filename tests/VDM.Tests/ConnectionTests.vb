@@ -113,6 +113,19 @@ Public Class ConnectionTests
         Assert.Same(main.tvFiles, main.tvFiles.Parent.Controls.Cast(Of Control)().First(Function(c) CBool(shown.GetValue(c))))
     End Sub
 
+    ' Waits for the tree to list the node, then raises the tree's handlers at it as a click of that button does.
+    Private Shared Sub ClickTreeNode(main As VDMMain, text As String, button As MouseButtons, ParamArray handlers As String())
+        Dim node = Function() DirectCast(main.tvFiles, TreeView).Nodes.Cast(Of TreeNode)().FirstOrDefault(Function(n) n.Text = text)
+        Dim until = DateTime.Now.AddSeconds(20)
+        While node() Is Nothing AndAlso DateTime.Now < until
+            Application.DoEvents()
+        End While
+        Dim at = node().Bounds.Location + New Drawing.Size(5, 5)
+        For Each handler In handlers
+            GetType(VDMMain).GetMethod(handler, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(main, {main.tvFiles, New MouseEventArgs(button, 1, at.X, at.Y, 0)})
+        Next
+    End Sub
+
     ' A right-click on a connection in Tables and Fields opens its menu (PMDatabase) with the commands the tree's MouseUp turns on there.
     <Fact>
     Public Sub RightClickOnAConnectionShowsItsCommandsInItsMenu()
@@ -123,15 +136,7 @@ Public Class ConnectionTests
         GlobalVars.VDMSettings.MultipleDatabase = True
         File.WriteAllText(Path.Combine(home, "Connections", "ConnTests.vdmcp"), "") ' a saved profile: the tree lists it as a connection
         main.PrepareToPopulateTablesAndFields()
-        Dim node = Function() DirectCast(main.tvFiles, TreeView).Nodes.Cast(Of TreeNode)().FirstOrDefault(Function(n) n.Text = "ConnTests")
-        Dim until = DateTime.Now.AddSeconds(20)
-        While node() Is Nothing AndAlso DateTime.Now < until
-            Application.DoEvents()
-        End While
-        Dim at = node().Bounds.Location + New Drawing.Size(5, 5)
-        For Each handler In {"TvFiles_MouseDown", "TvFiles_MouseUp"}
-            GetType(VDMMain).GetMethod(handler, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(main, {main.tvFiles, New MouseEventArgs(MouseButtons.Right, 1, at.X, at.Y, 0)})
-        Next
+        ClickTreeNode(main, "ConnTests", MouseButtons.Right, "TvFiles_MouseDown", "TvFiles_MouseUp")
         Assert.True(main.PMDatabase.Visible)
         Dim shown = main.PMDatabase.ItemLinks.Cast(Of DevExpress.XtraBars.BarItemLink)().Where(Function(l) l.Item.Visibility = DevExpress.XtraBars.BarItemVisibility.Always).Select(Function(l) l.Item.Caption)
         Assert.Equal({"Connect", "Disconnect", "Load All Tables", "Expand All Tables", "Collapse All Tables", "Show Favorite DBTables", "Show All Tables", "Find Table", "Edit Connection"}, shown.Take(9))
@@ -147,15 +152,7 @@ Public Class ConnectionTests
         GlobalVars.RunInfo = New CurrentInfo()
         GlobalVars.VDMSettings.MultipleDatabase = True
         main.PrepareToPopulateTablesAndFields()
-        Dim node = Function() DirectCast(main.tvFiles, TreeView).Nodes.Cast(Of TreeNode)().FirstOrDefault(Function(n) n.Text = "Database Files")
-        Dim until = DateTime.Now.AddSeconds(20)
-        While node() Is Nothing AndAlso DateTime.Now < until
-            Application.DoEvents()
-        End While
-        Dim at = node().Bounds.Location + New Drawing.Size(5, 5)
-        For Each handler In {"TvFiles_MouseDown", "TvFiles_MouseUp"}
-            GetType(VDMMain).GetMethod(handler, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(main, {main.tvFiles, New MouseEventArgs(MouseButtons.Right, 1, at.X, at.Y, 0)})
-        Next
+        ClickTreeNode(main, "Database Files", MouseButtons.Right, "TvFiles_MouseDown", "TvFiles_MouseUp")
         Assert.True(main.PMDatabaseFiles.Visible)
         Dim addMenu = main.PMDatabaseFiles.ItemLinks.Cast(Of DevExpress.XtraBars.BarItemLink)().Select(Function(l) l.Item).Single(Function(i) i.Visibility = DevExpress.XtraBars.BarItemVisibility.Always)
         Dim offered = CType(addMenu, DevExpress.XtraBars.BarSubItem).ItemLinks.Cast(Of DevExpress.XtraBars.BarItemLink)().Select(Function(l) l.Item)
@@ -173,15 +170,7 @@ Public Class ConnectionTests
         GlobalVars.VDMSettings.MultipleDatabase = True
         File.WriteAllText(Path.Combine(home, "Connections", "ConnTests.vdmcp"), "")
         main.PrepareToPopulateTablesAndFields()
-        Dim node = Function() DirectCast(main.tvFiles, TreeView).Nodes.Cast(Of TreeNode)().FirstOrDefault(Function(n) n.Text = "ConnTests")
-        Dim until = DateTime.Now.AddSeconds(20)
-        While node() Is Nothing AndAlso DateTime.Now < until
-            Application.DoEvents()
-        End While
-        Dim at = node().Bounds.Location + New Drawing.Size(5, 5)
-        For Each handler In {"TvFiles_MouseDown", "TvFiles_NodeMouseClick"}
-            GetType(VDMMain).GetMethod(handler, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(main, {main.tvFiles, New MouseEventArgs(MouseButtons.Left, 1, at.X, at.Y, 0)})
-        Next
+        ClickTreeNode(main, "ConnTests", MouseButtons.Left, "TvFiles_MouseDown", "TvFiles_NodeMouseClick")
         Assert.True(main.RibbonPageGroupTablesAndFields.Visible)
         Assert.Contains(main.RibbonPageGroupTablesAndFields, main.homeRibbonPage.Groups.Cast(Of DevExpress.XtraBars.Ribbon.RibbonPageGroup)())
         Dim shown = main.RibbonPageGroupTablesAndFields.ItemLinks.Cast(Of DevExpress.XtraBars.BarItemLink)().Where(Function(l) l.Item.Visibility = DevExpress.XtraBars.BarItemVisibility.Always).Select(Function(l) l.Item.Caption).ToList()

@@ -77,13 +77,7 @@ Public Class RenderDashboardTests
         chart.Arguments.Add(New Dimension("Region"))
         chart.Panes(0).Series.Add(New SimpleSeries(SimpleSeriesType.Bar) With {.Value = New Measure("Amount", SummaryType.Count)})
         dashboard.Items.AddRange({grid, chart})
-        ' Kept between the view file's Visualize markers as CustomView.SaveCustomQuery writes it, then read back.
-        IO.File.WriteAllText(GlobalVars.CQVFileName, "!!StartVisualizeData!!" & vbCrLf)
-        Using stream As New FileStream(GlobalVars.CQVFileName, FileMode.Append)
-            dashboard.SaveToXml(stream)
-        End Using
-        IO.File.AppendAllText(GlobalVars.CQVFileName, vbCrLf & "!!EndVisualizeData!!" & vbCrLf)
-        CustomView.UpdateVisualizeDataArray(GlobalVars.RunInfo.View)
+        KeepInTheView(dashboard)
 
         Using viewer As New VisualizeViewer()
             viewer.Show()
@@ -93,6 +87,16 @@ Public Class RenderDashboardTests
             Assert.Equal({"North=15", "South=7", "West=3.5"}, gridData.GetAxisPoints("Default").Select(Function(p) p.Value & "=" & CDbl(gridData.GetSlice(p).GetValue(gridData.GetMeasures()(0)).Value)).ToArray())
             Assert.Equal(4, CInt(chartData.GetValue(chartData.GetMeasures()(0)).Value))
         End Using
+    End Sub
+
+    ' Keeps the dashboard between the view file's Visualize markers as CustomView.SaveCustomQuery writes it, then reads it back.
+    Private Shared Sub KeepInTheView(dashboard As Dashboard)
+        IO.File.WriteAllText(GlobalVars.CQVFileName, "!!StartVisualizeData!!" & vbCrLf)
+        Using stream As New FileStream(GlobalVars.CQVFileName, FileMode.Append)
+            dashboard.SaveToXml(stream)
+        End Using
+        IO.File.AppendAllText(GlobalVars.CQVFileName, vbCrLf & "!!EndVisualizeData!!" & vbCrLf)
+        CustomView.UpdateVisualizeDataArray(GlobalVars.RunInfo.View)
     End Sub
 
     ' The Visualize page's Slide Show Interval and Refresh Interval: the seconds and minutes typed there are those the
@@ -128,12 +132,7 @@ Public Class RenderDashboardTests
         Dim card As New CardDashboardItem() With {.ComponentName = "card1", .DataSource = source}
         card.Cards.Add(New Card(New Measure("Amount", SummaryType.Sum)))
         dashboard.Items.Add(card)
-        IO.File.WriteAllText(GlobalVars.CQVFileName, "!!StartVisualizeData!!" & vbCrLf)
-        Using stream As New FileStream(GlobalVars.CQVFileName, FileMode.Append)
-            dashboard.SaveToXml(stream)
-        End Using
-        IO.File.AppendAllText(GlobalVars.CQVFileName, vbCrLf & "!!EndVisualizeData!!" & vbCrLf)
-        CustomView.UpdateVisualizeDataArray(GlobalVars.RunInfo.View)
+        KeepInTheView(dashboard)
 
         Using designer As New Visualize()
             designer.Show()
