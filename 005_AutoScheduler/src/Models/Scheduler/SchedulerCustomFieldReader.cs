@@ -113,9 +113,14 @@ namespace AutoScheduler.Models.Scheduler
 
                     // Scalar fallback: column contains raw text without JSON wrapping (e.g. 'sernum', 'true')
                     var scalar = TryReadScalar<T>(text);
-                    // Text decoded from a legacy binary payload is returned here only when the
-                    // legacy branch below reads nothing from it.
-                    if (scalar != null && !(LooksLikeLegacyBinary(value) && TryReadLegacyBinary<T>(value) != null)) return scalar;
+                    // Text decoded from a legacy binary payload is returned only when the legacy
+                    // decoder reads nothing from it.
+                    if (scalar != null && !LooksLikeLegacyBinary(value)) return scalar;
+                    if (scalar != null)
+                    {
+                        var legacyValue = TryReadLegacyBinary<T>(value);
+                        return legacyValue != null ? legacyValue : scalar;
+                    }
                 }
 
                 // Continuation path: BinaryFormatter binary payload from historical rows.
