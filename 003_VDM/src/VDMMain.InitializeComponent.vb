@@ -2061,6 +2061,7 @@ Partial Class VDMMain
         Me.categoryCharting.Text = "category Charting"
         Me.l.PageCategories.Add(Me.categoryCharting)
         Me.UpdateCategory.Text = "Update Category"
+        Me.UpdateCategory.Visible = False
         Me.l.PageCategories.Add(Me.UpdateCategory)
         Me.homeRibbonPage.Name = "homeRibbonPage"
         Me.homeRibbonPage.Text = "home"

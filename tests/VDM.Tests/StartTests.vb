@@ -95,6 +95,19 @@ Public Class StartTests
         Assert.True(GlobalVars.VDMSettings.VDMLicense.BadLicense)
     End Sub
 
+    ' The ribbon's update pages (Release Notes) show only when the options say that an update is available.
+    <Fact>
+    Public Sub TheUpdatePagesShowOnlyWhenAnUpdateIsAvailable()
+        Using main As New VDMMain()
+            Dim prepare = Sub() GetType(VDMMain).GetMethod("PrepForm", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(main, Nothing)
+            prepare()
+            Assert.False(main.UpdateCategory.Visible)
+            GlobalVars.VDMSettings.UpdateAvailable = True
+            prepare()
+            Assert.True(main.UpdateCategory.Visible)
+        End Using
+    End Sub
+
     ' A folder typed into User Settings is kept with its closing backslash, as file names are joined straight onto it,
     ' and a Profiles folder gets its Email and Connections folders.
     <Fact>
