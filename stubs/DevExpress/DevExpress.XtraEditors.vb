@@ -1177,8 +1177,27 @@ Namespace DevExpress.XtraEditors
             Set(value As LabelAutoSizeMode)
                 _autoSizeMode = value
                 AutoSize = value <> LabelAutoSizeMode.None AndAlso value <> LabelAutoSizeMode.Vertical
+                FitHeight()
             End Set
         End Property
+        ' Vertical: the width stays as set and the height follows the text wrapped to it (one line at least), but where
+        ' the label fills its container or a side of it, whose height it then takes.
+        Private Sub FitHeight()
+            If _autoSizeMode <> LabelAutoSizeMode.Vertical OrElse Dock = DockStyle.Fill OrElse Dock = DockStyle.Left OrElse Dock = DockStyle.Right Then Return
+            Height = Math.Max(Font.Height, TextRenderer.MeasureText(Text, Font, New Size(Math.Max(1, Width - Padding.Horizontal), 0), TextFormatFlags.WordBreak).Height) + Padding.Vertical
+        End Sub
+        Protected Overrides Sub OnTextChanged(e As EventArgs)
+            MyBase.OnTextChanged(e)
+            FitHeight()
+        End Sub
+        Protected Overrides Sub OnFontChanged(e As EventArgs)
+            MyBase.OnFontChanged(e)
+            FitHeight()
+        End Sub
+        Protected Overrides Sub OnSizeChanged(e As EventArgs)
+            MyBase.OnSizeChanged(e)
+            FitHeight()
+        End Sub
     End Class
 
     Public Class HyperlinkLabelControl

@@ -130,4 +130,26 @@ Public Class StartTests
         Assert.Equal(142, ViewRunTests.OnScreen(main.btnSendTestEmail).Width)
     End Sub
 
+    ' Settings > Options > View Licenses asks for the registration password in a box whose question label follows its
+    ' text in height (vertical auto-size); held at its designer height the label was too low for one line and showed nothing.
+    <Fact>
+    Public Sub TheViewLicensesPasswordBoxShowsItsQuestion()
+        Dim main = ViewRunTests.DefaultMain()
+        Dim question As String = Nothing, room As Integer, needed As Integer
+        Using person As New Timer With {.Interval = 100, .Enabled = True}
+            AddHandler person.Tick, Sub()
+                                        Dim box = Application.OpenForms.OfType(Of VDMInputBox)().FirstOrDefault(Function(x) x.Visible)
+                                        If box Is Nothing Then Return
+                                        person.Stop()
+                                        question = box.lblInputQuestion.Text
+                                        room = box.lblInputQuestion.Height
+                                        needed = TextRenderer.MeasureText(question, box.lblInputQuestion.Font).Height
+                                        box.btnCancel.PerformClick()
+                                    End Sub
+            GetType(VDMMain).GetMethod("BtnViewLicenses_Click", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(main, {main.BtnViewLicenses, EventArgs.Empty})
+        End Using
+        Assert.Equal("Please Enter your Registration Password", question)
+        Assert.True(room >= needed, $"label {room} px high, its text needs {needed}")
+    End Sub
+
 End Class
