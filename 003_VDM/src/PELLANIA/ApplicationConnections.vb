@@ -297,16 +297,18 @@ Partial Public Class ApplicationConnections
     End Function
 
     ''' <summary>
-    ''' Returns True only when a matching connection is in the Closed state or holds no database
-    ''' connection yet (the placeholder Object of a profile just added). No match, or any other state,
-    ''' gives False because the function ends without a Return, as does a web connection (QuaneVo).
+    ''' Returns True only when a matching connection is in the Closed state or holds no connection
+    ''' yet (the placeholder Object of a profile just added). No match, or any other state, gives
+    ''' False because the function ends without a Return, as does a web connection (QuaneVo, or the
+    ''' web client of Datasent, InterProse ACE, DeepSee and IRIS BI, or RevQ's service).
     ''' </summary>
     Public Function Closed(ByVal Name As String) As Boolean
         For Each connectionSchema As ConnectionSchema In Connections
             If connectionSchema.ConnectionName = Name Then
                 If connectionSchema.DConnection.Type = "QuaneVo" Then Return False
+                If connectionSchema.DConnection.Connection Is Nothing OrElse connectionSchema.DConnection.Connection.GetType() Is GetType(Object) Then Return True
                 Dim DbConnection = TryCast(connectionSchema.DConnection.Connection, IDbConnection)
-                If DbConnection Is Nothing OrElse DbConnection.State = ConnectionState.Closed Then Return True
+                If DbConnection IsNot Nothing AndAlso DbConnection.State = ConnectionState.Closed Then Return True
             End If
         Next
     End Function
