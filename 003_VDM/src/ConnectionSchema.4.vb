@@ -7,7 +7,7 @@ Partial Public Class ConnectionSchema
 #Region "Private Members"
 
     Private m_SchemaTables As DataTable
-    Private m_SchemaViews As DataTable
+    Private m_SchemaViews As New DataTable
 
     Private m_SchemaColumns As DataTable
 

@@ -113,6 +113,68 @@ Public Class ConnectionTests
         Assert.Same(main.tvFiles, main.tvFiles.Parent.Controls.Cast(Of Control)().First(Function(c) CBool(shown.GetValue(c))))
     End Sub
 
+    ' A DeepSee connection lists its service's cubes: its web client counts as open (not reopened as ODBC), and the
+    ' views it has none of don't stop the tree.
+    <Fact>
+    Public Sub ADeepSeeConnectionListsItsCubesInTheTree()
+        Assert.Contains("HoleFoods", OpenedWebConnectionsTree("InterSystems DeepSee", "{""Result"":{""Cubes"":[{""name"":""HoleFoods""}]}}", "HoleFoods"))
+    End Sub
+
+    ' Opens a web connection, whose service on this machine answers every request with the JSON given, as VDMMain's
+    ' Open Connection does, and gives the nodes of its trees (tables, and cubes for DeepSee) once they list the one
+    ' expected (or after 10 s).
+    Private Shared Function OpenedWebConnectionsTree(type As String, json As String, expected As String) As List(Of String)
+        ' Plain sockets on a thread of its own: mono's HttpListener left thread-pool work that crashed the test host at unload.
+        Dim service As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        service.Start()
+        Dim url = $"http://127.0.0.1:{CType(service.LocalEndpoint, Net.IPEndPoint).Port}/"
+        Dim answering As New Threading.Thread(Sub()
+                                                  Try
+                                                      While True
+                                                          Using client = service.AcceptTcpClient(), stream = client.GetStream(), reader As New StreamReader(stream)
+                                                              Dim length = 0, line = reader.ReadLine()
+                                                              While line <> ""
+                                                                  If line.StartsWith("Content-Length:", StringComparison.OrdinalIgnoreCase) Then length = CInt(line.Substring(15))
+                                                                  line = reader.ReadLine()
+                                                              End While
+                                                              reader.ReadBlock(New Char(length) {}, 0, length)
+                                                              Dim body = Text.Encoding.UTF8.GetBytes(json)
+                                                              Dim head = Text.Encoding.ASCII.GetBytes($"HTTP/1.0 200 OK{vbCrLf}Content-Length: {body.Length}{vbCrLf}{vbCrLf}")
+                                                              stream.Write(head, 0, head.Length)
+                                                              stream.Write(body, 0, body.Length)
+                                                          End Using
+                                                      End While
+                                                  Catch
+                                                  End Try
+                                              End Sub) With {.IsBackground = True}
+        answering.Start()
+        Try
+            Dim main = ViewRunTests.DefaultMain()
+            Dim unused = main.Handle
+            GlobalVars.CommandLineArgs = New String() {}
+            GlobalVars.RunInfo = New CurrentInfo()
+            GlobalVars.VDMSettings.MultipleDatabase = False
+            GlobalVars.AppConnections.OpenedByOpenConnection = True
+            main.tvFiles.Nodes.Clear()
+            main.TLMDXFields.Nodes.Clear()
+            main.tvAdvQueryFiles.Nodes.Clear()
+            main.tvAdvQueryFields.Nodes.Clear()
+            GlobalVars.AppConnections.AddConnection("WebTests", type, "", url, "u", "p", False, "", "", False, "", False)
+            Assert.True(GlobalVars.AppConnections.OpenConnection("WebTests"))
+            GlobalVars.AppConnections.SetConnection("WebTests")
+            main.PrepareToPopulateTablesAndFields()
+            Dim names = Function() main.tvFiles.Nodes.Cast(Of DevExpress.XtraTreeList.Nodes.TreeListNode)().Concat(main.TLMDXFields.Nodes.Cast(Of DevExpress.XtraTreeList.Nodes.TreeListNode)()).Select(Function(n) CStr(n.GetValue(0))).ToList()
+            Dim until = DateTime.Now.AddSeconds(10)
+            While Not names().Contains(expected) AndAlso DateTime.Now < until
+                Application.DoEvents()
+                Threading.Thread.Sleep(30)
+            End While
+            Return names()
+        Finally
+            service.Stop()
+        End Try
+    End Function
+
     ' Waits for the tree to list the node, then raises the tree's handlers at it as a click of that button does.
     Private Shared Sub ClickTreeNode(main As VDMMain, text As String, button As MouseButtons, ParamArray handlers As String())
         Dim node = Function() DirectCast(main.tvFiles, TreeView).Nodes.Cast(Of TreeNode)().FirstOrDefault(Function(n) n.Text = text)
