@@ -273,8 +273,8 @@ Partial Public Class VDMMain
 
     Private Sub BtnEditConnection_ItemClick(ByVal sender As System.Object, ByVal e As DevExpress.XtraBars.ItemClickEventArgs) Handles BtnEditConnection.ItemClick
         Try
-            ' With nothing selected, Selection(0) throws. The empty Catch then turns the click
-            ' into a no-op.
+            ' With nothing selected, Selection(0) is Nothing and GetValue throws. The empty Catch
+            ' then turns the click into a no-op.
             Dim Connection = GlobalVars.AppConnections.ReturnDBConnection(tvFiles.Selection(0).GetValue(0))
             ShowEditConnection(Connection, tvFiles.Selection(0).GetValue(0), True)
         Catch ex As Exception

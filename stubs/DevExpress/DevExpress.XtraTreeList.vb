@@ -443,6 +443,17 @@ Namespace DevExpress.XtraTreeList
     Public Class TreeListMultiSelection
         Inherits List(Of TreeListNode)
 
+        ' An index past the selection reads Nothing: callers test Selection(0) IsNot Nothing.
+        Default Public Shadows Property Item(index As Integer) As TreeListNode
+            Get
+                If index < 0 OrElse index >= Count Then Return Nothing
+                Return MyBase.Item(index)
+            End Get
+            Set(value As TreeListNode)
+                MyBase.Item(index) = value
+            End Set
+        End Property
+
         Public Sub [Set](node As TreeListNode)
             Clear()
             Add(node)

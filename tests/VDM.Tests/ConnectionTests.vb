@@ -120,6 +120,12 @@ Public Class ConnectionTests
         Assert.Contains("HoleFoods", OpenedWebConnectionsTree("InterSystems DeepSee", "{""Result"":{""Cubes"":[{""name"":""HoleFoods""}]}}", "HoleFoods"))
     End Sub
 
+    ' A Datasent connection lists its service's sources, while the query trees have no node selected.
+    <Fact>
+    Public Sub ADatasentConnectionListsItsSourcesInTheTree()
+        Assert.Contains("DsSales", OpenedWebConnectionsTree("Datasent", "[{""source_id"":""s1"",""name"":""DsSales""}]", "DsSales"))
+    End Sub
+
     ' Opens a web connection, whose service on this machine answers every request with the JSON given, as VDMMain's
     ' Open Connection does, and gives the nodes of its trees (tables, and cubes for DeepSee) once they list the one
     ' expected (or after 10 s).
