@@ -3860,7 +3860,7 @@ Partial Class VDMMain
         Me.EditingRibbonPageGroup1.ItemLinks.Add(Me.BtnImportCommandTable)
         Me.BtnLoadSelection.Caption = "Load Selection"
         Me.l.Items.Add(Me.BtnLoadSelection)
-        Me.EditingRibbonPageGroup1.ItemLinks.Add(Me.BtnLoadSelection)
+        Me.RibbonPageGroupConnections.ItemLinks.Add(Me.BtnLoadSelection)
         Me.NavPageASSettings.Name = "NavPageASSettings"
         Me.NavPageASSettings.Caption = "ASSettings"
         Me.NavigationFrameMain.Pages.Add(Me.NavPageASSettings)

@@ -324,6 +324,13 @@ Public Class ConnectionTests
         Assert.True(main.DatabaseRibbonPage.Visible)
     End Sub
 
+    ' Load Selection, which loads the connections ticked in the list of saved ones, stands beside Load All Connections.
+    <Fact>
+    Public Sub LoadSelectionStandsInTheDatabasePagesConnectionsGroup()
+        Dim main = ViewRunTests.DefaultMain()
+        Assert.Contains(main.BtnLoadSelection, main.RibbonPageGroupConnections.ItemLinks.Cast(Of DevExpress.XtraBars.BarItemLink)().Select(Function(l) l.Item))
+    End Sub
+
     ' Import Fields of a command table runs its SELECT and lists the columns; OK writes them to the .vdmct.
     <Fact>
     Public Sub ImportFieldsOfACommandTableListsItsColumnsAndOkSavesThem()
