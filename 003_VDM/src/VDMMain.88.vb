@@ -437,9 +437,8 @@ Partial Public Class VDMMain
 
         Else
 
-            ' Only a successful test removes the connection from ConnectionsInHeartbeat here.
-            ' After a failed test it stays in the list, so later ticks skip it on the "another is
-            ' in progress" branch.
+            ' A successful test removes the connection from ConnectionsInHeartbeat here; after a
+            ' failed one StartReopen takes it off the list before it reopens.
             AppConnections.ConnectionsInHeartbeat.Remove(Con)
 
         End If

@@ -546,9 +546,11 @@ Partial Public Class VDMMain
 
     ''' <summary>
     ''' Re-opens a dropped connection off the UI thread; while it runs the connection stays in
-    ''' ConnectionsTryingToReopen, so the heartbeat asks no second reopen.
+    ''' ConnectionsTryingToReopen, so the heartbeat asks no second reopen. The heartbeat lets go of it
+    ''' first: ReOpenConnection waits while the connection is in ConnectionsInHeartbeat.
     ''' </summary>
     Private Async Sub StartReopen(connectionName As String)
+        AppConnections.ConnectionsInHeartbeat.Remove(AppConnections.ReturnConnection(connectionName))
         Try
             Await Task.Run(Function() AppConnections.ReOpenConnection(connectionName))
         Finally

@@ -87,6 +87,47 @@ Public Class WebReportsTests
         Assert.Equal({"Ada|Oslo", "Bo|Rome"}, GlobalVars.AppConnections.BindingTable.AsEnumerable().Select(Function(r) r("name") & "|" & r("city")))
     End Sub
 
+    ''' After the heartbeat's tick (TmrHeartbeat, each Heartbeat Duration) the web connection is free again and a search on it brings its rows.
+    <Fact>
+    Public Sub AfterTheHeartbeatAViewOnTheWebConnectionStillSearches()
+        Dim main = ViewRunTests.DefaultMain()
+        Dim unused = main.Handle
+        GlobalVars.CommandLineArgs = New String() {}
+        GlobalVars.RunInfo = New CurrentInfo()
+        GlobalVars.AppConnections = New ApplicationConnections()
+        GlobalVars.AppConnections.AddConnection(WebConnection("s3cret"))
+        Assert.True(GlobalVars.AppConnections.OpenConnection("Web"))
+        GlobalVars.AppConnections.SetConnection("Web")
+        Dim con = GlobalVars.AppConnections.ReturnConnection("Web")
+        Dim context = Threading.SynchronizationContext.Current
+        Threading.SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
+        Try
+            GetType(VDMMain).GetMethod("TmrHeartbeat_Tick", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(main, {main.TmrHeartbeat, EventArgs.Empty})
+            ' until the connection has stayed free for a second (the heartbeat's test, then its reopen)
+            Dim until = Date.Now.AddSeconds(20), free = Date.MaxValue
+            While Date.Now < until AndAlso (free = Date.MaxValue OrElse Date.Now < free.AddSeconds(1))
+                If GlobalVars.AppConnections.ConnectionInUse(con) Then
+                    free = Date.MaxValue
+                ElseIf free = Date.MaxValue Then
+                    free = Date.Now
+                End If
+                Application.DoEvents()
+                Threading.Thread.Sleep(30)
+            End While
+        Finally
+            Threading.SynchronizationContext.SetSynchronizationContext(context)
+        End Try
+
+        main.txtSQLAdvancedDetails.Text = "SELECT name, city FROM customers"
+        main.chkUseAdvancedQuery.Checked = True
+        main.SearchVDMView()
+        Do While GlobalVars.AppConnections.SearchInProgress OrElse Not main.btnSearch.Enabled
+            Application.DoEvents()
+        Loop
+
+        Assert.Equal({"Ada|Oslo", "Bo|Rome"}, GlobalVars.AppConnections.BindingTable.AsEnumerable().Select(Function(r) r("name") & "|" & r("city")))
+    End Sub
+
     <Fact>
     Public Sub AWrongPasswordIsRefusedWithTheServicesMessageAndNoTokenOpensNothing()
         Dim con = WebConnection("wrong")
