@@ -50,6 +50,7 @@ Namespace DevExpress.XtraPivotGrid
 
         Friend Owner As PivotGridControl
         Private _caption As String = ""
+        Private _summaryType As PivotSummaryType = PivotSummaryType.Sum
         Public Property FieldName As String = ""
         Public Property Name As String = ""
         Public Property Area As PivotArea = PivotArea.FilterArea
@@ -57,7 +58,17 @@ Namespace DevExpress.XtraPivotGrid
         Public Property Visible As Boolean = True
         Public Property Width As Integer = 100
         Public Property GroupInterval As PivotGroupInterval
-        Public Property SummaryType As PivotSummaryType = PivotSummaryType.Sum
+        ' A new summary type shows at once in the totals of the pivot that holds the field.
+        Public Property SummaryType As PivotSummaryType
+            Get
+                Return _summaryType
+            End Get
+            Set(value As PivotSummaryType)
+                If _summaryType = value Then Return
+                _summaryType = value
+                Owner?.RefreshData()
+            End Set
+        End Property
         Public Property SummaryDisplayType As PivotSummaryDisplayType
         Public Property UnboundType As DevExpress.Data.UnboundColumnType = DevExpress.Data.UnboundColumnType.Bound
         Public Property UnboundExpression As String = ""

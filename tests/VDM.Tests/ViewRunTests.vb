@@ -602,4 +602,23 @@ Public Class ViewRunTests
         Assert.NotEqual(widths(1), view.Columns(1).Width)
     End Sub
 
+    ' On the Pivot page a person right-clicks a total of the amounts and picks Pivot AVG: the totals show the averages.
+    <Fact>
+    Public Sub PivotAvgAfterARightClickOnATotalShowsTheAverages()
+        BuildView()
+        RunView()
+        Main.nbiPivot.Links(0).PerformClick()
+        MakeWindows(Main.pvtDetails)
+        Main.pvtDetails.Fields("city").Area = DevExpress.XtraPivotGrid.PivotArea.RowArea
+        Main.pvtDetails.Fields("amount").Area = DevExpress.XtraPivotGrid.PivotArea.DataArea
+        Main.pvtDetails.RefreshData()
+        Dim cell = Main.pvtDetails.GetCellDisplayRectangle(1, 0, False)
+        CallMain("pvtDetails_MouseDown", Main.pvtDetails, New MouseEventArgs(MouseButtons.Right, 1, cell.X + 2, cell.Y + 2, 0))
+
+        CallMain("BtnPivotAVG_ItemClick", Nothing, Nothing)
+
+        Dim shown = Main.pvtDetails.Rows.Cast(Of DataGridViewRow)().Select(Function(r) r.Cells(0).Value & " " & Math.Round(CDec(r.Cells(1).Value), 2)).ToList()
+        Assert.Equal({"Berlin 7.71", "Paris 8.33", "Rome 36.33", "Grand Total 15.02"}, shown)
+    End Sub
+
 End Class
