@@ -169,6 +169,10 @@ Public Class ConnectionTests
         GlobalVars.RunInfo = New CurrentInfo()
         GlobalVars.VDMSettings.MultipleDatabase = True
         File.WriteAllText(Path.Combine(home, "Connections", "ConnTests.vdmcp"), "")
+        ' Opened here, so the click loads its tables at once: one not open the click opens in the background, and that open
+        ' (this empty profile fails) ended after the test, its error logged into the next test's run (a master job: failed).
+        GlobalVars.AppConnections.AddConnection("ConnTests", "MySQL", "conn_tests", MariaDb.Server, MariaDb.User, MariaDb.Password, False, "3306", "", False, "", False)
+        Assert.True(GlobalVars.AppConnections.OpenConnection("ConnTests"))
         main.PrepareToPopulateTablesAndFields()
         ClickTreeNode(main, "ConnTests", MouseButtons.Left, "TvFiles_MouseDown", "TvFiles_NodeMouseClick")
         Assert.True(main.RibbonPageGroupTablesAndFields.Visible)
