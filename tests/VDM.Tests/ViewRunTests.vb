@@ -34,6 +34,7 @@ Public Class ViewRunTests
         GlobalVars.RunInfo = New CurrentInfo()
         Dim unused = Main.Handle
         Main.chkUseAdvancedQuery.Checked = False ' the window is shared: a test run before may have left its advanced query ticked
+        CallMain("ResetTLGroup", False) : CallMain("ResetTLSummary", False) ' and its group and sum rows: a search then sums them on a thread whose end came in a later test
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
