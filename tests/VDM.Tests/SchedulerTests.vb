@@ -106,6 +106,7 @@ Public Class SchedulerTests
         GlobalVars.RunInfo.SchedulerLastRun = Date.Now
 
         CallPrivate(form, "SchedulerProc")
+        form.TmrASDelay.Stop() ' the run re-armed the next minute's check (ResumeSchedulerTimer): left on, it ran this appointment again in a later test, over its job
 
         ' The job's separate-session execution was queued and handed to its own process, and the
         ' appointment stamped as run.
