@@ -19,7 +19,11 @@ Public Class StartTests
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Nothing)
-        Directory.Delete(configHome, True)
+        Try
+            Directory.Delete(configHome, True)
+        Catch ex As IOException
+            ' Left in the temp folder: work an earlier test class started may still be writing into the settings' folder.
+        End Try
     End Sub
 
     Private Sub WriteAppDataFile(name As String, ParamArray lines As String())
