@@ -1833,10 +1833,8 @@ Partial Class VDMMain
         Me.NavPageViewOfViews.Controls.Add(Me.PanelControl11)
         Me.NbiGlobalOptions.Caption = "Global Options"
         Me.NavBarControlMain.Items.Add(Me.NbiGlobalOptions)
-        Me.nbiGroupTools.ItemLinks.Add(Me.NbiGlobalOptions)
         Me.NbiServiceOptions.Caption = "Service Options"
         Me.NavBarControlMain.Items.Add(Me.NbiServiceOptions)
-        Me.nbiGroupTools.ItemLinks.Add(Me.NbiServiceOptions)
         Me.NavPageGlobalSettings.Name = "NavPageGlobalSettings"
         Me.NavPageGlobalSettings.Caption = "Global Settings"
         Me.NavigationFrameMain.Pages.Add(Me.NavPageGlobalSettings)
@@ -2873,6 +2871,8 @@ Partial Class VDMMain
         Me.nbiOptions.Caption = "Options"
         Me.NavBarControlMain.Items.Add(Me.nbiOptions)
         Me.nbiGroupSettings.ItemLinks.Add(Me.nbiOptions)
+        Me.nbiGroupSettings.ItemLinks.Add(Me.NbiGlobalOptions)
+        Me.nbiGroupSettings.ItemLinks.Add(Me.NbiServiceOptions)
         Me.nbiProfiles.Caption = "Profiles"
         Me.NavBarControlMain.Items.Add(Me.nbiProfiles)
         Me.nbiGroupSettings.ItemLinks.Add(Me.nbiProfiles)

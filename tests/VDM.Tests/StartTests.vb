@@ -134,6 +134,17 @@ Public Class StartTests
         Assert.True(grid.Height > 0 AndAlso grid.Bottom <= description.Top, $"grid {grid}, description {description}")
     End Sub
 
+    ' Settings (VDMOptions) shows Global Options and Service Options beside Options: the Settings group is the one shown there.
+    <Fact>
+    Public Sub SettingsShowsGlobalAndServiceOptions()
+        Dim main = ViewRunTests.DefaultMain()
+        main.NavBarMain.SelectedItem = main.NavBarItemView
+        main.NavBarMain.SelectedItem = main.NavBarItemVDMOptions
+        Dim shown = main.NavBarControlMain.Groups.Cast(Of DevExpress.XtraNavBar.NavBarGroup)().Where(Function(g) g.Visible).SelectMany(Function(g) g.ItemLinks.Cast(Of DevExpress.XtraNavBar.NavBarItemLink)()).Select(Function(l) l.Item)
+        Assert.Contains(main.NbiGlobalOptions, shown)
+        Assert.Contains(main.NbiServiceOptions, shown)
+    End Sub
+
     ' Profiles > Email shows its Send Test Email button at the 142 x 30 its setup gives it, so it can be clicked.
     <Fact>
     Public Sub TheSendTestEmailButtonOfTheEmailProfileKeepsItsWidth()
