@@ -44,6 +44,14 @@ Namespace DevExpress.XtraEditors
                 If Not IsHandleCreated Then MyBase.ShowInTaskbar = value
             End Set
         End Property
+        ' Mono centres a form taller or wider than the screen above or left of it, where its caption and
+        ' ribbon can't be reached; Windows keeps a centred form's top left corner on the working area.
+        Protected Overrides Sub OnCreateControl()
+            MyBase.OnCreateControl()
+            If StartPosition <> FormStartPosition.CenterScreen AndAlso StartPosition <> FormStartPosition.CenterParent Then Return
+            Dim area = Screen.FromControl(Me).WorkingArea
+            Location = New Point(Math.Max(area.X, Left), Math.Max(area.Y, Top))
+        End Sub
     End Class
 
     Public Class XtraUserControl

@@ -97,6 +97,16 @@ Public Class SchedulerTests
         Assert.Equal(start, appointment.Start)
     End Sub
 
+    ' The job e-mail dialog, taller than the screen, keeps its ribbon (Save and Close) on the screen.
+    <Fact>
+    Public Sub TheJobEmailDialogsRibbonStandsOnTheScreen()
+        Using form As New ASJobEmailForm
+            form.Show()
+
+            Assert.True(form.RibbonControl1.RectangleToScreen(form.RibbonControl1.ClientRectangle).Top >= Screen.FromControl(form).WorkingArea.Top, form.Bounds.ToString())
+        End Using
+    End Sub
+
     <Fact>
     Public Sub TheSchedulerCheckQueuesTheJobOfADueAppointment()
         Dim form As New VDMMain()
