@@ -63,9 +63,8 @@ Public Class WebReportsTests
         Assert.Equal(view, client.OpenAsync(catalog.views(0).report_name, Sub() Return, Threading.CancellationToken.None).Result)
     End Sub
 
-    ''' A view's search on the web connection: the table's fields, the connection test and the query go through the service, its rows reach the results.
-    <Fact>
-    Public Sub AViewOnTheWebConnectionSearchesThroughTheService()
+    ''' The window with the web connection opened and set, as the logon wizard and Open Connection leave it.
+    Private Function OpenedWebConnection() As VDMMain
         Dim main = ViewRunTests.DefaultMain()
         Dim unused = main.Handle
         GlobalVars.CommandLineArgs = New String() {}
@@ -74,9 +73,11 @@ Public Class WebReportsTests
         GlobalVars.AppConnections.AddConnection(WebConnection("s3cret"))
         Assert.True(GlobalVars.AppConnections.OpenConnection("Web"))
         GlobalVars.AppConnections.SetConnection("Web")
-        Dim customers = main.tvFiles.AppendNode(New Object() {"customers"}, Nothing)
-        If Not GlobalVars.AppConnections.Closed("Web") Then PopulateTables.PopulateTableColumns(GlobalVars.AppConnections.ReturnConnection("Web"), customers, "", "customers")
-        Assert.Equal({"""id""", """name""", """city"""}, customers.Nodes.Cast(Of DevExpress.XtraTreeList.Nodes.TreeListNode)().Select(Function(n) CStr(n.GetValue(0))))
+        Return main
+    End Function
+
+    ''' A search of the customers on the web connection brings the service's rows to the results.
+    Private Shared Sub SearchesTheCustomers(main As VDMMain)
         main.txtSQLAdvancedDetails.Text = "SELECT name, city FROM customers"
         main.chkUseAdvancedQuery.Checked = True
         main.SearchVDMView()
@@ -87,17 +88,20 @@ Public Class WebReportsTests
         Assert.Equal({"Ada|Oslo", "Bo|Rome"}, GlobalVars.AppConnections.BindingTable.AsEnumerable().Select(Function(r) r("name") & "|" & r("city")))
     End Sub
 
+    ''' A view's search on the web connection: the table's fields, the connection test and the query go through the service, its rows reach the results.
+    <Fact>
+    Public Sub AViewOnTheWebConnectionSearchesThroughTheService()
+        Dim main = OpenedWebConnection()
+        Dim customers = main.tvFiles.AppendNode(New Object() {"customers"}, Nothing)
+        If Not GlobalVars.AppConnections.Closed("Web") Then PopulateTables.PopulateTableColumns(GlobalVars.AppConnections.ReturnConnection("Web"), customers, "", "customers")
+        Assert.Equal({"""id""", """name""", """city"""}, customers.Nodes.Cast(Of DevExpress.XtraTreeList.Nodes.TreeListNode)().Select(Function(n) CStr(n.GetValue(0))))
+        SearchesTheCustomers(main)
+    End Sub
+
     ''' After the heartbeat's tick (TmrHeartbeat, each Heartbeat Duration) the web connection is free again and a search on it brings its rows.
     <Fact>
     Public Sub AfterTheHeartbeatAViewOnTheWebConnectionStillSearches()
-        Dim main = ViewRunTests.DefaultMain()
-        Dim unused = main.Handle
-        GlobalVars.CommandLineArgs = New String() {}
-        GlobalVars.RunInfo = New CurrentInfo()
-        GlobalVars.AppConnections = New ApplicationConnections()
-        GlobalVars.AppConnections.AddConnection(WebConnection("s3cret"))
-        Assert.True(GlobalVars.AppConnections.OpenConnection("Web"))
-        GlobalVars.AppConnections.SetConnection("Web")
+        Dim main = OpenedWebConnection()
         Dim con = GlobalVars.AppConnections.ReturnConnection("Web")
         Dim context = Threading.SynchronizationContext.Current
         Threading.SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
@@ -118,14 +122,7 @@ Public Class WebReportsTests
             Threading.SynchronizationContext.SetSynchronizationContext(context)
         End Try
 
-        main.txtSQLAdvancedDetails.Text = "SELECT name, city FROM customers"
-        main.chkUseAdvancedQuery.Checked = True
-        main.SearchVDMView()
-        Do While GlobalVars.AppConnections.SearchInProgress OrElse Not main.btnSearch.Enabled
-            Application.DoEvents()
-        Loop
-
-        Assert.Equal({"Ada|Oslo", "Bo|Rome"}, GlobalVars.AppConnections.BindingTable.AsEnumerable().Select(Function(r) r("name") & "|" & r("city")))
+        SearchesTheCustomers(main)
     End Sub
 
     <Fact>
