@@ -69,6 +69,7 @@ Public Class SchedulerService
     Protected Overrides Sub OnStart(ByVal args() As String)
         ' Add code here to start your service. This method should set things
         ' in motion so your service can do its work.
+        SetProcessID()
         If File.Exists(CStr(My.Settings("SFXLocation"))) Then
             FileToSettings(oSettings, CStr(My.Settings("SFXLocation")))
         End If

@@ -85,6 +85,13 @@ Public Class SchedulerServiceTests
     End Sub
 
     <Fact>
+    Public Sub TheStartedServiceLogsItsProcessID()
+        Invoke("OnStart", New Object() {New String() {}})
+        Dim log = File.ReadAllText(Directory.GetFiles(dir, "*SchedulerServiceLog*", SearchOption.AllDirectories)(0))
+        Assert.Contains("ProcessID: " & Process.GetCurrentProcess().Id & ",", log)
+    End Sub
+
+    <Fact>
     Public Sub TheSettingsFileIsReadUntilABadValue()
         Dim settings As AutoScheduler.Settings = Field("oSettings")
         Assert.Equal(dir & "/", settings.ServiceCalendarLocation)
