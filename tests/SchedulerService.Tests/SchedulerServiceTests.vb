@@ -86,6 +86,9 @@ Public Class SchedulerServiceTests
 
     <Fact>
     Public Sub TheStartedServiceLogsItsProcessID()
+        While Date.Now.Second >= 50 ' the timer it starts fires at the next whole minute, after this run has ended
+            Threading.Thread.Sleep(500)
+        End While
         Invoke("OnStart", New Object() {New String() {}})
         Dim log = File.ReadAllText(Directory.GetFiles(dir, "*SchedulerServiceLog*", SearchOption.AllDirectories)(0))
         Assert.Contains("ProcessID: " & Process.GetCurrentProcess().Id & ",", log)
