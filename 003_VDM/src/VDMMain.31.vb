@@ -629,16 +629,16 @@ Partial Public Class VDMMain
                     ' EndsWith is a .NET method and is not affected by Option Compare Text, so the
                     ' suffix match here is case-sensitive.
                     If CType(Me.lstReportFields.Items(counter), DevExpress.XtraEditors.Controls.ListBoxItem).Value.ToString.EndsWith(".[" & SelectedColumnName & "]") Then
-                        SelectedColumnName = CStr(CType(Me.lstReportFields.Items(counter), DevExpress.XtraEditors.Controls.ListBoxItem).Value.Value)
+                        SelectedColumnName = CStr(CType(Me.lstReportFields.Items(counter), DevExpress.XtraEditors.Controls.ListBoxItem).Value)
                     End If
                 Else
                     If CType(Me.lstReportFields.Items(counter), DevExpress.XtraEditors.Controls.ListBoxItem).Value.ToString.EndsWith(".""" & SelectedColumnName & """") Then
-                        SelectedColumnName = CStr(CType(Me.lstReportFields.Items(counter), DevExpress.XtraEditors.Controls.ListBoxItem).Value.Value)
+                        SelectedColumnName = CStr(CType(Me.lstReportFields.Items(counter), DevExpress.XtraEditors.Controls.ListBoxItem).Value)
                     End If
                 End If
             Else
                 If CType(Me.lstReportFields.Items(counter), DevExpress.XtraEditors.Controls.ListBoxItem).Value.ToString.EndsWith("." & SelectedColumnName) Then
-                    SelectedColumnName = CStr(CType(Me.lstReportFields.Items(counter), DevExpress.XtraEditors.Controls.ListBoxItem).Value.Value)
+                    SelectedColumnName = CStr(CType(Me.lstReportFields.Items(counter), DevExpress.XtraEditors.Controls.ListBoxItem).Value)
                 End If
             End If
 

@@ -31,4 +31,14 @@ Public Class SqlEditorTests
         Next
         Assert.Equal(typed, editor.Document.Text)
     End Sub
+    ' Filter Equal (and its siblings) names the picked result column as the field list holds it: "city" becomes "customers.city".
+    <Fact>
+    Public Sub FilterEqualNamesThePickedColumnAsTheFieldListHoldsIt()
+        main.lstReportFields.Items.Add(New DevExpress.XtraEditors.Controls.ImageListBoxItem With {.Value = "customers.city"})
+        Dim column = GetType(VDMMain).GetField("SelectedColumnName", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        column.SetValue(main, "city")
+        GetType(VDMMain).GetMethod("BtnFilterEqual_ItemClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(main, {main.btnFilterEqual, Nothing})
+        Assert.Equal("customers.city", column.GetValue(main))
+    End Sub
+
 End Class
