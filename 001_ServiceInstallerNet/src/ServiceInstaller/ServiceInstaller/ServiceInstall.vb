@@ -71,8 +71,10 @@ Public Class ServiceInstall
                     ServiceStopped = True
                     Dim controller As New ServiceProcess.ServiceController(ServiceName)
                     controller.Stop()
+                    controller.WaitForStatus(ServiceControllerStatus.Stopped, TimeSpan.FromSeconds(30))
                     controller.Dispose()
-                    ' ServiceController.Stop only requests the stop and returns. The pause gives
+                    ' ServiceController.Stop only requests the stop and returns, so the wait above
+                    ' blocks until the service reports Stopped, for 30 seconds at most. The pause gives
                     ' the service time to exit and release its DLLs before they are deleted and
                     ' overwritten below.
                     System.Threading.Thread.Sleep(2000)
@@ -396,7 +398,7 @@ Public Class ServiceInstall
     Public Overrides Sub Uninstall(ByVal savedState As IDictionary)
         Try
 
-            MyBase.Rollback(savedState)
+            MyBase.Uninstall(savedState)
 
             Dim Para As New CustomParameters(MyBase.Context)
 
