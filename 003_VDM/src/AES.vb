@@ -55,7 +55,7 @@ Module AES
 		Dim decrypted As String = ""
 		Try
 			Dim hash(31) As Byte
-			Dim temp() As Byte = Hash_AES.ComputeHash(UTF8Encoding.UTF8.GetBytes("YOUR_SALT_PREFIX" + pass + "YOUR_SALT_SUFFIX"))
+			Dim temp() As Byte = Hash_AES.ComputeHash(ASCIIEncoding.ASCII.GetBytes("YOUR_SALT_PREFIX" + pass + "YOUR_SALT_SUFFIX"))
 			Array.Copy(temp, 0, hash, 0, 16)
 			Array.Copy(temp, 0, hash, 15, 16)
 			AES.Key = hash

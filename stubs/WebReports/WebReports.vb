@@ -246,7 +246,7 @@ Public Module WebReports
     ''' Nothing when the text isn't encrypted with that pass.</summary>
     Private Function Decrypt(text As String, pass As String) As String
         Try
-            Dim digest = MD5.Create().ComputeHash(Encoding.UTF8.GetBytes("YOUR_SALT_PREFIX" & pass & "YOUR_SALT_SUFFIX"))
+            Dim digest = MD5.Create().ComputeHash(Encoding.ASCII.GetBytes("YOUR_SALT_PREFIX" & pass & "YOUR_SALT_SUFFIX"))
             Dim key(31) As Byte
             Array.Copy(digest, 0, key, 0, 16)
             Array.Copy(digest, 0, key, 15, 16)
