@@ -20,6 +20,7 @@ Public Class ASJobEmailForm
     Private ChangesMade As Boolean = False
     Public Saved As Boolean = False
     Dim ASTempJob As SchedulerJob
+    Private RestoreJobEmail As Action
     Private Sub TokenEditTo_ValidateToken(sender As Object, e As TokenEditValidateTokenEventArgs) Handles TokenEditCC.ValidateToken, TokenEditTo.ValidateToken
         Dim email As String = e.Description.Trim()
         If IsLikelyEmail(email) Then
@@ -36,6 +37,20 @@ Public Class ASJobEmailForm
 
     Private Sub ASJobEmailForm_Load(sender As Object, e As EventArgs) Handles Me.Load
         ASTempJob = SchedulerVariables.ASJob
+        Dim origSendMasterEmail = ASTempJob.SendMasterEmail
+        Dim origEmailCC = ASTempJob.EmailCC
+        Dim origEmail = ASTempJob.Email
+        Dim origEmailTo = ASTempJob.EmailTo
+        Dim origMailBody = ASTempJob.MailBody
+        Dim origMailSubject = ASTempJob.MailSubject
+        RestoreJobEmail = Sub()
+                              SchedulerVariables.ASJob.SendMasterEmail = origSendMasterEmail
+                              SchedulerVariables.ASJob.EmailCC = origEmailCC
+                              SchedulerVariables.ASJob.Email = origEmail
+                              SchedulerVariables.ASJob.EmailTo = origEmailTo
+                              SchedulerVariables.ASJob.MailBody = origMailBody
+                              SchedulerVariables.ASJob.MailSubject = origMailSubject
+                          End Sub
         Dim EmailProfiles As GlobalVars.EmailProfiles = New GlobalVars.EmailProfiles()
         ToggleEnableEmail.DataBindings.Add("IsOn", SchedulerVariables.ASJob, "SendMasterEmail")
         ToggleEnableAnalysis.DataBindings.Add("IsOn", SchedulerVariables.ASJob, "AIAnalysis")
@@ -76,13 +91,8 @@ Public Class ASJobEmailForm
                     Me.Validate()
                     Exit Sub
                 Case DialogResult.No
-                    ' This restores the listed fields from ASTempJob.
-                    SchedulerVariables.ASJob.SendMasterEmail = ASTempJob.SendMasterEmail
-                    SchedulerVariables.ASJob.EmailCC = ASTempJob.EmailCC
-                    SchedulerVariables.ASJob.Email = ASTempJob.Email
-                    SchedulerVariables.ASJob.EmailTo = ASTempJob.EmailTo
-                    SchedulerVariables.ASJob.MailBody = ASTempJob.MailBody
-                    SchedulerVariables.ASJob.MailSubject = ASTempJob.MailSubject
+                    ' This restores the listed fields to the values they held when the form loaded.
+                    RestoreJobEmail()
                 Case DialogResult.Cancel
                     ' This keeps the dialog open.
                     e.Cancel = True

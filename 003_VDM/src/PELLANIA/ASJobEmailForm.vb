@@ -79,7 +79,9 @@ Public Class ASJobEmailForm
     End Sub
     Private Sub OnLoad(sender As Object, e As EventArgs) Handles Me.Load
 
-        _SchedulerJob = PELLANIA.My.vars.CurJob
+        ' A copy of the e-mail fields, so No on closing can put them back.
+        _SchedulerJob = New SchedulerJob With {.SendMasterEmail = PELLANIA.My.vars.CurJob.SendMasterEmail, .EmailCC = PELLANIA.My.vars.CurJob.EmailCC, .Email = PELLANIA.My.vars.CurJob.Email,
+            .EmailTo = PELLANIA.My.vars.CurJob.EmailTo, .MailBody = PELLANIA.My.vars.CurJob.MailBody, .MailSubject = PELLANIA.My.vars.CurJob.MailSubject}
         Dim EmailProfile As New CLS.EmailProfiles
         ToggleEnableEmail.DataBindings.Add("IsOn", PELLANIA.My.vars.CurJob, "SendMasterEmail")
         CmbEmailDeliveryProfile.DataBindings.Add("Text", PELLANIA.My.vars.CurJob, "EmailProfile")
