@@ -332,7 +332,9 @@ Public Class ASCombined
 
 #End Region
     Public Function Clone() As ASCombined
-        Return CType(Me.MemberwiseClone(), ASCombined)
+        Dim newObj As ASCombined = CType(Me.MemberwiseClone(), ASCombined)
+        If m_Order IsNot Nothing Then newObj.m_Order = New List(Of String)(m_Order)
+        Return newObj
     End Function
 
 #Region "  Functions  "

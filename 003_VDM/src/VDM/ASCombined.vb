@@ -30,12 +30,12 @@ Public Class ASCombined
         End Set
     End Property
     ''' <summary>
-    ''' This is a shallow copy. The clone and the original share one Order list, so adding or
-    ''' removing items through either shows in both. Assigning a new list to Order on one of them
-    ''' separates the two.
+    ''' The clone gets its own copy of the Order list, so adding or removing items through one
+    ''' does not show in the other.
     ''' </summary>
     Public Function Clone() As ASCombined
         Dim t As ASCombined = MemberwiseClone()
+        If _ArrangeBy IsNot Nothing Then t._ArrangeBy = New List(Of String)(_ArrangeBy)
         Return t
     End Function
     ''' <summary>
