@@ -53,7 +53,7 @@ Public Class Acces64BitInstall
             ProgressBar1.Value = e.ProgressPercentage
             FileSize = e.TotalBytesToReceive
             Downloaded = e.BytesReceived
-            CurrentDownloadTotal = Downloaded - CurrentDownloadTotal
+            CurrentDownloadTotal = Downloaded
         Catch ex As Exception
         End Try
     End Sub

@@ -100,7 +100,7 @@ Public Class MapFilesDownload
             ' WebClient reports -1 here when the server sends no content length.
             FileSize = e.TotalBytesToReceive
             Downloaded = e.BytesReceived
-            CurrentDownloadTotal = Downloaded - CurrentDownloadTotal
+            CurrentDownloadTotal = Downloaded
         Catch ex As Exception
 
         End Try
