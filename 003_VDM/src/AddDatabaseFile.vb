@@ -533,7 +533,7 @@ Public Class AddDatabaseFile
             End If
 
             If Not DBFile.JSONFile Then
-                If CustomizedTable Then
+                If CustomizedTable AndAlso GridView1.DataSource IsNot Nothing Then
                     DBFile.StructuredTable = New DataTable
 
                     ' Assumes the grid's source is a DataView. ToTable copies the rows as they now

@@ -190,7 +190,7 @@ Public Class AddDatabaseFile
 
         Else
 
-          If CustomizedTable = True Then
+          If CustomizedTable = True AndAlso GridView1.DataSource IsNot Nothing Then
 
             DBFile.StructuredTable = New DataTable
             ' ToTable makes a new table, so the marker rows appended below do not appear in the
