@@ -104,8 +104,8 @@ Friend NotInheritable Class AdvancedQuerySqlNormalizer
     Friend Shared Function NormalizeBracketQualifiedDotSpacingSegment(segment As String) As String
         Return Text.RegularExpressions.Regex.Replace(
             If(segment, String.Empty),
-            "(?<left>\[[^\]\r\n]+\])\s*\.\s*(?<right>\[[^\]\r\n]+\])",
-            "${left}.${right}")
+            "(?<left>\[[^\]\r\n]+\])\s*\.\s*(?=\[[^\]\r\n]+\])",
+            "${left}.")
     End Function
 
 End Class

@@ -149,8 +149,8 @@ Friend NotInheritable Class AdvancedQuerySqlNormalizer
         ' [Orders]" becomes "[dbo].[Orders]". Names that contain ']' or a line break do not match.
         Return Regex.Replace(
             If(segment, ""),
-            "(?<left>\[[^\]\r\n]+\])\s*\.\s*(?<right>\[[^\]\r\n]+\])",
-            "${left}.${right}")
+            "(?<left>\[[^\]\r\n]+\])\s*\.\s*(?=\[[^\]\r\n]+\])",
+            "${left}.")
     End Function
 
 End Class
