@@ -482,7 +482,7 @@ Partial Public Class ApplicationConnections
 
     ''' <summary>
     ''' Only table-field loading and heartbeat are checked, in that order. Any exception is
-    ''' swallowed and the result is False.
+    ''' swallowed and the result is True, so the connection counts as busy.
     ''' </summary>
     Public Function ConnectionInUse(ByVal Con As ConnectionSchema, ByVal Tables As Boolean) As Boolean
         Try
@@ -500,7 +500,7 @@ Partial Public Class ApplicationConnections
             End If
 
         Catch ex As Exception
-
+            Return True
         End Try
     End Function
     ''' <summary>

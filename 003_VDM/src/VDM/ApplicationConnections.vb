@@ -412,7 +412,7 @@ Partial Public Class ApplicationConnections
                 Return True
             End If
         Catch ex As Exception
-
+            Return True
         End Try
     End Function
     ''' <summary>
