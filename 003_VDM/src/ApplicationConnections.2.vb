@@ -142,8 +142,8 @@ Partial Public Class ApplicationConnections
                     Dim sql = "SELECT owner, view_name FROM all_views ORDER BY owner, view_name"
                     Dim adapter = New Oracle.ManagedDataAccess.Client.OracleDataAdapter()
                     adapter.SelectCommand = New Oracle.ManagedDataAccess.Client.OracleCommand(sql, CType(Current.DConnection.Connection, Oracle.ManagedDataAccess.Client.OracleConnection))
-                    ' Fill adds rows to the SchemaViews table already on the schema object instead
-                    ' of assigning a new one.
+                    ' Fill adds rows to a new SchemaViews table assigned to the schema object.
+                    Current.SchemaViews = New DataTable
                     adapter.Fill(Current.SchemaViews)
 
                     If Not QuickLogon Then
