@@ -124,7 +124,7 @@ Partial Public Class ApplicationConnections
                                         End If
                                         m_WRLogs.Rows.Add(wrLogRow)
 
-                                    ElseIf Table(3).Contains("Scheduler Service") Or Table(2).Contains("Scheduler Service") Or Table(2).Contains("Scheduler Service") Or Table(11).Contains("Service") Then
+                                    ElseIf Table(3).Contains("Scheduler Service") Or Table(2).Contains("Scheduler Service") Or Table(2).Contains("Scheduler Service") Or (Table.Count > 11 AndAlso Table(11).Contains("Service")) Then
 
                                         ' The service and session tables share one column layout,
                                         ' with memory in 5 to 7 and user in 8. The web report
