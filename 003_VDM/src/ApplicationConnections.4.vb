@@ -19,12 +19,15 @@ Partial Public Class ApplicationConnections
                 ' No Initial Catalog is given, so the login's default database is used.
                 GlobalVars.DBconnection = "Data Source=" & Con.Server & ";Integrated Security=SSPI;Connect Timeout=30"
             Else
-                GlobalVars.DBconnection = "Persist Security Info=False" _
-                                    & ";User ID=" & Con.UserName _
-                                    & ";Password=" & Con.Password _
-                                    & ";Data Source=" & Con.Server _
-                                    & ";Packet Size=4096" _
-                                    & ";Connect Timeout=30"
+                Dim csb As New SqlConnectionStringBuilder With {
+                    .PersistSecurityInfo = False,
+                    .UserID = Con.UserName,
+                    .Password = Con.Password,
+                    .DataSource = Con.Server,
+                    .PacketSize = 4096,
+                    .ConnectTimeout = 30
+                }
+                GlobalVars.DBconnection = csb.ConnectionString
             End If
             If Con.Encrypted Then
                 GlobalVars.DBconnection += ";Encrypt=Yes"
@@ -104,13 +107,16 @@ Partial Public Class ApplicationConnections
         If Con.Trusted = True Then
             GlobalVars.DBconnection = "Initial Catalog=" & Con.Database & ";Data Source=" & Con.Server & ";Integrated Security=SSPI;Connect Timeout=30"
         Else
-            GlobalVars.DBconnection = "Persist Security Info=False" _
-                            & ";User ID=" & Con.UserName _
-                            & ";Password=" & Con.Password _
-                            & ";Initial Catalog=" & Con.Database _
-                            & ";Data Source=" & Con.Server _
-                            & ";Packet Size=4096" _
-                            & ";Connect Timeout=30"
+            Dim csb As New SqlConnectionStringBuilder With {
+                .PersistSecurityInfo = False,
+                .UserID = Con.UserName,
+                .Password = Con.Password,
+                .InitialCatalog = Con.Database,
+                .DataSource = Con.Server,
+                .PacketSize = 4096,
+                .ConnectTimeout = 30
+            }
+            GlobalVars.DBconnection = csb.ConnectionString
         End If
         If Con.Encrypted Then
             GlobalVars.DBconnection += ";Encrypt=Yes"
@@ -143,13 +149,16 @@ Partial Public Class ApplicationConnections
         If Con.Trusted = True Then
             GlobalVars.DBconnection = "Data Source=" & Con.Server & ";Initial Catalog=" & Name & ";Integrated Security=SSPI;Connect Timeout=30"
         Else
-            GlobalVars.DBconnection = "Persist Security Info=False" _
-                                & ";User ID=" & Con.UserName _
-                                & ";Password=" & Con.Password _
-                                & ";Data Source=" & Con.Server _
-                                & ";Initial Catalog=" & Name _
-                                & ";Packet Size=4096" _
-                                & ";Connect Timeout=30"
+            Dim csb As New SqlConnectionStringBuilder With {
+                .PersistSecurityInfo = False,
+                .UserID = Con.UserName,
+                .Password = Con.Password,
+                .DataSource = Con.Server,
+                .InitialCatalog = Name,
+                .PacketSize = 4096,
+                .ConnectTimeout = 30
+            }
+            GlobalVars.DBconnection = csb.ConnectionString
         End If
         If Con.Encrypted Then
             GlobalVars.DBconnection += ";Encrypt=Yes"
@@ -168,12 +177,14 @@ Partial Public Class ApplicationConnections
         m_MDSDBFilesConnection = Con.Connection
 
         ' The connection is registered only on the first call. Later calls replace
-        ' m_MDSDBFilesConnection, but the registered entry keeps the first Con object.
+        ' m_MDSDBFilesConnection and point the registered entry at the new Con object.
         If Not GlobalVars.AppConnections.Exists("Database Files") Then
             m_DBFileConnection = New ConnectionSchema
             m_DBFileConnection.DConnection = Con
             m_DBFileConnection.ConnectionName = "Database Files"
             GlobalVars.AppConnections.AddConnection(m_DBFileConnection)
+        ElseIf m_DBFileConnection IsNot Nothing Then
+            m_DBFileConnection.DConnection = Con
         End If
     End Sub
 

@@ -29,7 +29,7 @@ Partial Public Class ApplicationConnections
             If DBConnection.Trusted = True Then
                 GlobalVars.DBconnection = "Data Source=" & DBConnection.Server & ";Integrated Security=SSPI;Connect Timeout=30"
             Else
-                GlobalVars.DBconnection = "Persist Security Info=False;User ID=" & DBConnection.UserName & ";Password=" & DBConnection.Password & ";Data Source=" & DBConnection.Server & ";Packet Size=4096;Connect Timeout=30"
+                GlobalVars.DBconnection = (New SqlConnectionStringBuilder With {.PersistSecurityInfo = False, .UserID = DBConnection.UserName, .Password = DBConnection.Password, .DataSource = DBConnection.Server, .PacketSize = 4096, .ConnectTimeout = 30}).ConnectionString
             End If
             If DBConnection.Encrypted = True Then
                 GlobalVars.DBconnection = GlobalVars.DBconnection & ";Encrypt=Yes"
@@ -53,7 +53,7 @@ Partial Public Class ApplicationConnections
         If DBConnection.Trusted = True Then
             GlobalVars.DBconnection = "Initial Catalog=" & DBConnection.Database & ";Data Source=" & DBConnection.Server & ";Integrated Security=SSPI;Connect Timeout=30"
         Else
-            GlobalVars.DBconnection = "Persist Security Info=False;User ID=" & DBConnection.UserName & ";Password=" & DBConnection.Password & ";Initial Catalog=" & DBConnection.Database & ";Data Source=" & DBConnection.Server & ";Packet Size=4096;Connect Timeout=30"
+            GlobalVars.DBconnection = (New SqlConnectionStringBuilder With {.PersistSecurityInfo = False, .UserID = DBConnection.UserName, .Password = DBConnection.Password, .InitialCatalog = DBConnection.Database, .DataSource = DBConnection.Server, .PacketSize = 4096, .ConnectTimeout = 30}).ConnectionString
         End If
         If DBConnection.Encrypted = True Then
             GlobalVars.DBconnection = GlobalVars.DBconnection & ";Encrypt=Yes"
@@ -84,7 +84,7 @@ Partial Public Class ApplicationConnections
         If DBConnection.Trusted = True Then
             GlobalVars.DBconnection = "Data Source=" & DBConnection.Server & ";Initial Catalog=" & DatabaseFiles & ";Integrated Security=SSPI;Connect Timeout=30"
         Else
-            GlobalVars.DBconnection = "Persist Security Info=False;User ID=" & DBConnection.UserName & ";Password=" & DBConnection.Password & ";Data Source=" & DBConnection.Server & ";Initial Catalog=" & DatabaseFiles & ";Packet Size=4096;Connect Timeout=30"
+            GlobalVars.DBconnection = (New SqlConnectionStringBuilder With {.PersistSecurityInfo = False, .UserID = DBConnection.UserName, .Password = DBConnection.Password, .InitialCatalog = DatabaseFiles, .DataSource = DBConnection.Server, .PacketSize = 4096, .ConnectTimeout = 30}).ConnectionString
         End If
         If DBConnection.Encrypted = True Then
             GlobalVars.DBconnection = GlobalVars.DBconnection & ";Encrypt=Yes"
@@ -104,6 +104,8 @@ Partial Public Class ApplicationConnections
             m_DBFileConnection.DConnection = DBConnection
             m_DBFileConnection.ConnectionName = "Database Files"
             GlobalVars.AppConnections.AddConnection(m_DBFileConnection)
+        ElseIf m_DBFileConnection IsNot Nothing Then
+            m_DBFileConnection.DConnection = DBConnection
         End If
 
     End Sub
