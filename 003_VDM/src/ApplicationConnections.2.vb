@@ -311,33 +311,19 @@ Partial Public Class ApplicationConnections
                     ' Set the ContentLength property of the WebRequest.
                     requestDeepSee.ContentLength = byteArrayDeepSee.Length
 
-                    ' Get the request stream.
-                    Dim dataStreamDeepSee As System.IO.Stream = requestDeepSee.GetRequestStream
+                    ' Write the data to the request stream. Using closes the stream, and below the
+                    ' response and its reader, even when writing or reading fails.
+                    Using dataStreamDeepSee As System.IO.Stream = requestDeepSee.GetRequestStream
+                        dataStreamDeepSee.Write(byteArrayDeepSee, 0, byteArrayDeepSee.Length)
+                    End Using
 
-                    ' Write the data to the request stream.
-                    dataStreamDeepSee.Write(byteArrayDeepSee, 0, byteArrayDeepSee.Length)
-
-                    ' Close the Stream object.
-                    dataStreamDeepSee.Close()
-
-                    ' Get the response.
-                    Dim responseDeepSee As WebResponse = requestDeepSee.GetResponse
-
-                    ' Get the stream containing content returned by the server.
-                    dataStreamDeepSee = responseDeepSee.GetResponseStream()
-
-                    ' Open the stream using a StreamReader for easy access.
-                    Dim readerDeepSee As New System.IO.StreamReader(dataStreamDeepSee)
-
-                    ' Read the content.
-                    Dim responseDeepSeeStr As String = readerDeepSee.ReadToEnd()
-
-                    ' Clean up the streams.
-                    readerDeepSee.Close()
-                    ' Closing the reader has already closed this stream, so the later Close calls
-                    ' do nothing extra.
-                    dataStreamDeepSee.Close()
-                    responseDeepSee.Close()
+                    ' Get the response and read the content.
+                    Dim responseDeepSeeStr As String
+                    Using responseDeepSee As WebResponse = requestDeepSee.GetResponse
+                        Using readerDeepSee As New System.IO.StreamReader(responseDeepSee.GetResponseStream())
+                            responseDeepSeeStr = readerDeepSee.ReadToEnd()
+                        End Using
+                    End Using
 
                     Dim resultadosDeepSee As New List(Of String)
                     Dim myCubeList As SeeCubes.Cubes = JsonConvert.DeserializeObject(Of SeeCubes.Cubes)(responseDeepSeeStr)
@@ -441,11 +427,11 @@ Partial Public Class ApplicationConnections
 
                     Current.SchemaTables = Current.DConnection.Connection.GetSchema("Tables", New String() {Nothing, Nothing, Nothing})
 
-                    ' When a product is selected, views are not queried. Five columns are added to
-                    ' the existing SchemaViews so it has the same width as an ODBC Tables schema.
-                    ' DataTable renames the empty names to Column1 to Column5. Calling this again
-                    ' on the same schema object adds five more columns.
+                    ' When a product is selected, views are not queried. SchemaViews gets a new table
+                    ' of five columns so it has the same width as an ODBC Tables schema. DataTable
+                    ' renames the empty names to Column1 to Column5.
                     If Current.DConnection.SelectedProduct <> "" Then
+                        Current.SchemaViews = New DataTable
                         Current.SchemaViews.Columns.Add("")
                         Current.SchemaViews.Columns.Add("")
                         Current.SchemaViews.Columns.Add("")

@@ -140,9 +140,9 @@ Partial Public Class ApplicationConnections
                     Dim oracleviewsqlcmd As New OracleDataAdapter With {
                         .SelectCommand = New OracleCommand(oracleviewsql, CType(conTMP.DConnection.Connection, OracleConnection))
                     }
-                    ' Fill adds the rows of all_views to the existing SchemaViews instead of
-                    ' replacing it, so SchemaViews must already be a DataTable. The rows are
-                    ' sorted by owner, then view name.
+                    ' Fill adds the rows of all_views to a new SchemaViews table. The rows are sorted
+                    ' by owner, then view name.
+                    conTMP.SchemaViews = New DataTable
                     oracleviewsqlcmd.Fill(conTMP.SchemaViews)
 
                     If QuickLogon = False Then
@@ -294,17 +294,15 @@ Partial Public Class ApplicationConnections
                     ' of bytes written, here the UTF-8 length of postData.
                     request.ContentLength = byteArray.Length
 
-                    Dim dataStream As Stream = request.GetRequestStream()
-                    dataStream.Write(byteArray, 0, byteArray.Length)
-                    dataStream.Close()
-                    Dim response As WebResponse = request.GetResponse()
-
-                    dataStream = response.GetResponseStream()
-                    Dim reader As New StreamReader(dataStream)
-                    Dim responseFromServer As String = reader.ReadToEnd()
-                    reader.Close()
-                    dataStream.Close()
-                    response.Close()
+                    Dim responseFromServer As String
+                    Using dataStream As Stream = request.GetRequestStream()
+                        dataStream.Write(byteArray, 0, byteArray.Length)
+                    End Using
+                    Using response As WebResponse = request.GetResponse()
+                        Using reader As New StreamReader(response.GetResponseStream())
+                            responseFromServer = reader.ReadToEnd()
+                        End Using
+                    End Using
 
                     Dim listfolders As New List(Of String)
                     Dim output = JsonConvert.DeserializeObject(Of SeeCubes.Cubes)(responseFromServer)
@@ -385,7 +383,8 @@ Partial Public Class ApplicationConnections
                     If conTMP.DConnection.SelectedProduct <> "" Then
                         ' With a product selected, views are not queried. Instead SchemaViews gets
                         ' five unnamed columns, which DataTable names Column1 to Column5. They are
-                        ' added to the existing SchemaViews, so it must already be a table.
+                        ' added to a new SchemaViews table.
+                        conTMP.SchemaViews = New DataTable
                         conTMP.SchemaViews.Columns.Add("")
                         conTMP.SchemaViews.Columns.Add("")
                         conTMP.SchemaViews.Columns.Add("")
