@@ -57,6 +57,7 @@ Partial Public Class ApplicationConnections
 				GlobalVars.AppConnections.ConnectionsTryingToOpen.Add(Connection)
 				' Any Type not named below, including a misspelt one, falls through to the ODBC
 				' branch at the end.
+				Try
 				Select Case Connection.DConnection.Type
 					' No server is contacted here. Creating the client is counted as a successful
 					' login.
@@ -503,18 +504,22 @@ Partial Public Class ApplicationConnections
 							GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.CQVFileName, "Error opening connection - ODBC." & ex.Message, False, "OpenConnection", "Error", 2, Connection, Nothing)
 						End Try
 				End Select
+				Finally
 
 				'Newly opened connection is passed here to open any additional stored connections
-				For i = 0 To Connection.DConnection.Profiles.Count - 1
-					' Each linked profile is opened through a recursive call and wrapped on its
-					' own. An exception from one is logged, and the remaining profiles are still
-					' tried.
-					Try
-						OpenConnection(Connection.DConnection.Profiles(i))
-					Catch ex As Exception
-						GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.CQVFileName, "Error opening additional connection. " & ex.Message, False, "OpenConnection", "Error", 3987, Connection, Nothing)
-					End Try
-				Next
+				If Connection.ConnectionError = "" Then
+					For i = 0 To Connection.DConnection.Profiles.Count - 1
+						' Each linked profile is opened through a recursive call and wrapped on its
+						' own. An exception from one is logged, and the remaining profiles are still
+						' tried.
+						Try
+							OpenConnection(Connection.DConnection.Profiles(i))
+						Catch ex As Exception
+							GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.CQVFileName, "Error opening additional connection. " & ex.Message, False, "OpenConnection", "Error", 3987, Connection, Nothing)
+						End Try
+					Next
+				End If
+				End Try
 
 			End If
 		Next

@@ -54,6 +54,7 @@ Partial Public Class ApplicationConnections
 					' or failure, removes it again before leaving, and a new branch has to do the
 					' same or the schema stays listed.
 					GlobalVars.AppConnections.ConnectionsTryingToOpen.Add(CS)
+					Try
                     Select Case CS.DConnection.Type
                         Case "Datasent"
                             ' No request is sent, because the WebClient is only created, so
@@ -568,17 +569,21 @@ Partial Public Class ApplicationConnections
                             End Try
 
                     End Select
-					' Opens each linked profile through a recursive call by name, so each one gets
-					' its own wait of up to 60 seconds. An exception escaping one call is logged
-					' with code 3987 and the loop moves on to the next profile. The Boolean each
-					' call returns is not checked.
-					For i As Integer = 0 To CS.DConnection.Profiles.Count - 1
-						Try
-							OpenConnection(CS.DConnection.Profiles(i))
-						Catch ex As Exception
-							GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.CQVFileName, "Error opening additional connection. " & ex.Message, False, "OpenConnection", "Error", 3987, CS, Nothing)
-						End Try
-					Next
+					Finally
+					' Once the schema has opened, each linked profile is opened through a recursive
+					' call by name, so each one gets its own wait of up to 60 seconds. An exception
+					' escaping one call is logged with code 3987 and the loop moves on to the next
+					' profile. The Boolean each call returns is not checked.
+					If CS.ConnectionError = "" Then
+						For i As Integer = 0 To CS.DConnection.Profiles.Count - 1
+							Try
+								OpenConnection(CS.DConnection.Profiles(i))
+							Catch ex As Exception
+								GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.CQVFileName, "Error opening additional connection. " & ex.Message, False, "OpenConnection", "Error", 3987, CS, Nothing)
+							End Try
+						Next
+					End If
+					End Try
 
 				End If
 			Next

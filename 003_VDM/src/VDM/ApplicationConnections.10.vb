@@ -71,6 +71,7 @@ Partial Public Class ApplicationConnections
                 ' Any new branch must do the same so the entry never stays in the list.
                 _Database.ConnectionsTryingToOpen.Add(DBConnection)
 
+                Try
                 ' Case labels are translated strings checked top to bottom, and the first match
                 ' wins. Under Option Compare Text the match ignores case, and a type that matches
                 ' no label falls to the ODBC branch in Case Else.
@@ -637,11 +638,12 @@ Partial Public Class ApplicationConnections
 
                         End Try
                 End Select
+                Finally
 
                 ' depending on what is a good depth coding allows, we can comment this Loop 11/2006
+                If DBConnection.ConnectionError = "" Then
                 For p As Integer = 0 To DBConnection.DConnection.Profiles.Count - 1
-                    ' Every successful branch above has already returned, so this loop runs only
-                    ' after a failed open or a type whose branch did not return.
+                    ' This runs after a successful open, on its way out of the Return above.
                     Try
                         ' Each profile is opened by name through this same method. The profile
                         ' waits, counts and reports its own status, and any profile errors stored
@@ -653,6 +655,8 @@ Partial Public Class ApplicationConnections
                         PushStatus(appname, CurrentViewName, Language.Translate(128895) & ex.Message, False, Language.Translate(125294), Language.Translate(1749), 3987, DBConnection)
                     End Try
                 Next
+                End If
+                End Try
             End If
         Next
     End Function
