@@ -70,6 +70,7 @@ Partial Public Class ApplicationConnections
                             ' Return comes right after this removal, so the For Each over
                             ' m_Connections does not go on past it.
                             GlobalVars.AppConnections.Connections.Remove(Con)
+                            GlobalVars.AppConnections.ConnectionsTryingToReopen.Remove(Con)
                             GlobalVars.AppConnections.Connecting = False
                             Return False
                         End If

@@ -54,6 +54,7 @@ Partial Public Class ApplicationConnections
                             ' m_Connections is never advanced after the collection may have
                             ' changed.
                             GlobalVars.AppConnections.Connections.Remove(CurrentConnection)
+                            GlobalVars.AppConnections.ConnectionsTryingToReopen.Remove(CurrentConnection)
                             GlobalVars.AppConnections.Connecting = False
                             Return False
                         Else

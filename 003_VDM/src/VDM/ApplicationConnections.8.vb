@@ -54,6 +54,7 @@ Partial Public Class ApplicationConnections
                             ' connection dropped here has to be added again before a later call
                             ' can find it by name.
                             AppConnections.Connections.Remove(Connection)
+                            AppConnections.ConnectionsTryingToReopen.Remove(Connection)
                             AppConnections.Connecting = False
                             Return False
                         Else
