@@ -286,7 +286,7 @@ Partial Public Class ApplicationConnections
                 ' ProfilesDirectory is joined without a separator, so it must already end with
                 ' one. An existing file of the same name is overwritten.
                 Name = GlobalVars.VDMSettings.ProfilesDirectory & "Connections\" & Name & ".vdmcp"
-                Dim sw As StreamWriter = New StreamWriter(Name)
+                Using sw As StreamWriter = New StreamWriter(Name)
                 sw.Write("!!Server!!" & GlobalVars.VDMConnectionProfile.LoginServer & vbNewLine)
                 sw.Write("!!Database!!" & GlobalVars.VDMConnectionProfile.LoginDatabase & vbNewLine)
                 sw.Write("!!DatabaseLoginUserName!!" & GlobalVars.VDMConnectionProfile.LoginUserName & vbNewLine)
@@ -298,7 +298,7 @@ Partial Public Class ApplicationConnections
                 sw.Write("!!PrefixSchema!!" & GlobalVars.VDMConnectionProfile.LoginPrefixSchema & vbNewLine)
                 sw.Write("!!QuickLogon!!" & GlobalVars.VDMConnectionProfile.LoginQuickLogon & vbNewLine)
 
-                sw.Close()
+                End Using
             Catch ex As Exception
                 ' Write failures are logged with code 19567. The outer Try also swallows any
                 ' failure raised while logging.

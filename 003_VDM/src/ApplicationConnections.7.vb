@@ -197,7 +197,7 @@ Partial Public Class ApplicationConnections
 
         Try
 
-            Dim Profile As StreamWriter
+            Dim Profile As StreamWriter = Nothing
             Try
                 Name = GlobalVars.VDMSettings.ProfilesDirectory & "Connections\" & Name & ".vdmcp"
 
@@ -215,6 +215,8 @@ Partial Public Class ApplicationConnections
                 Profile.Close()
             Catch ex As Exception
                 GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Error saving Snapshot profile. " & ex.Message, False, "", "Error", 19567, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection), Nothing)
+            Finally
+                If Profile IsNot Nothing Then Profile.Close()
             End Try
 
         Catch ex As Exception
