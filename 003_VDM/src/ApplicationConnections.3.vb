@@ -104,7 +104,7 @@ Partial Public Class ApplicationConnections
                                         ' Persist Security Info=False keeps the password out of
                                         ' the connection string read back from an open
                                         ' SqlConnection.
-                                        GlobalVars.DBconnection = "Persist Security Info=False;User ID=" & Con.DConnection.UserName & ";Password=" & Con.DConnection.Password & ";Initial Catalog=" & Con.DConnection.Database & ";Data Source=" & Con.DConnection.Server & ";Packet Size=4096;Connect Timeout=0"
+                                        GlobalVars.DBconnection = (New Microsoft.Data.SqlClient.SqlConnectionStringBuilder With {.PersistSecurityInfo = False, .UserID = Con.DConnection.UserName, .Password = Con.DConnection.Password, .InitialCatalog = Con.DConnection.Database, .DataSource = Con.DConnection.Server, .PacketSize = 4096, .ConnectTimeout = 0}).ConnectionString
                                     End If
                                     ' These keys are added after the base string, so they apply to
                                     ' both the trusted and the user/password form.
@@ -173,7 +173,7 @@ Partial Public Class ApplicationConnections
                                     Con.DConnection.Port = "3306"
                                 End If
                                 Try
-                                    GlobalVars.DBconnection = "uid=" & Con.DConnection.UserName & ";pwd=" & Con.DConnection.Password & ";database=" & Con.DConnection.Database & ";server=" & Con.DConnection.Server & "; port=" & Con.DConnection.Port & ";"
+                                    GlobalVars.DBconnection = (New MySql.Data.MySqlClient.MySqlConnectionStringBuilder With {.UserID = Con.DConnection.UserName, .Password = Con.DConnection.Password, .Database = Con.DConnection.Database, .Server = Con.DConnection.Server, .Port = CUInt(Con.DConnection.Port)}).ConnectionString
                                     Con.DConnection.ConnectionString = GlobalVars.DBconnection
                                     Con.DConnection.Connection.ConnectionString = GlobalVars.DBconnection
                                     Con.DConnection.Connection.Open()

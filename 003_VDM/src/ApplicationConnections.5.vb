@@ -77,7 +77,7 @@ Partial Public Class ApplicationConnections
 							If Connection.DConnection.Trusted Then
 								GlobalVars.DBconnection = "Data Source=" & Connection.DConnection.Server & ";Initial Catalog=" & Connection.DConnection.Database & ";Integrated Security=SSPI;Connect Timeout=30"
 							Else
-								GlobalVars.DBconnection = "Persist Security Info=False;User ID=" & Connection.DConnection.UserName & ";Password=" & Connection.DConnection.Password & ";Initial Catalog=" & Connection.DConnection.Database & ";Data Source=" & Connection.DConnection.Server & ";Packet Size=4096;Connect Timeout=30"
+								GlobalVars.DBconnection = (New Microsoft.Data.SqlClient.SqlConnectionStringBuilder With {.PersistSecurityInfo = False, .UserID = Connection.DConnection.UserName, .Password = Connection.DConnection.Password, .InitialCatalog = Connection.DConnection.Database, .DataSource = Connection.DConnection.Server, .PacketSize = 4096, .ConnectTimeout = 30}).ConnectionString
 							End If
 							' These options are appended after the base string, so they apply to
 							' both the trusted and the user/password forms.
@@ -145,7 +145,7 @@ Partial Public Class ApplicationConnections
 						' so it persists even if the open fails.
 						If Connection.DConnection.Port = "" Then Connection.DConnection.Port = "3306"
 						Try
-							GlobalVars.DBconnection = "uid=" & Connection.DConnection.UserName & ";pwd=" & Connection.DConnection.Password & ";database=" & Connection.DConnection.Database & ";server=" & Connection.DConnection.Server & "; port=" & Connection.DConnection.Port & ";"
+							GlobalVars.DBconnection = (New MySqlConnectionStringBuilder With {.UserID = Connection.DConnection.UserName, .Password = Connection.DConnection.Password, .Database = Connection.DConnection.Database, .Server = Connection.DConnection.Server, .Port = CUInt(Connection.DConnection.Port)}).ConnectionString
 							Connection.DConnection.ConnectionString = GlobalVars.DBconnection
 							Connection.DConnection.Connection.ConnectionString = GlobalVars.DBconnection
 							' With the data service connector, the local MySqlConnection is never
@@ -377,6 +377,7 @@ Partial Public Class ApplicationConnections
 							GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.CQVFileName, "Error opening connection - OLEDB." & ex.Message, False, "OpenConnection", "Error", 2, Connection, Nothing)
 						End Try
 					Case "Microsoft OLE DB for ODBC"
+						GlobalVars.AppConnections.ConnectionsTryingToOpen.Remove(Connection)
 					Case "RevQ SaaS"
 						Connection.DConnection.Connection = New RevQReportService.RevQCon
 						Try

@@ -85,7 +85,7 @@ Partial Public Class ApplicationConnections
                                         ' wait without limit while opening.
                                         GlobalVars.DBconnection = "Data Source=" & CurrentConnection.DConnection.Server & ";Initial Catalog=" & CurrentConnection.DConnection.Database & ";Integrated Security=SSPI;Connect Timeout=0"
                                     Else
-                                        GlobalVars.DBconnection = "Persist Security Info=False;" & "User ID=" & CurrentConnection.DConnection.UserName & ";" & "Password=" & CurrentConnection.DConnection.Password & ";" & "Initial Catalog=" & CurrentConnection.DConnection.Database & ";" & "Data Source=" & CurrentConnection.DConnection.Server & ";Packet Size=4096;" & "Connect Timeout=0"
+                                        GlobalVars.DBconnection = (New Microsoft.Data.SqlClient.SqlConnectionStringBuilder With {.PersistSecurityInfo = False, .UserID = CurrentConnection.DConnection.UserName, .Password = CurrentConnection.DConnection.Password, .InitialCatalog = CurrentConnection.DConnection.Database, .DataSource = CurrentConnection.DConnection.Server, .PacketSize = 4096, .ConnectTimeout = 0}).ConnectionString
                                     End If
                                     ' Neither base string ends with a semicolon, so each optional
                                     ' setting carries its own leading one.
@@ -155,7 +155,7 @@ Partial Public Class ApplicationConnections
                                 ' stays filled in after this call.
                                 If CurrentConnection.DConnection.Port = "" Then CurrentConnection.DConnection.Port = "3306"
                                 Try
-                                    GlobalVars.DBconnection = "uid=" & CurrentConnection.DConnection.UserName & ";pwd=" & CurrentConnection.DConnection.Password & ";database=" & CurrentConnection.DConnection.Database & ";server=" & CurrentConnection.DConnection.Server & "; port=" & CurrentConnection.DConnection.Port & ";"
+                                    GlobalVars.DBconnection = (New MySqlConnectionStringBuilder With {.UserID = CurrentConnection.DConnection.UserName, .Password = CurrentConnection.DConnection.Password, .Database = CurrentConnection.DConnection.Database, .Server = CurrentConnection.DConnection.Server, .Port = CUInt(CurrentConnection.DConnection.Port)}).ConnectionString
                                     CurrentConnection.DConnection.ConnectionString = GlobalVars.DBconnection
                                     CurrentConnection.DConnection.Connection.ConnectionString = GlobalVars.DBconnection
                                     CurrentConnection.DConnection.Connection.Open()

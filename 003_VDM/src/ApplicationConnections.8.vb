@@ -80,7 +80,7 @@ Partial Public Class ApplicationConnections
                                     ' user name or password. Connect Timeout is in seconds.
                                     GlobalVars.DBconnection = "Data Source=" & CS.DConnection.Server & ";Initial Catalog=" & CS.DConnection.Database & ";Integrated Security=SSPI;Connect Timeout=30"
                                 Else
-                                    GlobalVars.DBconnection = "Persist Security Info=False;User ID=" & CS.DConnection.UserName & ";Password=" & CS.DConnection.Password & ";Initial Catalog=" & CS.DConnection.Database & ";Data Source=" & CS.DConnection.Server & ";Packet Size=4096;Connect Timeout=30"
+                                    GlobalVars.DBconnection = (New Microsoft.Data.SqlClient.SqlConnectionStringBuilder With {.PersistSecurityInfo = False, .UserID = CS.DConnection.UserName, .Password = CS.DConnection.Password, .InitialCatalog = CS.DConnection.Database, .DataSource = CS.DConnection.Server, .PacketSize = 4096, .ConnectTimeout = 30}).ConnectionString
                                 End If
 
                                 ' Appended after either form, so trusted and password logins both
@@ -160,7 +160,7 @@ Partial Public Class ApplicationConnections
                             ' fails.
                             If CS.DConnection.Port = "" Then CS.DConnection.Port = "3306"
                             Try
-                                GlobalVars.DBconnection = "uid=" & CS.DConnection.UserName & ";pwd=" & CS.DConnection.Password & ";database=" & CS.DConnection.Database & ";server=" & CS.DConnection.Server & "; port=" & CS.DConnection.Port & ";"
+                                GlobalVars.DBconnection = (New MySqlConnectionStringBuilder With {.UserID = CS.DConnection.UserName, .Password = CS.DConnection.Password, .Database = CS.DConnection.Database, .Server = CS.DConnection.Server, .Port = CUInt(CS.DConnection.Port)}).ConnectionString
                                 CS.DConnection.ConnectionString = GlobalVars.DBconnection
                                 CS.DConnection.Connection.ConnectionString = GlobalVars.DBconnection
                                 ' With the data service connector, the connection string is still
@@ -441,6 +441,7 @@ Partial Public Class ApplicationConnections
                             End Try
                         Case "Microsoft OLE DB for ODBC"
                             'ODBC is not like the others, as ODBC requires a DSN for the connection
+                            GlobalVars.AppConnections.ConnectionsTryingToOpen.Remove(CS)
                         Case "RevQ SaaS"
                             CS.DConnection.Connection = New RevQCon
                             Try

@@ -160,7 +160,7 @@ Partial Public Class LogonWizard
                                         ' reached fails after about 30 seconds.
                                         DBconnection = "Data Source=" & SetServerName(txtServerSQLOracleCache.Text, txtInstanceSQLOracleCache.Text, txtPortSQLOracleCache.Text, True) & ";Initial Catalog=" & txtDatabaseSQLOracleCache.Text & ";Integrated Security=SSPI" & ";Connect Timeout=30"
                                     Else
-                                        DBconnection = "Persist Security Info=False;User ID=" & txtUsernameSQLOracleCache.Text & ";Password=" & txtPasswordSQLOracleCache.Text & ";Initial Catalog=" & txtDatabaseSQLOracleCache.Text & ";Data Source=" & SetServerName(txtServerSQLOracleCache.Text, txtInstanceSQLOracleCache.Text, txtPortSQLOracleCache.Text, True) & ";Packet Size=4096" & ";Connect Timeout=30"
+                                        DBconnection = (New SqlConnectionStringBuilder With {.PersistSecurityInfo = False, .UserID = txtUsernameSQLOracleCache.Text, .Password = txtPasswordSQLOracleCache.Text, .InitialCatalog = txtDatabaseSQLOracleCache.Text, .DataSource = SetServerName(txtServerSQLOracleCache.Text, txtInstanceSQLOracleCache.Text, txtPortSQLOracleCache.Text, True), .PacketSize = 4096, .ConnectTimeout = 30}).ConnectionString
                                     End If
                                     ' The options are appended after the base string, and each one
                                     ' brings its own leading semicolon.
@@ -204,7 +204,7 @@ Partial Public Class LogonWizard
                                     If chkTrusted.Checked = True Then
                                         DBconnection = "Data Source=" & SetServerName(txtServerSQLOracleCache.Text, txtInstanceSQLOracleCache.Text, txtPortSQLOracleCache.Text, True) & ";Data Source=" & txtDatabaseSQLOracleCache.Text & ";Integrated Security=SSPI" & ";Connect Timeout=30"
                                     Else
-                                        DBconnection = "Persist Security Info=False;User ID=" & txtUsernameSQLOracleCache.Text & ";Password=" & txtPasswordSQLOracleCache.Text & ";Data Source=" & txtDatabaseSQLOracleCache.Text & ";Data Source=" & SetServerName(txtServerSQLOracleCache.Text, txtInstanceSQLOracleCache.Text, txtPortSQLOracleCache.Text, True) & ";Packet Size=4096" & ";Connect Timeout=30"
+                                        DBconnection = (New SqlConnectionStringBuilder With {.PersistSecurityInfo = False, .UserID = txtUsernameSQLOracleCache.Text, .Password = txtPasswordSQLOracleCache.Text, .DataSource = SetServerName(txtServerSQLOracleCache.Text, txtInstanceSQLOracleCache.Text, txtPortSQLOracleCache.Text, True), .PacketSize = 4096, .ConnectTimeout = 30}).ConnectionString
                                     End If
                                     ' The connection opens with the builder's string, made from
                                     ' the Oracle page fields.
@@ -296,7 +296,7 @@ Partial Public Class LogonWizard
 
                                     Con.DConnection.Connection = New MySqlConnection
 
-                                    DBconnection = "server=" & txtServerKatabat.Text & "; Port=" & txtPortKatabat.Text & ";database=" & txtDatabaseKatabat.Text & "; pwd=" & txtPasswordKatabat.Text & "; uid=" & txtUsernameKatabat.Text & ";"
+                                    DBconnection = (New MySql.Data.MySqlClient.MySqlConnectionStringBuilder With {.Server = txtServerKatabat.Text, .Port = If(txtPortKatabat.Text = "", 3306UI, CUInt(txtPortKatabat.Text)), .Database = txtDatabaseKatabat.Text, .Password = txtPasswordKatabat.Text, .UserID = txtUsernameKatabat.Text}).ConnectionString
                                     Con.DConnection.Connection.ConnectionString = DBconnection
 
                                     Con.DConnection.Connection.Open()

@@ -20,7 +20,7 @@ Partial Public Class LogonWizard
         Try
             ' DBconnection is left holding this string after the test, whether the test passes or
             ' fails.
-            DBconnection = "uid=" & txtUsernameKatabat.Text & ";pwd=" & txtPasswordKatabat.Text & ";database=" & txtDatabaseKatabat.Text & ";server=" & txtServerKatabat.Text & "; port=" & txtPortKatabat.Text & ";"
+            DBconnection = (New MySql.Data.MySqlClient.MySqlConnectionStringBuilder With {.Server = txtServerKatabat.Text, .Port = If(txtPortKatabat.Text = "", 3306UI, CUInt(txtPortKatabat.Text)), .Database = txtDatabaseKatabat.Text, .Password = txtPasswordKatabat.Text, .UserID = txtUsernameKatabat.Text}).ConnectionString
             Con.DConnection.Connection.ConnectionString = DBconnection
             Con.DConnection.Connection.Open()
             Con.DConnection.Connection.Close()

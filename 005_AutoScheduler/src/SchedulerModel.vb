@@ -59,7 +59,7 @@ Public Class SchedulerModel
             If SchedulerCon.Trusted Then
                 connectionString = "Data Source=" & SchedulerCon.Server & ";Initial Catalog=" & SchedulerCon.Database & ";integrated security=True;"
             Else
-                connectionString = "User Id=" & SchedulerCon.UserName & ";Password=" & SchedulerCon.Password & ";Initial Catalog=" & SchedulerCon.Database & ";Data Source=" & SchedulerCon.Server & ";"
+                connectionString = (New SqlConnectionStringBuilder With {.UserID = SchedulerCon.UserName, .Password = SchedulerCon.Password, .InitialCatalog = SchedulerCon.Database, .DataSource = SchedulerCon.Server}).ConnectionString & ";"
             End If
             If SchedulerCon.Encrypted Then
                 connectionString = connectionString + "Encrypt=True;"
@@ -85,7 +85,7 @@ Public Class SchedulerModel
             If SchedulerCon.Trusted Then
                 connectionString = "Data Source=" & SchedulerCon.Server & ";Initial Catalog=" & SchedulerCon.Database & ";integrated security=True;"
             Else
-                connectionString = "User Id=" & SchedulerCon.UserName & ";Password=" & SchedulerCon.Password & ";Initial Catalog=" & SchedulerCon.Database & ";Data Source=" & SchedulerCon.Server & ";"
+                connectionString = (New SqlConnectionStringBuilder With {.UserID = SchedulerCon.UserName, .Password = SchedulerCon.Password, .InitialCatalog = SchedulerCon.Database, .DataSource = SchedulerCon.Server}).ConnectionString & ";"
             End If
             If SchedulerCon.Encrypted Then
                 connectionString = connectionString + "Encrypt=True;"

@@ -463,7 +463,7 @@ Public Class SchedulerService
             If sqlProfileConnected.Trusted Then
                 ConnectionString = "Data Source=" & sqlProfileConnected.Server & ";Initial Catalog=" & sqlProfileConnected.Database & ";Integrated Security=True"
             Else
-                ConnectionString = "User ID=" & sqlProfileConnected.UserName & ";Password=" & sqlProfileConnected.Password & ";Initial Catalog=" & sqlProfileConnected.Database & ";Data Source=" & sqlProfileConnected.Server & ";App=AutoScheduler"
+                ConnectionString = (New SqlConnectionStringBuilder With {.UserID = sqlProfileConnected.UserName, .Password = sqlProfileConnected.Password, .InitialCatalog = sqlProfileConnected.Database, .DataSource = sqlProfileConnected.Server, .ApplicationName = "AutoScheduler"}).ConnectionString
             End If
 
             If sqlProfileConnected.Encrypted Then
@@ -521,7 +521,7 @@ ALTER TABLE [dbo].[RecurrenceInfo] CHECK CONSTRAINT [FK_RecurrenceInfo_Scheduler
             If sqlProfileConnected.Trusted Then
                 ConnectionString = "Data Source=" & sqlProfileConnected.Server & ";Initial Catalog=" & sqlProfileConnected.Database & ";Integrated Security=True"
             Else
-                ConnectionString = "User ID=" & sqlProfileConnected.UserName & ";Password=" & sqlProfileConnected.Password & ";Initial Catalog=" & sqlProfileConnected.Database & ";Data Source=" & sqlProfileConnected.Server & ";App=AutoScheduler"
+                ConnectionString = (New SqlConnectionStringBuilder With {.UserID = sqlProfileConnected.UserName, .Password = sqlProfileConnected.Password, .InitialCatalog = sqlProfileConnected.Database, .DataSource = sqlProfileConnected.Server, .ApplicationName = "AutoScheduler"}).ConnectionString
             End If
 
             If sqlProfileConnected.Encrypted Then

@@ -380,7 +380,7 @@ Partial Public Class LogonWizard
                                         ' Without the connector, a KATABAT source is reached
                                         ' directly through MySQL Connector/NET.
                                         Me.CurrentConnection.DConnection.Connection = New MySql.Data.MySqlClient.MySqlConnection()
-                                        ConnectionString = "Server=" & txtServerKatabat.Text & ";Port=" & txtPortKatabat.Text & ";Database=" & txtDatabaseKatabat.Text & ";Password=" & txtPasswordKatabat.Text & ";Uid=" & txtUsernameKatabat.Text & ";"
+                                        ConnectionString = (New MySql.Data.MySqlClient.MySqlConnectionStringBuilder With {.Server = txtServerKatabat.Text, .Port = If(txtPortKatabat.Text = "", 3306UI, CUInt(txtPortKatabat.Text)), .Database = txtDatabaseKatabat.Text, .Password = txtPasswordKatabat.Text, .UserID = txtUsernameKatabat.Text}).ConnectionString
                                         Me.CurrentConnection.DConnection.Connection.ConnectionString = ConnectionString
                                         Me.CurrentConnection.DConnection.Connection.Open()
 

@@ -85,7 +85,7 @@ Partial Public Class ApplicationConnections
                                         ' used.
                                         CurrentConnectionString = "Data Source=" & Connection.DConnection.Server & ";" & "Initial Catalog=" & Connection.DConnection.Database & ";" & "Integrated Security=True"
                                     Else
-                                        CurrentConnectionString = "User ID=" & Connection.DConnection.UserName & ";" & "Password=" & Connection.DConnection.Password & ";" & "Initial Catalog=" & Connection.DConnection.Database & ";" & "Data Source=" & Connection.DConnection.Server & ";"
+                                        CurrentConnectionString = (New SqlClient.SqlConnectionStringBuilder With {.UserID = Connection.DConnection.UserName, .Password = Connection.DConnection.Password, .InitialCatalog = Connection.DConnection.Database, .DataSource = Connection.DConnection.Server}).ConnectionString & ";"
                                     End If
                                     If Connection.DConnection.Encrypted Then
                                         CurrentConnectionString += "Encrypt=True;"

@@ -104,7 +104,7 @@ Partial Public Class LogonWizard
               ' Only the integrated-security form asks for a read-only application intent.
               LGV1.SecureConnectionString = "data source=" & FormatInstanceAndPort(Me.txtServerSQLOracleCache.Text, Me.txtInstanceSQLOracleCache.Text, Me.txtPortSQLOracleCache.Text, True) & ";initial catalog=" & txtDatabaseSQLOracleCache.Text & ";integrated security=True;MultipleActiveResultSets=true;ApplicationIntent=ReadOnly;"
             Else
-              LGV1.SecureConnectionString = "User ID=" & txtUsernameSQLOracleCache.Text & ";Password=" & txtPasswordSQLOracleCache.Text & ";initial catalog=" & Me.txtDatabaseSQLOracleCache.Text & ";data source=" & FormatInstanceAndPort(Me.txtServerSQLOracleCache.Text, Me.txtInstanceSQLOracleCache.Text, Me.txtPortSQLOracleCache.Text, True) & ";MultipleActiveResultSets=true;"
+              LGV1.SecureConnectionString = (New SqlConnectionStringBuilder With {.UserID = txtUsernameSQLOracleCache.Text, .Password = txtPasswordSQLOracleCache.Text, .InitialCatalog = Me.txtDatabaseSQLOracleCache.Text, .DataSource = FormatInstanceAndPort(Me.txtServerSQLOracleCache.Text, Me.txtInstanceSQLOracleCache.Text, Me.txtPortSQLOracleCache.Text, True), .MultipleActiveResultSets = True}).ConnectionString
             End If
             ' These options are appended after either base string, so they apply to both the
             ' integrated-security form and the SQL-login form.

@@ -20,7 +20,7 @@ Partial Public Class LogonWizard : Inherits XtraForm
 
         Try
 
-            MyConnectionString = "User ID=" & txtUsernameKatabat.Text & ";Password=" & txtPasswordKatabat.Text & ";Database=" & txtDatabaseKatabat.Text & ";Server=" & txtServerKatabat.Text & ";Port=" & txtPortKatabat.Text & ";"
+            MyConnectionString = (New MySql.Data.MySqlClient.MySqlConnectionStringBuilder With {.UserID = txtUsernameKatabat.Text, .Password = txtPasswordKatabat.Text, .Database = txtDatabaseKatabat.Text, .Server = txtServerKatabat.Text, .Port = If(txtPortKatabat.Text = "", 3306UI, CUInt(txtPortKatabat.Text))}).ConnectionString
             MyConnectionSchema.DConnection.Connection.ConnectionString = MyConnectionString
             ' Open followed at once by Close proves only that logon works; no connection is kept
             ' for later use.

@@ -72,7 +72,7 @@ Public Class SchedulerModel
             If SchedulerCon.Trusted Then
                 conString = "Data Source=" & SchedulerCon.Server & ";Initial Catalog=" & SchedulerCon.Database & ";Trusted_Connection=True"
             Else
-                conString = "User ID=" & SchedulerCon.UserName & ";Password=" & SchedulerCon.Password & ";Initial Catalog=" & SchedulerCon.Database & ";Data Source=" & SchedulerCon.Server & ";"
+                conString = (New SqlConnectionStringBuilder With {.UserID = SchedulerCon.UserName, .Password = SchedulerCon.Password, .InitialCatalog = SchedulerCon.Database, .DataSource = SchedulerCon.Server}).ConnectionString
             End If
             If SchedulerCon.Encrypted Then conString += ";Encrypt=Yes"
             If SchedulerCon.TrustServerCertificate Then conString += ";TrustServerCertificate=Yes"
@@ -96,7 +96,7 @@ Public Class SchedulerModel
             If SchedulerCon.Trusted Then
                 conString = "Data Source=" & SchedulerCon.Server & ";Initial Catalog=" & SchedulerCon.Database & ";Trusted_Connection=True"
             Else
-                conString = "User ID=" & SchedulerCon.UserName & ";Password=" & SchedulerCon.Password & ";Initial Catalog=" & SchedulerCon.Database & ";Data Source=" & SchedulerCon.Server & ";"
+                conString = (New SqlConnectionStringBuilder With {.UserID = SchedulerCon.UserName, .Password = SchedulerCon.Password, .InitialCatalog = SchedulerCon.Database, .DataSource = SchedulerCon.Server}).ConnectionString
             End If
             If SchedulerCon.Encrypted Then
                 conString += ";Encrypt=Yes"
@@ -121,7 +121,7 @@ Public Class SchedulerModel
             If Trusted Then
                 conString = "Data Source=" & Server & ";Initial Catalog=" & Database & ";Trusted_Connection=True"
             Else
-                conString = "User ID=" & UserName & ";Password=" & Password & ";Initial Catalog=" & Database & ";Data Source=" & Server & ";"
+                conString = (New SqlConnectionStringBuilder With {.UserID = UserName, .Password = Password, .InitialCatalog = Database, .DataSource = Server}).ConnectionString
             End If
             If Encrypt Then conString += ";Encrypt=Yes"
             If TrustCert Then conString += ";TrustServerCertificate=Yes"
