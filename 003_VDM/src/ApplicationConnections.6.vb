@@ -151,8 +151,7 @@ Partial Public Class ApplicationConnections
 
     Private Function EncodeItem(PlainText As String, Password As String)
         Dim des As New Simple3Des(Password)
-        des.EncryptData(PlainText)
-        Return PlainText
+        Return des.EncryptData(PlainText)
     End Function
 #End Region
 

@@ -170,9 +170,7 @@ Partial Public Class ApplicationConnections
 
         Dim coder As New Simple3Des(Password)
 
-        coder.EncryptData(PlainText)
-
-        Return PlainText
+        Return coder.EncryptData(PlainText)
 
     End Function
 
