@@ -30,7 +30,7 @@ Partial Public Class ApplicationConnections
                 ' Files are chosen by creation date, not by the times of their entries.
                 If fi.CreationTime.Date >= VDMMain.DTPLogStartDate.EditValue.Date Then
                     If fi.CreationTime.Date <= VDMMain.DTPLogEndDate.EditValue Then
-                        Dim CurrentFile() As String = IO.File.ReadAllLines(fi.FullName)
+                        Dim CurrentFile() As String = ReadSharedLines(fi.FullName)
                         For Each LogLine As String In CurrentFile
                             ' Any exception while parsing drops only the current line, and the
                             ' rest of the file is still read.
@@ -93,7 +93,7 @@ Partial Public Class ApplicationConnections
                                                     ' not only the leading one.
                                                     wrLogRow(11) = Item.Replace("Message: ", "")
                                                 Case "Error"
-                                                    wrLogRow(11) = Item.Replace("Message: ", "")
+                                                    wrLogRow(11) = Item.Replace("Error: ", "")
                                                 Case "Job"
                                                     SetSchedulerLogJobColumns(wrLogRow, RemoveLogFieldPrefix(Item, "Job: "))
 
@@ -163,7 +163,7 @@ Partial Public Class ApplicationConnections
                                                 Case "Message"
                                                     serviceLogRow(14) = Item.Replace("Message: ", "")
                                                 Case "Error"
-                                                    serviceLogRow(14) = Item.Replace("Message: ", "")
+                                                    serviceLogRow(14) = Item.Replace("Error: ", "")
                                                 Case "Job"
                                                     SetSchedulerLogJobColumns(serviceLogRow, RemoveLogFieldPrefix(Item, "Job: "))
                                                 Case "Mem Usage"
@@ -213,7 +213,7 @@ Partial Public Class ApplicationConnections
                                                 Case "Message"
                                                     sessionLogRow(14) = Item.Replace("Message: ", "")
                                                 Case "Error"
-                                                    sessionLogRow(14) = Item.Replace("Message: ", "")
+                                                    sessionLogRow(14) = Item.Replace("Error: ", "")
                                                 Case "Job"
                                                     SetSchedulerLogJobColumns(sessionLogRow, RemoveLogFieldPrefix(Item, "Job: "))
                                                 Case "Mem Usage"

@@ -48,7 +48,7 @@ Partial Public Class ApplicationConnections
                 If MyFile.CreationTime.Date >= VDMMain.DTPLogStartDate.EditValue.Date Then
                     If MyFile.CreationTime.Date <= VDMMain.DTPLogEndDate.EditValue Then
                         Dim MyStr As String()
-                        Dim FileStr As String() = File.ReadAllLines(MyFile.FullName)
+                        Dim FileStr As String() = ReadSharedLines(MyFile.FullName)
                         For Each FileLine In FileStr
                             Try
 
@@ -101,7 +101,7 @@ Partial Public Class ApplicationConnections
                                                 Case "Message"
                                                     MyRowLog(11) = line.Replace("Message: ", "")
                                                 Case "Error"
-                                                    MyRowLog(11) = line.Replace("Message: ", "")
+                                                    MyRowLog(11) = line.Replace("Error: ", "")
                                                 Case "Job"
                                                     SetSchedulerLogJobColumns(MyRowLog, RemoveLogFieldPrefix(line, "Job: "))
                                             End Select
@@ -128,7 +128,7 @@ Partial Public Class ApplicationConnections
 
                                         m_WRLogs.Rows.Add(MyRowLog)
 
-                                    ElseIf (MyStr(3).Contains("Scheduler Service") Or MyStr(2).Contains("Scheduler Service") Or MyStr(2).Contains("Scheduler Service") Or MyStr(11).Contains("Service")) Then
+                                    ElseIf (MyStr(3).Contains("Scheduler Service") Or MyStr(2).Contains("Scheduler Service") Or MyStr(2).Contains("Scheduler Service") OrElse (MyStr.Count > 11 AndAlso MyStr(11).Contains("Service"))) Then
                                         Dim MyRowLog As DataRow = m_ServiceLogs.NewRow
                                         MyRowLog(0) = MyStr(0).Trim
                                         For Each line In MyStr
@@ -157,7 +157,7 @@ Partial Public Class ApplicationConnections
                                                 Case "Message"
                                                     MyRowLog(14) = line.Replace("Message: ", "")
                                                 Case "Error"
-                                                    MyRowLog(14) = line.Replace("Message: ", "")
+                                                    MyRowLog(14) = line.Replace("Error: ", "")
                                                 Case "Job"
                                                     SetSchedulerLogJobColumns(MyRowLog, RemoveLogFieldPrefix(line, "Job: "))
                                                 Case "Mem Usage"
@@ -200,7 +200,7 @@ Partial Public Class ApplicationConnections
                                                 Case "Message"
                                                     MyRowLog(14) = line.Replace("Message: ", "")
                                                 Case "Error"
-                                                    MyRowLog(14) = line.Replace("Message: ", "")
+                                                    MyRowLog(14) = line.Replace("Error: ", "")
                                                 Case "Job"
                                                     SetSchedulerLogJobColumns(MyRowLog, RemoveLogFieldPrefix(line, "Job: "))
                                                 Case "Mem Usage"
@@ -237,6 +237,20 @@ Partial Public Class ApplicationConnections
         End Try
 
     End Sub
+
+    Private Shared Function ReadSharedLines(path As String) As String()
+        Dim lines As New List(Of String)
+        Using fs As New FileStream(path, FileMode.Open, FileAccess.Read, FileShare.ReadWrite Or FileShare.Delete)
+            Using sr As New StreamReader(fs)
+                Dim l As String = sr.ReadLine()
+                Do While l IsNot Nothing
+                    lines.Add(l)
+                    l = sr.ReadLine()
+                Loop
+            End Using
+        End Using
+        Return lines.ToArray()
+    End Function
 
     Public Property WRLogs As DataTable
         Get
@@ -301,7 +315,7 @@ Partial Public Class ApplicationConnections
 
                         Continue For
                     End If
-                    If Me.Connection.DConnection.Type = "InterProse ACE" Then
+                    If item.DConnection.Type = "InterProse ACE" Then
 
                         Continue For
                     End If
