@@ -15,6 +15,7 @@ Public Class AudioCaptureSource
     Private _waveStream As New IO.MemoryStream()
     Private _writer As WaveFileWriter
     Private _isRecording As Boolean
+    Private ReadOnly _writerLock As New Object()
 
     Public Sub New()
         AddHandler _waveIn.DataAvailable, AddressOf OnDataAvailable
@@ -39,14 +40,18 @@ Public Class AudioCaptureSource
         End If
         ' Flushing runs even when not recording, so the WAV data written so far reaches the stream
         ' while the writer stays open.
-        _writer?.Flush()
+        SyncLock _writerLock
+            _writer?.Flush()
+        End SyncLock
     End Sub
 
     Public Function StopAndGetAudioBytes() As Byte()
         StopRecording()
         ' The writer is disposed before the copy. ToArray still works on a closed MemoryStream.
-        _writer?.Dispose()
-        _writer = Nothing
+        SyncLock _writerLock
+            _writer?.Dispose()
+            _writer = Nothing
+        End SyncLock
         Return If(_waveStream Is Nothing, Array.Empty(Of Byte)(), _waveStream.ToArray())
     End Function
 
@@ -59,8 +64,10 @@ Public Class AudioCaptureSource
 
     Private Sub OnDataAvailable(sender As Object, e As WaveInEventArgs)
         ' Callbacks that arrive after stopping, or before a writer exists, are dropped.
-        If Not _isRecording OrElse _writer Is Nothing Then Return
-        _writer.Write(e.Buffer, 0, e.BytesRecorded)
+        SyncLock _writerLock
+            If Not _isRecording OrElse _writer Is Nothing Then Return
+            _writer.Write(e.Buffer, 0, e.BytesRecorded)
+        End SyncLock
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
