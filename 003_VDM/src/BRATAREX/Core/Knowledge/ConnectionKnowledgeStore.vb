@@ -329,7 +329,7 @@ Partial Public Class ConnectionKnowledgeStore
         Dim normalizedColumn = If(columnName, "").Trim()
         If String.IsNullOrWhiteSpace(normalizedSql) OrElse String.IsNullOrWhiteSpace(normalizedColumn) Then Return ""
 
-        Dim pattern = $"(?i)\b(?<table>(?:\[[^\]]+\]|[A-Za-z_][A-Za-z0-9_$#]*)\s*\.\s*)+(?:\[{Regex.Escape(normalizedColumn)}\]|\b{Regex.Escape(normalizedColumn)}\b)"
+        Dim pattern = $"(?i)(?:\b|(?=\[))(?<table>(?:\[[^\]]+\]|[A-Za-z_][A-Za-z0-9_$#]*)\s*\.\s*)+(?:\[{Regex.Escape(normalizedColumn)}\]|\b{Regex.Escape(normalizedColumn)}\b)"
         Dim match = Regex.Match(normalizedSql, pattern)
         If Not match.Success Then Return ""
 
