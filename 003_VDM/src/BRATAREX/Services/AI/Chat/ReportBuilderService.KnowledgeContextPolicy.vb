@@ -86,9 +86,9 @@ Partial Public Module ReportBuilderService
             ReportBuilderTraceCollector.RecordPayloadOptimization(context.Trace, decision)
             LogPayloadOptimizerDecision(context, decision)
 
-            ' Compaction is only switched on, never off. It needs both an enabled decision and an
+            ' Compaction is only switched on, never off. It needs both a disabled decision and an
             ' eligible request. The policy passed in is changed in place and also returned.
-            If decision.Enabled Then
+            If Not decision.Enabled Then
                 If disabledDecisionEligibleForCompaction Then
                     policy.CompactExamplesForCurrentSqlRevision = True
                 End If
