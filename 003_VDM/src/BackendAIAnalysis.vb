@@ -61,7 +61,7 @@ Public Module BackendAIAnalysis
             ' only for this call.
             Using http As New HttpClient With {
                 .BaseAddress = New Uri(BaseUrl),
-                .Timeout = TimeSpan.FromMinutes(settings.Timeout)
+                .Timeout = TimeSpan.FromMinutes(Math.Max(1, settings.Timeout))
             }
 
                 ' PDFs: rely on OpenAI's native PDF processing (file input).
