@@ -207,9 +207,8 @@ Public Class BadWordsFilter
         badWords.Add("polac")
         badWords.Add("polack")
         badWords.Add("polak")
-        ' Under Option Compare Text, = in IsProfane ignores case, so this entry matches "poonani".
-        ' String.Contains in DetectWords compares ordinally and is case-sensitive, so there only
-        ' the exact casing "Poonani" matches.
+        ' Under Option Compare Text, Like in both checks ignores case, so this entry matches
+        ' "poonani".
         badWords.Add("Poonani")
         badWords.Add("pr1c")
         badWords.Add("pr1ck")
@@ -312,8 +311,8 @@ Public Class BadWordsFilter
         badWords.Add("l3itch")
         badWords.Add("l3i+ch")
         badWords.Add("masturbate")
-        ' Neither = nor Contains treats "*" as a wildcard (only Like does), so this entry matches
-        ' the literal text "masterbat*".
+        ' Both checks compare with Like, so "*" acts as a wildcard and this entry matches any
+        ' word that starts with "masterbat".
         badWords.Add("masterbat*")
         badWords.Add("masterbat3")
         badWords.Add("motherfucker")
@@ -495,16 +494,17 @@ Public Class BadWordsFilter
 
         Dim ret As New BadWordReturn
 
-        ' Only CRLF pairs and commas become separators. A lone line feed, a tab or other
-        ' punctuation stays inside the token, so "shit." does not equal "shit". Example: "Nice
+        ' CRLF pairs, lone line feeds, tabs and commas become separators, and a token is also
+        ' tried without trailing periods or exclamation marks, so "shit." matches "shit". Example: "Nice
         ' SHIT, ok" becomes "nice shit  ok", which splits into "nice", "shit", "", "ok". The empty
         ' token from the double space matches no entry.
-        Dim allWords = Text.ToLower.Replace(vbCrLf, " ").Replace(",", " ").Split(" ")
+        Dim allWords = Text.ToLower.Replace(vbCrLf, " ").Replace(vbLf, " ").Replace(vbTab, " ").Replace(",", " ").Split(" ")
 
         For Each w In allWords
+            Dim t = w.TrimEnd("."c, "!"c)
             ' Option Compare Text makes this comparison case-insensitive and culture-aware. This
             ' scans every entry for every token, so the cost grows as tokens times entries.
-            If badWords.Any(Function(s) w = s) Then
+            If badWords.Any(Function(s) w Like LikePattern(s) OrElse t Like LikePattern(s)) Then
                 ret.Detected = True
                 ' Value is the lowercased token from the text, not the list entry it matched. For
                 ' the example above it is "shit".
@@ -523,15 +523,19 @@ Public Class BadWordsFilter
 
     ''' <summary>
     ''' No return type is declared, so the Boolean result comes back boxed as Object. A Nothing Text
-    ''' throws inside the lambda.
+    ''' is compared as an empty string.
     ''' </summary>
     Public Function DetectWords(ByVal Text As String)
 
-        ' This is a plain substring test with no word boundaries, so "classic" counts because it
+        ' This is a substring test with no word boundaries, so "classic" counts because it
         ' contains "ass", and "hello" counts because it contains "hell". It reports only whether
         ' something matched, not which entry.
-        Return badWords.Any(Function(s) Text.Contains(s))
+        Return badWords.Any(Function(s) Text Like "*" & LikePattern(s) & "*")
 
+    End Function
+
+    Private Shared Function LikePattern(ByVal s As String) As String
+        Return s.Replace("[", "[[]").Replace("?", "[?]").Replace("#", "[#]")
     End Function
 
 End Class

@@ -469,13 +469,14 @@ A.C(150752)}
     Public Function IsProfane(Text As String) As BadWordReturn
         Dim Result As New VDM.BadWordReturn
         ' A Nothing Text throws here. The two replacements run before the split, so those
-        ' substrings turn into the separator first. Splitting is on the space character only, so
-        ' punctuation stays attached and "word," is not equal to "word".
-        Dim SplitText() As String = Text.ToLower.Replace(A.C(12905), A.C(8724)).Replace(A.C(8711), A.C(8724)).Split(" ")
+        ' substrings turn into the separator first. Lone line feeds and tabs split too, and a word
+        ' is also tried without trailing periods or exclamation marks, so "word." matches "word".
+        Dim SplitText() As String = Text.ToLower.Replace(A.C(12905), A.C(8724)).Replace(A.C(8711), A.C(8724)).Replace(vbLf, " ").Replace(vbTab, " ").Split(" ")
         For Each Wd In SplitText
-            ' Option Compare Text makes this = case-insensitive, so the ToLower above does not
-            ' affect which words match. It only decides the casing of Value.
-            If badWords.Any(Function(wdd) Wd = wdd) Then
+            ' Option Compare Text makes this Like case-insensitive, so the ToLower above does not
+            ' affect which words match. It only decides the casing of Value. "*" in an entry is a
+            ' wildcard.
+            If badWords.Any(Function(wdd) Wd Like LikePattern(wdd) OrElse Wd.TrimEnd("."c, "!"c) Like LikePattern(wdd)) Then
                 Result.Detected = True
                 ' Value is the lowercased word from the text, and it is the first match in text
                 ' order, not in list order.
@@ -487,12 +488,15 @@ A.C(150752)}
         Return Result
     End Function
     ''' <summary>
-    ''' With no As clause this returns Object, a boxed Boolean. String.Contains is an ordinal,
-    ''' case-sensitive search that ignores Option Compare Text. A listed word inside a longer word
-    ''' counts, for example "ab" inside "cabin".
+    ''' With no As clause this returns Object, a boxed Boolean. Like follows Option Compare Text, so
+    ''' the search ignores case. A listed word inside a longer word counts, for example "ab" inside
+    ''' "cabin".
     ''' </summary>
     Public Function DetectWords(Text As String)
-        Return badWords.Any(Function(wd) Text.Contains(wd))
+        Return badWords.Any(Function(wd) Text Like "*" & LikePattern(wd) & "*")
+    End Function
+    Private Shared Function LikePattern(ByVal s As String) As String
+        Return s.Replace("[", "[[]").Replace("?", "[?]").Replace("#", "[#]")
     End Function
 End Class
 End Namespace
