@@ -27,12 +27,11 @@ Partial Public Class BridgeIt_Form
         Dim monacoBaseUri As String = New Uri(monPath).AbsoluteUri
 
         '  2. Wait for window.__chatCss (or timeout)
-        Await wv.CoreWebView2.ExecuteScriptAsync("
-        (function waitForChatCss() {
-            if (window.__chatCss !== undefined) return;
-            setTimeout(waitForChatCss, 50);
-        })();
-        ")
+        Dim waitedMs = 0
+        Do Until waitedMs >= 10000 OrElse Await wv.CoreWebView2.ExecuteScriptAsync("window.__chatCss !== undefined") = "true"
+            Await Task.Delay(50)
+            waitedMs += 50
+        Loop
 
         '  3. Add the CSS files via JS
         Await wv.CoreWebView2.ExecuteScriptAsync($"
@@ -41,6 +40,7 @@ Partial Public Class BridgeIt_Form
                 if (window.__chatCss) {{
                     const style = document.createElement('style');
                     style.textContent = window.__chatCss;
+                    document.head.appendChild(style);
 
                     const link = document.createElement('link');
                     link.rel = 'stylesheet';
@@ -98,9 +98,10 @@ Partial Public Class BridgeIt_Form
     Private Async Function InjectRightClickCopyMenuAsync(wv As WebView2) As Task
         ' The menu shows after the pointer has rested over a message, and hides 180 ms after
         ' leaving unless the pointer is over the menu or the same message. "Copy as Text" sends
-        ' the plain text in both the html and text fields, so the clipboard HTML wraps raw text.
+        ' the escaped text, with line breaks as <br>, in the html field and the plain text in the text field.
         Const js As String = "
 (function() {
+ function install() {
   /* ---------------------------------------------
      1. Build the pretty menu (once)
      --------------------------------------------- */
@@ -200,9 +201,10 @@ Partial Public Class BridgeIt_Form
       .addEventListener('click', e => {
         if (!currentMessageEl) return;
         const plainText = currentMessageEl.innerText || '';
+        const htmlText = plainText.replace(/&/g, '&amp;').replace(/</g, '&lt;').replace(/>/g, '&gt;').replace(/\r?\n/g, '<br>');
         window.chrome?.webview?.postMessage?.({
           type: 'copyHtml',
-          html: plainText,          // fallback if UI only handles HTML path
+          html: htmlText,           // fallback if UI only handles HTML path
           text: plainText
         });
         hideMenu();
@@ -216,6 +218,9 @@ Partial Public Class BridgeIt_Form
   document.addEventListener('keydown', e => {
     if (e.key === 'Escape') hideMenu();
   });
+ }
+ if (document.readyState === 'loading') document.addEventListener('DOMContentLoaded', install);
+ else install();
 })();
 "
         ' This script has no guard flag. A second registration builds a second menu with the same
@@ -337,8 +342,8 @@ tbody tr:nth-child(even) td{background:#fafafa;}
 
     ' Guard flag to avoid double-injecting the toast script
     Private Async Function InjectCopiedToastHelperAsync(wv As WebView2) As Task
-        ' writeText still performs the real clipboard write. Only the first call in each document
-        ' is also forwarded to the host; later calls only write to the clipboard. Without a
+        ' writeText still performs the real clipboard write. Every call is also forwarded to the
+        ' host. Without a
         ' Clipboard type, the script retries on every animation frame until
         ' navigator.clipboard.writeText exists.
         Const js As String = "
@@ -369,15 +374,13 @@ tbody tr:nth-child(even) td{background:#fafafa;}
     proto.writeText = function(text) {
       const p = original.call(this, text);   // preserve real clipboard write
 
-      if (!blazorWriteTextIntercepted) {
-        // First call comes from Blazor with the proper clipboard HTML string
-        window.chrome?.webview?.postMessage?.({
-          type: 'copyHtml',
-          html: text,
-          text: text
-        });
-        blazorWriteTextIntercepted = true;   // ignore all subsequent calls
-      }
+      // Every call is forwarded so each copy reaches the host
+      window.chrome?.webview?.postMessage?.({
+        type: 'copyHtml',
+        html: text,
+        text: text
+      });
+      blazorWriteTextIntercepted = true;
       return p;
     };
   }
