@@ -56,7 +56,10 @@ Partial Public Class BridgeIt_Form
             Return BridgitChatType.VizViewer.ToString()
         End If
 
-        If value.StartsWith("Finished Report", StringComparison.OrdinalIgnoreCase) Then
+        ' A viewer chat is named "<view> Summary <time>". The leading space keeps the main window's
+        ' "Summary_..." chats (Ask Bridgit on the summary grid) general.
+        If value.StartsWith("Finished Report", StringComparison.OrdinalIgnoreCase) OrElse
+           value.IndexOf(" Summary", StringComparison.OrdinalIgnoreCase) >= 0 Then
             Return BridgitChatType.FRViewer.ToString()
         End If
 
