@@ -18,6 +18,9 @@ Partial Public Class BridgeIt_Form
     Implements IBridgitWorkContextHost
     Implements IBridgitViewParameterWorkflowHost
 
+    Private _attachedStandaloneContextType As BridgitChatType = BridgitChatType.General
+    Private _attachedStandaloneContextOwner As Form
+
     ''' <summary>
     ''' The panel is taken from its old parent before it is added. Child index 0 puts it at the
     ''' front of the z-order, so with Dock Fill it takes the host's remaining space above the other
@@ -551,6 +554,8 @@ Partial Public Class BridgeIt_Form
 
         _activeStandaloneContextKey = contextKey
         _attachedStandaloneContextKey = contextKey
+        _attachedStandaloneContextType = _standaloneContextType
+        _attachedStandaloneContextOwner = GetStandaloneContextOwner()
         ' The chat id is read from Tag after RegisterChatAsync, so it is the id that
         ' HasCurrentStandaloneContextBinding later compares against _workContextRegisteredChatId.
         _attachedStandaloneChatId = TryCast(aiChat.Tag, String)
@@ -764,40 +769,64 @@ Partial Public Class BridgeIt_Form
 
     ''' <summary>
     ''' The attached key and chat id are cleared first, so the binding checks fail from this point
-    ''' on. The detach call goes to whichever owner the current context type and owner fields point
-    ''' at.
+    ''' on. The detach call goes to the owner that was last attached, with its context type.
     ''' </summary>
     Private Sub DetachStandaloneContextOwnerReferences()
         _attachedStandaloneContextKey = ""
         _attachedStandaloneChatId = ""
 
-        Select Case _standaloneContextType
+        Select Case _attachedStandaloneContextType
             Case BridgitChatType.ReportBuilder
-                If Not _reportBuilderContextOwner Is Nothing Then
-                    _reportBuilderContextOwner.DetachStandaloneReportBuilderChat(aiChat)
+                Dim owner = TryCast(_attachedStandaloneContextOwner, VDMMain)
+                If Not owner Is Nothing Then
+                    owner.DetachStandaloneReportBuilderChat(aiChat)
                 End If
 
             Case BridgitChatType.FRViewer
-                If Not _finishedReportContextOwner Is Nothing Then
-                    _finishedReportContextOwner.DetachStandaloneFinishedReportViewerChat(aiChat)
+                Dim owner = TryCast(_attachedStandaloneContextOwner, FinishedReportingViewer)
+                If Not owner Is Nothing Then
+                    owner.DetachStandaloneFinishedReportViewerChat(aiChat)
                 End If
 
             Case BridgitChatType.VizViewer
-                If Not _visualizeContextOwner Is Nothing Then
-                    _visualizeContextOwner.DetachStandaloneVisualizeViewerChat(aiChat)
+                Dim owner = TryCast(_attachedStandaloneContextOwner, VisualizeViewer)
+                If Not owner Is Nothing Then
+                    owner.DetachStandaloneVisualizeViewerChat(aiChat)
                 End If
 
             Case BridgitChatType.FRDesigner
-                If Not _finishedReportDesignerContextOwner Is Nothing Then
-                    _finishedReportDesignerContextOwner.DetachStandaloneFinishedReportDesignerChat(aiChat)
+                Dim owner = TryCast(_attachedStandaloneContextOwner, FinishedReporting)
+                If Not owner Is Nothing Then
+                    owner.DetachStandaloneFinishedReportDesignerChat(aiChat)
                 End If
 
             Case BridgitChatType.VizDesigner
-                If Not _visualizeDesignerContextOwner Is Nothing Then
-                    _visualizeDesignerContextOwner.DetachStandaloneVisualizeDesignerChat(aiChat)
+                Dim owner = TryCast(_attachedStandaloneContextOwner, Visualize)
+                If Not owner Is Nothing Then
+                    owner.DetachStandaloneVisualizeDesignerChat(aiChat)
                 End If
         End Select
+
+        _attachedStandaloneContextType = BridgitChatType.General
+        _attachedStandaloneContextOwner = Nothing
     End Sub
+
+    Private Function GetStandaloneContextOwner() As Form
+        Select Case _standaloneContextType
+            Case BridgitChatType.ReportBuilder
+                Return _reportBuilderContextOwner
+            Case BridgitChatType.FRViewer
+                Return _finishedReportContextOwner
+            Case BridgitChatType.VizViewer
+                Return _visualizeContextOwner
+            Case BridgitChatType.FRDesigner
+                Return _finishedReportDesignerContextOwner
+            Case BridgitChatType.VizDesigner
+                Return _visualizeDesignerContextOwner
+            Case Else
+                Return Nothing
+        End Select
+    End Function
 
     ''' <summary>
     ''' The general-chat key "Bridgit" is never stored here. An empty or Nothing save also leaves
