@@ -208,7 +208,7 @@ Partial Public Class BridgeIt_Form
         Try
 
 
-            Dim client As New HttpClient()
+            Using client As New HttpClient()
 
             Dim _apiKey As String = ""
             ' Keys of non-default dispositions are decrypted with a passphrase built from
@@ -277,7 +277,7 @@ Partial Public Class BridgeIt_Form
         }
 
 
-            Dim response = client.PostAsync(url, New StringContent(settings.ToString(), Encoding.UTF8, "application/json")).Result
+            Using response = client.PostAsync(url, New StringContent(settings.ToString(), Encoding.UTF8, "application/json")).Result
             ' A body that is not JSON throws here and ends in the Catch.
             Dim result = JObject.Parse(response.Content.ReadAsStringAsync().Result)
 
@@ -312,6 +312,8 @@ Partial Public Class BridgeIt_Form
 
                 Return testToolStatusTuple
             End If
+            End Using
+            End Using
 
         Catch ex As Exception
             Dim testToolStatusTuple As Tuple(Of String, Integer) = Tuple.Create($"Request failed with the followng error: {ex.Message}", 0)
@@ -527,7 +529,11 @@ Partial Public Class BridgeIt_Form
                     MoveCachedChatHistoryMetadata(OldName, InptBox.InputValue)
                     UpdateSelectedChatHistoryStatus(InptBox.InputValue, ResolveChatHistoryMetadata(InptBox.InputValue))
                 Catch ex As Exception
-
+                    XtraMessageBox.Show(Me,
+                                        ex.Message,
+                                        "Bridgit",
+                                        MessageBoxButtons.OK,
+                                        MessageBoxIcon.Warning)
                 End Try
 
             End If

@@ -34,7 +34,7 @@ Partial Public Class BridgeIt_Form
 
     Public Function AskChatGPT(prompt As String) As Tuple(Of String, Integer)
         Try
-            Dim client As New HttpClient()
+            Using client As New HttpClient()
             Dim APIKey As String = ""
             If ChosenDisposition.Name <> Constants.Names.NEW_BRIDGIT_DISPOSITION Then
                 APIKey = Encrypt(ChosenDisposition.APIKey, Environment.MachineName & "YOUR_KEY_SUFFIX")
@@ -88,7 +88,7 @@ Partial Public Class BridgeIt_Form
             mainRequestData.Add("messages", requestData)
 
             ' Result blocks the calling thread until the response arrives.
-            Dim response = client.PostAsync(GlobalVars.VDMSettings.Bridgit_ApiBaseUrl & "v1/chat/completions", New StringContent(mainRequestData.ToString(), Encoding.UTF8, "application/json")).Result
+            Using response = client.PostAsync(GlobalVars.VDMSettings.Bridgit_ApiBaseUrl & "v1/chat/completions", New StringContent(mainRequestData.ToString(), Encoding.UTF8, "application/json")).Result
 
             ' Parse the JSON response from the API
             Dim responseData = JObject.Parse(response.Content.ReadAsStringAsync().Result)
@@ -106,6 +106,8 @@ Partial Public Class BridgeIt_Form
                 Messages.Add(New Dictionary(Of String, String) From {{"role", "assistant"}, {"content", String.Format("Error: {0} - {1}", response.StatusCode, responseData)}})
                 Return New Tuple(Of String, Integer)(String.Format("Error: {0} - {1}", response.StatusCode, responseData), 0)
             End If
+            End Using
+            End Using
         Catch ex As Exception
             Return New Tuple(Of String, Integer)(String.Format("An error occured: {0}", ex.Message), 0)
         End Try
@@ -214,6 +216,7 @@ Partial Public Class BridgeIt_Form
                     ' the element and the file keep the old name.
                     AccordionChatHistory.SelectedElement.Text = RenameInputBox.InputValue
                 Catch ex As Exception
+                    DevExpress.XtraEditors.XtraMessageBox.Show(Me, ex.Message, "Bridgit", MessageBoxButtons.OK, MessageBoxIcon.Warning)
                 End Try
             End If
         End If
