@@ -176,7 +176,7 @@ Partial Public Class BridgeIt_Form
         ' listeners already exist. The listeners run in the capture phase at document level and
         ' stop propagation, so the chat UI's own drag handlers never receive the gesture. A range
         ' that fails to build is swallowed and the previous selection stays. Dragging backwards
-        ' past the start collapses the range, because setEnd before the start moves the start too.
+        ' past the start orders the two points first, so the range still spans the dragged text.
         Await wv2.CoreWebView2.ExecuteScriptAsync(
         "(() => {
   const STYLE_ID = 'bw-enable-selection-style';
@@ -247,8 +247,13 @@ Partial Public Class BridgeIt_Form
 
     const r = document.createRange();
     try {
-      r.setStart(start.startContainer, start.startOffset);
-      r.setEnd(end.endContainer, end.endOffset);
+      if (start.compareBoundaryPoints(Range.START_TO_START, end) <= 0) {
+        r.setStart(start.startContainer, start.startOffset);
+        r.setEnd(end.endContainer, end.endOffset);
+      } else {
+        r.setStart(end.startContainer, end.startOffset);
+        r.setEnd(start.startContainer, start.startOffset);
+      }
       sel.removeAllRanges();
       sel.addRange(r);
     } catch {

@@ -328,8 +328,13 @@ Partial Public Class FinishedReportingViewer
 
     const r = document.createRange();
     try {
-      r.setStart(start.startContainer, start.startOffset);
-      r.setEnd(end.endContainer, end.endOffset);
+      if (start.compareBoundaryPoints(Range.START_TO_START, end) <= 0) {
+        r.setStart(start.startContainer, start.startOffset);
+        r.setEnd(end.endContainer, end.endOffset);
+      } else {
+        r.setStart(end.startContainer, end.startOffset);
+        r.setEnd(start.startContainer, start.startOffset);
+      }
       sel.removeAllRanges();
       sel.addRange(r);
     } catch {
