@@ -19,7 +19,8 @@ Public Class BridgeitSettings
     Private Shared ReadOnly JsonSettings As New JsonSerializerSettings() With {
         .Converters = {New BridgitSettingsJsonConverter()},
         .NullValueHandling = NullValueHandling.Include,
-        .DefaultValueHandling = DefaultValueHandling.Include
+        .DefaultValueHandling = DefaultValueHandling.Include,
+        .StringEscapeHandling = StringEscapeHandling.EscapeHtml
     }
 
     <Browsable(False)>
