@@ -48,7 +48,7 @@ Friend NotInheritable Class ReportBuilderContextBlockReuseService
         Dim mode As String = ResolveMode()
         Dim blocks As List(Of ReuseBlock) = ExtractBlocks(inputText)
         If blocks.Count = 0 Then Return inputText
-        Dim staticReuse As StaticReuseResult = ApplyStaticSavedExampleArtifactReuse(chatId, stageName, stageConversationKey, inputText, blocks, havePreviousResponseId)
+        Dim staticReuse As StaticReuseResult = ApplyStaticSavedExampleArtifactReuse(chatId, stageName, stageConversationKey, inputText, blocks, havePreviousResponseId AndAlso String.Equals(mode, "stable", StringComparison.OrdinalIgnoreCase))
         If staticReuse IsNot Nothing AndAlso staticReuse.Replaced Then
             inputText = staticReuse.OutputText
             ' Markers change the text length, so block offsets from before the static replacement
