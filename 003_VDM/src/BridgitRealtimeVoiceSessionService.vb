@@ -237,7 +237,7 @@ Friend NotInheritable Class BridgitRealtimeVoiceSessionService
                 If Not String.IsNullOrWhiteSpace(chatId) Then
                     BridgitChatLogger.RecordResponsesApiUsage(
                     chatId,
-                    TryCast(JsonNode.Parse(responseText), JsonObject),
+                    TryParseJsonObject(responseText),
                     model,
                     "documentation_search",
                     "responses_api")
@@ -501,6 +501,14 @@ Friend NotInheritable Class BridgitRealtimeVoiceSessionService
             Next
             Return lines.ToString().Trim()
         End Using
+    End Function
+
+    Private Shared Function TryParseJsonObject(text As String) As JsonObject
+        Try
+            Return TryCast(JsonNode.Parse(text), JsonObject)
+        Catch ex As JsonException
+            Return Nothing
+        End Try
     End Function
 
     ''' <summary>
