@@ -166,9 +166,9 @@ Friend NotInheritable Class BridgitSchedulerSource
                     Throw New ModelContextProtocol.McpException("Use literal, reserved or saved_default. Local native input is host-only.")
             End Select
 
-            ' Records are single lines split on "!!", so CR, LF, NUL or the delimiter would
-            ' corrupt the record when it is read back.
-            If boundValue.Length > 16384 OrElse boundValue.Contains("!!") OrElse boundValue.IndexOfAny({ChrW(0), ChrW(13), ChrW(10)}) >= 0 Then Throw New ModelContextProtocol.McpException("This input cannot round-trip through the native execution format.")
+            ' Records are single lines split on "!!", so CR, LF, NUL, the delimiter or a trailing
+            ' "!" would corrupt the record when it is read back.
+            If boundValue.Length > 16384 OrElse boundValue.Contains("!!") OrElse boundValue.EndsWith("!", StringComparison.Ordinal) OrElse boundValue.IndexOfAny({ChrW(0), ChrW(13), ChrW(10)}) >= 0 Then Throw New ModelContextProtocol.McpException("This input cannot round-trip through the native execution format.")
             fields(20) = boundValue
             ' The check runs after assignment because it reads fields(20).
             ValidateParameterValue(fields)
