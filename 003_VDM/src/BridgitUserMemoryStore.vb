@@ -16,9 +16,9 @@ Friend NotInheritable Class BridgitUserMemoryStore
     Private Sub New()
     End Sub
 
-    Friend Shared Function LoadMemories() As List(Of KnowledgeUserMemory)
+    Friend Shared Function LoadMemories(Optional forUpdate As Boolean = False) As List(Of KnowledgeUserMemory)
         SyncLock SyncRoot
-            Return LoadProfileCore().Memories _
+            Return LoadProfileCore(forUpdate).Memories _
                 .Select(Function(memory) ConnectionKnowledgeStore.CloneUserMemory(memory)) _
                 .ToList()
         End SyncLock
@@ -43,7 +43,7 @@ Friend NotInheritable Class BridgitUserMemoryStore
             Throw New ArgumentNullException(NameOf(memory))
         End If
         SyncLock SyncRoot
-            Dim profile = LoadProfileCore()
+            Dim profile = LoadProfileCore(True)
             Dim prepared = ConnectionKnowledgeStore.CloneUserMemory(memory)
             prepared.Scope = "user"
             Dim stored = ConnectionKnowledgeStore.UpsertUserMemory(profile.Memories, prepared)
@@ -64,7 +64,7 @@ Friend NotInheritable Class BridgitUserMemoryStore
             Return False
         End If
         SyncLock SyncRoot
-            Dim profile = LoadProfileCore()
+            Dim profile = LoadProfileCore(True)
             Dim removed = profile.Memories.RemoveAll(
                 Function(memory)
                     Return memory IsNot Nothing AndAlso
@@ -112,7 +112,7 @@ Friend NotInheritable Class BridgitUserMemoryStore
         Return String.Join(vbCrLf, lines)
     End Function
 
-    Private Shared Function LoadProfileCore() As BridgitUserMemoryProfile
+    Private Shared Function LoadProfileCore(Optional forUpdate As Boolean = False) As BridgitUserMemoryProfile
         Dim storagePath = GetStoragePath()
         If Not File.Exists(storagePath) Then
             Return New BridgitUserMemoryProfile()
@@ -127,9 +127,12 @@ Friend NotInheritable Class BridgitUserMemoryStore
             End If
             profile.Memories = NormalizeMemories(profile.Memories)
             Return profile
+        Catch ex As IOException When forUpdate
+            Throw
         Catch
             ' If decryption or parsing fails, the file is read as plain JSON. If that fails too,
-            ' an empty profile is returned and the next save overwrites the file.
+            ' an empty profile is returned. A load for an update rethrows a read error instead, so
+            ' its save cannot overwrite the stored memories.
             Try
                 Dim profile = JsonConvert.DeserializeObject(Of BridgitUserMemoryProfile)(File.ReadAllText(storagePath))
                 If profile Is Nothing Then
@@ -137,6 +140,8 @@ Friend NotInheritable Class BridgitUserMemoryStore
                 End If
                 profile.Memories = NormalizeMemories(profile.Memories)
                 Return profile
+            Catch ex As IOException When forUpdate
+                Throw
             Catch
                 Return New BridgitUserMemoryProfile()
             End Try

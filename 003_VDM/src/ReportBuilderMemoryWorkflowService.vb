@@ -182,7 +182,7 @@ Friend NotInheritable Class ReportBuilderMemoryWorkflowService
         Dim profile As ConnectionKnowledgeProfile = Nothing
         Dim memories As List(Of KnowledgeUserMemory)
         If String.Equals(scope, "user", StringComparison.OrdinalIgnoreCase) Then
-            memories = BridgitUserMemoryStore.LoadMemories()
+            memories = BridgitUserMemoryStore.LoadMemories(True)
             LogPhase("user_memory_loaded")
         Else
             store = New ConnectionKnowledgeStore(context.ConnectionName)
