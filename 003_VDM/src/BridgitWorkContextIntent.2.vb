@@ -1,4 +1,4 @@
-Option Compare Text
+Option Compare Binary
 
 Imports System.Text.Json
 Imports System.Text.Json.Nodes

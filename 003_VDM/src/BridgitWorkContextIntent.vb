@@ -247,12 +247,12 @@ Friend NotInheritable Class BridgitWorkContextIntent
                         result = ToolError("contexts_not_read", "Call get_work_contexts and inspect its result before selecting a destination.")
                     ElseIf Not validIds.Contains(contextId) Then
                         result = ToolError("context_not_available", "Select only an exact context_id in the captured get_work_contexts result, or ask one focused clarification.")
-                    ElseIf contexts.First(Function(item) item.Id = contextId).RequiresOpen <> isOpen Then
+                    ElseIf contexts.First(Function(item) String.Equals(item.Id, contextId, StringComparison.Ordinal)).RequiresOpen <> isOpen Then
                         result = ToolError("context_action_mismatch", "Use open_work_context when requires_open is true; otherwise use select_work_context.")
                     Else
                         ' Final staleness check right before the decision leaves this method.
                         EnsureCurrent(snapshot, cancellationToken)
-                        BridgitChatLogger.LogEvent(chatId, "work_context.selected", New With {.round = round + 1, .toolCalls = toolsUsed, .capability = contexts.First(Function(item) item.Id = contextId).Kind.ToString(), .requiresOpen = contexts.First(Function(item) item.Id = contextId).RequiresOpen}, "", "")
+                        BridgitChatLogger.LogEvent(chatId, "work_context.selected", New With {.round = round + 1, .toolCalls = toolsUsed, .capability = contexts.First(Function(item) String.Equals(item.Id, contextId, StringComparison.Ordinal)).Kind.ToString(), .requiresOpen = contexts.First(Function(item) String.Equals(item.Id, contextId, StringComparison.Ordinal)).RequiresOpen}, "", "")
                         Return New BridgitWorkContextDecision() With {.SelectedContextId = contextId, .ViewFileName = viewFileName}
                     End If
                 Else
