@@ -209,7 +209,7 @@ Friend NotInheritable Class BridgitWorkContextIntent
                         result = ToolError("invalid_context_id", "Supply the exact context_id from get_work_contexts.")
                     ElseIf Not contextsRead Then
                         result = ToolError("contexts_not_read", "Read get_work_contexts before choosing parameter tools.")
-                    ElseIf Not contexts.Any(Function(item) item.Id = contextId AndAlso item.SupportsViewParameters) Then
+                    ElseIf Not contexts.Any(Function(item) String.Equals(item.Id, contextId, StringComparison.Ordinal) AndAlso item.SupportsViewParameters) Then
                         result = ToolError("parameter_tools_unavailable", "Choose a context that declares supports_view_parameters, or clarify the unavailable view.")
                     Else
                         BridgitChatLogger.LogEvent(chatId, "work_context.parameter_tools_selected", New With {.round = round + 1, .contextId = contextId}, "", "")
@@ -222,7 +222,7 @@ Friend NotInheritable Class BridgitWorkContextIntent
                         result = ToolError("invalid_context_id", "Supply the exact context_id from get_work_contexts.")
                     ElseIf Not contextsRead Then
                         result = ToolError("contexts_not_read", "Read get_work_contexts before choosing scheduler job tools.")
-                    ElseIf Not contexts.Any(Function(item) item.Id = contextId AndAlso item.SupportsSchedulerJobs) Then
+                    ElseIf Not contexts.Any(Function(item) String.Equals(item.Id, contextId, StringComparison.Ordinal) AndAlso item.SupportsSchedulerJobs) Then
                         result = ToolError("scheduler_tools_unavailable", "Choose a context that declares supports_scheduler_jobs, or clarify the unavailable job context.")
                     Else
                         BridgitChatLogger.LogEvent(chatId, "work_context.scheduler_tools_selected", New With {.round = round + 1, .contextId = contextId}, "", "")
