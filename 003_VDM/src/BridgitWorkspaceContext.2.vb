@@ -15,7 +15,9 @@ Partial Public Class BridgitWorkspaceContext
     ''' deduplicating.
     ''' </summary>
     Public Function HasCapability(capability As String) As Boolean
-        Return Capabilities.Any(Function(item) String.Equals(item, capability, StringComparison.OrdinalIgnoreCase))
+        SyncLock Me
+            Return Capabilities.Any(Function(item) String.Equals(item, capability, StringComparison.OrdinalIgnoreCase))
+        End SyncLock
     End Function
 End Class
 
@@ -122,7 +124,7 @@ Friend Module BridgitWorkspaceContextRegistry
         If String.IsNullOrWhiteSpace(resolvedWorkspaceId) OrElse Not PendingHandoffs.TryGetValue(resolvedWorkspaceId, handoff) Then Return False
         ' Entries older than four hours are evicted on read and reported as absent.
         If handoff Is Nothing OrElse handoff.CreatedAtUtc < DateTime.UtcNow.AddHours(-4) Then
-            PendingHandoffs.TryRemove(resolvedWorkspaceId, handoff)
+            PendingHandoffs.TryRemove(New KeyValuePair(Of String, BridgitWorkspaceHandoff)(resolvedWorkspaceId, handoff))
             handoff = Nothing
             Return False
         End If
@@ -137,7 +139,7 @@ Friend Module BridgitWorkspaceContextRegistry
         ' handoff in place.
         If Not String.Equals(handoff.HandoffId, (If(handoffId, "")).Trim(), StringComparison.Ordinal) Then Return False
 
-        Return PendingHandoffs.TryRemove(handoff.WorkspaceId, handoff)
+        Return PendingHandoffs.TryRemove(New KeyValuePair(Of String, BridgitWorkspaceHandoff)(handoff.WorkspaceId, handoff))
     End Function
 
     Private Function CreateWorkspace(workspaceId As String, connectionName As String, reportName As String, capability As String, observation As BridgitResultObservation) As BridgitWorkspaceContext
