@@ -98,7 +98,7 @@ Public Module ChatTurnState
         ' enumerating.
         Dim matchingKeys = _lastAgentResponseByChatStage.
             Keys.
-            Where(Function(key) key.StartsWith(stagePrefix, StringComparison.OrdinalIgnoreCase)).
+            Where(Function(key) key.StartsWith(stagePrefix, StringComparison.Ordinal)).
             ToList()
         For Each key In matchingKeys
             Dim removedAgentResponseId As String = Nothing
