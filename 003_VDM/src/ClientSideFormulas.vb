@@ -178,9 +178,9 @@ Module ClientSideFormulas
 
                                     FormulaNameSelection = Replace(FormulaNameSelection, "@Date", "'" & CStr(Date.Now.Date) & "'")
                                 End If
-                                ' The new column takes the field's position, and the date loops
-                                ' write to that ordinal.
-                                UpdateIndex = i
+                                ' The new column takes the field's position, or the next free one
+                                ' in a VoV pass, and the date loops write to that ordinal.
+                                UpdateIndex = If(CurrentFormula, Table.Columns.Count, i)
                                 SQLField = Replace(CStr(FormulaFieldName(a)), "@VDM.", "")
                                 ' Replace is case-sensitive, so only upper-case COMPUTE is
                                 ' removed.
@@ -679,7 +679,7 @@ Module ClientSideFormulas
                                     Dim crits() As String = Expression.Split(New String() {","}, StringSplitOptions.RemoveEmptyEntries)
                                     vdmDateFunction = crits(0)
                                     vdmFieldDateString = crits(1)
-                                    For Each TV As DataRow In TempVal.Tables(0).Rows
+                                    For Each TV As DataRow In Table.Rows
                                         'get start date
                                         If TV(vdmFieldDateString) Is DBNull.Value Then
                                             vdmFieldDate = #12:00:00 AM#
@@ -1104,7 +1104,8 @@ Module ClientSideFormulas
                         Next
                     End If
                 Catch ex As Exception
-
+                    ' A blank name comes from a cancelled Open dialog and is no error.
+                    If SelectedFormula <> "" Then XtraMessageBox.Show("Error with Formula. " & ex.Message, "Formula Error")
                 End Try
 
             Case "FormulaLookup"
@@ -1122,7 +1123,7 @@ Module ClientSideFormulas
 
                     Next
                 Catch ex As Exception
-
+                    XtraMessageBox.Show("Error listing Formulas. " & ex.Message, "Formula Error")
                 End Try
         End Select
     End Sub
