@@ -238,6 +238,9 @@ Module ClientSideGrouping
                 End If
             End If
         Next
+        If Return_String.EndsWith(", ") Then
+            Return_String = Return_String.Substring(0, Return_String.Length - 2)
+        End If
         Return_String &= ")"
         Return Return_String
     End Function
@@ -369,7 +372,7 @@ Module ClientSideGrouping
             For i As Integer = 0 To GroupColumns.Count - 1
                 ' For this connection type the requested name has its underscores removed,
                 ' matching CleanGroupNames, and the comparison ignores case.
-                If GroupName.Replace("_", "") = GroupColumns(i).CleanName.ToLower Then
+                If GroupName.Replace("_", "") = GroupColumns(i).CleanName.Replace("_", "").ToLower Then
                     Return GroupColumns(i)
                 End If
             Next
@@ -396,6 +399,9 @@ Module ClientSideGrouping
 
             End If
         Next
+        If Return_String.EndsWith(", ") Then
+            Return_String = Return_String.Substring(0, Return_String.Length - 2)
+        End If
         For i As Integer = 0 To SummaryColumns.Count - 1
             ' Summaries whose original name starts with "(@VDM." are left out of the select, so
             ' they have no result column.
@@ -410,8 +416,11 @@ Module ClientSideGrouping
 
                     Dim SubStatement = "it[""" & Column.CleanName & """]"
                     ' Only the first summary gets a leading ", " to follow the group keys; later
-                    ' ones are joined by a trailing ", ", and any ", " left at the end is trimmed
-                    ' below.
+                    ' ones are joined by a trailing ", " (or given a leading one when the text does
+                    ' not already end with one), and any ", " left at the end is trimmed below.
+                    If i > 0 AndAlso Not Return_String.EndsWith(", ") Then
+                        Return_String &= ", "
+                    End If
                     If i = SummaryColumns.Count - 1 And i = 0 Then
                         ' The alias Type_FieldName, e.g. "SUM_Amount", must stay in step with the
                         ' match in FixGroupTableNames, which renames it to its display name.
@@ -488,7 +497,7 @@ Module ClientSideGrouping
                 For i As Integer = 0 To VDMCSGroupedFieldsName.Count - 1
                     For c As Integer = 0 To Groups.Count - 1
                         If VDMCSGroupedFieldsName(i).Value.StartsWith("@VDMEX.") Then
-                            If CleanColumnName(VDMCSGroupedFieldsName(i).Value) = Groups(c) Then
+                            If CleanColumnName(VDMCSGroupedFieldsName(i).Value).Replace("_", "") = Groups(c).Replace("_", "") Then
                                 If i = VDMCSGroupedFieldsName.Count - 1 Then
                                     If VDMCSGroupedFieldsName(i).ReturnedName <> "" Then
                                         Order_By &= VDMCSGroupedFieldsName(i).ReturnedName & " ASC"
@@ -506,7 +515,7 @@ Module ClientSideGrouping
                                 Exit For
                             End If
                         Else
-                            If CleanColumnName(GetField(VDMCSGroupedFieldsName(i).Value)) = Groups(c) Then
+                            If CleanColumnName(GetField(VDMCSGroupedFieldsName(i).Value)).Replace("_", "") = Groups(c).Replace("_", "") Then
                                 If i = VDMCSGroupedFieldsName.Count - 1 Then
                                     If VDMCSGroupedFieldsName(i).ReturnedName <> "" Then
                                         Order_By &= VDMCSGroupedFieldsName(i).ReturnedName & " ASC"
