@@ -242,8 +242,8 @@ Friend NotInheritable Class ConnectionKnowledgeMaintenanceService
                 .JoinType = rule.JoinType
             })
             Dim existingForSignature As KnowledgeJoinRule = Nothing
-            ' The first rule in list order with a given signature wins. Later matches are
-            ' duplicates of it, and their learned evidence is moved to the survivor's Id.
+            ' The first enabled rule in list order with a given signature wins. Later matches
+            ' are duplicates of it, and their learned evidence is moved to the survivor's Id.
             If Not String.IsNullOrWhiteSpace(signature) AndAlso canonicalSignatures.TryGetValue(signature, existingForSignature) Then
                 report.Issues.Add(New KnowledgeMaintenanceIssue() With {
                     .Area = "Join Rules",
@@ -260,7 +260,7 @@ Friend NotInheritable Class ConnectionKnowledgeMaintenanceService
                     RetargetLearnedEvidence(profile.LearnedJoinEvidence, rule.Id, existingForSignature.Id, signature)
                     report.Changed = True
                 End If
-            ElseIf Not String.IsNullOrWhiteSpace(signature) Then
+            ElseIf Not String.IsNullOrWhiteSpace(signature) AndAlso rule.IsEnabled Then
                 canonicalSignatures(signature) = rule
             End If
         Next
