@@ -147,6 +147,8 @@ Partial Public Class ConnectionKnowledgeStore
             .Description = PreferLongerText(existing.Description, successfulQuery.Description),
             .UserRequest = existing.UserRequest,
             .SqlTemplate = If(successfulQuery.Sql, "").Trim(),
+            .SourceSqlTemplate = existing.SourceSqlTemplate,
+            .SourceSqlSha256 = existing.SourceSqlSha256,
             .SourceKind = existing.SourceKind,
             .SourceViewName = existing.SourceViewName,
             .SourceFilePath = existing.SourceFilePath,
@@ -273,7 +275,7 @@ Partial Public Class ConnectionKnowledgeStore
         Return New KnowledgeExampleReport With {
             .Id = Guid.NewGuid().ToString("N"),
             .Name = reportName.Trim(),
-            .Description = PreferLongerText(successfulQuery.Description, "Promoted from a successful ReportBuilder query."),
+            .Description = FirstNonEmpty(successfulQuery.Description, "Promoted from a successful ReportBuilder query."),
             .UserRequest = "",
             .SqlTemplate = successfulQuery.Sql.Trim(),
             .Parameters = CloneKnowledgeParameters(successfulQuery.Parameters),
@@ -477,7 +479,7 @@ Partial Public Class ConnectionKnowledgeStore
                 .Name = filter.Name,
                 .Statement = filter.Statement
             }
-            Dim existingIndex = cloned.FindIndex(Function(value) String.Equals(value.Name, name, StringComparison.OrdinalIgnoreCase))
+            Dim existingIndex = cloned.FindIndex(Function(value) String.Equals(If(value.Name, "").Trim(), name, StringComparison.OrdinalIgnoreCase))
             If existingIndex >= 0 Then
                 cloned(existingIndex) = item
             Else
