@@ -16,9 +16,9 @@ Partial Public Class ConnectionKnowledgeStore
         Dim tableSequence = ExtractSqlTableSequence(normalizedSql)
         Dim groupSignature = ExtractGroupBySignature(normalizedSql)
         Dim aggregateSignature = String.Join(",", GetAggregateFlags(normalizedSql).OrderBy(Function(flag) flag, StringComparer.OrdinalIgnoreCase))
-        ' This reads the raw SQL, not the normalized form, so ordinal sort positions such as
-        ' "ORDER BY 1" are not turned into "?".
-        Dim orderBySignature = ExtractOrderByShape(query.Sql)
+        ' This reads the SQL with only comments and trailing semicolons removed, not the normalized
+        ' form, so ordinal sort positions such as "ORDER BY 1" are not turned into "?".
+        Dim orderBySignature = ExtractOrderByShape(Regex.Replace(Regex.Replace(If(query.Sql, ""), "--[^\r\n]*|/\*.*?\*/", " ", RegexOptions.Singleline), "[\s;]+$", ""))
 
         Dim parts As New List(Of String)()
         ' Each section carries a label, so an empty section can be left out without shifting the
@@ -36,8 +36,8 @@ Partial Public Class ConnectionKnowledgeStore
     Public Shared Function NormalizeExampleSqlSignature(ByVal sql As String) As String
         If String.IsNullOrWhiteSpace(sql) Then Return ""
 
-        Dim normalized = sql.Replace(ChrW(13), " ").Replace(ChrW(10), " ")
-        normalized = Regex.Replace(normalized, "--.*?(?=\r|\n|$)", " ")
+        Dim normalized = Regex.Replace(sql, "--.*?(?=\r|\n|$)", " ")
+        normalized = normalized.Replace(ChrW(13), " ").Replace(ChrW(10), " ")
         normalized = Regex.Replace(normalized, "/\*.*?\*/", " ", RegexOptions.Singleline)
         ' Literals collapse to "?", so queries that differ only in values share a signature. A
         ' doubled quote, as in 'O''Brien', becomes "??".
