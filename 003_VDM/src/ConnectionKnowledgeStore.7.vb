@@ -208,7 +208,7 @@ Partial Public Class ConnectionKnowledgeStore
         Dim name = If(sourceName, "").Trim()
         Dim id = If(sourceId, "").Trim()
 
-        If String.IsNullOrWhiteSpace(kind) AndAlso String.IsNullOrWhiteSpace(name) AndAlso String.IsNullOrWhiteSpace(id) Then
+        If String.IsNullOrWhiteSpace(sourceKind) AndAlso String.IsNullOrWhiteSpace(name) AndAlso String.IsNullOrWhiteSpace(id) Then
             Return list
         End If
 
@@ -328,7 +328,7 @@ Partial Public Class ConnectionKnowledgeStore
     End Function
 
     Private Shared Function GetIdentifierTail(value As String) As String
-        Dim clean = CleanSqlIdentifier(value)
+        Dim clean = CleanSqlCompositeIdentifier(value)
         If String.IsNullOrWhiteSpace(clean) Then
             Return ""
         End If
