@@ -61,10 +61,9 @@ Partial Public Class ConnectionSchema
                             If j = Tuple.Members.Count - 1 Then
                                 Dim MemberInfo As SeeQueryResults.MemberInfo = GetMemberInfoByID(Tuple.MemberInfo, Tuple.Members(j)._ID)
 
-                                ' Every column member is assumed to resolve to a MemberInfo entry.
-                                ' A missing one raises an exception that is logged and rethrown by
-                                ' the outer Catch.
-                                If MemberInfo.levelName <> "" Then
+                                ' A column member without a MemberInfo entry is still added as a
+                                ' column group, keyed the same way but without an MKey.
+                                If MemberInfo Is Nothing OrElse MemberInfo.levelName <> "" Then
                                     Dim Member As Member = Tuple.Members(j)
 
                                     ' Column groups are keyed by name followed directly by _ID,
@@ -80,7 +79,7 @@ Partial Public Class ConnectionSchema
                                         NewColGroup.Group = ID
                                         NewColGroup.ColValues = New List(Of ColGroup)
 
-                                        NewColGroup.MKey = MemberInfo.memberKey
+                                        If MemberInfo IsNot Nothing Then NewColGroup.MKey = MemberInfo.memberKey
                                         'Name = HieararchyCaption
                                         NewColGroup.Name = GetGroupName(Tuple.MemberInfo, Member._ID)
                                         ColGroups.Add(NewColGroup)
@@ -211,9 +210,9 @@ Partial Public Class ConnectionSchema
                                 Dim MemberInfo As SeeQueryResults.MemberInfo = GetMemberInfoByID(Tuple.MemberInfo, Tuple.Members(j)._ID)
 
                                 ' In tuple mode every tuple adds a new top-level row group without
-                                ' a duplicate check. MemberInfo is used without a Nothing check,
-                                ' so a missing entry throws.
-                                If CheckMemberInfo Then  'Data in tuples 
+                                ' a duplicate check. A missing MemberInfo entry goes to the
+                                ' fallback below.
+                                If CheckMemberInfo AndAlso MemberInfo IsNot Nothing Then  'Data in tuples 
                                     Dim NewRowGroup As New RowGroup
                                     NewRowGroup._ID = MemberInfo._ID
                                     NewRowGroup.Index = Index
@@ -623,9 +622,10 @@ Partial Public Class ConnectionSchema
                         ColumnTypes.Add(GetType(Decimal))
                     Else
 
-                        ' Each measure column needs a ViewInfo measure with the same name, so that
-                        ' exactly one type is added per column. Under Option Compare Text this
-                        ' name match ignores case.
+                        ' A measure column takes the type of the ViewInfo measure with the same
+                        ' name, or Decimal when there is none, so that exactly one type is added
+                        ' per column. Under Option Compare Text this name match ignores case.
+                        Dim TypeCount As Integer = ColumnTypes.Count
                         For j = 0 To ViewInfo.Measures.Count - 1
                             If ViewInfo.Measures(j).Name = Table.Columns.Item(i).ColumnName Then
 
@@ -647,15 +647,17 @@ Partial Public Class ConnectionSchema
                                 Exit For
                             End If
                         Next
+                        If ColumnTypes.Count = TypeCount Then ColumnTypes.Add(GetType(Decimal))
                     End If
                     Continue For
                 End If
 
                 Dim PrimaryDatatype As Type = GetType(String)
+                Dim TextFound As Boolean = False
 
                 ' The first row sets the candidate type. In later rows "" becomes Nothing. A
                 ' differing type ends the scan: it falls back to String when there is no null
-                ' text, and takes the new row's type when there is.
+                ' text, and takes the new row's type when there is, unless text was already seen.
                 For j = 0 To Table.Rows.Count - 1
                     If ViewInfo.NullValueText = "" Then
                         Dim Row As DataRow = Table.Rows(j)
@@ -686,12 +688,13 @@ Partial Public Class ConnectionSchema
 
                             Dim RowType As Type
                             RowType = ReturnColumnType(ReturnMDXDatatype(Row.Item(i)))
+                            If RowType Is GetType(String) AndAlso Row.Item(i).ToString <> "" Then TextFound = True
                             If j > 0 Then
                                 If Row.Item(i).ToString = "" Then
                                     Table.Rows(j)(i) = Nothing
                                 Else
                                     If Not PrimaryDatatype Is RowType Then
-                                        PrimaryDatatype = RowType 'Changed for Proc Forma 
+                                        PrimaryDatatype = If(TextFound, GetType(String), RowType) 'Changed for Proc Forma 
                                         Exit For
                                     End If
                                 End If

@@ -225,8 +225,9 @@ Partial Public Class ConnectionSchema
 
                                 ' With row groups on columns, the last member of every tuple adds
                                 ' a new top-level row group keyed and captioned by its text. There
-                                ' is no duplicate check, so there is one entry per tuple.
-                                If RowsOnColumns Then
+                                ' is no duplicate check, so there is one entry per tuple. A missing
+                                ' MemberInfo entry goes to the fallback below.
+                                If RowsOnColumns AndAlso ThisMemberInfo IsNot Nothing Then
                                     'Grab Measure only from the last column on the axis.
                                     Dim newGroup As New RowGroup
                                     newGroup._ID = ThisMemberInfo._ID
