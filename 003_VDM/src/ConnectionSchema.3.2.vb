@@ -334,7 +334,11 @@ Partial Public Class ConnectionSchema
                     Else
                         Dim nRow As DataRow = Table.NewRow()
 
-                        Dim ColLoc As Integer = Table.Columns(ColGroups(j).Name).Ordinal
+                        Dim tempName As String = ColGroups(j).Name
+                        If tempName = "" Then
+                            tempName = "null"
+                        End If
+                        Dim ColLoc As Integer = Table.Columns(tempName).Ordinal
                         If ColCaption.Contains(ColGroups(j).Caption) Then
                             nRow.Item(ColLoc) = ColGroups(j).DisplayName
                             ColCaption.Add(ColGroups(j).Caption)
@@ -451,6 +455,8 @@ Partial Public Class ConnectionSchema
                 End If
                 ColLocation.Add(Table.Columns(RowGroups(i).Name).Ordinal)
                 AddRowsForGroupsSubRowsOnly(Table, ColGroups, RowGroups(i).RowValues, Value, ColLocation, Values, CellColCount)
+                Value.RemoveAt(Value.Count - 1)
+                ColLocation.RemoveAt(ColLocation.Count - 1)
             Else
                 Dim nRow As DataRow = Table.NewRow()
                 Dim ColLoc As Integer = Table.Columns(RowGroups(i).Name).Ordinal
@@ -640,7 +646,7 @@ Partial Public Class ConnectionSchema
 
             For k As Integer = Groups.Count - 1 To 0 Step -1
 
-                TempGroup = ReturnRowGroup(Groups(k).RowValues, Group, level - 1)
+                TempGroup = ReturnRowGroupByCaption(Groups(k).RowValues, Group, level - 1)
                 If TempGroup IsNot Nothing Then
                     Return TempGroup
                 End If

@@ -394,8 +394,9 @@ Partial Public Class ConnectionSchema
     End Function
 
     ''' <summary>
-    ''' Same path sharing as AddRowsForGroupsSubColumnsOnly. Inner levels check repeated captions
-    ''' against the path in Value, while leaf rows check against RowGroupText.
+    ''' Value and ColLocation hold the path of ancestors: an inner level adds its entry and removes it
+    ''' after its children. Inner levels check repeated captions against the path in Value, while
+    ''' leaf rows check against RowGroupText.
     ''' </summary>
     Private Function AddRowsForGroupsSubRowsOnly(Table As DataTable, ColGroups As List(Of ColGroup), RowGroups As List(Of RowGroup), Value As List(Of String), ColLocation As List(Of Integer), Values() As CellData, CellColCount As Integer) As DataTable
         Dim RowGroupText As New List(Of String)
@@ -411,6 +412,8 @@ Partial Public Class ConnectionSchema
                 ColLocation.Add(Table.Columns(RowGroups(I).Name).Ordinal)
 
                 AddRowsForGroupsSubRowsOnly(Table, ColGroups, RowGroups(I).RowValues, Value, ColLocation, Values, CellColCount)
+                Value.RemoveAt(Value.Count - 1)
+                ColLocation.RemoveAt(ColLocation.Count - 1)
             Else
                 Dim Row As DataRow = Table.NewRow
                 Dim Col As Integer = Table.Columns(RowGroups(I).Name).Ordinal
@@ -557,13 +560,12 @@ Partial Public Class ConnectionSchema
     End Function
 
     ''' <summary>
-    ''' At level 0 this matches Caption with case ignored. Deeper levels go through ReturnRowGroup,
-    ''' which matches by ID.
+    ''' At level 0 this matches Caption with case ignored; deeper levels recurse the same way.
     ''' </summary>
     Private Function ReturnRowGroupByCaption(Groups As List(Of RowGroup), Group As String, level As Integer, Optional ByVal CurrentOuterLevel As Integer = 0) As RowGroup
         If level > 0 Then
             For I As Integer = Groups.Count - 1 To 0 Step -1
-                Dim Group1 As RowGroup = ReturnRowGroup(Groups(I).RowValues, Group, level - 1, 0)
+                Dim Group1 As RowGroup = ReturnRowGroupByCaption(Groups(I).RowValues, Group, level - 1, 0)
                 If Not Group1 Is Nothing Then
                     Return Group1
                 End If
