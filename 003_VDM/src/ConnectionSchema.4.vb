@@ -128,7 +128,8 @@ Partial Public Class ConnectionSchema
 
     Private Function KillSqlServerSession(ByVal SqlCon As SqlConnection) As Boolean
 
-        If SqlCon Is Nothing Then Return False
+        ' A closed connection's physical session may already serve another caller from the pool.
+        If SqlCon Is Nothing OrElse SqlCon.State = ConnectionState.Closed Then Return False
 
         Dim ConnectionString As String = GetSqlServerCancelConnectionString(SqlCon)
 

@@ -96,15 +96,16 @@ Partial Public Class ConnectionSchema
     ''' failure is logged as Info only.
     ''' </summary>
     Private Function KillSqlServerSession(ByVal SqlCon As SqlConnection) As Boolean
-        If SqlCon Is Nothing Then Return False
+        ' A closed connection's physical session may already serve another caller from the pool.
+        If SqlCon Is Nothing OrElse SqlCon.State = ConnectionState.Closed Then Return False
 
         Dim KillConnectionString As String = GetSqlServerCancelConnectionString(SqlCon)
         If String.IsNullOrWhiteSpace(KillConnectionString) Then Return False
 
         Dim ServerSessionId As Integer
         Try
-            ' This can throw or give 0 once the connection is closed or broken, so the session id
-            ' is then looked up by connection id.
+            ' This can throw or give 0 once the connection is broken, so the session id is then
+            ' looked up by connection id.
             ServerSessionId = SqlCon.ServerProcessId
         Catch ex As Exception
             ServerSessionId = 0
