@@ -118,6 +118,7 @@ Partial Public Class ConnectionSchema
                             Else 'build sub levelgroups/measures for the columns
 
                                 Dim MemberInfo As SeeQueryResults.MemberInfo = GetMemberInfoByID(Tuple.MemberInfo, Tuple.Members(j)._ID)
+                                If MemberInfo Is Nothing Then Continue For
                                 If MemberInfo.levelName <> "" Then
                                     Dim LevelNo As Integer = Tuple.Members.Count - 1 - j
                                     'Are we looking for a group by name or caption???

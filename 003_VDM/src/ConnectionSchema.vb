@@ -78,6 +78,7 @@ Partial Public Class ConnectionSchema
                                 ' atleast when it comes to row groups. So we attempt to load
                                 ' by name/text as well but this appears to be incorrect.
                                 Dim ThisMemberInfo As MemberInfo = GetMemberInfoByID(SingleTuple.MemberInfo, SingleTuple.Members(i)._ID)
+                                If ThisMemberInfo Is Nothing Then Continue For
 
                                 ' Option Compare Text makes this test and the "Measures" tests
                                 ' below ignore case.
@@ -133,6 +134,7 @@ Partial Public Class ConnectionSchema
 
                                 ' Get properties by first checking our member info to get the MDX Name
                                 Dim ThisMemberInfo As MemberInfo = GetMemberInfoByID(SingleTuple.MemberInfo, SingleTuple.Members(i)._ID)
+                                If ThisMemberInfo Is Nothing Then Continue For
                                 If ThisMemberInfo.levelName <> "" Then
                                     ' Get our Parent Group then find the matching column.
                                     Dim MatchingColGroupIndex As Integer = SingleTuple.Members.Count() - 1 - i
@@ -415,7 +417,7 @@ Partial Public Class ConnectionSchema
                                     Dim ParentMember As Member = SingleTuple.Members(i + 1)
                                     'We need to return top Group for the level.
                                     Dim ParentMemberInfo As MemberInfo = GetMemberInfoByID(SingleTuple.MemberInfo, ParentMember._ID)
-                                    Dim ParentMemberHeaderText As String = ParentMemberInfo._ID
+                                    Dim ParentMemberHeaderText As String = If(ParentMemberInfo IsNot Nothing, ParentMemberInfo._ID, ParentMember._ID)
                                     Dim RowGroup As RowGroup = ReturnRowGroup(RowGroups, ParentMemberHeaderText, MatchingColGroupIndex - 1, RowGroups.Count - 1)
                                     If RowGroup IsNot Nothing Then
                                         Dim ThisMember As Member = SingleTuple.Members(i)
@@ -687,6 +689,7 @@ Partial Public Class ConnectionSchema
                                 Exit For
                             End If
                         Next
+                        If ColumnDataTypes.Count = i Then ColumnDataTypes.Add(GetType(Decimal))
                         'Need some typing handling.
                     End If
                     Continue For
@@ -752,10 +755,9 @@ Partial Public Class ConnectionSchema
                             Else
                                 'Our current type doesn't exist in our converted list. 
                                 If DataType IsNot ColumnDataType Then
-                                    ' Here a mismatch adopts the type of the mismatching cell and
-                                    ' stops scanning, instead of falling back to String as the
-                                    ' branch above does.
-                                    DataType = ColumnDataType
+                                    ' Here a mismatch falls back to String and stops scanning,
+                                    ' as the branch above does.
+                                    DataType = GetType(String)
                                     Exit For
                                 End If
                             End If
