@@ -57,12 +57,18 @@ Public Module CrystalReportImportBridge
             If converterProcess Is Nothing Then Throw New InvalidOperationException("Failed to start Crystal converter helper.")
             ' Both streams are read to the end before WaitForExit, since waiting first could stall
             ' once a redirected pipe buffer fills.
+            Dim stderrTask = converterProcess.StandardError.ReadToEndAsync()
             Dim stdout = converterProcess.StandardOutput.ReadToEnd()
-            Dim stderr = converterProcess.StandardError.ReadToEnd()
+            Dim stderr = stderrTask.Result
             converterProcess.WaitForExit()
 
             ' A non-zero exit code throws, and the message carries the helper's stdout and stderr.
             If converterProcess.ExitCode <> 0 Then
+                Try
+                    File.Delete(tempJsonPath)
+                Catch
+                    ' Best effort cleanup only.
+                End Try
                 Throw New InvalidOperationException(
                     $"Crystal converter helper failed with exit code {converterProcess.ExitCode}.{Environment.NewLine}{stdout}{Environment.NewLine}{stderr}")
             End If
