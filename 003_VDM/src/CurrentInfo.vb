@@ -103,7 +103,7 @@ Public Class CurrentInfo
                 emailFile.ExportList = New List(Of String)
             End If
             If emailFile.ExportList.Count > 0 Then
-                Dim email As New MailMessage
+                Using email As New MailMessage
                 Dim attachedFiles = New List(Of String)
                 Dim profile = VDMMain.GetEmailProfile(EmailProfile)
 
@@ -162,7 +162,7 @@ Public Class CurrentInfo
                     ' InStr returns the 1-based position or 0, so any semicolon makes this
                     ' condition true.
                     If InStr(emailFile.EmailTo, ";") Then
-                        Dim tos() = emailFile.EmailTo.Split(";"c)
+                        Dim tos() = emailFile.EmailTo.Split({";"c}, StringSplitOptions.RemoveEmptyEntries)
                         For Each toEmail In tos
                             email.To.Add(toEmail)
                         Next
@@ -172,7 +172,7 @@ Public Class CurrentInfo
                 End If
                 If emailFile.EmailCC <> "" Then
                     If InStr(emailFile.EmailCC, ";") Then
-                        Dim tos() = emailFile.EmailCC.Split(";"c)
+                        Dim tos() = emailFile.EmailCC.Split({";"c}, StringSplitOptions.RemoveEmptyEntries)
                         For Each toEmail In tos
                             email.CC.Add(toEmail)
                         Next
@@ -192,6 +192,7 @@ Public Class CurrentInfo
                     Dim masterAttachmentResult = EmailDeliveryService.Send(profile, email, Threading.CancellationToken.None)
                     GlobalVars.WriteLog(GlobalVars.ProcessID, Job, "Master email attachments emailed. " & EmailSendId & "; " & masterAttachmentResult.ToLogContext, False, "SendEmailAttachments", "Info", 11794, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection), LogSchedulerJob)
                 End If
+                End Using
             End If
         Catch ex As Exception
             GlobalVars.WriteLog(GlobalVars.ProcessID, Job, "Error Sending Master Email Attachments. " & EmailSendId & ". " & GlobalVars.GetExceptionDetails(ex), False, "SendEmailAttachments", "Error", 11795, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection), LogSchedulerJob)
@@ -285,7 +286,7 @@ Public Class CurrentInfo
     ''' </summary>
     Public Function ServiceRunning() As Boolean
         Dim ServiceName = ReturnServiceName()
-        Dim serviceStatus As New System.ServiceProcess.ServiceController(ServiceName)
+        Using serviceStatus As New System.ServiceProcess.ServiceController(ServiceName)
         Try
             If serviceStatus.Status = System.ServiceProcess.ServiceControllerStatus.Running Then
                 Return True
@@ -293,6 +294,7 @@ Public Class CurrentInfo
         Catch ex As Exception
             Return False
         End Try
+        End Using
         Return Nothing
     End Function
 
@@ -432,7 +434,8 @@ Public Class CurrentInfo
 
             ' WriteSchema stores column types with the data so the snapshot reads back typed.
             ' Names use month, day and year, then 12-hour time to the millisecond.
-            m_InsightsDS.WriteXml(m_SchedulerJob.Job.InsightsDataLocation + System.IO.Path.GetFileNameWithoutExtension(m_SchedulerJob.Job.SSJobName) + "\" + System.IO.Path.GetFileNameWithoutExtension(m_SchedulerJob.Job.View) + "\" + System.IO.Path.GetFileNameWithoutExtension(m_SchedulerJob.Job.JobName) + "\" + Date.Now().ToString("MMddyyyy_hhmmssfff") + ".xml", XmlWriteMode.WriteSchema)
+            Dim insightsStamp As String = Date.Now().ToString("MMddyyyy_hhmmssfff")
+            m_InsightsDS.WriteXml(m_SchedulerJob.Job.InsightsDataLocation + System.IO.Path.GetFileNameWithoutExtension(m_SchedulerJob.Job.SSJobName) + "\" + System.IO.Path.GetFileNameWithoutExtension(m_SchedulerJob.Job.View) + "\" + System.IO.Path.GetFileNameWithoutExtension(m_SchedulerJob.Job.JobName) + "\" + insightsStamp + ".xml", XmlWriteMode.WriteSchema)
 
             ' The two "Layout" copies sit one and two folders above the job folder, so
             ' ClearOldInsightsFiles never deletes them. Overwrite is on, so each keeps only the
@@ -440,7 +443,7 @@ Public Class CurrentInfo
             File.Copy(m_SchedulerJob.Job.View, m_SchedulerJob.Job.InsightsDataLocation + System.IO.Path.GetFileNameWithoutExtension(m_SchedulerJob.Job.SSJobName) + "\" + System.IO.Path.GetFileNameWithoutExtension(m_SchedulerJob.Job.View) + "\Layout", True)
             File.Copy(m_SchedulerJob.Job.SSJobName, m_SchedulerJob.Job.InsightsDataLocation + System.IO.Path.GetFileNameWithoutExtension(m_SchedulerJob.Job.SSJobName) + "\Layout", True)
 
-            GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.SchedulerJob.Job.JobName, "Export Insights Finished, file: " + m_SchedulerJob.Job.InsightsDataLocation + System.IO.Path.GetFileNameWithoutExtension(m_SchedulerJob.Job.SSJobName) + "\" + System.IO.Path.GetFileNameWithoutExtension(m_SchedulerJob.Job.View) + "\" + System.IO.Path.GetFileNameWithoutExtension(m_SchedulerJob.Job.JobName) + "\" + Date.Now().ToString("MMddyyyy_hhmmssfff") + ".xml", False, "", "Info", 9021, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
+            GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.SchedulerJob.Job.JobName, "Export Insights Finished, file: " + m_SchedulerJob.Job.InsightsDataLocation + System.IO.Path.GetFileNameWithoutExtension(m_SchedulerJob.Job.SSJobName) + "\" + System.IO.Path.GetFileNameWithoutExtension(m_SchedulerJob.Job.View) + "\" + System.IO.Path.GetFileNameWithoutExtension(m_SchedulerJob.Job.JobName) + "\" + insightsStamp + ".xml", False, "", "Info", 9021, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
         Catch ex As Exception
             GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.SchedulerJob.Job.JobName, "Error writing insights: " & ex.Message, False, "", "Error", 9020, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
         End Try
@@ -698,9 +701,9 @@ Public Class ServiceSettings
             m_Config = System.Configuration.ConfigurationManager.OpenMappedExeConfiguration(configMap, System.Configuration.ConfigurationUserLevel.None)
             Dim csSection As System.Configuration.ClientSettingsSection = DirectCast(m_Config.GetSection("userSettings/AutoScheduler.My.MySettings"), System.Configuration.ClientSettingsSection)
             For Each element As System.Configuration.SettingElement In csSection.Settings
-                ' Load sets the raw field directly, so OPTIONSLocation keeps its old expanded
-                ' value until the property is set.
-                If element.Name = "OPTIONS" Then m_OPTIONSLocation = element.Value.ValueXml.InnerText
+                ' Load sets the value through the property, so OPTIONSLocation gets the expanded
+                ' form of the loaded value.
+                If element.Name = "OPTIONS" Then OPTIONSLocationRaw = element.Value.ValueXml.InnerText
             Next
         End If
     End Sub

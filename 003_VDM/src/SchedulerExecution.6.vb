@@ -146,7 +146,7 @@ Partial Public Class SchedulerExecution
                 ' combined.
                 If EmailTo <> "" Then
                     If InStr(EmailTo, ";", vbTextCompare) <> 0 Then
-                        Dim MailRecipients() As String = EmailTo.Split(";"c)
+                        Dim MailRecipients() As String = EmailTo.Split({";"c}, StringSplitOptions.RemoveEmptyEntries)
                         For Each strReceipient As String In MailRecipients
                             GeneratedEmail.To.Add(strReceipient)
                         Next
@@ -156,7 +156,7 @@ Partial Public Class SchedulerExecution
                     End If
                 Else
                     If InStr(AttachmentsEmail.Recipient, ";", vbTextCompare) <> 0 Then
-                        Dim MailRecipients() As String = AttachmentsEmail.Recipient.Split(";"c)
+                        Dim MailRecipients() As String = AttachmentsEmail.Recipient.Split({";"c}, StringSplitOptions.RemoveEmptyEntries)
                         For Each strReceipient As String In MailRecipients
                             GeneratedEmail.To.Add(strReceipient)
                         Next
@@ -169,7 +169,7 @@ Partial Public Class SchedulerExecution
                 ' CC comes only from the job. The profile adds no CC.
                 If EmailCC <> "" Then
                     If InStr(EmailCC, ";", vbTextCompare) <> 0 Then
-                        Dim MailRecipients() As String = EmailCC.Split(";"c)
+                        Dim MailRecipients() As String = EmailCC.Split({";"c}, StringSplitOptions.RemoveEmptyEntries)
                         For Each strReceipient As String In MailRecipients
                             GeneratedEmail.CC.Add(strReceipient)
                         Next
@@ -218,7 +218,7 @@ Partial Public Class SchedulerExecution
             GeneratedEmail.Body = MailBody
             If EmailTo <> "" Then
                 If InStr(EmailTo, ";", vbTextCompare) <> 0 Then
-                    Dim MailRecipients() As String = EmailTo.Split(";"c)
+                    Dim MailRecipients() As String = EmailTo.Split({";"c}, StringSplitOptions.RemoveEmptyEntries)
                     For Each strReceipient As String In MailRecipients
                         GeneratedEmail.To.Add(strReceipient)
                     Next
@@ -228,7 +228,7 @@ Partial Public Class SchedulerExecution
                 End If
             Else
                 If InStr(AttachmentsEmail.Recipient, ";", vbTextCompare) <> 0 Then
-                    Dim MailRecipients() As String = AttachmentsEmail.Recipient.Split(";"c)
+                    Dim MailRecipients() As String = AttachmentsEmail.Recipient.Split({";"c}, StringSplitOptions.RemoveEmptyEntries)
                     For Each strReceipient As String In MailRecipients
                         GeneratedEmail.To.Add(strReceipient)
                     Next
@@ -240,7 +240,7 @@ Partial Public Class SchedulerExecution
             End If
             If EmailCC <> "" Then
                 If InStr(EmailCC, ";", vbTextCompare) <> 0 Then
-                    Dim MailRecipients() As String = EmailCC.Split(";"c)
+                    Dim MailRecipients() As String = EmailCC.Split({";"c}, StringSplitOptions.RemoveEmptyEntries)
                     For Each strReceipient As String In MailRecipients
                         GeneratedEmail.CC.Add(strReceipient)
                     Next
@@ -302,7 +302,7 @@ Partial Public Class SchedulerExecution
 
             ' Alerts go only to the profile recipient. The job's To and CC are not used here.
             If InStr(SuccessEmail.Recipient, ";", vbTextCompare) <> 0 Then
-                Dim MailRecipients() As String = SuccessEmail.Recipient.Split(";"c)
+                Dim MailRecipients() As String = SuccessEmail.Recipient.Split({";"c}, StringSplitOptions.RemoveEmptyEntries)
                 For Each strReceipient As String In MailRecipients
                     GeneratedEmail.To.Add(strReceipient)
                 Next
@@ -339,7 +339,7 @@ Partial Public Class SchedulerExecution
             GeneratedEmail.Body = FailuresBody
 
             If InStr(FailureEmail.Recipient, ";", vbTextCompare) <> 0 Then
-                Dim MailRecipients() As String = FailureEmail.Recipient.Split(";"c)
+                Dim MailRecipients() As String = FailureEmail.Recipient.Split({";"c}, StringSplitOptions.RemoveEmptyEntries)
                 For Each strReceipient As String In MailRecipients
                     GeneratedEmail.To.Add(strReceipient)
 

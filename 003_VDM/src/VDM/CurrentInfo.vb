@@ -74,7 +74,7 @@ Public Class CurrentInfo
 
             If l.ExportList.Count > 0 Then
 
-                Dim xMailMessage = New MailMessage
+                Using xMailMessage As New MailMessage
                 Dim xSmtpClient = New SmtpClient
                 Dim EProfile = VDMMain.GetEmailProfile(EmailProfile)
 
@@ -92,7 +92,7 @@ Public Class CurrentInfo
 
                 If l.EmailTo <> "" Then
                     If InStr(l.EmailTo, ";") Then
-                        Dim l1() = l.EmailTo.Split(";")
+                        Dim l1() = l.EmailTo.Split({";"c}, StringSplitOptions.RemoveEmptyEntries)
                         For Each l2 As String In l1
                             xMailMessage.To.Add(l2)
                         Next
@@ -103,7 +103,7 @@ Public Class CurrentInfo
 
                 If l.EmailCC <> "" Then
                     If InStr(l.EmailCC, ";") Then
-                        Dim l1() = l.EmailCC.Split(";")
+                        Dim l1() = l.EmailCC.Split({";"c}, StringSplitOptions.RemoveEmptyEntries)
                         For Each l2 As String In l1
                             xMailMessage.CC.Add(l2)
                         Next
@@ -121,6 +121,7 @@ Public Class CurrentInfo
                 xSmtpClient.EnableSsl = EProfile.SSL
 
                 If l.ExportList.Count > 0 Then xSmtpClient.Send(xMailMessage)
+                End Using
 
             End If
 
@@ -245,7 +246,7 @@ Public Class CurrentInfo
 
         Dim sn = ReturnServiceName()
 
-        Dim l As New System.ServiceProcess.ServiceController(sn)
+        Using l As New System.ServiceProcess.ServiceController(sn)
 
         Try
             'see if I can get status, if not, then assume server is not running
@@ -254,6 +255,7 @@ Public Class CurrentInfo
         Catch
             Return False
         End Try
+        End Using
     End Function
     Public Property CalendarStatus As String
         Get
@@ -382,12 +384,13 @@ Public Class CurrentInfo
             DeleteInsights()
 
             'save the schema and data
-            InsightsDS.WriteXml(SchedulerJob.Job.InsightsDataLocation & IO.Path.GetFileNameWithoutExtension(SchedulerJob.Job.SSJobName) & "-" & IO.Path.GetFileNameWithoutExtension(SchedulerJob.Job.View) & "-" & IO.Path.GetFileNameWithoutExtension(SchedulerJob.Job.JobName) & "-" & Date.Now.ToString("yyyy-MM-dd-HH-mm-ss") & ".insights", XmlWriteMode.WriteSchema)
+            Dim insightsStamp As String = Date.Now.ToString("yyyy-MM-dd-HH-mm-ss")
+            InsightsDS.WriteXml(SchedulerJob.Job.InsightsDataLocation & IO.Path.GetFileNameWithoutExtension(SchedulerJob.Job.SSJobName) & "-" & IO.Path.GetFileNameWithoutExtension(SchedulerJob.Job.View) & "-" & IO.Path.GetFileNameWithoutExtension(SchedulerJob.Job.JobName) & "-" & insightsStamp & ".insights", XmlWriteMode.WriteSchema)
             'copy the schedule and view files
             IO.File.Copy(SchedulerJob.Job.View, SchedulerJob.Job.InsightsDataLocation & IO.Path.GetFileNameWithoutExtension(SchedulerJob.Job.SSJobName) & "-" & IO.Path.GetFileNameWithoutExtension(SchedulerJob.Job.View) & "-View.png", True)
             IO.File.Copy(SchedulerJob.Job.SSJobName, SchedulerJob.Job.InsightsDataLocation & IO.Path.GetFileNameWithoutExtension(SchedulerJob.Job.SSJobName) & "-View.png", True)
 
-            SaveError(LogID, Current.SchedulerJob.Job.JobName, "Insights data saved to " & SchedulerJob.Job.InsightsDataLocation & IO.Path.GetFileNameWithoutExtension(SchedulerJob.Job.SSJobName) & "-" & IO.Path.GetFileNameWithoutExtension(SchedulerJob.Job.View) & "-" & IO.Path.GetFileNameWithoutExtension(SchedulerJob.Job.JobName) & "-" & Date.Now.ToString("yyyy-MM-dd-HH-mm-ss") & ".insights", False, "", "INSIGHTS", 9021, DataInfo.ReturnConnection(DataInfo.SelectedConnection))
+            SaveError(LogID, Current.SchedulerJob.Job.JobName, "Insights data saved to " & SchedulerJob.Job.InsightsDataLocation & IO.Path.GetFileNameWithoutExtension(SchedulerJob.Job.SSJobName) & "-" & IO.Path.GetFileNameWithoutExtension(SchedulerJob.Job.View) & "-" & IO.Path.GetFileNameWithoutExtension(SchedulerJob.Job.JobName) & "-" & insightsStamp & ".insights", False, "", "INSIGHTS", 9021, DataInfo.ReturnConnection(DataInfo.SelectedConnection))
 
         Catch ex As Exception
             SaveError(LogID, Current.SchedulerJob.Job.JobName, "Error saving Insights Data - " & ex.Message, False, "", "INSIGHTS", 9020, DataInfo.ReturnConnection(DataInfo.SelectedConnection))
