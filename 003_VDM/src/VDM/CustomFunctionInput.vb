@@ -73,7 +73,7 @@ Public Class CustomFunctionInput
                 End If
             End If
         Catch ex As Exception
-
+            MessageBox.Show(ex.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
 End Class
