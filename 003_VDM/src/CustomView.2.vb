@@ -33,6 +33,8 @@ Partial Module CustomView
 	''' logs and shows a message. Sections written before the error stay in the file.
 	''' </summary>
 	Public Sub SaveCustomQuery(Report As ViewInfo, Optional throwOnError As Boolean = False)
+		Dim sw As StreamWriter = Nothing
+		Dim fs As FileStream = Nothing
 		Try
 			ValidateNativeParameterSerialization(Report)
 
@@ -53,7 +55,7 @@ Partial Module CustomView
 
 			' This writer overwrites the file, so each save starts from an empty file. Every later
 			' open appends.
-			Dim sw As StreamWriter = New StreamWriter(GlobalVars.CQVFileName)
+			sw = New StreamWriter(GlobalVars.CQVFileName)
 			Dim i As Integer = 0
 			Dim tempExpression As VDMExpression
 
@@ -332,7 +334,7 @@ Partial Module CustomView
 			' The text writer buffers, so it is closed before each FileStream opens in append
 			' mode. Otherwise a start tag would land after the layout bytes written below it.
 			' Every section that follows keeps the same close, append, close order.
-			Dim fs As FileStream = New FileStream(GlobalVars.CQVFileName, FileMode.Append)
+			fs = New FileStream(GlobalVars.CQVFileName, FileMode.Append)
 			Dim i2 As Integer
 
 			If VDMMain.dvgReportResults.ViewCollection.Count > 0 Then
@@ -683,8 +685,11 @@ Partial Module CustomView
 			If throwOnError Then
 				Throw
 			End If
-			GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Error saving View: " & ex.Message, False, "", "Error", 3179, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection), Nothing)
+			GlobalVars.WriteLog(GlobalVars.ProcessID, If(GlobalVars.RunInfo?.View?.ViewName, ""), "Error saving View: " & ex.Message, False, "", "Error", 3179, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection), Nothing)
 			XtraMessageBox.Show("Error saving View: " & ex.Message, "Error")
+		Finally
+			If sw IsNot Nothing Then sw.Dispose()
+			If fs IsNot Nothing Then fs.Dispose()
 		End Try
 	End Sub
 
