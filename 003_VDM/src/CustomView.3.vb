@@ -15,6 +15,8 @@ Imports System.Xml.Serialization
 Partial Module CustomView
 
     Public Sub SaveViewFromVoV(ByVal Report As ViewInfo, ByVal FileName As String)
+        Dim oW As System.IO.StreamWriter = Nothing
+        Dim fsRS As System.IO.FileStream = Nothing
         Try
             ' This runs before the file is opened, so if it throws, the catch reports the error
             ' and nothing is written.
@@ -26,7 +28,7 @@ Partial Module CustomView
             ' The writer appends, so an existing file at FileName keeps its old content and this
             ' view is added after it. Only the default view directory is created above, so the
             ' folder of FileName must already exist.
-            Dim oW As New System.IO.StreamWriter(FileName, True)
+            oW = New System.IO.StreamWriter(FileName, True)
             Dim iCount As Integer = 0
             If Report.SourceTables.Count > 0 Then
                 ' InStr returns the match position, so any non-zero result counts as True. Reverse
@@ -266,7 +268,7 @@ Partial Module CustomView
             ' flushes buffered text, so markers and data land in the file in the order they are
             ' written, and the next handle can open the file.
             oW.Close()
-            Dim fsRS As New System.IO.FileStream(FileName, System.IO.FileMode.Append) ' create File Stream object to store the file
+            fsRS = New System.IO.FileStream(FileName, System.IO.FileMode.Append) ' create File Stream object to store the file
             fsRS.Close()
             oW = New System.IO.StreamWriter(FileName, True)
             oW.Write("!!StartDVGDetails!!" & vbNewLine)
@@ -376,8 +378,11 @@ Partial Module CustomView
         Catch ex As Exception
             ' Errors are logged and shown but not rethrown, so the caller gets no exception when a
             ' save fails.
-            GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Error saving View: " & ex.Message, False, "", "Error", 3180, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection), Nothing)
+            GlobalVars.WriteLog(GlobalVars.ProcessID, If(GlobalVars.RunInfo?.View?.ViewName, ""), "Error saving View: " & ex.Message, False, "", "Error", 3180, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection), Nothing)
             XtraMessageBox.Show("Error saving View: " & ex.Message, "Error")
+        Finally
+            If oW IsNot Nothing Then oW.Dispose()
+            If fsRS IsNot Nothing Then fsRS.Dispose()
         End Try
     End Sub
     ''' <summary>
