@@ -159,8 +159,9 @@ Partial Module CustomView
 
                                 ' Loads the layout only to get its report name, which is the key
                                 ' used for replacement.
-                                Dim xRpt As XtraReport = ReportLayoutLoader.LoadReportXtraReport(sr.Report)
-                                sr.Name = xRpt.Name
+                                Using xRpt As XtraReport = ReportLayoutLoader.LoadReportXtraReport(sr.Report)
+                                    sr.Name = xRpt.Name
+                                End Using
                                 ReportsSaved.Add(sr.Name)
 
                                 ' remove if exists yet

@@ -1106,9 +1106,9 @@ Partial Module CustomView
                                 i = i + 1
                             End While
                             SubReport.Report = ReportLayoutLoader.GetReportLinesAsXmlIfNeeded(SubReport.Report)
-                            Dim xrp As DevExpress.XtraReports.UI.XtraReport
-                            xrp = ReportLayoutLoader.LoadReportXtraReport(SubReport.Report)
-                            SubReport.Name = GetFinishedReportSubReportName(xrp)
+                            Using xrp As DevExpress.XtraReports.UI.XtraReport = ReportLayoutLoader.LoadReportXtraReport(SubReport.Report)
+                                SubReport.Name = GetFinishedReportSubReportName(xrp)
+                            End Using
                             v.SubReports.Add(SubReport)
 
                         Case "StartVisualizeData" '4.0.0.3
