@@ -31,8 +31,8 @@ Partial Module CustomView
     ''' This function is used to save the viewinfo class structure to a file.  The class structure that is used in the query builder is no longer compatable with the class structure that is used in the final report.
     ''' </summary>
     Public Sub SaveVoVQuery(ByVal Report As ViewInfo, Optional ByVal VoVBuilder As Boolean = False, Optional ByVal throwOnError As Boolean = False)
-        Dim OutFile As StreamWriter
-        Dim OutStream As FileStream
+        Dim OutFile As StreamWriter = Nothing
+        Dim OutStream As FileStream = Nothing
         Dim Count As Integer
         Dim CountField As Integer = 0
         Dim WindowID As String
@@ -429,8 +429,11 @@ Partial Module CustomView
             ' With throwOnError the exception is rethrown with its stack intact. Otherwise it is
             ' logged and shown, and the caller sees no error.
             If throwOnError Then Throw
-            GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Error saving VoV Query. " & ex.Message, False, "", "Error", 3184, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection), Nothing)
+            GlobalVars.WriteLog(GlobalVars.ProcessID, If(GlobalVars.RunInfo Is Nothing, "", GlobalVars.RunInfo.View.ViewName), "Error saving VoV Query. " & ex.Message, False, "", "Error", 3184, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection), Nothing)
             XtraMessageBox.Show("Error saving VoV Query. " & ex.Message, "Error")
+        Finally
+            If OutStream IsNot Nothing Then OutStream.Close()
+            If OutFile IsNot Nothing Then OutFile.Close()
         End Try
     End Sub
 
