@@ -179,8 +179,8 @@ Partial Module CustomView
     Public Sub PopulateFormFromView(ByVal Report As ViewInfo, ByVal VoV As Boolean)
         Try
             Dim TheConnection As ConnectionSchema = AppConnections.ReturnConnection(AppConnections.SelectedConnection)
-            ' This flag and ViewOpening are cleared only at the end of the Try. After an exception
-            ' both stay True, because the Catch only logs.
+            ' This flag and ViewOpening are cleared at the end of the Try, and by the Catch after an
+            ' exception.
             ProcessingVoVSingleView = True
             VDMMain.TLFilter.Nodes.Clear()
             VDMMain.ResetTLGroup(False)
@@ -380,6 +380,8 @@ Partial Module CustomView
             ViewOpening = False
         Catch ex As Exception
             ' Load errors are logged and not rethrown, so the caller gets no failure signal.
+            ProcessingVoVSingleView = False
+            ViewOpening = False
             WriteLog(ProcessID, RunInfo.View.ViewName, "Unable to load View." & ex.Message, False, "", "Error", 3185, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
         End Try
 

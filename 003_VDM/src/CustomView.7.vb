@@ -1598,6 +1598,7 @@ Partial Module CustomView
 
         Catch ex As Exception
             ProcessingVoVSingleView = False
+            GlobalVars.ViewOpening = False
             v.ViewOpenend = False
             Dim Msg As String
             Msg = ex.Message
