@@ -274,6 +274,7 @@ Partial Module CustomView
 
                         Case "CSGrouping"
                             step1 = "CSGrouping"
+                            v.CSGrouping = (Values(2) = "True")
                             If Not ASForm Then
                                 VDMMain.chkClientSideGrouping.Checked = Values(2)
                                 If Values(2) = True Then
@@ -293,6 +294,7 @@ Partial Module CustomView
 
                         Case "CSSorting"
                             step1 = "CSSorting"
+                            v.CSSorting = (Values(2) = "True")
                             If Not ASForm Then
                                 VDMMain.chkClientSideSorting.Checked = Values(2)
                                 If Values(2) = True Then
@@ -581,6 +583,7 @@ Partial Module CustomView
 
                         Case "UseAdvancedQuery"
                             step1 = "UseAdvancedQuery"
+                            v.UseAdvancedQuery = (Values(2) = "True")
                             If Not ASForm Then
                                 If Values(2) = "True" Then
                                     VDMMain.chkUseAdvancedQuery.Checked = True
@@ -1185,6 +1188,7 @@ Partial Module CustomView
 
                         Case "ExpandableGroups"
                             step1 = "ExpandableGroups"
+                            v.ExpandableGroups = (Values(2) = "True")
                             If Not ASForm Then
                                 If Values(2) = "True" Then
                                     v.ExpandableGroups = True
@@ -1549,7 +1553,7 @@ Partial Module CustomView
             If VDMMain.TLFilter.Nodes.Count = 0 Then VDMMain.ResetTLFilter(False)
 
             GlobalVars.UpdateOldDatabaseFunctionsFSGS(v)
-            v.ReplaceNumericNulls = VDMMain.chkReplaceNumericNulls.Checked
+            If Not ASForm Then v.ReplaceNumericNulls = VDMMain.chkReplaceNumericNulls.Checked
 
             If SourceTables.Count = 0 Then
                 For Each rf In v.ReportFields
