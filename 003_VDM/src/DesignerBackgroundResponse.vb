@@ -138,9 +138,14 @@ Friend NotInheritable Class DesignerBackgroundResponse
             ' A cancellation persisted by an earlier run is sent again before polling. It has its
             ' own 30-second limit, independent of the caller's token.
             If pending.CancelRequested Then
-                Using cancelToken As New Threading.CancellationTokenSource(TimeSpan.FromSeconds(30))
-                    Await Sdk.CancelResponseAsync(pending.ResponseId, cancelToken.Token).ConfigureAwait(False)
-                End Using
+                Try
+                    Using cancelToken As New Threading.CancellationTokenSource(TimeSpan.FromSeconds(30))
+                        Await Sdk.CancelResponseAsync(pending.ResponseId, cancelToken.Token).ConfigureAwait(False)
+                    End Using
+                Catch ex As Exception
+                    ' A job that already ended cannot be cancelled; polling below reports its real status.
+                    BridgitChatLogger.LogEvent(ChatId, "designer.provider_cancel_unconfirmed", New With {.ResponseId = pending.ResponseId, .ErrorType = ex.GetType().Name}, "", "")
+                End Try
             End If
             Dim response = Await RetrieveAsync(pending, token).ConfigureAwait(False)
             Return Await FinishAsync(response, pending, token).ConfigureAwait(False)
