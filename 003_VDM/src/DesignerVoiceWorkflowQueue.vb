@@ -168,6 +168,7 @@ Friend Module DesignerVoiceWorkflowQueue
 		Dim active As Ticket = Nothing
 		Dim dispatchException As Exception = Nothing
 		Dim failedTicket As Ticket = Nothing
+		Dim released As Boolean = False
 		' Yields first because ResumePending does not await this task, so its caller is never held
 		' up by the pump's work.
 		Await Task.Yield()
@@ -176,7 +177,12 @@ Friend Module DesignerVoiceWorkflowQueue
 				Dim waitTask As Task = Nothing
 				active = Nothing
 				SyncLock state.Gate
-					If state.Removed OrElse state.Pending.Count = 0 Then Exit Do
+					If state.Removed OrElse state.Pending.Count = 0 Then
+						state.Running = False
+						state.Current = Nothing
+						released = True
+						Exit Do
+					End If
 					If state.ActiveTurns > 0 Then
 						waitTask = state.Changed.Task
 					Else
@@ -243,8 +249,10 @@ Friend Module DesignerVoiceWorkflowQueue
 		Finally
 			SyncLock state.Gate
 				' Clearing Running lets a later ResumePending start a fresh pump.
-				state.Running = False
-				state.Current = Nothing
+				If Not released Then
+					state.Running = False
+					state.Current = Nothing
+				End If
 			End SyncLock
 		End Try
 		If dispatchException IsNot Nothing Then
