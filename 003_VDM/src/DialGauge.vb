@@ -86,8 +86,8 @@ Partial Public Class DialGauge
 
 
         ' Option Compare Text makes these matches case-insensitive. Nothing or any other name
-        ' falls back to N0. "P" multiplies by 100, so an amount of 50 reads as five thousand
-        ' percent.
+        ' falls back to N0. Percentage appends a literal percent sign, so an amount of 50 reads
+        ' as 50%.
         Select Case FormatType
             Case "Currency"
                 LabelFormat = "C0"
@@ -102,7 +102,7 @@ Partial Public Class DialGauge
             Case "Number"
                 LabelFormat = "N0"
             Case "Percentage"
-                LabelFormat = "P"
+                LabelFormat = "0\%"
             Case Else
                 LabelFormat = "N0"
         End Select
@@ -113,20 +113,20 @@ Partial Public Class DialGauge
         If Max = 0 Then
         Else
             ' Integer assignment rounds. Max = 1000 gives 200, so the labels read 0, 200 … 1000.
-            ' Max = 12 gives 2, so the top label reads 10.
+            ' Max = 12 gives 2, so the scale labels are worked out from Max itself.
             MaxSections = Max / 5
             ' The scale spans 280 degrees (130 to 410). Convert.ToInt32 rounds half to even: Max =
             ' 1000 gives 4 per degree, and any Max up to 140 gives 0.
             MaxPerDegree = Convert.ToInt32(Max / 280)
 
-            ' Zero per degree moves the needle one degree per unit, so Max = 100 with an amount of
-            ' 100 gives 230.
+            ' Both branches scale the amount over the 280 degrees, so Max = 100 with an amount of
+            ' 100 gives 410.
             If MaxPerDegree = 0 Then
-                CurrentDegree = 130 + CurrentAmount
+                CurrentDegree = 130 + Convert.ToInt32(CurrentAmount / Max * 280)
             Else
                 ' Max = 2800 gives 10 per degree, so an amount of 1400 puts the needle at 130 +
                 ' 140 = 270, straight up.
-                CurrentDegree = 130 + (CurrentAmount / MaxPerDegree)
+                CurrentDegree = 130 + Convert.ToInt32(CurrentAmount / Max * 280)
             End If
 
             ' Amounts above Max pin the needle at 415, five degrees past the top label.
@@ -141,23 +141,29 @@ Partial Public Class DialGauge
         g.FillEllipse(BrushA, Container1)
         g.SmoothingMode = SmoothingMode.HighQuality
         g.DrawArc(pen, Container1, 130, 57.75)
+        pen.Dispose()
         pen = New Pen(Brushes.Purple, 15)
         g.SmoothingMode = SmoothingMode.HighQuality
         g.DrawArc(pen, Container1, 186, 57.75)
+        pen.Dispose()
         pen = New Pen(Brushes.Orange, 15)
         g.SmoothingMode = SmoothingMode.HighQuality
         g.DrawArc(pen, Container1, 242, 57.75)
+        pen.Dispose()
         pen = New Pen(Brushes.Yellow, 15)
         g.SmoothingMode = SmoothingMode.HighQuality
         g.DrawArc(pen, Container1, 298, 60)
+        pen.Dispose()
         pen = New Pen(Brushes.Green, 15)
         g.SmoothingMode = SmoothingMode.HighQuality
         g.DrawArc(pen, Container1, 354, 57)
+        pen.Dispose()
         pen = New Pen(Brushes.Black, 15)
         g.SmoothingMode = SmoothingMode.HighQuality
         ' Fills the 80-degree gap at the bottom, from 410 to 490 (50 to 130), that the scale
         ' leaves uncovered.
         g.FillPie(BrushA, x + 33, y + 33, w - 66, h - 66, 410, 80)
+        pen.Dispose()
         pen = New Pen(Brushes.Black, 15)
         g.SmoothingMode = SmoothingMode.HighQuality
 
@@ -178,6 +184,7 @@ Partial Public Class DialGauge
             If angle = 130 Or angle = 186 Or angle = 242 Or angle = 298 Or angle = 354 Or angle = 410 Then
                 SDistance = 30
                 distance -= 8
+                pen.Dispose()
                 pen = New Pen(Brushes.Black, 3)
                 showLabel = True
 
@@ -185,19 +192,20 @@ Partial Public Class DialGauge
                     Case 130
                         LabelText = "0"
                     Case 186
-                        LabelText = (MaxSections * 1).ToString(LabelFormat)
+                        LabelText = Convert.ToInt32(Max / 5 * 1).ToString(LabelFormat)
                     Case 242
-                        LabelText = (MaxSections * 2).ToString(LabelFormat)
+                        LabelText = Convert.ToInt32(Max / 5 * 2).ToString(LabelFormat)
                     Case 298
-                        LabelText = (MaxSections * 3).ToString(LabelFormat)
+                        LabelText = Convert.ToInt32(Max / 5 * 3).ToString(LabelFormat)
                     Case 354
-                        LabelText = (MaxSections * 4).ToString(LabelFormat)
+                        LabelText = Convert.ToInt32(Max / 5 * 4).ToString(LabelFormat)
                     Case 410
-                        LabelText = (MaxSections * 5).ToString(LabelFormat)
+                        LabelText = Convert.ToInt32(Max / 5 * 5).ToString(LabelFormat)
                 End Select
 
             Else
                 SDistance = 20
+                pen.Dispose()
                 pen = New Pen(Brushes.Black, 1)
             End If
 
@@ -241,6 +249,7 @@ Partial Public Class DialGauge
                 LabelstringFormat.Alignment = StringAlignment.Center
                 LabelstringFormat.LineAlignment = StringAlignment.Center
                 g.DrawString(LabelText, Valuefont, brush, [end], LabelstringFormat)
+                LabelstringFormat.Dispose()
                 showLabel = False
             End If
 
@@ -255,6 +264,7 @@ Partial Public Class DialGauge
 
         Next
 
+        pen.Dispose()
         pen = New Pen(Brushes.Black, 2)
         g.DrawEllipse(pen, Container2)
 
@@ -263,9 +273,11 @@ Partial Public Class DialGauge
         rect = New RectangleF(Me.ClientRectangle.Width / 2 - (w - 30) / 2, Me.ClientRectangle.Height / 2 - (h - 30) / 2, w - 30, h - 30)
 
         Dim CenterRectangle0 As New RectangleF                      'Rectangle that holds the arrow-center and shading
+        pen.Dispose()
         pen = New Pen(Brushes.Black, 1)
         ' The hub is one eighth of the size, centred on the point the needle turns about.
         CenterRectangle0 = New RectangleF(Me.ClientRectangle.Width / 2 - (w / 8) / 2, Me.ClientRectangle.Height / 2 - (h / 8) / 2, w / 8, h / 8)
+        BrushA.Dispose()
         BrushA = New LinearGradientBrush(CenterRectangle0, Color.Silver, Color.Black, LinearGradientMode.ForwardDiagonal)
         g.FillEllipse(BrushA, CenterRectangle0)
         g.DrawEllipse(pen, CenterRectangle0)
@@ -274,6 +286,7 @@ Partial Public Class DialGauge
         ' The readout box is one third wide and one tenth high, placed below the centre.
         CenterRectangle0 = New Rectangle(Me.ClientRectangle.Width / 2 - (w / 3) / 2, Me.ClientRectangle.Height / 2 - (h / 11) / 2 + (h / 3) - 19, w / 3, h / 10)
         CenterRectangle = New Rectangle(Me.ClientRectangle.Width / 2 - (w / 3) / 2, Me.ClientRectangle.Height / 2 - (h / 11) / 2 + (h / 3) - 19, w / 3, h / 10)
+        BrushA.Dispose()
         BrushA = New LinearGradientBrush(CenterRectangle, Color.Silver, Color.Black, LinearGradientMode.ForwardDiagonal)
         g.FillRectangle(BrushA, CenterRectangle0)
         g.DrawRectangle(pen, CenterRectangle)
@@ -289,8 +302,14 @@ Partial Public Class DialGauge
         start = New Point((Me.ClientRectangle.Width) / 2, (Me.ClientRectangle.Height) / 2)
         angle = CurrentDegree
         Call Me.SetEndPoint()
+        pen.Dispose()
         pen = New Pen(Brushes.Orange, 3)
         g.DrawLine(pen, [end], start)
+        pen.Dispose()
+        BrushA.Dispose()
+        amountFont.Dispose()
+        Valuefont.Dispose()
+        stringFormat.Dispose()
 
         y += h
 

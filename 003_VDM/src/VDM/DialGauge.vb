@@ -85,7 +85,7 @@ Public Class DialGauge
             Case "Decimal"
                 Format_str = "N"
             Case "Percent"
-                Format_str = "P"
+                Format_str = "0\%"
             Case "Money"
                 Format_str = "C"
             Case "FixPoint"
@@ -102,17 +102,13 @@ Public Class DialGauge
         ' When Max is 0 this is skipped, so inc_cof and Total_count keep their last values, 0 on
         ' the first paint.
         If Me.Max <> 0 Then
-            ' Rounds to nearest, so a Max of 12 gives 2 and the top label reads 10.
+            ' Rounds to nearest, so a Max of 12 gives 2; the scale labels are worked out from Max
+            ' itself.
             inc_cof = CType(Me.Max / 5, Integer)
-            ' The 280 is the sweep in degrees. Max 1000 gives inc 4, so an amount of 500 points at
-            ' 130 + 125 = 255.
+            ' The 280 is the sweep in degrees. The amount is scaled over it, so Max 1000 with an
+            ' amount of 500 points at 130 + 140 = 270.
             inc = Convert.ToInt32(Me.Max / 280)
-            If inc = 0 Then
-                ' Below a Max of about 140, inc is 0 and each unit turns the needle one degree.
-                Total_count = 130 + CurrentAmount
-            Else
-                Total_count = CType(130 + CurrentAmount / inc, Integer)
-            End If
+            Total_count = 130 + Convert.ToInt32(CurrentAmount / Me.Max * 280)
             If CurrentAmount > Me.Max Then
                 ' Only amounts strictly above Max are held at 415, 5 degrees past the last tick.
                 Total_count = 415
@@ -121,22 +117,28 @@ Public Class DialGauge
         g.FillEllipse(myBrush2, Dialrect2)
         g.SmoothingMode = Drawing2D.SmoothingMode.HighQuality
         g.DrawArc(Dial_Pen, Dialrect2, 130, 57.75)
+        Dial_Pen.Dispose()
         Dial_Pen = New Pen(Brushes.Purple, 15)
         g.SmoothingMode = Drawing2D.SmoothingMode.HighQuality
         g.DrawArc(Dial_Pen, Dialrect2, 186, 57.75)
+        Dial_Pen.Dispose()
         Dial_Pen = New Pen(Brushes.Orange, 15)
         g.SmoothingMode = Drawing2D.SmoothingMode.HighQuality
         g.DrawArc(Dial_Pen, Dialrect2, 242, 57.75)
+        Dial_Pen.Dispose()
         Dial_Pen = New Pen(Brushes.Yellow, 15)
         g.SmoothingMode = Drawing2D.SmoothingMode.HighQuality
         g.DrawArc(Dial_Pen, Dialrect2, 298, 60)
+        Dial_Pen.Dispose()
         Dial_Pen = New Pen(Brushes.Green, 15)
         g.SmoothingMode = Drawing2D.SmoothingMode.HighQuality
         g.DrawArc(Dial_Pen, Dialrect2, 354, 57)
+        Dial_Pen.Dispose()
         Dial_Pen = New Pen(Brushes.Black, 15)
         g.SmoothingMode = Drawing2D.SmoothingMode.HighQuality
         ' 410 plus 80 wraps to 130, so this pie fills exactly the gap below the scale.
         g.FillPie(myBrush2, Dial_x + 33, Dial_y + 33, Dial_width - 66, Dial_height - 66, 410, 80)
+        Dial_Pen.Dispose()
         Dial_Pen = New Pen(Brushes.Black, 15)
         g.SmoothingMode = Drawing2D.SmoothingMode.HighQuality
         angle = 130
@@ -150,24 +152,26 @@ Public Class DialGauge
             If angle = 130 Or angle = 186 Or angle = 242 Or angle = 298 Or angle = 354 Or angle = 410 Then
                 length = 30
                 distance -= 8
+                Dial_Pen.Dispose()
                 Dial_Pen = New Pen(Brushes.Black, 3)
                 flag = True
                 Select Case angle
                     Case 130
                         st_num = "0"
                     Case 186
-                        st_num = (inc_cof * 1).ToString(Format_str)
+                        st_num = Convert.ToInt32(Me.Max / 5 * 1).ToString(Format_str)
                     Case 242
-                        st_num = (inc_cof * 2).ToString(Format_str)
+                        st_num = Convert.ToInt32(Me.Max / 5 * 2).ToString(Format_str)
                     Case 298
-                        st_num = (inc_cof * 3).ToString(Format_str)
+                        st_num = Convert.ToInt32(Me.Max / 5 * 3).ToString(Format_str)
                     Case 354
-                        st_num = (inc_cof * 4).ToString(Format_str)
+                        st_num = Convert.ToInt32(Me.Max / 5 * 4).ToString(Format_str)
                     Case 410
-                        st_num = (inc_cof * 5).ToString(Format_str)
+                        st_num = Convert.ToInt32(Me.Max / 5 * 5).ToString(Format_str)
                 End Select
             Else
                 length = 20
+                Dial_Pen.Dispose()
                 Dial_Pen = New Pen(Brushes.Black, 1)
             End If
             fcn_get_center()
@@ -202,6 +206,7 @@ Public Class DialGauge
                 InnerStringFormat.Alignment = StringAlignment.Center
                 InnerStringFormat.LineAlignment = StringAlignment.Center
                 g.DrawString(st_num, Myformat2, Dial_Brush, CType(center, PointF), InnerStringFormat)
+                InnerStringFormat.Dispose()
                 flag = False
             End If
             angle += 13.75
@@ -212,17 +217,21 @@ Public Class DialGauge
             iCount += 1
         Loop Until iCount > 20
 
+        Dial_Pen.Dispose()
         Dial_Pen = New Pen(Brushes.Black, 2)
         g.DrawEllipse(Dial_Pen, Diarect3)
         Dim New_Faceplate As RectangleF = New RectangleF(Me.ClientRectangle.Width / 2 - (Dial_width - 30) / 2, Me.ClientRectangle.Height / 2 - (Dial_height - 30) / 2, Dial_width - 30, Dial_height - 30)
 
+        Dial_Pen.Dispose()
         Dial_Pen = New Pen(Brushes.Black, 1)
         Dim rectangle As RectangleF = New RectangleF(Me.ClientRectangle.Width / 2 - (Dial_width / 8) / 2, Me.ClientRectangle.Height / 2 - (Dial_height / 8) / 2, Dial_width / 8, Dial_height / 8)
+        myBrush2.Dispose()
         myBrush2 = New LinearGradientBrush(rectangle, Color.Silver, Color.Black, LinearGradientMode.BackwardDiagonal)
         g.FillEllipse(myBrush2, rectangle)
         g.DrawEllipse(Dial_Pen, rectangle)
         Dim digrectangle As RectangleF = New Rectangle(Me.ClientRectangle.Width / 2 - (Dial_width / 3) / 2, Me.ClientRectangle.Height / 2 - (Dial_height / 11) / 2 + Dial_height / 3 - 19, Dial_width / 3, Dial_height / 10)
         Dim digrectangle2 As Rectangle = New Rectangle(Me.ClientRectangle.Width / 2 - (Dial_width / 3) / 2, Me.ClientRectangle.Height / 2 - (Dial_height / 11) / 2 + Dial_height / 3 - 19, Dial_width / 3, Dial_height / 10)
+        myBrush2.Dispose()
         myBrush2 = New LinearGradientBrush(digrectangle2, Color.Silver, Color.Black, LinearGradientMode.BackwardDiagonal)
         g.FillRectangle(myBrush2, digrectangle)
         g.DrawRectangle(Dial_Pen, digrectangle2)
@@ -234,8 +243,14 @@ Public Class DialGauge
         ' Total_count is the needle angle in degrees, on the same scale as the ticks.
         angle = Total_count
         fcn_get_center()
+        Dial_Pen.Dispose()
         Dial_Pen = New Pen(Brushes.Orange, 3)
         g.DrawLine(Dial_Pen, center, needle)
+        Dial_Pen.Dispose()
+        myBrush2.Dispose()
+        Myformat.Dispose()
+        Myformat2.Dispose()
+        TXT_format.Dispose()
         Dial_y = Dial_y + Dial_height
     End Sub
 
