@@ -26,9 +26,9 @@ Public Class DialogClipboardMessageFilter
         Dim focusedControl = GetFocusedControl(activeForm)
         If focusedControl Is Nothing Then Return False
 
-        ' This reads the live keyboard state, not the message. Only the Control bit is tested, so
-        ' Ctrl+Shift+C is handled like Ctrl+C.
-        Dim isCtrl As Boolean = (Control.ModifierKeys And Keys.Control) = Keys.Control
+        ' This reads the live keyboard state, not the message. Control must be down and Alt up
+        ' (AltGr reports as Ctrl+Alt); Shift is ignored, so Ctrl+Shift+C is handled like Ctrl+C.
+        Dim isCtrl As Boolean = (Control.ModifierKeys And (Keys.Control Or Keys.Alt)) = Keys.Control
         If Not isCtrl Then Return False
 
         ' The low word of WParam is the virtual-key code, which the Keys letter values equal.
