@@ -72,8 +72,8 @@ Partial Class DynamicQueryForm
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
         Me.ClientSize = New System.Drawing.Size(839, 389)
-        Me.Controls.Add(Me.PanelControl2)
         Me.Controls.Add(Me.TxtDynamicQuery)
+        Me.Controls.Add(Me.PanelControl2)
         Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.SizableToolWindow
         Me.Name = "DynamicQueryForm"
         Me.StartPosition = System.Windows.Forms.FormStartPosition.CenterScreen
