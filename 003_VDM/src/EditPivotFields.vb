@@ -83,7 +83,7 @@ Public Class EditPivotFields
         ' trailing space, and without it that entry would match no case. Option Compare Text makes
         ' these labels case-insensitive. Text that matches no case leaves the field's interval
         ' unchanged.
-        Select Case Trim(Me.cmbGroupInterval.SelectedText)
+        Select Case Trim(Me.cmbGroupInterval.Text)
             Case "Default"
                 Field.GroupInterval = PivotGroupInterval.Default
             Case "Date"
@@ -124,7 +124,7 @@ Public Class EditPivotFields
     End Sub
 
     Private Sub cmbGroupInterval_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmbGroupInterval.SelectedIndexChanged
-        If (UpdateAvailable = True) Then
+        If (UpdateAvailable = True) AndAlso Me.lstFields.SelectedItem IsNot Nothing Then
             ' Edits go straight to the live grid field, and this form keeps no copy to revert to.
             Dim Field As PivotGridField = VDMMain.pvtDetails.Fields.Item(Me.lstFields.SelectedItem)
             ApplyGroupInterval(Field)
@@ -188,6 +188,7 @@ Public Class EditPivotFields
     End Sub
 
     Private Sub btnFieldOptionCurrency1_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles btnFieldOptionCurrency1.ItemClick
+        If Me.lstFields.SelectedItem Is Nothing Then Exit Sub
         Dim Field As PivotGridField = VDMMain.pvtDetails.Fields.Item(Me.lstFields.SelectedItem)
         Field.ValueFormat.FormatType = Utils.FormatType.Numeric
         ' Zero-decimal currency in the current culture: 1123.4 shows as $1,123 under en-US.
@@ -197,6 +198,7 @@ Public Class EditPivotFields
     End Sub
 
     Private Sub btnFieldOptionCurrency2_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles btnFieldOptionCurrency2.ItemClick
+        If Me.lstFields.SelectedItem Is Nothing Then Exit Sub
         Dim Field As PivotGridField = VDMMain.pvtDetails.Fields.Item(Me.lstFields.SelectedItem)
         Field.ValueFormat.FormatType = Utils.FormatType.Numeric
         Field.ValueFormat.FormatString = "c2"
@@ -204,6 +206,7 @@ Public Class EditPivotFields
     End Sub
 
     Private Sub btnFieldOptionDate1_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles btnFieldOptionDate1.ItemClick
+        If Me.lstFields.SelectedItem Is Nothing Then Exit Sub
         Dim Field As PivotGridField = VDMMain.pvtDetails.Fields.Item(Me.lstFields.SelectedItem)
         Field.ValueFormat.FormatType = Utils.FormatType.DateTime
         ' "/" in a custom pattern is the culture's date separator, so the output follows the
@@ -213,6 +216,7 @@ Public Class EditPivotFields
     End Sub
 
     Private Sub btnFieldOptionDate2_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles btnFieldOptionDate2.ItemClick
+        If Me.lstFields.SelectedItem Is Nothing Then Exit Sub
         Dim Field As PivotGridField = VDMMain.pvtDetails.Fields.Item(Me.lstFields.SelectedItem)
         Field.ValueFormat.FormatType = Utils.FormatType.DateTime
         Field.ValueFormat.FormatString = "MM/dd/yy"
@@ -220,6 +224,7 @@ Public Class EditPivotFields
     End Sub
 
     Private Sub btnFieldOptionDate3_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles btnFieldOptionDate3.ItemClick
+        If Me.lstFields.SelectedItem Is Nothing Then Exit Sub
         Dim Field As PivotGridField = VDMMain.pvtDetails.Fields.Item(Me.lstFields.SelectedItem)
         Field.ValueFormat.FormatType = Utils.FormatType.DateTime
         Field.ValueFormat.FormatString = "MMMM dd yyyy"
@@ -227,6 +232,7 @@ Public Class EditPivotFields
     End Sub
 
     Private Sub btnFieldOptionDate4_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles btnFieldOptionDate4.ItemClick
+        If Me.lstFields.SelectedItem Is Nothing Then Exit Sub
         Dim Field As PivotGridField = VDMMain.pvtDetails.Fields.Item(Me.lstFields.SelectedItem)
         Field.ValueFormat.FormatType = Utils.FormatType.DateTime
         Field.ValueFormat.FormatString = "MMMM yyyy"
@@ -234,6 +240,7 @@ Public Class EditPivotFields
     End Sub
 
     Private Sub btnFieldOptionDate5_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles btnFieldOptionDate5.ItemClick
+        If Me.lstFields.SelectedItem Is Nothing Then Exit Sub
         Dim Field As PivotGridField = VDMMain.pvtDetails.Fields.Item(Me.lstFields.SelectedItem)
         Field.ValueFormat.FormatType = Utils.FormatType.DateTime
         Field.ValueFormat.FormatString = "yyyyMMdd"
@@ -241,6 +248,7 @@ Public Class EditPivotFields
     End Sub
 
     Private Sub btnFieldOptionDate6_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles btnFieldOptionDate6.ItemClick
+        If Me.lstFields.SelectedItem Is Nothing Then Exit Sub
         Dim Field As PivotGridField = VDMMain.pvtDetails.Fields.Item(Me.lstFields.SelectedItem)
         Field.ValueFormat.FormatType = Utils.FormatType.DateTime
         Field.ValueFormat.FormatString = "MMddyyyy"
@@ -248,6 +256,7 @@ Public Class EditPivotFields
     End Sub
 
     Private Sub btnFieldOptionNumeric1_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles btnFieldOptionNumeric1.ItemClick
+        If Me.lstFields.SelectedItem Is Nothing Then Exit Sub
         Dim Field As PivotGridField = VDMMain.pvtDetails.Fields.Item(Me.lstFields.SelectedItem)
         Field.ValueFormat.FormatType = Utils.FormatType.Numeric
         ' N0 rounds and keeps group separators: 1123.6 shows as 1,124.
@@ -256,6 +265,7 @@ Public Class EditPivotFields
     End Sub
 
     Private Sub btnFieldOptionNumeric2_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles btnFieldOptionNumeric2.ItemClick
+        If Me.lstFields.SelectedItem Is Nothing Then Exit Sub
         Dim Field As PivotGridField = VDMMain.pvtDetails.Fields.Item(Me.lstFields.SelectedItem)
         Field.ValueFormat.FormatType = Utils.FormatType.Numeric
         ' A comma between digit placeholders turns on group separators: 1123 shows as 1,123.
@@ -264,6 +274,7 @@ Public Class EditPivotFields
     End Sub
 
     Private Sub btnFieldOptionNumeric3_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles btnFieldOptionNumeric3.ItemClick
+        If Me.lstFields.SelectedItem Is Nothing Then Exit Sub
         Dim Field As PivotGridField = VDMMain.pvtDetails.Fields.Item(Me.lstFields.SelectedItem)
         Field.ValueFormat.FormatType = Utils.FormatType.Numeric
         Field.ValueFormat.FormatString = "N2"
@@ -271,6 +282,7 @@ Public Class EditPivotFields
     End Sub
 
     Private Sub btnFieldOptionNumeric4_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles btnFieldOptionNumeric4.ItemClick
+        If Me.lstFields.SelectedItem Is Nothing Then Exit Sub
         Dim Field As PivotGridField = VDMMain.pvtDetails.Fields.Item(Me.lstFields.SelectedItem)
         Field.ValueFormat.FormatType = Utils.FormatType.Numeric
         ' Same grouping with two fixed decimals: 1123.456 shows as 1,123.46.
@@ -279,6 +291,7 @@ Public Class EditPivotFields
     End Sub
 
     Private Sub btnFieldOptionPercentage1_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles btnFieldOptionPercentage1.ItemClick
+        If Me.lstFields.SelectedItem Is Nothing Then Exit Sub
         Dim Field As PivotGridField = VDMMain.pvtDetails.Fields.Item(Me.lstFields.SelectedItem)
         Field.ValueFormat.FormatType = Utils.FormatType.Numeric
         ' P formats multiply by 100: 0.256 shows as 26% here, 25.6% with P1 and 25.60% with P2
@@ -288,6 +301,7 @@ Public Class EditPivotFields
     End Sub
 
     Private Sub btnFieldOptionPercentage2_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles btnFieldOptionPercentage2.ItemClick
+        If Me.lstFields.SelectedItem Is Nothing Then Exit Sub
         Dim Field As PivotGridField = VDMMain.pvtDetails.Fields.Item(Me.lstFields.SelectedItem)
         Field.ValueFormat.FormatType = Utils.FormatType.Numeric
         Field.ValueFormat.FormatString = "P1"
@@ -295,6 +309,7 @@ Public Class EditPivotFields
     End Sub
 
     Private Sub btnFieldOptionPercentage3_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles btnFieldOptionPercentage3.ItemClick
+        If Me.lstFields.SelectedItem Is Nothing Then Exit Sub
         Dim Field As PivotGridField = VDMMain.pvtDetails.Fields.Item(Me.lstFields.SelectedItem)
         Field.ValueFormat.FormatType = Utils.FormatType.Numeric
         Field.ValueFormat.FormatString = "P2"
@@ -302,6 +317,7 @@ Public Class EditPivotFields
     End Sub
 
     Private Sub btnFieldOptionLeft_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles btnFieldOptionLeft.ItemClick
+        If Me.lstFields.SelectedItem Is Nothing Then Exit Sub
         Dim Field As PivotGridField = VDMMain.pvtDetails.Fields.Item(Me.lstFields.SelectedItem)
         ' Near and Far mean left and right in a left-to-right layout. Only the cell appearance is
         ' set, not the field header.
@@ -310,18 +326,21 @@ Public Class EditPivotFields
     End Sub
 
     Private Sub btnFieldOptionCenter_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles btnFieldOptionCenter.ItemClick
+        If Me.lstFields.SelectedItem Is Nothing Then Exit Sub
         Dim Field As PivotGridField = VDMMain.pvtDetails.Fields.Item(Me.lstFields.SelectedItem)
         Field.Appearance.Cell.TextOptions.HAlignment = Utils.HorzAlignment.Center
         VDMMain.pvtDetails.Refresh()
     End Sub
 
     Private Sub btnFieldOptionRight_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles btnFieldOptionRight.ItemClick
+        If Me.lstFields.SelectedItem Is Nothing Then Exit Sub
         Dim Field As PivotGridField = VDMMain.pvtDetails.Fields.Item(Me.lstFields.SelectedItem)
         Field.Appearance.Cell.TextOptions.HAlignment = Utils.HorzAlignment.Far
         VDMMain.pvtDetails.Refresh()
     End Sub
 
     Private Sub btnFieldOptionTime1_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles btnFieldOptionTime1.ItemClick
+        If Me.lstFields.SelectedItem Is Nothing Then Exit Sub
         Dim Field As PivotGridField = VDMMain.pvtDetails.Fields.Item(Me.lstFields.SelectedItem)
         Field.ValueFormat.FormatType = Utils.FormatType.DateTime
         ' HH is the 24-hour clock: 1:23 in the afternoon shows as 13:23.
@@ -330,6 +349,7 @@ Public Class EditPivotFields
     End Sub
 
     Private Sub btnFieldOptionTime2_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles btnFieldOptionTime2.ItemClick
+        If Me.lstFields.SelectedItem Is Nothing Then Exit Sub
         Dim Field As PivotGridField = VDMMain.pvtDetails.Fields.Item(Me.lstFields.SelectedItem)
         Field.ValueFormat.FormatType = Utils.FormatType.DateTime
         ' "tt" is the culture's AM/PM designator: 13:23 shows as 1:23 PM under en-US.
@@ -338,6 +358,7 @@ Public Class EditPivotFields
     End Sub
 
     Private Sub btnFieldOptionTime3_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles btnFieldOptionTime3.ItemClick
+        If Me.lstFields.SelectedItem Is Nothing Then Exit Sub
         Dim Field As PivotGridField = VDMMain.pvtDetails.Fields.Item(Me.lstFields.SelectedItem)
         Field.ValueFormat.FormatType = Utils.FormatType.DateTime
         Field.ValueFormat.FormatString = "h:mm:ss tt"
@@ -345,6 +366,7 @@ Public Class EditPivotFields
     End Sub
 
     Private Sub btnFieldOptionText_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles btnFieldOptionText.ItemClick
+        If Me.lstFields.SelectedItem Is Nothing Then Exit Sub
         Dim Field As PivotGridField = VDMMain.pvtDetails.Fields.Item(Me.lstFields.SelectedItem)
         ' FormatType None with an empty string removes value formatting, so values show with their
         ' default text.
@@ -360,7 +382,7 @@ Public Class EditPivotFields
     End Sub
 
     Private Sub cmbSummaryMode_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbSummaryMode.SelectedIndexChanged
-        If (UpdateAvailable = True) Then
+        If (UpdateAvailable = True) AndAlso Me.lstFields.SelectedItem IsNot Nothing Then
             Dim Field As PivotGridField = VDMMain.pvtDetails.Fields.Item(Me.lstFields.SelectedItem)
             ApplySummaryMode(Field)
         End If
@@ -369,7 +391,7 @@ Public Class EditPivotFields
     Private Sub ApplySummaryMode(ByVal Field As PivotGridField)
         ' Unlike the group interval, there is no Trim here, so each label must match its designer
         ' item exactly apart from case.
-        Select Case Me.cmbSummaryMode.SelectedText
+        Select Case Me.cmbSummaryMode.Text
             Case "Default"
                 Field.SummaryDisplayType = DevExpress.Data.PivotGrid.PivotSummaryDisplayType.Default
             Case "Absolute Variation"

@@ -84,7 +84,7 @@ Public Class EditPivotFields
     ''' </summary>
     Private Sub fChangeGroupInterval(ByVal textEditorField As DevExpress.XtraPivotGrid.PivotGridField)
         With textEditorField
-            Dim selectedInterval As String = cmbGroupInterval.SelectedText
+            Dim selectedInterval As String = cmbGroupInterval.Text
             If selectedInterval = "Undefined" Then
                 .GroupInterval = DevExpress.XtraPivotGrid.PivotGroupInterval.Default
             ElseIf selectedInterval = "Date" Then
@@ -129,7 +129,7 @@ Public Class EditPivotFields
     ''' Ignored until the list has been filled and while it is being rebuilt.
     ''' </summary>
     Private Sub cmbGroupInterval_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbGroupInterval.SelectedIndexChanged
-        If isEventsActive = True Then
+        If isEventsActive = True AndAlso lstFields.SelectedItem IsNot Nothing Then
             Dim pvtField As DevExpress.XtraPivotGrid.PivotGridField = VDMMain.pvtDetails.Fields(lstFields.SelectedItem)
             fChangeGroupInterval(pvtField)
         End If
@@ -210,6 +210,7 @@ Public Class EditPivotFields
     ''' the new format is painted. Under en-US, "c2" shows 22345.12 as $22,345.12.
     ''' </summary>
     Private Sub btnFieldOptionCurrency1_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles btnFieldOptionCurrency1.ItemClick
+        If lstFields.SelectedItem Is Nothing Then Exit Sub
         Dim pvtField As DevExpress.XtraPivotGrid.PivotGridField = VDMMain.pvtDetails.Fields(lstFields.SelectedItem)
 
         pvtField.ValueFormat.FormatType = DevExpress.Utils.FormatType.Numeric
@@ -218,6 +219,7 @@ Public Class EditPivotFields
     End Sub
 
     Private Sub btnFieldOptionCurrency2_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles btnFieldOptionCurrency2.ItemClick
+        If lstFields.SelectedItem Is Nothing Then Exit Sub
         Dim pvtField As DevExpress.XtraPivotGrid.PivotGridField = VDMMain.pvtDetails.Fields(lstFields.SelectedItem)
 
         pvtField.ValueFormat.FormatType = DevExpress.Utils.FormatType.Numeric
@@ -226,6 +228,7 @@ Public Class EditPivotFields
     End Sub
 
     Private Sub btnFieldOptionDate1_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles btnFieldOptionDate1.ItemClick
+        If lstFields.SelectedItem Is Nothing Then Exit Sub
         Dim pvtField As DevExpress.XtraPivotGrid.PivotGridField = VDMMain.pvtDetails.Fields(lstFields.SelectedItem)
 
         ' With "yyyyMMdd", 14 July 2008 is shown as 20080714.
@@ -235,6 +238,7 @@ Public Class EditPivotFields
     End Sub
 
     Private Sub btnFieldOptionDate2_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles btnFieldOptionDate2.ItemClick
+        If lstFields.SelectedItem Is Nothing Then Exit Sub
         Dim pvtField As DevExpress.XtraPivotGrid.PivotGridField = VDMMain.pvtDetails.Fields(lstFields.SelectedItem)
 
         pvtField.ValueFormat.FormatType = DevExpress.Utils.FormatType.DateTime
@@ -243,6 +247,7 @@ Public Class EditPivotFields
     End Sub
 
     Private Sub btnFieldOptionDate3_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles btnFieldOptionDate3.ItemClick
+        If lstFields.SelectedItem Is Nothing Then Exit Sub
         Dim pvtField As DevExpress.XtraPivotGrid.PivotGridField = VDMMain.pvtDetails.Fields(lstFields.SelectedItem)
 
         pvtField.ValueFormat.FormatType = DevExpress.Utils.FormatType.DateTime
@@ -251,6 +256,7 @@ Public Class EditPivotFields
     End Sub
 
     Private Sub btnFieldOptionDate4_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles btnFieldOptionDate4.ItemClick
+        If lstFields.SelectedItem Is Nothing Then Exit Sub
         Dim pvtField As DevExpress.XtraPivotGrid.PivotGridField = VDMMain.pvtDetails.Fields(lstFields.SelectedItem)
 
         ' With "dd MMM. yyyy" under en-US, 14 July 2008 is shown as 14 Jul. 2008. The dot is
@@ -261,6 +267,7 @@ Public Class EditPivotFields
     End Sub
 
     Private Sub btnFieldOptionDate5_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles btnFieldOptionDate5.ItemClick
+        If lstFields.SelectedItem Is Nothing Then Exit Sub
         Dim pvtField As DevExpress.XtraPivotGrid.PivotGridField = VDMMain.pvtDetails.Fields(lstFields.SelectedItem)
 
         pvtField.ValueFormat.FormatType = DevExpress.Utils.FormatType.DateTime
@@ -269,6 +276,7 @@ Public Class EditPivotFields
     End Sub
 
     Private Sub btnFieldOptionDate6_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles btnFieldOptionDate6.ItemClick
+        If lstFields.SelectedItem Is Nothing Then Exit Sub
         Dim pvtField As DevExpress.XtraPivotGrid.PivotGridField = VDMMain.pvtDetails.Fields(lstFields.SelectedItem)
 
         pvtField.ValueFormat.FormatType = DevExpress.Utils.FormatType.DateTime
@@ -277,6 +285,7 @@ Public Class EditPivotFields
     End Sub
 
     Private Sub btnFieldOptionNumeric1_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles btnFieldOptionNumeric1.ItemClick
+        If lstFields.SelectedItem Is Nothing Then Exit Sub
         Dim pvtField As DevExpress.XtraPivotGrid.PivotGridField = VDMMain.pvtDetails.Fields(lstFields.SelectedItem)
 
         ' "f5" gives five decimals with no grouping, so 22345.124572 is shown as 22345.12457.
@@ -286,6 +295,7 @@ Public Class EditPivotFields
     End Sub
 
     Private Sub btnFieldOptionNumeric2_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles btnFieldOptionNumeric2.ItemClick
+        If lstFields.SelectedItem Is Nothing Then Exit Sub
         Dim pvtField As DevExpress.XtraPivotGrid.PivotGridField = VDMMain.pvtDetails.Fields(lstFields.SelectedItem)
 
         ' "n3" groups and rounds to three decimals, so 22345.124572 is shown as 22,345.125.
@@ -295,6 +305,7 @@ Public Class EditPivotFields
     End Sub
 
     Private Sub btnFieldOptionNumeric3_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles btnFieldOptionNumeric3.ItemClick
+        If lstFields.SelectedItem Is Nothing Then Exit Sub
         Dim pvtField As DevExpress.XtraPivotGrid.PivotGridField = VDMMain.pvtDetails.Fields(lstFields.SelectedItem)
 
         pvtField.ValueFormat.FormatType = DevExpress.Utils.FormatType.Numeric
@@ -303,6 +314,7 @@ Public Class EditPivotFields
     End Sub
 
     Private Sub btnFieldOptionNumeric4_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles btnFieldOptionNumeric4.ItemClick
+        If lstFields.SelectedItem Is Nothing Then Exit Sub
         Dim pvtField As DevExpress.XtraPivotGrid.PivotGridField = VDMMain.pvtDetails.Fields(lstFields.SelectedItem)
 
         pvtField.ValueFormat.FormatType = DevExpress.Utils.FormatType.Numeric
@@ -311,6 +323,7 @@ Public Class EditPivotFields
     End Sub
 
     Private Sub btnFieldOptionPercentage1_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles btnFieldOptionPercentage1.ItemClick
+        If lstFields.SelectedItem Is Nothing Then Exit Sub
         Dim pvtField As DevExpress.XtraPivotGrid.PivotGridField = VDMMain.pvtDetails.Fields(lstFields.SelectedItem)
 
         ' Percent formats multiply by 100. With "p5", 0.25 is shown as 25 with five decimals.
@@ -320,6 +333,7 @@ Public Class EditPivotFields
     End Sub
 
     Private Sub btnFieldOptionPercentage2_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles btnFieldOptionPercentage2.ItemClick
+        If lstFields.SelectedItem Is Nothing Then Exit Sub
         Dim pvtField As DevExpress.XtraPivotGrid.PivotGridField = VDMMain.pvtDetails.Fields(lstFields.SelectedItem)
 
         pvtField.ValueFormat.FormatType = DevExpress.Utils.FormatType.Numeric
@@ -328,6 +342,7 @@ Public Class EditPivotFields
     End Sub
 
     Private Sub btnFieldOptionPercentage3_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles btnFieldOptionPercentage3.ItemClick
+        If lstFields.SelectedItem Is Nothing Then Exit Sub
         Dim pvtField As DevExpress.XtraPivotGrid.PivotGridField = VDMMain.pvtDetails.Fields(lstFields.SelectedItem)
 
         ' In a custom format the "%" also multiplies by 100, so 0.1234 is shown with 12.34 before
@@ -338,6 +353,7 @@ Public Class EditPivotFields
     End Sub
 
     Private Sub btnFieldOptionLeft_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles btnFieldOptionLeft.ItemClick
+        If lstFields.SelectedItem Is Nothing Then Exit Sub
         Dim pvtField As DevExpress.XtraPivotGrid.PivotGridField = VDMMain.pvtDetails.Fields(lstFields.SelectedItem)
 
         ' Only Appearance.Cell is changed, so just this field's data cells move. Headers and field
@@ -347,6 +363,7 @@ Public Class EditPivotFields
     End Sub
 
     Private Sub btnFieldOptionCenter_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles btnFieldOptionCenter.ItemClick
+        If lstFields.SelectedItem Is Nothing Then Exit Sub
         Dim pvtField As DevExpress.XtraPivotGrid.PivotGridField = VDMMain.pvtDetails.Fields(lstFields.SelectedItem)
 
         pvtField.Appearance.Cell.TextOptions.HAlignment = DevExpress.Utils.HorzAlignment.Center
@@ -354,6 +371,7 @@ Public Class EditPivotFields
     End Sub
 
     Private Sub btnFieldOptionRight_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles btnFieldOptionRight.ItemClick
+        If lstFields.SelectedItem Is Nothing Then Exit Sub
         Dim pvtField As DevExpress.XtraPivotGrid.PivotGridField = VDMMain.pvtDetails.Fields(lstFields.SelectedItem)
 
         pvtField.Appearance.Cell.TextOptions.HAlignment = DevExpress.Utils.HorzAlignment.Far
@@ -361,6 +379,7 @@ Public Class EditPivotFields
     End Sub
 
     Private Sub btnFieldOptionTime1_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles btnFieldOptionTime1.ItemClick
+        If lstFields.SelectedItem Is Nothing Then Exit Sub
         Dim pvtField As DevExpress.XtraPivotGrid.PivotGridField = VDMMain.pvtDetails.Fields(lstFields.SelectedItem)
 
         pvtField.ValueFormat.FormatType = DevExpress.Utils.FormatType.DateTime
@@ -370,6 +389,7 @@ Public Class EditPivotFields
     End Sub
 
     Private Sub btnFieldOptionTime2_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles btnFieldOptionTime2.ItemClick
+        If lstFields.SelectedItem Is Nothing Then Exit Sub
         Dim pvtField As DevExpress.XtraPivotGrid.PivotGridField = VDMMain.pvtDetails.Fields(lstFields.SelectedItem)
 
         pvtField.ValueFormat.FormatType = DevExpress.Utils.FormatType.DateTime
@@ -378,6 +398,7 @@ Public Class EditPivotFields
     End Sub
 
     Private Sub btnFieldOptionTime3_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles btnFieldOptionTime3.ItemClick
+        If lstFields.SelectedItem Is Nothing Then Exit Sub
         Dim pvtField As DevExpress.XtraPivotGrid.PivotGridField = VDMMain.pvtDetails.Fields(lstFields.SelectedItem)
 
         pvtField.ValueFormat.FormatType = DevExpress.Utils.FormatType.DateTime
@@ -387,6 +408,7 @@ Public Class EditPivotFields
     End Sub
 
     Private Sub btnFieldOptionText_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles btnFieldOptionText.ItemClick
+        If lstFields.SelectedItem Is Nothing Then Exit Sub
         Dim pvtField As DevExpress.XtraPivotGrid.PivotGridField = VDMMain.pvtDetails.Fields(lstFields.SelectedItem)
 
         ' FormatType None with an empty string clears any earlier format, so values show their
@@ -405,7 +427,7 @@ Public Class EditPivotFields
     ''' Ignored until the list has been filled and while it is being rebuilt.
     ''' </summary>
     Private Sub cmbSummaryMode_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbSummaryMode.SelectedIndexChanged
-        If isEventsActive = True Then
+        If isEventsActive = True AndAlso lstFields.SelectedItem IsNot Nothing Then
             Dim pvtField As DevExpress.XtraPivotGrid.PivotGridField = VDMMain.pvtDetails.Fields(lstFields.SelectedItem)
             fChangeSummaryType(pvtField)
         End If
@@ -449,7 +471,7 @@ Public Class EditPivotFields
     ''' </summary>
     Private Sub fChangeSummaryType(ByVal textEditorField As DevExpress.XtraPivotGrid.PivotGridField)
         With textEditorField
-            Dim selectedItem As String = cmbSummaryMode.SelectedText
+            Dim selectedItem As String = cmbSummaryMode.Text
             If selectedItem = "Undefined" Then
                 .SummaryDisplayType = DevExpress.Data.PivotGrid.PivotSummaryDisplayType.Default
             ElseIf selectedItem = "Difference From" Then
