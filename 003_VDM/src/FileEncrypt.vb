@@ -83,6 +83,7 @@ Public Class FileEncrypt
 		Dim msOutput As New MemoryStream
 
 		fsInput = New FileStream(strInputFile, FileMode.Open, FileAccess.Read)
+		Try
 
 		'Declare bytBuffer and declare its size.
 		Dim bytBuffer(fsInput.Length - 1) As Byte
@@ -122,6 +123,9 @@ Public Class FileEncrypt
 		fsInput.Close()
 
 		Return allLines
+		Finally
+			fsInput.Close()
+		End Try
 	End Function
 
 	Public Sub Encrypt(ByVal strInputFile As String, _
@@ -130,6 +134,7 @@ Public Class FileEncrypt
 		 ByVal bytIV As Byte())
 		'Open the input & output files.
 		fsInput = New FileStream(strInputFile, FileMode.Open, FileAccess.Read)
+		Try
 		fsOutput = New FileStream(strOutputFile, FileMode.Create, FileAccess.Write)
 		'Empty the output file.
 		fsOutput.SetLength(0)
@@ -166,6 +171,10 @@ Public Class FileEncrypt
 		csEncrypt.Close()
 		fsInput.Close()
 		fsOutput.Close()
+		Finally
+			fsInput.Close()
+			If fsOutput IsNot Nothing Then fsOutput.Close()
+		End Try
 	End Sub
 
 	Public Enum CryptoAction
