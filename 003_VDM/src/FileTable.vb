@@ -421,42 +421,44 @@ Public Class FileTable
 
                 'Add filename if selected.
                 If m_AddFileName Then
-                    Dim loc As Integer = 0
+                    Dim loc As Integer = -1
 
                     Dim dt As DataTable
 
                     If m_StructuredTable Is Nothing Then
                         dt = m_Table
+                        loc = dt.Columns.IndexOf("DBFFileName")
                     Else
                         dt = m_StructuredTable
+                        For i As Integer = 0 To dt.Rows.Count - 1
+                            If dt.Rows(i)(0) = "DBFFileName" Then
+                                loc = i
+                                Exit For
+                            End If
+                        Next
                     End If
-                    For i As Integer = 0 To dt.Rows.Count - 1
-                        If dt.Rows(i)(0) = "DBFFileName" Then
-                            loc = i
-                            Exit For
-                        End If
-                    Next
-                    RowIRead(loc) = Location
+                    If loc >= 0 Then RowIRead(loc) = Location
                 End If
 
                 'Add import date if selected.
                 If m_AddImportDate Then
-                    Dim loc As Integer = 0
+                    Dim loc As Integer = -1
 
                     Dim dt As DataTable
 
                     If m_StructuredTable Is Nothing Then
                         dt = m_Table
+                        loc = dt.Columns.IndexOf("DBFImportDate")
                     Else
                         dt = m_StructuredTable
+                        For i As Integer = 0 To dt.Rows.Count - 1
+                            If dt.Rows(i)(0) = "DBFImportDate" Then
+                                loc = i
+                                Exit For
+                            End If
+                        Next
                     End If
-                    For i As Integer = 0 To dt.Rows.Count - 1
-                        If dt.Rows(i)(0) = "DBFImportDate" Then
-                            loc = i
-                            Exit For
-                        End If
-                    Next
-                    RowIRead(loc) = DateTime.Now
+                    If loc >= 0 Then RowIRead(loc) = DateTime.Now
                 End If
                 m_Table.Rows.Add(RowIRead)
                 ' c counts rows already added, so the error reports how many data rows succeeded.
@@ -567,29 +569,37 @@ Public Class FileTable
 
                 'Add filename if selected.
                 If m_AddFileName Then
-                    Dim loc As Integer = 0
+                    Dim loc As Integer = -1
 
                     Dim dt As DataTable = m_StructuredTable
-                    For u As Integer = 0 To dt.Rows.Count - 1
-                        If dt.Rows(u)(0) = "DBFFileName" Then
-                            loc = u
-                            Exit For
-                        End If
-                    Next
-                    RowIRead(loc) = Location
+                    If dt Is Nothing Then
+                        loc = m_Table.Columns.IndexOf("DBFFileName")
+                    Else
+                        For u As Integer = 0 To dt.Rows.Count - 1
+                            If dt.Rows(u)(0) = "DBFFileName" Then
+                                loc = u
+                                Exit For
+                            End If
+                        Next
+                    End If
+                    If loc >= 0 Then RowIRead(loc) = Location
                 End If
 
                 'Add import date if selected.
                 If m_AddImportDate Then
-                    Dim loc As Integer = 0
+                    Dim loc As Integer = -1
                     Dim dt As DataTable = m_StructuredTable
-                    For u As Integer = 0 To dt.Rows.Count - 1
-                        If dt.Rows(u)(0) = "DBFImportDate" Then
-                            loc = u
-                            Exit For
-                        End If
-                    Next
-                    RowIRead(loc) = DateTime.Now
+                    If dt Is Nothing Then
+                        loc = m_Table.Columns.IndexOf("DBFImportDate")
+                    Else
+                        For u As Integer = 0 To dt.Rows.Count - 1
+                            If dt.Rows(u)(0) = "DBFImportDate" Then
+                                loc = u
+                                Exit For
+                            End If
+                        Next
+                    End If
+                    If loc >= 0 Then RowIRead(loc) = DateTime.Now
                 End If
 
                 For u As Integer = 0 To Expressions.Count - 1
@@ -1399,13 +1409,15 @@ Public Class FileTable
                         ' and, with no primary key, appends every row. A column that only some
                         ' files have is therefore added, and it stays null for rows from the other
                         ' files.
-                        For i As Integer = 0 To m_Locations.Count - 1
+                        Dim sourceFiles As List(Of String) = GetSourceFiles()
+                        If sourceFiles.Count = 0 Then Throw New InvalidOperationException("No source file was selected.")
+                        For i As Integer = 0 To sourceFiles.Count - 1
                             m_Table = New DataTable
                             If i = 0 Then
-                                CreateTable(GetLines(m_Locations(i)), starter, m_Locations(i))
+                                CreateTable(GetLines(sourceFiles(i)), starter, sourceFiles(i))
                                 mainTable = m_Table.Copy
                             Else
-                                CreateTable(GetLines(m_Locations(i)), starter, m_Locations(i))
+                                CreateTable(GetLines(sourceFiles(i)), starter, sourceFiles(i))
                                 mainTable.Merge(m_Table)
                             End If
                         Next
@@ -2462,6 +2474,40 @@ Public Class FileTable
 
                                     RowIRead(18) = item.RoleLastUsed.LastUsedDate
                                     RowIRead(19) = item.RoleLastUsed.Region
+
+                                    'Add filename if selected.
+                                    If m_AddFileName Then
+                                        Dim loc As Integer = 0
+                                        Dim dt As DataTable = m_StructuredTable
+                                        For i As Integer = 0 To dt.Rows.Count - 1
+                                            If dt.Rows(i)(0) = "DBFFileName" Then
+                                                loc = i
+                                                Exit For
+                                            End If
+                                        Next
+                                        RowIRead(loc) = Location
+                                    End If
+
+                                    'Add import date if selected.
+                                    If m_AddImportDate Then
+                                        Dim loc As Integer = 0
+                                        Dim dt As DataTable = m_StructuredTable
+                                        For i As Integer = 0 To dt.Rows.Count - 1
+                                            If dt.Rows(i)(0) = "DBFImportDate" Then
+                                                loc = i
+                                                Exit For
+                                            End If
+                                        Next
+                                        RowIRead(loc) = DateTime.Now
+                                    End If
+                                    For i As Integer = 0 To Expressions.Count - 1
+                                        For j As Integer = 0 To m_Table.Columns.Count - 1
+                                            If m_Table.Columns.Item(j).ColumnName = Expressions(i) Then
+                                                RowIRead(j) = Expressions(i)
+                                                Exit For
+                                            End If
+                                        Next
+                                    Next
                                     m_Table.Rows.Add(RowIRead)
                                 End If
                             End If
@@ -2564,13 +2610,15 @@ Public Class FileTable
                         Dim tempTable As New DataTable
                         ' Each file is filtered and sorted on its own before the merge. The merged
                         ' table is therefore sorted within each file but not across files.
-                        For i As Integer = 0 To m_Locations.Count - 1
+                        Dim sourceFiles As List(Of String) = GetSourceFiles()
+                        If sourceFiles.Count = 0 Then Throw New InvalidOperationException("No source file was selected.")
+                        For i As Integer = 0 To sourceFiles.Count - 1
                             m_Table = New DataTable
                             If i = 0 Then
-                                CreateTable(GetLines(m_Locations(i)), starter, m_Locations(i), True)
+                                CreateTable(GetLines(sourceFiles(i)), starter, sourceFiles(i), True)
                                 mainTable = m_Table.Copy
                             Else
-                                CreateTable(GetLines(m_Locations(i)), starter, m_Locations(i), True)
+                                CreateTable(GetLines(sourceFiles(i)), starter, sourceFiles(i), True)
                                 mainTable.Merge(m_Table)
                             End If
                         Next
@@ -2662,28 +2710,36 @@ Public Class FileTable
 
                 'Add filename if selected.
                 If m_AddFileName Then
-                    Dim location As Integer = 0
+                    Dim location As Integer = -1
                     Dim dt As DataTable = m_StructuredTable
-                    For i As Integer = 0 To dt.Rows.Count - 1
-                        If dt.Rows(i)(0) = "DBFFileName" Then
-                            location = i
-                            Exit For
-                        End If
-                    Next
-                    RowIRead(location) = m_Location
+                    If dt Is Nothing Then
+                        location = m_Table.Columns.IndexOf("DBFFileName")
+                    Else
+                        For i As Integer = 0 To dt.Rows.Count - 1
+                            If dt.Rows(i)(0) = "DBFFileName" Then
+                                location = i
+                                Exit For
+                            End If
+                        Next
+                    End If
+                    If location >= 0 Then RowIRead(location) = m_Location
                 End If
 
                 'Add import date if selected.
                 If m_AddImportDate Then
-                    Dim location As Integer = 0
+                    Dim location As Integer = -1
                     Dim dt As DataTable = m_StructuredTable
-                    For i As Integer = 0 To dt.Rows.Count - 1
-                        If dt.Rows(i)(0) = "DBFImportDate" Then
-                            location = i
-                            Exit For
-                        End If
-                    Next
-                    RowIRead(location) = DateTime.Now
+                    If dt Is Nothing Then
+                        location = m_Table.Columns.IndexOf("DBFImportDate")
+                    Else
+                        For i As Integer = 0 To dt.Rows.Count - 1
+                            If dt.Rows(i)(0) = "DBFImportDate" Then
+                                location = i
+                                Exit For
+                            End If
+                        Next
+                    End If
+                    If location >= 0 Then RowIRead(location) = DateTime.Now
                 End If
 
                 m_Table.Rows.Add(RowIRead)

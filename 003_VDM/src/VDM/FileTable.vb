@@ -561,42 +561,45 @@ Public Class FileTable
                 row.ItemArray = fields
 
                 If m_AddFileName Then
-                    Dim fileNameIndex As Integer = 0
+                    Dim fileNameIndex As Integer = -1
 
                     ' The file-name column is found by matching structure column 0 against the
                     ' ColumnName resource, and the matching row's index is used as the column
-                    ' index. Structure rows must therefore be in table column order. If nothing
-                    ' matches, the index stays 0 and the file name overwrites column 0.
+                    ' index. Structure rows must therefore be in table column order. Without a
+                    ' structure the table's columns are searched by name. If nothing matches, no
+                    ' column is written.
                     Dim lookupTable As DataTable = m_StruturedTable
                     If m_StruturedTable Is Nothing Then
-                        lookupTable = m_Table
+                        fileNameIndex = m_Table.Columns.IndexOf(My.Resources.ColumnName)
+                    Else
+                        For ii = 0 To lookupTable.Rows.Count - 1
+                            If lookupTable.Rows(ii)(0) = My.Resources.ColumnName Then
+                                fileNameIndex = ii
+                                Exit For
+                            End If
+                        Next
                     End If
-                    For ii = 0 To lookupTable.Rows.Count - 1
-                        If lookupTable.Rows(ii)(0) = My.Resources.ColumnName Then
-                            fileNameIndex = ii
-                            Exit For
-                        End If
-                    Next
-                    row(fileNameIndex) = fileName
+                    If fileNameIndex >= 0 Then row(fileNameIndex) = fileName
                 End If
 
                 If m_AddImportDate Then
-                    Dim importDateIndex As Integer = 0
+                    Dim importDateIndex As Integer = -1
 
                     Dim lookupTable As DataTable = m_StruturedTable
                     If m_StruturedTable Is Nothing Then
-                        lookupTable = m_Table
+                        importDateIndex = m_Table.Columns.IndexOf(My.Resources.ImportDate)
+                    Else
+                        For ii = 0 To lookupTable.Rows.Count - 1
+                            If lookupTable.Rows(ii)(0) = My.Resources.ImportDate Then
+                                importDateIndex = ii
+                                Exit For
+                            End If
+                        Next
                     End If
-                    For ii = 0 To lookupTable.Rows.Count - 1
-                        If lookupTable.Rows(ii)(0) = My.Resources.ImportDate Then
-                            importDateIndex = ii
-                            Exit For
-                        End If
-                    Next
 
                     ' Each row gets its own DateTime.Now, so rows of one file can carry slightly
                     ' different import times.
-                    row(importDateIndex) = DateTime.Now
+                    If importDateIndex >= 0 Then row(importDateIndex) = DateTime.Now
                 End If
 
                 m_Table.Rows.Add(row)
@@ -705,29 +708,36 @@ Public Class FileTable
                 ' table has columns throws.
                 row.ItemArray = fields
 
-                ' This lookup reads m_StruturedTable without a null check, so AddFileName or
-                ' AddImportDate needs a structure. Otherwise the NullReferenceException ends this
-                ' file's import in the catch.
+                ' Without a structure, the file-name and import-date columns are looked up by
+                ' name among the table's columns; if there is none, nothing is written.
                 If m_AddFileName = True Then
-                    Dim fileNameIndex As Integer = 0
-                    For bb = 0 To m_StruturedTable.Rows.Count - 1
-                        If m_StruturedTable.Rows(bb).Item(0) = My.Resources.ColumnName Then
-                            fileNameIndex = bb
-                            Exit For
-                        End If
-                    Next
-                    row.Item(fileNameIndex) = fileName
+                    Dim fileNameIndex As Integer = -1
+                    If m_StruturedTable Is Nothing Then
+                        fileNameIndex = m_Table.Columns.IndexOf(My.Resources.ColumnName)
+                    Else
+                        For bb = 0 To m_StruturedTable.Rows.Count - 1
+                            If m_StruturedTable.Rows(bb).Item(0) = My.Resources.ColumnName Then
+                                fileNameIndex = bb
+                                Exit For
+                            End If
+                        Next
+                    End If
+                    If fileNameIndex >= 0 Then row.Item(fileNameIndex) = fileName
                 End If
 
                 If m_AddImportDate Then
-                    Dim importDateIndex As Integer = 0
-                    For bb = 0 To m_StruturedTable.Rows.Count - 1
-                        If m_StruturedTable.Rows(bb).Item(0) = My.Resources.ImportDate Then
-                            importDateIndex = bb
-                            Exit For
-                        End If
-                    Next
-                    row.Item(importDateIndex) = DateTime.Now
+                    Dim importDateIndex As Integer = -1
+                    If m_StruturedTable Is Nothing Then
+                        importDateIndex = m_Table.Columns.IndexOf(My.Resources.ImportDate)
+                    Else
+                        For bb = 0 To m_StruturedTable.Rows.Count - 1
+                            If m_StruturedTable.Rows(bb).Item(0) = My.Resources.ImportDate Then
+                                importDateIndex = bb
+                                Exit For
+                            End If
+                        Next
+                    End If
+                    If importDateIndex >= 0 Then row.Item(importDateIndex) = DateTime.Now
                 End If
 
                 ' Each formula cell receives its own column name as text; for example, a column
@@ -904,6 +914,7 @@ Public Class FileTable
                         ' is still merged with the rows it reached.
                         Dim mergedTable As New DataTable
                         For i = 0 To m_Locations.Count - 1
+                            If String.IsNullOrWhiteSpace(m_Locations(i)) Then Continue For
                             m_Table = New DataTable
                             If i = 0 Then
                                 ImportRecordsToTable(ReadFileRecords(m_Locations(i)), startRow, m_Locations(i))
@@ -1962,6 +1973,7 @@ Public Class FileTable
                         ' applied only within each file.
                         Dim mergedTable As New DataTable
                         For i = 0 To m_Locations.Count - 1
+                            If String.IsNullOrWhiteSpace(m_Locations(i)) Then Continue For
                             m_Table = New DataTable
                             If i = 0 Then
                                 ImportRecordsToTable(ReadFileRecords(m_Locations(i)), startRow, m_Locations(i), True)
@@ -2051,28 +2063,36 @@ Public Class FileTable
                 ' Fields are stored as text with empty strings kept as they are. A line with more
                 ' fields than columns throws and stops the import, keeping the rows already added.
                 row.ItemArray = fields
-                ' This lookup reads m_StruturedTable without a null check, so AddFileName or
-                ' AddImportDate needs a structure here.
+                ' Without a structure, the file-name and import-date columns are looked up by
+                ' name among the table's columns.
                 If m_AddFileName = True Then
-                    Dim fileNameIndex As Integer = 0
-                    For bb = 0 To m_StruturedTable.Rows.Count - 1
-                        If m_StruturedTable.Rows(bb).Item(0) = My.Resources.ColumnName Then
-                            fileNameIndex = bb
-                            Exit For
-                        End If
-                    Next
-                    row.Item(fileNameIndex) = m_Location
+                    Dim fileNameIndex As Integer = -1
+                    If m_StruturedTable Is Nothing Then
+                        fileNameIndex = m_Table.Columns.IndexOf(My.Resources.ColumnName)
+                    Else
+                        For bb = 0 To m_StruturedTable.Rows.Count - 1
+                            If m_StruturedTable.Rows(bb).Item(0) = My.Resources.ColumnName Then
+                                fileNameIndex = bb
+                                Exit For
+                            End If
+                        Next
+                    End If
+                    If fileNameIndex >= 0 Then row.Item(fileNameIndex) = m_Location
                 End If
 
                 If m_AddImportDate Then
-                    Dim importDateIndex As Integer = 0
-                    For bb = 0 To m_StruturedTable.Rows.Count - 1
-                        If m_StruturedTable.Rows(bb).Item(0) = My.Resources.ImportDate Then
-                            importDateIndex = bb
-                            Exit For
-                        End If
-                    Next
-                    row.Item(importDateIndex) = DateTime.Now
+                    Dim importDateIndex As Integer = -1
+                    If m_StruturedTable Is Nothing Then
+                        importDateIndex = m_Table.Columns.IndexOf(My.Resources.ImportDate)
+                    Else
+                        For bb = 0 To m_StruturedTable.Rows.Count - 1
+                            If m_StruturedTable.Rows(bb).Item(0) = My.Resources.ImportDate Then
+                                importDateIndex = bb
+                                Exit For
+                            End If
+                        Next
+                    End If
+                    If importDateIndex >= 0 Then row.Item(importDateIndex) = DateTime.Now
                 End If
 
                 m_Table.Rows.Add(row)
