@@ -56,9 +56,9 @@ Partial Public Class FinishedReportBatchConvertForm
     ' text always comes from a folder that existed at the time it was chosen.
     txtOutputFolder.Properties.ReadOnly = True
     txtOutputFolder.Properties.Buttons.Clear()
-    ' The handler does not check which button was pressed, because this Close-glyph button is the
+    ' The handler does not check which button was pressed, because this Ellipsis-glyph button is the
     ' only one and it opens the folder browser.
-    txtOutputFolder.Properties.Buttons.Add(New DevExpress.XtraEditors.Controls.EditorButton(DevExpress.XtraEditors.Controls.ButtonPredefines.Close))
+    txtOutputFolder.Properties.Buttons.Add(New DevExpress.XtraEditors.Controls.EditorButton(DevExpress.XtraEditors.Controls.ButtonPredefines.Ellipsis))
     AddHandler txtOutputFolder.ButtonClick, AddressOf TxtOutputFolder_ButtonClick
 
     btnConvert.Text = "Upgrade"
@@ -446,7 +446,7 @@ Partial Public Class FinishedReportBatchConvertForm
         End If
       ElseIf trimmedLine = "!!StartSubReport!!" Then
         rewrittenLines.Add("!!StartSubReport!!")
-        If report.SubReports IsNot Nothing AndAlso subReportIndex < report.SubReports.Count Then
+        If report.SubReports IsNot Nothing AndAlso subReportIndex < report.SubReports.Count AndAlso report.SubReports(subReportIndex) IsNot Nothing AndAlso report.SubReports(subReportIndex).Report IsNot Nothing Then
           For Each reportLine In report.SubReports(subReportIndex).Report.Cast(Of String)()
             rewrittenLines.Add(SanitizeReportLine(reportLine))
           Next
