@@ -148,7 +148,7 @@ Friend NotInheritable Class FinishedReportChartClipboardCommandHandler
         End If
 
         ' Charts are taken out of a detached copy of the saved report, not from the live one.
-        Dim tempReport As New XtraReport()
+        Using tempReport As New XtraReport()
         DeserializationSettings.InvokeTrusted(
                 Sub()
                     Using stream As New MemoryStream(Encoding.UTF8.GetBytes(payload.ReportXml))
@@ -237,6 +237,7 @@ Friend NotInheritable Class FinishedReportChartClipboardCommandHandler
 
             panel.ReportState = ReportState.Changed
         End If
+        End Using
     End Sub
 
     ''' <summary>
