@@ -79,6 +79,10 @@ Friend NotInheritable Class FinishedReportDesignerArithmetic
                                         ' narrowed to its group, so it is reported rather than
                                         ' checked against every row.
                                         If cumulative AndAlso groupScope.Length = 0 Then Throw New InvalidOperationException("The summary's group scope is unavailable.")
+                                        ' The rows placed on each rendered page are not known here, so a
+                                        ' page-running summary is reported rather than checked against
+                                        ' every row.
+                                        If Not cumulative Then Throw New InvalidOperationException("Page-running summary scope requires separate arithmetic review.")
                                         Dim filter = If(scope.FilterString, "")
                                         Dim filterCriterion = If(String.IsNullOrWhiteSpace(filter), Nothing, ParseEvaluationCriterion(report, filter))
                                         ' The expression is parsed again on every event so

@@ -113,6 +113,9 @@ Friend NotInheritable Class FinishedReportDesignerArithmetic
                                                         Dim isEquivalent As Boolean
                                                         Try
                                                             If isGroupSummary AndAlso groupFields.Length = 0 Then Throw New InvalidOperationException("The summary's group scope is unavailable.")
+                                                            ' The rows placed on each rendered page are not known here, so a page summary
+                                                            ' is reported rather than checked against every row.
+                                                            If Not isGroupSummary Then Throw New InvalidOperationException("Page-running summary scope requires separate arithmetic review.")
 
                                                             ' The filter is read when the event fires, so
                                                             ' changes made after construction are honoured.
