@@ -105,7 +105,7 @@ Friend NotInheritable Class FinishedReportDesignerBoundData
                 End Using
                 loaded.ReadXml(reader, XmlReadMode.DiffGram)
                 For Each view In entry.Value.Views
-                    With loaded.Tables(view.Name)
+                    With If(entry.Value.IsTable, loaded.Tables(0), loaded.Tables(view.Name))
                         .DefaultView.RowStateFilter = CType(view.States, DataViewRowState)
                         .DefaultView.RowFilter = view.Filter
                         .DefaultView.Sort = view.Sort
