@@ -278,9 +278,9 @@ Friend NotInheritable Class FinishedReportDesignerChartVerification
             ' category. When ShowOthers is off or nothing is omitted, no extra point may be drawn.
             Dim omittedPoints = expected.Where(Function(pair) Not shownLabels.Contains(pair.Key)).ToArray()
             Dim omittedTotal = omittedPoints.Sum(Function(pair) pair.Value)
-            ' Under Option Compare Text this = ignores case, unlike the ordinal dictionaries used
-            ' for the other label lookups.
-            Dim othersPoints = actualPoints.Where(Function(point) point.Key = othersArgument).ToList()
+            ' This comparison is ordinal, like the dictionaries used for the other label lookups,
+            ' so Option Compare Text does not apply.
+            Dim othersPoints = actualPoints.Where(Function(point) String.Equals(point.Key, othersArgument, StringComparison.Ordinal)).ToList()
             Dim expectsOthers = options.ShowOthers AndAlso omittedPoints.Length > 0
             verified = verified AndAlso othersPoints.Count = (If(expectsOthers, 1, 0)) AndAlso
                 actualPoints.Count = shownLabels.Count + (If(expectsOthers, 1, 0)) AndAlso
