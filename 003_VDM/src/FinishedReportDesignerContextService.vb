@@ -558,7 +558,7 @@ Friend NotInheritable Class FinishedReportDesignerContextService
         ' used.
         Dim defaultUnit As DateTimeScaleOptions = TryCast(chart.Diagram, XYDiagram)?.AxisX.DateTimeScaleOptions
         Dim axisMeasureUnit As Boolean = defaultUnit IsNot Nothing AndAlso
-            defaultUnit.ScaleMode = ScaleMode.Automatic
+            defaultUnit.ScaleMode = ScaleMode.Manual
         Return chart.Series.Cast(Of DevExpress.XtraCharts.Series)().Select(
             Function(series) CObj(New With {
                 .name = series.Name, .viewType = series.View.GetType().Name, .argumentField = series.ArgumentDataMember,
