@@ -167,7 +167,7 @@ Friend NotInheritable Class FinishedReportDesignerDocumentation
                             End Using
                         End Function
                     Dim lastStatus As String = ""
-                    Dim lastProgressElapsed As TimeSpan = TimeSpan.MinValue
+                    Dim lastProgressElapsed As TimeSpan = TimeSpan.FromSeconds(-15)
                     Dim response As JsonObject
                     Dim lookupFailure As Exception = Nothing
                     Try
