@@ -337,7 +337,7 @@ Friend NotInheritable Class FinishedReportDesignerExportReview
                     ' Sort order is compared only between consecutive readable rows with the same
                     ' group tuple. With no exported group fields every key is "[]", so the whole
                     ' sheet forms one run.
-                    If previousNativeValues IsNot Nothing AndAlso previousNativeKey = sheetCategory Then
+                    If previousNativeValues IsNot Nothing AndAlso String.Equals(previousNativeKey, sheetCategory, StringComparison.Ordinal) Then
                         sheetComparisons += 1
                         ' A positive result means the earlier row belongs after the later one
                         ' under the declared order.
