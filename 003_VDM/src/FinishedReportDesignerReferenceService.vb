@@ -26,8 +26,8 @@ Friend NotInheritable Class FinishedReportDesignerReferenceService
                 Dim styleXml = ReadXml(archive, "xl/styles.xml", False)
                 Dim themeXml = ReadXml(archive, "xl/theme/theme1.xml", False)
                 Dim sharedStringXml = ReadXml(archive, "xl/sharedStrings.xml", False)
-                ' Every t descendant of an item is joined, so rich-text runs become one string.
-                Dim sharedStrings = If(sharedStringXml IsNot Nothing, sharedStringXml.Descendants(Ns + "si").Select(Function(item) String.Concat(item.Descendants(Ns + "t").Select(Function(text) text.Value))).ToArray(), Array.Empty(Of String)())
+                ' Every t descendant of an item outside phonetic runs is joined, so rich-text runs become one string.
+                Dim sharedStrings = If(sharedStringXml IsNot Nothing, sharedStringXml.Descendants(Ns + "si").Select(Function(item) String.Concat(item.Descendants(Ns + "t").Where(Function(text) text.Parent.Name <> Ns + "rPh").Select(Function(text) text.Value))).ToArray(), Array.Empty(Of String)())
                 Dim workbookStyles = ReadStyles(styleXml, themeXml)
                 Dim sheets = workbook.Descendants(Ns + "sheet").ToList()
                 Dim requestedRanges = If(requested, Enumerable.Empty(Of FinishedReportDesignerReferenceRange)()).ToList()
@@ -299,15 +299,23 @@ Friend NotInheritable Class FinishedReportDesignerReferenceService
         If Not cell.numeric OrElse style.NumberFormat = "General" OrElse style.NumberFormat = "@" OrElse Not Double.TryParse(cell.value, NumberStyles.Float, CultureInfo.InvariantCulture, numeric) OrElse Not Net48.IsFinite(numeric) Then Return cell.value
         Try
             Dim ecmaFormat = style.NumberFormat
-            ' The letters d, y, H or h mark a date or time format. Bracketed codes such as elapsed
+            ' The letters d, y, H or h outside quoted text mark a date or time format. Bracketed codes such as elapsed
             ' time or colours are left to the raw-value check below.
-            If ecmaFormat.IndexOfAny({"d"c, "y"c, "H"c, "h"c}) >= 0 AndAlso Not ecmaFormat.Contains("[", StringComparison.Ordinal) Then
-                If ecmaFormat.Contains("y", StringComparison.Ordinal) OrElse ecmaFormat.Contains("d", StringComparison.Ordinal) Then
+            Dim unquoted = String.Concat(ecmaFormat.Split(""""c).Where(Function(part, index) index Mod 2 = 0))
+            If unquoted.IndexOfAny({"d"c, "y"c, "H"c, "h"c}) >= 0 AndAlso Not ecmaFormat.Contains("[", StringComparison.Ordinal) Then
+                If unquoted.Contains("y", StringComparison.Ordinal) OrElse unquoted.Contains("d", StringComparison.Ordinal) Then
                     Dim separator = ecmaFormat.IndexOf(" "c)
                     ' Excel codes use "m" for month next to "d" or "y", but .NET reads "m" as
                     ' minutes. Only the text before the first space is converted, so "yyyy-mm-dd
                     ' hh:mm" becomes "yyyy-MM-dd hh:mm" and the time part keeps "mm" as minutes.
                     ecmaFormat = (If(separator < 0, ecmaFormat, ecmaFormat.Substring(0, separator))).Replace("m"c, "M"c) & If(separator < 0, "", ecmaFormat.Substring(separator))
+                End If
+                ' Excel reads h as a 24-hour clock unless an AM/PM marker is present; .NET needs H
+                ' for that clock and tt for the marker.
+                If ecmaFormat.Contains("AM/PM", StringComparison.OrdinalIgnoreCase) Then
+                    ecmaFormat = Text.RegularExpressions.Regex.Replace(ecmaFormat, "AM/PM", "tt", Text.RegularExpressions.RegexOptions.IgnoreCase)
+                ElseIf Not ecmaFormat.Contains("tt", StringComparison.Ordinal) Then
+                    ecmaFormat = ecmaFormat.Replace("h"c, "H"c)
                 End If
                 ' FromOADate and ToString throw on out-of-range serials or unusable codes. The
                 ' Catch then returns the raw value.

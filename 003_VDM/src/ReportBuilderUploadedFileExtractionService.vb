@@ -182,7 +182,7 @@ Friend NotInheritable Class ReportBuilderUploadedFileExtractionService
         ' document declares.
         Dim ns As XNamespace = document.Root.Name.Namespace
         For Each item As XElement In document.Descendants(ns + "si")
-            Dim value As String = String.Concat(item.Descendants(ns + "t").Select(Function(node) node.Value))
+            Dim value As String = String.Concat(item.Descendants(ns + "t").Where(Function(node) node.Parent.Name <> ns + "rPh").Select(Function(node) node.Value))
             values.Add(value)
         Next
 
