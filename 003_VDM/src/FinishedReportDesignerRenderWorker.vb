@@ -106,7 +106,7 @@ Friend NotInheritable Class FinishedReportDesignerRenderWorker
             }
         End Try
 
-        File.WriteAllText(Path.Combine(Path.GetDirectoryName(requestPath), "result.json"), JsonSerializer.Serialize(result))
+        File.WriteAllText(Path.Combine(Path.GetDirectoryName(requestPath), "result.json"), JsonSerializer.Serialize(result, FinishedReportDesignerBridgitRegistry.JsonOptions))
     End Sub
 End Class
 
