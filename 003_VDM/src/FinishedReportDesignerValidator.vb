@@ -317,7 +317,14 @@ Friend NotInheritable Class FinishedReportDesignerValidator
             Check(issues,
                 Sub()
                     Dim criteria As CriteriaOperator = CriteriaOperator.Parse(expression)
-                    For Each referenced As String In ReferencedProperties(criteria, New HashSet(Of CriteriaOperator)())
+                    ' Names inside a collection aggregate's condition and aggregated expression
+                    ' belong to the related child rows, so those inner expressions are not
+                    ' resolved against this data member.
+                    Dim allNodes As New HashSet(Of CriteriaOperator)(ReferenceEqualityComparer.Instance)
+                    ReferencedProperties(criteria, allNodes).Count()
+                    Dim visited As New HashSet(Of CriteriaOperator)(ReferenceEqualityComparer.Instance)
+                    visited.UnionWith(allNodes.OfType(Of AggregateOperand)().Where(Function(operand) Not operand.IsTopLevel).SelectMany(Function(operand) New CriteriaOperator() {operand.Condition, operand.AggregatedExpression}).Where(Function(inner) inner IsNot Nothing))
+                    For Each referenced As String In ReferencedProperties(criteria, visited)
                         If referenced.StartsWith("Parameters.", StringComparison.Ordinal) Then
                             ' Option Compare Text makes this = comparison case-insensitive, so
                             ' "Parameters.region" matches a parameter named "Region".

@@ -378,6 +378,24 @@ Namespace DevExpress.Data.Filtering
         End Function
     End Class
 
+    ' A collection aggregate, [Collection][Condition].Aggregate(Expression); top level when it names no collection.
+    Public Class AggregateOperand
+        Inherits CriteriaOperator
+        Public Property CollectionProperty As OperandProperty
+        Public Property Condition As CriteriaOperator
+        Public Property AggregatedExpression As CriteriaOperator
+
+        Public ReadOnly Property IsTopLevel As Boolean
+            Get
+                Return CollectionProperty Is Nothing
+            End Get
+        End Property
+
+        Friend Overrides Function Render() As String
+            Return If(IsTopLevel, "", CollectionProperty.ToString()) & "[" & CriteriaOperator.ToString(Condition) & "].Aggregate(" & CriteriaOperator.ToString(AggregatedExpression) & ")"
+        End Function
+    End Class
+
     ' Reads the criteria language: [Field] or Field, 'text', numbers, #date#, True/False/Null, ?parameters,
     ' Or/And/Not, comparisons, Like, In (...), Between(a, b), Is [Not] Null, arithmetic and function calls.
     Friend Class CriteriaParser
