@@ -81,6 +81,7 @@ Partial Public Class FinishedReporting
             ReportDesigner1.XtraTabbedMdiManager.View.ActivateDocument(ReportDesigner1.XtraTabbedMdiManager.View.Documents(0).Control)
             Dim CurrentReport As ViewInfo = GlobalVars.RunInfo.ReturnView
             PrepareFinishedReportSave(CurrentReport)
+            Dim SaveCompleted As Boolean = False
 
             ' An empty file name means the query has never been saved, so the user is asked for a
             ' name.
@@ -94,14 +95,16 @@ Partial Public Class FinishedReporting
                 ' The backup is taken before the existing file is overwritten.
                 VDMMain.CreateViewBackup(GlobalVars.CQVFileName)
 
-                ' Only .vdm and .vdmv are written. Any other extension saves nothing, but
-                ' CompleteFinishedReportSave still runs below.
+                ' Only .vdm and .vdmv are written. Any other extension saves nothing, and
+                ' CompleteFinishedReportSave is then skipped below.
                 If Path.GetExtension(GlobalVars.CQVFileName).ToUpper = ".VDM" Then
                     CustomView.SaveCustomQuery(GlobalVars.RunInfo.View, False)
                     GlobalVars.RunInfo.View.Version = New Version(GlobalVars.AppVersion.ToString)
+                    SaveCompleted = True
                 ElseIf Path.GetExtension(GlobalVars.CQVFileName).ToUpper = ".VDMV" Then
                     CustomView.SaveVoVQuery(GlobalVars.RunInfo.ReturnView, False, False)
                     GlobalVars.RunInfo.ReturnView.Version = New Version(GlobalVars.AppVersion.ToString)
+                    SaveCompleted = True
                 End If
 
                 ' Refreshes the connection status for the selected connection after the save.
@@ -136,8 +139,8 @@ Partial Public Class FinishedReporting
                     GlobalVars.LastCQVFileName = CurrentReport.ViewName
                 End If
 
-                ' A cancelled dialog sets only the flag. CompleteFinishedReportSave below still
-                ' runs and clears the change state.
+                ' A cancelled dialog sets only the flag. CompleteFinishedReportSave below is
+                ' then skipped and the change state is kept.
                 If SaveFileDialog1.ShowDialog() = DialogResult.Cancel Then
                     GlobalVars.SaveFileDialogCanceled = True
                 Else
@@ -149,9 +152,11 @@ Partial Public Class FinishedReporting
                     If Path.GetExtension(GlobalVars.CQVFileName).ToUpper = ".VDM" Then
                         CustomView.SaveCustomQuery(GlobalVars.RunInfo.View, False)
                         GlobalVars.RunInfo.View.Version = New Version(GlobalVars.AppVersion.ToString)
+                        SaveCompleted = True
                     ElseIf Path.GetExtension(GlobalVars.CQVFileName).ToUpper = ".VDMV" Then
                         CustomView.SaveVoVQuery(GlobalVars.RunInfo.ReturnView, False, False)
                         GlobalVars.RunInfo.ReturnView.Version = New Version(GlobalVars.AppVersion.ToString)
+                        SaveCompleted = True
                     End If
 
                     ' Counted only when a file name is chosen through the dialog, not when an
@@ -164,10 +169,12 @@ Partial Public Class FinishedReporting
 
             End If
 
-            CompleteFinishedReportSave()
+            If SaveCompleted = True Then
+                CompleteFinishedReportSave()
+            End If
 
         Catch ex As Exception
-
+            MessageBox.Show(ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
 
     End Sub
@@ -282,10 +289,10 @@ Partial Public Class FinishedReporting
 
                     If SaveCompleted = True Then
                         CompleteFinishedReportSave()
+                        GlobalVars.ViewChangesMade = False
                     End If
 
                     ' The search below runs even when the save was cancelled or did not complete.
-                    GlobalVars.ViewChangesMade = False
                     ' Updates the main window title for whatever file name is now current.
                     VDMMain.Text = VDMMain.GetFormText(GlobalVars.CQVFileName)
                     GlobalVars.RunInfo.ReturnView.DisplayFR = True

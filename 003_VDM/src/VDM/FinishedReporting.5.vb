@@ -157,10 +157,11 @@ Partial Public Class FinishedReporting
                 End If
 
                 SaveResult = SaveFileDialog1.ShowDialog
-                ' Cancel leaves _FileName empty and writes nothing. The tab reset and state reset
-                ' below still run.
+                ' Cancel leaves _FileName empty, writes nothing and keeps the report's changed
+                ' state.
                 If SaveResult = Windows.Forms.DialogResult.Cancel Then
                     _CancelOperation = True
+                    Exit Sub
                 Else
                     _FileName = SaveFileDialog1.FileName
                     BackupPerformed = True
@@ -187,13 +188,13 @@ Partial Public Class FinishedReporting
             'REFRESH REPORT PREVIEW
             UpdateReportPreviewTab()
 
-            ' Reached only if every step above succeeded, because an exception skips to the empty
-            ' Catch. Setting None clears the Changed state that btnSearchData checks before
-            ' prompting.
+            ' Reached only if every step above succeeded, because an exception skips to the
+            ' Catch, which shows the error. Setting None clears the Changed state that
+            ' btnSearchData checks before prompting.
             ReportDesigner1.ActiveDesignPanel.ReportState = DevExpress.XtraReports.UserDesigner.ReportState.None
             FinishOpening = False
         Catch ex As Exception
-
+            MessageBox.Show(ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
 
     End Sub
