@@ -37,13 +37,17 @@ Partial Public Class FinishedReporting
             CaptureFinishedDesignerContext(capabilities)).ConfigureAwait(False)
         If context Is Nothing Then Return Nothing
         ' Built on the thread pool so a large snapshot does not block the designer UI.
-        Dim snapshot = Await Task.Run(Function() _
-            BuildFinishedDesignerSnapshot(context, includeData)).ConfigureAwait(False)
-        ' Released before the staleness check, so it is freed even when the snapshot is then
-        ' discarded.
-        If context.Filtered IsNot Nothing Then
-            context.Filtered.Dispose()
-        End If
+        Dim snapshot As FinishedReportDesignerSnapshot
+        Try
+            snapshot = Await Task.Run(Function() _
+                BuildFinishedDesignerSnapshot(context, includeData)).ConfigureAwait(False)
+        Finally
+            ' Released before the staleness check, so it is freed even when the snapshot is then
+            ' discarded or fails to build.
+            If context.Filtered IsNot Nothing Then
+                context.Filtered.Dispose()
+            End If
+        End Try
         Dim stillCurrent = Await OnFinishedDesignerUiAsync(Function() _
             FinishedDesignerContextIsStillCurrent(context)).ConfigureAwait(False)
         ' A stale snapshot is never returned; callers see a cancellation instead.
