@@ -194,6 +194,8 @@ Partial Public Class FinishedReporting
                                 completionSource.TrySetResult(action())
                             Catch ex As Exception
                                 completionSource.TrySetException(ex)
+                            Finally
+                                RemoveHandler Disposed, disposedHandler
                             End Try
                         End Sub)
         Catch ex As Exception
@@ -375,8 +377,14 @@ Partial Public Class FinishedReporting
             Return candidate.Result
         End If
 
-        Dim prepared = Await RenderFinishedDesignerCandidateAsync(candidate.Report, cancellationToken,
+        Dim prepared As FinishedReportDesignerApplyResult
+        Try
+            prepared = Await RenderFinishedDesignerCandidateAsync(candidate.Report, cancellationToken,
                                                                   contract.designBrief)
+        Catch
+            candidate.Report.Dispose()
+            Throw
+        End Try
         If Not prepared.Success Then
             candidate.Report.Dispose()
             Return prepared
@@ -435,8 +443,8 @@ Partial Public Class FinishedReporting
             If candidate.Contract.responseKind = "undo_last" Then
                 ' Reversing the final edit must reverse all artifacts
                 ' attributable to that edit, including planning context.
-                current.ActiveView.FRDesignerBridgitSettings.FinishedReportDesignBrief = finishedDesignerUndo.Peek().PriorBrief
-            ElseIf candidate.Contract.designBrief IsNot Nothing AndAlso
+                If current.ActiveView.FRDesignerBridgitSettings IsNot Nothing Then current.ActiveView.FRDesignerBridgitSettings.FinishedReportDesignBrief = finishedDesignerUndo.Peek().PriorBrief
+            ElseIf current.ActiveView.FRDesignerBridgitSettings IsNot Nothing AndAlso candidate.Contract.designBrief IsNot Nothing AndAlso
                    candidate.Contract.designBrief.requirements.Count + candidate.Contract.designBrief.presentation.Count +
                    candidate.Contract.designBrief.calculations.Count + candidate.Contract.designBrief.exportTargets.Count +
                    candidate.Contract.designBrief.referenceFiles.Count > 0 Then
@@ -495,7 +503,7 @@ Partial Public Class FinishedReporting
         Catch ex As Exception
             ' Native commit is transactional: a failed open must not
             ' leave the designer on the invalid candidate when the active report did not change.
-            current.ActiveView.FRDesignerBridgitSettings.FinishedReportDesignBrief = previousBrief
+            If current.ActiveView.FRDesignerBridgitSettings IsNot Nothing Then current.ActiveView.FRDesignerBridgitSettings.FinishedReportDesignBrief = previousBrief
             Try
                 ' The previous layout is rebuilt from the pre-commit snapshot. If that also fails,
                 ' both failures are reported in one message.
@@ -504,6 +512,7 @@ Partial Public Class FinishedReporting
                 designPanel.ReportState = ReportState.None
                 designPanel.OpenReport(restoredReport)
                 designPanel.ReportState = previousState
+                candidate.Report.Dispose()
             Catch restoreFailure As Exception
                 Return New FinishedReportDesignerApplyResult With {
                     .ErrorMessage = "The Designer could not load the prepared report or restore the previous layout: " &
