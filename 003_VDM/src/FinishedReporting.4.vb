@@ -104,9 +104,10 @@ Partial Public Class FinishedReporting
     End Sub
 
     Private Sub FinishedReporting2_FormClosing(sender As System.Object, e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
+        Dim Ans As DialogResult = DialogResult.None
         Try
             If ReportDesigner1.ActiveDesignPanel.ReportState <> DevExpress.XtraReports.UserDesigner.ReportState.Saved And ReportDesigner1.ActiveDesignPanel.ReportState <> DevExpress.XtraReports.UserDesigner.ReportState.VSDesigner Then
-                Dim Ans As DialogResult = ShowSaveChangesPrompt()
+                Ans = ShowSaveChangesPrompt()
                 If Ans = System.Windows.Forms.DialogResult.Yes Then
                     If GlobalVars.CQVFileName <> "" Then
                         GlobalVars.SaveFinishedReport = True
@@ -121,7 +122,6 @@ Partial Public Class FinishedReporting
                         End If
                         GlobalVars.SetConnectionStatusAndInfo(GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection), False)
 
-                    End If
                     GlobalVars.ViewChangesMade = False
                     VDMMain.Text = VDMMain.GetFormText(GlobalVars.CQVFileName)
 
@@ -129,6 +129,9 @@ Partial Public Class FinishedReporting
                         ReportDesigner1.XtraTabbedMdiManager.View.ActivateDocument(ReportDesigner1.XtraTabbedMdiManager.View.Documents(i).Control)
                         ReportDesigner1.ActiveDesignPanel.ReportState = DevExpress.XtraReports.UserDesigner.ReportState.Saved
                     Next
+                    Else
+                        e.Cancel = True
+                    End If
 
                 ElseIf Ans = Windows.Forms.DialogResult.No Then
                     For i = 0 To ReportDesigner1.XtraTabbedMdiManager.View.Documents.Count - 1
@@ -142,7 +145,8 @@ Partial Public Class FinishedReporting
                 End If
             End If
         Catch ex As Exception
-
+            MessageBox.Show(ex.Message)
+            If Ans = DialogResult.Yes Then e.Cancel = True
         End Try
         If Not e.Cancel Then
             ReleaseStandaloneBridgitDockIfOpen()
@@ -198,7 +202,7 @@ Partial Public Class FinishedReporting
             Dim ver As New Version("11.0.0.0")
             If CurrentView.Version > ver Then
                 For i = ReportDesigner1.ActiveDesignPanel.Report.Parameters.Count - 1 To 0 Step -1
-                    Dim isview As Boolean = False
+                    Dim isview As Boolean = ReportDesigner1.ActiveDesignPanel.Report.Parameters(i).Description <> "View Level Parameter"
                     For n = 0 To CurrentView.Parameters.Count - 1
                         Dim ViewParameters = CurrentView.Parameters(n)
                         If ReportDesigner1.ActiveDesignPanel.Report.Parameters(i).Description = "View Level Parameter" Then
@@ -378,7 +382,7 @@ Partial Public Class FinishedReporting
     End Sub
 
     Private Function NormalizeFinishedReportComponentName(rawName As String) As String
-        Dim normalized = Regex.Replace(If(rawName, ""), "[^\w\\-]", "").Replace("-", "")
+        Dim normalized = Regex.Replace(If(rawName, ""), "[^\w-]", "").Replace("-", "")
         If String.IsNullOrWhiteSpace(normalized) Then
             normalized = "FinishedReport"
         End If

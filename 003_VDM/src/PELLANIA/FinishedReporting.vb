@@ -7,11 +7,11 @@ Partial Public Class FinishedReporting
     Friend WithEvents ReportDesigner1 As DevExpress.XtraReports.UserDesigner.XRDesignMdiController
 
     Private Sub FinishedReporting_FormClosing(sender As System.Object, e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
+        Dim response As String = ""
         Try
             ' The prompt appears only when the active report has changed, meaning its state is
             ' neither None nor Opened.
             If ReportDesigner1.ActiveDesignPanel.ReportState <> DevExpress.XtraReports.UserDesigner.ReportState.None AndAlso ReportDesigner1.ActiveDesignPanel.ReportState <> DevExpress.XtraReports.UserDesigner.ReportState.Opened Then
-                Dim response As String
                 ' Case Else always runs, so response is always taken from the dialog.
                 Select Case True
                     Case Else
@@ -28,9 +28,12 @@ Partial Public Class FinishedReporting
                 ' Option Compare Text makes these string cases case-insensitive.
                 Select Case response
                     Case "Yes"
-                        ' With no file path nothing is written, but every document's state is
-                        ' still reset below and the form closes.
-                        If Not FReportProperty.FilePath = "" Then
+                        ' With no file path nothing is written, and the form stays open with
+                        ' its changes.
+                        If FReportProperty.FilePath = "" Then
+                            e.Cancel = True
+                            Exit Sub
+                        Else
                             FReportProperty.AutoSave = True
                             FReportProperty.ActiveFile = FReportProperty.FilePath
                             ' A backup is taken before the file is overwritten.
@@ -72,6 +75,8 @@ Partial Public Class FinishedReporting
                 End Select
             End If
         Catch ex As Exception
+            MessageBox.Show(ex.Message)
+            If response = "Yes" Then e.Cancel = True
         End Try
     End Sub
 
@@ -124,11 +129,10 @@ Partial Public Class FinishedReporting
             Dim Check As New Version("12.0.05.01")
             If oView.Version > Check Then
                 ' Walks backwards because RemoveAt shifts every later index down by one. If the
-                ' view has no parameters, the inner loop never runs, Exists stays False, and every
-                ' report parameter is removed, including those without the "Dataset Parameter"
-                ' description.
+                ' view has no parameters, the inner loop never runs, and every "Dataset Parameter"
+                ' is removed; the others are kept.
                 For i1 As Integer = ReportDesigner1.ActiveDesignPanel.Report.Parameters.Count - 1 To 0 Step -1
-                    Dim Exists As Boolean = False
+                    Dim Exists As Boolean = ReportDesigner1.ActiveDesignPanel.Report.Parameters(i1).Description <> "Dataset Parameter"
                     For i2 As Integer = 0 To oView.Parameters.Count - 1
                         Dim oViewParam As ViewParameter = oView.Parameters(i2)
                         ' Only hidden dataset parameters are checked against the view. Any other
