@@ -135,8 +135,8 @@ Partial Public Class FinishedReporting
     End Function
 
     Public Sub RefreshData(ByVal CurrentReport As ViewInfo, ByVal Report As XtraReport)
-        ' Errors while building the dataset are swallowed. Parameters are still applied below,
-        ' even to a report with no data.
+        ' Errors while building the dataset are shown to the user. Parameters are still applied
+        ' below, even to a report with no data.
         Try
 
             GetViewParameters(CurrentReport, Report)
@@ -154,7 +154,7 @@ Partial Public Class FinishedReporting
                     Dim dtBindingTable = GlobalVars.AppConnections.BindingTableFiltered.Copy()
                     dtBindingTable.TableName = "Details"
                     ' VB Or evaluates both sides, so VoVSettings must not be Nothing even when
-                    ' IsVoV is False. Otherwise the exception is swallowed and the report gets an
+                    ' IsVoV is False. Otherwise the exception is shown and the report gets an
                     ' empty dataset.
                     If CurrentReport.IsVoV = False Or CurrentReport.VoVSettings.UnionAll = True Then
                         ReportDataSet.Tables.Add(dtBindingTable)
@@ -270,7 +270,7 @@ Partial Public Class FinishedReporting
                     UpdateReportDatasources(ReportDataSet, "Multi", Report, CurrentReport)
             End Select
         Catch ex As Exception
-
+            XtraMessageBox.Show("The report data could not be loaded: " & ex.Message)
         End Try
 
         UpdateParameterValues(CurrentReport, Report)
@@ -279,10 +279,10 @@ Partial Public Class FinishedReporting
 
 
     Private Sub UpdateParameterValues(CurrentReport As ViewInfo, ByVal Report As XtraReport)
-        ' Any exception, such as a failed date conversion, stops updating every later parameter.
-        ' The error is discarded.
-        Try
-            For ii As Integer = 0 To Report.Parameters.Count - 1
+        ' Any exception, such as a failed date conversion, stops updating only that parameter.
+        ' The error is shown to the user.
+        For ii As Integer = 0 To Report.Parameters.Count - 1
+            Try
                 For VP As Integer = 0 To CurrentReport.Parameters.Count - 1
                     Dim vp2 As ViewParameter
                     vp2 = CurrentReport.Parameters(VP)
@@ -343,10 +343,10 @@ Partial Public Class FinishedReporting
                         End If
                     End If
                 Next
-            Next
-        Catch ex As Exception
-
-        End Try
+            Catch ex As Exception
+                XtraMessageBox.Show("Parameter " & Report.Parameters(ii).Name & " could not be set: " & ex.Message)
+            End Try
+        Next
     End Sub
 
     Private Sub SetSR(ByVal Report As XRSubreport, ByVal type As String, CurrentReport As ViewInfo)

@@ -366,9 +366,9 @@ Partial Public Class FinishedReporting
                 UpdateReportDatasources(ReportDataSet, "Multi", Report, CurrentReport)
             End If
         Catch ex As Exception
-
+            MessageBox.Show("The report data could not be loaded: " & ex.Message)
         End Try
-        ' Any failure while building the data set above is discarded. ReportDataSet may then hold
+        ' Any failure while building the data set above is shown. ReportDataSet may then hold
         ' only some tables and the report may be left unbound, but parameter values are still
         ' applied here.
         Try

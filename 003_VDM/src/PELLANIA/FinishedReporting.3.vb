@@ -205,7 +205,7 @@ Partial Public Class FinishedReporting
                     End If
             End Select
         Catch ex As Exception
-
+            MessageBox.Show("The report data could not be loaded: " & ex.Message)
         End Try
         ' This is a separate Try, so parameters are still filled when building the preview data
         ' fails.

@@ -284,16 +284,17 @@ Partial Public Class FinishedReporting
                     UpdateReportDatasources(ds, "Both", Report, CurrentReport)
             End Select
         Catch ex As Exception
+            MessageBox.Show("The report data could not be loaded: " & ex.Message)
         End Try
         RefreshParameters(CurrentReport, Report)
 
     End Sub
 
     Private Sub RefreshParameters(ByVal CurrentReport As ViewInfo, ByVal Report As DevExpress.XtraReports.UI.XtraReport)
-        ' One Try wraps both loops, so a value that fails to convert stops every parameter after
-        ' it, not just the one being set.
-        Try
-            For j = 0 To Report.Parameters.Count - 1
+        ' Each parameter has its own Try, so a value that fails to convert stops only the one
+        ' being set, and the error is shown.
+        For j = 0 To Report.Parameters.Count - 1
+            Try
                 For i = 0 To CurrentReport.Parameters.Count - 1
                     Dim p As ViewParameter = CurrentReport.Parameters(i)
                     ' This changes the report's own parameter description, so the parameter is
@@ -355,9 +356,10 @@ Partial Public Class FinishedReporting
                         End If
                     End If
                 Next
-            Next
-        Catch ex As Exception
-        End Try
+            Catch ex As Exception
+                MessageBox.Show("Parameter " & Report.Parameters(j).Name & " could not be set: " & ex.Message)
+            End Try
+        Next
     End Sub
 
 #End Region
