@@ -73,6 +73,7 @@ Partial Public Class FinishedReporting
                             ci.Type = "Chart"
                             ci.Name = crt.Name
                             ci.Member = crt.DataMember
+                            cis.Add(ci)
                             For seriesid = 0 To crt.Series.Count - 1
                                 ' Every table is searched, so a column with the argument's name is
                                 ' converted in each table that has one, not only in the chart's
@@ -84,9 +85,9 @@ Partial Public Class FinishedReporting
                                             If axtype = DevExpress.XtraCharts.ScaleType.DateTime Then
                                                 ' DataColumn.DataType can only be changed while the
                                                 ' table holds no rows. If the table already holds
-                                                ' rows, the exception is caught just below and
-                                                ' cis.Add is skipped, so GetDataMember later finds
-                                                ' no entry for this chart. The type is compared by
+                                                ' rows, the exception is caught just below, and the
+                                                ' chart has already been added to cis, so
+                                                ' GetDataMember still finds it. The type is compared by
                                                 ' its full name string, so a column already typed as
                                                 ' DateTime is left alone.
                                                 If Not dc.DataType.ToString = "System.DateTime" Then dc.DataType = GetType(Date)
@@ -95,7 +96,6 @@ Partial Public Class FinishedReporting
                                     Next
                                 Next
                             Next
-                            cis.Add(ci)
                         Catch ex As Exception
 
                         End Try
@@ -111,7 +111,7 @@ Partial Public Class FinishedReporting
                     If TypeOf Report.Bands(xi).Controls(xc) Is DevExpress.XtraReports.UI.XRCrossTab Then
                         Dim ctab As DevExpress.XtraReports.UI.XRCrossTab = Report.Bands(xi).Controls(xc)
                         ctab.DataSource = ReportDataSet
-                        ctab.DataMember = GetDataMember(cis, "Pivot", ctab.Name)
+                        ctab.DataMember = GetDataMember(cis, "CrossTab", ctab.Name)
                     End If
                 Next
             Next

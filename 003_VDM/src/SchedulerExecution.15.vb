@@ -88,6 +88,7 @@ Partial Public Class SchedulerExecution
                             Info.Type = "Chart"
                             Info.Name = chart.Name
                             Info.Member = chart.DataMember
+                            ControlList.Add(Info)
                             For chcnt As Integer = 0 To chart.Series.Count - 1
                                 ' Every table in the dataset is scanned. A column with the series'
                                 ' argument name is retyped in each table that has one, not only in
@@ -98,9 +99,8 @@ Partial Public Class SchedulerExecution
                                         If chart.Series(chcnt).ArgumentDataMember = dc.ColumnName Then
                                             Dim st As ScaleType = chart.Series(chcnt).ArgumentScaleType
                                             ' ADO.NET throws when DataType is changed on a
-                                            ' DataColumn that already holds rows. The Try at 75
-                                            ' swallows that, and 93 is then skipped, so that chart
-                                            ' is never added to ControlList.
+                                            ' DataColumn that already holds rows. The Try
+                                            ' swallows that; the chart is already in ControlList.
                                             If st = ScaleType.DateTime AndAlso dc.DataType.ToString <> "System.DateTime" Then
                                                 dc.DataType = GetType(Date)
                                             End If
@@ -108,7 +108,6 @@ Partial Public Class SchedulerExecution
                                     Next
                                 Next
                             Next
-                            ControlList.Add(Info)
                         Catch ex As Exception
 
                         End Try
