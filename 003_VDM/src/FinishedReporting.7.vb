@@ -439,11 +439,15 @@ Partial Public Class FinishedReporting
 
                     ElseIf Params.Name = Report.Parameters(ctlParams).Name Then
                         ' Single quotes are removed and the text is converted to DateTime
-                        ' implicitly. Text that does not parse throws, and the Catch below then
-                        ' skips every remaining parameter.
+                        ' implicitly. Text that does not parse is reported, and that parameter
+                        ' keeps its old value.
                         If Params.DataType = "DateTime" Then
-                            Dim UpdateDateTime As DateTime = Params.Value.Replace("'", "")
-                            Report.Parameters(ctlParams).Value = UpdateDateTime
+                            Try
+                                Dim UpdateDateTime As DateTime = Params.Value.Replace("'", "")
+                                Report.Parameters(ctlParams).Value = UpdateDateTime
+                            Catch exDate As InvalidCastException
+                                MessageBox.Show("The value of parameter " & Params.Name & " is not a valid date.")
+                            End Try
                         Else
                             Report.Parameters(ctlParams).Value = Params.Value
                         End If
@@ -474,8 +478,7 @@ Partial Public Class FinishedReporting
 
                 ElseIf Response = DialogResult.Yes Then
 
-                    ' Without a file name nothing is written, yet the view is still marked
-                    ' unchanged and the designer is reloaded.
+                    ' Without a file name nothing is written, so the designer is left as it is.
                     If GlobalVars.CQVFileName <> "" Then
                         GlobalVars.SaveFinishedReport = True
 
@@ -493,6 +496,8 @@ Partial Public Class FinishedReporting
 
                         GlobalVars.SetConnectionStatusAndInfo(GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection), False)
 
+                    Else
+                        Exit Sub
                     End If
 
                     GlobalVars.ViewChangesMade = False

@@ -256,11 +256,14 @@ Partial Public Class FinishedReporting
                         If cP.Name = Report.Parameters(i).Name Then
                             If cP.DataType = "Date Field" Then
                                 ' The value is converted from String to Date using the current
-                                ' culture, after "'No Value'" is removed. If the conversion
-                                ' throws, the Catch below ends the loop, and later report
-                                ' parameters keep their existing values.
-                                Dim newd As Date = cP.Value.Replace("'No Value'", "")
-                                Report.Parameters(i).Value = newd
+                                ' culture, after "'No Value'" is removed. Text that does not
+                                ' convert is reported, and that parameter keeps its old value.
+                                Try
+                                    Dim newd As Date = cP.Value.Replace("'No Value'", "")
+                                    Report.Parameters(i).Value = newd
+                                Catch exDate As InvalidCastException
+                                    MessageBox.Show("The value of parameter " & cP.Name & " is not a valid date.")
+                                End Try
                             Else
                                 Report.Parameters(i).Value = cP.Value
                             End If

@@ -61,6 +61,8 @@ Partial Public Class FinishedReporting
                             End Select
 
                             WriteConnection(SqlConnections.ReturnConnection(SqlConnections.SelectedConnection), False)
+                        Else
+                            Exit Sub
                         End If
 
                         UnsavedChanges = False
