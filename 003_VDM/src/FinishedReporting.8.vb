@@ -67,11 +67,11 @@ Partial Public Class FinishedReporting
                                 SaveFileDialog1.FileName = CurrentReportView.ViewName
                                 LastCQVFileName = CurrentReportView.ViewName
                             End If
-                            ' Cancelling this dialog only sets SaveFileDialogCanceled. The code
-                            ' below still clears ViewChangesMade, closes the tabs and reloads the
-                            ' report.
+                            ' Cancelling this dialog sets SaveFileDialogCanceled and leaves every
+                            ' tab open and untouched.
                             If SaveFileDialog1.ShowDialog() = System.Windows.Forms.DialogResult.Cancel Then
                                 SaveFileDialogCanceled = True
+                                Exit Sub
                             Else
                                 CQVFileName = SaveFileDialog1.FileName
                                 SaveFinishedReport = True

@@ -184,10 +184,11 @@ Partial Public Class FinishedReporting
                                 CurrentViewOverwrite = NodeView.ViewName
                             End If
                             SaveResults = SaveFileDialog1.ShowDialog()
-                            ' On Cancel, CurrentView keeps its old value and only SaveFileCancel
-                            ' records the choice. The reload below still runs.
+                            ' On Cancel, CurrentView keeps its old value, SaveFileCancel records
+                            ' the choice and every tab is left open and untouched.
                             If SaveResults = DialogResult.Cancel Then
                                 SaveFileCancel = True
+                                Exit Sub
                             Else
                                 CurrentView = SaveFileDialog1.FileName
                                 SaveFileAsOpen = True
