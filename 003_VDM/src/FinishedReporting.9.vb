@@ -280,7 +280,7 @@ Partial Public Class FinishedReporting
                             End If
                             For y = 0 To Report.Controls(i).Controls(x).Controls.Count - 1
                                 If TypeOf Report.Controls(i).Controls(x).Controls(y) Is XRSubreport Then
-                                    If Report.Controls(i).Controls(x).Name = SRLinkName(CurrentReport, Name) Then
+                                    If Report.Controls(i).Controls(x).Controls(y).Name = SRLinkName(CurrentReport, Name) Then
                                         Return True
                                     End If
                                 End If
