@@ -68,7 +68,7 @@ Partial Public Class FinishedReportingViewer
             LoadDocument()
 
         Catch ex As Exception
-
+            MessageBox.Show(ex.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
 
     End Sub
@@ -81,10 +81,10 @@ Partial Public Class FinishedReportingViewer
         For i = Report.Parameters.Count - 1 To 0 Step -1
             ' True marks the parameter to keep; only parameters still False after the inner loop
             ' are removed.
-            DeleteParameter = False
+            DeleteParameter = Report.Parameters(i).Description <> "View Level Parameter"
 
-            ' A parameter that is not view-level is kept on the first pass. If the view has no
-            ' parameters, this loop never runs and every report parameter is removed.
+            ' A parameter that is not view-level is always kept. If the view has no
+            ' parameters, this loop never runs and every view-level parameter is removed.
             For p = 0 To CurrentReport.Parameters.Count - 1
                 Dim ReportingParam As ViewParameter = CurrentReport.Parameters(p)
                 If Report.Parameters(i).Description = "View Level Parameter" Then
@@ -247,7 +247,7 @@ Partial Public Class FinishedReportingViewer
 
             End Select
         Catch ex As Exception
-
+            Throw
         End Try
 
 
@@ -312,15 +312,16 @@ Partial Public Class FinishedReportingViewer
                         ' no prefix or character replacement.
                         If ReportingParam.Name = Report.Parameters(i).Name Then
 
-                            ' The quotes are stripped and the rest is implicitly converted to
-                            ' DateTime. If that fails, the outer Catch ends the pass, and the
-                            ' remaining report parameters keep their old values.
+                            ' The quotes are stripped and the rest is parsed as a DateTime. If
+                            ' that fails, this parameter keeps its old value and the pass goes on.
                             If ReportingParam.DataType = "DateTime" Then
                                 ' revert back to real date so query works on time range
 
 
-                                Dim dtValue As DateTime = ReportingParam.Value.Replace("'", "")
-                                Report.Parameters(i).Value = dtValue
+                                Dim dtValue As DateTime
+                                If DateTime.TryParse(ReportingParam.Value.Replace("'", ""), dtValue) Then
+                                    Report.Parameters(i).Value = dtValue
+                                End If
                             Else
                                 Report.Parameters(i).Value = ReportingParam.Value
                             End If
@@ -390,13 +391,14 @@ Partial Public Class FinishedReportingViewer
 
                         If ReportingParam.Name = Report.Parameters(i).Name Then
 
-                            ' The quotes are stripped and the rest is implicitly converted to
-                            ' DateTime. If that fails, the outer Catch ends the pass, and the
-                            ' remaining report parameters keep their old values.
+                            ' The quotes are stripped and the rest is parsed as a DateTime. If
+                            ' that fails, this parameter keeps its old value and the pass goes on.
                             If ReportingParam.DataType = "DateTime" Then
                                 ' revert back to real date so query works on time range
-                                Dim dtValue As DateTime = ReportingParam.Value.Replace("'", "")
-                                Report.Parameters(i).Value = dtValue
+                                Dim dtValue As DateTime
+                                If DateTime.TryParse(ReportingParam.Value.Replace("'", ""), dtValue) Then
+                                    Report.Parameters(i).Value = dtValue
+                                End If
                             Else
                                 Report.Parameters(i).Value = ReportingParam.Value
                             End If

@@ -123,12 +123,11 @@ Partial Public Class SchedulerExecution
                     Else
                         If vp.Name = Report.Parameters(p).Name Then
                             If vp.DataType = "DateTime" Then
-                                ' Single quotes are stripped before the implicit
-                                ' string-to-DateTime conversion. A value that still fails to
-                                ' convert throws, and the catch then skips every remaining report
-                                ' parameter.
-                                Dim tempDate As DateTime = vp.Value.Replace("'", "")
-                                Report.Parameters(p).Value = tempDate
+                                ' Single quotes are stripped before the string is parsed as a
+                                ' DateTime. A value that fails to parse keeps the parameter's old
+                                ' value, and the remaining report parameters are still set.
+                                Dim tempDate As DateTime
+                                If DateTime.TryParse(vp.Value.Replace("'", ""), tempDate) Then Report.Parameters(p).Value = tempDate
                             Else
                                 Report.Parameters(p).Value = vp.Value
                             End If
@@ -239,8 +238,8 @@ Partial Public Class SchedulerExecution
                     Else
                         If vp.Name = Report.Parameters(p).Name Then
                             If vp.DataType = "DateTime" Then
-                                Dim tempDate As DateTime = vp.Value.Replace("'", "")
-                                Report.Parameters(p).Value = tempDate
+                                Dim tempDate As DateTime
+                                If DateTime.TryParse(vp.Value.Replace("'", ""), tempDate) Then Report.Parameters(p).Value = tempDate
                             Else
                                 Report.Parameters(p).Value = vp.Value
                             End If

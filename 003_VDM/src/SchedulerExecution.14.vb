@@ -254,11 +254,11 @@ Partial Public Class SchedulerExecution
                         ' case-insensitive.
                         If Par.Name = Report.Parameters.Item(i).Name Then
                             If Par.DataType = "DateTime" Then
-                                ' Single quotes are stripped before CDate, which parses using the
-                                ' current culture. A value it cannot parse throws, and the outer
-                                ' Catch ends the whole update.
-                                Dim d As Date = CDate(Par.Value.Replace("'", ""))
-                                Report.Parameters.Item(i).Value = d
+                                ' Single quotes are stripped before the value is parsed using the
+                                ' current culture. A value it cannot parse keeps the parameter's
+                                ' old value, and the update goes on.
+                                Dim d As Date
+                                If Date.TryParse(Par.Value.Replace("'", ""), d) Then Report.Parameters.Item(i).Value = d
                                 Exit For
                             Else
                                 Report.Parameters.Item(i).Value = Par.Value

@@ -61,16 +61,16 @@ Partial Public Class FinishedReportingViewer
 
             LoadReport()
         Catch ex As Exception
-
+            MessageBox.Show(ex.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
 
     Private Sub RemoveUnusedParameters(ByVal Report As DevExpress.XtraReports.UI.XtraReport)
         Dim mViewInfo As ViewInfo = gcMain.gcReportingNew1.ReturnView
         ' Walk backwards so RemoveAt(i) only shifts parameters already checked. If the view has no
-        ' parameters, found stays False and every report parameter is removed.
+        ' parameters, found stays False and every selection formula parameter is removed.
         For i As Integer = Report.Parameters.Count - 1 To 0 Step -1
-            Dim found As Boolean = False
+            Dim found As Boolean = Report.Parameters(i).Description <> "SelectionFormula"
             For x As Integer = 0 To mViewInfo.Parameters.Count - 1
                 Dim mViewParameter As ViewParameter = mViewInfo.Parameters(x)
                 If Report.Parameters(i).Description = "SelectionFormula" Then
@@ -87,8 +87,7 @@ Partial Public Class FinishedReportingViewer
                         Exit For
                     End If
                 Else
-                    ' A parameter that is not a selection formula is kept as long as the view has
-                    ' at least one parameter.
+                    ' A parameter that is not a selection formula is always kept.
                     found = True
                 End If
             Next
@@ -202,11 +201,10 @@ Partial Public Class FinishedReportingViewer
                     SetReportDatasource(dsclone, "ReportManagerDetailTable", Report)
             End Select
         Catch ex As Exception
-
+            Throw
         End Try
 
-        ' This is a separate Try, so parameters are still filled when building the data source
-        ' failed.
+        ' Reached only when building the data source succeeded.
         Try
             For i = 0 To Report.Parameters.Count - 1
                 For x As Integer = 0 To mViewInfo.Parameters.Count - 1
@@ -254,11 +252,11 @@ Partial Public Class FinishedReportingViewer
                     Else
                         If mViewParameter.Name = Report.Parameters(i).Name Then
                             If mViewParameter.DataType = "Interval" Then
-                                ' The marker is removed and the rest is converted to Date using
-                                ' the current culture. Text that is not a date throws, and the
-                                ' outer Catch then skips all remaining parameters.
-                                Dim RepDatetime As Date = mViewParameter.Value.Replace("__ROW_COL_ID__", "")
-                                Report.Parameters(i).Value = RepDatetime
+                                ' The marker is removed and the rest is parsed as a Date using
+                                ' the current culture. Text that is not a date keeps the old
+                                ' value, and the remaining parameters are still set.
+                                Dim RepDatetime As Date
+                                If Date.TryParse(mViewParameter.Value.Replace("__ROW_COL_ID__", ""), RepDatetime) Then Report.Parameters(i).Value = RepDatetime
                             Else
                                 Report.Parameters(i).Value = mViewParameter.Value
                             End If
