@@ -282,11 +282,10 @@ Partial Public Class FinishedReporting
                                                 End If
                                             Next
                                             If keepgoing = False Then
-                                                ' The Exit For below leaves only the column loop,
-                                                ' and the table loop keeps going, so the last table
-                                                ' holding a matching column wins. For example, if
-                                                ' both "Details" and "Summary" have a "Region"
-                                                ' column, DataMember ends as "Summary".
+                                                ' The table scan stops at the first table holding
+                                                ' a matching column. For example, if both "Details"
+                                                ' and "Summary" have a "Region" column, DataMember
+                                                ' ends as "Details".
                                                 For th = 0 To ReportDataSet.Tables.Count - 1
                                                     For Each dc As DataColumn In ReportDataSet.Tables(th).Columns
                                                         If crt.Series(xcs).ArgumentDataMember = dc.ColumnName Then
@@ -295,6 +294,7 @@ Partial Public Class FinishedReporting
                                                             Exit For
                                                         End If
                                                     Next
+                                                    If keepgoing Then Exit For
                                                 Next
                                             End If
                                             ' Reached only when neither a calculated field nor a
@@ -384,6 +384,7 @@ Partial Public Class FinishedReporting
                                                             Exit For
                                                         End If
                                                     Next
+                                                    If keepgoing Then Exit For
                                                 Next
                                             End If
                                             If keepgoing = False Then
@@ -470,6 +471,7 @@ Partial Public Class FinishedReporting
                                                             Exit For
                                                         End If
                                                     Next
+                                                    If keepgoing Then Exit For
                                                 Next
                                             End If
                                             If keepgoing = False Then

@@ -332,11 +332,10 @@ Partial Public Class FinishedReportingViewer
                                                     End If
                                                 Next
                                                 If Not FoundField Then
-                                                    ' Exit For below leaves only the column loop, so the
-                                                    ' table scan goes on and the last table with a
-                                                    ' matching column wins. With tables "Details" then
+                                                    ' The table scan stops at the first table with a
+                                                    ' matching column. With tables "Details" then
                                                     ' "Summary" both holding "Region", the chart ends up
-                                                    ' on "Summary".
+                                                    ' on "Details".
                                                     For TableCount As Integer = 0 To ReportDataSet.Tables.Count - 1
                                                         For Each Column As DataColumn In ReportDataSet.Tables(TableCount).Columns
                                                             If RepItem.Series(SeriesCount).ArgumentDataMember() = Column.ColumnName Then
@@ -345,6 +344,7 @@ Partial Public Class FinishedReportingViewer
                                                                 Exit For
                                                             End If
                                                         Next
+                                                        If FoundField Then Exit For
                                                     Next
                                                 End If
                                                 If Not FoundField Then
@@ -444,6 +444,7 @@ Partial Public Class FinishedReportingViewer
                                                                 Exit For
                                                             End If
                                                         Next
+                                                        If FoundField Then Exit For
                                                     Next
                                                 End If
                                                 If Not FoundField Then
@@ -535,6 +536,7 @@ Partial Public Class FinishedReportingViewer
                                                                 Exit For
                                                             End If
                                                         Next
+                                                        If FoundField Then Exit For
                                                     Next
                                                 End If
                                                 If Not FoundField Then

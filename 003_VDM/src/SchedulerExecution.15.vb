@@ -353,6 +353,7 @@ Partial Public Class SchedulerExecution
                                                                 Exit For
                                                             End If
                                                         Next
+                                                        If toggle Then Exit For
                                                     Next
                                                 End If
 
@@ -462,6 +463,7 @@ Partial Public Class SchedulerExecution
                                                                 Exit For
                                                             End If
                                                         Next
+                                                        If toggle Then Exit For
                                                     Next
                                                 End If
 
@@ -570,6 +572,7 @@ Partial Public Class SchedulerExecution
                                                                 Exit For
                                                             End If
                                                         Next
+                                                        If toggle Then Exit For
                                                     Next
                                                 End If
 
