@@ -74,7 +74,7 @@ Partial Public Class FinishedReportingViewer
     Private Sub FinishedReportingViewer_Shown(sender As Object, e As EventArgs) Handles Me.Shown
         ' Relies on LoadDocument having set Report. Pages are built asynchronously after the form
         ' is visible, and PS_AfterBuildPages runs when the build completes.
-        Report.CreateDocumentAsync()
+        If Report IsNot Nothing Then Report.CreateDocumentAsync()
 
 
     End Sub

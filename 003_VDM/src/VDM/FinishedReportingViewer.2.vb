@@ -16,7 +16,7 @@ Partial Public Class FinishedReportingViewer
 	''' document is built asynchronously while the window is visible.
 	''' </summary>
 	Private Sub DocumentViewer1_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Shown
-		FinishedReportSource.CreateDocumentAsync()
+		If FinishedReportSource IsNot Nothing Then FinishedReportSource.CreateDocumentAsync()
 	End Sub
 
 	Private Sub DoLoadSubReport(subreport As XRSubreport, ReportName As String, view As ViewInfo)
