@@ -297,6 +297,8 @@ Partial Public Class BridgeIt_Form
                         Dim plainText As String = msg.GetProperty("text").GetString()
                         CopyHtmlToClipboard(fragmentHtml, plainText)
                     End If
+                Catch ex As System.Runtime.InteropServices.ExternalException
+                    MessageBox.Show(Me, "The clipboard is in use by another application. Please try copying again.", "Copy", MessageBoxButtons.OK, MessageBoxIcon.Warning)
                 Catch
                 End Try
             End Sub

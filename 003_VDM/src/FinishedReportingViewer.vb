@@ -232,6 +232,8 @@ Partial Public Class FinishedReportingViewer
                         Dim textValue = root.GetProperty("text").GetString()
 
                         CopyHtmlToClipboard(htmlFrag, textValue)
+                    Catch ex As System.Runtime.InteropServices.ExternalException
+                        XtraMessageBox.Show(Me, "The clipboard is in use by another application. Please try copying again.", "Copy", MessageBoxButtons.OK, MessageBoxIcon.Warning)
                     Catch
                         ' ignore
                     End Try

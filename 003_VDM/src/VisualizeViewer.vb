@@ -122,6 +122,8 @@ Public Class VisualizeViewer
                         Dim text = msg.GetProperty("text").GetString()
                         CopyHtmlToClipboard(html, text)
                     End If
+                Catch ex As System.Runtime.InteropServices.ExternalException
+                    MessageBox.Show(Me, "The clipboard is in use by another application. Please try copying again.", "Copy", MessageBoxButtons.OK, MessageBoxIcon.Warning)
                 Catch
                     ' ignore parse errors
                 End Try
