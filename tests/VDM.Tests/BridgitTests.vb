@@ -503,6 +503,21 @@ Public Class BridgitTests
         End Using
     End Sub
 
+    ' A memory saved while the user-memory file can't be read (held by another program) is refused, so the stored
+    ' memories stay.
+    <Fact>
+    Public Sub AMemorySavedWhileTheMemoryFileCannotBeReadKeepsTheStoredMemories()
+        GlobalVars.GetVDMOptions()
+        BridgitUserMemoryStore.UpsertMemory(New KnowledgeUserMemory With {.Content = "I report in euros."})
+        BridgitUserMemoryStore.UpsertMemory(New KnowledgeUserMemory With {.Content = "My region is EMEA."})
+
+        Using held As New FileStream(BridgitUserMemoryStore.GetStoragePath(), FileMode.Open, FileAccess.ReadWrite, FileShare.None)
+            Assert.Throws(Of IOException)(Sub() BridgitUserMemoryStore.UpsertMemory(New KnowledgeUserMemory With {.Content = "Weeks start on Monday."}))
+        End Using
+
+        Assert.Equal({"I report in euros.", "My region is EMEA."}, BridgitUserMemoryStore.LoadMemories().Select(Function(memory) memory.Content).OrderBy(Function(content) content))
+    End Sub
+
     ' Logs: the menu that a right-click on a session or service log's Message shows holds Ask Bridgit AI Logs (Service), whose
     ' handlers act on that right-click's grid.
     <Fact>
