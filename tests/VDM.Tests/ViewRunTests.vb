@@ -342,6 +342,19 @@ Public Class ViewRunTests
         Assert.Equal("Check the totals", Main.TxtNotes.Text)
     End Sub
 
+    ' A view's finished-report chat prompt that holds an HTML line break opens as it was saved.
+    <Fact>
+    Public Sub AChatPromptWithAnHtmlBreakOpensAsItWasSaved()
+        BuildView()
+        GlobalVars.RunInfo.View.FRViewerBridgitSettings.Prompt = "Totals first<br/>then the details."
+        GlobalVars.CQVFileName = Path.Combine(configHome, "Orders.vdm")
+
+        CustomView.SaveCustomQuery(GlobalVars.RunInfo.View, True)
+        Dim opened = CustomView.LoadView(GlobalVars.CQVFileName, False)
+
+        Assert.Equal("Totals first<br/>then the details.", opened.FRViewerBridgitSettings.Prompt)
+    End Sub
+
     ' Database > Load All Connections: a table added to the connection's favourites, shown with Show Favorite DBTables
     ' and removed again. With no favourite left the connection's node lists all its tables, as it does in one-connection mode.
     <Fact>
