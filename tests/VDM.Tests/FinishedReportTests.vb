@@ -102,6 +102,23 @@ Public Class FinishedReportTests
         End Using
     End Sub
 
+    ' A report's own parameter, not one made from a view parameter, stays in the viewer when the view has no parameters.
+    <Fact>
+    Public Sub AReportsOwnParameterStaysInTheViewerWhenTheViewHasNoParameters()
+        GlobalVars.AppConnections.BindingTableFiltered = New DataTable("Results")
+        GlobalVars.RunInfo.View = New ViewInfo()
+        Using report As New DevExpress.XtraReports.UI.XtraReport() With {.DataMember = "Details"}
+            report.Parameters.Add(New DevExpress.XtraReports.Parameters.Parameter() With {.Name = "MinAmount", .Description = "Smallest amount shown", .Value = "100"})
+            GlobalVars.RunInfo.View.FinishedReport = LayoutLines(report)
+        End Using
+
+        Using viewer As New FinishedReportingViewer()
+            viewer.Show()
+            Dim shown = DirectCast(viewer.DocumentViewer1.DocumentSource, DevExpress.XtraReports.UI.XtraReport)
+            Assert.Equal({"MinAmount"}, shown.Parameters.Select(Function(p) p.Name).ToArray())
+        End Using
+    End Sub
+
     Private Shared Function LayoutLines(report As DevExpress.XtraReports.UI.XtraReport) As ArrayList
         Using stream As New MemoryStream()
             report.SaveLayoutToXml(stream)
