@@ -6,6 +6,7 @@ Public Class FinishedReportTests
     Private ReadOnly savedView As ViewInfo = GlobalVars.RunInfo.View
     Private ReadOnly savedFile As String = GlobalVars.CQVFileName
     Private ReadOnly savedRows As DataTable = GlobalVars.AppConnections.BindingTableFiltered
+    Private ReadOnly savedSummary As DataTable = GlobalVars.dtSummaryFiltered
 
     Public Sub New()
         Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", home)
@@ -18,6 +19,7 @@ Public Class FinishedReportTests
         GlobalVars.RunInfo.View = savedView
         GlobalVars.CQVFileName = savedFile
         GlobalVars.AppConnections.BindingTableFiltered = savedRows
+        GlobalVars.dtSummaryFiltered = savedSummary
         Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Nothing)
         Directory.Delete(home, True)
     End Sub
@@ -116,6 +118,36 @@ Public Class FinishedReportTests
             viewer.Show()
             Dim shown = DirectCast(viewer.DocumentViewer1.DocumentSource, DevExpress.XtraReports.UI.XtraReport)
             Assert.Equal({"MinAmount"}, shown.Parameters.Select(Function(p) p.Name).ToArray())
+        End Using
+    End Sub
+
+    ' A chart with no table of its own, whose argument column is in both the Details and the Summary table, binds to the first of them, Details.
+    <Fact>
+    Public Sub AChartWhoseArgumentIsInBothTablesBindsToTheDetailsTableInTheViewer()
+        Dim rows As New DataTable("Results")
+        rows.Columns.Add("Region") : rows.Columns.Add("Amount", GetType(Decimal))
+        rows.Rows.Add("North", 120.5D) : rows.Rows.Add("South", 75D)
+        Dim totals As New DataTable("Filtered Summary")
+        totals.Columns.Add("Region") : totals.Columns.Add("Orders", GetType(Integer))
+        totals.Rows.Add("North", 1) : totals.Rows.Add("South", 1)
+        GlobalVars.AppConnections.BindingTableFiltered = rows
+        GlobalVars.dtSummaryFiltered = totals
+        GlobalVars.RunInfo.View = New ViewInfo() With {.FinishedReportDatatable = "Multi"}
+        Using report As New DevExpress.XtraReports.UI.XtraReport() With {.DataMember = "Details"}
+            Dim detail As New DevExpress.XtraReports.UI.DetailBand() With {.Name = "Detail"}
+            Dim chart As New DevExpress.XtraReports.UI.XRChart() With {.Name = "chtRegions"}
+            Dim series As New DevExpress.XtraCharts.Series("Amounts", DevExpress.XtraCharts.ViewType.Bar) With {.ArgumentDataMember = "Region"}
+            series.ValueDataMembers.Add("Amount")
+            chart.Series.Add(series)
+            detail.Controls.Add(chart)
+            report.Bands.Add(detail)
+            GlobalVars.RunInfo.View.FinishedReport = LayoutLines(report)
+        End Using
+
+        Using viewer As New FinishedReportingViewer()
+            viewer.Show()
+            Dim shown = DirectCast(viewer.DocumentViewer1.DocumentSource, DevExpress.XtraReports.UI.XtraReport)
+            Assert.Equal("Details", shown.AllControls(Of DevExpress.XtraReports.UI.XRChart)().Single().DataMember)
         End Using
     End Sub
 
