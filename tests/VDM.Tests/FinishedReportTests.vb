@@ -72,6 +72,38 @@ Public Class FinishedReportTests
         Assert.EndsWith("WHERE [Orders].Region = 'North' and not [Orders].ShippedDate IS NULL", GlobalVars.RunInfo.View.AdvancedDetails)
     End Sub
 
+    ' Yes to the save prompt on closing the designer of a view that has no file name yet: nothing can be written, so the designer stays open with its changes.
+    <Fact>
+    Public Sub YesOnClosingTheDesignerOfAViewWithNoFileNameKeepsTheDesignerOpenWithItsChanges()
+        GlobalVars.AppConnections.BindingTableFiltered = New DataTable("Results")
+        GlobalVars.CQVFileName = ""
+        GlobalVars.RunInfo.View = New ViewInfo()
+        Using report As New DevExpress.XtraReports.UI.XtraReport() With {.DataMember = "Details"}
+            report.Bands.Add(New DevExpress.XtraReports.UI.DetailBand() With {.Name = "Detail"})
+            GlobalVars.RunInfo.View.FinishedReport = LayoutLines(report)
+        End Using
+
+        Using designer As New FinishedReporting(), person As New Timer With {.Interval = 100, .Enabled = True}
+            AddHandler person.Tick, Sub()
+                                        For Each f In Application.OpenForms.Cast(Of Form)().Where(Function(x) x.Visible AndAlso x.Text = "Save Changes").ToList()
+                                            f.DialogResult = DialogResult.Yes
+                                        Next
+                                    End Sub
+            Dim layout = GlobalVars.RunInfo.ReadFR(GlobalVars.RunInfo.View.FinishedReport)
+            designer.RefreshData(GlobalVars.RunInfo.View, layout)
+            designer.ReportDesigner1.OpenReport(layout)
+            designer.Show()
+            designer.ReportDesigner1.ActiveDesignPanel.ReportState = DevExpress.XtraReports.UserDesigner.ReportState.Changed
+
+            designer.Close()
+
+            Assert.True(designer.Visible)
+            Assert.Equal(DevExpress.XtraReports.UserDesigner.ReportState.Changed, designer.ReportDesigner1.ActiveDesignPanel.ReportState)
+            person.Enabled = False
+            designer.ReportDesigner1.ActiveDesignPanel.ReportState = DevExpress.XtraReports.UserDesigner.ReportState.Saved
+        End Using
+    End Sub
+
     ' A subreport kept in the view (its layout and link) is loaded into the viewer's report and given the view's rows.
     <Fact>
     Public Sub ASubreportKeptInTheViewGetsItsLayoutAndTheViewsRowsInTheViewer()
