@@ -286,6 +286,16 @@ Public Class ConnectionTests
         End Using
     End Sub
 
+    ' Job 10: a delimited database file with Add File Name on and no structure keeps the values of its first column.
+    <Fact>
+    Public Sub ADelimitedFileWithAddFileNameAndNoStructureKeepsItsFirstColumn()
+        Dim people = Path.Combine(home, "people.csv")
+        File.WriteAllText(people, "id,name" & vbCrLf & "001,Ada" & vbCrLf & "002,Bob" & vbCrLf)
+        Dim DBFile As New FileTable() With {.Location = people, .Delimited = True, .Delimiter = ",", .IncludeHeaders = True, .AddFileName = True}
+        DBFile.ImportFileToTable()
+        Assert.Equal({"001|Ada", "002|Bob"}, DBFile.Table.Rows.Cast(Of DataRow)().Select(Function(r) String.Join("|", r.ItemArray)))
+    End Sub
+
     ' Add Table offers each table of the connection once, also after the tables tree was filled again (Show All Tables).
     <Fact>
     Public Sub AddTableOffersEachTableOnceAfterTheTablesAreShownAgain()
