@@ -326,6 +326,20 @@ Public Class ViewRunTests
         Assert.True(Main.NavPageAdvQuery.Contains(Main.txtSQLAdvancedDetails), "the SQL editor stands on the Adv Query page")
     End Sub
 
+    ' Job 13: a view saved encrypted that fails to open under another company's ID leaves its file free, so it is
+    ' saved encrypted again, and it opens under its own company's ID.
+    <Fact>
+    Public Sub AnEncryptedViewThatFailsToOpenUnderAnotherCompanyIsSavedAgain()
+        Dim view = Path.Combine(configHome, "Orders.vdm")
+        File.WriteAllLines(view, {"VDM View", "!!Version!!2026.11.10.0", "!!Table!!customers"})
+        Dim encrypted = Path.ChangeExtension(view, ".vdme")
+        Dim crypt As New FileEncrypt()
+        crypt.Encrypt(view, encrypted, crypt.CreateKey("ACME"), crypt.CreateIV("ACME"))
+        Assert.ThrowsAny(Of Security.Cryptography.CryptographicException)(Function() crypt.DecryptFile(encrypted, crypt.CreateKey("OTHER"), crypt.CreateIV("OTHER")))
+        crypt.Encrypt(view, encrypted, crypt.CreateKey("ACME"), crypt.CreateIV("ACME"))
+        Assert.Equal(File.ReadAllLines(view), crypt.DecryptFile(encrypted, crypt.CreateKey("ACME"), crypt.CreateIV("ACME")).Cast(Of String)())
+    End Sub
+
     ' The view's notes open as they were saved, however often the view is saved and opened again.
     <Fact>
     Public Sub TheNotesOfASavedViewOpenAsTheyWereTyped()
