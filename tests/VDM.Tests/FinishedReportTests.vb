@@ -183,6 +183,24 @@ Public Class FinishedReportTests
         End Using
     End Sub
 
+    ' A chart bound to a table without a name keeps its rows when the report's bound data goes to the detached render
+    ' check and comes back.
+    <Fact>
+    Public Sub AChartsUnnamedTableComesBackFromTheRenderChecksState()
+        Dim months As New DataTable()
+        months.Columns.Add("Month")
+        months.Rows.Add("Jan") : months.Rows.Add("Feb")
+        Using report As New DevExpress.XtraReports.UI.XtraReport()
+            Dim detail As New DevExpress.XtraReports.UI.DetailBand() With {.Name = "Detail"}
+            detail.Controls.Add(New DevExpress.XtraReports.UI.XRChart() With {.Name = "chtMonths", .DataSource = months})
+            report.Bands.Add(detail)
+            Dim root As New DataSet()
+            Dim state = FinishedReportDesignerBoundData.Capture(report, root, root).ToScriptWorkerState()
+            Dim restored = FinishedReportDesignerBoundData.FromScriptWorkerState(state)
+            Assert.Equal({"Jan", "Feb"}, DirectCast(restored.Sources("component:chtMonths"), DataTable).Rows.Cast(Of DataRow)().Select(Function(r) r("Month").ToString()).ToArray())
+        End Using
+    End Sub
+
     Private Shared Function LayoutLines(report As DevExpress.XtraReports.UI.XtraReport) As ArrayList
         Using stream As New MemoryStream()
             report.SaveLayoutToXml(stream)
