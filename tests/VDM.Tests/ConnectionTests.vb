@@ -345,6 +345,22 @@ Public Class ConnectionTests
         Assert.Contains(main.BtnLoadSelection, main.RibbonPageGroupConnections.ItemLinks.Cast(Of DevExpress.XtraBars.BarItemLink)().Select(Function(l) l.Item))
     End Sub
 
+    ' A MySQL login whose password holds a semicolon and an equals sign opens: the password is passed whole.
+    <Fact>
+    Public Sub AMySqlLoginWhosePasswordHoldsASemicolonOpens()
+        Const user = "conn_tests_semicolon", password = "pa;ss=word"
+        Using con As New MySql.Data.MySqlClient.MySqlConnection($"Server={MariaDb.Server};Uid={MariaDb.User};Pwd={MariaDb.Password}")
+            con.Open()
+            Using cmd = con.CreateCommand()
+                cmd.CommandText = $"DROP USER IF EXISTS '{user}'@'localhost'; CREATE USER '{user}'@'localhost' IDENTIFIED BY @password"
+                cmd.Parameters.AddWithValue("@password", password)
+                cmd.ExecuteNonQuery()
+            End Using
+        End Using
+        GlobalVars.AppConnections.AddConnection("ConnTests", "MySQL", "information_schema", MariaDb.Server, user, password, False, "3306", "", False, "", False)
+        Assert.True(GlobalVars.AppConnections.OpenConnection("ConnTests"), GlobalVars.AppConnections.ReturnConnection("ConnTests").ConnectionError)
+    End Sub
+
     ' Import Fields of a command table runs its SELECT and lists the columns; OK writes them to the .vdmct.
     <Fact>
     Public Sub ImportFieldsOfACommandTableListsItsColumnsAndOkSavesThem()
