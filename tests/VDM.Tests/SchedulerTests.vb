@@ -61,6 +61,16 @@ Public Class SchedulerTests
         Assert.False(controls.Any(Function(a) controls.Any(Function(b) a IsNot b AndAlso onScreen(a).IntersectsWith(onScreen(b)))))
     End Sub
 
+    ' A copied execution (Copy Execution) has its own combined export order: adding to the copy's leaves the original's as it was.
+    <Fact>
+    Public Sub ACopiedExecutionHasItsOwnCombinedExportOrder()
+        Dim original As New SchedulerExecution
+        original.CombinedExport.Order.Add("Details")
+        Dim copy = original.Clone()
+        copy.CombinedExport.Order.Add("Summary")
+        Assert.Equal({"Details"}, original.CombinedExport.Order)
+    End Sub
+
     ' Next on the execution wizard's first page goes to the page of the export ticked there, past the unticked ones.
     <Fact>
     Public Sub TheExecutionWizardGoesToThePageOfTheTickedExport()
