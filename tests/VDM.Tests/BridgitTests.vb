@@ -44,6 +44,13 @@ Public Class BridgitTests
                             "!!DatabaseLoginPassword!!" & des.EncryptData(MariaDb.Password), "!!TrustedConnection!!False", "!!ConnectionType!!" & des.EncryptData("MySQL")})
     End Sub
 
+    ' The API key that the options keep encrypted with the machine's name reads back where that name is not plain ASCII.
+    <Fact>
+    Public Sub TheApiKeyEncryptedWithANonAsciiMachineNameReadsBack()
+        Const pass = "Zürich-PC-XrO0VtQa*$2"
+        Assert.Equal("sk-test", AES.AES_Decrypt(AES.AES_Encrypt("sk-test", pass), pass))
+    End Sub
+
     <Fact>
     Public Sub AChatQuestionIsAnsweredByTheApiAtTheAddressTheOptionsName()
         Dim address = StartStandIn()
