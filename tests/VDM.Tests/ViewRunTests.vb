@@ -232,6 +232,23 @@ Public Class ViewRunTests
         Assert.Equal(New Dictionary(Of String, Decimal) From {{"Berlin", 46.25D}, {"Paris", 25D}, {"Rome", 109D}}, totals)
     End Sub
 
+    ' Client-side grouping of the run's rows, where the first summary field is a summary formula
+    ' (no column in the rows): the sum after it is still grouped by city.
+    <Fact>
+    Public Sub ClientSideGroupingSumsTheFieldAfterASummaryFormula()
+        BuildView()
+        RunView()
+        CallMain("ResetTLSummary", False)
+        Main.TLSummary.Nodes(0).SetValue(0, "@VDM.Margin")
+        Main.TLSummary.Nodes(0).SetValue(1, "")
+        Main.TLSummary.AppendNode(New Object() {"orders.amount", "Sum"}, Nothing)
+        Main.CreateGroupStatement()
+        Main.CreateSummaryStatement()
+
+        Dim totals = ClientSideGrouping.GroupBy().AsEnumerable().ToDictionary(Function(r) CStr(r(0)), Function(r) CDec(r(1)))
+        Assert.Equal(New Dictionary(Of String, Decimal) From {{"Berlin", 46.25D}, {"Paris", 25D}, {"Rome", 109D}}, totals)
+    End Sub
+
     ' The Totals page holds each summed and averaged column of the run's details.
     <Fact>
     Public Sub ARunPutsTheTotalsOfItsSummaryFieldsOnTheTotalsPage()
