@@ -111,6 +111,14 @@ Public Class BridgitTests
         End Using
     End Sub
 
+    ' A promoted query synced into its example report keeps the report's source SQL and its hash.
+    <Fact>
+    Public Sub SyncingAPromotedQueryKeepsTheSourceSqlOfItsExampleReport()
+        Dim reports As New List(Of KnowledgeExampleReport) From {New KnowledgeExampleReport With {.Id = "r1", .Name = "Orders", .SqlTemplate = "SELECT * FROM orders", .SourceSqlTemplate = "SELECT * FROM orders", .SourceSqlSha256 = "AB12"}}
+        ConnectionKnowledgeStore.SyncPromotedExampleReport(reports, New KnowledgeSuccessfulQuery With {.IsPromotedToExampleReport = True, .PromotedExampleReportId = "r1", .Sql = "SELECT id FROM orders"})
+        Assert.Equal({"SELECT id FROM orders", "SELECT * FROM orders", "AB12"}, {reports(0).SqlTemplate, reports(0).SourceSqlTemplate, reports(0).SourceSqlSha256})
+    End Sub
+
     ' A join rule saved the other way round from a stored one is a rule of its own, not merged into it.
     <Fact>
     Public Sub AJoinRuleSavedTheOtherWayRoundIsAddedBesideTheStoredOne()
