@@ -127,6 +127,15 @@ Public Class BridgitTests
         Assert.Equal({"orders>customers", "customers>orders"}, rules.Select(Function(rule) rule.FromTable & ">" & rule.ToTable))
     End Sub
 
+    ' Two saved queries with a comment on their first line and different tables after it stay two queries.
+    <Fact>
+    Public Sub SavedQueriesThatDifferAfterACommentLineStayTwoQueries()
+        Dim queries As New List(Of KnowledgeSuccessfulQuery)
+        ConnectionKnowledgeStore.UpsertSuccessfulQuery(queries, New KnowledgeSuccessfulQuery With {.Sql = "SELECT name -- who" & vbLf & "FROM customers"})
+        ConnectionKnowledgeStore.UpsertSuccessfulQuery(queries, New KnowledgeSuccessfulQuery With {.Sql = "SELECT name -- who" & vbLf & "FROM suppliers"})
+        Assert.Equal(2, queries.Count)
+    End Sub
+
     ' Import From VDM with no OpenAI key says why it imported nothing: a person picks a view in its dialog and reads the message.
     <Fact>
     Public Sub ImportFromVdmWithoutAnApiKeySaysWhy()
