@@ -204,6 +204,27 @@ Public Class ViewRunTests
         Assert.Equal("?City?", Main.TLFilter.Nodes(0).GetValue(2))
     End Sub
 
+    ' A view of views pass with a DATEDIFF formula field among its fields: the days go into the
+    ' formula's own new column, and the column at the field's position keeps its dates.
+    <Fact>
+    Public Sub AViewOfViewsDateDiffFormulaFillsItsOwnColumn()
+        GlobalVars.VDMSettings.DefaultFormulasDirectoryRaw = Path.Combine(configHome, "Formulas") & "/"
+        Directory.CreateDirectory(Path.Combine(configHome, "Formulas", "vdm_viewrun"))
+        File.WriteAllText(Path.Combine(configHome, "Formulas", "vdm_viewrun", "Days"), "@VDM.Days!!COMPUTE!!DATEDIFF(DAY,start,end)!!System.Int32")
+        Dim table As New DataTable()
+        table.Columns.Add("start", GetType(Date))
+        table.Columns.Add("end", GetType(Date))
+        table.Rows.Add(#1/1/2026#, #1/4/2026#)
+        GlobalVars.FormulaReportFields = New ArrayList From {"start", "@VDM.Days", "end"}
+        Try
+            ClientSideFormulas.ProcessVDMFormulas("VoV", table)
+        Finally
+            GlobalVars.FormulaReportFields = New ArrayList()
+        End Try
+
+        Assert.Equal({#1/1/2026#, #1/4/2026#, 3}, table.Rows(0).ItemArray)
+    End Sub
+
     ''' Runs the built view grouped by city with the sum of the amounts (and another function of
     ''' them when given), until its summary is bound.
     Private Sub RunView(Optional otherFunction As String = "")
