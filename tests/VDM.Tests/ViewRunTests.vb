@@ -378,6 +378,29 @@ Public Class ViewRunTests
         Assert.Equal(File.ReadAllLines(view), crypt.DecryptFile(encrypted, crypt.CreateKey("ACME"), crypt.CreateIV("ACME")).Cast(Of String)())
     End Sub
 
+    ' A scheduler job opens its view without the window (LoadView's ASForm): the advanced query, client-side grouping
+    ' and sorting, expandable groups and numeric nulls the view was saved with come with it, whatever the window shows.
+    <Fact>
+    Public Sub AViewOpenedForASchedulerJobKeepsTheOptionsItWasSavedWith()
+        Dim boxes = {Main.chkClientSideGrouping, Main.chkClientSideSorting, Main.chkExpandableExcelGroups, Main.chkReplaceNumericNulls}
+        Dim shown = boxes.Select(Function(b) b.Checked).ToArray()
+        Try
+            BuildView()
+            GlobalVars.RunInfo.View.UseAdvancedQuery = True
+            Main.chkClientSideGrouping.Checked = False : Main.chkClientSideSorting.Checked = False
+            Main.chkExpandableExcelGroups.Checked = True : Main.chkReplaceNumericNulls.Checked = False
+            GlobalVars.CQVFileName = Path.Combine(configHome, "Scheduled.vdm")
+            CustomView.SaveCustomQuery(GlobalVars.RunInfo.View, True)
+            Main.chkReplaceNumericNulls.Checked = True
+
+            Dim opened = CustomView.LoadView(GlobalVars.CQVFileName, False, True)
+
+            Assert.Equal({True, False, False, True, False}, {opened.UseAdvancedQuery, opened.CSGrouping, opened.CSSorting, opened.ExpandableGroups, opened.ReplaceNumericNulls})
+        Finally
+            For i = 0 To boxes.Length - 1 : boxes(i).Checked = shown(i) : Next ' the window is shared
+        End Try
+    End Sub
+
     ' The view's notes open as they were saved, however often the view is saved and opened again.
     <Fact>
     Public Sub TheNotesOfASavedViewOpenAsTheyWereTyped()
