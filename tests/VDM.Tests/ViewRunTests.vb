@@ -710,4 +710,27 @@ Public Class ViewRunTests
         Assert.Equal({"Berlin 7.71", "Paris 8.33", "Rome 36.33", "Grand Total 15.02"}, shown)
     End Sub
 
+    ' On the Pivot page a person opens Edit Fields: a format button pressed before a field is picked does nothing, and a
+    ' summary mode picked from its list for the amount field is what the field shows.
+    <Fact>
+    Public Sub EditFieldsAppliesTheSummaryModePickedFromItsList()
+        BuildView()
+        RunView()
+        Main.nbiPivot.Links(0).PerformClick()
+        CallMain("BtnEditFields_ItemClick", Nothing, Nothing)
+        Dim forms = GetType(VDMMain).Assembly.GetType("My.MyProject").GetProperty("Forms", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Public).GetValue(Nothing)
+        Dim edit = CType(forms.GetType().GetProperty("EditPivotFields").GetValue(forms), EditPivotFields)
+        Try
+            System.Windows.Forms.Application.DoEvents() ' Shown fills the list of fields
+            edit.btnFieldOptionCurrency1.PerformClick()
+
+            edit.lstFields.SelectedItem = "amount"
+            edit.cmbSummaryMode.SelectedItem = "Percent of the Grand Total"
+
+            Assert.Equal(DevExpress.Data.PivotGrid.PivotSummaryDisplayType.PercentOfGrandTotal, Main.pvtDetails.Fields("amount").SummaryDisplayType)
+        Finally
+            edit.Close()
+        End Try
+    End Sub
+
 End Class
