@@ -30,7 +30,7 @@ Partial Public Class ApplicationConnections
                 ' Files are chosen by creation date, not by the times of their entries.
                 If fi.CreationTime.Date >= VDMMain.DTPLogStartDate.EditValue.Date Then
                     If fi.CreationTime.Date <= VDMMain.DTPLogEndDate.EditValue Then
-                        Dim CurrentFile() As String = IO.File.ReadAllLines(fi.FullName)
+                        Dim CurrentFile() As String = ReadSharedLines(fi.FullName)
                         For Each LogLine As String In CurrentFile
                             ' Any exception while parsing drops only the current line, and the
                             ' rest of the file is still read.
@@ -93,7 +93,7 @@ Partial Public Class ApplicationConnections
                                                     ' not only the leading one.
                                                     wrLogRow(11) = Item.Replace("Message: ", "")
                                                 Case "Error"
-                                                    wrLogRow(11) = Item.Replace("Message: ", "")
+                                                    wrLogRow(11) = Item.Replace("Error: ", "")
                                                 Case "Job"
                                                     SetSchedulerLogJobColumns(wrLogRow, RemoveLogFieldPrefix(Item, "Job: "))
 
@@ -124,7 +124,7 @@ Partial Public Class ApplicationConnections
                                         End If
                                         m_WRLogs.Rows.Add(wrLogRow)
 
-                                    ElseIf Table(3).Contains("Scheduler Service") Or Table(2).Contains("Scheduler Service") Or Table(2).Contains("Scheduler Service") Or Table(11).Contains("Service") Then
+                                    ElseIf Table(3).Contains("Scheduler Service") Or Table(2).Contains("Scheduler Service") Or Table(2).Contains("Scheduler Service") Or (Table.Count > 11 AndAlso Table(11).Contains("Service")) Then
 
                                         ' The service and session tables share one column layout,
                                         ' with memory in 5 to 7 and user in 8. The web report
@@ -163,7 +163,7 @@ Partial Public Class ApplicationConnections
                                                 Case "Message"
                                                     serviceLogRow(14) = Item.Replace("Message: ", "")
                                                 Case "Error"
-                                                    serviceLogRow(14) = Item.Replace("Message: ", "")
+                                                    serviceLogRow(14) = Item.Replace("Error: ", "")
                                                 Case "Job"
                                                     SetSchedulerLogJobColumns(serviceLogRow, RemoveLogFieldPrefix(Item, "Job: "))
                                                 Case "Mem Usage"
@@ -213,7 +213,7 @@ Partial Public Class ApplicationConnections
                                                 Case "Message"
                                                     sessionLogRow(14) = Item.Replace("Message: ", "")
                                                 Case "Error"
-                                                    sessionLogRow(14) = Item.Replace("Message: ", "")
+                                                    sessionLogRow(14) = Item.Replace("Error: ", "")
                                                 Case "Job"
                                                     SetSchedulerLogJobColumns(sessionLogRow, RemoveLogFieldPrefix(Item, "Job: "))
                                                 Case "Mem Usage"

@@ -54,6 +54,7 @@ Partial Public Class ApplicationConnections
 					' or failure, removes it again before leaving, and a new branch has to do the
 					' same or the schema stays listed.
 					GlobalVars.AppConnections.ConnectionsTryingToOpen.Add(CS)
+					Try
                     Select Case CS.DConnection.Type
                         Case "Datasent"
                             ' No request is sent, because the WebClient is only created, so
@@ -79,7 +80,7 @@ Partial Public Class ApplicationConnections
                                     ' user name or password. Connect Timeout is in seconds.
                                     GlobalVars.DBconnection = "Data Source=" & CS.DConnection.Server & ";Initial Catalog=" & CS.DConnection.Database & ";Integrated Security=SSPI;Connect Timeout=30"
                                 Else
-                                    GlobalVars.DBconnection = "Persist Security Info=False;User ID=" & CS.DConnection.UserName & ";Password=" & CS.DConnection.Password & ";Initial Catalog=" & CS.DConnection.Database & ";Data Source=" & CS.DConnection.Server & ";Packet Size=4096;Connect Timeout=30"
+                                    GlobalVars.DBconnection = (New Microsoft.Data.SqlClient.SqlConnectionStringBuilder With {.PersistSecurityInfo = False, .UserID = CS.DConnection.UserName, .Password = CS.DConnection.Password, .InitialCatalog = CS.DConnection.Database, .DataSource = CS.DConnection.Server, .PacketSize = 4096, .ConnectTimeout = 30}).ConnectionString
                                 End If
 
                                 ' Appended after either form, so trusted and password logins both
@@ -159,7 +160,7 @@ Partial Public Class ApplicationConnections
                             ' fails.
                             If CS.DConnection.Port = "" Then CS.DConnection.Port = "3306"
                             Try
-                                GlobalVars.DBconnection = "uid=" & CS.DConnection.UserName & ";pwd=" & CS.DConnection.Password & ";database=" & CS.DConnection.Database & ";server=" & CS.DConnection.Server & "; port=" & CS.DConnection.Port & ";"
+                                GlobalVars.DBconnection = (New MySqlConnectionStringBuilder With {.UserID = CS.DConnection.UserName, .Password = CS.DConnection.Password, .Database = CS.DConnection.Database, .Server = CS.DConnection.Server, .Port = CUInt(CS.DConnection.Port)}).ConnectionString
                                 CS.DConnection.ConnectionString = GlobalVars.DBconnection
                                 CS.DConnection.Connection.ConnectionString = GlobalVars.DBconnection
                                 ' With the data service connector, the connection string is still
@@ -440,6 +441,7 @@ Partial Public Class ApplicationConnections
                             End Try
                         Case "Microsoft OLE DB for ODBC"
                             'ODBC is not like the others, as ODBC requires a DSN for the connection
+                            GlobalVars.AppConnections.ConnectionsTryingToOpen.Remove(CS)
                         Case "RevQ SaaS"
                             CS.DConnection.Connection = New RevQCon
                             Try
@@ -568,17 +570,21 @@ Partial Public Class ApplicationConnections
                             End Try
 
                     End Select
-					' Opens each linked profile through a recursive call by name, so each one gets
-					' its own wait of up to 60 seconds. An exception escaping one call is logged
-					' with code 3987 and the loop moves on to the next profile. The Boolean each
-					' call returns is not checked.
-					For i As Integer = 0 To CS.DConnection.Profiles.Count - 1
-						Try
-							OpenConnection(CS.DConnection.Profiles(i))
-						Catch ex As Exception
-							GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.CQVFileName, "Error opening additional connection. " & ex.Message, False, "OpenConnection", "Error", 3987, CS, Nothing)
-						End Try
-					Next
+					Finally
+					' Once the schema has opened, each linked profile is opened through a recursive
+					' call by name, so each one gets its own wait of up to 60 seconds. An exception
+					' escaping one call is logged with code 3987 and the loop moves on to the next
+					' profile. The Boolean each call returns is not checked.
+					If CS.ConnectionError = "" Then
+						For i As Integer = 0 To CS.DConnection.Profiles.Count - 1
+							Try
+								OpenConnection(CS.DConnection.Profiles(i))
+							Catch ex As Exception
+								GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.CQVFileName, "Error opening additional connection. " & ex.Message, False, "OpenConnection", "Error", 3987, CS, Nothing)
+							End Try
+						Next
+					End If
+					End Try
 
 				End If
 			Next

@@ -209,7 +209,7 @@ Friend NotInheritable Class BridgitWorkContextIntent
                         result = ToolError("invalid_context_id", "Supply the exact context_id from get_work_contexts.")
                     ElseIf Not contextsRead Then
                         result = ToolError("contexts_not_read", "Read get_work_contexts before choosing parameter tools.")
-                    ElseIf Not contexts.Any(Function(item) item.Id = contextId AndAlso item.SupportsViewParameters) Then
+                    ElseIf Not contexts.Any(Function(item) String.Equals(item.Id, contextId, StringComparison.Ordinal) AndAlso item.SupportsViewParameters) Then
                         result = ToolError("parameter_tools_unavailable", "Choose a context that declares supports_view_parameters, or clarify the unavailable view.")
                     Else
                         BridgitChatLogger.LogEvent(chatId, "work_context.parameter_tools_selected", New With {.round = round + 1, .contextId = contextId}, "", "")
@@ -222,7 +222,7 @@ Friend NotInheritable Class BridgitWorkContextIntent
                         result = ToolError("invalid_context_id", "Supply the exact context_id from get_work_contexts.")
                     ElseIf Not contextsRead Then
                         result = ToolError("contexts_not_read", "Read get_work_contexts before choosing scheduler job tools.")
-                    ElseIf Not contexts.Any(Function(item) item.Id = contextId AndAlso item.SupportsSchedulerJobs) Then
+                    ElseIf Not contexts.Any(Function(item) String.Equals(item.Id, contextId, StringComparison.Ordinal) AndAlso item.SupportsSchedulerJobs) Then
                         result = ToolError("scheduler_tools_unavailable", "Choose a context that declares supports_scheduler_jobs, or clarify the unavailable job context.")
                     Else
                         BridgitChatLogger.LogEvent(chatId, "work_context.scheduler_tools_selected", New With {.round = round + 1, .contextId = contextId}, "", "")
@@ -247,12 +247,12 @@ Friend NotInheritable Class BridgitWorkContextIntent
                         result = ToolError("contexts_not_read", "Call get_work_contexts and inspect its result before selecting a destination.")
                     ElseIf Not validIds.Contains(contextId) Then
                         result = ToolError("context_not_available", "Select only an exact context_id in the captured get_work_contexts result, or ask one focused clarification.")
-                    ElseIf contexts.First(Function(item) item.Id = contextId).RequiresOpen <> isOpen Then
+                    ElseIf contexts.First(Function(item) String.Equals(item.Id, contextId, StringComparison.Ordinal)).RequiresOpen <> isOpen Then
                         result = ToolError("context_action_mismatch", "Use open_work_context when requires_open is true; otherwise use select_work_context.")
                     Else
                         ' Final staleness check right before the decision leaves this method.
                         EnsureCurrent(snapshot, cancellationToken)
-                        BridgitChatLogger.LogEvent(chatId, "work_context.selected", New With {.round = round + 1, .toolCalls = toolsUsed, .capability = contexts.First(Function(item) item.Id = contextId).Kind.ToString(), .requiresOpen = contexts.First(Function(item) item.Id = contextId).RequiresOpen}, "", "")
+                        BridgitChatLogger.LogEvent(chatId, "work_context.selected", New With {.round = round + 1, .toolCalls = toolsUsed, .capability = contexts.First(Function(item) String.Equals(item.Id, contextId, StringComparison.Ordinal)).Kind.ToString(), .requiresOpen = contexts.First(Function(item) String.Equals(item.Id, contextId, StringComparison.Ordinal)).RequiresOpen}, "", "")
                         Return New BridgitWorkContextDecision() With {.SelectedContextId = contextId, .ViewFileName = viewFileName}
                     End If
                 Else

@@ -74,7 +74,7 @@ Partial Public Class FinishedReportingViewer
     Private Sub FinishedReportingViewer_Shown(sender As Object, e As EventArgs) Handles Me.Shown
         ' Relies on LoadDocument having set Report. Pages are built asynchronously after the form
         ' is visible, and PS_AfterBuildPages runs when the build completes.
-        Report.CreateDocumentAsync()
+        If Report IsNot Nothing Then Report.CreateDocumentAsync()
 
 
     End Sub
@@ -328,8 +328,13 @@ Partial Public Class FinishedReportingViewer
 
     const r = document.createRange();
     try {
-      r.setStart(start.startContainer, start.startOffset);
-      r.setEnd(end.endContainer, end.endOffset);
+      if (start.compareBoundaryPoints(Range.START_TO_START, end) <= 0) {
+        r.setStart(start.startContainer, start.startOffset);
+        r.setEnd(end.endContainer, end.endOffset);
+      } else {
+        r.setStart(end.startContainer, end.startOffset);
+        r.setEnd(start.startContainer, start.startOffset);
+      }
       sel.removeAllRanges();
       sel.addRange(r);
     } catch {

@@ -122,6 +122,8 @@ Public Class VisualizeViewer
                         Dim text = msg.GetProperty("text").GetString()
                         CopyHtmlToClipboard(html, text)
                     End If
+                Catch ex As System.Runtime.InteropServices.ExternalException
+                    MessageBox.Show(Me, "The clipboard is in use by another application. Please try copying again.", "Copy", MessageBoxButtons.OK, MessageBoxIcon.Warning)
                 Catch
                     ' ignore parse errors
                 End Try
@@ -360,8 +362,13 @@ tbody tr:nth-child(even) td{background:#fafafa;}
 
     const r = document.createRange();
     try {
-      r.setStart(start.startContainer, start.startOffset);
-      r.setEnd(end.endContainer, end.endOffset);
+      if (start.compareBoundaryPoints(Range.START_TO_START, end) <= 0) {
+        r.setStart(start.startContainer, start.startOffset);
+        r.setEnd(end.endContainer, end.endOffset);
+      } else {
+        r.setStart(end.startContainer, end.startOffset);
+        r.setEnd(start.startContainer, start.startOffset);
+      }
       sel.removeAllRanges();
       sel.addRange(r);
     } catch {

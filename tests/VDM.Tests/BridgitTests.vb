@@ -44,6 +44,13 @@ Public Class BridgitTests
                             "!!DatabaseLoginPassword!!" & des.EncryptData(MariaDb.Password), "!!TrustedConnection!!False", "!!ConnectionType!!" & des.EncryptData("MySQL")})
     End Sub
 
+    ' The API key that the options keep encrypted with the machine's name reads back where that name is not plain ASCII.
+    <Fact>
+    Public Sub TheApiKeyEncryptedWithANonAsciiMachineNameReadsBack()
+        Const pass = "Zürich-PC-XrO0VtQa*$2"
+        Assert.Equal("sk-test", AES.AES_Decrypt(AES.AES_Encrypt("sk-test", pass), pass))
+    End Sub
+
     <Fact>
     Public Sub AChatQuestionIsAnsweredByTheApiAtTheAddressTheOptionsName()
         Dim address = StartStandIn()
@@ -104,12 +111,29 @@ Public Class BridgitTests
         End Using
     End Sub
 
+    ' A promoted query synced into its example report keeps the report's source SQL and its hash.
+    <Fact>
+    Public Sub SyncingAPromotedQueryKeepsTheSourceSqlOfItsExampleReport()
+        Dim reports As New List(Of KnowledgeExampleReport) From {New KnowledgeExampleReport With {.Id = "r1", .Name = "Orders", .SqlTemplate = "SELECT * FROM orders", .SourceSqlTemplate = "SELECT * FROM orders", .SourceSqlSha256 = "AB12"}}
+        ConnectionKnowledgeStore.SyncPromotedExampleReport(reports, New KnowledgeSuccessfulQuery With {.IsPromotedToExampleReport = True, .PromotedExampleReportId = "r1", .Sql = "SELECT id FROM orders"})
+        Assert.Equal({"SELECT id FROM orders", "SELECT * FROM orders", "AB12"}, {reports(0).SqlTemplate, reports(0).SourceSqlTemplate, reports(0).SourceSqlSha256})
+    End Sub
+
     ' A join rule saved the other way round from a stored one is a rule of its own, not merged into it.
     <Fact>
     Public Sub AJoinRuleSavedTheOtherWayRoundIsAddedBesideTheStoredOne()
         Dim rules As New List(Of KnowledgeJoinRule) From {ConnectionKnowledgeStore.CreateJoinRuleForPaths("Shop", "orders", "customer_id", "customers", "customer_id", "INNER JOIN", True)}
         ConnectionKnowledgeStore.UpsertJoinRule(rules, ConnectionKnowledgeStore.CreateJoinRuleForPaths("Shop", "customers", "customer_id", "orders", "customer_id", "INNER JOIN", False))
         Assert.Equal({"orders>customers", "customers>orders"}, rules.Select(Function(rule) rule.FromTable & ">" & rule.ToTable))
+    End Sub
+
+    ' Two saved queries with a comment on their first line and different tables after it stay two queries.
+    <Fact>
+    Public Sub SavedQueriesThatDifferAfterACommentLineStayTwoQueries()
+        Dim queries As New List(Of KnowledgeSuccessfulQuery)
+        ConnectionKnowledgeStore.UpsertSuccessfulQuery(queries, New KnowledgeSuccessfulQuery With {.Sql = "SELECT name -- who" & vbLf & "FROM customers"})
+        ConnectionKnowledgeStore.UpsertSuccessfulQuery(queries, New KnowledgeSuccessfulQuery With {.Sql = "SELECT name -- who" & vbLf & "FROM suppliers"})
+        Assert.Equal(2, queries.Count)
     End Sub
 
     ' Import From VDM with no OpenAI key says why it imported nothing: a person picks a view in its dialog and reads the message.
@@ -501,6 +525,21 @@ Public Class BridgitTests
             Assert.Contains("VizViewerBridgitSettings", rows)
             Assert.DoesNotContain("SourceTables", rows)
         End Using
+    End Sub
+
+    ' A memory saved while the user-memory file can't be read (held by another program) is refused, so the stored
+    ' memories stay.
+    <Fact>
+    Public Sub AMemorySavedWhileTheMemoryFileCannotBeReadKeepsTheStoredMemories()
+        GlobalVars.GetVDMOptions()
+        BridgitUserMemoryStore.UpsertMemory(New KnowledgeUserMemory With {.Content = "I report in euros."})
+        BridgitUserMemoryStore.UpsertMemory(New KnowledgeUserMemory With {.Content = "My region is EMEA."})
+
+        Using held As New FileStream(BridgitUserMemoryStore.GetStoragePath(), FileMode.Open, FileAccess.ReadWrite, FileShare.None)
+            Assert.Throws(Of IOException)(Sub() BridgitUserMemoryStore.UpsertMemory(New KnowledgeUserMemory With {.Content = "Weeks start on Monday."}))
+        End Using
+
+        Assert.Equal({"I report in euros.", "My region is EMEA."}, BridgitUserMemoryStore.LoadMemories().Select(Function(memory) memory.Content).OrderBy(Function(content) content))
     End Sub
 
     ' Logs: the menu that a right-click on a session or service log's Message shows holds Ask Bridgit AI Logs (Service), whose

@@ -286,6 +286,16 @@ Public Class ConnectionTests
         End Using
     End Sub
 
+    ' Job 10: a delimited database file with Add File Name on and no structure keeps the values of its first column.
+    <Fact>
+    Public Sub ADelimitedFileWithAddFileNameAndNoStructureKeepsItsFirstColumn()
+        Dim people = Path.Combine(home, "people.csv")
+        File.WriteAllText(people, "id,name" & vbCrLf & "001,Ada" & vbCrLf & "002,Bob" & vbCrLf)
+        Dim DBFile As New FileTable() With {.Location = people, .Delimited = True, .Delimiter = ",", .IncludeHeaders = True, .AddFileName = True}
+        DBFile.ImportFileToTable()
+        Assert.Equal({"001|Ada", "002|Bob"}, DBFile.Table.Rows.Cast(Of DataRow)().Select(Function(r) String.Join("|", r.ItemArray)))
+    End Sub
+
     ' Add Table offers each table of the connection once, also after the tables tree was filled again (Show All Tables).
     <Fact>
     Public Sub AddTableOffersEachTableOnceAfterTheTablesAreShownAgain()
@@ -333,6 +343,22 @@ Public Class ConnectionTests
     Public Sub LoadSelectionStandsInTheDatabasePagesConnectionsGroup()
         Dim main = ViewRunTests.DefaultMain()
         Assert.Contains(main.BtnLoadSelection, main.RibbonPageGroupConnections.ItemLinks.Cast(Of DevExpress.XtraBars.BarItemLink)().Select(Function(l) l.Item))
+    End Sub
+
+    ' A MySQL login whose password holds a semicolon and an equals sign opens: the password is passed whole.
+    <Fact>
+    Public Sub AMySqlLoginWhosePasswordHoldsASemicolonOpens()
+        Const user = "conn_tests_semicolon", password = "pa;ss=word"
+        Using con As New MySql.Data.MySqlClient.MySqlConnection($"Server={MariaDb.Server};Uid={MariaDb.User};Pwd={MariaDb.Password}")
+            con.Open()
+            Using cmd = con.CreateCommand()
+                cmd.CommandText = $"DROP USER IF EXISTS '{user}'@'localhost'; CREATE USER '{user}'@'localhost' IDENTIFIED BY @password"
+                cmd.Parameters.AddWithValue("@password", password)
+                cmd.ExecuteNonQuery()
+            End Using
+        End Using
+        GlobalVars.AppConnections.AddConnection("ConnTests", "MySQL", "information_schema", MariaDb.Server, user, password, False, "3306", "", False, "", False)
+        Assert.True(GlobalVars.AppConnections.OpenConnection("ConnTests"), GlobalVars.AppConnections.ReturnConnection("ConnTests").ConnectionError)
     End Sub
 
     ' Import Fields of a command table runs its SELECT and lists the columns; OK writes them to the .vdmct.

@@ -6,6 +6,7 @@ Public Class FinishedReportTests
     Private ReadOnly savedView As ViewInfo = GlobalVars.RunInfo.View
     Private ReadOnly savedFile As String = GlobalVars.CQVFileName
     Private ReadOnly savedRows As DataTable = GlobalVars.AppConnections.BindingTableFiltered
+    Private ReadOnly savedSummary As DataTable = GlobalVars.dtSummaryFiltered
 
     Public Sub New()
         Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", home)
@@ -18,6 +19,7 @@ Public Class FinishedReportTests
         GlobalVars.RunInfo.View = savedView
         GlobalVars.CQVFileName = savedFile
         GlobalVars.AppConnections.BindingTableFiltered = savedRows
+        GlobalVars.dtSummaryFiltered = savedSummary
         Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Nothing)
         Directory.Delete(home, True)
     End Sub
@@ -70,6 +72,38 @@ Public Class FinishedReportTests
         Assert.EndsWith("WHERE [Orders].Region = 'North' and not [Orders].ShippedDate IS NULL", GlobalVars.RunInfo.View.AdvancedDetails)
     End Sub
 
+    ' Yes to the save prompt on closing the designer of a view that has no file name yet: nothing can be written, so the designer stays open with its changes.
+    <Fact>
+    Public Sub YesOnClosingTheDesignerOfAViewWithNoFileNameKeepsTheDesignerOpenWithItsChanges()
+        GlobalVars.AppConnections.BindingTableFiltered = New DataTable("Results")
+        GlobalVars.CQVFileName = ""
+        GlobalVars.RunInfo.View = New ViewInfo()
+        Using report As New DevExpress.XtraReports.UI.XtraReport() With {.DataMember = "Details"}
+            report.Bands.Add(New DevExpress.XtraReports.UI.DetailBand() With {.Name = "Detail"})
+            GlobalVars.RunInfo.View.FinishedReport = LayoutLines(report)
+        End Using
+
+        Using designer As New FinishedReporting(), person As New Timer With {.Interval = 100, .Enabled = True}
+            AddHandler person.Tick, Sub()
+                                        For Each f In Application.OpenForms.Cast(Of Form)().Where(Function(x) x.Visible AndAlso x.Text = "Save Changes").ToList()
+                                            f.DialogResult = DialogResult.Yes
+                                        Next
+                                    End Sub
+            Dim layout = GlobalVars.RunInfo.ReadFR(GlobalVars.RunInfo.View.FinishedReport)
+            designer.RefreshData(GlobalVars.RunInfo.View, layout)
+            designer.ReportDesigner1.OpenReport(layout)
+            designer.Show()
+            designer.ReportDesigner1.ActiveDesignPanel.ReportState = DevExpress.XtraReports.UserDesigner.ReportState.Changed
+
+            designer.Close()
+
+            Assert.True(designer.Visible)
+            Assert.Equal(DevExpress.XtraReports.UserDesigner.ReportState.Changed, designer.ReportDesigner1.ActiveDesignPanel.ReportState)
+            person.Enabled = False
+            designer.ReportDesigner1.ActiveDesignPanel.ReportState = DevExpress.XtraReports.UserDesigner.ReportState.Saved
+        End Using
+    End Sub
+
     ' A subreport kept in the view (its layout and link) is loaded into the viewer's report and given the view's rows.
     <Fact>
     Public Sub ASubreportKeptInTheViewGetsItsLayoutAndTheViewsRowsInTheViewer()
@@ -99,6 +133,71 @@ Public Class FinishedReportTests
             Dim subreport = shown.AllControls(Of DevExpress.XtraReports.UI.XRSubreport)().Single().ReportSource
             Assert.Equal({"lblProduct"}, subreport.AllControls(Of DevExpress.XtraReports.UI.XRLabel)().Select(Function(c) c.Name).ToArray())
             Assert.Equal({"Bolts", "Nuts"}, DirectCast(subreport.DataSource, DataSet).Tables(subreport.DataMember).Rows.Cast(Of DataRow)().Select(Function(r) r("Product").ToString()).ToArray())
+        End Using
+    End Sub
+
+    ' A report's own parameter, not one made from a view parameter, stays in the viewer when the view has no parameters.
+    <Fact>
+    Public Sub AReportsOwnParameterStaysInTheViewerWhenTheViewHasNoParameters()
+        GlobalVars.AppConnections.BindingTableFiltered = New DataTable("Results")
+        GlobalVars.RunInfo.View = New ViewInfo()
+        Using report As New DevExpress.XtraReports.UI.XtraReport() With {.DataMember = "Details"}
+            report.Parameters.Add(New DevExpress.XtraReports.Parameters.Parameter() With {.Name = "MinAmount", .Description = "Smallest amount shown", .Value = "100"})
+            GlobalVars.RunInfo.View.FinishedReport = LayoutLines(report)
+        End Using
+
+        Using viewer As New FinishedReportingViewer()
+            viewer.Show()
+            Dim shown = DirectCast(viewer.DocumentViewer1.DocumentSource, DevExpress.XtraReports.UI.XtraReport)
+            Assert.Equal({"MinAmount"}, shown.Parameters.Select(Function(p) p.Name).ToArray())
+        End Using
+    End Sub
+
+    ' A chart with no table of its own, whose argument column is in both the Details and the Summary table, binds to the first of them, Details.
+    <Fact>
+    Public Sub AChartWhoseArgumentIsInBothTablesBindsToTheDetailsTableInTheViewer()
+        Dim rows As New DataTable("Results")
+        rows.Columns.Add("Region") : rows.Columns.Add("Amount", GetType(Decimal))
+        rows.Rows.Add("North", 120.5D) : rows.Rows.Add("South", 75D)
+        Dim totals As New DataTable("Filtered Summary")
+        totals.Columns.Add("Region") : totals.Columns.Add("Orders", GetType(Integer))
+        totals.Rows.Add("North", 1) : totals.Rows.Add("South", 1)
+        GlobalVars.AppConnections.BindingTableFiltered = rows
+        GlobalVars.dtSummaryFiltered = totals
+        GlobalVars.RunInfo.View = New ViewInfo() With {.FinishedReportDatatable = "Multi"}
+        Using report As New DevExpress.XtraReports.UI.XtraReport() With {.DataMember = "Details"}
+            Dim detail As New DevExpress.XtraReports.UI.DetailBand() With {.Name = "Detail"}
+            Dim chart As New DevExpress.XtraReports.UI.XRChart() With {.Name = "chtRegions"}
+            Dim series As New DevExpress.XtraCharts.Series("Amounts", DevExpress.XtraCharts.ViewType.Bar) With {.ArgumentDataMember = "Region"}
+            series.ValueDataMembers.Add("Amount")
+            chart.Series.Add(series)
+            detail.Controls.Add(chart)
+            report.Bands.Add(detail)
+            GlobalVars.RunInfo.View.FinishedReport = LayoutLines(report)
+        End Using
+
+        Using viewer As New FinishedReportingViewer()
+            viewer.Show()
+            Dim shown = DirectCast(viewer.DocumentViewer1.DocumentSource, DevExpress.XtraReports.UI.XtraReport)
+            Assert.Equal("Details", shown.AllControls(Of DevExpress.XtraReports.UI.XRChart)().Single().DataMember)
+        End Using
+    End Sub
+
+    ' A chart bound to a table without a name keeps its rows when the report's bound data goes to the detached render
+    ' check and comes back.
+    <Fact>
+    Public Sub AChartsUnnamedTableComesBackFromTheRenderChecksState()
+        Dim months As New DataTable()
+        months.Columns.Add("Month")
+        months.Rows.Add("Jan") : months.Rows.Add("Feb")
+        Using report As New DevExpress.XtraReports.UI.XtraReport()
+            Dim detail As New DevExpress.XtraReports.UI.DetailBand() With {.Name = "Detail"}
+            detail.Controls.Add(New DevExpress.XtraReports.UI.XRChart() With {.Name = "chtMonths", .DataSource = months})
+            report.Bands.Add(detail)
+            Dim root As New DataSet()
+            Dim state = FinishedReportDesignerBoundData.Capture(report, root, root).ToScriptWorkerState()
+            Dim restored = FinishedReportDesignerBoundData.FromScriptWorkerState(state)
+            Assert.Equal({"Jan", "Feb"}, DirectCast(restored.Sources("component:chtMonths"), DataTable).Rows.Cast(Of DataRow)().Select(Function(r) r("Month").ToString()).ToArray())
         End Using
     End Sub
 

@@ -204,6 +204,27 @@ Public Class ViewRunTests
         Assert.Equal("?City?", Main.TLFilter.Nodes(0).GetValue(2))
     End Sub
 
+    ' A view of views pass with a DATEDIFF formula field among its fields: the days go into the
+    ' formula's own new column, and the column at the field's position keeps its dates.
+    <Fact>
+    Public Sub AViewOfViewsDateDiffFormulaFillsItsOwnColumn()
+        GlobalVars.VDMSettings.DefaultFormulasDirectoryRaw = Path.Combine(configHome, "Formulas") & "/"
+        Directory.CreateDirectory(Path.Combine(configHome, "Formulas", "vdm_viewrun"))
+        File.WriteAllText(Path.Combine(configHome, "Formulas", "vdm_viewrun", "Days"), "@VDM.Days!!COMPUTE!!DATEDIFF(DAY,start,end)!!System.Int32")
+        Dim table As New DataTable()
+        table.Columns.Add("start", GetType(Date))
+        table.Columns.Add("end", GetType(Date))
+        table.Rows.Add(#1/1/2026#, #1/4/2026#)
+        GlobalVars.FormulaReportFields = New ArrayList From {"start", "@VDM.Days", "end"}
+        Try
+            ClientSideFormulas.ProcessVDMFormulas("VoV", table)
+        Finally
+            GlobalVars.FormulaReportFields = New ArrayList()
+        End Try
+
+        Assert.Equal({#1/1/2026#, #1/4/2026#, 3}, table.Rows(0).ItemArray)
+    End Sub
+
     ''' Runs the built view grouped by city with the sum of the amounts (and another function of
     ''' them when given), until its summary is bound.
     Private Sub RunView(Optional otherFunction As String = "")
@@ -229,6 +250,23 @@ Public Class ViewRunTests
         Assert.Equal(12, GlobalVars.AppConnections.BindingTable.Rows.Count)
         Assert.Equal(12, CType(Main.dvgReportResults.MainView, DevExpress.XtraGrid.Views.Base.ColumnView).RowCount)
         Dim totals = Main.SummaryBindingTable.AsEnumerable().ToDictionary(Function(r) CStr(r(0)), Function(r) CDec(r(1)))
+        Assert.Equal(New Dictionary(Of String, Decimal) From {{"Berlin", 46.25D}, {"Paris", 25D}, {"Rome", 109D}}, totals)
+    End Sub
+
+    ' Client-side grouping of the run's rows, where the first summary field is a summary formula
+    ' (no column in the rows): the sum after it is still grouped by city.
+    <Fact>
+    Public Sub ClientSideGroupingSumsTheFieldAfterASummaryFormula()
+        BuildView()
+        RunView()
+        CallMain("ResetTLSummary", False)
+        Main.TLSummary.Nodes(0).SetValue(0, "@VDM.Margin")
+        Main.TLSummary.Nodes(0).SetValue(1, "")
+        Main.TLSummary.AppendNode(New Object() {"orders.amount", "Sum"}, Nothing)
+        Main.CreateGroupStatement()
+        Main.CreateSummaryStatement()
+
+        Dim totals = ClientSideGrouping.GroupBy().AsEnumerable().ToDictionary(Function(r) CStr(r(0)), Function(r) CDec(r(1)))
         Assert.Equal(New Dictionary(Of String, Decimal) From {{"Berlin", 46.25D}, {"Paris", 25D}, {"Rome", 109D}}, totals)
     End Sub
 
@@ -326,6 +364,43 @@ Public Class ViewRunTests
         Assert.True(Main.NavPageAdvQuery.Contains(Main.txtSQLAdvancedDetails), "the SQL editor stands on the Adv Query page")
     End Sub
 
+    ' Job 13: a view saved encrypted that fails to open under another company's ID leaves its file free, so it is
+    ' saved encrypted again, and it opens under its own company's ID.
+    <Fact>
+    Public Sub AnEncryptedViewThatFailsToOpenUnderAnotherCompanyIsSavedAgain()
+        Dim view = Path.Combine(configHome, "Orders.vdm")
+        File.WriteAllLines(view, {"VDM View", "!!Version!!2026.11.10.0", "!!Table!!customers"})
+        Dim encrypted = Path.ChangeExtension(view, ".vdme")
+        Dim crypt As New FileEncrypt()
+        crypt.Encrypt(view, encrypted, crypt.CreateKey("ACME"), crypt.CreateIV("ACME"))
+        Assert.ThrowsAny(Of Security.Cryptography.CryptographicException)(Function() crypt.DecryptFile(encrypted, crypt.CreateKey("OTHER"), crypt.CreateIV("OTHER")))
+        crypt.Encrypt(view, encrypted, crypt.CreateKey("ACME"), crypt.CreateIV("ACME"))
+        Assert.Equal(File.ReadAllLines(view), crypt.DecryptFile(encrypted, crypt.CreateKey("ACME"), crypt.CreateIV("ACME")).Cast(Of String)())
+    End Sub
+
+    ' A scheduler job opens its view without the window (LoadView's ASForm): the advanced query, client-side grouping
+    ' and sorting, expandable groups and numeric nulls the view was saved with come with it, whatever the window shows.
+    <Fact>
+    Public Sub AViewOpenedForASchedulerJobKeepsTheOptionsItWasSavedWith()
+        Dim boxes = {Main.chkClientSideGrouping, Main.chkClientSideSorting, Main.chkExpandableExcelGroups, Main.chkReplaceNumericNulls}
+        Dim shown = boxes.Select(Function(b) b.Checked).ToArray()
+        Try
+            BuildView()
+            GlobalVars.RunInfo.View.UseAdvancedQuery = True
+            Main.chkClientSideGrouping.Checked = False : Main.chkClientSideSorting.Checked = False
+            Main.chkExpandableExcelGroups.Checked = True : Main.chkReplaceNumericNulls.Checked = False
+            GlobalVars.CQVFileName = Path.Combine(configHome, "Scheduled.vdm")
+            CustomView.SaveCustomQuery(GlobalVars.RunInfo.View, True)
+            Main.chkReplaceNumericNulls.Checked = True
+
+            Dim opened = CustomView.LoadView(GlobalVars.CQVFileName, False, True)
+
+            Assert.Equal({True, False, False, True, False}, {opened.UseAdvancedQuery, opened.CSGrouping, opened.CSSorting, opened.ExpandableGroups, opened.ReplaceNumericNulls})
+        Finally
+            For i = 0 To boxes.Length - 1 : boxes(i).Checked = shown(i) : Next ' the window is shared
+        End Try
+    End Sub
+
     ' The view's notes open as they were saved, however often the view is saved and opened again.
     <Fact>
     Public Sub TheNotesOfASavedViewOpenAsTheyWereTyped()
@@ -340,6 +415,19 @@ Public Class ViewRunTests
         Next
 
         Assert.Equal("Check the totals", Main.TxtNotes.Text)
+    End Sub
+
+    ' A view's finished-report chat prompt that holds an HTML line break opens as it was saved.
+    <Fact>
+    Public Sub AChatPromptWithAnHtmlBreakOpensAsItWasSaved()
+        BuildView()
+        GlobalVars.RunInfo.View.FRViewerBridgitSettings.Prompt = "Totals first<br/>then the details."
+        GlobalVars.CQVFileName = Path.Combine(configHome, "Orders.vdm")
+
+        CustomView.SaveCustomQuery(GlobalVars.RunInfo.View, True)
+        Dim opened = CustomView.LoadView(GlobalVars.CQVFileName, False)
+
+        Assert.Equal("Totals first<br/>then the details.", opened.FRViewerBridgitSettings.Prompt)
     End Sub
 
     ' Database > Load All Connections: a table added to the connection's favourites, shown with Show Favorite DBTables
@@ -620,6 +708,29 @@ Public Class ViewRunTests
 
         Dim shown = Main.pvtDetails.Rows.Cast(Of DataGridViewRow)().Select(Function(r) r.Cells(0).Value & " " & Math.Round(CDec(r.Cells(1).Value), 2)).ToList()
         Assert.Equal({"Berlin 7.71", "Paris 8.33", "Rome 36.33", "Grand Total 15.02"}, shown)
+    End Sub
+
+    ' On the Pivot page a person opens Edit Fields: a format button pressed before a field is picked does nothing, and a
+    ' summary mode picked from its list for the amount field is what the field shows.
+    <Fact>
+    Public Sub EditFieldsAppliesTheSummaryModePickedFromItsList()
+        BuildView()
+        RunView()
+        Main.nbiPivot.Links(0).PerformClick()
+        CallMain("BtnEditFields_ItemClick", Nothing, Nothing)
+        Dim forms = GetType(VDMMain).Assembly.GetType("My.MyProject").GetProperty("Forms", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Public).GetValue(Nothing)
+        Dim edit = CType(forms.GetType().GetProperty("EditPivotFields").GetValue(forms), EditPivotFields)
+        Try
+            System.Windows.Forms.Application.DoEvents() ' Shown fills the list of fields
+            edit.btnFieldOptionCurrency1.PerformClick()
+
+            edit.lstFields.SelectedItem = "amount"
+            edit.cmbSummaryMode.SelectedItem = "Percent of the Grand Total"
+
+            Assert.Equal(DevExpress.Data.PivotGrid.PivotSummaryDisplayType.PercentOfGrandTotal, Main.pvtDetails.Fields("amount").SummaryDisplayType)
+        Finally
+            edit.Close()
+        End Try
     End Sub
 
 End Class
