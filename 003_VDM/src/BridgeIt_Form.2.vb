@@ -345,8 +345,7 @@ tbody tr:nth-child(even) td{background:#fafafa;}
     ' Guard flag to avoid double-injecting the toast script
     Private Async Function InjectCopiedToastHelperAsync(wv As WebView2) As Task
         ' writeText still performs the real clipboard write. Every call is also forwarded to the
-        ' host. Without a
-        ' Clipboard type, the script retries on every animation frame until
+        ' host. Without a Clipboard type, the script retries on every animation frame until
         ' navigator.clipboard.writeText exists.
         Const js As String = "
 (function() {
@@ -366,7 +365,6 @@ tbody tr:nth-child(even) td{background:#fafafa;}
   // Expose globally so the host / BlazorWebView can call it
   window.showBridgeitToast = showBridgeitToast;
 
-  let blazorWriteTextIntercepted = false;
   let stubHooked = false;
 
   function hookWriteText(proto) {
@@ -382,7 +380,6 @@ tbody tr:nth-child(even) td{background:#fafafa;}
         html: text,
         text: text
       });
-      blazorWriteTextIntercepted = true;
       return p;
     };
   }

@@ -18,7 +18,7 @@ Partial Public Class ConnectionKnowledgeStore
         Dim aggregateSignature = String.Join(",", GetAggregateFlags(normalizedSql).OrderBy(Function(flag) flag, StringComparer.OrdinalIgnoreCase))
         ' This reads the SQL with only comments and trailing semicolons removed, not the normalized
         ' form, so ordinal sort positions such as "ORDER BY 1" are not turned into "?".
-        Dim orderBySignature = ExtractOrderByShape(Regex.Replace(Regex.Replace(If(query.Sql, ""), "--[^\r\n]*|/\*.*?\*/", " ", RegexOptions.Singleline), "[\s;]+$", ""))
+        Dim orderBySignature = ExtractOrderByShape(StripSqlComments(query.Sql).TrimEnd(";"c, " "c))
 
         Dim parts As New List(Of String)()
         ' Each section carries a label, so an empty section can be left out without shifting the

@@ -434,8 +434,8 @@ Public Class CurrentInfo
 
             ' WriteSchema stores column types with the data so the snapshot reads back typed.
             ' Names use month, day and year, then 12-hour time to the millisecond.
-            Dim insightsStamp As String = Date.Now().ToString("MMddyyyy_hhmmssfff")
-            m_InsightsDS.WriteXml(m_SchedulerJob.Job.InsightsDataLocation + System.IO.Path.GetFileNameWithoutExtension(m_SchedulerJob.Job.SSJobName) + "\" + System.IO.Path.GetFileNameWithoutExtension(m_SchedulerJob.Job.View) + "\" + System.IO.Path.GetFileNameWithoutExtension(m_SchedulerJob.Job.JobName) + "\" + insightsStamp + ".xml", XmlWriteMode.WriteSchema)
+            Dim insightsFile As String = m_SchedulerJob.Job.InsightsDataLocation + System.IO.Path.GetFileNameWithoutExtension(m_SchedulerJob.Job.SSJobName) + "\" + System.IO.Path.GetFileNameWithoutExtension(m_SchedulerJob.Job.View) + "\" + System.IO.Path.GetFileNameWithoutExtension(m_SchedulerJob.Job.JobName) + "\" + Date.Now().ToString("MMddyyyy_hhmmssfff") + ".xml"
+            m_InsightsDS.WriteXml(insightsFile, XmlWriteMode.WriteSchema)
 
             ' The two "Layout" copies sit one and two folders above the job folder, so
             ' ClearOldInsightsFiles never deletes them. Overwrite is on, so each keeps only the
@@ -443,7 +443,7 @@ Public Class CurrentInfo
             File.Copy(m_SchedulerJob.Job.View, m_SchedulerJob.Job.InsightsDataLocation + System.IO.Path.GetFileNameWithoutExtension(m_SchedulerJob.Job.SSJobName) + "\" + System.IO.Path.GetFileNameWithoutExtension(m_SchedulerJob.Job.View) + "\Layout", True)
             File.Copy(m_SchedulerJob.Job.SSJobName, m_SchedulerJob.Job.InsightsDataLocation + System.IO.Path.GetFileNameWithoutExtension(m_SchedulerJob.Job.SSJobName) + "\Layout", True)
 
-            GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.SchedulerJob.Job.JobName, "Export Insights Finished, file: " + m_SchedulerJob.Job.InsightsDataLocation + System.IO.Path.GetFileNameWithoutExtension(m_SchedulerJob.Job.SSJobName) + "\" + System.IO.Path.GetFileNameWithoutExtension(m_SchedulerJob.Job.View) + "\" + System.IO.Path.GetFileNameWithoutExtension(m_SchedulerJob.Job.JobName) + "\" + insightsStamp + ".xml", False, "", "Info", 9021, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
+            GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.SchedulerJob.Job.JobName, "Export Insights Finished, file: " + insightsFile, False, "", "Info", 9021, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
         Catch ex As Exception
             GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.SchedulerJob.Job.JobName, "Error writing insights: " & ex.Message, False, "", "Error", 9020, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
         End Try

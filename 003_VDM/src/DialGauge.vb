@@ -34,8 +34,6 @@ Partial Public Class DialGauge
     Private start As Point             'Startpoint of the needle
     Private MouseOver As Boolean = False
     Private LabelText As String = ""
-    Dim MaxSections As Integer = 0
-    Dim MaxPerDegree As Integer = 0
     Dim CurrentDegree As Integer = 0
     Dim LabelFormat As String
 
@@ -108,26 +106,13 @@ Partial Public Class DialGauge
         End Select
 
 
-        ' With Max = 0 nothing is recomputed, so MaxSections and CurrentDegree keep their values
-        ' from the previous paint (0 on the first).
+        ' With Max = 0 nothing is recomputed, so CurrentDegree keeps its value from the previous
+        ' paint (0 on the first).
         If Max = 0 Then
         Else
-            ' Integer assignment rounds. Max = 1000 gives 200, so the labels read 0, 200 … 1000.
-            ' Max = 12 gives 2, so the scale labels are worked out from Max itself.
-            MaxSections = Max / 5
-            ' The scale spans 280 degrees (130 to 410). Convert.ToInt32 rounds half to even: Max =
-            ' 1000 gives 4 per degree, and any Max up to 140 gives 0.
-            MaxPerDegree = Convert.ToInt32(Max / 280)
-
-            ' Both branches scale the amount over the 280 degrees, so Max = 100 with an amount of
-            ' 100 gives 410.
-            If MaxPerDegree = 0 Then
-                CurrentDegree = 130 + Convert.ToInt32(CurrentAmount / Max * 280)
-            Else
-                ' Max = 2800 gives 10 per degree, so an amount of 1400 puts the needle at 130 +
-                ' 140 = 270, straight up.
-                CurrentDegree = 130 + Convert.ToInt32(CurrentAmount / Max * 280)
-            End If
+            ' The amount is scaled over the scale's 280 degrees (130 to 410), so Max = 100 with an
+            ' amount of 100 gives 410, and Max = 2800 with 1400 gives 270, straight up.
+            CurrentDegree = 130 + Convert.ToInt32(CurrentAmount / Max * 280)
 
             ' Amounts above Max pin the needle at 415, five degrees past the top label.
             If CurrentAmount > Max Then

@@ -421,43 +421,13 @@ Public Class FileTable
 
                 'Add filename if selected.
                 If m_AddFileName Then
-                    Dim loc As Integer = -1
-
-                    Dim dt As DataTable
-
-                    If m_StructuredTable Is Nothing Then
-                        dt = m_Table
-                        loc = dt.Columns.IndexOf("DBFFileName")
-                    Else
-                        dt = m_StructuredTable
-                        For i As Integer = 0 To dt.Rows.Count - 1
-                            If dt.Rows(i)(0) = "DBFFileName" Then
-                                loc = i
-                                Exit For
-                            End If
-                        Next
-                    End If
+                    Dim loc As Integer = AddedFieldIndex("DBFFileName")
                     If loc >= 0 Then RowIRead(loc) = Location
                 End If
 
                 'Add import date if selected.
                 If m_AddImportDate Then
-                    Dim loc As Integer = -1
-
-                    Dim dt As DataTable
-
-                    If m_StructuredTable Is Nothing Then
-                        dt = m_Table
-                        loc = dt.Columns.IndexOf("DBFImportDate")
-                    Else
-                        dt = m_StructuredTable
-                        For i As Integer = 0 To dt.Rows.Count - 1
-                            If dt.Rows(i)(0) = "DBFImportDate" Then
-                                loc = i
-                                Exit For
-                            End If
-                        Next
-                    End If
+                    Dim loc As Integer = AddedFieldIndex("DBFImportDate")
                     If loc >= 0 Then RowIRead(loc) = DateTime.Now
                 End If
                 m_Table.Rows.Add(RowIRead)
@@ -569,36 +539,13 @@ Public Class FileTable
 
                 'Add filename if selected.
                 If m_AddFileName Then
-                    Dim loc As Integer = -1
-
-                    Dim dt As DataTable = m_StructuredTable
-                    If dt Is Nothing Then
-                        loc = m_Table.Columns.IndexOf("DBFFileName")
-                    Else
-                        For u As Integer = 0 To dt.Rows.Count - 1
-                            If dt.Rows(u)(0) = "DBFFileName" Then
-                                loc = u
-                                Exit For
-                            End If
-                        Next
-                    End If
+                    Dim loc As Integer = AddedFieldIndex("DBFFileName")
                     If loc >= 0 Then RowIRead(loc) = Location
                 End If
 
                 'Add import date if selected.
                 If m_AddImportDate Then
-                    Dim loc As Integer = -1
-                    Dim dt As DataTable = m_StructuredTable
-                    If dt Is Nothing Then
-                        loc = m_Table.Columns.IndexOf("DBFImportDate")
-                    Else
-                        For u As Integer = 0 To dt.Rows.Count - 1
-                            If dt.Rows(u)(0) = "DBFImportDate" Then
-                                loc = u
-                                Exit For
-                            End If
-                        Next
-                    End If
+                    Dim loc As Integer = AddedFieldIndex("DBFImportDate")
                     If loc >= 0 Then RowIRead(loc) = DateTime.Now
                 End If
 
@@ -681,6 +628,18 @@ Public Class FileTable
         End Try
 
     End Sub
+
+    ''' <summary>
+    ''' The column of an added field (DBFFileName, DBFImportDate): its row in the structure table,
+    ''' or its column in the table when there is no structure; -1 when it has neither.
+    ''' </summary>
+    Private Function AddedFieldIndex(ByVal name As String) As Integer
+        If m_StructuredTable Is Nothing Then Return m_Table.Columns.IndexOf(name)
+        For i As Integer = 0 To m_StructuredTable.Rows.Count - 1
+            If m_StructuredTable.Rows(i)(0) = name Then Return i
+        Next
+        Return -1
+    End Function
 
     ''' <summary>
     ''' Lists the files for the current FileSelection. Multi drops blank entries, and Directory
@@ -2710,35 +2669,13 @@ Public Class FileTable
 
                 'Add filename if selected.
                 If m_AddFileName Then
-                    Dim location As Integer = -1
-                    Dim dt As DataTable = m_StructuredTable
-                    If dt Is Nothing Then
-                        location = m_Table.Columns.IndexOf("DBFFileName")
-                    Else
-                        For i As Integer = 0 To dt.Rows.Count - 1
-                            If dt.Rows(i)(0) = "DBFFileName" Then
-                                location = i
-                                Exit For
-                            End If
-                        Next
-                    End If
+                    Dim location As Integer = AddedFieldIndex("DBFFileName")
                     If location >= 0 Then RowIRead(location) = m_Location
                 End If
 
                 'Add import date if selected.
                 If m_AddImportDate Then
-                    Dim location As Integer = -1
-                    Dim dt As DataTable = m_StructuredTable
-                    If dt Is Nothing Then
-                        location = m_Table.Columns.IndexOf("DBFImportDate")
-                    Else
-                        For i As Integer = 0 To dt.Rows.Count - 1
-                            If dt.Rows(i)(0) = "DBFImportDate" Then
-                                location = i
-                                Exit For
-                            End If
-                        Next
-                    End If
+                    Dim location As Integer = AddedFieldIndex("DBFImportDate")
                     If location >= 0 Then RowIRead(location) = DateTime.Now
                 End If
 

@@ -384,13 +384,13 @@ Public Class CurrentInfo
             DeleteInsights()
 
             'save the schema and data
-            Dim insightsStamp As String = Date.Now.ToString("yyyy-MM-dd-HH-mm-ss")
-            InsightsDS.WriteXml(SchedulerJob.Job.InsightsDataLocation & IO.Path.GetFileNameWithoutExtension(SchedulerJob.Job.SSJobName) & "-" & IO.Path.GetFileNameWithoutExtension(SchedulerJob.Job.View) & "-" & IO.Path.GetFileNameWithoutExtension(SchedulerJob.Job.JobName) & "-" & insightsStamp & ".insights", XmlWriteMode.WriteSchema)
+            Dim insightsFile As String = SchedulerJob.Job.InsightsDataLocation & IO.Path.GetFileNameWithoutExtension(SchedulerJob.Job.SSJobName) & "-" & IO.Path.GetFileNameWithoutExtension(SchedulerJob.Job.View) & "-" & IO.Path.GetFileNameWithoutExtension(SchedulerJob.Job.JobName) & "-" & Date.Now.ToString("yyyy-MM-dd-HH-mm-ss") & ".insights"
+            InsightsDS.WriteXml(insightsFile, XmlWriteMode.WriteSchema)
             'copy the schedule and view files
             IO.File.Copy(SchedulerJob.Job.View, SchedulerJob.Job.InsightsDataLocation & IO.Path.GetFileNameWithoutExtension(SchedulerJob.Job.SSJobName) & "-" & IO.Path.GetFileNameWithoutExtension(SchedulerJob.Job.View) & "-View.png", True)
             IO.File.Copy(SchedulerJob.Job.SSJobName, SchedulerJob.Job.InsightsDataLocation & IO.Path.GetFileNameWithoutExtension(SchedulerJob.Job.SSJobName) & "-View.png", True)
 
-            SaveError(LogID, Current.SchedulerJob.Job.JobName, "Insights data saved to " & SchedulerJob.Job.InsightsDataLocation & IO.Path.GetFileNameWithoutExtension(SchedulerJob.Job.SSJobName) & "-" & IO.Path.GetFileNameWithoutExtension(SchedulerJob.Job.View) & "-" & IO.Path.GetFileNameWithoutExtension(SchedulerJob.Job.JobName) & "-" & insightsStamp & ".insights", False, "", "INSIGHTS", 9021, DataInfo.ReturnConnection(DataInfo.SelectedConnection))
+            SaveError(LogID, Current.SchedulerJob.Job.JobName, "Insights data saved to " & insightsFile, False, "", "INSIGHTS", 9021, DataInfo.ReturnConnection(DataInfo.SelectedConnection))
 
         Catch ex As Exception
             SaveError(LogID, Current.SchedulerJob.Job.JobName, "Error saving Insights Data - " & ex.Message, False, "", "INSIGHTS", 9020, DataInfo.ReturnConnection(DataInfo.SelectedConnection))

@@ -29,8 +29,6 @@ Public Class DialGauge
     Dim needle As Point
     Dim collect_numbers As Boolean = False
     Dim st_num As String = ""
-    Dim inc As Integer = 0
-    Dim inc_cof As Integer = 0
     Dim Total_count As Integer = 0
     Dim Format_str As String
 
@@ -99,15 +97,11 @@ Public Class DialGauge
             Case Else
                 Format_str = "N"
         End Select
-        ' When Max is 0 this is skipped, so inc_cof and Total_count keep their last values, 0 on
-        ' the first paint.
+        ' When Max is 0 this is skipped, so Total_count keeps its last value, 0 on the first
+        ' paint.
         If Me.Max <> 0 Then
-            ' Rounds to nearest, so a Max of 12 gives 2; the scale labels are worked out from Max
-            ' itself.
-            inc_cof = CType(Me.Max / 5, Integer)
             ' The 280 is the sweep in degrees. The amount is scaled over it, so Max 1000 with an
             ' amount of 500 points at 130 + 140 = 270.
-            inc = Convert.ToInt32(Me.Max / 280)
             Total_count = 130 + Convert.ToInt32(CurrentAmount / Me.Max * 280)
             If CurrentAmount > Me.Max Then
                 ' Only amounts strictly above Max are held at 415, 5 degrees past the last tick.
