@@ -147,7 +147,7 @@ Module FormatDataGridViews
                                     GlobalVars.DvgReportResultsColumnView.Columns(column.FieldName).AppearanceCell.TextOptions.HAlignment = HorzAlignment.Far
                                 ElseIf myString = "D7" Then
                                     GlobalVars.DvgReportResultsColumnView.Columns(column.FieldName).DisplayFormat.FormatType = FormatType.DateTime
-                                    GlobalVars.DvgReportResultsColumnView.Columns(column.FieldName).DisplayFormat.FormatString = "MM/dd/yyyy HH:mm:ss tt"
+                                    GlobalVars.DvgReportResultsColumnView.Columns(column.FieldName).DisplayFormat.FormatString = "MM/dd/yyyy hh:mm:ss tt"
                                     GlobalVars.DvgReportResultsColumnView.Columns(column.FieldName).AppearanceCell.TextOptions.HAlignment = HorzAlignment.Far
                                 End If
                             ElseIf column.FieldName = strDetails(3) And strDetails(1) = "Time" Then
@@ -160,10 +160,10 @@ Module FormatDataGridViews
                                     GlobalVars.DvgReportResultsColumnView.Columns(column.FieldName).DisplayFormat.FormatString = "HH:mm"
                                 ElseIf myString = "T2" Then
                                     GlobalVars.DvgReportResultsColumnView.Columns(column.FieldName).DisplayFormat.FormatType = FormatType.DateTime
-                                    GlobalVars.DvgReportResultsColumnView.Columns(column.FieldName).DisplayFormat.FormatString = "HH:mm tt"
+                                    GlobalVars.DvgReportResultsColumnView.Columns(column.FieldName).DisplayFormat.FormatString = "hh:mm tt"
                                 ElseIf myString = "T3" Then
                                     GlobalVars.DvgReportResultsColumnView.Columns(column.FieldName).DisplayFormat.FormatType = FormatType.DateTime
-                                    GlobalVars.DvgReportResultsColumnView.Columns(column.FieldName).DisplayFormat.FormatString = "HH:mm:ss tt"
+                                    GlobalVars.DvgReportResultsColumnView.Columns(column.FieldName).DisplayFormat.FormatString = "hh:mm:ss tt"
                                 End If
                             ElseIf column.FieldName = strDetails(3) And strDetails(1) = "Percentage" Then
                                 myString = strDetails(2)
@@ -285,7 +285,7 @@ Module FormatDataGridViews
                                     GlobalVars.DvgSummaryView.Columns(column.FieldName).AppearanceCell.TextOptions.HAlignment = HorzAlignment.Far
                                 ElseIf myString = "D7" Then
                                     GlobalVars.DvgSummaryView.Columns(column.FieldName).DisplayFormat.FormatType = FormatType.DateTime
-                                    GlobalVars.DvgSummaryView.Columns(column.FieldName).DisplayFormat.FormatString = "MM/dd/yyyy HH:mm:ss tt"
+                                    GlobalVars.DvgSummaryView.Columns(column.FieldName).DisplayFormat.FormatString = "MM/dd/yyyy hh:mm:ss tt"
                                     GlobalVars.DvgSummaryView.Columns(column.FieldName).AppearanceCell.TextOptions.HAlignment = HorzAlignment.Far
                                 End If
                             ElseIf column.FieldName = strDetails(3) And strDetails(1) = "Time" Then
@@ -295,10 +295,10 @@ Module FormatDataGridViews
                                     GlobalVars.DvgSummaryView.Columns(column.FieldName).DisplayFormat.FormatString = "HH:mm"
                                 ElseIf myString = "T2" Then
                                     GlobalVars.DvgSummaryView.Columns(column.FieldName).DisplayFormat.FormatType = FormatType.DateTime
-                                    GlobalVars.DvgSummaryView.Columns(column.FieldName).DisplayFormat.FormatString = "HH:mm tt"
+                                    GlobalVars.DvgSummaryView.Columns(column.FieldName).DisplayFormat.FormatString = "hh:mm tt"
                                 ElseIf myString = "T3" Then
                                     GlobalVars.DvgSummaryView.Columns(column.FieldName).DisplayFormat.FormatType = FormatType.DateTime
-                                    GlobalVars.DvgSummaryView.Columns(column.FieldName).DisplayFormat.FormatString = "HH:mm:ss tt"
+                                    GlobalVars.DvgSummaryView.Columns(column.FieldName).DisplayFormat.FormatString = "hh:mm:ss tt"
                                 End If
                             ElseIf column.FieldName = strDetails(3) And strDetails(1) = "Percentage" Then
                                 myString = strDetails(2)
@@ -451,7 +451,7 @@ Module FormatDataGridViews
                                     GlobalVars.DvgReportResultsColumnView.Columns(column.FieldName).AppearanceCell.TextOptions.HAlignment = HorzAlignment.Far
                                 ElseIf myString = "D7" Then
                                     GlobalVars.DvgReportResultsColumnView.Columns(column.FieldName).DisplayFormat.FormatType = FormatType.DateTime
-                                    GlobalVars.DvgReportResultsColumnView.Columns(column.FieldName).DisplayFormat.FormatString = "MM/dd/yyyy HH:mm:ss tt"
+                                    GlobalVars.DvgReportResultsColumnView.Columns(column.FieldName).DisplayFormat.FormatString = "MM/dd/yyyy hh:mm:ss tt"
                                     GlobalVars.DvgReportResultsColumnView.Columns(column.FieldName).AppearanceCell.TextOptions.HAlignment = HorzAlignment.Far
                                 End If
                             ElseIf column.FieldName = strDetails(3) And strDetails(1) = "Time" Then
@@ -461,10 +461,10 @@ Module FormatDataGridViews
                                     GlobalVars.DvgReportResultsColumnView.Columns(column.FieldName).DisplayFormat.FormatString = "HH:mm"
                                 ElseIf myString = "T2" Then
                                     GlobalVars.DvgReportResultsColumnView.Columns(column.FieldName).DisplayFormat.FormatType = FormatType.DateTime
-                                    GlobalVars.DvgReportResultsColumnView.Columns(column.FieldName).DisplayFormat.FormatString = "HH:mm tt"
+                                    GlobalVars.DvgReportResultsColumnView.Columns(column.FieldName).DisplayFormat.FormatString = "hh:mm tt"
                                 ElseIf myString = "T3" Then
                                     GlobalVars.DvgReportResultsColumnView.Columns(column.FieldName).DisplayFormat.FormatType = FormatType.DateTime
-                                    GlobalVars.DvgReportResultsColumnView.Columns(column.FieldName).DisplayFormat.FormatString = "HH:mm:ss tt"
+                                    GlobalVars.DvgReportResultsColumnView.Columns(column.FieldName).DisplayFormat.FormatString = "hh:mm:ss tt"
                                 End If
                             ElseIf column.FieldName = strDetails(3) And strDetails(1) = "Percentage" Then
                                 myString = strDetails(2)
@@ -580,7 +580,7 @@ Module FormatDataGridViews
                                     GlobalVars.DvgSummaryView.Columns(column.FieldName).AppearanceCell.TextOptions.HAlignment = HorzAlignment.Far
                                 ElseIf myString = "D7" Then
                                     GlobalVars.DvgSummaryView.Columns(column.FieldName).DisplayFormat.FormatType = FormatType.DateTime
-                                    GlobalVars.DvgSummaryView.Columns(column.FieldName).DisplayFormat.FormatString = "MM/dd/yyyy HH:mm:ss tt"
+                                    GlobalVars.DvgSummaryView.Columns(column.FieldName).DisplayFormat.FormatString = "MM/dd/yyyy hh:mm:ss tt"
                                     GlobalVars.DvgSummaryView.Columns(column.FieldName).AppearanceCell.TextOptions.HAlignment = HorzAlignment.Far
                                 End If
                             ElseIf column.FieldName = strDetails(3) And strDetails(1) = "Time" Then
@@ -590,10 +590,10 @@ Module FormatDataGridViews
                                     GlobalVars.DvgSummaryView.Columns(column.FieldName).DisplayFormat.FormatString = "HH:mm"
                                 ElseIf myString = "T2" Then
                                     GlobalVars.DvgSummaryView.Columns(column.FieldName).DisplayFormat.FormatType = FormatType.DateTime
-                                    GlobalVars.DvgSummaryView.Columns(column.FieldName).DisplayFormat.FormatString = "HH:mm tt"
+                                    GlobalVars.DvgSummaryView.Columns(column.FieldName).DisplayFormat.FormatString = "hh:mm tt"
                                 ElseIf myString = "T3" Then
                                     GlobalVars.DvgSummaryView.Columns(column.FieldName).DisplayFormat.FormatType = FormatType.DateTime
-                                    GlobalVars.DvgSummaryView.Columns(column.FieldName).DisplayFormat.FormatString = "HH:mm:ss tt"
+                                    GlobalVars.DvgSummaryView.Columns(column.FieldName).DisplayFormat.FormatString = "hh:mm:ss tt"
                                 End If
                             ElseIf column.FieldName = strDetails(3) And strDetails(1) = "Percentage" Then
                                 myString = strDetails(2)

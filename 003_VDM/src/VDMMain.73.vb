@@ -305,8 +305,8 @@ Partial Public Class VDMMain
             ' A column name that is not found ends in the catch, which logs error 3149 instead of
             ' throwing.
             GlobalVars.DvgReportResultsColumnView.Columns(SelectedColumnName).DisplayFormat.FormatType = DevExpress.Utils.FormatType.DateTime
-            ' The format uses a 24-hour clock (HH) together with the AM/PM designator (tt).
-            GlobalVars.DvgReportResultsColumnView.Columns(SelectedColumnName).DisplayFormat.FormatString = "MM/dd/yyyy HH:mm:ss tt"
+            ' The format uses a 12-hour clock (hh) together with the AM/PM designator (tt).
+            GlobalVars.DvgReportResultsColumnView.Columns(SelectedColumnName).DisplayFormat.FormatString = "MM/dd/yyyy hh:mm:ss tt"
             GlobalVars.DvgReportResultsColumnView.Columns(SelectedColumnName).AppearanceCell.TextOptions.HAlignment = DevExpress.Utils.HorzAlignment.Far
             ' The "D7" choice is recorded so the date format can be applied to the column again.
             RememberFormatting("Date", "D7")

@@ -68,9 +68,8 @@ Partial Public Class VDMMain
                 Dim View As GridView
                 View = dvgReportResults.MainView
                 View.Columns(SelectedColumnName).DisplayFormat.FormatType = FormatType.DateTime
-                ' HH is the 24-hour clock, so 14:05:09 shows as 14:05:09 PM. tt only adds the
-                ' AM/PM mark.
-                View.Columns(SelectedColumnName).DisplayFormat.FormatString = "MM/dd/yyyy HH:mm:ss tt"
+                ' hh is the 12-hour clock, so 14:05:09 shows as 02:05:09 PM.
+                View.Columns(SelectedColumnName).DisplayFormat.FormatString = "MM/dd/yyyy hh:mm:ss tt"
                 View.Columns(SelectedColumnName).AppearanceCell.TextOptions.HAlignment = HorzAlignment.Far
                 RememberFormatting("Date", "D7")
 
@@ -79,7 +78,7 @@ Partial Public Class VDMMain
                 Dim View As GridView
                 View = dvgSummary.MainView
                 View.Columns(SelectedColumnName).DisplayFormat.FormatType = FormatType.DateTime
-                View.Columns(SelectedColumnName).DisplayFormat.FormatString = "MM/dd/yyyy HH:mm:ss tt"
+                View.Columns(SelectedColumnName).DisplayFormat.FormatString = "MM/dd/yyyy hh:mm:ss tt"
                 View.Columns(SelectedColumnName).AppearanceCell.TextOptions.HAlignment = HorzAlignment.Far
                 RememberFormatting("Date", "D7")
 
@@ -88,7 +87,7 @@ Partial Public Class VDMMain
                 Dim PivotField As PivotGridField
                 PivotField = PivotHitInfo.CellInfo.DataField
                 PivotField.CellFormat.FormatType = FormatType.DateTime
-                PivotField.CellFormat.FormatString = "MM/dd/yyyy HH:mm:ss tt"
+                PivotField.CellFormat.FormatString = "MM/dd/yyyy hh:mm:ss tt"
                 PivotField.Appearance.Cell.TextOptions.HAlignment = HorzAlignment.Far
 
             End If
@@ -140,8 +139,8 @@ Partial Public Class VDMMain
                 Dim View As GridView
                 View = dvgReportResults.MainView
                 View.Columns(SelectedColumnName).DisplayFormat.FormatType = FormatType.DateTime
-                ' With HH plus tt, 14:05 shows as 14:05 PM.
-                View.Columns(SelectedColumnName).DisplayFormat.FormatString = "HH:mm tt"
+                ' With hh plus tt, 14:05 shows as 02:05 PM.
+                View.Columns(SelectedColumnName).DisplayFormat.FormatString = "hh:mm tt"
                 View.Columns(SelectedColumnName).AppearanceCell.TextOptions.HAlignment = HorzAlignment.Far
                 RememberFormatting("Time", "T2")
 
@@ -150,7 +149,7 @@ Partial Public Class VDMMain
                 Dim View As GridView
                 View = dvgSummary.MainView
                 View.Columns(SelectedColumnName).DisplayFormat.FormatType = FormatType.DateTime
-                View.Columns(SelectedColumnName).DisplayFormat.FormatString = "HH:mm tt"
+                View.Columns(SelectedColumnName).DisplayFormat.FormatString = "hh:mm tt"
                 View.Columns(SelectedColumnName).AppearanceCell.TextOptions.HAlignment = HorzAlignment.Far
                 RememberFormatting("Time", "T2")
 
@@ -159,7 +158,7 @@ Partial Public Class VDMMain
                 Dim PivotField As PivotGridField
                 PivotField = PivotHitInfo.CellInfo.DataField
                 PivotField.CellFormat.FormatType = FormatType.DateTime
-                PivotField.CellFormat.FormatString = "HH:mm tt"
+                PivotField.CellFormat.FormatString = "hh:mm tt"
                 PivotField.Appearance.Cell.TextOptions.HAlignment = HorzAlignment.Far
 
             End If
@@ -176,8 +175,8 @@ Partial Public Class VDMMain
                 Dim View As GridView
                 View = dvgReportResults.MainView
                 View.Columns(SelectedColumnName).DisplayFormat.FormatType = FormatType.DateTime
-                ' This is the same as T2 with seconds added, so 14:05:09 shows as 14:05:09 PM.
-                View.Columns(SelectedColumnName).DisplayFormat.FormatString = "HH:mm:ss tt"
+                ' This is the same as T2 with seconds added, so 14:05:09 shows as 02:05:09 PM.
+                View.Columns(SelectedColumnName).DisplayFormat.FormatString = "hh:mm:ss tt"
                 View.Columns(SelectedColumnName).AppearanceCell.TextOptions.HAlignment = HorzAlignment.Far
                 RememberFormatting("Time", "T3")
 
@@ -186,7 +185,7 @@ Partial Public Class VDMMain
                 Dim View As GridView
                 View = dvgSummary.MainView
                 View.Columns(SelectedColumnName).DisplayFormat.FormatType = FormatType.DateTime
-                View.Columns(SelectedColumnName).DisplayFormat.FormatString = "HH:mm:ss tt"
+                View.Columns(SelectedColumnName).DisplayFormat.FormatString = "hh:mm:ss tt"
                 View.Columns(SelectedColumnName).AppearanceCell.TextOptions.HAlignment = HorzAlignment.Far
                 RememberFormatting("Time", "T3")
 
@@ -196,7 +195,7 @@ Partial Public Class VDMMain
                 Dim PivotField As PivotGridField
                 PivotField = PivotHitInfo.CellInfo.DataField
                 PivotField.CellFormat.FormatType = FormatType.DateTime
-                PivotField.CellFormat.FormatString = "HH:mm:ss tt"
+                PivotField.CellFormat.FormatString = "hh:mm:ss tt"
                 PivotField.Appearance.Cell.TextOptions.HAlignment = HorzAlignment.Far
 
             End If

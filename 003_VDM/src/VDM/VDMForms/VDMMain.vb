@@ -251,11 +251,11 @@ Partial Public Class VDMMain
             ' Columns 6, 7 and 8 are Start Time, End Time and Next Runtime. These indexes depend
             ' on the column order above.
             DirectCast(msg.dvgCalendarDetail.MainView, DevExpress.XtraGrid.Views.Base.ColumnView).Columns(6).DisplayFormat.FormatType = FormatType.DateTime
-            DirectCast(msg.dvgCalendarDetail.MainView, DevExpress.XtraGrid.Views.Base.ColumnView).Columns(6).DisplayFormat.FormatString = "MM/dd/yyyy HH:mm:ss tt"
+            DirectCast(msg.dvgCalendarDetail.MainView, DevExpress.XtraGrid.Views.Base.ColumnView).Columns(6).DisplayFormat.FormatString = "MM/dd/yyyy hh:mm:ss tt"
             DirectCast(msg.dvgCalendarDetail.MainView, DevExpress.XtraGrid.Views.Base.ColumnView).Columns(7).DisplayFormat.FormatType = FormatType.DateTime
-            DirectCast(msg.dvgCalendarDetail.MainView, DevExpress.XtraGrid.Views.Base.ColumnView).Columns(7).DisplayFormat.FormatString = "MM/dd/yyyy HH:mm:ss tt"
+            DirectCast(msg.dvgCalendarDetail.MainView, DevExpress.XtraGrid.Views.Base.ColumnView).Columns(7).DisplayFormat.FormatString = "MM/dd/yyyy hh:mm:ss tt"
             DirectCast(msg.dvgCalendarDetail.MainView, DevExpress.XtraGrid.Views.Base.ColumnView).Columns(8).DisplayFormat.FormatType = FormatType.DateTime
-            DirectCast(msg.dvgCalendarDetail.MainView, DevExpress.XtraGrid.Views.Base.ColumnView).Columns(8).DisplayFormat.FormatString = "MM/dd/yyyy HH:mm:ss tt"
+            DirectCast(msg.dvgCalendarDetail.MainView, DevExpress.XtraGrid.Views.Base.ColumnView).Columns(8).DisplayFormat.FormatString = "MM/dd/yyyy hh:mm:ss tt"
 
             msg.GridView1.BestFitColumns()
             msg.Show()
