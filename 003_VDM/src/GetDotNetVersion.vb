@@ -5,7 +5,7 @@ Public Class GetDotNetVersion
     '.NET 4.5 and newer
     Public Shared Function Main() As Boolean
 
-        Get45PlusFromRegistry()
+        Return Get45PlusFromRegistry()
 
     End Function
 

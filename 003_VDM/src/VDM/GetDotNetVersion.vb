@@ -4,10 +4,7 @@ Namespace VDM
 Public Class GetDotNetVersion
 #Region "Main program"
     Shared Function Main() As Boolean
-        Dim result As Boolean
-        ' Called for its side effects: logging the version and setting ClientCheck.DotNetVersion.
-        result = Get45PlusFromRegistry()
-        Return False
+        Return Get45PlusFromRegistry()
     End Function
 #End Region
 #Region "Get .NET version"
