@@ -204,7 +204,7 @@ Partial Module GlobalVars
                     Dim EmailInnerCheck() As String
                     EmailInnerCheck = Split(EmailStringCell(1), "[")
                     Dim ReservedItem = EmailInnerCheck(0)
-                    Dim TFormat = EmailInnerCheck(1).Replace("]", "")
+                    Dim TFormat = If(EmailInnerCheck.Count > 1, EmailInnerCheck(1).Replace("]", ""), "")
 
                     ' Replace swaps every copy of the placeholder at once. A repeated placeholder
                     ' is therefore formatted once, and later copies find nothing left to replace.
@@ -237,13 +237,13 @@ Partial Module GlobalVars
                 Dim StartString As String = DTStart.ToString(FormatString)
                 Dim EndString As String = DTEnd.ToString(FormatString)
                 Value = Value.Replace(ReplaceValue, StartString & " to " & EndString)
-            ElseIf Compare = "NEXTMONTH" Then
+            ElseIf Compare = "@NEXTMONTH" Then
                 Dim DTStart As DateTime = GetFirstDayOfMonth(Now).AddMonths(1)
                 Dim DTEnd As DateTime = GetLastDayOfMonth(Now.AddMonths(1))
                 Dim StartString As String = DTStart.ToString(FormatString)
                 Dim EndString As String = DTEnd.ToString(FormatString)
                 Value = Value.Replace(ReplaceValue, StartString & " to " & EndString)
-            ElseIf Compare = "THISYEAR" Then
+            ElseIf Compare = "@THISYEAR" Then
                 Dim DTStart As DateTime = GetFirstDayOfYear(Now)
                 Dim DTEnd As DateTime = GetLastDayOfYear(Now)
                 Dim StartString As String = DTStart.ToString(FormatString)
@@ -290,7 +290,7 @@ Partial Module GlobalVars
                 Dim StartString As String = DTStart.ToString(FormatString)
                 Dim EndString As String = DTEnd.ToString(FormatString)
                 Value = Value.Replace(ReplaceValue, StartString & " to " & EndString)
-            ElseIf ReservedWord.ToUpper.StartsWith("@") And InStr(ReservedWord.ToUpper, "YEARSAGO") Then
+            ElseIf ReservedWord.ToUpper.StartsWith("@") And InStr(ReservedWord.ToUpper, "YEARSAGO") And InStr(ReservedWord.ToUpper, "QUARTER") = 0 Then
                 Dim TString As String = ""
                 TString = ReservedWord.Replace("@", "")
                 TString = TString.ToUpper.Replace("YEARSAGO", "")
@@ -348,7 +348,7 @@ Partial Module GlobalVars
             ElseIf ReservedWord.ToUpper.StartsWith("@") And InStr(ReservedWord.ToUpper, "QUARTER") And InStr(ReservedWord.ToUpper, "YEARSAGO") Then
                 Dim TString() As String = Split(ReservedWord.ToUpper, "QUARTER")
                 Dim YearCount As Integer = CInt(TString(1).ToUpper.Replace("YEARSAGO", ""))
-                Select Case TString(0)
+                Select Case TString(0).Replace("@", "")
                     Case 1
                         Dim NewDate As Integer
                         Dim YD As DateTime = Now.AddYears(-YearCount)
@@ -357,10 +357,28 @@ Partial Module GlobalVars
                         Dim DTEnd As DateTime = NewDate & "-03-31"
                         Value = Value.Replace(ReplaceValue, DTStart & " to " & DTEnd)
                     Case 2
+                        Dim NewDate As Integer
+                        Dim YD As DateTime = Now.AddYears(-YearCount)
+                        NewDate = DatePart(DateInterval.Year, YD)
+                        Dim DTStart As DateTime = NewDate & "-04-01"
+                        Dim DTEnd As DateTime = NewDate & "-06-30"
+                        Value = Value.Replace(ReplaceValue, DTStart & " to " & DTEnd)
 
                     Case 3
+                        Dim NewDate As Integer
+                        Dim YD As DateTime = Now.AddYears(-YearCount)
+                        NewDate = DatePart(DateInterval.Year, YD)
+                        Dim DTStart As DateTime = NewDate & "-07-01"
+                        Dim DTEnd As DateTime = NewDate & "-09-30"
+                        Value = Value.Replace(ReplaceValue, DTStart & " to " & DTEnd)
 
                     Case 4
+                        Dim NewDate As Integer
+                        Dim YD As DateTime = Now.AddYears(-YearCount)
+                        NewDate = DatePart(DateInterval.Year, YD)
+                        Dim DTStart As DateTime = NewDate & "-10-01"
+                        Dim DTEnd As DateTime = NewDate & "-12-31"
+                        Value = Value.Replace(ReplaceValue, DTStart & " to " & DTEnd)
 
                 End Select
             ElseIf ReservedWord.ToUpper.StartsWith("@") And InStr(ReservedWord.ToUpper, "QUARTER") And InStr(ReservedWord.ToUpper, "YEARSOUT") Then
@@ -391,7 +409,7 @@ Partial Module GlobalVars
     Private Function GetLastDayOfYear(ByVal dtDate As DateTime) As DateTime
         Dim dtFrom = dtDate
         Dim tYear As Integer = DatePart(DateInterval.Year, dtFrom)
-        dtFrom = CDate("12/31/" & tYear)
+        dtFrom = New Date(tYear, 12, 31)
         Return dtFrom
     End Function
 

@@ -1172,14 +1172,13 @@ Module ReservedWords
     End Function
 
     ''' <summary>
-    ''' Builds 31 December of dtDate's year from the text "12/31/yyyy". It is converted to a Date
-    ''' using the current culture's date order, with no time of day.
+    ''' Returns 31 December of dtDate's year, with no time of day.
     ''' </summary>
     Function GetLastDayOfYear(ByVal dtDate As Date) As Date
         Dim dtReturn As Date
         dtReturn = dtDate
         Dim intYear As Integer = DatePart(DateInterval.Year, dtReturn)
-        dtReturn = "12/31/" & CStr(intYear)
+        dtReturn = New Date(intYear, 12, 31)
         GetLastDayOfYear = dtReturn
     End Function
 
