@@ -59,14 +59,14 @@ Partial Module GlobalVars
         Dim DS As System.IO.Stream = Request.GetRequestStream()
         DS.Write(iRequest, 0, iRequest.Length)
         DS.Close()
-        Dim WResponse As System.Net.WebResponse = Request.GetResponse()
-        DS = WResponse.GetResponseStream()
-        Dim SR As System.IO.StreamReader = New System.IO.StreamReader(DS)
-        Dim LJSonResults As String = SR.ReadToEnd()
-        SR.Close()
-        DS.Close()
-        WResponse.Close()
-        Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of StandardQueryResult)(LJSonResults)
+        Using WResponse As System.Net.WebResponse = Request.GetResponse()
+            DS = WResponse.GetResponseStream()
+            Dim SR As System.IO.StreamReader = New System.IO.StreamReader(DS)
+            Dim LJSonResults As String = SR.ReadToEnd()
+            SR.Close()
+            DS.Close()
+            Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of StandardQueryResult)(LJSonResults)
+        End Using
     End Function
 
     Public Function DataServiceLoadTables(Con As ConnectionSchema, TableType As String) As StandardQueryResult
@@ -80,14 +80,14 @@ Partial Module GlobalVars
         Dim DS As System.IO.Stream = Request.GetRequestStream()
         DS.Write(iRequest, 0, iRequest.Length)
         DS.Close()
-        Dim WResponse As System.Net.WebResponse = Request.GetResponse()
-        DS = WResponse.GetResponseStream()
-        Dim SR As System.IO.StreamReader = New System.IO.StreamReader(DS)
-        Dim LJSonResults As String = SR.ReadToEnd()
-        SR.Close()
-        DS.Close()
-        WResponse.Close()
-        Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of StandardQueryResult)(LJSonResults)
+        Using WResponse As System.Net.WebResponse = Request.GetResponse()
+            DS = WResponse.GetResponseStream()
+            Dim SR As System.IO.StreamReader = New System.IO.StreamReader(DS)
+            Dim LJSonResults As String = SR.ReadToEnd()
+            SR.Close()
+            DS.Close()
+            Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of StandardQueryResult)(LJSonResults)
+        End Using
     End Function
 
     Public Function DataServiceResolveHost(Con As ConnectionSchema) As StandardQueryResult
@@ -101,14 +101,14 @@ Partial Module GlobalVars
         Dim DS As System.IO.Stream = Request.GetRequestStream()
         DS.Write(iRequest, 0, iRequest.Length)
         DS.Close()
-        Dim WResponse As System.Net.WebResponse = Request.GetResponse()
-        DS = WResponse.GetResponseStream()
-        Dim SR As System.IO.StreamReader = New System.IO.StreamReader(DS)
-        Dim LJSonResults As String = SR.ReadToEnd()
-        SR.Close()
-        DS.Close()
-        WResponse.Close()
-        Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of StandardQueryResult)(LJSonResults)
+        Using WResponse As System.Net.WebResponse = Request.GetResponse()
+            DS = WResponse.GetResponseStream()
+            Dim SR As System.IO.StreamReader = New System.IO.StreamReader(DS)
+            Dim LJSonResults As String = SR.ReadToEnd()
+            SR.Close()
+            DS.Close()
+            Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of StandardQueryResult)(LJSonResults)
+        End Using
     End Function
 
     Public Function DataServiceLoadTableColumns(Con As ConnectionSchema, TableName As String, TableSchema As String, TableType As String) As StandardQueryResult
@@ -122,14 +122,14 @@ Partial Module GlobalVars
         Dim DS As System.IO.Stream = Request.GetRequestStream()
         DS.Write(iRequest, 0, iRequest.Length)
         DS.Close()
-        Dim WResponse As System.Net.WebResponse = Request.GetResponse()
-        DS = WResponse.GetResponseStream()
-        Dim SR As System.IO.StreamReader = New System.IO.StreamReader(DS)
-        Dim LJSonResults As String = SR.ReadToEnd()
-        SR.Close()
-        DS.Close()
-        WResponse.Close()
-        Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of StandardQueryResult)(LJSonResults)
+        Using WResponse As System.Net.WebResponse = Request.GetResponse()
+            DS = WResponse.GetResponseStream()
+            Dim SR As System.IO.StreamReader = New System.IO.StreamReader(DS)
+            Dim LJSonResults As String = SR.ReadToEnd()
+            SR.Close()
+            DS.Close()
+            Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of StandardQueryResult)(LJSonResults)
+        End Using
     End Function
 
     Public Function DataServiceStandardQuery(Con As DatabaseConnection, Query As String) As StandardQueryResult
@@ -145,14 +145,14 @@ Partial Module GlobalVars
         Dim DS As System.IO.Stream = Request.GetRequestStream()
         DS.Write(iRequest, 0, iRequest.Length)
         DS.Close()
-        Dim WResponse As System.Net.WebResponse = Request.GetResponse()
-        DS = WResponse.GetResponseStream()
-        Dim SR As System.IO.StreamReader = New System.IO.StreamReader(DS)
-        Dim LJSonResults As String = SR.ReadToEnd()
-        SR.Close()
-        DS.Close()
-        WResponse.Close()
-        Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of StandardQueryResult)(LJSonResults)
+        Using WResponse As System.Net.WebResponse = Request.GetResponse()
+            DS = WResponse.GetResponseStream()
+            Dim SR As System.IO.StreamReader = New System.IO.StreamReader(DS)
+            Dim LJSonResults As String = SR.ReadToEnd()
+            SR.Close()
+            DS.Close()
+            Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of StandardQueryResult)(LJSonResults)
+        End Using
     End Function
 
     Public Function DataServiceDataSourceInformation(Con As ConnectionSchema) As StandardQueryResult
@@ -166,14 +166,14 @@ Partial Module GlobalVars
         Dim DS As System.IO.Stream = Request.GetRequestStream()
         DS.Write(iRequest, 0, iRequest.Length)
         DS.Close()
-        Dim WResponse As System.Net.WebResponse = Request.GetResponse()
-        DS = WResponse.GetResponseStream()
-        Dim SR As System.IO.StreamReader = New System.IO.StreamReader(DS)
-        Dim LJSonResults As String = SR.ReadToEnd()
-        SR.Close()
-        DS.Close()
-        WResponse.Close()
-        Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of StandardQueryResult)(LJSonResults)
+        Using WResponse As System.Net.WebResponse = Request.GetResponse()
+            DS = WResponse.GetResponseStream()
+            Dim SR As System.IO.StreamReader = New System.IO.StreamReader(DS)
+            Dim LJSonResults As String = SR.ReadToEnd()
+            SR.Close()
+            DS.Close()
+            Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of StandardQueryResult)(LJSonResults)
+        End Using
     End Function
 
     Public Sub SendUsage()
@@ -553,7 +553,7 @@ Partial Module GlobalVars
         ' DefaultFormulasDirectory, and the file name is the expression name without its prefix
         ' plus ".vdmex".
         Dim Connection As String = AppConnections.ReturnDatabase(GetExpressionsConnection(Report, Expression))
-        If TempExpression.Name = "" Then WriteLog(ProcessID, RunInfo.View.ViewName, "Could not find embedded expression in view: " + Expression, False, "", "Warning", 6123, AppConnections.ReturnConnection(Connection), Nothing) : WriteLog(ProcessID, RunInfo.View.ViewName, "Attempting to read expression locally.", False, "", "Info", 6124, AppConnections.ReturnConnection(Connection), Nothing) : TempExpression = ReadExpression(VDMSettings.DefaultFormulasDirectory + Connection + "\" + Expression.Replace("@VDMEX.", "") + ".vdmex", Expression)
+        If TempExpression.Name = "" Then WriteLog(ProcessID, RunInfo.View.ViewName, "Could not find embedded expression in view: " + Expression, False, "", "Warning", 6123, AppConnections.ReturnConnection(GetExpressionsConnection(Report, Expression)), Nothing) : WriteLog(ProcessID, RunInfo.View.ViewName, "Attempting to read expression locally.", False, "", "Info", 6124, AppConnections.ReturnConnection(GetExpressionsConnection(Report, Expression)), Nothing) : TempExpression = ReadExpression(VDMSettings.DefaultFormulasDirectory + Connection + "\" + Expression.Replace("@VDMEX.", "") + ".vdmex", Expression)
         Return TempExpression
     End Function
 
