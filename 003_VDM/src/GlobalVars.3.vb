@@ -59,8 +59,9 @@ Partial Module GlobalVars
                                     ' lookup below.
                                     Try
                                         Dim DBInfo As TableResult = WRServices.WRGetDatabaseInformation(Con)
+                                        ConnectionVersion = ""
                                         Try
-                                            If DBInfo.Message <> "Permission Denied" Then
+                                            If DBInfo Is Nothing OrElse DBInfo.Message <> "Permission Denied" Then
                                                 If DBInfo IsNot Nothing Then
                                                     Dim DBTable As DataTable = JsonConvert.DeserializeObject(Of DataTable)(DBInfo.Result)
                                                     Dim DBName As String = CStr(DBTable.Rows(0)(1))
@@ -560,8 +561,9 @@ Partial Module GlobalVars
                     EventText &= "Database: " & Connection.DConnection.DSN & vbCrLf
                 End If
             End If
-            Dim EventLogWriter As New EventLog(LogName, MachineName, EventSource)
-            EventLogWriter.WriteEntry(EventText, Type, ID)
+            Using EventLogWriter As New EventLog(LogName, MachineName, EventSource)
+                EventLogWriter.WriteEntry(EventText, Type, ID)
+            End Using
         Catch ex As Exception
             WriteEventLogFailureToRawLog(ProcessID, Job, Message, Location, ID, 5001, "Error writing to event log. " & ex.Message & " " & GetEventLogRecoveryInstruction())
         End Try
