@@ -503,17 +503,18 @@ Partial Module GlobalVars
         Dim url As String = "https://license.vendor.example/Downloads/Templates/" & VDMSettings.VDMLicense.Distributor & "/"
         Dim filename As String = "OBDAVIO.txt"
         Dim request As String = Nothing
-        Dim client As New WebClient
-        request = url + filename
-        ' A Nothing proxy sends the requests directly, without any system proxy.
-        client.Proxy = Nothing
-        ' TemplatesDirectory is joined by plain concatenation, so it must end with a path
-        ' separator.
-        client.DownloadFile(New Uri(request), VDMSettings.TemplatesDirectory & Path.ChangeExtension(filename, "tmplt"))
-        url = "https://license.vendor.example/Downloads/Templates/" & VDMSettings.VDMLicense.Distributor & "/"
-        filename = "FACS.txt"
-        request = url + filename
-        client.DownloadFile(New Uri(request), VDMSettings.TemplatesDirectory & Path.ChangeExtension(filename, "tmplt"))
+        Using client As New WebClient
+            request = url + filename
+            ' A Nothing proxy sends the requests directly, without any system proxy.
+            client.Proxy = Nothing
+            ' TemplatesDirectory is joined by plain concatenation, so it must end with a path
+            ' separator.
+            client.DownloadFile(New Uri(request), VDMSettings.TemplatesDirectory & Path.ChangeExtension(filename, "tmplt"))
+            url = "https://license.vendor.example/Downloads/Templates/" & VDMSettings.VDMLicense.Distributor & "/"
+            filename = "FACS.txt"
+            request = url + filename
+            client.DownloadFile(New Uri(request), VDMSettings.TemplatesDirectory & Path.ChangeExtension(filename, "tmplt"))
+        End Using
     End Sub
 
     Public Sub CheckRegistration()
