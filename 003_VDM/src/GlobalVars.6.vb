@@ -153,7 +153,7 @@ Partial Module GlobalVars
                     Case "InsightsLayoutDirectory"
                         If j(2) = "" Then SettingsToLoad.InsightsLayoutDirectoryRaw = SettingsToLoad.MyDoc & "\Insights\" Else SettingsToLoad.InsightsLayoutDirectoryRaw = j(2)
                     Case "DefaultInsightsLayoutFile"
-                        If j(2) = "" Then SettingsToLoad.DefaultInsightsLayoutFileRaw = SettingsToLoad.MyDoc & "\Insights\" Else SettingsToLoad.DefaultInsightsLayoutFileRaw = j(2)
+                        If j(2) = "" Then SettingsToLoad.DefaultInsightsLayoutFileRaw = "Layout" Else SettingsToLoad.DefaultInsightsLayoutFileRaw = j(2)
                     Case "TemplatesDirectory"
                         If j(2) = "" Then SettingsToLoad.TemplatesDirectoryRaw = SettingsToLoad.MyDoc & "\Templates\" Else SettingsToLoad.TemplatesDirectoryRaw = j(2)
                     Case "DefaultVDMMapsDirectory"
