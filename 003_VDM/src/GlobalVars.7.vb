@@ -184,13 +184,13 @@ Partial Module GlobalVars
                         Case "InsightsLayoutDirectory"
                             If optArray(2) = "" Then VDMSettings.InsightsLayoutDirectoryRaw = VDMSettings.MyDoc & "\Insights\" Else VDMSettings.InsightsLayoutDirectoryRaw = optArray(2)
                         Case "DefaultInsightsLayoutFile"
-                            If optArray(2) = "" Then VDMSettings.DefaultInsightsLayoutFileRaw = VDMSettings.MyDoc & "\Insights\" Else VDMSettings.DefaultInsightsLayoutFileRaw = optArray(2)
+                            If optArray(2) = "" Then VDMSettings.DefaultInsightsLayoutFileRaw = "Layout" Else VDMSettings.DefaultInsightsLayoutFileRaw = optArray(2)
                         Case "BridgitChatHistoryDirectory"
                             If optArray(2) = "" Then VDMSettings.BridgitChatHistoryDirectoryRaw = VDMSettings.MyDoc & "\BridgitAI\" Else VDMSettings.BridgitChatHistoryDirectoryRaw = optArray(2)
                         Case "TemplatesDirectory"
                             If optArray(2) = "" Then VDMSettings.TemplatesDirectoryRaw = VDMSettings.MyDoc & "\Templates\" Else VDMSettings.TemplatesDirectoryRaw = optArray(2)
                         Case "DefaultVDMMapsDirectory"
-                            If optArray(2) = "" Then VDMSettings.MapsDirectoryRaw = VDMSettings.MyDoc & "\Logs\" Else VDMSettings.MapsDirectoryRaw = optArray(2)
+                            If optArray(2) = "" Then VDMSettings.MapsDirectoryRaw = VDMSettings.MyDoc & "\Maps\" Else VDMSettings.MapsDirectoryRaw = optArray(2)
                         Case "PersistentConnection"
                             VDMSettings.PersistentConnection = optArray(2)
                         Case "Site"
@@ -486,7 +486,7 @@ Partial Module GlobalVars
 
         'If the running process is the AutoScheduler Service, overwrite VDMSettings with ServiceVDMSettings
 
-        If CommandLineArgs.Count > 0 Then
+        If CommandLineArgs.Count > 2 Then
             ' Checks the second and third command-line arguments. AndAlso skips the third when the
             ' second is not "AS", and the compare ignores case under Option Compare Text.
             If CommandLineArgs(1) = "AS" AndAlso CommandLineArgs(2) = "SERVICE" Then
