@@ -307,7 +307,7 @@ Partial Friend Module GlobalVars
 			End If
 
 		Catch ex As Exception
-
+			Throw
 		End Try
 	End Function
 
@@ -342,7 +342,7 @@ Partial Friend Module GlobalVars
 			End If
 
 		Catch ex As Exception
-
+			Throw
 		End Try
 	End Function
 
@@ -415,7 +415,7 @@ Partial Friend Module GlobalVars
 		   ByVal Connection As SqlConnection,
 		   ByVal TableName As String)
 
-        If Not CheckIFSnapShotExists(Connection, TableName) Then
+        If Not CheckIFSnapShotExists(Connection, TableName.Replace(".", "_")) Then
             Dim sql As String = CreateMDBFromDataTableSnapShot(TableName.Replace(".", "_"), schema)
             Return New SqlCommand(sql, Connection) _
 		 With {.CommandTimeout = 0} _
@@ -426,7 +426,7 @@ Partial Friend Module GlobalVars
 	Public Function CreateMDBSQLTableDBFiles(ByVal schema As DataTable,
 	ByVal Connection As SqlConnection,
 	ByVal TableName As String)
-        If Not CheckIFDBFileExists(Connection, TableName) Then
+        If Not CheckIFDBFileExists(Connection, TableName.Replace(".", "_")) Then
 			Dim sql As String = CreateMDBFromDataTableDBFiles(TableName.Replace(".", "_"), schema)
 			Dim cmd As New SqlCommand(sql, Connection) With {.CommandTimeout = 0}
 			WriteLog(ProcessID, "", "Creating table for file.", False, "", "Info", 50012, AppConnections.ReturnConnection("Database Files"), Nothing)
