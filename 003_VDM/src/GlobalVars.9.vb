@@ -183,7 +183,7 @@ Partial Module GlobalVars
             TableName = TableName.Replace("SQLUser.", "")
             TableName = TableName.ToUpper
             Dim DescriptionsForTableResults = From Desc In Con.Descriptions
-                                              Where Desc(4).ToString = TableName
+                                              Where Desc(3).ToString = TableName
             DescriptionsForTable = (From Desc In DescriptionsForTableResults Select Desc).CopyToDataTable
         Catch ex As Exception
         End Try
@@ -226,7 +226,7 @@ Partial Module GlobalVars
                     ColumnName = ColumnName.ToUpper
 
                     Dim DescriptionsForTableResults = From Desc In DescriptionsForTable
-                                                      Where Desc(2).ToString = ColumnName
+                                                      Where Desc(4).ToString = ColumnName
 
                     Dim FieldDescription = From Desc In DescriptionsForTableResults Select Desc
                     If FieldDescription.Any Then
@@ -402,10 +402,10 @@ Partial Module GlobalVars
         Field = Field.Replace("3RD", "THIRD")
         Field = Field.Replace(" #", "_NUM_")
         Field = Field.Replace("# ", "NUM_")
+        Field = Field.Replace("+/- ", "")
         Field = Field.Replace(" - ", "_")
         Field = Field.Replace("- ", "_")
         Field = Field.Replace("$ ", "")
-        Field = Field.Replace("+/- ", "")
         Field = Field.Replace(".", "")
         Field = Field.Replace("+", "")
         Field = Field.Replace("(", "")
