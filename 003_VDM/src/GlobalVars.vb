@@ -635,8 +635,8 @@ Partial Module GlobalVars
             Using AceClient As New TimeoutWebClient With {.Encoding = System.Text.Encoding.UTF8}
                 AceClient.Headers.Item(HttpRequestHeader.ContentType) = "application/json; charset=utf-8"
                 ' The query string carries Con.Password as identifier, Con.UserName as apiKey and
-                ' Con.DSN as customerID. The values are appended exactly as they are held.
-                webResult = AceClient.UploadString(Con.Server.ToString() & "?identifier=" & Con.Password & "&apiKey=" & Con.UserName & "&customerID=" & Con.DSN & "&type=CUSTOM&generate=true", "POST", SendString)
+                ' Con.DSN as customerID. The values are URL-encoded before they are appended.
+                webResult = AceClient.UploadString(Con.Server.ToString() & "?identifier=" & Uri.EscapeDataString(Con.Password & "") & "&apiKey=" & Uri.EscapeDataString(Con.UserName & "") & "&customerID=" & Uri.EscapeDataString(Con.DSN & "") & "&type=CUSTOM&generate=true", "POST", SendString)
             End Using
 
             Return DeserializeAceStandardQueryResponse(webResult, Query)
@@ -668,8 +668,8 @@ Partial Module GlobalVars
         Dim TrimmedResponse As String = (If(ResponseText, "")).TrimStart()
         Dim NonJsonMessage As String = ReturnAceNonJsonResponseMessage(ResponseText)
 
-        ' Text that starts with "<" or contains an html or doctype tag anywhere is rejected before
-        ' parsing, so HTML error pages are never handed to Json.NET.
+        ' Text that starts with "<", or that does not start like JSON and contains an html or
+        ' doctype tag, is rejected before parsing, so HTML error pages are never handed to Json.NET.
         If NonJsonMessage <> "" OrElse TrimmedResponse.StartsWith("<") Then
             If NonJsonMessage = "" Then
                 NonJsonMessage = "Non-JSON response preview: " & ReturnAceLogPreview(ResponseText, 1000)
@@ -726,7 +726,8 @@ Partial Module GlobalVars
         ' An empty result means the text looks like JSON or plain text, not HTML. Callers rely on
         ' that to choose between this summary and their own preview.
         If Not TrimmedResponse.StartsWith("<") AndAlso
-                Not System.Text.RegularExpressions.Regex.IsMatch(TrimmedResponse, "(?is)<html|<!doctype") Then
+                (TrimmedResponse.StartsWith("[") OrElse TrimmedResponse.StartsWith("{") OrElse
+                Not System.Text.RegularExpressions.Regex.IsMatch(TrimmedResponse, "(?is)<html|<!doctype")) Then
             Return ""
         End If
 
