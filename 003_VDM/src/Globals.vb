@@ -76,7 +76,7 @@ Public Class GetDotNetVersion
     Public Shared Function Main() As Boolean
 
         ' Check .Net 4.5 and above version in Registry
-        Get45PlusFromRegistry()
+        Return Get45PlusFromRegistry()
 
     End Function
 
