@@ -482,6 +482,7 @@ Partial Public Class Insights
                     WriteLog(ProcessID, "", "FR Rendered, displaying.", False, "", "Info", 9006, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection), Nothing)
 
                 Catch ex As Exception
+                    WriteLog(ProcessID, "", "Error rendering Finished Report: " & ex.Message, False, "", "Error", 9015, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection), Nothing)
                 End Try
             End If
         Catch ex As Exception
