@@ -360,7 +360,7 @@ Partial Public Class Insights
 
     Private Function LoadData(ByVal Pane As InsightsPane, ByVal ScheduleName As String, ByVal View As String, ByVal Execution As String) As DataSet
         Dim Ds As New DataSet
-        ' Any failure is swallowed, including a missing directory, no XML file (First throws) or
+        ' Any failure is logged but not rethrown, including a missing directory, no XML file (First throws) or
         ' unreadable XML. The DataSet is then returned empty or partly filled, and callers get no
         ' error signal.
         Try
@@ -377,6 +377,7 @@ Partial Public Class Insights
             Ds.ReadXml(myFile.FullName)
             WriteLog(ProcessID, "", "Data file read sucessfully.", False, "", "Info", 9003, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
         Catch ex As Exception
+            WriteLog(ProcessID, "", "Error reading Data File: " & ex.Message, False, "", "Error", 9001, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
 
         End Try
         Return Ds

@@ -30,7 +30,7 @@ Partial Public Class Insights
     End Sub
 
     ''' <summary>
-    ''' Any failure, including a folder with no XML files where First throws, is swallowed and an
+    ''' Any failure, including a folder with no XML files where First throws, is logged and an
     ''' empty DataSet is returned.
     ''' </summary>
     Private Function GetDataset(Pane As InsightsPane, schema As String, category As String, pagename As String) As DataSet
@@ -57,6 +57,7 @@ Partial Public Class Insights
             LogEvent(AppEventLog, "", "Insights dataset file read", False, "", "", 9003, ConnectionManager.ReturnConnection(ConnectionManager.SelectedConnection))
 
         Catch ex As Exception
+            LogEvent(AppEventLog, "", "Error reading insights dataset file: " & ex.Message, False, "", "Error", 9001, ConnectionManager.ReturnConnection(ConnectionManager.SelectedConnection))
         End Try
 
         Return ds
