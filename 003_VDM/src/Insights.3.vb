@@ -201,7 +201,7 @@ Partial Public Class Insights
                     For Each c As Object In np.Controls
                         ' Visualisation controls sit one level down, inside each container control
                         ' of the page, so only the page's grandchildren are examined and disposed.
-                        For Each cc As Object In c.controls
+                        For Each cc As Object In New System.Collections.ArrayList(CType(c, Control).Controls)
                             Try
                                 If TypeOf cc Is GridControl Then
                                     Try

@@ -29,7 +29,7 @@ Partial Public Class Insights
             ' Only the children of each page's direct controls are visited, so controls placed
             ' straight on a page are not disposed here.
             For Each Contr In Page.Controls
-                For Each Ctrl In Contr.controls
+                For Each Ctrl In New System.Collections.ArrayList(CType(Contr, Control).Controls)
                     ' The data source is disposed before its control. A missing or differently
                     ' typed source throws at the cast, and the empty Catch moves on to the next
                     ' control.

@@ -38,7 +38,7 @@ Partial Public Class Insights
         'Clean Up...
         For Each NavPane As NavigationPage In NavigationPaneInsights.Pages
             For Each ctrl As Object In NavPane.Controls
-                For Each ChildCtrl As Object In ctrl.Controls
+                For Each ChildCtrl As Object In New System.Collections.ArrayList(CType(ctrl, Control).Controls)
                     Try
                         'Dispose of child controls...
                         If TypeOf ChildCtrl Is GridControl Then
