@@ -41,6 +41,10 @@ Partial Public Class Insights
                     Next
 
                     DataSelection.ShowDialog()
+                    If DataSelection.Selection Is Nothing Then
+                        DataSelection.Dispose()
+                        Exit Sub
+                    End If
                     Dim SplashScreen As DevExpress.XtraSplashScreen.IOverlaySplashScreenHandle = Nothing
 
                     Try
@@ -61,7 +65,7 @@ Partial Public Class Insights
                                 Dim MyGrid As GridControl = NavigationPaneInsights.SelectedPage.Controls(0).Controls(0)
                                 MyGrid.DataSource = ds.Tables(1)
                             Case "PivotGrid"
-                                Dim MyGrid As GridControl = NavigationPaneInsights.SelectedPage.Controls(0).Controls(0)
+                                Dim MyGrid As PivotGridControl = NavigationPaneInsights.SelectedPage.Controls(0).Controls(0)
                                 MyGrid.DataSource = ds.Tables(0)
 
                             Case "Chart"
@@ -136,7 +140,7 @@ Partial Public Class Insights
                                 ' If no execution's JobName matches, SchedulerExecution stays the
                                 ' empty instance created above.
                                 For Each SchedulerViewX In SchedulerJob.Views
-                                    If Path.GetFileNameWithoutExtension(SchedulerViewX.View) = Pane.View Then
+                                    If Path.GetFileNameWithoutExtension(SchedulerViewX.View) = Path.GetFileNameWithoutExtension(Pane.View) Then
                                         For Each SchedulerExecutionX In SchedulerViewX.Executions
                                             If SchedulerExecutionX.JobName = Path.GetFileNameWithoutExtension(Pane.Execution) Then
                                                 SchedulerExecution = SchedulerExecutionX
@@ -176,10 +180,12 @@ Partial Public Class Insights
                         TxtStatus.Caption = TemplateStatus
                     Finally
                         CloseProgressPanel(SplashScreen)
+                        DataSelection.Dispose()
                     End Try
                 End If
             End If
         Catch ex As Exception
+            XtraMessageBox.Show(ex.Message)
         End Try
 
     End Sub
@@ -321,8 +327,8 @@ Partial Public Class Insights
                 ' was picked in the dialog.
                 SelectedLayout = Path.GetFileNameWithoutExtension(SaveFile.FileName)
 
-                If Not System.IO.Directory.Exists(VDMSettings.InsightsLayoutDirectory) Then
-                    System.IO.Directory.CreateDirectory(VDMSettings.InsightsLayoutDirectory)
+                If Not System.IO.Directory.Exists(VDMSettings.InsightsLayoutDirectory & "Navigation\") Then
+                    System.IO.Directory.CreateDirectory(VDMSettings.InsightsLayoutDirectory & "Navigation\")
                 End If
 
                 '  Save pages
@@ -349,8 +355,8 @@ Partial Public Class Insights
             ' The counter goes up before the writes, so failed saves are counted too. Save As does
             ' not count.
             GlobalVars.Usage.InsightsSaved += 1
-            If Not System.IO.Directory.Exists(VDMSettings.InsightsLayoutDirectory) Then
-                System.IO.Directory.CreateDirectory(VDMSettings.InsightsLayoutDirectory)
+            If Not System.IO.Directory.Exists(VDMSettings.InsightsLayoutDirectory & "Navigation\") Then
+                System.IO.Directory.CreateDirectory(VDMSettings.InsightsLayoutDirectory & "Navigation\")
             End If
 
             '  Save pages
@@ -383,6 +389,9 @@ Partial Public Class Insights
 
         For Each page As DevExpress.XtraBars.Navigation.NavigationPageBase In NavigationPaneInsights.Pages
             ' Each page's controls are cleared before the pages themselves are removed.
+            For i = page.Controls.Count - 1 To 0 Step -1
+                page.Controls(i).Dispose()
+            Next
             page.Controls.Clear()
         Next
         NavigationPaneInsights.Pages.Clear()
@@ -412,6 +421,7 @@ Partial Public Class Insights
                     Else
                         Save()
                     End If
+                    If ChangesMade Then Exit Sub
                     NewLayout()
                     Exit Sub
             End Select
@@ -423,7 +433,7 @@ Partial Public Class Insights
     Private Sub Insights_Closing(sender As Object, e As CancelEventArgs) Handles Me.Closing
         If ChangesMade Then
             ' Cancel keeps the form open. No closes it without saving, and Yes saves and then lets
-            ' the close continue.
+            ' the close continue only when the save succeeded.
             Select Case ShowSaveChangesPrompt()
                 Case DialogResult.Yes
                     If SelectedLayout = "" Then
@@ -431,6 +441,7 @@ Partial Public Class Insights
                     Else
                         Save()
                     End If
+                    If ChangesMade Then e.Cancel = True
                 Case DialogResult.No
                 Case DialogResult.Cancel
                     e.Cancel = True

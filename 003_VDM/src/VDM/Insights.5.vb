@@ -80,6 +80,9 @@ Partial Public Class Insights
         InsightsSettingsObject = New InsightsSettings
         ' Each page's controls are cleared before the pages themselves are removed.
         For Each WorkPage As NavigationPageBase In NavigationPaneInsights.Pages
+            For i = WorkPage.Controls.Count - 1 To 0 Step -1
+                WorkPage.Controls(i).Dispose()
+            Next
             WorkPage.Controls.Clear()
         Next
         NavigationPaneInsights.Pages.Clear()
@@ -102,6 +105,7 @@ Partial Public Class Insights
                     Else
                         Save()
                     End If
+                    If LayoutIsDirtyVariable Then Exit Sub
                     RefreshForm()
                 Case "No"
                     RefreshForm()
@@ -127,9 +131,10 @@ Partial Public Class Insights
                     Else
                         Save()
                     End If
+                    If LayoutIsDirtyVariable Then e.Cancel = True
                 Case "No"
                 Case "Cancel"
-                    ' Only Cancel stops the form from closing. Yes and No let it close.
+                    ' Cancel, or Yes with a save that did not happen, keeps the form open.
                     e.Cancel = True
             End Select
         End If
