@@ -73,6 +73,8 @@ Public Class InsightsSelection
         Try
 
             Me.InsightsASJob = Me.LstSchedules.SelectedItem.ToString
+            Me.InsightsASView = Nothing
+            Me.InsightsASExecution = Nothing
             ' Views and executions belong to one job, so both are emptied before the new job's
             ' views load.
             Me.LstViews.Items.Clear()

@@ -64,6 +64,8 @@ Public Class InsightsSelection
         Try
             ' With nothing selected, ToString throws and the catch leaves both lists unchanged.
             InsightsASJob = LstSchedules.SelectedItem.ToString
+            InsightsASView = Nothing
+            InsightsASExecution = Nothing
             LstViews.Items.Clear()
             ' Executions belong to the previous schedule's view, so they are cleared too.
             LstExecutions.Items.Clear()
