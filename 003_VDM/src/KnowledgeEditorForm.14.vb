@@ -101,7 +101,7 @@ Partial Public Class KnowledgeEditorForm
         ' Shown after the Finally block so the controls are usable again once the modal results
         ' box closes.
         If messages.Count > 0 Then
-            XtraMessageBox.Show(Me, String.Join(Environment.NewLine, messages), "Knowledge Revalidation Results", MessageBoxButtons.OK, CType(HeaderMinimumHeight, MessageBoxIcon))
+            XtraMessageBox.Show(Me, String.Join(Environment.NewLine, messages), "Knowledge Revalidation Results", MessageBoxButtons.OK, MessageBoxIcon.Information)
         End If
     End Function
 
