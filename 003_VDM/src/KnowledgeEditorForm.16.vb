@@ -70,12 +70,12 @@ Partial Public Class KnowledgeEditorForm
                 ' Column names are trimmed and then deduplicated case-insensitively, keeping the
                 ' first spelling. For example, "Id" and " id " become one "Id". A repeated table
                 ' key keeps the last table seen.
-                _joinRuleSchemaColumnsByTable(table.Key) = table.Columns _
+                _joinRuleSchemaColumnsByTable(table.Key) = If(table.Columns? _
                                                       .Where(Function(column) column IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(column.Name)) _
                                                       .Select(Function(column) column.Name.Trim()) _
                                                       .Distinct(StringComparer.OrdinalIgnoreCase) _
                                                       .OrderBy(Function(columnName) columnName, StringComparer.OrdinalIgnoreCase) _
-                                                      .ToList()
+                                                      .ToList(), New List(Of String)())
             Next
         End If
         _loadedJoinRuleSchemaQuery = discoveryQuery
