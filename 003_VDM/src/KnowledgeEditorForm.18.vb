@@ -84,6 +84,7 @@ Partial Public Class KnowledgeEditorForm
                 ' If the upsert returns Nothing, the target Id stays blank, which leaves the
                 ' candidate promotable again.
                 promotionId = If(promoted?.Id, "")
+                PersistListsIntoProfile()
                 Dim joinRulesLearned = ConnectionKnowledgeStore.RecordLearnedJoinsFromSuccessfulQuery(_profile, promoted)
                 If joinRulesLearned > 0 Then
                     _joinRules = _profile.JoinRules.Select(Function(rule) ConnectionKnowledgeStore.CloneJoinRule(rule)).ToList()
