@@ -106,8 +106,9 @@ Partial Public Class KnowledgeEditorForm
             _loadedJoinRuleSchemaQuery = sql
             ApplyJoinRuleSchemaCatalog()
         Catch
-            ' A failed load still records this query as loaded and leaves an empty catalog, rather
-            ' than keeping columns from an older query.
+            ' A failed load for the current query still records this query as loaded and leaves an
+            ' empty catalog, rather than keeping columns from an older query.
+            If Not String.Equals(sql, _schemaDiscoveryQueryTextEdit.Text.Trim(), StringComparison.Ordinal) Then Return
             _loadedJoinRuleSchemaQuery = sql
             _joinRuleSchemaColumnsByTable.Clear()
             ApplyJoinRuleSchemaCatalog()
