@@ -440,7 +440,7 @@ Partial Public Class KnowledgeEditorForm
 
         If String.IsNullOrWhiteSpace(selectedItemId) OrElse _lastKnowledgeHealthReport?.Issues Is Nothing Then Return Nothing
 
-        Return _lastKnowledgeHealthReport.Issues.FirstOrDefault(Function(candidate) String.Equals(candidate.ItemId, selectedItemId, StringComparison.OrdinalIgnoreCase) AndAlso String.Equals(candidate.ActionKind, selectedActionKind, StringComparison.OrdinalIgnoreCase))
+        Return _lastKnowledgeHealthReport.Issues.FirstOrDefault(Function(candidate) String.Equals(candidate.ItemId, selectedItemId, StringComparison.OrdinalIgnoreCase) AndAlso String.Equals(If(candidate.ActionKind, ""), selectedActionKind, StringComparison.OrdinalIgnoreCase))
     End Function
 
     ''' <summary>
