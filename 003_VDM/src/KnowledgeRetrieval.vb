@@ -29,6 +29,11 @@ Friend Module KnowledgeRetrievalVocabulary
         "result", "results", "output", "current", "latest", "active", "user", "request"
     }
 
+    ' Group words and stop words are compared in the form NormalizeScoringToken gives, so "dates"
+    ' (stored as "dat") finds the time group and "examples" is a stop word.
+    Private ReadOnly NormalizedConceptGroups As Dictionary(Of String, String()) = ConceptGroups.ToDictionary(Function(pair) pair.Key, Function(pair) pair.Value.Select(Function(value) NormalizeScoringToken(value)).ToArray(), StringComparer.OrdinalIgnoreCase)
+    Private ReadOnly NormalizedStopTokens As New HashSet(Of String)(StopTokens.Select(Function(token) NormalizeScoringToken(token)), StringComparer.OrdinalIgnoreCase)
+
     ''' <summary>
     ''' Lowercases the token, strips at most one plural ending, then folds synonyms onto one word.
     ''' Only tokens longer than four characters lose a suffix, so a short word such as "days" stays
@@ -86,7 +91,7 @@ Friend Module KnowledgeRetrievalVocabulary
             Dim normalized As String = NormalizeScoringToken(token)
             If String.IsNullOrWhiteSpace(normalized) Then Continue For
 
-            For Each pair In ConceptGroups
+            For Each pair In NormalizedConceptGroups
                 If pair.Value.Any(Function(value) String.Equals(value, normalized, StringComparison.OrdinalIgnoreCase)) Then
                     expanded.Add(pair.Key)
                 End If
@@ -112,7 +117,7 @@ Friend Module KnowledgeRetrievalVocabulary
     Public Function IsLearnableToken(token As String) As Boolean
         Dim normalized As String = NormalizeScoringToken(token)
         If String.IsNullOrWhiteSpace(normalized) OrElse normalized.Length < 3 Then Return False
-        If StopTokens.Contains(normalized) Then Return False
+        If NormalizedStopTokens.Contains(normalized) Then Return False
         Return Not normalized.All(AddressOf Char.IsDigit)
     End Function
 
