@@ -938,8 +938,8 @@ Friend NotInheritable Class KnowledgeRetrievalIndexBuilder
         If profile Is Nothing OrElse String.IsNullOrWhiteSpace(profile.SchemaDiscoveryQuery) OrElse String.IsNullOrWhiteSpace(connectionName) Then
             Return result
         End If
-        ' Any failure while building or reading the catalog ends the scan silently, and the
-        ' signals gathered so far are returned. BuildCatalogAsync is waited on synchronously, so
+        ' Any failure while building or reading the catalog is passed on to the caller, so no
+        ' partial signal list is returned. BuildCatalogAsync is waited on synchronously, so
         ' the calling thread blocks until it finishes.
         Try
             Dim catalog = If(Me.useCapturedCatalog, Me.capturedCatalog, (New ReportBuilderSchemaContextService()).BuildCatalogAsync(connectionName, CancellationToken.None, False, Nothing).GetAwaiter().GetResult())
@@ -966,6 +966,7 @@ Friend NotInheritable Class KnowledgeRetrievalIndexBuilder
                 Next
             Next
         Catch
+            Throw
         End Try
         Return result
     End Function
