@@ -460,10 +460,11 @@ Friend NotInheritable Class KnowledgeRetrievalIndexService
                Not String.Equals(If(index.ConnectionName, ""), normalizedConnection, StringComparison.OrdinalIgnoreCase) Then
                 Return Nothing
             End If
-            ' The stamp is read again after loading, and that value is what gets stored with the
-            ' index.
-            indexStamp = store.GetRetrievalIndexStamp()
-            If Not String.IsNullOrWhiteSpace(indexStamp) Then
+            ' The stamp is read again after loading, and the index is cached only when that value
+            ' still equals the stamp read before loading.
+            Dim stampAfterLoad = store.GetRetrievalIndexStamp()
+            If Not String.IsNullOrWhiteSpace(indexStamp) AndAlso
+               String.Equals(stampAfterLoad, indexStamp, StringComparison.Ordinal) Then
                 Dim existingEntry = KnowledgeIndexCache.ContainsKey(cacheKey)
                 KnowledgeIndexCache(cacheKey) = New CachedKnowledgeIndex() With {
                     .Stamp = indexStamp,
