@@ -400,23 +400,10 @@ CREATE TABLE IF NOT EXISTS schema_catalog_relationships (
         If connection Is Nothing OrElse
            String.IsNullOrWhiteSpace(tableName) OrElse
            String.IsNullOrWhiteSpace(columnName) OrElse
-           Not HasTable(connection, tableName) Then
+           Not HasTable(connection, tableName) OrElse
+           HasColumn(connection, tableName, columnName) Then
             Return
         End If
-
-        Using command = connection.CreateCommand()
-            ' tableName and columnName are spliced into the SQL text rather than bound as
-            ' parameters, so callers pass only fixed identifiers from this class. The name check
-            ' ignores case because SQLite identifiers are case-insensitive.
-            command.CommandText = $"PRAGMA table_info({tableName});"
-            Using reader = command.ExecuteReader()
-                While reader.Read()
-                    If String.Equals(ReadNullableString(reader, 1), columnName, StringComparison.OrdinalIgnoreCase) Then
-                        Return
-                    End If
-                End While
-            End Using
-        End Using
 
         ' Reached only when the column is absent, so each upgrade runs once per file. Existing
         ' rows get NULL in the new column, which the readers turn into empty lists or Nothing.
@@ -703,10 +690,11 @@ ALTER TABLE schema_catalog_columns_new RENAME TO schema_catalog_columns;"
             .Distinct(StringComparer.OrdinalIgnoreCase) _
             .ToList()
 
+        Dim descriptionTokensColumn = If(HasColumn(connection, "entries", "description_tokens_json"), "description_tokens_json", "NULL")
         Using command = connection.CreateCommand()
             Dim sql = "SELECT
     category, source_id, display_name, normalized_text, retrieval_text, source_signature,
-    tokens_json, synonym_tokens_json, identifier_tokens_json, table_tokens_json, column_tokens_json, description_tokens_json,
+    tokens_json, synonym_tokens_json, identifier_tokens_json, table_tokens_json, column_tokens_json, " & descriptionTokensColumn & ",
     dimension_tokens_json, measure_tokens_json, date_tokens_json, grouping_tokens_json, output_kinds_json,
     source_affinity_tokens_json, behavior_use_count, behavior_recency_utc, importance, scope,
     is_enabled, is_preferred, learned_tokens_json, embedding_blob, embedding_model,
@@ -875,6 +863,23 @@ FROM entries"
         End Using
     End Function
 
+    Private Shared Function HasColumn(connection As SqliteConnection, tableName As String, columnName As String) As Boolean
+        Using command = connection.CreateCommand()
+            ' tableName and columnName are spliced into the SQL text rather than bound as
+            ' parameters, so callers pass only fixed identifiers from this class. The name check
+            ' ignores case because SQLite identifiers are case-insensitive.
+            command.CommandText = $"PRAGMA table_info({tableName});"
+            Using reader = command.ExecuteReader()
+                While reader.Read()
+                    If String.Equals(ReadNullableString(reader, 1), columnName, StringComparison.OrdinalIgnoreCase) Then
+                        Return True
+                    End If
+                End While
+            End Using
+        End Using
+        Return False
+    End Function
+
     Private Shared Function LoadSchemaCatalogHeader(connection As SqliteConnection, discoveryHash As String) As ReportBuilderSchemaCatalog
         Using command = connection.CreateCommand()
             command.CommandText = "SELECT connection_name, provider_name, provider_kind, schema_fingerprint, saved_at_utc FROM schema_catalogs WHERE discovery_sql_hash=$hash LIMIT 1;"
@@ -920,7 +925,10 @@ FROM entries"
     Private Shared Function LoadSchemaCatalogColumns(connection As SqliteConnection, discoveryHash As String, tableKey As String) As List(Of ReportBuilderSchemaColumnMetadata)
         Dim results As New List(Of ReportBuilderSchemaColumnMetadata)()
         Using command = connection.CreateCommand()
-            command.CommandText = "SELECT column_name, table_tail_key, normalized_name, data_type, logical_type, description, is_primary_key, is_nullable, max_length, precision_value, scale_value, is_indexed, is_unique, index_names_json FROM schema_catalog_columns WHERE discovery_sql_hash=$hash AND table_key=$tableKey ORDER BY order_index, column_name;"
+            Dim isIndexedColumn = If(HasColumn(connection, "schema_catalog_columns", "is_indexed"), "is_indexed", "NULL")
+            Dim isUniqueColumn = If(HasColumn(connection, "schema_catalog_columns", "is_unique"), "is_unique", "NULL")
+            Dim indexNamesColumn = If(HasColumn(connection, "schema_catalog_columns", "index_names_json"), "index_names_json", "NULL")
+            command.CommandText = "SELECT column_name, table_tail_key, normalized_name, data_type, logical_type, description, is_primary_key, is_nullable, max_length, precision_value, scale_value, " & isIndexedColumn & ", " & isUniqueColumn & ", " & indexNamesColumn & " FROM schema_catalog_columns WHERE discovery_sql_hash=$hash AND table_key=$tableKey ORDER BY order_index, column_name;"
             command.Parameters.AddWithValue("$hash", discoveryHash)
             command.Parameters.AddWithValue("$tableKey", If(tableKey, ""))
             Using reader = command.ExecuteReader()
