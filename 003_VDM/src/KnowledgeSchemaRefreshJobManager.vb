@@ -31,19 +31,22 @@ Friend NotInheritable Class KnowledgeSchemaRefreshJobManager
         End If
 
         Dim existingJob As KnowledgeSchemaRefreshJob = Nothing
-        If Jobs.TryGetValue(normalizedConnectionName, existingJob) AndAlso existingJob IsNot Nothing AndAlso existingJob.IsActive Then
-            Return existingJob.Snapshot()
-        End If
+        SyncLock Jobs
+            If Jobs.TryGetValue(normalizedConnectionName, existingJob) AndAlso existingJob IsNot Nothing AndAlso existingJob.IsActive Then
+                Return existingJob.Snapshot()
+            End If
 
-        Dim job As New KnowledgeSchemaRefreshJob(normalizedConnectionName, discoverySql)
-        ' Replaces any finished job for this connection, so its final snapshot is no longer
-        ' readable.
-        Jobs(normalizedConnectionName) = job
-        job.Task = Task.Run(Async Function()
-                                Await RunJobAsync(job).ConfigureAwait(False)
-                                Return 0
-                            End Function)
-        Return job.Snapshot()
+            Dim job As New KnowledgeSchemaRefreshJob(normalizedConnectionName, discoverySql)
+            ' Replaces any finished job for this connection, so its final snapshot is no longer
+            ' readable.
+            Jobs(normalizedConnectionName) = job
+            job.Task = Task.Run(Async Function()
+                                    Await RunJobAsync(job).ConfigureAwait(False)
+                                    StartPendingRetrievalIndexRefreshIfNeeded(normalizedConnectionName)
+                                    Return 0
+                                End Function)
+            Return job.Snapshot()
+        End SyncLock
     End Function
 
     Friend Shared Function StartOrGetRetrievalIndexRefresh(connectionName As String, Optional reason As String = "") As KnowledgeSchemaRefreshJobSnapshot
@@ -52,15 +55,17 @@ Friend NotInheritable Class KnowledgeSchemaRefreshJobManager
             Return Nothing
         End If
 
-        Dim existingJob As KnowledgeSchemaRefreshJob = Nothing
-        If Jobs.TryGetValue(normalizedConnectionName, existingJob) AndAlso existingJob IsNot Nothing AndAlso existingJob.IsActive Then
-            ' A second job is not started while one is active. The request is queued and runs
-            ' after an index or successful-query job drains the queue.
-            MarkPendingRetrievalIndexRefresh(normalizedConnectionName, reason)
-            Return existingJob.Snapshot()
-        End If
+        SyncLock Jobs
+            Dim existingJob As KnowledgeSchemaRefreshJob = Nothing
+            If Jobs.TryGetValue(normalizedConnectionName, existingJob) AndAlso existingJob IsNot Nothing AndAlso existingJob.IsActive Then
+                ' A second job is not started while one is active. The request is queued and runs
+                ' after the active job drains the queue.
+                MarkPendingRetrievalIndexRefresh(normalizedConnectionName, reason)
+                Return existingJob.Snapshot()
+            End If
 
-        Return StartRetrievalIndexRefreshJob(normalizedConnectionName, reason)
+            Return StartRetrievalIndexRefreshJob(normalizedConnectionName, reason)
+        End SyncLock
     End Function
 
     Friend Shared Function StartOrGetValidatedSuccessfulQueryRefresh(connectionName As String,
@@ -71,29 +76,31 @@ Friend NotInheritable Class KnowledgeSchemaRefreshJobManager
             Return Nothing
         End If
 
-        Dim existingJob As KnowledgeSchemaRefreshJob = Nothing
-        If Jobs.TryGetValue(normalizedConnectionName, existingJob) AndAlso existingJob IsNot Nothing AndAlso existingJob.IsActive Then
-            ' Only a plain index refresh is queued here. The user request and query passed in are
-            ' not kept for the later run.
-            MarkPendingRetrievalIndexRefresh(normalizedConnectionName, "Refreshing retrieval index after successful query feedback.")
-            Return existingJob.Snapshot()
-        End If
+        SyncLock Jobs
+            Dim existingJob As KnowledgeSchemaRefreshJob = Nothing
+            If Jobs.TryGetValue(normalizedConnectionName, existingJob) AndAlso existingJob IsNot Nothing AndAlso existingJob.IsActive Then
+                ' Only a plain index refresh is queued here. The user request and query passed in are
+                ' not kept for the later run.
+                MarkPendingRetrievalIndexRefresh(normalizedConnectionName, "Refreshing retrieval index after successful query feedback.")
+                Return existingJob.Snapshot()
+            End If
 
-        ' The background job works on the value returned by CloneSuccessfulQuery, not on the
-        ' caller's object.
-        Dim queryClone = ConnectionKnowledgeStore.CloneSuccessfulQuery(successfulQuery)
-        Dim safeRequest = If(userRequest, "").Trim()
-        Dim job As New KnowledgeSchemaRefreshJob(normalizedConnectionName, "", True)
-        Jobs(normalizedConnectionName) = job
-        job.Task = Task.Run(Function()
-                                RunValidatedSuccessfulQueryJob(job, safeRequest, queryClone)
-                                ' This runs after the job has finished.
-                                ' RunValidatedSuccessfulQueryJob catches its own errors, so this
-                                ' also runs after a failure.
-                                StartPendingRetrievalIndexRefreshIfNeeded(normalizedConnectionName)
-                                Return 0
-                            End Function)
-        Return job.Snapshot()
+            ' The background job works on the value returned by CloneSuccessfulQuery, not on the
+            ' caller's object.
+            Dim queryClone = ConnectionKnowledgeStore.CloneSuccessfulQuery(successfulQuery)
+            Dim safeRequest = If(userRequest, "").Trim()
+            Dim job As New KnowledgeSchemaRefreshJob(normalizedConnectionName, "", True)
+            Jobs(normalizedConnectionName) = job
+            job.Task = Task.Run(Function()
+                                    RunValidatedSuccessfulQueryJob(job, safeRequest, queryClone)
+                                    ' This runs after the job has finished.
+                                    ' RunValidatedSuccessfulQueryJob catches its own errors, so this
+                                    ' also runs after a failure.
+                                    StartPendingRetrievalIndexRefreshIfNeeded(normalizedConnectionName)
+                                    Return 0
+                                End Function)
+            Return job.Snapshot()
+        End SyncLock
     End Function
 
     ''' <summary>
@@ -129,13 +136,17 @@ Friend NotInheritable Class KnowledgeSchemaRefreshJobManager
         If String.IsNullOrWhiteSpace(normalizedConnectionName) Then Return
 
         Dim pendingReason As String = Nothing
-        ' TryRemove ensures that one queued request starts at most one job.
-        If PendingRetrievalIndexRefreshReasons.TryRemove(normalizedConnectionName, pendingReason) Then
-            StartRetrievalIndexRefreshJob(normalizedConnectionName,
-                                          If(String.IsNullOrWhiteSpace(pendingReason),
-                                                "Refreshing retrieval index after queued knowledge changes.",
-                                                pendingReason))
-        End If
+        SyncLock Jobs
+            Dim existingJob As KnowledgeSchemaRefreshJob = Nothing
+            If Jobs.TryGetValue(normalizedConnectionName, existingJob) AndAlso existingJob IsNot Nothing AndAlso existingJob.IsActive Then Return
+            ' TryRemove ensures that one queued request starts at most one job.
+            If PendingRetrievalIndexRefreshReasons.TryRemove(normalizedConnectionName, pendingReason) Then
+                StartRetrievalIndexRefreshJob(normalizedConnectionName,
+                                              If(String.IsNullOrWhiteSpace(pendingReason),
+                                                    "Refreshing retrieval index after queued knowledge changes.",
+                                                    pendingReason))
+            End If
+        End SyncLock
     End Sub
 
     Friend Shared Function TryGetSnapshot(connectionName As String) As KnowledgeSchemaRefreshJobSnapshot
