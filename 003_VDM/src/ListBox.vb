@@ -356,7 +356,7 @@ Public Class ListBox
         If Not VerticalScroll.Visible OrElse e.Delta = 0 Then Return
 
         Dim scrollLines = Math.Max(1, SystemInformation.MouseWheelScrollLines)
-        Dim scrollStep = FieldRowHeight() + Math.Max(1, paddingInt)
+        Dim scrollStep = FieldRowHeight() + paddingInt
         AutoScrollMinSize = New Size(AutoScrollMinSize.Width, contentHeight)
 
         Dim currentScroll = Math.Max(0, VerticalScroll.Value)
