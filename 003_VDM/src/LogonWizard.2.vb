@@ -99,6 +99,7 @@ Partial Public Class LogonWizard
                 ' name exists yet.
                 uniqueKeys.Add(subKey)
             Next
+            regKeyLocalMachine.Close()
         End If
 
         ' Open the standard ODBC.INI registry key in HKEY_CURRENT_USER
@@ -115,6 +116,7 @@ Partial Public Class LogonWizard
                     uniqueKeys.Add(subKey)
                 End If
             Next
+            regKeyCurrentUser.Close()
         End If
 
         ' Add all unique DSN names to the ComboBoxEdit control
@@ -140,6 +142,7 @@ Partial Public Class LogonWizard
             For Each subKey As String In subKeys
                 uniqueKeys.Add(subKey)
             Next
+            regKeyLocalMachine.Close()
         End If
 
         ' Open the standard ODBC.INI registry key in HKEY_CURRENT_USER
@@ -153,6 +156,7 @@ Partial Public Class LogonWizard
                     uniqueKeys.Add(subKey)
                 End If
             Next
+            regKeyCurrentUser.Close()
         End If
 
         ' Add all unique DSN names to the ComboBoxEdit control

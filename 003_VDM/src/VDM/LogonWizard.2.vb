@@ -120,6 +120,7 @@ Partial Public Class LogonWizard
             For Each skName As String In sk1.GetSubKeyNames()
                 list.Add(skName)
             Next
+            sk1.Close()
         End If
         Dim sk2 As RegistryKey = Registry.CurrentUser.OpenSubKey("Software\ODBC\ODBC.INI\")
 
@@ -127,6 +128,7 @@ Partial Public Class LogonWizard
             For Each skName As String In sk2.GetSubKeyNames()
                 list.Add(skName)
             Next
+            sk2.Close()
         End If
         ' Each name goes into three lists, but only two of them are cleared above.
         For Each kvp As String In list
@@ -150,6 +152,7 @@ Partial Public Class LogonWizard
             For Each skName As String In sk1.GetSubKeyNames()
                 list.Add(skName)
             Next
+            sk1.Close()
         End If
         Dim sk2 As RegistryKey = Registry.CurrentUser.OpenSubKey("Software\ODBC\ODBC.INI\")
 
@@ -157,6 +160,7 @@ Partial Public Class LogonWizard
             For Each skName As String In sk2.GetSubKeyNames()
                 list.Add(skName)
             Next
+            sk2.Close()
         End If
         For Each kvp As String In list
 
