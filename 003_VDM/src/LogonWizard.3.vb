@@ -302,6 +302,8 @@ Partial Public Class LogonWizard
             If Canceled = True Then e.Cancel = True
 
         Catch ex As Exception
+            e.Cancel = True
+            DevExpress.XtraEditors.XtraMessageBox.Show("Error saving Connection profile. " & ex.Message, "Connection Profile", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
 
@@ -378,17 +380,19 @@ Partial Public Class LogonWizard
             Catch ex As Exception
 
                 WriteLog(ProcessID, RunInfo.View.ViewName, "Error saving Connection profile. " & ex.Message, False, "", "Error", 3254, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
-
+                Throw
             End Try
 
 
         Catch ex As Exception
-
+            Throw
         End Try
 
     End Sub
 
     Private Sub PasswordEncodingProfiles(PlainText As String, Password As String, VariableName As String)
+        ' A value never set (Nothing) stays unset and is written blank.
+        If PlainText Is Nothing Then Exit Sub
         Try
             Dim Encoder As New Simple3Des(Password)
             Dim EncodedText As String = Encoder.EncryptData(PlainText)
@@ -429,7 +433,7 @@ Partial Public Class LogonWizard
             End Select
 
         Catch ex As Exception
-
+            Throw
         End Try
     End Sub
 End Class
