@@ -342,17 +342,14 @@ Partial Public Class ApplicationConnections
 
                     request.ContentLength = byteArray.Length
 
-                    Dim dataStream As Stream = request.GetRequestStream()
-                    dataStream.Write(byteArray, 0, byteArray.Length)
-                    dataStream.Close()
-                    Dim response As WebResponse = request.GetResponse()
-
-                    dataStream = response.GetResponseStream()
-                    Dim reader As New StreamReader(dataStream)
-                    Dim responseFromServer As String = reader.ReadToEnd()
-                    reader.Close()
-                    dataStream.Close()
-                    response.Close()
+                    ' The Using blocks close the streams and the response, also when a read fails.
+                    Using dataStream As Stream = request.GetRequestStream()
+                        dataStream.Write(byteArray, 0, byteArray.Length)
+                    End Using
+                    Dim responseFromServer As String
+                    Using response As WebResponse = request.GetResponse(), reader As New StreamReader(response.GetResponseStream())
+                        responseFromServer = reader.ReadToEnd()
+                    End Using
 
                     Dim listfolders As New List(Of String)
                     Dim output = JsonConvert.DeserializeObject(Of SeeCubes.Cubes)(responseFromServer)

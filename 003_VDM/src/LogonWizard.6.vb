@@ -178,7 +178,7 @@ Partial Public Class LogonWizard
                         If port = "" Then port = "1972"
                         Dim serverinstance() As String = CStr(SetServerName(txtServerSQLOracleCache.Text, txtInstanceSQLOracleCache.Text, port, False)).Split({":"}, StringSplitOptions.RemoveEmptyEntries)
                         DBconnection = "Server=" & txtServerSQLOracleCache.Text & "; Port=" & port & ";Namespace=" & txtDatabaseSQLOracleCache.Text & "; SSL=" & ChkSSLTLS.Checked & "; Password=" & txtPasswordSQLOracleCache.Text & "; User ID=" & txtUsernameSQLOracleCache.Text & ";"
-                        Con.DConnection.Connection.ConnectionString = GlobalVars.DBconnection
+                        Con.DConnection.Connection.ConnectionString = GlobalVars.EscapeConnectionString(GlobalVars.DBconnection, False)
                         Con.DConnection.Connection.Open()
                         Con.DConnection.Connection.Close()
                         DevExpress.XtraEditors.XtraMessageBox.Show("Connection Passed")
@@ -349,25 +349,23 @@ Partial Public Class LogonWizard
 
             ' Set the ContentLength property of the WebRequest.
             request.ContentLength = byteArray.Length
-            Dim dataStream As Stream = request.GetRequestStream()
-            ' Write the data to the request stream.
-            dataStream.Write(byteArray, 0, byteArray.Length)
-            ' Close the Stream object.
-            dataStream.Close()
+            ' The Using blocks close each stream and the response.
+            Using dataStream As Stream = request.GetRequestStream()
+                ' Write the data to the request stream.
+                dataStream.Write(byteArray, 0, byteArray.Length)
+            End Using
             ' Get the response.
-            Dim response As WebResponse = request.GetResponse()
+            Using response As WebResponse = request.GetResponse()
 
-            ' Get the stream containing content returned by the server.
-            dataStream = response.GetResponseStream()
-            ' Open the stream using a StreamReader for easy access.
-            Dim reader As New StreamReader(dataStream)
-            ' Read the content.
-            Dim responseFromServer As String = reader.ReadToEnd()
-            reader.Close()
-            dataStream.Close()
-
-            ' Close the response.
-            response.Close()
+                ' Get the stream containing content returned by the server.
+                Using dataStream As Stream = response.GetResponseStream()
+                    ' Open the stream using a StreamReader for easy access.
+                    Using reader As New StreamReader(dataStream)
+                        ' Read the content.
+                        Dim responseFromServer As String = reader.ReadToEnd()
+                    End Using
+                End Using
+            End Using
             XtraMessageBox.Show("Connection Passed")
         Catch ex As Exception
             XtraMessageBox.Show(ex.Message)

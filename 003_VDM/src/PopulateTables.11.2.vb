@@ -24,24 +24,15 @@ Partial Module PopulateTables
         ' ContentLength must be set before GetRequestStream and match the bytes written.
         request.ContentLength = byteArray.Length
 
-        Dim dataStream As Stream = request.GetRequestStream()
-
-        dataStream.Write(byteArray, 0, byteArray.Length)
-
-        dataStream.Close()
-
+        ' The Using blocks close the streams and the response, also when a read fails.
+        Using dataStream As Stream = request.GetRequestStream()
+            dataStream.Write(byteArray, 0, byteArray.Length)
+        End Using
         ' GetResponse throws a WebException on a non-success status, so no table is built then.
-        Dim response As WebResponse = request.GetResponse()
-
-        dataStream = response.GetResponseStream()
-
-        Dim reader As New StreamReader(dataStream)
-
-        Dim responseFromServer As String = reader.ReadToEnd()
-
-        reader.Close()
-        dataStream.Close()
-        response.Close()
+        Dim responseFromServer As String
+        Using response As WebResponse = request.GetResponse(), reader As New StreamReader(response.GetResponseStream())
+            responseFromServer = reader.ReadToEnd()
+        End Using
 
         Dim Dimensions As SeeDimensions.Dimensions = JsonConvert.DeserializeObject(Of SeeDimensions.Dimensions)(responseFromServer)
         ' The Table argument is replaced, not filled, so callers only see the rows through the

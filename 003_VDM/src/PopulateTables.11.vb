@@ -28,22 +28,14 @@ Partial Module PopulateTables
         ' written.
         req.ContentLength = byteArray.Length
         ' Get request stream.
-        Dim dataStream As Stream = req.GetRequestStream()
-        ' Write the data to the request stream.
-        dataStream.Write(byteArray, 0, byteArray.Length)
-        ' Close the Stream object.
-        dataStream.Close()
-        ' Get the response.
-        Dim response As WebResponse = req.GetResponse()
-        ' Get stream containing content returned by the server.
-        dataStream = response.GetResponseStream()
-        ' Open the stream using a StreamReader for easy access.
-        Dim reader As New StreamReader(dataStream)
-        ' Read the content.
-        Dim responseData As String = reader.ReadToEnd()
-        reader.Close()
-        dataStream.Close()
-        response.Close()
+        ' The Using blocks close the streams and the response, also when a read fails.
+        Using dataStream As Stream = req.GetRequestStream()
+            dataStream.Write(byteArray, 0, byteArray.Length)
+        End Using
+        Dim responseData As String
+        Using response As WebResponse = req.GetResponse(), reader As New StreamReader(response.GetResponseStream())
+            responseData = reader.ReadToEnd()
+        End Using
         ' An empty response deserializes to Nothing, and reading dims.Result below then throws.
         Dim dims As SeeDimensions.Dimensions = JsonConvert.DeserializeObject(Of SeeDimensions.Dimensions)(responseData)
         Table = New DataTable
