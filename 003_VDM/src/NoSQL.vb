@@ -21,10 +21,21 @@ Public Class NoSQL
         ' The request text is escaped so spaces and ampersands stay inside the q parameter.
         ' Nothing is sent as an empty query.
         Dim uri As String = "https://westus.api.cognitive.microsoft.com/luis/v2.0/apps/YOUR_APP_ID?subscription-key=YOUR_SUBSCRIPTION_KEY&timezoneOffset=0&verbose=true&q=" & System.Uri.EscapeDataString(If(input, ""))
-        Dim stream As System.IO.Stream = Await client.GetStreamAsync(uri)
-        Dim SR As DataContractJsonSerializer
-        SR = New DataContractJsonSerializer(GetType(QueryResult))
-        Result = SR.ReadObject(stream)
+        Try
+            Using stream As System.IO.Stream = Await client.GetStreamAsync(uri)
+                Dim SR As DataContractJsonSerializer
+                SR = New DataContractJsonSerializer(GetType(QueryResult))
+                Result = SR.ReadObject(stream)
+            End Using
+        Catch ex As System.Net.Http.HttpRequestException
+            MessageBox.Show(ex.Message)
+            Return
+        Catch ex As System.Threading.Tasks.TaskCanceledException
+            MessageBox.Show(ex.Message)
+            Return
+        Finally
+            client.Dispose()
+        End Try
         ' Option Compare Text makes this match regardless of case. The window closes whether or
         ' not the intent matched.
         If Result.TopScoringIntent.Intent = "AddRemoveFields" Then
@@ -36,6 +47,7 @@ Public Class NoSQL
     Private Shared Result As QueryResult
 
     Private Shared Sub AddFields()
+        If Result.Entities.Count = 0 Then Exit Sub
         ' Only the last entity's type chooses removal over adding.
         If Result.Entities(Result.Entities.Count - 1).Type = "Remove" Then
             ' Walks backward so that removing an item leaves the indexes still to visit unchanged.
@@ -60,6 +72,7 @@ Public Class NoSQL
         Else
             ' Every added field gets this first entity's value as its prefix, even when several
             ' tables are named.
+            If IsNothing(Result.Entities(0).Resolution) Then Exit Sub
             Dim TableName As String = Result.Entities(0).Resolution.Values(0)
             For i As Integer = 0 To Result.Entities.Count - 1
                 If Result.Entities(i).Type = "TableName" Then
@@ -74,8 +87,11 @@ Public Class NoSQL
                         If Not Result.Entities(x).Resolution.Values(0) = "Add" Then
                             Dim Listitem As New ImageListBoxItem
                             Listitem.Value = TableName & "." & Result.Entities(x).Resolution.Values(0)
-                            Listitem.ImageIndex = ReturnVDMField(ReturnVDMTable(TableName), Result.Entities(x).Resolution.Values(0)).DataTypeIndex
-                            VDMMain.lstReportFields.Items.Add(Listitem)
+                            Dim Field As VDMField = ReturnVDMField(ReturnVDMTable(TableName), Result.Entities(x).Resolution.Values(0))
+                            If Field IsNot Nothing Then
+                                Listitem.ImageIndex = Field.DataTypeIndex
+                                VDMMain.lstReportFields.Items.Add(Listitem)
+                            End If
                         End If
                     End If
                 End If
