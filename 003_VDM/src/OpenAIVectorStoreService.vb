@@ -62,14 +62,17 @@ Public Class OpenAIVectorStoreService
 
     ''' <summary>
     ''' This checks the message text, not a status code, so callers must put the numeric status into
-    ''' the exception message. Rate limiting (429) is retried along with the 5xx codes.
+    ''' the exception message directly after "failed: ". Rate limiting (429) is retried along with the 5xx codes.
     ''' </summary>
     Private Shared Function IsTransientOpenAiFailure(message As String) As Boolean
-        Return message.Contains("500", StringComparison.Ordinal) _
-            OrElse message.Contains("502", StringComparison.Ordinal) _
-            OrElse message.Contains("503", StringComparison.Ordinal) _
-            OrElse message.Contains("504", StringComparison.Ordinal) _
-            OrElse message.Contains("429", StringComparison.Ordinal)
+        Dim marker = message.IndexOf("failed: ", StringComparison.Ordinal)
+        If marker < 0 Then Return False
+        Dim status = message.Substring(marker + "failed: ".Length)
+        Return status.StartsWith("500 ", StringComparison.Ordinal) _
+            OrElse status.StartsWith("502 ", StringComparison.Ordinal) _
+            OrElse status.StartsWith("503 ", StringComparison.Ordinal) _
+            OrElse status.StartsWith("504 ", StringComparison.Ordinal) _
+            OrElse status.StartsWith("429 ", StringComparison.Ordinal)
     End Function
 
     ''' <summary>
@@ -322,7 +325,12 @@ Public Class OpenAIVectorStoreService
     End Function
 
     Public Async Function VectorStoreExistsAsync(vectorStoreId As String, cancellationToken As Threading.CancellationToken) As Task(Of Boolean)
-        Dim json = Await SendJsonAsync(HttpMethod.Get, $"vector_stores/{vectorStoreId}", Nothing, cancellationToken).ConfigureAwait(False)
+        Dim json As JsonObject
+        Try
+            json = Await SendJsonAsync(HttpMethod.Get, $"vector_stores/{vectorStoreId}", Nothing, cancellationToken).ConfigureAwait(False)
+        Catch ex As InvalidOperationException When ex.Message.StartsWith("OpenAI request failed: 404 ", StringComparison.Ordinal)
+            Return False
+        End Try
 
         ' A successful vector store payload is enough to treat it as available.
         If TypeOf json("error") Is JsonObject Then Return False
