@@ -133,7 +133,7 @@ Public Class ASQueue
             P = Split(Application.ExecutablePath, "\")
             F = P(P.Count - 1)
 
-            Process.Start(Application.StartupPath & "\" & F, Chr(34) & Job.Job.ConnectionProfileName & "/" & Job.Job.JobName & "||" & Job.Job.SSJobName & "||" & Job.Job.View & Chr(34) & " SS " & Chr(34) & RunInfo.ServiceProcess & Chr(34))
+            Process.Start(Application.StartupPath & "\" & F, Chr(34) & Job.Job.ConnectionProfileName & "/" & Job.Job.JobName & "||" & Job.Job.SSJobName & "||" & Job.Job.View & Chr(34) & " SS " & Chr(34) & RunInfo.ServiceProcess & Chr(34))?.Dispose()
         Catch ex As Exception
         End Try
     End Sub

@@ -46,6 +46,7 @@ Public Class ASQueue
             ' Seven quoted arguments in fixed order, the fifth and sixth empty; start failures are
             ' ignored.
             Dim pi1 = Process.Start(Application.StartupPath & "\" & ExeFile, Chr(34) & Job.Job.ConnectionProfileName & Chr(34) & " " & Chr(34) & Job.Job.JobName & Chr(34) & " " & Chr(34) & Job.Job.SSJobName & Chr(34) & " " & Chr(34) & Job.Job.View & Chr(34) & " " & Chr(34) & Chr(34) & " " & Chr(34) & Chr(34) & " " & Chr(34) & Session.ServiceProcess & Chr(34))
+            If pi1 IsNot Nothing Then pi1.Dispose()
         Catch ex As Exception
 
         End Try
