@@ -64,9 +64,9 @@ Public NotInheritable Class ReportBuilderEvalRunner
         If plan.Action = ReportBuilderQueryAction.QueryWithApproval Then
             data = _utilities.GenerateReportData(observed.Sql)
             logRule = _utilities.ExtractReportRule(utility.ReportMetaData, observed.Sql, observed.RoutingReasonCode)
-            observed.ReasonCode = observed.RetrievalReasonCode
 
             CaptureObservedDecisionFields(observed, plan)
+            observed.ReasonCode = observed.RetrievalReasonCode
             observed.FinalSql = observed.Sql
             ' AgentStages is passed in, so any stages the composer records land before the fixed
             ' manifest labels.
