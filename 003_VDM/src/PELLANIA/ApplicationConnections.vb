@@ -51,9 +51,9 @@ Partial Public Class ApplicationConnections
                                 .SelectCommand = New SqlCommand(SQLSELECT, CType(connectionSchema.DConnection.Connection, SqlClient.SqlConnection))
                                 .Fill(dt)
                             End With
-                            ' A status row means the server answered. No rows is the failure
-                            ' signal.
-                            If dt.Rows.Count = 0 Then
+                            ' The status row must report ONLINE. No rows, a missing status or any
+                            ' other status is the failure signal.
+                            If dt.Rows.Count = 0 OrElse IsDBNull(dt.Rows(0)("DBStatus")) OrElse CStr(dt.Rows(0)("DBStatus")) <> "ONLINE" Then
                                 Return True
                             End If
                         Case "DataService"
