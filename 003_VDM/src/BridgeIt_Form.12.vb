@@ -83,7 +83,7 @@ Partial Public Class BridgeIt_Form
             multipart.Add(audioContent, "file", "audio.wav")
             multipart.Add(New StringContent("whisper-1"), "model")
 
-            Dim httpClient As New HttpClient
+            Using httpClient As New HttpClient
             httpClient.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", GlobalVars.VDMSettings.Bridgit_APIKey)
             Try
                 Dim response As HttpResponseMessage = Await httpClient.PostAsync(GlobalVars.VDMSettings.Bridgit_ApiBaseUrl & "v1/audio/transcriptions", multipart)
@@ -102,6 +102,7 @@ Partial Public Class BridgeIt_Form
                 ' string rather than an exception.
                 Return ""
             End Try
+            End Using
         Finally
             CloseProgressPanel(progressHandle)
         End Try

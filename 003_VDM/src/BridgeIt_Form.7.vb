@@ -128,6 +128,7 @@ Partial Public Class BridgeIt_Form
                 ' been written.
                 Dim isRecording As Boolean = True
                 AddHandler waveIn.DataAvailable, Sub(recordSender, args)
+                                                     If Not isRecording Then Return
                                                      writer.Write(args.Buffer, 0, args.BytesRecorded)
                                                      If writer.TotalTime >= TimeSpan.FromSeconds(30) Then
                                                          isRecording = False
@@ -144,7 +145,7 @@ Partial Public Class BridgeIt_Form
         End Using
         ' Send to Whisper API
 
-        Dim client As New System.Net.Http.HttpClient
+        Using client As New System.Net.Http.HttpClient
         client.DefaultRequestHeaders.Authorization = New System.Net.Http.Headers.AuthenticationHeaderValue("Bearer", GlobalVars.VDMSettings.Bridgit_APIKey)
         Dim fileBytes As Byte() = System.IO.File.ReadAllBytes(tempFilePath)
         Dim form As New System.Net.Http.MultipartFormDataContent()
@@ -164,6 +165,7 @@ Partial Public Class BridgeIt_Form
         ' Only the "text" property of the JSON reply is returned, trimmed.
         Dim textOnly = Newtonsoft.Json.Linq.JObject.Parse(responseText)("text").ToString.Trim()
         Return textOnly
+        End Using
     End Function
     ''' <summary>
     ''' Asynchronously calls the `transcribe_speech` function and returns the transcribed text.

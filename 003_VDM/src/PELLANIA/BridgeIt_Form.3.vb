@@ -19,6 +19,8 @@ Namespace PELLANIA
 Partial Public Class BridgeIt_Form
     Inherits DevExpress.XtraBars.Ribbon.RibbonForm
 
+    Private recordingActive As Boolean
+
     Private Async Function TranscribeSpeechAsync() As Task(Of String)
         ' Create temp file
         Dim audioFilePath As String = System.IO.Path.GetTempFileName()
@@ -41,20 +43,24 @@ Partial Public Class BridgeIt_Form
                     ' Runs on the recording callback, not the UI thread. Clearing cancelbool here
                     ' tells BtnStopListening_ItemClick that an active recording consumed the stop
                     ' request.
+                    If Not recordingInProgress Then Return
+                    Dim stopNow As Boolean = False
                     If cancelbool = True Then
                         'Stop now
-                        recordingInProgress = False
+                        stopNow = True
                         cancelbool = False
                     End If
 
                     ' The chunk that arrives with the stop request is still written, so the file
                     ' keeps audio up to the stop.
                     writer.Write(wie.Buffer, 0, wie.BytesRecorded)
+                    If stopNow Then recordingInProgress = False
                 End Sub
 
                 ' The polling loop keeps this method alive until a stop arrives. Leaving both
                 ' Using blocks then closes the writer, so the file is complete before it is read
                 ' back.
+                recordingActive = True
                 waveIn.StartRecording()
 
                 ' Wait until recording is stopped without freezing the UI
@@ -62,6 +68,7 @@ Partial Public Class BridgeIt_Form
                     ' Wait manually without UI lock (allow UI updates)
                     Await Task.Delay(100)
                 End While
+                recordingActive = False
             End Using
         End Using
 
@@ -74,13 +81,13 @@ Partial Public Class BridgeIt_Form
             Dim fileBytes As Byte() = System.IO.File.ReadAllBytes(audioFilePath)
             Dim form As MultipartFormDataContent = New MultipartFormDataContent()
             Dim audiocontent As ByteArrayContent = New ByteArrayContent(fileBytes)
-            audiocontent.Headers.ContentType = New MediaTypeHeaderValue("audio/mp3")
-            form.Add(audiocontent, "file", "test.mp3")
+            audiocontent.Headers.ContentType = New MediaTypeHeaderValue("audio/wav")
+            form.Add(audiocontent, "file", "test.wav")
 
             form.Add(New StringContent("whisper-large-v2"), "model")
 
             ' Create an HttpClient instance
-            Dim client As New HttpClient()
+            Using client As New HttpClient()
 
             ' Set the API key in the request headers
             client.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", PELLANIA.StaticVariables.Bridgit_APIKey)
@@ -103,6 +110,7 @@ Partial Public Class BridgeIt_Form
                 Return ""
 
             End Try
+            End Using
         Finally
             ' Runs whether the upload succeeded or failed, so the panel never stays open.
             CloseProgressPanel(handle)
@@ -133,9 +141,9 @@ Partial Public Class BridgeIt_Form
     Private Async Sub BtnStopListening_ItemClick(sender As Object, e As DevExpress.Utils.ContextItemClickEventArgs)
         cancelbool = True
         Await System.Threading.Tasks.Task.Delay(100)
-        ' If cancelbool is still set after the delay, no recording picked it up. The click is then
+        ' If no recording is active and cancelbool is still set after the delay, the click is
         ' treated as a request to delete the saved session.
-        If cancelbool = True Then
+        If cancelbool = True AndAlso Not recordingActive Then
             cancelbool = False
             ' The new-session entry has no saved file and is never deleted.
             If Not CmbDisposition.EditValue = "Never Save (New Session)" Then
