@@ -45,12 +45,14 @@ Namespace PELLANIA
 			Tracer.TraceInformation(GetExternalNameKey(), Constants.StartMessage)
 			Dim debug As Boolean = False
 			Try
-				Dim report As New CRENGINE.ReportDocument()
-				report.Load(fileName)
+				Using report As New CRENGINE.ReportDocument()
+					report.Load(fileName)
 
-				ReadReportProperties(report)
-				ConvertParameterFields(report.ParameterFields, report.Database.Tables)
+					ReadReportProperties(report)
+					ConvertParameterFields(report.ParameterFields, report.Database.Tables)
+				End Using
 			Catch ex As Exception
+				Throw
 			End Try
 		End Sub
 		Private Sub ReadReportProperties(ByVal crRep As CRENGINE.ReportDocument)
@@ -88,10 +90,10 @@ Namespace PELLANIA
 								If DirectCast(DirectCast(DirectCast(reportClientDoc.Database, CRENGINExt.ISCRDatabase).TableLinks, CRENGINExt.ISCRTableLinks)(i), CRENGINExt.ISCRTableLink).JoinType = CType(3, CRENGINExt.CrTableJoinTypeEnum) Then
 									newLink.Type = "full outer join"
 								Else
-									newLink.Type = "left outer join"
+									newLink.Type = "inner join"
 								End If
 							Case SCR.LinkJoinType.LeftOuter
-								newLink.Type = "inner join"
+								newLink.Type = "left outer join"
 							Case SCR.LinkJoinType.RightOuter
 								newLink.Type = "right outer join"
 						End Select
@@ -120,7 +122,7 @@ Namespace PELLANIA
 							Else
 								tblname = reportClientDoc.DatabaseController.Database.Tables(i).QualifiedName
 							End If
-							Dim realfield As PELLANIAField = GetFieldFromList(GetTableByAlias(tblname), rptFld.Name)
+							Dim realfield As PELLANIAField = GetFieldFromList(GetTableByAlias(crRep.Database.Tables(i).Name), rptFld.Name)
 							If realfield Is Nothing Then
 								realfield = GetFieldFromList(GetTableByName(tblname), rptFld.Name)
 							End If
@@ -254,6 +256,7 @@ Namespace PELLANIA
 			Return Nothing
 		End Function
 		Private Function GetFieldFromList(ByVal tbl As PELLANIATable, ByVal fld As String) As PELLANIAField
+			If tbl Is Nothing Then Return Nothing
 			For i As Integer = 0 To tbl.Fields.Count - 1
 				If tbl.Fields(i).FieldName = fld Then
 					Return tbl.Fields(i)
@@ -268,7 +271,7 @@ Namespace PELLANIA
 			crystalFilterStatement = crystalFilterStatement.Replace("OR", "Or")
 			crystalFilterStatement = crystalFilterStatement.Replace("<>", "Is Not")
 			Dim dateCount As Integer = 0
-			Do While crystalFilterStatement.Contains("Date") And dateCount <= 50
+			Do While crystalFilterStatement.Contains("Date(") And dateCount <= 50
 				crystalFilterStatement = RemoveFunctionFromString(crystalFilterStatement)
 				dateCount += 1
 			Loop
@@ -287,7 +290,7 @@ Namespace PELLANIA
 		End Function
 		Private Function ConvertDS(ByVal FuncStr As String) As String
 			Try
-				Dim str As String() = Split(FuncStr, "DateSerial")
+				Dim str As String() = Split(FuncStr, "DateSerial(")
 				Dim dtParts As String() = Split(str(1), ",")
 				FuncStr = FuncStr.Replace("DateSerial(" & dtParts(0) & "," & dtParts(1) & "," & dtParts(2).Replace("'", "") & "')", "'" & Trim(dtParts(0)) & "-" & Trim(dtParts(1)) & "-" & Trim(dtParts(2).Replace("'", "")) & "'")
 			Catch ex As Exception
@@ -297,10 +300,10 @@ Namespace PELLANIA
 		End Function
 		Private Function RemoveFunctionFromString(ByVal FuncStr As String) As String
 			Try
-				Dim str As String() = Split(FuncStr, "Date")
+				Dim str As String() = Split(FuncStr, "Date(")
 				Dim dtParts As String() = Split(str(1), "'")
 				Dim datePart As String = dtParts(0)
-				FuncStr = FuncStr.Replace("Date" & dtParts(0) & "'", datePart & "")
+				FuncStr = FuncStr.Replace("Date(" & dtParts(0) & "'", "(" & datePart & "")
 			Catch ex As Exception
 				' Do Nothing...This is just incase the function Parameters end up being double nested...this makes sure it fails silently.
 			End Try
@@ -513,7 +516,7 @@ Namespace PELLANIA
 					Case SCR.LineStyle.DashLine
 						Return System.Drawing.Drawing2D.DashStyle.Dash
 					Case SCR.LineStyle.DotLine
-						Return System.Drawing.Drawing2D.DashStyle.DashDot
+						Return System.Drawing.Drawing2D.DashStyle.Dot
 					Case Else
 						Return System.Drawing.Drawing2D.DashStyle.Solid
 				End Select
@@ -607,8 +610,10 @@ Namespace PELLANIA
 						Return GetType(UShort)
 					Case SCR.FieldValueType.Int32sField
 						Return GetType(Integer)
-					Case SCR.FieldValueType.Int32uField, SCR.FieldValueType.NumberField
+					Case SCR.FieldValueType.Int32uField
 						Return GetType(UInteger)
+					Case SCR.FieldValueType.NumberField
+						Return GetType(Double)
 					Case SCR.FieldValueType.Int8sField
 						Return GetType(SByte)
 					Case SCR.FieldValueType.Int8uField
@@ -790,7 +795,7 @@ Namespace PELLANIA
 						Dim summaryDefinition As CRENGINE.SummaryFieldDefinition = CType(fieldObject.DataSource, CRENGINE.SummaryFieldDefinition)
 						control = CreateSummaryLabel(report, band, fieldObject.Name, summaryDefinition.Operation, False, SummaryRunning.Report, summaryDefinition.SummarizedField.FormulaName)
 						Dim label As XRLabel = CType(control, XRLabel)
-						Dim summary As New XRSummary()
+						Dim summary As XRSummary = If(label IsNot Nothing, label.Summary, New XRSummary())
 						Dim summaryField As CRENGINE.SummaryFieldDefinition = CType(fieldObject.DataSource, CRENGINE.SummaryFieldDefinition)
 						If TypeOf summaryField.SummarizedField Is CRENGINE.DatabaseFieldDefinition Then
 							Dim databaseField As CRENGINE.DatabaseFieldDefinition = CType(summaryField.SummarizedField, CRENGINE.DatabaseFieldDefinition)
@@ -823,7 +828,7 @@ Namespace PELLANIA
 								summary.Running = SummaryRunning.Group
 							End If
 						End If
-						label.Summary = summary
+						If label IsNot Nothing Then label.Summary = summary
 					Case SCR.FieldKind.RunningTotalField
 						Dim runningTotal As CRENGINE.RunningTotalFieldDefinition = CType(fieldObject.DataSource, CRENGINE.RunningTotalFieldDefinition)
 						Dim running As SummaryRunning = If(runningTotal.EvaluationConditionType = SCR.RunningTotalCondition.OnChangeOfGroup, SummaryRunning.Group, SummaryRunning.Report)
@@ -878,7 +883,7 @@ Namespace PELLANIA
 				line.Borders = BorderSide.None
 				Dim lineWidth As Integer = GraphicsUnitConverter.Convert(lineObject.LineThickness, 1440.0F, GraphicsDpi.Pixel)
 				line.LineWidth = Math.Max(lineWidth, 1)
-				line.LineDirection = If(lineObject.Width <= 0, LineDirection.BackSlant, LineDirection.Slant)
+				line.LineDirection = If(lineObject.Width <= lineObject.Height, LineDirection.Vertical, LineDirection.Horizontal)
 				control = line
 			Else
 				Dim crossBandLine As XRCrossBandLine = CreateXRControl(Of XRCrossBandLine)(band, lineObject.Name, Nothing)
