@@ -60,10 +60,10 @@ Namespace PELLANIA
                 ' pairs. The last pair then throws on items(3), and the inner Try drops it.
                 For i As Integer = 0 To CInt(items.Length / 2) - 1
                     Try
-                        ' A section runs from the first marker up to and including the first
-                        ' character of the second. For example, markers at 10 and 40 give start 10
-                        ' and length 31.
-                        tokens.Add(New SyntaxHighlightToken(items(i * 2).Start.ToInt, items(i * 2 + 1).Start.ToInt - items(i * 2).Start.ToInt + 1, sql)) 'sql
+                        ' A section runs from the first marker up to and including the whole
+                        ' second marker. For example, 20-character markers at 10 and 40 give
+                        ' start 10 and length 50.
+                        tokens.Add(New SyntaxHighlightToken(items(i * 2).Start.ToInt, items(i * 2 + 1).End.ToInt - items(i * 2).Start.ToInt, sql)) 'sql
                     Catch ex As Exception
                     End Try
                 Next
@@ -201,13 +201,13 @@ Namespace PELLANIA
                 itemsVariable = document.FindAll("End Select", SearchOptions.None)
                 For i As Integer = 0 To CInt(itemsVariable.Length / 2) - 1
                     Try
-                        tokens.Add(New SyntaxHighlightToken(itemsVariable(i * 2).Start.ToInt, itemsVariable(i * 2 + 1).Start.ToInt - itemsVariable(i * 2).Start.ToInt + 1, colorVariable)) 'End Select
+                        tokens.Add(New SyntaxHighlightToken(itemsVariable(i * 2).Start.ToInt, itemsVariable(i * 2 + 1).End.ToInt - itemsVariable(i * 2).Start.ToInt, colorVariable)) 'End Select
                     Catch ex As Exception
                     End Try
                 Next
                 For i As Integer = 0 To CInt(items.Length / 2) - 1
                     Try
-                        tokens.Add(New SyntaxHighlightToken(items(i * 2).Start.ToInt, items(i * 2 + 1).Start.ToInt - items(i * 2).Start.ToInt + 1, sql)) 'sql
+                        tokens.Add(New SyntaxHighlightToken(items(i * 2).Start.ToInt, items(i * 2 + 1).End.ToInt - items(i * 2).Start.ToInt, sql)) 'sql
                     Catch ex As Exception
                     End Try
                 Next
@@ -242,7 +242,7 @@ Namespace PELLANIA
         Private Function VerifyTokenList(ByVal tokens As List(Of SyntaxHighlightToken)) As Boolean
             For i As Integer = 0 To tokens.Count - 1
                 If (i > 0) Then
-                    If (tokens(i).[End] < tokens(i - 1).[End]) Then
+                    If (tokens(i).[End] <= tokens(i - 1).[End]) Then
                         tokens.RemoveAt(i)
                         Return True
                     End If
