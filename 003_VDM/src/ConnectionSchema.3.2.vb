@@ -49,7 +49,7 @@ Partial Public Class ConnectionSchema
 
         Dim temp As List(Of String) = New List(Of String)
 
-        If Not Query.Contains(".MEMBERS") AndAlso Query.Contains(",") = True Then
+        If Not Query.ToUpper.Contains(".MEMBERS") AndAlso Query.Contains(",") = True Then
             Return True
         End If
 
@@ -66,7 +66,7 @@ Partial Public Class ConnectionSchema
 
         ' The query is upper-cased before splitting, so the names come back in upper case. For
         ' "[X].[Y].MEMBERS" the result is "Y".
-        If Not Query.Contains(".MEMBERS") AndAlso Query.Contains(",") = True Then
+        If Not Query.ToUpper.Contains(".MEMBERS") AndAlso Query.Contains(",") = True Then
             SplitArray = Split(Query.ToUpper, ",")
         Else
             SplitArray = Split(Query.ToUpper, ".MEMBERS")

@@ -43,7 +43,7 @@ Partial Public Class ConnectionSchema
         Dim Groups As New List(Of String)
 
         ' Same test GetRowGroups uses to choose splitting on commas over splitting on ".MEMBERS".
-        If (Not Query.Contains(".MEMBERS")) AndAlso (Query.Contains(",")) Then
+        If (Not Query.ToUpper.Contains(".MEMBERS")) AndAlso (Query.Contains(",")) Then
             Return True
         Else
             Return False
@@ -58,7 +58,7 @@ Partial Public Class ConnectionSchema
         ' For "[Product].[Category].MEMBERS", splitting on ".MEMBERS" gives "[PRODUCT].[CATEGORY]"
         ' and "". The last dotted segment gives "CATEGORY". The trailing "" has no dot and is
         ' skipped. Names come back upper-cased.
-        If (Not Query.Contains(".MEMBERS")) AndAlso (Query.Contains(",")) Then
+        If (Not Query.ToUpper.Contains(".MEMBERS")) AndAlso (Query.Contains(",")) Then
             NewGroupsQ = Split(Query.ToUpper, ",", -1, CompareMethod.Text)
         Else
             NewGroupsQ = Split(Query.ToUpper, ".MEMBERS", -1, CompareMethod.Text)
