@@ -137,8 +137,8 @@ Partial Public Class Insights
 
                 ' This binds the print ribbon's commands to the viewer that shows this report.
                 DocumentViewerRibbonController1.DocumentViewer = contentForm
-                ' An exception while building the document ends here. The viewer stays added, and
-                ' the outer handler does not log error 9015.
+                ' An exception while building the document removes the viewer again and is passed
+                ' on, so the outer handler logs error 9015.
                 Try
 
                     InsightsTabInfo(ErrNum, "", "Printpreview Inside Load Data Pane Frym db Try: ", False, "", "New", 9005, PELLANIAOpt.ReturnConnection(PELLANIAOpt.SelectedConnection))
@@ -146,6 +146,8 @@ Partial Public Class Insights
                     InsightsTabInfo(ErrNum, "", "Printpreview Inside Load Data Pane Frym db Try after document created: ", False, "", "New", 9006, PELLANIAOpt.ReturnConnection(PELLANIAOpt.SelectedConnection))
 
                 Catch ex As Exception
+                    PreviewHost.Controls.Remove(contentForm)
+                    Throw
                 End Try
 
             Else
