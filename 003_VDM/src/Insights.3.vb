@@ -294,6 +294,8 @@ Partial Public Class Insights
         Else
             ' On a revisit nothing is rebuilt; only the ribbon is set from the first pane's
             ' ControlType.
+            RibbonPage2.Visible = False
+            DocumentViewerRibbonController1.DocumentViewer = Nothing
             If InsightPage.Panes.Count > 0 Then
                 If InsightPage.Panes(0).ControlType = "FinishedReport" Then
                     BtnPrintPreview.Visibility = DevExpress.XtraBars.BarItemVisibility.Always

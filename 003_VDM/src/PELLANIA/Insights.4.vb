@@ -386,6 +386,8 @@ Partial Public Class Insights
         Else
             ' The print preview ribbon is set up only when returning to a page that was already
             ' built, and only the first pane's type decides it.
+            RibbonPage2.Visible = False
+            DocumentViewerRibbonController1.DocumentViewer = Nothing
             If ourInsightsPage.Panes.Count > 0 Then
 
                 If ourInsightsPage.Panes(0).ControlType = "PrintPreview" Then
