@@ -22,7 +22,7 @@ Partial Public Class Insights
         Dim InsightsPage As InsightsPage = _InsightsSettings.ReturnPage(currentPage.Name)
 
         If InsightsPage IsNot Nothing Then
-            InsightsPage.Template = 11
+            InsightsPage.Template = 5
             loadPane(InsightsPage, currentPage)
             Exit Sub
         End If
