@@ -25,7 +25,7 @@ Partial Public Class Insights
                 Dim InsightsPane As InsightsPane = _insightsSettings.SelectedPage.Panes(0)
 
 
-                Dim FormInsightsDataSelection As New InsightsDataSelection
+                Using FormInsightsDataSelection As New InsightsDataSelection
                 ' The data folder is the schedule, view and execution names, each without
                 ' extension and each followed by "_Job". For example, schedule "Sales.xml", view
                 ' "Daily.xml" and execution "Run1" give InsightsDirectory &
@@ -42,6 +42,7 @@ Partial Public Class Insights
                 Next
 
                 Dim Result As DialogResult = FormInsightsDataSelection.ShowDialog
+                If FormInsightsDataSelection.Selection Is Nothing Then Exit Sub
                 ' Declared outside the inner Try so that the Finally block can close whatever wait
                 ' overlay was shown.
                 Dim SplashScreen As DevExpress.XtraSplashScreen.IOverlaySplashScreenHandle = Nothing
@@ -70,7 +71,7 @@ Partial Public Class Insights
                         Case "PivotGrid"
                             ICMMainForm.PELLANIAUsage.InsightsPivot += 1
                             Dim PanePage As NavigationPage = NavigationPaneInsights.SelectedPage
-                            Dim GC1 As GridControl = PanePage.Controls(0).Controls(0)
+                            Dim GC1 As PivotGridControl = PanePage.Controls(0).Controls(0)
                             GC1.DataSource = DataSet.Tables(0)
 
                         Case "chartControl"
@@ -101,7 +102,7 @@ Partial Public Class Insights
                             ' If no execution matches, SchedulerExecution stays the empty instance
                             ' created above. Exit For leaves only the inner loop.
                             For Each View As SchedulerView In SchedulerJob.Views
-                                If IO.Path.GetFileNameWithoutExtension(View.View) = InsightsPane.View Then
+                                If IO.Path.GetFileNameWithoutExtension(View.View) = IO.Path.GetFileNameWithoutExtension(InsightsPane.View) Then
                                     For Each Execution As SchedulerExecution In View.Executions
                                         If Execution.JobName = IO.Path.GetFileNameWithoutExtension(InsightsPane.Execution) Then
                                             SchedulerExecution = Execution
@@ -143,7 +144,7 @@ Partial Public Class Insights
 
 
                             For Each View As SchedulerView In SchedulerJob.Views
-                                If IO.Path.GetFileNameWithoutExtension(View.View) = InsightsPane.View Then
+                                If IO.Path.GetFileNameWithoutExtension(View.View) = IO.Path.GetFileNameWithoutExtension(InsightsPane.View) Then
                                     For Each Execution As SchedulerExecution In View.Executions
                                         If Execution.JobName = IO.Path.GetFileNameWithoutExtension(InsightsPane.Execution) Then
                                             SchedulerExecution = Execution
@@ -183,8 +184,10 @@ Partial Public Class Insights
                 Finally
                     CloseWait(SplashScreen)
                 End Try
+                End Using
             End If
         Catch ex As Exception
+            ReportError(ex.Message, "InsightsSelectData_Click", "")
         End Try
     End Sub
 
