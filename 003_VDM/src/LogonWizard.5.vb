@@ -99,10 +99,10 @@ Partial Public Class LogonWizard
                             cmbDSN.Focus()
                         Case "Rocket U2"
                             e.Page = WizardPageRocketU2
-                            cmbDSN.Focus()
+                            TxtServerRocketU2.Focus()
                         Case "Snowflake"
                             e.Page = WizardPageSnowflake
-                            cmbDSN.Focus()
+                            CmbDSNSnowflake.Focus()
                         Case "Standard OLEDB"
                             e.Page = WizardPageOLEDB
                             cmbPlatform.Focus()
@@ -588,6 +588,8 @@ Partial Public Class LogonWizard
                                     SetSchemas(SCH)
                                 End If
                         End Select
+                        ' Closes a connection that a failed schema listing above left open.
+                        If Con.DConnection.Connection IsNot Nothing Then Con.DConnection.Connection.Close()
 
 
                     Catch ex As Exception

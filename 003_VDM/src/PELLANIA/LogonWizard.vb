@@ -54,6 +54,9 @@ Partial Public Class LogonWizard
                     chkTrusted.Enabled = True
                     ChkSSLTLS.Enabled = True
                     BtnResolveHostIP.Visible = False
+                    txtServerKatabat.Enabled = True
+                    txtPortKatabat.Enabled = True
+                    txtDatabaseKatabat.Enabled = True
                     ' Only the type names listed here are routed. Any other text leaves e.Page at
                     ' the wizard's own next page.
                     Select Case cmbConnectionType.Text
@@ -113,10 +116,10 @@ Partial Public Class LogonWizard
 
                         Case "OpenEdgeProgress"
                             e.Page = WizardPageRocketU2
-                            Me.cmbDSN.Focus()
+                            Me.TxtServerRocketU2.Focus()
                         Case "LightSpeed"
                             e.Page = WizardPageSnowflake
-                            Me.cmbDSN.Focus()
+                            Me.CmbDSNSnowflake.Focus()
 
                         Case "OLEDB"
                             e.Page = WizardPageOLEDB
@@ -167,7 +170,7 @@ Partial Public Class LogonWizard
                     Me.CmbSchemas.Visible = True
 
                     ' RevQ, ACE and ViewReports have no Try of their own, so their exceptions end
-                    ' in the empty Catch of this block. No message is shown and the completion
+                    ' in the Catch of this block, which shows the message. The completion
                     ' page still opens.
                     Try
                         Select Case Me.cmbConnectionType.Text
@@ -200,6 +203,7 @@ Partial Public Class LogonWizard
 
                                     Me.CurrentConnection.DConnection.Connection.Close()
                                 Catch ex As Exception
+                                    Me.CurrentConnection.DConnection.Connection.Close()
                                     XtraMessageBox.Show(ex.Message)
                                 End Try
 
@@ -396,6 +400,7 @@ Partial Public Class LogonWizard
                                     End If
 
                                 Catch ex As Exception
+                                    If Not Me.ChkUseDataServiceConnector.Checked Then Me.CurrentConnection.DConnection.Connection.Close()
                                     Dim dr As DialogResult = XtraMessageBox.Show(ex.Message)
                                 End Try
 
@@ -651,7 +656,7 @@ Partial Public Class LogonWizard
                         End Select
 
                     Catch ex As Exception
-
+                        XtraMessageBox.Show(ex.Message)
 
                     End Try
                 End If
