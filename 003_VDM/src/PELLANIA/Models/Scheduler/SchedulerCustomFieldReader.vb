@@ -44,7 +44,7 @@ Public NotInheritable Class SchedulerCustomFieldReader
                 ' JSON comes first so quoted text such as "abc" loses its quotes; bare abc fails
                 ' as JSON and falls through to the scalar parse.
                 Dim jsonResult As T = TryReadJson(Of T)(s)
-                If jsonResult IsNot Nothing Then
+                If Not EqualityComparer(Of T).Default.Equals(jsonResult, Nothing) Then
                     Return jsonResult
                 End If
 
@@ -65,8 +65,8 @@ Public NotInheritable Class SchedulerCustomFieldReader
     End Function
 
     ''' <summary>
-    ''' Text is tried before the legacy format; NRBF bytes are decoded only when neither text
-    ''' interpretation gives a result.
+    ''' Bytes with an NRBF header go to the legacy decoder; other bytes are read as JSON text, then
+    ''' as a scalar.
     ''' </summary>
     Public Shared Function ReadCustomField(Of T)(ByVal value() As Byte) As T
         If value Is Nothing OrElse value.Length = 0 Then
@@ -77,14 +77,14 @@ Public NotInheritable Class SchedulerCustomFieldReader
             ' Trailing NUL characters are trimmed so zero-padded fields do not break JSON or
             ' scalar parsing.
             Dim text As String = TryGetUtf8String(value)
-            If Not String.IsNullOrWhiteSpace(text) Then
+            If Not String.IsNullOrWhiteSpace(text) AndAlso Not LooksLikeLegacyBinary(value) Then
                 Dim jsonResult As T = TryReadJson(Of T)(text)
-                If jsonResult IsNot Nothing Then
+                If Not EqualityComparer(Of T).Default.Equals(jsonResult, Nothing) Then
                     Return jsonResult
                 End If
 
                 Dim scalarResult As T = TryReadScalar(Of T)(text)
-                If scalarResult IsNot Nothing Then
+                If Not EqualityComparer(Of T).Default.Equals(scalarResult, Nothing) Then
                     Return scalarResult
                 End If
             End If
