@@ -605,7 +605,7 @@ Partial Public Class VDMMain
 
                     With TLFilter
                         .BeginUpdate()
-                        TLFilter.Nodes.Remove(TLFilter.FocusedNode)
+                        TLFilter.DeleteNode(TLFilter.FocusedNode)
                         .EndUpdate()
 
                         If TLFilter.Nodes.Count = 0 Then
@@ -660,9 +660,7 @@ Partial Public Class VDMMain
                     With TLFilter
                         .BeginUpdate()
 
-                        Dim currentIndex As Integer = TLFilter.GetNodeIndex(TLFilter.FocusedNode)
-                        Dim previousIndex As Integer = currentIndex - 1
-                        Dim previousNode As TreeListNode = TLFilter.GetNodeByVisibleIndex(previousIndex)
+                        Dim previousNode As TreeListNode = TLFilter.FocusedNode.PrevNode
 
                         TLFilter.MoveNode(TLFilter.FocusedNode, previousNode)
 

@@ -47,9 +47,11 @@ Partial Public Class VDMMain
     End Sub
 
     Private Sub PrepParametersMenu()
-        ' Links are cleared first; without this, each popup would append another copy of every
-        ' parameter.
+        ' Links are cleared and their items disposed first; without this, each popup would append
+        ' another copy of every parameter.
+        Dim oldItems = BarSubParameters.ItemLinks.Cast(Of DevExpress.XtraBars.BarItemLink).Select(Function(l) l.Item).ToList()
         BarSubParameters.ClearLinks()
+        oldItems.ForEach(Sub(item) item.Dispose())
 
         Dim view As ViewInfo = GlobalVars.RunInfo.ReturnView
         For i As Integer = 0 To view.Parameters.Count - 1
@@ -89,7 +91,12 @@ Partial Public Class VDMMain
     End Sub
 
     Private Sub PrepFieldsMenu()
-        ' Cleared first so repeated popups do not stack duplicate table submenus.
+        ' Cleared first, the old submenus and their items disposed, so repeated popups do not stack
+        ' duplicate table submenus.
+        For Each old In BarSubFields.ItemLinks.Cast(Of DevExpress.XtraBars.BarItemLink).Select(Function(l) CType(l.Item, DevExpress.XtraBars.BarSubItem)).ToList()
+            old.ItemLinks.Cast(Of DevExpress.XtraBars.BarItemLink).Select(Function(l) l.Item).ToList().ForEach(Sub(item) item.Dispose())
+            old.Dispose()
+        Next
         BarSubFields.ClearLinks()
 
         For n As Integer = 0 To GlobalVars.RunInfo.View.ReportTables.Count - 1
@@ -207,7 +214,7 @@ Partial Public Class VDMMain
                 Case DevExpress.XtraEditors.Controls.ButtonPredefines.Close
                     'Remove focused node
                     TLGrouping.BeginUpdate()
-                    TLGrouping.Nodes.Remove(TLGrouping.FocusedNode)
+                    TLGrouping.DeleteNode(TLGrouping.FocusedNode)
                     TLGrouping.EndUpdate()
 
                     'Check if nodes exist
@@ -239,8 +246,7 @@ Partial Public Class VDMMain
 
                 Case DevExpress.XtraEditors.Controls.ButtonPredefines.Up
                     TLGrouping.BeginUpdate()
-                    Dim i As Integer = TLGrouping.GetNodeIndex(TLGrouping.FocusedNode) - 1
-                    Dim n As DevExpress.XtraTreeList.Nodes.TreeListNode = TLGrouping.GetNodeByVisibleIndex(i)
+                    Dim n As DevExpress.XtraTreeList.Nodes.TreeListNode = TLGrouping.FocusedNode.PrevNode
                     TLGrouping.MoveNode(TLGrouping.FocusedNode, n)
                     TLGrouping.EndUpdate()
                     GlobalVars.RestoreSummaryGridLayout = False
@@ -273,7 +279,7 @@ Partial Public Class VDMMain
                 Case DevExpress.XtraEditors.Controls.ButtonPredefines.Close
                     'Remove focused node
                     TLSummary.BeginUpdate()
-                    TLSummary.Nodes.Remove(TLSummary.FocusedNode)
+                    TLSummary.DeleteNode(TLSummary.FocusedNode)
                     TLSummary.EndUpdate()
 
                     'Check if nodes exist
@@ -302,8 +308,7 @@ Partial Public Class VDMMain
                     GlobalVars.ChangesMade() : GlobalVars.RestoreSummaryGridLayout = False
                 Case DevExpress.XtraEditors.Controls.ButtonPredefines.Up
                     TLSummary.BeginUpdate()
-                    Dim i As Integer = TLSummary.GetNodeIndex(TLSummary.FocusedNode) - 1
-                    Dim n As DevExpress.XtraTreeList.Nodes.TreeListNode = TLSummary.GetNodeByVisibleIndex(i)
+                    Dim n As DevExpress.XtraTreeList.Nodes.TreeListNode = TLSummary.FocusedNode.PrevNode
                     TLSummary.MoveNode(TLSummary.FocusedNode, n)
                     TLSummary.EndUpdate()
                     GlobalVars.RestoreSummaryGridLayout = False

@@ -48,7 +48,7 @@ Partial Public Class VDMMain
           ChangesMade()
         Case DevExpress.XtraEditors.Controls.ButtonPredefines.Minus 'Remove
           TLSorting.BeginUpdate()
-          TLSorting.Nodes.Remove(TLSorting.FocusedNode)
+          TLSorting.DeleteNode(TLSorting.FocusedNode)
           TLSorting.EndUpdate()
           ' Removing the last sort row resets the whole sort grid instead of only flagging a
           ' change.
@@ -67,8 +67,7 @@ Partial Public Class VDMMain
           TLSorting.EndUpdate()
         Case DevExpress.XtraEditors.Controls.ButtonPredefines.Down  'Move right
           TLSorting.BeginUpdate()
-          Dim PreviousVisibleIndex As Integer = TLSorting.GetNodeIndex(TLSorting.FocusedNode) - 1
-          Dim PreviousNode As TreeListNode = TLSorting.GetNodeByVisibleIndex(PreviousVisibleIndex)
+          Dim PreviousNode As TreeListNode = TLSorting.FocusedNode.PrevNode
           ' Makes the focused row a child of the row just before it, one level deeper.
           TLSorting.MoveNode(TLSorting.FocusedNode, PreviousNode)
           TLSorting.EndUpdate()

@@ -104,7 +104,7 @@ Partial Public Class PELLANIAMain
                     RefreshStatement()
                 Case DevExpress.XtraEditors.Controls.ButtonPredefines.Close
                     TLFilter.BeginUpdate()
-                    TLFilter.Nodes.Remove(TLFilter.FocusedNode)
+                    TLFilter.DeleteNode(TLFilter.FocusedNode)
                     TLFilter.EndUpdate()
                     ' Removing the last row puts back one default WHERE row, so the filter tree is
                     ' never left empty. The field list is kept because ClearFields is False.
@@ -128,9 +128,8 @@ Partial Public Class PELLANIAMain
                     TLFilter.ExpandAll()
                 Case DevExpress.XtraEditors.Controls.ButtonPredefines.SpinRight
                     TLFilter.BeginUpdate()
-                    ' Indent: the focused row becomes a child of the row found at this index.
-                    Dim previndex As Integer = TLFilter.GetNodeIndex(TLFilter.FocusedNode) - 1
-                    Dim prevnode As DevExpress.XtraTreeList.Nodes.TreeListNode = TLFilter.GetNodeByVisibleIndex(previndex)
+                    ' Indent: the focused row becomes a child of its previous sibling.
+                    Dim prevnode As DevExpress.XtraTreeList.Nodes.TreeListNode = TLFilter.FocusedNode.PrevNode
                     Dim moved As Boolean = TLFilter.MoveNode(TLFilter.FocusedNode, prevnode)
                     TLFilter.EndUpdate()
                     TLFilter.ExpandAll()
@@ -228,7 +227,15 @@ Partial Public Class PELLANIAMain
 
     Private Sub PrepTLFilterMenu()
         '------HIDDEN PARAMETERS
+        Dim oldItems As New List(Of DevExpress.XtraBars.BarItem)
+        For Each oldLink As DevExpress.XtraBars.BarItemLink In BarSubParameters.ItemLinks
+            oldItems.Add(oldLink.Item)
+        Next
         BarSubParameters.ClearLinks()
+        For Each oldItem As DevExpress.XtraBars.BarItem In oldItems
+            RemoveHandler oldItem.ItemClick, AddressOf TLFilter_MenuClick
+            oldItem.Dispose()
+        Next
         ' Clearing the links first keeps each opening of the menu from adding the parameters
         ' again.
         Dim TempView As ViewInfo = ViewInfoCollection.ReturnView()
@@ -414,7 +421,7 @@ Partial Public Class PELLANIAMain
                     bGroupingCurrent = False
                 Case DevExpress.XtraEditors.Controls.ButtonPredefines.Close
                     TLGrouping.BeginUpdate()
-                    TLGrouping.Nodes.Remove(TLGrouping.FocusedNode)
+                    TLGrouping.DeleteNode(TLGrouping.FocusedNode)
                     TLGrouping.EndUpdate()
                     If TLGrouping.Nodes.Count = 0 Then
                         ' Removing the last group row puts back one default row. The group field
@@ -436,9 +443,8 @@ Partial Public Class PELLANIAMain
                     bGroupingCurrent = False
                 Case DevExpress.XtraEditors.Controls.ButtonPredefines.SpinRight
                     TLGrouping.BeginUpdate()
-                    Dim previndex As Integer = TLGrouping.GetNodeIndex(TLGrouping.FocusedNode) - 1
-                    Dim prevnode As DevExpress.XtraTreeList.Nodes.TreeListNode = TLGrouping.GetNodeByVisibleIndex(previndex)
-                    ' Indents the group row under the row found at previndex.
+                    Dim prevnode As DevExpress.XtraTreeList.Nodes.TreeListNode = TLGrouping.FocusedNode.PrevNode
+                    ' Indents the group row under its previous sibling.
                     Dim moved As Boolean = TLGrouping.MoveNode(TLGrouping.FocusedNode, prevnode)
                     TLGrouping.EndUpdate()
                     bGroupingCurrent = False

@@ -70,7 +70,7 @@ Partial Public Class VDMMain
 
                     With TLSummary
                         .BeginUpdate()
-                        TLSummary.Nodes.Remove(TLSummary.FocusedNode)
+                        TLSummary.DeleteNode(TLSummary.FocusedNode)
                         .EndUpdate()
                     End With
                     ' Deleting the last summary row also calls btnGetDetail_ButtonClick(False).
@@ -102,8 +102,7 @@ Partial Public Class VDMMain
                     With TLSummary
                         .BeginUpdate()
 
-                        Dim index As Integer = TLSummary.GetNodeIndex(TLSummary.FocusedNode) - 1
-                        Dim NextNode As Nodes.TreeListNode = TLSummary.GetNodeByVisibleIndex(index)
+                        Dim NextNode As Nodes.TreeListNode = TLSummary.FocusedNode.PrevNode
                         TLSummary.MoveNode(TLSummary.FocusedNode, NextNode)
                         .EndUpdate()
                     End With

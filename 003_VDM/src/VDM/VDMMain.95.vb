@@ -69,7 +69,7 @@ Partial Public Class VDMMain
                     With TLSorting
                         .BeginUpdate()
                         ' a) remove focused node
-                        TLSorting.Nodes.Remove(TLSorting.FocusedNode)
+                        TLSorting.DeleteNode(TLSorting.FocusedNode)
                         ' end updating
                         .EndUpdate()
                     End With
@@ -100,12 +100,8 @@ Partial Public Class VDMMain
                     With TLSorting
                         ' b) move up
                         .BeginUpdate()
-                        ' GetNodeIndex gives the position among siblings, and that position minus
-                        ' one is then read as a visible index. The focused node becomes a child of
-                        ' the node found there; for example, the third sibling (index 2) goes
-                        ' under visible row 1.
-                        Dim c As Integer = TLSorting.GetNodeIndex(TLSorting.FocusedNode) - 1
-                        Dim n As DevExpress.XtraTreeList.Nodes.TreeListNode = TLSorting.GetNodeByVisibleIndex(c)
+                        ' The focused node becomes a child of its previous sibling.
+                        Dim n As DevExpress.XtraTreeList.Nodes.TreeListNode = TLSorting.FocusedNode.PrevNode
                         Dim berror As Boolean = TLSorting.MoveNode(TLSorting.FocusedNode, n)
                         ' end updating
                         .EndUpdate()
