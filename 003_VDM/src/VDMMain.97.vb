@@ -360,6 +360,7 @@ Partial Public Class VDMMain
             End Using
         Catch ex As Exception
             GlobalVars.LoadingAllTables = False
+            XtraMessageBox.Show("Error Occurred. " & ex.Message)
         End Try
     End Sub
 

@@ -112,6 +112,7 @@ Partial Public Class PELLANIAMain
             End Try
         Catch ex As Exception
             m_Loading = False
+            DevExpress.XtraEditors.XtraMessageBox.Show("Error Occurred." & ex.Message, gsWord)
         End Try
     End Sub
 
