@@ -405,7 +405,7 @@ Partial Public Class VDMMain
     End Sub
 
     Private Sub BtnAddSchedulerExecution_ItemClick(sender As Object, e As ItemClickEventArgs) Handles BtnAddSchedulerExecution.ItemClick
-        ' Any exception, for example when no view is selected, ends the click without a message
+        ' Any exception, for example when no view is selected, ends the click with its message
         ' and adds nothing.
         Try
             ' The default name comes from the current count, so with 3 executions the new one is
@@ -420,9 +420,9 @@ Partial Public Class VDMMain
             NewJob.Parameters = VI.Parameters
             SelectedASView.Executions.Add(NewJob)
             LstExecutions.Items.Add(NewJobName, True)
-
+            SchedulerJobChanges()
         Catch ex As Exception
-
+            XtraMessageBox.Show(ex.Message)
         End Try
     End Sub
     Private Sub BtnCopySchedulerExecution_ItemClick(sender As Object, e As ItemClickEventArgs) Handles BtnCopySchedulerExecution.ItemClick

@@ -116,7 +116,7 @@ Partial Public Class VDMMain
         If LstExecutions.SelectedItem Is Nothing = False Then
 
             For Each item In SchedulerVariables.SelectedASView.Executions
-                If item.JobName = LstExecutions.SelectedItem.ToString Then
+                If item Is SchedulerVariables.SelectedASView.Executions(LstExecutions.SelectedIndex) Then
                     ' The wizard edits a clone, so Cancel leaves the stored execution unchanged.
                     ' The clone is given the view because the execution's own copy is not relied
                     ' on.
@@ -126,9 +126,9 @@ Partial Public Class VDMMain
                     ' Any result other than Cancel counts as a save.
                     If frm.ShowDialog <> DialogResult.Cancel Then
                         For i = 0 To SchedulerVariables.SelectedASView.Executions.Count - 1
-                            ' Match on the name from before the edit, since the wizard may rename
-                            ' the execution.
-                            If item.JobName = SchedulerVariables.SelectedASView.Executions(i).JobName Then
+                            ' Match on the selected list index, since names may repeat and the
+                            ' wizard may rename the execution.
+                            If i = LstExecutions.SelectedIndex Then
                                 ' Store a clone so the saved execution is not the object held by
                                 ' the wizard disposed below.
                                 SchedulerVariables.SelectedASView.Executions(i) = frm.ASJob.Clone

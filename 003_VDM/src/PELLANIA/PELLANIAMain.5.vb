@@ -224,10 +224,11 @@ Partial Public Class PELLANIAMain
             NewJob.Parameters = NewParameters.Parameters
             PELLANIAGridLookup.SelectedView.Executions.Add(NewJob)
             Dim AddedIdx = LstExecutions.Items.Add(Exc, True)
+            ASModified()
 
 
         Catch ex As Exception
-
+            XtraMessageBox.Show(ex.Message)
         End Try
     End Sub
     Private Sub BtnCopySchedulerExecution_ItemClick(sender As Object, e As ItemClickEventArgs) Handles BtnCopySchedulerExecution.ItemClick
@@ -358,7 +359,7 @@ Partial Public Class PELLANIAMain
         JobWiz.EditJob = True
         If LstExecutions.SelectedItem IsNot Nothing Then
             For Each ASJob In PELLANIAGridLookup.SelectedView.Executions
-                If ASJob.JobName = LstExecutions.SelectedItem.ToString Then
+                If ASJob Is PELLANIAGridLookup.SelectedView.Executions(LstExecutions.SelectedIndex) Then
                     ' The wizard works on a clone. The stored job is replaced only when the dialog
                     ' is not cancelled.
                     JobWiz.ASJob = ASJob.Clone
@@ -369,10 +370,10 @@ Partial Public Class PELLANIAMain
                         'Process cancelled by user
                     Else
                         For opt As Integer = 0 To PELLANIAGridLookup.SelectedView.Executions.Count - 1
-                            ' The match uses the name from before the edit, because the wizard may
+                            ' The match uses the selected list index, because the wizard may
                             ' rename the job. The list text is updated to the new name below.
-                            ' Option Compare Text makes this comparison case-insensitive.
-                            If ASJob.JobName = PELLANIAGridLookup.SelectedView.Executions(opt).JobName Then
+                            ' Index i in LstExecutions is the job at Executions(i).
+                            If opt = LstExecutions.SelectedIndex Then
 
                                 PELLANIAGridLookup.SelectedView.Executions(opt) = JobWiz.ASJob.Clone
                                 PropertyGridAll.SelectedObject = PELLANIAGridLookup.SelectedView.Executions(opt)
