@@ -378,7 +378,7 @@ Partial Public Class VDMMain
                     Next
                 Finally
                     ' The panel is closed even when loading or conversion throws, before the outer
-                    ' Catch swallows the error.
+                    ' Catch shows the error.
                     CloseProgressPanel(ProgressPanel)
                 End Try
 
@@ -390,7 +390,7 @@ Partial Public Class VDMMain
             End If
 
         Catch ex As Exception
-
+            DevExpress.XtraEditors.XtraMessageBox.Show(ex.Message)
         End Try
 
     End Sub

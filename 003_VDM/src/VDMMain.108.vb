@@ -43,7 +43,7 @@ Partial Public Class VDMMain
             'Update ASS config file values
             Dim ExeConfiguration As System.Configuration.Configuration = ConfigurationManager.OpenMappedExeConfiguration(New ExeConfigurationFileMap With {.ExeConfigFilename = GlobalVars.VDMSettings.ProgramData & "\Service\AutoScheduler.exe.config"}, ConfigurationUserLevel.None)
             ' This is the service's own config file, not this application's. If the section is
-            ' missing, settings is Nothing and the loop throws into the empty Catch, so neither
+            ' missing, settings is Nothing and the loop throws into the Catch, so neither
             ' WriteServiceOptions nor Save runs.
             Dim settings As ClientSettingsSection = ExeConfiguration.GetSection("userSettings/AutoScheduler.My.MySettings")
             For Each Setting As SettingElement In settings.Settings
@@ -62,6 +62,7 @@ Partial Public Class VDMMain
 
 
         Catch ex As Exception
+            XtraMessageBox.Show(ex.Message)
         End Try
     End Sub
 

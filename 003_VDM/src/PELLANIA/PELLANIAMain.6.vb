@@ -16,7 +16,7 @@ Partial Public Class PELLANIAMain
     ''' <summary>
     ''' Imports the selected legacy job files. Each job goes under a scheduler view keyed by the
     ''' job's file name, and each job becomes one execution in that view. Any exception ends the
-    ''' import with no message; views and executions added before the failure stay in place.
+    ''' import and its message is shown; views and executions added before the failure stay in place.
     ''' </summary>
     Private Sub BtnAddLegacyJobs_ItemClick(sender As System.Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles BtnAddLegacyJobs.ItemClick
         Try
@@ -262,6 +262,7 @@ Partial Public Class PELLANIAMain
                 Me.LstSchedulerViews.SelectedIndex = 0
             End If
         Catch ex As Exception
+            MessageBox.Show(ex.Message)
         End Try
     End Sub
 
@@ -402,7 +403,7 @@ Partial Public Class PELLANIAMain
 
     ''' <summary>
     ''' Starts the service setup process, then writes two path settings into the service's config
-    ''' file under ProgramData. Any failure is swallowed.
+    ''' file under ProgramData. Any failure is shown to the user.
     ''' </summary>
     Private Sub BtnInstallASService_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles BtnInstallASService.ItemClick
         Dim psi As New ProcessStartInfo
@@ -457,7 +458,8 @@ Partial Public Class PELLANIAMain
             ' Edits to ValueXml exist only in memory until this Save. forceSaveAll True writes the
             ' section even if it is not marked modified.
             conf.Save(ConfigurationSaveMode.Modified, True)
-        Catch
+        Catch ex As Exception
+            MessageBox.Show(ex.Message)
         End Try
     End Sub
 End Class
