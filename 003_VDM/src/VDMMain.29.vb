@@ -130,7 +130,7 @@ Partial Public Class VDMMain
             RunInfo.MasterJob = True
             ProcASJob(False)
         Catch ex As Exception
-
+            WriteLog(ProcessID, "", "Error running command-line view. " & ex.Message, False, "ExecuteAPIASView - VDMMain", "Error", 20, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
         End Try
     End Sub
     Public Sub ExecuteAPIKeyView()
@@ -139,7 +139,7 @@ Partial Public Class VDMMain
             OpenView(CQVFileName, False)
             btnSearch.PerformClick()
         Catch ex As Exception
-
+            WriteLog(ProcessID, "", "Error running command-line view. " & ex.Message, False, "ExecuteAPIKeyView - VDMMain", "Error", 20, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
         End Try
     End Sub
     Public Sub ExecuteCommandView()
@@ -209,7 +209,7 @@ Partial Public Class VDMMain
         For k = 0 To Report.Parameters.Count - 1
             Dim Param As ViewParameter = Report.Parameters(k)
             If Param Is Nothing Then
-                Param = New ViewParameter With {.Name = Param.Name, .Order = k + 1}
+                Report.Parameters(k) = New ViewParameter With {.Order = k + 1}
             End If
         Next
     End Sub

@@ -170,7 +170,7 @@ Partial Public Class PELLANIAMain
             oAPI.CurrentJob.MasterJob = True
             btnOpenAS_Click(False)
         Catch ex As Exception
-
+            oAPI.CommandLineError = True
         End Try
     End Sub
 
@@ -182,7 +182,7 @@ Partial Public Class PELLANIAMain
             OpenView(oAPI.AVSharedKey, False)
             btnSearch.PerformClick()
         Catch ex As Exception
-
+            oAPI.CommandLineError = True
         End Try
     End Sub
 
@@ -283,9 +283,9 @@ Partial Public Class PELLANIAMain
             param = view.Parameters(i)
             If param Is Nothing Then
                 Dim p As New ViewParameter
-                p.Name = param.Name
                 p.Order = i + 1
                 param = p
+                view.Parameters(i) = p
             End If
         Next
     End Sub
