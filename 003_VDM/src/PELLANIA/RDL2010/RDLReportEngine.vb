@@ -15,10 +15,7 @@ Partial Public Class Report
     ''' Returns XmlTextWriter for serialization of the report
     ''' </summary>
     ''' <returns></returns>
-    Private Shared Function GetWriter() As XmlTextWriter
-        ' The StringWriter is reachable only through the returned XmlTextWriter; nothing else
-        ' keeps a reference to it.
-        Dim writer As New System.IO.StringWriter()
+    Private Shared Function GetWriter(writer As TextWriter) As XmlTextWriter
         Dim xmlWriter As XmlTextWriter = New XmlTextWriter(writer)
         xmlWriter.Formatting = Formatting.Indented
         xmlWriter.Indentation = 2
@@ -32,10 +29,12 @@ Partial Public Class Report
     ''' <returns>Report Definition formatted as an Xml String</returns>
     Public Shared Function Serialize(rep As Report) As String
         Dim ser As XmlSerializer = New XmlSerializer(GetType(Report))
-        Dim xw As XmlTextWriter = GetWriter()
+        Dim sw As New StringWriter()
+        Dim xw As XmlTextWriter = GetWriter(sw)
         ser.Serialize(xw, rep)
+        xw.Flush()
 
-        Return xw.BaseStream.ToString()
+        Return sw.ToString()
     End Function
 
 
