@@ -234,19 +234,19 @@ Partial Public Class SchedulerExecution
                 ' not reached keep their defaults.
                 If values.Count >= 14 Then
                     P.Enabled = values(13)
-                    P.VariableFilter = values(14)
+                    If values.Count >= 15 Then P.VariableFilter = values(14)
                     If values.Count >= 17 Then
                         P.AllowSuppressSQL = values(15)
                         P.SQLStatement = values(16)
-                        P.SuppressValue = values(17)
+                        If values.Count >= 18 Then P.SuppressValue = values(17)
                         If values.Count >= 19 Then
                             P.Required = values(18)
                             If values.Count >= 20 Then
                                 P.EnabledByParameter = values(19)
-                                P.ParameterValue = values(20)
+                                If values.Count >= 21 Then P.ParameterValue = values(20)
                                 If values.Count > 21 Then
                                     P.DialogType = values(21)
-                                    P.Value = values(22)
+                                    If values.Count > 22 Then P.Value = values(22)
                                     If values.Count >= 26 Then
                                         P.DateTimePickerType = values(23)
                                         P.DateFormat = values(24)

@@ -147,16 +147,16 @@ Partial Public Class SchedulerExecution
                     NewViewParam.PromptPage = RowData(11)
                     NewViewParam.Order = RowData(12)
                     If RowData.Count >= 14 Then NewViewParam.Enabled = RowData(13)
-                    If RowData.Count >= 14 Then NewViewParam.VariableFilter = RowData(14)
+                    If RowData.Count >= 15 Then NewViewParam.VariableFilter = RowData(14)
                     If RowData.Count >= 17 Then NewViewParam.AllowSuppressSQL = RowData(15)
                     If RowData.Count >= 17 Then NewViewParam.SQLStatement = RowData(16)
-                    If RowData.Count >= 17 Then NewViewParam.SuppressValue = RowData(17)
+                    If RowData.Count >= 18 Then NewViewParam.SuppressValue = RowData(17)
                     If RowData.Count >= 19 Then NewViewParam.Required = RowData(18)
                     If RowData.Count >= 20 Then NewViewParam.EnabledByParameter = RowData(19)
-                    If RowData.Count >= 20 Then NewViewParam.ParameterValue = RowData(20)
+                    If RowData.Count >= 21 Then NewViewParam.ParameterValue = RowData(20)
                     If RowData.Count > 21 Then
                         NewViewParam.DialogType = RowData(21)
-                        NewViewParam.Value = RowData(22)
+                        If RowData.Count > 22 Then NewViewParam.Value = RowData(22)
                         ' The three date/time picker columns 23 to 25 are read only when all of
                         ' them are present, that is, at least 26 parts.
                         If RowData.Count >= 26 Then NewViewParam.DateTimePickerType = RowData(23)
