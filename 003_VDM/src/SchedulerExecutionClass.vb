@@ -52,14 +52,13 @@ Partial Public Class SchedulerExecution
                     ' without a date and the file name is still built.
                     dt = dateString.Replace("'", "") & " " & DateTime.Now.TimeOfDay.ToString
                     If Format = "" Then
-                        ' This default applies only when dateString was given; otherwise Format is
-                        ' used as passed. Example: Name "Sales" becomes eight digits of month, day
-                        ' and year, then "_Sales".
+                        ' The same default applies without dateString. Example: Name "Sales"
+                        ' becomes eight digits of month, day and year, then "_Sales".
                         Format = "MMddyyyy_"
                     End If
                     Name = dt.ToString(Format) & Name
                 Else
-                    Name = Date.Now.ToString(Format) & Name
+                    Name = Date.Now.ToString(If(Format = "", "MMddyyyy_", Format)) & Name
                 End If
             Catch ex As Exception
 
@@ -90,7 +89,7 @@ Partial Public Class SchedulerExecution
                     End If
                     Name = Name & dt.ToString(Format)
                 Else
-                    Name = Name & Date.Now.ToString(Format)
+                    Name = Name & Date.Now.ToString(If(Format = "", "_MMddyyyy", Format))
                 End If
             Catch ex As Exception
 
@@ -240,13 +239,12 @@ Partial Public Class SchedulerExecution
     Private Function ProcessCommandText(Text As String) As String
         Dim rw As New ReservedExecutionFiles
         For i As Integer = 0 To rw.ReservedWords.Count - 1
-            ' Each reserved word serves both as a regex pattern and as a literal for
-            ' String.Replace. The match ignores case but Replace does not, so this loop ends only
-            ' once the literal replacement has removed every text the pattern matches.
+            ' Each reserved word is a regex pattern that ignores case; the matched text is replaced,
+            ' so the loop ends whatever the case of the word in Text.
             Do While Regex.Match(Text, rw.ReservedWords(i), RegexOptions.IgnoreCase) IsNot Match.Empty
                 Dim oMatch As Match = Regex.Match(Text, rw.ReservedWords(i), RegexOptions.IgnoreCase)
                 If oMatch.Success = True Then
-                    Text = Text.Replace(rw.ReservedWords(i), ProcessExecutionReservedWord(rw.ReservedWords(i)))
+                    Text = Text.Replace(oMatch.Value, ProcessExecutionReservedWord(rw.ReservedWords(i)))
                 End If
             Loop
         Next '-reserve word loop

@@ -43,7 +43,7 @@ Partial Public Class SchedulerExecution
 
                     Name = tempDateString.ToString(Format) & Name
                 Else
-                    Name = DateTime.Now.ToString(Format) & Name
+                    Name = DateTime.Now.ToString(If(Format = "", "yyyyMMdd-HHmm", Format)) & Name
                 End If
             Catch ex As Exception
 
@@ -76,7 +76,7 @@ Partial Public Class SchedulerExecution
                     Name += tempDateString.ToString(Format)
                 Else
 
-                    Name += DateTime.Now.ToString(Format)
+                    Name += DateTime.Now.ToString(If(Format = "", "yyyyMMdd-HHmm", Format))
                 End If
             Catch ex As Exception
 
@@ -101,7 +101,7 @@ Partial Public Class SchedulerExecution
             Dim datone As DateTime = DateTime.Now
             ' The suffix is yyyyMMdd-HHmm plus two digits of seconds, 15 characters in all. The
             ' .XML and .map files share it, which pairs them.
-            FileString += datone.ToString("yyyyMMdd-HHmm") & "" & DateTime.Now.ToString("ss")
+            FileString += datone.ToString("yyyyMMdd-HHmm") & "" & datone.ToString("ss")
 
             Dim ExportDataTable As DataTable = PELLANIAForms.ActiveSQLDataAccess.BindingTableFiltered.Copy
             ' An empty filtered table falls back to the full unfiltered table.
@@ -233,7 +233,7 @@ Partial Public Class SchedulerExecution
             While m IsNot Match.Empty
                 Dim m2 As Match = Regex.Match(st, PELLANIAReservedWord.ReservedWords(index), RegexOptions.IgnoreCase)
                 If m2.Success Then
-                    st = st.Replace(PELLANIAReservedWord.ReservedWords(index), EncryptString(PELLANIAReservedWord.ReservedWords(index)))
+                    st = st.Replace(m2.Value, EncryptString(PELLANIAReservedWord.ReservedWords(index)))
                 End If
                 m = Regex.Match(st, PELLANIAReservedWord.ReservedWords(index), RegexOptions.IgnoreCase)
             End While
@@ -258,7 +258,7 @@ Partial Public Class SchedulerExecution
                     m = Regex.Match(Filter, KO.ReservedWords(index), RegexOptions.IgnoreCase)
                 End While
             Next
-            Dim PatternN As String = "cdate(((\d{4})-(0?[1-9]|1[012])-(0?[1-9]|[12][0-9]|3[01])))"
+            Dim PatternN As String = "cdate\('((?:\d{4})-(?:0?[1-9]|1[012])-(?:0?[1-9]|[12][0-9]|3[01]))', ([^)]*)\)"
             Dim matchesN As MatchCollection = Regex.Matches(Filter, PatternN)
             For Each match As Match In matchesN
                 Dim ConvertedDate As DateTime
