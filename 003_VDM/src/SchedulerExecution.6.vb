@@ -199,6 +199,8 @@ Partial Public Class SchedulerExecution
 
         Catch ex As Exception
             WriteLog(ProcessID, JobName, "Error Sending Attachments Email. " & sendLogId & ". " & GetExceptionDetails(ex), False, "SendEmailAttachments", "Error", 3086, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
+        Finally
+            GeneratedEmail?.Dispose()
         End Try
 
     End Sub

@@ -29,8 +29,8 @@ Partial Public Class SchedulerExecution
     ''' </summary>
     Private Sub CreateMail(strFileName As String, FilePaths As List(Of String))
         Try
-            Dim mail As New MailMessage                 'declaring of our mail message object
-            Dim _smtp As New SmtpClient
+            Using mail As New MailMessage                 'declaring of our mail message object
+            Using _smtp As New SmtpClient
             Dim Body As String
             ' The profile is read again on every send, so changes to the mail profile apply from
             ' the next message.
@@ -61,7 +61,7 @@ Partial Public Class SchedulerExecution
                 mail.To.Add(Profile.Recipient)
             End If
 
-            mail.IsBodyHtml = True
+            mail.IsBodyHtml = False
             mail.BodyEncoding = System.Text.UTF8Encoding.UTF8
             _smtp.Host = Profile.MailServer
             ' A port that is not numeric makes CInt throw, which ends up in the warning log.
@@ -72,6 +72,8 @@ Partial Public Class SchedulerExecution
             _smtp.Send(mail)
             ' Logged only after Send returns without an exception.
             CommonClass.ErrorLogNew(EnumEvents.EventId.PELLANIAUnattendedEmail, Subject, "Email sent", False, "", "", EnumEvents.EventId.Info, ConnectionInfo.ReturnConnection(ConnectionInfo.SelectedConnection))
+            End Using
+            End Using
         Catch ex As Exception
             CommonClass.ErrorLogNew(EnumEvents.EventId.PELLANIAUnattendedEmail, Subject, "Error while sending mail: " & ex.Message, False, "", "", EnumEvents.EventId.Warning, ConnectionInfo.ReturnConnection(ConnectionInfo.SelectedConnection))
         End Try

@@ -69,7 +69,7 @@ Partial Public Class SchedulerExecution
         Try
             If EmailAttachments Then
                 Dim Message As New System.Net.Mail.MailMessage()
-                Dim SMTP As New System.Net.Mail.SmtpClient()
+                Using SMTP As New System.Net.Mail.SmtpClient()
 
                 ReportProfile = VDMMain.GetEmailProfile(ReportEmails)
 
@@ -155,6 +155,7 @@ Partial Public Class SchedulerExecution
                 End If
 
 
+                End Using
             End If
         Catch ex As Exception
             LogWrite(ViewName, SchedName, "Error sending email: " + ex.Message, False, "FIX:N/A", EntryType.Warning, 3086, SelectConnections.ReturnConnection(SelectConnections.SelectedConnection))
@@ -165,7 +166,7 @@ Partial Public Class SchedulerExecution
     Public Sub SendWREmail()
         Try
             Dim Message As New System.Net.Mail.MailMessage()
-            Dim SMTP As New System.Net.Mail.SmtpClient()
+            Using SMTP As New System.Net.Mail.SmtpClient()
 
             ReportProfile = VDMMain.GetEmailProfile(ReportEmails)
 
@@ -215,6 +216,7 @@ Partial Public Class SchedulerExecution
             SMTP.EnableSsl = ReportProfile.SSL
             SMTP.Send(Message)
             LogWrite(ViewName, SchedName, "Email Notification Sent", False, "", EntryType.Informational, 9081, SelectConnections.ReturnConnection(SelectConnections.SelectedConnection))
+            End Using
         Catch ex As Exception
             LogWrite(ViewName, SchedName, "Error sending email notification: " + ex.Message, False, "FIX:N/A", EntryType.Warning, 9082, SelectConnections.ReturnConnection(SelectConnections.SelectedConnection))
         End Try
@@ -240,7 +242,7 @@ Partial Public Class SchedulerExecution
     Private Sub SendEmailSuccess()
         Try
             Dim Message As New System.Net.Mail.MailMessage()
-            Dim SMTP As New System.Net.Mail.SmtpClient()
+            Using SMTP As New System.Net.Mail.SmtpClient()
 
             ' The profile is looked up again on each call, and the result overwrites the
             ' NotificationProfile field.
@@ -280,6 +282,7 @@ Partial Public Class SchedulerExecution
             SMTP.EnableSsl = NotificationProfile.SSL
             SMTP.Send(Message)
             LogWrite(ViewName, SchedName, "Success Email Sent", False, "", EntryType.Informational, 3083, SelectConnections.ReturnConnection(SelectConnections.SelectedConnection))
+            End Using
         Catch ex As Exception
             LogWrite(ViewName, SchedName, "Error sending success email: " + ex.Message, False, "", EntryType.Warning, 3084, SelectConnections.ReturnConnection(SelectConnections.SelectedConnection))
         End Try
