@@ -178,6 +178,8 @@ Partial Public Class SchedulerExecution
                     End Try
 
                 End If
+                compositeLink1.Dispose()
+                ps.Dispose()
 
             End If  ' If Chart.Enabled = True Then
 

@@ -152,7 +152,7 @@ Partial Public Class SchedulerExecution
                             Dim xlsFile As String = CStr(CreateFileName(.FileName, .ExportLocation, .AddDateBefore, .AddDateAfter, .DateFormat, Language.GetText(219364), .DateValue))
                             Dim o11 As XlsExportOptions = .XLS.Options
                             o11.EncryptionOptions.Password = .XLS.Options.EncryptionOptions.Password
-                            o11.EncryptionOptions.Type = .XLSX.Options.EncryptionOptions.Type
+                            o11.EncryptionOptions.Type = .XLS.Options.EncryptionOptions.Type
                             TryCast(pcl, LinkBase).ExportToXls(xlsFile, o11)
                             .XLS.FName = xlsFile
                             _exportedFiles.Add(xlsFile)
@@ -164,6 +164,8 @@ Partial Public Class SchedulerExecution
                             WriteSchedulerLog(SchedulerLogSource, _schedulercalls.SchedulerJob.Job.JobName, ex.Message, False, "", Language.GetText(1749), 3037, ConnectionManager.ReturnConnection(ConnectionManager.SelectedConnection))
                         End Try
                     End If
+                    pcl.Dispose()
+                    ps.Dispose()
                 End If
             End With
         Catch ex As Exception

@@ -264,7 +264,7 @@ Partial Public Class SchedulerExecution
                             Dim fname As String
                             fname = CreateFileName(SummaryExport.FileName, SummaryExport.ExportLocation, SummaryExport.AddDateBefore, SummaryExport.AddDateAfter, SummaryExport.DateFormat, CptString(lngXLS), SummaryExport.DateValue)
                             SummaryExport.XLS.Options.EncryptionOptions.Password = SummaryExport.XLS.Options.EncryptionOptions.Password
-                            SummaryExport.XLS.Options.EncryptionOptions.Type = SummaryExport.XLSX.Options.EncryptionOptions.Type
+                            SummaryExport.XLS.Options.EncryptionOptions.Type = SummaryExport.XLS.Options.EncryptionOptions.Type
                             If SummaryExport.UsePreviewExport Then
                                 Dim cl1 As New DevExpress.XtraPrintingLinks.CompositeLink(New DevExpress.XtraPrinting.PrintingSystem())
                                 Dim pl As New DevExpress.XtraPrinting.PrintableComponentLink With {.Component = VDMMain.dvgSummary}

@@ -380,7 +380,7 @@ Partial Public Class SchedulerExecution
                             ' right-hand sides name SchedulerPivot in full for that reason.
                             With .XLS.Options
                                 .EncryptionOptions.Password = SchedulerPivot.XLS.Options.EncryptionOptions.Password
-                                .EncryptionOptions.Type = SchedulerPivot.XLSX.Options.EncryptionOptions.Type
+                                .EncryptionOptions.Type = SchedulerPivot.XLS.Options.EncryptionOptions.Type
                             End With
 
 
