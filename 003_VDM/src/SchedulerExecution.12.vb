@@ -310,7 +310,7 @@ Partial Public Class SchedulerExecution
 
     ''' <summary>
     ''' Writes the detail grid's view to XLSX only when both the details export and its XLSX format
-    ''' are enabled. Any failure is swallowed without a log entry. The file is not added to any
+    ''' are enabled. Any failure is passed to the caller. The file is not added to any
     ''' attachment list or to the job e-mail.
     ''' </summary>
     Public Sub Export(TemplateOption As String)
@@ -319,6 +319,7 @@ Partial Public Class SchedulerExecution
                 GlobalVars.DvgReportResultsColumnView.ExportToXlsx(CreateFileName(Me.Details.FileName, Me.Details.ExportLocation, Me.Details.AddDateBefore, Me.Details.AddDateAfter, Me.Details.DateFormat, ".xlsx", Me.Details.DateValue), Me.Details.XLSX.Options)
             End If
         Catch ex As Exception
+            Throw
         End Try
     End Sub
 End Class

@@ -5,6 +5,7 @@ Imports DevExpress.XtraReports.UI
 Partial Public Class SchedulerExecution
 #Region " Properties "
     Public Overloads Sub RefreshData(ByVal UpdateList As Boolean, IsVoVDataSet As Boolean, Report As XtraReport, CurrentReport As ViewInfo)
+        Dim refreshError As Exception = Nothing
         Try
             ' Option Compare Text makes this Select Case and every name comparison below
             ' case-insensitive, so "details" still matches "Details".
@@ -82,11 +83,12 @@ Partial Public Class SchedulerExecution
                 Case "Decile"
             End Select
         Catch ex As Exception
+            refreshError = ex
         End Try
         '----- Set the Parameters
         Try
             ' This runs in its own Try, so parameters are still set even if building the
-            ' datasources failed.
+            ' datasources failed; that failure is raised once they are set.
             For p As Integer = 0 To Report.Parameters.Count - 1
                 For i As Integer = 0 To CurrentReport.Parameters.Count - 1
                     Dim vp As ViewParameter = CurrentReport.Parameters(i)
@@ -137,13 +139,16 @@ Partial Public Class SchedulerExecution
                 Next
             Next
         Catch ex As Exception
+            Throw
         End Try
+        If refreshError IsNot Nothing Then Throw refreshError
     End Sub
     ''' <summary>
     ''' This overload takes its data from Datasource, where table 0 is the detail and table 1 is the
     ''' summary. Its parameters come from Parameters rather than CurrentReport.Parameters.
     ''' </summary>
     Public Overloads Sub RefreshData(ByVal CurrentReport As ViewInfo, ByVal Datasource As DataSet, ByVal Report As XtraReport)
+        Dim refreshError As Exception = Nothing
         '----- Setup the Report Datasources
         Try
             Select Case CurrentReport.FinishedReportDatatable
@@ -210,6 +215,7 @@ Partial Public Class SchedulerExecution
                     UpdateReportDatasources(ds, "Multi", Report, CurrentReport)
             End Select
         Catch ex As Exception
+            refreshError = ex
         End Try
         '----- Set the Parameters
         Try
@@ -249,7 +255,9 @@ Partial Public Class SchedulerExecution
                 Next
             Next
         Catch ex As Exception
+            Throw
         End Try
+        If refreshError IsNot Nothing Then Throw refreshError
     End Sub
 #End Region
 

@@ -13,6 +13,7 @@ Imports System.Net.Http
 Imports DevExpress.XtraSpreadsheet.Commands
 Imports NAudio.Wave
 Imports System.Text
+Imports System.Runtime.ExceptionServices
 Imports DevExpress.XtraBars.Docking2010.Views.WindowsUI
 Imports DevExpress.DataProcessing
 Imports DevExpress.Utils.CommonDialogs.Internal
@@ -35,6 +36,7 @@ Partial Public Class SchedulerExecution
                 End If
             End If
         Catch ex As Exception
+            Throw
         End Try
     End Sub
 
@@ -43,6 +45,7 @@ Partial Public Class SchedulerExecution
     ''' set passed in.
     ''' </summary>
     Public Sub RefreshData(UpdateList As Boolean, IsVoVDataSet As Boolean, Report As DevExpress.XtraReports.UI.XtraReport, CurrentReport As ViewInfo)
+        Dim refreshError As Exception = Nothing
         Try
             ' Option Compare Text makes these string comparisons, and the Select Case below,
             ' case-insensitive. A value that matches no branch leaves the report data as it was.
@@ -120,11 +123,11 @@ Partial Public Class SchedulerExecution
             End If
 
         Catch ex As Exception
-
+            refreshError = ex
         End Try
         ' This block is kept apart from the data refresh so that parameters are still copied when
-        ' building the data set fails. An exception here, such as a value that will not convert to
-        ' Date, ends the whole loop and leaves every later parameter unset.
+        ' building the data set fails; that failure is raised once the parameters are copied. A
+        ' value that will not convert to Date is skipped and raised after the loop.
         Try
             For i = 0 To Report.Parameters.Count - 1
                 For j = 0 To CurrentReport.Parameters.Count - 1
@@ -164,10 +167,14 @@ Partial Public Class SchedulerExecution
                         If vp.Name = Report.Parameters(i).Name Then
                             If vp.DataType = Boundaries.GetString(2865) Then
                                 ' Visual Basic converts the string to Date using the current
-                                ' culture. Text that does not parse throws and stops the copying
-                                ' of all remaining parameters.
-                                Dim tempDate As Date = vp.Value.Replace(Boundaries.GetString(14636), "")
-                                Report.Parameters(i).Value = tempDate
+                                ' culture. Text that does not parse leaves this parameter unset and
+                                ' is raised after the remaining parameters are copied.
+                                Try
+                                    Dim tempDate As Date = vp.Value.Replace(Boundaries.GetString(14636), "")
+                                    Report.Parameters(i).Value = tempDate
+                                Catch ex As InvalidCastException
+                                    If refreshError Is Nothing Then refreshError = ex
+                                End Try
                             Else
                                 Report.Parameters(i).Value = vp.Value
                             End If
@@ -177,12 +184,14 @@ Partial Public Class SchedulerExecution
                 Next
             Next
         Catch ex As Exception
-
+            Throw
         End Try
+        If refreshError IsNot Nothing Then ExceptionDispatchInfo.Capture(refreshError).Throw()
 
     End Sub
 
     Public Sub RefreshData(CurrentReport As ViewInfo, Datasource As DataSet, Report As DevExpress.XtraReports.UI.XtraReport)
+        Dim refreshError As Exception = Nothing
         Try
 
             If CurrentReport.FinishedReportDatatable = Boundaries.GetString(18175) Then
@@ -255,7 +264,7 @@ Partial Public Class SchedulerExecution
             End If
 
         Catch ex As Exception
-
+            refreshError = ex
         End Try
         Try
             For i = 0 To Report.Parameters.Count - 1
@@ -290,8 +299,12 @@ Partial Public Class SchedulerExecution
                     Else
                         If vp.Name = Report.Parameters(i).Name Then
                             If vp.DataType = Boundaries.GetString(2865) Then
-                                Dim tempDate As Date = vp.Value.Replace(Boundaries.GetString(14636), "")
-                                Report.Parameters(i).Value = tempDate
+                                Try
+                                    Dim tempDate As Date = vp.Value.Replace(Boundaries.GetString(14636), "")
+                                    Report.Parameters(i).Value = tempDate
+                                Catch ex As InvalidCastException
+                                    If refreshError Is Nothing Then refreshError = ex
+                                End Try
                             Else
                                 Report.Parameters(i).Value = vp.Value
                             End If
@@ -301,8 +314,9 @@ Partial Public Class SchedulerExecution
                 Next
             Next
         Catch ex As Exception
-
+            Throw
         End Try
+        If refreshError IsNot Nothing Then ExceptionDispatchInfo.Capture(refreshError).Throw()
     End Sub
 End Class
 End Namespace
