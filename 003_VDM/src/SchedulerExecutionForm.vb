@@ -7,10 +7,17 @@ Public Class SchedulerExecutionForm
     Public Values As New List(Of SchedulerExecution)
     Public OriginalList As New List(Of SchedulerExecution)
 
+    ' With three runs this gives "Execution4", or the next number no run's name has.
+    Private Function NewExecutionName() As String
+        Dim n = Values.Count + 1
+        While Values.Exists(Function(v) v.JobName = "Execution" & n)
+            n += 1
+        End While
+        Return "Execution" & n
+    End Function
+
     Private Sub BtnAdd_Click(sender As Object, e As EventArgs) Handles BtnAdd.Click
-        ' With three runs this gives "Execution4"; after a removal the name can match one already
-        ' in the list.
-        Dim ExecutionName = "Execution" & Values.Count + 1
+        Dim ExecutionName = NewExecutionName()
         Values.Add(New SchedulerExecution With {.JobName = ExecutionName, .View = SchedulerVariables.SelectedASView.View})
         LstValues.Items.Add(ExecutionName)
     End Sub
@@ -48,7 +55,7 @@ Public Class SchedulerExecutionForm
     Private Sub BtnDown_Click(sender As Object, e As EventArgs) Handles BtnDown.Click
         Try
             ' Keeps the last item from moving down.
-            If LstValues.SelectedIndex < LstValues.Items.Count - 1 Then
+            If LstValues.SelectedIndex >= 0 AndAlso LstValues.SelectedIndex < LstValues.Items.Count - 1 Then
                 Dim X = Values(LstValues.SelectedIndex)
                 Dim NewIndex = LstValues.SelectedIndex + 1
                 Values.RemoveAt(LstValues.SelectedIndex)
@@ -109,7 +116,7 @@ Public Class SchedulerExecutionForm
 
     Private Sub BtnCopyExecution_Click(sender As Object, e As EventArgs) Handles BtnCopyExecution.Click
         If LstValues.SelectedIndex < 0 Then Exit Sub
-        Dim ExecutionName = "Execution" & Values.Count + 1
+        Dim ExecutionName = NewExecutionName()
         ' The copy is appended at the end, not after its source.
         Dim NewExecution = Values(LstValues.SelectedIndex).Clone
         NewExecution.JobName = ExecutionName

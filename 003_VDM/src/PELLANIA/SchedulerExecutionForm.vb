@@ -8,10 +8,16 @@ Public Class SchedulerExecutionForm
     ''' </summary>
     Public Values As New List(Of SchedulerExecution)
     Public OriginalList As New List(Of SchedulerExecution)
+    Private Function GetUniqueJobName() As String
+        Dim n As Integer = Values.Count + 1
+        While Values.Exists(Function(v) v.JobName = "Execution_" & n)
+            n += 1
+        End While
+        Return "Execution_" & n
+    End Function
     Private Sub BtnAdd_Click(sender As Object, e As EventArgs) Handles BtnAdd.Click
-        ' The name comes from the count, so it can repeat an existing name. With Execution_1..3,
-        ' removing one and adding gives Execution_3 again.
-        Dim NewJobName As String = "Execution_" & Values.Count + 1
+        ' The name starts from the count and skips any name already in use.
+        Dim NewJobName As String = GetUniqueJobName()
         Values.Add(New SchedulerExecution With {.JobName = NewJobName, .View = GridViewExportPrint.View})
         LstValues.Items.Add(NewJobName)
     End Sub
@@ -58,7 +64,7 @@ Public Class SchedulerExecutionForm
     End Sub
     Private Sub BtnDown_Click(sender As Object, e As EventArgs) Handles BtnDown.Click
         Try
-            If LstValues.SelectedIndex < LstValues.Items.Count - 1 Then
+            If LstValues.SelectedIndex >= 0 AndAlso LstValues.SelectedIndex < LstValues.Items.Count - 1 Then
 
                 Select Case True
                     Case Else
@@ -127,7 +133,7 @@ Public Class SchedulerExecutionForm
         If LstValues.SelectedIndex < 0 Then
             Exit Sub
         End If
-        Dim NewJobName As String = "Execution_" & Values.Count + 1
+        Dim NewJobName As String = GetUniqueJobName()
         ' The copy is appended at the end, not placed after its source.
         Dim CopiedSchedulerExecution = Values(LstValues.SelectedIndex).Clone
         CopiedSchedulerExecution.JobName = NewJobName
