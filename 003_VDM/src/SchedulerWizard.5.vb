@@ -80,9 +80,12 @@ Partial Public Class SchedulerWizard
                         GlobalVars.AppConnections.ReOpenConnection(aConnection.ConnectionName)
                         GlobalVars.AppConnections.ConnectionsInSearch.Add(aConnection)
                     End If
-                    aConnection.FillDetail(dtDynamic, DynamicQuery)
-                    aConnection.DConnection.Connection.Close()
-                    GlobalVars.AppConnections.ConnectionsInSearch.Remove(aConnection)
+                    Try
+                        aConnection.FillDetail(dtDynamic, DynamicQuery)
+                    Finally
+                        aConnection.DConnection.Connection.Close()
+                        GlobalVars.AppConnections.ConnectionsInSearch.Remove(aConnection)
+                    End Try
                     GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Connection Removed from In Search: " & aConnection.ConnectionName, False, "", "Info",, aConnection, Nothing)
                 Else
                     aConnection.FillDetail(dtDynamic, DynamicQuery)

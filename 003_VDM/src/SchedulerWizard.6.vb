@@ -202,12 +202,14 @@ Partial Public Class SchedulerWizard
                                     AppConnections.ReOpenConnection(CurrentConnection.ConnectionName)
                                     AppConnections.ConnectionsInSearch.Add(CurrentConnection)
                                 End If
-                                CurrentConnection.FillDetail(tempDataTable, Query)
-
-                                ' The connection is closed and removed from ConnectionsInSearch
-                                ' even when it was already open and was not added above.
-                                CurrentConnection.DConnection.Connection.Close()
-                                AppConnections.ConnectionsInSearch.Remove(CurrentConnection)
+                                Try
+                                    CurrentConnection.FillDetail(tempDataTable, Query)
+                                Finally
+                                    ' The connection is closed and removed from ConnectionsInSearch
+                                    ' even when it was already open and was not added above.
+                                    CurrentConnection.DConnection.Connection.Close()
+                                    AppConnections.ConnectionsInSearch.Remove(CurrentConnection)
+                                End Try
 
                                 WriteLog(ProcessID, RunInfo.View.ViewName, "Connection Removed from In Search: " & CurrentConnection.ConnectionName, False, "", "Info", 27893, CurrentConnection, Nothing)
 
@@ -427,10 +429,12 @@ Partial Public Class SchedulerWizard
                                     AppConnections.ReOpenConnection(CurrentConnection.ConnectionName)
                                     AppConnections.ConnectionsInSearch.Add(CurrentConnection)
                                 End If
-                                CurrentConnection.FillDetail(tempDataTable, Query)
-
-                                CurrentConnection.DConnection.Connection.Close()
-                                AppConnections.ConnectionsInSearch.Remove(CurrentConnection)
+                                Try
+                                    CurrentConnection.FillDetail(tempDataTable, Query)
+                                Finally
+                                    CurrentConnection.DConnection.Connection.Close()
+                                    AppConnections.ConnectionsInSearch.Remove(CurrentConnection)
+                                End Try
 
                                 WriteLog(ProcessID, RunInfo.View.ViewName, "Connection Removed from In Search: " & CurrentConnection.ConnectionName, False, "", "Info", 27893, CurrentConnection, Nothing)
 
@@ -447,12 +451,11 @@ Partial Public Class SchedulerWizard
 
                             tempDataTable = DynamicParameterQueryMetadata.PrepareValues(tempDataTable, Query)
 
-                            ' When DefaultValue is empty and the query returns a row, the first
-                            ' column of the first row replaces whatever was set above. That
-                            ' includes a stored Parameter.Value. With a non-empty DefaultValue the
-                            ' query still runs but the text box keeps the value set above.
+                            ' When DefaultValue, Value and the variable are all empty and the query
+                            ' returns a row, the first column of the first row becomes the text.
+                            ' Otherwise the query still runs but the text box keeps the value set above.
                             If tempDataTable.Rows.Count > 0 Then
-                                If Parameter.DefaultValue = "" Then
+                                If Parameter.DefaultValue = "" AndAlso Parameter.Value = "" AndAlso Not Parameter.VariableFilter Then
                                     ParameterTextBox.EditValue = tempDataTable.Rows(0)(0).ToString
                                 End If
                             End If
@@ -709,10 +712,12 @@ Partial Public Class SchedulerWizard
                                     AppConnections.ReOpenConnection(CurrentConnection.ConnectionName)
                                     AppConnections.ConnectionsInSearch.Add(CurrentConnection)
                                 End If
-                                CurrentConnection.FillDetail(tempDataTable, Query)
-
-                                CurrentConnection.DConnection.Connection.Close()
-                                AppConnections.ConnectionsInSearch.Remove(CurrentConnection)
+                                Try
+                                    CurrentConnection.FillDetail(tempDataTable, Query)
+                                Finally
+                                    CurrentConnection.DConnection.Connection.Close()
+                                    AppConnections.ConnectionsInSearch.Remove(CurrentConnection)
+                                End Try
 
                                 WriteLog(ProcessID, RunInfo.View.ViewName, "Connection Removed from In Search: " & CurrentConnection.ConnectionName, False, "", "Info", 27895, CurrentConnection, Nothing)
 
@@ -985,10 +990,12 @@ Partial Public Class SchedulerWizard
                                     AppConnections.ReOpenConnection(CurrentConnection.ConnectionName)
                                     AppConnections.ConnectionsInSearch.Add(CurrentConnection)
                                 End If
-                                CurrentConnection.FillDetail(tempDataTable, Query)
-
-                                CurrentConnection.DConnection.Connection.Close()
-                                AppConnections.ConnectionsInSearch.Remove(CurrentConnection)
+                                Try
+                                    CurrentConnection.FillDetail(tempDataTable, Query)
+                                Finally
+                                    CurrentConnection.DConnection.Connection.Close()
+                                    AppConnections.ConnectionsInSearch.Remove(CurrentConnection)
+                                End Try
 
                                 WriteLog(ProcessID, RunInfo.View.ViewName, "Connection Removed from In Search: " & CurrentConnection.ConnectionName, False, "", "Info", 27896, CurrentConnection, Nothing)
 

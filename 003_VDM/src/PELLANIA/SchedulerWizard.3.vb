@@ -151,22 +151,25 @@ Partial Class SchedulerWizard
                                 If UserPreferences.QueryDelay > 0 AndAlso _drawGraph = True Then
                                     System.Threading.Thread.Sleep(UserPreferences.QueryDelay * 1000)
                                     ' A closed connection is reopened and registered in
-                                    ' ConnectionsInSearch only for the length of the fill. If
-                                    ' FillDetail throws, the Remove below is skipped, and cs stays
-                                    ' in ConnectionsInSearch.
+                                    ' ConnectionsInSearch only for the length of the fill. The
+                                    ' close and the Remove below run in Finally, so they happen
+                                    ' even when FillDetail throws.
                                     If ConnectionsManager.Closed(cs.ConnectionName) Then
                                         Dim opencon As Boolean = ConnectionsManager.ReOpenConnection(cs.ConnectionName)
                                         ConnectionsManager.ConnectionsInSearch.Add(cs)
                                     End If
-                                    cs.FillDetail(dt, sqlquery)
+                                    Try
+                                        cs.FillDetail(dt, sqlquery)
+                                    Finally
 
 
-                                    ' This is a late-bound call of the method named L(38566) on
-                                    ' the provider connection object. It is resolved at run time,
-                                    ' so a connection type without that method throws, and the
-                                    ' error goes to the Catch.
-                                    Dim cv = CallByName(cs.DConnection.Connection, L(38566), CallType.Method)
-                                    Dim removed As Boolean = ConnectionsManager.ConnectionsInSearch.Remove(cs)
+                                        ' This is a late-bound call of the method named L(38566) on
+                                        ' the provider connection object. It is resolved at run time,
+                                        ' so a connection type without that method throws, and the
+                                        ' error goes to the Catch.
+                                        Dim cv = CallByName(cs.DConnection.Connection, L(38566), CallType.Method)
+                                        Dim removed As Boolean = ConnectionsManager.ConnectionsInSearch.Remove(cs)
+                                    End Try
                                     Log(MLCN, MainForm.View.ViewName, L(158324) & cs.ConnectionName, False, "", L(12980), 27893, cs)
                                 Else
                                     cs.FillDetail(dt, sqlquery)
@@ -330,9 +333,12 @@ Partial Class SchedulerWizard
                                 End If
 
 
-                                cs.FillDetail(dt, sqlquery)
-                                Dim cv = CallByName(cs.DConnection.Connection, L(38566), CallType.Method)
-                                ConnectionsManager.ConnectionsInSearch.Remove(cs)
+                                Try
+                                    cs.FillDetail(dt, sqlquery)
+                                Finally
+                                    Dim cv = CallByName(cs.DConnection.Connection, L(38566), CallType.Method)
+                                    ConnectionsManager.ConnectionsInSearch.Remove(cs)
+                                End Try
                                 Log(MLCN, MainForm.View.ViewName, L(158324) & cs.ConnectionName, False, "", L(12980), 27893, cs)
                             Else
                                 cs.FillDetail(dt, sqlquery)
@@ -351,10 +357,10 @@ Partial Class SchedulerWizard
 
 
                             ' The first value in the result becomes the text only when there is no
-                            ' static default. It replaces even a saved value or variable name set
-                            ' above. An empty result leaves the text as it was.
+                            ' static default, no saved value and no variable. An empty result
+                            ' leaves the text as it was.
                             If dt.Rows.Count > 0 Then
-                                If View.DefaultValue = "" Then
+                                If View.DefaultValue = "" AndAlso View.Value = "" AndAlso Not View.VariableFilter Then
                                     SVGtext.EditValue = dt.Rows(0).Item(0).ToString
                                 End If
                             End If
@@ -571,9 +577,12 @@ Partial Class SchedulerWizard
                                         Dim opencon As Boolean = ConnectionsManager.ReOpenConnection(cs.ConnectionName)
                                         ConnectionsManager.ConnectionsInSearch.Add(cs)
                                     End If
-                                    cs.FillDetail(dt, sqlquery)
-                                    Dim cv = CallByName(cs.DConnection.Connection, L(38566), CallType.Method)
-                                    Dim removed As Boolean = ConnectionsManager.ConnectionsInSearch.Remove(cs)
+                                    Try
+                                        cs.FillDetail(dt, sqlquery)
+                                    Finally
+                                        Dim cv = CallByName(cs.DConnection.Connection, L(38566), CallType.Method)
+                                        Dim removed As Boolean = ConnectionsManager.ConnectionsInSearch.Remove(cs)
+                                    End Try
                                     Log(MLCN, MainForm.View.ViewName, L(158324) & cs.ConnectionName, False, "", L(12980), 27895, cs)
                                 Else
                                     cs.FillDetail(dt, sqlquery)
@@ -802,9 +811,12 @@ Partial Class SchedulerWizard
                                         Dim opencon As Boolean = ConnectionsManager.ReOpenConnection(cs.ConnectionName)
                                         ConnectionsManager.ConnectionsInSearch.Add(cs)
                                     End If
-                                    cs.FillDetail(dt, sqlquery)
-                                    Dim cv = CallByName(cs.DConnection.Connection, L(38566), CallType.Method)
-                                    Dim removed As Boolean = ConnectionsManager.ConnectionsInSearch.Remove(cs)
+                                    Try
+                                        cs.FillDetail(dt, sqlquery)
+                                    Finally
+                                        Dim cv = CallByName(cs.DConnection.Connection, L(38566), CallType.Method)
+                                        Dim removed As Boolean = ConnectionsManager.ConnectionsInSearch.Remove(cs)
+                                    End Try
                                     Log(MLCN, MainForm.View.ViewName, L(158324) & cs.ConnectionName, False, "", L(12980), 27896, cs)
                                 Else
                                     cs.FillDetail(dt, sqlquery)

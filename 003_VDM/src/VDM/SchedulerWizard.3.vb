@@ -105,9 +105,12 @@ Partial Public Class SchedulerWizard
                         Dim reopened As Boolean = Cn.ReOpenConnection(tmpcn.ConnectionName)
                         Cn.ConnectionsInSearch.Add(tmpcn)
                     End If
-                    tmpcn.FillDetail(wt, retQuery)
-                    tmpcn.DConnection.Connection.Dispose()
-                    Dim removed As Boolean = Cn.ConnectionsInSearch.Remove(tmpcn)
+                    Try
+                        tmpcn.FillDetail(wt, retQuery)
+                    Finally
+                        tmpcn.DConnection.Connection.Dispose()
+                        Dim removed As Boolean = Cn.ConnectionsInSearch.Remove(tmpcn)
+                    End Try
                     insertActivity(LogId, cs.View.ViewName, "Closing Connection " & tmpcn.ConnectionName, False, "", System.Reflection.MethodInfo.GetCurrentMethod.Name(), 27893, tmpcn)
                 Else
                     tmpcn.FillDetail(wt, retQuery)
