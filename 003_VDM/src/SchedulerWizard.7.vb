@@ -136,6 +136,7 @@ Partial Public Class SchedulerWizard
         e.Graphics.DrawLine(myPen, New Point(16 * widthscale, 10 * heightscale), New Point(10 * widthscale, 5 * heightscale))
         e.Graphics.DrawLine(myPen, New Point(16 * widthscale, 10 * heightscale), New Point(10 * widthscale, 15 * heightscale))
         e.Graphics.DrawLine(myPen, New Point(16 * widthscale, 10 * heightscale), New Point(4 * widthscale, 10 * heightscale))
+        myPen.Dispose()
 
 
     End Sub

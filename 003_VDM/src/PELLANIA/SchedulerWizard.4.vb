@@ -127,11 +127,12 @@ Partial Public Class SchedulerWizard
 
     End Function
     Private Sub ArrowPanel_Paint(sender As Object, e As PaintEventArgs)
-        Dim arrowPen As New Pen(Brushes.Black, 2 * A.Main.ScaleY)
+        Using arrowPen As New Pen(Brushes.Black, 2 * A.Main.ScaleY)
         e.Graphics.SmoothingMode = Drawing2D.SmoothingMode.HighQuality
         e.Graphics.DrawLine(arrowPen, New Point(16 * A.Main.ScaleX, 10 * A.Main.ScaleY), New Point(10 * A.Main.ScaleX, 5 * A.Main.ScaleY))
         e.Graphics.DrawLine(arrowPen, New Point(16 * A.Main.ScaleX, 10 * A.Main.ScaleY), New Point(10 * A.Main.ScaleX, 15 * A.Main.ScaleY))
         e.Graphics.DrawLine(arrowPen, New Point(16 * A.Main.ScaleX, 10 * A.Main.ScaleY), New Point(4 * A.Main.ScaleX, 10 * A.Main.ScaleY))
+        End Using
 
     End Sub
     Private Sub TextBoxAdds_KeyDown(sender As Object, e As KeyEventArgs)
