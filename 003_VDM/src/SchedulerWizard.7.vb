@@ -199,7 +199,7 @@ Partial Public Class SchedulerWizard
                 Dim removed As New List(Of String)
 
                 For Each v As String In values
-                    If Not ListBox.Items.Contains(v.Trim()) Then
+                    If v.Trim() <> "" AndAlso Not ListBox.Items.Contains(v.Trim()) Then
                         If Restrict Then
                             Dim IsPresent As Boolean = True
 
@@ -297,7 +297,7 @@ Partial Public Class SchedulerWizard
             Dim removed As New List(Of String)
 
             For Each v As String In values
-                If Not ListBox.Items.Contains(v.Trim()) Then
+                If v.Trim() <> "" AndAlso Not ListBox.Items.Contains(v.Trim()) Then
                     If Restrict Then
                         Dim IsPresent As Boolean = True
 
@@ -376,6 +376,7 @@ Partial Public Class SchedulerWizard
 
         e.Graphics.DrawLine(myPen, New Point(16 * widthscale, 12 * heightscale), New Point(6 * widthscale, 4 * heightscale))
         e.Graphics.DrawLine(myPen, New Point(16 * widthscale, 12 * heightscale), New Point(6 * widthscale, 20 * heightscale))
+        myPen.Dispose()
 
     End Sub
 
@@ -386,6 +387,7 @@ Partial Public Class SchedulerWizard
 
         e.Graphics.DrawLine(myPen, New Point(6 * widthscale, 12 * heightscale), New Point(16 * widthscale, 4 * heightscale))
         e.Graphics.DrawLine(myPen, New Point(6 * widthscale, 12 * heightscale), New Point(16 * widthscale, 20 * heightscale))
+        myPen.Dispose()
 
     End Sub
 
@@ -399,6 +401,7 @@ Partial Public Class SchedulerWizard
 
         e.Graphics.DrawLine(myPen, New Point(20 * widthscale, 12 * heightscale), New Point(10 * widthscale, 4 * heightscale))
         e.Graphics.DrawLine(myPen, New Point(20 * widthscale, 12 * heightscale), New Point(10 * widthscale, 20 * heightscale))
+        myPen.Dispose()
 
     End Sub
 

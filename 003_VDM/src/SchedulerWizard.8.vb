@@ -27,13 +27,14 @@ Partial Public Class SchedulerWizard
         e.Graphics.DrawLine(pn, New Point(10 * widthscale, 12 * heightscale), New Point(20 * widthscale, 20 * heightscale))
         e.Graphics.DrawLine(pn, New Point(4 * widthscale, 12 * heightscale), New Point(14 * widthscale, 4 * heightscale))
         e.Graphics.DrawLine(pn, New Point(4 * widthscale, 12 * heightscale), New Point(14 * widthscale, 20 * heightscale))
+        pn.Dispose()
 
     End Sub
     ''' <summary>
     ''' Turns a stored value such as "(A,B)" into list entries. It strips the parentheses and the
     ''' object identifier, then splits on commas. If A has the description "Alpha", the entries are
-    ''' "A  -  Alpha" and "B". Empty pieces are skipped, and any error leaves the list as filled so
-    ''' far.
+    ''' "A  -  Alpha" and "B". Empty pieces are skipped, and any error is shown and leaves the list
+    ''' as filled so far.
     ''' </summary>
     Private Sub AddCurrentValuesToSelectedList(ByVal cSelectedList As DevExpress.XtraEditors.ListBoxControl, ByVal ViewParam As ViewParameter, ByVal Value As String)
         Try
@@ -59,7 +60,7 @@ Partial Public Class SchedulerWizard
             Next
 
         Catch ex As Exception
-
+            DevExpress.XtraEditors.XtraMessageBox.Show(ex.Message, "Error")
         End Try
     End Sub
     Private Function ReturnDescription(ByVal ViewParam As ViewParameter, ByVal Value As String) As String

@@ -231,7 +231,7 @@ Partial Public Class SchedulerWizardbulk
                 End If
             Next
         Catch ex As Exception
-
+            DevExpress.XtraEditors.XtraMessageBox.Show(ex.Message, "Error")
         End Try
     End Sub
     Private Function ReturnDescription(ViewParam As ViewParameter, Value As String) As String

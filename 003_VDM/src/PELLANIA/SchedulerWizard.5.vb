@@ -46,7 +46,7 @@ Partial Public Class SchedulerWizard
             Dim result As String() = DxTextBox.Text.Split(New Char() {","c})
             Dim exists As New List(Of String)
             For Each s As String In result
-                If Not DxListBox.Items.Contains(s.Trim) Then
+                If s.Trim <> "" AndAlso Not DxListBox.Items.Contains(s.Trim) Then
                     If b Then
                         Dim ok As Boolean = True
                         ok = False
@@ -124,42 +124,46 @@ Partial Public Class SchedulerWizard
     Private Sub PanelLine_Paint(ByVal sender As Object, ByVal e As PaintEventArgs)
         ' Coordinates sit in a 24-unit box scaled by ScaleHW and ScaleVH. The arms meet at y=12
         ' and run out to y=4 and y=20, giving a right-pointing chevron.
-        Dim linePen As New Pen(Brushes.Black, 2 * ScaleVH)
+        Using linePen As New Pen(Brushes.Black, 2 * ScaleVH)
         e.Graphics.SmoothingMode = Drawing2D.SmoothingMode.HighQuality
         e.Graphics.DrawLine(linePen, New Point(16 * ScaleHW, 12 * ScaleVH), New Point(6 * ScaleHW, 4 * ScaleVH))
         e.Graphics.DrawLine(linePen, New Point(16 * ScaleHW, 12 * ScaleVH), New Point(6 * ScaleHW, 20 * ScaleVH))
+        End Using
     End Sub
     ''' <summary>
     ''' This is the mirror of PanelLine: the apex is at x=6, so the chevron points left.
     ''' </summary>
     Private Sub Line3_Paint(ByVal sender As Object, ByVal e As PaintEventArgs)
-        Dim linePen As New Pen(Brushes.Black, 2 * ScaleVH)
+        Using linePen As New Pen(Brushes.Black, 2 * ScaleVH)
         e.Graphics.SmoothingMode = Drawing2D.SmoothingMode.HighQuality
         e.Graphics.DrawLine(linePen, New Point(6 * ScaleHW, 12 * ScaleVH), New Point(16 * ScaleHW, 4 * ScaleVH))
         e.Graphics.DrawLine(linePen, New Point(6 * ScaleHW, 12 * ScaleVH), New Point(16 * ScaleHW, 20 * ScaleVH))
+        End Using
     End Sub
     ''' <summary>
     ''' Two right-pointing chevrons are drawn 6 units apart.
     ''' </summary>
     Private Sub Line1_Paint(ByVal sender As Object, ByVal e As PaintEventArgs)
-        Dim linePen As New Pen(Brushes.Black, 2 * ScaleVH)
+        Using linePen As New Pen(Brushes.Black, 2 * ScaleVH)
         e.Graphics.SmoothingMode = Drawing2D.SmoothingMode.HighQuality
         e.Graphics.DrawLine(linePen, New Point(14 * ScaleHW, 12 * ScaleVH), New Point(4 * ScaleHW, 4 * ScaleVH))
         e.Graphics.DrawLine(linePen, New Point(14 * ScaleHW, 12 * ScaleVH), New Point(4 * ScaleHW, 20 * ScaleVH))
         e.Graphics.DrawLine(linePen, New Point(20 * ScaleHW, 12 * ScaleVH), New Point(10 * ScaleHW, 4 * ScaleVH))
         e.Graphics.DrawLine(linePen, New Point(20 * ScaleHW, 12 * ScaleVH), New Point(10 * ScaleHW, 20 * ScaleVH))
+        End Using
 
     End Sub
     ''' <summary>
     ''' Two left-pointing chevrons are drawn 6 units apart.
     ''' </summary>
     Private Sub Line2_Paint(ByVal sender As Object, ByVal e As PaintEventArgs)
-        Dim linePen As New Pen(Brushes.Black, 2 * ScaleVH)
+        Using linePen As New Pen(Brushes.Black, 2 * ScaleVH)
         e.Graphics.SmoothingMode = Drawing2D.SmoothingMode.HighQuality
         e.Graphics.DrawLine(linePen, New Point(10 * ScaleHW, 12 * ScaleVH), New Point(20 * ScaleHW, 4 * ScaleVH))
         e.Graphics.DrawLine(linePen, New Point(10 * ScaleHW, 12 * ScaleVH), New Point(20 * ScaleHW, 20 * ScaleVH))
         e.Graphics.DrawLine(linePen, New Point(4 * ScaleHW, 12 * ScaleVH), New Point(14 * ScaleHW, 4 * ScaleVH))
         e.Graphics.DrawLine(linePen, New Point(4 * ScaleHW, 12 * ScaleVH), New Point(14 * ScaleHW, 20 * ScaleVH))
+        End Using
     End Sub
 
 #End Region
@@ -193,7 +197,7 @@ Partial Public Class SchedulerWizard
             Next
 
         Catch ex1 As Exception
-
+            DevExpress.XtraEditors.XtraMessageBox.Show(ex1.Message, "Error")
         End Try
     End Sub
 
