@@ -180,45 +180,57 @@ Partial Public Class SchedulerWizardbulk
     Private Sub BtnDetailsDateFormat_Click(sender As Object, e As EventArgs) Handles BtnDetailsDateFormat.Click
         ' The format string editor returns a full format item. Its result is reduced to a bare
         ' date pattern for use in a file name.
-        Dim DF = New XRFormatStringEditorForm("", Nothing, Nothing)
-        DF.ShowDialog()
-        ' Chr(123) & Chr(48) & ":" is "{0:" and Chr(125) is "}". For example, "{0:dd/MM/yyyy}"
-        ' becomes "ddMMyyyy". Slashes are removed because they cannot appear in a Windows file
-        ' name.
-        ASJob.Details.DateFormat = DF.EditValue.Replace(Chr(123) & Chr(48) & ":", "").Replace(Chr(125), "").Replace("/", "")
-        ' Setting the text box also fires its EditValueChanged handler, which stores the same
-        ' pattern again and rebuilds the preview.
-        TxtDetailsDateFormat.EditValue = DF.EditValue.Replace(Chr(123) & Chr(48) & ":", "").Replace(Chr(125), "").Replace("/", "")
+        Using DF As New XRFormatStringEditorForm("", Nothing, Nothing)
+            If DF.ShowDialog() = DialogResult.OK Then
+                ' Chr(123) & Chr(48) & ":" is "{0:" and Chr(125) is "}". For example, "{0:dd/MM/yyyy}"
+                ' becomes "ddMMyyyy". Slashes are removed because they cannot appear in a Windows file
+                ' name.
+                ASJob.Details.DateFormat = DF.EditValue.Replace(Chr(123) & Chr(48) & ":", "").Replace(Chr(125), "").Replace("/", "")
+                ' Setting the text box also fires its EditValueChanged handler, which stores the same
+                ' pattern again and rebuilds the preview.
+                TxtDetailsDateFormat.EditValue = DF.EditValue.Replace(Chr(123) & Chr(48) & ":", "").Replace(Chr(125), "").Replace("/", "")
+            End If
+        End Using
     End Sub
     Private Sub BtnSummaryDateFormat_Click(sender As Object, e As EventArgs) Handles BtnSummaryDateFormat.Click
-        Dim DF = New XRFormatStringEditorForm("", Nothing, Nothing)
-        DF.ShowDialog()
-        ASJob.Summary.DateFormat = DF.EditValue.Replace(Chr(123) & Chr(48) & ":", "").Replace(Chr(125), "").Replace("/", "")
-        TxtSummaryDateFormat.EditValue = DF.EditValue.Replace(Chr(123) & Chr(48) & ":", "").Replace(Chr(125), "").Replace("/", "")
+        Using DF As New XRFormatStringEditorForm("", Nothing, Nothing)
+            If DF.ShowDialog() = DialogResult.OK Then
+                ASJob.Summary.DateFormat = DF.EditValue.Replace(Chr(123) & Chr(48) & ":", "").Replace(Chr(125), "").Replace("/", "")
+                TxtSummaryDateFormat.EditValue = DF.EditValue.Replace(Chr(123) & Chr(48) & ":", "").Replace(Chr(125), "").Replace("/", "")
+            End If
+        End Using
     End Sub
     Private Sub BtnPivotDateFormat_Click(sender As Object, e As EventArgs) Handles BtnPivotDateFormat.Click
-        Dim DF = New XRFormatStringEditorForm("", Nothing, Nothing)
-        DF.ShowDialog()
-        ASJob.Pivot.DateFormat = DF.EditValue.Replace(Chr(123) & Chr(48) & ":", "").Replace(Chr(125), "").Replace("/", "")
-        TxtPivotDateFormat.EditValue = DF.EditValue.Replace(Chr(123) & Chr(48) & ":", "").Replace(Chr(125), "").Replace("/", "")
+        Using DF As New XRFormatStringEditorForm("", Nothing, Nothing)
+            If DF.ShowDialog() = DialogResult.OK Then
+                ASJob.Pivot.DateFormat = DF.EditValue.Replace(Chr(123) & Chr(48) & ":", "").Replace(Chr(125), "").Replace("/", "")
+                TxtPivotDateFormat.EditValue = DF.EditValue.Replace(Chr(123) & Chr(48) & ":", "").Replace(Chr(125), "").Replace("/", "")
+            End If
+        End Using
     End Sub
     Private Sub BtnChartDateFormat_Click(sender As Object, e As EventArgs) Handles BtnChartDateFormat.Click
-        Dim DF = New XRFormatStringEditorForm("", Nothing, Nothing)
-        DF.ShowDialog()
-        ASJob.Chart.DateFormat = DF.EditValue.Replace(Chr(123) & Chr(48) & ":", "").Replace(Chr(125), "").Replace("/", "")
-        TxtChartDateFormat.EditValue = DF.EditValue.Replace(Chr(123) & Chr(48) & ":", "").Replace(Chr(125), "").Replace("/", "")
+        Using DF As New XRFormatStringEditorForm("", Nothing, Nothing)
+            If DF.ShowDialog() = DialogResult.OK Then
+                ASJob.Chart.DateFormat = DF.EditValue.Replace(Chr(123) & Chr(48) & ":", "").Replace(Chr(125), "").Replace("/", "")
+                TxtChartDateFormat.EditValue = DF.EditValue.Replace(Chr(123) & Chr(48) & ":", "").Replace(Chr(125), "").Replace("/", "")
+            End If
+        End Using
     End Sub
     Private Sub BtnGaugeDateFormat_Click(sender As Object, e As EventArgs) Handles BtnGaugeDateFormat.Click
-        Dim DF = New XRFormatStringEditorForm("", Nothing, Nothing)
-        DF.ShowDialog()
-        ASJob.Gauge.DateFormat = DF.EditValue.Replace(Chr(123) & Chr(48) & ":", "").Replace(Chr(125), "").Replace("/", "")
-        TxtGaugeDateFormat.EditValue = DF.EditValue.Replace(Chr(123) & Chr(48) & ":", "").Replace(Chr(125), "").Replace("/", "")
+        Using DF As New XRFormatStringEditorForm("", Nothing, Nothing)
+            If DF.ShowDialog() = DialogResult.OK Then
+                ASJob.Gauge.DateFormat = DF.EditValue.Replace(Chr(123) & Chr(48) & ":", "").Replace(Chr(125), "").Replace("/", "")
+                TxtGaugeDateFormat.EditValue = DF.EditValue.Replace(Chr(123) & Chr(48) & ":", "").Replace(Chr(125), "").Replace("/", "")
+            End If
+        End Using
     End Sub
     Private Sub BtnFRDateFormat_Click(sender As Object, e As EventArgs) Handles BtnFRDateFormat.Click
-        Dim DF = New XRFormatStringEditorForm("", Nothing, Nothing)
-        DF.ShowDialog()
-        ASJob.FinishedReport.DateFormat = DF.EditValue.Replace(Chr(123) & Chr(48) & ":", "").Replace(Chr(125), "").Replace("/", "")
-        TxtFinishedReportDateFormat.EditValue = DF.EditValue.Replace(Chr(123) & Chr(48) & ":", "").Replace(Chr(125), "").Replace("/", "")
+        Using DF As New XRFormatStringEditorForm("", Nothing, Nothing)
+            If DF.ShowDialog() = DialogResult.OK Then
+                ASJob.FinishedReport.DateFormat = DF.EditValue.Replace(Chr(123) & Chr(48) & ":", "").Replace(Chr(125), "").Replace("/", "")
+                TxtFinishedReportDateFormat.EditValue = DF.EditValue.Replace(Chr(123) & Chr(48) & ":", "").Replace(Chr(125), "").Replace("/", "")
+            End If
+        End Using
     End Sub
 
 #End Region

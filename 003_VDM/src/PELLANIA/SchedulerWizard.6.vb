@@ -87,60 +87,76 @@ Partial Public Class SchedulerWizard
 
     Private Sub BtnDetailsDateFormat_Click(sender As Object, e As EventArgs) Handles BtnDetailsDateFormat.Click
 
-        Dim f As New XRFormatStringEditorForm("", Nothing, Nothing)
-        Dim r As DialogResult = f.ShowDialog()
-        ' Only the literal pieces "Format(", "{0" and "}" are removed, so "{0:yyyyMMdd}" becomes
-        ' ":yyyyMMdd". The dialog result is not consulted, so whatever EditValue holds on close is
-        ' written to both the job and the text box.
-        ASJob.Details.DateFormat = f.EditValue.Replace("Format(", "").Replace("{0", "").Replace("}", "")
-        ' Setting the text box raises TxtDetailsDateFormat_EditValueChanged. That handler stores
-        ' the same value again and refreshes the preview and its flag.
-        Me.TxtDetailsDateFormat.EditValue = f.EditValue.Replace("Format(", "").Replace("{0", "").Replace("}", "")
+        Using f As New XRFormatStringEditorForm("", Nothing, Nothing)
+            Dim r As DialogResult = f.ShowDialog()
+            ' Only the literal pieces "Format(", "{0" and "}" are removed, so "{0:yyyyMMdd}" becomes
+            ' ":yyyyMMdd". Only when the dialog is confirmed is its EditValue written to both the
+            ' job and the text box.
+            If r = DialogResult.OK Then
+                ASJob.Details.DateFormat = f.EditValue.Replace("Format(", "").Replace("{0", "").Replace("}", "")
+                ' Setting the text box raises TxtDetailsDateFormat_EditValueChanged. That handler stores
+                ' the same value again and refreshes the preview and its flag.
+                Me.TxtDetailsDateFormat.EditValue = f.EditValue.Replace("Format(", "").Replace("{0", "").Replace("}", "")
+            End If
+        End Using
 
     End Sub
 
     Private Sub BtnCombinedDateFormat_Click(sender As Object, e As EventArgs) Handles BtnCombinedDateFormat.Click
 
-        Dim f As New XRFormatStringEditorForm("", Nothing, Nothing)
-        Dim r As DialogResult = f.ShowDialog()
-        ASJob.CombinedExport.DateFormat = f.EditValue.Replace("Format(", "").Replace("{0", "").Replace("}", "")
-        Me.TxtCombinedDateFormat.EditValue = f.EditValue.Replace("Format(", "").Replace("{0", "").Replace("}", "")
+        Using f As New XRFormatStringEditorForm("", Nothing, Nothing)
+            Dim r As DialogResult = f.ShowDialog()
+            If r = DialogResult.OK Then
+                ASJob.CombinedExport.DateFormat = f.EditValue.Replace("Format(", "").Replace("{0", "").Replace("}", "")
+                Me.TxtCombinedDateFormat.EditValue = f.EditValue.Replace("Format(", "").Replace("{0", "").Replace("}", "")
+            End If
+        End Using
 
     End Sub
 
     Private Sub BtnSummaryDateFormat_Click(sender As Object, e As EventArgs) Handles BtnSummaryDateFormat.Click
 
-        Dim f As New XRFormatStringEditorForm("", Nothing, Nothing)
-        Dim r As DialogResult = f.ShowDialog()
-        ASJob.Summary.DateFormat = f.EditValue.Replace("Format(", "").Replace("{0", "").Replace("}", "")
-        Me.TxtSummaryDateFormat.EditValue = f.EditValue.Replace("Format(", "").Replace("{0", "").Replace("}", "")
+        Using f As New XRFormatStringEditorForm("", Nothing, Nothing)
+            Dim r As DialogResult = f.ShowDialog()
+            If r = DialogResult.OK Then
+                ASJob.Summary.DateFormat = f.EditValue.Replace("Format(", "").Replace("{0", "").Replace("}", "")
+                Me.TxtSummaryDateFormat.EditValue = f.EditValue.Replace("Format(", "").Replace("{0", "").Replace("}", "")
+            End If
+        End Using
 
     End Sub
 
     Private Sub BtnPivotDateFormat_Click(sender As Object, e As EventArgs) Handles BtnPivotDateFormat.Click
 
-        Dim f As New XRFormatStringEditorForm("", Nothing, Nothing)
-        f.ShowDialog()
-        ASJob.Pivot.DateFormat = f.EditValue.Replace("Format(", "").Replace("{0", "").Replace("}", "")
-        Me.TxtPivotDateFormat.EditValue = f.EditValue.Replace("Format(", "").Replace("{0", "").Replace("}", "")
+        Using f As New XRFormatStringEditorForm("", Nothing, Nothing)
+            If f.ShowDialog() = DialogResult.OK Then
+                ASJob.Pivot.DateFormat = f.EditValue.Replace("Format(", "").Replace("{0", "").Replace("}", "")
+                Me.TxtPivotDateFormat.EditValue = f.EditValue.Replace("Format(", "").Replace("{0", "").Replace("}", "")
+            End If
+        End Using
 
     End Sub
 
     Private Sub BtnChartDateFormat_Click(sender As Object, e As EventArgs) Handles BtnChartDateFormat.Click
 
-        Dim f As New XRFormatStringEditorForm("", Nothing, Nothing)
-        f.ShowDialog()
-        ASJob.Chart.DateFormat = f.EditValue.Replace("Format(", "").Replace("{0", "").Replace("}", "")
-        Me.TxtChartDateFormat.EditValue = f.EditValue.Replace("Format(", "").Replace("{0", "").Replace("}", "")
+        Using f As New XRFormatStringEditorForm("", Nothing, Nothing)
+            If f.ShowDialog() = DialogResult.OK Then
+                ASJob.Chart.DateFormat = f.EditValue.Replace("Format(", "").Replace("{0", "").Replace("}", "")
+                Me.TxtChartDateFormat.EditValue = f.EditValue.Replace("Format(", "").Replace("{0", "").Replace("}", "")
+            End If
+        End Using
 
     End Sub
 
     Private Sub BtnFRDateFormat_Click(sender As Object, e As EventArgs) Handles BtnFRDateFormat.Click
 
-        Dim f As New XRFormatStringEditorForm("", Nothing, Nothing)
-        Dim r As DialogResult = f.ShowDialog()
-        ASJob.FinishedReport.DateFormat = f.EditValue.Replace("Format(", "").Replace("{0", "").Replace("}", "")
-        Me.TxtFinishedReportDateFormat.EditValue = f.EditValue.Replace("Format(", "").Replace("{0", "").Replace("}", "")
+        Using f As New XRFormatStringEditorForm("", Nothing, Nothing)
+            Dim r As DialogResult = f.ShowDialog()
+            If r = DialogResult.OK Then
+                ASJob.FinishedReport.DateFormat = f.EditValue.Replace("Format(", "").Replace("{0", "").Replace("}", "")
+                Me.TxtFinishedReportDateFormat.EditValue = f.EditValue.Replace("Format(", "").Replace("{0", "").Replace("}", "")
+            End If
+        End Using
 
     End Sub
 

@@ -188,56 +188,67 @@ Partial Public Class SchedulerWizardbulk
     End Sub
 
     Private Sub BtnDetailsDateFormat_Click(sender As Object, e As EventArgs) Handles BtnDetailsDateFormat.Click
-        ' The dialog result is not checked, so whatever EditValue holds when the form closes is
-        ' used.
-        Dim frm As New XRFormatStringEditorForm("", Nothing, Nothing)
-        frm.ShowDialog()
-        ' Strips the property prefix and removes every double quote and every ")" anywhere in the
-        ' text. For example, Appearance.DateTimeGregorianFormat = "yyyyMMdd" becomes yyyyMMdd.
-        ASJob.Details.DateFormat = frm.EditValue.Replace("Appearance.DateTimeGregorianFormat = ", "").Replace("""", "").Replace(")", "")
-        ' Setting EditValue raises TxtDetailsDateFormat_EditValueChanged, which stores the same
-        ' format and rebuilds the preview.
-        TxtDetailsDateFormat.EditValue = frm.EditValue.Replace("Appearance.DateTimeGregorianFormat = ", "").Replace("""", "").Replace(")", "")
+        ' EditValue is used only when the dialog is closed with OK.
+        Using frm As New XRFormatStringEditorForm("", Nothing, Nothing)
+            If frm.ShowDialog() = DialogResult.OK Then
+                ' Strips the property prefix and removes every double quote and every ")" anywhere in the
+                ' text. For example, Appearance.DateTimeGregorianFormat = "yyyyMMdd" becomes yyyyMMdd.
+                ASJob.Details.DateFormat = frm.EditValue.Replace("Appearance.DateTimeGregorianFormat = ", "").Replace("""", "").Replace(")", "")
+                ' Setting EditValue raises TxtDetailsDateFormat_EditValueChanged, which stores the same
+                ' format and rebuilds the preview.
+                TxtDetailsDateFormat.EditValue = frm.EditValue.Replace("Appearance.DateTimeGregorianFormat = ", "").Replace("""", "").Replace(")", "")
+            End If
+        End Using
 
     End Sub
 
     Private Sub BtnSummaryDateFormat_Click(sender As Object, e As EventArgs) Handles BtnSummaryDateFormat.Click
-        Dim frm As New XRFormatStringEditorForm("", Nothing, Nothing)
-        Dim result As DialogResult = frm.ShowDialog()
-        ASJob.Summary.DateFormat = frm.EditValue.Replace("Appearance.DateTimeGregorianFormat = ", "").Replace("""", "").Replace(")", "")
-        TxtSummaryDateFormat.EditValue = frm.EditValue.Replace("Appearance.DateTimeGregorianFormat = ", "").Replace("""", "").Replace(")", "")
+        Using frm As New XRFormatStringEditorForm("", Nothing, Nothing)
+            If frm.ShowDialog() = DialogResult.OK Then
+                ASJob.Summary.DateFormat = frm.EditValue.Replace("Appearance.DateTimeGregorianFormat = ", "").Replace("""", "").Replace(")", "")
+                TxtSummaryDateFormat.EditValue = frm.EditValue.Replace("Appearance.DateTimeGregorianFormat = ", "").Replace("""", "").Replace(")", "")
+            End If
+        End Using
 
     End Sub
 
     Private Sub BtnPivotDateFormat_Click(sender As Object, e As EventArgs) Handles BtnPivotDateFormat.Click
-        Dim frm As New XRFormatStringEditorForm("", Nothing, Nothing)
-        frm.ShowDialog()
-        ASJob.Pivot.DateFormat = frm.EditValue.Replace("Appearance.DateTimeGregorianFormat = ", "").Replace("""", "").Replace(")", "")
-        TxtPivotDateFormat.EditValue = frm.EditValue.Replace("Appearance.DateTimeGregorianFormat = ", "").Replace("""", "").Replace(")", "")
+        Using frm As New XRFormatStringEditorForm("", Nothing, Nothing)
+            If frm.ShowDialog() = DialogResult.OK Then
+                ASJob.Pivot.DateFormat = frm.EditValue.Replace("Appearance.DateTimeGregorianFormat = ", "").Replace("""", "").Replace(")", "")
+                TxtPivotDateFormat.EditValue = frm.EditValue.Replace("Appearance.DateTimeGregorianFormat = ", "").Replace("""", "").Replace(")", "")
+            End If
+        End Using
 
     End Sub
 
     Private Sub BtnChartDateFormat_Click(sender As Object, e As EventArgs) Handles BtnChartDateFormat.Click
-        Dim frm As New XRFormatStringEditorForm("", Nothing, Nothing)
-        Dim result As DialogResult = frm.ShowDialog()
-        ASJob.Chart.DateFormat = frm.EditValue.Replace("Appearance.DateTimeGregorianFormat = ", "").Replace("""", "").Replace(")", "")
-        TxtChartDateFormat.EditValue = frm.EditValue.Replace("Appearance.DateTimeGregorianFormat = ", "").Replace("""", "").Replace(")", "")
+        Using frm As New XRFormatStringEditorForm("", Nothing, Nothing)
+            If frm.ShowDialog() = DialogResult.OK Then
+                ASJob.Chart.DateFormat = frm.EditValue.Replace("Appearance.DateTimeGregorianFormat = ", "").Replace("""", "").Replace(")", "")
+                TxtChartDateFormat.EditValue = frm.EditValue.Replace("Appearance.DateTimeGregorianFormat = ", "").Replace("""", "").Replace(")", "")
+            End If
+        End Using
 
     End Sub
 
     Private Sub BtnGaugeDateFormat_Click(sender As Object, e As EventArgs) Handles BtnGaugeDateFormat.Click
-        Dim frm As New XRFormatStringEditorForm("", Nothing, Nothing)
-        frm.ShowDialog()
-        ASJob.Gauge.DateFormat = frm.EditValue.Replace("Appearance.DateTimeGregorianFormat = ", "").Replace("""", "").Replace(")", "")
-        TxtGaugeDateFormat.EditValue = frm.EditValue.Replace("Appearance.DateTimeGregorianFormat = ", "").Replace("""", "").Replace(")", "")
+        Using frm As New XRFormatStringEditorForm("", Nothing, Nothing)
+            If frm.ShowDialog() = DialogResult.OK Then
+                ASJob.Gauge.DateFormat = frm.EditValue.Replace("Appearance.DateTimeGregorianFormat = ", "").Replace("""", "").Replace(")", "")
+                TxtGaugeDateFormat.EditValue = frm.EditValue.Replace("Appearance.DateTimeGregorianFormat = ", "").Replace("""", "").Replace(")", "")
+            End If
+        End Using
 
     End Sub
 
     Private Sub BtnFRDateFormat_Click(sender As Object, e As EventArgs) Handles BtnFRDateFormat.Click
-        Dim frm As New XRFormatStringEditorForm("", Nothing, Nothing)
-        Dim result As DialogResult = frm.ShowDialog()
-        ASJob.FinishedReport.DateFormat = frm.EditValue.Replace("Appearance.DateTimeGregorianFormat = ", "").Replace("""", "").Replace(")", "")
-        TxtFinishedReportDateFormat.EditValue = frm.EditValue.Replace("Appearance.DateTimeGregorianFormat = ", "").Replace("""", "").Replace(")", "")
+        Using frm As New XRFormatStringEditorForm("", Nothing, Nothing)
+            If frm.ShowDialog() = DialogResult.OK Then
+                ASJob.FinishedReport.DateFormat = frm.EditValue.Replace("Appearance.DateTimeGregorianFormat = ", "").Replace("""", "").Replace(")", "")
+                TxtFinishedReportDateFormat.EditValue = frm.EditValue.Replace("Appearance.DateTimeGregorianFormat = ", "").Replace("""", "").Replace(")", "")
+            End If
+        End Using
 
     End Sub
 #End Region
