@@ -59,7 +59,7 @@ Partial Public Class SchedulerWizard
 			For PLI As Integer = 0 To SortedParameters.Count - 1
 				Dim CurrentParameter As ViewParameter = SortedParameters(PLI)
 				If CurrentParameter Is Nothing Then
-					CurrentParameter = New ViewParameter With {.Name = CurrentParameter.Name, .PromptPage = 10}
+					CurrentParameter = New ViewParameter With {.Name = String.Empty, .PromptPage = 10}
 				End If
 				' PromptPage counts from 1 and wizard pages from 10. PromptPage 1 goes on page 10
 				' and PromptPage 3 on page 12.
@@ -198,6 +198,7 @@ Partial Public Class SchedulerWizard
 		Dim RF As New ReservedWordFormatting
 		RF.ShowDialog()
 		' The reserved word is appended at the end of the text, not at the caret.
+		If SelectedTXTEdit Is Nothing Then SelectedTXTEdit = TxtBody
 		SelectedTXTEdit.Text = SelectedTXTEdit.Text & RF.ReturnedValue
 	End Sub
 
@@ -219,7 +220,7 @@ Partial Public Class SchedulerWizard
 			' The warning is hidden first, so it stays visible only when the latest preview fails.
 			Me.LblInvalidCharsDetails.Visible = False
 			' The date is stored even when empty. Only the preview is skipped for DBNull.
-			ASJob.Details.DateValue = TxtDetailsDateValue.EditValue
+			ASJob.Details.DateValue = If(IsDBNull(TxtDetailsDateValue.EditValue), "", TxtDetailsDateValue.EditValue)
 			If IsDBNull(TxtDetailsDateValue.EditValue) Then
 			Else
 				' The preview combines the file name, export location, date flags, format and
@@ -240,7 +241,7 @@ Partial Public Class SchedulerWizard
 		If ASJob Is Nothing Then
 		Else
 			Me.LblInvalidCharsFinishedReport.Visible = False
-			ASJob.FinishedReport.DateValue = TxtFinishedReportDateValue.EditValue
+			ASJob.FinishedReport.DateValue = If(IsDBNull(TxtFinishedReportDateValue.EditValue), "", TxtFinishedReportDateValue.EditValue)
 			If IsDBNull(TxtFinishedReportDateValue.EditValue) Then
 			Else
 				Me.LblFinishedReportFilePreview.Text = ASJob.CreateFileName(ASJob.FinishedReport.FileName, ASJob.FinishedReport.ExportLocation, ASJob.FinishedReport.AddDateBefore, ASJob.FinishedReport.AddDateAfter, ASJob.FinishedReport.DateFormat, "", ASJob.FinishedReport.DateValue)
@@ -257,7 +258,7 @@ Partial Public Class SchedulerWizard
 		If ASJob Is Nothing Then
 		Else
 			Me.LblInvalidCharsSummary.Visible = False
-			ASJob.Summary.DateValue = TxtSummaryDateValue.EditValue
+			ASJob.Summary.DateValue = If(IsDBNull(TxtSummaryDateValue.EditValue), "", TxtSummaryDateValue.EditValue)
 			If IsDBNull(TxtSummaryDateValue.EditValue) Then
 			Else
 				Me.LblSummaryFilePreview.Text = ASJob.CreateFileName(ASJob.Summary.FileName, ASJob.Summary.ExportLocation, ASJob.Summary.AddDateBefore, ASJob.Summary.AddDateAfter, ASJob.Summary.DateFormat, "", ASJob.Summary.DateValue)
@@ -275,7 +276,7 @@ Partial Public Class SchedulerWizard
 		If ASJob Is Nothing Then
 		Else
 			Me.LblInvalidCharsChart.Visible = False
-			ASJob.Chart.DateValue = TxtChartDateValue.EditValue
+			ASJob.Chart.DateValue = If(IsDBNull(TxtChartDateValue.EditValue), "", TxtChartDateValue.EditValue)
 			If IsDBNull(TxtChartDateValue.EditValue) Then
 			Else
 				Me.LblChartFilePreview.Text = ASJob.CreateFileName(ASJob.Chart.FileName, ASJob.Chart.ExportLocation, ASJob.Chart.AddDateBefore, ASJob.Chart.AddDateAfter, ASJob.Chart.DateFormat, "", ASJob.Chart.DateValue)
@@ -293,7 +294,7 @@ Partial Public Class SchedulerWizard
 		If ASJob Is Nothing Then
 		Else
 			Me.LblInvalidCharsPivot.Visible = False
-			ASJob.Pivot.DateValue = TxtPivotDateValue.EditValue
+			ASJob.Pivot.DateValue = If(IsDBNull(TxtPivotDateValue.EditValue), "", TxtPivotDateValue.EditValue)
 			If IsDBNull(TxtPivotDateValue.EditValue) Then
 			Else
 				Me.LblPivotFilePreview.Text = ASJob.CreateFileName(ASJob.Pivot.FileName, ASJob.Pivot.ExportLocation, ASJob.Pivot.AddDateBefore, ASJob.Pivot.AddDateAfter, ASJob.Pivot.DateFormat, "", ASJob.Pivot.DateValue)

@@ -174,7 +174,7 @@ Partial Public Class SchedulerWizard
             For x As Integer = 0 To Parameters.Count - 1
                 Dim ViewParameter As ViewParameter = Parameters(x)
                 If ViewParameter Is Nothing Then
-                    Dim NewParameter As New ViewParameter() With {.Name = ViewParameter.Name, .PromptPage = 10}
+                    Dim NewParameter As New ViewParameter() With {.Name = String.Empty, .PromptPage = 10}
                     ViewParameter = NewParameter
                 End If
 
@@ -229,8 +229,8 @@ Partial Public Class SchedulerWizard
     End Function
 
     ''' <summary>
-    ''' CurrentText is assigned only here, so the token and body reserved-word buttons act on the
-    ''' body once it has been clicked.
+    ''' Makes the body CurrentText, the target of the token buttons. The body reserved-word button
+    ''' does the same when the body has not been clicked yet.
     ''' </summary>
     Private Sub TxtBody_MouseDown(sender As Object, e As MouseEventArgs) Handles TxtBody.MouseDown
         CurrentText = TxtBody
@@ -241,6 +241,7 @@ Partial Public Class SchedulerWizard
         RWF.ShowDialog()
 
         ' Reserved words go at the end of the text, not at the caret as the file-name tokens do.
+        If CurrentText Is Nothing Then CurrentText = TxtBody
         CurrentText.Text = CurrentText.Text & RWF.ReturnedValue
 
     End Sub
@@ -264,7 +265,7 @@ Partial Public Class SchedulerWizard
             LblInvalidCharsDetails.Visible = False
             ' The date is stored on the job before the DBNull check, so the job always holds the
             ' latest edit even when no preview is built.
-            ASJob.Details.DateValue = CStr(TxtDetailsDateValue.EditValue)
+            ASJob.Details.DateValue = If(IsDBNull(TxtDetailsDateValue.EditValue), "", CStr(TxtDetailsDateValue.EditValue))
             ' For a DBNull value the preview keeps its previous text.
             If Not IsDBNull(TxtDetailsDateValue.EditValue) Then
                 LblDetailsFilePreview.Text = CStr(ASJob.CreateFileName(ASJob.Details.FileName, ASJob.Details.ExportLocation, ASJob.Details.AddDateBefore, ASJob.Details.AddDateAfter, ASJob.Details.DateFormat, "", ASJob.Details.DateValue))
@@ -286,7 +287,7 @@ Partial Public Class SchedulerWizard
     Private Sub TxtFinishedReportDateValue_EditValueChanged(sender As Object, e As EventArgs) Handles TxtFinishedReportDateValue.EditValueChanged
         If Not ASJob Is Nothing Then
             LblInvalidCharsFinishedReport.Visible = False
-            ASJob.FinishedReport.DateValue = CStr(TxtFinishedReportDateValue.EditValue)
+            ASJob.FinishedReport.DateValue = If(IsDBNull(TxtFinishedReportDateValue.EditValue), "", CStr(TxtFinishedReportDateValue.EditValue))
             If Not IsDBNull(TxtFinishedReportDateValue.EditValue) Then
                 LblFinishedReportFilePreview.Text = CStr(ASJob.CreateFileName(ASJob.FinishedReport.FileName, ASJob.FinishedReport.ExportLocation, ASJob.FinishedReport.AddDateBefore, ASJob.FinishedReport.AddDateAfter, ASJob.FinishedReport.DateFormat, "", ASJob.FinishedReport.DateValue))
                 Try
@@ -304,7 +305,7 @@ Partial Public Class SchedulerWizard
     Private Sub TxtSummaryDateValue_EditValueChanged(sender As Object, e As EventArgs) Handles TxtSummaryDateValue.EditValueChanged
         If Not ASJob Is Nothing Then
             LblInvalidCharsSummary.Visible = False
-            ASJob.Summary.DateValue = CStr(TxtSummaryDateValue.EditValue)
+            ASJob.Summary.DateValue = If(IsDBNull(TxtSummaryDateValue.EditValue), "", CStr(TxtSummaryDateValue.EditValue))
             If Not IsDBNull(TxtSummaryDateValue.EditValue) Then
                 LblSummaryFilePreview.Text = CStr(ASJob.CreateFileName(ASJob.Summary.FileName, ASJob.Summary.ExportLocation, ASJob.Summary.AddDateBefore, ASJob.Summary.AddDateAfter, ASJob.Summary.DateFormat, "", ASJob.Summary.DateValue))
                 Try
@@ -321,7 +322,7 @@ Partial Public Class SchedulerWizard
     Private Sub TxtChartDateValue_EditValueChanged(sender As Object, e As EventArgs) Handles TxtChartDateValue.EditValueChanged
         If Not ASJob Is Nothing Then
             LblInvalidCharsChart.Visible = False
-            ASJob.Chart.DateValue = CStr(TxtChartDateValue.EditValue)
+            ASJob.Chart.DateValue = If(IsDBNull(TxtChartDateValue.EditValue), "", CStr(TxtChartDateValue.EditValue))
             If Not IsDBNull(TxtChartDateValue.EditValue) Then
                 LblChartFilePreview.Text = CStr(ASJob.CreateFileName(ASJob.Chart.FileName, ASJob.Chart.ExportLocation, ASJob.Chart.AddDateBefore, ASJob.Chart.AddDateAfter, ASJob.Chart.DateFormat, "", ASJob.Chart.DateValue))
                 Try
@@ -339,7 +340,7 @@ Partial Public Class SchedulerWizard
     Private Sub TxtPivotDateValue_EditValueChanged(sender As Object, e As EventArgs) Handles TxtPivotDateValue.EditValueChanged
         If Not ASJob Is Nothing Then
             LblInvalidCharsPivot.Visible = False
-            ASJob.Pivot.DateValue = CStr(TxtPivotDateValue.EditValue)
+            ASJob.Pivot.DateValue = If(IsDBNull(TxtPivotDateValue.EditValue), "", CStr(TxtPivotDateValue.EditValue))
             If Not IsDBNull(TxtPivotDateValue.EditValue) Then
                 LblPivotFilePreview.Text = CStr(ASJob.CreateFileName(ASJob.Pivot.FileName, ASJob.Pivot.ExportLocation, ASJob.Pivot.AddDateBefore, ASJob.Pivot.AddDateAfter, ASJob.Pivot.DateFormat, "", ASJob.Pivot.DateValue))
                 Try
