@@ -151,6 +151,7 @@ Partial Public Class SchedulerWizardbulk
         e.Graphics.DrawLine(_Pen, New Point(16 * widthscale, 10 * heightscale), New Point(10 * widthscale, 5 * heightscale))
         e.Graphics.DrawLine(_Pen, New Point(16 * widthscale, 10 * heightscale), New Point(10 * widthscale, 15 * heightscale))
         e.Graphics.DrawLine(_Pen, New Point(16 * widthscale, 10 * heightscale), New Point(4 * widthscale, 10 * heightscale))
+        _Pen.Dispose()
     End Sub
     Private Sub AddIndividualItemKeyPress(sender As System.Object, e As System.Windows.Forms.KeyPressEventArgs)
         If Asc(e.KeyChar) = Keys.Enter Then

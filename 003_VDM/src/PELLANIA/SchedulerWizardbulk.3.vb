@@ -201,6 +201,7 @@ Partial Public Class SchedulerWizardbulk
         e.Graphics.DrawLine(pen, New Point(16 * Form1.sqlControlPositionDivX, 10 * Form1.sqlControlPositionDiv), New Point(10 * Form1.sqlControlPositionDivX, 5 * Form1.sqlControlPositionDiv))
         e.Graphics.DrawLine(pen, New Point(16 * Form1.sqlControlPositionDivX, 10 * Form1.sqlControlPositionDiv), New Point(10 * Form1.sqlControlPositionDivX, 15 * Form1.sqlControlPositionDiv))
         e.Graphics.DrawLine(pen, New Point(16 * Form1.sqlControlPositionDivX, 10 * Form1.sqlControlPositionDiv), New Point(4 * Form1.sqlControlPositionDivX, 10 * Form1.sqlControlPositionDiv))
+        pen.Dispose()
 
 
     End Sub
