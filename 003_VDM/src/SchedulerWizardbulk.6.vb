@@ -183,6 +183,7 @@ Partial Public Class SchedulerWizardbulk
         ' Draw line to screen.
         e.Graphics.DrawLine(_Pen, New Point(16 * widthscale, 12 * heightscale), New Point(6 * widthscale, 4 * heightscale))
         e.Graphics.DrawLine(_Pen, New Point(16 * widthscale, 12 * heightscale), New Point(6 * widthscale, 20 * heightscale))
+        _Pen.Dispose()
     End Sub
     Private Sub RemoveButtonPaint(sender As System.Object, e As System.Windows.Forms.PaintEventArgs)
         Dim _Pen As New Pen(Brushes.Black, 2 * heightscale)
@@ -190,6 +191,7 @@ Partial Public Class SchedulerWizardbulk
         ' Draw line to screen.
         e.Graphics.DrawLine(_Pen, New Point(6 * widthscale, 12 * heightscale), New Point(16 * widthscale, 4 * heightscale))
         e.Graphics.DrawLine(_Pen, New Point(6 * widthscale, 12 * heightscale), New Point(16 * widthscale, 20 * heightscale))
+        _Pen.Dispose()
     End Sub
     Private Sub AddAllButtonPaint(sender As System.Object, e As System.Windows.Forms.PaintEventArgs)
         Dim _Pen As New Pen(Brushes.Black, 2 * heightscale)
@@ -200,6 +202,7 @@ Partial Public Class SchedulerWizardbulk
 
         e.Graphics.DrawLine(_Pen, New Point(20 * widthscale, 12 * heightscale), New Point(10 * widthscale, 4 * heightscale))
         e.Graphics.DrawLine(_Pen, New Point(20 * widthscale, 12 * heightscale), New Point(10 * widthscale, 20 * heightscale))
+        _Pen.Dispose()
     End Sub
     Private Sub RemoveAllButtonPaint(sender As System.Object, e As System.Windows.Forms.PaintEventArgs)
         Dim _Pen As New Pen(Brushes.Black, 2 * heightscale)
@@ -211,6 +214,7 @@ Partial Public Class SchedulerWizardbulk
 
         e.Graphics.DrawLine(_Pen, New Point(4 * widthscale, 12 * heightscale), New Point(14 * widthscale, 4 * heightscale))
         e.Graphics.DrawLine(_Pen, New Point(4 * widthscale, 12 * heightscale), New Point(14 * widthscale, 20 * heightscale))
+        _Pen.Dispose()
     End Sub
     Private Sub AddCurrentValuesToSelectedList(cSelectedList As DevExpress.XtraEditors.ListBoxControl, ViewParam As ViewParameter, Value As String)
         Try

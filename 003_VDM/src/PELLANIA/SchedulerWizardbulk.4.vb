@@ -36,6 +36,7 @@ Partial Public Class SchedulerWizardbulk
         e.Graphics.SmoothingMode = Drawing2D.SmoothingMode.HighQuality
         e.Graphics.DrawLine(pencolor, New Point(16 * DisplayScale.ScaleHorizontal, 12 * DisplayScale.ScaleVertical), New Point(6 * DisplayScale.ScaleHorizontal, 4 * DisplayScale.ScaleVertical))
         e.Graphics.DrawLine(pencolor, New Point(16 * DisplayScale.ScaleHorizontal, 12 * DisplayScale.ScaleVertical), New Point(6 * DisplayScale.ScaleHorizontal, 20 * DisplayScale.ScaleVertical))
+        pencolor.Dispose()
     End Sub
 
     ''' <summary>
@@ -46,6 +47,7 @@ Partial Public Class SchedulerWizardbulk
         e.Graphics.SmoothingMode = Drawing2D.SmoothingMode.HighQuality
         e.Graphics.DrawLine(pencolor, New Point(6 * DisplayScale.ScaleHorizontal, 12 * DisplayScale.ScaleVertical), New Point(16 * DisplayScale.ScaleHorizontal, 4 * DisplayScale.ScaleVertical))
         e.Graphics.DrawLine(pencolor, New Point(6 * DisplayScale.ScaleHorizontal, 12 * DisplayScale.ScaleVertical), New Point(16 * DisplayScale.ScaleHorizontal, 20 * DisplayScale.ScaleVertical))
+        pencolor.Dispose()
     End Sub
 
     ''' <summary>
@@ -58,6 +60,7 @@ Partial Public Class SchedulerWizardbulk
         e.Graphics.DrawLine(pencolor, New Point(14 * DisplayScale.ScaleHorizontal, 12 * DisplayScale.ScaleVertical), New Point(4 * DisplayScale.ScaleHorizontal, 20 * DisplayScale.ScaleVertical))
         e.Graphics.DrawLine(pencolor, New Point(20 * DisplayScale.ScaleHorizontal, 12 * DisplayScale.ScaleVertical), New Point(10 * DisplayScale.ScaleHorizontal, 4 * DisplayScale.ScaleVertical))
         e.Graphics.DrawLine(pencolor, New Point(20 * DisplayScale.ScaleHorizontal, 12 * DisplayScale.ScaleVertical), New Point(10 * DisplayScale.ScaleHorizontal, 20 * DisplayScale.ScaleVertical))
+        pencolor.Dispose()
     End Sub
 
     ''' <summary>
@@ -70,6 +73,7 @@ Partial Public Class SchedulerWizardbulk
         e.Graphics.DrawLine(pencolor, New Point(10 * DisplayScale.ScaleHorizontal, 12 * DisplayScale.ScaleVertical), New Point(20 * DisplayScale.ScaleHorizontal, 20 * DisplayScale.ScaleVertical))
         e.Graphics.DrawLine(pencolor, New Point(4 * DisplayScale.ScaleHorizontal, 12 * DisplayScale.ScaleVertical), New Point(14 * DisplayScale.ScaleHorizontal, 4 * DisplayScale.ScaleVertical))
         e.Graphics.DrawLine(pencolor, New Point(4 * DisplayScale.ScaleHorizontal, 12 * DisplayScale.ScaleVertical), New Point(14 * DisplayScale.ScaleHorizontal, 20 * DisplayScale.ScaleVertical))
+        pencolor.Dispose()
     End Sub
 
 #End Region
