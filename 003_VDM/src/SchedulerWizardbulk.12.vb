@@ -150,7 +150,7 @@ Partial Public Class SchedulerWizardbulk
                 Dim parameter As ViewParameter = SortedParameters(iParameter)
 
                 If parameter Is Nothing Then
-                    parameter = New ViewParameter() With {.Name = parameter.Name, .PromptPage = 10}
+                    parameter = New ViewParameter() With {.Name = String.Empty, .PromptPage = 10}
                 End If
                 ' Prompt pages are offset by 9: PromptPage 1 lands on page 10 and PromptPage 3 on
                 ' page 12.

@@ -68,7 +68,7 @@ Partial Public Class SchedulerWizardbulk
             For idx As Integer = 0 To prameterlist.Count - 1
                 Dim Parametercontrol As ViewParameter = prameterlist(idx)
                 If Parametercontrol Is Nothing Then
-                    Parametercontrol = New ViewParameter With {.Name = Parametercontrol.Name, .PromptPage = 10}
+                    Parametercontrol = New ViewParameter With {.Name = String.Empty, .PromptPage = 10}
 
                 End If
 
