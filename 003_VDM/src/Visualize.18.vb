@@ -395,7 +395,7 @@ Partial Public Class Visualize
                 End If
             End If
         Catch ex As Exception
-
+            XtraMessageBox.Show(ex.Message)
         End Try
 
     End Sub
@@ -450,12 +450,12 @@ Partial Public Class Visualize
                             LastCQVFileName = rView.ViewName
 
                         End If
-                        ' Cancelling the dialog here does not cancel the close, so the form still
-                        ' closes and unsaved edits are lost.
+                        ' Cancelling the dialog here also cancels the close.
                         If SaveFileDialog1.ShowDialog = DialogResult.Cancel Then
                             SaveFileDialogCanceled = True
+                            e.Cancel = True
                         Else
-
+                            CQVFileName = SaveFileDialog1.FileName
                             SaveVisualizeData = True
 
                             If System.IO.Path.GetExtension(CQVFileName).ToUpper = ".VDM" Then

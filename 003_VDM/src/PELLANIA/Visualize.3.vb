@@ -130,7 +130,7 @@ Partial Public Class Visualize
                     FromSaveAs = True
                     If Path.GetExtension(MasterFile).ToUpper = My.Resources.View_File_Extension_Standard Then
                         SaveDashboard(MyViewInfo)
-                    ElseIf Path.GetExtension(SuggestedFile).ToUpper = My.Resources.View_File_Extension_Compressed Then
+                    ElseIf Path.GetExtension(MasterFile).ToUpper = My.Resources.View_File_Extension_Compressed Then
                         If blnSetDefExt = True Then
                             CurrentDashboard.View.ViewName = MasterFile
                         End If
@@ -152,6 +152,7 @@ Partial Public Class Visualize
             End If
 
         Catch ex As Exception
+            MessageBox.Show(ex.Message)
 
         End Try
     End Sub
@@ -245,16 +246,17 @@ Partial Public Class Visualize
                         End If
 
                         res = SaveFileDialog1.ShowDialog
-                        ' This sets the form-level Cancel flag. e.Cancel is only set for the
-                        ' Cancel response, so closing continues after the dialog is dismissed.
+                        ' This sets the form-level Cancel flag and also cancels the close, so
+                        ' the form stays open when the dialog is dismissed.
                         If res = Windows.Forms.DialogResult.Cancel Then
                             Cancel = True
+                            e.Cancel = True
                         Else
                             MasterFile = SaveFileDialog1.FileName
                             FromSaveAs = True
                             If Path.GetExtension(MasterFile).ToUpper = My.Resources.View_File_Extension_Standard Then
                                 SaveDashboard(MyViewInfo)
-                            ElseIf Path.GetExtension(SuggestedFile).ToUpper = My.Resources.View_File_Extension_Compressed Then
+                            ElseIf Path.GetExtension(MasterFile).ToUpper = My.Resources.View_File_Extension_Compressed Then
                                 SaveDashboardBinary(MyViewInfo, False)
                             End If
                             ViewIsModified = False
