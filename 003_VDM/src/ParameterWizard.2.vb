@@ -103,12 +103,15 @@ Partial Public Class ParameterWizard
                         AppConnections.ReOpenConnection(myconnection.ConnectionName)
                         AppConnections.ConnectionsInSearch.Add(myconnection)
                     End If
-                    myconnection.FillDetail(results, temporary)
-                    ' In the delayed path the connection is closed after each query and taken out
-                    ' of ConnectionsInSearch.
-                    myconnection.DConnection.Connection.Close()
-                    AppConnections.ConnectionsInSearch.Remove(myconnection)
-                    WriteLog(ProcessID, CurrentReport.ViewName, "Connection Removed from In Search: " & myconnection.ConnectionName, False, "", "Info", 27493, myconnection)
+                    Try
+                        myconnection.FillDetail(results, temporary)
+                    Finally
+                        ' In the delayed path the connection is closed after each query and taken out
+                        ' of ConnectionsInSearch.
+                        myconnection.DConnection.Connection.Close()
+                        AppConnections.ConnectionsInSearch.Remove(myconnection)
+                        WriteLog(ProcessID, CurrentReport.ViewName, "Connection Removed from In Search: " & myconnection.ConnectionName, False, "", "Info", 27493, myconnection)
+                    End Try
                 Else
                     myconnection.FillDetail(results, temporary)
                 End If
@@ -343,10 +346,13 @@ Partial Public Class ParameterWizard
                             AppConnections.ReOpenConnection(myconnection.ConnectionName)
                             AppConnections.ConnectionsInSearch.Add(myconnection)
                         End If
-                        myconnection.FillDetail(DefaultTable, temporary)
-                        myconnection.DConnection.Connection.Close()
-                        AppConnections.ConnectionsInSearch.Remove(myconnection)
-                        WriteLog(ProcessID, CurrentReport.ViewName, "Connection Removed from In Search: " & myconnection.ConnectionName, False, "", "Info", 27893, myconnection)
+                        Try
+                            myconnection.FillDetail(DefaultTable, temporary)
+                        Finally
+                            myconnection.DConnection.Connection.Close()
+                            AppConnections.ConnectionsInSearch.Remove(myconnection)
+                            WriteLog(ProcessID, CurrentReport.ViewName, "Connection Removed from In Search: " & myconnection.ConnectionName, False, "", "Info", 27893, myconnection)
+                        End Try
                     Else
                         myconnection.FillDetail(DefaultTable, temporary)
                     End If

@@ -242,14 +242,17 @@ Partial Public Class ParameterWizard
                                     AppConnections.ReOpenConnection(ConnectionToUse.ConnectionName)
                                     AppConnections.ConnectionsInSearch.Add(ConnectionToUse)
                                 End If
-                                ConnectionToUse.FillDetail(ParameterValueResult, DynamicQuery)
-                                ' On the delayed path the connection is always closed after the
-                                ' fill and dropped from ConnectionsInSearch, whether or not it was
-                                ' reopened here. The next delayed query reopens it through the
-                                ' Closed check.
-                                ConnectionToUse.DConnection.Connection.Close()
-                                AppConnections.ConnectionsInSearch.Remove(ConnectionToUse)
-                                WriteLog(ProcessID, CurrentReport.ViewName, "Connection Removed from In Search: " & ConnectionToUse.ConnectionName, False, "", "Info", 27893, ConnectionToUse, Nothing)
+                                Try
+                                    ConnectionToUse.FillDetail(ParameterValueResult, DynamicQuery)
+                                Finally
+                                    ' On the delayed path the connection is always closed after the
+                                    ' fill and dropped from ConnectionsInSearch, whether or not it was
+                                    ' reopened here. The next delayed query reopens it through the
+                                    ' Closed check.
+                                    ConnectionToUse.DConnection.Connection.Close()
+                                    AppConnections.ConnectionsInSearch.Remove(ConnectionToUse)
+                                    WriteLog(ProcessID, CurrentReport.ViewName, "Connection Removed from In Search: " & ConnectionToUse.ConnectionName, False, "", "Info", 27893, ConnectionToUse, Nothing)
+                                End Try
                             Else
                                 ConnectionToUse.FillDetail(ParameterValueResult, DynamicQuery)
                             End If

@@ -274,11 +274,13 @@ Partial Public Class ParameterWizard
                                 _ConnectionList.ConnectionsInSearch.Add(CS)
                             End If
 
-                            CS.FillDetail(value, DynamicQuery)
-
-                            CS.DConnection.Connection.State()
-                            _ConnectionList.ConnectionsInSearch.Remove(CS)
-                            LogMessage(LogFile, CurrentReport.ViewName, "Running: " & CS.ConnectionName, False, "", "VDMFrame", 27893, CS)
+                            Try
+                                CS.FillDetail(value, DynamicQuery)
+                            Finally
+                                CS.DConnection.Connection.State()
+                                _ConnectionList.ConnectionsInSearch.Remove(CS)
+                                LogMessage(LogFile, CurrentReport.ViewName, "Running: " & CS.ConnectionName, False, "", "VDMFrame", 27893, CS)
+                            End Try
                             'end delayed load
 
                         Else
@@ -519,11 +521,13 @@ Partial Public Class ParameterWizard
                                 _ConnectionList.ConnectionsInSearch.Add(CS)
                             End If
 
-                            CS.FillDetail(value, DynamicQuery)
-
-                            CS.DConnection.Connection.State()
-                            _ConnectionList.ConnectionsInSearch.Remove(CS)
-                            LogMessage(LogFile, CurrentReport.ViewName, "Running: " & CS.ConnectionName, False, "", "VDMFrame", 27893, CS)
+                            Try
+                                CS.FillDetail(value, DynamicQuery)
+                            Finally
+                                CS.DConnection.Connection.State()
+                                _ConnectionList.ConnectionsInSearch.Remove(CS)
+                                LogMessage(LogFile, CurrentReport.ViewName, "Running: " & CS.ConnectionName, False, "", "VDMFrame", 27893, CS)
+                            End Try
                             'end delayed load
 
                         Else
@@ -859,11 +863,13 @@ Partial Public Class ParameterWizard
                                 _ConnectionList.ConnectionsInSearch.Add(CS)
                             End If
 
-                            CS.FillDetail(value, DynamicQuery)
-
-                            CS.DConnection.Connection.State()
-                            _ConnectionList.ConnectionsInSearch.Remove(CS)
-                            LogMessage(LogFile, CurrentReport.ViewName, "Running: " & CS.ConnectionName, False, "", "VDMFrame", 27895, CS)
+                            Try
+                                CS.FillDetail(value, DynamicQuery)
+                            Finally
+                                CS.DConnection.Connection.State()
+                                _ConnectionList.ConnectionsInSearch.Remove(CS)
+                                LogMessage(LogFile, CurrentReport.ViewName, "Running: " & CS.ConnectionName, False, "", "VDMFrame", 27895, CS)
+                            End Try
                             'end delayed load
 
                         Else
@@ -1180,11 +1186,13 @@ Partial Public Class ParameterWizard
                                 _ConnectionList.ConnectionsInSearch.Add(CS)
                             End If
 
-                            CS.FillDetail(value, DynamicQuery)
-
-                            CS.DConnection.Connection.State()
-                            _ConnectionList.ConnectionsInSearch.Remove(CS)
-                            LogMessage(LogFile, CurrentReport.ViewName, "Running: " & CS.ConnectionName, False, "", "VDMFrame", 27896, CS)
+                            Try
+                                CS.FillDetail(value, DynamicQuery)
+                            Finally
+                                CS.DConnection.Connection.State()
+                                _ConnectionList.ConnectionsInSearch.Remove(CS)
+                                LogMessage(LogFile, CurrentReport.ViewName, "Running: " & CS.ConnectionName, False, "", "VDMFrame", 27896, CS)
+                            End Try
                             'end delayed load
 
                         Else
