@@ -25,6 +25,7 @@ Partial Public Class ParameterWizard
         e.Graphics.DrawLine(leftArrow, New Point(16 * widthscale, 10 * heightscale), New Point(10 * widthscale, 5 * heightscale))
         e.Graphics.DrawLine(leftArrow, New Point(16 * widthscale, 10 * heightscale), New Point(10 * widthscale, 15 * heightscale))
         e.Graphics.DrawLine(leftArrow, New Point(16 * widthscale, 10 * heightscale), New Point(4 * widthscale, 10 * heightscale))
+        leftArrow.Dispose()
     End Sub
 
     Private Sub TxtItems_KeyDown(sender As Object, e As KeyEventArgs)
@@ -105,7 +106,7 @@ Partial Public Class ParameterWizard
                                 End If
                             Next
                             If FoundVal Then
-                                SelectedList.Items.Add(ReturnedVal)
+                                If Not SelectedList.Items.Contains(ReturnedVal) Then SelectedList.Items.Add(ReturnedVal)
                             Else
                                 ' Rejected pieces are collected so that one message covers them
                                 ' all, instead of one message per value.
@@ -153,7 +154,7 @@ Partial Public Class ParameterWizard
                         End If
                     Next
                     If FoundVal Then
-                        SelectedList.Items.Add(ReturnedVal)
+                        If Not SelectedList.Items.Contains(ReturnedVal) Then SelectedList.Items.Add(ReturnedVal)
                     Else
                         XtraMessageBox.Show($"{ValueEdit.Text} is restricted, it is not present in the available values.", "Restricted")
                     End If
@@ -207,7 +208,7 @@ Partial Public Class ParameterWizard
                             End If
                         Next
                         If FoundVal Then
-                            SelectedList.Items.Add(ReturnedVal)
+                            If Not SelectedList.Items.Contains(ReturnedVal) Then SelectedList.Items.Add(ReturnedVal)
                         Else
                             RestrictedCount.Add(a.Trim)
                         End If
@@ -248,7 +249,7 @@ Partial Public Class ParameterWizard
                     End If
                 Next
                 If FoundVal Then
-                    SelectedList.Items.Add(ReturnedVal)
+                    If Not SelectedList.Items.Contains(ReturnedVal) Then SelectedList.Items.Add(ReturnedVal)
                 Else
                     XtraMessageBox.Show($"{ValueEdit.Text} is restricted, it is not present in the available values.", "Restricted")
                 End If
@@ -268,6 +269,7 @@ Partial Public Class ParameterWizard
         ' The single chevron points right, with its tip at (16,12) and arms reaching back to x=6.
         e.Graphics.DrawLine(leftArrow, New Point(16 * widthscale, 12 * heightscale), New Point(6 * widthscale, 4 * heightscale))
         e.Graphics.DrawLine(leftArrow, New Point(16 * widthscale, 12 * heightscale), New Point(6 * widthscale, 20 * heightscale))
+        leftArrow.Dispose()
     End Sub
 
     Private Sub RemoveButtonPaint(sender As Object, e As PaintEventArgs)
@@ -275,6 +277,7 @@ Partial Public Class ParameterWizard
         e.Graphics.SmoothingMode = Drawing2D.SmoothingMode.HighQuality
         e.Graphics.DrawLine(leftArrow, New Point(6 * widthscale, 12 * heightscale), New Point(16 * widthscale, 4 * heightscale))
         e.Graphics.DrawLine(leftArrow, New Point(6 * widthscale, 12 * heightscale), New Point(16 * widthscale, 20 * heightscale))
+        leftArrow.Dispose()
     End Sub
 
     Private Sub AddAllButtonPaint(sender As Object, e As PaintEventArgs)
@@ -285,6 +288,7 @@ Partial Public Class ParameterWizard
         e.Graphics.DrawLine(rightArrow, New Point(14 * widthscale, 12 * heightscale), New Point(4 * widthscale, 20 * heightscale))
         e.Graphics.DrawLine(rightArrow, New Point(20 * widthscale, 12 * heightscale), New Point(10 * widthscale, 4 * heightscale))
         e.Graphics.DrawLine(rightArrow, New Point(20 * widthscale, 12 * heightscale), New Point(10 * widthscale, 20 * heightscale))
+        rightArrow.Dispose()
     End Sub
 
     Private Sub RemoveAllButtonPaint(sender As Object, e As PaintEventArgs)
@@ -294,6 +298,7 @@ Partial Public Class ParameterWizard
         e.Graphics.DrawLine(rightArrow, New Point(10 * widthscale, 12 * heightscale), New Point(20 * widthscale, 20 * heightscale))
         e.Graphics.DrawLine(rightArrow, New Point(4 * widthscale, 12 * heightscale), New Point(14 * widthscale, 4 * heightscale))
         e.Graphics.DrawLine(rightArrow, New Point(4 * widthscale, 12 * heightscale), New Point(14 * widthscale, 20 * heightscale))
+        rightArrow.Dispose()
     End Sub
 #End Region
 #Region "Functions and Subs"

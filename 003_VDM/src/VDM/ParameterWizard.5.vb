@@ -23,6 +23,7 @@ Partial Public Class ParameterWizard
         e.Graphics.DrawLine(p, New Point(16 * DPIX, 10 * DPI), New Point(10 * DPIX, 5 * DPI))
         e.Graphics.DrawLine(p, New Point(16 * DPIX, 10 * DPI), New Point(10 * DPIX, 15 * DPI))
         e.Graphics.DrawLine(p, New Point(16 * DPIX, 10 * DPI), New Point(4 * DPIX, 10 * DPI))
+        p.Dispose()
     End Sub
 
 #End Region
@@ -119,7 +120,7 @@ Partial Public Class ParameterWizard
                                 Next
 
                                 If valVal Then
-                                    lstValues.Items.Add(matchvalue)
+                                    If Not lstValues.Items.Contains(matchvalue) Then lstValues.Items.Add(matchvalue)
                                 Else
                                     added.Add(item.Trim)
                                 End If
@@ -166,7 +167,7 @@ Partial Public Class ParameterWizard
                         Next
 
                         If valVal Then
-                            lstValues.Items.Add(matchvalue)
+                            If Not lstValues.Items.Contains(matchvalue) Then lstValues.Items.Add(matchvalue)
                         Else
                             Dim result As DialogResult = XtraMessageBox.Show(String.Format("Value '{0}' is not available.", .Text), "Values not added")
                         End If
@@ -227,7 +228,7 @@ Partial Public Class ParameterWizard
                         Next
 
                         If valVal Then
-                            lstValues.Items.Add(matchvalue)
+                            If Not lstValues.Items.Contains(matchvalue) Then lstValues.Items.Add(matchvalue)
                         Else
                             added.Add(item.Trim)
                         End If
@@ -269,7 +270,7 @@ Partial Public Class ParameterWizard
                 Next
 
                 If valVal Then
-                    lstValues.Items.Add(matchvalue)
+                    If Not lstValues.Items.Contains(matchvalue) Then lstValues.Items.Add(matchvalue)
                 Else
                     Dim result As DialogResult = XtraMessageBox.Show(String.Format("Value '{0}' is not available.", txtValue.Text), "Values not added")
                 End If
@@ -287,6 +288,7 @@ Partial Public Class ParameterWizard
         ' A ">" chevron with its tip at (16,12) and arms back to x=6.
         e.Graphics.DrawLine(p, New Point(16 * DPIX, 12 * DPI), New Point(6 * DPIX, 4 * DPI))
         e.Graphics.DrawLine(p, New Point(16 * DPIX, 12 * DPI), New Point(6 * DPIX, 20 * DPI))
+        p.Dispose()
     End Sub
 
     Private Sub btnFilter_Remove_Paint(sender As Object, e As PaintEventArgs)
@@ -296,6 +298,7 @@ Partial Public Class ParameterWizard
         ' x=16.
         e.Graphics.DrawLine(p, New Point(6 * DPIX, 12 * DPI), New Point(16 * DPIX, 4 * DPI))
         e.Graphics.DrawLine(p, New Point(6 * DPIX, 12 * DPI), New Point(16 * DPIX, 20 * DPI))
+        p.Dispose()
     End Sub
 #End Region
 

@@ -37,6 +37,7 @@ Partial Public Class ParameterWizard
         e.Graphics.DrawLine(greenpen, New Point(14 * Dpiy, 12 * Dpix), New Point(4 * Dpiy, 20 * Dpix))
         e.Graphics.DrawLine(greenpen, New Point(20 * Dpiy, 12 * Dpix), New Point(10 * Dpiy, 4 * Dpix))
         e.Graphics.DrawLine(greenpen, New Point(20 * Dpiy, 12 * Dpix), New Point(10 * Dpiy, 20 * Dpix))
+        greenpen.Dispose()
     End Sub
 
     ''' <summary>
@@ -49,6 +50,7 @@ Partial Public Class ParameterWizard
         e.Graphics.DrawLine(greenpen, New Point(10 * Dpiy, 12 * Dpix), New Point(20 * Dpiy, 20 * Dpix))
         e.Graphics.DrawLine(greenpen, New Point(4 * Dpiy, 12 * Dpix), New Point(14 * Dpiy, 4 * Dpix))
         e.Graphics.DrawLine(greenpen, New Point(4 * Dpiy, 12 * Dpix), New Point(14 * Dpiy, 20 * Dpix))
+        greenpen.Dispose()
     End Sub
 
     ''' <summary>
