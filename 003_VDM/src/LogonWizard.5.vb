@@ -140,7 +140,7 @@ Partial Public Class LogonWizard
 
 
                     ' The completion page is chosen before any connection attempt. Every failure
-                    ' below is either shown in a message box or swallowed, so the wizard always
+                    ' below is shown in a message box, so the wizard always
                     ' advances to the completion page, whether or not the connection worked.
                     e.Page = CompletionWizardPage1
                     LblSelectedSchemas.Visible = True
@@ -488,7 +488,7 @@ Partial Public Class LogonWizard
                                 rev.ChangeUrl(TxtRevQServer.Text)
 
                                 ' This case has no Try of its own. A failure from the service
-                                ' skips the message box, and the wizard still advances.
+                                ' is shown by the outer Catch, and the wizard still advances.
                                 Dim RevDataset As DataSet = rev.GetReportsDataService(TxtRevQUsername.Text, TxtRevQPassword.Text, TxtRevQOrganization.Text, "SELECT TABLE_SCHEMA, TABLE_NAME, TABLE_TYPE FROM INFORMATION_SCHEMA.TABLES").Dataset
                                 Dim SCH As List(Of String) = GetSchemas(RevDataset.Tables(0), cmbConnectionType.Text, Nothing, "")
                                 SetSchemas(SCH)
@@ -540,7 +540,7 @@ Partial Public Class LogonWizard
                                         ' Values are placed by position, not by name, so every row
                                         ' must list its properties in the same order as the first
                                         ' row. A row with more properties than the first one
-                                        ' throws, and the outer Catch swallows it. Example: a
+                                        ' throws, and the outer Catch shows it. Example: a
                                         ' first row of TABLE_SCHEMA, TABLE_NAME, TABLE_TYPE gives
                                         ' columns 0, 1 and 2 in that order.
                                         dr.Item(nc) = col.First.Value
@@ -593,7 +593,7 @@ Partial Public Class LogonWizard
 
 
                     Catch ex As Exception
-
+                        DevExpress.XtraEditors.XtraMessageBox.Show(ex.Message)
                     End Try
 
                 End If
