@@ -129,7 +129,7 @@ Partial Public Class LogonWizard
     End Sub
     Private Sub BtnACETestConnection_Click(sender As Object, e As EventArgs) Handles BtnACETestConnection.Click
         Try
-            Dim client As New System.Net.WebClient
+            Using client As New System.Net.WebClient
             client.Encoding = System.Text.Encoding.UTF8
             client.QueryString = New System.Collections.Specialized.NameValueCollection()
             client.QueryString.Add("identifier", TxtACEReportName.Text)
@@ -175,6 +175,7 @@ Partial Public Class LogonWizard
             Else
                 XtraMessageBox.Show("Connection recieved no errors, but returned 0 test results.")
             End If
+            End Using
         Catch ex As Exception
             XtraMessageBox.Show(ex.Message)
         End Try
