@@ -32,7 +32,7 @@ Public Class MapFilesDownload
                 ' Sizes use decimal megabytes, so 2,500,000 bytes shows as 2.50 MB.
                 Label1.Text = Format(0, "0.00") & " kb/sec " & Format(Downloaded / 1000000, "0.00") & " MB of " & Format(FileSize / 1000000, "0.00") & " MB"
             Else
-                Dim dlSpeed As Double = (CurrentDownloadTotal / mStopWatch.Elapsed.Seconds)
+                Dim dlSpeed As Double = (CurrentDownloadTotal / mStopWatch.Elapsed.TotalSeconds)
 
                 Label1.Text = Format(dlSpeed / 1000, "0.00") & " kb/sec " & Format(Downloaded / 1000000, "0.00") & " MB of " & Format(FileSize / 1000000, "0.00") & " MB"
             End If
@@ -106,6 +106,11 @@ Public Class MapFilesDownload
         End Try
     End Sub
     Private Sub DownloadCompleted(sender As Object, e As System.ComponentModel.AsyncCompletedEventArgs)
+        If e.Error IsNot Nothing OrElse e.Cancelled Then
+            XtraMessageBox.Show("Error downloading package: " & If(e.Error IsNot Nothing, e.Error.Message, "Download cancelled."), "Error")
+            Me.Close()
+            Exit Sub
+        End If
         Try
             UnzipUpdate()
             Me.Close()

@@ -34,7 +34,7 @@ Public Class MapFilesDownload
                 Format(_receivedBytes / 1000000.0, "0.00") & " MB" & "  |  " & _
                 Format(_totalBytes / 1000000.0, "0.00") & " MB"
             Else
-                Dim speedKBPS As Double = _speed / CDbl(downloadStopwatch.Elapsed.Seconds)
+                Dim speedKBPS As Double = _speed / downloadStopwatch.Elapsed.TotalSeconds
                 Label1.Text = Format(speedKBPS / 1000, "0.00") & " KB/s" & "  |  " & _
                 Format(_receivedBytes / 1000000.0, "0.00") & " MB" & "  |  " & _
                 Format(_totalBytes / 1000000.0, "0.00") & " MB"
@@ -99,13 +99,14 @@ Public Class MapFilesDownload
             Me.ProgressBar1.Value = e.ProgressPercentage
             _totalBytes = e.TotalBytesToReceive
             _receivedBytes = e.BytesReceived
-            _speed = _receivedBytes - _speed
+            _speed = _receivedBytes
         Catch ex As Exception
         End Try
 
     End Sub
     Private Sub webclient_DownloadFileCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.AsyncCompletedEventArgs)
         Try
+            If e.Error IsNot Nothing Then Throw e.Error
             ' Any failure in the copy is caught below, and the form still closes.
             CopyMapsToProject()
             Me.Close()
