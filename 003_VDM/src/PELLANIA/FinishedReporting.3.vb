@@ -154,7 +154,7 @@ Partial Public Class FinishedReporting
 
                         Dim CopyTable = _MainMenu.DT_ContributionsList.Clone()
                         CopyTable.TableName = "ContributionTables"
-                        For i = 0 To _MainMenu.DT_Contributions.Rows.Count - 1
+                        For i = 0 To _MainMenu.DT_ContributionsList.Rows.Count - 1
                             Dim NewRow = CopyTable.NewRow
                             Dim OldRow = _MainMenu.DT_ContributionsList.Rows(i)
                             For j = 0 To _MainMenu.DT_ContributionsList.Columns.Count - 1
