@@ -117,6 +117,15 @@ Public Class SchedulerTests
         End Using
     End Sub
 
+    ' A job e-mail's reserved words: one without a [format] and next month's range are filled in.
+    <Fact>
+    Public Sub AJobEmailFillsInThisYearAndNextMonth()
+        Dim year = Date.Today.Year, nextMonth = Date.Today.AddMonths(1)
+        Dim first = New Date(nextMonth.Year, nextMonth.Month, 1)
+        Assert.Equal($"Sales {New Date(year, 1, 1).ToString("")} to {New Date(year, 12, 31).ToString("")}, due {first:yyyy-MM-dd} to {first.AddMonths(1).AddDays(-1):yyyy-MM-dd}",
+                     GlobalVars.CheckEmailItemForFormat("Sales {@THISYEAR}, due {@NEXTMONTH[yyyy-MM-dd]}"))
+    End Sub
+
     <Fact>
     Public Sub TheSchedulerCheckQueuesTheJobOfADueAppointment()
         Dim form As New VDMMain()
