@@ -151,4 +151,31 @@ Public Class RenderDashboardTests
         End Using
     End Sub
 
+    ' Insights' Select Data on a page whose pane holds a pivot: the snapshot a person picks with Load becomes the pivot's data.
+    <Fact>
+    Public Sub SelectDataLoadsThePickedSnapshotIntoAnInsightsPivot()
+        Dim run = Path.Combine(home, "Insights", "Sales", "Daily", "Run1")
+        Directory.CreateDirectory(run)
+        GlobalVars.VDMSettings.InsightsDirectory = Path.Combine(home, "Insights") & "/"
+        Dim data As New DataSet("Data")
+        data.Tables.Add(Sales())
+        data.WriteXml(Path.Combine(run, "a.xml"), XmlWriteMode.WriteSchema)
+        Using insights As New Insights(), pivot As New DevExpress.XtraPivotGrid.PivotGridControl(), person As New System.Windows.Forms.Timer With {.Interval = 100, .Enabled = True}
+            AddHandler person.Tick, Sub()
+                                        For Each f In Application.OpenForms.OfType(Of InsightsDataSelection)().Where(Function(x) x.Visible).ToList()
+                                            f.btnLoad.PerformClick()
+                                        Next
+                                    End Sub
+            GlobalVars.widthscale = 1 : GlobalVars.heightscale = 1 ' as the start sets them
+            insights.Show()
+            insights.BtnAddPage.PerformClick()
+            Dim page = DirectCast(GetType(Insights).GetField("Settings", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(insights), InsightsSettings).SelectedPage
+            page.Panes(0).Schedule = "Sales" : page.Panes(0).View = "Daily" : page.Panes(0).Execution = "Run1" : page.Panes(0).ControlType = "PivotGrid"
+            page.Created = True
+            insights.NavigationPaneInsights.SelectedPage.Controls(0).Controls.Add(pivot)
+            insights.BtnSelectData.PerformClick()
+            Assert.Equal(4, DirectCast(pivot.DataSource, DataTable).Rows.Count)
+        End Using
+    End Sub
+
 End Class
