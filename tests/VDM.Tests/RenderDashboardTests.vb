@@ -178,4 +178,22 @@ Public Class RenderDashboardTests
         End Using
     End Sub
 
+    ' Insights' New Layout with unsaved pages: Yes, then Cancel in the Save As dialog, keeps the pages.
+    <Fact>
+    Public Sub NewLayoutKeepsTheUnsavedPagesWhenTheirSaveAsIsCancelled()
+        Using insights As New Insights(), person As New System.Windows.Forms.Timer With {.Interval = 100, .Enabled = True}
+            AddHandler person.Tick, Sub()
+                                        For Each f In Application.OpenForms.Cast(Of Form)().Where(Function(x) x.Visible AndAlso x IsNot insights).ToList()
+                                            f.Controls.OfType(Of Button)().FirstOrDefault(Function(b) b.Text.Replace("&", "") = If(f.Text = "Save Changes", "Yes", "Cancel"))?.PerformClick()
+                                        Next
+                                    End Sub
+            GlobalVars.widthscale = 1 : GlobalVars.heightscale = 1
+            insights.Show()
+            insights.BtnNewLayout.PerformClick()
+            insights.BtnAddPage.PerformClick()
+            insights.BtnNewLayout.PerformClick()
+            Assert.Equal(1, insights.NavigationPaneInsights.Pages.Count)
+        End Using
+    End Sub
+
 End Class
