@@ -85,6 +85,20 @@ Public Class BridgitTests
         Assert.True(File.Exists(index))
     End Sub
 
+    ' An index saved before entries had description tokens still loads read-only, as MCP's retrieve reads it.
+    <Fact>
+    Public Sub AnOlderKnowledgeIndexLoadsReadOnly()
+        Dim index = Path.Combine(configHome, "old.knowledge.index.db")
+        Dim store As New KnowledgeRetrievalSqliteStore()
+        store.SaveIndex(index, New KnowledgeRetrievalIndex With {.Entries = New List(Of KnowledgeRetrievalIndexEntry) From {New KnowledgeRetrievalIndexEntry With {.Category = "memory", .SourceId = "m1"}}})
+        Using connection As New Microsoft.Data.Sqlite.SqliteConnection("Data Source=" & index & ";Pooling=False"), command = connection.CreateCommand()
+            connection.Open()
+            command.CommandText = "ALTER TABLE entries DROP COLUMN description_tokens_json;"
+            command.ExecuteNonQuery()
+        End Using
+        Assert.Equal("m1", store.LoadIndex(index, Nothing, True).Entries.Single().SourceId)
+    End Sub
+
     ' The Schema Refresh status item that Refresh Schema's prompt points to stands in the editor's status bar.
     <Fact>
     Public Sub TheKnowledgeEditorsStatusBarHoldsTheSchemaRefreshItem()
