@@ -71,6 +71,13 @@ Public Class SchedulerTests
         Assert.Equal({"Details"}, original.CombinedExport.Order)
     End Sub
 
+    ' A job's command that names an exported file in another letter case is processed and run, not looped on for ever.
+    <Fact>
+    Public Sub ACommandNamingAnExportInLowerCaseIsRun()
+        Dim execution As New SchedulerExecution With {.EnableCommandPostProcess = True, .CommandText = "copy details.pdf.fullname"}
+        Assert.True(Threading.Tasks.Task.Run(AddressOf execution.PostCommandProcessing).Wait(30000))
+    End Sub
+
     ' Next on the execution wizard's first page goes to the page of the export ticked there, past the unticked ones.
     <Fact>
     Public Sub TheExecutionWizardGoesToThePageOfTheTickedExport()
