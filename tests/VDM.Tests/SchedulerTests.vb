@@ -78,6 +78,22 @@ Public Class SchedulerTests
         Assert.True(Threading.Tasks.Task.Run(AddressOf execution.PostCommandProcessing).Wait(30000))
     End Sub
 
+    ' An execution added after another was removed gets a name no other execution of the view has.
+    <Fact>
+    Public Sub AnExecutionAddedAfterARemovalHasAnOwnName()
+        SchedulerVariables.SelectedASView = New SchedulerView
+        Using form As New SchedulerExecutionForm
+            form.Values.AddRange({"Execution1", "Execution2", "Execution3"}.Select(Function(n) New SchedulerExecution With {.JobName = n}))
+            form.Show()
+            form.LstValues.SelectedIndex = 0
+            form.BtnRemove.PerformClick()
+
+            form.BtnAdd.PerformClick()
+
+            Assert.Equal(3, form.Values.Select(Function(v) v.JobName).Distinct().Count())
+        End Using
+    End Sub
+
     ' Next on the execution wizard's first page goes to the page of the export ticked there, past the unticked ones.
     <Fact>
     Public Sub TheExecutionWizardGoesToThePageOfTheTickedExport()
