@@ -111,6 +111,26 @@ Public Class SchedulerTests
         End Using
     End Sub
 
+    ' Cancelling the date format editor of an export keeps the format the execution had.
+    <Fact>
+    Public Sub CancellingTheDateFormatEditorKeepsTheExportsDateFormat()
+        VdmMcpQueryViewStore.Save(dir, "Database Files", "SELECT 1", "Orders.vdm", "2026.11.10.0")
+        SchedulerVariables.SelectedASView = New SchedulerView With {.View = Path.Combine(dir, "Orders.vdm")}
+        Using wizard As New SchedulerWizard, closer As New Timer With {.Interval = 100, .Enabled = True}
+            wizard.Show()
+            wizard.TxtJobName.Text = "Nightly"
+            wizard.CmbConnection.Text = "Database Files"
+            wizard.ChkExportDetails.Checked = True
+            wizard.WizardControl1.ClickNext()
+            wizard.TxtDetailsDateFormat.EditValue = "yyyyMMdd"
+            AddHandler closer.Tick, Sub() Application.OpenForms.OfType(Of DevExpress.XtraReports.Design.XRFormatStringEditorForm)().FirstOrDefault()?.Close()
+
+            wizard.BtnDetailsDateFormat.PerformClick()
+
+            Assert.Equal("yyyyMMdd", wizard.ASJob.Details.DateFormat)
+        End Using
+    End Sub
+
     ' A start typed into the appointment form key by key is the appointment's start.
     <Fact>
     Public Sub AStartTypedIntoTheAppointmentFormIsTheAppointmentsStart()
