@@ -34,7 +34,7 @@ Public Class ViewRunTests
         GlobalVars.RunInfo = New CurrentInfo()
         Dim unused = Main.Handle
         Main.chkUseAdvancedQuery.Checked = False ' the window is shared: a test run before may have left its advanced query ticked
-        CallMain("ResetTLGroup", False) : CallMain("ResetTLSummary", False) ' and its group and sum rows: a search then sums them on a thread whose end came in a later test
+        CallMain("ResetTLGroup", False) : CallMain("ResetTLSummary", False) : CallMain("ResetTLFilter", False) ' and its group, sum and filter rows: a search then sums them on a thread whose end came in a later test
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -188,6 +188,29 @@ Public Class ViewRunTests
         CallMain("StartPrep", Connection())
 
         Assert.EndsWith("WHERE  (customers.city = 'Berlin' And  orders.amount > 5) AND orders.customer_id = customers.id", Connection().Query.Trim())
+    End Sub
+
+    ' A person indents the second filter row under the first with its row's indent button, then clicks it and removes it with its - button.
+    <Fact>
+    Public Sub RemovingAnIndentedFilterRowTakesItsConditionOutOfTheStatement()
+        BuildView()
+        CallMain("ResetTLFilter", False)
+        Dim filter = CellEditors(Main.TLFilter)
+        filter(0).Text = "customers.city" : filter(2).Text = "Berlin"
+        Dim row = Function() Main.TLFilter.Controls.OfType(Of DevExpress.XtraEditors.ButtonEdit)().Last()
+        Dim press = Sub(kind As DevExpress.XtraEditors.Controls.ButtonPredefines) row().PerformClick(row().Properties.Buttons.First(Function(b) b.Kind = kind))
+        press(DevExpress.XtraEditors.Controls.ButtonPredefines.Plus)
+        filter = CellEditors(Main.TLFilter)
+        filter(0).Text = "orders.amount" : filter(1).Text = "Greater than" : filter(2).Text = "5"
+        press(DevExpress.XtraEditors.Controls.ButtonPredefines.MoveUp)
+        Main.TLFilter.FocusedNode = Main.TLFilter.Nodes(0).Nodes(0) ' a person clicks the indented row
+        System.Windows.Forms.Application.DoEvents()
+        press(DevExpress.XtraEditors.Controls.ButtonPredefines.Minus)
+
+        CallMain("StartPrep", Connection())
+
+        Assert.Contains("customers.city = 'Berlin'", Connection().Query)
+        Assert.DoesNotContain("amount >", Connection().Query)
     End Sub
 
     ' A person picks a parameter of the view as a filter's value in the menu the value box's + button opens.
