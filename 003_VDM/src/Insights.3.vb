@@ -201,7 +201,7 @@ Partial Public Class Insights
                     For Each c As Object In np.Controls
                         ' Visualisation controls sit one level down, inside each container control
                         ' of the page, so only the page's grandchildren are examined and disposed.
-                        For Each cc As Object In c.controls
+                        For Each cc As Object In New System.Collections.ArrayList(CType(c, Control).Controls)
                             Try
                                 If TypeOf cc Is GridControl Then
                                     Try
@@ -294,6 +294,8 @@ Partial Public Class Insights
         Else
             ' On a revisit nothing is rebuilt; only the ribbon is set from the first pane's
             ' ControlType.
+            RibbonPage2.Visible = False
+            DocumentViewerRibbonController1.DocumentViewer = Nothing
             If InsightPage.Panes.Count > 0 Then
                 If InsightPage.Panes(0).ControlType = "FinishedReport" Then
                     BtnPrintPreview.Visibility = DevExpress.XtraBars.BarItemVisibility.Always
@@ -360,7 +362,7 @@ Partial Public Class Insights
 
     Private Function LoadData(ByVal Pane As InsightsPane, ByVal ScheduleName As String, ByVal View As String, ByVal Execution As String) As DataSet
         Dim Ds As New DataSet
-        ' Any failure is swallowed, including a missing directory, no XML file (First throws) or
+        ' Any failure is logged but not rethrown, including a missing directory, no XML file (First throws) or
         ' unreadable XML. The DataSet is then returned empty or partly filled, and callers get no
         ' error signal.
         Try
@@ -377,6 +379,7 @@ Partial Public Class Insights
             Ds.ReadXml(myFile.FullName)
             WriteLog(ProcessID, "", "Data file read sucessfully.", False, "", "Info", 9003, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
         Catch ex As Exception
+            WriteLog(ProcessID, "", "Error reading Data File: " & ex.Message, False, "", "Error", 9001, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
 
         End Try
         Return Ds

@@ -136,6 +136,7 @@ Partial Public Class SchedulerWizard
         e.Graphics.DrawLine(myPen, New Point(16 * widthscale, 10 * heightscale), New Point(10 * widthscale, 5 * heightscale))
         e.Graphics.DrawLine(myPen, New Point(16 * widthscale, 10 * heightscale), New Point(10 * widthscale, 15 * heightscale))
         e.Graphics.DrawLine(myPen, New Point(16 * widthscale, 10 * heightscale), New Point(4 * widthscale, 10 * heightscale))
+        myPen.Dispose()
 
 
     End Sub
@@ -198,7 +199,7 @@ Partial Public Class SchedulerWizard
                 Dim removed As New List(Of String)
 
                 For Each v As String In values
-                    If Not ListBox.Items.Contains(v.Trim()) Then
+                    If v.Trim() <> "" AndAlso Not ListBox.Items.Contains(v.Trim()) Then
                         If Restrict Then
                             Dim IsPresent As Boolean = True
 
@@ -296,7 +297,7 @@ Partial Public Class SchedulerWizard
             Dim removed As New List(Of String)
 
             For Each v As String In values
-                If Not ListBox.Items.Contains(v.Trim()) Then
+                If v.Trim() <> "" AndAlso Not ListBox.Items.Contains(v.Trim()) Then
                     If Restrict Then
                         Dim IsPresent As Boolean = True
 
@@ -375,6 +376,7 @@ Partial Public Class SchedulerWizard
 
         e.Graphics.DrawLine(myPen, New Point(16 * widthscale, 12 * heightscale), New Point(6 * widthscale, 4 * heightscale))
         e.Graphics.DrawLine(myPen, New Point(16 * widthscale, 12 * heightscale), New Point(6 * widthscale, 20 * heightscale))
+        myPen.Dispose()
 
     End Sub
 
@@ -385,6 +387,7 @@ Partial Public Class SchedulerWizard
 
         e.Graphics.DrawLine(myPen, New Point(6 * widthscale, 12 * heightscale), New Point(16 * widthscale, 4 * heightscale))
         e.Graphics.DrawLine(myPen, New Point(6 * widthscale, 12 * heightscale), New Point(16 * widthscale, 20 * heightscale))
+        myPen.Dispose()
 
     End Sub
 
@@ -398,6 +401,7 @@ Partial Public Class SchedulerWizard
 
         e.Graphics.DrawLine(myPen, New Point(20 * widthscale, 12 * heightscale), New Point(10 * widthscale, 4 * heightscale))
         e.Graphics.DrawLine(myPen, New Point(20 * widthscale, 12 * heightscale), New Point(10 * widthscale, 20 * heightscale))
+        myPen.Dispose()
 
     End Sub
 

@@ -151,4 +151,49 @@ Public Class RenderDashboardTests
         End Using
     End Sub
 
+    ' Insights' Select Data on a page whose pane holds a pivot: the snapshot a person picks with Load becomes the pivot's data.
+    <Fact>
+    Public Sub SelectDataLoadsThePickedSnapshotIntoAnInsightsPivot()
+        Dim run = Path.Combine(home, "Insights", "Sales", "Daily", "Run1")
+        Directory.CreateDirectory(run)
+        GlobalVars.VDMSettings.InsightsDirectory = Path.Combine(home, "Insights") & "/"
+        Dim data As New DataSet("Data")
+        data.Tables.Add(Sales())
+        data.WriteXml(Path.Combine(run, "a.xml"), XmlWriteMode.WriteSchema)
+        Using insights As New Insights(), pivot As New DevExpress.XtraPivotGrid.PivotGridControl(), person As New System.Windows.Forms.Timer With {.Interval = 100, .Enabled = True}
+            AddHandler person.Tick, Sub()
+                                        For Each f In Application.OpenForms.OfType(Of InsightsDataSelection)().Where(Function(x) x.Visible).ToList()
+                                            f.btnLoad.PerformClick()
+                                        Next
+                                    End Sub
+            GlobalVars.widthscale = 1 : GlobalVars.heightscale = 1 ' as the start sets them
+            insights.Show()
+            insights.BtnAddPage.PerformClick()
+            Dim page = DirectCast(GetType(Insights).GetField("Settings", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(insights), InsightsSettings).SelectedPage
+            page.Panes(0).Schedule = "Sales" : page.Panes(0).View = "Daily" : page.Panes(0).Execution = "Run1" : page.Panes(0).ControlType = "PivotGrid"
+            page.Created = True
+            insights.NavigationPaneInsights.SelectedPage.Controls(0).Controls.Add(pivot)
+            insights.BtnSelectData.PerformClick()
+            Assert.Equal(4, DirectCast(pivot.DataSource, DataTable).Rows.Count)
+        End Using
+    End Sub
+
+    ' Insights' New Layout with unsaved pages: Yes, then Cancel in the Save As dialog, keeps the pages.
+    <Fact>
+    Public Sub NewLayoutKeepsTheUnsavedPagesWhenTheirSaveAsIsCancelled()
+        Using insights As New Insights(), person As New System.Windows.Forms.Timer With {.Interval = 100, .Enabled = True}
+            AddHandler person.Tick, Sub()
+                                        For Each f In Application.OpenForms.Cast(Of Form)().Where(Function(x) x.Visible AndAlso x IsNot insights).ToList()
+                                            f.Controls.OfType(Of Button)().FirstOrDefault(Function(b) b.Text.Replace("&", "") = If(f.Text = "Save Changes", "Yes", "Cancel"))?.PerformClick()
+                                        Next
+                                    End Sub
+            GlobalVars.widthscale = 1 : GlobalVars.heightscale = 1
+            insights.Show()
+            insights.BtnNewLayout.PerformClick()
+            insights.BtnAddPage.PerformClick()
+            insights.BtnNewLayout.PerformClick()
+            Assert.Equal(1, insights.NavigationPaneInsights.Pages.Count)
+        End Using
+    End Sub
+
 End Class

@@ -71,6 +71,29 @@ Public Class SchedulerTests
         Assert.Equal({"Details"}, original.CombinedExport.Order)
     End Sub
 
+    ' A job's command that names an exported file in another letter case is processed and run, not looped on for ever.
+    <Fact>
+    Public Sub ACommandNamingAnExportInLowerCaseIsRun()
+        Dim execution As New SchedulerExecution With {.EnableCommandPostProcess = True, .CommandText = "copy details.pdf.fullname"}
+        Assert.True(Threading.Tasks.Task.Run(AddressOf execution.PostCommandProcessing).Wait(30000))
+    End Sub
+
+    ' An execution added after another was removed gets a name no other execution of the view has.
+    <Fact>
+    Public Sub AnExecutionAddedAfterARemovalHasAnOwnName()
+        SchedulerVariables.SelectedASView = New SchedulerView
+        Using form As New SchedulerExecutionForm
+            form.Values.AddRange({"Execution1", "Execution2", "Execution3"}.Select(Function(n) New SchedulerExecution With {.JobName = n}))
+            form.Show()
+            form.LstValues.SelectedIndex = 0
+            form.BtnRemove.PerformClick()
+
+            form.BtnAdd.PerformClick()
+
+            Assert.Equal(3, form.Values.Select(Function(v) v.JobName).Distinct().Count())
+        End Using
+    End Sub
+
     ' Next on the execution wizard's first page goes to the page of the export ticked there, past the unticked ones.
     <Fact>
     Public Sub TheExecutionWizardGoesToThePageOfTheTickedExport()
@@ -85,6 +108,26 @@ Public Class SchedulerTests
             wizard.WizardControl1.ClickNext()
 
             Assert.Same(wizard.WizardPageDetails, wizard.WizardControl1.SelectedPage)
+        End Using
+    End Sub
+
+    ' Cancelling the date format editor of an export keeps the format the execution had.
+    <Fact>
+    Public Sub CancellingTheDateFormatEditorKeepsTheExportsDateFormat()
+        VdmMcpQueryViewStore.Save(dir, "Database Files", "SELECT 1", "Orders.vdm", "2026.11.10.0")
+        SchedulerVariables.SelectedASView = New SchedulerView With {.View = Path.Combine(dir, "Orders.vdm")}
+        Using wizard As New SchedulerWizard, closer As New Timer With {.Interval = 100, .Enabled = True}
+            wizard.Show()
+            wizard.TxtJobName.Text = "Nightly"
+            wizard.CmbConnection.Text = "Database Files"
+            wizard.ChkExportDetails.Checked = True
+            wizard.WizardControl1.ClickNext()
+            wizard.TxtDetailsDateFormat.EditValue = "yyyyMMdd"
+            AddHandler closer.Tick, Sub() Application.OpenForms.OfType(Of DevExpress.XtraReports.Design.XRFormatStringEditorForm)().FirstOrDefault()?.Close()
+
+            wizard.BtnDetailsDateFormat.PerformClick()
+
+            Assert.Equal("yyyyMMdd", wizard.ASJob.Details.DateFormat)
         End Using
     End Sub
 
@@ -115,6 +158,15 @@ Public Class SchedulerTests
 
             Assert.True(form.RibbonControl1.RectangleToScreen(form.RibbonControl1.ClientRectangle).Top >= Screen.FromControl(form).WorkingArea.Top, form.Bounds.ToString())
         End Using
+    End Sub
+
+    ' A job e-mail's reserved words: one without a [format] and next month's range are filled in.
+    <Fact>
+    Public Sub AJobEmailFillsInThisYearAndNextMonth()
+        Dim year = Date.Today.Year, nextMonth = Date.Today.AddMonths(1)
+        Dim first = New Date(nextMonth.Year, nextMonth.Month, 1)
+        Assert.Equal($"Sales {New Date(year, 1, 1).ToString("")} to {New Date(year, 12, 31).ToString("")}, due {first:yyyy-MM-dd} to {first.AddMonths(1).AddDays(-1):yyyy-MM-dd}",
+                     GlobalVars.CheckEmailItemForFormat("Sales {@THISYEAR}, due {@NEXTMONTH[yyyy-MM-dd]}"))
     End Sub
 
     <Fact>
