@@ -42,6 +42,16 @@ Partial Module GlobalVars
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Reads the data service's JSON answer to Request. The response is closed also when the read
+    ''' fails.
+    ''' </summary>
+    Private Function ReadStandardQueryResult(Request As System.Net.WebRequest) As StandardQueryResult
+        Using WResponse As System.Net.WebResponse = Request.GetResponse(), SR As New System.IO.StreamReader(WResponse.GetResponseStream())
+            Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of StandardQueryResult)(SR.ReadToEnd())
+        End Using
+    End Function
+
     Public Function DataServiceConnectionOpen(Con As ConnectionSchema) As StandardQueryResult
         ' The endpoint name is appended directly, so DataServiceConnector is expected to have no
         ' trailing slash.
@@ -59,14 +69,7 @@ Partial Module GlobalVars
         Dim DS As System.IO.Stream = Request.GetRequestStream()
         DS.Write(iRequest, 0, iRequest.Length)
         DS.Close()
-        Using WResponse As System.Net.WebResponse = Request.GetResponse()
-            DS = WResponse.GetResponseStream()
-            Dim SR As System.IO.StreamReader = New System.IO.StreamReader(DS)
-            Dim LJSonResults As String = SR.ReadToEnd()
-            SR.Close()
-            DS.Close()
-            Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of StandardQueryResult)(LJSonResults)
-        End Using
+        Return ReadStandardQueryResult(Request)
     End Function
 
     Public Function DataServiceLoadTables(Con As ConnectionSchema, TableType As String) As StandardQueryResult
@@ -80,14 +83,7 @@ Partial Module GlobalVars
         Dim DS As System.IO.Stream = Request.GetRequestStream()
         DS.Write(iRequest, 0, iRequest.Length)
         DS.Close()
-        Using WResponse As System.Net.WebResponse = Request.GetResponse()
-            DS = WResponse.GetResponseStream()
-            Dim SR As System.IO.StreamReader = New System.IO.StreamReader(DS)
-            Dim LJSonResults As String = SR.ReadToEnd()
-            SR.Close()
-            DS.Close()
-            Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of StandardQueryResult)(LJSonResults)
-        End Using
+        Return ReadStandardQueryResult(Request)
     End Function
 
     Public Function DataServiceResolveHost(Con As ConnectionSchema) As StandardQueryResult
@@ -101,14 +97,7 @@ Partial Module GlobalVars
         Dim DS As System.IO.Stream = Request.GetRequestStream()
         DS.Write(iRequest, 0, iRequest.Length)
         DS.Close()
-        Using WResponse As System.Net.WebResponse = Request.GetResponse()
-            DS = WResponse.GetResponseStream()
-            Dim SR As System.IO.StreamReader = New System.IO.StreamReader(DS)
-            Dim LJSonResults As String = SR.ReadToEnd()
-            SR.Close()
-            DS.Close()
-            Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of StandardQueryResult)(LJSonResults)
-        End Using
+        Return ReadStandardQueryResult(Request)
     End Function
 
     Public Function DataServiceLoadTableColumns(Con As ConnectionSchema, TableName As String, TableSchema As String, TableType As String) As StandardQueryResult
@@ -122,14 +111,7 @@ Partial Module GlobalVars
         Dim DS As System.IO.Stream = Request.GetRequestStream()
         DS.Write(iRequest, 0, iRequest.Length)
         DS.Close()
-        Using WResponse As System.Net.WebResponse = Request.GetResponse()
-            DS = WResponse.GetResponseStream()
-            Dim SR As System.IO.StreamReader = New System.IO.StreamReader(DS)
-            Dim LJSonResults As String = SR.ReadToEnd()
-            SR.Close()
-            DS.Close()
-            Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of StandardQueryResult)(LJSonResults)
-        End Using
+        Return ReadStandardQueryResult(Request)
     End Function
 
     Public Function DataServiceStandardQuery(Con As DatabaseConnection, Query As String) As StandardQueryResult
@@ -145,14 +127,7 @@ Partial Module GlobalVars
         Dim DS As System.IO.Stream = Request.GetRequestStream()
         DS.Write(iRequest, 0, iRequest.Length)
         DS.Close()
-        Using WResponse As System.Net.WebResponse = Request.GetResponse()
-            DS = WResponse.GetResponseStream()
-            Dim SR As System.IO.StreamReader = New System.IO.StreamReader(DS)
-            Dim LJSonResults As String = SR.ReadToEnd()
-            SR.Close()
-            DS.Close()
-            Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of StandardQueryResult)(LJSonResults)
-        End Using
+        Return ReadStandardQueryResult(Request)
     End Function
 
     Public Function DataServiceDataSourceInformation(Con As ConnectionSchema) As StandardQueryResult
@@ -166,14 +141,7 @@ Partial Module GlobalVars
         Dim DS As System.IO.Stream = Request.GetRequestStream()
         DS.Write(iRequest, 0, iRequest.Length)
         DS.Close()
-        Using WResponse As System.Net.WebResponse = Request.GetResponse()
-            DS = WResponse.GetResponseStream()
-            Dim SR As System.IO.StreamReader = New System.IO.StreamReader(DS)
-            Dim LJSonResults As String = SR.ReadToEnd()
-            SR.Close()
-            DS.Close()
-            Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of StandardQueryResult)(LJSonResults)
-        End Using
+        Return ReadStandardQueryResult(Request)
     End Function
 
     Public Sub SendUsage()
