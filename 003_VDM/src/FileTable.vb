@@ -2436,28 +2436,14 @@ Public Class FileTable
 
                                     'Add filename if selected.
                                     If m_AddFileName Then
-                                        Dim loc As Integer = 0
-                                        Dim dt As DataTable = m_StructuredTable
-                                        For i As Integer = 0 To dt.Rows.Count - 1
-                                            If dt.Rows(i)(0) = "DBFFileName" Then
-                                                loc = i
-                                                Exit For
-                                            End If
-                                        Next
-                                        RowIRead(loc) = Location
+                                        Dim loc As Integer = AddedFieldIndex("DBFFileName")
+                                        If loc >= 0 Then RowIRead(loc) = Location
                                     End If
 
                                     'Add import date if selected.
                                     If m_AddImportDate Then
-                                        Dim loc As Integer = 0
-                                        Dim dt As DataTable = m_StructuredTable
-                                        For i As Integer = 0 To dt.Rows.Count - 1
-                                            If dt.Rows(i)(0) = "DBFImportDate" Then
-                                                loc = i
-                                                Exit For
-                                            End If
-                                        Next
-                                        RowIRead(loc) = DateTime.Now
+                                        Dim loc As Integer = AddedFieldIndex("DBFImportDate")
+                                        If loc >= 0 Then RowIRead(loc) = DateTime.Now
                                     End If
                                     For i As Integer = 0 To Expressions.Count - 1
                                         For j As Integer = 0 To m_Table.Columns.Count - 1

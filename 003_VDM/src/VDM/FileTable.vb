@@ -561,42 +561,14 @@ Public Class FileTable
                 row.ItemArray = fields
 
                 If m_AddFileName Then
-                    Dim fileNameIndex As Integer = -1
-
-                    ' The file-name column is found by matching structure column 0 against the
-                    ' ColumnName resource, and the matching row's index is used as the column
-                    ' index. Structure rows must therefore be in table column order. Without a
-                    ' structure the table's columns are searched by name. If nothing matches, no
-                    ' column is written.
-                    Dim lookupTable As DataTable = m_StruturedTable
-                    If m_StruturedTable Is Nothing Then
-                        fileNameIndex = m_Table.Columns.IndexOf(My.Resources.ColumnName)
-                    Else
-                        For ii = 0 To lookupTable.Rows.Count - 1
-                            If lookupTable.Rows(ii)(0) = My.Resources.ColumnName Then
-                                fileNameIndex = ii
-                                Exit For
-                            End If
-                        Next
-                    End If
+                    ' Structure rows must be in table column order: the matching row's index is used as the
+                    ' column index.
+                    Dim fileNameIndex As Integer = AddedFieldIndex(My.Resources.ColumnName)
                     If fileNameIndex >= 0 Then row(fileNameIndex) = fileName
                 End If
 
                 If m_AddImportDate Then
-                    Dim importDateIndex As Integer = -1
-
-                    Dim lookupTable As DataTable = m_StruturedTable
-                    If m_StruturedTable Is Nothing Then
-                        importDateIndex = m_Table.Columns.IndexOf(My.Resources.ImportDate)
-                    Else
-                        For ii = 0 To lookupTable.Rows.Count - 1
-                            If lookupTable.Rows(ii)(0) = My.Resources.ImportDate Then
-                                importDateIndex = ii
-                                Exit For
-                            End If
-                        Next
-                    End If
-
+                    Dim importDateIndex As Integer = AddedFieldIndex(My.Resources.ImportDate)
                     ' Each row gets its own DateTime.Now, so rows of one file can carry slightly
                     ' different import times.
                     If importDateIndex >= 0 Then row(importDateIndex) = DateTime.Now
@@ -711,32 +683,12 @@ Public Class FileTable
                 ' Without a structure, the file-name and import-date columns are looked up by
                 ' name among the table's columns; if there is none, nothing is written.
                 If m_AddFileName = True Then
-                    Dim fileNameIndex As Integer = -1
-                    If m_StruturedTable Is Nothing Then
-                        fileNameIndex = m_Table.Columns.IndexOf(My.Resources.ColumnName)
-                    Else
-                        For bb = 0 To m_StruturedTable.Rows.Count - 1
-                            If m_StruturedTable.Rows(bb).Item(0) = My.Resources.ColumnName Then
-                                fileNameIndex = bb
-                                Exit For
-                            End If
-                        Next
-                    End If
+                    Dim fileNameIndex As Integer = AddedFieldIndex(My.Resources.ColumnName)
                     If fileNameIndex >= 0 Then row.Item(fileNameIndex) = fileName
                 End If
 
                 If m_AddImportDate Then
-                    Dim importDateIndex As Integer = -1
-                    If m_StruturedTable Is Nothing Then
-                        importDateIndex = m_Table.Columns.IndexOf(My.Resources.ImportDate)
-                    Else
-                        For bb = 0 To m_StruturedTable.Rows.Count - 1
-                            If m_StruturedTable.Rows(bb).Item(0) = My.Resources.ImportDate Then
-                                importDateIndex = bb
-                                Exit For
-                            End If
-                        Next
-                    End If
+                    Dim importDateIndex As Integer = AddedFieldIndex(My.Resources.ImportDate)
                     If importDateIndex >= 0 Then row.Item(importDateIndex) = DateTime.Now
                 End If
 
@@ -824,6 +776,20 @@ Public Class FileTable
             Globals.CreateException(Globals.GeneralErrorType, "", My.Resources.ERROR & vbCrLf & fileName & My.Resources.Record & recordCount & My.Resources.ColonSpace & ex.Message, False, My.Resources.FileTableImport, My.Resources.System, 50510, Globals.ConnectionManager.ReturnConnection(Globals.ConnectionManager.SelectedConnection))
         End Try
     End Sub
+
+    ''' <summary>
+    ''' The column of an added field (the ColumnName or ImportDate resource): its row in the
+    ''' structure table, or its column in the table when there is no structure; -1 when it has
+    ''' neither.
+    ''' </summary>
+    Private Function AddedFieldIndex(ByVal name As String) As Integer
+        If m_StruturedTable Is Nothing Then Return m_Table.Columns.IndexOf(name)
+        For i As Integer = 0 To m_StruturedTable.Rows.Count - 1
+            If m_StruturedTable.Rows(i)(0) = name Then Return i
+        Next
+        Return -1
+    End Function
+
     ''' <summary>
     ''' Function that will return the records of a delimited or fixed width file.
     ''' </summary>
@@ -2066,32 +2032,12 @@ Public Class FileTable
                 ' Without a structure, the file-name and import-date columns are looked up by
                 ' name among the table's columns.
                 If m_AddFileName = True Then
-                    Dim fileNameIndex As Integer = -1
-                    If m_StruturedTable Is Nothing Then
-                        fileNameIndex = m_Table.Columns.IndexOf(My.Resources.ColumnName)
-                    Else
-                        For bb = 0 To m_StruturedTable.Rows.Count - 1
-                            If m_StruturedTable.Rows(bb).Item(0) = My.Resources.ColumnName Then
-                                fileNameIndex = bb
-                                Exit For
-                            End If
-                        Next
-                    End If
+                    Dim fileNameIndex As Integer = AddedFieldIndex(My.Resources.ColumnName)
                     If fileNameIndex >= 0 Then row.Item(fileNameIndex) = m_Location
                 End If
 
                 If m_AddImportDate Then
-                    Dim importDateIndex As Integer = -1
-                    If m_StruturedTable Is Nothing Then
-                        importDateIndex = m_Table.Columns.IndexOf(My.Resources.ImportDate)
-                    Else
-                        For bb = 0 To m_StruturedTable.Rows.Count - 1
-                            If m_StruturedTable.Rows(bb).Item(0) = My.Resources.ImportDate Then
-                                importDateIndex = bb
-                                Exit For
-                            End If
-                        Next
-                    End If
+                    Dim importDateIndex As Integer = AddedFieldIndex(My.Resources.ImportDate)
                     If importDateIndex >= 0 Then row.Item(importDateIndex) = DateTime.Now
                 End If
 
