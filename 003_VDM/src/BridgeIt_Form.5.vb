@@ -555,7 +555,7 @@ Partial Public Class BridgeIt_Form
         _activeStandaloneContextKey = contextKey
         _attachedStandaloneContextKey = contextKey
         _attachedStandaloneContextType = _standaloneContextType
-        _attachedStandaloneContextOwner = GetStandaloneContextOwner()
+        _attachedStandaloneContextOwner = CurrentWorkContextOwner()
         ' The chat id is read from Tag after RegisterChatAsync, so it is the id that
         ' HasCurrentStandaloneContextBinding later compares against _workContextRegisteredChatId.
         _attachedStandaloneChatId = TryCast(aiChat.Tag, String)
@@ -810,23 +810,6 @@ Partial Public Class BridgeIt_Form
         _attachedStandaloneContextType = BridgitChatType.General
         _attachedStandaloneContextOwner = Nothing
     End Sub
-
-    Private Function GetStandaloneContextOwner() As Form
-        Select Case _standaloneContextType
-            Case BridgitChatType.ReportBuilder
-                Return _reportBuilderContextOwner
-            Case BridgitChatType.FRViewer
-                Return _finishedReportContextOwner
-            Case BridgitChatType.VizViewer
-                Return _visualizeContextOwner
-            Case BridgitChatType.FRDesigner
-                Return _finishedReportDesignerContextOwner
-            Case BridgitChatType.VizDesigner
-                Return _visualizeDesignerContextOwner
-            Case Else
-                Return Nothing
-        End Select
-    End Function
 
     ''' <summary>
     ''' The general-chat key "Bridgit" is never stored here. An empty or Nothing save also leaves
