@@ -41,6 +41,17 @@ Module SchedulerVariables
         End If
     End Sub
 
+    ''' <summary>
+    ''' Shows the format string editor. On OK its composite format, such as {0:MM/dd/yyyy}, comes
+    ''' back without the wrapper and "/" (MMddyyyy), for use in a file name; on Cancel, Nothing.
+    ''' </summary>
+    Public Function PickFileDateFormat() As String
+        Using EditorForm As New DevExpress.XtraReports.Design.XRFormatStringEditorForm("", Nothing, Nothing)
+            If EditorForm.ShowDialog() <> DialogResult.OK Then Return Nothing
+            Return EditorForm.EditValue.Replace("{0:", "").Replace("}", "").Replace("/", "")
+        End Using
+    End Function
+
     Public Sub BackupCalendar()
         If VDMSettings.SchedulerUseSQL = True Then
             Exit Sub

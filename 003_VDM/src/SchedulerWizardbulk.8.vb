@@ -180,57 +180,48 @@ Partial Public Class SchedulerWizardbulk
     Private Sub BtnDetailsDateFormat_Click(sender As Object, e As EventArgs) Handles BtnDetailsDateFormat.Click
         ' The format string editor returns a full format item. Its result is reduced to a bare
         ' date pattern for use in a file name.
-        Using DF As New XRFormatStringEditorForm("", Nothing, Nothing)
-            If DF.ShowDialog() = DialogResult.OK Then
-                ' Chr(123) & Chr(48) & ":" is "{0:" and Chr(125) is "}". For example, "{0:dd/MM/yyyy}"
-                ' becomes "ddMMyyyy". Slashes are removed because they cannot appear in a Windows file
-                ' name.
-                ASJob.Details.DateFormat = DF.EditValue.Replace(Chr(123) & Chr(48) & ":", "").Replace(Chr(125), "").Replace("/", "")
-                ' Setting the text box also fires its EditValueChanged handler, which stores the same
-                ' pattern again and rebuilds the preview.
-                TxtDetailsDateFormat.EditValue = DF.EditValue.Replace(Chr(123) & Chr(48) & ":", "").Replace(Chr(125), "").Replace("/", "")
-            End If
-        End Using
+        Dim PickedFormat As String = PickFileDateFormat()
+        If PickedFormat IsNot Nothing Then
+            ASJob.Details.DateFormat = PickedFormat
+            ' Setting the text box also fires its EditValueChanged handler, which stores the same
+            ' pattern again and rebuilds the preview.
+            TxtDetailsDateFormat.EditValue = PickedFormat
+        End If
     End Sub
     Private Sub BtnSummaryDateFormat_Click(sender As Object, e As EventArgs) Handles BtnSummaryDateFormat.Click
-        Using DF As New XRFormatStringEditorForm("", Nothing, Nothing)
-            If DF.ShowDialog() = DialogResult.OK Then
-                ASJob.Summary.DateFormat = DF.EditValue.Replace(Chr(123) & Chr(48) & ":", "").Replace(Chr(125), "").Replace("/", "")
-                TxtSummaryDateFormat.EditValue = DF.EditValue.Replace(Chr(123) & Chr(48) & ":", "").Replace(Chr(125), "").Replace("/", "")
-            End If
-        End Using
+        Dim PickedFormat As String = PickFileDateFormat()
+        If PickedFormat IsNot Nothing Then
+            ASJob.Summary.DateFormat = PickedFormat
+            TxtSummaryDateFormat.EditValue = PickedFormat
+        End If
     End Sub
     Private Sub BtnPivotDateFormat_Click(sender As Object, e As EventArgs) Handles BtnPivotDateFormat.Click
-        Using DF As New XRFormatStringEditorForm("", Nothing, Nothing)
-            If DF.ShowDialog() = DialogResult.OK Then
-                ASJob.Pivot.DateFormat = DF.EditValue.Replace(Chr(123) & Chr(48) & ":", "").Replace(Chr(125), "").Replace("/", "")
-                TxtPivotDateFormat.EditValue = DF.EditValue.Replace(Chr(123) & Chr(48) & ":", "").Replace(Chr(125), "").Replace("/", "")
-            End If
-        End Using
+        Dim PickedFormat As String = PickFileDateFormat()
+        If PickedFormat IsNot Nothing Then
+            ASJob.Pivot.DateFormat = PickedFormat
+            TxtPivotDateFormat.EditValue = PickedFormat
+        End If
     End Sub
     Private Sub BtnChartDateFormat_Click(sender As Object, e As EventArgs) Handles BtnChartDateFormat.Click
-        Using DF As New XRFormatStringEditorForm("", Nothing, Nothing)
-            If DF.ShowDialog() = DialogResult.OK Then
-                ASJob.Chart.DateFormat = DF.EditValue.Replace(Chr(123) & Chr(48) & ":", "").Replace(Chr(125), "").Replace("/", "")
-                TxtChartDateFormat.EditValue = DF.EditValue.Replace(Chr(123) & Chr(48) & ":", "").Replace(Chr(125), "").Replace("/", "")
-            End If
-        End Using
+        Dim PickedFormat As String = PickFileDateFormat()
+        If PickedFormat IsNot Nothing Then
+            ASJob.Chart.DateFormat = PickedFormat
+            TxtChartDateFormat.EditValue = PickedFormat
+        End If
     End Sub
     Private Sub BtnGaugeDateFormat_Click(sender As Object, e As EventArgs) Handles BtnGaugeDateFormat.Click
-        Using DF As New XRFormatStringEditorForm("", Nothing, Nothing)
-            If DF.ShowDialog() = DialogResult.OK Then
-                ASJob.Gauge.DateFormat = DF.EditValue.Replace(Chr(123) & Chr(48) & ":", "").Replace(Chr(125), "").Replace("/", "")
-                TxtGaugeDateFormat.EditValue = DF.EditValue.Replace(Chr(123) & Chr(48) & ":", "").Replace(Chr(125), "").Replace("/", "")
-            End If
-        End Using
+        Dim PickedFormat As String = PickFileDateFormat()
+        If PickedFormat IsNot Nothing Then
+            ASJob.Gauge.DateFormat = PickedFormat
+            TxtGaugeDateFormat.EditValue = PickedFormat
+        End If
     End Sub
     Private Sub BtnFRDateFormat_Click(sender As Object, e As EventArgs) Handles BtnFRDateFormat.Click
-        Using DF As New XRFormatStringEditorForm("", Nothing, Nothing)
-            If DF.ShowDialog() = DialogResult.OK Then
-                ASJob.FinishedReport.DateFormat = DF.EditValue.Replace(Chr(123) & Chr(48) & ":", "").Replace(Chr(125), "").Replace("/", "")
-                TxtFinishedReportDateFormat.EditValue = DF.EditValue.Replace(Chr(123) & Chr(48) & ":", "").Replace(Chr(125), "").Replace("/", "")
-            End If
-        End Using
+        Dim PickedFormat As String = PickFileDateFormat()
+        If PickedFormat IsNot Nothing Then
+            ASJob.FinishedReport.DateFormat = PickedFormat
+            TxtFinishedReportDateFormat.EditValue = PickedFormat
+        End If
     End Sub
 
 #End Region

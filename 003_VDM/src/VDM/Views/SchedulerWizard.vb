@@ -413,61 +413,53 @@ Partial Public Class SchedulerWizard
         End If
     End Sub
     Private Sub BtnDetailsDateFormat_Click(sender As Object, e As EventArgs) Handles BtnDetailsDateFormat.Click
-        Using EditorForm As New DevExpress.XtraReports.Design.XRFormatStringEditorForm("", Nothing, Nothing)
-            If EditorForm.ShowDialog() = DialogResult.OK Then
-                ' The editor returns a composite format such as {0:MM/dd/yyyy}. The wrapper and "/" are
-                ' removed, leaving MMddyyyy for use in file names.
-                ASJob.Details.DateFormat = EditorForm.EditValue.Replace("{0:", "").Replace("}", "").Replace("/", "")
-                ' Setting EditValue raises EditValueChanged, which stores the format again and refreshes
-                ' the file preview.
-                TxtDetailsDateFormat.EditValue = EditorForm.EditValue.Replace("{0:", "").Replace("}", "").Replace("/", "")
-            End If
-        End Using
+        Dim PickedFormat As String = PickFileDateFormat()
+        If PickedFormat IsNot Nothing Then
+            ASJob.Details.DateFormat = PickedFormat
+            ' Setting EditValue raises EditValueChanged, which stores the format again and refreshes
+            ' the file preview.
+            TxtDetailsDateFormat.EditValue = PickedFormat
+        End If
     End Sub
 
     Private Sub BtnCombinedDateFormat_Click(sender As Object, e As EventArgs) Handles BtnCombinedDateFormat.Click
-        Using EditorForm As New DevExpress.XtraReports.Design.XRFormatStringEditorForm("", Nothing, Nothing)
-            If EditorForm.ShowDialog() = DialogResult.OK Then
-                ASJob.CombinedExport.DateFormat = EditorForm.EditValue.Replace("{0:", "").Replace("}", "").Replace("/", "")
-                TxtCombinedDateFormat.EditValue = EditorForm.EditValue.Replace("{0:", "").Replace("}", "").Replace("/", "")
-            End If
-        End Using
+        Dim PickedFormat As String = PickFileDateFormat()
+        If PickedFormat IsNot Nothing Then
+            ASJob.CombinedExport.DateFormat = PickedFormat
+            TxtCombinedDateFormat.EditValue = PickedFormat
+        End If
     End Sub
 
     Private Sub BtnSummaryDateFormat_Click(sender As Object, e As EventArgs) Handles BtnSummaryDateFormat.Click
-        Using EditorForm As New DevExpress.XtraReports.Design.XRFormatStringEditorForm("", Nothing, Nothing)
-            If EditorForm.ShowDialog() = DialogResult.OK Then
-                ASJob.Summary.DateFormat = EditorForm.EditValue.Replace("{0:", "").Replace("}", "").Replace("/", "")
-                TxtSummaryDateFormat.EditValue = EditorForm.EditValue.Replace("{0:", "").Replace("}", "").Replace("/", "")
-            End If
-        End Using
+        Dim PickedFormat As String = PickFileDateFormat()
+        If PickedFormat IsNot Nothing Then
+            ASJob.Summary.DateFormat = PickedFormat
+            TxtSummaryDateFormat.EditValue = PickedFormat
+        End If
     End Sub
 
     Private Sub BtnPivotDateFormat_Click(sender As Object, e As EventArgs) Handles BtnPivotDateFormat.Click
-        Using EditorForm As New DevExpress.XtraReports.Design.XRFormatStringEditorForm("", Nothing, Nothing)
-            If EditorForm.ShowDialog() = DialogResult.OK Then
-                ASJob.Pivot.DateFormat = EditorForm.EditValue.Replace("{0:", "").Replace("}", "").Replace("/", "")
-                TxtPivotDateFormat.EditValue = EditorForm.EditValue.Replace("{0:", "").Replace("}", "").Replace("/", "")
-            End If
-        End Using
+        Dim PickedFormat As String = PickFileDateFormat()
+        If PickedFormat IsNot Nothing Then
+            ASJob.Pivot.DateFormat = PickedFormat
+            TxtPivotDateFormat.EditValue = PickedFormat
+        End If
     End Sub
 
     Private Sub BtnChartDateFormat_Click(sender As Object, e As EventArgs) Handles BtnChartDateFormat.Click
-        Using EditorForm As New DevExpress.XtraReports.Design.XRFormatStringEditorForm("", Nothing, Nothing)
-            If EditorForm.ShowDialog() = DialogResult.OK Then
-                ASJob.Chart.DateFormat = EditorForm.EditValue.Replace("{0:", "").Replace("}", "").Replace("/", "")
-                TxtChartDateFormat.EditValue = EditorForm.EditValue.Replace("{0:", "").Replace("}", "").Replace("/", "")
-            End If
-        End Using
+        Dim PickedFormat As String = PickFileDateFormat()
+        If PickedFormat IsNot Nothing Then
+            ASJob.Chart.DateFormat = PickedFormat
+            TxtChartDateFormat.EditValue = PickedFormat
+        End If
     End Sub
 
     Private Sub BtnFRDateFormat_Click(sender As Object, e As EventArgs) Handles BtnFRDateFormat.Click
-        Using EditorForm As New DevExpress.XtraReports.Design.XRFormatStringEditorForm("", Nothing, Nothing)
-            If EditorForm.ShowDialog() = DialogResult.OK Then
-                ASJob.FinishedReport.DateFormat = EditorForm.EditValue.Replace("{0:", "").Replace("}", "").Replace("/", "")
-                TxtFinishedReportDateFormat.EditValue = EditorForm.EditValue.Replace("{0:", "").Replace("}", "").Replace("/", "")
-            End If
-        End Using
+        Dim PickedFormat As String = PickFileDateFormat()
+        If PickedFormat IsNot Nothing Then
+            ASJob.FinishedReport.DateFormat = PickedFormat
+            TxtFinishedReportDateFormat.EditValue = PickedFormat
+        End If
     End Sub
     Private Sub TxtChartDateFormat_EditValueChanged(sender As Object, e As EventArgs) Handles TxtChartDateFormat.EditValueChanged
         LblInvalidCharsChart.Visible = False
