@@ -19,15 +19,7 @@ Partial Public Class ApplicationConnections
                 ' No Initial Catalog is given, so the login's default database is used.
                 GlobalVars.DBconnection = "Data Source=" & Con.Server & ";Integrated Security=SSPI;Connect Timeout=30"
             Else
-                Dim csb As New SqlConnectionStringBuilder With {
-                    .PersistSecurityInfo = False,
-                    .UserID = Con.UserName,
-                    .Password = Con.Password,
-                    .DataSource = Con.Server,
-                    .PacketSize = 4096,
-                    .ConnectTimeout = 30
-                }
-                GlobalVars.DBconnection = csb.ConnectionString
+                GlobalVars.DBconnection = SqlLoginConnectionString(Con.UserName, Con.Password, Con.Server, Nothing)
             End If
             If Con.Encrypted Then
                 GlobalVars.DBconnection += ";Encrypt=Yes"
@@ -107,16 +99,7 @@ Partial Public Class ApplicationConnections
         If Con.Trusted = True Then
             GlobalVars.DBconnection = "Initial Catalog=" & Con.Database & ";Data Source=" & Con.Server & ";Integrated Security=SSPI;Connect Timeout=30"
         Else
-            Dim csb As New SqlConnectionStringBuilder With {
-                .PersistSecurityInfo = False,
-                .UserID = Con.UserName,
-                .Password = Con.Password,
-                .InitialCatalog = Con.Database,
-                .DataSource = Con.Server,
-                .PacketSize = 4096,
-                .ConnectTimeout = 30
-            }
-            GlobalVars.DBconnection = csb.ConnectionString
+            GlobalVars.DBconnection = SqlLoginConnectionString(Con.UserName, Con.Password, Con.Server, Con.Database)
         End If
         If Con.Encrypted Then
             GlobalVars.DBconnection += ";Encrypt=Yes"
@@ -149,16 +132,7 @@ Partial Public Class ApplicationConnections
         If Con.Trusted = True Then
             GlobalVars.DBconnection = "Data Source=" & Con.Server & ";Initial Catalog=" & Name & ";Integrated Security=SSPI;Connect Timeout=30"
         Else
-            Dim csb As New SqlConnectionStringBuilder With {
-                .PersistSecurityInfo = False,
-                .UserID = Con.UserName,
-                .Password = Con.Password,
-                .DataSource = Con.Server,
-                .InitialCatalog = Name,
-                .PacketSize = 4096,
-                .ConnectTimeout = 30
-            }
-            GlobalVars.DBconnection = csb.ConnectionString
+            GlobalVars.DBconnection = SqlLoginConnectionString(Con.UserName, Con.Password, Con.Server, Name)
         End If
         If Con.Encrypted Then
             GlobalVars.DBconnection += ";Encrypt=Yes"

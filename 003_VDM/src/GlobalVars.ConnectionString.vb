@@ -30,4 +30,14 @@ Partial Module GlobalVars
         Return Result.ToString()
     End Function
 
+    ''' <summary>
+    ''' A SQL Server login: user, password, server and, unless it is Nothing, database, with packet
+    ''' size 4096 and a 30 s timeout. The builder quotes a value holding ';' or '='.
+    ''' </summary>
+    Public Function SqlLoginConnectionString(UserName As String, Password As String, Server As String, Database As String) As String
+        Dim csb As New Microsoft.Data.SqlClient.SqlConnectionStringBuilder With {.PersistSecurityInfo = False, .UserID = UserName, .Password = Password, .DataSource = Server, .PacketSize = 4096, .ConnectTimeout = 30}
+        If Database IsNot Nothing Then csb.InitialCatalog = Database
+        Return csb.ConnectionString
+    End Function
+
 End Module

@@ -160,7 +160,7 @@ Partial Public Class LogonWizard
                                         ' reached fails after about 30 seconds.
                                         DBconnection = "Data Source=" & SetServerName(txtServerSQLOracleCache.Text, txtInstanceSQLOracleCache.Text, txtPortSQLOracleCache.Text, True) & ";Initial Catalog=" & txtDatabaseSQLOracleCache.Text & ";Integrated Security=SSPI" & ";Connect Timeout=30"
                                     Else
-                                        DBconnection = (New SqlConnectionStringBuilder With {.PersistSecurityInfo = False, .UserID = txtUsernameSQLOracleCache.Text, .Password = txtPasswordSQLOracleCache.Text, .InitialCatalog = txtDatabaseSQLOracleCache.Text, .DataSource = SetServerName(txtServerSQLOracleCache.Text, txtInstanceSQLOracleCache.Text, txtPortSQLOracleCache.Text, True), .PacketSize = 4096, .ConnectTimeout = 30}).ConnectionString
+                                        DBconnection = SqlLoginConnectionString(txtUsernameSQLOracleCache.Text, txtPasswordSQLOracleCache.Text, SetServerName(txtServerSQLOracleCache.Text, txtInstanceSQLOracleCache.Text, txtPortSQLOracleCache.Text, True), txtDatabaseSQLOracleCache.Text)
                                     End If
                                     ' The options are appended after the base string, and each one
                                     ' brings its own leading semicolon.
@@ -204,7 +204,7 @@ Partial Public Class LogonWizard
                                     If chkTrusted.Checked = True Then
                                         DBconnection = "Data Source=" & SetServerName(txtServerSQLOracleCache.Text, txtInstanceSQLOracleCache.Text, txtPortSQLOracleCache.Text, True) & ";Data Source=" & txtDatabaseSQLOracleCache.Text & ";Integrated Security=SSPI" & ";Connect Timeout=30"
                                     Else
-                                        DBconnection = (New SqlConnectionStringBuilder With {.PersistSecurityInfo = False, .UserID = txtUsernameSQLOracleCache.Text, .Password = txtPasswordSQLOracleCache.Text, .DataSource = SetServerName(txtServerSQLOracleCache.Text, txtInstanceSQLOracleCache.Text, txtPortSQLOracleCache.Text, True), .PacketSize = 4096, .ConnectTimeout = 30}).ConnectionString
+                                        DBconnection = SqlLoginConnectionString(txtUsernameSQLOracleCache.Text, txtPasswordSQLOracleCache.Text, SetServerName(txtServerSQLOracleCache.Text, txtInstanceSQLOracleCache.Text, txtPortSQLOracleCache.Text, True), Nothing)
                                     End If
                                     ' The connection opens with the builder's string, made from
                                     ' the Oracle page fields.

@@ -121,7 +121,7 @@ Partial Public Class LogonWizard
                             ' how many seconds Open blocks the UI thread.
                             DBconnection = "Data Source=" & SetServerName(txtServerSQLOracleCache.Text, txtInstanceSQLOracleCache.Text, txtPortSQLOracleCache.Text, True) & ";Initial Catalog=" & txtDatabaseSQLOracleCache.Text & ";Integrated Security=SSPI;Connect Timeout=30"
                         Else
-                            DBconnection = (New SqlConnectionStringBuilder With {.PersistSecurityInfo = False, .UserID = txtUsernameSQLOracleCache.Text, .Password = txtPasswordSQLOracleCache.Text, .InitialCatalog = txtDatabaseSQLOracleCache.Text, .DataSource = SetServerName(txtServerSQLOracleCache.Text, txtInstanceSQLOracleCache.Text, txtPortSQLOracleCache.Text, True), .PacketSize = 4096, .ConnectTimeout = 30}).ConnectionString
+                            DBconnection = SqlLoginConnectionString(txtUsernameSQLOracleCache.Text, txtPasswordSQLOracleCache.Text, SetServerName(txtServerSQLOracleCache.Text, txtInstanceSQLOracleCache.Text, txtPortSQLOracleCache.Text, True), txtDatabaseSQLOracleCache.Text)
 
                         End If
                         ' Encrypt and TrustServerCertificate are appended after either base

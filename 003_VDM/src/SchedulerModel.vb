@@ -68,7 +68,7 @@ Public Class SchedulerModel
             If SchedulerCon.Trusted Then
                 DBconnection = "Data Source=" & SchedulerCon.Server & ";Initial Catalog=" & SchedulerCon.Database & ";Integrated Security=SSPI;Connect Timeout=30"
             Else
-                DBconnection = (New SqlConnectionStringBuilder With {.PersistSecurityInfo = False, .UserID = SchedulerCon.UserName, .Password = SchedulerCon.Password, .InitialCatalog = SchedulerCon.Database, .DataSource = SchedulerCon.Server, .PacketSize = 4096, .ConnectTimeout = 30}).ConnectionString
+                DBconnection = SqlLoginConnectionString(SchedulerCon.UserName, SchedulerCon.Password, SchedulerCon.Server, SchedulerCon.Database)
             End If
             If SchedulerCon.Encrypted Then DBconnection = DBconnection & ";Encrypt=Yes"
             If SchedulerCon.TrustServerCertificate Then DBconnection = DBconnection & ";TrustServerCertificate=Yes"
@@ -89,7 +89,7 @@ Public Class SchedulerModel
             If SchedulerCon.Trusted Then
                 DBconnection = "Data Source=" & SchedulerCon.Server & ";Initial Catalog=" & SchedulerCon.Database & ";Integrated Security=SSPI;Connect Timeout=30"
             Else
-                DBconnection = (New SqlConnectionStringBuilder With {.PersistSecurityInfo = False, .UserID = SchedulerCon.UserName, .Password = SchedulerCon.Password, .InitialCatalog = SchedulerCon.Database, .DataSource = SchedulerCon.Server, .PacketSize = 4096, .ConnectTimeout = 30}).ConnectionString
+                DBconnection = SqlLoginConnectionString(SchedulerCon.UserName, SchedulerCon.Password, SchedulerCon.Server, SchedulerCon.Database)
             End If
             If SchedulerCon.Encrypted Then DBconnection = DBconnection & ";Encrypt=Yes"
             If SchedulerCon.TrustServerCertificate Then DBconnection = DBconnection & ";TrustServerCertificate=Yes"
@@ -109,7 +109,7 @@ Public Class SchedulerModel
             If Trusted = True Then
                 DBconnection = "Data Source=" & Server & ";Initial Catalog=" & Database & ";Integrated Security=SSPI;Connect Timeout=30"
             Else
-                DBconnection = (New SqlConnectionStringBuilder With {.PersistSecurityInfo = False, .UserID = UserName, .Password = Password, .InitialCatalog = Database, .DataSource = Server, .PacketSize = 4096, .ConnectTimeout = 30}).ConnectionString
+                DBconnection = SqlLoginConnectionString(UserName, Password, Server, Database)
             End If
             If Encrypt Then DBconnection &= ";Encrypt=Yes"
             If TrustCert Then DBconnection &= ";TrustServerCertificate=Yes"
