@@ -383,15 +383,20 @@ Partial Public Class Insights
         ChangesMade = False
     End Sub
 
+    ''' <summary>Disposes the controls that Container holds; disposing takes each out of it.</summary>
+    Private Shared Sub DisposeControls(Container As Control)
+        For i = Container.Controls.Count - 1 To 0 Step -1
+            Container.Controls(i).Dispose()
+        Next
+    End Sub
+
     Private Sub NewLayout()
         SelectedLayout = ""
         Settings = New InsightsSettings
 
         For Each page As DevExpress.XtraBars.Navigation.NavigationPageBase In NavigationPaneInsights.Pages
             ' Each page's controls are cleared before the pages themselves are removed.
-            For i = page.Controls.Count - 1 To 0 Step -1
-                page.Controls(i).Dispose()
-            Next
+            DisposeControls(page)
             page.Controls.Clear()
         Next
         NavigationPaneInsights.Pages.Clear()

@@ -361,12 +361,8 @@ Partial Public Class Insights
                                 Pane.ControlType = "DetailGrid"
                                 View.DVGDetails.Position = 0
                                 Dim DS As DataSet = LoadData(Pane, Pane.Schedule, Pane.View, Pane.Execution)
-                                Dim OldControls(SelectedControl.Controls.Count - 1) As Control
-                                SelectedControl.Controls.CopyTo(OldControls, 0)
+                                DisposeControls(SelectedControl)
                                 SelectedControl.Controls.Clear()
-                                For Each OldControl As Control In OldControls
-                                    OldControl.Dispose()
-                                Next
                                 ' The detail grid binds the first table returned by LoadData.
                                 CreateGrid(True, View.DVGDetails, DS.Tables(0))
                                 ' The icon goes on the current page's navigation item, not on the
@@ -407,12 +403,8 @@ Partial Public Class Insights
                                 Pane.ControlType = "SummaryGrid"
                                 View.DVGSummary.Position = 0
                                 Dim DS As DataSet = LoadData(Pane, Pane.Schedule, Pane.View, Pane.Execution)
-                                Dim OldControls(SelectedControl.Controls.Count - 1) As Control
-                                SelectedControl.Controls.CopyTo(OldControls, 0)
+                                DisposeControls(SelectedControl)
                                 SelectedControl.Controls.Clear()
-                                For Each OldControl As Control In OldControls
-                                    OldControl.Dispose()
-                                Next
                                 ' The summary grid binds the second table, so LoadData's DataSet
                                 ' must hold at least two tables.
                                 CreateGrid(True, View.DVGSummary, DS.Tables(1))
