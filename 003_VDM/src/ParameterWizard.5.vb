@@ -51,7 +51,9 @@ Partial Public Class ParameterWizard
             ' is swallowed and nothing is added.
             Dim NewIndex As Integer = CurrentGridView.GetSelectedRows()(0) + 1
             For i As Integer = 0 To SelectedIndexes.Count - 1
-                Dim NewString As String = CurrentGridView.GetRowCellValue(CurrentGridView.GetSelectedRows()(i), CurrentGridView.Columns(0))
+                Dim CellValue As Object = CurrentGridView.GetRowCellValue(CurrentGridView.GetSelectedRows()(i), CurrentGridView.Columns(0))
+                If IsDBNull(CellValue) Then Continue For
+                Dim NewString As String = CellValue
                 'check existence
                 If Not CurrentList.Items.Contains(NewString) Then CurrentList.Items.Add(NewString)
             Next
@@ -76,7 +78,9 @@ Partial Public Class ParameterWizard
 
             Dim NewIndex As Integer = CurrentGridView.GetSelectedRows()(0) + 1
             For i As Integer = 0 To SelectedIndexes.Count - 1
-                Dim NewString As String = CurrentGridView.GetRowCellValue(CurrentGridView.GetSelectedRows()(i), CurrentGridView.Columns(0))
+                Dim CellValue As Object = CurrentGridView.GetRowCellValue(CurrentGridView.GetSelectedRows()(i), CurrentGridView.Columns(0))
+                If IsDBNull(CellValue) Then Continue For
+                Dim NewString As String = CellValue
                 'check existence
                 If Not CurrentList.Items.Contains(NewString) Then CurrentList.Items.Add(NewString)
             Next
@@ -220,9 +224,10 @@ Partial Public Class ParameterWizard
                     End Select
                 End If
             Next
-            ' The button's parent is the MemoEdit itself. Its height is recalculated even when no
+            ' The MemoEdit is found by name on the button's parent. Its height is recalculated even when no
             ' parameter matched.
-            CType(CType(sender, DevExpress.XtraEditors.SimpleButton).Parent, MemoEdit).Height = CType(CType(sender, DevExpress.XtraEditors.SimpleButton).Parent, MemoEdit).CalcAutoHeight()
+            Dim Memo As MemoEdit = CType(CType(sender, DevExpress.XtraEditors.SimpleButton).Parent.Controls(CType(sender, DevExpress.XtraEditors.SimpleButton).Name.Replace("Btn", "")), MemoEdit)
+            Memo.Height = Memo.CalcAutoHeight()
         Catch ex As Exception
 
         End Try
@@ -292,7 +297,7 @@ Partial Public Class ParameterWizard
                 Dim aParam As ViewParameter = SortedParameters(i)
                 If aParam Is Nothing Then
                     aParam = New ViewParameter With { _
-                        .Name = aParam.Name, _
+                        .Name = "", _
                         .PromptPage = 1 _
                         }
                 End If
