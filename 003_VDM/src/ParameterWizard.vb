@@ -142,7 +142,7 @@ Partial Public Class ParameterWizard
             ClosedNoParameters = True
 
         Catch ex As Exception
-
+            DevExpress.XtraEditors.XtraMessageBox.Show("The parameter values could not be set. " & ex.Message, "Parameter Error")
         End Try
     End Sub
 
@@ -167,7 +167,8 @@ Partial Public Class ParameterWizard
                 VDMMain.SearchVDMView()
             End If
         Catch ex As Exception
-
+            e.Cancel = True
+            DevExpress.XtraEditors.XtraMessageBox.Show("The search could not be started. " & ex.Message, "Parameter Error")
         End Try
     End Sub
 
