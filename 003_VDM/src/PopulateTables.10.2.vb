@@ -96,10 +96,11 @@ Partial Module PopulateTables
                     'Get the Unique Indexes
 
                     Dim ColumnNamesTable As New DataTable
-                    ' Column rows are matched on the table name in field 2 alone, and a table with
-                    ' no matching rows gets no column nodes.
+                    ' Column rows are matched on the schema name in field 1 and the table name in
+                    ' field 2, and a table with no matching rows gets no column nodes.
                     Dim ColumnNames = From Desc In Connection.SchemaColumns
-                                      Where Desc.Field(Of String)(2) = TableNodeValue
+                                      Where Desc.Field(Of String)(2) = TableNodeValue AndAlso
+                                            Desc.Field(Of String)(1) = Table.Rows.Item(r).Item(1).ToString
                                       Select Desc
 
                     If ColumnNames.Any Then
@@ -130,9 +131,8 @@ Partial Module PopulateTables
 
 
                                 For Each row As DataRow In IdxSchema.Rows
-                                    ' Every index row is added without checking a unique flag, so
-                                    ' any indexed column counts.
-                                    UniqueIndexList.Add(row.Item(8).ToString)
+                                    ' Only columns of indexes flagged as unique are added.
+                                    If row.Item("UNIQUE") IsNot DBNull.Value AndAlso CBool(row.Item("UNIQUE")) Then UniqueIndexList.Add(row.Item("COLUMN_NAME").ToString)
                                 Next
 
                                 Dim PkSchema As DataTable = Connection.DConnection.Connection.GetSchema("PrimaryKeys", New String() {Nothing, Nothing, TableNodeValue})
