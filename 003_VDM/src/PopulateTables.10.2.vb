@@ -125,9 +125,9 @@ Partial Module PopulateTables
                             ' lookup, so none of its columns is marked.
                             If ConnectionSchemaDetails.Rows(0).Item(1).ToString.ToUpper <> "UNIVERSE" Then
 
-                                ' The table name is the third restriction. Catalog and schema are
-                                ' left open.
-                                Dim IdxSchema As DataTable = Connection.DConnection.Connection.GetSchema("Indexes", New String() {Nothing, Nothing, TableNodeValue})
+                                ' The table name is the fifth restriction. Catalog, schema, index
+                                ' name and type are left open.
+                                Dim IdxSchema As DataTable = Connection.DConnection.Connection.GetSchema("Indexes", New String() {Nothing, Nothing, Nothing, Nothing, TableNodeValue})
 
 
                                 For Each row As DataRow In IdxSchema.Rows

@@ -81,8 +81,8 @@ Partial Module PopulateTables
                 If QuickLogon = False Then
                     Dim Dt2 As New DataTable
 
-                    ' Columns are matched on the table name alone, from column 2.
-                    Dim rows = From Desc In Connection.SchemaColumns Where Desc(2).ToString = Catalog Select Desc
+                    ' Columns are matched on the schema name in column 1 and the table name in column 2.
+                    Dim rows = From Desc In Connection.SchemaColumns Where Desc(2).ToString = Catalog AndAlso Desc(1).ToString = Table.Rows(x)(1).ToString Select Desc
 
                     ' CopyToDataTable throws on an empty sequence. A table with no column rows
                     ' gets no column nodes.
@@ -105,11 +105,11 @@ Partial Module PopulateTables
                         ' added, marked neither unique nor key.
                         Try
                             If dt.Rows(0)(1).ToString.ToUpper <> "UNIVERSE" Then
-                                ' The restriction array puts the table name in the third position.
-                                ' Column 8 of each index row is a column name.
-                                Dim IdxTable As DataTable = Connection.DConnection.Connection.GetSchema("Indexes", {Nothing, Nothing, Catalog})
+                                ' The restriction array puts the table name in the fifth position.
+                                ' Only columns of indexes flagged as unique are added.
+                                Dim IdxTable As DataTable = Connection.DConnection.Connection.GetSchema("Indexes", {Nothing, Nothing, Nothing, Nothing, Catalog})
                                 For Each Row As DataRow In IdxTable.Rows
-                                    UniqueList.Add(Row(8).ToString)
+                                    If Row("UNIQUE") IsNot DBNull.Value AndAlso CBool(Row("UNIQUE")) Then UniqueList.Add(Row("COLUMN_NAME").ToString)
                                 Next
 
                                 Dim PKTable As DataTable = Connection.DConnection.Connection.GetSchema("PrimaryKeys", {Nothing, Nothing, Catalog})
