@@ -130,13 +130,13 @@ Partial Module PopulateTables
                             Dim result = From Data In Conn.SchemaTables Where Data(1) = SelectedSchema Select Data
                             ' CopyToDataTable throws when the query yields no rows, so the Any
                             ' check guards it. When the selected schema has no tables,
-                            ' SchemaTablesFiltered keeps its previous contents instead of being
-                            ' emptied. The views filter on the next lines works the same way. The
+                            ' SchemaTablesFiltered is set to an empty clone of SchemaTables.
+                            ' The views filter on the next lines works the same way. The
                             ' query is deferred, so Any and CopyToDataTable each run the filter
                             ' over SchemaTables.
-                            If result.Any Then Conn.SchemaTablesFiltered = result.CopyToDataTable
+                            If result.Any Then Conn.SchemaTablesFiltered = result.CopyToDataTable Else Conn.SchemaTablesFiltered = Conn.SchemaTables.Clone
                             Dim result2 = From Data In Conn.SchemaViews Where Data(1) = SelectedSchema Select Data
-                            If result2.Any Then Conn.SchemaViewsFiltered = result2.CopyToDataTable
+                            If result2.Any Then Conn.SchemaViewsFiltered = result2.CopyToDataTable Else Conn.SchemaViewsFiltered = Conn.SchemaViews.Clone
                             Try
                                 MSSQLLogon(Conn, Create)
                             Catch ex As Exception
@@ -154,9 +154,9 @@ Partial Module PopulateTables
                             End Try
                         Else
                             Dim result = From Data In Conn.SchemaTables Where Data(1) = SelectedSchema Select Data
-                            If result.Any Then Conn.SchemaTablesFiltered = result.CopyToDataTable
+                            If result.Any Then Conn.SchemaTablesFiltered = result.CopyToDataTable Else Conn.SchemaTablesFiltered = Conn.SchemaTables.Clone
                             Dim result2 = From Data In Conn.SchemaViews Where Data(1) = SelectedSchema Select Data
-                            If result2.Any Then Conn.SchemaViewsFiltered = result2.CopyToDataTable
+                            If result2.Any Then Conn.SchemaViewsFiltered = result2.CopyToDataTable Else Conn.SchemaViewsFiltered = Conn.SchemaViews.Clone
                             Try
                                 RevQLogon(Conn, Create)
                             Catch ex As Exception
@@ -175,9 +175,9 @@ Partial Module PopulateTables
                             End Try
                         Else
                             Dim result = From Data In Conn.SchemaTables Where Data(1) = SelectedSchema Select Data
-                            If result.Any Then Conn.SchemaTablesFiltered = result.CopyToDataTable
+                            If result.Any Then Conn.SchemaTablesFiltered = result.CopyToDataTable Else Conn.SchemaTablesFiltered = Conn.SchemaTables.Clone
                             Dim result2 = From Data In Conn.SchemaViews Where Data(1) = SelectedSchema Select Data
-                            If result2.Any Then Conn.SchemaViewsFiltered = result2.CopyToDataTable
+                            If result2.Any Then Conn.SchemaViewsFiltered = result2.CopyToDataTable Else Conn.SchemaViewsFiltered = Conn.SchemaViews.Clone
                             Try
                                 ACELogon(Conn, Create)
                             Catch ex As Exception
@@ -199,9 +199,9 @@ Partial Module PopulateTables
                             End Try
                         Else
                             Dim result = From Data In Conn.SchemaTables Where Data(1) = SelectedSchema Select Data
-                            If result.Any Then Conn.SchemaTablesFiltered = result.CopyToDataTable
+                            If result.Any Then Conn.SchemaTablesFiltered = result.CopyToDataTable Else Conn.SchemaTablesFiltered = Conn.SchemaTables.Clone
                             Dim result2 = From Data In Conn.SchemaViews Where Data(1) = SelectedSchema Select Data
-                            If result2.Any Then Conn.SchemaViewsFiltered = result2.CopyToDataTable
+                            If result2.Any Then Conn.SchemaViewsFiltered = result2.CopyToDataTable Else Conn.SchemaViewsFiltered = Conn.SchemaViews.Clone
                             Try
                                 DeepSeeLogon(Conn, Create)
                             Catch ex As Exception
@@ -220,9 +220,9 @@ Partial Module PopulateTables
                             End Try
                         Else
                             Dim result = From Data In Conn.SchemaTables Where Data(1) = SelectedSchema Select Data
-                            If result.Any Then Conn.SchemaTablesFiltered = result.CopyToDataTable
+                            If result.Any Then Conn.SchemaTablesFiltered = result.CopyToDataTable Else Conn.SchemaTablesFiltered = Conn.SchemaTables.Clone
                             Dim result2 = From Data In Conn.SchemaViews Where Data(1) = SelectedSchema Select Data
-                            If result2.Any Then Conn.SchemaViewsFiltered = result2.CopyToDataTable
+                            If result2.Any Then Conn.SchemaViewsFiltered = result2.CopyToDataTable Else Conn.SchemaViewsFiltered = Conn.SchemaViews.Clone
                             Try
                                 DeepSeeLogon(Conn, Create)
                             Catch ex As Exception
@@ -240,9 +240,9 @@ Partial Module PopulateTables
                             End Try
                         Else
                             Dim result = From Data In Conn.SchemaTables Where Data(1) = SelectedSchema Select Data
-                            If result.Any Then Conn.SchemaTablesFiltered = result.CopyToDataTable
+                            If result.Any Then Conn.SchemaTablesFiltered = result.CopyToDataTable Else Conn.SchemaTablesFiltered = Conn.SchemaTables.Clone
                             Dim result2 = From Data In Conn.SchemaViews Where Data(1) = SelectedSchema Select Data
-                            If result2.Any Then Conn.SchemaViewsFiltered = result2.CopyToDataTable
+                            If result2.Any Then Conn.SchemaViewsFiltered = result2.CopyToDataTable Else Conn.SchemaViewsFiltered = Conn.SchemaViews.Clone
                             Try
                                 ODBCLogon(Conn, Create)
                             Catch ex As Exception
@@ -262,9 +262,9 @@ Partial Module PopulateTables
                             End Try
                         Else
                             Dim result = From Data In Conn.SchemaTables Where Data(1) = SelectedSchema Select Data
-                            If result.Any Then Conn.SchemaTablesFiltered = result.CopyToDataTable
+                            If result.Any Then Conn.SchemaTablesFiltered = result.CopyToDataTable Else Conn.SchemaTablesFiltered = Conn.SchemaTables.Clone
                             Dim result2 = From Data In Conn.SchemaViews Where Data(1) = SelectedSchema Select Data
-                            If result2.Any Then Conn.SchemaViewsFiltered = result2.CopyToDataTable
+                            If result2.Any Then Conn.SchemaViewsFiltered = result2.CopyToDataTable Else Conn.SchemaViewsFiltered = Conn.SchemaViews.Clone
                             Try
                                 ODBCLogon(Conn, Create)
                             Catch ex As Exception
@@ -282,9 +282,9 @@ Partial Module PopulateTables
                             End Try
                         Else
                             Dim result = From Data In Conn.SchemaTables Where Data(1) = SelectedSchema Select Data
-                            If result.Any Then Conn.SchemaTablesFiltered = result.CopyToDataTable
+                            If result.Any Then Conn.SchemaTablesFiltered = result.CopyToDataTable Else Conn.SchemaTablesFiltered = Conn.SchemaTables.Clone
                             Dim result2 = From Data In Conn.SchemaViews Where Data(1) = SelectedSchema Select Data
-                            If result2.Any Then Conn.SchemaViewsFiltered = result2.CopyToDataTable
+                            If result2.Any Then Conn.SchemaViewsFiltered = result2.CopyToDataTable Else Conn.SchemaViewsFiltered = Conn.SchemaViews.Clone
                             Try
                                 ODBCLogon(Conn, Create)
                             Catch ex As Exception
@@ -315,9 +315,9 @@ Partial Module PopulateTables
                             ' than SnowflakeLogon, and AvailableSchemas keeps its earlier
                             ' contents.
                             Dim result = From Data In Conn.SchemaTables Where Data(1) = SelectedSchema Select Data
-                            If result.Any Then Conn.SchemaTablesFiltered = result.CopyToDataTable
+                            If result.Any Then Conn.SchemaTablesFiltered = result.CopyToDataTable Else Conn.SchemaTablesFiltered = Conn.SchemaTables.Clone
                             Dim result2 = From Data In Conn.SchemaViews Where Data(1) = SelectedSchema Select Data
-                            If result2.Any Then Conn.SchemaViewsFiltered = result2.CopyToDataTable
+                            If result2.Any Then Conn.SchemaViewsFiltered = result2.CopyToDataTable Else Conn.SchemaViewsFiltered = Conn.SchemaViews.Clone
                             Try
                                 ODBCLogon(Conn, Create)
                             Catch ex As Exception
@@ -337,9 +337,9 @@ Partial Module PopulateTables
                             End Try
                         Else
                             Dim result = From Data In Conn.SchemaTables Where Data(1) = SelectedSchema Select Data
-                            If result.Any Then Conn.SchemaTablesFiltered = result.CopyToDataTable
+                            If result.Any Then Conn.SchemaTablesFiltered = result.CopyToDataTable Else Conn.SchemaTablesFiltered = Conn.SchemaTables.Clone
                             Dim result2 = From Data In Conn.SchemaViews Where Data(1) = SelectedSchema Select Data
-                            If result2.Any Then Conn.SchemaViewsFiltered = result2.CopyToDataTable
+                            If result2.Any Then Conn.SchemaViewsFiltered = result2.CopyToDataTable Else Conn.SchemaViewsFiltered = Conn.SchemaViews.Clone
                             Try
                                 ODBCLogon(Conn, Create)
                             Catch ex As Exception
@@ -357,9 +357,9 @@ Partial Module PopulateTables
                             End Try
                         Else
                             Dim result = From Data In Conn.SchemaTables Where Data(1) = SelectedSchema Select Data
-                            If result.Any Then Conn.SchemaTablesFiltered = result.CopyToDataTable
+                            If result.Any Then Conn.SchemaTablesFiltered = result.CopyToDataTable Else Conn.SchemaTablesFiltered = Conn.SchemaTables.Clone
                             Dim result2 = From Data In Conn.SchemaViews Where Data(1) = SelectedSchema Select Data
-                            If result2.Any Then Conn.SchemaViewsFiltered = result2.CopyToDataTable
+                            If result2.Any Then Conn.SchemaViewsFiltered = result2.CopyToDataTable Else Conn.SchemaViewsFiltered = Conn.SchemaViews.Clone
                             Try
                                 OLEDBLogon(Conn, Create)
                             Catch ex As Exception
@@ -378,9 +378,9 @@ Partial Module PopulateTables
                             End Try
                         Else
                             Dim result = From Data In Conn.SchemaTables Where Data(1) = SelectedSchema Select Data
-                            If result.Any Then Conn.SchemaTablesFiltered = result.CopyToDataTable
+                            If result.Any Then Conn.SchemaTablesFiltered = result.CopyToDataTable Else Conn.SchemaTablesFiltered = Conn.SchemaTables.Clone
                             Dim result2 = From Data In Conn.SchemaViews Where Data(1) = SelectedSchema Select Data
-                            If result2.Any Then Conn.SchemaViewsFiltered = result2.CopyToDataTable
+                            If result2.Any Then Conn.SchemaViewsFiltered = result2.CopyToDataTable Else Conn.SchemaViewsFiltered = Conn.SchemaViews.Clone
                             Try
                                 OLEDBLogon(Conn, Create)
                             Catch ex As Exception
@@ -392,7 +392,11 @@ Partial Module PopulateTables
                         Conn.SchemaViewsFiltered = Conn.SchemaViews.Copy
 
                         ' Both lists are copied unfiltered here, whatever SelectedSchema holds.
-                        ADOLogon(Conn, Create)
+                        Try
+                            ADOLogon(Conn, Create)
+                        Catch ex As Exception
+                            WriteLog(ProcessID, RunInfo.View.ViewName, $"Error Populating tables. {ex.Message}", False, "", "Warning", 3280, Conn, Nothing)
+                        End Try
                 End Select
             End If
             ' Runs for every opened connection, including when Conn is Nothing, and pairs with the

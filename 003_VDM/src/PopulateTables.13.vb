@@ -632,7 +632,11 @@ Partial Module PopulateTables
                         DConn.SchemaTablesFiltered = DConn.SchemaTables.Copy
                         DConn.SchemaViewsFiltered = DConn.SchemaViews.Copy
 
-                        ADOLogon(DConn, ParentNode)
+                        Try
+                            ADOLogon(DConn, ParentNode)
+                        Catch ex As Exception
+                            GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Error Populating tables. " & ex.Message, False, "", "Warning", 3280, DConn, Nothing)
+                        End Try
 
                 End Select
 
