@@ -177,10 +177,12 @@ Partial Module PopulateTables
                                  Select Data
 
                             ' CopyToDataTable throws on an empty sequence, hence the Any check.
-                            ' When nothing matches, SchemaTablesFiltered keeps its previous
-                            ' contents instead of becoming empty.
+                            ' When nothing matches, SchemaTablesFiltered becomes an empty table
+                            ' with the same columns.
                             If QueryTables.Any Then
                                 DConn.SchemaTablesFiltered = QueryTables.CopyToDataTable
+                            Else
+                                DConn.SchemaTablesFiltered = DConn.SchemaTables.Clone
                             End If
 
                             Dim QueryViews = From Data In DConn.SchemaViews
@@ -188,9 +190,11 @@ Partial Module PopulateTables
                                 Select Data
 
                             ' The same rule applies to views. No matching view leaves
-                            ' SchemaViewsFiltered as it was.
+                            ' SchemaViewsFiltered empty.
                             If QueryViews.Any Then
                                 DConn.SchemaViewsFiltered = QueryViews.CopyToDataTable
+                            Else
+                                DConn.SchemaViewsFiltered = DConn.SchemaViews.Clone
                             End If
 
 
@@ -222,6 +226,8 @@ Partial Module PopulateTables
 
                             If QueryTables.Any Then
                                 DConn.SchemaTablesFiltered = QueryTables.CopyToDataTable
+                            Else
+                                DConn.SchemaTablesFiltered = DConn.SchemaTables.Clone
                             End If
 
                             Dim QueryViews = From Data In DConn.SchemaViews
@@ -230,6 +236,8 @@ Partial Module PopulateTables
 
                             If QueryViews.Any Then
                                 DConn.SchemaViewsFiltered = QueryViews.CopyToDataTable
+                            Else
+                                DConn.SchemaViewsFiltered = DConn.SchemaViews.Clone
                             End If
 
 
@@ -260,6 +268,8 @@ Partial Module PopulateTables
 
                             If QueryTables.Any Then
                                 DConn.SchemaTablesFiltered = QueryTables.CopyToDataTable
+                            Else
+                                DConn.SchemaTablesFiltered = DConn.SchemaTables.Clone
                             End If
 
                             Dim QueryViews = From Data In DConn.SchemaViews
@@ -268,6 +278,8 @@ Partial Module PopulateTables
 
                             If QueryViews.Any Then
                                 DConn.SchemaViewsFiltered = QueryViews.CopyToDataTable
+                            Else
+                                DConn.SchemaViewsFiltered = DConn.SchemaViews.Clone
                             End If
 
 
@@ -301,6 +313,8 @@ Partial Module PopulateTables
 
                             If QueryTables.Any Then
                                 DConn.SchemaTablesFiltered = QueryTables.CopyToDataTable
+                            Else
+                                DConn.SchemaTablesFiltered = DConn.SchemaTables.Clone
                             End If
 
                             Dim QueryViews = From Data In DConn.SchemaViews
@@ -309,6 +323,8 @@ Partial Module PopulateTables
 
                             If QueryViews.Any Then
                                 DConn.SchemaViewsFiltered = QueryViews.CopyToDataTable
+                            Else
+                                DConn.SchemaViewsFiltered = DConn.SchemaViews.Clone
                             End If
 
 
@@ -340,6 +356,8 @@ Partial Module PopulateTables
 
                             If QueryTables.Any Then
                                 DConn.SchemaTablesFiltered = QueryTables.CopyToDataTable
+                            Else
+                                DConn.SchemaTablesFiltered = DConn.SchemaTables.Clone
                             End If
 
                             Dim QueryViews = From Data In DConn.SchemaViews
@@ -348,6 +366,8 @@ Partial Module PopulateTables
 
                             If QueryViews.Any Then
                                 DConn.SchemaViewsFiltered = QueryViews.CopyToDataTable
+                            Else
+                                DConn.SchemaViewsFiltered = DConn.SchemaViews.Clone
                             End If
 
                             Try
@@ -376,6 +396,8 @@ Partial Module PopulateTables
 
                             If QueryTables.Any Then
                                 DConn.SchemaTablesFiltered = QueryTables.CopyToDataTable
+                            Else
+                                DConn.SchemaTablesFiltered = DConn.SchemaTables.Clone
                             End If
 
                             Dim QueryViews = From Data In DConn.SchemaViews
@@ -384,6 +406,8 @@ Partial Module PopulateTables
 
                             If QueryViews.Any Then
                                 DConn.SchemaViewsFiltered = QueryViews.CopyToDataTable
+                            Else
+                                DConn.SchemaViewsFiltered = DConn.SchemaViews.Clone
                             End If
 
                             Try
@@ -412,6 +436,8 @@ Partial Module PopulateTables
 
                             If QueryTables.Any Then
                                 DConn.SchemaTablesFiltered = QueryTables.CopyToDataTable
+                            Else
+                                DConn.SchemaTablesFiltered = DConn.SchemaTables.Clone
                             End If
 
                             Dim QueryViews = From Data In DConn.SchemaViews
@@ -420,6 +446,8 @@ Partial Module PopulateTables
 
                             If QueryViews.Any Then
                                 DConn.SchemaViewsFiltered = QueryViews.CopyToDataTable
+                            Else
+                                DConn.SchemaViewsFiltered = DConn.SchemaViews.Clone
                             End If
 
                             Try
@@ -449,6 +477,8 @@ Partial Module PopulateTables
 
                             If QueryTables.Any Then
                                 DConn.SchemaTablesFiltered = QueryTables.CopyToDataTable
+                            Else
+                                DConn.SchemaTablesFiltered = DConn.SchemaTables.Clone
                             End If
 
                             Dim QueryViews = From Data In DConn.SchemaViews
@@ -457,6 +487,8 @@ Partial Module PopulateTables
 
                             If QueryViews.Any Then
                                 DConn.SchemaViewsFiltered = QueryViews.CopyToDataTable
+                            Else
+                                DConn.SchemaViewsFiltered = DConn.SchemaViews.Clone
                             End If
 
                             Try
@@ -503,6 +535,8 @@ Partial Module PopulateTables
 
                             If QueryTables.Any Then
                                 DConn.SchemaTablesFiltered = QueryTables.CopyToDataTable
+                            Else
+                                DConn.SchemaTablesFiltered = DConn.SchemaTables.Clone
                             End If
 
                             Dim QueryViews = From Data In DConn.SchemaViews
@@ -511,6 +545,8 @@ Partial Module PopulateTables
 
                             If QueryViews.Any Then
                                 DConn.SchemaViewsFiltered = QueryViews.CopyToDataTable
+                            Else
+                                DConn.SchemaViewsFiltered = DConn.SchemaViews.Clone
                             End If
 
                             Try
@@ -538,6 +574,8 @@ Partial Module PopulateTables
 
                             If QueryTables.Any Then
                                 DConn.SchemaTablesFiltered = QueryTables.CopyToDataTable
+                            Else
+                                DConn.SchemaTablesFiltered = DConn.SchemaTables.Clone
                             End If
 
                             Dim QueryViews = From Data In DConn.SchemaViews
@@ -546,6 +584,8 @@ Partial Module PopulateTables
 
                             If QueryViews.Any Then
                                 DConn.SchemaViewsFiltered = QueryViews.CopyToDataTable
+                            Else
+                                DConn.SchemaViewsFiltered = DConn.SchemaViews.Clone
                             End If
 
                             Try
@@ -573,6 +613,8 @@ Partial Module PopulateTables
 
                             If QueryTables.Any Then
                                 DConn.SchemaTablesFiltered = QueryTables.CopyToDataTable
+                            Else
+                                DConn.SchemaTablesFiltered = DConn.SchemaTables.Clone
                             End If
 
                             Dim QueryViews = From Data In DConn.SchemaViews
@@ -581,6 +623,8 @@ Partial Module PopulateTables
 
                             If QueryViews.Any Then
                                 DConn.SchemaViewsFiltered = QueryViews.CopyToDataTable
+                            Else
+                                DConn.SchemaViewsFiltered = DConn.SchemaViews.Clone
                             End If
 
                             Try
@@ -608,6 +652,8 @@ Partial Module PopulateTables
 
                             If QueryTables.Any Then
                                 DConn.SchemaTablesFiltered = QueryTables.CopyToDataTable
+                            Else
+                                DConn.SchemaTablesFiltered = DConn.SchemaTables.Clone
                             End If
 
                             Dim QueryViews = From Data In DConn.SchemaViews
@@ -616,6 +662,8 @@ Partial Module PopulateTables
 
                             If QueryViews.Any Then
                                 DConn.SchemaViewsFiltered = QueryViews.CopyToDataTable
+                            Else
+                                DConn.SchemaViewsFiltered = DConn.SchemaViews.Clone
                             End If
 
                             Try
