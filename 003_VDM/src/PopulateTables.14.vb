@@ -62,7 +62,7 @@ Partial Module PopulateTables
                 ' The "Database Files" connection is registered unless the second argument is AS.
                 ' Without any arguments it is always registered.
                 If CommandLineArgs.Count > 0 Then
-                    If CommandLineArgs(1).ToUpper <> "AS" Then
+                    If CommandLineArgs.Count < 2 OrElse CommandLineArgs(1).ToUpper <> "AS" Then
                         Dim Connection As New ConnectionSchema
                         Connection.ConnectionName = "Database Files"
                         AppConnections.AddConnection(Connection)
@@ -135,7 +135,7 @@ Partial Module PopulateTables
                     ' that mode then fails.
                     If CommandLineArgs.Count > 0 And ConnectionName = X(0) Then
                         VDMSettings.MultipleDatabase = True
-                        Select Case CommandLineArgs(1).ToUpper
+                        Select Case If(CommandLineArgs.Count > 1, CommandLineArgs(1).ToUpper, "")
                             Case "MS"
                                 Try
                                     PopulateTVTable(ConnectionNode, X(0), False)
@@ -302,6 +302,7 @@ Partial Module PopulateTables
                     ' without a dot are skipped.
                     If AppConnections.PrefixSchema(Name) = True Then
                         Dim X() As String
+                        Dim SchemaNode As DevExpress.XtraTreeList.Nodes.TreeListNode
 
                         X = item.Split(".")
                         If X.Count > 1 Then
@@ -310,13 +311,13 @@ Partial Module PopulateTables
                             ' An existing schema node is reused, so several tables of one schema
                             ' share a node.
                             If CheckSchemaAdded(VDMMain.tvFiles, SchemaName, Name) = True Then
-                                Node = ReturnSchemaNode(VDMMain.tvFiles, SchemaName, Name)
+                                SchemaNode = ReturnSchemaNode(VDMMain.tvFiles, SchemaName, Name)
                             Else
-                                Node = AppendNode(SchemaName, "TVFiles", "Schema", Node)
+                                SchemaNode = AppendNode(SchemaName, "TVFiles", "Schema", Node)
                             End If
 
                             Dim ChildNode As DevExpress.XtraTreeList.Nodes.TreeListNode 'TV
-                            ChildNode = VDMMain.tvFiles.AppendNode(New Object() {X(1)}, Node) 'TV
+                            ChildNode = VDMMain.tvFiles.AppendNode(New Object() {X(1)}, SchemaNode) 'TV
                             ChildNode.ImageIndex = SetRootNodeImage("Tables") 'TV
                             ChildNode.SelectImageIndex = SetRootNodeImage("Tables") 'TV
                             bFound = True
