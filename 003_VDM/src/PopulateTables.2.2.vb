@@ -268,13 +268,13 @@ Partial Module PopulateTables
                             Dim ec As String() = File.ReadAllLines(GlobalVars.VDMSettings.CommandTablesDirectory & "Command Tables\" & Connection.ConnectionName & "\" & Path.GetFileNameWithoutExtension(Items(i)) & ".vdmct")
                             Dim Description As String = ""
                             ' Every line is scanned, so if several lines are "Description" entries
-                            ' the last one wins. A line without "!!" makes El(1) throw, which ends
-                            ' the whole command table list at that file.
+                            ' the last one wins. A line with fewer than three "!!"-separated
+                            ' fields is skipped.
                             For h = 0 To ec.Count - 1
                                 Dim El As String() = Split(ec(h), "!!")
                                 ' Option Compare Text makes this comparison case-insensitive, and
                                 ' the same applies to every = and <> on strings in this module.
-                                If El(1) = "Description" Then
+                                If El.Length > 2 AndAlso El(1) = "Description" Then
                                     Description = El(2)
                                 End If
                             Next
@@ -395,12 +395,14 @@ Partial Module PopulateTables
                 ' and it is closed right after.
                 AppConnections.MDSConnection.Open()
 
-                ' The store is created only when the check reports it missing, so repeated loads
-                ' do not recreate it.
-                If GlobalVars.CheckIfMDSDBFileExists(AppConnections.MDSConnection) = False Then _
-                    GlobalVars.CreateDBFilesDB(AppConnections.MDSConnection)
-
-                AppConnections.MDSConnection.Close()
+                Try
+                    ' The store is created only when the check reports it missing, so repeated loads
+                    ' do not recreate it.
+                    If GlobalVars.CheckIfMDSDBFileExists(AppConnections.MDSConnection) = False Then _
+                        GlobalVars.CreateDBFilesDB(AppConnections.MDSConnection)
+                Finally
+                    AppConnections.MDSConnection.Close()
+                End Try
             End If
 
         Catch ex As Exception
@@ -440,7 +442,7 @@ Partial Module PopulateTables
                             Dim Description As String = ""
                             For h = 0 To ec.Count - 1
                                 Dim El As String() = Split(ec(h), "!!")
-                                If El(1) = "Description" Then
+                                If El.Length > 2 AndAlso El(1) = "Description" Then
                                     Description = El(2)
                                 End If
                             Next
