@@ -183,12 +183,11 @@ Partial Module PopulateTables
 
                             ' Each line is split on "!!". When field 1 is "Description" (compared
                             ' without case), field 2 is the text for the second column. If several
-                            ' lines match, the last one wins. A line without "!!" throws, which
-                            ' ends the whole command-table loop. Nodes appended before that point
-                            ' stay in the tree.
+                            ' lines match, the last one wins. A line with fewer than three fields
+                            ' is skipped.
                             For cL = 0 To lines.Count - 1
                                 Dim CL2 = Split(lines(cL), "!!")
-                                If CL2(1) = "Description" Then
+                                If CL2.Length > 2 AndAlso CL2(1) = "Description" Then
                                     ct = CL2(2)
                                 End If
                             Next
@@ -261,10 +260,13 @@ Partial Module PopulateTables
             If VDMSettings.SQLDatabase <> "" Then
                 AppConnections.SetMDSConnection()
                 AppConnections.MDSConnection.Open()
-                If CheckIfMDSDBFileExists(AppConnections.MDSConnection) = False Then
-                    CreateDBFilesDB(AppConnections.MDSConnection)
-                End If
-                AppConnections.MDSConnection.Close()
+                Try
+                    If CheckIfMDSDBFileExists(AppConnections.MDSConnection) = False Then
+                        CreateDBFilesDB(AppConnections.MDSConnection)
+                    End If
+                Finally
+                    AppConnections.MDSConnection.Close()
+                End Try
             End If
 
         Catch ex As Exception
@@ -294,7 +296,7 @@ Partial Module PopulateTables
 
                             For cL = 0 To lines.Count - 1
                                 Dim CL2 = Split(lines(cL), "!!")
-                                If CL2(1) = "Description" Then
+                                If CL2.Length > 2 AndAlso CL2(1) = "Description" Then
                                     ct = CL2(2)
                                 End If
                             Next
