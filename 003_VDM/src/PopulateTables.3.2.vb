@@ -226,7 +226,7 @@ Partial Module PopulateTables
             End If
         Else
             If Con.DConnection.PrefixSchema And SchemaName <> "" Then
-                retVal = SchemaName & "." & ColumnName
+                retVal = If(IdentifierNeedsDelimiters(SchemaName), Id1 & SchemaName & Id2, SchemaName) & "." & ColumnName
             Else
                 retVal = ColumnName
             End If

@@ -190,7 +190,7 @@ Partial Module PopulateTables
                 Value = LeftBracket & ColumnName & RightBracket
             End If
         Else
-            ' Only the column name is tested. If it needs delimiters, the schema is quoted too.
+            ' If the column name needs delimiters, the schema is quoted too; else the schema only when it needs them.
             Dim IsReserved As Boolean = GlobalVars.IdentifierNeedsDelimiters(ColumnName)
             If IsReserved Then
                 If Con.DConnection.PrefixSchema And SchemaName <> "" Then
@@ -201,7 +201,7 @@ Partial Module PopulateTables
             Else
                 If Con.DConnection.PrefixSchema And SchemaName <> "" Then
                     ' For example, dbo and Name with no quoting gives dbo.Name.
-                    Value = SchemaName & "." & ColumnName
+                    Value = If(GlobalVars.IdentifierNeedsDelimiters(SchemaName), LeftBracket & SchemaName & RightBracket, SchemaName) & "." & ColumnName
                 Else
                     Value = ColumnName
                 End If
