@@ -122,10 +122,10 @@ Partial Module PopulateTables
                     'an array is populated with the table fields
                     NewTable = New DataTable
 
-                    ' Columns are matched on table name only, so tables with the same name in
-                    ' different schemas get the same columns.
+                    ' Columns are matched on schema and table name, so tables with the same name
+                    ' in different schemas keep their own columns.
                     query = From Desc In Connection.SchemaColumns
-                            Where Desc("TABLE_NAME") = tablename
+                            Where Desc("TABLE_NAME") = tablename AndAlso Desc(1).ToString = Table.Rows(rowindex).Item(1).ToString
                             Select Desc
 
                     ' A table with no column rows gets no column nodes and no description call.
