@@ -108,8 +108,10 @@ Partial Module PopulateTables
                     'Modified 1/23/2024 - PCM# 3877 - VDM is cached table accessing F:\Data\TEST instead of F:\Data\PROD
                     'Data is now filtered according to the defined Files settings
 
+                    Dim SchemaName As String = Table.Rows(z).Item(1).ToString()
                     Dim SchemaFilteredQuery =
                         From Desc In Connection.SchemaColumns
+                        Where Desc.Item(2).ToString() = TableName AndAlso Desc.Item(1).ToString() = SchemaName
                         Select Desc
 
                     ' CopyToDataTable throws on an empty sequence. If there are no schema columns,
