@@ -89,7 +89,7 @@ Partial Module PopulateTables
                     Dim Fields As DataTable = New DataTable
 
                     ' Under Option Compare Text this = comparison ignores case.
-                    Dim Query = From Desc In Connection.SchemaColumns Where Desc(2).ToString = TableValue
+                    Dim Query = From Desc In Connection.SchemaColumns Where Desc(2).ToString = TableValue AndAlso Desc(1).ToString = Table.Rows(i).Item(1).ToString
                                 Select Desc
 
                     ' CopyToDataTable throws on an empty sequence, so a table with no matching
