@@ -76,7 +76,7 @@ Partial Module PopulateTables
 
                     Dim cdata As DataTable = New DataTable
                     ' Option Compare Text makes this name match case-insensitive.
-                    Dim cols = From Desc As DataRow In Connection.SchemaColumns Where Desc.Item("TABLE_NAME") = TableName Select Desc
+                    Dim cols = From Desc As DataRow In Connection.SchemaColumns Where Desc.Item("TABLE_NAME") = TableName AndAlso SetNodeValue(Desc.Item("TABLE_SCHEMA").ToString) = SN Select Desc
 
                     ' CopyToDataTable throws on an empty sequence, so tables with no matching
                     ' column rows get a table node but no column nodes.
