@@ -111,10 +111,10 @@ Partial Module PopulateTables
 
                     Dim FieldListTable As New DataTable
 
-                    ' Columns are matched by table name only, not by schema. Rows with a null
+                    ' Columns are matched by schema and table name. Rows with a null schema or
                     ' table name are skipped. Under Option Compare Text the match ignores case.
                     Dim fieldList = From Desc In Connection.SchemaColumns
-                                    Where If(IsDBNull(Desc(1)), False, Desc(1) = Tbl)
+                                    Where If(IsDBNull(Desc(0)) OrElse IsDBNull(Desc(1)), False, Desc(0).ToString = Table.Rows(i)(0).ToString AndAlso Desc(1).ToString = Tbl)
                                     Select Desc
 
                     ' CopyToDataTable throws on an empty sequence, so a table with no listed

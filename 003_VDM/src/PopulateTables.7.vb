@@ -122,9 +122,9 @@ Partial Module PopulateTables
                 ' and key lookups are skipped.
                 If QuickLogon = False Then
                     Dim dt As DataTable = New DataTable
-                    ' Column rows are matched on the table name in column 2 alone. Under Option
-                    ' Compare Text this "=" ignores case.
-                    Dim dr = From Desc In Connection.SchemaColumns Where Desc.Field(Of String)(2) = TableName Select Desc
+                    ' Column rows are matched on the schema in column 1 and the table name in column
+                    ' 2. Under Option Compare Text this "=" ignores case.
+                    Dim dr = From Desc In Connection.SchemaColumns Where Desc.Field(Of String)(2) = TableName AndAlso Desc(1).ToString = Table.Rows(p)(0).ToString Select Desc
 
                     ' CopyToDataTable throws on an empty sequence. A table with no column rows
                     ' therefore gets a table node but no column nodes.
