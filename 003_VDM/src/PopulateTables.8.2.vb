@@ -94,9 +94,10 @@ Partial Module PopulateTables
                     Dim PrimaryKeys As DataTable
                     Dim Indexes As DataTable
 
-                    ' Columns come from the cached SchemaColumns, matched on table name only. With
+                    ' Columns come from the cached SchemaColumns, matched on schema and table name. With
                     ' no match the table node gets no children.
-                    Dim SchemaQuery = From Desc In Connection.SchemaColumns Where Desc("table_Name") = TableName Select Desc
+                    Dim RowSchema As String = Table.Rows(co).Item(1).ToString
+                    Dim SchemaQuery = From Desc In Connection.SchemaColumns Where Desc("table_Name") = TableName AndAlso Desc(1).ToString = RowSchema Select Desc
                     If SchemaQuery.Any Then
 
                         Table2 = SchemaQuery.CopyToDataTable
