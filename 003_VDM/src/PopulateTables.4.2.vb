@@ -147,13 +147,13 @@ Partial Module PopulateTables
                             ' flags come from whatever was collected before the failure.
                             Try
                                 If Type = "Tables" Then
-                                    IndexTable = Connection.DConnection.Connection.GetSchema("Indexes", {Nothing, Nothing, tablename})
+                                    IndexTable = Connection.DConnection.Connection.GetSchema("Indexes", {Nothing, schemaname, tablename})
                                     For Each irow As DataRow In IndexTable.Rows
                                         ' Column 8 of each Indexes row is collected. A column
                                         ' found here gets bUnique set.
                                         NonUniqueArray.Add(irow(8).ToString())
                                     Next
-                                    PKTable = Connection.DConnection.Connection.GetSchema("PrimaryKeys", {Nothing, Nothing, tablename})
+                                    PKTable = Connection.DConnection.Connection.GetSchema("PrimaryKeys", {Nothing, schemaname, tablename})
                                     For Each irow As DataRow In PKTable.Rows
                                         ' Column 3 of each PrimaryKeys row is collected. A column
                                         ' found here gets bPrimary set.

@@ -141,8 +141,8 @@ Partial Module PopulateTables
                                 ' GetSchema results are read by column position (8 for indexes, 3
                                 ' for primary keys), so the provider's column layout must match
                                 ' these positions.
-                                Dim IndexesCached As DataTable = Connection.DConnection.Connection.GetSchema("Indexes", {Nothing, Nothing, Table.Rows(z).Item(2).ToString()})
-                                Dim PrimaryKeysCached As DataTable = Connection.DConnection.Connection.GetSchema("PrimaryKeys", {Nothing, Nothing, Table.Rows(z).Item(2).ToString()})
+                                Dim IndexesCached As DataTable = Connection.DConnection.Connection.GetSchema("Indexes", {Nothing, Table.Rows(z).Item(1).ToString(), Table.Rows(z).Item(2).ToString()})
+                                Dim PrimaryKeysCached As DataTable = Connection.DConnection.Connection.GetSchema("PrimaryKeys", {Nothing, Table.Rows(z).Item(1).ToString(), Table.Rows(z).Item(2).ToString()})
 
                                 For Each dr As DataRow In IndexesCached.Rows
                                     IndexesList.Add(dr(8).ToString())

@@ -117,14 +117,14 @@ Partial Module PopulateTables
                             ' Index and key lookups are skipped when the source reports
                             ' "UniVerse", compared ignoring case.
                             If WRSchema.Rows(0).Item(1).ToString.ToUpper <> "UNIVERSE" Then
-                                ' Restricts by table name only, leaving catalog and schema open.
-                                Indexes = Connection.DConnection.Connection.GetSchema("Indexes", New String() {Nothing, Nothing, TableName})
+                                ' Restricts by schema and table name, leaving the catalog open.
+                                Indexes = Connection.DConnection.Connection.GetSchema("Indexes", New String() {Nothing, If(RowSchema = "", Nothing, RowSchema), TableName})
 
                                 For Each dr As DataRow In Indexes.Rows
                                     IndexColumns.Add(dr(8).ToString)
                                 Next
 
-                                PrimaryKeys = Connection.DConnection.Connection.GetSchema("PrimaryKeys", New String() {Nothing, Nothing, TableName})
+                                PrimaryKeys = Connection.DConnection.Connection.GetSchema("PrimaryKeys", New String() {Nothing, If(RowSchema = "", Nothing, RowSchema), TableName})
 
                                 For Each dr As DataRow In PrimaryKeys.Rows
                                     PrimaryColumns.Add(dr(3).ToString)

@@ -115,7 +115,8 @@ Partial Module PopulateTables
                     ' Under Option Compare Text this = match is case-insensitive. The
                     ' List.Contains checks below on index and key names are case-sensitive.
                     Dim query = From Desc In Connection.SchemaColumns.AsEnumerable()
-                                Where Desc.Item(2).ToString = TableDescription
+                                Where Desc.Item(2).ToString = TableDescription AndAlso
+                                      Desc.Item(1).ToString = Table.Rows(counter)(1).ToString()
                                 Select Desc
 
                     ' CopyToDataTable throws on an empty sequence, so a table with no known
@@ -144,7 +145,7 @@ Partial Module PopulateTables
                                 'Retrieve Index Info
                                 Dim tblIndexes As DataTable =
                                     Connection.DConnection.Connection.GetSchema("Indexes",
-                                    New String() {Nothing, Nothing, TableDescription})
+                                    New String() {Nothing, If(Table.Rows(counter)(1).ToString() = "", Nothing, Table.Rows(counter)(1).ToString()), TableDescription})
 
                                 For Each rowIndex As DataRow In tblIndexes.Rows
                                     ' In the ODBC statistics result, column 8 is COLUMN_NAME. One
@@ -156,7 +157,7 @@ Partial Module PopulateTables
 
                                 Dim tblPrimaryKeys As DataTable =
                                     Connection.DConnection.Connection.GetSchema("PrimaryKeys",
-                                    New String() {Nothing, Nothing, TableDescription})
+                                    New String() {Nothing, If(Table.Rows(counter)(1).ToString() = "", Nothing, Table.Rows(counter)(1).ToString()), TableDescription})
 
                                 For Each rowPrimaryKeys As DataRow In tblPrimaryKeys.Rows
                                     ' In the ODBC primary-keys result, column 3 is COLUMN_NAME.
