@@ -112,12 +112,12 @@ Partial Module PopulateTables
                                 ' columns are still added with those flags unset.
                                 If schema.Rows(0).Item(1).ToString.ToUpper <> "UNIVERSE" Then
                                     'Identify Unique Indexes
-                                    Dim schemaUniqeItem As DataTable = Connection.DConnection.Connection.GetSchema("Indexes", New String() {Nothing, Nothing, OrgTableName})
+                                    Dim schemaUniqeItem As DataTable = Connection.DConnection.Connection.GetSchema("Indexes", New String() {Nothing, Table.Rows(z)(1).ToString, OrgTableName})
                                     For Each row As DataRow In schemaUniqeItem.Rows
                                         uniqueIndex.Add(row.Item(8).ToString)
                                     Next
                                     'Identify Primary Keys
-                                    Dim schemaPrimeKey As DataTable = Connection.DConnection.Connection.GetSchema("PrimaryKeys", New String() {Nothing, Nothing, OrgTableName})
+                                    Dim schemaPrimeKey As DataTable = Connection.DConnection.Connection.GetSchema("PrimaryKeys", New String() {Nothing, Table.Rows(z)(1).ToString, OrgTableName})
                                     For Each row As DataRow In schemaPrimeKey.Rows
                                         PrimaryKey.Add(row.Item(3).ToString)
                                     Next

@@ -126,15 +126,15 @@ Partial Module PopulateTables
 
                             Else
 
-                                ' The restriction array only sets the table name, so indexes from
-                                ' same-named tables in other catalogs or schemas also count.
-                                Dim IDX As DataTable = Connection.DConnection.Connection.GetSchema("Indexes", New String() {Nothing, Nothing, ObjectName})
+                                ' The restriction array sets the schema and table name, so indexes
+                                ' from same-named tables in other catalogs also count.
+                                Dim IDX As DataTable = Connection.DConnection.Connection.GetSchema("Indexes", New String() {Nothing, Table.Rows(i).Item(1).ToString, ObjectName})
 
                                 For Each R As DataRow In IDX.Rows
                                     IndexProperty.Add(R(8).ToString)
                                 Next
 
-                                Dim PK As DataTable = Connection.DConnection.Connection.GetSchema("PrimaryKeys", New String() {Nothing, Nothing, ObjectName})
+                                Dim PK As DataTable = Connection.DConnection.Connection.GetSchema("PrimaryKeys", New String() {Nothing, Table.Rows(i).Item(1).ToString, ObjectName})
 
                                 For Each R As DataRow In PK.Rows
                                     PKProperty.Add(R(3).ToString)
