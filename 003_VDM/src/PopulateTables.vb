@@ -320,13 +320,14 @@ Partial Module PopulateTables
                         If schemparts.Count > 1 Then
                             Dim schem As String = schemparts(0)
 
+                            Dim SchemaNode As DevExpress.XtraTreeList.Nodes.TreeListNode
                             If CheckSchemaAdded(VDMMain.tvFiles, schem, Name) Then
-                                Node = ReturnSchemaNode(VDMMain.tvFiles, schem, Name)
+                                SchemaNode = ReturnSchemaNode(VDMMain.tvFiles, schem, Name)
                             Else
-                                Node = AppendNode(schem, "TVFiles", "Schema", Node)
+                                SchemaNode = AppendNode(schem, "TVFiles", "Schema", Node)
                             End If
 
-                            Dim VNode As DevExpress.XtraTreeList.Nodes.TreeListNode = VDMMain.tvFiles.AppendNode(New Object() {schemparts(1)}, Node)
+                            Dim VNode As DevExpress.XtraTreeList.Nodes.TreeListNode = VDMMain.tvFiles.AppendNode(New Object() {schemparts(1)}, SchemaNode)
 
                             VNode.ImageIndex = SetRootNodeImage("Tables")
                             VNode.SelectImageIndex = SetRootNodeImage("Tables")
