@@ -270,7 +270,7 @@ Module ProcessViewOfViews
                     Next
                     ' Sorting brings equal keys next to each other, so the pass below can drop
                     ' duplicates by comparing neighbours only.
-                    arlRefNo.Sort()
+                    arlRefNo.Sort(New DBNullFirstComparer)
 
                     ' Runs backwards because RemoveAt shifts every later item down by one. Keys
                     ' are compared by ToString, so an Integer 1 and a String "1" collapse into one
@@ -294,7 +294,7 @@ Module ProcessViewOfViews
 
                         blFound = False
                         For Each drRef As DataRow In GlobalVars.dsVoV.Tables(0).Rows
-                            If strRef = drRef.Item(0) Then
+                            If strRef = If(IsDBNull(drRef.Item(0)), "", drRef.Item(0)) Then
                                 blFound = True
                                 Exit For
                             End If
@@ -371,11 +371,11 @@ Module ProcessViewOfViews
                     Next
 
                     ' Runs backwards because RemoveAt shifts later items. Two neighbouring pairs
-                    ' count as one key when their values, joined as text, are equal.
+                    ' count as one key when each of their values, as text, is equal.
                     For key = arlRefNo.Count - 1 To 1 Step -1
                         Dim ar As ArrayList = CType(arlRefNo(key), ArrayList)
                         Dim arPrev As ArrayList = CType(arlRefNo(key - 1), ArrayList)
-                        If ar.Item(0).ToString & ar.Item(1).ToString = arPrev.Item(0).ToString & arPrev.Item(1).ToString Then
+                        If ar.Item(0).ToString = arPrev.Item(0).ToString AndAlso ar.Item(1).ToString = arPrev.Item(1).ToString Then
                             arlRefNo.RemoveAt(key)
                         End If
                     Next
@@ -387,8 +387,8 @@ Module ProcessViewOfViews
                     Dim strRef3 As String = ""
                     For key = 0 To arlRefNo.Count - 1
                         Dim ar As ArrayList = CType(arlRefNo(key), ArrayList)
-                        If Not IsDBNull(ar.Item(0)) Then strRef0 = ar.Item(0)
-                        If Not IsDBNull(ar.Item(1)) Then strRef1 = ar.Item(1)
+                        If Not IsDBNull(ar.Item(0)) Then strRef0 = ar.Item(0) Else strRef0 = ""
+                        If Not IsDBNull(ar.Item(1)) Then strRef1 = ar.Item(1) Else strRef1 = ""
 
                         blFound = False
                         For Each drRef As DataRow In GlobalVars.dsVoV.Tables(0).Rows
@@ -507,8 +507,8 @@ Module ProcessViewOfViews
                         Dim ar As ArrayList = CType(arlRefNo(key), ArrayList)
                         Dim arPrev As ArrayList = CType(arlRefNo(key - 1), ArrayList)
                         ' Runs backwards because RemoveAt shifts later items. The three parts are
-                        ' compared joined as one text.
-                        If ar.Item(0).ToString & ar.Item(1).ToString & ar.Item(2).ToString = arPrev.Item(0).ToString & arPrev.Item(1).ToString & arPrev.Item(2).ToString Then
+                        ' compared one by one as text.
+                        If ar.Item(0).ToString = arPrev.Item(0).ToString AndAlso ar.Item(1).ToString = arPrev.Item(1).ToString AndAlso ar.Item(2).ToString = arPrev.Item(2).ToString Then
                             arlRefNo.RemoveAt(key)
                         End If
                     Next
@@ -522,9 +522,9 @@ Module ProcessViewOfViews
                     Dim strRef5 As String = ""
                     For key = 0 To arlRefNo.Count - 1
                         Dim ar As ArrayList = CType(arlRefNo(key), ArrayList)
-                        If Not IsDBNull(ar.Item(0)) Then strRef0 = ar.Item(0)
-                        If Not IsDBNull(ar.Item(1)) Then strRef1 = ar.Item(1)
-                        If Not IsDBNull(ar.Item(2)) Then strRef2 = ar.Item(2)
+                        If Not IsDBNull(ar.Item(0)) Then strRef0 = ar.Item(0) Else strRef0 = ""
+                        If Not IsDBNull(ar.Item(1)) Then strRef1 = ar.Item(1) Else strRef1 = ""
+                        If Not IsDBNull(ar.Item(2)) Then strRef2 = ar.Item(2) Else strRef2 = ""
 
                         blFound = False
                         For Each drRef As DataRow In GlobalVars.dsVoV.Tables(0).Rows
@@ -655,8 +655,8 @@ Module ProcessViewOfViews
                         Dim ar As ArrayList = CType(arlRefNo(key), ArrayList)
                         Dim arPrev As ArrayList = CType(arlRefNo(key - 1), ArrayList)
                         ' Runs backwards because RemoveAt shifts later items. The four parts are
-                        ' compared joined as one text.
-                        If ar.Item(0).ToString & ar.Item(1).ToString & ar.Item(2).ToString & ar.Item(3).ToString = arPrev.Item(0).ToString & arPrev.Item(1).ToString & arPrev.Item(2).ToString & arPrev.Item(3).ToString Then
+                        ' compared one by one as text.
+                        If ar.Item(0).ToString = arPrev.Item(0).ToString AndAlso ar.Item(1).ToString = arPrev.Item(1).ToString AndAlso ar.Item(2).ToString = arPrev.Item(2).ToString AndAlso ar.Item(3).ToString = arPrev.Item(3).ToString Then
                             arlRefNo.RemoveAt(key)
                         End If
                     Next
@@ -672,10 +672,10 @@ Module ProcessViewOfViews
                     Dim strRef7 As String = ""
                     For key = 0 To arlRefNo.Count - 1
                         Dim ar As ArrayList = CType(arlRefNo(key), ArrayList)
-                        If Not IsDBNull(ar.Item(0)) Then strRef0 = ar.Item(0)
-                        If Not IsDBNull(ar.Item(1)) Then strRef1 = ar.Item(1)
-                        If Not IsDBNull(ar.Item(2)) Then strRef2 = ar.Item(2)
-                        If Not IsDBNull(ar.Item(3)) Then strRef3 = ar.Item(3)
+                        If Not IsDBNull(ar.Item(0)) Then strRef0 = ar.Item(0) Else strRef0 = ""
+                        If Not IsDBNull(ar.Item(1)) Then strRef1 = ar.Item(1) Else strRef1 = ""
+                        If Not IsDBNull(ar.Item(2)) Then strRef2 = ar.Item(2) Else strRef2 = ""
+                        If Not IsDBNull(ar.Item(3)) Then strRef3 = ar.Item(3) Else strRef3 = ""
 
                         blFound = False
                         For Each drRef As DataRow In GlobalVars.dsVoV.Tables(0).Rows
@@ -823,9 +823,9 @@ Module ProcessViewOfViews
                         Dim ar As ArrayList = CType(arlRefNo(key), ArrayList)
                         Dim arPrev As ArrayList = CType(arlRefNo(key - 1), ArrayList)
                         ' Runs backwards because RemoveAt shifts later items. The five parts are
-                        ' compared joined as one text.
-                        If ar.Item(0).ToString & ar.Item(1).ToString & ar.Item(2).ToString & ar.Item(3).ToString & ar.Item(4).ToString = arPrev.Item(0).ToString & arPrev.Item(1).ToString &
-                            arPrev.Item(2).ToString & arPrev.Item(3).ToString & arPrev.Item(4).ToString Then
+                        ' compared one by one as text.
+                        If ar.Item(0).ToString = arPrev.Item(0).ToString AndAlso ar.Item(1).ToString = arPrev.Item(1).ToString AndAlso ar.Item(2).ToString = arPrev.Item(2).ToString AndAlso
+                            ar.Item(3).ToString = arPrev.Item(3).ToString AndAlso ar.Item(4).ToString = arPrev.Item(4).ToString Then
                             arlRefNo.RemoveAt(key)
                         End If
                     Next
@@ -843,11 +843,11 @@ Module ProcessViewOfViews
                     Dim strRef9 As String = ""
                     For key = 0 To arlRefNo.Count - 1
                         Dim ar As ArrayList = CType(arlRefNo(key), ArrayList)
-                        If Not IsDBNull(ar.Item(0)) Then strRef0 = ar.Item(0)
-                        If Not IsDBNull(ar.Item(1)) Then strRef1 = ar.Item(1)
-                        If Not IsDBNull(ar.Item(2)) Then strRef2 = ar.Item(2)
-                        If Not IsDBNull(ar.Item(3)) Then strRef3 = ar.Item(3)
-                        If Not IsDBNull(ar.Item(4)) Then strRef4 = ar.Item(4)
+                        If Not IsDBNull(ar.Item(0)) Then strRef0 = ar.Item(0) Else strRef0 = ""
+                        If Not IsDBNull(ar.Item(1)) Then strRef1 = ar.Item(1) Else strRef1 = ""
+                        If Not IsDBNull(ar.Item(2)) Then strRef2 = ar.Item(2) Else strRef2 = ""
+                        If Not IsDBNull(ar.Item(3)) Then strRef3 = ar.Item(3) Else strRef3 = ""
+                        If Not IsDBNull(ar.Item(4)) Then strRef4 = ar.Item(4) Else strRef4 = ""
 
                         blFound = False
                         For Each drRef As DataRow In GlobalVars.dsVoV.Tables(0).Rows
@@ -1017,9 +1017,9 @@ Module ProcessViewOfViews
                         Dim ar As ArrayList = CType(arlRefNo(key), ArrayList)
                         Dim arPrev As ArrayList = CType(arlRefNo(key - 1), ArrayList)
                         ' Runs backwards because RemoveAt shifts later items. The six parts are
-                        ' compared joined as one text.
-                        If ar.Item(0).ToString & ar.Item(1).ToString & ar.Item(2).ToString & ar.Item(3).ToString & ar.Item(4).ToString & ar.Item(5).ToString =
-                            arPrev.Item(0).ToString & arPrev.Item(1).ToString & arPrev.Item(2).ToString & arPrev.Item(3).ToString & arPrev.Item(4).ToString & arPrev.Item(5).ToString Then
+                        ' compared one by one as text.
+                        If ar.Item(0).ToString = arPrev.Item(0).ToString AndAlso ar.Item(1).ToString = arPrev.Item(1).ToString AndAlso ar.Item(2).ToString = arPrev.Item(2).ToString AndAlso
+                            ar.Item(3).ToString = arPrev.Item(3).ToString AndAlso ar.Item(4).ToString = arPrev.Item(4).ToString AndAlso ar.Item(5).ToString = arPrev.Item(5).ToString Then
                             arlRefNo.RemoveAt(key)
                         End If
                     Next
@@ -1039,12 +1039,12 @@ Module ProcessViewOfViews
                     Dim strRef11 As String = ""
                     For key = 0 To arlRefNo.Count - 1
                         Dim ar As ArrayList = CType(arlRefNo(key), ArrayList)
-                        If Not IsDBNull(ar.Item(0)) Then strRef0 = ar.Item(0)
-                        If Not IsDBNull(ar.Item(1)) Then strRef1 = ar.Item(1)
-                        If Not IsDBNull(ar.Item(2)) Then strRef2 = ar.Item(2)
-                        If Not IsDBNull(ar.Item(3)) Then strRef3 = ar.Item(3)
-                        If Not IsDBNull(ar.Item(4)) Then strRef4 = ar.Item(4)
-                        If Not IsDBNull(ar.Item(5)) Then strRef5 = ar.Item(5)
+                        If Not IsDBNull(ar.Item(0)) Then strRef0 = ar.Item(0) Else strRef0 = ""
+                        If Not IsDBNull(ar.Item(1)) Then strRef1 = ar.Item(1) Else strRef1 = ""
+                        If Not IsDBNull(ar.Item(2)) Then strRef2 = ar.Item(2) Else strRef2 = ""
+                        If Not IsDBNull(ar.Item(3)) Then strRef3 = ar.Item(3) Else strRef3 = ""
+                        If Not IsDBNull(ar.Item(4)) Then strRef4 = ar.Item(4) Else strRef4 = ""
+                        If Not IsDBNull(ar.Item(5)) Then strRef5 = ar.Item(5) Else strRef5 = ""
 
                         blFound = False
                         For Each drRef As DataRow In GlobalVars.dsVoV.Tables(0).Rows
@@ -1244,9 +1244,10 @@ Module ProcessViewOfViews
                         End If
                     Next
 
-                    ' The match loop does not stop at the first hit, so each key is expected to
-                    ' appear only once in the result table.
+                    ' The match loop stops at the first hit, so only the first result row with
+                    ' this key is filled.
                     dtb2.Rows.Remove(dr2)
+                    Exit For
                 End If
             Next
         Next
@@ -1297,10 +1298,9 @@ Module ProcessViewOfViews
             For Each dr1 As DataRow In resultDt.Rows
                 Dim dr1Val1 = dr1(dtb1MatchField)
                 Dim dr1Val2 = dr1(dtb2MatchField)
-                ' The key parts are joined into one string on each side before the compare. For
-                ' example, "East" and "Q1" become "EastQ1". The compare ignores case under Option
-                ' Compare Text.
-                If dr1Val1.ToString & dr1Val2.ToString = dr2Val1.ToString & dr2Val2.ToString Then
+                ' Each key part is compared with its counterpart as text. The compare ignores
+                ' case under Option Compare Text.
+                If dr1Val1.ToString = dr2Val1.ToString AndAlso dr1Val2.ToString = dr2Val2.ToString Then
 
                     ' Copy over all the values
                     For Each i As DataColumn In dtb2.Columns
@@ -1311,6 +1311,7 @@ Module ProcessViewOfViews
                     Next
 
                     dtb2.Rows.Remove(dr2)
+                    Exit For
                 End If
             Next
         Next
@@ -1359,7 +1360,7 @@ Module ProcessViewOfViews
                 Dim dr1Val1 = dr1(dtb1MatchField)
                 Dim dr1Val2 = dr1(dtb2MatchField)
                 Dim dr1Val3 = dr1(dtb3MatchField)
-                If dr1Val1.ToString & dr1Val2.ToString & dr1Val3.ToString = dr2Val1.ToString & dr2Val2.ToString & dr2Val3.ToString Then
+                If dr1Val1.ToString = dr2Val1.ToString AndAlso dr1Val2.ToString = dr2Val2.ToString AndAlso dr1Val3.ToString = dr2Val3.ToString Then
 
                     ' Copy over all the values
                     For Each i As DataColumn In dtb2.Columns
@@ -1370,6 +1371,7 @@ Module ProcessViewOfViews
                     Next
 
                     dtb2.Rows.Remove(dr2)
+                    Exit For
                 End If
             Next
         Next
@@ -1421,7 +1423,7 @@ Module ProcessViewOfViews
                 Dim dr1Val2 = dr1(dtb2MatchField)
                 Dim dr1Val3 = dr1(dtb3MatchField)
                 Dim dr1Val4 = dr1(dtb4MatchField)
-                If dr1Val1.ToString & dr1Val2.ToString & dr1Val3.ToString & dr1Val4.ToString = dr2Val1.ToString & dr2Val2.ToString & dr2Val3.ToString & dr2Val4.ToString Then
+                If dr1Val1.ToString = dr2Val1.ToString AndAlso dr1Val2.ToString = dr2Val2.ToString AndAlso dr1Val3.ToString = dr2Val3.ToString AndAlso dr1Val4.ToString = dr2Val4.ToString Then
 
                     ' Copy over all the values
                     For Each i As DataColumn In dtb2.Columns
@@ -1432,6 +1434,7 @@ Module ProcessViewOfViews
                     Next
 
                     dtb2.Rows.Remove(dr2)
+                    Exit For
                 End If
             Next
         Next
@@ -1485,7 +1488,8 @@ Module ProcessViewOfViews
                 Dim dr1Val3 = dr1(dtb3MatchField)
                 Dim dr1Val4 = dr1(dtb4MatchField)
                 Dim dr1Val5 = dr1(dtb5MatchField)
-                If dr1Val1.ToString & dr1Val2.ToString & dr1Val3.ToString & dr1Val4.ToString & dr1Val5.ToString = dr2Val1.ToString & dr2Val2.ToString & dr2Val3.ToString & dr2Val4.ToString & dr2Val5.ToString Then
+                If dr1Val1.ToString = dr2Val1.ToString AndAlso dr1Val2.ToString = dr2Val2.ToString AndAlso dr1Val3.ToString = dr2Val3.ToString AndAlso dr1Val4.ToString = dr2Val4.ToString AndAlso
+                    dr1Val5.ToString = dr2Val5.ToString Then
 
                     ' Copy over all the values
                     For Each i As DataColumn In dtb2.Columns
@@ -1496,6 +1500,7 @@ Module ProcessViewOfViews
                     Next
 
                     dtb2.Rows.Remove(dr2)
+                    Exit For
                 End If
             Next
         Next
@@ -1552,7 +1557,8 @@ Module ProcessViewOfViews
                 Dim dr1Val4 = dr1(dtb4MatchField)
                 Dim dr1Val5 = dr1(dtb5MatchField)
                 Dim dr1Val6 = dr1(dtb6MatchField)
-                If dr1Val1.ToString & dr1Val2.ToString & dr1Val3.ToString & dr1Val4.ToString & dr1Val5.ToString & dr1Val6.ToString = dr2Val1.ToString & dr2Val2.ToString & dr2Val3.ToString & dr2Val4.ToString & dr2Val5.ToString & dr2Val6.ToString Then
+                If dr1Val1.ToString = dr2Val1.ToString AndAlso dr1Val2.ToString = dr2Val2.ToString AndAlso dr1Val3.ToString = dr2Val3.ToString AndAlso dr1Val4.ToString = dr2Val4.ToString AndAlso
+                    dr1Val5.ToString = dr2Val5.ToString AndAlso dr1Val6.ToString = dr2Val6.ToString Then
 
                     ' Copy over all the values
                     For Each i As DataColumn In dtb2.Columns
@@ -1563,6 +1569,7 @@ Module ProcessViewOfViews
                     Next
 
                     dtb2.Rows.Remove(dr2)
+                    Exit For
                 End If
             Next
         Next
@@ -1608,6 +1615,19 @@ Module ProcessViewOfViews
         End Try
 
     End Sub
+
+    ''' <summary>
+    ''' Orders DBNull before any other value and compares the rest with the default comparer.
+    ''' </summary>
+    Private Class DBNullFirstComparer
+        Implements System.Collections.IComparer
+
+        Public Function Compare(x As Object, y As Object) As Integer Implements System.Collections.IComparer.Compare
+            If IsDBNull(x) Then Return If(IsDBNull(y), 0, -1)
+            If IsDBNull(y) Then Return 1
+            Return System.Collections.Comparer.Default.Compare(x, y)
+        End Function
+    End Class
 #End Region
 
 End Module
