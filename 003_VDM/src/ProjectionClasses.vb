@@ -137,7 +137,7 @@ Public Class VDMTableLink
 
     Public Overrides Function GetHashCode() As Integer
         ' String.Join treats Nothing members as empty text.
-        Return String.Join("|", SourceTable, SourceField, DestinationTable, DestinationField, Type).GetHashCode()
+        Return StringComparer.CurrentCultureIgnoreCase.GetHashCode(String.Join("|", SourceTable, SourceField, DestinationTable, DestinationField, Type))
     End Function
 End Class
 Public Class VDMField
