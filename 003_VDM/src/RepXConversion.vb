@@ -19,6 +19,7 @@ Public Module RepXConversion
                 GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Failed to start converter.", False, "", "Error", 6004, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection), Nothing)
             End If
             If p Is Nothing Then Throw New Exception("Failed to start converter.")
+            Dim errTask = p.StandardError.ReadToEndAsync()
 
             Dim inStream As Stream = p.StandardInput.BaseStream
             Dim outStream As Stream = p.StandardOutput.BaseStream
@@ -34,17 +35,17 @@ Public Module RepXConversion
             ' ---- read response header line "OKLEN:<n>\n"
             Dim resp As String = ReadLineAscii(outStream)
             If resp Is Nothing Then
-                Dim errText As String = p.StandardError.ReadToEnd()
+                Dim errText As String = errTask.Result
                 GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, $"No response from converter. {errText}", False, "", "Error", 6001, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection), Nothing)
                 Throw New Exception("No response. STDERR: " & errText)
             End If
             If resp.StartsWith("ERR:", StringComparison.OrdinalIgnoreCase) Then
-                Dim errText As String = p.StandardError.ReadToEnd()
+                Dim errText As String = errTask.Result
                 GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, $"Converter error: {resp.Substring(4)} - {errText}", False, "", "Error", 6002, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection), Nothing)
                 Throw New Exception("Converter error: " & resp.Substring(4) & vbCrLf & errText)
             End If
             If Not resp.StartsWith("OKLEN:", StringComparison.OrdinalIgnoreCase) Then
-                Dim errText As String = p.StandardError.ReadToEnd()
+                Dim errText As String = errTask.Result
                 GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, $"Bad response: {resp} - {errText}", False, "", "Error", 6003, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection), Nothing)
                 Throw New Exception("Bad response: " & resp & vbCrLf & errText)
             End If
@@ -57,7 +58,7 @@ Public Module RepXConversion
 
             p.WaitForExit()
             If p.ExitCode <> 0 Then
-                Dim errText As String = p.StandardError.ReadToEnd()
+                Dim errText As String = errTask.Result
                 GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, $"Converter failed: {errText}", False, "", "Error", 6005, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection), Nothing)
                 Throw New Exception("Converter failed. STDERR: " & errText)
             End If
