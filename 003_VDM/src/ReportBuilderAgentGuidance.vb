@@ -184,7 +184,7 @@ Friend NotInheritable Class ReportBuilderPromptResources
             ' resource's own ending. Example: "intent-agent.md" is read from
             ' "VDM.Prompts.ReportBuilder.intent-agent.md".
             Dim prompt = GetEmbeddedPrompt("VDM.Prompts.ReportBuilder." & safeName).Replace(vbCrLf, vbLf).Replace(vbCr, vbLf).TrimEnd()
-            prompt &= vbCrLf & vbCrLf & "## Assistant name" & vbCrLf & vbCrLf &
+            prompt &= vbLf & vbLf & "## Assistant name" & vbLf & vbLf &
                 "- Spell the assistant's own name Bridgit in user-facing text and written notes; preserve exact source identifiers and quoted source content."
             PromptCache(safeName) = prompt
             Return prompt
