@@ -458,6 +458,7 @@ Friend NotInheritable Class ReportBuilderAgentInputRenderingService
             modeGuidance,
             $"Request kind: {If(context?.RequestKind, "other")}",
             $"Intent summary: {NormalizeSummary(intentSummary, "No intent summary was provided.")}",
+            $"Effective task request: {effectiveRequest}",
             "",
             BuildRuntimeContext(context,
                                 ShouldIncludeAnswerKnowledgeContext(context, intentSummary, usesSchema),
@@ -805,13 +806,13 @@ Friend NotInheritable Class ReportBuilderAgentInputRenderingService
     End Function
 
     ''' <summary>
-    ''' If substitutes the fallback only for Nothing, so a blank primary yields an empty string
-    ''' rather than the fallback; for example, a primary of "  " gives "". This applies only when no
-    ''' NormalizeSummary callback is set.
+    ''' A Nothing or blank primary yields the fallback; for example, a primary of "  " gives the
+    ''' fallback. This applies only when no NormalizeSummary callback is set.
     ''' </summary>
     Private Function NormalizeSummary(primary As String, fallback As String) As String
         If _callbacks.NormalizeSummary Is Nothing Then
-            Return (If(primary, fallback)).Trim()
+            If String.IsNullOrWhiteSpace(primary) Then Return (If(fallback, "")).Trim()
+            Return primary.Trim()
         End If
 
         Return _callbacks.NormalizeSummary.Invoke(primary, fallback)

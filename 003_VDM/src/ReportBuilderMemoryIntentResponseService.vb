@@ -235,9 +235,9 @@ Friend NotInheritable Class ReportBuilderMemoryIntentResponseService
 
     Private Function NormalizeSummary(primary As String, fallback As String) As String
         If _callbacks.NormalizeSummary Is Nothing Then
-            ' Only a null primary is replaced: Nothing gives the trimmed fallback, " Done " gives
-            ' "Done", and "" stays "".
-            Return If(primary, fallback).Trim()
+            ' A Nothing or blank primary gives the trimmed fallback, and " Done " gives "Done".
+            If String.IsNullOrWhiteSpace(primary) Then Return (If(fallback, "")).Trim()
+            Return primary.Trim()
         Else
             Return _callbacks.NormalizeSummary.Invoke(primary, fallback)
         End If
