@@ -20,7 +20,7 @@ Friend NotInheritable Class ReportBuilderCurrentOutputContinuityContractService
     Private Shared ReadOnly TableReferencePattern As New Regex(
         "(?is)\b(?:FROM|JOIN)\s+" &
         "(?<table>(?:\[[^\]]+\]|""[^""]+""|`[^`]+`|[A-Za-z_][A-Za-z0-9_$#]*)(?:\s*\.\s*(?:\[[^\]]+\]|""[^""]+""|`[^`]+`|[A-Za-z_][A-Za-z0-9_$#]*)){0,2})" &
-        "(?:\s+(?:AS\s+)?(?<alias>[A-Za-z_][A-Za-z0-9_$#]*))?",
+        "(?:\s+(?:AS\s+)?(?!(?:JOIN|WHERE|ON|GROUP)\b)(?<alias>[A-Za-z_][A-Za-z0-9_$#]*))?",
         RegexOptions.Compiled)
 
     ''' <summary>
