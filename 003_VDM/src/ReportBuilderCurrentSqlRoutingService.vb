@@ -235,7 +235,7 @@ Friend NotInheritable Class ReportBuilderCurrentSqlRoutingService
         If String.IsNullOrWhiteSpace(text) Then Return False
         ' This is a cheap gate: a filter keyword or a date like 1/5/2024 must appear before the
         ' criterion parser runs.
-        If Not Regex.IsMatch(text, "\b(?:where|filter|filters|only|between|from|through|thru|before|after|since|equals?|equal\s+to|=)\b", RegexOptions.IgnoreCase) AndAlso
+        If Not Regex.IsMatch(text, "\b(?:where|filter|filters|only|between|from|through|thru|before|after|since|equals?|equal\s+to)\b|=", RegexOptions.IgnoreCase) AndAlso
            Not Regex.IsMatch(text, "\b\d{1,2}/\d{1,2}/\d{2,4}\b", RegexOptions.IgnoreCase) Then
             Return False
         End If
