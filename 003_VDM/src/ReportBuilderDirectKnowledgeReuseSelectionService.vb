@@ -263,7 +263,7 @@ Friend NotInheritable Class ReportBuilderDirectKnowledgeReuseSelectionService
         ' String contents are blanked first, so digits inside quoted values are taken once, as
         ' part of their string, and not again as numeric literals.
         Dim literalBlankedWhere = Regex.Replace(whereClause, "'(?:''|[^'])*'", " ")
-        For Each numericLiteral As Match In Regex.Matches(literalBlankedWhere, "(?<![A-Za-z_])[-+]?\d+(?:\.\d+)?(?![A-Za-z_])")
+        For Each numericLiteral As Match In Regex.Matches(literalBlankedWhere, "(?<![A-Za-z_\d])[-+]?\d+(?:\.\d+)?(?![A-Za-z_\d])")
             AddFilterGroundingTokens(tokens, numericLiteral.Value)
         Next
 
