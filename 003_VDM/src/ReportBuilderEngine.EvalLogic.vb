@@ -131,7 +131,7 @@ Partial Module ReportBuilderEvalLogicHelpers
                 Return ModelFallbackIntentOverrideSuppressionMatches(False)
 
             Case "model-fallback-intent-override-explicit-enabled"
-                Return ModelFallbackIntentOverrideSuppressionMatches(False)
+                Return ModelFallbackIntentOverrideSuppressionMatches(True)
 
             Case "run-existing-saved-example-parameters-skip-current-sql-revision"
                 Return RunExistingSavedExampleParametersSkipCurrentSqlRevision()
@@ -956,7 +956,7 @@ Partial Module ReportBuilderEvalLogicHelpers
                 Return ReportBuilderSqlGenerationFlowService.ShouldSuppressRequiredOutputOwnerForEvaluation(input, input2, False)
 
             Case "required-output-owner-matching-output-preserved"
-                Return ReportBuilderSqlGenerationFlowService.ShouldSuppressRequiredOutputOwnerForEvaluation(input, input2, False)
+                Return Not ReportBuilderSqlGenerationFlowService.ShouldSuppressRequiredOutputOwnerForEvaluation(input, input2, False)
 
             Case "required-output-owner-explicit-removal-wins"
                 ' The third argument True marks an explicit removal. The two cases above pass
