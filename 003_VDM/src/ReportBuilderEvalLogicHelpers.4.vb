@@ -164,12 +164,12 @@ Partial Friend Module ReportBuilderEvalLogicHelpers
             .effectiveUserRequest = "pull that first report",
             .workflowPath = "retrieve_saved_example"
         }
-        ' The routing callback assigns False to this flag every time it runs, so the summary
-        ' reports False whether or not the callback was called.
+        ' The routing callback assigns True to this flag every time it runs, so the summary
+        ' reports whether the callback was called.
         Dim fallbackAttempted As Boolean = False
         Dim callbacks As New ReportBuilderIntentNormalizationCallbacks With {
             .NormalizeSavedExampleNumberReferenceRouting = Function(value As ReportBuilderRequestContext, payload As IntentAgentPayload)
-                                                               fallbackAttempted = False
+                                                               fallbackAttempted = True
                                                                Return False
                                                            End Function
         }
