@@ -41,10 +41,10 @@ Friend NotInheritable Class ReportBuilderExampleContextRenderingService
             builder.AppendLine($"Example {index + 1}")
             builder.AppendLine($"Name: {If(String.IsNullOrWhiteSpace(example.Name), "(unnamed)", example.Name.Trim())}")
             If Not String.IsNullOrWhiteSpace(example.Description) Then
-                builder.AppendLine($"Description: {example.Description.Trim()}")
+                builder.AppendLine($"Description: {TrimForPrompt(example.Description, _maxExampleDescriptionCharacters)}")
             End If
             If Not String.IsNullOrWhiteSpace(example.UserRequest) Then
-                builder.AppendLine($"Example Prompt: {example.UserRequest.Trim()}")
+                builder.AppendLine($"Example Prompt: {TrimForPrompt(example.UserRequest, _maxExampleRequestCharacters)}")
             End If
             If Not String.IsNullOrWhiteSpace(example.SourceViewName) Then
                 builder.AppendLine($"Imported VDM View Name (not necessarily a database object): {example.SourceViewName.Trim()}")
