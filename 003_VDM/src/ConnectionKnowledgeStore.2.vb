@@ -336,7 +336,7 @@ Partial Public Class ConnectionKnowledgeStore
             "(?:\[[^\]]+\]|""[^""]+""|[A-Za-z0-9_$#]+)(?:\.(?:\[[^\]]+\]|""[^""]+""|[A-Za-z0-9_$#]+)){0,2}"
         Const tablePattern As String = "\b(?:FROM|JOIN)\s+" &
                                        "(?<table>" & tableReferencePattern & ")" &
-                                       "(?:\s+(?:AS\s+)?(?<alias>(?:\[[^\]]+\]|""[^""]+""|[A-Za-z_][A-Za-z0-9_$#]*)))?"
+                                       "(?:\s+(?:AS\s+)?(?!JOIN\b)(?<alias>(?:\[[^\]]+\]|""[^""]+""|[A-Za-z_][A-Za-z0-9_$#]*)))?"
 
         For Each tableMatch As Match In Regex.Matches(sql, tablePattern, RegexOptions.IgnoreCase)
             Dim tableName = CleanSqlCompositeIdentifier(tableMatch.Groups("table").Value)

@@ -42,7 +42,9 @@ Friend NotInheritable Class ReportBuilderExplicitSqlEditValidationService
             IsSchemaGroundedOutputReplacementSatisfied(context, sql)
         ' Both sides went through NormalizeSqlEditFragment, so differences in whitespace and code
         ' fences alone do not hide a leftover old fragment.
-        Dim containsOldFragment = proposedSql.Contains(oldFragment)
+        Dim containsOldFragment = If(newFragment.Contains(oldFragment),
+            proposedSql.Replace(newFragment, " ").Contains(oldFragment),
+            proposedSql.Contains(oldFragment))
         ' A missing new fragment only counts when it has at least 8 normalized characters and
         ' neither schema-grounded check accepts the SQL as an equivalent.
         Dim newFragmentMissing =
@@ -602,9 +604,10 @@ Friend NotInheritable Class ReportBuilderExplicitSqlEditValidationService
         End If
 
         ' The compact fallback means "order date" in the request also matches a column phrase
-        ' "orderdate", and a column name is found inside longer compact words.
+        ' "orderdate", as long as it stands as whole words.
+        Dim compactPattern = String.Join("\s*", compactPhrase.Select(Function(ch) Regex.Escape(ch.ToString())))
         Return Regex.IsMatch(normalizedText, $"(?<![a-z0-9]){Regex.Escape(phrase)}(?![a-z0-9])", RegexOptions.IgnoreCase) OrElse
-            compactText.Contains(compactPhrase, StringComparison.OrdinalIgnoreCase)
+            Regex.IsMatch(normalizedText, $"(?<![a-z0-9]){compactPattern}(?![a-z0-9])", RegexOptions.IgnoreCase)
     End Function
 
     Private Shared Function NormalizeColumnMentionText(value As String) As String
@@ -748,9 +751,9 @@ Friend NotInheritable Class ReportBuilderExplicitSqlEditValidationService
         text = Regex.Replace(text, "(?is)\bThis is a saved example or successful-query workflow, not a manually opened report\..*?(?:manual opened-report run button for this example-derived query\.|$)", " ")
         text = Regex.Replace(text, "(?is)\bIf parameters are required before execution, prompt for the missing values instead of running with placeholders\.", " ")
         ' Runs last on purpose: the line-anchored boilerplate patterns above need the original
-        ' line breaks. After this collapse the text is a single line, so fragments parsed from
-        ' scrubbed text never contain line breaks.
-        Return Regex.Replace(text, "\s+", " ").Trim()
+        ' line breaks. Only spaces and tabs are collapsed, so line breaks remain for the
+        ' speaker-prefix cut in CleanExplicitSqlReplacementFragment.
+        Return Regex.Replace(text, "[^\S\r\n]+", " ").Trim()
     End Function
 
     Private Shared Function LooksLikeExplicitSqlEditFragment(value As String) As Boolean
@@ -850,7 +853,7 @@ Friend NotInheritable Class ReportBuilderExplicitSqlEditValidationService
         If catalog Is Nothing OrElse String.IsNullOrWhiteSpace(sql) Then Return result
 
         Dim identifierPattern = "(?:\[[^\]]+\]|""[^""]+""|`[^`]+`|[A-Za-z_][A-Za-z0-9_$#]*)(?:\s*\.\s*(?:\[[^\]]+\]|""[^""]+""|`[^`]+`|[A-Za-z_][A-Za-z0-9_$#]*)){0,2}"
-        Dim tablePattern = New Regex($"(?is)\b(?:FROM|JOIN)\s+(?<table>{identifierPattern})(?:\s+(?:AS\s+)?(?<alias>[A-Za-z_][A-Za-z0-9_$#]*))?", RegexOptions.Compiled)
+        Dim tablePattern = New Regex($"(?is)\b(?:FROM|JOIN)\s+(?<table>{identifierPattern})(?:\s+(?:AS\s+)?(?!JOIN\b)(?<alias>[A-Za-z_][A-Za-z0-9_$#]*))?", RegexOptions.Compiled)
 
         For Each match As Match In tablePattern.Matches(sql)
             Dim table = ResolveCatalogTable(match.Groups("table").Value, catalog)

@@ -431,7 +431,7 @@ Friend NotInheritable Class ReportBuilderRetrievedSavedExampleService
         ' optional AS and an alias. The lookahead stops a qualified name's first part from being
         ' taken as the alias. "FROM dbo.Orders o" gives dbo.Orders → o, and "JOIN [Sales].[Order
         ' Lines] AS ol" gives [Sales].[Order Lines] → ol.
-        Dim pattern = "\b(?:FROM|JOIN)\s+(?<table>(?:\[[^\]]+\]|[A-Za-z_][A-Za-z0-9_$#]*)(?:\s*\.\s*(?:\[[^\]]+\]|[A-Za-z_][A-Za-z0-9_$#]*)){0,3})\s+(?:AS\s+)?(?<alias>\[[^\]]+\]|[A-Za-z_][A-Za-z0-9_$#]*)(?!\s*\.)"
+        Dim pattern = "\b(?:FROM|JOIN)\s+(?<table>(?:\[[^\]]+\]|[A-Za-z_][A-Za-z0-9_$#]*)(?:\s*\.\s*(?:\[[^\]]+\]|[A-Za-z_][A-Za-z0-9_$#]*)){0,3})\s+(?:AS\s+)?(?!JOIN\b)(?<alias>\[[^\]]+\]|[A-Za-z_][A-Za-z0-9_$#]*)(?!\s*\.)"
         For Each match As Match In Regex.Matches(sql, pattern, RegexOptions.IgnoreCase)
             If Not match.Success Then
                 Continue For
