@@ -134,9 +134,9 @@ Friend NotInheritable Class ReportBuilderIntentRecoveryService
                                         (String.Equals(If(payload.userCorrectionTarget, "").Trim(), "current_sql", StringComparison.OrdinalIgnoreCase) AndAlso
                                         (String.Equals(stateAction, "resume_pending", StringComparison.OrdinalIgnoreCase) OrElse
                                          String.Equals(stateAction, "continue_task", StringComparison.OrdinalIgnoreCase)))
-        ' This fails when no action is chosen or when the intent is not query.
+        ' This fails when the action is not modify_current or when the intent is not query.
         If repairContinuesPendingSql AndAlso
-           (IsEmptyOrNone(queryAction) OrElse Not String.Equals(If(resolvedIntent, "").Trim(), "query", StringComparison.OrdinalIgnoreCase)) Then
+           (Not String.Equals(queryAction, "modify_current", StringComparison.OrdinalIgnoreCase) OrElse Not String.Equals(If(resolvedIntent, "").Trim(), "query", StringComparison.OrdinalIgnoreCase)) Then
             issues.Add("repair feedback targets current SQL and resumes the pending task, but no current-SQL modification action was selected")
         End If
 
