@@ -310,7 +310,7 @@ Friend NotInheritable Class ReportBuilderKnowledgeContextRenderingService
         sql As String,
         maxLength As Integer) As String
 
-        Return Regex.Replace(If(sql, ""), "\s+", " ").Trim()
+        Return TrimForPrompt(sql, maxLength)
 
     End Function
 
