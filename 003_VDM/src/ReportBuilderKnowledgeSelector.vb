@@ -102,7 +102,7 @@ Friend NotInheritable Class ReportBuilderKnowledgeSelector
             ' Sorting happens only under this flag, so the curated +6 changes order only when
             ' trust ranking is also on. Ties keep their prior order, and repair lessons are never
             ' reordered.
-            selection.ExampleReports = selection.ExampleReports.OrderByDescending(Function(item) item.Score).ToList()
+            selection.ExampleReports = selection.ExampleReports.OrderByDescending(Function(item) item?.Score).ToList()
             selection.SuccessfulQueries = selection.SuccessfulQueries.OrderByDescending(Function(item) item.Score).ToList()
             AppendRetrievalReason(trace, "trust_weighted_ranking_applied")
         End If
