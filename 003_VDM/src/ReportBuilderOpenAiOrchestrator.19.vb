@@ -68,8 +68,10 @@ Partial Friend NotInheritable Class ReportBuilderOpenAiOrchestrator
             If terms.Count > 0 Then
                 Return terms
             End If
+        Catch ex As OperationCanceledException When cancellationToken.IsCancellationRequested
+            Throw
         Catch ex As Exception
-            ' Any exception, including cancellation, is logged with the fallback tokens and then
+            ' Any other exception is logged with the fallback tokens and then
             ' swallowed, so the caller still receives the fallback.
             BridgitChatLogger.LogEvent(
                 context.ChatId,
@@ -156,6 +158,8 @@ Partial Friend NotInheritable Class ReportBuilderOpenAiOrchestrator
             ' Normalization mutates the payload in place and takes the request text into account.
             NormalizeSchemaLookupRetrievalPlan(payload, requestText)
             Return payload
+        Catch ex As OperationCanceledException When cancellationToken.IsCancellationRequested
+            Throw
         Catch ex As Exception
             BridgitChatLogger.LogEvent(
                 context.ChatId,
