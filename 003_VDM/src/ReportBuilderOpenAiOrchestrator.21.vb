@@ -279,8 +279,19 @@ Partial Friend NotInheritable Class ReportBuilderOpenAiOrchestrator
 
                 intentPayload = EnsurePayload(Of IntentAgentPayload)(repairedIntentResult.Payload)
                 intentResult = repairedIntentResult
-            Catch
+            Catch ex As OperationCanceledException
+                Throw
+            Catch ex As Exception
                 ' The first Intent Agent result is safer than failing the whole turn.
+                BridgitChatLogger.LogEvent(
+                    requestContext.ChatId,
+                    "reportbuilder.pending_unbounded_repair_routing_failed",
+                    New With {
+                        Key .Exception = ex.GetType().FullName,
+                        Key .Message = ex.Message
+                    },
+                    requestContext.ConnectionName,
+                    BridgitChatType.ReportBuilder.ToString())
             End Try
         End If
 
@@ -357,6 +368,8 @@ Partial Friend NotInheritable Class ReportBuilderOpenAiOrchestrator
                     },
                     requestContext.ConnectionName,
                     BridgitChatType.ReportBuilder.ToString())
+            Catch ex As OperationCanceledException
+                Throw
             Catch ex As Exception
                 BridgitChatLogger.LogEvent(
                     requestContext.ChatId,
@@ -413,6 +426,8 @@ Partial Friend NotInheritable Class ReportBuilderOpenAiOrchestrator
                 routingOverrideKind = intentNormalization.RoutingOverrideKind
                 routingOverrideCoverageTag = intentNormalization.RoutingOverrideCoverageTag
                 suppressedModelFallbackReasonCode = intentNormalization.SuppressedModelFallbackReasonCode
+            Catch ex As OperationCanceledException
+                Throw
             Catch ex As Exception
                 BridgitChatLogger.LogEvent(
                     requestContext.ChatId,
@@ -531,6 +546,8 @@ Partial Friend NotInheritable Class ReportBuilderOpenAiOrchestrator
                                 contractRecoveryAction,
                                 routingOverrideReason)
                     End Select
+                Catch ex As OperationCanceledException
+                    Throw
                 Catch ex As Exception
                     BridgitChatLogger.LogEvent(
                         requestContext.ChatId,
@@ -601,6 +618,8 @@ Partial Friend NotInheritable Class ReportBuilderOpenAiOrchestrator
                     },
                     requestContext.ConnectionName,
                     BridgitChatType.ReportBuilder.ToString())
+            Catch ex As OperationCanceledException
+                Throw
             Catch ex As Exception
                 BridgitChatLogger.LogEvent(
                     requestContext.ChatId,
@@ -699,6 +718,8 @@ Partial Friend NotInheritable Class ReportBuilderOpenAiOrchestrator
                             intentRecoveryResult.ResponseId,
                             requestContext)
                 End Select
+            Catch ex As OperationCanceledException
+                Throw
             Catch ex As Exception
                 ' A failed recovery is only logged, and the turn continues with the payload from
                 ' before recovery.
