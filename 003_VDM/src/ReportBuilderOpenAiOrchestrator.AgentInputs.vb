@@ -159,7 +159,7 @@ Partial Friend NotInheritable Class ReportBuilderOpenAiOrchestrator
 
         Dim activeSchemaTables As HashSet(Of String) =
             New HashSet(Of String)((If(working.LastSchemaResultSet?.Columns, New List(Of ReportBuilderSchemaResultColumn)()) _
-                .Where(Function(item) IsActiveSchemaResultColumn(working, item)) _
+                .Where(Function(item) item IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(item.TableKey) AndAlso IsActiveSchemaResultColumn(working, item)) _
                 .Select(Function(item) item.TableKey.Trim())), StringComparer.OrdinalIgnoreCase)
 
         Dim currentQueryTables As HashSet(Of String) =
