@@ -62,10 +62,11 @@ Friend NotInheritable Class ReportBuilderOpenedReportRunService
         ' Keeps the text from before parameter values are filled in. Example detection and the
         ' signature check below compare against it.
         Dim exampleReportReadOnlySql = sqlToValidate
-        Dim isExampleReportSql = activeArtifactReadOnlySql OrElse
-                                 IsSavedExampleSqlSource(context) OrElse
-                                 IsLastRetrievedSavedExampleSql(context, exampleReportReadOnlySql) OrElse
-                                 IsChatImportedSavedExampleRun(context, exampleReportReadOnlySql)
+        Dim isExampleReportSql = (suppliedReadOnlySql OrElse String.IsNullOrWhiteSpace(pendingRunSql)) AndAlso
+                                 (activeArtifactReadOnlySql OrElse
+                                  IsSavedExampleSqlSource(context) OrElse
+                                  IsLastRetrievedSavedExampleSql(context, exampleReportReadOnlySql) OrElse
+                                  IsChatImportedSavedExampleRun(context, exampleReportReadOnlySql))
         Dim isOriginalExampleReportRun = isExampleReportSql AndAlso
                                          IsOriginalSavedExampleRun(context, exampleReportReadOnlySql)
         sqlToValidate = ApplySuppliedVdmParameterValues(context, sqlToValidate)
@@ -271,11 +272,13 @@ Friend NotInheritable Class ReportBuilderOpenedReportRunService
         If snapshot.WorkingContext Is Nothing Then
             snapshot.WorkingContext = New ReportBuilderWorkingContext()
         End If
-        ' The artifact's CurrentSql is replaced only when it already held SQL. An empty artifact
-        ' is left untouched.
+        ' The artifact is updated only when it already held SQL, and its CurrentSql is replaced
+        ' only by non-empty SQL. An empty artifact is left untouched.
         If snapshot.WorkingContext.ActiveQueryArtifact IsNot Nothing AndAlso
            Not String.IsNullOrWhiteSpace(snapshot.WorkingContext.ActiveQueryArtifact.CurrentSql) Then
-            snapshot.WorkingContext.ActiveQueryArtifact.CurrentSql = snapshot.PendingOpenedReportRunSql
+            If Not String.IsNullOrWhiteSpace(snapshot.PendingOpenedReportRunSql) Then
+                snapshot.WorkingContext.ActiveQueryArtifact.CurrentSql = snapshot.PendingOpenedReportRunSql
+            End If
             snapshot.WorkingContext.ActiveQueryArtifact.PendingRunRequested = True
             snapshot.WorkingContext.ActiveQueryArtifact.LastDisposition = "run_requested"
             snapshot.WorkingContext.ActiveQueryArtifact.UpdatedAtUtc = DateTime.UtcNow
