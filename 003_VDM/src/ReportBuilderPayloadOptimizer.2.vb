@@ -191,7 +191,7 @@ Friend NotInheritable Class ReportBuilderPayloadOptimizer
         If input.HasPriorSchemaResultSet Then risk += 2
         If Not String.IsNullOrWhiteSpace(input.CoverageGap) Then risk += 3
         If String.Equals(If(input.LastValidationOutcome, ""), "failed", StringComparison.OrdinalIgnoreCase) Then risk += 3
-        If input.CandidateTableCount > Math.Max(0, input.BaselineBudget.SchemaTableLimit) Then risk += 1
+        If input.CandidateTableCount > Math.Max(0, If(input.BaselineBudget, New ReportBuilderPayloadBudgetTrace()).SchemaTableLimit) Then risk += 1
         If CountEntitySignals(request) >= 3 Then risk += 2
         If Regex.IsMatch(request, "\b(?:join|joins|relationship|related|lookup|description|status|history|detail|summary)\b", RegexOptions.IgnoreCase) Then risk += 1
         If Regex.IsMatch(request, "\b(?:like|similar|example|examples|saved report|saved reports|compare|pattern|reference|same as)\b", RegexOptions.IgnoreCase) Then risk += 1
