@@ -133,7 +133,7 @@ Friend Module ReportBuilderActiveTraceRegistry
         ' Removes the entry only when it is this exact trace instance. That way an earlier turn
         ' finishing late cannot clear a newer turn's trace.
         If ActiveByChatId.TryGetValue(key, current) AndAlso Object.ReferenceEquals(current, trace) Then
-            ActiveByChatId.TryRemove(key, current)
+            ActiveByChatId.TryRemove(New KeyValuePair(Of String, ReportBuilderTurnTrace)(key, current))
         End If
     End Sub
 End Module
