@@ -573,10 +573,10 @@ Friend NotInheritable Class ReportBuilderProtectedSchemaFieldResolutionService
             End If
 
             ' Only the first alias.column reference in the expression is used. For example,
-            ' ISNULL(o.Total, 0) maps to o.Total. An unbracketed name may pick up trailing spaces,
-            ' which Trim removes.
+            ' ISNULL(o.Total, 0) maps to o.Total. An unbracketed name stops at the first
+            ' character that is not a letter, digit or underscore.
             Dim expressionMatch = Regex.Match(If(projection.Expression, ""),
-                                              "(?<alias>[A-Za-z_][A-Za-z0-9_]*)\s*\.\s*(?:\[(?<bracket>[^\]]+)\]|(?<plain>[A-Za-z_][A-Za-z0-9_ ]*))",
+                                              "(?<alias>[A-Za-z_][A-Za-z0-9_]*)\s*\.\s*(?:\[(?<bracket>[^\]]+)\]|(?<plain>[A-Za-z_][A-Za-z0-9_]*))",
                                               RegexOptions.IgnoreCase)
             If Not expressionMatch.Success Then
                 Continue For
@@ -655,7 +655,7 @@ Friend NotInheritable Class ReportBuilderProtectedSchemaFieldResolutionService
         For Each match As Match In Regex.Matches(If(sql, ""),
                                                  "\b(?:FROM|JOIN)\s+" &
                                                  "(?<table>(?:\[[^\]]+\]|[A-Za-z0-9_]+)(?:\s*\.\s*(?:\[[^\]]+\]|[A-Za-z0-9_]+)){0,2})" &
-                                                 "\s+(?:AS\s+)?(?<alias>[A-Za-z_][A-Za-z0-9_]*)\b",
+                                                 "\s+(?:AS\s+)?(?!(?:WHERE|JOIN|INNER|LEFT|RIGHT|FULL|CROSS|OUTER|ON|GROUP|ORDER|HAVING|UNION|EXCEPT|INTERSECT|WITH|OPTION|APPLY|PIVOT|UNPIVOT|FOR|SELECT)\b)(?<alias>[A-Za-z_][A-Za-z0-9_]*)\b",
                                                  RegexOptions.IgnoreCase)
             Dim tableKey = NormalizeSqlTableIdentifier(match.Groups("table").Value)
             Dim aliasName = match.Groups("alias").Value.Trim()
@@ -778,7 +778,8 @@ Friend NotInheritable Class ReportBuilderProtectedSchemaFieldResolutionService
             Return 4
         ElseIf String.Equals(source, "current_sql_schema_validated", StringComparison.OrdinalIgnoreCase) Then
             Return 3
-        ElseIf String.Equals(source, "facs_description_metadata", StringComparison.OrdinalIgnoreCase) Then
+        ElseIf String.Equals(source, "facs_description_metadata", StringComparison.OrdinalIgnoreCase) OrElse
+               String.Equals(source, "description_metadata", StringComparison.OrdinalIgnoreCase) Then
             Return 2
         Else
             Return 1
