@@ -87,6 +87,7 @@ Friend NotInheritable Class ReportBuilderRequestContextBuilder
                 If String.IsNullOrWhiteSpace(content) Then
                     If message.Role = ChatRole.User Then
                         context.LatestUserMessage = ""
+                        context.IsVoiceWorkflowHandoff = False
                         context.IsRepairFeedback = False
                         context.RepairFeedback = ""
                         context.RepairAttemptCount = 0
@@ -182,12 +183,14 @@ Friend NotInheritable Class ReportBuilderRequestContextBuilder
                             ' Typed feedback becomes the latest request but is not added to the
                             ' history.
                             context.LatestUserMessage = content
+                            context.IsVoiceWorkflowHandoff = False
                             context.IsRepairFeedback = True
                             context.RepairAttemptCount += 1
                             context.RepairFeedback = content
                             ApplyTurnEnvelope(context, "typed", "repair_feedback", content, content, "")
                         Else
                             context.LatestUserMessage = content
+                            context.IsVoiceWorkflowHandoff = False
                             context.IsRepairFeedback = False
                             context.RepairFeedback = ""
                             context.RepairAttemptCount = 0
