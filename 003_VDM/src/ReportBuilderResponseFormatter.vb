@@ -125,7 +125,7 @@ Friend NotInheritable Class ReportBuilderResponseFormatter
         If String.IsNullOrWhiteSpace(NormalizeStateText(line)) Then Return True
 
         Dim separatorIndex = line.IndexOf(":"c)
-        If separatorIndex >= 0 AndAlso separatorIndex < line.Length - 1 Then
+        If separatorIndex >= 0 Then
             Return String.IsNullOrWhiteSpace(NormalizeStateText(line.Substring(separatorIndex + 1)))
         End If
 
