@@ -116,14 +116,15 @@ Friend Module ReportBuilderRunEvidenceRegistry
         ' it cannot be taken later by the wrong conversation.
         If Not String.IsNullOrWhiteSpace(expectedConversationInstanceId) AndAlso
            Not String.Equals((If(existing.ConversationInstanceId, "")).Trim(), expectedConversationInstanceId, StringComparison.Ordinal) Then
-            Dim staleEvidence As ReportBuilderRunEvidence = Nothing
-            _evidenceByChatId.TryRemove(key, staleEvidence)
+            DirectCast(_evidenceByChatId, ICollection(Of KeyValuePair(Of String, ReportBuilderRunEvidence))).Remove(
+                New KeyValuePair(Of String, ReportBuilderRunEvidence)(key, existing))
             Return False
         End If
 
         ' The record is removed on take, so a dispatch is consumed once. If another caller removed
-        ' it first, this call returns False.
-        If Not _evidenceByChatId.TryRemove(key, existing) OrElse existing Is Nothing Then
+        ' or replaced it first, this call returns False.
+        If Not DirectCast(_evidenceByChatId, ICollection(Of KeyValuePair(Of String, ReportBuilderRunEvidence))).Remove(
+            New KeyValuePair(Of String, ReportBuilderRunEvidence)(key, existing)) Then
             Return False
         End If
 
