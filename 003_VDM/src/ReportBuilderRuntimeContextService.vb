@@ -285,7 +285,7 @@ Friend NotInheritable Class ReportBuilderRuntimeContextService
             End If
         End If
 
-        If lines.Count <= 3 Then Return ""
+        If lines.Count <= 5 Then Return ""
         Return String.Join(vbCrLf, lines).Trim()
     End Function
 
@@ -1337,7 +1337,7 @@ Friend NotInheritable Class ReportBuilderRuntimeContextService
 
         Dim lines As New List(Of String)
         If Not String.IsNullOrWhiteSpace(context.PriorSubstantiveUserMessage) AndAlso
-           Not String.Equals(context.PriorSubstantiveUserMessage.Trim(), context.LatestUserMessage.Trim(), StringComparison.OrdinalIgnoreCase) Then
+           Not String.Equals(context.PriorSubstantiveUserMessage.Trim(), If(context.LatestUserMessage, "").Trim(), StringComparison.OrdinalIgnoreCase) Then
             lines.Add($"Prior substantive user request: {context.PriorSubstantiveUserMessage.Trim()}")
         End If
         If Not String.IsNullOrWhiteSpace(context.PriorAssistantMessage) Then
