@@ -161,7 +161,7 @@ Friend NotInheritable Class ReportBuilderSavedExampleFollowupRoutingService
 
         ' The lookarounds reject digits touching letters or digits, so "Q3" and "2024" yield
         ' nothing.
-        For Each match As Match In Regex.Matches(text, "(?<![A-Za-z0-9])(?:#|number\s*)?(?<number>\d{1,2})(?![A-Za-z0-9])", RegexOptions.IgnoreCase)
+        For Each match As Match In Regex.Matches(text, "(?<![A-Za-z0-9])(?:#|number\s*)?(?<!\d\.)(?<number>\d{1,2})(?![A-Za-z0-9])", RegexOptions.IgnoreCase)
             Dim prefixIndex = match.Index - 1
             ' "$5" is an amount, not a list position.
             If prefixIndex >= 0 AndAlso text(prefixIndex) = "$"c Then
@@ -238,7 +238,7 @@ Friend NotInheritable Class ReportBuilderSavedExampleFollowupRoutingService
         Dim matches As New List(Of Tuple(Of Integer, Integer))()
         ' The greedy .{0,80} backtracks to the last number within reach. For "no, not 2, actually
         ' 4" the match from "no" captures 4.
-        For Each match As Match In Regex.Matches(value, "\b(?:no|actually|instead|correction|correct|meant|wanted|asked|told\s+you|give\s+me)\b.{0,80}\b(?:#|number\s*)?(?<number>\d{1,2})\b", RegexOptions.IgnoreCase)
+        For Each match As Match In Regex.Matches(value, "\b(?:no|actually|instead|correction|correct|meant|wanted|asked|told\s+you|give\s+me)\b.{0,80}\b(?:#|number\s*)?(?<!\$)(?<!\d[.,])(?<number>\d{1,2})\b(?![.,]\d)", RegexOptions.IgnoreCase)
             Dim number = 0
             If Integer.TryParse(match.Groups("number").Value, number) AndAlso number > 0 Then
                 matches.Add(Tuple.Create(match.Index, number))
