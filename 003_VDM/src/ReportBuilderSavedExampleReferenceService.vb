@@ -463,8 +463,8 @@ Friend NotInheritable Class ReportBuilderSavedExampleReferenceService
 
     ''' <summary>
     ''' Keeps reference order and the first candidate each reference matches. Duplicates collapse on
-    ''' trimmed SourceKind:Id, ignoring case. Two candidates with a blank Id and the same SourceKind
-    ''' therefore share the key "kind:", and only the first is kept.
+    ''' trimmed SourceKind:Id:Name, ignoring case, so candidates with a blank Id and the same
+    ''' SourceKind stay apart when their names differ.
     ''' </summary>
     Private Shared Function ResolveReferencedCandidates(references As IEnumerable(Of ReportBuilderSavedExampleReference),
                                                         candidates As IEnumerable(Of SavedExampleQueryCandidate)) As List(Of SavedExampleQueryCandidate)
@@ -478,7 +478,7 @@ Friend NotInheritable Class ReportBuilderSavedExampleReferenceService
         Next
 
         Return resolved.
-            GroupBy(Function(candidate) $"{If(candidate.SourceKind, "").Trim()}:{If(candidate.Id, "").Trim()}", StringComparer.OrdinalIgnoreCase).
+            GroupBy(Function(candidate) $"{If(candidate.SourceKind, "").Trim()}:{If(candidate.Id, "").Trim()}:{If(candidate.Name, "").Trim()}", StringComparer.OrdinalIgnoreCase).
             Select(Function(group) group.First()).
             ToList()
     End Function
@@ -711,7 +711,7 @@ Friend NotInheritable Class ReportBuilderSavedExampleReferenceService
         Next
 
         Return resolved.
-            GroupBy(Function(item) $"{If(item.SourceKind, "").Trim()}:{If(item.Id, "").Trim()}", StringComparer.OrdinalIgnoreCase).
+            GroupBy(Function(item) $"{If(item.SourceKind, "").Trim()}:{If(item.Id, "").Trim()}:{If(item.Name, "").Trim()}", StringComparer.OrdinalIgnoreCase).
             Select(Function(group) group.First()).
             ToList()
     End Function
@@ -830,7 +830,7 @@ Friend NotInheritable Class ReportBuilderSavedExampleReferenceService
         End If
 
         Return resolved.
-            GroupBy(Function(item) $"{If(item.SourceKind, "").Trim()}:{If(item.Id, "").Trim()}", StringComparer.OrdinalIgnoreCase).
+            GroupBy(Function(item) $"{If(item.SourceKind, "").Trim()}:{If(item.Id, "").Trim()}:{If(item.Name, "").Trim()}", StringComparer.OrdinalIgnoreCase).
             Select(Function(group) group.First()).
             ToList()
     End Function
@@ -1425,7 +1425,7 @@ Friend NotInheritable Class ReportBuilderSavedExampleReferenceService
         Next
 
         Return resolved.
-            GroupBy(Function(item) $"{If(item.SourceKind, "").Trim()}:{If(item.Id, "").Trim()}", StringComparer.OrdinalIgnoreCase).
+            GroupBy(Function(item) $"{If(item.SourceKind, "").Trim()}:{If(item.Id, "").Trim()}:{If(item.Name, "").Trim()}", StringComparer.OrdinalIgnoreCase).
             Select(Function(group) group.First()).
             ToList()
     End Function
