@@ -317,7 +317,7 @@ Friend NotInheritable Class ReportBuilderSavedExampleRenderingService
         Dim stopWords As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {
             "activity", "available", "comparison", "daily", "date", "detail", "details",
             "example", "examples", "information", "pattern", "query", "queries", "range",
-            "report", "reports", "review", "saved", "selected", "stats", "summary",
+            "report", "reports", "review", "saved", "selected", "stat", "stats", "summary",
             "weekly"
         }
         ' Stop words are tested after NormalizeCatalogCategoryToken, so "Reports" is first
@@ -350,6 +350,8 @@ Friend NotInheritable Class ReportBuilderSavedExampleRenderingService
         ElseIf token.EndsWith("s", StringComparison.OrdinalIgnoreCase) AndAlso
                token.Length > 4 AndAlso
                Not token.EndsWith("ss", StringComparison.OrdinalIgnoreCase) AndAlso
+               Not token.EndsWith("is", StringComparison.OrdinalIgnoreCase) AndAlso
+               Not token.EndsWith("us", StringComparison.OrdinalIgnoreCase) AndAlso
                Not token.EndsWith("status", StringComparison.OrdinalIgnoreCase) Then
             token = token.Substring(0, token.Length - 1)
         End If
@@ -505,7 +507,8 @@ Friend NotInheritable Class ReportBuilderSavedExampleRenderingService
             Return False
         End If
 
-        Return Regex.IsMatch(text, "\bwhere\b.{0,80}\b(?:clause|condition|criteria|filter|predicate|sql|stored|equals?|like|between|greater|less|in\s*\(|is\s+null|is\s+not\s+null|>=|<=|<>|!=|=|>|<)\b", RegexOptions.IgnoreCase)
+        Return Regex.IsMatch(text, "\bwhere\b.{0,80}(?:\b(?:clause|condition|criteria|filter|predicate|sql|stored|equals?|like|between|greater|less|in\s*\(|is\s+null|is\s+not\s+null)\b|>=|<=|<>|!=|=|>|<)", RegexOptions.IgnoreCase) OrElse
+               Regex.IsMatch($"{context.LatestUserMessage} {context.EffectiveUserRequest}", "\bwhere\b.{0,80}(?:>=|<=|<>|!=|=|>|<)", RegexOptions.IgnoreCase)
     End Function
 
     Friend Function BuildFactsForPolishing(candidates As IEnumerable(Of SavedExampleQueryCandidate), searchText As String) As String
@@ -1148,7 +1151,7 @@ Friend NotInheritable Class ReportBuilderSavedExampleRenderingService
         End If
 
         If String.IsNullOrWhiteSpace(ExtractTopLevelWhereClause(If(candidate?.Sql, ""))) Then
-            Return $"No matching {targetText} filter found; this example includes the field but the stored SQL has no WHERE clause."
+            Return $"No matching {targetText} filter found; the stored SQL has no WHERE clause."
         End If
 
         Return $"No matching {targetText} filter found. Other filters exist in the stored SQL."
@@ -1224,8 +1227,8 @@ Friend NotInheritable Class ReportBuilderSavedExampleRenderingService
 
     ''' <summary>
     ''' A text token counts as a hit when it equals a target, contains it, or is contained in it, so
-    ''' matching runs both ways. The target "status" hits "statuscode", and the two-letter text
-    ''' token "st" also hits "status". Targets go through NormalizeSearchText again before
+    ''' matching runs both ways. The target "status" hits "statuscode", and the text token "stat"
+    ''' also hits "status"; text tokens shorter than three characters never match that way. Targets go through NormalizeSearchText again before
     ''' comparing.
     ''' </summary>
     Private Function TextContainsTarget(text As String, targetTokens As HashSet(Of String)) As Boolean
@@ -1242,7 +1245,7 @@ Friend NotInheritable Class ReportBuilderSavedExampleRenderingService
             If tokens.Any(Function(token)
                               Return String.Equals(token, normalizedTarget, StringComparison.OrdinalIgnoreCase) OrElse
                                      token.Contains(normalizedTarget) OrElse
-                                     normalizedTarget.Contains(token)
+                                     (token.Length >= 3 AndAlso normalizedTarget.Contains(token))
                           End Function) Then
                 Return True
             End If
