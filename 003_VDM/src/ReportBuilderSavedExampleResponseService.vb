@@ -451,8 +451,9 @@ Friend NotInheritable Class ReportBuilderSavedExampleResponseService
 
             ' Exactly one candidate with SQL remains at this point.
             Return Await Me.BuildRetrievedSavedExampleResponseAsync(context, responseId, candidatesWithSql(0), cancellationToken).ConfigureAwait(False)
-        Catch ex As Exception
-            ' Any exception from loading, resolving or the callbacks ends here. It is logged by
+        Catch ex As Exception When Not (TypeOf ex Is System.OperationCanceledException AndAlso cancellationToken.IsCancellationRequested)
+            ' Any exception from loading, resolving or the callbacks ends here, except cancellation
+            ' of this request, which propagates. It is logged by
             ' type and message, and the user gets a generic failure with no SQL.
             BridgitChatLogger.LogEvent(context.ChatId,
                                        "reportbuilder.saved_example_query_retrieval_failed",
