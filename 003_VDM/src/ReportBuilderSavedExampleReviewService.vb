@@ -623,7 +623,7 @@ Friend NotInheritable Class ReportBuilderSavedExampleReviewService
         If String.IsNullOrWhiteSpace(text) Then
             Return ""
         End If
-        Dim genericTokens As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {"activity", "available", "comparison", "daily", "date", "detail", "details", "example", "examples", "information", "pattern", "query", "queries", "range", "report", "reports", "review", "saved", "selected", "stats", "summary", "weekly"}
+        Dim genericTokens As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {"activity", "available", "comparison", "daily", "date", "detail", "details", "example", "examples", "information", "pattern", "query", "queries", "range", "report", "reports", "review", "saved", "selected", "stat", "stats", "summary", "weekly"}
         For Each match As Match In Regex.Matches(text, "\b[A-Za-z][A-Za-z0-9_]{2,}\b")
             Dim token = NormalizeRepresentativeCategoryToken(match.Value)
             If Not String.IsNullOrWhiteSpace(token) AndAlso Not genericTokens.Contains(token) Then
