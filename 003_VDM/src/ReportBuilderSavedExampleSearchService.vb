@@ -323,7 +323,7 @@ Friend NotInheritable Class ReportBuilderSavedExampleSearchService
         ' "3", "#3", "number 12" or "use 2" picks an item from a list already shown; such messages
         ' are not searches.
         If Regex.IsMatch(messageText, "^\s*(?:#|number\s*)?\d{1,2}\s*$", RegexOptions.IgnoreCase) OrElse
-           Regex.IsMatch(messageText, "\b(?:query|pull|use|select|choose|open)\b.{0,20}(?:#|number\s*)?\d{1,2}\b", RegexOptions.IgnoreCase) Then
+           Regex.IsMatch(messageText, "\b(?:query|pull|use|select|choose|open)\b.{0,20}(?:#|number\s*)?(?<!\d)\d{1,2}\b", RegexOptions.IgnoreCase) Then
             Return False
         End If
 
@@ -1019,10 +1019,11 @@ Friend NotInheritable Class ReportBuilderSavedExampleSearchService
 
         Dim candidateTokens = ExtractSearchTokens(candidateSearchText)
         Dim numericSearchTokens = ExtractNumericSearchTokens(normalizedSearch)
+        Dim candidateNumericTokens = ExtractNumericSearchTokens(candidateSearchText)
         ' This is a hard filter on whole digit runs. With search "region 45", a candidate without
         ' the token "45" is dropped whatever else matches.
         For Each numericToken In numericSearchTokens
-            If Not candidateTokens.Contains(numericToken) Then Return 0
+            If Not candidateNumericTokens.Contains(numericToken) Then Return 0
         Next
         Dim exactMatches = searchTokens.Intersect(candidateTokens, StringComparer.OrdinalIgnoreCase).Count()
         Dim partialMatches = CountPartialTokenMatches(searchTokens, candidateTokens)
