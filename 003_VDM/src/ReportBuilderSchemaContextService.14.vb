@@ -346,7 +346,7 @@ Partial Friend NotInheritable Class ReportBuilderSchemaContextService
             ' phrase made only of direction words is skipped.
             Dim phrase As String = Regex.Replace(
                 requestMatch.Groups("field").Value,
-                "\b(?:asc|ascending|desc|descending|lowest|highest|first|last)\b",
+                "\b(?:asc|ascending|desc|descending|lowest|highest|(?:first|last)(?!\s+name\b))\b",
                 "",
                 RegexOptions.IgnoreCase).Trim
 
