@@ -97,7 +97,7 @@ Partial Friend NotInheritable Class ReportBuilderSchemaContextService
         Next
 
         ' Matches "filter on X", "filter by X", "filter to X" and "filter X".
-        For Each filterMatch As Match In Regex.Matches(text, "\bfilter\s+(?:on|by|to)?\s*(?<entity>[A-Za-z][A-Za-z0-9_]*)\b", RegexOptions.IgnoreCase)
+        For Each filterMatch As Match In Regex.Matches(text, "\bfilter\s+(?:(?:on|by|to)\s+)?(?<entity>[A-Za-z][A-Za-z0-9_]*)\b", RegexOptions.IgnoreCase)
             Dim filterEntityToken = NormalizeIdentifier(filterMatch.Groups("entity").Value)
             If String.IsNullOrWhiteSpace(filterEntityToken) OrElse CommonSchemaStopWords.Contains(filterEntityToken) Then Continue For
 
@@ -173,7 +173,7 @@ Partial Friend NotInheritable Class ReportBuilderSchemaContextService
         If Regex.IsMatch(normalized, "(audit|logging|log)$|audit|logging") Then Return SchemaTableRole.AuditLog
         If Regex.IsMatch(normalized, "(history|hist|transaction|activity|event|events)") Then Return SchemaTableRole.EventHistory
         If Regex.IsMatch(normalized, "(status|disposition)") Then Return SchemaTableRole.Status
-        If Regex.IsMatch(normalized, "(stats|statistics|stat|aggregate|summary|rollup)") Then Return SchemaTableRole.StatsAggregate
+        If Regex.IsMatch(normalized, "(stats|statistics|stat(?!e)|aggregate|summary|rollup)") Then Return SchemaTableRole.StatsAggregate
         If Regex.IsMatch(normalized, "(balance|balances|amounts|metrics|measures|fact)") Then Return SchemaTableRole.MeasureFact
         Dim identifierColumns = columns.Where(Function(column) ClassifyColumnRole(column) = SchemaColumnRole.Identifier OrElse ClassifyColumnRole(column) = SchemaColumnRole.ForeignKeyCandidate).Count()
         Dim entityColumns = columns.Where(Function(column) ClassifyColumnRole(column) = SchemaColumnRole.Name OrElse ClassifyColumnRole(column) = SchemaColumnRole.Address).Count()
@@ -193,9 +193,9 @@ Partial Friend NotInheritable Class ReportBuilderSchemaContextService
         ' A primary key flag or an identifier word wins over every later pattern, including the
         ' foreign key suffix test.
         If column.IsPrimaryKey OrElse Regex.IsMatch(normalized, "(^id$|rowid|guid|uuid|identifier)") Then Return SchemaColumnRole.Identifier
-        ' Any name or description ending in id, num or number lands here, ahead of the date,
-        ' address and name checks.
-        If Regex.IsMatch(normalized, "(.*_id$|.*id$|.*num$|.*number$)") Then Return SchemaColumnRole.ForeignKeyCandidate
+        ' Any name or description ending in id (other than paid), num or number lands here, ahead
+        ' of the date, address and name checks.
+        If Regex.IsMatch(normalized, "(.*_id$|.*(?<!pa)id$|.*num$|.*number$)") Then Return SchemaColumnRole.ForeignKeyCandidate
         If Regex.IsMatch(normalized, "(audit|createdby|createddate|modifiedby|modifieddate|updatedby|updateddate|timestamp)") Then Return SchemaColumnRole.AuditMetadata
         If Regex.IsMatch(normalized, "(status|statecode|disposition|active|inactive|closed|open)") Then Return SchemaColumnRole.Status
         If column.LogicalType = ReportBuilderLogicalTypeKind.[Date] OrElse column.LogicalType = ReportBuilderLogicalTypeKind.DateTime OrElse
