@@ -229,7 +229,9 @@ Partial Friend NotInheritable Class ReportBuilderSchemaContextService
 
         If table IsNot Nothing AndAlso
            IsSiblingSchemaTable(table) AndAlso
-           Not HasSiblingTableRequested(latestRequest) Then
+           Not HasSiblingTableRequested(latestRequest) AndAlso
+           Not HasDistinctiveRequestedFieldCoverage(table, ExtractRequestedFieldTokens(latestRequest)) AndAlso
+           Not HasDistinctiveRequestedFieldCoverage(table, ExtractFilterTokens(latestRequest)) Then
             Return "sibling_table_not_requested"
         End If
 
