@@ -49,7 +49,7 @@ Partial Friend NotInheritable Class ReportBuilderSchemaContextService
             If Not selectedColumnsByTable.ContainsKey(traceTable.TableKey) Then
                 selectedColumnsByTable(traceTable.TableKey) = New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
             End If
-            For Each columnName In traceTable.Columns
+            For Each columnName In If(traceTable.Columns, New List(Of String)())
                 selectedColumnsByTable(traceTable.TableKey).Add(columnName)
             Next
         Next
