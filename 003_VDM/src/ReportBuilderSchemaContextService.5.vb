@@ -227,6 +227,8 @@ Partial Friend NotInheritable Class ReportBuilderSchemaContextService
             End If
 
             Return load
+        Catch ex As OperationCanceledException When cancellationToken.IsCancellationRequested
+            Throw
         Catch ex As Exception
             SetCatalogDiagnostic(connectionName, $"Schema discovery failed: {If(ex Is Nothing, "unknown error", ex.Message)}")
             Return Nothing
@@ -292,7 +294,7 @@ Partial Friend NotInheritable Class ReportBuilderSchemaContextService
         Finally
             ' The entry is dropped once the shared load finishes or faults, so the next call
             ' starts a fresh load instead of reusing a completed task.
-            CatalogLoads.TryRemove(cacheKey, load)
+            DirectCast(CatalogLoads, ICollection(Of KeyValuePair(Of String, Lazy(Of Task(Of ReportBuilderSchemaCatalog))))).Remove(New KeyValuePair(Of String, Lazy(Of Task(Of ReportBuilderSchemaCatalog)))(cacheKey, load))
         End Try
     End Function
 
