@@ -114,7 +114,7 @@ Partial Friend NotInheritable Class ReportBuilderSchemaContextService
         Dim tableAliasPattern As String = "(?is)\b(?:FROM|JOIN)\s+" &
             "(?<table>(?:\[[^\]]+\]|""[^""]+""|`[^`]+`|[A-Za-z_][A-Za-z0-9_$#]*)" &
             "(?:\s*\.\s*(?:\[[^\]]+\]|""[^""]+""|`[^`]+`|[A-Za-z_][A-Za-z0-9_$#]*)){0,2})" &
-            "(?:\s+(?:AS\s+)?(?<alias>[A-Za-z_][A-Za-z0-9_$#]*))?"
+            "(?:\s+(?:AS\s+)?(?!JOIN\b)(?<alias>[A-Za-z_][A-Za-z0-9_$#]*))?"
 
         For Each match As Match In Regex.Matches(sql, tableAliasPattern)
             Dim table = ResolveCatalogTable(catalog, match.Groups("table").Value)
@@ -316,7 +316,7 @@ Partial Friend NotInheritable Class ReportBuilderSchemaContextService
 
         ' The implicit alias needs whitespace before the trailing name. "SUM(x) total" gives
         ' "total", but a bare "o.Total" gives "".
-        Dim implicitAliasMatch As Match = Regex.Match(normalizedProjection, "(?is)\s+(?<alias>\[[^\]]+\]|""[^""]+""|[A-Za-z_][A-Za-z0-9_$#]*)\s*$")
+        Dim implicitAliasMatch As Match = Regex.Match(normalizedProjection, "(?is)\s+(?!END\s*$)(?<alias>\[[^\]]+\]|""[^""]+""|[A-Za-z_][A-Za-z0-9_$#]*)\s*$")
         If implicitAliasMatch.Success Then
             Return StripSqlIdentifierDelimiters(implicitAliasMatch.Groups("alias").Value)
         End If
