@@ -354,7 +354,7 @@ Friend NotInheritable Class ReportBuilderSchemaFollowupRoutingService
         ' noun. Example: "list columns of the customer orders table" captures "customer orders".
         Dim patterns As String() =
             {
-                "\b(?:that|this|the|a|an)\s+(?<object>[A-Za-z][A-Za-z0-9_\-]*(?:\s+[A-Za-z][A-Za-z0-9_\-]*){0,5})\s+(?:table|tables|view|views|object|objects|source|sources)\b",
+                "\b(?:that|this|the|a|an)\s+(?<object>(?!(?:in|inside|for|from|of|that|this|the|a|an)(?![A-Za-z0-9_\-]))[A-Za-z][A-Za-z0-9_\-]*(?:\s+(?!(?:in|inside|for|from|of|that|this|the|a|an)(?![A-Za-z0-9_\-]))[A-Za-z][A-Za-z0-9_\-]*){0,5})\s+(?:table|tables|view|views|object|objects|source|sources)\b",
                 "\b(?:in|inside|for|from)\s+(?:that|this|the|a|an)?\s*(?<object>[A-Za-z][A-Za-z0-9_\-]*(?:\s+[A-Za-z][A-Za-z0-9_\-]*){0,5})\s+(?:table|tables|view|views|object|objects|source|sources)\b"
             }
         For Each pattern In patterns
