@@ -585,6 +585,8 @@ Friend NotInheritable Class ReportBuilderSchemaLookupFlowService
                         MergePlannerEvidenceNeeds(context, plannerPayload)
                     End If
                 End If
+            Catch exception As OperationCanceledException When cancellationToken.IsCancellationRequested
+                Throw
             Catch exception As Exception
                 BridgitChatLogger.LogEvent(
                 context.ChatId,
@@ -1528,7 +1530,7 @@ Friend NotInheritable Class ReportBuilderSchemaLookupFlowService
     ''' <summary>
     ''' Updates querySchema in place: Catalog, Prompt, PromptCharacterCount and ForcedTableMatches.
     ''' A null input becomes a new empty result, so the caller always gets an instance back.
-    ''' Exceptions are logged and the partly updated result is returned.
+    ''' Cancellation is rethrown. Other exceptions are logged and the partly updated result is returned.
     ''' </summary>
     Friend Async Function AugmentCurrentSqlRevisionSchemaContextAsync(context As ReportBuilderRequestContext,
                                                                     schemaService As ReportBuilderSchemaContextService,
@@ -1672,6 +1674,8 @@ Friend NotInheritable Class ReportBuilderSchemaLookupFlowService
                     End If
                 Next
             End If
+        Catch exception As OperationCanceledException When cancellationToken.IsCancellationRequested
+            Throw
         Catch exception As Exception
             BridgitChatLogger.LogEvent(
                 context.ChatId,
