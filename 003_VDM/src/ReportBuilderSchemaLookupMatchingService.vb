@@ -622,7 +622,7 @@ Friend NotInheritable Class ReportBuilderSchemaLookupMatchingService
             If normalizedTokenSeparatorless.Length >= 3 AndAlso candidateSeparatorless.Contains(normalizedTokenSeparatorless) Then
                 strongestMatch = Math.Max(
                     strongestMatch,
-                    If(HasMultipleSchemaLookupComponents(termVariant), 5, 2))
+                    If(HasMultipleSchemaLookupComponents(termVariant), 4, 2))
             End If
 
             ' The prefix test works in both directions, and each side needs 3 or more characters.
