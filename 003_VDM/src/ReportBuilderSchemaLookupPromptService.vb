@@ -281,7 +281,7 @@ Friend NotInheritable Class ReportBuilderSchemaLookupPromptService
             Return ""
         End If
 
-        Return $" - {description}"
+        Return $" - {TrimForPrompt(description, maxDescriptionCharacters)}"
     End Function
 
     Friend Shared Function BuildResultPrompt(context As ReportBuilderRequestContext, effectiveTaskRequest As String, catalog As ReportBuilderSchemaCatalog, candidateCount As Integer, matches As List(Of SchemaLookupResolvedMatch), maxDescriptionCharacters As Integer) As String
