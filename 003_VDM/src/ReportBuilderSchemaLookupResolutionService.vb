@@ -39,7 +39,7 @@ Friend NotInheritable Class ReportBuilderSchemaLookupResolutionService
                                          effectiveTaskRequest As String,
                                          plan As SchemaLookupRetrievalPlanPayload,
                                          Optional allowSemanticCompatibilityFallbacks As Boolean = True) As List(Of SchemaLookupObjectMatch)
-        Return ResolveObjectMatchesCore(catalog, effectiveTaskRequest, plan, allowSemanticCompatibilityFallbacks)
+        Return ResolveObjectMatchesCore(catalog, effectiveTaskRequest, plan, allowSemanticCompatibilityFallbacks).Take(ResolveObjectMatchLimit(plan)).ToList()
     End Function
 
     Friend Function CountObjectMatches(catalog As ReportBuilderSchemaCatalog,
@@ -506,6 +506,7 @@ Friend NotInheritable Class ReportBuilderSchemaLookupResolutionService
                 .ThenBy(Function(rule) rule.FromTable, StringComparer.OrdinalIgnoreCase) _
                 .ThenBy(Function(rule) rule.ToTable, StringComparer.OrdinalIgnoreCase) _
                 .ThenBy(Function(rule) rule.FromColumn, StringComparer.OrdinalIgnoreCase) _
+                .Take(_maxRelationshipRules) _
                 .ToList()
         Catch
             Return New List(Of KnowledgeJoinRule)()
