@@ -551,11 +551,11 @@ Friend NotInheritable Class ReportBuilderSchemaLookupWorkingContextService
         If Regex.IsMatch(text, "\b(?:datetime|datetimes|timestamp|timestamps)\s+(?:fields?|columns?)\b|\b(?:fields?|columns?)\b.{0,40}\b(?:datetime|timestamp)\s+(?:type|datatype|data\s+type)\b", RegexOptions.IgnoreCase) Then
             Return "datetime"
         End If
-        If Regex.IsMatch(text, "\b(?:time|times)\s+(?:fields?|columns?)\b|\b(?:fields?|columns?)\b.{0,40}\btime\s+(?:type|datatype|data\s+type)\b", RegexOptions.IgnoreCase) Then
-            Return "time"
-        End If
         If Regex.IsMatch(text, "\b(?:temporal|date\/time|date\s+time)\s+(?:fields?|columns?)\b", RegexOptions.IgnoreCase) Then
             Return "temporal"
+        End If
+        If Regex.IsMatch(text, "\b(?:time|times)\s+(?:fields?|columns?)\b|\b(?:fields?|columns?)\b.{0,40}\btime\s+(?:type|datatype|data\s+type)\b", RegexOptions.IgnoreCase) Then
+            Return "time"
         End If
         If Regex.IsMatch(text, "\b(?:numeric|number|decimal|integer|int)\s+(?:fields?|columns?)\b|\b(?:fields?|columns?)\b.{0,40}\b(?:numeric|decimal|integer|int)\s+(?:type|datatype|data\s+type)\b", RegexOptions.IgnoreCase) Then
             Return "numeric"
