@@ -299,6 +299,15 @@ Friend NotInheritable Class ReportBuilderSchemaResultSetRefinementService
                 resultColumnTokens.Add(ReportBuilderSchemaMetadataHelpers.NormalizeIdentifierToken(column.ColumnName))
                 resultColumnTokens.Add(NormalizeSchemaLookupSeparatorless(ReportBuilderSchemaMetadataHelpers.NormalizeIdentifierToken(column.ColumnName)))
                 resultColumnTokens.Add(CompactRequestIdentifier(column.ColumnName))
+
+                If Not String.IsNullOrWhiteSpace(column.TableKey) Then
+                    Dim qualifierKey As String = column.TableKey.Trim()
+                    For Each qualifiedName As String In {$"{qualifierKey}.{column.ColumnName.Trim()}", $"{qualifierKey.Split("."c).LastOrDefault()}.{column.ColumnName.Trim()}"}
+                        resultColumnTokens.Add(ReportBuilderSchemaMetadataHelpers.NormalizeIdentifierToken(qualifiedName))
+                        resultColumnTokens.Add(NormalizeSchemaLookupSeparatorless(ReportBuilderSchemaMetadataHelpers.NormalizeIdentifierToken(qualifiedName)))
+                        resultColumnTokens.Add(CompactRequestIdentifier(qualifiedName))
+                    Next
+                End If
             End If
         Next
 
