@@ -118,10 +118,10 @@ Partial Module ReportBuilderSchemaMetadataHelpers
 
         Dim fieldsText As String = If(currentTableFields.Count = 0, "-", String.Join(", ", currentTableFields))
         Dim viewsText As String = If(mappedViewDefinitions.Count = 0, "-", String.Join(", ", mappedViewDefinitions))
-        lines.Add(("TABLE: {0}; mapped views: {1}; indexed fields: {2}" & Chr(123) & "end") _
-            .Replace(Chr(123) & "0", currentTableName.NormalizeTableToken()) _
-            .Replace(Chr(123) & "1", viewsText) _
-            .Replace(Chr(123) & "2", fieldsText))
+        lines.Add(String.Format("TABLE: {0}; mapped views: {1}; indexed fields: {2}",
+            currentTableName.NormalizeTableToken(),
+            viewsText,
+            fieldsText))
         lines.Add("")
 
         currentTableFields.Clear()
@@ -220,9 +220,9 @@ Partial Module ReportBuilderSchemaMetadataHelpers
         End If
 
         For Each item As JsonProperty In container.EnumerateObject()
-            target.Add(("{0}={1}" & Chr(123) & "end") _
-                .Replace(Chr(123) & "0", item.Name) _
-                .Replace(Chr(123) & "1", item.Value.ToString()))
+            target.Add(String.Format("{0}={1}",
+                item.Name,
+                item.Value.ToString()))
         Next
     End Sub
 
