@@ -157,9 +157,9 @@ Friend NotInheritable Class ReportBuilderSlashCommandParser
         Dim source As String = If(args, "").Trim()
         If String.IsNullOrWhiteSpace(source) Then Return "recall"
 
-        ' The first space- or tab-separated word decides the action. "save my prefs" gives "save",
+        ' The first word, separated by a space, tab or line break, decides the action. "save my prefs" gives "save",
         ' and an unrecognised first word gives "none".
-        Select Case If(source.Split({" "c, ControlChars.Tab}, StringSplitOptions.RemoveEmptyEntries).FirstOrDefault(), "").Trim().ToLowerInvariant()
+        Select Case If(source.Split({" "c, ControlChars.Tab, ControlChars.Cr, ControlChars.Lf}, StringSplitOptions.RemoveEmptyEntries).FirstOrDefault(), "").Trim().ToLowerInvariant()
             Case "save", "remember"
                 Return "save"
             Case "list", "show"
