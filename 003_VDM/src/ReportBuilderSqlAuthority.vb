@@ -97,10 +97,12 @@ Friend NotInheritable Class ReportBuilderSqlAuthority
                         text.Substring(index),
                         "^(?:0[xX][0-9A-Fa-f]+|(?:[0-9]+(?:\.[0-9]*)?|\.[0-9]+)(?:[eE][+-]?[0-9]+)?)")
                     index += If(numberMatch.Success, numberMatch.Length, 1)
-                ElseIf Char.IsLetterOrDigit(text(index)) OrElse "_@$#".Contains(text(index)) Then
+                ElseIf Char.IsLetterOrDigit(text(index)) OrElse
+                       ("_@$#".Contains(text(index)) AndAlso Not (text(index) = "#"c AndAlso index + 1 < text.Length AndAlso text(index + 1) = ">"c)) Then
                     word = True
                     index += 1
-                    While index < text.Length AndAlso (Char.IsLetterOrDigit(text(index)) OrElse "_@$#".Contains(text(index)))
+                    While index < text.Length AndAlso (Char.IsLetterOrDigit(text(index)) OrElse
+                          ("_@$#".Contains(text(index)) AndAlso Not (text(index) = "#"c AndAlso index + 1 < text.Length AndAlso text(index + 1) = ">"c)))
                         index += 1
                     End While
                 Else
