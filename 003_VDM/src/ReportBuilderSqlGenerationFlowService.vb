@@ -813,7 +813,7 @@ ReturnOriginal:
                 context.ConnectionName,
                 BridgitChatType.ReportBuilder.ToString)
             Return payload
-        Catch ex As Exception
+        Catch ex As Exception When Not (TypeOf ex Is OperationCanceledException AndAlso cancellationToken.IsCancellationRequested)
             BridgitChatLogger.LogEvent(
                 context.ChatId,
                 "reportbuilder.current_output_continuity_review_failed",
