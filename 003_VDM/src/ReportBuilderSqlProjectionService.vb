@@ -114,9 +114,10 @@ Friend NotInheritable Class ReportBuilderSqlProjectionService
             Dim implicitMatch As Match = Regex.Match(text, "(?is)^(?<expr>.+?)\s+(?<alias>\[[^\]]+\]|""[^""]+""|[A-Za-z_][A-Za-z0-9_]*)\s*$")
             If implicitMatch.Success Then
                 Dim potentialExpression As String = implicitMatch.Groups("expr").Value.Trim()
-                ' A trailing word is not taken as an alias when the text before it ends in WHEN,
-                ' THEN, ELSE or END.
-                If Not Regex.IsMatch(potentialExpression, "\s(?:WHEN|THEN|ELSE|END)$", RegexOptions.IgnoreCase) Then
+                ' A trailing word is not taken as an alias when it, or the text before it, is or
+                ' ends in WHEN, THEN, ELSE or END.
+                If Not Regex.IsMatch(potentialExpression, "\s(?:WHEN|THEN|ELSE|END)$", RegexOptions.IgnoreCase) AndAlso
+                   Not Regex.IsMatch(implicitMatch.Groups("alias").Value, "^(?:WHEN|THEN|ELSE|END)$", RegexOptions.IgnoreCase) Then
                     expressionText = potentialExpression
                     aliasName = StripAliasDelimiters(implicitMatch.Groups("alias").Value)
                 End If
