@@ -263,6 +263,8 @@ Friend NotInheritable Class ReportBuilderSqlRepairService
                                                                     lastResponseId,
                                                                     cancellationToken).ConfigureAwait(False)
             End While
+        Catch ex As OperationCanceledException When cancellationToken.IsCancellationRequested
+            Throw
         Catch ex As Exception
             ReportBuilderTraceCollector.RecordRepair(
                 context.Trace,
