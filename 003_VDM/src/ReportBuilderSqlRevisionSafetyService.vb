@@ -40,7 +40,7 @@ Friend NotInheritable Class ReportBuilderSqlRevisionSafetyService
         End If
 
         Dim projections = ExtractSqlProjections(currentSql)
-        If projections.Count < 2 Then
+        If projections.Count = 0 Then
             Return projectionIssues
         End If
 
@@ -441,8 +441,9 @@ Friend NotInheritable Class ReportBuilderSqlRevisionSafetyService
             Return ""
         End If
         ' Field names are identifiers containing date, dte or dt. A table qualifier is dropped.
-        ' Names already carrying a _month or _year suffix are excluded. When the request names no
-        ' such field, date-like names from the SQL outside WHERE are used instead.
+        ' Names already carrying a _month or _year suffix, or absent from the SQL, are excluded.
+        ' When the request names no such field, date-like names from the SQL outside WHERE are
+        ' used instead.
         Dim requestedDateFields = Regex.Matches(requestText,
                                                 "\b(?:[A-Za-z_][A-Za-z0-9_]*\.)?([A-Za-z_][A-Za-z0-9_]*(?:date|dte|dt)[A-Za-z0-9_]*)\b",
                                                 RegexOptions.IgnoreCase) _
@@ -450,6 +451,7 @@ Friend NotInheritable Class ReportBuilderSqlRevisionSafetyService
             .Select(Function(regexMatch) regexMatch.Groups(1).Value.Trim()) _
             .Where(Function(value) Not String.IsNullOrWhiteSpace(value)) _
             .Where(Function(value) Not IsDerivedDateGrainName(value)) _
+            .Where(Function(value) Regex.IsMatch(proposedSql, "\b" & Regex.Escape(value) & "\b", RegexOptions.IgnoreCase)) _
             .Distinct(StringComparer.OrdinalIgnoreCase) _
             .ToList()
 
@@ -842,7 +844,8 @@ Friend NotInheritable Class ReportBuilderSqlRevisionSafetyService
 
     ''' <summary>
     ''' Returns an empty list unless the text starts with the function name and "(" and ends with
-    ''' ")". Commas split arguments only at depth 0, so "decimal(18,2)" stays one argument.
+    ''' the ")" that closes it, so "ROUND(a, 2) + ROUND(b, 2)" gives none. Commas split arguments
+    ''' only at depth 0, so "decimal(18,2)" stays one argument.
     ''' </summary>
     Private Shared Function TryExtractFunctionArguments(value As String, functionNamePattern As String) As List(Of String)
         Dim args As New List(Of String)()
@@ -860,7 +863,8 @@ Friend NotInheritable Class ReportBuilderSqlRevisionSafetyService
             If ch = "("c Then
                 depth += 1
             ElseIf ch = ")"c Then
-                If depth > 0 Then depth -= 1
+                If depth = 0 Then Return New List(Of String)()
+                depth -= 1
             ElseIf ch = ","c AndAlso depth = 0 Then
                 args.Add(inner.Substring(start, idx - start).Trim())
                 start = idx + 1
