@@ -119,7 +119,7 @@ Friend NotInheritable Class ReportBuilderSqlShapeService
         ' predicate runs lazily up to the next JOIN, WHERE, GROUP BY, ORDER BY, HAVING, set
         ' operator or end of text. Example: "JOIN Customers c ON c.Id = o.CustomerId WHERE ..."
         ' gives "Customers ON c.Id = o.CustomerId". Unlike the table lists, duplicates are kept.
-        Dim pattern = "\bJOIN\s+(?<table>\(|[A-Za-z0-9_\.\[\]]+)(?:\s+(?:AS\s+)?[A-Za-z0-9_\[\]]+)?\s+ON\s+(?<predicate>.*?)(?=\b(?:INNER|LEFT|RIGHT|FULL|CROSS)?\s*JOIN\b|\bWHERE\b|\bGROUP\s+BY\b|\bORDER\s+BY\b|\bHAVING\b|\bUNION\b|\bEXCEPT\b|\bINTERSECT\b|$)"
+        Dim pattern = "\bJOIN\s+(?<table>\(|[A-Za-z0-9_\.\[\]]+)(?:\s+(?:AS\s+)?[A-Za-z0-9_\[\]]+)?\s+ON\s+(?<predicate>.*?)(?=\b(?:INNER|LEFT|RIGHT|FULL|CROSS)?\s*(?:OUTER\s+)?JOIN\b|\bWHERE\b|\bGROUP\s+BY\b|\bORDER\s+BY\b|\bHAVING\b|\bUNION\b|\bEXCEPT\b|\bINTERSECT\b|$)"
         For Each match As Match In Regex.Matches(sql, pattern, RegexOptions.IgnoreCase Or RegexOptions.Singleline)
             If Not IsTopLevelSqlIndex(sql, match.Index) Then Continue For
             Dim tableName = match.Groups("table").Value.Trim()
