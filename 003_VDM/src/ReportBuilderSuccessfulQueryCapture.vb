@@ -119,7 +119,9 @@ Public Module ReportBuilderPendingSuccessfulQueryRegistry
         Dim validatedCapture = CloneCapture(currentCapture)
         validatedCapture.ResultRowCount = resultRowCount
         validatedCapture.ValidatedAtUtc = Date.UtcNow
-        _captures(chatId) = validatedCapture
+        If Not _captures.TryUpdate(chatId, validatedCapture, currentCapture) Then
+            Return False
+        End If
         capture = CloneCapture(validatedCapture)
         Return True
     End Function
@@ -146,7 +148,8 @@ Public Module ReportBuilderPendingSuccessfulQueryRegistry
 
         ' Removal makes approval take a capture at most once. A concurrent taker makes this return
         ' False.
-        If Not _captures.TryRemove(chatId, currentCapture) OrElse currentCapture Is Nothing Then
+        If Not DirectCast(_captures, ICollection(Of KeyValuePair(Of String, ReportBuilderSuccessfulQueryCapture))).Remove(
+            New KeyValuePair(Of String, ReportBuilderSuccessfulQueryCapture)(chatId, currentCapture)) OrElse currentCapture Is Nothing Then
             Return False
         End If
         capture = CloneCapture(currentCapture)
