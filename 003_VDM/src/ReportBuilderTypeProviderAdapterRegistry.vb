@@ -182,7 +182,7 @@ Friend Module ReportBuilderTypeProviderAdapterRegistry
             If normalizedType.Contains("BOOL") OrElse normalizedType = "BIT" Then Return ReportBuilderLogicalTypeKind.Boolean
             ' Exact match only, so "DATETIME" and "DATE2" fall through to the later checks.
             If normalizedType = "DATE" Then Return ReportBuilderLogicalTypeKind.Date
-            If normalizedType = "TIME" OrElse normalizedType.Contains("TIME(") Then Return ReportBuilderLogicalTypeKind.Time
+            If normalizedType = "TIME" OrElse normalizedType.StartsWith("TIME(", StringComparison.Ordinal) Then Return ReportBuilderLogicalTypeKind.Time
             ' "TIMESTAMP WITH TIME ZONE" matches here because TIMESTAMP is tested before any text
             ' checks.
             If normalizedType.Contains("TIMESTAMP") OrElse normalizedType.Contains("DATETIME") OrElse normalizedType.Contains("SMALLDATETIME") Then Return ReportBuilderLogicalTypeKind.DateTime
