@@ -14,7 +14,7 @@ Friend NotInheritable Class ReportBuilderSqlGenerationFlowService
     ''' derived table written "FROM (" does not match, since "(" cannot start an identifier.
     ''' </summary>
     Private Shared ReadOnly SqlTableReferencePattern As New System.Text.RegularExpressions.Regex(
-        "(?is)\b(?:FROM|JOIN)\s+(?<table>(?:\[[^\]]+\]|""[^""]+""|`[^`]+`|[A-Za-z_][A-Za-z0-9_$#]*)(?:\s*\.\s*(?:\[[^\]]+\]|""[^""]+""|`[^`]+`|[A-Za-z_][A-Za-z0-9_$#]*)){0,2})(?:\s+(?:AS\s+)?(?<alias>[A-Za-z_][A-Za-z0-9_$#]*))?",
+        "(?is)\b(?:FROM|JOIN)\s+(?<table>(?:\[[^\]]+\]|""[^""]+""|`[^`]+`|[A-Za-z_][A-Za-z0-9_$#]*)(?:\s*\.\s*(?:\[[^\]]+\]|""[^""]+""|`[^`]+`|[A-Za-z_][A-Za-z0-9_$#]*)){0,2})(?:\s+(?:AS\s+)?(?!JOIN\b)(?<alias>[A-Za-z_][A-Za-z0-9_$#]*))?",
         System.Text.RegularExpressions.RegexOptions.Compiled)
 
     ''' <summary>

@@ -659,7 +659,7 @@ Friend NotInheritable Class ReportBuilderSqlRepairService
         ' dbo.Orders AS o" yields table "dbo.Orders" and alias "o". Sources in parentheses do not
         ' match because "(" is not a token.
         Dim sourcePattern As New Regex(
-            String.Format("(?is)\b(?:FROM|JOIN)\s+(?<table>{0})(?:\s+(?:AS\s+)?(?<alias>[A-Za-z_][A-Za-z0-9_$#]*))?",
+            String.Format("(?is)\b(?:FROM|JOIN)\s+(?<table>{0})(?:\s+(?:AS\s+)?(?!JOIN\b)(?<alias>[A-Za-z_][A-Za-z0-9_$#]*))?",
                           tableReferencePattern),
             RegexOptions.Compiled)
         For Each sourceMatch As Match In sourcePattern.Matches(sql)

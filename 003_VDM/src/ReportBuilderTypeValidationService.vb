@@ -137,9 +137,12 @@ Friend NotInheritable Class ReportBuilderTypeValidationService
             Return result
         End If
 
-        ' From here on the masked copy is used, so keywords, dots and parentheses inside comments
-        ' and string literals are not read as SQL.
+        ' Source and column binding use the masked copy, so keywords, dots and parentheses inside
+        ' comments and string literals are not read as SQL.
         Dim maskedSql As String = MaskSqlCommentsAndLiterals(sql)
+        ' The predicate, SELECT list and ORDER BY checks need the literals, so they read a copy
+        ' with only the comments blanked.
+        Dim literalSql As String = MaskSqlCommentsAndLiterals(sql, keepLiterals:=True)
         ValidateBoundQualifiedReferenceSources(maskedSql, catalog, result)
 
         ' Besides building the map, this records invalid_object for each source that is not in the
@@ -169,7 +172,7 @@ Friend NotInheritable Class ReportBuilderTypeValidationService
         ValidateQualifiedColumnReferences(maskedSql, aliasMap, catalog, result)
         ' Only the first top-level WHERE is checked. It ends at the earliest listed keyword that
         ' follows it.
-        ValidatePredicateClause(ExtractClause(maskedSql, "WHERE", {
+        ValidatePredicateClause(ExtractClause(literalSql, "WHERE", {
             "GROUP BY",
             "ORDER BY",
             "HAVING",
@@ -178,13 +181,13 @@ Friend NotInheritable Class ReportBuilderTypeValidationService
             "EXCEPT"
         }), aliasMap, catalog, result)
 
-        For Each joinClause In ExtractJoinClauses(maskedSql)
+        For Each joinClause In ExtractJoinClauses(literalSql)
             ValidatePredicateClause(joinClause, aliasMap, catalog, result)
         Next
 
-        ValidateSelectList(ExtractSelectClause(maskedSql), aliasMap, catalog, result)
+        ValidateSelectList(ExtractSelectClause(literalSql), aliasMap, catalog, result)
         ' No end keywords: ORDER BY runs to the end of the text.
-        ValidateOrderBy(ExtractClause(maskedSql, "ORDER BY", New String() {}), aliasMap, catalog, result)
+        ValidateOrderBy(ExtractClause(literalSql, "ORDER BY", New String() {}), aliasMap, catalog, result)
 
         result.IssueCount = result.Issues.Count
         result.SkippedFragmentCount = result.SkippedFragments.Count
@@ -300,9 +303,9 @@ Friend NotInheritable Class ReportBuilderTypeValidationService
     ''' comments and literals are kept, so line-anchored patterns still see the same line starts.
     ''' Double-quoted, bracketed and backtick identifiers are not masked. Example: "a = 'x--y' --
     ''' note" keeps "a =" and turns the rest into spaces. An unterminated comment or literal is
-    ''' blanked to the end of the text.
+    ''' blanked to the end of the text. With keepLiterals only the comments are blanked.
     ''' </summary>
-    Private Shared Function MaskSqlCommentsAndLiterals(ByVal sql As String) As String
+    Private Shared Function MaskSqlCommentsAndLiterals(ByVal sql As String, Optional ByVal keepLiterals As Boolean = False) As String
         Dim text As String = If(sql, String.Empty)
         If text.Length = 0 Then
             Return ""
@@ -343,6 +346,7 @@ Friend NotInheritable Class ReportBuilderTypeValidationService
             End If
 
             If chars(index) = "'"c Then
+                Dim literalStart As Integer = index
                 chars(index) = " "c
                 index += 1
                 While index < chars.Length
@@ -366,6 +370,7 @@ Friend NotInheritable Class ReportBuilderTypeValidationService
                     End If
                     index += 1
                 End While
+                If keepLiterals Then text.CopyTo(literalStart, chars, literalStart, index - literalStart)
                 Continue While
             End If
 
@@ -400,7 +405,7 @@ Friend NotInheritable Class ReportBuilderTypeValidationService
         ' Captures the source name and an optional alias after FROM or JOIN. When no alias is
         ' written, the next word is captured instead.
         Dim tableRegex As New Regex("(?is)\b(?:FROM|JOIN)\s+(?<table>" & IdentifierPattern &
-                                    ")(?:\s+(?:AS\s+)?(?<alias>[A-Za-z_][A-Za-z0-9_$#]*))?",
+                                    ")(?:\s+(?:AS\s+)?(?!JOIN\b)(?<alias>[A-Za-z_][A-Za-z0-9_$#]*))?",
                                     RegexOptions.Compiled)
 
         For Each match As Match In tableRegex.Matches(If(sql, String.Empty))
@@ -677,6 +682,11 @@ Friend NotInheritable Class ReportBuilderTypeValidationService
                     Continue For
                 End If
 
+                ' A name followed by "(" is a function call, such as a schema-qualified function.
+                If Regex.IsMatch(scope.Substring(match.Index + match.Length), "^\s*\(") Then
+                    Continue For
+                End If
+
                 Dim strippedIdentifier As String = ReportBuilderSchemaMetadataHelpers.StripDelimitedIdentifier(identifier)
                 If String.IsNullOrWhiteSpace(strippedIdentifier) OrElse Not strippedIdentifier.Contains("."c) Then
                     Continue For
@@ -719,10 +729,23 @@ Friend NotInheritable Class ReportBuilderTypeValidationService
 
         Dim commonTableExpressionNames As HashSet(Of String) = ExtractCommonTableExpressionNames(sql)
         Dim tableRegex As New Regex("(?is)\b(?:FROM|JOIN)\s+(?<table>" & IdentifierPattern &
-                                    ")(?:\s+(?:AS\s+)?(?<alias>[A-Za-z_][A-Za-z0-9_$#]*))?",
+                                    ")(?:\s+(?:AS\s+)?(?!JOIN\b)(?<alias>[A-Za-z_][A-Za-z0-9_$#]*))?",
                                     RegexOptions.Compiled)
 
-        For Each match As Match In tableRegex.Matches(sql)
+        ' Further comma-separated sources that follow a FROM source.
+        Dim listSourceRegex As New Regex("(?is)\G\s*,\s*(?<table>" & IdentifierPattern &
+                                         ")(?:\s+(?:AS\s+)?(?!JOIN\b)(?<alias>[A-Za-z_][A-Za-z0-9_$#]*))?")
+        Dim sourceMatches As New List(Of Match)()
+        For Each headMatch As Match In tableRegex.Matches(sql)
+            sourceMatches.Add(headMatch)
+            Dim listMatch As Match = listSourceRegex.Match(sql, headMatch.Index + headMatch.Length)
+            While listMatch.Success
+                sourceMatches.Add(listMatch)
+                listMatch = listSourceRegex.Match(sql, listMatch.Index + listMatch.Length)
+            End While
+        Next
+
+        For Each match As Match In sourceMatches
             If IsFunctionArgumentTableSourceFalsePositive(sql, match.Index) Then
                 Continue For
             End If
@@ -1152,7 +1175,9 @@ Friend NotInheritable Class ReportBuilderTypeValidationService
         End If
 
         For Each scope In ExtractTopLevelQueryScopes(sql)
-            Dim scopedAliasMap As Dictionary(Of String, ReportBuilderSchemaTableMetadata) = BuildAliasMap(scope, catalog, result)
+            ' A scope does not start with WITH, so CTE names are not known here. Unknown tables are
+            ' recorded by the whole-statement pass in Validate.
+            Dim scopedAliasMap As Dictionary(Of String, ReportBuilderSchemaTableMetadata) = BuildAliasMap(scope, catalog, Nothing)
             If scopedAliasMap.Count = 0 Then
                 Continue For
             End If
@@ -2087,9 +2112,8 @@ Friend NotInheritable Class ReportBuilderTypeValidationService
 
     ''' <summary>
     ''' Used when no catalog column is involved, so RawType is empty and LogicalType is Unknown.
-    ''' Values are trimmed before the duplicate check. BuildAliasMap runs once for the whole
-    ''' statement and again for each scope, and this check keeps their unknown-table findings from
-    ''' doubling.
+    ''' Values are trimmed before the duplicate check, so repeated passes over the same text do not
+    ''' double their findings.
     ''' </summary>
     Private Shared Sub AddSchemaIssue(ByVal result As ReportBuilderTypeValidationResult,
                                       ByVal tableKey As String,
@@ -2124,7 +2148,8 @@ Friend NotInheritable Class ReportBuilderTypeValidationService
 
     ''' <summary>
     ''' Strips a trailing alias. An explicit top-level " AS " is used first, found with one space on
-    ''' each side of it. Otherwise a last bare or quoted word after top-level whitespace is cut.
+    ''' each side of it. Otherwise a last bare or quoted word after top-level whitespace is cut,
+    ''' unless an operator comes before it.
     ''' Example: "o.Total * 2 total_amount" gives "o.Total * 2". "CAST(x AS INT)" is kept whole
     ''' because its AS is inside parentheses.
     ''' </summary>
@@ -2164,8 +2189,10 @@ Friend NotInheritable Class ReportBuilderTypeValidationService
 
             If depth = 0 AndAlso Char.IsWhiteSpace(ch) Then
                 Dim tail As String = trimmed.Substring(index + 1).Trim()
-                If Regex.IsMatch(tail, "^(?:\[[^\]]+\]|""[^""]+""|[A-Za-z_][A-Za-z0-9_$#]*)$") Then
-                    Return trimmed.Substring(0, index).Trim()
+                Dim head As String = trimmed.Substring(0, index).Trim()
+                If Regex.IsMatch(tail, "^(?:\[[^\]]+\]|""[^""]+""|[A-Za-z_][A-Za-z0-9_$#]*)$") AndAlso
+                   Not Regex.IsMatch(head, "[-+*/%|&^=<>]$") Then
+                    Return head
                 End If
             End If
         Next
