@@ -641,8 +641,8 @@ Friend NotInheritable Class ReportBuilderUnboundedQueryGuardService
             trimmed = trimmed.Substring(0, trimmed.Length - 1).TrimEnd()
         End If
 
-        trimmed = Regex.Replace(trimmed, "(?is)\s+LIMIT\s+\d+\s*$", "")
-        trimmed = Regex.Replace(trimmed, "(?is)\s+FETCH\s+FIRST\s+\d+\s+ROWS\s+ONLY\s*$", "")
+        trimmed = Regex.Replace(trimmed, "(?is)\s+LIMIT\s+\d+(?:\s+OFFSET\s+\d+)?\s*$", "")
+        trimmed = Regex.Replace(trimmed, "(?is)\s+FETCH\s+FIRST\s+\d+\s+ROWS?\s+ONLY\s*$", "")
         trimmed = Regex.Replace(trimmed, "(?is)\s+SAMPLE\s+\d+\s*$", "")
         trimmed = Regex.Replace(trimmed, "(?is)\s+SAMPLE\s+\d+\s+(?=(WHERE|GROUP\s+BY|HAVING|ORDER\s+BY)\b)", " ")
 
