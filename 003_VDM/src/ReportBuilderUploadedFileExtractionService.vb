@@ -49,7 +49,7 @@ Friend NotInheritable Class ReportBuilderUploadedFileExtractionService
         ' Turning CRLF and lone CR into LF first lets one split handle every line-ending style.
         ' Blank lines are dropped, so row numbers count only the lines that are not empty.
         Dim rawText As String = Encoding.UTF8.GetString(bytes).Replace(vbCrLf, vbLf).Replace(vbCr, vbLf)
-        Dim lines As List(Of String) = rawText.Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).ToList()
+        Dim lines As List(Of String) = SplitDelimitedRecords(rawText)
         If lines.Count = 0 Then
             Return Nothing
         End If
@@ -331,6 +331,24 @@ Friend NotInheritable Class ReportBuilderUploadedFileExtractionService
 
         values.Add(current.ToString())
         Return values
+    End Function
+
+    Private Shared Function SplitDelimitedRecords(text As String) As List(Of String)
+        Dim records As New List(Of String)()
+        Dim current As New StringBuilder()
+        Dim insideQuotes As Boolean = False
+        For Each ch As Char In text
+            If ch = """"c Then
+                insideQuotes = Not insideQuotes
+            ElseIf ch = ControlChars.Lf AndAlso Not insideQuotes Then
+                If current.Length > 0 Then records.Add(current.ToString())
+                current.Clear()
+                Continue For
+            End If
+            current.Append(ch)
+        Next
+        If current.Length > 0 Then records.Add(current.ToString())
+        Return records
     End Function
 
     Private Shared Function IsLikelyOutputAlias(value As String) As Boolean
