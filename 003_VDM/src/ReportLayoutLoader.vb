@@ -21,6 +21,7 @@ Public Module ReportLayoutLoader
         x = x.TrimStart(ChrW(&HFEFF), ChrW(0), " "c, ControlChars.Tab, ControlChars.Cr, ControlChars.Lf)
 
         Dim r As New XtraReport()
+        Try
 
         ' IMPORTANT: LoadLayout triggers DevExpress legacy deserialization checks.
         DevExpress.Utils.DeserializationSettings.InvokeTrusted(Sub()
@@ -34,6 +35,9 @@ Public Module ReportLayoutLoader
             r.SaveLayoutToXml(ms2)
             Return System.Text.Encoding.UTF8.GetString(ms2.ToArray())
         End Using
+        Finally
+            r.Dispose()
+        End Try
     End Function
 
     ''' <summary>
