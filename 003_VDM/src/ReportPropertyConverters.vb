@@ -193,9 +193,10 @@ Module ReportPropertyConverters
         Public Overloads Overrides Function ConvertFrom(ByVal context As System.ComponentModel.ITypeDescriptorContext, ByVal culture As System.Globalization.CultureInfo, ByVal value As Object) As Object
             If TypeOf value Is String Then
                 Try
-                    ' Parsing always needs five parts, so text holding only the default, such as
-                    ' "2", raises ArgumentException.
+                    ' Parsing needs five parts, or one part holding only the default, such as
+                    ' "2", which leaves every side empty. Two to four parts raise ArgumentException.
                     Dim TLs As String() = Split(CType(value, String), ",")
+                    If TLs.Length = 1 Then TLs = New String() {TLs(0), "", "", "", ""}
                     Dim TL As New ReportProperties.BorderWidth
                     TL.DefaultWidth = TLs(0)
                     TL.Left = TLs(1)
@@ -225,7 +226,7 @@ Module ReportPropertyConverters
     Public Class BorderStyleConverter
         Inherits ExpandableObjectConverter
         Public Overloads Overrides Function CanConvertTo(ByVal context As System.ComponentModel.ITypeDescriptorContext, ByVal destinationType As System.Type) As Boolean
-            If destinationType Is GetType(System.Windows.Forms.BorderStyle) Then
+            If destinationType Is GetType(ReportProperties.BorderStyles) Then
                 Return True
             End If
             Return MyBase.CanConvertTo(context, destinationType)
@@ -246,8 +247,10 @@ Module ReportPropertyConverters
         Public Overloads Overrides Function ConvertFrom(ByVal context As System.ComponentModel.ITypeDescriptorContext, ByVal culture As System.Globalization.CultureInfo, ByVal value As Object) As Object
             If TypeOf value Is String Then
                 Try
-                    ' Needs five parts. Fewer raises ArgumentException.
+                    ' Needs five parts, or one part holding only the default style, which leaves
+                    ' every side empty. Two to four parts raise ArgumentException.
                     Dim TLs As String() = Split(CType(value, String), ",")
+                    If TLs.Length = 1 Then TLs = New String() {TLs(0), "", "", "", ""}
                     Dim TL As New ReportProperties.BorderStyles
                     TL.DefaultStyle = TLs(0)
                     TL.Left = TLs(1)
@@ -301,8 +304,10 @@ Module ReportPropertyConverters
         Public Overloads Overrides Function ConvertFrom(ByVal context As System.ComponentModel.ITypeDescriptorContext, ByVal culture As System.Globalization.CultureInfo, ByVal value As Object) As Object
             If TypeOf value Is String Then
                 Try
-                    ' Needs five parts. Fewer raises ArgumentException.
+                    ' Needs five parts, or one part holding only the default colour, which leaves
+                    ' every side unset. Two to four parts raise ArgumentException.
                     Dim TLs As String() = Split(CType(value, String), ",")
+                    If TLs.Length = 1 Then TLs = New String() {TLs(0), "0", "0", "0", "0"}
                     Dim TL As New ReportProperties.BorderColor
                     ' Color.FromName does not throw for an unknown name; it returns a colour with
                     ' that name and zero ARGB. A part of "0" again has the Name "0", so it still
