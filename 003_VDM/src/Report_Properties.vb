@@ -51,9 +51,10 @@ Module ReportProperties
                 End With
 
                 ' Show the Filer dialog. 
-                ImageFileDialog.ShowDialog()
-                ' Whatever FileName holds once ShowDialog returns becomes the new property value.
-                value = ImageFileDialog.FileName() ' pull the value
+                If ImageFileDialog.ShowDialog() = DialogResult.OK Then
+                    ' When the user confirms the dialog, FileName becomes the new property value.
+                    value = ImageFileDialog.FileName() ' pull the value
+                End If
 
             End If
             ' Return the value. 
@@ -2238,7 +2239,7 @@ Public Class BorderColor
                 .Add("RightBottom")
                 .Add("BottomRight")
                 .Add("BottomCenter")
-                .Add("BottomLeft.")
+                .Add("BottomLeft")
             End With
             ' return list
             Return list
@@ -2848,7 +2849,7 @@ Public Class BorderColor
         <CategoryAttribute("Legend"), _
            DisplayName("Inside Plot Area"), _
            Description("If true, draw legend inside plot area, otherwise draw outside plot area."), _
-           TypeConverter(GetType(LegendLayout))> _
+           TypeConverter(GetType(BooleanConverter))> _
          Public Property LegendInsidePlotArea() As Boolean
             Get
                 Return m_LegendInsidePlotArea
