@@ -16,6 +16,7 @@ Partial Public Class SchedulerExecution
         ' exist. Earlier content is kept, so several job blocks can share one file. The writer
         ' uses the default UTF-8 encoding.
         Dim SW As New StreamWriter(FileName, True)
+        Try
 
         ' The start marker and the end marker at the bottom mark off this job from any other
         ' blocks appended to the same file. A reader can use them to find where each job begins
@@ -434,9 +435,11 @@ Partial Public Class SchedulerExecution
         ' outside the job.
         SW.Write("!!EndSchedulerExecution!!" & vbCrLf)
 
+        Finally
         ' Close flushes the writer's buffer and releases the file. Until it runs, some of the
         ' lines may still be held only in memory.
         SW.Close()
+        End Try
     End Sub
 
 #End Region

@@ -122,6 +122,7 @@ Public Class SchedulerJob
         ' m_Name is the file path and must be set before Save. StreamWriter overwrites any
         ' existing file.
         Dim objWriter As New StreamWriter(m_Name)
+        Try
         objWriter.Write("!!Version!!" & AppVersion().ToString & ControlChars.CrLf)
         objWriter.Write("!!SendMasterEmail!!" & m_SendMasterEmail & ControlChars.CrLf)
         objWriter.Write("!!Email!!" & m_Email & ControlChars.CrLf)
@@ -138,7 +139,9 @@ Public Class SchedulerJob
         AnalysisBridgitSettings.WriteLine(objWriter, "JobAnalysisBridgitSettings")
         ' The writer is closed before the views are saved, because each view is given the same
         ' file name and this writer would otherwise still hold the file open.
+        Finally
         objWriter.Close()
+        End Try
         For Each lSV In m_Views
             lSV.Save(m_Name)
         Next
