@@ -27,7 +27,7 @@ Partial Public Class SchedulerExecution
         For Each SchedulerExecutionLine As String In Lines
 
             ' A value that itself contains "!!" is cut there; for single-value keys the rest lands
-            ' in fields that are never read.
+            ' in fields that are never read. The mail subject and body are joined back whole.
             Dim values() As String = Split(SchedulerExecutionLine, "!!")
             ' A line without "!!", including a blank line, splits into a one-element array, so
             ' this index throws and stops the whole load.
@@ -117,14 +117,14 @@ Partial Public Class SchedulerExecution
 
             ElseIf item = "MailSubject" Then
 
-                MailSubject = values(2)
+                MailSubject = String.Join("!!", values, 2, values.Length - 2)
 
             ElseIf item = "MailBody" Then
 
                 ' Multi-line text is saved on one line with "<br///>" in place of each line break,
                 ' and this restores the breaks. Parameter fields use "<br/>" instead, so the two
                 ' markers are not interchangeable.
-                MailBody = values(2).Replace("<br///>", vbCrLf)
+                MailBody = String.Join("!!", values, 2, values.Length - 2).Replace("<br///>", vbCrLf)
 
             ElseIf item = "EnableCommandPostProcess" Then
 

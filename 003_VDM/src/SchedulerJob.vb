@@ -130,8 +130,8 @@ Public Class SchedulerJob
         objWriter.Write("!!EmailCC!!" & m_EmailCC & ControlChars.CrLf)
         objWriter.Write("!!EmailSubject!!" & m_EmailSubject & ControlChars.CrLf)
         ' Line breaks in the body become the "<br///>" token so the body stays on one line, and
-        ' Open reverses it. Each value is read back only up to the next "!!", so values must not
-        ' contain "!!".
+        ' Open reverses it. The subject and body are read back whole; every other value is read
+        ' back only up to the next "!!", so those values must not contain "!!".
         objWriter.Write("!!EmailBody!!" & m_EmailBody.Replace(vbCrLf, "<br///>") & ControlChars.CrLf)
         objWriter.Write("!!JobAIAnalysis!!" & m_AIAnalysis & ControlChars.CrLf)
         ' The key written here must match the "!!JobAnalysisBridgitSettings!!" prefix that Open
@@ -202,13 +202,13 @@ Public Class SchedulerJob
                     If V(I).StartsWith("!!EmailSubject!!") Then
                         Dim Line() As String = Split(V(I), "!!")
                         If Line.Length > 2 Then
-                            m_EmailSubject = Line(2)
+                            m_EmailSubject = V(I).Substring("!!EmailSubject!!".Length)
                         End If
                     End If
                     If V(I).StartsWith("!!EmailBody!!") Then
                         Dim Line() As String = Split(V(I), "!!")
                         If Line.Length > 2 Then
-                            m_EmailBody = Line(2).Replace("<br///>", vbCrLf)
+                            m_EmailBody = V(I).Substring("!!EmailBody!!".Length).Replace("<br///>", vbCrLf)
                         End If
                     End If
                     If V(I).StartsWith("!!JobAIAnalysis!!") Then
@@ -237,7 +237,9 @@ Public Class SchedulerJob
             Next
         Catch ex As Exception
             ' Errors are logged, not rethrown. Fields read before the failure keep their new
-            ' values, m_Name is already set, and the caller is not told.
+            ' values, m_Name is cleared so a later Save cannot overwrite the file, and the caller
+            ' is not told.
+            m_Name = Nothing
             WriteLog(ProcessID, "", "Error opening Schedule Job: " & ex.Message, False, , "Error", 9150, AppConnections.ReturnConnection(AppConnections.SelectedConnection))
         End Try
     End Sub
