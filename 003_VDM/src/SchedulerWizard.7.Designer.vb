@@ -225,6 +225,7 @@ Partial Class SchedulerWizard
         '
         'PMReservedWordBody
         '
+        CType(Me.PMReservedWordBody, DevExpress.XtraBars.PopupMenuBase).LinksPersistInfo.AddRange(New DevExpress.XtraBars.LinkPersistInfo() {New DevExpress.XtraBars.LinkPersistInfo(Me.BtnAddReservedWordBody)})
         CType(Me.PMReservedWordBody, DevExpress.XtraBars.PopupMenuBase).Manager = Me.BarManager1
         CType(Me.PMReservedWordBody, DevExpress.XtraBars.PopupMenuBase).Name = "PMReservedWordBody"
         '
