@@ -121,9 +121,9 @@ Partial Public Class ParameterWizard
                 If RestrictedCount.Count > 0 Then
                     Dim strRestrict As String = ""
                     For x = 0 To RestrictedCount.Count - 1
-                        ' When the eleventh rejected value is reached, it is appended and the loop
+                        ' When the tenth rejected value is reached, it is appended and the loop
                         ' stops, so the message never grows with the full rejected list.
-                        If x > 9 Then
+                        If x > 8 Then
                             strRestrict &= RestrictedCount(x)
                             Exit For
                         Else
@@ -221,7 +221,7 @@ Partial Public Class ParameterWizard
             If RestrictedCount.Count > 0 Then
                 Dim strRestrict As String = ""
                 For x = 0 To RestrictedCount.Count - 1
-                    If x > 9 Then
+                    If x > 8 Then
                         strRestrict &= RestrictedCount(x)
                         Exit For
                     Else

@@ -225,7 +225,7 @@ Partial Public Class SchedulerWizard
                 If removed.Count > 0 Then
                     Dim rvs As String = ""
                     For i As Integer = 0 To removed.Count - 1
-                        If i > 9 Then
+                        If i > 8 Then
                             rvs = rvs & removed(i)
                             Exit For
                         Else
@@ -323,7 +323,7 @@ Partial Public Class SchedulerWizard
             If removed.Count > 0 Then
                 Dim rvs As String = ""
                 For i As Integer = 0 To removed.Count - 1
-                    If i > 9 Then
+                    If i > 8 Then
                         rvs = rvs & removed(i)
                         Exit For
                     Else
