@@ -91,6 +91,7 @@ Partial Public Class SchedulerWizard
 
             For i As Integer = 0 To lRows.Count - 1
 
+                If IsDBNull(grdQueryGrid.GetRowCellValue(grdQueryGrid.GetSelectedRows()(i), grdQueryGrid.Columns(0))) Then Continue For
                 Dim value As String = grdQueryGrid.GetRowCellValue(grdQueryGrid.GetSelectedRows()(i), grdQueryGrid.Columns(0))
 
                 If lstbox.Items.Contains(value) = False Then
@@ -122,6 +123,7 @@ Partial Public Class SchedulerWizard
 
             For i As Integer = 0 To lRows.Count - 1
 
+                If IsDBNull(grdQueryGrid.GetRowCellValue(grdQueryGrid.GetSelectedRows()(i), grdQueryGrid.Columns(0))) Then Continue For
                 Dim value As String = grdQueryGrid.GetRowCellValue(grdQueryGrid.GetSelectedRows()(i), grdQueryGrid.Columns(0))
 
                 If lstbox.Items.Contains(value) = False Then
@@ -495,6 +497,7 @@ Partial Public Class SchedulerWizard
         If NewWizard.ClosedNoParameters = False Then
             NewWizard.ShowDialog()
         End If
+        NewWizard.Dispose()
 
     End Sub
 
