@@ -64,7 +64,7 @@ Public Class CombinedExportForm
             Dim yDIff = (e.Y - MouseDownPos.Y)
             ' Any movement of one pixel or more with the left button held starts a drag.
             If Math.Abs(xDiff) >= 1 OrElse Math.Abs(yDIff) >= 1 Then
-                Dim index As Integer = LstControls.IndexFromPoint(e.Location)
+                Dim index As Integer = LstControls.IndexFromPoint(MouseDownPos)
                 If index <> -1 Then
                     ' The drag payload is the source item's index as text; DragDrop reads it back
                     ' with CInt, so both handlers must keep this format.

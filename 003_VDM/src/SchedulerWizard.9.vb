@@ -144,9 +144,9 @@ Partial Public Class SchedulerWizard
             ' click with a slight jitter becomes a drag.
             If (Math.Abs(dx) >= 1) OrElse (Math.Abs(dy) >= 1) Then
 
-                ' The source row is read from the current pointer position, not from MouseDownPos.
-                ' A fast move can therefore pick the row next to the one pressed.
-                Dim Idx As Integer = Me.LstControls.IndexFromPoint(e.Location)
+                ' The source row is read from MouseDownPos, not from the current pointer position,
+                ' so a fast move still drags the row that was pressed.
+                Dim Idx As Integer = Me.LstControls.IndexFromPoint(MouseDownPos)
 
                 If Idx <> System.Windows.Forms.ListBox.NoMatches Then
                     ' The index is sent as text because DragDrop and DragOver accept only

@@ -274,7 +274,7 @@ Partial Public Class VDMMain
             Dim deltaY As Integer = e.Y - MouseDownPos.Y
             ' Any movement of one pixel or more from the press point starts a drag.
             If Math.Abs(deltaX) >= 1 OrElse Math.Abs(deltaY) >= 1 Then
-                Dim index As Integer = lstReportFields.IndexFromPoint(e.Location)
+                Dim index As Integer = lstReportFields.IndexFromPoint(MouseDownPos)
                 If index <> System.Windows.Forms.ListBox.NoMatches Then
                     ' DoDragDrop blocks until the drag ends. Dragging item 3 sends "3", which the
                     ' drag handlers read back as an Integer.

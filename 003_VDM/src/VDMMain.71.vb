@@ -398,7 +398,7 @@ Partial Public Class VDMMain
             Dim distanceY As Integer = e.Y - MouseDownPos.Y
             ' A move of one pixel on either axis is enough to start the drag.
             If Math.Abs(distanceX) >= 1 OrElse Math.Abs(distanceY) >= 1 Then
-                Dim index As Integer = lstJobNames.IndexFromPoint(e.Location)
+                Dim index As Integer = lstJobNames.IndexFromPoint(MouseDownPos)
 
                 If index <> System.Windows.Forms.ListBox.NoMatches Then
                     lstJobNames.DoDragDrop(index.ToString, DragDropEffects.Move)
