@@ -342,7 +342,7 @@ Partial Public Class SchedulerWizardbulk
                     If p Is Nothing Then
 
                         p = New ViewParameter With {
-                        .Name = p.Name,
+                        .Name = String.Empty,
                         .PromptPage = 1
                     }
                     End If
