@@ -310,10 +310,11 @@ Partial Public Class SchedulerWizard
                 End If
             Next
 
-            ' The button sits inside the memo edit that it fills, so the memo's height is
+            ' The button sits beside the memo edit that it fills, so the memo's height is
             ' recalculated to fit the new text. This also runs when a dialog was cancelled and the
             ' text is unchanged.
-            DirectCast(CType(sender, DevExpress.XtraEditors.SimpleButton).Parent, DevExpress.XtraEditors.MemoEdit).Height = DirectCast(CType(sender, DevExpress.XtraEditors.SimpleButton).Parent, DevExpress.XtraEditors.MemoEdit).CalcAutoHeight()
+            Dim Memo As DevExpress.XtraEditors.MemoEdit = DirectCast(CType(sender, DevExpress.XtraEditors.SimpleButton).Parent.Controls(CType(sender, DevExpress.XtraEditors.SimpleButton).Name.Replace("Btn", "")), DevExpress.XtraEditors.MemoEdit)
+            Memo.Height = Memo.CalcAutoHeight()
 
         Catch ex As Exception
 

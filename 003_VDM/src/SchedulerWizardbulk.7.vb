@@ -19,9 +19,10 @@ Partial Public Class SchedulerWizardbulk
             Dim nextrowhandle As Integer = view.GetSelectedRows()(0) + 1
 
             For count = 0 To (rowHandleArray.Count - 1)
+                If IsDBNull(view.GetRowCellValue(view.GetSelectedRows()(count), view.Columns(0))) Then Continue For
                 Dim item As String = CType(view.GetRowCellValue(view.GetSelectedRows()(count), view.Columns(0)), String)
                 ' Values already in the list are not added twice.
-                If Not SelectedList.Items.Contains(item) Then
+                If item IsNot Nothing AndAlso Not SelectedList.Items.Contains(item) Then
                     SelectedList.Items.Add(item)
                 End If
             Next
@@ -50,8 +51,9 @@ Partial Public Class SchedulerWizardbulk
             Dim nextrowhandle As Integer = view.GetSelectedRows()(0) + 1
 
             For count = 0 To (rowHandleArray.Count - 1)
+                If IsDBNull(view.GetRowCellValue(view.GetSelectedRows()(count), view.Columns(0))) Then Continue For
                 Dim item As String = CType(view.GetRowCellValue(view.GetSelectedRows()(count), view.Columns(0)), String)
-                If Not SelectedList.Items.Contains(item) Then
+                If item IsNot Nothing AndAlso Not SelectedList.Items.Contains(item) Then
                     SelectedList.Items.Add(item)
                 End If
             Next
@@ -215,9 +217,10 @@ Partial Public Class SchedulerWizardbulk
                     End Select
                 End If
             Next
-            ' This runs even when no parameter matched. It resizes the button's parent to fit its
-            ' text, and an InvalidCast is swallowed by the Catch.
-            CType(CType(sender, DevExpress.XtraEditors.SimpleButton).Parent, DevExpress.XtraEditors.MemoEdit).Height = CType(CType(sender, DevExpress.XtraEditors.SimpleButton).Parent, DevExpress.XtraEditors.MemoEdit).CalcAutoHeight
+            ' This runs even when no parameter matched. It resizes the button's sibling memo edit
+            ' to fit its text, and an InvalidCast is swallowed by the Catch.
+            Dim Memo As DevExpress.XtraEditors.MemoEdit = DirectCast(CType(sender, DevExpress.XtraEditors.SimpleButton).Parent.Controls(CType(sender, DevExpress.XtraEditors.SimpleButton).Name.Replace("Btn", "")), DevExpress.XtraEditors.MemoEdit)
+            Memo.Height = Memo.CalcAutoHeight
         Catch ex As Exception
         End Try
     End Sub
@@ -358,6 +361,7 @@ Partial Public Class SchedulerWizardbulk
         If Not AddParameterSetWizard.ClosedNoParameters = True Then
             AddParameterSetWizard.ShowDialog()
         End If
+        AddParameterSetWizard.Dispose()
     End Sub
 
     Private Sub SetGroupControlParameterValue(Contrl As Control)
