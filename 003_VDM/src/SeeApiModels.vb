@@ -61,6 +61,7 @@ Module SeeDimensions
     Public Class Dimensions
         Public Property Info As Info
         Public Property Result As Result
+        <JsonProperty("class")>
         Public Property _class As String
     End Class
 End Module
