@@ -25,7 +25,7 @@ Public NotInheritable Class SqlCompletionContextAnalyzer
         "WHEN", "THEN", "ELSE", "END", "APPLY", "PIVOT", "UNPIVOT", "OPTION",
         "FOR", "FETCH", "OFFSET", "LIMIT", "WINDOW", "QUALIFY", "SELECT",
         "FROM", "AS", "BY", "OVER", "PARTITION", "ROWS", "RANGE", "CURRENT",
-        "FOLLOWING", "PRECEDING"}
+        "FOLLOWING", "PRECEDING", "SET", "VALUES", "USING"}
 
 #End Region
 
@@ -245,7 +245,8 @@ Public NotInheritable Class SqlCompletionContextAnalyzer
                String.Equals(tokenValue, "ON", StringComparison.OrdinalIgnoreCase) OrElse
                String.Equals(tokenValue, "HAVING", StringComparison.OrdinalIgnoreCase) OrElse
                String.Equals(tokenValue, "GROUP", StringComparison.OrdinalIgnoreCase) OrElse
-               String.Equals(tokenValue, "ORDER", StringComparison.OrdinalIgnoreCase) Then
+               String.Equals(tokenValue, "ORDER", StringComparison.OrdinalIgnoreCase) OrElse
+               String.Equals(tokenValue, "SET", StringComparison.OrdinalIgnoreCase) Then
                 Return SqlCompletionClause.Expression
             End If
         Next
