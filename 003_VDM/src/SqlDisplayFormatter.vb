@@ -587,10 +587,13 @@ Friend NotInheritable Class SqlDisplayFormatter
                 Continue While
             End If
 
-            ' A quote in the middle of a word flushes the pending text, so the literal is always
-            ' its own token.
+            ' A quote in the middle of a word flushes the pending text, so the literal is its own
+            ' token, unless the quote follows a letter, which keeps prefixed literals such as N'x'
+            ' together.
             If letter = "'"c Then
-                AddToken(tokens, current)
+                If current.Length = 0 OrElse Not Char.IsLetter(current(current.Length - 1)) Then
+                    AddToken(tokens, current)
+                End If
                 current.Append(letter)
                 inSingleQuote = True
                 index += 1
