@@ -24,9 +24,9 @@ Friend NotInheritable Class SqlEditorColorPalette
                 .DataType = Color.Blue, ' Blue
                 .FunctionName = Color.FromArgb(78, 201, 176), ' Soft teal
                 .OperatorText = Color.Green, ' Green
-                .NumberText = Color.Black, ' Black
+                .NumberText = Color.FromArgb(220, 220, 220), ' Light gray
                 .StringText = Color.Red, ' Red
-                .Identifier = Color.Black, ' Black
+                .Identifier = Color.FromArgb(220, 220, 220), ' Light gray
                 .CommentText = Color.Green, ' Green
                 .Parameter = Color.Orange, ' Orange
                 .VdmToken = Color.Orange      ' Orange (same as Parameter)
