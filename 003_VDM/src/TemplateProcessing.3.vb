@@ -247,6 +247,9 @@ Partial Module TemplateProcessing
                     m_ThisTable.Add(m_Page(j))
                     m_tableLinecounter = m_tableLinecounter + 1
                 Next
+                If m_tableLinecounter >= 3 Then
+                    m_TablesOnPage.Add(m_ThisTable)
+                End If
 
                 For Each m_SingleTable In m_TablesOnPage
                     Dim m_ImportRow As DataRow = m_ImportedTable.NewRow
