@@ -297,9 +297,9 @@ Partial Module TemplateProcessing
                 Dim tlist As New List(Of String)
                 For x = 6 To tempvar2.Count - 1
 
-                    ' A block is stored only when the line after its fourth is reached. A block
-                    ' still being filled when the page ends or the marker stops the loop is not
-                    ' stored.
+                    ' A block is stored when the line after its fourth is reached, or below when
+                    ' the page ends on its fourth line. A block still being filled when the page
+                    ' ends or the marker stops the loop is not stored.
                     If agencytotal = 4 Then
                         agencytotal = 0
                         tlistfinal.Add(tlist)
@@ -313,6 +313,9 @@ Partial Module TemplateProcessing
                         agencytotal += 1
                     End If
                 Next
+                If agencytotal = 4 Then
+                    tlistfinal.Add(tlist)
+                End If
 
                 ' Only the first three lines of a block are read, as the current, YTD and TTD
                 ' figures; the fourth is never looked at. Every row gets the same agency totals in

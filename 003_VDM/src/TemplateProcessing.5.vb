@@ -270,6 +270,10 @@ Partial Module TemplateProcessing
 
                 Next
 
+                If m_LineCount = 4 Then
+                    l_FileSplit.Add(l_stepList)
+                End If
+
                 ' make a new row for every business class
 
                 For Each m_NewLine As List(Of String) In l_FileSplit
