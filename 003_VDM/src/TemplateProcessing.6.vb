@@ -172,6 +172,7 @@ Partial Module TemplateProcessing
       Dim StatementPage As New List(Of String)
       Dim StatementFooter As New List(Of String)
       For y = 0 To m_Lines.Length - 1
+        m_impLine = y + 1
 
         StatementPage.Add(m_Lines(y))
         ' Option Compare Text makes this = case-insensitive, and dashes are stripped first, so a
@@ -195,6 +196,8 @@ Partial Module TemplateProcessing
         End If
 
       Next
+      ' Later steps work on the split statements, not on file lines, so their failures name no line.
+      m_impLine = 0
 
       'Determine the "break" point for when the statement is continued on the next page
       Dim m_Break As String = m_Lines(1).Trim ' Should always be on line 2 of the statement pages
