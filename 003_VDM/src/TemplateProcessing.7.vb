@@ -81,7 +81,7 @@ Partial Module TemplateProcessing
                         End If
                     Next
                     ' Totals blocks carry no debtor entry and produce no row.
-                    If block.Item(m_attorney).Contains("Totals:") Then
+                    If block.Count = 0 OrElse block.Item(m_attorney).Contains("Totals:") Then
                         Continue For
                     End If
                     Dim m_NewRow As DataRow = m_NewDataTable.NewRow
@@ -90,7 +90,7 @@ Partial Module TemplateProcessing
                     ' or three when the following line has "Split payment". Example: attorney at
                     ' index 1 puts the first detail line at 3, or at 4 with a split payment.
                     For i = m_attorney To m_attorney + 1
-                        If i = m_attorney + 1 Then
+                        If i = m_attorney + 1 AndAlso i < block.Count Then
                             If block.Item(i).Contains("Split payment") Then
                                 m_lastattorney += 1
                             End If
