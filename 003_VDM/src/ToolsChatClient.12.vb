@@ -71,6 +71,7 @@ Partial Public NotInheritable Class ToolsChatClient
                     }, "", BridgitChatType.FRDesigner.ToString())
                 Catch ex As Exception
                     errorMessage = ex.Message
+                    contract = Nothing
                 End Try
 
                 If String.IsNullOrWhiteSpace(errorMessage) Then
