@@ -46,6 +46,9 @@ Partial Public NotInheritable Class ToolsChatClient
                 If schemaRefreshJob IsNot Nothing AndAlso Not schemaRefreshJob.IsRetrievalIndexRefresh Then
                     Dim busyResponse = CreateErrorResponse(BuildSchemaRefreshUnavailableMessage(schemaRefreshJob))
                     BridgitTextLog.LogTurnCompleted(requestChatId, ResolveLogMode(scopedSettings), busyResponse.ResponseId, busyResponse.Text, requestStartedUtc, BridgitTokenUsageExtractor.FromChatResponse(busyResponse))
+                    If IsVisualizeDesignerChatType(scopedSettings) Then
+                        Await VisualizeDesignerBridgitRegistry.ReportProgressAsync(requestChatId, "", visualizeDesignerRequestId).ConfigureAwait(False)
+                    End If
                     Return busyResponse
                 End If
                 Dim retrievalIndexingNoticeActive = schemaRefreshJob IsNot Nothing AndAlso schemaRefreshJob.IsRetrievalIndexRefresh
@@ -320,6 +323,8 @@ Partial Public NotInheritable Class ToolsChatClient
                         DesignerVoiceWorkflowQueue.Remove(requestChatId)
                         Throw
                     Else
+                        ClearReportBuilderWorkflowInFlight(requestChatId)
+                        ClearReportBuilderStatus(requestChatId)
                         Throw
                     End If
                 Catch ex As Exception
