@@ -273,11 +273,11 @@ Partial Public NotInheritable Class ToolsChatClient
         End If
         Dim contractHasStructuredSql = ((contract.mode = Nothing) OrElse contract.mode = BuilderAssistantMode.None) AndAlso (contract.actions IsNot Nothing) AndAlso contract.actions.Count > 0
 
-        Dim sql As String = Nothing
+        Dim sql As String = If(contractHasStructuredSql, CleanupExtractedSql(contract.sql), Nothing)
         ' AndAlso binds tighter than OrElse, so this reads (no structured SQL AndAlso extraction
-        ' fails) OrElse sql is blank. When the contract has structured actions, extraction is
-        ' never called and sql stays Nothing, so this branch runs.
-        If Not contractHasStructuredSql AndAlso Not TryExtractSqlFromResponse(response, sql) OrElse String.IsNullOrWhiteSpace(sql) Then
+        ' fails) OrElse sql is blank. When the contract has structured actions, the SQL is taken
+        ' from the contract instead of being extracted from the response text.
+        If (Not contractHasStructuredSql AndAlso Not TryExtractSqlFromResponse(response, sql)) OrElse String.IsNullOrWhiteSpace(sql) Then
             'AI-generated SQL may introduce new column names; force a schema refresh so the builder enables them before execution.
             General.CurrentReportDef.getSchema = True
             Dim latestUserRequestForAppliedCapability = If(
