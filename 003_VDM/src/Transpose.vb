@@ -24,10 +24,10 @@ Module Transpose
 
             'Check if there are any duplicate columns, so we don't get an error. If there are, add _cntr (i) so we still have different names
             For i As Integer = 0 To dt.Rows.Count - 1
-                If dtNew.Columns(Regex.Replace(dt.Rows(i).ItemArray(0).ToString(), "[^\w\\-]", "")) Is Nothing Then
+                If dtNew.Columns(Regex.Replace(dt.Rows(i).ItemArray(0).ToString(), "[^\w\\-]", "")) Is Nothing AndAlso Regex.Replace(dt.Rows(i).ItemArray(0).ToString(), "[^\w\\-]", "") <> "" Then
                     dtNew.Columns(i + 1).ColumnName = Regex.Replace(dt.Rows(i).ItemArray(0).ToString(), "[^\w\\-]", "")
                 Else
-                    ' A repeated cleaned name gets the row index appended, so a second "Total" at
+                    ' A repeated or empty cleaned name gets the row index appended, so a second "Total" at
                     ' row 3 becomes "Total_3".
                     dtNew.Columns(i + 1).ColumnName = Regex.Replace(dt.Rows(i).ItemArray(0).ToString(), "[^\w\\-]", "") & "_" & i
                 End If
