@@ -116,6 +116,7 @@ Public Class XLSXOptions
             End With
             R.ExportHyperlinks = .ExportHyperlinks
             R.ExportMode = .ExportMode
+            R.ExportType = .ExportType
             R.FitToPrintedPageHeight = .FitToPrintedPageHeight
             R.FitToPrintedPageWidth = .FitToPrintedPageWidth
             R.GroupState = .GroupState
