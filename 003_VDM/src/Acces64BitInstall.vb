@@ -48,6 +48,11 @@ Public Class Acces64BitInstall
             Me.Close()
         End Try
     End Sub
+    Private Sub Acces64BitInstall_FormClosed(sender As Object, e As FormClosedEventArgs) Handles MyBase.FormClosed
+        RemoveHandler myWebClient.DownloadProgressChanged, AddressOf DownloadProgressChanged
+        RemoveHandler myWebClient.DownloadFileCompleted, AddressOf DownloadCompleted
+        myWebClient.Dispose()
+    End Sub
     Private Sub DownloadProgressChanged(ByVal Sender As Object, ByVal e As System.Net.DownloadProgressChangedEventArgs)
         Try
             ProgressBar1.Value = e.ProgressPercentage

@@ -93,6 +93,12 @@ Public Class MapFilesDownload
         intoFolder.CopyHere(FileToCopy.Items, 16)
     End Sub
 
+    Private Sub MapFilesDownload_FormClosed(sender As Object, e As FormClosedEventArgs) Handles MyBase.FormClosed
+        RemoveHandler myWebClient.DownloadProgressChanged, AddressOf DownloadProgressChanged
+        RemoveHandler myWebClient.DownloadFileCompleted, AddressOf DownloadCompleted
+        myWebClient.Dispose()
+    End Sub
+
     Private Sub DownloadProgressChanged(Sender As Object, e As DownloadProgressChangedEventArgs)
         Try
             ' ProgressPercentage runs 0 to 100, which matches the bar's default range.

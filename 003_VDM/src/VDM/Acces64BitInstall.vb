@@ -17,17 +17,18 @@ Public Class Acces64BitInstall
     Private Sub Timer1_Tick(sender As Object, e As EventArgs) Handles Timer1.Tick
         Try
 
-            If byteRecePrev = byteDiff Then
+            If byteRecePrev = byteRece Then
                 Label1.Text = Format(0, "#,###") & "KB/sec " & Format(byteRece / 1000000, "#,###") & " MB of " & Format(dlfileSize / 1000000, "#,###") & "MB"
             Else
 
-                Dim myspeed As Double = byteDiff / sw.Elapsed.TotalSeconds
+                Dim myspeed As Double = (byteRece - byteRecePrev) / sw.Elapsed.TotalSeconds
 
                 Label1.Text = Format(myspeed / 1000, "#,###") & "KB/sec " & Format(byteRece / 1000000, "#,###") & " MB of " & Format(dlfileSize / 1000000, "#,###") & "MB"
 
             End If
 
-            byteRecePrev = byteDiff
+            byteRecePrev = byteRece
+            sw.Restart()
 
 
         Catch ex As Exception
@@ -68,6 +69,12 @@ Public Class Acces64BitInstall
         End Try
     End Sub
 
+    Private Sub Acces64BitInstall_FormClosed(sender As Object, e As FormClosedEventArgs) Handles MyBase.FormClosed
+        RemoveHandler client.DownloadProgressChanged, AddressOf client_DownloadProgressChanged
+        RemoveHandler client.DownloadFileCompleted, AddressOf client_DownloadFileCompleted
+        client.Dispose()
+    End Sub
+
     Private Sub client_DownloadProgressChanged(ByVal sender As Object, ByVal e As DownloadProgressChangedEventArgs)
 
         Try
@@ -77,8 +84,8 @@ Public Class Acces64BitInstall
 
             'Calculates the download speed 
             dlfileSize = e.TotalBytesToReceive
+            byteDiff = e.BytesReceived - byteRece
             byteRece = e.BytesReceived
-            byteDiff = byteRece - byteDiff
         Catch ex As Exception
         End Try
     End Sub
