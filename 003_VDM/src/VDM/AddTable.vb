@@ -32,7 +32,7 @@ Public Class AddTable
     End Sub
 
     Private Sub btnAddTable_Click(sender As Object, e As EventArgs) Handles btnAddTable.Click
-        Table = lstTables.SelectedItem.ToString
+        If lstTables.SelectedItem IsNot Nothing Then Table = lstTables.SelectedItem.ToString
         Me.Close()
     End Sub
 
