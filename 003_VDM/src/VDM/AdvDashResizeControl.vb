@@ -55,7 +55,6 @@ Public Class AdvDashResizeControl
 
     Private Sub control_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles mControl.MouseMove
         Dim parentControl As Control = CType(sender, Control)
-        Dim g As Graphics = parentControl.CreateGraphics()
         Dim w As Integer = parentControl.Width
 
         If isMouseDown Then
@@ -179,7 +178,6 @@ Public Class AdvDashResizeControl
 
     Private Sub control_MouseEnter(ByVal sender As Object, ByVal e As System.EventArgs) Handles mControl.MouseEnter
         Dim parentControl As Control = CType(sender, Control)
-        Dim g As Graphics = parentControl.CreateGraphics()
         If TypeOf (parentControl.Tag) Is Panel Then
         Else
 
