@@ -101,8 +101,7 @@ Partial Public Class ApplicationConnections
                                         Next
                                         ' For QuaneVo lines, fields 4 onward are joined
                                         ' without separators, and an empty field becomes "||".
-                                        ' Fields "x", "", "y" give "x||y". Exactly four fields
-                                        ' makes Table(4) throw, and the line is dropped.
+                                        ' Fields "x", "", "y" give "x||y".
                                         If Table(2).Contains("QuaneVo") Then
                                             If Table.Count > 5 Then
                                                 wrLogRow(11) = ""
@@ -113,7 +112,7 @@ Partial Public Class ApplicationConnections
                                                     End If
                                                     wrLogRow(11) = wrLogRow(11) & colval
                                                 Next
-                                            Else
+                                            ElseIf Table.Count > 4 Then
                                                 wrLogRow(11) = Table(4)
                                             End If
 

@@ -117,7 +117,7 @@ Partial Public Class ApplicationConnections
                                                     If MyStr(I) = "" Then MyStr(I) = "||"
                                                     MyRowLog(11) &= MyStr(I)
                                                 Next
-                                            Else
+                                            ElseIf MyStr.Count > 4 Then
                                                 MyRowLog(11) = MyStr(4)
                                             End If
                                         End If

@@ -109,7 +109,7 @@ Partial Public Class ApplicationConnections
                                                 End If
                                                 drow(11) = drow(11) & ColumnValue
                                             Next
-                                        Else
+                                        ElseIf Columns.Count > 4 Then
                                             drow(11) = Columns(4)
                                         End If
                                     End If
@@ -119,7 +119,7 @@ Partial Public Class ApplicationConnections
                                         drow(8) = "6.7"
                                     End If
                                     T_VDM_LOGWRTasks.Rows.Add(drow)
-                                ElseIf Columns(3).Contains("WORKRECORDLOG") Or Columns(2).Contains("WORKRECORDLOG") Or Columns(2).Contains("WORKRECORDLOG") Or Columns(11).Contains("PROCESSWORKRECORD") Then
+                                ElseIf Columns(3).Contains("WORKRECORDLOG") OrElse Columns(2).Contains("WORKRECORDLOG") OrElse Columns(2).Contains("WORKRECORDLOG") OrElse (Columns.Count > 11 AndAlso Columns(11).Contains("PROCESSWORKRECORD")) Then
                                     ' This table and the sessions table use a different column
                                     ' layout from the work-task table. Columns 5 to 7 hold
                                     ' Started, Ended and Duration, and SessionEndTime moves to
@@ -227,10 +227,10 @@ Partial Public Class ApplicationConnections
             ' rows are kept unfiltered. ToTable replaces the table object, so a table taken
             ' earlier from SessionLogs still holds the unfiltered rows.
             Dim view As DataView = New DataView(T_VDM_LOGUsersSessions)
-            view.RowFilter = "Date(created) >= #" & My.Forms.VDMMain.DTPLogStartDate.EditValue & "# and Date(created) <= #" & My.Forms.VDMMain.DTPLogEndDate.EditValue & "#"
+            view.RowFilter = "Convert(created, 'System.DateTime') >= #" & My.Forms.VDMMain.DTPLogStartDate.EditValue.Date & "# and Convert(created, 'System.DateTime') < #" & My.Forms.VDMMain.DTPLogEndDate.EditValue.Date.AddDays(1) & "#"
             T_VDM_LOGUsersSessions = view.ToTable()
             view = New DataView(T_VDM_LOGWorkRecords)
-            view.RowFilter = "Date(created) >= #" & My.Forms.VDMMain.DTPLogStartDate.EditValue & "# and Date(created) <= #" & My.Forms.VDMMain.DTPLogEndDate.EditValue & "#"
+            view.RowFilter = "Convert(created, 'System.DateTime') >= #" & My.Forms.VDMMain.DTPLogStartDate.EditValue.Date & "# and Convert(created, 'System.DateTime') < #" & My.Forms.VDMMain.DTPLogEndDate.EditValue.Date.AddDays(1) & "#"
             T_VDM_LOGWorkRecords = view.ToTable()
         Catch ex As Exception
 
