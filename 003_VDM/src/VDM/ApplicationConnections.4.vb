@@ -154,7 +154,7 @@ Partial Public Class ApplicationConnections
                     UDFS = System.IO.File.ReadAllLines(Directories.DefaultFormatDirectory & AppConnections.SelectedConnection & "UDFS.txt")
                 End If
             Catch ex As Exception
-
+                UDFS = New String() {}
             End Try
             ' ConnectionToSet may be Nothing here, and then the year tree is only cleared.
             AddPerYears(ConnectionToSet)
@@ -174,7 +174,7 @@ Partial Public Class ApplicationConnections
             ' Inside Try so EndUpdate always runs. An exception stops the remaining years, but
             ' nodes already added stay.
             Try
-                If Schema IsNot Nothing Then
+                If Schema IsNot Nothing AndAlso IO.Directory.Exists(Directories.CommandTablesDirectory & "\" & Schema.ConnectionName) Then
                     Dim Commands() As String = IO.Directory.GetFiles(Directories.CommandTablesDirectory & "\" & Schema.ConnectionName, "*.ini")
                     For i = 0 To Commands.Count - 1
                         ' Only four-digit names from 1000 to 9999 pass. "2023.ini" is kept, while
@@ -206,6 +206,7 @@ Partial Public Class ApplicationConnections
                     Next
                 End If
             Catch ex As Exception
+                MsgBox(ex.Message)
             End Try
             .EndUpdate()
         End With
