@@ -83,11 +83,12 @@ Partial Public Class ApplicationConnections
                         Return ConnectionState.Open
                     Case XCON.DConnection.Type = "SALESFORCE"
                         Return ConnectionState.Open
-                    ' OLEDB and DBX_REST fall through. If nothing else matches, the result is the
-                    ' enum default 0, which is ConnectionState.Closed. A name with no match also
-                    ' gives Closed.
+                    ' OLEDB and DBX_REST have no check here and report open. A name with no match
+                    ' gives the enum default 0, which is ConnectionState.Closed.
                     Case XCON.DConnection.Type = "OLEDB"
+                        Return ConnectionState.Open
                     Case XCON.DConnection.Type = "DBX_REST"
+                        Return ConnectionState.Open
                     Case XCON.DConnection.Type = "IRIS"
                         Dim ConnectionStatus As String = GetIRISConnectionStatus(XCON)
                         If ConnectionStatus <> "1" Then
