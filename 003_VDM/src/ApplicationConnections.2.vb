@@ -377,31 +377,18 @@ Partial Public Class ApplicationConnections
                     ' Set the ContentLength property of the WebRequest.
                     requestIRISBI.ContentLength = byteArrayIRISBI.Length
 
-                    ' Get the request stream.
-                    Dim dataStreamIRISBI As System.IO.Stream = requestIRISBI.GetRequestStream
-
                     ' Write the data to the request stream.
-                    dataStreamIRISBI.Write(byteArrayIRISBI, 0, byteArrayIRISBI.Length)
+                    Using dataStreamIRISBI As System.IO.Stream = requestIRISBI.GetRequestStream
+                        dataStreamIRISBI.Write(byteArrayIRISBI, 0, byteArrayIRISBI.Length)
+                    End Using
 
-                    ' Close the Stream object.
-                    dataStreamIRISBI.Close()
-
-                    ' Get the response.
-                    Dim responseIRISBI As WebResponse = requestIRISBI.GetResponse
-
-                    ' Get the stream containing content returned by the server.
-                    dataStreamIRISBI = responseIRISBI.GetResponseStream()
-
-                    ' Open the stream using a StreamReader for easy access.
-                    Dim readerIRISBI As New System.IO.StreamReader(dataStreamIRISBI)
-
-                    ' Read the content.
-                    Dim responseIRISBIStr As String = readerIRISBI.ReadToEnd()
-
-                    ' Clean up the streams.
-                    readerIRISBI.Close()
-                    dataStreamIRISBI.Close()
-                    responseIRISBI.Close()
+                    ' Get the response and read the content.
+                    Dim responseIRISBIStr As String
+                    Using responseIRISBI As WebResponse = requestIRISBI.GetResponse
+                        Using readerIRISBI As New System.IO.StreamReader(responseIRISBI.GetResponseStream())
+                            responseIRISBIStr = readerIRISBI.ReadToEnd()
+                        End Using
+                    End Using
 
                     Dim resultadosIRISBI As New List(Of String)
                     Dim myCubeListIRISBI As SeeCubes.Cubes = JsonConvert.DeserializeObject(Of SeeCubes.Cubes)(responseIRISBIStr)

@@ -143,8 +143,8 @@ Partial Public Class ApplicationConnections
                     ' this type.
                     For Each item In foodstuffs
                         newRow = schemaTbl.NewRow()
-                        newRow(0) = item.SourceId
-                        newRow(1) = item.Name
+                        newRow(0) = item.Name
+                        newRow(1) = item.SourceId
                         newRow(2) = item.Type
                         newRow(3) = item.Focus
                         newRow(4) = item.Direction
@@ -247,19 +247,26 @@ Partial Public Class ApplicationConnections
                     request.ContentLength = byteArray.Length
                     'get the request stream and write the post data to the stream
                     Dim dataStream As Stream = request.GetRequestStream()
-                    dataStream.Write(byteArray, 0, byteArray.Length)
-                    dataStream.Close()
+                    Try
+                        dataStream.Write(byteArray, 0, byteArray.Length)
+                    Finally
+                        dataStream.Close()
+                    End Try
                     'we can now get the response from the request
                     Dim response As WebResponse = request.GetResponse()
-                    'the response contains a stream of data, so get the stream and read it using a stream reader
-                    dataStream = response.GetResponseStream()
-                    Dim reader As New StreamReader(dataStream)
+                    Dim responseFromServer As String = ""
+                    Try
+                        'the response contains a stream of data, so get the stream and read it using a stream reader
+                        dataStream = response.GetResponseStream()
+                        Dim reader As New StreamReader(dataStream)
 
-                    Dim responseFromServer As String = reader.ReadToEnd()
-                    'close all the streams
-                    reader.Close()
-                    dataStream.Close()
-                    response.Close()
+                        responseFromServer = reader.ReadToEnd()
+                        'close all the streams
+                        reader.Close()
+                        dataStream.Close()
+                    Finally
+                        response.Close()
+                    End Try
 
                     Dim tableNames As New List(Of String)
                     Dim objData As ServiceDeskCubes.RootObject = Newtonsoft.Json.JsonConvert.DeserializeObject(Of ServiceDeskCubes.RootObject)(responseFromServer)
@@ -299,19 +306,26 @@ Partial Public Class ApplicationConnections
                     request.ContentLength = byteArray.Length
                     'get the request stream and write the post data to the stream
                     Dim dataStream As Stream = request.GetRequestStream()
-                    dataStream.Write(byteArray, 0, byteArray.Length)
-                    dataStream.Close()
+                    Try
+                        dataStream.Write(byteArray, 0, byteArray.Length)
+                    Finally
+                        dataStream.Close()
+                    End Try
                     'we can now get the response from the request
                     Dim response As WebResponse = request.GetResponse()
-                    'the response contains a stream of data, so get the stream and read it using a stream reader
-                    dataStream = response.GetResponseStream()
-                    Dim reader As New StreamReader(dataStream)
+                    Dim responseFromServer As String = ""
+                    Try
+                        'the response contains a stream of data, so get the stream and read it using a stream reader
+                        dataStream = response.GetResponseStream()
+                        Dim reader As New StreamReader(dataStream)
 
-                    Dim responseFromServer As String = reader.ReadToEnd()
-                    'close all the streams
-                    reader.Close()
-                    dataStream.Close()
-                    response.Close()
+                        responseFromServer = reader.ReadToEnd()
+                        'close all the streams
+                        reader.Close()
+                        dataStream.Close()
+                    Finally
+                        response.Close()
+                    End Try
 
                     Dim tableNames As New List(Of String)
                     Dim objData As ServiceDeskCubes.RootObject = Newtonsoft.Json.JsonConvert.DeserializeObject(Of ServiceDeskCubes.RootObject)(responseFromServer)
@@ -394,10 +408,10 @@ Partial Public Class ApplicationConnections
                     Dim rowsFilled = adapter.Fill(table)
 
                     objValue.AvailableSchemas = New List(Of String)
-                    ' One entry is added per row of INFORMATION_SCHEMA.TABLES, so a schema name
-                    ' repeats once for each of its tables. A DBNull schema becomes "".
+                    ' One entry is added per distinct schema name in INFORMATION_SCHEMA.TABLES.
+                    ' A DBNull schema becomes "".
                     For Each drRow As DataRow In table.Rows
-                        objValue.AvailableSchemas.Add(drRow(1).ToString)
+                        If Not objValue.AvailableSchemas.Contains(drRow(1).ToString) Then objValue.AvailableSchemas.Add(drRow(1).ToString)
                     Next
 
                     objValue.SchemaTables = objValue.DConnection.Connection.GetSchema("Tables", New String(2) {})
@@ -489,12 +503,12 @@ Partial Public Class ApplicationConnections
                             Try
                                 For Each _Column As ADOX.Column In tbl.Columns
                                     ' Cells go in by position: the table name in the third column,
-                                    ' the column name in the fourth, and the ADOX type code as an
+                                    ' the column name in the first, and the ADOX type code as an
                                     ' integer in the fifth. The other columns stay DBNull.
                                     Dim newrow As DataRow = objValue.SchemaColumns.NewRow
                                     Dim tp As Integer = _Column.Type
                                     newrow(2) = tbl.Name
-                                    newrow(3) = _Column.Name
+                                    newrow(0) = _Column.Name
                                     newrow(4) = tp
                                     objValue.SchemaColumns.Rows.Add(newrow)
                                 Next
