@@ -361,6 +361,24 @@ Public Class ConnectionTests
         Assert.True(GlobalVars.AppConnections.OpenConnection("ConnTests"), GlobalVars.AppConnections.ReturnConnection("ConnTests").ConnectionError)
     End Sub
 
+    ' A command table whose SQL spans lines (a line without "!!") still leaves every command table of the connection listed.
+    <Fact>
+    Public Sub EachCommandTableIsListedWhenOneHoldsALineWithoutSeparators()
+        Dim main = ViewRunTests.DefaultMain()
+        Dim unused = main.Handle
+        GlobalVars.RunInfo = New CurrentInfo()
+        GlobalVars.VDMSettings.CommandTablesDirectoryRaw = home & "/"
+        Dim folder = Path.Combine(home, "Command Tables", "ConnTests")
+        Directory.CreateDirectory(folder)
+        File.WriteAllLines(Path.Combine(folder, "Names.vdmct"), {"!!Description!!All names", "!!CommandString!!SELECT id, name", "FROM customers"})
+        File.WriteAllLines(Path.Combine(folder, "Totals.vdmct"), {"!!Description!!Order totals", "!!CommandString!!SELECT SUM(amount) FROM orders"})
+        GlobalVars.AppConnections.AddConnection("ConnTests", "MySQL", "conn_tests", MariaDb.Server, MariaDb.User, MariaDb.Password, False, "3306", "", False, "", False)
+        main.tvFiles.Nodes.Clear()
+        PopulateTables.ReloadExpressions(GlobalVars.AppConnections.ReturnConnection("ConnTests"), Nothing)
+        Dim commandTables = main.tvFiles.Nodes.Cast(Of DevExpress.XtraTreeList.Nodes.TreeListNode)().First(Function(n) CStr(n.GetValue(0)) = "@CommandTables")
+        Assert.Equal({"Names|All names", "Totals|Order totals"}, commandTables.Nodes.Cast(Of DevExpress.XtraTreeList.Nodes.TreeListNode)().Select(Function(n) n.GetValue(0) & "|" & n.GetValue(1)).OrderBy(Function(n) n))
+    End Sub
+
     ' Import Fields of a command table runs its SELECT and lists the columns; OK writes them to the .vdmct.
     <Fact>
     Public Sub ImportFieldsOfACommandTableListsItsColumnsAndOkSavesThem()
