@@ -379,6 +379,28 @@ Public Class ConnectionTests
         Assert.Equal({"Names|All names", "Totals|Order totals"}, commandTables.Nodes.Cast(Of DevExpress.XtraTreeList.Nodes.TreeListNode)().Select(Function(n) n.GetValue(0) & "|" & n.GetValue(1)).OrderBy(Function(n) n))
     End Sub
 
+    ' A dynamic IN list whose query gives an empty (NULL) value first: adding it together with the value below it adds that value.
+    <Fact>
+    Public Sub AddingADynamicInListsSelectedValuesPassesOverAnEmptyOne()
+        Dim unused = ViewRunTests.DefaultMain().Handle
+        GlobalVars.RunInfo = New CurrentInfo()
+        GlobalVars.AppConnections.AddConnection("ConnTests", "MySQL", "conn_tests", MariaDb.Server, MariaDb.User, MariaDb.Password, False, "3306", "", False, "", False)
+        Assert.True(GlobalVars.AppConnections.OpenConnection("ConnTests"))
+        GlobalVars.AppConnections.SetConnection("ConnTests")
+        Dim view As New ViewInfo()
+        view.Parameters.Add(New ViewParameter With {.Name = "?Names", .Type = "IN", .DataType = "String", .Dynamic = True, .DynamicQuery = "SELECT NULL AS name UNION ALL SELECT 'Ada'", .PromptPage = 1})
+        Using wizard As New ParameterWizard()
+            wizard.CurrentReport = view
+            wizard.InitializeWizard()
+            Dim box = wizard.Controls.Find("Names", True).Single()
+            Dim values = CType(CType(box.Controls("ValueList"), DevExpress.XtraGrid.GridControl).MainView, DevExpress.XtraGrid.Views.Base.ColumnView)
+            values.SelectRow(0)
+            values.SelectRow(1)
+            GetType(ParameterWizard).GetMethod("AddListBoxItemBound", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(wizard, {box.Controls("SelectedList"), EventArgs.Empty})
+            Assert.Equal({"Ada"}, CType(box.Controls("SelectedList"), DevExpress.XtraEditors.ListBoxControl).Items.Cast(Of Object)().Select(Function(i) i.ToString()))
+        End Using
+    End Sub
+
     ' Import Fields of a command table runs its SELECT and lists the columns; OK writes them to the .vdmct.
     <Fact>
     Public Sub ImportFieldsOfACommandTableListsItsColumnsAndOkSavesThem()
