@@ -14,4 +14,14 @@ Public Class BridgitReportBuilderTests
             BuilderChatContextRegistry.Remove(chat.ChatId)
         End Try
     End Sub
+
+    ' A join condition extended as the user asked is the requested edit, though the new condition holds the old one.
+    <Fact>
+    Public Sub AJoinConditionExtendedAsAskedPassesTheEditCheck()
+        Dim context As New ReportBuilderRequestContext With {
+            .LatestUserMessage = "Change the join from o.CustomerId = c.CustomerId to o.CustomerId = c.CustomerId AND o.RegionId = c.RegionId"
+        }
+        Dim sql = "SELECT o.OrderId, c.Name FROM Orders o JOIN Customers c ON o.CustomerId = c.CustomerId AND o.RegionId = c.RegionId"
+        Assert.Equal("", ReportBuilderExplicitSqlEditValidationService.ValidateReplacementRequest(context, sql))
+    End Sub
 End Class
