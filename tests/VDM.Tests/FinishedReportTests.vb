@@ -208,4 +208,15 @@ Public Class FinishedReportTests
         End Using
     End Function
 
+    ' A report's border width, style and colour with every side empty show in the property grid as the default alone,
+    ' and that text reads back.
+    <Fact>
+    Public Sub ABorderWithEverySideEmptyReadsBackFromTheGridsText()
+        For Each border In {New ReportProperties.BorderWidth With {.DefaultWidth = "2"}, New ReportProperties.BorderStyles With {.DefaultStyle = "Solid"}, CObj(New ReportProperties.BorderColor With {.DefaultColor = Drawing.Color.Red})}
+            Dim converter = ComponentModel.TypeDescriptor.GetConverter(border)
+            Dim shown = converter.ConvertToString(border)
+            Assert.Equal(shown, converter.ConvertToString(converter.ConvertFromString(shown)))
+        Next
+    End Sub
+
 End Class
