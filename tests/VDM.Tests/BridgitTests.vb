@@ -566,4 +566,23 @@ Public Class BridgitTests
         End Using
     End Sub
 
+    ' The SQL check before a query runs: a FROM list of two tables, each with its alias, is valid SQL and passes.
+    <Fact>
+    Public Sub ACommaSeparatedFromListPassesTheSqlCheck()
+        Dim saved = GlobalVars.AppConnections
+        GlobalVars.GetVDMOptions()
+        MariaDb.CreateDatabase("bridgit_typecheck",
+            "CREATE TABLE customers (id INT PRIMARY KEY, name VARCHAR(40))",
+            "CREATE TABLE orders (id INT PRIMARY KEY, customer_id INT, amount DECIMAL(10,2))")
+        Try
+            GlobalVars.AppConnections = New ApplicationConnections()
+            GlobalVars.AppConnections.AddConnection("TypeCheck", "MySQL", "bridgit_typecheck", MariaDb.Server, MariaDb.User, MariaDb.Password, False, "3306", "", False, "", False)
+            Assert.True(GlobalVars.AppConnections.OpenConnection("TypeCheck"))
+            Dim result = New ReportBuilderTypeValidationService().Validate("TypeCheck", "SELECT o.id, c.name FROM orders o, customers c WHERE o.customer_id = c.id")
+            Assert.Equal(ReportBuilderTypeValidationOutcome.Passed, result.Outcome)
+        Finally
+            GlobalVars.AppConnections = saved
+        End Try
+    End Sub
+
 End Class
