@@ -585,4 +585,12 @@ Public Class BridgitTests
         End Try
     End Sub
 
+    ' A CSV uploaded to the chat whose quoted cell holds a line break, as spreadsheets export it, stays one row.
+    <Fact>
+    Public Sub AnUploadedCsvCellWithALineBreakStaysInItsRow()
+        Dim csv = "Field,Alias" & vbCrLf & """Customer" & vbCrLf & "Name"",CustomerName" & vbCrLf & "Amount,TotalAmount" & vbCrLf
+        Dim extract = ReportBuilderUploadedFileExtractionService.TryExtract("outputs.csv", "text/csv", Text.Encoding.UTF8.GetBytes(csv))
+        Assert.Equal({"CustomerName", "TotalAmount"}, extract.ExpectedOutputAliases)
+    End Sub
+
 End Class
