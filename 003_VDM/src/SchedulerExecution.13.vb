@@ -200,6 +200,7 @@ Partial Public Class SchedulerExecution
                     ' A Datasource with only one table leaves an empty Summary table.
                     If Datasource.Tables.Count > 1 Then
                         dtS = Datasource.Tables(1).Copy
+                        dtS.TableName = "Summary"
                     End If
 
                     Dim ds As New DataSet With {.DataSetName = "VDMData"}
