@@ -375,6 +375,7 @@ Partial Public Class SchedulerExecution
                                         Chart.EndInit()
                                     End Try
                                 Catch ex As Exception
+                                    GlobalVars.WriteLog(GlobalVars.ProcessID, JobName, "Error Updating Finished Report Datasources: " & ex.Message, False, "", "Warning", 9018, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection), Nothing)
                                 End Try
                             End If
                             ' At band level in a "Details" report, pivots and cross tabs are
