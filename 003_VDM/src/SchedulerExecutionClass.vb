@@ -51,12 +51,10 @@ Partial Public Class SchedulerExecution
                     ' implicitly to Date. If it does not convert, the empty Catch leaves Name
                     ' without a date and the file name is still built.
                     dt = dateString.Replace("'", "") & " " & DateTime.Now.TimeOfDay.ToString
-                    If Format = "" Then
-                        ' The same default applies without dateString. Example: Name "Sales"
-                        ' becomes eight digits of month, day and year, then "_Sales".
-                        Format = "MMddyyyy_"
-                    End If
-                    Name = dt.ToString(Format) & Name
+                    ' The same default applies without dateString, and Format stays as passed for
+                    ' the date after. Example: Name "Sales" becomes eight digits of month, day and
+                    ' year, then "_Sales".
+                    Name = dt.ToString(If(Format = "", "MMddyyyy_", Format)) & Name
                 Else
                     Name = Date.Now.ToString(If(Format = "", "MMddyyyy_", Format)) & Name
                 End If
@@ -115,7 +113,7 @@ Partial Public Class SchedulerExecution
         Try
             ' One stamp is shared by the data file and the layout file, so the pair can be
             ' matched.
-            Dim dateidentifier As String = "_" & Date.Now.ToString("MMddyyyy") & "_" & Date.Now.ToString("hhmmss")
+            Dim dateidentifier As String = "_" & Date.Now.ToString("MMddyyyy") & "_" & Date.Now.ToString("HHmmss")
             ' Copies leave the shared tables untouched when they are renamed and added to this
             ' DataSet, since a DataTable can belong to only one DataSet. If the filtered table has
             ' no rows, the unfiltered one is exported.
@@ -292,9 +290,8 @@ Partial Public Class SchedulerExecution
             For Each match As Match In oMatches
 
                 Dim dt As Date
-                ' If the date text does not parse, TryParse leaves dt at Date.MinValue, and that
-                ' date is formatted in instead of the original text.
-                Date.TryParse(match.Groups(1).Value.Replace("'", ""), dt)
+                ' If the date text does not parse, the token is left as it is.
+                If Not Date.TryParse(match.Groups(1).Value.Replace("'", ""), dt) Then Continue For
                 Dim Find As String = "{" & match.Groups(1).Value & "[" & match.Groups(2).Value & "]}"
                 Dim Replace As String = String.Format("{0}", dt.ToString(match.Groups(2).Value))
                 ' Only the formatted date is cleaned, so formats with "/" or ":" still give a
