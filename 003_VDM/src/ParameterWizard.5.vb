@@ -287,6 +287,9 @@ Partial Public Class ParameterWizard
             ' Parameters that are no longer enabled disappear.
             For l As Integer = pg.Controls.Count - 1 To 0 Step -1
                 If pg.Controls(l).Name = "ScrollControl" Then
+                    For d As Integer = pg.Controls(l).Controls.Count - 1 To 0 Step -1
+                        pg.Controls(l).Controls(d).Dispose()
+                    Next
                     pg.Controls(l).Controls.Clear()
                     Exit For
                 End If

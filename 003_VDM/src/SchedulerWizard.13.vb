@@ -52,6 +52,9 @@ Partial Public Class SchedulerWizard
 			'Clear out the controls in the page
 			For CLI = CurrentWizardPage.Controls.Count - 1 To 0 Step -1
 				If CurrentWizardPage.Controls(CLI).Name = "ScrollControl" Then
+					For DI As Integer = CurrentWizardPage.Controls(CLI).Controls.Count - 1 To 0 Step -1
+						CurrentWizardPage.Controls(CLI).Controls(DI).Dispose()
+					Next
 					CurrentWizardPage.Controls(CLI).Controls.Clear()
 					Exit For
 				End If

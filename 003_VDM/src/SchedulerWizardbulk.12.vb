@@ -141,6 +141,9 @@ Partial Public Class SchedulerWizardbulk
             ' controls stay.
             For i As Integer = wpg.Controls.Count - 1 To 0 Step -1
                 If wpg.Controls(i).Name = "ScrollControl" Then
+                    For d As Integer = wpg.Controls(i).Controls.Count - 1 To 0 Step -1
+                        wpg.Controls(i).Controls(d).Dispose()
+                    Next
                     wpg.Controls(i).Controls.Clear()
                     Exit For
                 End If
