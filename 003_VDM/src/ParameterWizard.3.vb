@@ -924,9 +924,8 @@ Partial Public Class ParameterWizard
             ValueListViewMain.OptionsBehavior.Editable = False
             BorderBox.Controls.Add(ValueListView)
             ValueListView.Width = WizardControl1.Width / 3.25
-            ' Unlike the "IN" branch, the 25 here is not multiplied by heightscale, and the group
-            ' below is centred on Width rather than ClientSize.
-            ValueListView.Height = (WizardControl1.Height / 2.35) - (25)
+            ' Unlike the "IN" branch, the group below is centred on Width rather than ClientSize.
+            ValueListView.Height = (WizardControl1.Height / 2.35) - (25 * heightscale)
             ValueListView.Name = "ValueList"
             Select Case Parameter.Dynamic
                 Case True

@@ -946,7 +946,7 @@ Partial Public Class SchedulerWizard
                 gv.OptionsBehavior.Editable = False
                 ParameterGroupControl.Controls.Add(gc)
                 gc.Width = gvWidth
-                gc.Height = (WizardControl1.Height / 2.35) - (25)
+                gc.Height = (WizardControl1.Height / 2.35) - (25 * heightscale)
                 gc.Name = "ValueList"
 
                 Select Case Parameter.Dynamic
