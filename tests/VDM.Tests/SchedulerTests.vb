@@ -61,6 +61,20 @@ Public Class SchedulerTests
         Assert.False(controls.Any(Function(a) controls.Any(Function(b) a IsNot b AndAlso onScreen(a).IntersectsWith(onScreen(b)))))
     End Sub
 
+    ' A job's e-mail subject and body that hold two exclamation marks in a row are read back whole.
+    <Fact>
+    Public Sub AJobsMailSubjectWithTwoExclamationMarksIsReadBackWhole()
+        Dim file = Path.Combine(dir, "Alert.vdmj")
+        Dim job As New SchedulerJob With {.Name = file, .MailSubject = "Sales!!Q1", .MailBody = "Hello!! see the file"}
+        job.Save()
+
+        Dim back As New SchedulerJob
+        back.Open(file)
+
+        Assert.Equal("Sales!!Q1", back.MailSubject)
+        Assert.Equal("Hello!! see the file", back.MailBody)
+    End Sub
+
     ' A copied execution (Copy Execution) has its own combined export order: adding to the copy's leaves the original's as it was.
     <Fact>
     Public Sub ACopiedExecutionHasItsOwnCombinedExportOrder()
