@@ -75,6 +75,18 @@ Public Class SchedulerTests
         Assert.Equal("Hello!! see the file", back.MailBody)
     End Sub
 
+    ' A job file that fails to open (a bad yes/no value) is not saved over: the job has no file name, so Save asks for one.
+    <Fact>
+    Public Sub AJobThatFailsToOpenHasNoFileToSaveOver()
+        Dim file = SaveJob("Broken")
+        IO.File.WriteAllText(file, IO.File.ReadAllText(file).Replace("!!SendMasterEmail!!False", "!!SendMasterEmail!!maybe"))
+
+        Dim back As New SchedulerJob
+        back.Open(file)
+
+        Assert.Null(back.Name)
+    End Sub
+
     ' A copied execution (Copy Execution) has its own combined export order: adding to the copy's leaves the original's as it was.
     <Fact>
     Public Sub ACopiedExecutionHasItsOwnCombinedExportOrder()
