@@ -87,6 +87,16 @@ Public Class SchedulerTests
         Assert.Null(back.Name)
     End Sub
 
+    ' An export file name with its date both before and after the name and no format gives each date its own default.
+    <Fact>
+    Public Sub AFileNameDatedBeforeAndAfterGivesEachDateItsDefaultFormat()
+        Dim execution As New SchedulerExecution
+
+        Dim name = execution.CreateFileName("Sales", dir, True, True, "", ".csv", "2026-01-15")
+
+        Assert.Equal(dir & "\01152026_Sales_01152026.csv", name)
+    End Sub
+
     ' A copied execution (Copy Execution) has its own combined export order: adding to the copy's leaves the original's as it was.
     <Fact>
     Public Sub ACopiedExecutionHasItsOwnCombinedExportOrder()
