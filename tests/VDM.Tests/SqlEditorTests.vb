@@ -41,4 +41,13 @@ Public Class SqlEditorTests
         Assert.Equal("customers.city", column.GetValue(main))
     End Sub
 
+    ' The editor's Format lays a statement out again without changing it: a national string N'...' keeps its prefix
+    ' glued to the quote (with a space between, N would be read as a column and the literal as its alias).
+    <Fact>
+    Public Sub FormatKeepsAPrefixedStringLiteralWhole()
+        Dim formatter = GetType(VDMMain).Assembly.GetType("SqlDisplayFormatter")
+        Dim formatted = CStr(formatter.GetMethod("FormatForEditor").Invoke(Nothing, {"SELECT N'Berlin' AS city FROM customers"}))
+        Assert.Contains("N'Berlin' AS city", formatted)
+    End Sub
+
 End Class
