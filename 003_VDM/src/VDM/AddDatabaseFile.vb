@@ -157,8 +157,8 @@ Public Class AddDatabaseFile
         ' Starts the fixed-width layout with one row so there is a cell whose buttons can add or
         ' remove rows.
         Dim rowmax As DataRow = DBFile.StructuredTable.NewRow
-        rowmax(0) = "varchar"
-        rowmax(1) = "integer"
+        rowmax(0) = "Field_1"
+        rowmax(1) = "varchar"
         rowmax(2) = "20"
         DBFile.StructuredTable.Rows.Add(rowmax)
         CustomizedTable = True
@@ -256,11 +256,13 @@ Public Class AddDatabaseFile
         End If
 
         ' Strips every character other than ASCII letters and digits from each column name and the
-        ' file name, e.g. "Flow Rate (m3/s)" becomes "FlowRatem3s" and the marker
-        ' "Add_File_Name_Column" becomes "AddFileNameColumn". This runs after the empty-name check
-        ' above.
+        ' file name, e.g. "Flow Rate (m3/s)" becomes "FlowRatem3s", while the marker rows
+        ' "Add_File_Name_Column" and "Add_Import_Date" are kept as they are. This runs after the
+        ' empty-name check above.
         For Each Row As DataRow In DBFile.StructuredTable.Rows
-          Row.Item(0) = Regex.Replace(Row.Item(0), "[^a-zA-Z0-9]", "")
+          If Row.Item(0) <> "Add_File_Name_Column" AndAlso Row.Item(0) <> "Add_Import_Date" Then
+            Row.Item(0) = Regex.Replace(Row.Item(0), "[^a-zA-Z0-9]", "")
+          End If
         Next
         DBFile.Name = Regex.Replace(DBFile.Name, "[^a-zA-Z0-9]", "")
         ' ClosedEarly is cleared only on this path, so any other way of closing the form leaves it
@@ -271,7 +273,8 @@ Public Class AddDatabaseFile
 
 
     Catch ex As Exception
-
+      LabelControl1.ForeColor = Color.Red
+      LabelControl1.Text = ex.Message
     End Try
   End Sub
   ''' <summary>
@@ -427,7 +430,8 @@ Public Class AddDatabaseFile
         Next
         CustomizedTable = True
       Catch f As Exception
-
+        LabelControl1.ForeColor = Color.Red
+        LabelControl1.Text = f.Message
       End Try
     Finally
       CloseProgressPanel(Splash)
@@ -526,7 +530,8 @@ Public Class AddDatabaseFile
       End If
 
     Catch ex As Exception
-
+      LabelControl1.ForeColor = Color.Red
+      LabelControl1.Text = ex.Message
     End Try
 
   End Sub
