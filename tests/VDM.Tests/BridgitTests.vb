@@ -593,4 +593,44 @@ Public Class BridgitTests
         Assert.Equal({"CustomerName", "TotalAmount"}, extract.ExpectedOutputAliases)
     End Sub
 
+    ' A run queued on the Advanced Query path with no SQL to apply keeps the query the chat is working on.
+    <Fact>
+    Public Sub ARunQueuedWithNoSqlToApplyKeepsTheChatsQuery()
+        Dim chat As New BuilderChatContext With {.ChatId = "run-" & Guid.NewGuid().ToString("N"), .ConnectionName = "Sales", .ViewName = "Orders"}
+        chat.WorkingContext.ActiveQueryArtifact.CurrentSql = "SELECT OrderId, Total FROM Orders"
+        BuilderChatContextRegistry.Upsert(chat)
+        Try
+            Assert.True(New ReportBuilderOpenedReportRunService(Nothing).QueueRun(chat.ChatId, ""))
+            Assert.Equal("SELECT OrderId, Total FROM Orders", chat.WorkingContext.ActiveQueryArtifact.CurrentSql)
+        Finally
+            BuilderChatContextRegistry.Remove(chat.ChatId)
+        End Try
+    End Sub
+
+    ' A join condition extended as the user asked is the requested edit, though the new condition holds the old one.
+    <Fact>
+    Public Sub AJoinConditionExtendedAsAskedPassesTheEditCheck()
+        Dim context As New ReportBuilderRequestContext With {
+            .LatestUserMessage = "Change the join from o.CustomerId = c.CustomerId to o.CustomerId = c.CustomerId AND o.RegionId = c.RegionId"
+        }
+        Dim sql = "SELECT o.OrderId, c.Name FROM Orders o JOIN Customers c ON o.CustomerId = c.CustomerId AND o.RegionId = c.RegionId"
+        Assert.Equal("", ReportBuilderExplicitSqlEditValidationService.ValidateReplacementRequest(context, sql))
+    End Sub
+
+    ' The conversation bridge of a turn whose latest message is unset still names the prior request.
+    <Fact>
+    Public Sub TheConversationBridgeNamesThePriorRequestWhenTheLatestMessageIsUnset()
+        Dim context As New ReportBuilderRequestContext With {.PriorSubstantiveUserMessage = "orders by region", .LatestUserMessage = Nothing}
+        Assert.Equal("Prior substantive user request: orders by region", ReportBuilderRuntimeContextService.BuildConversationBridgeContext(context))
+    End Sub
+
+    ' A saved example is found by a search that names its single-digit number.
+    <Fact>
+    Public Sub ASearchForTopFiveCustomersFindsTheTopFiveExample()
+        Dim search As New ReportBuilderSavedExampleSearchService(New ReportBuilderSavedExampleSearchCallbacks() With {.NormalizeSearchText = AddressOf ReportBuilderKnowledgeTextScoringService.NormalizeSearchText})
+        Dim topFive As New SavedExampleQueryCandidate With {.SourceKind = "example_report", .Name = "Top 5 customers", .Sql = "SELECT name FROM customers LIMIT 5"}
+        Dim regions As New SavedExampleQueryCandidate With {.SourceKind = "example_report", .Name = "Orders by region", .Sql = "SELECT region FROM orders"}
+        Assert.Equal({topFive}, search.SearchCandidates("top 5 customers", {topFive, regions}))
+    End Sub
+
 End Class

@@ -1,5 +1,6 @@
 ' 003's connections and schema against MariaDB: a MySQL connection made in the logon wizard, read back and opened;
-' the tables and fields of a connection loaded from the server; Open Connection lists its tables; a command table's Import Fields.
+' the tables and fields of a connection loaded from the server; Open Connection lists its tables; a command table's Import Fields;
+' a text template's import; favourite tables in the tree.
 Public Class ConnectionTests
     Implements IDisposable
 
@@ -420,6 +421,42 @@ Public Class ConnectionTests
         End While
         GlobalVars.CmdTable.BtnOkay.PerformClick()
         Assert.Equal({"!!CommandField!!id||||||Integer||", "!!CommandField!!name||||||String||"}, File.ReadLines(Path.Combine(home, "Command Tables", "ConnTests", "Names.vdmct")).Take(2))
+    End Sub
+
+    ' The agency performance by client report prints 56-line pages: 5 heading lines, then a client's current, YTD and
+    ' TTD lines and a blank line each; a full page ends with its last client's TTD line. Each client gets a row.
+    <Fact>
+    Public Sub EveryClientOfAFullAgencyPerformancePageGetsARow()
+        Dim lines As New List(Of String) From {"AGENCY PERFORMANCE BY CLIENT", "MONTH END 03/31/2024  DB MAIN".PadRight(131), "", "", ""}
+        For client = 1 To 13
+            lines.AddRange({("C" & client).PadRight(11) & "CLIENT " & client, "", "", ""}.Select(Function(l) l.PadRight(131)))
+        Next
+        lines.RemoveAt(lines.Count - 1) ' the page is full: the last client's blank line would be line 57
+        lines.AddRange({"AGENCY PERFORMANCE BY CLIENT", "MONTH END 03/31/2024  DB MAIN".PadRight(131), "", "", ""})
+        lines.AddRange({"C14".PadRight(11) & "CLIENT 14", "", "", ""}.Select(Function(l) l.PadRight(131)))
+        lines.AddRange({"AGENCY TOTALS", "".PadRight(131), "".PadRight(131), "".PadRight(131)})
+        Dim report = Path.Combine(home, "agency.txt")
+        IO.File.WriteAllLines(report, lines)
+
+        Dim templates = GetType(VDMMain).Assembly.GetType("TemplateProcessing")
+        Dim tables = CType(templates.GetMethod("ProcessTemplates").Invoke(Nothing, {"OBDAVIO_AgencyPerfByClient_Short", New List(Of Integer), True, "Single", report, Nothing, "", False, "", Nothing, False, False}), List(Of DataTable))
+        Assert.Equal(Enumerable.Range(1, 14).Select(Function(c) "C" & c), tables(0).Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("ClientID"))))
+    End Sub
+
+    ' With schema prefixing, favourites of two schemas show two schema nodes side by side, each with its own table.
+    <Fact>
+    Public Sub FavoritesOfTwoSchemasShowEachSchemaBesideTheOther()
+        GlobalVars.VDMSettings.FavoriteTablesDirectoryRaw = home & "/"
+        Dim main = ViewRunTests.DefaultMain()
+        Dim unused = main.Handle
+        GlobalVars.AppConnections.AddConnection("Fav", "MySQL", "fav", MariaDb.Server, MariaDb.User, MariaDb.Password, False, "3306", "", False, "", True)
+        File.WriteAllLines(Path.Combine(home, "Fav_FAVORITES"), {"sales.orders", "hr.staff"})
+
+        PopulateTables.ShowFavorites("Fav", Nothing)
+
+        Dim roots = main.tvFiles.Nodes.Cast(Of DevExpress.XtraTreeList.Nodes.TreeListNode)().ToList()
+        Assert.Equal({"sales", "hr"}, roots.Select(Function(n) CStr(n.GetValue(0))))
+        Assert.Equal({"staff"}, roots(1).Nodes.Cast(Of DevExpress.XtraTreeList.Nodes.TreeListNode)().Select(Function(n) CStr(n.GetValue(0))))
     End Sub
 
 End Class

@@ -1,5 +1,5 @@
 ' A view on a MariaDB database of customers and their orders: built (the SQL statement from tables,
-' fields and links), run (rows and summary totals, transposed details) and saved (also with its data) and opened back, through VDMMain.
+' fields and links), run (rows and summary totals, transposed details, a view of views' merge by group keys) and saved (also with its data) and opened back, through VDMMain.
 Public Class ViewRunTests
     Implements IDisposable
 
@@ -754,6 +754,63 @@ Public Class ViewRunTests
         Finally
             edit.Close()
         End Try
+    End Sub
+
+    ' A row whose first cell is empty still becomes a column, and the other rows are kept.
+    <Fact>
+    Public Sub ARowWithAnEmptyFirstCellIsTransposedWithTheOthers()
+        Dim result As New DataTable()
+        result.Columns.Add("name")
+        result.Columns.Add("city")
+        result.Rows.Add("Ada", "Berlin")
+        result.Rows.Add("", "Paris")
+        Dim transpose = GetType(VDMMain).Assembly.GetType("Transpose")
+        Dim transposed = CType(transpose.GetMethod("TransposeDatatable").Invoke(Nothing, {result, False}), DataTable)
+        Assert.Equal({"name", "Ada", "_1"}, transposed.Columns.Cast(Of DataColumn)().Select(Function(c) c.ColumnName))
+        Assert.Equal({"Berlin", "Paris"}, {CStr(transposed.Rows(0)("Ada")), CStr(transposed.Rows(0)("_1"))})
+    End Sub
+
+    ''' A view of views' merge of its views' results by their group keys (ProcessViewOfViews.ProcessVoVDataSet), as its grid shows it.
+    Private Shared Function Result(keys As Integer, ParamArray tables As DataTable()) As DataTable
+        GlobalVars.RunInfo.VoV = New ViewInfo With {.VoVGroupLevel = keys}
+        GlobalVars.dsVoV = New DataSet()
+        For Each t In tables
+            GlobalVars.dsVoV.Tables.Add(t)
+        Next
+        ProcessVoVDataSet()
+        Return GlobalVars.AppConnections.BindingTableFiltered
+    End Function
+
+    ' Region 1 with quarter 23 and region 12 with quarter 3 are two groups: each keeps its own sales.
+    <Fact>
+    Public Sub TwoGroupKeysWhosePartsJoinToTheSameTextStayApart()
+        Dim budget As New DataTable("budget")
+        budget.Columns.Add("region", GetType(Integer)) : budget.Columns.Add("quarter", GetType(Integer)) : budget.Columns.Add("budget", GetType(Integer))
+        budget.Rows.Add(1, 23, 10) : budget.Rows.Add(12, 3, 20)
+        Dim sales As New DataTable("sales")
+        sales.Columns.Add("region", GetType(Integer)) : sales.Columns.Add("quarter", GetType(Integer)) : sales.Columns.Add("sales", GetType(Integer))
+        sales.Rows.Add(1, 23, 100) : sales.Rows.Add(12, 3, 200)
+
+        Dim merged = Result(2, budget, sales)
+
+        Assert.Equal({"1/23/10/100", "12/3/20/200"},
+                     merged.Rows.Cast(Of DataRow)().Select(Function(r) String.Join("/", r.ItemArray)))
+    End Sub
+
+    ' A view whose group column is empty on one row still merges: that row stays, and the others get the second view's values.
+    <Fact>
+    Public Sub AGroupKeyThatIsEmptyOnOneRowStillMerges()
+        Dim budget As New DataTable("budget")
+        budget.Columns.Add("region", GetType(Integer)) : budget.Columns.Add("budget", GetType(Integer))
+        budget.Rows.Add(DBNull.Value, 5) : budget.Rows.Add(1, 10) : budget.Rows.Add(2, 20)
+        Dim sales As New DataTable("sales")
+        sales.Columns.Add("region", GetType(Integer)) : sales.Columns.Add("sales", GetType(Integer))
+        sales.Rows.Add(1, 100) : sales.Rows.Add(2, 200)
+
+        Dim merged = Result(1, budget, sales)
+
+        Assert.Equal({"/5/", "1/10/100", "2/20/200"},
+                     merged.Rows.Cast(Of DataRow)().Select(Function(r) String.Join("/", r.ItemArray)))
     End Sub
 
 End Class
