@@ -122,10 +122,10 @@ Partial Module PopulateTables
                     'an array is populated with the table fields
                     NewTable = New DataTable
 
-                    ' Columns are matched on table name only, so tables with the same name in
-                    ' different schemas get the same columns.
+                    ' Columns are matched on schema and table name, so tables with the same name
+                    ' in different schemas keep their own columns.
                     query = From Desc In Connection.SchemaColumns
-                            Where Desc("TABLE_NAME") = tablename
+                            Where Desc("TABLE_NAME") = tablename AndAlso Desc(1).ToString = Table.Rows(rowindex).Item(1).ToString
                             Select Desc
 
                     ' A table with no column rows gets no column nodes and no description call.
@@ -147,13 +147,13 @@ Partial Module PopulateTables
                             ' flags come from whatever was collected before the failure.
                             Try
                                 If Type = "Tables" Then
-                                    IndexTable = Connection.DConnection.Connection.GetSchema("Indexes", {Nothing, Nothing, tablename})
+                                    IndexTable = Connection.DConnection.Connection.GetSchema("Indexes", {Nothing, schemaname, tablename})
                                     For Each irow As DataRow In IndexTable.Rows
                                         ' Column 8 of each Indexes row is collected. A column
                                         ' found here gets bUnique set.
                                         NonUniqueArray.Add(irow(8).ToString())
                                     Next
-                                    PKTable = Connection.DConnection.Connection.GetSchema("PrimaryKeys", {Nothing, Nothing, tablename})
+                                    PKTable = Connection.DConnection.Connection.GetSchema("PrimaryKeys", {Nothing, schemaname, tablename})
                                     For Each irow As DataRow In PKTable.Rows
                                         ' Column 3 of each PrimaryKeys row is collected. A column
                                         ' found here gets bPrimary set.

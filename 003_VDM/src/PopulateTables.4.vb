@@ -108,8 +108,10 @@ Partial Module PopulateTables
                     'Modified 1/23/2024 - PCM# 3877 - VDM is cached table accessing F:\Data\TEST instead of F:\Data\PROD
                     'Data is now filtered according to the defined Files settings
 
+                    Dim SchemaName As String = Table.Rows(z).Item(1).ToString()
                     Dim SchemaFilteredQuery =
                         From Desc In Connection.SchemaColumns
+                        Where Desc.Item(2).ToString() = TableName AndAlso Desc.Item(1).ToString() = SchemaName
                         Select Desc
 
                     ' CopyToDataTable throws on an empty sequence. If there are no schema columns,
@@ -139,8 +141,8 @@ Partial Module PopulateTables
                                 ' GetSchema results are read by column position (8 for indexes, 3
                                 ' for primary keys), so the provider's column layout must match
                                 ' these positions.
-                                Dim IndexesCached As DataTable = Connection.DConnection.Connection.GetSchema("Indexes", {Nothing, Nothing, Table.Rows(z).Item(2).ToString()})
-                                Dim PrimaryKeysCached As DataTable = Connection.DConnection.Connection.GetSchema("PrimaryKeys", {Nothing, Nothing, Table.Rows(z).Item(2).ToString()})
+                                Dim IndexesCached As DataTable = Connection.DConnection.Connection.GetSchema("Indexes", {Nothing, Table.Rows(z).Item(1).ToString(), Table.Rows(z).Item(2).ToString()})
+                                Dim PrimaryKeysCached As DataTable = Connection.DConnection.Connection.GetSchema("PrimaryKeys", {Nothing, Table.Rows(z).Item(1).ToString(), Table.Rows(z).Item(2).ToString()})
 
                                 For Each dr As DataRow In IndexesCached.Rows
                                     IndexesList.Add(dr(8).ToString())

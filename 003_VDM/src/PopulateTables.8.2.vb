@@ -94,9 +94,10 @@ Partial Module PopulateTables
                     Dim PrimaryKeys As DataTable
                     Dim Indexes As DataTable
 
-                    ' Columns come from the cached SchemaColumns, matched on table name only. With
+                    ' Columns come from the cached SchemaColumns, matched on schema and table name. With
                     ' no match the table node gets no children.
-                    Dim SchemaQuery = From Desc In Connection.SchemaColumns Where Desc("table_Name") = TableName Select Desc
+                    Dim RowSchema As String = Table.Rows(co).Item(1).ToString
+                    Dim SchemaQuery = From Desc In Connection.SchemaColumns Where Desc("table_Name") = TableName AndAlso Desc(1).ToString = RowSchema Select Desc
                     If SchemaQuery.Any Then
 
                         Table2 = SchemaQuery.CopyToDataTable
@@ -116,14 +117,14 @@ Partial Module PopulateTables
                             ' Index and key lookups are skipped when the source reports
                             ' "UniVerse", compared ignoring case.
                             If WRSchema.Rows(0).Item(1).ToString.ToUpper <> "UNIVERSE" Then
-                                ' Restricts by table name only, leaving catalog and schema open.
-                                Indexes = Connection.DConnection.Connection.GetSchema("Indexes", New String() {Nothing, Nothing, TableName})
+                                ' Restricts by schema and table name, leaving the catalog open.
+                                Indexes = Connection.DConnection.Connection.GetSchema("Indexes", New String() {Nothing, If(RowSchema = "", Nothing, RowSchema), TableName})
 
                                 For Each dr As DataRow In Indexes.Rows
                                     IndexColumns.Add(dr(8).ToString)
                                 Next
 
-                                PrimaryKeys = Connection.DConnection.Connection.GetSchema("PrimaryKeys", New String() {Nothing, Nothing, TableName})
+                                PrimaryKeys = Connection.DConnection.Connection.GetSchema("PrimaryKeys", New String() {Nothing, If(RowSchema = "", Nothing, RowSchema), TableName})
 
                                 For Each dr As DataRow In PrimaryKeys.Rows
                                     PrimaryColumns.Add(dr(3).ToString)

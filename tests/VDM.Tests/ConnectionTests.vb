@@ -1,5 +1,6 @@
 ' 003's connections and schema against MariaDB: a MySQL connection made in the logon wizard, read back and opened;
-' the tables and fields of a connection loaded from the server; Open Connection lists its tables; a command table's Import Fields.
+' the tables and fields of a connection loaded from the server; Open Connection lists its tables; a command table's Import Fields;
+' a text template's import; favourite tables in the tree.
 Public Class ConnectionTests
     Implements IDisposable
 
@@ -361,6 +362,46 @@ Public Class ConnectionTests
         Assert.True(GlobalVars.AppConnections.OpenConnection("ConnTests"), GlobalVars.AppConnections.ReturnConnection("ConnTests").ConnectionError)
     End Sub
 
+    ' A command table whose SQL spans lines (a line without "!!") still leaves every command table of the connection listed.
+    <Fact>
+    Public Sub EachCommandTableIsListedWhenOneHoldsALineWithoutSeparators()
+        Dim main = ViewRunTests.DefaultMain()
+        Dim unused = main.Handle
+        GlobalVars.RunInfo = New CurrentInfo()
+        GlobalVars.VDMSettings.CommandTablesDirectoryRaw = home & "/"
+        Dim folder = Path.Combine(home, "Command Tables", "ConnTests")
+        Directory.CreateDirectory(folder)
+        File.WriteAllLines(Path.Combine(folder, "Names.vdmct"), {"!!Description!!All names", "!!CommandString!!SELECT id, name", "FROM customers"})
+        File.WriteAllLines(Path.Combine(folder, "Totals.vdmct"), {"!!Description!!Order totals", "!!CommandString!!SELECT SUM(amount) FROM orders"})
+        GlobalVars.AppConnections.AddConnection("ConnTests", "MySQL", "conn_tests", MariaDb.Server, MariaDb.User, MariaDb.Password, False, "3306", "", False, "", False)
+        main.tvFiles.Nodes.Clear()
+        PopulateTables.ReloadExpressions(GlobalVars.AppConnections.ReturnConnection("ConnTests"), Nothing)
+        Dim commandTables = main.tvFiles.Nodes.Cast(Of DevExpress.XtraTreeList.Nodes.TreeListNode)().First(Function(n) CStr(n.GetValue(0)) = "@CommandTables")
+        Assert.Equal({"Names|All names", "Totals|Order totals"}, commandTables.Nodes.Cast(Of DevExpress.XtraTreeList.Nodes.TreeListNode)().Select(Function(n) n.GetValue(0) & "|" & n.GetValue(1)).OrderBy(Function(n) n))
+    End Sub
+
+    ' A dynamic IN list whose query gives an empty (NULL) value first: adding it together with the value below it adds that value.
+    <Fact>
+    Public Sub AddingADynamicInListsSelectedValuesPassesOverAnEmptyOne()
+        Dim unused = ViewRunTests.DefaultMain().Handle
+        GlobalVars.RunInfo = New CurrentInfo()
+        GlobalVars.AppConnections.AddConnection("ConnTests", "MySQL", "conn_tests", MariaDb.Server, MariaDb.User, MariaDb.Password, False, "3306", "", False, "", False)
+        Assert.True(GlobalVars.AppConnections.OpenConnection("ConnTests"))
+        GlobalVars.AppConnections.SetConnection("ConnTests")
+        Dim view As New ViewInfo()
+        view.Parameters.Add(New ViewParameter With {.Name = "?Names", .Type = "IN", .DataType = "String", .Dynamic = True, .DynamicQuery = "SELECT NULL AS name UNION ALL SELECT 'Ada'", .PromptPage = 1})
+        Using wizard As New ParameterWizard()
+            wizard.CurrentReport = view
+            wizard.InitializeWizard()
+            Dim box = wizard.Controls.Find("Names", True).Single()
+            Dim values = CType(CType(box.Controls("ValueList"), DevExpress.XtraGrid.GridControl).MainView, DevExpress.XtraGrid.Views.Base.ColumnView)
+            values.SelectRow(0)
+            values.SelectRow(1)
+            GetType(ParameterWizard).GetMethod("AddListBoxItemBound", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(wizard, {box.Controls("SelectedList"), EventArgs.Empty})
+            Assert.Equal({"Ada"}, CType(box.Controls("SelectedList"), DevExpress.XtraEditors.ListBoxControl).Items.Cast(Of Object)().Select(Function(i) i.ToString()))
+        End Using
+    End Sub
+
     ' Import Fields of a command table runs its SELECT and lists the columns; OK writes them to the .vdmct.
     <Fact>
     Public Sub ImportFieldsOfACommandTableListsItsColumnsAndOkSavesThem()
@@ -380,6 +421,42 @@ Public Class ConnectionTests
         End While
         GlobalVars.CmdTable.BtnOkay.PerformClick()
         Assert.Equal({"!!CommandField!!id||||||Integer||", "!!CommandField!!name||||||String||"}, File.ReadLines(Path.Combine(home, "Command Tables", "ConnTests", "Names.vdmct")).Take(2))
+    End Sub
+
+    ' The agency performance by client report prints 56-line pages: 5 heading lines, then a client's current, YTD and
+    ' TTD lines and a blank line each; a full page ends with its last client's TTD line. Each client gets a row.
+    <Fact>
+    Public Sub EveryClientOfAFullAgencyPerformancePageGetsARow()
+        Dim lines As New List(Of String) From {"AGENCY PERFORMANCE BY CLIENT", "MONTH END 03/31/2024  DB MAIN".PadRight(131), "", "", ""}
+        For client = 1 To 13
+            lines.AddRange({("C" & client).PadRight(11) & "CLIENT " & client, "", "", ""}.Select(Function(l) l.PadRight(131)))
+        Next
+        lines.RemoveAt(lines.Count - 1) ' the page is full: the last client's blank line would be line 57
+        lines.AddRange({"AGENCY PERFORMANCE BY CLIENT", "MONTH END 03/31/2024  DB MAIN".PadRight(131), "", "", ""})
+        lines.AddRange({"C14".PadRight(11) & "CLIENT 14", "", "", ""}.Select(Function(l) l.PadRight(131)))
+        lines.AddRange({"AGENCY TOTALS", "".PadRight(131), "".PadRight(131), "".PadRight(131)})
+        Dim report = Path.Combine(home, "agency.txt")
+        IO.File.WriteAllLines(report, lines)
+
+        Dim templates = GetType(VDMMain).Assembly.GetType("TemplateProcessing")
+        Dim tables = CType(templates.GetMethod("ProcessTemplates").Invoke(Nothing, {"OBDAVIO_AgencyPerfByClient_Short", New List(Of Integer), True, "Single", report, Nothing, "", False, "", Nothing, False, False}), List(Of DataTable))
+        Assert.Equal(Enumerable.Range(1, 14).Select(Function(c) "C" & c), tables(0).Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("ClientID"))))
+    End Sub
+
+    ' With schema prefixing, favourites of two schemas show two schema nodes side by side, each with its own table.
+    <Fact>
+    Public Sub FavoritesOfTwoSchemasShowEachSchemaBesideTheOther()
+        GlobalVars.VDMSettings.FavoriteTablesDirectoryRaw = home & "/"
+        Dim main = ViewRunTests.DefaultMain()
+        Dim unused = main.Handle
+        GlobalVars.AppConnections.AddConnection("Fav", "MySQL", "fav", MariaDb.Server, MariaDb.User, MariaDb.Password, False, "3306", "", False, "", True)
+        File.WriteAllLines(Path.Combine(home, "Fav_FAVORITES"), {"sales.orders", "hr.staff"})
+
+        PopulateTables.ShowFavorites("Fav", Nothing)
+
+        Dim roots = main.tvFiles.Nodes.Cast(Of DevExpress.XtraTreeList.Nodes.TreeListNode)().ToList()
+        Assert.Equal({"sales", "hr"}, roots.Select(Function(n) CStr(n.GetValue(0))))
+        Assert.Equal({"staff"}, roots(1).Nodes.Cast(Of DevExpress.XtraTreeList.Nodes.TreeListNode)().Select(Function(n) CStr(n.GetValue(0))))
     End Sub
 
 End Class

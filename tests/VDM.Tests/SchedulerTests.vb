@@ -61,6 +61,42 @@ Public Class SchedulerTests
         Assert.False(controls.Any(Function(a) controls.Any(Function(b) a IsNot b AndAlso onScreen(a).IntersectsWith(onScreen(b)))))
     End Sub
 
+    ' A job's e-mail subject and body that hold two exclamation marks in a row are read back whole.
+    <Fact>
+    Public Sub AJobsMailSubjectWithTwoExclamationMarksIsReadBackWhole()
+        Dim file = Path.Combine(dir, "Alert.vdmj")
+        Dim job As New SchedulerJob With {.Name = file, .MailSubject = "Sales!!Q1", .MailBody = "Hello!! see the file"}
+        job.Save()
+
+        Dim back As New SchedulerJob
+        back.Open(file)
+
+        Assert.Equal("Sales!!Q1", back.MailSubject)
+        Assert.Equal("Hello!! see the file", back.MailBody)
+    End Sub
+
+    ' A job file that fails to open (a bad yes/no value) is not saved over: the job has no file name, so Save asks for one.
+    <Fact>
+    Public Sub AJobThatFailsToOpenHasNoFileToSaveOver()
+        Dim file = SaveJob("Broken")
+        IO.File.WriteAllText(file, IO.File.ReadAllText(file).Replace("!!SendMasterEmail!!False", "!!SendMasterEmail!!maybe"))
+
+        Dim back As New SchedulerJob
+        back.Open(file)
+
+        Assert.Null(back.Name)
+    End Sub
+
+    ' An export file name with its date both before and after the name and no format gives each date its own default.
+    <Fact>
+    Public Sub AFileNameDatedBeforeAndAfterGivesEachDateItsDefaultFormat()
+        Dim execution As New SchedulerExecution
+
+        Dim name = execution.CreateFileName("Sales", dir, True, True, "", ".csv", "2026-01-15")
+
+        Assert.Equal(dir & "\01152026_Sales_01152026.csv", name)
+    End Sub
+
     ' A copied execution (Copy Execution) has its own combined export order: adding to the copy's leaves the original's as it was.
     <Fact>
     Public Sub ACopiedExecutionHasItsOwnCombinedExportOrder()
