@@ -1228,8 +1228,8 @@ Friend NotInheritable Class ReportBuilderSavedExampleRenderingService
     ''' <summary>
     ''' A text token counts as a hit when it equals a target, contains it, or is contained in it, so
     ''' matching runs both ways. The target "status" hits "statuscode", and the text token "stat"
-    ''' also hits "status"; text tokens shorter than three characters never match that way. Targets go through NormalizeSearchText again before
-    ''' comparing.
+    ''' also hits "status"; text tokens shorter than three characters never match that way.
+    ''' Targets go through NormalizeSearchText again before comparing.
     ''' </summary>
     Private Function TextContainsTarget(text As String, targetTokens As HashSet(Of String)) As Boolean
         Dim normalized = NormalizeSearchText(text)
