@@ -282,7 +282,7 @@ Partial Public Class ApplicationConnections
                         Current.SchemaViews = Views
                     End With
 
-                Case "InterSystems DeepSee"
+                Case "InterSystems DeepSee", "InterSystems IRIS BI"
 
                     ' The path is appended directly to Server, so Server must already end with a
                     ' "/".
@@ -349,66 +349,6 @@ Partial Public Class ApplicationConnections
                     Next
 
                     Current.SchemaTables = mySchemaDeepSee
-
-                Case "InterSystems IRIS BI"
-                    ' This follows the same steps as the DeepSee branch: POST to Server &
-                    ' "Info/Cubes" with Basic credentials, then list non-empty cube names as base
-                    ' tables.
-                    Dim requestIRISBI As WebRequest = WebRequest.Create(Current.DConnection.Server & "Info/Cubes")
-
-                    requestIRISBI.Method = "POST"
-
-                    ' Create a new string for user and pass werb request
-                    Dim mycredentialsIRISBI As String = Current.DConnection.UserName & ":" & Current.DConnection.Password
-
-                    ' Turn the string into a byte array.
-                    Dim byteArrayAuthenticateIRISBI() As Byte = System.Text.Encoding.ASCII.GetBytes(mycredentialsIRISBI)
-
-                    ' Set the Request's Authorization header to use the byte array.
-                    requestIRISBI.Headers.Add(System.Net.HttpRequestHeader.Authorization, "Basic " + System.Convert.ToBase64String(byteArrayAuthenticateIRISBI))
-
-                    ' Create POST data and convert it to a byte array.
-                    Dim postDataIRISBI As String = "This is a test that posts this string to a Web server."
-                    Dim byteArrayIRISBI() As Byte = System.Text.Encoding.UTF8.GetBytes(postDataIRISBI)
-
-                    ' Set the ContentType property of the WebRequest.
-                    requestIRISBI.ContentType = "application/x-www-form-urlencoded"
-
-                    ' Set the ContentLength property of the WebRequest.
-                    requestIRISBI.ContentLength = byteArrayIRISBI.Length
-
-                    ' Write the data to the request stream.
-                    Using dataStreamIRISBI As System.IO.Stream = requestIRISBI.GetRequestStream
-                        dataStreamIRISBI.Write(byteArrayIRISBI, 0, byteArrayIRISBI.Length)
-                    End Using
-
-                    ' Get the response and read the content.
-                    Dim responseIRISBIStr As String
-                    Using responseIRISBI As WebResponse = requestIRISBI.GetResponse
-                        Using readerIRISBI As New System.IO.StreamReader(responseIRISBI.GetResponseStream())
-                            responseIRISBIStr = readerIRISBI.ReadToEnd()
-                        End Using
-                    End Using
-
-                    Dim resultadosIRISBI As New List(Of String)
-                    Dim myCubeListIRISBI As SeeCubes.Cubes = JsonConvert.DeserializeObject(Of SeeCubes.Cubes)(responseIRISBIStr)
-                    Dim mySchemaIRISBI As New DataTable
-                    mySchemaIRISBI.Columns.Add("TABLECATALOG")
-                    mySchemaIRISBI.Columns.Add("TABLESCHEMA")
-                    mySchemaIRISBI.Columns.Add("TABLENAME")
-                    mySchemaIRISBI.Columns.Add("TABLETYPE")
-                    For x As Integer = 0 To myCubeListIRISBI.Result.Cubes.Count - 1
-                        If myCubeListIRISBI.Result.Cubes(x).name <> "" Then
-                            Dim rowIRISBI As DataRow = mySchemaIRISBI.NewRow
-                            rowIRISBI(0) = ""
-                            rowIRISBI(1) = ""
-                            rowIRISBI(2) = myCubeListIRISBI.Result.Cubes(x).name
-                            rowIRISBI(3) = "BASE TABLE"
-                            mySchemaIRISBI.Rows.Add(rowIRISBI)
-                        End If
-                    Next
-
-                    Current.SchemaTables = mySchemaIRISBI
 
                 Case "ODBC"
 
