@@ -90,7 +90,9 @@ Partial Public Class ApplicationConnections
                                 GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.CQVFileName, "Opened Connection To " & Con.DConnection.Type & ".", False, "OpenConnection", "Success", 1, Con, Nothing)
                                 GlobalVars.Usage.LoginSuccess += 1
                                 Con.ConnectionError = ""
-                                GlobalVars.AppConnections.ConnectionsTryingToOpen.Remove(Con)
+                                GlobalVars.AppConnections.ConnectionsTryingToReopen.Remove(Con)
+                                Con.ConnectionAttempts = 0
+                                GlobalVars.AppConnections.Connecting = False
                                 Return True
 
                             Case "SQL Client"
@@ -157,6 +159,8 @@ Partial Public Class ApplicationConnections
                                     GlobalVars.Usage.LoginSuccess += 1
                                     Con.ConnectionError = ""
                                     GlobalVars.AppConnections.ConnectionsTryingToReopen.Remove(Con)
+                                    Con.ConnectionAttempts = 0
+                                    GlobalVars.AppConnections.Connecting = False
                                     Return True
                                 Catch ex As Exception
                                     GlobalVars.AppConnections.ConnectionsTryingToReopen.Remove(Con)
@@ -185,6 +189,7 @@ Partial Public Class ApplicationConnections
                                     Con.ConnectionError = ""
                                     GlobalVars.AppConnections.ConnectionsTryingToReopen.Remove(Con)
                                     Con.ConnectionAttempts = 0
+                                    GlobalVars.AppConnections.Connecting = False
                                     Return True
                                 Catch ex As Exception
                                     GlobalVars.AppConnections.ConnectionsTryingToReopen.Remove(Con)
@@ -206,16 +211,18 @@ Partial Public Class ApplicationConnections
                                         GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.CQVFileName, "Re-Opened Connection To " & Con.DConnection.Type & ".", False, "OpenConnection", "Success", 1, Con, Nothing)
                                         GlobalVars.Usage.LoginSuccess += 1
                                         Con.ConnectionError = ""
-                                        GlobalVars.AppConnections.ConnectionsTryingToOpen.Remove(Con)
+                                        GlobalVars.AppConnections.ConnectionsTryingToReopen.Remove(Con)
+                                        Con.ConnectionAttempts = 0
+                                        GlobalVars.AppConnections.Connecting = False
                                         Return True
                                     Else
-                                        GlobalVars.AppConnections.ConnectionsTryingToOpen.Remove(Con)
+                                        GlobalVars.AppConnections.ConnectionsTryingToReopen.Remove(Con)
                                         Con.ConnectionError = WSResponse.Message
                                         GlobalVars.Usage.LoginFailure += 1
                                         GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.CQVFileName, "Error re-opening connection - ObreZo Web Service." & WSResponse.Message, False, "OpenConnection", "Error", 2, Con, Nothing)
                                     End If
                                 Catch ex As Exception
-                                    GlobalVars.AppConnections.ConnectionsTryingToOpen.Remove(Con)
+                                    GlobalVars.AppConnections.ConnectionsTryingToReopen.Remove(Con)
                                     Con.ConnectionError = ex.Message
                                     GlobalVars.Usage.LoginFailure += 1
                                     GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.CQVFileName, "Error re-opening connection - ObreZo Web Service." & ex.Message, False, "OpenConnection", "Error", 2, Con, Nothing)
@@ -228,7 +235,9 @@ Partial Public Class ApplicationConnections
                                 GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.CQVFileName, "Re-Opened Connection To " & Con.DConnection.Type & ".", False, "OpenConnection", "Success", 1, Con, Nothing)
                                 GlobalVars.Usage.LoginSuccess += 1
                                 Con.ConnectionError = ""
-                                GlobalVars.AppConnections.ConnectionsTryingToOpen.Remove(Con)
+                                GlobalVars.AppConnections.ConnectionsTryingToReopen.Remove(Con)
+                                Con.ConnectionAttempts = 0
+                                GlobalVars.AppConnections.Connecting = False
                                 Return True
 
                             Case "InterSystems Caché"
@@ -287,6 +296,8 @@ Partial Public Class ApplicationConnections
                                         GlobalVars.Usage.LoginSuccess += 1
                                         Con.ConnectionError = ""
                                         GlobalVars.AppConnections.ConnectionsTryingToReopen.Remove(Con)
+                                        Con.ConnectionAttempts = 0
+                                        GlobalVars.AppConnections.Connecting = False
                                         Return True
                                     Else
                                         GlobalVars.AppConnections.ConnectionsTryingToReopen.Remove(Con)
@@ -327,7 +338,9 @@ Partial Public Class ApplicationConnections
                                             GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.CQVFileName, "Re-Opened Connection To " & Con.DConnection.Type & ".", False, "OpenConnection", "Success", 1, Con, Nothing)
                                             GlobalVars.Usage.LoginSuccess += 1
                                             Con.ConnectionError = ""
-                                            GlobalVars.AppConnections.ConnectionsTryingToOpen.Remove(Con)
+                                            GlobalVars.AppConnections.ConnectionsTryingToReopen.Remove(Con)
+                                            Con.ConnectionAttempts = 0
+                                            GlobalVars.AppConnections.Connecting = False
                                             Return True
                                         Else
                                             Con.ConnectionError = QueryResult.Message

@@ -73,7 +73,9 @@ Partial Public Class ApplicationConnections
                                 GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.CQVFileName, "Opened Connection To " & CurrentConnection.DConnection.Type & ".", False, "OpenConnection", "Success", 1, CurrentConnection, Nothing)
                                 GlobalVars.Usage.LoginSuccess += 1
                                 CurrentConnection.ConnectionError = ""
-                                GlobalVars.AppConnections.ConnectionsTryingToOpen.Remove(CurrentConnection)
+                                GlobalVars.AppConnections.ConnectionsTryingToReopen.Remove(CurrentConnection)
+                                CurrentConnection.ConnectionAttempts = 0
+                                GlobalVars.AppConnections.Connecting = False
                                 Return True
                             Case "SQL Client"
                                 CurrentConnection.DConnection.Connection = New SqlConnection
@@ -142,6 +144,8 @@ Partial Public Class ApplicationConnections
                                     GlobalVars.Usage.LoginSuccess += 1
                                     CurrentConnection.ConnectionError = ""
                                     GlobalVars.AppConnections.ConnectionsTryingToReopen.Remove(CurrentConnection)
+                                    CurrentConnection.ConnectionAttempts = 0
+                                    GlobalVars.AppConnections.Connecting = False
                                     Return True
                                 Catch ex As Exception
                                     GlobalVars.AppConnections.ConnectionsTryingToReopen.Remove(CurrentConnection)
@@ -167,6 +171,7 @@ Partial Public Class ApplicationConnections
                                     CurrentConnection.ConnectionError = ""
                                     GlobalVars.AppConnections.ConnectionsTryingToReopen.Remove(CurrentConnection)
                                     CurrentConnection.ConnectionAttempts = 0
+                                    GlobalVars.AppConnections.Connecting = False
                                     Return True
                                 Catch ex As Exception
                                     GlobalVars.AppConnections.ConnectionsTryingToReopen.Remove(CurrentConnection)
@@ -188,16 +193,18 @@ Partial Public Class ApplicationConnections
                                         GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.CQVFileName, "Re-Opened Connection To " & CurrentConnection.DConnection.Type & ".", False, "OpenConnection", "Success", 1, CurrentConnection, Nothing)
                                         GlobalVars.Usage.LoginSuccess += 1
                                         CurrentConnection.ConnectionError = ""
-                                        GlobalVars.AppConnections.ConnectionsTryingToOpen.Remove(CurrentConnection)
+                                        GlobalVars.AppConnections.ConnectionsTryingToReopen.Remove(CurrentConnection)
+                                        CurrentConnection.ConnectionAttempts = 0
+                                        GlobalVars.AppConnections.Connecting = False
                                         Return True
                                     Else
-                                        GlobalVars.AppConnections.ConnectionsTryingToOpen.Remove(CurrentConnection)
+                                        GlobalVars.AppConnections.ConnectionsTryingToReopen.Remove(CurrentConnection)
                                         CurrentConnection.ConnectionError = Result.Message
                                         GlobalVars.Usage.LoginFailure += 1
                                         GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.CQVFileName, "Error re-opening connection - RevQ Web Service." & Result.Message, False, "OpenConnection", "Error", 2, CurrentConnection, Nothing)
                                     End If
                                 Catch ex As Exception
-                                    GlobalVars.AppConnections.ConnectionsTryingToOpen.Remove(CurrentConnection)
+                                    GlobalVars.AppConnections.ConnectionsTryingToReopen.Remove(CurrentConnection)
                                     CurrentConnection.ConnectionError = ex.Message
                                     GlobalVars.Usage.LoginFailure += 1
                                     GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.CQVFileName, "Error re-opening connection - RevQ Web Service." & ex.Message, False, "OpenConnection", "Error", 2, CurrentConnection, Nothing)
@@ -209,7 +216,9 @@ Partial Public Class ApplicationConnections
                                 GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.CQVFileName, "Re-Opened Connection To " & CurrentConnection.DConnection.Type & ".", False, "OpenConnection", "Success", 1, CurrentConnection, Nothing)
                                 GlobalVars.Usage.LoginSuccess += 1
                                 CurrentConnection.ConnectionError = ""
-                                GlobalVars.AppConnections.ConnectionsTryingToOpen.Remove(CurrentConnection)
+                                GlobalVars.AppConnections.ConnectionsTryingToReopen.Remove(CurrentConnection)
+                                CurrentConnection.ConnectionAttempts = 0
+                                GlobalVars.AppConnections.Connecting = False
                                 Return True
                             Case "InterSystems Caché" 'new 02-11-2022
                                 CurrentConnection.DConnection.Connection = New InterSystems.Data.CacheClient.CacheConnection
@@ -268,6 +277,8 @@ Partial Public Class ApplicationConnections
                                         GlobalVars.Usage.LoginSuccess += 1
                                         CurrentConnection.ConnectionError = ""
                                         GlobalVars.AppConnections.ConnectionsTryingToReopen.Remove(CurrentConnection)
+                                        CurrentConnection.ConnectionAttempts = 0
+                                        GlobalVars.AppConnections.Connecting = False
                                         Return True
                                     Else
                                         GlobalVars.AppConnections.ConnectionsTryingToReopen.Remove(CurrentConnection)
@@ -307,7 +318,9 @@ Partial Public Class ApplicationConnections
                                             GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.CQVFileName, "Re-Opened Connection To " & CurrentConnection.DConnection.Type & ".", False, "OpenConnection", "Success", 1, CurrentConnection, Nothing)
                                             GlobalVars.Usage.LoginSuccess += 1
                                             CurrentConnection.ConnectionError = ""
-                                            GlobalVars.AppConnections.ConnectionsTryingToOpen.Remove(CurrentConnection)
+                                            GlobalVars.AppConnections.ConnectionsTryingToReopen.Remove(CurrentConnection)
+                                            CurrentConnection.ConnectionAttempts = 0
+                                            GlobalVars.AppConnections.Connecting = False
                                             Return True
                                         Else
                                             CurrentConnection.ConnectionError = dsResult.Message

@@ -74,7 +74,9 @@ Partial Public Class ApplicationConnections
                                 AuditLog(LogUserName, LogSource, "Successfully Opened " & Connection.DConnection.Type & " Connection", False, "OpenConnection", "Success", 1, Connection)
                                 Usage.LoginSuccess += 1
                                 Connection.ConnectionError = ""
-                                AppConnections.ConnectionsTryingToOpen.Remove(Connection)
+                                AppConnections.ConnectionsTryingToReopen.Remove(Connection)
+                                Connection.ConnectionAttempts = 0
+                                AppConnections.Connecting = False
                                 Return True
                             Case "SQLClient"
                                 Connection.DConnection.Connection = New SqlClient.SqlConnection
@@ -143,9 +145,11 @@ Partial Public Class ApplicationConnections
                                     ' are set up. It is skipped when Open throws.
                                     Connection.SetNLSFormat()
                                     AuditLog(LogUserName, LogSource, "Opening " & Connection.DConnection.Type & " Connection", False, "ReOpenConnection", "Success", 1, Connection)
+                                    AppConnections.Connecting = False
                                     Usage.LoginSuccess += 1
                                     Connection.ConnectionError = ""
                                     AppConnections.ConnectionsTryingToReopen.Remove(Connection)
+                                    Connection.ConnectionAttempts = 0
                                     Return True
                                 Catch ex As Exception
                                     AppConnections.ConnectionsTryingToReopen.Remove(Connection)
@@ -167,6 +171,7 @@ Partial Public Class ApplicationConnections
                                     Connection.InitializeCommands()
                                     Connection.InitializeCommandsConnection()
                                     AuditLog(LogUserName, LogSource, "Successfully Opened " & Connection.DConnection.Type & " Connection", False, "OpenConnection", "Success", 1, Connection)
+                                    AppConnections.Connecting = False
                                     Usage.LoginSuccess += 1
                                     Connection.ConnectionError = ""
                                     AppConnections.ConnectionsTryingToReopen.Remove(Connection)
@@ -194,16 +199,18 @@ Partial Public Class ApplicationConnections
                                         AuditLog(LogUserName, LogSource, "Opening " & Connection.DConnection.Type & " Connection", False, "OpenConnection", "Success", 1, Connection)
                                         Usage.LoginSuccess += 1
                                         Connection.ConnectionError = ""
-                                        AppConnections.ConnectionsTryingToOpen.Remove(Connection)
+                                        AppConnections.ConnectionsTryingToReopen.Remove(Connection)
+                                        Connection.ConnectionAttempts = 0
+                                        AppConnections.Connecting = False
                                         Return True
                                     Else
-                                        AppConnections.ConnectionsTryingToOpen.Remove(Connection)
+                                        AppConnections.ConnectionsTryingToReopen.Remove(Connection)
                                         Connection.ConnectionError = result.Message
                                         Usage.LoginFailure += 1
                                         AuditLog(LogUserName, LogSource, "RevQ Error: " & result.Message, False, "OpenConnection", "Error", 2, Connection)
                                     End If
                                 Catch ex As Exception
-                                    AppConnections.ConnectionsTryingToOpen.Remove(Connection)
+                                    AppConnections.ConnectionsTryingToReopen.Remove(Connection)
                                     Connection.ConnectionError = ex.Message
                                     Usage.LoginFailure += 1
                                     AuditLog(LogUserName, LogSource, "RevQ Error: " & ex.Message, False, "OpenConnection", "Error", 2, Connection)
@@ -215,7 +222,9 @@ Partial Public Class ApplicationConnections
                                 AuditLog(LogUserName, LogSource, "Opening " & Connection.DConnection.Type & " Connection", False, "OpenConnection", "Success", 1, Connection)
                                 Usage.LoginSuccess += 1
                                 Connection.ConnectionError = ""
-                                AppConnections.ConnectionsTryingToOpen.Remove(Connection)
+                                AppConnections.ConnectionsTryingToReopen.Remove(Connection)
+                                Connection.ConnectionAttempts = 0
+                                AppConnections.Connecting = False
                                 Return True
                             Case "ISM (Cache)"
                                 Connection.DConnection.Connection = New InterSystems.Data.CacheClient.CacheConnection
@@ -271,6 +280,8 @@ Partial Public Class ApplicationConnections
                                         Usage.LoginSuccess += 1
                                         Connection.ConnectionError = ""
                                         AppConnections.ConnectionsTryingToReopen.Remove(Connection)
+                                        Connection.ConnectionAttempts = 0
+                                        AppConnections.Connecting = False
                                         Return True
                                     Else
                                         AppConnections.ConnectionsTryingToReopen.Remove(Connection)
@@ -309,7 +320,9 @@ Partial Public Class ApplicationConnections
                                             AuditLog(LogUserName, LogSource, "Opening " & Connection.DConnection.Type & " Connection", False, "OpenConnection", "Success", 1, Connection)
                                             Usage.LoginSuccess += 1
                                             Connection.ConnectionError = ""
-                                            AppConnections.ConnectionsTryingToOpen.Remove(Connection)
+                                            AppConnections.ConnectionsTryingToReopen.Remove(Connection)
+                                            Connection.ConnectionAttempts = 0
+                                            AppConnections.Connecting = False
                                             Return True
                                         Else
                                             Connection.ConnectionError = queryResult.Message
@@ -430,6 +443,7 @@ Partial Public Class ApplicationConnections
                                     AuditLog(LogUserName, LogSource, "Opening " & Connection.DConnection.Type & " Connection", False, "ReOpenConnection", "Success", 1, Connection)
                                     AppConnections.Connecting = False
                                     Usage.LoginSuccess += 1
+                                    Connection.ConnectionError = ""
                                     AppConnections.ConnectionsTryingToReopen.Remove(Connection)
                                     Connection.ConnectionAttempts = 0
                                     Return True
