@@ -148,6 +148,7 @@ Partial Public Class BridgeIt_Form
         Using client As New System.Net.Http.HttpClient
         client.DefaultRequestHeaders.Authorization = New System.Net.Http.Headers.AuthenticationHeaderValue("Bearer", GlobalVars.VDMSettings.Bridgit_APIKey)
         Dim fileBytes As Byte() = System.IO.File.ReadAllBytes(tempFilePath)
+        System.IO.File.Delete(tempFilePath)
         Dim form As New System.Net.Http.MultipartFormDataContent()
         Dim fileContent As New System.Net.Http.ByteArrayContent(fileBytes)
         fileContent.Headers.ContentType = New System.Net.Http.Headers.MediaTypeHeaderValue("audio/x-wav")

@@ -226,8 +226,9 @@ Partial Public Class BridgeIt_Form
 
                 While isRecording
                     Thread.Sleep(100)
-
+                    If (DateTime.Now - cancelTime).TotalSeconds >= maxRecordingLengthSeconds Then isRecording = False
                 End While
+                waveIn.StopRecording()
             End Using
 
         End Using
@@ -238,6 +239,7 @@ Partial Public Class BridgeIt_Form
         ' The file is read only after both Using blocks close, so the WAV header has been
         ' finalised with the recorded length.
         Dim fileContent = File.ReadAllBytes(filePath)
+        File.Delete(filePath)
 
         Dim boundary = New MultipartFormDataContent()
 
