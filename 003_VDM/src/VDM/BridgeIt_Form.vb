@@ -80,7 +80,7 @@ Partial Public Class BridgeIt_Form
         Dim chatHistoryDirectory2 As New DirectoryInfo(Global_Variables.BridgitChatHistoryDirectory + "\RedoneChatHistory")
         Dim RedoneChatHistoryFiles As FileInfo() = chatHistoryDirectory2.GetFiles("*.txt")
 
-        Dim RedoneChatHistoryFiles2 As List(Of FileInfo) = RedoneChatHistoryFiles.OrderByDescending(Function(f) f.LastWriteTime.ToShortDateString).ToList()
+        Dim RedoneChatHistoryFiles2 As List(Of FileInfo) = RedoneChatHistoryFiles.OrderByDescending(Function(f) f.LastWriteTime.Date).ToList()
 
         GroupsHolder = AccordionChatHistory.Elements(0)
         If RedoneChatHistoryFiles2.Count > 0 Then
