@@ -143,8 +143,8 @@ Module BackendAIInMemoryQueryService
                 ' Claude expects tools as an array, so the single tool is wrapped.
                 body.AsObject().Add("tools", New JsonArray(tool))
 
-                apiHeader = ApiClient_VDM.API_Client_VDM.DefaultRequestHeaders.GetValues("anthropic-beta")(0)
-                ' The value is added only when the first existing header value does not already
+                apiHeader = String.Join(",", ApiClient_VDM.API_Client_VDM.DefaultRequestHeaders.GetValues("anthropic-beta"))
+                ' The value is added only when the existing header values do not already
                 ' contain it, so repeated calls do not stack duplicates.
                 If Not apiHeader.Contains(betaResult) Then
                     ApiClient_VDM.API_Client_VDM.DefaultRequestHeaders.Add("anthropic-beta", betaResult)
