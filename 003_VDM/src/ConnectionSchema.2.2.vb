@@ -664,7 +664,7 @@ Partial Public Class ConnectionSchema
                         Dim Row As DataRow = Table.Rows(j)
 
                         Dim RowType As Type
-                        RowType = ReturnColumnType(ReturnMDXDatatype(Row.Item(i)))
+                        RowType = ReturnColumnType(ReturnMDXDatatype(Row.Item(i).ToString))
                         ' Row 0 is never cleared when it holds "". It only sets the starting type.
                         If j > 0 Then
                             If Row.Item(i).ToString = "" Then

@@ -707,7 +707,7 @@ Partial Public Class ConnectionSchema
                     ' cell of a different type forces String.
                     If currentView.NullValueText = "" Then
                         Dim row = Table.Rows(l)
-                        Dim Celldata As String = row(i)
+                        Dim Celldata As String = row(i).ToString
 
                         Dim ColumnDataType As Type = ReturnColumnType(ReturnMDXDatatype(Celldata))
                         'Database Nulls are showing up in our measures text caption. As a result if we take something that is not supposed to be a decimal

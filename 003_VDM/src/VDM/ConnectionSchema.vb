@@ -454,7 +454,7 @@ Public Class ConnectionSchema
     ''' </summary>
     Private Function GetNodeLevelByID(MemberInfo As SeeQueryResults.MemberInfo(), NodeID As String) As SeeQueryResults.MemberInfo
         For I As Integer = 0 To MemberInfo.Count - 1
-            If MemberInfo(I)._ID.ToUpper.Replace("h:", "") = NodeID.ToUpper.Replace("d:", "") Then
+            If MemberInfo(I)._ID.ToUpper.Replace("H:", "") = NodeID.ToUpper.Replace("D:", "") Then
                 Return MemberInfo(I)
             End If
         Next
@@ -969,8 +969,10 @@ Public Class ConnectionSchema
                         Case OBJ_Info.Measures.Count = 0
                             TypeList.Add(GetType(Decimal))
                         Case Else
-                            ' A measure column is typed only when a view measure has the same
-                            ' name. Under Option Compare Text this name match ignores case.
+                            ' A measure column takes its type from a view measure with the same
+                            ' name, and stays Decimal otherwise. Under Option Compare Text this
+                            ' name match ignores case.
+                            Dim TypeCount As Integer = TypeList.Count
                             For K As Integer = 0 To OBJ_Info.Measures.Count - 1
                                 If OBJ_Info.Measures(K).Name = dt.Columns(I).ColumnName Then
                                     ' Codes 2 and 6 both map to Date. Any code not listed falls
@@ -992,6 +994,9 @@ Public Class ConnectionSchema
                                     Exit For
                                 End If
                             Next
+                            If TypeList.Count = TypeCount Then
+                                TypeList.Add(GetType(Decimal))
+                            End If
                     End Select
                 Else
                     ' Inference rule: the first row sets the type, later empty cells are cleared,
@@ -1005,9 +1010,8 @@ Public Class ConnectionSchema
                         ' same branch.
                         If OBJ_Info.NullValueText = "" Then
                             Dim CheckRow As DataRow = dt.Rows(J)
-                            ' CStr on a DBNull cell throws, and the catch then returns the untyped
-                            ' table.
-                            Dim ColumType As Type = GetCandidateTypeByString(ReturnLegalStringVariableAdmin(CStr(CheckRow.Item(I))))
+                            ' A DBNull cell reads as "", which classifies as String.
+                            Dim ColumType As Type = GetCandidateTypeByString(ReturnLegalStringVariableAdmin(CheckRow.Item(I).ToString))
 
                             ' The first row is never cleared, and an empty first value seeds
                             ' String. That makes the whole column String.
@@ -1042,10 +1046,10 @@ Public Class ConnectionSchema
                                         'if empty normalize with nothing
                                         dt.Rows(J).Item(I) = Nothing
                                     Else
-                                        ' Unlike the branch without null text, a mismatch here
-                                        ' takes the type of the later row instead of String.
+                                        ' As in the branch without null text, any mismatch here
+                                        ' forces String.
                                         If Not CurType Is ColumType Then
-                                            CurType = ColumType
+                                            CurType = GetType(String)
                                             Exit For
                                         End If
                                     End If
@@ -1442,7 +1446,7 @@ Public Class ConnectionSchema
     ''' </summary>
     Private Function GetNodeLevel(ByVal MemberInfo As SeeQueryResults.MemberInfo(), ByVal NodeID As String) As String
         For I As Integer = 0 To MemberInfo.Count - 1
-            If MemberInfo(I)._ID.ToUpper.Replace("h:", "") = NodeID.ToUpper.Replace("d:", "") Then
+            If MemberInfo(I)._ID.ToUpper.Replace("H:", "") = NodeID.ToUpper.Replace("D:", "") Then
                 Return MemberInfo(I).levelName
             End If
         Next
