@@ -107,7 +107,7 @@ Public Class CustomList
 
             Dim clipboardText As String = Clipboard.GetText(TextDataFormat.Text)
             If clipboardText.Contains(ChrW(13)) Then
-                clipboardText = clipboardText.Replace(ChrW(13), "")
+                clipboardText = clipboardText.Replace(vbCrLf, ChrW(13))
                 clipboardText = clipboardText.Replace(ChrW(10), "")
                 clipboardText = clipboardText.Replace(vbCrLf, "")
                 clipboardText = clipboardText.Replace(",", "")
@@ -148,7 +148,7 @@ Public Class CustomList
     Private Sub BtnPaste_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles BtnPaste.ItemClick
         Dim clipboardText As String = Clipboard.GetText(TextDataFormat.Text)
         If clipboardText.Contains(ChrW(13)) Then
-            clipboardText = clipboardText.Replace(ChrW(13), "")
+            clipboardText = clipboardText.Replace(vbCrLf, ChrW(13))
             clipboardText = clipboardText.Replace(ChrW(10), "")
             clipboardText = clipboardText.Replace(vbCrLf, "")
             clipboardText = clipboardText.Replace(",", "")
