@@ -131,6 +131,7 @@ Partial Public Class Insights
     Private Sub CreateTemplate(ByVal Page As InsightsPage, ByVal NavPage As DevExpress.XtraBars.Navigation.NavigationPage)
         ' Clearing first keeps a re-applied template from stacking on the old controls. Templates
         ' not matched below, including "6", leave the page empty.
+        DisposeControls(NavPage)
         NavPage.Controls.Clear()
         Select Case Page.Template
             Case "1"

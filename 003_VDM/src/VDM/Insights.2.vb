@@ -13,6 +13,9 @@ Partial Public Class Insights
 
         ' This removes the previous layout so that no panels from an earlier template stay under
         ' the new one.
+        For i As Integer = targetPage.Controls.Count - 1 To 0 Step -1
+            targetPage.Controls(i).Dispose()
+        Next
         targetPage.Controls.Clear()
 
         ' Every layout is rebuilt from scratch on an emptied page. A template value not handled
@@ -62,9 +65,8 @@ Partial Public Class Insights
                     locationCount += 1
 
                     AddHandler child.MouseClick, AddressOf ActivePaneChanged
-                    ' After the loop, the active target is whatever was created for the last
-                    ' child.
-                    activeSplitPanel = insightsPane
+                    ' After the loop, the active target is the last child panel.
+                    activeSplitPanel = child
                 Next
 
             Case cThemeVerticalSplit2 'Vertical Split Theme Template
