@@ -275,7 +275,7 @@ Partial Public Class Insights
                                                 Dim dtSortOnly As DataTable = execds.Tables(1).Copy
 
                                                 dtOnly.TableName = "myTable1"
-                                                dtSortOnly.TableName = "myTable1"
+                                                dtSortOnly.TableName = "myTable2"
 
                                                 tmpds.Tables.Add(dtOnly)
                                                 tmpds.Tables.Add(dtSortOnly)
@@ -370,7 +370,7 @@ Partial Public Class Insights
                                                             Dim dtSortOnly As DataTable = execds.Tables(1).Copy
 
                                                             dtOnly.TableName = "myTable1"
-                                                            dtSortOnly.TableName = "myTable1"
+                                                            dtSortOnly.TableName = "myTable2"
 
                                                             tmpds.Tables.Add(dtOnly)
                                                             tmpds.Tables.Add(dtSortOnly)
@@ -386,7 +386,7 @@ Partial Public Class Insights
                                                     Dim dtSortOnly As DataTable = execds.Tables(1).Copy
 
                                                     dtOnly.TableName = "myTable1"
-                                                    dtSortOnly.TableName = "myTable1"
+                                                    dtSortOnly.TableName = "myTable2"
 
                                                     tmpds.Tables.Add(dtOnly)
                                                     tmpds.Tables.Add(dtSortOnly)
@@ -476,7 +476,7 @@ Partial Public Class Insights
                                                             Dim dtSortOnly As DataTable = execds.Tables(1).Copy
 
                                                             dtOnly.TableName = "myTable1"
-                                                            dtSortOnly.TableName = "myTable1"
+                                                            dtSortOnly.TableName = "myTable2"
 
                                                             tmpds.Tables.Add(dtOnly)
                                                             tmpds.Tables.Add(dtSortOnly)
@@ -489,7 +489,7 @@ Partial Public Class Insights
                                                     Dim dtSortOnly As DataTable = execds.Tables(1).Copy
 
                                                     dtOnly.TableName = "myTable1"
-                                                    dtSortOnly.TableName = "myTable1"
+                                                    dtSortOnly.TableName = "myTable2"
 
                                                     tmpds.Tables.Add(dtOnly)
                                                     tmpds.Tables.Add(dtSortOnly)
