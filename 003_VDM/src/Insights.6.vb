@@ -30,19 +30,20 @@ Partial Public Class Insights
             ' straight on a page are not disposed here.
             For Each Contr In Page.Controls
                 For Each Ctrl In New System.Collections.ArrayList(CType(Contr, Control).Controls)
-                    ' The data source is disposed before its control. A missing or differently
-                    ' typed source throws at the cast, and the empty Catch moves on to the next
+                    ' The data source is disposed before its control. A grid, pivot or chart with
+                    ' a missing or differently typed source still has its control disposed; for
+                    ' the others such a source throws, and the empty Catch moves on to the next
                     ' control.
                     Try
                         'GridControls
                         If TypeOf (Ctrl) Is GridControl Then
-                            DirectCast(CType(Ctrl, GridControl).DataSource, DataTable).Dispose()
+                            TryCast(CType(Ctrl, GridControl).DataSource, DataTable)?.Dispose()
                             CType(Ctrl, GridControl).Dispose()
                         ElseIf TypeOf (Ctrl) Is PivotGridControl Then
-                            DirectCast(CType(Ctrl, PivotGridControl).DataSource, DataTable).Dispose()
+                            TryCast(CType(Ctrl, PivotGridControl).DataSource, DataTable)?.Dispose()
                             CType(Ctrl, PivotGridControl).Dispose()
                         ElseIf TypeOf (Ctrl) Is DevExpress.XtraCharts.ChartControl Then
-                            DirectCast(CType(Ctrl, DevExpress.XtraCharts.ChartControl).DataSource, DataSet).Dispose()
+                            TryCast(CType(Ctrl, DevExpress.XtraCharts.ChartControl).DataSource, DataSet)?.Dispose()
                             CType(Ctrl, DevExpress.XtraCharts.ChartControl).Dispose()
                         ElseIf TypeOf (Ctrl) Is DevExpress.XtraPrinting.Preview.DocumentViewer Then
                             Dim Report As XtraReport = CType(Ctrl, DevExpress.XtraPrinting.Preview.DocumentViewer).DocumentSource

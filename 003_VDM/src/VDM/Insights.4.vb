@@ -46,13 +46,13 @@ Partial Public Class Insights
                             ' Dispose skips the rest of that child's cleanup and the loop moves on
                             ' to the next child. The data source is disposed before the control
                             ' that shows it.
-                            CType(CType(ChildCtrl, GridControl).DataSource, DataTable).Dispose()
+                            TryCast(CType(ChildCtrl, GridControl).DataSource, DataTable)?.Dispose()
                             CType(ChildCtrl, GridControl).Dispose()
                         ElseIf TypeOf ChildCtrl Is PivotGridControl Then
-                            CType(CType(ChildCtrl, PivotGridControl).DataSource, DataTable).Dispose()
+                            TryCast(CType(ChildCtrl, PivotGridControl).DataSource, DataTable)?.Dispose()
                             CType(ChildCtrl, PivotGridControl).Dispose()
                         ElseIf TypeOf ChildCtrl Is ChartControl Then
-                            CType(CType(ChildCtrl, ChartControl).DataSource, DataSet).Dispose()
+                            TryCast(CType(ChildCtrl, ChartControl).DataSource, DataSet)?.Dispose()
                             CType(ChildCtrl, ChartControl).Dispose()
                         ElseIf TypeOf ChildCtrl Is DocumentViewer Then
                             Dim CTRlName As XtraReport = CType(CType(ChildCtrl, DocumentViewer).DocumentSource, XtraReport)
