@@ -47,10 +47,19 @@ Partial Public Class ListBox
 #End Region
 
 #Region "Methods"
+    Private Sub ClearItemControls()
+        Dim oldControls(Me.Controls.Count - 1) As Control
+        Me.Controls.CopyTo(oldControls, 0)
+        Me.Controls.Clear()
+        For Each ctrl As Control In oldControls
+            If TypeOf ctrl Is DevExpress.XtraEditors.LabelControl Then ctrl.Dispose()
+        Next
+    End Sub
+
     Public Sub UpdateItems()
         ' The list is rebuilt from scratch, and x and y are reset so layout starts again at the
         ' top. The first label sits 5 px down.
-        Me.Controls.Clear()
+        ClearItemControls()
         x = 0
         y = 5
         For Each item As VDMField In ItemCollection
@@ -121,7 +130,7 @@ Partial Public Class ListBox
     ''' and starts at y = 0.
     ''' </summary>
     Public Sub UpdateItems(IndexOnly)
-        Me.Controls.Clear()
+        ClearItemControls()
         x = 0
         y = 0
         For Each item As VDMField In ItemCollection
