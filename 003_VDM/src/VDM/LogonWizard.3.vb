@@ -345,6 +345,8 @@ Partial Public Class LogonWizard
                 e.Cancel = True
             End If
         Catch ex As Exception
+            e.Cancel = True
+            XtraMessageBox.Show(ex.Message)
         End Try
     End Sub
 
