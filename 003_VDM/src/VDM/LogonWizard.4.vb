@@ -24,7 +24,9 @@ Partial Public Class LogonWizard
                     sfdProfile.InitialDirectory = SharedFunctions.ProfilesDirectory & "Profiles\"
                     sfdProfile.Filter = "Profile files (*.prf)|*.prf"
                     Dim result As DialogResult = sfdProfile.ShowDialog()
-                    profileFileName = sfdProfile.FileName
+                    If result = DialogResult.OK Then
+                        profileFileName = sfdProfile.FileName
+                    End If
                 End If
 
                 If profileFileName <> "" Then
