@@ -51,8 +51,8 @@ Partial Public Class LogonWizard
 
                         ElseIf cmbConnectionType.Text = ConnectionType.Db2 Then
                             chkPrefix.Enabled = True
-                            ' Db2 takes the same port default as Oracle.
-                            txtPortSQLOracleCache.Text = OraclePortDefaultValue
+                            ' Db2 starts with an empty port box.
+                            txtPortSQLOracleCache.Text = ""
                             chkPrefix.Checked = True
                             ChkUseDataServiceConnector.Visible = True
                             TxtDataServiceConnector.Visible = True
@@ -121,6 +121,11 @@ Partial Public Class LogonWizard
                         ElseIf cmbConnectionType.Text = ConnectionType.Spark Then
                             chkPrefix.Enabled = True
                             chkPrefix.Checked = True
+                            txtPortSQLOracleCache.Text = ""
+                            ChkUseDataServiceConnector.Visible = False
+                            TxtDataServiceConnector.Visible = False
+                            TxtDataServiceAPIKey.Visible = False
+                            LblDataServiceAPIKey.Visible = False
 
 
                         ElseIf cmbConnectionType.Text = ConnectionType.MongoDB Then
