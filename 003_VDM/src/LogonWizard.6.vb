@@ -74,11 +74,9 @@ Partial Public Class LogonWizard
         Try
             OpenFileDialog1.Filter = "MS Access (*.mdb; *.accdb)|*.mdb; *.accdb"
             OpenFileDialog1.InitialDirectory = GlobalVars.VDMSettings.DefaultViewDirectory
-            ' FileName is reset first, so cancelling the dialog writes an empty string into
-            ' txtDatabaseAccess and clears the previous path.
+            ' FileName is reset first. A cancelled dialog leaves txtDatabaseAccess as it was.
             OpenFileDialog1.FileName = ""
-            OpenFileDialog1.ShowDialog()
-            txtDatabaseAccess.Text = OpenFileDialog1.FileName
+            If OpenFileDialog1.ShowDialog() = DialogResult.OK Then txtDatabaseAccess.Text = OpenFileDialog1.FileName
 
         Catch ex As Exception
 

@@ -59,11 +59,11 @@ Partial Public Class LogonWizard
     Try
       OpenFileDialog1.Filter = "MS-ACCESS Files (*.accdb)|*.accdb|All Files|*.*"
       OpenFileDialog1.InitialDirectory = LGV1.Globals.DefaultViewDirectory
-      ' FileName is reset before showing the dialog. A cancelled dialog then leaves it empty, and
-      ' the Access path box is cleared.
+      ' FileName is reset before showing the dialog. A cancelled dialog leaves the Access path box
+      ' as it was.
       OpenFileDialog1.FileName = ""
       Dim retVal = OpenFileDialog1.ShowDialog
-      txtDatabaseAccess.Text = OpenFileDialog1.FileName
+      If retVal = System.Windows.Forms.DialogResult.OK Then txtDatabaseAccess.Text = OpenFileDialog1.FileName
     Catch ex As Exception
 
     End Try
