@@ -94,7 +94,7 @@ Partial Public Class LogonWizard
     Private Sub sfdProfile_FileOk(sender As Object, e As CancelEventArgs) Handles sfdProfile.FileOk
         ' Only the name without folder or extension is checked; cancelling keeps the save dialog
         ' open so another name can be picked.
-        If (GetFileNameWithoutExtension(sfdProfile.FileName).Contains("backup")) Then
+        If (GetFileNameWithoutExtension(sfdProfile.FileName).IndexOf("backup", StringComparison.OrdinalIgnoreCase) >= 0) Then
             Dim re As DialogResult = XtraMessageBox.Show("Don't use the term 'backup' as part of your file name")
             e.Cancel = True
         End If
