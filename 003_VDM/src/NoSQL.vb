@@ -75,7 +75,7 @@ Public Class NoSQL
             If IsNothing(Result.Entities(0).Resolution) Then Exit Sub
             Dim TableName As String = Result.Entities(0).Resolution.Values(0)
             For i As Integer = 0 To Result.Entities.Count - 1
-                If Result.Entities(i).Type = "TableName" Then
+                If Result.Entities(i).Type = "TableName" AndAlso Not IsNothing(Result.Entities(i).Resolution) Then
                     VDMMain.AddReportTable(Result.Entities(i).Resolution.Values(0))
                 End If
             Next

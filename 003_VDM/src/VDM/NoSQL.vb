@@ -19,12 +19,14 @@ Public Class NoSQL
     ''' Because this is Shared, it reads and closes the default My.Forms instance, not Me.
     ''' </summary>
     Private Shared Async Sub Send()
-        Dim HC As New Net.Http.HttpClient
-        Dim J = My.Forms.NoSQL.TxtFields.Text
-        Dim FinalQuery As String = "https://westus.api.cognitive.microsoft.com/luis/v2.0/apps/YOUR_APP_ID?subscription-key=YOUR_SUBSCRIPTION_KEY&q=" & J
-        Dim MS As IO.Stream = Await HC.GetStreamAsync(FinalQuery)
-        Dim DCs As New DataContractJsonSerializer(GetType(QueryResult))
-        QR = DCs.ReadObject(MS)
+        Using HC As New Net.Http.HttpClient
+            Dim J = My.Forms.NoSQL.TxtFields.Text
+            Dim FinalQuery As String = "https://westus.api.cognitive.microsoft.com/luis/v2.0/apps/YOUR_APP_ID?subscription-key=YOUR_SUBSCRIPTION_KEY&q=" & Uri.EscapeDataString(J)
+            Using MS As IO.Stream = Await HC.GetStreamAsync(FinalQuery)
+                Dim DCs As New DataContractJsonSerializer(GetType(QueryResult))
+                QR = DCs.ReadObject(MS)
+            End Using
+        End Using
         ' Option Compare Text makes this match case-insensitively. Any other intent only closes
         ' the form.
         Select Case QR.TopScoringIntent.q
@@ -55,9 +57,10 @@ Public Class NoSQL
             Next
         Else
 
+            If QR.Entities(0).Resolution Is Nothing Then Return
             Dim PrimaryTable As String = QR.Entities(0).Resolution.s(0)
             For S = 0 To QR.Entities.Count - 1
-                If QR.Entities(S).Type = "DB.Fields" Then
+                If QR.Entities(S).Type = "DB.Fields" AndAlso QR.Entities(S).Resolution IsNot Nothing Then
                     VDMMain.AddReportTable(QR.Entities(S).Resolution.s(0))
                 End If
             Next
@@ -66,7 +69,9 @@ Public Class NoSQL
                 ' Every other resolved value becomes a field of the primary table, so "Orders" and
                 ' "Total" give "Orders->Total".
                 If Not QR.Entities(J).Resolution.s(0) = PrimaryTable AndAlso Not QR.Entities(J).Resolution.s(0) = "&&" Then
-                    Dim VDMFieldItem As ImageListBoxItem = New ImageListBoxItem With {.Value = PrimaryTable & "->" & QR.Entities(J).Resolution.s(0), .ImageIndex = GetVDMField(GetVDMTable(PrimaryTable), QR.Entities(J).Resolution.s(0)).DataTypeIndex}
+                    Dim FoundField As VDMField = GetVDMField(GetVDMTable(PrimaryTable), QR.Entities(J).Resolution.s(0))
+                    If FoundField Is Nothing Then Continue For
+                    Dim VDMFieldItem As ImageListBoxItem = New ImageListBoxItem With {.Value = PrimaryTable & "->" & QR.Entities(J).Resolution.s(0), .ImageIndex = FoundField.DataTypeIndex}
                     My.Forms.VDMMain.lstReportFields.Items.Add(VDMFieldItem)
                 End If
             Next
