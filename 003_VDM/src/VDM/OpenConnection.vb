@@ -14,12 +14,12 @@ Public Class OpenConnection
         End With
     End Sub
     Private Sub btnOpenConnection_Click(sender As Object, e As EventArgs) Handles btnOpenConnection.Click
-        ' Expects a selected item. The double-click handler also stores its text before closing.
-        Connection = lstConnections.SelectedItem.ToString
+        ' Stores the selected item's text, if any. The double-click handler also stores its text before closing.
+        If lstConnections.SelectedItem IsNot Nothing Then Connection = lstConnections.SelectedItem.ToString
         Close()
     End Sub
     Private Sub lstConnections_MouseDoubleClick(sender As Object, e As MouseEventArgs) Handles lstConnections.MouseDoubleClick
-        Connection = lstConnections.SelectedItem.ToString
+        If lstConnections.SelectedItem IsNot Nothing Then Connection = lstConnections.SelectedItem.ToString
         Close()
     End Sub
 End Class
