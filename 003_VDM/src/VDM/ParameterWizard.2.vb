@@ -178,9 +178,12 @@ Partial Public Class ParameterWizard
                     Main.DBConnections.ConnectionsInSearch.Add(schema)
                 End If
 
-                schema.FillDetail(dt, query)
-                schema.DConnection.Connection.Close()
-                Main.DBConnections.ConnectionsInSearch.Remove(schema)
+                Try
+                    schema.FillDetail(dt, query)
+                Finally
+                    schema.DConnection.Connection.Close()
+                    Main.DBConnections.ConnectionsInSearch.Remove(schema)
+                End Try
                 Main.SystemTracking(Main.TrackingLevel, CurrentReport.ViewName, "Closing Connection- " & schema.ConnectionName, False, "", "DetermineParameterEnableStatus", 27493, schema)
             Else
                 schema.FillDetail(dt, query)
