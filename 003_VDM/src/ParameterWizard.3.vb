@@ -462,12 +462,11 @@ Partial Public Class ParameterWizard
                         End If
                         FirstDynamic = True
                         ParameterValueResult = DynamicParameterQueryMetadata.PrepareValues(ParameterValueResult, DynamicQuery)
-                        ' This runs after the value set up above, so when DefaultValue is "" it
-                        ' replaces any saved Value, previous item or dynamic default with the
-                        ' first cell of the first row. An empty result leaves the earlier value in
-                        ' place.
+                        ' The first cell of the first row fills the editor only when DefaultValue
+                        ' is "" and nothing was set above from Value, the previous item or a
+                        ' dynamic default. An empty result leaves the earlier value in place.
                         If ParameterValueResult.Rows.Count > 0 Then
-                            If Parameter.DefaultValue = "" Then
+                            If Parameter.DefaultValue = "" AndAlso Convert.ToString(Txt.EditValue) = "" Then
                                 Txt.EditValue = ParameterValueResult.Rows(0)(0).ToString
                             End If
                         End If
@@ -1170,12 +1169,10 @@ Partial Public Class ParameterWizard
             If Parameter.Value = Parameter.DefaultQueryValue Then
                 Parameter.Value = ""
             End If
-            ' Unlike the other branches, a non-empty DefaultValue takes precedence here:
-            ' PreviousVariableItem or the default is used and the saved Value is ignored. The
-            ' saved Value is only read when DefaultValue is "".
-            If Parameter.DefaultValue <> "" Then
-                If Parameter.PreviousVariableItem <> "" Then
-                    ' Here PreviousVariableItem is used without checking VariableFilter.
+            ' A non-empty DefaultValue is used when there is no saved Value or VariableFilter is
+            ' set; under VariableFilter, PreviousVariableItem comes first.
+            If Parameter.DefaultValue <> "" AndAlso (Parameter.Value = "" OrElse Parameter.VariableFilter) Then
+                If Parameter.VariableFilter AndAlso Parameter.PreviousVariableItem <> "" Then
                     Dte.EditValue = Parameter.PreviousVariableItem
                 Else
                     If Parameter.DynamicDefaultValue Then

@@ -550,11 +550,10 @@ Partial Public Class ParameterWizard
 
                         'for default: use the first value returned by the query
                         If value.Rows.Count > 0 Then
-                            ' This overwrites whatever was set above from Value,
-                            ' PreviousVariableItem or a dynamic default. Only a non-empty
-                            ' DefaultValue stops the first query row from taking over. With zero
-                            ' rows the earlier value stays.
-                            If Parameter.DefaultValue = "" Then
+                            ' The first query row fills the editor only when DefaultValue is
+                            ' empty and nothing was set above from Value, PreviousVariableItem or
+                            ' a dynamic default. With zero rows the earlier value stays.
+                            If Parameter.DefaultValue = "" AndAlso Convert.ToString(txt.EditValue) = "" Then
                                 txt.EditValue = value.Rows(0).Item(0).ToString
                             End If
                         End If
@@ -1390,13 +1389,14 @@ Partial Public Class ParameterWizard
                 objparameterpagelist.Add(dte)
             End If
             If Parameter.Value = Parameter.DefaultQueryValue Then Parameter.Value = ""
-            ' In the date branch, DefaultValue, not Value, picks the path. Whenever a default
-            ' exists, Parameter.Value is ignored. The order tried is PreviousVariableItem, then a
-            ' dynamic default, then reserved-word expansion, then the raw DefaultValue.
-            If Parameter.DefaultValue <> "" Then
+            ' In the date branch, a default is used when one exists and there is no saved Value
+            ' or VariableFilter is set. The order tried is PreviousVariableItem under
+            ' VariableFilter, then a dynamic default, then reserved-word expansion, then the raw
+            ' DefaultValue.
+            If Parameter.DefaultValue <> "" AndAlso (Parameter.Value = "" OrElse Parameter.VariableFilter) Then
 
                 'check if Parameter.DefaultValue = preivousvariableitem
-                If Parameter.PreviousVariableItem <> "" Then
+                If Parameter.VariableFilter AndAlso Parameter.PreviousVariableItem <> "" Then
                     dte.EditValue = Parameter.PreviousVariableItem
                 Else
                     'checking if the parameter is a dynamic default value
@@ -1448,7 +1448,7 @@ Partial Public Class ParameterWizard
             Else
 
 
-                ' This is only reached when DefaultValue is empty, so with no Value the editor is
+                ' With no Value this is only reached when DefaultValue is empty, so the editor is
                 ' given an empty string.
                 If Parameter.Value = "" Then
                     dte.EditValue = Parameter.DefaultValue
