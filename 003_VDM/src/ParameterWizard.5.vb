@@ -368,9 +368,9 @@ Partial Public Class ParameterWizard
 
     ''' <summary>
     ''' Returns True when a parameter named ParameterName (ignoring "?") has a Value equal to
-    ''' ParameterValue. ObjectIdentifier is removed from the Value first unless DataType is "None".
-    ''' Option Compare Text makes the match case-insensitive. Returns False when nothing matches or
-    ''' an error occurs.
+    ''' ParameterValue. A non-empty ObjectIdentifier is removed from the Value first unless DataType
+    ''' is "None". Option Compare Text makes the match case-insensitive. Returns False when nothing
+    ''' matches or an error occurs.
     ''' </summary>
     Private Function CheckForEnabled(ByVal SortedParameters As List(Of ViewParameter), ByVal ParameterName As String, ByVal ParameterValue As String) As Boolean
         Try
@@ -378,7 +378,7 @@ Partial Public Class ParameterWizard
                 Dim aParam As ViewParameter = SortedParameters(i)
                 Dim TempText As String
                 TempText = aParam.Value
-                If aParam.DataType <> "None" Then
+                If aParam.DataType <> "None" AndAlso aParam.ObjectIdentifier <> "" Then
                     TempText = TempText.Replace(aParam.ObjectIdentifier, "")
                 End If
                 If aParam.Name.Replace("?", "") = ParameterName And TempText = ParameterValue Then Return True

@@ -111,7 +111,7 @@ Partial Public Class SchedulerWizard
 			Dim LoopParameterValue As String = LoopParameter.Value
 			' For typed parameters the ObjectIdentifier text is removed from the value before
 			' comparing. Values of DataType "None" are compared as stored.
-			If Not LoopParameter.DataType = "None" Then
+			If Not LoopParameter.DataType = "None" AndAlso LoopParameter.ObjectIdentifier <> "" Then
 				LoopParameterValue = LoopParameterValue.Replace(LoopParameter.ObjectIdentifier, "")
 			End If
 			' And does not short-circuit, so both sides are evaluated for every parameter.

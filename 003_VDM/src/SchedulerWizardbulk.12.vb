@@ -187,7 +187,7 @@ Partial Public Class SchedulerWizardbulk
             Dim tempparmvalue As String = parameter.Value
             ' Unless the type is "None", ObjectIdentifier is removed from the value before
             ' comparing, so only the bare value is matched.
-            If Not parameter.DataType = "None" Then
+            If Not parameter.DataType = "None" AndAlso parameter.ObjectIdentifier <> "" Then
                 tempparmvalue = tempparmvalue.Replace(parameter.ObjectIdentifier, "")
             End If
 

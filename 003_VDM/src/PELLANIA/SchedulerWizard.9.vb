@@ -221,7 +221,7 @@ Partial Public Class SchedulerWizard
     Private Function CheckEnabledParameter(ViewParameters As List(Of ViewParameter), ParameterName As String, ParameterValue As String) As Boolean
         For x As Integer = 0 To ViewParameters.Count - 1
             Dim VP As ViewParameter = ViewParameters(x)
-            If VP.Name.Replace(ObjectIdentifier, "") = ParameterName And VP.Value.Replace(VP.ObjectIdentifier, "") = ParameterValue Then
+            If VP.Name.Replace(ObjectIdentifier, "") = ParameterName And If(VP.ObjectIdentifier = "", VP.Value, VP.Value.Replace(VP.ObjectIdentifier, "")) = ParameterValue Then
                 Return True
             End If
         Next

@@ -123,7 +123,7 @@ Partial Public Class SchedulerWizardbulk
             Dim Parametercontrol As ViewParameter = prameterlist(idx)
             ' Names are compared without "-LOS-" and values without the parameter's
             ' ObjectIdentifier. "And" evaluates both sides, so Value is always read.
-            If Parametercontrol.Name.Replace("-LOS-", "") = EnabledByParameter And Parametercontrol.Value.Replace(Parametercontrol.ObjectIdentifier, "") = ParameterValue Then
+            If Parametercontrol.Name.Replace("-LOS-", "") = EnabledByParameter And If(Parametercontrol.ObjectIdentifier = "", Parametercontrol.Value, Parametercontrol.Value.Replace(Parametercontrol.ObjectIdentifier, "")) = ParameterValue Then
                 Return True
             End If
         Next

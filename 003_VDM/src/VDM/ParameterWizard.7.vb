@@ -175,7 +175,7 @@ Partial Public Class ParameterWizard
                 Dim Parameter As ViewParameter = ParameterList(p)
                 If Parameter Is Nothing Then
                     Parameter = New ViewParameter With {
-                        .Name = Parameter.Name,
+                        .Name = "",
                         .PromptPage = 1
                     }
                 End If
@@ -242,7 +242,7 @@ Partial Public Class ParameterWizard
                 Dim Parameter As ViewParameter = Parameters(p)
                 ' Option Compare Text makes both comparisons case-insensitive. The stored value is
                 ' compared after removing its ObjectIdentifier.
-                If Parameter.Name.Replace("@", "") = ParameterName And Parameter.Value.Replace(Parameter.ObjectIdentifier, "") = ParameterValue Then
+                If Parameter.Name.Replace("@", "") = ParameterName And If(String.IsNullOrEmpty(Parameter.ObjectIdentifier), Parameter.Value, Parameter.Value.Replace(Parameter.ObjectIdentifier, "")) = ParameterValue Then
                     Return True
                 End If
             Next
