@@ -188,7 +188,7 @@ Partial Public Class ParameterWizard
             End If
 
         Catch ex As Exception
-
+            XtraMessageBox.Show("The view could not be loaded: " & ex.Message, "Select Parameters")
         End Try
 
     End Sub
