@@ -82,18 +82,23 @@ Public Class ReportField
             Dim Formula, FormulaName As String
             Formula = "" : FormulaName = ""
 
+            Dim Offset As Integer = 5
             If Value.Contains(": {") Then
                 I = Value.IndexOf(": {")
+                Offset = 4
             ElseIf Value.Contains(":  {") Then
                 I = Value.IndexOf(":  {")
+                Offset = 5
             ElseIf Value.Contains(":   {") Then
                 I = Value.IndexOf(":   {")
+                Offset = 6
             ElseIf Value.Contains(":    {") Then
                 I = Value.IndexOf(":    {")
+                Offset = 7
             End If
 
             FormulaName = Mid(Value, 1, I)
-            Formula = Mid(Value, I + 5, Value.Length)
+            Formula = Mid(Value, I + Offset, Value.Length)
 
             _CustomFunction = FormulaName.Replace("@", "")
             _Field = Formula
