@@ -46,14 +46,14 @@ Partial Public Class SchedulerExecution
                             If Details.UsePreviewExport Then
                                 ' A new PrintingSystem and CompositeLink are built for every
                                 ' format, so no document state is shared between exports.
-                                Dim l As New DevExpress.XtraPrintingLinks.CompositeLink(New DevExpress.XtraPrinting.PrintingSystem())
-                                Dim plink1 As New DevExpress.XtraPrinting.PrintableComponentLink()
-                                ' The link wraps the grid control, VDMMain.dvgReportResults, not
-                                ' GlobalVars.DvgReportResultsColumnView, which the non-preview
-                                ' path uses.
-                                plink1.Component = VDMMain.dvgReportResults
-                                l.Links.Add(plink1)
-                                l.ExportToCsv(strFN, Details.CSV.Options)
+                                Using ps As New DevExpress.XtraPrinting.PrintingSystem(), l As New DevExpress.XtraPrintingLinks.CompositeLink(ps), plink1 As New DevExpress.XtraPrinting.PrintableComponentLink()
+                                    ' The link wraps the grid control, VDMMain.dvgReportResults, not
+                                    ' GlobalVars.DvgReportResultsColumnView, which the non-preview
+                                    ' path uses.
+                                    plink1.Component = VDMMain.dvgReportResults
+                                    l.Links.Add(plink1)
+                                    l.ExportToCsv(strFN, Details.CSV.Options)
+                                End Using
                             Else
                                 GlobalVars.DvgReportResultsColumnView.ExportToCsv(strFN, Details.CSV.Options)
                             End If
@@ -80,11 +80,11 @@ Partial Public Class SchedulerExecution
                             ' FName, attach, optionally email, then log.
                             Dim strFN As String = CreateFileName(Details.FileName, Details.ExportLocation, Details.AddDateBefore, Details.AddDateAfter, Details.DateFormat, ".docx", Details.DateValue)
                             If Details.UsePreviewExport Then
-                                Dim l As New DevExpress.XtraPrintingLinks.CompositeLink(New DevExpress.XtraPrinting.PrintingSystem())
-                                Dim plink1 As New DevExpress.XtraPrinting.PrintableComponentLink()
-                                plink1.Component = VDMMain.dvgReportResults
-                                l.Links.Add(plink1)
-                                l.ExportToDocx(strFN, Details.DOCX.Options)
+                                Using ps As New DevExpress.XtraPrinting.PrintingSystem(), l As New DevExpress.XtraPrintingLinks.CompositeLink(ps), plink1 As New DevExpress.XtraPrinting.PrintableComponentLink()
+                                    plink1.Component = VDMMain.dvgReportResults
+                                    l.Links.Add(plink1)
+                                    l.ExportToDocx(strFN, Details.DOCX.Options)
+                                End Using
                             Else
                                 GlobalVars.DvgReportResultsColumnView.ExportToDocx(strFN, Details.DOCX.Options)
                             End If
@@ -103,11 +103,11 @@ Partial Public Class SchedulerExecution
                             ' Same sequence as the CSV block, with the .html extension.
                             Dim strFN As String = CreateFileName(Details.FileName, Details.ExportLocation, Details.AddDateBefore, Details.AddDateAfter, Details.DateFormat, ".html", Details.DateValue)
                             If Details.UsePreviewExport Then
-                                Dim l As New DevExpress.XtraPrintingLinks.CompositeLink(New DevExpress.XtraPrinting.PrintingSystem())
-                                Dim plink1 As New DevExpress.XtraPrinting.PrintableComponentLink()
-                                plink1.Component = VDMMain.dvgReportResults
-                                l.Links.Add(plink1)
-                                l.ExportToHtml(strFN, Details.HTML.Options)
+                                Using ps As New DevExpress.XtraPrinting.PrintingSystem(), l As New DevExpress.XtraPrintingLinks.CompositeLink(ps), plink1 As New DevExpress.XtraPrinting.PrintableComponentLink()
+                                    plink1.Component = VDMMain.dvgReportResults
+                                    l.Links.Add(plink1)
+                                    l.ExportToHtml(strFN, Details.HTML.Options)
+                                End Using
                             Else
                                 GlobalVars.DvgReportResultsColumnView.ExportToHtml(strFN, Details.HTML.Options)
                             End If
@@ -126,11 +126,11 @@ Partial Public Class SchedulerExecution
                             ' Same sequence as the CSV block, with the .mht extension.
                             Dim strFN As String = CreateFileName(Details.FileName, Details.ExportLocation, Details.AddDateBefore, Details.AddDateAfter, Details.DateFormat, ".mht", Details.DateValue)
                             If Details.UsePreviewExport Then
-                                Dim l As New DevExpress.XtraPrintingLinks.CompositeLink(New DevExpress.XtraPrinting.PrintingSystem())
-                                Dim plink1 As New DevExpress.XtraPrinting.PrintableComponentLink()
-                                plink1.Component = VDMMain.dvgReportResults
-                                l.Links.Add(plink1)
-                                l.ExportToMht(strFN, Details.MHT.Options)
+                                Using ps As New DevExpress.XtraPrinting.PrintingSystem(), l As New DevExpress.XtraPrintingLinks.CompositeLink(ps), plink1 As New DevExpress.XtraPrinting.PrintableComponentLink()
+                                    plink1.Component = VDMMain.dvgReportResults
+                                    l.Links.Add(plink1)
+                                    l.ExportToMht(strFN, Details.MHT.Options)
+                                End Using
                             Else
                                 GlobalVars.DvgReportResultsColumnView.ExportToMht(strFN, Details.MHT.Options)
                             End If
@@ -149,11 +149,11 @@ Partial Public Class SchedulerExecution
                             ' Same sequence as the CSV block, with the .pdf extension.
                             Dim strFN As String = CreateFileName(Details.FileName, Details.ExportLocation, Details.AddDateBefore, Details.AddDateAfter, Details.DateFormat, ".pdf", Details.DateValue)
                             If Details.UsePreviewExport Then
-                                Dim l As New DevExpress.XtraPrintingLinks.CompositeLink(New DevExpress.XtraPrinting.PrintingSystem())
-                                Dim plink1 As New DevExpress.XtraPrinting.PrintableComponentLink()
-                                plink1.Component = VDMMain.dvgReportResults
-                                l.Links.Add(plink1)
-                                l.ExportToPdf(strFN, Details.PDF.Options)
+                                Using ps As New DevExpress.XtraPrinting.PrintingSystem(), l As New DevExpress.XtraPrintingLinks.CompositeLink(ps), plink1 As New DevExpress.XtraPrinting.PrintableComponentLink()
+                                    plink1.Component = VDMMain.dvgReportResults
+                                    l.Links.Add(plink1)
+                                    l.ExportToPdf(strFN, Details.PDF.Options)
+                                End Using
                             Else
                                 GlobalVars.DvgReportResultsColumnView.ExportToPdf(strFN, Details.PDF.Options)
                             End If
@@ -172,11 +172,11 @@ Partial Public Class SchedulerExecution
                             ' Same sequence as the CSV block, with the .rtf extension.
                             Dim strFN As String = CreateFileName(Details.FileName, Details.ExportLocation, Details.AddDateBefore, Details.AddDateAfter, Details.DateFormat, ".rtf", Details.DateValue)
                             If Details.UsePreviewExport Then
-                                Dim l As New DevExpress.XtraPrintingLinks.CompositeLink(New DevExpress.XtraPrinting.PrintingSystem())
-                                Dim plink1 As New DevExpress.XtraPrinting.PrintableComponentLink()
-                                plink1.Component = VDMMain.dvgReportResults
-                                l.Links.Add(plink1)
-                                l.ExportToRtf(strFN, Details.RTF.Options)
+                                Using ps As New DevExpress.XtraPrinting.PrintingSystem(), l As New DevExpress.XtraPrintingLinks.CompositeLink(ps), plink1 As New DevExpress.XtraPrinting.PrintableComponentLink()
+                                    plink1.Component = VDMMain.dvgReportResults
+                                    l.Links.Add(plink1)
+                                    l.ExportToRtf(strFN, Details.RTF.Options)
+                                End Using
                             Else
                                 GlobalVars.DvgReportResultsColumnView.ExportToRtf(strFN, Details.RTF.Options)
                             End If
@@ -195,11 +195,11 @@ Partial Public Class SchedulerExecution
                             ' Same sequence as the CSV block, with the .txt extension.
                             Dim strFN As String = CreateFileName(Details.FileName, Details.ExportLocation, Details.AddDateBefore, Details.AddDateAfter, Details.DateFormat, ".txt", Details.DateValue)
                             If Details.UsePreviewExport Then
-                                Dim l As New DevExpress.XtraPrintingLinks.CompositeLink(New DevExpress.XtraPrinting.PrintingSystem())
-                                Dim plink1 As New DevExpress.XtraPrinting.PrintableComponentLink()
-                                plink1.Component = VDMMain.dvgReportResults
-                                l.Links.Add(plink1)
-                                l.ExportToText(strFN, Details.Text.Options)
+                                Using ps As New DevExpress.XtraPrinting.PrintingSystem(), l As New DevExpress.XtraPrintingLinks.CompositeLink(ps), plink1 As New DevExpress.XtraPrinting.PrintableComponentLink()
+                                    plink1.Component = VDMMain.dvgReportResults
+                                    l.Links.Add(plink1)
+                                    l.ExportToText(strFN, Details.Text.Options)
+                                End Using
                             Else
                                 GlobalVars.DvgReportResultsColumnView.ExportToText(strFN, Details.Text.Options)
                             End If
@@ -221,11 +221,11 @@ Partial Public Class SchedulerExecution
                             Details.XLSX.Options.EncryptionOptions.Password = Details.XLSX.Options.EncryptionOptions.Password
                             Details.XLSX.Options.EncryptionOptions.Type = Details.XLSX.Options.EncryptionOptions.Type
                             If Details.UsePreviewExport Then
-                                Dim l As New DevExpress.XtraPrintingLinks.CompositeLink(New DevExpress.XtraPrinting.PrintingSystem())
-                                Dim plink1 As New DevExpress.XtraPrinting.PrintableComponentLink()
-                                plink1.Component = VDMMain.dvgReportResults
-                                l.Links.Add(plink1)
-                                l.ExportToXlsx(strFN, Details.XLSX.Options)
+                                Using ps As New DevExpress.XtraPrinting.PrintingSystem(), l As New DevExpress.XtraPrintingLinks.CompositeLink(ps), plink1 As New DevExpress.XtraPrinting.PrintableComponentLink()
+                                    plink1.Component = VDMMain.dvgReportResults
+                                    l.Links.Add(plink1)
+                                    l.ExportToXlsx(strFN, Details.XLSX.Options)
+                                End Using
                             Else
                                 GlobalVars.DvgReportResultsColumnView.ExportToXlsx(strFN, Details.XLSX.Options)
                             End If
@@ -249,11 +249,11 @@ Partial Public Class SchedulerExecution
                             Dim ProtectOptions = XlsOptionsForExport(Details.XLS)
 
                             If Details.UsePreviewExport Then
-                                Dim l As New DevExpress.XtraPrintingLinks.CompositeLink(New DevExpress.XtraPrinting.PrintingSystem())
-                                Dim plink1 As New DevExpress.XtraPrinting.PrintableComponentLink()
-                                plink1.Component = VDMMain.dvgReportResults
-                                l.Links.Add(plink1)
-                                l.ExportToXls(strFN, ProtectOptions)
+                                Using ps As New DevExpress.XtraPrinting.PrintingSystem(), l As New DevExpress.XtraPrintingLinks.CompositeLink(ps), plink1 As New DevExpress.XtraPrinting.PrintableComponentLink()
+                                    plink1.Component = VDMMain.dvgReportResults
+                                    l.Links.Add(plink1)
+                                    l.ExportToXls(strFN, ProtectOptions)
+                                End Using
                             Else
                                 GlobalVars.DvgReportResultsColumnView.ExportToXls(strFN, ProtectOptions)
                             End If

@@ -46,13 +46,17 @@ Partial Public Class SchedulerExecution
 
                                 Dim ItemComposite As New CompositeLink(New PrintingSystem())
                                 Dim ItemResults As New DevExpress.XtraPrinting.PrintableComponentLink
-                                ' The component is the results grid on the main form instance, not
-                                ' the column view used on the direct path. That form's grid must
-                                ' already hold the alert results when this runs.
-                                ItemResults.Component = My.Forms.VDMMain.dvgReportResults
-                                Dim ItemReports = ItemComposite.Links.Add(ItemResults)
+                                Try
+                                    ' The component is the results grid on the main form instance, not
+                                    ' the column view used on the direct path. That form's grid must
+                                    ' already hold the alert results when this runs.
+                                    ItemResults.Component = My.Forms.VDMMain.dvgReportResults
+                                    Dim ItemReports = ItemComposite.Links.Add(ItemResults)
 
-                                ItemComposite.ExportToCsv(sExportFileName, oExportScheduler.CSV.Options)
+                                    ItemComposite.ExportToCsv(sExportFileName, oExportScheduler.CSV.Options)
+                                Finally
+                                    DisposePreviewLinks(ItemComposite, ItemResults)
+                                End Try
                             Else
                                 DvgReportResultsColumnView.ExportToCsv(sExportFileName, oExportScheduler.CSV.Options)
                             End If
@@ -89,9 +93,13 @@ Partial Public Class SchedulerExecution
                             If oExportScheduler.UsePreviewExport = True Then
                                 Dim ItemComposite As New CompositeLink(New PrintingSystem())
                                 Dim ItemResults As New DevExpress.XtraPrinting.PrintableComponentLink
-                                ItemResults.Component = My.Forms.VDMMain.dvgReportResults
-                                Dim ItemReports = ItemComposite.Links.Add(ItemResults)
-                                ItemComposite.ExportToDocx(sExportFileName, oExportScheduler.DOCX.Options)
+                                Try
+                                    ItemResults.Component = My.Forms.VDMMain.dvgReportResults
+                                    Dim ItemReports = ItemComposite.Links.Add(ItemResults)
+                                    ItemComposite.ExportToDocx(sExportFileName, oExportScheduler.DOCX.Options)
+                                Finally
+                                    DisposePreviewLinks(ItemComposite, ItemResults)
+                                End Try
                             Else
                                 DvgReportResultsColumnView.ExportToDocx(sExportFileName, oExportScheduler.DOCX.Options)
                             End If
@@ -114,9 +122,13 @@ Partial Public Class SchedulerExecution
                             If oExportScheduler.UsePreviewExport = True Then
                                 Dim ItemComposite As New CompositeLink(New PrintingSystem())
                                 Dim ItemResults As New DevExpress.XtraPrinting.PrintableComponentLink
-                                ItemResults.Component = My.Forms.VDMMain.dvgReportResults
-                                Dim ItemReports = ItemComposite.Links.Add(ItemResults)
-                                ItemComposite.ExportToHtml(sExportFileName, oExportScheduler.HTML.Options)
+                                Try
+                                    ItemResults.Component = My.Forms.VDMMain.dvgReportResults
+                                    Dim ItemReports = ItemComposite.Links.Add(ItemResults)
+                                    ItemComposite.ExportToHtml(sExportFileName, oExportScheduler.HTML.Options)
+                                Finally
+                                    DisposePreviewLinks(ItemComposite, ItemResults)
+                                End Try
                             Else
                                 DvgReportResultsColumnView.ExportToHtml(sExportFileName, oExportScheduler.HTML.Options)
                             End If
@@ -140,9 +152,13 @@ Partial Public Class SchedulerExecution
                             If oExportScheduler.UsePreviewExport = True Then
                                 Dim ItemComposite As New CompositeLink(New PrintingSystem())
                                 Dim ItemResults As New DevExpress.XtraPrinting.PrintableComponentLink
-                                ItemResults.Component = My.Forms.VDMMain.dvgReportResults
-                                Dim ItemReports = ItemComposite.Links.Add(ItemResults)
-                                ItemComposite.ExportToMht(sExportFileName, oExportScheduler.MHT.Options)
+                                Try
+                                    ItemResults.Component = My.Forms.VDMMain.dvgReportResults
+                                    Dim ItemReports = ItemComposite.Links.Add(ItemResults)
+                                    ItemComposite.ExportToMht(sExportFileName, oExportScheduler.MHT.Options)
+                                Finally
+                                    DisposePreviewLinks(ItemComposite, ItemResults)
+                                End Try
                             Else
                                 DvgReportResultsColumnView.ExportToMht(sExportFileName, oExportScheduler.MHT.Options)
                             End If
@@ -166,9 +182,13 @@ Partial Public Class SchedulerExecution
                             If oExportScheduler.UsePreviewExport = True Then
                                 Dim ItemComposite As New CompositeLink(New PrintingSystem())
                                 Dim ItemResults As New DevExpress.XtraPrinting.PrintableComponentLink
-                                ItemResults.Component = My.Forms.VDMMain.dvgReportResults
-                                ItemComposite.Links.Add(ItemResults)
-                                ItemComposite.ExportToPdf(sExportFileName, oExportScheduler.PDF.Options)
+                                Try
+                                    ItemResults.Component = My.Forms.VDMMain.dvgReportResults
+                                    ItemComposite.Links.Add(ItemResults)
+                                    ItemComposite.ExportToPdf(sExportFileName, oExportScheduler.PDF.Options)
+                                Finally
+                                    DisposePreviewLinks(ItemComposite, ItemResults)
+                                End Try
                             Else
                                 DvgReportResultsColumnView.ExportToPdf(sExportFileName, oExportScheduler.PDF.Options)
                             End If
@@ -191,9 +211,13 @@ Partial Public Class SchedulerExecution
                             If oExportScheduler.UsePreviewExport = True Then
                                 Dim ItemComposite As New CompositeLink(New PrintingSystem())
                                 Dim ItemResults As New DevExpress.XtraPrinting.PrintableComponentLink
-                                ItemResults.Component = My.Forms.VDMMain.dvgReportResults
-                                Dim ItemReports = ItemComposite.Links.Add(ItemResults)
-                                ItemComposite.ExportToRtf(sExportFileName, oExportScheduler.RTF.Options)
+                                Try
+                                    ItemResults.Component = My.Forms.VDMMain.dvgReportResults
+                                    Dim ItemReports = ItemComposite.Links.Add(ItemResults)
+                                    ItemComposite.ExportToRtf(sExportFileName, oExportScheduler.RTF.Options)
+                                Finally
+                                    DisposePreviewLinks(ItemComposite, ItemResults)
+                                End Try
                             Else
                                 DvgReportResultsColumnView.ExportToRtf(sExportFileName, oExportScheduler.RTF.Options)
                             End If
@@ -216,9 +240,13 @@ Partial Public Class SchedulerExecution
                             If oExportScheduler.UsePreviewExport = True Then
                                 Dim ItemComposite As New CompositeLink(New PrintingSystem())
                                 Dim ItemResults As New DevExpress.XtraPrinting.PrintableComponentLink
-                                ItemResults.Component = My.Forms.VDMMain.dvgReportResults
-                                Dim ItemReports = ItemComposite.Links.Add(ItemResults)
-                                ItemComposite.ExportToText(sExportFileName, oExportScheduler.Text.Options)
+                                Try
+                                    ItemResults.Component = My.Forms.VDMMain.dvgReportResults
+                                    Dim ItemReports = ItemComposite.Links.Add(ItemResults)
+                                    ItemComposite.ExportToText(sExportFileName, oExportScheduler.Text.Options)
+                                Finally
+                                    DisposePreviewLinks(ItemComposite, ItemResults)
+                                End Try
                             Else
                                 DvgReportResultsColumnView.ExportToText(sExportFileName, oExportScheduler.Text.Options)
                             End If
@@ -249,9 +277,13 @@ Partial Public Class SchedulerExecution
                             If oExportScheduler.UsePreviewExport = True Then
                                 Dim ItemComposite As New CompositeLink(New PrintingSystem())
                                 Dim ItemResults As New DevExpress.XtraPrinting.PrintableComponentLink
-                                ItemResults.Component = My.Forms.VDMMain.dvgReportResults
-                                Dim ItemReports = ItemComposite.Links.Add(ItemResults)
-                                ItemComposite.ExportToXlsx(sExportFileName, oXLSXOptions)
+                                Try
+                                    ItemResults.Component = My.Forms.VDMMain.dvgReportResults
+                                    Dim ItemReports = ItemComposite.Links.Add(ItemResults)
+                                    ItemComposite.ExportToXlsx(sExportFileName, oXLSXOptions)
+                                Finally
+                                    DisposePreviewLinks(ItemComposite, ItemResults)
+                                End Try
                             Else
                                 DvgReportResultsColumnView.ExportToXlsx(sExportFileName, oXLSXOptions)
                             End If
@@ -284,9 +316,13 @@ Partial Public Class SchedulerExecution
                             If oExportScheduler.UsePreviewExport = True Then
                                 Dim ItemComposite As New CompositeLink(New PrintingSystem())
                                 Dim ItemResults As New DevExpress.XtraPrinting.PrintableComponentLink
-                                ItemResults.Component = My.Forms.VDMMain.dvgReportResults
-                                ItemComposite.Links.Add(ItemResults)
-                                ItemComposite.ExportToXls(sExportFileName, oXLSOptions)
+                                Try
+                                    ItemResults.Component = My.Forms.VDMMain.dvgReportResults
+                                    ItemComposite.Links.Add(ItemResults)
+                                    ItemComposite.ExportToXls(sExportFileName, oXLSOptions)
+                                Finally
+                                    DisposePreviewLinks(ItemComposite, ItemResults)
+                                End Try
                             Else
                                 DvgReportResultsColumnView.ExportToXls(sExportFileName, oXLSOptions)
                             End If
@@ -314,6 +350,13 @@ Partial Public Class SchedulerExecution
             ' logging itself depends on oVDMAlerts.SchedulerJob being set.
             LogAuditTrail(sDBMS, oVDMAlerts.SchedulerJob.Job.JobName, ex.Message, False, "", My.Resources.vdm30, 3010, CurrentOracleConnection.ReturnConnection(CurrentOracleConnection.SelectedConnection))
         End Try
+    End Sub
+
+    Private Sub DisposePreviewLinks(ByVal oComposite As CompositeLink, ByVal oResults As PrintableComponentLink)
+        Dim oPrintingSystem As IDisposable = oComposite.PrintingSystem
+        oResults.Dispose()
+        oComposite.Dispose()
+        If oPrintingSystem IsNot Nothing Then oPrintingSystem.Dispose()
     End Sub
 
 End Class
