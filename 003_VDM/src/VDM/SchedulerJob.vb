@@ -103,16 +103,16 @@ Public Class SchedulerJob
         ' StreamWriter(path) creates or overwrites the file, so the settings always start a fresh
         ' file.
         Dim oFile As New StreamWriter(moFileName)
-        oFile.Write("'VDMSchedule" & Application.ProductVersion & vbCrLf)
-        oFile.Write("SendMasterEmail|" & mblnSendMasterEmail & vbCrLf)
-        oFile.Write("Email|" & mstrEmail & vbCrLf)
-        oFile.Write("EmailTo|" & mstrEmailTo & vbCrLf)
-        oFile.Write("EmailCC|" & mstrEmailCC & vbCrLf)
-        oFile.Write("EmailSubject|" & mstrEmailSubject & vbCrLf)
+        oFile.Write("'VDMSchedule||" & Application.ProductVersion & vbCrLf)
+        oFile.Write("SendMasterEmail||" & mblnSendMasterEmail & vbCrLf)
+        oFile.Write("Email||" & mstrEmail & vbCrLf)
+        oFile.Write("EmailTo||" & mstrEmailTo & vbCrLf)
+        oFile.Write("EmailCC||" & mstrEmailCC & vbCrLf)
+        oFile.Write("EmailSubject||" & mstrEmailSubject & vbCrLf)
         ' Line breaks in the body become "~~" so it stays on one line, and Open turns "~~" back
         ' into line breaks. A body that already held "~~" comes back with a break there. Other
         ' values are written as they are and must not contain line breaks or "|".
-        oFile.Write("EmailBody|" & mstrMailBody.Replace(vbCrLf, "~~") & vbCrLf)
+        oFile.Write("EmailBody||" & mstrMailBody.Replace(vbCrLf, "~~") & vbCrLf)
         oFile.Close()
         ' The writer is closed before the views run, so this file is no longer held open when each
         ' view gets the same path.
