@@ -260,50 +260,53 @@ Partial Public Class SchedulerWizard
 
                     If dialogtype = "Single" Then
 
-                        Dim Filedialog = New DevExpress.XtraEditors.XtraOpenFileDialog()
-                        Filedialog.FileName = ""
-                        Filedialog.ShowDialog()
+                        Using Filedialog As New DevExpress.XtraEditors.XtraOpenFileDialog()
+                            Filedialog.FileName = ""
+                            Filedialog.ShowDialog()
 
-                        ' An empty name means the dialog was cancelled, and the memo keeps its
-                        ' current text.
-                        If Filedialog.FileName = "" Then
-                            Exit For
-                        End If
-
-                        DirectCast(CType(sender, DevExpress.XtraEditors.SimpleButton).Parent.Controls(CType(sender, DevExpress.XtraEditors.SimpleButton).Name.Replace("Btn", "")), DevExpress.XtraEditors.MemoEdit).Text = Filedialog.FileName
-                    ElseIf dialogtype = "Multi" Then
-                        Dim Filedialog = New DevExpress.XtraEditors.XtraOpenFileDialog()
-                        Filedialog.FileName = ""
-                        Filedialog.Multiselect = True
-
-                        Filedialog.ShowDialog()
-                        If Filedialog.FileName = "" Then
-                            Exit For
-                        End If
-
-                        Dim FileNames As String = ""
-                        For i As Integer = 0 To Filedialog.FileNames.Count - 1
-                            If i = 0 Then
-                                FileNames = Filedialog.FileNames(i)
-                            Else
-                                ' Multiple files are joined with "|", so two picks give
-                                ' "a.txt|b.txt".
-                                FileNames = FileNames + "|" + Filedialog.FileNames(i)
+                            ' An empty name means the dialog was cancelled, and the memo keeps its
+                            ' current text.
+                            If Filedialog.FileName = "" Then
+                                Exit For
                             End If
 
-                        Next
-                        DirectCast(CType(sender, DevExpress.XtraEditors.SimpleButton).Parent.Controls(CType(sender, DevExpress.XtraEditors.SimpleButton).Name.Replace("Btn", "")), DevExpress.XtraEditors.MemoEdit).Text = FileNames
+                            DirectCast(CType(sender, DevExpress.XtraEditors.SimpleButton).Parent.Controls(CType(sender, DevExpress.XtraEditors.SimpleButton).Name.Replace("Btn", "")), DevExpress.XtraEditors.MemoEdit).Text = Filedialog.FileName
+                        End Using
+                    ElseIf dialogtype = "Multi" Then
+                        Using Filedialog As New DevExpress.XtraEditors.XtraOpenFileDialog()
+                            Filedialog.FileName = ""
+                            Filedialog.Multiselect = True
+
+                            Filedialog.ShowDialog()
+                            If Filedialog.FileName = "" Then
+                                Exit For
+                            End If
+
+                            Dim FileNames As String = ""
+                            For i As Integer = 0 To Filedialog.FileNames.Count - 1
+                                If i = 0 Then
+                                    FileNames = Filedialog.FileNames(i)
+                                Else
+                                    ' Multiple files are joined with "|", so two picks give
+                                    ' "a.txt|b.txt".
+                                    FileNames = FileNames + "|" + Filedialog.FileNames(i)
+                                End If
+
+                            Next
+                            DirectCast(CType(sender, DevExpress.XtraEditors.SimpleButton).Parent.Controls(CType(sender, DevExpress.XtraEditors.SimpleButton).Name.Replace("Btn", "")), DevExpress.XtraEditors.MemoEdit).Text = FileNames
+                        End Using
                     ElseIf dialogtype = "Directory" Then
 
-                        Dim FolderDialog = New FolderBrowserDialog()
-                        FolderDialog.SelectedPath = ""
-                        FolderDialog.ShowDialog()
+                        Using FolderDialog As New FolderBrowserDialog()
+                            FolderDialog.SelectedPath = ""
+                            FolderDialog.ShowDialog()
 
-                        If FolderDialog.SelectedPath = "" Then
-                            Exit For
-                        End If
+                            If FolderDialog.SelectedPath = "" Then
+                                Exit For
+                            End If
 
-                        DirectCast(CType(sender, DevExpress.XtraEditors.SimpleButton).Parent.Controls(CType(sender, DevExpress.XtraEditors.SimpleButton).Name.Replace("Btn", "")), DevExpress.XtraEditors.MemoEdit).Text = FolderDialog.SelectedPath
+                            DirectCast(CType(sender, DevExpress.XtraEditors.SimpleButton).Parent.Controls(CType(sender, DevExpress.XtraEditors.SimpleButton).Name.Replace("Btn", "")), DevExpress.XtraEditors.MemoEdit).Text = FolderDialog.SelectedPath
+                        End Using
                     End If
                     ' Only the first matching parameter is handled.
                     Exit For

@@ -194,11 +194,11 @@ Partial Public Class SchedulerWizard
                 'loop thru the selected rows
                 For selRowCount As Integer = 0 To totalRows
 
-                    'add the data to the list
+                    'remove the data from the list
                     Dim dr As DataRow = selctedRows.Item(selRowCount)
                     If listbox.Items.Contains(dr.Item(0)) Then
+                        listbox.Items.Remove(dr.Item(0))
                     Else
-                        listbox.Items.Add(dr.Item(0))
 
                     End If
 
@@ -271,6 +271,7 @@ Partial Public Class SchedulerWizard
                                 ' bare ID ("Path"), not by the parameter's "m_edit" name.
                                 CType(CType(sender, DevExpress.XtraEditors.SimpleButton).Parent.Controls.Item(CType(sender, DevExpress.XtraEditors.SimpleButton).Name.Replace("m_button", "")), DevExpress.XtraEditors.MemoEdit).Text = XtraOpenDialog1.FileName
                             End If
+                            XtraOpenDialog1.Dispose()
 
                         Case "Files"
 
@@ -300,6 +301,7 @@ Partial Public Class SchedulerWizard
                                 CType(CType(sender, DevExpress.XtraEditors.SimpleButton).Parent.Controls.Item(CType(sender, DevExpress.XtraEditors.SimpleButton).Name.Replace("m_button", "")), DevExpress.XtraEditors.MemoEdit).Text = newFileList
 
                             End If
+                            XtraOpenDialog1.Dispose()
 
                         Case "Folder"
 
@@ -313,6 +315,7 @@ Partial Public Class SchedulerWizard
                             Else
                                 CType(CType(sender, DevExpress.XtraEditors.SimpleButton).Parent.Controls.Item(CType(sender, DevExpress.XtraEditors.SimpleButton).Name.Replace("m_button", "")), DevExpress.XtraEditors.MemoEdit).Text = FolderBrowserDialog1.SelectedPath
                             End If
+                            FolderBrowserDialog1.Dispose()
 
                     End Select
 
@@ -322,9 +325,10 @@ Partial Public Class SchedulerWizard
                 End If
             Next
 
-            ' The cast assumes the button's parent is a MemoEdit, which is resized to fit its
-            ' text. Any other parent throws, and the empty Catch swallows it.
-            CType(CType(sender, DevExpress.XtraEditors.SimpleButton).Parent, DevExpress.XtraEditors.MemoEdit).Height = CType(CType(sender, DevExpress.XtraEditors.SimpleButton).Parent, DevExpress.XtraEditors.MemoEdit).CalcAutoHeight()
+            ' The MemoEdit is looked up in the button's parent by the bare ID and resized to fit its
+            ' text. If it is missing, the error is swallowed by the empty Catch.
+            Dim memoEdit As DevExpress.XtraEditors.MemoEdit = CType(CType(sender, DevExpress.XtraEditors.SimpleButton).Parent.Controls.Item(CType(sender, DevExpress.XtraEditors.SimpleButton).Name.Replace("m_button", "")), DevExpress.XtraEditors.MemoEdit)
+            memoEdit.Height = memoEdit.CalcAutoHeight()
         Catch ex As Exception
         End Try
     End Sub
