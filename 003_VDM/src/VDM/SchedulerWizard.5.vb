@@ -140,10 +140,11 @@ Partial Public Class SchedulerWizard
         newparamWizard.CurrentReport = newView
         newparamWizard.InitializeWizard()
         If newparamWizard.ClosedNoParameters = True Then
-
+            newparamWizard.Dispose()
             Exit Sub
         End If
         newparamWizard.ShowDialog()
+        newparamWizard.Dispose()
     End Sub
 
     Private Sub SetListParameter(Ctrl As Control)
@@ -195,6 +196,7 @@ Partial Public Class SchedulerWizard
                                 End If
                         End Select
                     Else
+                        If j = 0 Then aVal = "'"
                         Select Case aViewParameter.DataType
                             Case "Text"
                                 If j = ListBox.Items.Count - 1 Then
@@ -230,9 +232,9 @@ Partial Public Class SchedulerWizard
                     aViewParameter.Value = aVal
                 End If
                 If aViewParameter.Required = True Then
-                    ' Required parameters are flagged only when the value is still the "Empty"
+                    ' Required parameters are flagged when the value is blank or still the "Empty"
                     ' marker.
-                    If aViewParameter.Value = "Empty" Then
+                    If aViewParameter.Value = "Empty" Or aViewParameter.Value = "" Then
                         RequireParameterChanged = True
                     End If
                 End If
@@ -349,13 +351,13 @@ Partial Public Class SchedulerWizard
                 If aViewParameter.Name.Replace("?", "") = aDateEdit.Name Then
                     Select Case aViewParameter.DataType
                         Case "Text"
-                            aViewParameter.Value = If(TypeOf aDateEdit Is DevExpress.XtraEditors.DateEdit, ConvertForStringConversion(aViewParameter, SetVarDates(DirectCast(aDateEdit, DevExpress.XtraEditors.DateEdit).EditValue)), aDateEdit.Text)
+                            aViewParameter.Value = If(TypeOf aDateEdit Is DevExpress.XtraEditors.DateEdit AndAlso DirectCast(aDateEdit, DevExpress.XtraEditors.DateEdit).EditValue IsNot Nothing, ConvertForStringConversion(aViewParameter, SetVarDates(DirectCast(aDateEdit, DevExpress.XtraEditors.DateEdit).EditValue)), aDateEdit.Text)
                         Case "Numeric"
-                            aViewParameter.Value = aViewParameter.ObjectIdentifier & If(TypeOf aDateEdit Is DevExpress.XtraEditors.DateEdit, ConvertForStringConversion(aViewParameter, SetVarDates(DirectCast(aDateEdit, DevExpress.XtraEditors.DateEdit).EditValue)), aDateEdit.Text) & aViewParameter.ObjectIdentifier
+                            aViewParameter.Value = aViewParameter.ObjectIdentifier & If(TypeOf aDateEdit Is DevExpress.XtraEditors.DateEdit AndAlso DirectCast(aDateEdit, DevExpress.XtraEditors.DateEdit).EditValue IsNot Nothing, ConvertForStringConversion(aViewParameter, SetVarDates(DirectCast(aDateEdit, DevExpress.XtraEditors.DateEdit).EditValue)), aDateEdit.Text) & aViewParameter.ObjectIdentifier
                         Case "MultipleDate"
-                            aViewParameter.Value = aViewParameter.ObjectIdentifier & If(TypeOf aDateEdit Is DevExpress.XtraEditors.DateEdit, ConvertForStringConversion(aViewParameter, SetVarDates(DirectCast(aDateEdit, DevExpress.XtraEditors.DateEdit).EditValue)), aDateEdit.Text) & aViewParameter.ObjectIdentifier
+                            aViewParameter.Value = aViewParameter.ObjectIdentifier & If(TypeOf aDateEdit Is DevExpress.XtraEditors.DateEdit AndAlso DirectCast(aDateEdit, DevExpress.XtraEditors.DateEdit).EditValue IsNot Nothing, ConvertForStringConversion(aViewParameter, SetVarDates(DirectCast(aDateEdit, DevExpress.XtraEditors.DateEdit).EditValue)), aDateEdit.Text) & aViewParameter.ObjectIdentifier
                         Case Else
-                            aViewParameter.Value = If(TypeOf aDateEdit Is DevExpress.XtraEditors.DateEdit, ConvertForStringConversion(aViewParameter, SetVarDates(DirectCast(aDateEdit, DevExpress.XtraEditors.DateEdit).EditValue)), aDateEdit.Text)
+                            aViewParameter.Value = If(TypeOf aDateEdit Is DevExpress.XtraEditors.DateEdit AndAlso DirectCast(aDateEdit, DevExpress.XtraEditors.DateEdit).EditValue IsNot Nothing, ConvertForStringConversion(aViewParameter, SetVarDates(DirectCast(aDateEdit, DevExpress.XtraEditors.DateEdit).EditValue)), aDateEdit.Text)
                     End Select
                     ' If the typed text names a variable filter, the filter's statement replaces
                     ' the value, and the value just built is kept in PreviousVariableItem.
