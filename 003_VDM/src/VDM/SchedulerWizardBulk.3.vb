@@ -127,8 +127,8 @@ Partial Public Class SchedulerWizardbulk
                     Exit For
                 End If
             Next
-            ' The button's parent must be a MemoEdit. It is resized to fit the new text.
-            DirectCast(DirectCast(sender, SimpleButton).Parent, MemoEdit).Height = DirectCast(DirectCast(sender, SimpleButton).Parent, MemoEdit).CalcAutoHeight()
+            ' The MemoEdit beside the button, in the same parent, is resized to fit the new text.
+            DirectCast(DirectCast(sender, SimpleButton).Parent.Controls(DirectCast(sender, SimpleButton).Name.Replace("bSelectMulty_", "")), MemoEdit).Height = DirectCast(DirectCast(sender, SimpleButton).Parent.Controls(DirectCast(sender, SimpleButton).Name.Replace("bSelectMulty_", "")), MemoEdit).CalcAutoHeight()
         Catch ex As Exception
 
         End Try
@@ -278,9 +278,11 @@ Partial Public Class SchedulerWizardbulk
         Wizard.InitializeWizard()
         ' When the wizard reports that it closed with no parameters, no dialog is shown.
         If Wizard.ClosedNoParameters = True Then
+            Wizard.Dispose()
             Exit Sub
         End If
         Dim Result As DialogResult = Wizard.ShowDialog()
+        Wizard.Dispose()
 
     End Sub
     Private Sub ChangeParameter(ByVal Button As Control)
