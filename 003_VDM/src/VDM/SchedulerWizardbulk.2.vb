@@ -325,7 +325,7 @@ Partial Public Class SchedulerWizardbulk
                 For i As Integer = 0 To parameters.Count - 1
                     Dim parameter As ViewParameter = parameters(i)
                     If parameter Is Nothing Then
-                        Dim newParameter As New ViewParameter() With {.Name = parameter.Name, .PromptPage = 1}
+                        Dim newParameter As New ViewParameter() With {.Name = String.Empty, .PromptPage = 1}
                         parameter = newParameter
                     End If
                     ' Only parameters with PromptPage 1 get a control here; any other page number
