@@ -18,7 +18,7 @@ Partial Public Class SchedulerWizardbulk
     ''' </summary>
     Private Sub BtnGaugeRTFFileName_ItemClick(sender As Object, e As ItemClickEventArgs) Handles BtnGaugeRTFFileName.ItemClick
 Try
-    memo.Text = memo.Text.Insert(memo.SelectionStart, Parameter("GAUGEPDFFILENAME", "Macro", "", "", ""))
+    memo.Text = memo.Text.Insert(memo.SelectionStart, Parameter("GAUGERTFFILENAME", "Macro", "", "", ""))
 Catch ex As Exception
 End Try
     End Sub
