@@ -19,7 +19,7 @@ Public Class SelectASJobs
         Dim ItemCount As Integer
         For NextItem = 0 To KlantID
             For ItemCount = 0 To Me.LstASJobs.Items.Count - 1
-                If Me.LstASJobs.Items(ItemCount).ToString = Values(NextItem) Then
+                If InStr(" " & Jobs & " ", " " & Me.LstASJobs.Items(ItemCount).ToString & " ") > 0 AndAlso Me.LstASJobs.Items(ItemCount).CheckState <> CheckState.Checked Then
                     Me.LstASJobs.Items(ItemCount).CheckState = CheckState.Checked
                     Exit For
                 End If
