@@ -37,7 +37,7 @@ Public Class ServiceSettings
             For Each Setting As SettingElement In ServiceSection.Settings
                 Select Case Setting.Name
                     Case "OPTIONSLocation"
-                        _OPTIONSLocation = Setting.Value.ValueXml.InnerText
+                        OPTIONSLocationRaw = Setting.Value.ValueXml.InnerText
                 End Select
             Next
         End If
