@@ -61,7 +61,7 @@ Partial Public Class VDMMain
                     selectedfield = lstReportFields.SelectedItem.ToString
                     Dim i As Integer
                     For i = 0 To GlobalVars.RunInfo.View.ReportFields.Count - 1
-                        If GlobalVars.RunInfo.View.ReportFields.Item(i).Value = selectedfield Then
+                        If dropIndex <> -1 AndAlso GlobalVars.RunInfo.View.ReportFields.Item(i).Value = selectedfield Then
                             Dim movefield As ReportField
                             movefield = GlobalVars.RunInfo.View.ReportFields(i)
                             ' The removal uses the original index temp rather than i. This relies
@@ -153,8 +153,8 @@ Partial Public Class VDMMain
                             GlobalVars.RestoreGridLayout = False
                         End If
                     ElseIf clickedLevel = 2 AndAlso Not GlobalVars.AppConnections.PrefixSchema(ConnectionNode(NodeClicked, 2).GetDisplayText("Tables")) Then
-                        If GlobalVars.AppConnections.Closed(ConnectionNode(NodeClicked, 1).GetDisplayText("Tables")) Then
-                            GlobalVars.AppConnections.ReOpenConnection(ConnectionNode(NodeClicked, 1).GetDisplayText("Tables"))
+                        If GlobalVars.AppConnections.Closed(ConnectionNode(NodeClicked, 2).GetDisplayText("Tables")) Then
+                            GlobalVars.AppConnections.ReOpenConnection(ConnectionNode(NodeClicked, 2).GetDisplayText("Tables"))
                         End If
                         ' The connection is selected before any columns are read, because the
                         ' reads below go through SelectedConnection.
@@ -323,7 +323,7 @@ Partial Public Class VDMMain
 
                     ElseIf clickedLevel = 3 AndAlso GlobalVars.AppConnections.PrefixSchema(ConnectionNode(NodeClicked, 3).GetDisplayText("Tables")) Then
                         If GlobalVars.AppConnections.Closed(ConnectionNode(NodeClicked, 3).GetDisplayText("Tables")) Then
-                            GlobalVars.AppConnections.ReOpenConnection(ConnectionNode(NodeClicked, 1).GetDisplayText("Tables"))
+                            GlobalVars.AppConnections.ReOpenConnection(ConnectionNode(NodeClicked, 3).GetDisplayText("Tables"))
                         End If
                         GlobalVars.AppConnections.SetConnection(ConnectionNode(NodeClicked, 3).GetDisplayText("Tables"))
                         If GlobalVars.AppConnections.Exists(NodeClicked.ParentNode.ParentNode.ParentNode.GetValue(0)) Then
@@ -369,7 +369,7 @@ Partial Public Class VDMMain
                         End If
                     ElseIf clickedLevel = 3 AndAlso Not GlobalVars.AppConnections.PrefixSchema(ConnectionNode(NodeClicked, 3).GetDisplayText("Tables")) Then
                         If GlobalVars.AppConnections.Closed(ConnectionNode(NodeClicked, 3).GetDisplayText("Tables")) Then
-                            GlobalVars.AppConnections.ReOpenConnection(ConnectionNode(NodeClicked, 1).GetDisplayText("Tables"))
+                            GlobalVars.AppConnections.ReOpenConnection(ConnectionNode(NodeClicked, 3).GetDisplayText("Tables"))
                         End If
                         GlobalVars.AppConnections.SetConnection(ConnectionNode(NodeClicked, 3).GetDisplayText("Tables"))
                         If GlobalVars.AppConnections.Exists(NodeClicked.ParentNode.ParentNode.ParentNode.GetValue(0)) Then

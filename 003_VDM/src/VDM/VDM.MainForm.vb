@@ -91,7 +91,7 @@ Namespace VDM
                             ' first matching field is moved. The field found here is then removed
                             ' at NodeIndex rather than at GIndex, so ReportFields must stay in the
                             ' same order as the list items, or a different field is taken out.
-                            If VDM.MainForm.VDMViewSource.View.ReportFields.Item(GIndex).Value = NewItemName Then
+                            If RecordIndex <> -1 AndAlso VDM.MainForm.VDMViewSource.View.ReportFields.Item(GIndex).Value = NewItemName Then
                                 Dim FieldItem As ReportField = VDM.MainForm.VDMViewSource.View.ReportFields.Item(GIndex)
                                 VDM.MainForm.VDMViewSource.View.ReportFields.RemoveAt(NodeIndex)
                                 VDM.MainForm.VDMViewSource.View.ReportFields.Insert(RecordIndex, FieldItem)
@@ -198,8 +198,8 @@ Namespace VDM
                                 ' AddReportTable calls below. Here SetConnection is always called,
                                 ' unlike the depth 1 branches, which switch only when the name
                                 ' differs.
-                                If VDM.MainForm.VDMDataSource.Closed(GetAncestorNode(FocussedNode, 1).GetDisplayText("Database")) Then
-                                    Dim ConnectionAdded As Boolean = VDM.MainForm.VDMDataSource.ReOpenConnection(GetAncestorNode(FocussedNode, 1).GetDisplayText("Database"))
+                                If VDM.MainForm.VDMDataSource.Closed(GetAncestorNode(FocussedNode, 2).GetDisplayText("Database")) Then
+                                    Dim ConnectionAdded As Boolean = VDM.MainForm.VDMDataSource.ReOpenConnection(GetAncestorNode(FocussedNode, 2).GetDisplayText("Database"))
                                 End If
                                 VDM.MainForm.VDMDataSource.SetConnection(GetAncestorNode(FocussedNode, 2).GetDisplayText("Database"))
                                 ' A parent value equal to the View folder means a view was
@@ -370,7 +370,7 @@ Namespace VDM
                             ElseIf IsTable = 3 AndAlso VDM.MainForm.VDMDataSource.PrefixSchema(GetAncestorNode(FocussedNode, 3).GetDisplayText("Database")) = True Then
 
                                 If VDM.MainForm.VDMDataSource.Closed(GetAncestorNode(FocussedNode, 3).GetDisplayText("Database")) Then
-                                    Dim ConnectionAdded As Boolean = VDM.MainForm.VDMDataSource.ReOpenConnection(GetAncestorNode(FocussedNode, 1).GetDisplayText("Database"))
+                                    Dim ConnectionAdded As Boolean = VDM.MainForm.VDMDataSource.ReOpenConnection(GetAncestorNode(FocussedNode, 3).GetDisplayText("Database"))
                                 End If
                                 VDM.MainForm.VDMDataSource.SetConnection(GetAncestorNode(FocussedNode, 3).GetDisplayText("Database"))
                                 ' At depth 3 the connection node is three parents up, the schema
@@ -419,7 +419,7 @@ Namespace VDM
                             ElseIf IsTable = 3 AndAlso VDM.MainForm.VDMDataSource.PrefixSchema(GetAncestorNode(FocussedNode, 3).GetDisplayText("Database")) = False Then
 
                                 If VDM.MainForm.VDMDataSource.Closed(GetAncestorNode(FocussedNode, 3).GetDisplayText("Database")) Then
-                                    Dim ConnectionAdded As Boolean = VDM.MainForm.VDMDataSource.ReOpenConnection(GetAncestorNode(FocussedNode, 1).GetDisplayText("Database"))
+                                    Dim ConnectionAdded As Boolean = VDM.MainForm.VDMDataSource.ReOpenConnection(GetAncestorNode(FocussedNode, 3).GetDisplayText("Database"))
                                 End If
                                 VDM.MainForm.VDMDataSource.SetConnection(GetAncestorNode(FocussedNode, 3).GetDisplayText("Database"))
                                 Dim ConnectionExists As Boolean = VDM.MainForm.VDMDataSource.Exists(FocussedNode.ParentNode.ParentNode.ParentNode.GetValue(0))
