@@ -293,7 +293,8 @@ Partial Public Class VDMMain
                 List.ExpandAll()
                 If RunMDXQueryOnRemove() Then VDMInitiateSearch()
             End If
-        Catch
+        Catch ex As Exception
+            XtraMessageBox.Show(ex.Message)
         End Try
     End Sub
 

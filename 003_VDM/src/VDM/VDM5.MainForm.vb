@@ -255,6 +255,7 @@ Partial Public Class VDMMain
             Else
                 If lCube <> lView.MDXCube Then
                     DevExpress.XtraEditors.XtraMessageBox.Show("" & lView.MDXCube & "")
+                    lView.MDXCube = lCube
                     Return
                 End If
                 Dim lTree As DevExpress.XtraTreeList.TreeList = CType(sender, DevExpress.XtraTreeList.TreeList)
@@ -277,6 +278,7 @@ Partial Public Class VDMMain
                 If ValidateSearch() Then VDMInitiateSearch()
             End If
         Catch ex As Exception
+            DevExpress.XtraEditors.XtraMessageBox.Show(ex.Message)
         End Try
     End Sub
 
