@@ -12,7 +12,8 @@ Public Class VDMExpression
     ''' empty string.
     ''' </summary>
     Public Overrides Function Equals(obj As Object) As Boolean
-        Dim Item As VDMExpression = obj
+        Dim Item As VDMExpression = TryCast(obj, VDMExpression)
+        If Item Is Nothing Then Return False
         Return DetailExpression = Item.DetailExpression And SummaryExpression = Item.SummaryExpression And Name = Item.Name And Expression = Item.Expression And DataType = Item.DataType
     End Function
     ''' <summary>
