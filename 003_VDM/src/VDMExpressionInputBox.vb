@@ -37,7 +37,7 @@ Public Class VDMExpressionInputBox
         ' Only ASCII letters, digits and Backspace get through typing, because the name becomes
         ' part of a file path.
         Dim strValid = "abcdefghijklmnopqrstuvwxyzABCDEFGHIJKLMNOPQRSTUVWXYZ0123456789"
-        If e.KeyChar <> Convert.ToChar(Keys.Back) And e.KeyChar <> Convert.ToChar(Keys.Delete) AndAlso strValid.IndexOf(e.KeyChar) <= -1 Then
+        If e.KeyChar <> Convert.ToChar(Keys.Back) And e.KeyChar <> ChrW(127) AndAlso strValid.IndexOf(e.KeyChar) <= -1 Then
             e.Handled = True
         End If
 
@@ -62,6 +62,7 @@ Public Class VDMExpressionInputBox
                     Me.DataType = cmbDataType.Text
                     Me.Close()
                 End If
+                MB.Dispose()
             Else
                 Me.DataType = cmbDataType.Text
                 Me.Close()

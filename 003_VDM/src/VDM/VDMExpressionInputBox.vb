@@ -36,7 +36,7 @@ Public Class VDMExpressionInputBox
         Dim letters As String = "1234567890-+"
 
         ' BACKSPACE MUST PASS SO TYPED TEXT CAN BE EDITED.
-        If e.KeyChar = Convert.ToChar(Keys.Back) Or e.KeyChar = Convert.ToChar(Keys.Delete) Then
+        If e.KeyChar = Convert.ToChar(Keys.Back) Or e.KeyChar = ChrW(127) Then
             Exit Sub
         End If
 
@@ -68,6 +68,7 @@ Public Class VDMExpressionInputBox
                     DataType = cmbDataType.Text
                     Me.Close()
                 End If
+                response.Dispose()
 
             Else
                 DataType = cmbDataType.Text
