@@ -124,7 +124,7 @@ Partial Public Class VDMMain
                 SchedulerInfo.LoadConnection(VDMSettings.SchedulerConnection, False)
                 ' A True result from CheckForDB creates both the database and the tables.
                 ' Otherwise a True from CheckForTables creates only the tables. Any failure is
-                ' ignored and the scheduler stays unloaded.
+                ' logged and the scheduler stays unloaded.
                 If SchedulerInfo.CheckForDB Then
                     SchedulerInfo.CreateDB()
                     SchedulerInfo.CreateTables()
@@ -133,6 +133,7 @@ Partial Public Class VDMMain
                 End If
                 UpdateSchedulerSQL()
             Catch ex As Exception
+                WriteLog(ProcessID, "", "Unable to open scheduler database: " & ex.Message,,, "Error", 7021, AppConnections.ReturnConnection(AppConnections.SelectedConnection))
             End Try
         Else
             ' The custom fields are registered only for file storage and before any LoadFromXml
@@ -190,18 +191,18 @@ Partial Public Class VDMMain
             Else
                 ' With no calendar file, FileMode.Create makes one and ExportCalendar writes the
                 ' current storage into it. The file is then reopened and loaded. Errors in either
-                ' step are ignored.
+                ' step are logged.
                 Try
                     SchedulerWriteFile = New FileStream(VDMSettings.CalendarLocation & "CALENDAR", FileMode.Create, FileAccess.Write, FileShare.Read)
                     ExportCalendar()
                 Catch ex As Exception
-
+                    WriteLog(ProcessID, "", "Unable to create calendar: " & ex.Message,,, "Error", 7021, AppConnections.ReturnConnection(AppConnections.SelectedConnection))
                 End Try
                 Try
                     SchedulerFile = New FileStream(VDMSettings.CalendarLocation & "CALENDAR", FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
                     SchedulerDataStorage1.Appointments.LoadFromXml(SchedulerFile)
                 Catch ex As Exception
-
+                    WriteLog(ProcessID, "", "Error loading calendar: " & ex.Message,,, "Error", 7021, AppConnections.ReturnConnection(AppConnections.SelectedConnection))
                 End Try
             End If
             ' Appointments loaded without an Id get the subject followed by the current time text,
@@ -371,7 +372,8 @@ Partial Public Class VDMMain
                                     ShowRegisterVDMForm()
                                 End If
                             Catch ex As Exception
-
+                                WriteLog(ProcessID, "", "Unable to import OPTIONS file: " & ex.Message,,, "Error", 7021, AppConnections.ReturnConnection(AppConnections.SelectedConnection))
+                                ShowRegisterVDMForm()
                             End Try
                         Else
                             ShowRegisterVDMForm()
@@ -409,6 +411,8 @@ Partial Public Class VDMMain
                                 ShowRegisterVDMForm()
                             End If
                         Catch ex As Exception
+                            WriteLog(ProcessID, "", "Unable to import OPTIONS file: " & ex.Message,,, "Error", 7021, AppConnections.ReturnConnection(AppConnections.SelectedConnection))
+                            ShowRegisterVDMForm()
                         End Try
                     Else
                         ShowRegisterVDMForm()

@@ -372,19 +372,19 @@ Partial Public Class VDMMain
                     End If
                 Else
                     ' With no calendar file, one is created and ExportCalendar fills it, then it
-                    ' is reopened for reading. Failures are ignored, which leaves the storage
+                    ' is reopened for reading. Failures are logged, and the storage stays
                     ' empty.
                     Try
                         SchedulerVariables.SchedulerWriteFile = New FileStream(GlobalVars.VDMSettings.CalendarLocation & "CALENDAR", FileMode.Create, FileAccess.Write, FileShare.Read)
                         SchedulerVariables.ExportCalendar()
                     Catch ex As Exception
-
+                        GlobalVars.WriteLog(GlobalVars.ProcessID, "", "Unable to create calendar: " & ex.Message, False, "", "Error", 7021, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection), Nothing)
                     End Try
                     Try
                         SchedulerVariables.SchedulerFile = New FileStream(GlobalVars.VDMSettings.CalendarLocation & "CALENDAR", FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
                         SchedulerDataStorage1.Appointments.LoadFromXml(SchedulerVariables.SchedulerFile)
                     Catch ex As Exception
-
+                        GlobalVars.WriteLog(GlobalVars.ProcessID, "", "Error loading calendar: " & ex.Message, False, "", "Error", 7021, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection), Nothing)
                     End Try
                 End If
                 If SchedulerVariables.SchedulerInUse = False Then

@@ -171,11 +171,13 @@ Partial Public Class VDMMain
 
                 End If
 
-                ' Any failure in this SQL block is swallowed without logging, and the scheduler
-                ' then starts with no appointments.
+                ' Any failure in this SQL block is logged, and the scheduler then starts with no
+                ' appointments.
                 LoadSchedulerDataFromSQL()
 
             Catch ex As Exception
+
+                LogError(gErrorLevel, "", "VDM Unable to open scheduler database: " & ex.Message, False, "", "", 7021, goConnections.ReturnConnection(goConnections.SelectedConnection))
 
             End Try
         Else
@@ -289,6 +291,8 @@ Partial Public Class VDMMain
 
                 Catch ex As Exception
 
+                    LogError(gErrorLevel, "", "VDM Unable to open file: " & ex.Message, False, "", "", 7021, goConnections.ReturnConnection(goConnections.SelectedConnection))
+
                 End Try
 
                 Try
@@ -297,6 +301,8 @@ Partial Public Class VDMMain
                     Me.SchedulerDataStorage1.Appointments.LoadFromXml(CalendarFile)
 
                 Catch ex As Exception
+
+                    LogError(gErrorLevel, "", "VDM Unable to open file: " & ex.Message, False, "", "", 7021, goConnections.ReturnConnection(goConnections.SelectedConnection))
 
                 End Try
 
@@ -521,6 +527,11 @@ Partial Public Class VDMMain
                                     End If
                                 Catch ex As Exception
 
+                                    LogError(gErrorLevel, "", "VDM Unable to open file: " & ex.Message, False, "", "", 7021, goConnections.ReturnConnection(goConnections.SelectedConnection))
+                                    My.Forms.RegisterVDM.Show()
+                                    My.Forms.RegisterVDM.TopMost = True
+                                    Me.SendToBack()
+
                                 End Try
 
                             Else
@@ -578,6 +589,11 @@ Partial Public Class VDMMain
                                 End If
                             Catch ex As Exception
 
+                                LogError(gErrorLevel, "", "VDM Unable to open file: " & ex.Message, False, "", "", 7021, goConnections.ReturnConnection(goConnections.SelectedConnection))
+                                My.Forms.RegisterVDM.Show()
+                                My.Forms.RegisterVDM.TopMost = True
+                                Me.SendToBack()
+
                             End Try
 
                         Else
@@ -604,8 +620,8 @@ Partial Public Class VDMMain
             BtnSaveTemplate.Visibility = DevExpress.XtraBars.BarItemVisibility.Always
         End If
 
-        ' Any non-empty CompanyID goes through CInt, so it must be numeric text.
-        If goProgress.CompanyID <> "" Then
+        ' Only a numeric CompanyID goes through CInt; other text is skipped.
+        If goProgress.CompanyID <> "" AndAlso IsNumeric(goProgress.CompanyID) Then
             moCompInfo.CompanyID = CInt(goProgress.CompanyID)
         End If
 
