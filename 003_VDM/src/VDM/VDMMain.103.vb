@@ -239,10 +239,12 @@ Partial Public Class VDMMain
                         ' A separate item keeps the type, index and key flags of the source column
                         ' but shows the summary's ColumnName, leaving the returned item's
                         ' FieldName unchanged.
-                        Dim SummaryItem As New VDMField With {.DataTypeIndex = NewItem.DataTypeIndex, .FieldName = NewItem.FieldName, .IsIndex = NewItem.IsIndex, .IsKey = NewItem.IsKey}
-                        SummaryItem.FieldName = SummaryFields(E).ColumnName
+                        If Not NewItem Is Nothing Then
+                            Dim SummaryItem As New VDMField With {.DataTypeIndex = NewItem.DataTypeIndex, .FieldName = NewItem.FieldName, .IsIndex = NewItem.IsIndex, .IsKey = NewItem.IsKey}
+                            SummaryItem.FieldName = SummaryFields(E).ColumnName
 
-                        VoVList.ItemCollection.Add(SummaryItem)
+                            VoVList.ItemCollection.Add(SummaryItem)
+                        End If
                     End If
                 Else
                     If IdentifierTable = VdmResultsDb Then
