@@ -394,7 +394,7 @@ Partial Public Class VDMMain
     Private Sub PanelVoVs_MouseClick(sender As Object, e As System.Windows.Forms.MouseEventArgs) Handles PanelVoVs.MouseClick
         ' Check for enabled link above.  If present, attempt to remove graph link
         Try
-            Dim p As New Pen(Brushes.Black, 5)
+            Using p As New Pen(Brushes.Black, 5)
 
             Select Case e.Button
                 Case Windows.Forms.MouseButtons.Left
@@ -442,13 +442,14 @@ Partial Public Class VDMMain
                     Next
 
             End Select
+            End Using
         Catch ex As Exception
         End Try
     End Sub
 
     Private Sub PanelVoVs_MouseDoubleClick(sender As Object, e As System.Windows.Forms.MouseEventArgs) Handles PanelVoVs.MouseDoubleClick
         Try
-            Dim p As New Pen(Brushes.Black, 5)
+            Using p As New Pen(Brushes.Black, 5)
 
             For i = 0 To GlobalVars.CurrentVoVBuilder.VDMSourceTables.Count - 1
                 For Each ThisLink In GlobalVars.CurrentVoVBuilder.VDMSourceTables(i).Links
@@ -461,6 +462,7 @@ Partial Public Class VDMMain
                     End If
                 Next
             Next
+            End Using
         Catch ex As Exception
             GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Error updating link. " & ex.Message, False, "", "Error", 3162, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection), Nothing)
         End Try

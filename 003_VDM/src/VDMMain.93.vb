@@ -40,10 +40,11 @@ Partial Public Class VDMMain
                 For i As Integer = 0 To CurrentVoVBuilder.VDMSourceTables.Count - 1
                     For j As Integer = 0 To CurrentVoVBuilder.VDMSourceTables(i).Links.Count - 1
                         ' Controls(1) of a table control holds its field controls, keyed by field
-                        ' name. An exception here ends the clearing early, but ChangesMade below
-                        ' still runs.
-                        Me.PanelVoVs.Controls(CurrentVoVBuilder.VDMSourceTables(i).Links(j).SourceTable).Controls(1).Controls(CurrentVoVBuilder.VDMSourceTables(i).Links(j).SourceField).BackColor = System.Drawing.Color.Transparent
-                        Me.PanelVoVs.Controls(CurrentVoVBuilder.VDMSourceTables(i).Links(j).DestinationTable).Controls(1).Controls(CurrentVoVBuilder.VDMSourceTables(i).Links(j).DestinationField).BackColor = System.Drawing.Color.Transparent
+                        ' name. A field whose control is missing is skipped.
+                        Dim SourceControl As System.Windows.Forms.Control = FindFieldControl(CurrentVoVBuilder.VDMSourceTables(i).Links(j).SourceTable, CurrentVoVBuilder.VDMSourceTables(i).Links(j).SourceField)
+                        If SourceControl IsNot Nothing Then SourceControl.BackColor = System.Drawing.Color.Transparent
+                        Dim DestinationControl As System.Windows.Forms.Control = FindFieldControl(CurrentVoVBuilder.VDMSourceTables(i).Links(j).DestinationTable, CurrentVoVBuilder.VDMSourceTables(i).Links(j).DestinationField)
+                        If DestinationControl IsNot Nothing Then DestinationControl.BackColor = System.Drawing.Color.Transparent
                     Next
                     CurrentVoVBuilder.VDMSourceTables(i).Links.Clear()
                 Next
@@ -63,6 +64,12 @@ Partial Public Class VDMMain
 
     End Sub
 
+    Private Function FindFieldControl(TableName As String, FieldName As String) As System.Windows.Forms.Control
+        Dim TableControl As System.Windows.Forms.Control = Me.PanelVoVs.Controls(TableName)
+        If TableControl Is Nothing Then Return Nothing
+        Return TableControl.Controls(1).Controls(FieldName)
+    End Function
+
     Private Sub PanelVoVs_Paint(sender As Object, e As System.Windows.Forms.PaintEventArgs) Handles PanelVoVs.Paint
 
         'establish graphics rendering with the use of smooth drawing for line
@@ -80,8 +87,9 @@ Partial Public Class VDMMain
 
                     ' This black pen stays in use when Link.Type matches none of the cases below.
                     Dim myPen As Pen = New Pen(Brushes.Black, 5)
-                    StartControl = Me.PanelVoVs.Controls(Link.SourceTable).Controls(1).Controls(Link.SourceField)
-                    EndControl = Me.PanelVoVs.Controls(Link.DestinationTable).Controls(1).Controls(Link.DestinationField)
+                    Dim DefaultPen As Pen = myPen
+                    StartControl = FindFieldControl(Link.SourceTable, Link.SourceField)
+                    EndControl = FindFieldControl(Link.DestinationTable, Link.DestinationField)
 
                     If StartControl IsNot Nothing And EndControl IsNot Nothing Then
 
@@ -145,6 +153,7 @@ Partial Public Class VDMMain
                         ' Create a graphics path for the link
                         Dim path As New GraphicsPath()
                         path.AddLines(points)
+                        If Link.Path IsNot Nothing Then Link.Path.Dispose()
                         Link.Path = path
 
                         If Not SelectedLink Is Nothing Then
@@ -187,6 +196,8 @@ Partial Public Class VDMMain
                         End If
 
                     End If
+                    If myPen IsNot DefaultPen Then myPen.Dispose()
+                    DefaultPen.Dispose()
 
                 Next
 
@@ -280,7 +291,7 @@ Partial Public Class VDMMain
             ' Runs for every committed cell change, renames and rebuilds included.
             ChangesMade()
         Catch ex As Exception
-
+            XtraMessageBox.Show(ex.Message)
         End Try
 
     End Sub

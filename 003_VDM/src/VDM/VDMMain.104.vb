@@ -29,7 +29,7 @@ Partial Public Class VDMMain
     ''' </summary>
     Private Sub PanelVoVs_MouseClick(sender As Object, e As System.Windows.Forms.MouseEventArgs) Handles PanelVoVs.MouseClick
         Try
-            Dim CheckPen As New Pen(Brushes.Black, 5)
+            Using CheckPen As New Pen(Brushes.Black, 5)
             Dim i As Integer = 0
             Select Case e.Button
                 Case Windows.Forms.MouseButtons.Left
@@ -71,6 +71,7 @@ Partial Public Class VDMMain
                         Next
                     Next
             End Select
+            End Using
         Catch ex As Exception
         End Try
     End Sub
@@ -79,7 +80,7 @@ Partial Public Class VDMMain
     ''' </summary>
     Private Sub PanelVoVs_MouseDoubleClick(sender As Object, e As System.Windows.Forms.MouseEventArgs) Handles PanelVoVs.MouseDoubleClick
         Try
-            Dim CheckPen As New Pen(Brushes.Black, 5)
+            Using CheckPen As New Pen(Brushes.Black, 5)
             Dim i As Integer = 0
             For T As Integer = 0 To Globals.Project.VDMSourceTables.Count - 1
                 For Each VoVLink As VDMTableLink In Globals.Project.VDMSourceTables(T).Links
@@ -97,6 +98,7 @@ Partial Public Class VDMMain
                     End If
                 Next
             Next
+            End Using
         Catch outer As Exception
             Globals.LogException(Globals.LogPath, Globals.CurrentJob.View.ViewName, ItemLists.GetItemList(381143) & outer.Message, False, "", ItemLists.GetItemList(1749), 3162, Globals.Connections.ReturnConnection(Globals.Connections.SelectedConnection))
         End Try
@@ -110,8 +112,10 @@ Partial Public Class VDMMain
                     ' Highlights must be reset before the links are cleared, because the lookup
                     ' needs the link's table and field names. Paint only recolours fields that
                     ' still have links.
-                    PanelVoVs.Controls(Globals.Project.VDMSourceTables(intVoVTable).Links(intLink).SourceTable).Controls(1).Controls(Globals.Project.VDMSourceTables(intVoVTable).Links(intLink).SourceField).BackColor = Color.Transparent
-                    PanelVoVs.Controls(Globals.Project.VDMSourceTables(intVoVTable).Links(intLink).DestinationTable).Controls(1).Controls(Globals.Project.VDMSourceTables(intVoVTable).Links(intLink).DestinationField).BackColor = Color.Transparent
+                    Dim SourceControl As Control = FindFieldControl(Globals.Project.VDMSourceTables(intVoVTable).Links(intLink).SourceTable, Globals.Project.VDMSourceTables(intVoVTable).Links(intLink).SourceField)
+                    If SourceControl IsNot Nothing Then SourceControl.BackColor = Color.Transparent
+                    Dim DestinationControl As Control = FindFieldControl(Globals.Project.VDMSourceTables(intVoVTable).Links(intLink).DestinationTable, Globals.Project.VDMSourceTables(intVoVTable).Links(intLink).DestinationField)
+                    If DestinationControl IsNot Nothing Then DestinationControl.BackColor = Color.Transparent
                 Next
                 Globals.Project.VDMSourceTables(intVoVTable).Links.Clear()
             Next
@@ -123,6 +127,11 @@ Partial Public Class VDMMain
         ' This runs even when the clearing above throws.
         Globals.ClearSelection()
     End Sub
+    Private Function FindFieldControl(TableName As String, FieldName As String) As Control
+        Dim TableControl As Control = PanelVoVs.Controls(TableName)
+        If TableControl Is Nothing Then Return Nothing
+        Return TableControl.Controls(1).Controls(FieldName)
+    End Function
     ''' <summary>
     ''' This draws every link as a routed arrow between its two field rows, coloured by link type,
     ''' and marks both fields LightSteelBlue.
@@ -133,11 +142,12 @@ Partial Public Class VDMMain
             For tables As Integer = 0 To Globals.Project.VDMSourceTables.Count - 1
                 For Each Links As VDMTableLink In Globals.Project.VDMSourceTables(tables).Links
                     Dim p As New Pen(Brushes.Black, 5)
+                    Dim DefaultPen As Pen = p
                     ' Tables and fields are looked up by control name. A table's field controls
                     ' sit in its second child container. A missing name yields Nothing, which the
                     ' next check skips.
-                    SourceFieldControl = PanelVoVs.Controls(Links.SourceTable).Controls(1).Controls(Links.SourceField)
-                    DestinationFieldControl = PanelVoVs.Controls(Links.DestinationTable).Controls(1).Controls(Links.DestinationField)
+                    SourceFieldControl = FindFieldControl(Links.SourceTable, Links.SourceField)
+                    DestinationFieldControl = FindFieldControl(Links.DestinationTable, Links.DestinationField)
                     If SourceFieldControl IsNot Nothing And DestinationFieldControl IsNot Nothing Then
                         SourceFieldControl.BackColor = Color.LightSteelBlue
                         DestinationFieldControl.BackColor = Color.LightSteelBlue
@@ -188,6 +198,7 @@ Partial Public Class VDMMain
                         ' The path is rebuilt and replaced on every repaint. The mouse handlers
                         ' hit-test against whatever path the last Paint stored, so a link whose
                         ' field controls were not found has no current path to click.
+                        If Links.Path IsNot Nothing Then Links.Path.Dispose()
                         Links.Path = path
                         If CurrentVoVLink IsNot Nothing Then
                             ' Selection is matched by reference, not by geometry. CurrentVoVLink
@@ -235,6 +246,8 @@ Partial Public Class VDMMain
                             e.Graphics.DrawPath(p, Links.Path)
                         End If
                     End If
+                    If p IsNot DefaultPen Then p.Dispose()
+                    DefaultPen.Dispose()
                 Next
             Next
             PositionReportsTables()
@@ -301,6 +314,7 @@ Partial Public Class VDMMain
             End If
             Globals.ClearSelection()
         Catch ex As Exception
+            XtraMessageBox.Show(ex.Message)
         End Try
     End Sub
 End Class
