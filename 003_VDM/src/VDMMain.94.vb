@@ -276,12 +276,11 @@ Partial Public Class VDMMain
             If GlobalVars.VDMSettings.SchedulerUseSQL Then
                 Try
                     ' The calendar file streams are closed before switching to SQL so this process
-                    ' stops holding the file. The empty catch covers streams that were never
-                    ' opened.
-                    SchedulerVariables.SchedulerFile.Close()
-                    SchedulerVariables.SchedulerFile.Dispose()
-                    SchedulerVariables.SchedulerWriteFile.Close()
-                    SchedulerVariables.SchedulerWriteFile.Dispose()
+                    ' stops holding the file. Streams that were never opened are skipped.
+                    If SchedulerVariables.SchedulerFile IsNot Nothing Then SchedulerVariables.SchedulerFile.Close()
+                    If SchedulerVariables.SchedulerFile IsNot Nothing Then SchedulerVariables.SchedulerFile.Dispose()
+                    If SchedulerVariables.SchedulerWriteFile IsNot Nothing Then SchedulerVariables.SchedulerWriteFile.Close()
+                    If SchedulerVariables.SchedulerWriteFile IsNot Nothing Then SchedulerVariables.SchedulerWriteFile.Dispose()
                 Catch ex As Exception
 
                 End Try
@@ -471,6 +470,7 @@ Partial Public Class VDMMain
                 End If
             Catch ex As Exception
                 GlobalVars.WriteLog(GlobalVars.ProcessID, "", "Error setting MDS Database: " & ex.Message, False, "", "Error", 11015, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection), Nothing)
+                If GlobalVars.AppConnections.MDSConnection IsNot Nothing Then GlobalVars.AppConnections.MDSConnection.Close()
             End Try
 
             Dim question As New VDMYesNoMessageBox

@@ -236,12 +236,12 @@ Partial Public Class VDMMain
         If e.Row.Name = "SchedulerUseSQL" Then
             If VDMSettings.SchedulerUseSQL Then
                 Try
-                    ' The Calendar.xml handles are released when switching to SQL. The Catch
-                    ' covers streams that were never opened.
-                    CalendarFilestreamReader.Close()
-                    CalendarFilestreamReader.Dispose()
-                    CalendarFilestreamWriter.Close()
-                    CalendarFilestreamWriter.Dispose()
+                    ' The Calendar.xml handles are released when switching to SQL. Streams that
+                    ' were never opened are skipped.
+                    If CalendarFilestreamReader IsNot Nothing Then CalendarFilestreamReader.Close()
+                    If CalendarFilestreamReader IsNot Nothing Then CalendarFilestreamReader.Dispose()
+                    If CalendarFilestreamWriter IsNot Nothing Then CalendarFilestreamWriter.Close()
+                    If CalendarFilestreamWriter IsNot Nothing Then CalendarFilestreamWriter.Dispose()
                 Catch ex As Exception
                     'Not Open to close.
                 End Try
@@ -364,7 +364,7 @@ Partial Public Class VDMMain
                         ' write permission. The new Id is the Subject followed by the current
                         ' timestamp.
                         If SchedulerDataStorage1.Appointments.Item(i).Id Is Nothing Then
-                            CType(SchedulerDataStorage1.Appointments.Item(i), IIdProvider).SetId(SchedulerDataStorage1.Appointments.Item(i).Subject & DateTime.Now.ToString("yyyyMMddHHmmSSfff"))
+                            CType(SchedulerDataStorage1.Appointments.Item(i), IIdProvider).SetId(SchedulerDataStorage1.Appointments.Item(i).Subject & DateTime.Now.ToString("yyyyMMddHHmmssfff"))
                         End If
                     Next
                 End If
@@ -409,7 +409,8 @@ Partial Public Class VDMMain
         End If
 
         If e.Row.Name = "ResetSettings" Then
-            Dim MsgBoxResponse7 As DialogResult = XtraMessageBox.Show("You are about to reset all settings.  After settings are cleared, the program will restart." & Chr(13) & Chr(13) & "Are you sure that you want to continue?")
+            Dim MsgBoxResponse7 As DialogResult = XtraMessageBox.Show("You are about to reset all settings.  After settings are cleared, the program will restart." & Chr(13) & Chr(13) & "Are you sure that you want to continue?", System.Windows.Forms.Application.ProductName, MessageBoxButtons.YesNo)
+            If MsgBoxResponse7 = DialogResult.Yes Then
 
             Try
                 ' Kill raises an error when the file is missing, hence the existence check. Any
@@ -427,10 +428,12 @@ Partial Public Class VDMMain
             ResetForm()
 
             System.Windows.Forms.Application.Restart()
+            End If
         End If
 
         If e.Row.Name = "SQLDatabase" Then
             Dim dbcntMsg As VDMYesNoMessageBox
+            Dim dbcntOk As Boolean = False
             Try
                 If VDMSettings.SQLDatabase <> "" Then
                     VDMConnection.SetMDSConnection()
@@ -442,12 +445,15 @@ Partial Public Class VDMMain
                         CreateMDSDatabase(VDMConnection.MDSConnection)
                     End If
                     VDMConnection.MDSConnection.Close()
+                    dbcntOk = True
                 End If
 
             Catch ex As Exception
                 WriteAndDisplayMessage(CalledFrom, "", "Maps(Database Check): A connection to the MDS database failed. " & ex.Message, False, "", "Error", 11015, VDMConnection.ReturnConnection(VDMConnection.SelectedConnection))
+                If VDMConnection.MDSConnection IsNot Nothing Then VDMConnection.MDSConnection.Close()
             End Try
 
+            If Not dbcntOk Then
             dbcntMsg = New VDMYesNoMessageBox
             dbcntMsg.LabelControl1.Text = "A connection to the MDS database failed. Would you like to configure it now?"
             dbcntMsg.YesNoType = "YesNo"
@@ -502,6 +508,7 @@ Partial Public Class VDMMain
                 VDMConnection.DeepSeeEngaged = False
                 TLMDXFields.Nodes.Clear()
                 AllowNbiLinking()
+            End If
             End If
 
         End If
