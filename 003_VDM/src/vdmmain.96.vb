@@ -29,7 +29,7 @@ Partial Public Class VDMMain
 
     Private Sub BtnConnect_ItemClick(ByVal sender As Object, ByVal e As DevExpress.XtraBars.ItemClickEventArgs) Handles BtnConnect.ItemClick
         Try
-            ' Stays True while the node is handled and is cleared at the end of the Try body.
+            ' Stays True while the node is handled and is cleared in the Finally.
             GlobalVars.AppConnections.InThread = True
             If tvFiles.Selection(0) IsNot Nothing Then
                 If tvFiles.FocusedNode.GetValue(0) <> "Database Files" Then
@@ -53,13 +53,15 @@ Partial Public Class VDMMain
                                 NodeClicked.SelectImageIndex = ParameterLibraryApplyMenuImageIndex
                                 tvFiles.Refresh()
                                 Refresh()
-                                ' A population failure is swallowed. UseFavoriteTables is cleared
-                                ' only on success, and the connection below is selected either
-                                ' way.
+                                ' A population failure marks the node failed (image 40).
+                                ' UseFavoriteTables is cleared only on success, and the connection
+                                ' below is selected either way.
                                 Try
                                     PopulateTables.PopulateTVTable(NodeClicked, NodeClicked.GetDisplayText("Tables"), False)
                                     UseFavoriteTables = False
                                 Catch ex As Exception
+                                    NodeClicked.ImageIndex = 40
+                                    NodeClicked.SelectImageIndex = 40
                                 End Try
                                 GlobalVars.AppConnections.SetConnection(NodeClicked.GetValue(0))
                                 GlobalVars.SetConnectionStatusAndInfo(NodeClicked.GetDisplayText("Tables"))
@@ -187,11 +189,14 @@ Partial Public Class VDMMain
                     GlobalVars.AppConnections.SetConnection("Database Files")
                 End If
             End If
-            GlobalVars.AppConnections.InThread = False
         Catch ex As Exception
             ' Any failure sets the clicked node's images to index 40, replacing the busy image.
-            NodeClicked.ImageIndex = 40
-            NodeClicked.SelectImageIndex = 40
+            If NodeClicked IsNot Nothing Then
+                NodeClicked.ImageIndex = 40
+                NodeClicked.SelectImageIndex = 40
+            End If
+        Finally
+            GlobalVars.AppConnections.InThread = False
         End Try
 
     End Sub

@@ -27,7 +27,7 @@ Partial Public Class VDMMain
 
     ''' <summary>
     ''' Switches the active connection to the clicked node and loads its children the first time.
-    ''' InThread is raised while this runs and is lowered at the end of the normal path.
+    ''' InThread is raised while this runs and is lowered in the Finally.
     ''' </summary>
     Private Sub BtnConnect_ItemClick(sender As Object, e As ItemClickEventArgs) Handles BtnConnect.ItemClick
         Try
@@ -69,6 +69,8 @@ Partial Public Class VDMMain
                                     cModuleFill.ReadTreeFiles(buttonNode, buttonNode.GetDisplayText("ID"), False)
                                     JaldaNixForms.UseDatabase = False
                                 Catch ex As Exception
+                                    buttonNode.ImageIndex = 40
+                                    buttonNode.SelectImageIndex = 40
 
                                 End Try
                                 JaldaNixForms.DBrReturnConnection.SetConnection(buttonNode.GetValue(0))
@@ -224,8 +226,12 @@ Partial Public Class VDMMain
             JaldaNixForms.DBrReturnConnection.InThread = False
         Catch ex As Exception
             ' Marks the clicked node as failed. Image 40 replaces the loading image 41.
-            buttonNode.ImageIndex = 40
-            buttonNode.SelectImageIndex = 40
+            If buttonNode IsNot Nothing Then
+                buttonNode.ImageIndex = 40
+                buttonNode.SelectImageIndex = 40
+            End If
+        Finally
+            JaldaNixForms.DBrReturnConnection.InThread = False
         End Try
     End Sub
 
