@@ -133,7 +133,7 @@ Partial Public Class VDMMain
                 ' is loaded in turn, so the last match is the one left on the form.
                 For i As Integer = 0 To GlobalVars.RunInfo.VoV.VoVJobs.Count - 1
 
-                    If ReportTableName = GlobalVars.RunInfo.VoV.VoVJobs(i).ViewName Then
+                    If ReportTableName = Path.GetFileNameWithoutExtension(GlobalVars.RunInfo.VoV.VoVJobs(i).ViewName) Then
                         CustomView.PopulateFormFromView(GlobalVars.RunInfo.VoV.VoVJobs(i), True)
                     End If
                 Next

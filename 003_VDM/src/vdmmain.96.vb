@@ -222,6 +222,7 @@ Partial Public Class VDMMain
         End If
 
         Dim ViewName As String = ""
+        Dim JobName As String = ""
         Dim DetailsExists As Boolean = False
         Dim SummaryExists As Boolean = False
         ' Both grids are unbound and their columns cleared first, so PopulateColumns below builds
@@ -237,6 +238,7 @@ Partial Public Class VDMMain
             ' before it. The sibling branches drop 18 for "DetailsAndSummary" (17 letters) and 8
             ' for "Summary".
             ViewName = CmbVoVViews.SelectedItem.ToString.Substring(0, CmbVoVViews.SelectedItem.ToString.Length - 8)
+            JobName = ViewName
             If ViewName.ToUpper.Contains(".VDM_") Then
                 ' The text after the fifth character of the extension must convert to an Integer.
                 ' For example, "Reports.Sales.vdm_12" has the extension ".vdm_12", giving a
@@ -268,6 +270,7 @@ Partial Public Class VDMMain
             DetailsExists = True
         ElseIf CmbVoVViews.SelectedItem.ToString.EndsWith("DetailsAndSummary") Then
             ViewName = CmbVoVViews.SelectedItem.ToString.Substring(0, CmbVoVViews.SelectedItem.ToString.Length - 18)
+            JobName = ViewName
             If ViewName.ToUpper.Contains(".VDM_") Then
                 Dim Version As Integer = Path.GetExtension(ViewName).Substring(5)
                 ViewName = Path.GetFileNameWithoutExtension(ViewName).Replace(".", "_") & "_" & Version
@@ -283,6 +286,7 @@ Partial Public Class VDMMain
             SummaryExists = True
         ElseIf CmbVoVViews.SelectedItem.ToString.EndsWith("Summary") Then
             ViewName = CmbVoVViews.SelectedItem.ToString.Substring(0, CmbVoVViews.SelectedItem.ToString.Length - 8)
+            JobName = ViewName
             If ViewName.ToUpper.Contains(".VDM_") Then
                 Dim Version As Integer = Path.GetExtension(ViewName).Substring(5)
                 ViewName = Path.GetFileNameWithoutExtension(ViewName).Replace(".", "_") & "_" & Version
@@ -319,7 +323,7 @@ Partial Public Class VDMMain
             ' Every job whose file name matches is applied in turn, so with duplicate names the
             ' last match decides the form.
             For i = 0 To GlobalVars.RunInfo.VoV.VoVJobs.Count - 1
-                If ViewName = Path.GetFileNameWithoutExtension(GlobalVars.RunInfo.VoV.VoVJobs(i).ViewName) Then
+                If Path.GetFileNameWithoutExtension(JobName) = Path.GetFileNameWithoutExtension(GlobalVars.RunInfo.VoV.VoVJobs(i).ViewName) Then
                     CustomView.PopulateFormFromView(GlobalVars.RunInfo.VoV.VoVJobs(i), True)
                 End If
             Next i
@@ -467,6 +471,7 @@ Partial Public Class VDMMain
         Dim EditConnection As New OpenConnection
         EditConnection.ShowDialog()
         Dim sConnection = EditConnection.Connection
+        EditConnection.Dispose()
         'now take the connection string of what they chose and edit the connection information for it. 
         'Then after they close the form, a calling subroutine will need to reset the connection info.
 

@@ -170,7 +170,7 @@ Partial Public Class VDMMain
 
                     ' Option Compare Text makes this "=" case-insensitive. The loop does not stop
                     ' at a match, so every job with a matching name gets its statement set.
-                    If chosenview = Path.GetFileNameWithoutExtension(Controller.VoV.VoVJobs(i).ViewName) Then
+                    If Path.GetFileNameWithoutExtension(chosenview2) = Path.GetFileNameWithoutExtension(Controller.VoV.VoVJobs(i).ViewName) Then
 
                         ViewMaintenance.SetSQLStatementNewDesign(Controller.VoV.VoVJobs(i), True)
 
@@ -199,6 +199,8 @@ Partial Public Class VDMMain
         Dim Result As DialogResult = FrmConnection.ShowDialog()
 
         Dim Connection As String = FrmConnection.Connection
+
+        FrmConnection.Dispose()
 
         ' An empty string means the dialog gave no connection, so nothing is altered.
         If Connection <> "" Then
