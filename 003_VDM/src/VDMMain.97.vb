@@ -269,6 +269,7 @@ Partial Public Class VDMMain
         Wizard.CheckedSchemas = Con.Schemas
         Wizard.ChkRoaming.Checked = Con.Roaming
         Wizard.ShowDialog()
+        Wizard.Dispose()
     End Sub
 
     Private Sub BtnEditConnection_ItemClick(ByVal sender As System.Object, ByVal e As DevExpress.XtraBars.ItemClickEventArgs) Handles BtnEditConnection.ItemClick
@@ -306,6 +307,7 @@ Partial Public Class VDMMain
     Private Sub BtnChangeViewConnections_ItemClick(ByVal sender As System.Object, ByVal e As DevExpress.XtraBars.ItemClickEventArgs) Handles BtnChangeViewConnections.ItemClick
         Dim rehome As New RehomeMDS
         rehome.ShowDialog()
+        rehome.Dispose()
     End Sub
 
     Private Sub ChkMDSOnly_CheckStateChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles ChkMDSOnly.CheckStateChanged

@@ -238,6 +238,7 @@ Partial Public Class VDMMain
         ' The dialog is modal, so this returns only after the wizard closes. Its result is not
         ' read here.
         Connection.ShowDialog()
+        Connection.Dispose()
     End Sub
 
     ''' <summary>
@@ -267,6 +268,7 @@ Partial Public Class VDMMain
         Dim W As New RehomeMDS
         ' The dialog is modal. Nothing here is refreshed after it closes.
         W.ShowDialog()
+        W.Dispose()
 
     End Sub
 
