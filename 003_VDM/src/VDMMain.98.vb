@@ -157,9 +157,12 @@ Partial Public Class VDMMain
                 dbfsw.Close()
                 Dim str = New FileStream(VDMSettings.ProfilesDirectory & "Database Files\" & DBFile.Name & ".vdmdbf", FileMode.Append)
                 ' DataTable.WriteXml refuses to serialize a table whose TableName is empty.
-                DBFile.StructuredTable.TableName = "ColumnStructure"
-                DBFile.StructuredTable.WriteXml(str, XmlWriteMode.WriteSchema)
-                str.Close()
+                Try
+                    DBFile.StructuredTable.TableName = "ColumnStructure"
+                    DBFile.StructuredTable.WriteXml(str, XmlWriteMode.WriteSchema)
+                Finally
+                    str.Close()
+                End Try
                 dbfsw = New StreamWriter(VDMSettings.ProfilesDirectory & "Database Files\" & DBFile.Name & ".vdmdbf", True)
                 ' The leading newline keeps the end marker on its own line, even when the XML does
                 ' not end with one.

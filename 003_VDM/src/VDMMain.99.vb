@@ -120,9 +120,12 @@ Partial Public Class VDMMain
                                              ".vdmdbf", FileMode.Append)
                     ' DataTable.WriteXml refuses to serialize a table whose TableName is empty, so
                     ' a fixed name is set before writing.
-                    U.StructuredTable.TableName = "ColumnStructure"
-                    U.StructuredTable.WriteXml(fs, XmlWriteMode.WriteSchema)
-                    fs.Close()
+                    Try
+                        U.StructuredTable.TableName = "ColumnStructure"
+                        U.StructuredTable.WriteXml(fs, XmlWriteMode.WriteSchema)
+                    Finally
+                        fs.Close()
+                    End Try
                     s = New StreamWriter(GlobalVars.VDMSettings.ProfilesDirectory & "Database Files\" & U.Name & _
                                              ".vdmdbf", True)
                     s.Write(vbCrLf & "!!EndColumnInfo!!" & vbCrLf)

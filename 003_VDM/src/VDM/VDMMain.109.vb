@@ -229,9 +229,12 @@ Partial Public Class VDMMain
             TableFile = New FileStream(VDMSetup.ProfilesDirectory + "Files\" + DBFileIn.Name + ".mtf", FileMode.Append)
             ' DataTable.WriteXml refuses a table without a name, and this name is written into the
             ' XML.
-            DBFileIn.StructuredTable.TableName = "TableFiles"
-            DBFileIn.StructuredTable.WriteXml(TableFile, XmlWriteMode.WriteSchema)
-            TableFile.Close()
+            Try
+                DBFileIn.StructuredTable.TableName = "TableFiles"
+                DBFileIn.StructuredTable.WriteXml(TableFile, XmlWriteMode.WriteSchema)
+            Finally
+                TableFile.Close()
+            End Try
             TableOutput = New StreamWriter(VDMSetup.ProfilesDirectory + "Files\" + DBFileIn.Name + ".mtf", True)
             TableOutput.Write("***End Data***")
             TableOutput.Close()
