@@ -146,7 +146,7 @@ Partial Public Class VDMMain
                     If VDMaster.SqlConnectionsClass.Closed(DatabaseConnectionType) Then VDMaster.SqlConnectionsClass.ReOpenConnection(DatabaseConnectionType)
                     VDMaster.SqlConnectionsClass.SetConnection(DatabaseConnectionType)
                     Dim oConn As SqlClient.SqlConnection = VDMaster.SqlConnectionsClass.ReturnConnection(DatabaseConnectionType).DConnection.Connection
-                    VDMaster.DeleteFileViewProcessBatchFromDatabaseFileTable(oConn, cDatabaseName)
+                    VDMaster.DeleteFileViewProcessBatchFromDatabaseFileTable(oConn, cFileTable.Name)
                 End If
                 ' The profile is deleted only after database cleanup succeeds. If cleanup throws,
                 ' the file and the tree stay as they were.
