@@ -83,6 +83,7 @@ Partial Public Class VDMMain
                 If Cube <> optrans.MDXCube Then
                     Dim dresult As DialogResult =
                         DevExpress.XtraEditors.XtraMessageBox.Show(My.Resources.AllAttributesMainStr & optrans.MDXCube & My.Resources.ProCubeStr)
+                    optrans.MDXCube = Cube
                     Exit Sub
                 Else
                     Dim TL As TreeList = CType(sender, TreeList)
