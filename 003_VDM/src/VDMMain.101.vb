@@ -592,7 +592,7 @@ Partial Public Class VDMMain
                         Case "CommandField"
                             ' A field holds five "||"-separated parts: name, description, field
                             ' name, data type and end character. A line with fewer parts throws,
-                            ' and the outer Try abandons the load without a message.
+                            ' and the outer Try abandons the load with a message.
                             Dim ValueDEtail As String() = Split(CommadDetails(2), "||")
 
                             Dim Value As New CommandValue
@@ -643,7 +643,7 @@ Partial Public Class VDMMain
             End If
 
         Catch ex As Exception
-
+            DevExpress.XtraEditors.XtraMessageBox.Show("Error opening command table: " & ex.Message, "Error")
         End Try
 
     End Sub
@@ -664,7 +664,7 @@ Partial Public Class VDMMain
                 PopulateTables.UpdateCommandTables(GlobalVars.AppConnections.ReturnConnection(NodeClicked.ParentNode.ParentNode.GetValue(0)), NodeClicked.ParentNode)
 
             Catch ex As Exception
-
+                DevExpress.XtraEditors.XtraMessageBox.Show("Error deleting command table: " & ex.Message, "Error")
             End Try
 
 

@@ -81,7 +81,7 @@ Partial Public Class VDMMain
             ' with " and ", be appended whether or not they are empty.
             Dim SQL As String = "SELECT * FROM " & our_view.MDXCube & " where %ID = '1'" + Columns + Rows
 
-            VariableProvider.AttachReportData(VariableProvider.MainConnection, "", "Select * from " + SQL, False, "", "Attached View", 19741, VariableProvider.ConnectionManager.ReturnConnection(VariableProvider.ConnectionManager.SelectedConnection))
+            VariableProvider.AttachReportData(VariableProvider.MainConnection, "", SQL, False, "", "Attached View", 19741, VariableProvider.ConnectionManager.ReturnConnection(VariableProvider.ConnectionManager.SelectedConnection))
             Dim drillDownDataTable As DataTable = our_cs.DrillDown(SQL)
             GridControlDeepSeeDrillDown.DataSource = drillDownDataTable
             GridControlDeepSeeDrillDown.Visible = True
@@ -239,7 +239,7 @@ Partial Public Class VDMMain
                 TreeListMain.AttachCommandTablesEnterprise(VariableProvider.ConnectionManager.ReturnConnection(VariableProvider.ConnectionManager.SelectedConnection), NODE_Cube.ParentNode)
             End If
         Catch ex As Exception
-
+            DevExpress.XtraEditors.XtraMessageBox.Show(ex.Message, "")
         End Try
     End Sub
     Private Sub BtnDeleteCommandTable_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles BtnDeleteCommandTable.ItemClick
@@ -258,7 +258,7 @@ Partial Public Class VDMMain
                     File.Delete(VariableProvider.VDMSettings.CommandTablesDirectory & "\" & NODE_Cube.ParentNode.ParentNode.GetValue(0) & "\" & NODE_Cube.GetValue(0) & ".ctv")
                     TreeListMain.AttachCommandTablesEnterprise(VariableProvider.ConnectionManager.ReturnConnection(NODE_Cube.ParentNode.ParentNode.GetValue(0)), NODE_Cube.ParentNode)
                 Catch ex As Exception
-
+                    DevExpress.XtraEditors.XtraMessageBox.Show(ex.Message, "")
                 End Try
         End Select
     End Sub
