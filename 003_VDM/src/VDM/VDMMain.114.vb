@@ -87,7 +87,7 @@ Partial Public Class VDMMain
                 Next
                 ' Overwrites the file that was just read. The output order is values,
                 ' CreateCscFile, CommandName, CommandText.
-                Dim ctf = New StreamWriter(_appSettings.CommandTablesDirectory & SystemConstants & _connselectionManager.SelectedConnection & "\" & CurrentCommandTable.TableName & ".xml")
+                Dim ctf = New StreamWriter(_appSettings.CommandTablesDirectory & SystemConstants & _connselectionManager.SelectedConnection & "\" & CurrentCommandTable.TableName.Replace(".xml", "") & ".xml")
                 For Each f As CommandValue In CurrentCommandTable.Values
                     ctf.Write("<CommandValue>" + f.Name + CrLf + f.Description + CrLf + f.FieldName + CrLf + f.DataType + CrLf + f.FieldEndCharacter + vbNewLine)
                 Next
