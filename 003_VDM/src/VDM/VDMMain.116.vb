@@ -172,7 +172,7 @@ Partial Public Class VDMMain
             Try
                 For Each thisField As PivotGridField In pvtDetails.Fields
                     If thisField.DataType.FullName = "System.Decimal" Then
-                        thisField.ValueFormat.FormatType = FormatType.DateTime
+                        thisField.ValueFormat.FormatType = FormatType.Numeric
                         thisField.ValueFormat.FormatString = "n2"
                     End If
                 Next
@@ -430,6 +430,7 @@ Partial Public Class VDMMain
                         ' DetailCount adds each table's rows to whatever value it already holds.
                         VDMForm.DetailCount += VDMDataSet.Tables(i).Rows.Count
                     Next
+                    tempStr = TablesStr
                 End If
 
                 tssRowCount.Caption = tempStr
