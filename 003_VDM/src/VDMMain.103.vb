@@ -595,6 +595,11 @@ Partial Public Class VDMMain
                 GlobalVars.WriteLog(GlobalVars.ProcessID, "", "Reading Calendar File", False, "", "Info", 6081, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
 
                 SchedulerVariables.SchedulerFile.Close()
+                ' The path is plain concatenation, so CalendarLocation must end with a directory
+                ' separator. FileShare.ReadWrite lets other processes keep the shared calendar
+                ' open meanwhile. It is opened before the old storage is disposed, so a missing or
+                ' locked calendar leaves the control on its storage.
+                SchedulerVariables.SchedulerFile = New FileStream(GlobalVars.VDMSettings.CalendarLocation & "CALENDAR", FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
                 SchedulerDataStorage1.Dispose()
                 SchedulerDataStorage1 = New SchedulerDataStorage()
 
@@ -608,11 +613,6 @@ Partial Public Class VDMMain
                 SchedulerDataStorage1.Appointments.CustomFieldMappings.Add(New AppointmentCustomFieldMapping("CompletedTimes", "DataFieldSix"))
                 SchedulerDataStorage1.Appointments.CustomFieldMappings.Add(New AppointmentCustomFieldMapping("CompletedStartTimes", "DataFieldSeven"))
 
-
-                ' The path is plain concatenation, so CalendarLocation must end with a directory
-                ' separator. FileShare.ReadWrite lets other processes keep the shared calendar
-                ' open meanwhile.
-                SchedulerVariables.SchedulerFile = New FileStream(GlobalVars.VDMSettings.CalendarLocation & "CALENDAR", FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
 
                 SchedulerVariables.SchedulerFile.Position = 0
 

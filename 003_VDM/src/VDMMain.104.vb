@@ -29,6 +29,7 @@ Partial Public Class VDMMain
                     sched.CustomFields("CompletedTimes") = SchedulerInfo.SetCustomField(CompletedTimes)
                 Else
                     CompletedTimes.Add(Date.Now)
+                    sched.CustomFields("CompletedTimes") = SchedulerInfo.SetCustomField(CompletedTimes)
                     SchedulerVariables.ExportCalendar()
                 End If
             Next

@@ -11,9 +11,13 @@ Partial Public Class VDMMain
 
                 WriteToLogFile(LogEvents, "", "Scheduler appointments are stored in Non-SQL, reloading now.", False, "", 12980, 6081, Common.ReturnConnection(Common.SelectedConnection))
 
-                ' The previous cache stream and storage are released first; the new storage is
-                ' built from scratch each time.
+                ' The previous cache stream is released and the cache opened again before the old
+                ' storage is disposed, so a missing or locked cache leaves the control on its
+                ' storage. The new storage is built from scratch each time.
                 SchedulerCache.Close()
+                ' The cache is opened with FileShare.ReadWrite so that other handles on the same
+                ' file, including the write lock, can stay open while it is read.
+                SchedulerCache = New IO.FileStream(CalendarLocation & "ScheduleCache.xml", FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
                 SchedulerDataStorage1.Dispose()
                 SchedulerDataStorage1 = New DevExpress.XtraScheduler.SchedulerDataStorage
                 ' Mappings must be added before LoadFromXml, or the custom fields in the XML are
@@ -26,9 +30,6 @@ Partial Public Class VDMMain
                 Dim FolderMap = SchedulerDataStorage1.Appointments.CustomFieldMappings.Add(New DevExpress.XtraScheduler.AppointmentCustomFieldMapping("sFolder", "Folder"))
                 Dim AllowMultipleMap = SchedulerDataStorage1.Appointments.CustomFieldMappings.Add(New DevExpress.XtraScheduler.AppointmentCustomFieldMapping("sAllowMultiple", "AllowMultiple"))
 
-                ' The cache is opened with FileShare.ReadWrite so that other handles on the same
-                ' file, including the write lock, can stay open while it is read.
-                SchedulerCache = New IO.FileStream(CalendarLocation & "ScheduleCache.xml", FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
                 SchedulerCache.Position = 0
                 SchedulerDataStorage1.Appointments.LoadFromXml(SchedulerCache)
 
@@ -70,7 +71,7 @@ Partial Public Class VDMMain
                     apt.CustomFields("sFolder") = SchedulerInfo.SetCustomField(dateList)
                 Else
                     dateList.Add(Date.Now)
-                    ReloadScheduleCache()
+                    apt.CustomFields("sFolder") = SchedulerInfo.SetCustomField(dateList)
                 End If
             Next
 
