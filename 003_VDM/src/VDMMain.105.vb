@@ -55,7 +55,9 @@ Partial Public Class VDMMain
                     Exit For
                 End If
             Next
-            If LstSchedulerViews.Items.Count = 0 Then
+            LstExecutions.UnSelectAll()
+        End If
+        If LstSchedulerViews.Items.Count = 0 Then
                 BtnAddSchedulerExecution.Enabled = False
                 BtnAddSchedulerExecutionWizard.Enabled = False
                 BtnCopySchedulerExecution.Enabled = False
@@ -70,8 +72,6 @@ Partial Public Class VDMMain
                 BtnEditExecutionWizard.Enabled = True
                 BtnBulkExecutionCreation.Enabled = True
             End If
-            LstExecutions.UnSelectAll()
-        End If
 
     End Sub
 

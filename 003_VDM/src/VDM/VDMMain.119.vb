@@ -286,7 +286,7 @@ Namespace VDM
             Dim SchedulerWizardForm As New SchedulerWizard
             OpenFileDialogAS.FileName = ""
             OpenFileDialogAS.InitialDirectory = AppConfig.AutoSchedulerDirectory
-            OpenFileDialogAS.Filter = VDMFilter & "Job Files (.asj)|.asj"
+            OpenFileDialogAS.Filter = VDMFilter & "Job Files (*.asj)|*.asj"
             Dim dgOpenAS As System.Windows.Forms.DialogResult = OpenFileDialogAS.ShowDialog
             ' Created before the dialog result is checked. Cancel therefore replaces the open job
             ' with an empty one, and the job grid shows it.
@@ -331,6 +331,8 @@ Namespace VDM
                         End If
                     End If
                 Next
+                LstExecutions.UnSelectAll()
+            End If
 
                 If LstSchedulerViews.Items.Count = 0 Then
                     BtnAddSchedulerExecution.Enabled = False
@@ -348,9 +350,6 @@ Namespace VDM
                     BtnBulkExecutionCreation.Enabled = True
                 End If
 
-                LstExecutions.UnSelectAll()
-
-            End If
             PropertyGridASJob.SelectedObject = SchedulerJob
 
         End Sub
