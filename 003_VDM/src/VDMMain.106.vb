@@ -280,7 +280,7 @@ Partial Public Class VDMMain
                         ' Only entries dated within this occurrence's Start to End, with both ends
                         ' inclusive, belong to it.
                         If failedDate <= apt.End AndAlso failedDate >= apt.Start Then
-                            Dim jobs As String = apt.CustomFields("Jobs")
+                            Dim jobs As String = If(hasRecurrance, apt.RecurrencePattern.CustomFields("Jobs"), apt.CustomFields("Jobs"))
                             For Each item As String In jobs.Split({"|"}, StringSplitOptions.None)
                                 Dim job As New SchedulerJob
                                 job.Open(item)
@@ -480,8 +480,10 @@ Partial Public Class VDMMain
     End Sub
 
     Private Sub CheckIfAvailable()
-        Dim serv As New ServiceController(ReturnServiceName())
-        Dim service As Boolean = serv.Status = ServiceControllerStatus.Running
+        Dim service As Boolean
+        Using serv As New ServiceController(ReturnServiceName())
+            service = serv.Status = ServiceControllerStatus.Running
+        End Using
 
         ' Nothing happens unless the CALENDAR file exists.
         If File.Exists(VDMSettings.CalendarLocation & "CALENDAR") Then

@@ -12,12 +12,10 @@ Partial Public Class VDMMain
     Implements IAdvancedQueryAutocompleteHost
 
     Private Sub LstExecutions_ItemCheck(sender As Object, e As DevExpress.XtraEditors.Controls.ItemCheckEventArgs) Handles LstExecutions.ItemCheck
-        ' The execution is found through the selected item's text. If two jobs share a name, only
+        ' The execution is found through the checked item's text. If two jobs share a name, only
         ' the first one is changed.
-        If LstExecutions.SelectedItem Is Nothing Then Exit Sub
-
         For Each TmpExec As SchedulerExecution In SchedulerVariables.SelectedASView.Executions
-            If TmpExec.JobName = LstExecutions.SelectedItem.ToString() Then
+            If TmpExec.JobName = LstExecutions.GetItemText(e.Index) Then
                 ' Any state other than unchecked, including indeterminate, enables the job.
                 TmpExec.Enabled = If(e.State = 0, False, True)
                 'item.state       0 = unchecked, 1 = checked, 2 = indeterminate

@@ -138,9 +138,9 @@ Partial Public Class VDMMain
                         ' Both ends are inclusive, so a failure on exactly Start or End counts as
                         ' inside the selected period.
                         If DateTime.Compare(CurrentDate, Appt.End) <= 0 AndAlso DateTime.Compare(CurrentDate, Appt.Start) >= 0 Then
-                            ' The export names here always come from the appointment's own field,
-                            ' even when the failures were read from the pattern.
-                            Dim ExportNames As String = Appt.CustomFields(CriptoDefault3(My.Settings.CustomFieldName))
+                            ' The export names come from the same place as the failures: the
+                            ' pattern for a series occurrence, otherwise the appointment's own field.
+                            Dim ExportNames As String = If(RecurrenceFlag, Appt.RecurrencePattern.CustomFields(CriptoDefault3(My.Settings.CustomFieldName)), Appt.CustomFields(CriptoDefault3(My.Settings.CustomFieldName)))
                             For Each ExportName In ExportNames.Split("|"c)
                                 Dim CheckJob As New SchedulerJob
                                 CheckJob.Open(ExportName)
@@ -385,7 +385,10 @@ Partial Public Class VDMMain
     Private Sub OpenSchedulerCalendar()
         Dim ServiceName As String = GetSchedulerServiceName()
         ' The service's state is read once, before the file check.
-        Dim ServiceRunning As Boolean = New ServiceController(ServiceName).Status = ServiceControllerStatus.Running
+        Dim ServiceRunning As Boolean
+        Using ServiceCtl As New ServiceController(ServiceName)
+            ServiceRunning = ServiceCtl.Status = ServiceControllerStatus.Running
+        End Using
         ' If the calendar file does not exist, nothing happens and no message is shown.
         If File.Exists(SchedulerConfig.CalendarLocation & CalendarFileName) Then
             If ServiceRunning Then
@@ -427,11 +430,11 @@ Partial Public Class VDMMain
     ''' <param name="e"></param>
     ''' <remarks></remarks>
     Private Sub LstExecutions_ItemCheck(ByVal sender As Object, ByVal e As DevExpress.XtraEditors.Controls.ItemCheckEventArgs) Handles LstExecutions.ItemCheck
-        ' With no selected item there is no job name to match, so the check change is not stored.
-        If LstExecutions.SelectedItem Is Nothing Then Exit Sub
+        ' With no item at the checked index there is no job name to match, so the check change is not stored.
+        If LstExecutions.GetItem(e.Index) Is Nothing Then Exit Sub
 
         For Each Exec In CurrentNode.Executions
-            If Exec.JobName = LstExecutions.SelectedItem.ToString Then
+            If Exec.JobName = LstExecutions.GetItem(e.Index).ToString Then
                 ' The CheckState is converted to Boolean. Unchecked (0) gives False, and Checked
                 ' (1) and Indeterminate (2) both give True.
                 Exec.Enabled = e.State
