@@ -92,6 +92,7 @@ Partial Public Class VDMMain
                             End If
 
                             e.Handled = True
+                            Exit For
 
                         Else
 
