@@ -282,12 +282,11 @@ Partial Public Class VDMMain
                             System.Diagnostics.EventLog.CreateEventSource(New EventSourceCreationData(eventSource, logName))
                         Catch ex As Exception
                             XtraMessageBox.Show("Creating an Event Source for " & eventSource & "requires Administrator privlages.  Please close " & eventSource & " and 'Run as Administrator'.")
-
+                            GlobalVars.GlobalVDMSettings.WriteLogsToEvents = False
                         End Try
                     Else
                         ' Without administrator rights the source cannot be created, so logging to
-                        ' events is switched back off. A creation failure while elevated only
-                        ' shows the message.
+                        ' events is switched back off, as after a creation failure while elevated.
                         XtraMessageBox.Show("Creating an Event Source for " & eventSource & "requires Administrator privlages.  Please close " & eventSource & " and 'Run as Administrator'.")
                         GlobalVars.GlobalVDMSettings.WriteLogsToEvents = False
                     End If

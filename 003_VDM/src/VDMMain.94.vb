@@ -72,6 +72,7 @@ Partial Public Class VDMMain
                         Catch ex As Exception
                             ' Handle any exceptions during creation
                             XtraMessageBox.Show("Creating an Event Source for " & AppName & " requires Administrator privlages.  Please close " & AppName & " and 'Run as Administrator'.")
+                            GlobalVars.VDMSettings.WriteLogsToEvents = False
                         End Try
                     Else
                         ' Notify user if not running as administrator

@@ -49,6 +49,7 @@ Partial Public Class VDMMain
                             System.Diagnostics.EventLog.CreateEventSource(objEventSourceCreationData)
                         Catch ex As Exception
                             Dim dr As DialogResult = XtraMessageBox.Show(StringResources.GetString(398216) & z & StringResources.GetString(398275) & z & StringResources.GetString(398372))
+                            App.Settings.WriteLogsToEvents = False
                         End Try
                     Else
                         ' Without rights to register the source, event logging is switched off
