@@ -42,6 +42,7 @@ Partial Public Class VDMMain
                                 EventLog.CreateEventSource(New EventSourceCreationData(CurrentSource, logname1))
                             Catch ex As Exception
                                 XtraMessageBox.Show("Creating an Event Source for " & CurrentSource & "requires Administrator privlages.  Please close " & CurrentSource & " and 'Run as Administrator'.")
+                                GlobalVars.ServiceVDMSettings.WriteLogsToEvents = False
                             End Try
                         Else
                             XtraMessageBox.Show("Creating an Event Source for " & CurrentSource & "requires Administrator privlages.  Please close " & CurrentSource & " and 'Run as Administrator'.")
@@ -189,11 +190,11 @@ Partial Public Class VDMMain
     Private Sub BtnStartService_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles BtnStartService.ItemClick
         Try
             Dim ServiceName As String = ReturnServiceName()
-            Dim sc As New ServiceProcess.ServiceController(ServiceName)
-            ' ServiceController.Start returns without waiting for the Running state. The calendar
-            ' is locked right after the request.
-            sc.Start()
-            sc.Dispose()
+            Using sc As New ServiceProcess.ServiceController(ServiceName)
+                ' ServiceController.Start returns without waiting for the Running state. The calendar
+                ' is locked right after the request.
+                sc.Start()
+            End Using
             DisableScheduleEdit()
         Catch ex As Exception
             GlobalVars.WriteLog(GlobalVars.ProcessID, "", "Error starting Service: " & ex.Message, False, "", "Error", 9016, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection), Nothing)

@@ -97,6 +97,7 @@ Partial Public Class VDMMain
                                                                                                      "Once as administrator go to Tools/Service Configuration/Properties then Save again and then Close, you will not be asked to create the " & _
                                                                                                      LogName & " event log again (logging will continue to occur using an alternative method)")
 
+                            _GlobalOptions.WriteLogsToEvents = False
                         End Try
                     Else
                         Dim dialogResult As Windows.Forms.DialogResult = XtraMessageBox.Show("This service is unable to log to the event viewer (" & LogName & ")." & vbCrLf & _
@@ -257,11 +258,11 @@ Partial Public Class VDMMain
             ' Counted before the start attempt, so failed starts are counted too.
             VDMLicensing.ServiceStarted += 1
             Dim _CalendarService As String = GetServiceName()
-            Dim sc As New ServiceController(_CalendarService)
+            Using sc As New ServiceController(_CalendarService)
             ' ServiceController.Start only requests the start and returns without waiting, so the
             ' status refreshed right after may not yet show the service as running.
             sc.Start()
-            sc.Dispose()
+            End Using
             TimerService_Tick()
         Catch ex As Exception
             ' A failed start is only written to the system audit for the selected connection; no
