@@ -495,6 +495,7 @@ Partial Public Class VDMMain
                     ' FileShare.ReadWrite lets other processes keep reading and writing the file
                     ' while it is open here. A failure is only logged, and the edit attempt still
                     ' follows.
+                    SchedulerFile?.Close()
                     SchedulerFile = New FileStream(VDMSettings.CalendarLocation & "CALENDAR", FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
                 Catch ex As Exception
                     WriteLog(ProcessID, "", "Error loading calendar", False, "", "Error", 6047, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)

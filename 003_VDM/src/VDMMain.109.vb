@@ -382,13 +382,13 @@ Partial Public Class VDMMain
     Private Sub BtnStopService_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles BtnStopService.ItemClick
         Try
             Dim ServiceName As String = ReturnServiceName()
-            Dim sc As New ServiceProcess.ServiceController(ServiceName)
-            ' Stop likewise does not wait for the Stopped state before editing is re-enabled.
-            sc.Stop()
-            sc.Dispose()
+            Using sc As New ServiceProcess.ServiceController(ServiceName)
+                ' Stop likewise does not wait for the Stopped state before editing is re-enabled.
+                sc.Stop()
+            End Using
             EnableScheduleEdit()
         Catch ex As Exception
-
+            XtraMessageBox.Show("Error stopping Service: " & ex.Message)
         End Try
     End Sub
     ''' <summary>
@@ -408,34 +408,40 @@ Partial Public Class VDMMain
     Private Sub BtnRestartService_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles BtnRestartService.ItemClick
         Try
             Dim ServiceName As String = ReturnServiceName()
-            Dim sc As New ServiceProcess.ServiceController(ServiceName)
-            sc.Stop()
-            Dim loop1 As Integer = 0
-            ' Polls at most five times, one second apart, for the Stopped state. If the service
-            ' never stops within about five seconds, it is not started again and the calendar
-            ' options stay unchanged.
-            Do Until loop1 = 5
-                sc.Refresh()
-                If sc.Status = ServiceProcess.ServiceControllerStatus.Stopped Then
-                    ' Start is only called once Stopped is seen. Exit Do then skips the final
-                    ' sleep.
-                    sc.Start()
-                    ' After a restart only the edit permissions and the in-use flag are changed.
-                    ' The storage, ribbon groups and caption are left as they were.
-                    SchedulerVariables.SchedulerInUse = True
-                    ASScheduler.OptionsCustomization.AllowAppointmentEdit = DevExpress.XtraScheduler.UsedAppointmentType.None
-                    ASScheduler.OptionsCustomization.AllowAppointmentCopy = DevExpress.XtraScheduler.UsedAppointmentType.None
-                    ASScheduler.OptionsCustomization.AllowAppointmentCreate = DevExpress.XtraScheduler.UsedAppointmentType.None
-                    ASScheduler.OptionsCustomization.AllowAppointmentDelete = DevExpress.XtraScheduler.UsedAppointmentType.None
-                    ASScheduler.OptionsCustomization.AllowAppointmentDrag = DevExpress.XtraScheduler.UsedAppointmentType.None
-                    ASScheduler.OptionsCustomization.AllowAppointmentResize = DevExpress.XtraScheduler.UsedAppointmentType.None
-                    Exit Do
-                End If
-                loop1 += 1
-                Threading.Thread.Sleep(1000)
-            Loop
+            Using sc As New ServiceProcess.ServiceController(ServiceName)
+                sc.Stop()
+                Dim loop1 As Integer = 0
+                ' Polls at most five times, one second apart, for the Stopped state. If the service
+                ' never stops within about five seconds, it is not started again and the calendar
+                ' options stay unchanged.
+                Do Until loop1 = 5
+                    sc.Refresh()
+                    If sc.Status = ServiceProcess.ServiceControllerStatus.Stopped Then
+                        ' Start is only called once Stopped is seen. Exit Do then skips the final
+                        ' sleep. This session's write handle is released first, so the service can
+                        ' write the calendar.
+                        If Not SchedulerVariables.SchedulerWriteFile Is Nothing Then
+                            SchedulerVariables.SchedulerWriteFile.Close()
+                            SchedulerVariables.SchedulerWriteFile = Nothing
+                        End If
+                        sc.Start()
+                        ' After a restart only the edit permissions and the in-use flag are changed.
+                        ' The storage, ribbon groups and caption are left as they were.
+                        SchedulerVariables.SchedulerInUse = True
+                        ASScheduler.OptionsCustomization.AllowAppointmentEdit = DevExpress.XtraScheduler.UsedAppointmentType.None
+                        ASScheduler.OptionsCustomization.AllowAppointmentCopy = DevExpress.XtraScheduler.UsedAppointmentType.None
+                        ASScheduler.OptionsCustomization.AllowAppointmentCreate = DevExpress.XtraScheduler.UsedAppointmentType.None
+                        ASScheduler.OptionsCustomization.AllowAppointmentDelete = DevExpress.XtraScheduler.UsedAppointmentType.None
+                        ASScheduler.OptionsCustomization.AllowAppointmentDrag = DevExpress.XtraScheduler.UsedAppointmentType.None
+                        ASScheduler.OptionsCustomization.AllowAppointmentResize = DevExpress.XtraScheduler.UsedAppointmentType.None
+                        Exit Do
+                    End If
+                    loop1 += 1
+                    Threading.Thread.Sleep(1000)
+                Loop
+            End Using
         Catch ex As Exception
-
+            XtraMessageBox.Show("Error restarting Service: " & ex.Message)
         End Try
     End Sub
 

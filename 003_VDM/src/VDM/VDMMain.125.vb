@@ -14,6 +14,7 @@ Partial Public Class VDMMain
             ' The service may hold calendar.xml open for writing, so the file is opened read-only
             ' with FileShare.ReadWrite to avoid locking the service out while the calendar is
             ' displayed.
+            If SchedulerStream IsNot Nothing Then SchedulerStream.Close()
             SchedulerStream = New IO.FileStream(MySettings.CalendarLocation & "\" & "calendar.xml", FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
 
 
@@ -81,6 +82,7 @@ Partial Public Class VDMMain
         If Not MySettings.SchedulerUseSQL Then
             ' Reloads the calendar with the same mappings as StartASScheduler but leaves the edit
             ' permissions and ribbon state unchanged.
+            If SchedulerStream IsNot Nothing Then SchedulerStream.Close()
             SchedulerStream = New IO.FileStream(MySettings.CalendarLocation & "\" & "calendar.xml", FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
             SchedulerDataStorage1.Dispose()
             SchedulerDataStorage1 = New DevExpress.XtraScheduler.SchedulerDataStorage
@@ -107,7 +109,9 @@ Partial Public Class VDMMain
             ' If this open fails, the error is logged as 6047 and the method goes on with whatever
             ' SchedulerStream already holds.
             Try
-                SchedulerStream = New IO.FileStream(MySettings.CalendarLocation & "\" & "calendar.xml", FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
+                Dim oNewStream As IO.FileStream = New IO.FileStream(MySettings.CalendarLocation & "\" & "calendar.xml", FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
+                If SchedulerStream IsNot Nothing Then SchedulerStream.Close()
+                SchedulerStream = oNewStream
             Catch ex As Exception
                 VDMLogIt(LogFilename, "", "Failed to open Calendar XML file for Writing.. Opening for Read anyway..", False, "", "", 6047, oVDMConnections.ReturnConnection(oVDMConnections.SelectedConnection))
 
@@ -187,15 +191,15 @@ Partial Public Class VDMMain
 
             Dim sServiceName As String = GetServiceName()
 
-            Dim oServices As ServiceController = New ServiceController(sServiceName)
-            ' Stop only sends the request and does not wait for the service to end. If the service
-            ' still holds the file, StopASScheduler can fail to get write access and the calendar
-            ' stays locked.
-            oServices.Stop()
-            oServices.Dispose()
+            Using oServices As ServiceController = New ServiceController(sServiceName)
+                ' Stop only sends the request and does not wait for the service to end. If the service
+                ' still holds the file, StopASScheduler can fail to get write access and the calendar
+                ' stays locked.
+                oServices.Stop()
+            End Using
             StopASScheduler()
         Catch ex As Exception
-
+            MessageBox.Show(ex.Message, "Automation Service")
         End Try
     End Sub
 
@@ -218,7 +222,7 @@ Partial Public Class VDMMain
 
             Dim sServiceName As String = GetServiceName()
 
-            Dim oServices As ServiceController = New ServiceController(sServiceName)
+            Using oServices As ServiceController = New ServiceController(sServiceName)
             oServices.Stop()
             ' Polls up to 5 times with 1 second between checks, so the wait lasts about 5 seconds
             ' at most. If the service has not stopped by then, it is not started again.
@@ -227,6 +231,10 @@ Partial Public Class VDMMain
                 If oServices.Status = ServiceControllerStatus.Stopped Then
                     Select Case 1
                         Case 1
+                            If ASFilesWatcher IsNot Nothing Then
+                                ASFilesWatcher.Close()
+                                ASFilesWatcher = Nothing
+                            End If
                             oServices.Start()
                             ' Editing is locked as soon as the service is started again, because
                             ' the service then owns the calendar.
@@ -243,9 +251,10 @@ Partial Public Class VDMMain
                 End If
                 System.Threading.Thread.Sleep(1000)
             Next
+            End Using
 
         Catch ex As Exception
-
+            MessageBox.Show(ex.Message, "Automation Service")
         End Try
     End Sub
 
