@@ -231,8 +231,8 @@ Partial Public Class VDMMain
         Try
             OpenWRViewProcess()
         Catch ex As Exception
-            ' Any exception is dropped without a message or a log entry.
-            Return
+            ' Any exception is shown in a message, as Publish does.
+            XtraMessageBox.Show("Error - " + ex.Message)
         End Try
     End Sub
 

@@ -699,7 +699,7 @@ Partial Public Class VDMMain
                 GlobalVars.RunInfo.ExportLink.CreatePageForEachLink()
                 GlobalVars.RunInfo.ExportLink.ExportToXlsx(FilePath, xlsxopts)
             Catch ex As Exception
-
+                XtraMessageBox.Show("Error - " + ex.Message)
             Finally
                 CloseProgressPanel(SplashForm)
             End Try

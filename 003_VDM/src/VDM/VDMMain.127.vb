@@ -100,6 +100,7 @@ Partial Public Class VDMMain
                 CurrentInfo.ExportLink.CreatePageForEachLink()
                 CurrentInfo.ExportLink.ExportToXlsx(FilePath, xlsxopts)
             Catch ex As Exception
+                XtraMessageBox.Show("Error - " + ex.Message)
 
             Finally
                 StopWait(SplashForm)
@@ -352,10 +353,10 @@ Partial Public Class VDMMain
 
     Private Sub BtnOpenWR_ItemClick(ByVal sender As System.Object, ByVal e As DevExpress.XtraBars.ItemClickEventArgs) Handles BtnOpenWR.ItemClick
         Try
-            ' Exceptions from opening are dropped here without a message, unlike Publish, which
-            ' shows one.
+            ' Exceptions from opening are shown in a message, as Publish does.
             OpenReport()
         Catch ex As Exception
+            XtraMessageBox.Show("Error - " + ex.Message)
         End Try
     End Sub
 
