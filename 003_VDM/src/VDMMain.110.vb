@@ -367,6 +367,7 @@ Partial Public Class VDMMain
             SetAstrics()
             ShowDetailsTabForLoadedData()
         End If
+        completedResults.Dispose()
     End Sub
 
     Private Function DeserializeCompletedDataSet(completedResult As OpenCompletedResult, settings As JsonSerializerSettings) As DataSet

@@ -145,9 +145,9 @@ Partial Public Class VDMMain
                 CurrentContainer.VoV = CurrentContainer.View
                 CurrentContainer.IsVoV = True
 
-                ' A Summary view keeps the whole DataSet in frmVoVSummary and lists one combo
-                ' entry per job instead of binding the grids.
-                If CurrentContainer.View.VoVOption = "Summary" Then
+                ' A Summary or Individual view keeps the whole DataSet in frmVoVSummary and lists
+                ' one combo entry per job instead of binding the grids.
+                If CurrentContainer.View.VoVOption = "Summary" OrElse CurrentContainer.View.VoVOption = "Individual" Then
                     frmVoVSummary = ds
                     For i = 0 To CurrentContainer.VoV.VoVJobs.Count - 1
                         Dim j1 As New DevExpress.XtraEditors.Controls.ImageListBoxItem
@@ -188,6 +188,7 @@ Partial Public Class VDMMain
             ' Date ranges are set only after the view, parameters and tables are in place.
             SetDateRanges()
         End If
+        wrOpenCompleted.Dispose()
 
     End Sub
 
