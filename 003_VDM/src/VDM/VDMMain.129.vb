@@ -171,7 +171,7 @@ Partial Public Class VDMMain
         End If
     End Sub
     Private Sub UpdateXMLByAppointment(filepath As String, App As Appointment, origApp As Appointment)
-        Dim fs As FileStream
+        Dim fs As FileStream = Nothing
         Dim Storage As SchedulerDataStorage
         Try
             ' The file is only read here. FileShare.ReadWrite lets it open while another handle
@@ -223,6 +223,7 @@ Partial Public Class VDMMain
                 End If
             Next
         Catch ex As Exception
+            If fs IsNot Nothing Then fs.Dispose()
             ' Errors are logged and not rethrown, so the caller sees App possibly unchanged or
             ' partly updated.
             LogEvent(AppName, "", Me.Name & ".UpdateXMLByAppointment, " & ex.Message, False, "", "Exception", 15874, Connections.ReturnConnection(Connections.SelectedConnection))
