@@ -81,14 +81,14 @@ Partial Public Class VDMMain
                 ' Each table is detached from the dataset one at a time before Reset.
                 Do While DirectCast(ReportDS, DataSet).Tables.Count > 0
                     table = DirectCast(ReportDS, DataSet).Tables(0)
-                    If DirectCast(ReportDS, DataSet).Tables.CanRemove(table) Then DirectCast(ReportDS, DataSet).Tables.Remove(table)
+                    If DirectCast(ReportDS, DataSet).Tables.CanRemove(table) Then DirectCast(ReportDS, DataSet).Tables.Remove(table) Else Exit Do
                 Loop
                 ReportDS.Reset()
 
                 Dim t As DataTable
                 Do While PRDS.Tables.Count > 0
                     t = PRDS.Tables(0)
-                    If PRDS.Tables.CanRemove(t) Then PRDS.Tables.Remove(t)
+                    If PRDS.Tables.CanRemove(t) Then PRDS.Tables.Remove(t) Else Exit Do
                 Loop
                 PRDS.Reset()
             End If
@@ -274,7 +274,7 @@ Partial Public Class VDMMain
                     btnViewSqlQuery.Enabled = False
                     iOpen.Enabled = False
                     RecentToolStripMenuItem.Enabled = False
-                    btnAbortSearch.Visibility = True
+                    btnAbortSearch.Visibility = BarItemVisibility.Always
 
                     ' The advanced SQL text is read on the UI thread before the worker starts.
                     AdvancedSearchString = txtSQLAdvancedDetails.Text
@@ -305,7 +305,7 @@ Partial Public Class VDMMain
                     btnViewSqlQuery.Enabled = False
                     iOpen.Enabled = False
                     RecentToolStripMenuItem.Enabled = False
-                    btnAbortSearch.Visibility = True
+                    btnAbortSearch.Visibility = BarItemVisibility.Always
 
                     ProgressBar1.EditValue = 0
                     ProgressBar1.Visibility = BarItemVisibility.Always
