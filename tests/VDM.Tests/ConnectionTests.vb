@@ -459,4 +459,16 @@ Public Class ConnectionTests
         Assert.Equal({"staff"}, roots(1).Nodes.Cast(Of DevExpress.XtraTreeList.Nodes.TreeListNode)().Select(Function(n) CStr(n.GetValue(0))))
     End Sub
 
+    ' A Datasent connection reopens each time it is asked: each success leaves the reopen list and starts its attempt
+    ' count afresh, so the attempt limit never drops it.
+    <Fact>
+    Public Sub ADatasentConnectionReopensEachTime()
+        GlobalVars.VDMSettings.ConnectionAttemptLimit = 2
+        GlobalVars.AppConnections.AddConnection("Sent", "Datasent", "", "", "", "", False, "", "", False, "", False)
+        For I As Integer = 1 To 3
+            Assert.True(GlobalVars.AppConnections.ReOpenConnection("Sent"))
+        Next
+        Assert.False(GlobalVars.AppConnections.Connecting)
+    End Sub
+
 End Class
