@@ -56,7 +56,7 @@ Public Class CurrentInfo
     Public Sub AddMasterEmail(Job As String, Email As String, EmailTo As String, EmailCC As String, EmailSubject As String, EmailBody As String)
 
         For Each l In JobMasterEmails
-            If l.AsJobName = Job Then Exit For
+            If l.AsJobName = Job Then Exit Sub
         Next
 
         JobMasterEmails.Add(New MasterEmailFile With {.AsJobName = Job, .Email = Email, .EmailTo = EmailTo, .EmailCC = EmailCC, .EmailSubject = EmailSubject, .EmailBody = EmailBody})
@@ -75,7 +75,7 @@ Public Class CurrentInfo
             If l.ExportList.Count > 0 Then
 
                 Using xMailMessage As New MailMessage
-                Dim xSmtpClient = New SmtpClient
+                Using xSmtpClient As New SmtpClient
                 Dim EProfile = VDMMain.GetEmailProfile(EmailProfile)
 
                 xMailMessage.Body = l.EmailBody
@@ -121,6 +121,7 @@ Public Class CurrentInfo
                 xSmtpClient.EnableSsl = EProfile.SSL
 
                 If l.ExportList.Count > 0 Then xSmtpClient.Send(xMailMessage)
+                End Using
                 End Using
 
             End If
@@ -384,7 +385,7 @@ Public Class CurrentInfo
             DeleteInsights()
 
             'save the schema and data
-            Dim insightsFile As String = SchedulerJob.Job.InsightsDataLocation & IO.Path.GetFileNameWithoutExtension(SchedulerJob.Job.SSJobName) & "-" & IO.Path.GetFileNameWithoutExtension(SchedulerJob.Job.View) & "-" & IO.Path.GetFileNameWithoutExtension(SchedulerJob.Job.JobName) & "-" & Date.Now.ToString("yyyy-MM-dd-HH-mm-ss") & ".insights"
+            Dim insightsFile As String = SchedulerJob.Job.InsightsDataLocation & IO.Path.GetFileNameWithoutExtension(SchedulerJob.Job.SSJobName) & "-" & IO.Path.GetFileNameWithoutExtension(SchedulerJob.Job.View) & "-" & IO.Path.GetFileNameWithoutExtension(SchedulerJob.Job.JobName) & "-\" & Date.Now.ToString("yyyy-MM-dd-HH-mm-ss") & ".insights"
             InsightsDS.WriteXml(insightsFile, XmlWriteMode.WriteSchema)
             'copy the schedule and view files
             IO.File.Copy(SchedulerJob.Job.View, SchedulerJob.Job.InsightsDataLocation & IO.Path.GetFileNameWithoutExtension(SchedulerJob.Job.SSJobName) & "-" & IO.Path.GetFileNameWithoutExtension(SchedulerJob.Job.View) & "-View.png", True)
