@@ -348,4 +348,23 @@ Public Class SchedulerTests
         Assert.DoesNotContain("Initializing Commands", log)
     End Sub
 
+    ' The AS jobs chosen before come back checked, though their folder's name holds a space.
+    <Fact>
+    Public Sub ChosenAsJobsInAFolderWithASpaceComeBackChecked()
+        Dim jobs = Path.Combine(dir, "my jobs")
+        Directory.CreateDirectory(jobs)
+        File.WriteAllText(Path.Combine(jobs, "a.xml"), "")
+        File.WriteAllText(Path.Combine(jobs, "b.xml"), "")
+        Dim saved = GlobalVars.VDMSettings.AutoSchedulerDirectoryRaw
+        GlobalVars.VDMSettings.AutoSchedulerDirectoryRaw = jobs
+        Try
+            Using form As New VDM.SelectASJobs With {.Jobs = Path.Combine(jobs, "b.xml")}
+                form.Show()
+                Assert.Equal({Path.Combine(jobs, "b.xml")}, form.LstASJobs.CheckedItems.Select(Function(i) i.ToString()))
+            End Using
+        Finally
+            GlobalVars.VDMSettings.AutoSchedulerDirectoryRaw = saved
+        End Try
+    End Sub
+
 End Class
