@@ -91,13 +91,13 @@ Partial Public Class LogonWizard
         Next
         tmp = ""
         CmbAdditionalProfiles.Properties.SeparatorChar = ";"c
-        ' This joins the checked profiles with commas, so {"A","B"} gives "A,B". An empty list
+        ' This joins the checked profiles with semicolons, so {"A","B"} gives "A;B". An empty list
         ' gives "".
         For i = 0 To CheckedProfiles.Count - 1
             If i = CheckedProfiles.Count - 1 Then
                 tmp = tmp & CheckedProfiles(i)
             Else
-                tmp = tmp & CheckedProfiles(i) & ","
+                tmp = tmp & CheckedProfiles(i) & ";"
             End If
 
 
