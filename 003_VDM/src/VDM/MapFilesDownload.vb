@@ -87,8 +87,11 @@ Public Class MapFilesDownload
     Private Sub CopyMapsToProject()
         Dim shell As Type = Type.GetTypeFromProgID("Shell.Application")
         Dim copy As Object = Activator.CreateInstance(shell)
-        Dim destination As Shell32.Folder = copy.Namespace(GlobalVariables.MapsDirectory.Replace("\", ""))
-        ' Reads the already extracted ZALDATRO_MAPS folder, not the downloaded zip.
+        Dim destination As Shell32.Folder = copy.Namespace(GlobalVariables.MapsDirectory)
+        Dim extractPath As String = GlobalVariables.AppData & GlobalVariables.Slash & ExtractedDirName
+        If Directory.Exists(extractPath) Then Directory.Delete(extractPath, True)
+        ZipFile.ExtractToDirectory(GlobalVariables.AppData & GlobalVariables.Slash & filename, extractPath)
+        ' Reads the freshly extracted ZALDATRO_MAPS folder, not the downloaded zip.
         Dim source As Shell32.Folder = copy.Namespace(GlobalVariables.AppData & GlobalVariables.Slash & "ZALDATRO_MAPS\")
         ' Flag 16 answers "Yes to All" to shell prompts, so existing maps are overwritten
         ' silently.
