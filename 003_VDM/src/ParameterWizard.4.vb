@@ -88,7 +88,7 @@ Partial Public Class ParameterWizard
                 Dim splitString() As String = ValueEdit.Text.Split(",")
                 Dim RestrictedCount As New List(Of String)
                 For Each a In splitString
-                    If SelectedList.Items.Contains(a.Trim) = False Then
+                    If SelectedList.Items.Contains(a.Trim) = False AndAlso a.Trim <> "" Then
                         'Check Restricted Allowed
                         If bRestrict = True Then
                             Dim FoundVal As Boolean = True
@@ -193,7 +193,7 @@ Partial Public Class ParameterWizard
             Dim splitString() As String = ValueEdit.Text.Split(",")
             Dim RestrictedCount As New List(Of String)
             For Each a In splitString
-                If SelectedList.Items.Contains(a.Trim) = False Then
+                If SelectedList.Items.Contains(a.Trim) = False AndAlso a.Trim <> "" Then
                     'Check Restricted Allowed
                     If bRestrict = True Then
                         Dim FoundVal As Boolean = True

@@ -40,15 +40,15 @@ Partial Public Class ParameterWizard
                 ' Get clipboard text
                 Dim clipboardText As String = Clipboard.GetText(TextDataFormat.Text)
 
-                ' A multi-line paste strips its own commas along with tabs and line breaks; a
-                ' single-line paste keeps its commas so a typed comma list survives. If the
-                ' clipboard has no text, the field ends up empty.
+                ' A multi-line paste strips its own commas and tabs and turns its line breaks into
+                ' commas; a single-line paste keeps its commas so a typed comma list survives. If
+                ' the clipboard has no text, the field ends up empty.
                 If clipboardText.Contains(vbCrLf) Then
-                    clipboardText = clipboardText.Replace(vbCr, "")
-                    clipboardText = clipboardText.Replace(vbLf, "")
                     clipboardText = clipboardText.Replace(vbTab, "")
                     clipboardText = clipboardText.Replace(",", "")
                     clipboardText = clipboardText.Replace(vbCrLf, ",")
+                    clipboardText = clipboardText.Replace(vbCr, "")
+                    clipboardText = clipboardText.Replace(vbLf, "")
                 Else
                     clipboardText = clipboardText.Replace(vbCr, "")
                     clipboardText = clipboardText.Replace(vbLf, "")
@@ -100,7 +100,7 @@ Partial Public Class ParameterWizard
                     For Each item In carray
                         ' Each part is trimmed before the duplicate check and before adding, so
                         ' "a, b" yields "a" and "b".
-                        If Not lstValues.Items.Contains(item.Trim) Then
+                        If Not lstValues.Items.Contains(item.Trim) AndAlso item.Trim <> "" Then
                             If restrictValues Then
                                 'check if restricted
                                 Dim valVal As Boolean = True
@@ -211,7 +211,7 @@ Partial Public Class ParameterWizard
             Dim added As New List(Of String)
 
             For Each item In carray
-                If Not lstValues.Items.Contains(item.Trim) Then
+                If Not lstValues.Items.Contains(item.Trim) AndAlso item.Trim <> "" Then
                     If restrictValues Then
                         'check if restricted
                         Dim valVal As Boolean = True
