@@ -551,7 +551,7 @@ Public Class FileTable
                         ' columns throws here before ItemArray is reached.
                         If fields(ba).ToString.Length > m_MaxColLength(ba) Then m_MaxColLength(ba) = fields(ba).ToString.Length
                     Else
-                        m_MaxColLength(ba) = 10
+                        m_MaxColLength(ba) = Math.Max(m_MaxColLength(ba), 10)
                     End If
                 Next
                 ' ItemArray converts each string to its column type. A value that does not parse,
@@ -799,7 +799,7 @@ Public Class FileTable
         ' Reads the whole file into memory as one string array per line. TextFieldParser skips
         ' blank lines, and a line it cannot parse throws a MalformedLineException out to the
         ' caller.
-        Dim parser As New Microsoft.VisualBasic.FileIO.TextFieldParser(path)
+        Using parser As New Microsoft.VisualBasic.FileIO.TextFieldParser(path)
         If m_Delimited Then
             ' The word for tab, in either resource form, is replaced with a real tab character in
             ' m_Delimiter itself, so the Delimiter property returns the tab afterwards. Or does
@@ -829,6 +829,7 @@ Public Class FileTable
         ' The logged count includes the header line when IncludeHeaders is on.
         Globals.CreateException(Globals.GeneralErrorType, "", My.Resources.ReadingFile1 & path & My.Resources.ReadingFile2 & records.Count, False, My.Resources.FileTableRead, My.Resources.Information, 50210, Globals.ConnectionManager.ReturnConnection(Globals.ConnectionManager.SelectedConnection))
         Return records
+        End Using
     End Function
     ''' <summary>
     ''' Function that will import a file and put it into a table.
