@@ -61,11 +61,11 @@ Partial Public Class DialGauge
         Dim Valuefont As New Font("Arial", Convert.ToInt32(w / 35), System.Drawing.FontStyle.Bold)
         Dim stringFormat As New StringFormat
 
-        ' Only the titles, label offsets, hub and readout use the parent size. The containers,
-        ' gradient and fonts above are already fixed from the client size.
+        ' The titles, label offsets, hub and readout use the same client size as the containers,
+        ' gradient and fonts above.
         If Me.Dock = System.Windows.Forms.DockStyle.Fill Then
-            w = Me.Parent.Width
-            h = Me.Parent.Height
+            w = Me.ClientRectangle.Width
+            h = Me.ClientRectangle.Height
         End If
         stringFormat.Alignment = StringAlignment.Center
         stringFormat.LineAlignment = StringAlignment.Center

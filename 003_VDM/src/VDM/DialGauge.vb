@@ -61,11 +61,11 @@ Public Class DialGauge
         Dim Myformat2 As Font = New Font("Microsoft Sans Serif", CType(Dial_width / 35, Integer), FontStyle.Bold)
         Dim myBrush2 As LinearGradientBrush = New LinearGradientBrush(Dialrect, Color.Silver, Color.FromArgb(0, 64, 164), LinearGradientMode.BackwardDiagonal)
         Dim TXT_format As New StringFormat
-        ' The rectangles and fonts above are already built from ClientRectangle, so this only
-        ' changes the title widths, label offsets, hub and readout.
+        ' The rectangles and fonts above are already built from ClientRectangle, so this
+        ' keeps the title widths, label offsets, hub and readout on the same client size.
         If Me.Dock = DockStyle.Fill Then
-            Dial_width = Me.Parent.Width
-            Dial_height = Me.Parent.Height
+            Dial_width = Me.ClientRectangle.Width
+            Dial_height = Me.ClientRectangle.Height
         End If
         TXT_format.Alignment = StringAlignment.Center
         TXT_format.LineAlignment = StringAlignment.Center
