@@ -168,6 +168,7 @@ Public Class EditPivotFields
     End Sub
 
     Private Sub btnRemoveField_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles btnRemoveField.ItemClick
+        If Me.lstFields.SelectedItem Is Nothing Then Exit Sub
         Dim Field As PivotGridField = VDMMain.pvtDetails.Fields.Item(Me.lstFields.SelectedItem)
         VDMMain.pvtDetails.Fields.Remove(Field)
         ' Cleared before the list is emptied, so the combo and name handlers do not try to look up

@@ -189,6 +189,7 @@ Public Class EditPivotFields
     ''' removed field's values until another item is picked.
     ''' </summary>
     Private Sub btnRemoveField_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles btnRemoveField.ItemClick
+        If lstFields.SelectedItem Is Nothing Then Exit Sub
         Dim pvtField As DevExpress.XtraPivotGrid.PivotGridField = VDMMain.pvtDetails.Fields(lstFields.SelectedItem)
         VDMMain.pvtDetails.Fields.Remove(pvtField)
         isEventsActive = False
@@ -271,7 +272,7 @@ Public Class EditPivotFields
         Dim pvtField As DevExpress.XtraPivotGrid.PivotGridField = VDMMain.pvtDetails.Fields(lstFields.SelectedItem)
 
         pvtField.ValueFormat.FormatType = DevExpress.Utils.FormatType.DateTime
-        pvtField.ValueFormat.FormatString = "Thursday, July 14, 2008"
+        pvtField.ValueFormat.FormatString = "dddd, MMMM dd, yyyy"
         VDMMain.pvtDetails.Refresh()
     End Sub
 
@@ -280,7 +281,7 @@ Public Class EditPivotFields
         Dim pvtField As DevExpress.XtraPivotGrid.PivotGridField = VDMMain.pvtDetails.Fields(lstFields.SelectedItem)
 
         pvtField.ValueFormat.FormatType = DevExpress.Utils.FormatType.DateTime
-        pvtField.ValueFormat.FormatString = "07/14/2008 15:25:00"
+        pvtField.ValueFormat.FormatString = "MM/dd/yyyy HH:mm:ss"
         VDMMain.pvtDetails.Refresh()
     End Sub
 
@@ -348,7 +349,7 @@ Public Class EditPivotFields
         ' In a custom format the "%" also multiplies by 100, so 0.1234 is shown with 12.34 before
         ' the sign.
         pvtField.ValueFormat.FormatType = DevExpress.Utils.FormatType.Numeric
-        pvtField.ValueFormat.FormatString = "# 0.00%"
+        pvtField.ValueFormat.FormatString = "#0.00%"
         VDMMain.pvtDetails.Refresh()
     End Sub
 
