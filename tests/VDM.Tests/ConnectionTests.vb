@@ -402,6 +402,24 @@ Public Class ConnectionTests
         End Using
     End Sub
 
+    ' A prompt enabled by another parameter's value, where that parameter has no object identifier: Next shows it once the value is typed.
+    <Fact>
+    Public Sub APromptEnabledByAParameterWithoutObjectIdentifierShowsOnNext()
+        Dim unused = ViewRunTests.DefaultMain().Handle
+        GlobalVars.RunInfo = New CurrentInfo()
+        Dim view As New ViewInfo()
+        view.Parameters.Add(New ViewParameter With {.Name = "?Region", .Type = "Value", .DataType = "String", .ObjectIdentifier = "", .Order = 1, .PromptPage = 1})
+        view.Parameters.Add(New ViewParameter With {.Name = "?City", .Type = "Value", .DataType = "String", .EnabledByParameter = "Region", .ParameterValue = "West", .Order = 2, .PromptPage = 2})
+        view.NumberOfParameterPages = 2
+        Using wizard As New ParameterWizard()
+            wizard.CurrentReport = view
+            wizard.InitializeWizard()
+            wizard.Controls.Find("Region", True).Single().Text = "West"
+            wizard.WizardControl1.ClickNext()
+            Assert.Single(wizard.Controls.Find("City", True))
+        End Using
+    End Sub
+
     ' Import Fields of a command table runs its SELECT and lists the columns; OK writes them to the .vdmct.
     <Fact>
     Public Sub ImportFieldsOfACommandTableListsItsColumnsAndOkSavesThem()
