@@ -66,9 +66,10 @@ Partial Public Class SchedulerExecution
     End Sub
 
     Public Sub SendEmailAttachments()
+        Dim Message As System.Net.Mail.MailMessage = Nothing
         Try
             If EmailAttachments Then
-                Dim Message As New System.Net.Mail.MailMessage()
+                Message = New System.Net.Mail.MailMessage()
                 Using SMTP As New System.Net.Mail.SmtpClient()
 
                 ReportProfile = VDMMain.GetEmailProfile(ReportEmails)
@@ -98,10 +99,10 @@ Partial Public Class SchedulerExecution
 
                 If Not Recipients = "" Then
                     ' InStr returns the position of ";" and any nonzero position counts as True. A
-                    ' trailing or doubled ";" yields an empty entry, and MailAddressCollection.Add
-                    ' throws on an empty string, which aborts the whole send.
+                    ' trailing or doubled ";" yields an empty entry, which is dropped because
+                    ' MailAddressCollection.Add throws on an empty string.
                     If InStr(Recipients, ";", CompareMethod.Text) Then
-                        Dim listelist = Recipients.Split(New Char() {";"c})
+                        Dim listelist = Recipients.Split(New Char() {";"c}, StringSplitOptions.RemoveEmptyEntries)
                         For Each var In listelist
                             Message.To.Add(var)
                         Next
@@ -159,6 +160,8 @@ Partial Public Class SchedulerExecution
             End If
         Catch ex As Exception
             LogWrite(ViewName, SchedName, "Error sending email: " + ex.Message, False, "FIX:N/A", EntryType.Warning, 3086, SelectConnections.ReturnConnection(SelectConnections.SelectedConnection))
+        Finally
+            If Message IsNot Nothing AndAlso Message IsNot Me.WarningMessage Then Message.Dispose()
         End Try
 
     End Sub
@@ -178,7 +181,7 @@ Partial Public Class SchedulerExecution
             Message.Body = Body
             If Not Recipients = "" Then
                 If InStr(Recipients, ";", CompareMethod.Text) Then
-                    Dim listelist = Recipients.Split(New Char() {";"c})
+                    Dim listelist = Recipients.Split(New Char() {";"c}, StringSplitOptions.RemoveEmptyEntries)
                     For Each var In listelist
                         Message.To.Add(var)
                     Next
@@ -258,7 +261,7 @@ Partial Public Class SchedulerExecution
             ' Each entry in ReportFiles adds one line to the body. An empty list leaves only the
             ' header lines and the closing text.
             For Each job In ReportFiles
-                g = g + "Failure during data retrieval: " + job + " " & vbCrLf
+                g = g + "Report file created: " + job + " " & vbCrLf
             Next
             g = g + "]]"
             Message.Body = g
