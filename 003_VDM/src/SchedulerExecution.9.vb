@@ -44,11 +44,11 @@ Partial Public Class SchedulerExecution
                             ' the print-preview layout. Otherwise the view's own export is used.
                             ' Both paths take the same file name and options, and every format
                             ' below repeats this choice.
-                            Dim comp = New CompositeLink(New PrintingSystem())
-                            Dim link1 = New PrintableComponentLink()
-                            link1.Component = VDMMain.dvgSummary
-                            comp.Links.Add(link1)
-                            comp.ExportToCsv(FileName, Summary.CSV.Options)
+                            Using ps As New PrintingSystem(), comp As New CompositeLink(ps), link1 As New PrintableComponentLink()
+                                link1.Component = VDMMain.dvgSummary
+                                comp.Links.Add(link1)
+                                comp.ExportToCsv(FileName, Summary.CSV.Options)
+                            End Using
                         Else
                             GlobalVars.DvgSummaryView.ExportToCsv(FileName, Summary.CSV.Options)
                         End If
@@ -77,11 +77,11 @@ Partial Public Class SchedulerExecution
                     Try
                         Dim FileName As String = CreateFileName(Summary.FileName, Summary.ExportLocation, Summary.AddDateBefore, Summary.AddDateAfter, Summary.DateFormat, ".docx", Summary.DateValue)
                         If Summary.UsePreviewExport Then
-                            Dim comp = New CompositeLink(New PrintingSystem())
-                            Dim link1 = New PrintableComponentLink()
-                            link1.Component = VDMMain.dvgSummary
-                            comp.Links.Add(link1)
-                            comp.ExportToDocx(FileName, Summary.DOCX.Options)
+                            Using ps As New PrintingSystem(), comp As New CompositeLink(ps), link1 As New PrintableComponentLink()
+                                link1.Component = VDMMain.dvgSummary
+                                comp.Links.Add(link1)
+                                comp.ExportToDocx(FileName, Summary.DOCX.Options)
+                            End Using
                         Else
                             GlobalVars.DvgSummaryView.ExportToDocx(FileName, Summary.DOCX.Options)
                         End If
@@ -100,11 +100,11 @@ Partial Public Class SchedulerExecution
                     Try
                         Dim FileName As String = CreateFileName(Summary.FileName, Summary.ExportLocation, Summary.AddDateBefore, Summary.AddDateAfter, Summary.DateFormat, ".html", Summary.DateValue)
                         If Summary.UsePreviewExport Then
-                            Dim comp = New CompositeLink(New PrintingSystem())
-                            Dim link1 = New PrintableComponentLink()
-                            link1.Component = VDMMain.dvgSummary
-                            comp.Links.Add(link1)
-                            comp.ExportToHtml(FileName, Summary.HTML.Options)
+                            Using ps As New PrintingSystem(), comp As New CompositeLink(ps), link1 As New PrintableComponentLink()
+                                link1.Component = VDMMain.dvgSummary
+                                comp.Links.Add(link1)
+                                comp.ExportToHtml(FileName, Summary.HTML.Options)
+                            End Using
                         Else
                             GlobalVars.DvgSummaryView.ExportToHtml(FileName, Summary.HTML.Options)
                         End If
@@ -123,11 +123,11 @@ Partial Public Class SchedulerExecution
                     Try
                         Dim FileName As String = CreateFileName(Summary.FileName, Summary.ExportLocation, Summary.AddDateBefore, Summary.AddDateAfter, Summary.DateFormat, ".mht", Summary.DateValue)
                         If Summary.UsePreviewExport Then
-                            Dim comp = New CompositeLink(New PrintingSystem())
-                            Dim link1 = New PrintableComponentLink()
-                            link1.Component = VDMMain.dvgSummary
-                            comp.Links.Add(link1)
-                            comp.ExportToMht(FileName, Summary.MHT.Options)
+                            Using ps As New PrintingSystem(), comp As New CompositeLink(ps), link1 As New PrintableComponentLink()
+                                link1.Component = VDMMain.dvgSummary
+                                comp.Links.Add(link1)
+                                comp.ExportToMht(FileName, Summary.MHT.Options)
+                            End Using
                         Else
                             GlobalVars.DvgSummaryView.ExportToMht(FileName, Summary.MHT.Options)
                         End If
@@ -146,11 +146,11 @@ Partial Public Class SchedulerExecution
                     Try
                         Dim FileName As String = CreateFileName(Summary.FileName, Summary.ExportLocation, Summary.AddDateBefore, Summary.AddDateAfter, Summary.DateFormat, ".pdf", Summary.DateValue)
                         If Summary.UsePreviewExport Then
-                            Dim comp = New CompositeLink(New PrintingSystem())
-                            Dim link1 = New PrintableComponentLink()
-                            link1.Component = VDMMain.dvgSummary
-                            comp.Links.Add(link1)
-                            comp.ExportToPdf(FileName, Summary.PDF.Options)
+                            Using ps As New PrintingSystem(), comp As New CompositeLink(ps), link1 As New PrintableComponentLink()
+                                link1.Component = VDMMain.dvgSummary
+                                comp.Links.Add(link1)
+                                comp.ExportToPdf(FileName, Summary.PDF.Options)
+                            End Using
                         Else
                             GlobalVars.DvgSummaryView.ExportToPdf(FileName, Summary.PDF.Options)
                         End If
@@ -169,11 +169,11 @@ Partial Public Class SchedulerExecution
                     Try
                         Dim FileName As String = CreateFileName(Summary.FileName, Summary.ExportLocation, Summary.AddDateBefore, Summary.AddDateAfter, Summary.DateFormat, ".rtf", Summary.DateValue)
                         If Summary.UsePreviewExport Then
-                            Dim comp = New CompositeLink(New PrintingSystem())
-                            Dim link1 = New PrintableComponentLink()
-                            link1.Component = VDMMain.dvgSummary
-                            comp.Links.Add(link1)
-                            comp.ExportToRtf(FileName, Summary.RTF.Options)
+                            Using ps As New PrintingSystem(), comp As New CompositeLink(ps), link1 As New PrintableComponentLink()
+                                link1.Component = VDMMain.dvgSummary
+                                comp.Links.Add(link1)
+                                comp.ExportToRtf(FileName, Summary.RTF.Options)
+                            End Using
                         Else
                             GlobalVars.DvgSummaryView.ExportToRtf(FileName, Summary.RTF.Options)
                         End If
@@ -192,11 +192,11 @@ Partial Public Class SchedulerExecution
                     Try
                         Dim FileName As String = CreateFileName(Summary.FileName, Summary.ExportLocation, Summary.AddDateBefore, Summary.AddDateAfter, Summary.DateFormat, ".txt", Summary.DateValue)
                         If Summary.UsePreviewExport Then
-                            Dim comp = New CompositeLink(New PrintingSystem())
-                            Dim link1 = New PrintableComponentLink()
-                            link1.Component = VDMMain.dvgSummary
-                            comp.Links.Add(link1)
-                            comp.ExportToText(FileName, Summary.Text.Options)
+                            Using ps As New PrintingSystem(), comp As New CompositeLink(ps), link1 As New PrintableComponentLink()
+                                link1.Component = VDMMain.dvgSummary
+                                comp.Links.Add(link1)
+                                comp.ExportToText(FileName, Summary.Text.Options)
+                            End Using
                         Else
                             GlobalVars.DvgSummaryView.ExportToText(FileName, Summary.Text.Options)
                         End If
@@ -218,13 +218,13 @@ Partial Public Class SchedulerExecution
                         ExportOpt.EncryptionOptions.Password = Summary.XLSX.Options.EncryptionOptions.Password
                         ExportOpt.EncryptionOptions.Type = Summary.XLSX.Options.EncryptionOptions.Type
                         If Summary.UsePreviewExport Then
-                            Dim comp = New CompositeLink(New PrintingSystem())
-                            Dim link1 = New PrintableComponentLink()
-                            link1.Component = VDMMain.dvgSummary
-                            comp.Links.Add(link1)
-                            ' The preview path and the direct path both receive ExportOpt, so XLSX
-                            ' files share the same options either way.
-                            comp.ExportToXlsx(FileName, ExportOpt)
+                            Using ps As New PrintingSystem(), comp As New CompositeLink(ps), link1 As New PrintableComponentLink()
+                                link1.Component = VDMMain.dvgSummary
+                                comp.Links.Add(link1)
+                                ' The preview path and the direct path both receive ExportOpt, so XLSX
+                                ' files share the same options either way.
+                                comp.ExportToXlsx(FileName, ExportOpt)
+                            End Using
                         Else
                             GlobalVars.DvgSummaryView.ExportToXlsx(FileName, ExportOpt)
                         End If
@@ -247,11 +247,11 @@ Partial Public Class SchedulerExecution
                         ' receive that result.
                         Dim XLSExpOpt As XlsExportOptions = XlsOptionsForExport(Summary.XLS)
                         If Summary.UsePreviewExport Then
-                            Dim comp = New CompositeLink(New PrintingSystem())
-                            Dim link1 = New PrintableComponentLink()
-                            link1.Component = VDMMain.dvgSummary
-                            comp.Links.Add(link1)
-                            comp.ExportToXls(FileName, XLSExpOpt)
+                            Using ps As New PrintingSystem(), comp As New CompositeLink(ps), link1 As New PrintableComponentLink()
+                                link1.Component = VDMMain.dvgSummary
+                                comp.Links.Add(link1)
+                                comp.ExportToXls(FileName, XLSExpOpt)
+                            End Using
                         Else
                             GlobalVars.DvgSummaryView.ExportToXls(FileName, XLSExpOpt)
                         End If

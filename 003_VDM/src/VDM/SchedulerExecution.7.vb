@@ -40,13 +40,14 @@ Partial Public Class SchedulerExecution
                             ' PrintingSystem inside a composite link. The direct route exports
                             ' from the view itself. Both routes use the same stored options.
                             If SummaryExport.UsePreviewExport Then
-                                Dim cl1 As New DevExpress.XtraPrintingLinks.CompositeLink(New DevExpress.XtraPrinting.PrintingSystem())
-                                Dim pl As New DevExpress.XtraPrinting.PrintableComponentLink With {.Component = VDMMain.dvgSummary}
-                                cl1.Links.Add(pl)
-                                ' The stored options are cast to the CSV type. If they hold
-                                ' another type, the cast throws and the error is logged under 3011
-                                ' like any other export failure.
-                                cl1.ExportToCsv(fname, CType(SummaryExport.CSV.Options, DevExpress.XtraPrinting.CsvExportOptions))
+                                Using ps As New DevExpress.XtraPrinting.PrintingSystem(), cl1 As New DevExpress.XtraPrintingLinks.CompositeLink(ps)
+                                    Dim pl As New DevExpress.XtraPrinting.PrintableComponentLink With {.Component = VDMMain.dvgSummary}
+                                    cl1.Links.Add(pl)
+                                    ' The stored options are cast to the CSV type. If they hold
+                                    ' another type, the cast throws and the error is logged under 3011
+                                    ' like any other export failure.
+                                    cl1.ExportToCsv(fname, CType(SummaryExport.CSV.Options, DevExpress.XtraPrinting.CsvExportOptions))
+                                End Using
                             Else
                                 DvgSummaryView.ExportToCsv(fname, CType(SummaryExport.CSV.Options, DevExpress.XtraPrinting.CsvExportOptions))
                             End If
@@ -78,10 +79,11 @@ Partial Public Class SchedulerExecution
                             Dim fname As String
                             fname = CreateFileName(SummaryExport.FileName, SummaryExport.ExportLocation, SummaryExport.AddDateBefore, SummaryExport.AddDateAfter, SummaryExport.DateFormat, CptString(lngDOCX), SummaryExport.DateValue)
                             If SummaryExport.UsePreviewExport Then
-                                Dim cl1 As New DevExpress.XtraPrintingLinks.CompositeLink(New DevExpress.XtraPrinting.PrintingSystem())
-                                Dim pl As New DevExpress.XtraPrinting.PrintableComponentLink With {.Component = VDMMain.dvgSummary}
-                                cl1.Links.Add(pl)
-                                cl1.ExportToDocx(fname, CType(SummaryExport.DOCX.Options, DevExpress.XtraPrinting.DocxExportOptions))
+                                Using ps As New DevExpress.XtraPrinting.PrintingSystem(), cl1 As New DevExpress.XtraPrintingLinks.CompositeLink(ps)
+                                    Dim pl As New DevExpress.XtraPrinting.PrintableComponentLink With {.Component = VDMMain.dvgSummary}
+                                    cl1.Links.Add(pl)
+                                    cl1.ExportToDocx(fname, CType(SummaryExport.DOCX.Options, DevExpress.XtraPrinting.DocxExportOptions))
+                                End Using
                             Else
                                 DvgSummaryView.ExportToDocx(fname, CType(SummaryExport.DOCX.Options, DevExpress.XtraPrinting.DocxExportOptions))
                             End If
@@ -104,10 +106,11 @@ Partial Public Class SchedulerExecution
                             Dim fname As String
                             fname = CreateFileName(SummaryExport.FileName, SummaryExport.ExportLocation, SummaryExport.AddDateBefore, SummaryExport.AddDateAfter, SummaryExport.DateFormat, CptString(lngHTML), SummaryExport.DateValue)
                             If SummaryExport.UsePreviewExport Then
-                                Dim cl1 As New DevExpress.XtraPrintingLinks.CompositeLink(New DevExpress.XtraPrinting.PrintingSystem())
-                                Dim pl As New DevExpress.XtraPrinting.PrintableComponentLink With {.Component = VDMMain.dvgSummary}
-                                cl1.Links.Add(pl)
-                                cl1.ExportToHtml(fname, CType(SummaryExport.HTML.Options, DevExpress.XtraPrinting.HtmlExportOptions))
+                                Using ps As New DevExpress.XtraPrinting.PrintingSystem(), cl1 As New DevExpress.XtraPrintingLinks.CompositeLink(ps)
+                                    Dim pl As New DevExpress.XtraPrinting.PrintableComponentLink With {.Component = VDMMain.dvgSummary}
+                                    cl1.Links.Add(pl)
+                                    cl1.ExportToHtml(fname, CType(SummaryExport.HTML.Options, DevExpress.XtraPrinting.HtmlExportOptions))
+                                End Using
                             Else
                                 DvgSummaryView.ExportToHtml(fname, CType(SummaryExport.HTML.Options, DevExpress.XtraPrinting.HtmlExportOptions))
                             End If
@@ -130,10 +133,11 @@ Partial Public Class SchedulerExecution
                             Dim fname As String
                             fname = CreateFileName(SummaryExport.FileName, SummaryExport.ExportLocation, SummaryExport.AddDateBefore, SummaryExport.AddDateAfter, SummaryExport.DateFormat, CptString(lngMHT), SummaryExport.DateValue)
                             If SummaryExport.UsePreviewExport Then
-                                Dim cl1 As New DevExpress.XtraPrintingLinks.CompositeLink(New DevExpress.XtraPrinting.PrintingSystem())
-                                Dim pl As New DevExpress.XtraPrinting.PrintableComponentLink With {.Component = VDMMain.dvgSummary}
-                                cl1.Links.Add(pl)
-                                cl1.ExportToMht(fname, CType(SummaryExport.MHT.Options, DevExpress.XtraPrinting.MhtExportOptions))
+                                Using ps As New DevExpress.XtraPrinting.PrintingSystem(), cl1 As New DevExpress.XtraPrintingLinks.CompositeLink(ps)
+                                    Dim pl As New DevExpress.XtraPrinting.PrintableComponentLink With {.Component = VDMMain.dvgSummary}
+                                    cl1.Links.Add(pl)
+                                    cl1.ExportToMht(fname, CType(SummaryExport.MHT.Options, DevExpress.XtraPrinting.MhtExportOptions))
+                                End Using
                             Else
                                 DvgSummaryView.ExportToMht(fname, CType(SummaryExport.MHT.Options, DevExpress.XtraPrinting.MhtExportOptions))
                             End If
@@ -156,10 +160,11 @@ Partial Public Class SchedulerExecution
                             Dim fname As String
                             fname = CreateFileName(SummaryExport.FileName, SummaryExport.ExportLocation, SummaryExport.AddDateBefore, SummaryExport.AddDateAfter, SummaryExport.DateFormat, CptString(lngPDF), SummaryExport.DateValue)
                             If SummaryExport.UsePreviewExport Then
-                                Dim cl1 As New DevExpress.XtraPrintingLinks.CompositeLink(New DevExpress.XtraPrinting.PrintingSystem())
-                                Dim pl As New DevExpress.XtraPrinting.PrintableComponentLink With {.Component = VDMMain.dvgSummary}
-                                cl1.Links.Add(pl)
-                                cl1.ExportToPdf(fname, CType(SummaryExport.PDF.Options, DevExpress.XtraPrinting.PdfExportOptions))
+                                Using ps As New DevExpress.XtraPrinting.PrintingSystem(), cl1 As New DevExpress.XtraPrintingLinks.CompositeLink(ps)
+                                    Dim pl As New DevExpress.XtraPrinting.PrintableComponentLink With {.Component = VDMMain.dvgSummary}
+                                    cl1.Links.Add(pl)
+                                    cl1.ExportToPdf(fname, CType(SummaryExport.PDF.Options, DevExpress.XtraPrinting.PdfExportOptions))
+                                End Using
                             Else
                                 DvgSummaryView.ExportToPdf(fname, CType(SummaryExport.PDF.Options, DevExpress.XtraPrinting.PdfExportOptions))
                             End If
@@ -182,10 +187,11 @@ Partial Public Class SchedulerExecution
                             Dim fname As String
                             fname = CreateFileName(SummaryExport.FileName, SummaryExport.ExportLocation, SummaryExport.AddDateBefore, SummaryExport.AddDateAfter, SummaryExport.DateFormat, CptString(lngRTF), SummaryExport.DateValue)
                             If SummaryExport.UsePreviewExport Then
-                                Dim cl1 As New DevExpress.XtraPrintingLinks.CompositeLink(New DevExpress.XtraPrinting.PrintingSystem())
-                                Dim pl As New DevExpress.XtraPrinting.PrintableComponentLink With {.Component = VDMMain.dvgSummary}
-                                cl1.Links.Add(pl)
-                                cl1.ExportToRtf(fname, CType(SummaryExport.RTF.Options, DevExpress.XtraPrinting.RtfExportOptions))
+                                Using ps As New DevExpress.XtraPrinting.PrintingSystem(), cl1 As New DevExpress.XtraPrintingLinks.CompositeLink(ps)
+                                    Dim pl As New DevExpress.XtraPrinting.PrintableComponentLink With {.Component = VDMMain.dvgSummary}
+                                    cl1.Links.Add(pl)
+                                    cl1.ExportToRtf(fname, CType(SummaryExport.RTF.Options, DevExpress.XtraPrinting.RtfExportOptions))
+                                End Using
                             Else
                                 DvgSummaryView.ExportToRtf(fname, CType(SummaryExport.RTF.Options, DevExpress.XtraPrinting.RtfExportOptions))
                             End If
@@ -208,10 +214,11 @@ Partial Public Class SchedulerExecution
                             Dim fname As String
                             fname = CreateFileName(SummaryExport.FileName, SummaryExport.ExportLocation, SummaryExport.AddDateBefore, SummaryExport.AddDateAfter, SummaryExport.DateFormat, CptString(lngText), SummaryExport.DateValue)
                             If SummaryExport.UsePreviewExport Then
-                                Dim cl1 As New DevExpress.XtraPrintingLinks.CompositeLink(New DevExpress.XtraPrinting.PrintingSystem())
-                                Dim pl As New DevExpress.XtraPrinting.PrintableComponentLink With {.Component = VDMMain.dvgSummary}
-                                cl1.Links.Add(pl)
-                                cl1.ExportToText(fname, CType(SummaryExport.Text.Options, DevExpress.XtraPrinting.TextExportOptions))
+                                Using ps As New DevExpress.XtraPrinting.PrintingSystem(), cl1 As New DevExpress.XtraPrintingLinks.CompositeLink(ps)
+                                    Dim pl As New DevExpress.XtraPrinting.PrintableComponentLink With {.Component = VDMMain.dvgSummary}
+                                    cl1.Links.Add(pl)
+                                    cl1.ExportToText(fname, CType(SummaryExport.Text.Options, DevExpress.XtraPrinting.TextExportOptions))
+                                End Using
                             Else
                                 DvgSummaryView.ExportToText(fname, CType(SummaryExport.Text.Options, DevExpress.XtraPrinting.TextExportOptions))
                             End If
@@ -236,10 +243,11 @@ Partial Public Class SchedulerExecution
                             SummaryExport.XLSX.Options.EncryptionOptions.Password = SummaryExport.XLSX.Options.EncryptionOptions.Password
                             SummaryExport.XLSX.Options.EncryptionOptions.Type = SummaryExport.XLSX.Options.EncryptionOptions.Type
                             If SummaryExport.UsePreviewExport Then
-                                Dim cl1 As New DevExpress.XtraPrintingLinks.CompositeLink(New DevExpress.XtraPrinting.PrintingSystem())
-                                Dim pl As New DevExpress.XtraPrinting.PrintableComponentLink With {.Component = VDMMain.dvgSummary}
-                                cl1.Links.Add(pl)
-                                cl1.ExportToXlsx(fname, CType(SummaryExport.XLSX.Options, DevExpress.XtraPrinting.XlsxExportOptions))
+                                Using ps As New DevExpress.XtraPrinting.PrintingSystem(), cl1 As New DevExpress.XtraPrintingLinks.CompositeLink(ps)
+                                    Dim pl As New DevExpress.XtraPrinting.PrintableComponentLink With {.Component = VDMMain.dvgSummary}
+                                    cl1.Links.Add(pl)
+                                    cl1.ExportToXlsx(fname, CType(SummaryExport.XLSX.Options, DevExpress.XtraPrinting.XlsxExportOptions))
+                                End Using
                             Else
                                 DvgSummaryView.ExportToXlsx(fname, CType(SummaryExport.XLSX.Options, DevExpress.XtraPrinting.XlsxExportOptions))
                             End If
@@ -266,12 +274,13 @@ Partial Public Class SchedulerExecution
                             SummaryExport.XLS.Options.EncryptionOptions.Password = SummaryExport.XLS.Options.EncryptionOptions.Password
                             SummaryExport.XLS.Options.EncryptionOptions.Type = SummaryExport.XLS.Options.EncryptionOptions.Type
                             If SummaryExport.UsePreviewExport Then
-                                Dim cl1 As New DevExpress.XtraPrintingLinks.CompositeLink(New DevExpress.XtraPrinting.PrintingSystem())
-                                Dim pl As New DevExpress.XtraPrinting.PrintableComponentLink With {.Component = VDMMain.dvgSummary}
-                                cl1.Links.Add(pl)
-                                ' The XLS options are passed without a cast, unlike the other
-                                ' formats, so no cast exception can come from this call.
-                                cl1.ExportToXls(fname, SummaryExport.XLS.Options)
+                                Using ps As New DevExpress.XtraPrinting.PrintingSystem(), cl1 As New DevExpress.XtraPrintingLinks.CompositeLink(ps)
+                                    Dim pl As New DevExpress.XtraPrinting.PrintableComponentLink With {.Component = VDMMain.dvgSummary}
+                                    cl1.Links.Add(pl)
+                                    ' The XLS options are passed without a cast, unlike the other
+                                    ' formats, so no cast exception can come from this call.
+                                    cl1.ExportToXls(fname, SummaryExport.XLS.Options)
+                                End Using
                             Else
                                 DvgSummaryView.ExportToXls(fname, SummaryExport.XLS.Options)
                             End If
