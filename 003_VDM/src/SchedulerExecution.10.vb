@@ -40,16 +40,17 @@ Partial Public Class SchedulerExecution
                             If Pivot.UsePreviewExport Then
                                 ' A new printing system and link are built for every format, so
                                 ' nothing from one format's rendering carries into the next.
-                                Dim PWComLink As New DevExpress.XtraPrintingLinks.CompositeLink(New DevExpress.XtraPrinting.PrintingSystem())
-                                Dim PCLink As DevExpress.XtraPrinting.PrintableComponentLink
-                                PCLink = New DevExpress.XtraPrinting.PrintableComponentLink With {
-                                    .Component = My.Forms.VDMMain.pvtDetails
-                                }
+                                Using ps As New DevExpress.XtraPrinting.PrintingSystem(), PWComLink As New DevExpress.XtraPrintingLinks.CompositeLink(ps)
+                                    Dim PCLink As DevExpress.XtraPrinting.PrintableComponentLink
+                                    PCLink = New DevExpress.XtraPrinting.PrintableComponentLink With {
+                                        .Component = My.Forms.VDMMain.pvtDetails
+                                    }
 
-                                ' The composite link holds only the pivot grid's link, so the
-                                ' exported document contains the grid alone.
-                                PWComLink.Links.Add(PCLink)
-                                PWComLink.ExportToCsv(FileName, Pivot.CSV.Options)
+                                    ' The composite link holds only the pivot grid's link, so the
+                                    ' exported document contains the grid alone.
+                                    PWComLink.Links.Add(PCLink)
+                                    PWComLink.ExportToCsv(FileName, Pivot.CSV.Options)
+                                End Using
                             Else
                                 VDMMain.pvtDetails.ExportToCsv(FileName, Pivot.CSV.Options)
                             End If
@@ -84,14 +85,15 @@ Partial Public Class SchedulerExecution
                             'Create the file
                             FileName = CreateFileName(Pivot.FileName, Pivot.ExportLocation, Pivot.AddDateBefore, Pivot.AddDateAfter, Pivot.DateFormat, ".docx", Pivot.DateValue)
                             If Pivot.UsePreviewExport Then
-                                Dim PWComLink As New DevExpress.XtraPrintingLinks.CompositeLink(New DevExpress.XtraPrinting.PrintingSystem())
-                                Dim PCLink As DevExpress.XtraPrinting.PrintableComponentLink
-                                PCLink = New DevExpress.XtraPrinting.PrintableComponentLink With {
-                                    .Component = My.Forms.VDMMain.pvtDetails
-                                }
+                                Using ps As New DevExpress.XtraPrinting.PrintingSystem(), PWComLink As New DevExpress.XtraPrintingLinks.CompositeLink(ps)
+                                    Dim PCLink As DevExpress.XtraPrinting.PrintableComponentLink
+                                    PCLink = New DevExpress.XtraPrinting.PrintableComponentLink With {
+                                        .Component = My.Forms.VDMMain.pvtDetails
+                                    }
 
-                                PWComLink.Links.Add(PCLink)
-                                PWComLink.ExportToDocx(FileName, Pivot.DOCX.Options)
+                                    PWComLink.Links.Add(PCLink)
+                                    PWComLink.ExportToDocx(FileName, Pivot.DOCX.Options)
+                                End Using
                             Else
                                 VDMMain.pvtDetails.ExportToDocx(FileName, Pivot.DOCX.Options)
                             End If
@@ -113,14 +115,15 @@ Partial Public Class SchedulerExecution
                             'Create the file
                             FileName = CreateFileName(Pivot.FileName, Pivot.ExportLocation, Pivot.AddDateBefore, Pivot.AddDateAfter, Pivot.DateFormat, ".html", Pivot.DateValue)
                             If Pivot.UsePreviewExport Then
-                                Dim PWComLink As New DevExpress.XtraPrintingLinks.CompositeLink(New DevExpress.XtraPrinting.PrintingSystem())
-                                Dim PCLink As DevExpress.XtraPrinting.PrintableComponentLink
-                                PCLink = New DevExpress.XtraPrinting.PrintableComponentLink With {
-                                    .Component = My.Forms.VDMMain.pvtDetails
-                                }
+                                Using ps As New DevExpress.XtraPrinting.PrintingSystem(), PWComLink As New DevExpress.XtraPrintingLinks.CompositeLink(ps)
+                                    Dim PCLink As DevExpress.XtraPrinting.PrintableComponentLink
+                                    PCLink = New DevExpress.XtraPrinting.PrintableComponentLink With {
+                                        .Component = My.Forms.VDMMain.pvtDetails
+                                    }
 
-                                PWComLink.Links.Add(PCLink)
-                                PWComLink.ExportToHtml(FileName, Pivot.HTML.Options)
+                                    PWComLink.Links.Add(PCLink)
+                                    PWComLink.ExportToHtml(FileName, Pivot.HTML.Options)
+                                End Using
                             Else
                                 VDMMain.pvtDetails.ExportToHtml(FileName, Pivot.HTML.Options)
                             End If
@@ -142,14 +145,15 @@ Partial Public Class SchedulerExecution
                             'Create the file
                             FileName = CreateFileName(Pivot.FileName, Pivot.ExportLocation, Pivot.AddDateBefore, Pivot.AddDateAfter, Pivot.DateFormat, ".mht", Pivot.DateValue)
                             If Pivot.UsePreviewExport Then
-                                Dim PWComLink As New DevExpress.XtraPrintingLinks.CompositeLink(New DevExpress.XtraPrinting.PrintingSystem())
-                                Dim PCLink As DevExpress.XtraPrinting.PrintableComponentLink
-                                PCLink = New DevExpress.XtraPrinting.PrintableComponentLink With {
-                                    .Component = My.Forms.VDMMain.pvtDetails
-                                }
+                                Using ps As New DevExpress.XtraPrinting.PrintingSystem(), PWComLink As New DevExpress.XtraPrintingLinks.CompositeLink(ps)
+                                    Dim PCLink As DevExpress.XtraPrinting.PrintableComponentLink
+                                    PCLink = New DevExpress.XtraPrinting.PrintableComponentLink With {
+                                        .Component = My.Forms.VDMMain.pvtDetails
+                                    }
 
-                                PWComLink.Links.Add(PCLink)
-                                PWComLink.ExportToMht(FileName, Pivot.MHT.Options)
+                                    PWComLink.Links.Add(PCLink)
+                                    PWComLink.ExportToMht(FileName, Pivot.MHT.Options)
+                                End Using
                             Else
                                 VDMMain.pvtDetails.ExportToMht(FileName, Pivot.MHT.Options)
                             End If
@@ -171,14 +175,15 @@ Partial Public Class SchedulerExecution
                             'Create the file
                             FileName = CreateFileName(Pivot.FileName, Pivot.ExportLocation, Pivot.AddDateBefore, Pivot.AddDateAfter, Pivot.DateFormat, ".pdf", Pivot.DateValue)
                             If Pivot.UsePreviewExport Then
-                                Dim PWComLink As New DevExpress.XtraPrintingLinks.CompositeLink(New DevExpress.XtraPrinting.PrintingSystem())
-                                Dim PCLink As DevExpress.XtraPrinting.PrintableComponentLink
-                                PCLink = New DevExpress.XtraPrinting.PrintableComponentLink With {
-                                    .Component = My.Forms.VDMMain.pvtDetails
-                                }
+                                Using ps As New DevExpress.XtraPrinting.PrintingSystem(), PWComLink As New DevExpress.XtraPrintingLinks.CompositeLink(ps)
+                                    Dim PCLink As DevExpress.XtraPrinting.PrintableComponentLink
+                                    PCLink = New DevExpress.XtraPrinting.PrintableComponentLink With {
+                                        .Component = My.Forms.VDMMain.pvtDetails
+                                    }
 
-                                PWComLink.Links.Add(PCLink)
-                                PWComLink.ExportToPdf(FileName, Pivot.PDF.Options)
+                                    PWComLink.Links.Add(PCLink)
+                                    PWComLink.ExportToPdf(FileName, Pivot.PDF.Options)
+                                End Using
                             Else
                                 VDMMain.pvtDetails.ExportToPdf(FileName, Pivot.PDF.Options)
                             End If
@@ -200,14 +205,15 @@ Partial Public Class SchedulerExecution
                             'Create the file
                             FileName = CreateFileName(Pivot.FileName, Pivot.ExportLocation, Pivot.AddDateBefore, Pivot.AddDateAfter, Pivot.DateFormat, ".rtf", Pivot.DateValue)
                             If Pivot.UsePreviewExport Then
-                                Dim PWComLink As New DevExpress.XtraPrintingLinks.CompositeLink(New DevExpress.XtraPrinting.PrintingSystem())
-                                Dim PCLink As DevExpress.XtraPrinting.PrintableComponentLink
-                                PCLink = New DevExpress.XtraPrinting.PrintableComponentLink With {
-                                    .Component = My.Forms.VDMMain.pvtDetails
-                                }
+                                Using ps As New DevExpress.XtraPrinting.PrintingSystem(), PWComLink As New DevExpress.XtraPrintingLinks.CompositeLink(ps)
+                                    Dim PCLink As DevExpress.XtraPrinting.PrintableComponentLink
+                                    PCLink = New DevExpress.XtraPrinting.PrintableComponentLink With {
+                                        .Component = My.Forms.VDMMain.pvtDetails
+                                    }
 
-                                PWComLink.Links.Add(PCLink)
-                                PWComLink.ExportToRtf(FileName, Pivot.RTF.Options)
+                                    PWComLink.Links.Add(PCLink)
+                                    PWComLink.ExportToRtf(FileName, Pivot.RTF.Options)
+                                End Using
                             Else
                                 VDMMain.pvtDetails.ExportToRtf(FileName)
                             End If
@@ -230,14 +236,15 @@ Partial Public Class SchedulerExecution
                             'Create the file
                             FileName = CreateFileName(Pivot.FileName, Pivot.ExportLocation, Pivot.AddDateBefore, Pivot.AddDateAfter, Pivot.DateFormat, ".txt", Pivot.DateValue)
                             If Pivot.UsePreviewExport Then
-                                Dim PWComLink As New DevExpress.XtraPrintingLinks.CompositeLink(New DevExpress.XtraPrinting.PrintingSystem())
-                                Dim PCLink As DevExpress.XtraPrinting.PrintableComponentLink
-                                PCLink = New DevExpress.XtraPrinting.PrintableComponentLink With {
-                                    .Component = My.Forms.VDMMain.pvtDetails
-                                }
+                                Using ps As New DevExpress.XtraPrinting.PrintingSystem(), PWComLink As New DevExpress.XtraPrintingLinks.CompositeLink(ps)
+                                    Dim PCLink As DevExpress.XtraPrinting.PrintableComponentLink
+                                    PCLink = New DevExpress.XtraPrinting.PrintableComponentLink With {
+                                        .Component = My.Forms.VDMMain.pvtDetails
+                                    }
 
-                                PWComLink.Links.Add(PCLink)
-                                PWComLink.ExportToText(FileName, Pivot.Text.Options)
+                                    PWComLink.Links.Add(PCLink)
+                                    PWComLink.ExportToText(FileName, Pivot.Text.Options)
+                                End Using
                             Else
                                 VDMMain.pvtDetails.ExportToText(FileName, Pivot.Text.Options)
                             End If
@@ -268,14 +275,15 @@ Partial Public Class SchedulerExecution
                                 ' uses the same options object.
                                 Pivot.XLSX.Options.RawDataMode = False
                                 Pivot.XLSX.Options.ExportType = DevExpress.Export.ExportType.WYSIWYG
-                                Dim PWComLink As New DevExpress.XtraPrintingLinks.CompositeLink(New DevExpress.XtraPrinting.PrintingSystem())
-                                Dim PCLink As DevExpress.XtraPrinting.PrintableComponentLink
-                                PCLink = New DevExpress.XtraPrinting.PrintableComponentLink With {
-                                    .Component = My.Forms.VDMMain.pvtDetails
-                                }
+                                Using ps As New DevExpress.XtraPrinting.PrintingSystem(), PWComLink As New DevExpress.XtraPrintingLinks.CompositeLink(ps)
+                                    Dim PCLink As DevExpress.XtraPrinting.PrintableComponentLink
+                                    PCLink = New DevExpress.XtraPrinting.PrintableComponentLink With {
+                                        .Component = My.Forms.VDMMain.pvtDetails
+                                    }
 
-                                PWComLink.Links.Add(PCLink)
-                                PWComLink.ExportToXlsx(FileName, Pivot.XLSX.Options)
+                                    PWComLink.Links.Add(PCLink)
+                                    PWComLink.ExportToXlsx(FileName, Pivot.XLSX.Options)
+                                End Using
                             Else
                                 VDMMain.pvtDetails.ExportToXlsx(FileName, Pivot.XLSX.Options)
                             End If
@@ -305,14 +313,15 @@ Partial Public Class SchedulerExecution
                                 ' direct grid export keeps whatever the options returned by
                                 ' XlsOptionsForExport already carry.
                                 opts.RawDataMode = False
-                                Dim PWComLink As New DevExpress.XtraPrintingLinks.CompositeLink(New DevExpress.XtraPrinting.PrintingSystem())
-                                Dim PCLink As DevExpress.XtraPrinting.PrintableComponentLink
-                                PCLink = New DevExpress.XtraPrinting.PrintableComponentLink With {
-                                    .Component = My.Forms.VDMMain.pvtDetails
-                                }
+                                Using ps As New DevExpress.XtraPrinting.PrintingSystem(), PWComLink As New DevExpress.XtraPrintingLinks.CompositeLink(ps)
+                                    Dim PCLink As DevExpress.XtraPrinting.PrintableComponentLink
+                                    PCLink = New DevExpress.XtraPrinting.PrintableComponentLink With {
+                                        .Component = My.Forms.VDMMain.pvtDetails
+                                    }
 
-                                PWComLink.Links.Add(PCLink)
-                                PWComLink.ExportToXls(FileName, opts)
+                                    PWComLink.Links.Add(PCLink)
+                                    PWComLink.ExportToXls(FileName, opts)
+                                End Using
                             Else
                                 VDMMain.pvtDetails.ExportToXls(FileName, opts)
                             End If

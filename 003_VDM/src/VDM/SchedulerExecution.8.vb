@@ -68,6 +68,8 @@ Partial Public Class SchedulerExecution
                                 End With
 
                                 thisLink.ExportToCsv(FName, .CSV.Options)
+                                thisLink.PrintingSystem.Dispose()
+                                thisLink.Dispose()
 
                             Else
 
@@ -117,6 +119,8 @@ Partial Public Class SchedulerExecution
                                 ' PrintingSystem, so no page state carries over from one format to
                                 ' the next.
                                 thisLink.ExportToDocx(FName, .DOCX.Options)
+                                thisLink.PrintingSystem.Dispose()
+                                thisLink.Dispose()
 
 
                             Else
@@ -154,6 +158,8 @@ Partial Public Class SchedulerExecution
                                 End With
 
                                 thisLink.ExportToHtml(FName, .HTML.Options)
+                                thisLink.PrintingSystem.Dispose()
+                                thisLink.Dispose()
 
                             Else
 
@@ -191,6 +197,8 @@ Partial Public Class SchedulerExecution
                                 End With
 
                                 thisLink.ExportToMht(FName, .MHT.Options)
+                                thisLink.PrintingSystem.Dispose()
+                                thisLink.Dispose()
 
                             Else
 
@@ -230,6 +238,8 @@ Partial Public Class SchedulerExecution
                                 ' formats. Any filtering or layout change between blocks would
                                 ' show up only in the formats exported after it.
                                 thisLink.ExportToPdf(FName, .PDF.Options)
+                                thisLink.PrintingSystem.Dispose()
+                                thisLink.Dispose()
 
                             Else
 
@@ -267,6 +277,8 @@ Partial Public Class SchedulerExecution
                                 End With
 
                                 thisLink.ExportToRtf(FName, .RTF.Options)
+                                thisLink.PrintingSystem.Dispose()
+                                thisLink.Dispose()
 
                             Else
 
@@ -305,6 +317,8 @@ Partial Public Class SchedulerExecution
                                 End With
 
                                 thisLink.ExportToText(FName, .Text.Options)
+                                thisLink.PrintingSystem.Dispose()
+                                thisLink.Dispose()
 
                             Else
 
@@ -351,6 +365,8 @@ Partial Public Class SchedulerExecution
                                 End With
 
                                 thisLink.ExportToXlsx(FName, .XLSX.Options)
+                                thisLink.PrintingSystem.Dispose()
+                                thisLink.Dispose()
 
                             Else
 
@@ -396,6 +412,8 @@ Partial Public Class SchedulerExecution
                                 End With
 
                                 thisLink.ExportToXls(FName, .XLS.Options)
+                                thisLink.PrintingSystem.Dispose()
+                                thisLink.Dispose()
 
                             Else
                                 VDMMain.pvtDetails.ExportToXls(FName, .XLS.Options)
