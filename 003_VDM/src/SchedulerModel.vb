@@ -180,8 +180,8 @@ Public Class SchedulerModel
         Try
             WriteLog(ProcessID, "", "Loading Calendar Connection.", False, , "Info", 15369, AppConnections.ReturnConnection(AppConnections.SelectedConnection))
             SchedulerCon = New SchedulerConnectionModel
-            SchedulerCon.Name = Name
             ReadCon(Name)
+            SchedulerCon.Name = Name
             If OpenConnection = True Then
                 OpenCon()
             Else
@@ -196,12 +196,16 @@ Public Class SchedulerModel
         Try
             WriteLog(ProcessID, "", "Clearing all Calendar Appointments.", False, , "Info", 15370, AppConnections.ReturnConnection(AppConnections.SelectedConnection))
             SchedulerCon.Connection.Open()
-            Dim cmdDeleteAppointment As New SqlCommand
-            cmdDeleteAppointment.CommandText = "DELETE FROM Appointments"
-            cmdDeleteAppointment.CommandTimeout = 0
-            cmdDeleteAppointment.Connection = SchedulerCon.Connection
-            cmdDeleteAppointment.ExecuteNonQuery()
-            SchedulerCon.Connection.Close()
+            Try
+                Using cmdDeleteAppointment As New SqlCommand
+                    cmdDeleteAppointment.CommandText = "DELETE FROM Appointments"
+                    cmdDeleteAppointment.CommandTimeout = 0
+                    cmdDeleteAppointment.Connection = SchedulerCon.Connection
+                    cmdDeleteAppointment.ExecuteNonQuery()
+                End Using
+            Finally
+                SchedulerCon.Connection.Close()
+            End Try
         Catch ex As Exception
             WriteLog(ProcessID, "", "Error deleting all appointments. " & ex.Message, False, , "Error", 15271, AppConnections.ReturnConnection(AppConnections.SelectedConnection))
         End Try
@@ -284,12 +288,15 @@ Public Class SchedulerModel
             Conn.ConnectionString = If(connectionString.Contains("Initial Catalog="), connectionString.Replace($"Initial Catalog={dbName}", "Initial Catalog="), connectionString.Replace($"Database={dbName}", "Database="))
             Conn.Open()
             Dim sqlCreateDBQuery As String = "CREATE DATABASE [" & dbName.Replace("]", "]]") & "]"
-            Dim sqlCmd As New SqlCommand(sqlCreateDBQuery, Conn)
+            Try
+                Dim sqlCmd As New SqlCommand(sqlCreateDBQuery, Conn)
 
-            sqlCmd.CommandTimeout = 0
-            sqlCmd.ExecuteNonQuery()
-            Conn.Close()
-            Conn.Dispose()
+                sqlCmd.CommandTimeout = 0
+                sqlCmd.ExecuteNonQuery()
+            Finally
+                Conn.Close()
+                Conn.Dispose()
+            End Try
         Catch ex As Exception
             WriteLog(ProcessID, "", "Error Creating Calendar DB. " & ex.Message, False, , "Error", 15269, AppConnections.ReturnConnection(AppConnections.SelectedConnection))
         End Try
@@ -408,16 +415,19 @@ Public Class SchedulerModel
                 Name = Name.Trim()
 
                 Dim writer As New StreamWriter(Name)
-                writer.Write("!!Version!!" & AppVersion().ToString & ControlChars.NewLine)
-                writer.Write("!!Server!!" & EncodeItem(SchedulerCon.Server, SystemName & "-PLACEHOLDER_KEY") & ControlChars.NewLine)
-                writer.Write("!!Database!!" & EncodeItem(SchedulerCon.Database, SystemName & "-PLACEHOLDER_KEY") & ControlChars.NewLine)
-                writer.Write("!!DatabaseLoginUserName!!" & EncodeItem(SchedulerCon.UserName, SystemName & "-PLACEHOLDER_KEY") & ControlChars.NewLine)
-                writer.Write("!!DatabaseLoginPassword!!" & EncodeItem(SchedulerCon.Password, SystemName & "-PLACEHOLDER_KEY") & ControlChars.NewLine)
-                writer.Write("!!TrustedConnection!!" & EncodeItem(SchedulerCon.Trusted, SystemName & "-PLACEHOLDER_KEY") & ControlChars.NewLine)
-                writer.Write("!!TLSSSL!!" & EncodeItem(SchedulerCon.TLSSSL, SystemName & "-PLACEHOLDER_KEY") & ControlChars.NewLine)
-                writer.Write("!!Encrypted!!" & EncodeItem(SchedulerCon.Encrypted, SystemName & "-PLACEHOLDER_KEY") & ControlChars.NewLine)
-                writer.Write("!!TrustServerCertificate!!" & EncodeItem(SchedulerCon.TrustServerCertificate, SystemName & "-PLACEHOLDER_KEY") & ControlChars.NewLine)
-                writer.Close()
+                Try
+                    writer.Write("!!Version!!" & AppVersion().ToString & ControlChars.NewLine)
+                    writer.Write("!!Server!!" & EncodeItem(SchedulerCon.Server, SystemName & "-PLACEHOLDER_KEY") & ControlChars.NewLine)
+                    writer.Write("!!Database!!" & EncodeItem(SchedulerCon.Database, SystemName & "-PLACEHOLDER_KEY") & ControlChars.NewLine)
+                    writer.Write("!!DatabaseLoginUserName!!" & EncodeItem(SchedulerCon.UserName, SystemName & "-PLACEHOLDER_KEY") & ControlChars.NewLine)
+                    writer.Write("!!DatabaseLoginPassword!!" & EncodeItem(SchedulerCon.Password, SystemName & "-PLACEHOLDER_KEY") & ControlChars.NewLine)
+                    writer.Write("!!TrustedConnection!!" & EncodeItem(SchedulerCon.Trusted, SystemName & "-PLACEHOLDER_KEY") & ControlChars.NewLine)
+                    writer.Write("!!TLSSSL!!" & EncodeItem(SchedulerCon.TLSSSL, SystemName & "-PLACEHOLDER_KEY") & ControlChars.NewLine)
+                    writer.Write("!!Encrypted!!" & EncodeItem(SchedulerCon.Encrypted, SystemName & "-PLACEHOLDER_KEY") & ControlChars.NewLine)
+                    writer.Write("!!TrustServerCertificate!!" & EncodeItem(SchedulerCon.TrustServerCertificate, SystemName & "-PLACEHOLDER_KEY") & ControlChars.NewLine)
+                Finally
+                    writer.Close()
+                End Try
             End If
         Catch ex As Exception
             WriteLog(ProcessID, "", "Error saving Scheduler Connection. " & ex.Message, False, , "Error", 15272, AppConnections.ReturnConnection(AppConnections.SelectedConnection))

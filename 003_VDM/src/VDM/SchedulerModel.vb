@@ -115,13 +115,15 @@ Public Class SchedulerModel
         'Sets a new Connection
         SchedulerCon = New SchedulerConnectionModel
         Try
+            Dim DataSource As String = Server
             If Port <> "" Then
+                DataSource = Server & "," & Port
                 Server = Server & ":" & Port
             End If
             If Trusted Then
-                conString = "Data Source=" & Server & ";Initial Catalog=" & Database & ";Trusted_Connection=True"
+                conString = "Data Source=" & DataSource & ";Initial Catalog=" & Database & ";Trusted_Connection=True"
             Else
-                conString = (New SqlConnectionStringBuilder With {.UserID = UserName, .Password = Password, .InitialCatalog = Database, .DataSource = Server}).ConnectionString
+                conString = (New SqlConnectionStringBuilder With {.UserID = UserName, .Password = Password, .InitialCatalog = Database, .DataSource = DataSource}).ConnectionString
             End If
             If Encrypt Then conString += ";Encrypt=Yes"
             If TrustCert Then conString += ";TrustServerCertificate=Yes"
@@ -143,7 +145,7 @@ Public Class SchedulerModel
         Try
             If e.Status = UpdateStatus.Continue AndAlso e.StatementType = StatementType.Insert Then
                 Dim RecordID As Integer = 0
-                Using cmd As New SqlCommand("SELECT CAST(scope_identity() AS int)", CType(SchedulerCon.Connection, SqlConnection))
+                Using cmd As New SqlCommand("SELECT CAST(@@IDENTITY AS int)", CType(SchedulerCon.Connection, SqlConnection))
                     RecordID = Convert.ToInt32(cmd.ExecuteScalar())
                 End Using
                 e.Row("LLD_N_CLND_LOG_PK") = RecordID
@@ -162,8 +164,11 @@ Public Class SchedulerModel
             SchedulerCon.Connection.Open()
             SchedulerData = New DataSet
             Dim count As Integer
-            count = AppointmentAdaptor.Fill(SchedulerData, SchedulerCon.AppointmentsTable)
-            SchedulerCon.Connection.Close()
+            Try
+                count = AppointmentAdaptor.Fill(SchedulerData, SchedulerCon.AppointmentsTable)
+            Finally
+                SchedulerCon.Connection.Close()
+            End Try
 
 
         Catch ex As Exception
@@ -189,8 +194,8 @@ Public Class SchedulerModel
         Try
             ErrorHandler(LogFile, "", "Loading Connection", False, "", "Info", 15369, Connections.ReturnConnection(Connections.SelectedConnection))
             SchedulerCon = New SchedulerConnectionModel
-            SchedulerCon.Name = Name
             ReadCon(Name)
+            SchedulerCon.Name = Name
             If OpenConnection Then
                 OpenConnection_SQL()
             Else
@@ -206,11 +211,15 @@ Public Class SchedulerModel
         Try
             ErrorHandler(LogFile, "", "Clearing all Appointments", False, "", "Info", 15370, Connections.ReturnConnection(Connections.SelectedConnection))
             SchedulerCon.Connection.Open()
-            Dim DropCommand As New SqlCommand("DELETE FROM " & SchedulerCon.AppointmentsTable, CType(SchedulerCon.Connection, SqlConnection))
-            DropCommand.CommandTimeout = 0
-            Dim count As Integer
-            count = DropCommand.ExecuteNonQuery()
-            SchedulerCon.Connection.Close()
+            Try
+                Using DropCommand As New SqlCommand("DELETE FROM " & SchedulerCon.AppointmentsTable, CType(SchedulerCon.Connection, SqlConnection))
+                    DropCommand.CommandTimeout = 0
+                    Dim count As Integer
+                    count = DropCommand.ExecuteNonQuery()
+                End Using
+            Finally
+                SchedulerCon.Connection.Close()
+            End Try
         Catch ex As Exception
             ErrorHandler(LogFile, "", "Error Clearing Appointments: " & ex.Message, False, "", "Error", 15271, Connections.ReturnConnection(Connections.SelectedConnection))
         End Try
@@ -228,7 +237,7 @@ Public Class SchedulerModel
             If Not connectionString.Contains("User ID=") Then
                 splitParts = Split(connectionString, "Initial Catalog=")
             Else
-                splitParts = Split(connectionString, "User ID=")
+                splitParts = Split(connectionString, "Initial Catalog=")
             End If
 
             If (splitParts.Length > 1) Then
@@ -240,9 +249,9 @@ Public Class SchedulerModel
 
             If databaseName <> "" Then
                 If connectionString.Contains("User ID=") Then
-                    connection.ConnectionString = connectionString.Replace(String.Format("Data Source={0}", databaseName), "User ID=")
+                    connection.ConnectionString = connectionString.Replace(String.Format("Initial Catalog={0};", databaseName), "")
                 Else
-                    connection.ConnectionString = connectionString.Replace(String.Format("Initial Catalog={0};", databaseName), "Initial Catalog=")
+                    connection.ConnectionString = connectionString.Replace(String.Format("Initial Catalog={0};", databaseName), "")
                 End If
 
                 connection.Open()
@@ -305,7 +314,7 @@ Public Class SchedulerModel
             Dim connectionString As String = SchedulerCon.ConnectionString
             Dim databaseName As String = ""
 
-            Dim splitParts As String() = If(connectionString.Contains("User ID="), Split(connectionString, "User ID="), Split(connectionString, "Initial Catalog="))
+            Dim splitParts As String() = If(connectionString.Contains("User ID="), Split(connectionString, "Initial Catalog="), Split(connectionString, "Initial Catalog="))
             Dim command As SqlCommand
 
             If (splitParts.Length > 1) Then
@@ -316,17 +325,19 @@ Public Class SchedulerModel
             End If
 
             If connectionString.Contains("User ID=") Then
-                connection.ConnectionString = connectionString.Replace(String.Format("Data Source={0}", databaseName), "User ID=")
+                connection.ConnectionString = connectionString.Replace(String.Format("Initial Catalog={0};", databaseName), "")
             Else
-                connection.ConnectionString = connectionString.Replace(String.Format("Initial Catalog={0};", databaseName), "Initial Catalog=")
+                connection.ConnectionString = connectionString.Replace(String.Format("Initial Catalog={0};", databaseName), "")
             End If
             connection.Open()
-            command = New SqlCommand(String.Format("CREATE DATABASE [{0}]", databaseName.Replace("]", "]]")), connection)
-            command.CommandTimeout = 0
-            command.ExecuteNonQuery()
-
-            connection.Close()
-            connection.Dispose()
+            Try
+                command = New SqlCommand(String.Format("CREATE DATABASE [{0}]", databaseName.Replace("]", "]]")), connection)
+                command.CommandTimeout = 0
+                command.ExecuteNonQuery()
+            Finally
+                connection.Close()
+                connection.Dispose()
+            End Try
         Catch ex As Exception
             ErrorHandler(LogFile, "", "Error Creating: " & ex.Message, False, "", "Error", 15269, Connections.ReturnConnection(Connections.SelectedConnection))
         End Try
@@ -367,23 +378,23 @@ Public Class SchedulerModel
                 Dim Tmp1 As String()
 
                 Tmp1 = Split(sr(i), c)
-                Select Case Tmp1(1)
+                Select Case Tmp1(0)
                     Case "Server"
-                        SchedulerCon.Server = decp(Tmp1(2), PC & "assword")
+                        SchedulerCon.Server = decp(Tmp1(1), PC & "assword")
                     Case "Database"
-                        SchedulerCon.Database = decp(Tmp1(2), PC & "assword")
+                        SchedulerCon.Database = decp(Tmp1(1), PC & "assword")
                     Case "UserName"
-                        SchedulerCon.UserName = decp(Tmp1(2), PC & "assword")
+                        SchedulerCon.UserName = decp(Tmp1(1), PC & "assword")
                     Case "Password"
-                        SchedulerCon.Password = decp(Tmp1(2), PC & "assword")
+                        SchedulerCon.Password = decp(Tmp1(1), PC & "assword")
                     Case "Truste5"
-                        SchedulerCon.Trusted = decp(Tmp1(2), PC & "assword")
+                        SchedulerCon.Trusted = decp(Tmp1(1), PC & "assword")
                     Case "TLSSSL"
-                        SchedulerCon.TLSSSL = decp(Tmp1(2), PC & "assword")
+                        SchedulerCon.TLSSSL = decp(Tmp1(1), PC & "assword")
                     Case "Encr3pt"
-                        SchedulerCon.Encrypted = decp(Tmp1(2), PC & "assword")
+                        SchedulerCon.Encrypted = decp(Tmp1(1), PC & "assword")
                     Case "TustServerCert"
-                        SchedulerCon.TrustServerCertificate = decp(Tmp1(2), PC & "assword")
+                        SchedulerCon.TrustServerCertificate = decp(Tmp1(1), PC & "assword")
 
                 End Select
             Next i
@@ -427,15 +438,18 @@ Public Class SchedulerModel
             If Name <> "" Then
                 Name = Name.Trim
                 Dim sw = New StreamWriter(Name)
-                sw.Write("Server" & c & encp(SchedulerCon.Server, PC & "assword") & nl)
-                sw.Write("Database" & c & encp(SchedulerCon.Database, PC & "assword") & nl)
-                sw.Write("UserName" & c & encp(SchedulerCon.UserName, PC & "assword") & nl)
-                sw.Write("Password" & c & encp(SchedulerCon.Password, PC & "assword") & nl)
-                sw.Write("Truste5" & c & encp(SchedulerCon.Trusted, PC & "assword") & nl)
-                sw.Write("TLSSSL" & c & encp(SchedulerCon.TLSSSL, PC & "assword") & nl)
-                sw.Write("Encr3pt" & c & encp(SchedulerCon.Encrypted, PC & "assword") & nl)
-                sw.Write("TustServerCert" & c & encp(SchedulerCon.TrustServerCertificate, PC & "assword") & nl)
-                sw.Close()
+                Try
+                    sw.Write("Server" & c & encp(SchedulerCon.Server, PC & "assword") & nl)
+                    sw.Write("Database" & c & encp(SchedulerCon.Database, PC & "assword") & nl)
+                    sw.Write("UserName" & c & encp(SchedulerCon.UserName, PC & "assword") & nl)
+                    sw.Write("Password" & c & encp(SchedulerCon.Password, PC & "assword") & nl)
+                    sw.Write("Truste5" & c & encp(SchedulerCon.Trusted, PC & "assword") & nl)
+                    sw.Write("TLSSSL" & c & encp(SchedulerCon.TLSSSL, PC & "assword") & nl)
+                    sw.Write("Encr3pt" & c & encp(SchedulerCon.Encrypted, PC & "assword") & nl)
+                    sw.Write("TustServerCert" & c & encp(SchedulerCon.TrustServerCertificate, PC & "assword") & nl)
+                Finally
+                    sw.Close()
+                End Try
             End If
 
         Catch ex As Exception
