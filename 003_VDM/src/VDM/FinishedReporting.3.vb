@@ -148,13 +148,13 @@ Partial Public Class FinishedReporting
                     For Each row As DevExpress.XtraReports.UI.XRTableRow In TableR.Rows
                         For Each cell As DevExpress.XtraReports.UI.XRTableCell In row.Cells
                             For Each bind As DevExpress.XtraReports.UI.ExpressionBinding In cell.ExpressionBindings
-                                ' Splitting on "[" keeps only the text after the second bracket,
-                                ' so "[Detail].[Amount]" splits into "", "Detail].", "Amount]" and
-                                ' becomes "[Amount]"; an expression with one bracket part is left
+                                ' Every "[Table]." qualifier in front of a field is removed,
+                                ' so "[Detail].[Amount]" becomes "[Amount]" and other text in the
+                                ' expression is kept; an expression with one bracket part is left
                                 ' as it is.
                                 Dim split() As String = bind.Expression.Split("[")
                                 If split.Count > 2 Then
-                                    bind.Expression = "[" & split(2)
+                                    bind.Expression = Regex.Replace(bind.Expression, "\[[^\[\]]*\]\.(?=\[)", "")
                                 End If
                             Next
                         Next
