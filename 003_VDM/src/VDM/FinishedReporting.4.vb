@@ -62,7 +62,26 @@ Partial Public Class FinishedReporting
 
                             WriteConnection(SqlConnections.ReturnConnection(SqlConnections.SelectedConnection), False)
                         Else
-                            Exit Sub
+                            SaveFileDialog1.Filter = VdmFilterString & "Finished Report Files(*.FR)|*.FR"
+                            SaveFileDialog1.InitialDirectory = Toolbox.DefaultViewDirectory
+                            CurrentViewOverwrite = CurrentView
+                            SaveFileDialog1.FileName = CurrentView
+                            If SaveFileDialog1.ShowDialog() = DialogResult.Cancel Then
+                                SaveFileCancel = True
+                                Exit Sub
+                            End If
+                            CurrentView = SaveFileDialog1.FileName
+                            SaveFileAsOpen = True
+                            Select Case System.IO.Path.GetExtension(CurrentView).ToUpper
+                                Case ".FR"
+                                    UserDefinedReports.ProtectFRREPORT(ReportInfo.View)
+                                    ReportInfo.View.Version = New System.Version(Application.ProductVersion)
+                                Case ".VIEW"
+                                    UserDefinedReports.ProtectREPORT(ReportInfo.ReturnView, False)
+                                    ReportInfo.ReturnView.Version = New System.Version(Application.ProductVersion)
+                            End Select
+                            VDMUsage.ViewsSaved += 1
+                            WriteConnection(SqlConnections.ReturnConnection(SqlConnections.SelectedConnection), False)
                         End If
 
                         UnsavedChanges = False
