@@ -16,6 +16,7 @@ Partial Public Class Insights
 
     Private downHitInfo As NavBarHitInfo
     Private SelectedLayout As String
+    Private SelectedLayoutFile As String
 
     Private Sub LoadLayouts(ByVal LayoutFile As String)
         GlobalVars.Usage.InsightsOpened += 1
@@ -85,6 +86,7 @@ Partial Public Class Insights
         ' The file name without its extension names the form and the navigation layout, so
         ' Sales.vdmi uses Navigation\Sales.xml.
         SelectedLayout = Path.GetFileNameWithoutExtension(LayoutFile)
+        SelectedLayoutFile = LayoutFile
         Text = SelectedLayout
 
         ' Groups were cleared above, so pages created below always have a Default group to go in.

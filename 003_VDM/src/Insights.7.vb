@@ -323,9 +323,10 @@ Partial Public Class Insights
         If SaveFile.ShowDialog <> DialogResult.Cancel Then
             Try
 
-                ' Save later writes to InsightsLayoutDirectory under this name, whichever folder
-                ' was picked in the dialog.
+                ' Save later writes to the file picked in the dialog; the navigation layout stays
+                ' in InsightsLayoutDirectory under this name.
                 SelectedLayout = Path.GetFileNameWithoutExtension(SaveFile.FileName)
+                SelectedLayoutFile = SaveFile.FileName
 
                 If Not System.IO.Directory.Exists(VDMSettings.InsightsLayoutDirectory & "Navigation\") Then
                     System.IO.Directory.CreateDirectory(VDMSettings.InsightsLayoutDirectory & "Navigation\")
@@ -361,7 +362,7 @@ Partial Public Class Insights
 
             '  Save pages
             Dim PageData As DataTable = UpdateInsightsTable()
-            PageData.WriteXml(VDMSettings.InsightsLayoutDirectory & SelectedLayout & ".vdmi", XmlWriteMode.WriteSchema)
+            PageData.WriteXml(SelectedLayoutFile, XmlWriteMode.WriteSchema)
 
             NavBarControlInsights.SaveToXml((VDMSettings.InsightsLayoutDirectory) & "Navigation\" & SelectedLayout & ".xml")
             ChangesSaved()

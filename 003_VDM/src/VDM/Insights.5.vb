@@ -13,6 +13,7 @@ Partial Public Class Insights
     Dim InsightsSettingsVariable As DataTable
     Dim LayoutNameVariable As String
     Dim LayoutIsDirtyVariable As Boolean
+    Dim LayoutFileVariable As String
 
     Private Sub SaveAs()
         Dim SaveFileDialog As New DevExpress.XtraEditors.XtraSaveFileDialog
@@ -29,6 +30,7 @@ Partial Public Class Insights
             ' The layout name is the chosen file name without its extension, so "Sales.lay" gives
             ' "Sales". Later Save calls and the title use it.
             LayoutNameVariable = System.IO.Path.GetFileNameWithoutExtension(SaveFileDialog.FileName)
+            LayoutFileVariable = SaveFileDialog.FileName
             If Directory.Exists(MySettings.InsightsLayoutDirectory) = False Then Directory.CreateDirectory(MySettings.InsightsLayoutDirectory)
             ' WriteSchema stores the table schema in the file, so the file can be read back with
             ' its column types.
@@ -49,9 +51,8 @@ Partial Public Class Insights
                 Directory.CreateDirectory(MySettings.InsightsLayoutDirectory)
                 'Message that a directory was created.  (Probably will never happen as a list of files is needed to get to the save point.)
             End If
-            ' This overwrites the existing <name>.lay without asking, because the name came from
-            ' an earlier save.
-            GetInsightsSettingsTable().WriteXml(MySettings.InsightsLayoutDirectory & "\" & LayoutNameVariable & ".lay", System.Data.XmlWriteMode.WriteSchema)
+            ' This overwrites the file chosen in the earlier Save As without asking.
+            GetInsightsSettingsTable().WriteXml(LayoutFileVariable, System.Data.XmlWriteMode.WriteSchema)
             NavBarControlInsights.SaveToXml(MySettings.InsightsLayoutDirectory & "\" & LayoutNameVariable & ".xml")
             ClearDirtyFlagOnFormAndSettingsFile()
         Catch ex As Exception
