@@ -196,4 +196,24 @@ Public Class RenderDashboardTests
         End Using
     End Sub
 
+    ' Insights' Save on a layout opened from another folder than the layouts folder writes the opened file.
+    <Fact>
+    Public Sub SaveWritesTheLayoutFileThatWasOpenedFromAnotherFolder()
+        Dim file = Path.Combine(home, "Elsewhere", "Sales.vdmi")
+        Directory.CreateDirectory(Path.GetDirectoryName(file))
+        Dim layout As New DataTable("Insights")
+        For Each c In {"PageName", "PageCaption", "PageTemplate", "PaneName", "PaneControlType", "PaneSchedule", "PaneExecution", "PanePaneLocation", "PaneView"} : layout.Columns.Add(c) : Next
+        layout.WriteXml(file, XmlWriteMode.WriteSchema)
+        Using insights As New Insights()
+            GlobalVars.widthscale = 1 : GlobalVars.heightscale = 1
+            insights.Show()
+            GetType(Insights).GetMethod("LoadLayouts", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(insights, {file}) ' as Open does with the picked file
+            insights.BtnAddPage.PerformClick()
+            insights.BtnSave.PerformClick()
+        End Using
+        Dim saved As New DataTable
+        saved.ReadXml(file)
+        Assert.Equal(1, saved.Rows.Count)
+    End Sub
+
 End Class
