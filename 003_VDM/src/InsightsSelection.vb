@@ -46,6 +46,7 @@ Public Class InsightsSelection
         End If
 
         Me.InsightsASView = Me.LstViews.SelectedItem.ToString
+        Me.InsightsASExecution = Nothing
 
 
         ' The path is InsightsDirectory, then job, then view, so a job must still be selected

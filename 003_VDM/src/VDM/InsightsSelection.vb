@@ -45,6 +45,7 @@ Public Class InsightsSelection
     Private Sub LstViews_SelectedIndexChanged(sender As Object, e As EventArgs) Handles LstViews.SelectedIndexChanged
         If LstViews.SelectedItem Is Nothing Then Exit Sub
         InsightsASView = LstViews.SelectedItem.ToString
+        InsightsASExecution = Nothing
         Dim FileDirectory As DirectoryInfo = New DirectoryInfo(My.Settings.InsightsDirectory & LstSchedules.SelectedItem.ToString & "\" & LstViews.SelectedItem.ToString)
         Dim Executions As DirectoryInfo() = FileDirectory.GetDirectories()
         ' Cleared first so runs of the previously chosen view do not remain.
