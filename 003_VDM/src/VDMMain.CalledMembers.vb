@@ -828,7 +828,7 @@ Partial Public Class VDMMain
 
 
                                             Case DevExpress.XtraScheduler.RecurrenceType.Weekly
-                                                rowNew(4) = "Weekly Recurrence every " & SchedulerDataStorage1.Appointments.Items(i).RecurrenceInfo.WeekDays.ToString & " of every year"
+                                                rowNew(4) = "Weekly Recurrence every " & SchedulerDataStorage1.Appointments.Items(i).RecurrenceInfo.Periodicity & " week(s) on " & SchedulerDataStorage1.Appointments.Items(i).RecurrenceInfo.WeekDays.ToString
 
                                             Case DevExpress.XtraScheduler.RecurrenceType.Yearly
                                                 ' WeekOfMonth.None means a fixed day in a month,

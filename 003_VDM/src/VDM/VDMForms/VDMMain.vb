@@ -147,7 +147,7 @@ Partial Public Class VDMMain
                                             End If
                                         Case 1
                                             ' Weekly
-                                            DtRow(4) = "Recur every week(s) on " & SchedulerDataStorage1.Appointments.Items(i).RecurrenceInfo.WeekDays.ToString & "."
+                                            DtRow(4) = "Recur every " & SchedulerDataStorage1.Appointments.Items(i).RecurrenceInfo.Periodicity & " week(s) on " & SchedulerDataStorage1.Appointments.Items(i).RecurrenceInfo.WeekDays.ToString & "."
                                         Case 2
                                             ' Monthly
                                             Select Case SchedulerDataStorage1.Appointments.Items(i).RecurrenceInfo.WeekOfMonth
