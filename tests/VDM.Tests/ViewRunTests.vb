@@ -125,6 +125,24 @@ Public Class ViewRunTests
         Assert.Equal("SELECT customers.name, customers.city, orders.amount FROM orders orders,customers customers WHERE  orders.customer_id = customers.id", Main.txtSQLAdvancedDetails.Text.Trim())
     End Sub
 
+    ' A person drags the first report field and lets it go below the last one: the view keeps all its fields.
+    <Fact>
+    Public Sub AReportFieldDroppedBelowTheLastStaysInTheView()
+        Main.lstReportFields.Items.Clear() ' the window is shared: the list as a new view has it
+        BuildView()
+        Main.nbiTablesAndFields.Links(0).PerformClick() ' a person opens the Tables and Fields page
+        MakeWindows(Main.lstReportFields)
+        Dim first = Main.lstReportFields.GetItemRectangle(0)
+        CallMain("LstReportFields_MouseDown", Main.lstReportFields, New MouseEventArgs(MouseButtons.Left, 1, first.X + 2, first.Y + 2, 0))
+        Dim below = New Drawing.Point(2, Main.lstReportFields.GetItemRectangle(2).Bottom + 4)
+        Assert.True(Main.lstReportFields.ClientRectangle.Contains(below))
+        Dim onScreen = Main.lstReportFields.PointToScreen(below)
+
+        CallMain("LstReportFields_DragDrop", Main.lstReportFields, New DragEventArgs(New DataObject(DataFormats.Text, "0"), 0, onScreen.X, onScreen.Y, DragDropEffects.Move, DragDropEffects.Move))
+
+        Assert.Equal({"customers.name", "customers.city", "orders.amount"}, GlobalVars.RunInfo.View.ReportFields.Select(Function(f) f.Value()).ToArray())
+    End Sub
+
     ''' The editors the focused row of a Filter, Sort, Group And Sum list shows over its cells, once its last row is clicked.
     Private Function CellEditors(list As DevExpress.XtraTreeList.TreeList) As List(Of DevExpress.XtraEditors.BaseEdit)
         MakeWindows(list)
