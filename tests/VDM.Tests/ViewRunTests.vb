@@ -643,6 +643,21 @@ Public Class ViewRunTests
         Assert.Equal(12, grid.RowCount)
     End Sub
 
+    ' Picking a view in CmbVoVViews of a view of views whose view's file name holds a dot brings that view's settings to the form.
+    <Fact>
+    Public Sub PickingAViewOfViewsViewWithADotInItsNameShowsThatView()
+        GlobalVars.RunInfo.VoV = New ViewInfo With {.VoVOption = "BuildDataSet"}
+        Main.CmbVoVViews.Properties.Items.Clear()
+        For Each name In {"north.customers", "south.orders"}
+            GlobalVars.RunInfo.VoV.VoVJobs.Add(New ViewInfo With {.ViewName = Path.Combine(configHome, name & ".vdm"), .VDMNotes = name & " notes", .VoVSummaryType = "Details"})
+            Main.CmbVoVViews.Properties.Items.Add(GlobalVars.RunInfo.VoV.VoVJobs.Last().ViewName & "_Details") ' as a run lists each view
+        Next
+
+        Main.CmbVoVViews.SelectedIndex = 1
+
+        Assert.Equal("south.orders notes", Main.TxtNotes.Text)
+    End Sub
+
     ' A person leaves the View Of Views page: its builder is cleared for the next view of views. On the page the view's
     ' grid and the view of views' own grid both lie clear of the other controls of their panel (the VoV grid lay under the rest),
     ' and the panels of two added views lie inside the canvas, clear of its buttons, of each other and of the page's other
