@@ -286,6 +286,23 @@ Public Class SchedulerTests
         Assert.True(New VdmMcpCalendarStore(VdmMcpRuntimeConfiguration.Capture({}, calendarAccess:=VdmMcpCalendarAccess.Manage)).Writable())
     End Sub
 
+    ' Unticking an execution other than the selected one disables that execution, not the selected one.
+    <Fact>
+    Public Sub UntickingAnExecutionDisablesThatExecution()
+        Dim form As New VDMMain()
+        SchedulerVariables.SelectedASView = New SchedulerView
+        For Each name In {"Execution1", "Execution2"}
+            SchedulerVariables.SelectedASView.Executions.Add(New SchedulerExecution With {.JobName = name, .Enabled = True})
+            form.LstExecutions.Items.Add(name, True)
+        Next
+        form.LstExecutions.SelectedIndex = 0
+
+        form.LstExecutions.SetItemChecked(1, False)
+
+        Assert.Equal({True, False}, SchedulerVariables.SelectedASView.Executions.Select(Function(x) x.Enabled))
+    End Sub
+
+
     <Fact>
     Public Sub WebExportOnTheCommandLineReachesItsHandler()
         Dim form As New VDMMain()
