@@ -302,6 +302,25 @@ Public Class SchedulerTests
         Assert.Equal({True, False}, SchedulerVariables.SelectedASView.Executions.Select(Function(x) x.Enabled))
     End Sub
 
+    ' Restart Service while the calendar is being edited leaves the calendar to the started service, which opens it for writing.
+    <Fact>
+    Public Sub TheRestartedServiceCanWriteTheCalendar()
+        Dim form As New VDMMain()
+        Dim flags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+        Dim table = Path.Combine(dir, "services.tsv")
+        File.WriteAllText(table, CStr(GetType(VDMMain).GetMethod("ReturnServiceName", flags).Invoke(form, Nothing)) & vbTab & "Running" & vbTab & "AutoScheduler.exe" & vbTab & "Auto" & vbLf)
+        Environment.SetEnvironmentVariable("SERVICE_TABLE", table)
+        Try
+            GetType(VDMMain).GetMethod("BtnRestartService_ItemClick", flags).Invoke(form, {Nothing, Nothing})
+        Finally
+            Environment.SetEnvironmentVariable("SERVICE_TABLE", Nothing)
+            SchedulerVariables.SchedulerInUse = False ' the restart marked the calendar in use for the started service
+        End Try
+
+        ' The service opens CALENDAR this way (VDMMain.27.vb, a service process).
+        Using New FileStream(Path.Combine(dir, "CALENDAR"), FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
+        End Using
+    End Sub
 
     <Fact>
     Public Sub WebExportOnTheCommandLineReachesItsHandler()
