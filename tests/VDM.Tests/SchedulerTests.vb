@@ -302,6 +302,22 @@ Public Class SchedulerTests
         Assert.Equal({True, False}, SchedulerVariables.SelectedASView.Executions.Select(Function(x) x.Enabled))
     End Sub
 
+    ' Bulk creation puts a row's cell into a parameter once, even where that cell names another column.
+    <Fact>
+    Public Sub ABulkParameterTakesItsRowsCellOnce()
+        Dim form As New VDMMain()
+        SchedulerVariables.SelectedASView = New SchedulerView
+        Dim table As New DataTable
+        table.Columns.Add("Region") : table.Columns.Add("Country")
+        table.Rows.Add("Country", "US")
+        Dim template As New SchedulerExecution With {.JobName = "Bulk"}
+        template.Parameters.Add(New ViewParameter With {.Name = "Area", .Value = "'Region"})
+
+        GetType(VDMMain).GetMethod("CreateBulkExecutions", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(form, {template, table})
+
+        Assert.Equal("Country", SchedulerVariables.SelectedASView.Executions.Single().Parameters.Single().Value)
+    End Sub
+
     ' Restart Service while the calendar is being edited leaves the calendar to the started service, which opens it for writing.
     <Fact>
     Public Sub TheRestartedServiceCanWriteTheCalendar()
