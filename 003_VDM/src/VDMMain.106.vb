@@ -280,7 +280,7 @@ Partial Public Class VDMMain
                         ' Only entries dated within this occurrence's Start to End, with both ends
                         ' inclusive, belong to it.
                         If failedDate <= apt.End AndAlso failedDate >= apt.Start Then
-                            Dim jobs As String = apt.CustomFields("Jobs")
+                            Dim jobs As String = If(hasRecurrance, apt.RecurrencePattern.CustomFields("Jobs"), apt.CustomFields("Jobs"))
                             For Each item As String In jobs.Split({"|"}, StringSplitOptions.None)
                                 Dim job As New SchedulerJob
                                 job.Open(item)
@@ -480,8 +480,10 @@ Partial Public Class VDMMain
     End Sub
 
     Private Sub CheckIfAvailable()
-        Dim serv As New ServiceController(ReturnServiceName())
-        Dim service As Boolean = serv.Status = ServiceControllerStatus.Running
+        Dim service As Boolean
+        Using serv As New ServiceController(ReturnServiceName())
+            service = serv.Status = ServiceControllerStatus.Running
+        End Using
 
         ' Nothing happens unless the CALENDAR file exists.
         If File.Exists(VDMSettings.CalendarLocation & "CALENDAR") Then
@@ -493,6 +495,7 @@ Partial Public Class VDMMain
                     ' FileShare.ReadWrite lets other processes keep reading and writing the file
                     ' while it is open here. A failure is only logged, and the edit attempt still
                     ' follows.
+                    SchedulerFile?.Close()
                     SchedulerFile = New FileStream(VDMSettings.CalendarLocation & "CALENDAR", FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
                 Catch ex As Exception
                     WriteLog(ProcessID, "", "Error loading calendar", False, "", "Error", 6047, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)

@@ -72,6 +72,7 @@ Partial Public Class VDMMain
                         Catch ex As Exception
                             ' Handle any exceptions during creation
                             XtraMessageBox.Show("Creating an Event Source for " & AppName & " requires Administrator privlages.  Please close " & AppName & " and 'Run as Administrator'.")
+                            GlobalVars.VDMSettings.WriteLogsToEvents = False
                         End Try
                     Else
                         ' Notify user if not running as administrator
@@ -276,12 +277,11 @@ Partial Public Class VDMMain
             If GlobalVars.VDMSettings.SchedulerUseSQL Then
                 Try
                     ' The calendar file streams are closed before switching to SQL so this process
-                    ' stops holding the file. The empty catch covers streams that were never
-                    ' opened.
-                    SchedulerVariables.SchedulerFile.Close()
-                    SchedulerVariables.SchedulerFile.Dispose()
-                    SchedulerVariables.SchedulerWriteFile.Close()
-                    SchedulerVariables.SchedulerWriteFile.Dispose()
+                    ' stops holding the file. Streams that were never opened are skipped.
+                    If SchedulerVariables.SchedulerFile IsNot Nothing Then SchedulerVariables.SchedulerFile.Close()
+                    If SchedulerVariables.SchedulerFile IsNot Nothing Then SchedulerVariables.SchedulerFile.Dispose()
+                    If SchedulerVariables.SchedulerWriteFile IsNot Nothing Then SchedulerVariables.SchedulerWriteFile.Close()
+                    If SchedulerVariables.SchedulerWriteFile IsNot Nothing Then SchedulerVariables.SchedulerWriteFile.Dispose()
                 Catch ex As Exception
 
                 End Try
@@ -372,19 +372,19 @@ Partial Public Class VDMMain
                     End If
                 Else
                     ' With no calendar file, one is created and ExportCalendar fills it, then it
-                    ' is reopened for reading. Failures are ignored, which leaves the storage
+                    ' is reopened for reading. Failures are logged, and the storage stays
                     ' empty.
                     Try
                         SchedulerVariables.SchedulerWriteFile = New FileStream(GlobalVars.VDMSettings.CalendarLocation & "CALENDAR", FileMode.Create, FileAccess.Write, FileShare.Read)
                         SchedulerVariables.ExportCalendar()
                     Catch ex As Exception
-
+                        GlobalVars.WriteLog(GlobalVars.ProcessID, "", "Unable to create calendar: " & ex.Message, False, "", "Error", 7021, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection), Nothing)
                     End Try
                     Try
                         SchedulerVariables.SchedulerFile = New FileStream(GlobalVars.VDMSettings.CalendarLocation & "CALENDAR", FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
                         SchedulerDataStorage1.Appointments.LoadFromXml(SchedulerVariables.SchedulerFile)
                     Catch ex As Exception
-
+                        GlobalVars.WriteLog(GlobalVars.ProcessID, "", "Error loading calendar: " & ex.Message, False, "", "Error", 7021, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection), Nothing)
                     End Try
                 End If
                 If SchedulerVariables.SchedulerInUse = False Then
@@ -471,6 +471,7 @@ Partial Public Class VDMMain
                 End If
             Catch ex As Exception
                 GlobalVars.WriteLog(GlobalVars.ProcessID, "", "Error setting MDS Database: " & ex.Message, False, "", "Error", 11015, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection), Nothing)
+                If GlobalVars.AppConnections.MDSConnection IsNot Nothing Then GlobalVars.AppConnections.MDSConnection.Close()
             End Try
 
             Dim question As New VDMYesNoMessageBox

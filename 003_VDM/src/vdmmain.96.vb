@@ -29,7 +29,7 @@ Partial Public Class VDMMain
 
     Private Sub BtnConnect_ItemClick(ByVal sender As Object, ByVal e As DevExpress.XtraBars.ItemClickEventArgs) Handles BtnConnect.ItemClick
         Try
-            ' Stays True while the node is handled and is cleared at the end of the Try body.
+            ' Stays True while the node is handled and is cleared in the Finally.
             GlobalVars.AppConnections.InThread = True
             If tvFiles.Selection(0) IsNot Nothing Then
                 If tvFiles.FocusedNode.GetValue(0) <> "Database Files" Then
@@ -53,13 +53,15 @@ Partial Public Class VDMMain
                                 NodeClicked.SelectImageIndex = ParameterLibraryApplyMenuImageIndex
                                 tvFiles.Refresh()
                                 Refresh()
-                                ' A population failure is swallowed. UseFavoriteTables is cleared
-                                ' only on success, and the connection below is selected either
-                                ' way.
+                                ' A population failure marks the node failed (image 40).
+                                ' UseFavoriteTables is cleared only on success, and the connection
+                                ' below is selected either way.
                                 Try
                                     PopulateTables.PopulateTVTable(NodeClicked, NodeClicked.GetDisplayText("Tables"), False)
                                     UseFavoriteTables = False
                                 Catch ex As Exception
+                                    NodeClicked.ImageIndex = 40
+                                    NodeClicked.SelectImageIndex = 40
                                 End Try
                                 GlobalVars.AppConnections.SetConnection(NodeClicked.GetValue(0))
                                 GlobalVars.SetConnectionStatusAndInfo(NodeClicked.GetDisplayText("Tables"))
@@ -187,11 +189,14 @@ Partial Public Class VDMMain
                     GlobalVars.AppConnections.SetConnection("Database Files")
                 End If
             End If
-            GlobalVars.AppConnections.InThread = False
         Catch ex As Exception
             ' Any failure sets the clicked node's images to index 40, replacing the busy image.
-            NodeClicked.ImageIndex = 40
-            NodeClicked.SelectImageIndex = 40
+            If NodeClicked IsNot Nothing Then
+                NodeClicked.ImageIndex = 40
+                NodeClicked.SelectImageIndex = 40
+            End If
+        Finally
+            GlobalVars.AppConnections.InThread = False
         End Try
 
     End Sub
@@ -217,6 +222,7 @@ Partial Public Class VDMMain
         End If
 
         Dim ViewName As String = ""
+        Dim JobName As String = ""
         Dim DetailsExists As Boolean = False
         Dim SummaryExists As Boolean = False
         ' Both grids are unbound and their columns cleared first, so PopulateColumns below builds
@@ -232,6 +238,7 @@ Partial Public Class VDMMain
             ' before it. The sibling branches drop 18 for "DetailsAndSummary" (17 letters) and 8
             ' for "Summary".
             ViewName = CmbVoVViews.SelectedItem.ToString.Substring(0, CmbVoVViews.SelectedItem.ToString.Length - 8)
+            JobName = ViewName
             If ViewName.ToUpper.Contains(".VDM_") Then
                 ' The text after the fifth character of the extension must convert to an Integer.
                 ' For example, "Reports.Sales.vdm_12" has the extension ".vdm_12", giving a
@@ -263,6 +270,7 @@ Partial Public Class VDMMain
             DetailsExists = True
         ElseIf CmbVoVViews.SelectedItem.ToString.EndsWith("DetailsAndSummary") Then
             ViewName = CmbVoVViews.SelectedItem.ToString.Substring(0, CmbVoVViews.SelectedItem.ToString.Length - 18)
+            JobName = ViewName
             If ViewName.ToUpper.Contains(".VDM_") Then
                 Dim Version As Integer = Path.GetExtension(ViewName).Substring(5)
                 ViewName = Path.GetFileNameWithoutExtension(ViewName).Replace(".", "_") & "_" & Version
@@ -278,6 +286,7 @@ Partial Public Class VDMMain
             SummaryExists = True
         ElseIf CmbVoVViews.SelectedItem.ToString.EndsWith("Summary") Then
             ViewName = CmbVoVViews.SelectedItem.ToString.Substring(0, CmbVoVViews.SelectedItem.ToString.Length - 8)
+            JobName = ViewName
             If ViewName.ToUpper.Contains(".VDM_") Then
                 Dim Version As Integer = Path.GetExtension(ViewName).Substring(5)
                 ViewName = Path.GetFileNameWithoutExtension(ViewName).Replace(".", "_") & "_" & Version
@@ -314,7 +323,7 @@ Partial Public Class VDMMain
             ' Every job whose file name matches is applied in turn, so with duplicate names the
             ' last match decides the form.
             For i = 0 To GlobalVars.RunInfo.VoV.VoVJobs.Count - 1
-                If ViewName = Path.GetFileNameWithoutExtension(GlobalVars.RunInfo.VoV.VoVJobs(i).ViewName) Then
+                If Path.GetFileNameWithoutExtension(JobName) = Path.GetFileNameWithoutExtension(GlobalVars.RunInfo.VoV.VoVJobs(i).ViewName) Then
                     CustomView.PopulateFormFromView(GlobalVars.RunInfo.VoV.VoVJobs(i), True)
                 End If
             Next i
@@ -462,6 +471,7 @@ Partial Public Class VDMMain
         Dim EditConnection As New OpenConnection
         EditConnection.ShowDialog()
         Dim sConnection = EditConnection.Connection
+        EditConnection.Dispose()
         'now take the connection string of what they chose and edit the connection information for it. 
         'Then after they close the form, a calling subroutine will need to reset the connection info.
 

@@ -286,6 +286,58 @@ Public Class SchedulerTests
         Assert.True(New VdmMcpCalendarStore(VdmMcpRuntimeConfiguration.Capture({}, calendarAccess:=VdmMcpCalendarAccess.Manage)).Writable())
     End Sub
 
+    ' Unticking an execution other than the selected one disables that execution, not the selected one.
+    <Fact>
+    Public Sub UntickingAnExecutionDisablesThatExecution()
+        Dim form As New VDMMain()
+        SchedulerVariables.SelectedASView = New SchedulerView
+        For Each name In {"Execution1", "Execution2"}
+            SchedulerVariables.SelectedASView.Executions.Add(New SchedulerExecution With {.JobName = name, .Enabled = True})
+            form.LstExecutions.Items.Add(name, True)
+        Next
+        form.LstExecutions.SelectedIndex = 0
+
+        form.LstExecutions.SetItemChecked(1, False)
+
+        Assert.Equal({True, False}, SchedulerVariables.SelectedASView.Executions.Select(Function(x) x.Enabled))
+    End Sub
+
+    ' Bulk creation puts a row's cell into a parameter once, even where that cell names another column.
+    <Fact>
+    Public Sub ABulkParameterTakesItsRowsCellOnce()
+        Dim form As New VDMMain()
+        SchedulerVariables.SelectedASView = New SchedulerView
+        Dim table As New DataTable
+        table.Columns.Add("Region") : table.Columns.Add("Country")
+        table.Rows.Add("Country", "US")
+        Dim template As New SchedulerExecution With {.JobName = "Bulk"}
+        template.Parameters.Add(New ViewParameter With {.Name = "Area", .Value = "'Region"})
+
+        GetType(VDMMain).GetMethod("CreateBulkExecutions", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(form, {template, table})
+
+        Assert.Equal("Country", SchedulerVariables.SelectedASView.Executions.Single().Parameters.Single().Value)
+    End Sub
+
+    ' Restart Service while the calendar is being edited leaves the calendar to the started service, which opens it for writing.
+    <Fact>
+    Public Sub TheRestartedServiceCanWriteTheCalendar()
+        Dim form As New VDMMain()
+        Dim flags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+        Dim table = Path.Combine(dir, "services.tsv")
+        File.WriteAllText(table, CStr(GetType(VDMMain).GetMethod("ReturnServiceName", flags).Invoke(form, Nothing)) & vbTab & "Running" & vbTab & "AutoScheduler.exe" & vbTab & "Auto" & vbLf)
+        Environment.SetEnvironmentVariable("SERVICE_TABLE", table)
+        Try
+            GetType(VDMMain).GetMethod("BtnRestartService_ItemClick", flags).Invoke(form, {Nothing, Nothing})
+        Finally
+            Environment.SetEnvironmentVariable("SERVICE_TABLE", Nothing)
+            SchedulerVariables.SchedulerInUse = False ' the restart marked the calendar in use for the started service
+        End Try
+
+        ' The service opens CALENDAR this way (VDMMain.27.vb, a service process).
+        Using New FileStream(Path.Combine(dir, "CALENDAR"), FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub WebExportOnTheCommandLineReachesItsHandler()
         Dim form As New VDMMain()
@@ -346,6 +398,25 @@ Public Class SchedulerTests
 
         Assert.Contains("Bad License file. Command line not run", log)
         Assert.DoesNotContain("Initializing Commands", log)
+    End Sub
+
+    ' The AS jobs chosen before come back checked, though their folder's name holds a space.
+    <Fact>
+    Public Sub ChosenAsJobsInAFolderWithASpaceComeBackChecked()
+        Dim jobs = Path.Combine(dir, "my jobs")
+        Directory.CreateDirectory(jobs)
+        File.WriteAllText(Path.Combine(jobs, "a.xml"), "")
+        File.WriteAllText(Path.Combine(jobs, "b.xml"), "")
+        Dim saved = GlobalVars.VDMSettings.AutoSchedulerDirectoryRaw
+        GlobalVars.VDMSettings.AutoSchedulerDirectoryRaw = jobs
+        Try
+            Using form As New VDM.SelectASJobs With {.Jobs = Path.Combine(jobs, "b.xml")}
+                form.Show()
+                Assert.Equal({Path.Combine(jobs, "b.xml")}, form.LstASJobs.CheckedItems.Select(Function(i) i.ToString()))
+            End Using
+        Finally
+            GlobalVars.VDMSettings.AutoSchedulerDirectoryRaw = saved
+        End Try
     End Sub
 
 End Class

@@ -125,6 +125,24 @@ Public Class ViewRunTests
         Assert.Equal("SELECT customers.name, customers.city, orders.amount FROM orders orders,customers customers WHERE  orders.customer_id = customers.id", Main.txtSQLAdvancedDetails.Text.Trim())
     End Sub
 
+    ' A person drags the first report field and lets it go below the last one: the view keeps all its fields.
+    <Fact>
+    Public Sub AReportFieldDroppedBelowTheLastStaysInTheView()
+        Main.lstReportFields.Items.Clear() ' the window is shared: the list as a new view has it
+        BuildView()
+        Main.nbiTablesAndFields.Links(0).PerformClick() ' a person opens the Tables and Fields page
+        MakeWindows(Main.lstReportFields)
+        Dim first = Main.lstReportFields.GetItemRectangle(0)
+        CallMain("LstReportFields_MouseDown", Main.lstReportFields, New MouseEventArgs(MouseButtons.Left, 1, first.X + 2, first.Y + 2, 0))
+        Dim below = New Drawing.Point(2, Main.lstReportFields.GetItemRectangle(2).Bottom + 4)
+        Assert.True(Main.lstReportFields.ClientRectangle.Contains(below))
+        Dim onScreen = Main.lstReportFields.PointToScreen(below)
+
+        CallMain("LstReportFields_DragDrop", Main.lstReportFields, New DragEventArgs(New DataObject(DataFormats.Text, "0"), 0, onScreen.X, onScreen.Y, DragDropEffects.Move, DragDropEffects.Move))
+
+        Assert.Equal({"customers.name", "customers.city", "orders.amount"}, GlobalVars.RunInfo.View.ReportFields.Select(Function(f) f.Value()).ToArray())
+    End Sub
+
     ''' The editors the focused row of a Filter, Sort, Group And Sum list shows over its cells, once its last row is clicked.
     Private Function CellEditors(list As DevExpress.XtraTreeList.TreeList) As List(Of DevExpress.XtraEditors.BaseEdit)
         MakeWindows(list)
@@ -623,6 +641,21 @@ Public Class ViewRunTests
         Assert.Equal({"Ada", "Bob", "Cy", "Di"}, Enumerable.Range(0, grid.RowCount).Select(Function(r) CStr(grid.GetRowCellValue(r, "name"))))
         Main.CmbVoVViews.SelectedIndex = 1
         Assert.Equal(12, grid.RowCount)
+    End Sub
+
+    ' Picking a view in CmbVoVViews of a view of views whose view's file name holds a dot brings that view's settings to the form.
+    <Fact>
+    Public Sub PickingAViewOfViewsViewWithADotInItsNameShowsThatView()
+        GlobalVars.RunInfo.VoV = New ViewInfo With {.VoVOption = "BuildDataSet"}
+        Main.CmbVoVViews.Properties.Items.Clear()
+        For Each name In {"north.customers", "south.orders"}
+            GlobalVars.RunInfo.VoV.VoVJobs.Add(New ViewInfo With {.ViewName = Path.Combine(configHome, name & ".vdm"), .VDMNotes = name & " notes", .VoVSummaryType = "Details"})
+            Main.CmbVoVViews.Properties.Items.Add(GlobalVars.RunInfo.VoV.VoVJobs.Last().ViewName & "_Details") ' as a run lists each view
+        Next
+
+        Main.CmbVoVViews.SelectedIndex = 1
+
+        Assert.Equal("south.orders notes", Main.TxtNotes.Text)
     End Sub
 
     ' A person leaves the View Of Views page: its builder is cleared for the next view of views. On the page the view's
