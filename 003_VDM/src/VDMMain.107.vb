@@ -85,17 +85,11 @@ Partial Public Class VDMMain
                 If CheckIfColumn(TmpJob.FinishedReport.FileName, SourceTable) Then TmpJob.FinishedReport.FileName = CType(Row(SourceTable.Columns(TmpJob.FinishedReport.FileName).Ordinal), String)
                 If CheckIfColumn(TmpJob.FinishedReport.ExportLocation, SourceTable) Then TmpJob.FinishedReport.ExportLocation = CType(Row(SourceTable.Columns(TmpJob.FinishedReport.ExportLocation).Ordinal), String)
 
-                Dim SubstitutedParams As New List(Of ViewParameter)
                 For Each TmpParam As ViewParameter In TmpJob.Parameters
                     ' The parameter's ObjectIdentifier is stripped before the column lookup. For
                     ' example, if ObjectIdentifier is "@", the value "@Region" is looked up as
                     ' column "Region".
-                    If CheckIfColumn(TmpParam.Value.Replace(TmpParam.ObjectIdentifier, ""), SourceTable) Then TmpParam.Value = CType(Row(SourceTable.Columns(TmpParam.Value.Replace(TmpParam.ObjectIdentifier, "")).Ordinal), String) : SubstitutedParams.Add(TmpParam)
-                Next
-                ' This runs the same lookup again on the values the loop above did not replace, so a
-                ' cell value that is itself a column name is not substituted a second time.
-                For Parm = 0 To TmpJob.Parameters.Count - 1
-                    If Not SubstitutedParams.Contains(TmpJob.Parameters(Parm)) AndAlso CheckIfColumn(TmpJob.Parameters(Parm).Value.Replace(TmpJob.Parameters(Parm).ObjectIdentifier, ""), SourceTable) Then TmpJob.Parameters(Parm).Value = CType(Row(SourceTable.Columns(TmpJob.Parameters(Parm).Value.Replace(TmpJob.Parameters(Parm).ObjectIdentifier, "")).Ordinal), String)
+                    If CheckIfColumn(TmpParam.Value.Replace(TmpParam.ObjectIdentifier, ""), SourceTable) Then TmpParam.Value = CType(Row(SourceTable.Columns(TmpParam.Value.Replace(TmpParam.ObjectIdentifier, "")).Ordinal), String)
                 Next
 
                 ' The model and the list get the job in the same step. ItemCheck finds executions

@@ -278,10 +278,8 @@ Partial Public Class VDMMain
                 Try
                     ' The calendar file streams are closed before switching to SQL so this process
                     ' stops holding the file. Streams that were never opened are skipped.
-                    If SchedulerVariables.SchedulerFile IsNot Nothing Then SchedulerVariables.SchedulerFile.Close()
-                    If SchedulerVariables.SchedulerFile IsNot Nothing Then SchedulerVariables.SchedulerFile.Dispose()
-                    If SchedulerVariables.SchedulerWriteFile IsNot Nothing Then SchedulerVariables.SchedulerWriteFile.Close()
-                    If SchedulerVariables.SchedulerWriteFile IsNot Nothing Then SchedulerVariables.SchedulerWriteFile.Dispose()
+                    SchedulerVariables.SchedulerFile?.Close()
+                    SchedulerVariables.SchedulerWriteFile?.Close()
                 Catch ex As Exception
 
                 End Try

@@ -155,14 +155,11 @@ Partial Public Class VDMMain
                 ' The writer is closed before the FileStream below appends to the same file.
                 ' Otherwise the two handles would compete for it.
                 dbfsw.Close()
-                Dim str = New FileStream(VDMSettings.ProfilesDirectory & "Database Files\" & DBFile.Name & ".vdmdbf", FileMode.Append)
-                ' DataTable.WriteXml refuses to serialize a table whose TableName is empty.
-                Try
+                Using str = New FileStream(VDMSettings.ProfilesDirectory & "Database Files\" & DBFile.Name & ".vdmdbf", FileMode.Append)
+                    ' DataTable.WriteXml refuses to serialize a table whose TableName is empty.
                     DBFile.StructuredTable.TableName = "ColumnStructure"
                     DBFile.StructuredTable.WriteXml(str, XmlWriteMode.WriteSchema)
-                Finally
-                    str.Close()
-                End Try
+                End Using
                 dbfsw = New StreamWriter(VDMSettings.ProfilesDirectory & "Database Files\" & DBFile.Name & ".vdmdbf", True)
                 ' The leading newline keeps the end marker on its own line, even when the XML does
                 ' not end with one.

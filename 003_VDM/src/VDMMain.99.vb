@@ -116,16 +116,13 @@ Partial Public Class VDMMain
                     ' FileStream closed before the final writer reopens it in append mode.
                     s.Write("!!StartColumnInfo!!" & vbCrLf)
                     s.Close()
-                    Dim fs As New FileStream(GlobalVars.VDMSettings.ProfilesDirectory & "Database Files\" & U.Name & _
+                    Using fs As New FileStream(GlobalVars.VDMSettings.ProfilesDirectory & "Database Files\" & U.Name & _
                                              ".vdmdbf", FileMode.Append)
-                    ' DataTable.WriteXml refuses to serialize a table whose TableName is empty, so
-                    ' a fixed name is set before writing.
-                    Try
+                        ' DataTable.WriteXml refuses to serialize a table whose TableName is empty, so
+                        ' a fixed name is set before writing.
                         U.StructuredTable.TableName = "ColumnStructure"
                         U.StructuredTable.WriteXml(fs, XmlWriteMode.WriteSchema)
-                    Finally
-                        fs.Close()
-                    End Try
+                    End Using
                     s = New StreamWriter(GlobalVars.VDMSettings.ProfilesDirectory & "Database Files\" & U.Name & _
                                              ".vdmdbf", True)
                     s.Write(vbCrLf & "!!EndColumnInfo!!" & vbCrLf)

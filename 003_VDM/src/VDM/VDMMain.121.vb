@@ -63,15 +63,11 @@ Partial Public Class VDMMain
                 If FieldExists(newJob.FinishedReport.FileName, datatable) Then newJob.FinishedReport.FileName = row.Item(datatable.Columns.Item(newJob.FinishedReport.FileName).Ordinal)
                 If FieldExists(newJob.FinishedReport.ExportLocation, datatable) Then newJob.FinishedReport.ExportLocation = row.Item(datatable.Columns.Item(newJob.FinishedReport.ExportLocation).Ordinal)
                 'Build View parameter
-                Dim substitutedParameters As New List(Of ViewParameter)
                 For Each parameter As ViewParameter In newJob.Parameters
                     ' A parameter value is looked up as a column name once its ObjectIdentifier
                     ' text is removed. For example, a value of the identifier plus "Region" maps
                     ' to column "Region".
-                    If FieldExists(parameter.Value.Replace(parameter.ObjectIdentifier, ""), datatable) Then parameter.Value = row.Item(datatable.Columns.Item(parameter.Value.Replace(parameter.ObjectIdentifier, "")).Ordinal) : substitutedParameters.Add(parameter)
-                Next
-                For i As Integer = 0 To newJob.Parameters.Count - 1
-                    If Not substitutedParameters.Contains(newJob.Parameters(i)) AndAlso FieldExists(newJob.Parameters(i).Value.Replace(newJob.Parameters(i).ObjectIdentifier, ""), datatable) Then newJob.Parameters(i).Value = row.Item(datatable.Columns.Item(newJob.Parameters(i).Value.Replace(newJob.Parameters(i).ObjectIdentifier, "")).Ordinal)
+                    If FieldExists(parameter.Value.Replace(parameter.ObjectIdentifier, ""), datatable) Then parameter.Value = row.Item(datatable.Columns.Item(parameter.Value.Replace(parameter.ObjectIdentifier, "")).Ordinal)
                 Next
                 GetCurrentContextSchedulerView.Executions.Add(newJob)
                 ' The list entry is keyed by JobName, which is what the IncludeInJobEmail handler
