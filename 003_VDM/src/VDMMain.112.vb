@@ -24,7 +24,7 @@ Partial Public Class VDMMain
             If File.Exists(opf.FileName) Then
                 ' FileShare.ReadWrite lets the file be opened while another process still has it
                 ' open.
-                Dim fileStream As New FileStream(opf.FileName, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
+                Dim fileStream As New FileStream(opf.FileName, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
 
                 Dim sds As New SchedulerDataStorage
                 ' The mappings must be in place before LoadFromXml so the seven custom values are
@@ -36,9 +36,12 @@ Partial Public Class VDMMain
                 sds.Appointments.CustomFieldMappings.Add(New DevExpress.XtraScheduler.AppointmentCustomFieldMapping("RunningFromService", "DataFieldFive"))
                 sds.Appointments.CustomFieldMappings.Add(New DevExpress.XtraScheduler.AppointmentCustomFieldMapping("CompletedTimes", "DataFieldSix"))
                 sds.Appointments.CustomFieldMappings.Add(New DevExpress.XtraScheduler.AppointmentCustomFieldMapping("CompletedStartTimes", "DataFieldSeven"))
-                sds.Appointments.LoadFromXml(fileStream)
-                fileStream.Close()
-                fileStream.Dispose()
+                Try
+                    sds.Appointments.LoadFromXml(fileStream)
+                Finally
+                    fileStream.Close()
+                    fileStream.Dispose()
+                End Try
 
                 ' Each source appointment is copied into SchedulerDataStorage1 rather than
                 ' replacing it, so existing appointments stay.

@@ -21,7 +21,7 @@ Partial Public Class VDMMain
                 If IO.File.Exists(X.FileName) Then
                     ' ReadWrite sharing lets the file be opened even while another program holds
                     ' it open for writing.
-                    Dim Z As New System.IO.FileStream(X.FileName, IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.ReadWrite)
+                    Dim Z As New System.IO.FileStream(X.FileName, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite)
                     Dim TempStorage As New DevExpress.XtraScheduler.SchedulerDataStorage
                     ' Mappings must be registered before LoadFromXml, or the custom fields in the
                     ' XML are not read into the temporary storage.
@@ -32,11 +32,14 @@ Partial Public Class VDMMain
                     Dim M As Integer = TempStorage.Appointments.CustomFieldMappings.Add(New DevExpress.XtraScheduler.AppointmentCustomFieldMapping("CaseGroup", "CaseGroup"))
                     Dim N As Integer = TempStorage.Appointments.CustomFieldMappings.Add(New DevExpress.XtraScheduler.AppointmentCustomFieldMapping("CaseOpening", "CaseOpening"))
                     Dim O As Integer = TempStorage.Appointments.CustomFieldMappings.Add(New DevExpress.XtraScheduler.AppointmentCustomFieldMapping("PRIORITY", "PRIORITY"))
-                    TempStorage.Appointments.LoadFromXml(Z)
-                    ' The stream is closed right after loading, so the file is not held during the
-                    ' copy loop.
-                    Z.Close()
-                    Z.Dispose()
+                    Try
+                        TempStorage.Appointments.LoadFromXml(Z)
+                    Finally
+                        ' The stream is closed right after loading, also when loading fails, so the
+                        ' file is not held during the copy loop.
+                        Z.Close()
+                        Z.Dispose()
+                    End Try
                     For i = 0 To TempStorage.Appointments.Count - 1
                         ' Deleted occurrences are skipped, so exceptions removed from a series in
                         ' the file stay absent after import.
