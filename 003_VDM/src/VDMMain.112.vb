@@ -232,7 +232,11 @@ Partial Public Class VDMMain
         End If
     End Sub
     Private Sub LstSchedulerViews_DragOver(ByVal sender As Object, ByVal e As DragEventArgs) Handles LstSchedulerViews.DragOver
-        e.Effect = DragDropEffects.Move
+        If e.Data.GetData(GetType(CheckedListBoxControl)) Is LstSchedulerViews Then
+            e.Effect = DragDropEffects.Move
+        Else
+            e.Effect = DragDropEffects.None
+        End If
     End Sub
     Private Sub LstSchedulerViews_DragDrop(ByVal sender As Object, ByVal e As DragEventArgs) Handles LstSchedulerViews.DragDrop
         Try
@@ -320,7 +324,11 @@ Partial Public Class VDMMain
         End If
     End Sub
     Private Sub LstExecutions_DragOver(ByVal sender As Object, ByVal e As DragEventArgs) Handles LstExecutions.DragOver
-        e.Effect = DragDropEffects.Move
+        If e.Data.GetData(GetType(CheckedListBoxControl)) Is LstExecutions Then
+            e.Effect = DragDropEffects.Move
+        Else
+            e.Effect = DragDropEffects.None
+        End If
     End Sub
     Private Sub LstExecutions_DragDrop(ByVal sender As Object, ByVal e As DragEventArgs) Handles LstExecutions.DragDrop
         Try

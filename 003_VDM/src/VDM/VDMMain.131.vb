@@ -73,7 +73,11 @@ Partial Public Class VDMMain
         End If
     End Sub
     Private Sub DragOverSchedulerViews(sender As Object, e As DragEventArgs) Handles LstSchedulerViews.DragOver
-        e.Effect = DragDropEffects.Move
+        If e.Data.GetData(GetType(CheckedListBoxControl)) Is LstSchedulerViews Then
+            e.Effect = DragDropEffects.Move
+        Else
+            e.Effect = DragDropEffects.None
+        End If
     End Sub
     Private Sub DragDropSchedulerViews(sender As Object, e As DragEventArgs) Handles LstSchedulerViews.DragDrop
         Try
@@ -167,7 +171,11 @@ Partial Public Class VDMMain
         End If
     End Sub
     Private Sub DragOverSchedulerExecutions(sender As Object, e As DragEventArgs) Handles LstExecutions.DragOver
-        e.Effect = DragDropEffects.Move
+        If e.Data.GetData(GetType(CheckedListBoxControl)) Is LstExecutions Then
+            e.Effect = DragDropEffects.Move
+        Else
+            e.Effect = DragDropEffects.None
+        End If
     End Sub
     Private Sub DragDropSchedulerExecutions(sender As Object, e As DragEventArgs) Handles LstExecutions.DragDrop
         Try
