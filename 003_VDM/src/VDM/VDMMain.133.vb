@@ -303,7 +303,7 @@ Partial Public Class VDMMain
 
             ErrMessage = String.Format("Deleted {0} appointment {1}  {2}" & vbCrLf &
             "Current number of appointmens :  {3}",
-            If(Appointment.IsRecurring, String.Empty, String.Empty),
+            If(Appointment.IsRecurring, "recurring", String.Empty),
             If(Appointment.IsRecurring, "Id=" & Appointment.RecurrenceInfo.Id.ToString(), ""), Appointment.Subject, GetTotalAppointments())
 
             VDM.SendToLog(ErrInt, ErrType, ErrMessage, False, "Info", "Scheduler", 8050, VDM.SelectedTable.ReturnConnection(VDM.SelectedTable.SelectedConnection))
