@@ -296,10 +296,11 @@ Partial Public Class VDMMain
                 ' connection named by the node's grandparent. For example, directory C:\F,
                 ' database Sales and node Margin give C:\F\Sales\Margin.vdmex. File.Delete does
                 ' not throw for a missing file, so the list is still refreshed in that case. Any
-                ' other failure skips the refresh without a message.
+                ' other failure skips the refresh and shows the error message.
                 File.Delete(String.Format("{0}\{1}\{2}.vdmex", GlobalVars.VDMSettings.DefaultFormulasDirectory, GlobalVars.AppConnections.ReturnConnection(NodeClicked.ParentNode.ParentNode.GetValue(0)).DConnection.Database, NodeClicked.GetValue(0)))
                 PopulateTables.UpdateLoadExpressions(GlobalVars.AppConnections.ReturnConnection(NodeClicked.ParentNode.ParentNode.GetValue(0)), NodeClicked.ParentNode)
             Catch ex As Exception
+                XtraMessageBox.Show(ex.Message)
             End Try
         End If
     End Sub
@@ -317,6 +318,7 @@ Partial Public Class VDMMain
                 File.Delete(String.Format("{0}\{1}\{2}.vdmdbf", GlobalVars.VDMSettings.DefaultFormulasDirectory, GlobalVars.AppConnections.ReturnConnection(NodeClicked.ParentNode.ParentNode.GetValue(0)).DConnection.Database, NodeClicked.GetValue(0)))
                 PopulateTables.UpdateDBFs(GlobalVars.AppConnections.ReturnConnection(NodeClicked.ParentNode.ParentNode.GetValue(0)), NodeClicked.ParentNode)
             Catch ex As Exception
+                XtraMessageBox.Show(ex.Message)
             End Try
         End If
     End Sub

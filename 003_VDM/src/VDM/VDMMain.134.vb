@@ -62,9 +62,8 @@ Partial Public Class VDMMain
                 BridgeIt_Form.Show()
 
                 BridgeIt_Form.NewChat("What does this information tell you:" + vbCrLf)
-                ' The count is of selected cells, not rows. Two selected cells in one row make two
-                ' entries.
-                Dim oRows = GridView7.GetSelectedCells()
+                ' The count is of selected rows. Two selected cells in one row make one entry.
+                Dim oRows = GridView7.GetSelectedCells().GroupBy(Function(c) c.RowHandle).Select(Function(g) g.First()).ToList()
                 Dim sPrompt As String = ""
                 Dim Multiple As Boolean
                 sPrompt = "Log:" + vbCrLf
@@ -238,7 +237,7 @@ Partial Public Class VDMMain
                 BridgeIt_Form.NewChat("What does this information tell you:" + vbCrLf)
                 ' The same field mapping as the audit log handler is used here. GridView9 must
                 ' expose the same column names.
-                Dim oRows = GridView9.GetSelectedCells()
+                Dim oRows = GridView9.GetSelectedCells().GroupBy(Function(c) c.RowHandle).Select(Function(g) g.First()).ToList()
                 Dim sPrompt As String = ""
                 Dim Multiple As Boolean
                 sPrompt = "Log:" + vbCrLf
@@ -344,11 +343,11 @@ Partial Public Class VDMMain
                     'Delete File
                     File.Delete(String.Format("{0}{1}.{2}.vdm", DefaultFormulasDirectory, Functions.ReturnConnection(viewnode.ParentNode.ParentNode.GetValue(0)).DConnection.Database, viewnode.GetValue(0)))
                     ' File.Delete does not throw when the file is already absent, so the refresh
-                    ' still runs in that case. Any other failure skips the refresh without a
-                    ' message.
+                    ' still runs in that case. Any other failure skips the refresh and shows the
+                    ' error message.
                     FormulaTree.RefreshFormulas(Functions.ReturnConnection(viewnode.ParentNode.ParentNode.GetValue(0)), viewnode.ParentNode)
                 Catch ex As Exception
-
+                    XtraMessageBox.Show(ex.Message)
                 End Try
         End Select
     End Sub
