@@ -431,6 +431,7 @@ Partial Public Class VDMMain
         If EmailForm.Saved Then
             SchedulerJobChanges()
         End If
+        EmailForm.Dispose()
         ' Clearing SelectedObject first makes the grid reload ASJob. This runs whether or not the
         ' dialog saved.
         PropertyGridASJob.SelectedObject = Nothing

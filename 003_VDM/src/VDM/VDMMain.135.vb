@@ -29,6 +29,7 @@ Partial Public Class VDMMain
         If TmpAdvancedJobEmailForm.Saved = True Then
             JobTabRefresh()
         End If
+        TmpAdvancedJobEmailForm.Dispose()
         ' Clearing first makes the grid bind again even when CurrentASJob is the same instance, so
         ' values edited in the dialog appear.
         Me.PropertyGridASJob.SelectedObject = Nothing
@@ -50,6 +51,7 @@ Partial Public Class VDMMain
 
         Dim result = YesNoCancel.ShowDialog()
         Dim s As String = YesNoCancel.Response
+        YesNoCancel.Dispose()
 
         ' Only a "Yes" response deletes; "No" or closing the dialog leaves everything as it was.
         Select Case s
@@ -67,6 +69,7 @@ Partial Public Class VDMMain
                     PopulateNode(TmpSystemVariables.ReturnConnection(CStr(NewTVI.ParentNode.ParentNode.GetValue(0)).ToString), NewTVI.ParentNode)
 
                 Catch ex As Exception
+                    XtraMessageBox.Show(ex.Message)
                 End Try
         End Select
     End Sub
