@@ -225,6 +225,7 @@ Partial Public Class VDMMain
     Friend Async Sub AddReportTable(tableName As String, Optional addToList As Boolean = False, Optional listView As ViewInfo = Nothing)
         GlobalVars.AppConnections.InThread = True
         GlobalVars.TableAddedForDrag = True
+        Try
         tableName = GlobalVars.IdentifierLookupName(tableName)
 
         ' Report tables are created here only if the progress bar is hidden and they were not
@@ -254,7 +255,7 @@ Partial Public Class VDMMain
                 connection = fileConnection
                 Dim fileInfo As FileTable = GetFileTable(newTable.TableName)
                 connection.DataFileInfo = fileInfo
-            ElseIf connection.ConnectionName = "Database Files" Then
+            ElseIf connection IsNot Nothing AndAlso connection.ConnectionName = "Database Files" Then
                 Dim fileInfo As FileTable = GetFileTable(newTable.TableName)
                 connection.DataFileInfo = fileInfo
             End If
@@ -302,11 +303,13 @@ Partial Public Class VDMMain
             GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "The connection: " & connection.ConnectionName & " is in use. Adding table has been canceled.", False, "", "Warning", 19639, connection, Nothing)
         End If
 
-        ' These flags are cleared on both the added and canceled paths, and AddTableToList is
-        ' reset so the next add does not repeat the field insertion.
+        Finally
+        ' These flags are cleared on the added and canceled paths and after an error, and
+        ' AddTableToList is reset so the next add does not repeat the field insertion.
         GlobalVars.TableAddedForDrag = False
         GlobalVars.AppConnections.InThread = False
         GlobalVars.AppConnections.AddTableToList = False
+        End Try
         ' The chat is refreshed even when the add was canceled.
         RefreshBuilderChatAfterReportDefinitionChange()
     End Sub

@@ -94,6 +94,7 @@ Partial Public Class VDMMain
     Private Async Sub MoveTableToList(TableFullName As String)
         MySelectedView.InThread = True
         ThreadInThread = True
+        Try
         ' The progress bar is shown only when hidden and no add-table run is already under way.
         If ProgressBar1.Visibility = BarItemVisibility.Never And Not ThreadAddTableToView Then
             HideProgressBarInThread(MySelectedDesign.View, True, False)
@@ -119,7 +120,7 @@ Partial Public Class VDMMain
                 check = con
                 Dim MyFile As FileTable = GetFileTable(MyTable.TableName)
                 check.DataFileInfo = MyFile
-            ElseIf check.ConnectionName = "Local" Then
+            ElseIf check IsNot Nothing AndAlso check.ConnectionName = "Local" Then
                 Dim VFile As FileTable = GetFileTable(MyTable.TableName)
                 check.DataFileInfo = VFile
             End If
@@ -160,10 +161,12 @@ Partial Public Class VDMMain
         Else
             AddNewDiag(DiagWorkListInstance, MySelectedDesign.View.ViewName, Title_ViewInUse + check.ConnectionName + Title_OnDataCon, False, "", Title_Information, 19639, check)
         End If
+        Finally
         ThreadInThread = False
         MySelectedView.InThread = False
         ' The list request is cleared after every call, even when the connection was busy.
         MySelectedView.AddTableToList = False
+        End Try
 
     End Sub
 
