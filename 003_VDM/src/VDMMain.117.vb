@@ -445,15 +445,16 @@ Partial Public Class VDMMain
                 CreateTable(GlobalVars.RunInfo.View, T2.TableAlias, True)
                 PanelLinking.Invalidate()
 
-                ' cs leaves LoadingTableFields only on the success branch.
+                ' cs leaves LoadingTableFields on the success branch or on an exception.
                 AppConnections.LoadingTableFields.Remove(cs)
             End If
 
             AppConnections.InThread = False
 
         Catch ex As Exception
-
-
+            AppConnections.InThread = False
+            AppConnections.LoadingTableFields.Remove(cs)
+            DevExpress.XtraEditors.XtraMessageBox.Show(ex.Message, "Error Adding Table")
         End Try
     End Sub
 End Class

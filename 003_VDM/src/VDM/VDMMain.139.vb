@@ -105,7 +105,7 @@ Partial Public Class VDMMain
                 ' after logging.
                 Try
                     For F = 0 To ListTable.Fields.Count - 1
-                        Dim _DField As New ReportField() With {.Field = ListTable.Fields(F).FieldName, .Table = ListTable.TableName.Replace(ListTable.TablePrefix & "", ""), .Schema = ListTable.TablePrefix, .Type = C0374, .Connection = VDMVM.SelectedConnection}
+                        Dim _DField As New ReportField() With {.Field = ListTable.Fields(F).FieldName, .Table = If(String.IsNullOrEmpty(ListTable.TablePrefix & ""), ListTable.TableName, ListTable.TableName.Replace(ListTable.TablePrefix & "", "")), .Schema = ListTable.TablePrefix, .Type = C0374, .Connection = VDMVM.SelectedConnection}
                         TargetView.ReportFields.Add(_DField)
                         _DField.InsertToList(True, TargetView)
                     Next
@@ -126,8 +126,8 @@ Partial Public Class VDMMain
 
     Private Async Sub AddTableOfConnectionAsync(ByVal CSchema As ConnectionSchema, ByVal Seconds As Integer, ByVal Caller As String, ByVal TableName As String)
 
-        ' The empty Catch swallows every exception, and VDMVM.InThread is reset only when the body
-        ' completes.
+        ' The Catch shows the exception message, resets VDMVM.InThread and removes the schema from
+        ' LoadingTableFields.
         Try
             VDMVM.InThread = True
             Dim isTableInUse As Boolean = Await CheckConnectionInUseAsync(CSchema, Seconds, Caller, False)
@@ -154,12 +154,15 @@ Partial Public Class VDMMain
                 CreateAndEditTable(ActiveViewTab.View, NewTable.TableName, NewTable.TableAlias, NewTable.TablePrefix, VDMVM.SelectedConnection)
                 CreateTable(ActiveViewTab.View, NewTable.TableAlias, True)
                 PanelLinking.Invalidate()
-                ' The schema leaves LoadingTableFields only on this path; when the connection is
-                ' busy it stays listed.
+                ' The schema leaves LoadingTableFields on this path or on an exception; when the
+                ' connection is busy it stays listed.
                 VDMVM.LoadingTableFields.Remove(CSchema)
             End If
             VDMVM.InThread = False
         Catch ex As Exception
+            VDMVM.InThread = False
+            VDMVM.LoadingTableFields.Remove(CSchema)
+            XtraMessageBox.Show(ex.Message)
         End Try
 
     End Sub
