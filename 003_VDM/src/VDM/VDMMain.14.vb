@@ -95,7 +95,7 @@ Partial Public Class VDMMain
                                 ' "Price-Cost" and DataType Decimal. There is no quoting, so a
                                 ' comma inside the expression splits it and only its first piece
                                 ' is kept.
-                                Dim LineCommand As String = LineArray(AnimationLine).ToString.Replace("EE,", "")
+                                Dim LineCommand As String = CommandArray(0) & "," & String.Join(",", CommandArray, 2, CommandArray.Length - 2)
                                 Dim CommandLine() As String = Split(LineCommand, ",", -1, CompareMethod.Text)
                                 ' Fewer than five fields after the command, or a flag that CBool
                                 ' cannot read, throws into the outer Catch. That quietly ends
