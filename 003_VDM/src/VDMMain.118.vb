@@ -96,13 +96,14 @@ Partial Public Class VDMMain
                 End If
             End If
             ' Runs after every completed check, including skipped ones, but not after a caught
-            ' exception.
+            ' exception, which clears InThread itself.
             ResetTVFilesImages()
             GlobalVars.AppConnections.InThread = False
 
         Catch ex As Exception
             GlobalVars.AppConnections.ConnectionsInHeartbeat.Remove(_Con)
             WriteLog(ProcessID, RunInfo.View.ViewName, "Error running Heartbeat. " & ex.Message, Type:="Error", ID:=3159, Connection:=_Con)
+            GlobalVars.AppConnections.InThread = False
         End Try
 
 

@@ -49,6 +49,7 @@ Partial Public Class VDMMain
             ' thrown, since an Async Sub cannot pass exceptions to its caller.
             Dim removed As Boolean = vdmr.ConnectionsInHeartbeat.Remove(AConnection)
             DoAudit(MasterUser, MasterView.View.ViewName, Translate(480323) & ex.Message, False, "", Translate(1749), 3159, AConnection)
+            vdmr.InThread = False
         End Try
     End Sub
 
