@@ -12,10 +12,10 @@ Partial Public Class BridgeIt_Form
 
     Partial Friend NotInheritable Class VoiceRecordingClosure
 
-        Friend Async Sub WriteRecordedAudio(e As WaveInEventArgs)
+        Friend Sub WriteRecordedAudio(e As WaveInEventArgs)
             ' The buffer is written before the listening check, so the last chunk recorded after
             ' listening ends is still kept.
-            Await Session.Output.WriteAsync(e.Buffer, 0, e.BytesRecorded)
+            Session.Output.Write(e.Buffer, 0, e.BytesRecorded)
             If Not Session.Voice.Recognizer.Listening Then
                 Session.Voice.WaveIn.StopRecording()
                 Recording = False

@@ -34,17 +34,20 @@ Partial Public Class VDMMain
                 Dim silenceTimeout As TimeSpan = TimeSpan.FromSeconds(3)
                 Dim recording As Boolean = True
 
-                AddHandler waveIn.DataAvailable, Async Sub(sender As Object, e As WaveInEventArgs)
-                                                     Await writer.WriteAsync(e.Buffer, 0, e.BytesRecorded)
+                AddHandler waveIn.DataAvailable, Sub(sender As Object, e As WaveInEventArgs)
+                                                     writer.Write(e.Buffer, 0, e.BytesRecorded)
                                                      ' Stopping is only checked after a buffer has been
                                                      ' written, so the last captured chunk is kept and
-                                                     ' recording ends on the next data callback after
-                                                     ' VoiceRecordingActive turns false.
+                                                     ' capture is asked to stop on the next data callback
+                                                     ' after VoiceRecordingActive turns false.
                                                      If Not VoiceRecordingActive Then
                                                          waveIn.StopRecording()
-                                                         recording = False
                                                      End If
                                                  End Sub
+
+                AddHandler waveIn.RecordingStopped, Sub(sender As Object, e As StoppedEventArgs)
+                                                        recording = False
+                                                    End Sub
 
                 waveIn.StartRecording()
 
@@ -66,8 +69,8 @@ Partial Public Class VDMMain
 
             ' Add audio file content
             Dim fileContent As New Net.Http.ByteArrayContent(audioBytes)
-            fileContent.Headers.ContentType = New Net.Http.Headers.MediaTypeHeaderValue("audio/mpeg")
-            multipart.Add(fileContent, "file", "modeltest.mp3")
+            fileContent.Headers.ContentType = New Net.Http.Headers.MediaTypeHeaderValue("audio/wav")
+            multipart.Add(fileContent, "file", "modeltest.wav")
 
             ' Add other parameters
             multipart.Add(New Net.Http.StringContent("String"), "brWords")
@@ -92,6 +95,9 @@ Partial Public Class VDMMain
                 ' text.
                 IO.File.Delete(filePath)
                 Return ""
+            Finally
+                client.Dispose()
+                multipart.Dispose()
             End Try
         Finally
             ' Runs on every path, including both returns.
