@@ -208,12 +208,14 @@ Partial Public Class VDMMain
 
 
             ' Only one navigation item is made bold, and both branches use the font of
-            ' nbiTablesAndFields as the base. The other item keeps its current font.
+            ' nbiTablesAndFields as the base. The other item is set back to regular.
             If g_bIsSimpleSearch Then
                 lblSelectedPage.Text = "Advanced Search Options"
                 nbiDetails.Appearance.Font = New Font(nbiTablesAndFields.Appearance.Font, FontStyle.Bold)
+                nbiTablesAndFields.Appearance.Font = New Font(nbiTablesAndFields.Appearance.Font, FontStyle.Regular)
             Else
                 lblSelectedPage.Text = "Pick Fields from the list below"
+                nbiDetails.Appearance.Font = New Font(nbiTablesAndFields.Appearance.Font, FontStyle.Regular)
                 nbiTablesAndFields.Appearance.Font = New Font(nbiTablesAndFields.Appearance.Font, FontStyle.Bold)
             End If
 
