@@ -242,7 +242,7 @@ Partial Public Class VDMMain
                                 Case "User Defined"
                                     Field.Field = LastNode.GetValue(0)
                                     Field.Table = "User Defined"
-                                    Field.Connection = LastNode.ParentNode.ParentNode.GetValue(0)
+                                    Field.Connection = myConn.SelectedConnection
                                     Dim thislines() As String
                                     thislines = File.ReadAllLines(AppSettings.DefaultFormulasDirectory & DefaultUserName() & "\" & Field.Field & ".txt")
                                     Field.CustomFunction = thislines(0).Replace("C:", "C'")
