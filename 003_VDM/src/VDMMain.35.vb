@@ -65,8 +65,7 @@ Partial Public Class VDMMain
                 GlobalVars.dtDVDetails = GlobalVars.DVDetails.ToTable()
                 GlobalVars.RunInfo.DetailCount = GlobalVars.DVDetails.Count
                 ' Example: 125.4 seconds shows as "Total Hits: 500 (125 Seconds/2.09 Minutes)".
-                ' The summary-only message further down formats minutes with N0 instead, giving "2
-                ' Minutes".
+                ' The summary-only message further down formats its minutes the same way.
                 tssRowCount.Caption = "Total Hits: " & GlobalVars.DVDetails.Count & " (" & TotalSearchTime.TotalSeconds.ToString("N0") & " Seconds/" & TotalSearchTime.TotalMinutes.ToString("N2") & " Minutes)"
                 DetailTimeMessage = "Total Hits: " & GlobalVars.DVDetails.Count & " (" & TotalSearchTime.TotalSeconds.ToString("N0") & " Seconds/" & TotalSearchTime.TotalMinutes.ToString("N2") & " Minutes)"
                 GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "View Completed with " & DetailTimeMessage, 0, "EndDetailProcess", "Success", 51, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
@@ -123,7 +122,7 @@ Partial Public Class VDMMain
 
                 FinishFormatingPivot(GlobalVars.RunInfo.View)
                 For Each pvtField As PivotGridField In pvtDetails.Fields
-                    If pvtField.DataType.FullName = "System.DateTime" Then
+                    If pvtField.DataType IsNot Nothing AndAlso pvtField.DataType.FullName = "System.DateTime" Then
                         pvtField.ValueFormat.FormatType = FormatType.DateTime
                         pvtField.ValueFormat.FormatString = "d"
                     End If
@@ -155,8 +154,8 @@ Partial Public Class VDMMain
                 TotalSearchTime = Date.Now - StartSearchTime
                 ' In a summary-only view, the hit count is the number of summary rows, not detail
                 ' rows.
-                tssRowCount.Caption = "Total Hits: " & SummaryBindingTable.Rows.Count & " (" & TotalSearchTime.TotalSeconds.ToString("N0") & " Seconds/" & TotalSearchTime.TotalMinutes.ToString("N0") & " Minutes)"
-                DetailTimeMessage = "Total Hits: " & SummaryBindingTable.Rows.Count & " (" & TotalSearchTime.TotalSeconds.ToString("N0") & " Seconds/" & TotalSearchTime.TotalMinutes.ToString("N0") & " Minutes)"
+                tssRowCount.Caption = "Total Hits: " & SummaryBindingTable.Rows.Count & " (" & TotalSearchTime.TotalSeconds.ToString("N0") & " Seconds/" & TotalSearchTime.TotalMinutes.ToString("N2") & " Minutes)"
+                DetailTimeMessage = "Total Hits: " & SummaryBindingTable.Rows.Count & " (" & TotalSearchTime.TotalSeconds.ToString("N0") & " Seconds/" & TotalSearchTime.TotalMinutes.ToString("N2") & " Minutes)"
                 GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "View Completed with " & DetailTimeMessage, 0, "", "Info", 50, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
             End If
             ' If this block fails, the empty catch leaves SummaryCount unchanged.
@@ -254,7 +253,7 @@ Partial Public Class VDMMain
             RbnPageVisualize.Visible = False
         End If
         ' cs2 can be Nothing if the selected connection is no longer listed. The default-control
-        ' branch tests for that.
+        ' branch and the command field import test for that.
         Dim cs2 As ConnectionSchema = GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection)
         If GlobalVars.SetTabToDetails Then
             GlobalVars.SetTabToDetails = False
@@ -293,7 +292,7 @@ Partial Public Class VDMMain
         End If
         ' The search counts as in progress until all binding above is done.
         GlobalVars.AppConnections.SearchInProgress = False
-        If GlobalVars.ImportCommandFields Then
+        If GlobalVars.ImportCommandFields AndAlso cs2 IsNot Nothing Then
             For i As Integer = 0 To cs2.Result.Columns.Count - 1
                 ' Adds one command value per result column, with its type taken from the column's
                 ' data type image. The flag is then cleared and the form reset, so this runs once

@@ -95,7 +95,7 @@ Partial Public Class VDMMain
                 ConfigurePivotDisplayMember(GlobalLoadedReportDefinition.View)
 
                 For Each Field As PivotGridField In pvtDetails.Fields
-                    If Field.DataType.FullName = NewLangTranslation.ReturnVDMLabel(84051) Then
+                    If Field.DataType IsNot Nothing AndAlso Field.DataType.FullName = NewLangTranslation.ReturnVDMLabel(84051) Then
                         Field.ValueFormat.FormatType = DevExpress.Utils.FormatType.DateTime
                         Field.ValueFormat.FormatString = NewLangTranslation.ReturnVDMLabel(156667)
                     End If
@@ -125,8 +125,8 @@ Partial Public Class VDMMain
             If GlobalLoadedReportDefinition.View.SummaryOnlyView Then
                 ' Summary-only views count summary rows, not detail rows.
                 LoadTimer = System.DateTime.Now - StartTime
-                tssRowCount.Caption = NewLangTranslation.ReturnVDMLabel(358670) & SummaryBindingTable.Rows.Count & NewLangTranslation.ReturnVDMLabel(103780) & LoadTimer.TotalSeconds.ToString(NewLangTranslation.ReturnVDMLabel(38377)) & NewLangTranslation.ReturnVDMLabel(358695) & LoadTimer.TotalMinutes.ToString(NewLangTranslation.ReturnVDMLabel(38377)) & NewLangTranslation.ReturnVDMLabel(358714)
-                SearchStats = NewLangTranslation.ReturnVDMLabel(358670) & SummaryBindingTable.Rows.Count & NewLangTranslation.ReturnVDMLabel(103780) & LoadTimer.TotalSeconds.ToString(NewLangTranslation.ReturnVDMLabel(38377)) & NewLangTranslation.ReturnVDMLabel(358695) & LoadTimer.TotalMinutes.ToString(NewLangTranslation.ReturnVDMLabel(38377)) & NewLangTranslation.ReturnVDMLabel(358714)
+                tssRowCount.Caption = NewLangTranslation.ReturnVDMLabel(358670) & SummaryBindingTable.Rows.Count & NewLangTranslation.ReturnVDMLabel(103780) & LoadTimer.TotalSeconds.ToString(NewLangTranslation.ReturnVDMLabel(38377)) & NewLangTranslation.ReturnVDMLabel(358695) & LoadTimer.TotalMinutes.ToString(NewLangTranslation.ReturnVDMLabel(101373)) & NewLangTranslation.ReturnVDMLabel(358714)
+                SearchStats = NewLangTranslation.ReturnVDMLabel(358670) & SummaryBindingTable.Rows.Count & NewLangTranslation.ReturnVDMLabel(103780) & LoadTimer.TotalSeconds.ToString(NewLangTranslation.ReturnVDMLabel(38377)) & NewLangTranslation.ReturnVDMLabel(358695) & LoadTimer.TotalMinutes.ToString(NewLangTranslation.ReturnVDMLabel(101373)) & NewLangTranslation.ReturnVDMLabel(358714)
                 WriteLog(AppLogPreference, GlobalLoadedReportDefinition.View.ViewName, NewLangTranslation.ReturnVDMLabel(358733) & SearchStats, False, "", NewLangTranslation.ReturnVDMLabel(12980), 50, VDMRibbon.ReturnConnection(VDMRibbon.SelectedConnection))
             End If
 
@@ -284,7 +284,7 @@ Partial Public Class VDMMain
         VDMRibbon.SearchInProgress = False
 
 
-        If GrabCommands Then
+        If GrabCommands AndAlso myCon IsNot Nothing Then
             For i As Integer = 0 To myCon.Result.Columns.Count - 1
 
                 ' One CommandValue per result column. The list box gets the names in the same
