@@ -328,10 +328,9 @@ Partial Public Class VDMMain
         ' summary export. Errors are only logged as a warning (31354) and never rethrown.
         Try
             If GlobalVars.RunInfo.View.DataWarehouseDetails Then
-                Dim objSQLCon As SqlConnection
                 GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Export Details to Data warehouse enabled, start processing.", 0, "", "Info", 31340, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
                 If GlobalVars.RunInfo.View.DataWarehouseDetailsConnection <> "" Then
-                    objSQLCon = GlobalVars.AppConnections.SetDWConnection(GlobalVars.RunInfo.View.DataWarehouseDetailsConnection)
+                    Using objSQLCon As SqlConnection = GlobalVars.AppConnections.SetDWConnection(GlobalVars.RunInfo.View.DataWarehouseDetailsConnection)
                     If GlobalVars.RunInfo.View.DataWarehouseDetailsTable <> "" Then
                         objSQLCon.Open()
                         ' The export works on a copy, so the two added columns never reach the
@@ -374,7 +373,7 @@ Partial Public Class VDMMain
                             End If
                         End If
                         'write the data to the datawarehouse server and table
-                        Dim sqlBulkCopy As New SqlBulkCopy(objSQLCon)
+                        Using sqlBulkCopy As New SqlBulkCopy(objSQLCon)
                         ' A timeout of 0 means the bulk copy has no time limit.
                         sqlBulkCopy.BulkCopyTimeout = 0
                         ' No ColumnMappings are added, so SqlBulkCopy matches columns by position.
@@ -383,12 +382,14 @@ Partial Public Class VDMMain
                         sqlBulkCopy.DestinationTableName = GlobalVars.RunInfo.View.DataWarehouseDetailsTable
                         GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, $"Writing data warehouse details to server:{objSQLCon.Database} table:{GlobalVars.RunInfo.View.DataWarehouseDetailsTable}", 0, "", "Info", 31343, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
                         sqlBulkCopy.WriteToServer(dtDWDetails)
+                        End Using
                         objSQLCon.Close()
                         objSQLCon.Dispose()
                         GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, $"Detail data exported to server:{objSQLCon.Database} table:{GlobalVars.RunInfo.View.DataWarehouseDetailsTable} records:{dtDWDetails.Rows.Count}", 0, "", "Info", 31356, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
                     Else
                         GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, $"Data warehouse Details table name({GlobalVars.RunInfo.View.DataWarehouseDetailsTable}) empty cancelling export.", 0, "", "Warning", 31345, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
                     End If
+                    End Using
                 Else
                     GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, $"Data warehouse Details connection empty cancelling export.", 0, "", "Warning", 31344, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
                 End If
@@ -397,10 +398,9 @@ Partial Public Class VDMMain
             ' This follows the same steps as the detail export, using dtSummaryFiltered and the
             ' summary settings.
             If GlobalVars.RunInfo.View.DataWarehouseSummary Then
-                Dim objSQLCon As SqlConnection
                 GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Export Summary to Data warehouse enabled, start processing.", 0, "", "Info", 31348, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
                 If GlobalVars.RunInfo.View.DataWarehouseSummaryConnection <> "" Then
-                    objSQLCon = GlobalVars.AppConnections.SetDWConnection(GlobalVars.RunInfo.View.DataWarehouseSummaryConnection)
+                    Using objSQLCon As SqlConnection = GlobalVars.AppConnections.SetDWConnection(GlobalVars.RunInfo.View.DataWarehouseSummaryConnection)
                     If GlobalVars.RunInfo.View.DataWarehouseSummaryTable <> "" Then
                         objSQLCon.Open()
                         Dim dtDWSummary As DataTable = GlobalVars.dtSummaryFiltered.Copy()
@@ -432,17 +432,19 @@ Partial Public Class VDMMain
                             End If
                         End If
                         'write the data to the datawarehouse server and table
-                        Dim sqlBulkCopy As New SqlBulkCopy(objSQLCon)
+                        Using sqlBulkCopy As New SqlBulkCopy(objSQLCon)
                         sqlBulkCopy.DestinationTableName = GlobalVars.RunInfo.View.DataWarehouseSummaryTable
                         sqlBulkCopy.BulkCopyTimeout = 0
                         GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, $"Writing data warehouse summary to server:{objSQLCon.Database} table:{GlobalVars.RunInfo.View.DataWarehouseSummaryTable}", 0, "", "Info", 31351, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
                         sqlBulkCopy.WriteToServer(dtDWSummary)
+                        End Using
                         objSQLCon.Close()
                         objSQLCon.Dispose()
                         GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, $"Summary data exported to server:{objSQLCon.Database} table:{GlobalVars.RunInfo.View.DataWarehouseSummaryTable} records:{dtDWSummary.Rows.Count}", 0, "", "Info", 31357, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
                     Else
                         GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, $"Data warehouse summary table name({GlobalVars.RunInfo.View.DataWarehouseSummaryTable}) empty cancelling export.", 0, "", "Warning", 31352, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
                     End If
+                    End Using
                 Else
                     GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, $"Data warehouse Summary connection empty cancelling export.", 0, "", "Warning", 31353, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
                 End If

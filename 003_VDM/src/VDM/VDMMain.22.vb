@@ -51,7 +51,7 @@ Partial Public Class VDMMain
 
                 If ActiveDocument.View.DataWarehouseDetailsConnection <> "" Then
 
-                    Dim detailsConnection As SqlConnection = DataManager.SetDWConnection(ActiveDocument.View.DataWarehouseDetailsConnection)
+                    Using detailsConnection As SqlConnection = DataManager.SetDWConnection(ActiveDocument.View.DataWarehouseDetailsConnection)
 
                     If ActiveDocument.View.DataWarehouseDetailsTable <> "" Then
 
@@ -111,7 +111,7 @@ Partial Public Class VDMMain
 
                         End If
 
-                        Dim detailsBulkCopy As New SqlBulkCopy(detailsConnection)
+                        Using detailsBulkCopy As New SqlBulkCopy(detailsConnection)
                         ' Zero means no time limit, so large views are not cut off by the default
                         ' 30 seconds.
                         detailsBulkCopy.BulkCopyTimeout = 0
@@ -119,9 +119,10 @@ Partial Public Class VDMMain
 
                         ShowUpdateNarrative(NarrativeOwner, ActiveDocument.View.ViewName, String.Format("", detailsConnection.Database, ActiveDocument.View.DataWarehouseDetailsTable), False, "", "", 31343, DataManager.ReturnConnection(DataManager.SelectedConnection))
 
-                        ' Any failure here goes to the Catch below, which means the close and
-                        ' dispose that follow are skipped.
+                        ' Any failure here goes to the Catch below; the Using blocks still
+                        ' release the bulk copy and the connection.
                         detailsBulkCopy.WriteToServer(detailsData)
+                        End Using
 
                         detailsConnection.Close()
                         detailsConnection.Dispose()
@@ -133,6 +134,7 @@ Partial Public Class VDMMain
                         ShowUpdateNarrative(NarrativeOwner, ActiveDocument.View.ViewName, String.Format("", ActiveDocument.View.DataWarehouseDetailsTable), False, "", "", 31345, DataManager.ReturnConnection(DataManager.SelectedConnection))
 
                     End If
+                    End Using
 
                 Else
 
@@ -149,7 +151,7 @@ Partial Public Class VDMMain
 
                 If ActiveDocument.View.DataWarehouseSummaryConnection <> "" Then
 
-                    Dim summaryConnection As SqlConnection = DataManager.SetDWConnection(ActiveDocument.View.DataWarehouseSummaryConnection)
+                    Using summaryConnection As SqlConnection = DataManager.SetDWConnection(ActiveDocument.View.DataWarehouseSummaryConnection)
 
                     If ActiveDocument.View.DataWarehouseSummaryTable <> "" Then
 
@@ -192,13 +194,14 @@ Partial Public Class VDMMain
 
                         End If
 
-                        Dim summaryBulkCopy As New SqlBulkCopy(summaryConnection)
+                        Using summaryBulkCopy As New SqlBulkCopy(summaryConnection)
                         summaryBulkCopy.DestinationTableName = ActiveDocument.View.DataWarehouseSummaryTable
                         summaryBulkCopy.BulkCopyTimeout = 0
 
                         ShowUpdateNarrative(NarrativeOwner, ActiveDocument.View.ViewName, String.Format("", summaryConnection.Database, ActiveDocument.View.DataWarehouseSummaryTable), False, "", "", 31351, DataManager.ReturnConnection(DataManager.SelectedConnection))
 
                         summaryBulkCopy.WriteToServer(summaryData)
+                        End Using
 
                         summaryConnection.Close()
                         summaryConnection.Dispose()
@@ -210,6 +213,7 @@ Partial Public Class VDMMain
                         ShowUpdateNarrative(NarrativeOwner, ActiveDocument.View.ViewName, String.Format("", ActiveDocument.View.DataWarehouseSummaryTable), False, "", "", 31352, DataManager.ReturnConnection(DataManager.SelectedConnection))
 
                     End If
+                    End Using
 
                 Else
 
