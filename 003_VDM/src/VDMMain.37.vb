@@ -206,7 +206,9 @@ Partial Public Class VDMMain
                     ' Refills the series combo so it matches the series just loaded.
                     GetChartSeries()
                 Catch ex As Exception
-
+                    ' The series list follows what did load; the outer Catch logs the error.
+                    GetChartSeries()
+                    Throw
                 End Try
             End If
         Catch ex As Exception

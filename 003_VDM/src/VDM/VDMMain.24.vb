@@ -280,6 +280,8 @@ Partial Public Class VDMMain
                     FillSeries()
 
                 Catch ex As Exception
+                    FillSeries()
+                    VDF.Core.ErrorHandler.ProcessError(Application.StartupPath, VDF.Core.FormsManager.ActiveViewBase.View.ViewName, My.Resources.Language.ErrorMsg22 & ex.Message, False, My.Resources.Language.Error_, My.Resources.Language.Warning, 602, VDF.Core.FormsManager.Wizard.ReturnConnection(VDF.Core.FormsManager.Wizard.SelectedConnection))
                 End Try
 
             End If
