@@ -161,7 +161,7 @@ Partial Public Class VDMMain
                                 WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Creating MDS Tables", ASError:=False, Location:="", Type:="Info", ID:=33339, Connection:=GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
                                 CreateMDBSQLTable(ActiveDataTable, GlobalVars.AppConnections.MDSConnection, ActiveConnectionName)
                                 WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Inserting data", ASError:=False, Location:="", Type:="Info", ID:=33340, Connection:=GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
-                                Dim assx As New SqlBulkCopy(GlobalVars.AppConnections.MDSConnection)
+                                Using assx As New SqlBulkCopy(GlobalVars.AppConnections.MDSConnection)
                                 ' A timeout of 0 lets the bulk copy run without limit, as
                                 ' CommandTimeout = 0 does for the query below.
                                 assx.BulkCopyTimeout = 0
@@ -172,6 +172,7 @@ Partial Public Class VDMMain
                                 ' table built from ActiveDataTable, which may be the SchemaTable
                                 ' rather than Results itself.
                                 assx.WriteToServer(GlobalVars.AppConnections.Results(ReportConnections(i)))
+                                End Using
                                 If i = ReportConnections.Count - 1 Then
                                     ' Builds the FROM list; connections A and B give "[#A],[#B]".
                                     DatabaseConnections = DatabaseConnections & "[#" & ReportConnections(i) & "]"

@@ -75,7 +75,8 @@ Namespace VDM
                                                        End If
 #If Not DEBUG Then
                                                    Catch ex3 As Exception
-
+                                                       CreateUserErrorLog(g_User, View.ViewName, "Search: Query failed on " & dbConnectionString & "." & ex3.Message, False, "Failed with Message: ", "", 62, itm)
+                                                       Throw
                                                    End Try
 #End If
 
@@ -149,13 +150,14 @@ Namespace VDM
                                     Dim strsql4 = SQL_CreateTableCRN_FromDataView(dt, SearchSchema.MDSConnection, Database)
                                     CreateUserErrorLog(g_User, View.ViewName, "Search: Preparing to load data to SQL Table with name of ", False, "", "", 33340, SearchSchema.ReturnConnection(SearchSchema.SelectedConnection))
 
-                                    Dim bulkcopy As New SqlBulkCopy(SearchSchema.MDSConnection)
+                                    Using bulkcopy As New SqlBulkCopy(SearchSchema.MDSConnection)
                                     bulkcopy.BulkCopyTimeout = 0
                                     bulkcopy.DestinationTableName = "[" & Database.Replace(":", "_") & "]"
 
 
                                     CreateUserErrorLog(g_User, View.ViewName, "Search: Preparing to send data to MDS.", False, "", "", 33343, SearchSchema.ReturnConnection(SearchSchema.SelectedConnection))
                                     bulkcopy.WriteToServer(SearchSchema.Results(SearchDatabases(i)))
+                                    End Using
                                     If i = SearchDatabases.Count - 1 Then
                                         StrSQL = StrSQL & "[" & SearchDatabases(i).Replace(":", "_") & "]"
                                     Else
@@ -216,7 +218,7 @@ Namespace VDM
                                 SearchSQLsubMDS = SearchSQLsubMDS.Replace("[]", "")
                                 SearchSQLsubMDSColumns = SearchColumnsFromWherePreParams(New ConnectionSchema, True)
                                 If SearchSQLsubMDSColumns.EndsWith(",") Then
-                                    SearchSQLsubMDSColumns = SearchSQLsubMDSColumns.Substring(0, SearchSQLsubMDSColumns.Length - 2)
+                                    SearchSQLsubMDSColumns = SearchSQLsubMDSColumns.Substring(0, SearchSQLsubMDSColumns.Length - 1)
                                 End If
                                 If SearchSQLsubMDSColumns.StartsWith(",") Then
                                     SearchSQLsubMDSColumns = Mid(SearchSQLsubMDSColumns, 2, SearchSQLsubMDSColumns.Length)
@@ -235,7 +237,7 @@ Namespace VDM
                                 Dim dtMDS As New DataTable
                                 Dim cmd3 As SqlCommand
                                 cmd3 = SearchSchema.MDSConnection.CreateCommand
-                                cmd3.CommandText = SearchSQLsubMDS
+                                cmd3.CommandText = "SELECT * " & SearchSQLsubMDS
                                 cmd3.CommandTimeout = 0
                                 Dim da As New SqlDataAdapter
                                 da.SelectCommand = cmd3
