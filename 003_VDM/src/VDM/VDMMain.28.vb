@@ -22,8 +22,8 @@ Partial Public Class VDMMain
 
     ''' <summary>
     ''' For ExternalDB2828 connections, replaces every occurrence of each defined field's QueryValue
-    ''' in the view's parameter values. Any exception is swallowed, so substitution can stop partway
-    ''' with earlier replacements kept.
+    ''' in the view's parameter values. Parameters with no value are skipped, and any exception is
+    ''' passed on to the caller.
     ''' </summary>
     Private Sub ResolveExpression(ByVal Con As ConnectionSchema)
         Try
@@ -34,12 +34,12 @@ Partial Public Class VDMMain
 
                 For Each DBF As VDMDefinedField In DBFs
                     For i As Integer = 0 To view.Parameters.Count - 1
-                        If view.Parameters(i).Value.Contains(DBF.QueryValue) Then view.Parameters(i).Value = view.Parameters(i).Value.Replace(DBF.QueryValue, DBF.Value)
+                        If view.Parameters(i).Value IsNot Nothing AndAlso view.Parameters(i).Value.Contains(DBF.QueryValue) Then view.Parameters(i).Value = view.Parameters(i).Value.Replace(DBF.QueryValue, DBF.Value)
                     Next
                 Next
             End If
         Catch ex As Exception
-
+            Throw
         End Try
 
     End Sub
