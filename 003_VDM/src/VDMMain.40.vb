@@ -70,11 +70,10 @@ Partial Public Class VDMMain
 
                 For c1 As Integer = 0 To GlobalVars.ExpressionFields.Count - 1
 
-                    ' The field name is used as a regular expression, unanchored and
-                    ' case-insensitive, so its "." matches any character and a name inside a
-                    ' longer one also counts as a reference. The list includes the expression's
-                    ' own field.
-                    Dim tMatch As Match = Regex.Match(Str, GlobalVars.ExpressionFields(c1), RegexOptions.IgnoreCase)
+                    ' The field name is matched as literal text, unanchored and case-insensitive,
+                    ' so a name inside a longer one also counts as a reference. The list includes
+                    ' the expression's own field.
+                    Dim tMatch As Match = Regex.Match(Str, Regex.Escape(GlobalVars.ExpressionFields(c1)), RegexOptions.IgnoreCase)
 
                     If tMatch.Success Then
 
@@ -102,8 +101,8 @@ Partial Public Class VDMMain
                         For y = 0 To tRow.ItemArray.Count - 1
                             ' The first row holds the placeholder text in the column the query
                             ' reserved for this expression; "@VDMEX.Margin" and "@EXMargin" both
-                            ' normalise to "@EXMargin". If no cell matches, ColOrd stays 0 and the
-                            ' first column is the one removed and replaced.
+                            ' normalise to "@EXMargin". If no cell matches, no column is removed and
+                            ' the new one goes at the end.
                             If tRow(y).ToString.Replace("@VDMEX.", "@EX") = "@EX" & VDMEX.Name Then
 
                                 ColOrd = y
@@ -116,7 +115,7 @@ Partial Public Class VDMMain
                         ' A failed removal, for example on a table without columns, is ignored and
                         ' the new column is still added.
                         Try
-                            Table.Columns.RemoveAt(ColOrd)
+                            If tRow(ColOrd).ToString.Replace("@VDMEX.", "@EX") = "@EX" & VDMEX.Name Then Table.Columns.RemoveAt(ColOrd) Else ColOrd = Table.Columns.Count
                         Catch ex As Exception
                         End Try
 
@@ -164,7 +163,7 @@ Partial Public Class VDMMain
                 ' already columns.
                 For c1 As Integer = 0 To SubExpressionsSkipped.Count - 1
 
-                    Dim tMatch As Match = Regex.Match(Str, SubExpressionsSkipped(c1), RegexOptions.IgnoreCase)
+                    Dim tMatch As Match = Regex.Match(Str, Regex.Escape(SubExpressionsSkipped(c1)), RegexOptions.IgnoreCase)
 
                     If tMatch.Success Then
 
@@ -199,7 +198,7 @@ Partial Public Class VDMMain
                     Next
 
                     Try
-                        Table.Columns.RemoveAt(ColOrd)
+                        If tRow(ColOrd).ToString.Replace("@VDMEX.", "@EX") = "@EX" & VDMEX.Name Then Table.Columns.RemoveAt(ColOrd) Else ColOrd = Table.Columns.Count
                     Catch ex As Exception
                     End Try
 
@@ -247,7 +246,7 @@ Partial Public Class VDMMain
 
                 For c1 As Integer = 0 To GlobalVars.ExpressionFields.Count - 1
 
-                    Dim tMatch As Match = Regex.Match(Str, GlobalVars.ExpressionFields(c1), RegexOptions.IgnoreCase)
+                    Dim tMatch As Match = Regex.Match(Str, Regex.Escape(GlobalVars.ExpressionFields(c1)), RegexOptions.IgnoreCase)
 
                     If tMatch.Success Then
 
@@ -309,7 +308,7 @@ Partial Public Class VDMMain
 
                 For c1 As Integer = 0 To SubExpressionsSkipped.Count - 1
 
-                    Dim tMatch As Match = Regex.Match(Str, SubExpressionsSkipped(c1), RegexOptions.IgnoreCase)
+                    Dim tMatch As Match = Regex.Match(Str, Regex.Escape(SubExpressionsSkipped(c1)), RegexOptions.IgnoreCase)
 
                     If tMatch.Success Then
 
@@ -347,8 +346,8 @@ Partial Public Class VDMMain
     ''' Adds the referenced expressions depth first, so each expression's own references become
     ''' columns before it does. References must not form a cycle, an expression naming itself
     ''' included, or the recursion never ends. It does not check DetailExpression or
-    ''' SummaryExpression, and it always places the column at the placeholder position found in the
-    ''' first row, even when called from the summary pass.
+    ''' SummaryExpression, and it places the column at the placeholder position found in the first
+    ''' row (at the end when there is none), even when called from the summary pass.
     ''' </summary>
     Private Sub AddSubExpressions(ByVal SubExpressions As List(Of String), ByVal ExpressionsAdded As List(Of String), ByVal Table As DataTable, ByVal View As ColumnView)
 
@@ -370,7 +369,7 @@ Partial Public Class VDMMain
 
             For c1 As Integer = 0 To SubExpressions.Count - 1
 
-                Dim tMatch As Match = Regex.Match(Str, SubExpressions(c1), RegexOptions.IgnoreCase)
+                Dim tMatch As Match = Regex.Match(Str, Regex.Escape(SubExpressions(c1)), RegexOptions.IgnoreCase)
 
                 If tMatch.Success Then
 
@@ -408,7 +407,7 @@ Partial Public Class VDMMain
                 Next
 
                 Try
-                    Table.Columns.RemoveAt(ColOrd)
+                    If tRow(ColOrd).ToString.Replace("@VDMEX.", "@EX") = "@EX" & VDMEX.Name Then Table.Columns.RemoveAt(ColOrd) Else ColOrd = Table.Columns.Count
                 Catch ex As Exception
                 End Try
 
@@ -475,9 +474,9 @@ Partial Public Class VDMMain
                                 For ep As Integer = 0 To GetExpressionParameterCount(expression, "?") - 1
                                     For y = 0 To GlobalVars.RunInfo.View.Parameters.Count - 1
                                         Dim VP As ViewParameter = GlobalVars.RunInfo.View.Parameters.Item(y)
-                                        ' Matching is by substring, so a parameter named for a
-                                        ' longer expression containing this name also qualifies.
-                                        If VP.Name.Contains(VDMEX.Name) Then
+                                        ' The name is matched with the "?" and "- Exp " around it,
+                                        ' so a parameter of a longer expression does not qualify.
+                                        If VP.Name.Contains("?" & VDMEX.Name & "- Exp ") Then
                                             ' A parameter belongs to the "?" whose 1-based
                                             ' position equals the third part of its name split on
                                             ' " Exp ", less any "?"; for "A Exp B Exp ?2" that is
@@ -518,7 +517,7 @@ Partial Public Class VDMMain
                                 Next
 
                                 Try
-                                    View.Columns.RemoveAt(ColOrd)
+                                    If tRow(ColOrd).ToString.Replace("@VDMEX.", "@EX") = "@EX" & VDMEX.Name Then View.Columns.RemoveAt(ColOrd) Else ColOrd = View.Columns.Count
                                 Catch ex As Exception
                                 End Try
 
@@ -546,6 +545,7 @@ Partial Public Class VDMMain
                                 Next
 
                                 Try
+                                    If tRow(ColOrd).ToString.Replace("@VDMEX.", "@EX") <> "@EX" & VDMEX.Name Then Exit Try
                                     Table.Columns.RemoveAt(ColOrd)
                                     ' The same index is used for the table and the grid, so the
                                     ' grid columns must be in table order. This branch also runs
@@ -596,7 +596,7 @@ Partial Public Class VDMMain
                                 For ep As Integer = 0 To GetExpressionParameterCount(expression, "?") - 1
                                     For y = 0 To GlobalVars.RunInfo.View.Parameters.Count - 1
                                         Dim VP As ViewParameter = GlobalVars.RunInfo.View.Parameters.Item(y)
-                                        If VP.Name.Contains(VDMEX.Name) Then
+                                        If VP.Name.Contains("?" & VDMEX.Name & "- Exp ") Then
                                             Dim tStr() As String = VP.Name.Split(" Exp ")
                                             If ep + 1 = CDbl(tStr(2).Replace("?", "")) Then
                                                 Dim C As Integer = expression.IndexOf("?")

@@ -45,10 +45,9 @@ Partial Public Class VDMMain
             If EX.SummaryExpression Then
                 Dim expression As String = EX.Expression
                 For i As Integer = 0 To Functions.VDMFunctions.ViewExpressions.Count - 1
-                    ' The whole entry, Chr(8) included, is used as a case-insensitive regex
-                    ' pattern. Any regex syntax in it takes effect, and a match inside a longer
-                    ' name also counts as a reference.
-                    Dim m As System.Text.RegularExpressions.Match = Regex.Match(expression, Functions.VDMFunctions.ViewExpressions(i), RegexOptions.IgnoreCase)
+                    ' The whole entry, Chr(8) included, is matched case-insensitively as literal
+                    ' text, and a match inside a longer name also counts as a reference.
+                    Dim m As System.Text.RegularExpressions.Match = Regex.Match(expression, Regex.Escape(Functions.VDMFunctions.ViewExpressions(i)), RegexOptions.IgnoreCase)
                     If m.Success Then
                         If par.Contains(Functions.VDMFunctions.ViewExpressions(i)) Then
                         Else
@@ -87,7 +86,7 @@ Partial Public Class VDMMain
             If EX.SummaryExpression Then
                 Dim expression As String = EX.Expression
                 For i As Integer = 0 To predCalcIf.Count - 1
-                    Dim m As System.Text.RegularExpressions.Match = Regex.Match(expression, predCalcIf(i), RegexOptions.IgnoreCase)
+                    Dim m As System.Text.RegularExpressions.Match = Regex.Match(expression, Regex.Escape(predCalcIf(i)), RegexOptions.IgnoreCase)
                     If m.Success Then
                         If par.Contains(predCalcIf(i)) Then
                         Else
@@ -122,7 +121,7 @@ Partial Public Class VDMMain
             Dim par As New List(Of String)
             Dim expression As String = EX.Expression
             For i As Integer = 0 To pred.Count - 1
-                Dim m As System.Text.RegularExpressions.Match = Regex.Match(expression, pred(i), RegexOptions.IgnoreCase)
+                Dim m As System.Text.RegularExpressions.Match = Regex.Match(expression, Regex.Escape(pred(i)), RegexOptions.IgnoreCase)
                 If m.Success Then
                     If par.Contains(pred(i)) Then
                     Else
@@ -147,10 +146,14 @@ Partial Public Class VDMMain
                     End If
                 Next
                 Try
-                    ' If no cell in the first row matched, cnt stays 0 and the first column is the
-                    ' one removed and replaced. A failed removal is ignored and the insert still
-                    ' runs.
-                    summaryTable.Columns.RemoveAt(cnt)
+                    ' If no cell in the first row matched, nothing is removed and the column is
+                    ' added at the index preCalc uses. A failed removal is ignored and the insert
+                    ' still runs.
+                    If dr(cnt).ToString().Replace("[", "") = "" & EX.Name Then
+                        summaryTable.Columns.RemoveAt(cnt)
+                    Else
+                        cnt = summaryTable.Columns.Count - 1
+                    End If
                 Catch exc As Exception
                 End Try
                 Dim col As DataColumn = New DataColumn With {.ColumnName = pred(xx), .DataType = System.Type.GetType(EX.DataType)}
@@ -198,7 +201,7 @@ Partial Public Class VDMMain
                                 For y As Integer = 0 To noParams - 1
                                     For i As Integer = 0 To Functions.VDMFunctions.DataSource.View.Parameters.Count - 1
                                         Dim param As ViewParameter = Functions.VDMFunctions.DataSource.View.Parameters(i)
-                                        If param.Name.Contains(EX.Name) Then
+                                        If Regex.IsMatch(param.Name, "(?<!\w)" & Regex.Escape(EX.Name) & "(?!\w)") Then
                                             Dim paramname As String() = param.Name.Split(" ")
                                             ' Parameter names need at least three space-separated
                                             ' words. The third word, with "##?" removed, is
@@ -230,7 +233,11 @@ Partial Public Class VDMMain
                                     End If
                                 Next
                                 Try
-                                    View.Columns.RemoveAt(cnt)
+                                    If dr(cnt).ToString().Replace("[", "") = "" & EX.Name Then
+                                        View.Columns.RemoveAt(cnt)
+                                    Else
+                                        cnt = Table.Columns.Count - 1
+                                    End If
                                 Catch exc As Exception
                                 End Try
 
@@ -251,6 +258,7 @@ Partial Public Class VDMMain
                                     End If
                                 Next
                                 Try
+                                    If dr(cnt).ToString().Replace("[", "") <> "" & EX.Name Then Exit Try
                                     Table.Columns.RemoveAt(cnt)
                                     ' Table and view columns are taken to share indices. If the
                                     ' table removal throws, the view removal is skipped.
@@ -282,7 +290,7 @@ Partial Public Class VDMMain
                                 For y As Integer = 0 To noParams - 1
                                     For i As Integer = 0 To Functions.VDMFunctions.DataSource.View.Parameters.Count - 1
                                         Dim param As ViewParameter = Functions.VDMFunctions.DataSource.View.Parameters(i)
-                                        If param.Name.Contains(EX.Name) Then
+                                        If Regex.IsMatch(param.Name, "(?<!\w)" & Regex.Escape(EX.Name) & "(?!\w)") Then
                                             Dim paramname As String() = param.Name.Split(" ")
                                             If y + 1 = paramname(2).Replace("##?", "") Then
                                                 Dim indx As Integer = expression.IndexOf("##?")
