@@ -71,7 +71,6 @@ Partial Public Class VDMMain
 								Dim d As Date
 								If Date.TryParse(WordValue, d) Then
 									Replace.Value = d.ToString(Replace.DateFormat)
-								End If
 
 								Select Case Replace.DataType
 									Case "None"
@@ -83,6 +82,7 @@ Partial Public Class VDMMain
 									Case Else
 										Replace.Value = d.ToString(Replace.DateFormat)
 								End Select
+								End If
 								Exit For
 							End If
 						Next
@@ -415,7 +415,6 @@ Partial Public Class VDMMain
 								Dim d As Date
 								If Date.TryParse(WordValue, d) Then
 									Replace.Value = d.ToString(Replace.DateFormat)
-								End If
 
 								Select Case Replace.DataType
 									Case "None"
@@ -427,6 +426,7 @@ Partial Public Class VDMMain
 									Case Else
 										Replace.Value = d.ToString(Replace.DateFormat)
 								End Select
+								End If
 								Exit For
 							End If
 						Next
@@ -523,7 +523,7 @@ Partial Public Class VDMMain
 				End If
 				If Con.SortStatement.EndsWith(", ") Then
 					Con.SortStatement = Con.SortStatement.Substring(0, Con.SortStatement.Length - 2)
-					ClientSideSortStatement = ClientSideSortStatement.Substring(0, ClientSideSortStatement.Length - 2)
+					If RunInfo.View.CSSorting = True Then ClientSideSortStatement = ClientSideSortStatement.Substring(0, ClientSideSortStatement.Length - 2)
 				End If
 				If Con.SortStatement.StartsWith(", ") Then
 					Con.SortStatement = Mid(Con.SortStatement, 2, Con.SortStatement.Length)

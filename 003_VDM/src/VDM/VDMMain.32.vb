@@ -94,7 +94,6 @@ Partial Public Class VDMMain
 
                                     If Date.TryParse(token, convertdate) Then
                                         aVP.Value = convertdate.ToString(aVP.DateFormat)
-                                    End If
 
                                     Select Case aVP.DataType
                                         Case ResourceText(83606)
@@ -108,6 +107,7 @@ Partial Public Class VDMMain
                                         Case Else
                                             aVP.Value = convertdate.ToString(aVP.DateFormat)
                                     End Select
+                                    End If
 
                                 End If
 
@@ -480,7 +480,6 @@ Partial Public Class VDMMain
 
                                     If Date.TryParse(token, convertdate) Then
                                         aVP.Value = convertdate.ToString(aVP.DateFormat)
-                                    End If
 
                                     Select Case aVP.DataType
                                         Case ResourceText(83606)
@@ -494,6 +493,7 @@ Partial Public Class VDMMain
                                         Case Else
                                             aVP.Value = convertdate.ToString(aVP.DateFormat)
                                     End Select
+                                    End If
 
                                 End If
 
@@ -599,7 +599,7 @@ Partial Public Class VDMMain
 
                 If aConnection.SortStatement.EndsWith(ResourceText(8732)) Then
                     aConnection.SortStatement = aConnection.SortStatement.Substring(0, aConnection.SortStatement.Length - 2)
-                    SortSections = SortSections.Substring(0, SortSections.Length - 2)
+                    If CurrentReport.View.CSSorting Then SortSections = SortSections.Substring(0, SortSections.Length - 2)
                 End If
 
                 If aConnection.SortStatement.StartsWith(ResourceText(8732)) Then
