@@ -163,9 +163,12 @@ Partial Public Class VDMMain
                     CmdTable.LstValues.Items.Add(RunInfo.View.ReportFields(i).Field)
                 ElseIf RunInfo.View.ReportFields(i).Table = "@VDMEX" Then
                     If i = RunInfo.View.ReportFields.Count - 1 Then
-                        CmdTable.Values(i - 1).FieldEndCharacter = " "
-                        CmdTable.Values(i - 1).FieldName = CmdTable.Values(i - 1).FieldName.Substring(0, CmdTable.Values(i - 1).FieldName.Length - 1)
-                        CmdTable.Values(i - 1).FieldName = CmdTable.Values(i - 1).FieldName & " "
+                        If CmdTable.Values.Count > 0 Then
+                            Dim lastValue = CmdTable.Values(CmdTable.Values.Count - 1)
+                            lastValue.FieldEndCharacter = " "
+                            lastValue.FieldName = lastValue.FieldName.Substring(0, lastValue.FieldName.Length - 1)
+                            lastValue.FieldName = lastValue.FieldName & " "
+                        End If
                         tConn.Query = tConn.Query.Replace(", '" & RunInfo.View.ReportFields(i).CommandName.Replace("@VDMEX.", "@EX") & "'", "")
                     Else
                         tConn.Query = tConn.Query.Replace("'" & RunInfo.View.ReportFields(i).CommandName.Replace("@VDMEX.", "@EX") & "',", "")

@@ -132,9 +132,12 @@ Partial Public Class VDMMain
                     Dim index As Integer = CurrentUser.Command.LstValues.Items.Add(CurrentUser.DAO.View.ReportFields(i).Field)
                 ElseIf CurrentUser.DAO.View.ReportFields(i).Table = "MultipleDB" Then
                     If i = CurrentUser.DAO.View.ReportFields.Count - 1 Then
-                        CurrentUser.Command.Values(i - 1).FieldEndCharacter = Chr(9)
-                        CurrentUser.Command.Values(i - 1).FieldName = CurrentUser.Command.Values(i - 1).FieldName.Substring(0, CurrentUser.Command.Values(i - 1).FieldName.Length - 1)
-                        CurrentUser.Command.Values(i - 1).FieldName = CurrentUser.Command.Values(i - 1).FieldName & Chr(9)
+                        If CurrentUser.Command.Values.Count > 0 Then
+                            Dim lastValue = CurrentUser.Command.Values(CurrentUser.Command.Values.Count - 1)
+                            lastValue.FieldEndCharacter = Chr(9)
+                            lastValue.FieldName = lastValue.FieldName.Substring(0, lastValue.FieldName.Length - 1)
+                            lastValue.FieldName = lastValue.FieldName & Chr(9)
+                        End If
                         connection.Query = connection.Query.Replace(vbCrLf & CurrentUser.DAO.View.ReportFields(i).CommandName().Replace("#", "$") & Chr(9), "")
                     Else
                         connection.Query = connection.Query.Replace(Chr(9) & CurrentUser.DAO.View.ReportFields(i).CommandName().Replace("#", "$") & Chr(10), "")
@@ -258,7 +261,7 @@ Partial Public Class VDMMain
                         Select Case DT.Columns(i).DataType
                             Case GetType(String)
                                 If datarow.IsNull(i) Then
-                                    datarow(i) = 0
+                                    datarow(i) = String.Empty
                                 End If
                         End Select
                     Next
