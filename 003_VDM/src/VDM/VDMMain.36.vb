@@ -388,6 +388,8 @@ Partial Public Class VDMMain
             If PageCount = Pagesize Then
                 ' A copy is added because oPage is reused and cleared for the next page.
                 dsCollection.Tables.Add(oPage.Copy)
+                ' Later pages take a default name from the DataSet, so names stay unique.
+                oPage.TableName = ""
                 oPage.Clear()
                 PageCount = 0
             End If
