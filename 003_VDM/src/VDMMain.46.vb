@@ -170,24 +170,25 @@ Partial Public Class VDMMain
             ' Any other SelectedGrid value writes no file yet still reports completion.
             Select Case SelectedGrid
                 Case "Details"
-                    Dim oWrite As StreamWriter = New StreamWriter(ListFileName)
-                    DvgReportResultsColumnView = dvgReportResults.MainView
-                    With DvgReportResultsColumnView
-                        For x = 0 To .DataRowCount - 1
-                            ' Writes the focused column's value for each data row, one per line;
-                            ' with no focused column this throws and the error message is shown.
-                            oWrite.Write(.GetRowCellValue(x, DvgReportResultsColumnView.Columns(DvgReportResultsColumnView.FocusedColumn.AbsoluteIndex)) & vbNewLine)
-                        Next
-                        oWrite.Close()
-                    End With
+                    Using oWrite As StreamWriter = New StreamWriter(ListFileName)
+                        DvgReportResultsColumnView = dvgReportResults.MainView
+                        With DvgReportResultsColumnView
+                            For x = 0 To .DataRowCount - 1
+                                ' Writes the focused column's value for each data row, one per line;
+                                ' with no focused column this throws, the file is closed and the
+                                ' error message is shown.
+                                oWrite.Write(.GetRowCellValue(x, DvgReportResultsColumnView.Columns(DvgReportResultsColumnView.FocusedColumn.AbsoluteIndex)) & vbNewLine)
+                            Next
+                        End With
+                    End Using
                 Case "Summary"
-                    Dim oWrite As StreamWriter = New StreamWriter(ListFileName)
-                    With DvgSummaryView
-                        For x = 0 To .DataRowCount - 1
-                            oWrite.Write(.GetRowCellValue(x, DvgSummaryView.Columns(DvgSummaryView.FocusedColumn.AbsoluteIndex)) & vbNewLine)
-                        Next
-                    End With
-                    oWrite.Close()
+                    Using oWrite As StreamWriter = New StreamWriter(ListFileName)
+                        With DvgSummaryView
+                            For x = 0 To .DataRowCount - 1
+                                oWrite.Write(.GetRowCellValue(x, DvgSummaryView.Columns(DvgSummaryView.FocusedColumn.AbsoluteIndex)) & vbNewLine)
+                            Next
+                        End With
+                    End Using
             End Select
             DevExpress.XtraEditors.XtraMessageBox.Show("List generation is complete.")
         Catch ex As Exception

@@ -209,21 +209,21 @@ Partial Public Class VDMMain
             Select Case ReportExportType
                 Case ""
                     ' StreamWriter(path) overwrites any existing file at this path.
-                    Dim reportWriter As New StreamWriter(LocalListFileName)
-                    DvgReportResultsColumnView = CType(dvgReportResults.MainView, DevExpress.XtraGrid.Views.Base.ColumnView)
-                    ' DataRowCount counts data rows only, not group rows. Only the focused
-                    ' column's value is written for each row. If no column is focused, the error
-                    ' is logged with code 1552.
-                    For i = 0 To DvgReportResultsColumnView.DataRowCount - 1
-                        reportWriter.Write(DvgReportResultsColumnView.GetRowCellValue(i, DvgReportResultsColumnView.Columns(DvgReportResultsColumnView.FocusedColumn.AbsoluteIndex)) & "")
-                    Next
-                    reportWriter.Close()
+                    Using reportWriter As New StreamWriter(LocalListFileName)
+                        DvgReportResultsColumnView = CType(dvgReportResults.MainView, DevExpress.XtraGrid.Views.Base.ColumnView)
+                        ' DataRowCount counts data rows only, not group rows. Only the focused
+                        ' column's value is written for each row. If no column is focused, the
+                        ' file is closed and the error is logged with code 1552.
+                        For i = 0 To DvgReportResultsColumnView.DataRowCount - 1
+                            reportWriter.Write(DvgReportResultsColumnView.GetRowCellValue(i, DvgReportResultsColumnView.Columns(DvgReportResultsColumnView.FocusedColumn.AbsoluteIndex)) & "")
+                        Next
+                    End Using
                 Case ""
-                    Dim summaryWriter As New StreamWriter(LocalListFileName)
-                    For i = 0 To DvgSummaryView.DataRowCount - 1
-                        summaryWriter.Write(DvgSummaryView.GetRowCellValue(i, DvgSummaryView.Columns(DvgSummaryView.FocusedColumn.AbsoluteIndex)) & "")
-                    Next
-                    summaryWriter.Close()
+                    Using summaryWriter As New StreamWriter(LocalListFileName)
+                        For i = 0 To DvgSummaryView.DataRowCount - 1
+                            summaryWriter.Write(DvgSummaryView.GetRowCellValue(i, DvgSummaryView.Columns(DvgSummaryView.FocusedColumn.AbsoluteIndex)) & "")
+                        Next
+                    End Using
             End Select
             DevExpress.XtraEditors.XtraMessageBox.Show("")
         Catch ex As Exception
