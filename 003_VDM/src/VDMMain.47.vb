@@ -304,8 +304,8 @@ Partial Public Class VDMMain
     End Sub
     Public Sub SubExportDGVToCSV(ByVal strExportFileName As String, ByVal DataGridView As DataTable, _
                                  ByVal blnWriteColumnHeaderNames As Boolean, Optional ByVal strDelimiterType As String = ",")
+        Dim swExportFile As System.IO.StreamWriter = Nothing
         Try
-            Dim swExportFile As System.IO.StreamWriter
             swExportFile = System.IO.File.CreateText(strExportFileName)
 
 
@@ -348,6 +348,12 @@ Partial Public Class VDMMain
         Catch ex As Exception
             WriteLog(ProcessID, RunInfo.View.ViewName, "Error exporting data. " _
                      & ex.Message, False, "ExportDGVtoCSV", "Error", 904, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
+            If swExportFile IsNot Nothing Then
+                Try
+                    swExportFile.Close()
+                Catch
+                End Try
+            End If
         End Try
     End Sub
 

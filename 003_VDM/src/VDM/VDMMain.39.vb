@@ -93,14 +93,14 @@ Namespace VDM
                                                     ' month-first form, e.g. 5 March 2024 14:07:09 gives
                                                     ' 03/05/2024 14:07:09; otherwise CType uses the
                                                     ' current culture's format.
-                                                    cParam.Value = cParam.ObjectIdentifier & thisDate.ToString("MM/dd/yyyy HH:mm:ss") & cParam.ObjectIdentifier
+                                                    cParam.Value = cParam.ObjectIdentifier & thisDate.ToString("MM/dd/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & cParam.ObjectIdentifier
                                                 Else
                                                     cParam.Value = cParam.ObjectIdentifier & CType(thisDate, String) & cParam.ObjectIdentifier
                                                 End If
                                             Else
                                                 Dim thisDate As Date = CType(strParameter(1), Date)
                                                 If voov.NLSDates Then
-                                                    cParam.Value = cParam.ObjectIdentifier & thisDate.ToString("MM/dd/yyyy HH:mm:ss") & cParam.ObjectIdentifier
+                                                    cParam.Value = cParam.ObjectIdentifier & thisDate.ToString("MM/dd/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & cParam.ObjectIdentifier
                                                 Else
                                                     cParam.Value = cParam.ObjectIdentifier & CType(thisDate, String) & cParam.ObjectIdentifier
                                                 End If
@@ -175,9 +175,10 @@ Namespace VDM
 
 #Region "Export Delimited"
         Sub SubExportDGVToCSV(ByVal strExportFileName As String, ByVal DataGridView As DataTable, ByVal blnWriteColumnHeaderNames As Boolean, Optional ByVal strDelimiterType As String = ",")
+            Dim ioOutPutFile As StreamWriter = Nothing
             Try
                 ' CreateText overwrites an existing file of the same name.
-                Dim ioOutPutFile As StreamWriter = File.CreateText(strExportFileName)
+                ioOutPutFile = File.CreateText(strExportFileName)
                 Dim strDelimiter As String = strDelimiterType
                 Dim intLastColumn As Integer = DataGridView.Columns.Count - 1
                 Dim strLineValues As String = ""
@@ -208,6 +209,12 @@ Namespace VDM
 
             Catch ex As Exception
                 commandeventargs.LogException(voov.LogFile, CurrentSubForm().FormView.View.ViewName, ControlChars.CrLf & "Error exporting the data: " & ex.Message, False, "The data could not be exported.", "SubExportDGVToCSV", 904, CurrentDB().ReturnConnection(CurrentDB().SelectedConnection))
+                If ioOutPutFile IsNot Nothing Then
+                    Try
+                        ioOutPutFile.Close()
+                    Catch
+                    End Try
+                End If
             End Try
         End Sub
 #End Region
