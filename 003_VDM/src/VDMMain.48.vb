@@ -22,11 +22,17 @@ Partial Public Class VDMMain
 #Region "DVG Summary Right-Click"
 
     ''' <summary>
-    ''' Records the focused cell for the menu handlers on every click. The menu opens only on
-    ''' right-clicks inside a row, and only when the user is not view-only.
+    ''' Records the focused cell for the menu handlers on every click (a right-click in a row first
+    ''' focuses the cell under the pointer). The menu opens only on right-clicks inside a row, and
+    ''' only when the user is not view-only.
     ''' </summary>
     Private Sub DvgSummary_Click(sender As Object, e As System.Windows.Forms.MouseEventArgs) Handles dvgSummary.Click
         Try
+            If e.Button = Windows.Forms.MouseButtons.Right Then
+                Dim ClickInfo As DevExpress.XtraGrid.Views.Grid.ViewInfo.GridHitInfo = GlobalVars.DvgSummaryView.CalcHitInfo(New Point(e.X, e.Y))
+                If ClickInfo.InRow Then GlobalVars.DvgSummaryView.FocusedRowHandle = ClickInfo.RowHandle
+                If ClickInfo.InRow AndAlso ClickInfo.Column IsNot Nothing Then GlobalVars.DvgSummaryView.FocusedColumn = ClickInfo.Column
+            End If
             Dim rowHandle As Integer = GlobalVars.DvgSummaryView.FocusedRowHandle
             Dim columnIndex As Integer = GlobalVars.DvgSummaryView.FocusedColumn.AbsoluteIndex
             SelectedGrid = "Summary"
@@ -207,6 +213,12 @@ Partial Public Class VDMMain
             ' Refetched on each click so the shared view always points at the grid's current
             ' MainView.
             GlobalVars.DvgReportResultsColumnView = dvgReportResults.MainView
+            ' A right-click reads the cell under the pointer, not the one focused before it.
+            If e.Button = Windows.Forms.MouseButtons.Right Then
+                Dim ClickInfo As DevExpress.XtraGrid.Views.Grid.ViewInfo.GridHitInfo = GlobalVars.DvgReportResultsColumnView.CalcHitInfo(New Point(e.X, e.Y))
+                If ClickInfo.InRow Then GlobalVars.DvgReportResultsColumnView.FocusedRowHandle = ClickInfo.RowHandle
+                If ClickInfo.InRow AndAlso ClickInfo.Column IsNot Nothing Then GlobalVars.DvgReportResultsColumnView.FocusedColumn = ClickInfo.Column
+            End If
             Dim RowHandle As Integer = GlobalVars.DvgReportResultsColumnView.FocusedRowHandle
             Dim columnIndex As Integer = GlobalVars.DvgReportResultsColumnView.FocusedColumn.AbsoluteIndex
             SelectedColumnName = GlobalVars.DvgReportResultsColumnView.Columns(columnIndex).FieldName

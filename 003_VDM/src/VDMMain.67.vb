@@ -60,6 +60,7 @@ Partial Public Class VDMMain
                     downloader.DownloadFile(New Uri(CombinedURL), GlobalVars.VDMSettings.AppData & "\" & FileName)
                 Finally
                     CloseProgressPanel(WaitSplash)
+                    downloader.Dispose()
                 End Try
 
                 Dim psi As New ProcessStartInfo()

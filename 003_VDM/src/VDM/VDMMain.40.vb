@@ -111,11 +111,12 @@ Partial Public Class VDMMain
                     downloadClient.DownloadFile(New Uri(Webfile), VDMGbl.SystemSettings.AppData + "\" + fileName)
                 Finally
                     CloseWaitDialog(updatesplash)
+                    downloadClient.Dispose()
                 End Try
 
                 Dim vdmSetupProcessInfo As New ProcessStartInfo()
                 vdmSetupProcessInfo.FileName = VDMGbl.SystemSettings.AppData + "\" + fileName
-                vdmSetupProcessInfo.Arguments = "/CLOSEAPPLICATIONS /LOG /APP=" + Application.StartupPath + "\VDM.exe"
+                vdmSetupProcessInfo.Arguments = "/CLOSEAPPLICATIONS /LOG /APP=""" + Application.StartupPath + "\VDM.exe"""
                 Dim vdmSetupProcess As System.Diagnostics.Process = System.Diagnostics.Process.Start(vdmSetupProcessInfo)
 
                 VDMGbl.CloseVDMMainOnStartup = True
@@ -178,6 +179,11 @@ Partial Public Class VDMMain
             DvgReportResultsColumnView = CType(dvgReportResults.MainView, ColumnView)
             Dim rowidx As Integer
             Dim colidx As Integer
+            Dim clickHitInfo As GridHitInfo = DvgReportResultsColumnView.CalcHitInfo(New System.Drawing.Point(e.X, e.Y))
+            If e.Button = Windows.Forms.MouseButtons.Right AndAlso clickHitInfo.InRow Then
+                DvgReportResultsColumnView.FocusedRowHandle = clickHitInfo.RowHandle
+                If clickHitInfo.Column IsNot Nothing Then DvgReportResultsColumnView.FocusedColumn = clickHitInfo.Column
+            End If
             rowidx = DvgReportResultsColumnView.FocusedRowHandle
             colidx = DvgReportResultsColumnView.FocusedColumn.AbsoluteIndex
 
@@ -191,7 +197,7 @@ Partial Public Class VDMMain
 
                 If DvgReportResultsColumnView.GetFocusedRowCellValue(DvgReportResultsColumnView.Columns(colidx)) Is DBNull.Value Then
                     CurrentExpressionValue = Nothing
-                ElseIf DvgReportResultsColumnView.GetFocusedRowCellValue(DvgReportResultsColumnView.Columns(colidx)) = "TRUE" Then
+                ElseIf Convert.ToString(DvgReportResultsColumnView.GetFocusedRowCellValue(DvgReportResultsColumnView.Columns(colidx))) = "TRUE" Then
                     CurrentExpressionValue = DvgReportResultsColumnView.GetRowCellValue(rowidx, DvgReportResultsColumnView.Columns(colidx))
                 Else
                     CurrentExpressionValue = DvgReportResultsColumnView.GetRowCellValue(rowidx, DvgReportResultsColumnView.Columns(colidx))
