@@ -431,6 +431,7 @@ Partial Public Class VDMMain
                 End Try
                 ' Calling Close again on a closed StreamWriter has no effect.
                 file.Close()
+                newfile.Close()
                 ' Reloaded so GlobalVars.FieldFormats matches the file just written.
                 GlobalVars.FieldFormats = IO.File.ReadAllLines(GlobalVars.VDMSettings.DefaultFormatDirectory & GlobalVars.AppConnections.SelectedConnection & "_FORMATS")
             End If

@@ -248,6 +248,7 @@ Partial Public Class VDMMain
                     ' Close may already have run; a repeated Close on a StreamWriter has no
                     ' effect.
                     writer.Close()
+                    tempWriter.Close()
                     ' Reloads the global formatting lines from disk so they match the saved file.
                     Globals.FormattingLines = File.ReadAllLines(Globals.UserSettings.DefaultFormatDirectory & Globals.ConnectionManager.SelectedConnection & StringTable.GetText(101693))
                 End If
