@@ -190,7 +190,8 @@ Partial Public Class VDMMain
                 Finally
                     CloseProgressPanel(ProgressHandle)
                 End Try
-            Catch
+            Catch E As Exception
+                XtraMessageBox.Show(E.Message)
             End Try
         End If
 
@@ -220,6 +221,7 @@ Partial Public Class VDMMain
                 End If
             End If
         Catch E As Exception
+            XtraMessageBox.Show(E.Message)
         End Try
     End Sub
     Private Sub iOpenVDM_ItemClick()
@@ -244,6 +246,8 @@ Partial Public Class VDMMain
     Private Sub iCopyCanvas_ItemClick()
 
         CopyCanvasName = InputBox(glb_CulturalContext.GetText(372676), glb_CulturalContext.GetText(372864), "", -1, -1)
+        NewCanvasName = ""
+        OpenVDMName = ""
 
         If CopyCanvasName.Length > 0 Then
             Dim ProgressHandle As IOverlaySplashScreenHandle = Nothing
