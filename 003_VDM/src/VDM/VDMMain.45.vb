@@ -62,7 +62,7 @@ Partial Public Class VDMMain
             ' on this path.
             If timedout Then
 
-                CreateResult(CurrentTask, Ctl.View.ViewName, ILang.Translate(V.Connectionisbusy), False, "", ILang.Translate(T.Error), 26562, SD.Schemas.Instance.ReturnConnection(ConnectionName))
+                CreateResult(CurrentTask, Ctl.View.ViewName, ILang.Translate(V.Connectionisbusy), False, "", ILang.Translate(T.Error), 26562, SelectedSchema)
 
                 Exit Sub
 
