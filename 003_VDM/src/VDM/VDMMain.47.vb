@@ -42,6 +42,7 @@ Namespace VDM
                     Next
                 End If
             Catch ex As Exception
+                MessageBox.Show(Me, ex.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
             End Try
         End Sub
     End Class
