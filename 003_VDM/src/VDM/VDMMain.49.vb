@@ -108,6 +108,7 @@ Partial Public Class VDMMain
                 menu.Items.Add("Unión de Módulos Base y Correlacionado", Nothing, AddressOf BaseVsCor)
                 menu.Items.Add("Unión de Módulos Correlacionado y Destino", Nothing, AddressOf CorVsDes) 'Enviar mensaje con el nombre de las vistas
                 menu.Items.Add("Unión de Módulos Base y Destino", Nothing, AddressOf BaseVsDes)
+                AddHandler menu.Closed, Sub(s, a) Me.BeginInvoke(New MethodInvoker(AddressOf menu.Dispose))
                 ' Control.MousePosition is in screen coordinates, which is what
                 ' ContextMenuStrip.Show expects here.
                 menu.Show(Control.MousePosition)
@@ -126,6 +127,7 @@ Partial Public Class VDMMain
                 menu.Items.Add("Unión de Módulos Base y Correlacionado", Nothing, AddressOf InnerBaseVsCor)
                 menu.Items.Add("Unión de Módulos Correlacionado y Destino", Nothing, AddressOf InnerCorVsDes) 'Enviar mensaje con el nombre de las vistas
                 menu.Items.Add("Unión de Módulos Base y Destino", Nothing, AddressOf InnerBaseVsDes)
+                AddHandler menu.Closed, Sub(s, a) Me.BeginInvoke(New MethodInvoker(AddressOf menu.Dispose))
                 menu.Show(Control.MousePosition)
             End If
         End If
@@ -322,6 +324,7 @@ Partial Public Class VDMMain
             Link.Type = cLeftJoin
             PanelLinking.Invalidate()
         Catch ex As Exception
+            Dim dr As DialogResult = XtraMessageBox.Show(CurrentSecurity.cMEorigin + "UnionCorVDM : " + ex.Message, "System status")
 
         End Try
     End Sub
@@ -337,6 +340,7 @@ Partial Public Class VDMMain
             PanelVoVs.Invalidate()
             ReOrderVDM()
         Catch ex As Exception
+            Dim dr As DialogResult = XtraMessageBox.Show(CurrentSecurity.cMEorigin + "BaseVsCorVDM : " + ex.Message, "System status")
 
         End Try
     End Sub
