@@ -318,11 +318,11 @@ Partial Public Class VDMMain
 
                     LinkedField.Field = StartControl.Name
                     LinkedField.Schema = SourceTable.TablePrefix
-                    If SourceTable.TablePrefix <> "" Then
-                        ' Replace is case-sensitive and removes every occurrence of the prefix,
-                        ' not only a leading one. For example, prefix "dbo" with name "dbo.Orders"
-                        ' gives ".Orders", which the next step trims to "Orders".
-                        LinkedField.Table = SourceTable.TableName.Replace(SourceTable.TablePrefix, "")
+                    If SourceTable.TablePrefix <> "" AndAlso SourceTable.TableName.StartsWith(SourceTable.TablePrefix, StringComparison.Ordinal) Then
+                        ' Only a leading prefix is removed (case-sensitive). For example, prefix
+                        ' "dbo" with name "dbo.Orders" gives ".Orders", which the next step trims
+                        ' to "Orders"; a name not starting with the prefix is kept whole.
+                        LinkedField.Table = SourceTable.TableName.Substring(SourceTable.TablePrefix.Length)
                     Else
                         LinkedField.Table = SourceTable.TableName
                     End If
@@ -335,8 +335,8 @@ Partial Public Class VDMMain
 
                     LinkedField2.Field = EndControl.Name
                     LinkedField2.Schema = DestinationTable.TablePrefix
-                    If DestinationTable.TablePrefix <> "" Then
-                        LinkedField2.Table = DestinationTable.TableName.Replace(DestinationTable.TablePrefix, "")
+                    If DestinationTable.TablePrefix <> "" AndAlso DestinationTable.TableName.StartsWith(DestinationTable.TablePrefix, StringComparison.Ordinal) Then
+                        LinkedField2.Table = DestinationTable.TableName.Substring(DestinationTable.TablePrefix.Length)
                     Else
                         LinkedField2.Table = DestinationTable.TableName
                     End If
@@ -584,10 +584,10 @@ Partial Public Class VDMMain
 
                     LinkedField.Field = StartControl.Name
                     LinkedField.Schema = SourceTable.TablePrefix
-                    ' Same prefix stripping as in VDMJoinEqual. Replace removes every occurrence,
+                    ' Same prefix stripping as in VDMJoinEqual. Only a leading prefix is removed,
                     ' and one leading dot is then dropped.
-                    If SourceTable.TablePrefix <> "" Then
-                        LinkedField.Table = SourceTable.TableName.Replace(SourceTable.TablePrefix, "")
+                    If SourceTable.TablePrefix <> "" AndAlso SourceTable.TableName.StartsWith(SourceTable.TablePrefix, StringComparison.Ordinal) Then
+                        LinkedField.Table = SourceTable.TableName.Substring(SourceTable.TablePrefix.Length)
                     Else
                         LinkedField.Table = SourceTable.TableName
                     End If
@@ -598,8 +598,8 @@ Partial Public Class VDMMain
 
                     LinkedField2.Field = EndControl.Name
                     LinkedField2.Schema = DestinationTable.TablePrefix
-                    If DestinationTable.TablePrefix <> "" Then
-                        LinkedField2.Table = DestinationTable.TableName.Replace(DestinationTable.TablePrefix, "")
+                    If DestinationTable.TablePrefix <> "" AndAlso DestinationTable.TableName.StartsWith(DestinationTable.TablePrefix, StringComparison.Ordinal) Then
+                        LinkedField2.Table = DestinationTable.TableName.Substring(DestinationTable.TablePrefix.Length)
                     Else
                         LinkedField2.Table = DestinationTable.TableName
                     End If
@@ -699,8 +699,8 @@ Partial Public Class VDMMain
 
                     LinkedField.Field = StartControl.Name
                     LinkedField.Schema = SourceTable.TablePrefix
-                    If SourceTable.TablePrefix <> "" Then
-                        LinkedField.Table = SourceTable.TableName.Replace(SourceTable.TablePrefix, "")
+                    If SourceTable.TablePrefix <> "" AndAlso SourceTable.TableName.StartsWith(SourceTable.TablePrefix, StringComparison.Ordinal) Then
+                        LinkedField.Table = SourceTable.TableName.Substring(SourceTable.TablePrefix.Length)
                     Else
                         LinkedField.Table = SourceTable.TableName
                     End If
@@ -711,8 +711,8 @@ Partial Public Class VDMMain
 
                     LinkedField2.Field = EndControl.Name
                     LinkedField2.Schema = DestinationTable.TablePrefix
-                    If DestinationTable.TablePrefix <> "" Then
-                        LinkedField2.Table = DestinationTable.TableName.Replace(DestinationTable.TablePrefix, "")
+                    If DestinationTable.TablePrefix <> "" AndAlso DestinationTable.TableName.StartsWith(DestinationTable.TablePrefix, StringComparison.Ordinal) Then
+                        LinkedField2.Table = DestinationTable.TableName.Substring(DestinationTable.TablePrefix.Length)
                     Else
                         LinkedField2.Table = DestinationTable.TableName
                     End If

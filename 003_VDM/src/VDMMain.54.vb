@@ -60,8 +60,8 @@ Partial Public Class VDMMain
                     ' This strips the schema prefix from the table name. For example, "dbo.Orders"
                     ' with prefix "dbo" becomes ".Orders", and the leading dot is removed below to
                     ' give "Orders".
-                    If SourceTable.TablePrefix <> "" Then
-                        SourceMDS.Table = SourceTable.TableName.Replace(SourceTable.TablePrefix, "")
+                    If SourceTable.TablePrefix <> "" AndAlso SourceTable.TableName.StartsWith(SourceTable.TablePrefix, StringComparison.Ordinal) Then
+                        SourceMDS.Table = SourceTable.TableName.Substring(SourceTable.TablePrefix.Length)
                     Else
                         SourceMDS.Table = SourceTable.TableName
                     End If
@@ -74,8 +74,8 @@ Partial Public Class VDMMain
 
                     DestinationMDS.Field = DestinationField
                     DestinationMDS.Schema = DestinationTable.TablePrefix
-                    If DestinationTable.TablePrefix <> "" Then
-                        DestinationMDS.Table = DestinationTable.TableName.Replace(DestinationTable.TablePrefix, "")
+                    If DestinationTable.TablePrefix <> "" AndAlso DestinationTable.TableName.StartsWith(DestinationTable.TablePrefix, StringComparison.Ordinal) Then
+                        DestinationMDS.Table = DestinationTable.TableName.Substring(DestinationTable.TablePrefix.Length)
                     Else
                         DestinationMDS.Table = DestinationTable.TableName
                     End If
@@ -145,8 +145,8 @@ Partial Public Class VDMMain
 
                     SourceMDS.Field = SourceField
                     SourceMDS.Schema = SourceTable.TablePrefix
-                    If SourceTable.TablePrefix <> "" Then
-                        SourceMDS.Table = SourceTable.TableName.Replace(SourceTable.TablePrefix, "")
+                    If SourceTable.TablePrefix <> "" AndAlso SourceTable.TableName.StartsWith(SourceTable.TablePrefix, StringComparison.Ordinal) Then
+                        SourceMDS.Table = SourceTable.TableName.Substring(SourceTable.TablePrefix.Length)
                     Else
                         SourceMDS.Table = SourceTable.TableName
                     End If
@@ -158,8 +158,8 @@ Partial Public Class VDMMain
 
                     DestinationMDS.Field = DestinationField
                     DestinationMDS.Schema = DestinationTable.TablePrefix
-                    If DestinationTable.TablePrefix <> "" Then
-                        DestinationMDS.Table = DestinationTable.TableName.Replace(DestinationTable.TablePrefix, "")
+                    If DestinationTable.TablePrefix <> "" AndAlso DestinationTable.TableName.StartsWith(DestinationTable.TablePrefix, StringComparison.Ordinal) Then
+                        DestinationMDS.Table = DestinationTable.TableName.Substring(DestinationTable.TablePrefix.Length)
                     Else
                         DestinationMDS.Table = DestinationTable.TableName
                     End If
@@ -473,8 +473,8 @@ Partial Public Class VDMMain
                         ' The name must be derived exactly as the join methods derive it, or the
                         ' match below fails. For example, "dbo.Orders" with prefix "dbo" gives
                         ' "Orders".
-                        If RunInfo.View.ReportTables(i).TablePrefix <> "" Then
-                            TableName = RunInfo.View.ReportTables(i).TableName.Replace(RunInfo.View.ReportTables(i).TablePrefix, "")
+                        If RunInfo.View.ReportTables(i).TablePrefix <> "" AndAlso RunInfo.View.ReportTables(i).TableName.StartsWith(RunInfo.View.ReportTables(i).TablePrefix, StringComparison.Ordinal) Then
+                            TableName = RunInfo.View.ReportTables(i).TableName.Substring(RunInfo.View.ReportTables(i).TablePrefix.Length)
                         Else
                             TableName = RunInfo.View.ReportTables(i).TableName
                         End If

@@ -170,11 +170,11 @@ Partial Public Class VDMMain
                                 Dim SourceField As New ReportField 'field
                                 SourceField.Field = Con.HistoricalLinks(i2).SourceField
                                 SourceField.Schema = SourceTable.TablePrefix
-                                ' Replace removes every occurrence of the prefix, and a leading
+                                ' Only a leading prefix is removed, and a leading
                                 ' "." is dropped below. For example, "dbo.Orders" with prefix
                                 ' "dbo" gives ".Orders", then "Orders".
-                                If SourceTable.TablePrefix <> "" Then
-                                    SourceField.Table = SourceTable.TableName.Replace(SourceTable.TablePrefix, "")
+                                If SourceTable.TablePrefix <> "" AndAlso SourceTable.TableName.StartsWith(SourceTable.TablePrefix, StringComparison.Ordinal) Then
+                                    SourceField.Table = SourceTable.TableName.Substring(SourceTable.TablePrefix.Length)
                                 Else
                                     SourceField.Table = SourceTable.TableName
                                 End If
@@ -188,8 +188,8 @@ Partial Public Class VDMMain
                                 Dim DestinationField As New ReportField 'field
                                 DestinationField.Field = Con.HistoricalLinks(i2).DestinationField
                                 DestinationField.Schema = DestinationTable.TablePrefix
-                                If DestinationTable.TablePrefix <> "" Then
-                                    DestinationField.Table = DestinationTable.TableName.Replace(DestinationTable.TablePrefix, "")
+                                If DestinationTable.TablePrefix <> "" AndAlso DestinationTable.TableName.StartsWith(DestinationTable.TablePrefix, StringComparison.Ordinal) Then
+                                    DestinationField.Table = DestinationTable.TableName.Substring(DestinationTable.TablePrefix.Length)
                                 Else
                                     DestinationField.Table = DestinationTable.TableName
                                 End If

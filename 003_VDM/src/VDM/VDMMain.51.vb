@@ -46,17 +46,17 @@ Partial Public Class VDMMain
                     RepSource.Field = ControlToDrag.Name
                     RepSource.Schema = sourceTable.TablePrefix
                     ' Example: prefix "dbo" and TableName "dbo.Orders" give ".Orders" here, and
-                    ' the next line trims it to "Orders". Replace removes every occurrence of the
-                    ' prefix, not just a leading one. With an empty prefix the full TableName is
+                    ' the next line trims it to "Orders". Only a leading prefix is removed; a
+                    ' TableName that does not start with it is kept whole. With an empty prefix the full TableName is
                     ' kept.
-                    If sourceTable.TablePrefix <> "" Then RepSource.Table = sourceTable.TableName.Replace(sourceTable.TablePrefix, "") Else RepSource.Table = sourceTable.TableName
+                    If sourceTable.TablePrefix <> "" AndAlso sourceTable.TableName.StartsWith(sourceTable.TablePrefix, StringComparison.Ordinal) Then RepSource.Table = sourceTable.TableName.Substring(sourceTable.TablePrefix.Length) Else RepSource.Table = sourceTable.TableName
                     ' Drops only the first character, so a single leading dot is removed and any
                     ' later dots stay.
                     If RepSource.Table.StartsWith(".") Then RepSource.Table = RepSource.Table.Substring(1, RepSource.Table.Length - 1)
                     RepSource.Connection = sourceTable.Connection
                     RepDestination.Field = ControlTarget.Name
                     RepDestination.Schema = destinationTable.TablePrefix
-                    If destinationTable.TablePrefix <> "" Then RepDestination.Table = destinationTable.TableName.Replace(destinationTable.TablePrefix, "") Else RepDestination.Table = destinationTable.TableName
+                    If destinationTable.TablePrefix <> "" AndAlso destinationTable.TableName.StartsWith(destinationTable.TablePrefix, StringComparison.Ordinal) Then RepDestination.Table = destinationTable.TableName.Substring(destinationTable.TablePrefix.Length) Else RepDestination.Table = destinationTable.TableName
                     If RepDestination.Table.StartsWith(".") Then RepDestination.Table = RepDestination.Table.Substring(1, RepDestination.Table.Length - 1)
                     RepDestination.Connection = destinationTable.Connection
                     RepSource.Type = My.Resources.STR_XTRA_VDMMAIN_TXT_SELF_LINK_REP
@@ -98,12 +98,12 @@ Partial Public Class VDMMain
                     Dim RepDestination As New ReportField
                     RepSource.Field = ControlToDrag.Name
                     RepSource.Schema = sourceTable.TablePrefix
-                    If sourceTable.TablePrefix <> "" Then RepSource.Table = sourceTable.TableName.Replace(sourceTable.TablePrefix, "") Else RepSource.Table = sourceTable.TableName
+                    If sourceTable.TablePrefix <> "" AndAlso sourceTable.TableName.StartsWith(sourceTable.TablePrefix, StringComparison.Ordinal) Then RepSource.Table = sourceTable.TableName.Substring(sourceTable.TablePrefix.Length) Else RepSource.Table = sourceTable.TableName
                     If RepSource.Table.StartsWith(".") Then RepSource.Table = RepSource.Table.Substring(1, RepSource.Table.Length - 1)
                     RepSource.Connection = sourceTable.Connection
                     RepDestination.Field = ControlTarget.Name
                     RepDestination.Schema = destinationTable.TablePrefix
-                    If destinationTable.TablePrefix <> "" Then RepDestination.Table = destinationTable.TableName.Replace(destinationTable.TablePrefix, "") Else RepDestination.Table = destinationTable.TableName
+                    If destinationTable.TablePrefix <> "" AndAlso destinationTable.TableName.StartsWith(destinationTable.TablePrefix, StringComparison.Ordinal) Then RepDestination.Table = destinationTable.TableName.Substring(destinationTable.TablePrefix.Length) Else RepDestination.Table = destinationTable.TableName
                     If RepDestination.Table.StartsWith(".") Then RepDestination.Table = RepDestination.Table.Substring(1, RepDestination.Table.Length - 1)
                     RepDestination.Connection = destinationTable.Connection
                     RepSource.Type = My.Resources.STR_XTRA_VDMMAIN_TXT_SELF_LINK_REP
@@ -148,12 +148,12 @@ Partial Public Class VDMMain
                     Dim RepDestination As New ReportField
                     RepSource.Field = ControlToDrag.Name
                     RepSource.Schema = sourceTable.TablePrefix
-                    If sourceTable.TablePrefix <> "" Then RepSource.Table = sourceTable.TableName.Replace(sourceTable.TablePrefix, "") Else RepSource.Table = sourceTable.TableName
+                    If sourceTable.TablePrefix <> "" AndAlso sourceTable.TableName.StartsWith(sourceTable.TablePrefix, StringComparison.Ordinal) Then RepSource.Table = sourceTable.TableName.Substring(sourceTable.TablePrefix.Length) Else RepSource.Table = sourceTable.TableName
                     If RepSource.Table.StartsWith(".") Then RepSource.Table = RepSource.Table.Substring(1, RepSource.Table.Length - 1)
                     RepSource.Connection = sourceTable.Connection
                     RepDestination.Field = ControlTarget.Name
                     RepDestination.Schema = destinationTable.TablePrefix
-                    If destinationTable.TablePrefix <> "" Then RepDestination.Table = destinationTable.TableName.Replace(destinationTable.TablePrefix, "") Else RepDestination.Table = destinationTable.TableName
+                    If destinationTable.TablePrefix <> "" AndAlso destinationTable.TableName.StartsWith(destinationTable.TablePrefix, StringComparison.Ordinal) Then RepDestination.Table = destinationTable.TableName.Substring(destinationTable.TablePrefix.Length) Else RepDestination.Table = destinationTable.TableName
                     If RepDestination.Table.StartsWith(".") Then RepDestination.Table = RepDestination.Table.Substring(1, RepDestination.Table.Length - 1)
                     RepDestination.Connection = destinationTable.Connection
                     RepSource.Type = My.Resources.STR_XTRA_VDMMAIN_TXT_SELF_LINK_REP
