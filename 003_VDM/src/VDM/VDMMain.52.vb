@@ -128,7 +128,7 @@ Partial Public Class VDMMain
                     Next
 
                 Catch ex As Exception
-
+                    XtraMessageBox.Show("Beim Umbenennen der Tabelle ist ein Fehler aufgetreten. Fehlermeldung: " + ex.Message)
                 End Try
             End If
         End If
