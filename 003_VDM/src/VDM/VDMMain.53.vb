@@ -129,9 +129,13 @@ Partial Public Class VDMMain
             DirectCast(DirectCast(sender, SimpleButton).Parent.Controls(3), ListBox).UpdateItems()
         End If
         PanelLinking.Invalidate()
-        ' Reversing switches the filter button's icon back to image 0, though the list's Filter
-        ' value is kept.
-        DirectCast(sender.Parent.Controls(1), SimpleButton).ImageOptions.SvgImage = SVGCollection(0)
+        ' Reversing keeps the list's Filter value, so the filter button's icon follows it: image 0
+        ' when empty, else image 1.
+        If DirectCast(DirectCast(sender, SimpleButton).Parent.Controls(3), ListBox).Filter = "" Then
+            DirectCast(sender.Parent.Controls(1), SimpleButton).ImageOptions.SvgImage = SVGCollection(0)
+        Else
+            DirectCast(sender.Parent.Controls(1), SimpleButton).ImageOptions.SvgImage = SVGCollection(1)
+        End If
 
     End Sub
 
