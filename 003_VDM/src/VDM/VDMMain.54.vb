@@ -15,6 +15,7 @@ Partial Public Class VDMMain
     ''' </summary>
     Private Sub CreateTableControl(Report As ViewInfo, TableName As String, RepopList As Boolean)
         Dim t As VDMTable = GetTable(Report, TableName)
+        If t Is Nothing Then Exit Sub
 
         Dim dashboarditem As New PanelControl
         If t Is Nothing Then
@@ -29,7 +30,7 @@ Partial Public Class VDMMain
                 t.Top = 225 * DefaultItemSizeY
                 t.Left = NextAutoX
 
-                NextAutoX = dashboarditem.Left + 220 * DefaultItemSizeY
+                NextAutoX = dashboarditem.Left + 220 * DefaultItemSizeX
             Else
                 dashboarditem.Width = 200 * DefaultItemSizeX
                 dashboarditem.Height = 200 * DefaultItemSizeY
@@ -41,7 +42,7 @@ Partial Public Class VDMMain
                 t.Top = 225 * DefaultItemSizeY
                 t.Left = NextAutoX
 
-                NextAutoX = dashboarditem.Left + 220 * DefaultItemSizeY
+                NextAutoX = dashboarditem.Left + 220 * DefaultItemSizeX
             End If
         Else
 
@@ -70,7 +71,7 @@ Partial Public Class VDMMain
                     t.Top = 225 * DefaultItemSizeY
                     t.Left = NextAutoX
 
-                    NextAutoX = dashboarditem.Left + 220 * DefaultItemSizeY
+                    NextAutoX = dashboarditem.Left + 220 * DefaultItemSizeX
                 ElseIf LinkingTableCount >= 8 Then
                     dashboarditem.Width = 200 * DefaultItemSizeX
                     dashboarditem.Height = 200 * DefaultItemSizeY
@@ -82,7 +83,7 @@ Partial Public Class VDMMain
                     t.Top = 435 * DefaultItemSizeY
                     t.Left = NextAutoX
 
-                    NextAutoX = dashboarditem.Left + 220 * DefaultItemSizeY
+                    NextAutoX = dashboarditem.Left + 220 * DefaultItemSizeX
                 Else
                     dashboarditem.Width = 200 * DefaultItemSizeX
                     dashboarditem.Height = 200 * DefaultItemSizeY
@@ -95,7 +96,7 @@ Partial Public Class VDMMain
                     t.Top = 15 * DefaultItemSizeY
                     t.Left = NextAutoX
 
-                    NextAutoX = dashboarditem.Left + 220 * DefaultItemSizeY
+                    NextAutoX = dashboarditem.Left + 220 * DefaultItemSizeX
                 End If
             Else
                 ' Saved geometry is reused as is, and the next auto slot starts 220 to its right.
