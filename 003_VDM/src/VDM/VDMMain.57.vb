@@ -47,8 +47,8 @@ Partial Class VDMMain
 
     Public Sub CreateViewBackup(FileName As String)
         Try
-            If Not Directory.Exists(oGlobal.DefaultViewDirectory & "Backup") Then
-                Dim di As DirectoryInfo = Directory.CreateDirectory(oGlobal.DefaultViewDirectory & "Backup")
+            If Not Directory.Exists(Path.Combine(oGlobal.DefaultViewDirectory, "Backup")) Then
+                Dim di As DirectoryInfo = Directory.CreateDirectory(Path.Combine(oGlobal.DefaultViewDirectory, "Backup"))
             End If
             Dim Version As System.Version = oMainView.View.Version
             ' For a view of views the backup name carries the master view's version, not the
@@ -58,9 +58,9 @@ Partial Class VDMMain
             End If
 
             If oGlobal.DefaultViewDirectory.EndsWith("\") Then
-                File.Copy(FileName, oGlobal.DefaultViewDirectory & "\Backup\" & Version.ToString.Replace(".", " ") & " " & Date.Now.ToString("dd-MM-yyyy") & " " & Path.GetFileName(FileName), True)
-            Else
                 File.Copy(FileName, oGlobal.DefaultViewDirectory & "Backup\" & Version.ToString.Replace(".", " ") & " " & Date.Now.ToString("dd-MM-yyyy") & " " & Path.GetFileName(FileName), True)
+            Else
+                File.Copy(FileName, oGlobal.DefaultViewDirectory & "\Backup\" & Version.ToString.Replace(".", " ") & " " & Date.Now.ToString("dd-MM-yyyy") & " " & Path.GetFileName(FileName), True)
             End If
         Catch ex As Exception
             ' Failures are only logged under code 3102 and not rethrown, so the caller carries on
