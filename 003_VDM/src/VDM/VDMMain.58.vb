@@ -99,6 +99,7 @@ Partial Public Class VDMMain
                             If Path.GetExtension(CurrentViewFileName) = Language.vdmTran(376563) Then
                                 Dim converter = New CrystalConverter()
                                 Dim result As ConversionResult = converter.Convert(OpenFileDialog1.FileName)
+                                Dim converted As Boolean = True
                                 Try
                                     Dim rptSQLEditor1 As New VDMYesNoMessageBox
                                     rptSQLEditor1.LabelControl1.Text = Language.vdmTran(376572)
@@ -112,7 +113,7 @@ Partial Public Class VDMMain
                                                 Dim di As IO.DirectoryInfo = IO.Directory.CreateDirectory(m.AppData & Language.vdmTran(376663))
                                             End If
 
-                                            Dim launchPoint As New Process
+                                            Using launchPoint As New Process
                                             launchPoint.StartInfo.FileName = Language.vdmTran(16194) & Application.StartupPath & Language.vdmTran(376694)
                                             ' The login ID is part of the output path so each
                                             ' login gets its own file. ReadViewLoadArray and the
@@ -125,20 +126,24 @@ Partial Public Class VDMMain
                                             ' timeout, so a converter that never exits freezes the
                                             ' form.
                                             launchPoint.WaitForExit()
+                                            End Using
                                             ReadViewLoadArray()
                                             ' Deletes a file under the same per-login path once
                                             ' loading is done. If that file is missing, Kill
-                                            ' throws and the Catch below swallows it.
+                                            ' throws and the Catch below reports it.
                                             Kill(m.AppData & Language.vdmTran(376761) & CStr(myConnectInfo.CurrentLoginID) & Language.vdmTran(96570))
                                     End Select
                                 Catch ex As Exception
-                                    ' do nothing
+                                    converted = False
+                                    XtraMessageBox.Show(ex.Message)
                                 End Try
-                                ' This runs whether the user confirmed, declined, or the
-                                ' conversion threw. CurrentViewFileName always takes the tool's
+                                ' This runs whether the user confirmed or declined, unless the
+                                ' conversion threw. CurrentViewFileName then takes the tool's
                                 ' own extension before LoadView.
-                                CurrentViewFileName = System.IO.Path.ChangeExtension(CurrentViewFileName, Language.vdmTran(84259))
-                                LoadView()
+                                If converted Then
+                                    CurrentViewFileName = System.IO.Path.ChangeExtension(CurrentViewFileName, Language.vdmTran(84259))
+                                    LoadView()
+                                End If
                             Else
                                 OpenView(CurrentViewFileName, False)
                                 ' Only views opened directly are counted. Converted views do not
@@ -167,6 +172,7 @@ Partial Public Class VDMMain
                         If Path.GetExtension(CurrentViewFileName) = Language.vdmTran(376563) Then
                             Dim converter = New CrystalConverter()
                             Dim result As ConversionResult = converter.Convert(OpenFileDialog1.FileName)
+                            Dim converted As Boolean = True
                             Try
                                 Dim rptSQLEditor1 As New VDMYesNoMessageBox
                                 rptSQLEditor1.LabelControl1.Text = Language.vdmTran(376572)
@@ -178,19 +184,23 @@ Partial Public Class VDMMain
                                             Dim di As IO.DirectoryInfo = IO.Directory.CreateDirectory(m.AppData & Language.vdmTran(376663))
                                         End If
 
-                                        Dim launchPoint As New Process
+                                        Using launchPoint As New Process
                                         launchPoint.StartInfo.FileName = Language.vdmTran(16194) & Application.StartupPath & Language.vdmTran(376694)
                                         launchPoint.StartInfo.Arguments = Language.vdmTran(376733) & CurrentViewFileName & Language.vdmTran(376744) & m.AppData & Language.vdmTran(376761) & CStr(myConnectInfo.CurrentLoginID) & Language.vdmTran(376800)
                                         Dim x As Boolean = (launchPoint.Start())
                                         launchPoint.WaitForExit()
+                                        End Using
                                         ReadViewLoadArray()
                                         Kill(m.AppData & Language.vdmTran(376761) & CStr(myConnectInfo.CurrentLoginID) & Language.vdmTran(96570))
                                 End Select
                             Catch ex As Exception
-                                ' do nothing
+                                converted = False
+                                XtraMessageBox.Show(ex.Message)
                             End Try
-                            CurrentViewFileName = System.IO.Path.ChangeExtension(CurrentViewFileName, Language.vdmTran(84259))
-                            LoadView()
+                            If converted Then
+                                CurrentViewFileName = System.IO.Path.ChangeExtension(CurrentViewFileName, Language.vdmTran(84259))
+                                LoadView()
+                            End If
                         Else
                             OpenView(CurrentViewFileName, False)
                             VDMUsageInfo.ViewsOpened += 1
@@ -219,6 +229,7 @@ Partial Public Class VDMMain
                 If Path.GetExtension(CurrentViewFileName) = Language.vdmTran(376563) Then
                     Dim converter = New CrystalConverter()
                     Dim result As ConversionResult = converter.Convert(OpenFileDialog1.FileName)
+                    Dim converted As Boolean = True
                     Try
                         Dim rptSQLEditor1 As New VDMYesNoMessageBox
                         rptSQLEditor1.LabelControl1.Text = Language.vdmTran(376572)
@@ -230,22 +241,26 @@ Partial Public Class VDMMain
                                     Dim di As IO.DirectoryInfo = IO.Directory.CreateDirectory(m.AppData & Language.vdmTran(376663))
                                 End If
 
-                                Dim launchPoint As New Process
+                                Using launchPoint As New Process
                                 launchPoint.StartInfo.FileName = Language.vdmTran(16194) & Application.StartupPath & Language.vdmTran(376694)
                                 launchPoint.StartInfo.Arguments = Language.vdmTran(376733) & CurrentViewFileName & Language.vdmTran(376744) & m.AppData & Language.vdmTran(376761) & CStr(myConnectInfo.CurrentLoginID) & Language.vdmTran(376800)
                                 Dim x As Boolean = (launchPoint.Start())
                                 launchPoint.WaitForExit()
+                                End Using
 
                                 ReadViewLoadArray()
                                 Kill(m.AppData & Language.vdmTran(376761) & CStr(myConnectInfo.CurrentLoginID) & Language.vdmTran(96570))
                         End Select
                     Catch ex As Exception
-                        ' do nothing
+                        converted = False
+                        XtraMessageBox.Show(ex.Message)
                     End Try
 
 
-                    CurrentViewFileName = System.IO.Path.ChangeExtension(CurrentViewFileName, Language.vdmTran(84259))
-                    LoadView()
+                    If converted Then
+                        CurrentViewFileName = System.IO.Path.ChangeExtension(CurrentViewFileName, Language.vdmTran(84259))
+                        LoadView()
+                    End If
                 Else
 
                     OpenView(CurrentViewFileName, False)
