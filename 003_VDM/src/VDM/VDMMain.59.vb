@@ -230,12 +230,12 @@ Partial Public Class VDMMain
                 Dim dtGridData As New DataTable
                 Dim dtGridSummary As New DataTable
 
-                ' A failure while reading the results grid is swallowed, which leaves MsDs without
-                ' a Results table; the summary is still added and handed to the chart.
+                ' A failure while reading the results grid is logged and otherwise ignored, which
+                ' leaves MsDs without a Results table; the summary is still added and handed to the chart.
                 Try
                     If TypeOf dvgReportResults.DataSource Is DataView Then
                         Dim dt As DataTable = dvgReportResults.DataSource.Table
-                        dtGridData = dt.Clone
+                        dtGridData = dt.Copy
                     Else
                         dtGridData = DirectCast(dvgReportResults.DataSource, DataTable)
                     End If
@@ -245,6 +245,7 @@ Partial Public Class VDMMain
                     ' grid's table may already be in one; adding it directly would throw.
                     MsDs.Tables.Add(dtGridData.Copy)
                 Catch ex As Exception
+                    WriteLog(cRegKey, CurrentView.View.ViewName, "ReplaceConnections: " & ex.Message, False, "", "", 3109, ConnectionManager.ReturnConnection(ConnectionManager.SelectedConnection))
 
                 End Try
 
