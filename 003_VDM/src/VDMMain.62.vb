@@ -186,17 +186,17 @@ Partial Public Class VDMMain
                     GlobalVars.DVDetails = New DataView(GlobalVars.AppConnections.BindingTableFiltered)
 
                     GlobalVars.ChangesMade()
-                    ' In multi-database mode the "@VDMEX" node sits under the selected
-                    ' connection's node; otherwise it is looked up by itself. Its children are
+                    ' In multi-database mode the "@VDMEX" node sits under the node of the profile
+                    ' picked in the dialog; otherwise it is looked up by itself. Its children are
                     ' cleared and reloaded so the new expression appears.
-                    Dim fld As TreeListNode = tvFiles.FindNodeByFieldValue("Tables", GlobalVars.AppConnections.SelectedConnection)
+                    Dim fld As TreeListNode = tvFiles.FindNodeByFieldValue("Tables", SelectedProfile)
                     If GlobalVars.VDMSettings.MultipleDatabase Then
                         If fld IsNot Nothing Then
                             For z = 0 To fld.Nodes.Count - 1
                                 If fld.Nodes.Item(z).GetDisplayText(0) = "@VDMEX" Then
                                     Dim nd As TreeListNode = fld.Nodes.Item(z)
                                     nd.Nodes.Clear()
-                                    PopulateTables.UpdateLoadExpressions(GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection), nd)
+                                    PopulateTables.UpdateLoadExpressions(GlobalVars.AppConnections.ReturnConnection(SelectedProfile), nd)
                                     Exit For
                                 End If
                             Next
@@ -302,9 +302,10 @@ Partial Public Class VDMMain
             End If
 
         Catch ex As Exception
-            ' Export errors are only logged, with codes 3114 to 3122, one per button. Unlike
-            ' expression creation, no message is shown.
+            ' Export errors are logged with codes 3114 to 3122, one per button; this one is
+            ' also shown.
             GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Error exporting to XLSX (quick export). " & ex.Message, False, "Details", "Error", 3114, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection), Nothing)
+            XtraMessageBox.Show("Error exporting to XLSX. " & ex.Message)
         End Try
     End Sub
 

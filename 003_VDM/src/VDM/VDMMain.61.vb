@@ -202,14 +202,14 @@ Partial Public Class VDMMain
                     ' In multi-database mode the Expressions node sits under the selected
                     ' connection's node. Otherwise it is a top-level node. Its children are
                     ' cleared and reloaded so the new formula is listed.
-                    Dim node As TreeListNode = tvFiles.FindNodeByFieldValue("0", VDMDatabaseProfiles.SelectedConnection)
+                    Dim node As TreeListNode = tvFiles.FindNodeByFieldValue("0", cSelectedConnection)
                     If MultipleDatabase Then
                         If node IsNot Nothing Then
                             For i As Integer = 0 To node.Nodes.Count - 1
                                 If (node.Nodes(i).GetDisplayText(0) = "Expressions") Then
                                     Dim currNode As TreeListNode = node.Nodes(i)
                                     currNode.Nodes.Clear()
-                                    TvFilesLoadUserExpressions(VDMDatabaseProfiles.ReturnConnection(VDMDatabaseProfiles.SelectedConnection), currNode)
+                                    TvFilesLoadUserExpressions(VDMDatabaseProfiles.ReturnConnection(cSelectedConnection), currNode)
                                     Exit For
                                 End If
 
@@ -310,6 +310,7 @@ Partial Public Class VDMMain
             End If
         Catch ex As Exception
             VDMViews.WriteErrorFile(mLogFile, VDMMasterView.View.ViewName, "An error occurred when attempting to export results to excel. " & ex.Message, False, "Results", "ELMETIX: Error in modResultsLayout.vb: Class:btnExportDetailsXLSX.Property:Select.ButtonClicked", 3114, VDMDatabaseProfiles.ReturnConnection(VDMDatabaseProfiles.SelectedConnection))
+            Dim D = DevExpress.XtraEditors.XtraMessageBox.Show("An error occurred when attempting to export results to excel. " & ex.Message)
         End Try
     End Sub
 
