@@ -416,6 +416,7 @@ Partial Public Class VDMMain
             dvgReportResults.Focus()
         Catch ex As Exception
             WriteLog(ProcessID, RunInfo.View.ViewName, "Error editing expression. " & ex.Message,,, "Error", 3129, AppConnections.ReturnConnection(AppConnections.SelectedConnection))
+            XtraMessageBox.Show("The expression could not be edited: " & ex.Message)
         End Try
     End Sub
 

@@ -286,9 +286,10 @@ Partial Public Class VDMMain
                 End If
             End If
         Catch ex As Exception
-            ' Failures are logged under code 3131 with no message to the user. The grid is still
+            ' Failures are logged under code 3131 and shown to the user. The grid is still
             ' refreshed below.
             WriteLog(ProcessID, RunInfo.View.ViewName, "Error editing Expression. " & ex.Message, False, , "Error", 3131, AppConnections.ReturnConnection(AppConnections.SelectedConnection))
+            XtraMessageBox.Show("The expression could not be edited: " & ex.Message)
         End Try
 
         DvgSummaryView.RefreshData()

@@ -281,8 +281,9 @@ Partial Public Class VDMMain
                 Response = XtraMessageBox.Show("You are not not allowed to edit the underlying query expression")
             End If
         Catch ex As Exception
-            ' Any failure is logged, not shown to the user, and the grid is still refreshed below.
+            ' Any failure is logged and shown to the user, and the grid is still refreshed below.
             LogEvents(MessageLogLocation, ViewManager.View.ViewName, "D110 - Error on edit expression" & ex.Message, False, , , 3131, g_DevConnections.ReturnConnection(g_DevConnections.SelectedConnection))
+            XtraMessageBox.Show("The expression could not be edited: " & ex.Message)
         End Try
         ' This runs whether or not the edit succeeded.
         DvgSummaryView.RefreshData()
