@@ -449,10 +449,10 @@ Partial Public Class VDMMain
                 Dim idx As Integer = 0
                 For Each dtrrow As DataRow In AppConnections.BindingTableFiltered.Rows
 
-                    ' The grid row handle idx is paired with the table row at the same position.
-                    ' The copied values line up only while the grid shows the rows in table order.
+                    ' The grid's data source row idx is paired with the table row at the same
+                    ' position, whatever the grid's sorting, grouping or filtering.
                     ' The new column was added last, so Count - 1 addresses it.
-                    dtrrow(AppConnections.BindingTableFiltered.Columns.Count - 1) = DvgReportResultsColumnView.GetRowCellValue(idx, DvgReportResultsColumnView.Columns(SelectedColumnName))
+                    dtrrow(AppConnections.BindingTableFiltered.Columns.Count - 1) = DvgReportResultsColumnView.GetListSourceRowCellValue(idx, DvgReportResultsColumnView.Columns(SelectedColumnName))
 
                     idx += 1
                 Next

@@ -289,6 +289,13 @@ Namespace DevExpress.XtraGrid.Views.Base
             Return CellValue(GetRow(rowHandle), fieldName)
         End Function
 
+        ' By data source row index, whatever the view's sorting, grouping and filter.
+        Public Function GetListSourceRowCellValue(listSourceRowIndex As Integer, column As GridColumn) As Object
+            Dim src = SourceList()
+            If column Is Nothing OrElse listSourceRowIndex < 0 OrElse listSourceRowIndex >= src.Count Then Return Nothing
+            Return CellValue(src(listSourceRowIndex), column.FieldName)
+        End Function
+
         Friend Function CellValue(row As Object, fieldName As String) As Object
             Dim col = Columns.ColumnByFieldName(fieldName)
             If row IsNot Nothing AndAlso col IsNot Nothing AndAlso col.UnboundType <> UnboundColumnType.Bound AndAlso col.UnboundExpression <> "" Then

@@ -266,10 +266,10 @@ Partial Public Class VDMMain
                 Dim row As DataRow
                 Dim VDMRowCounter As Integer = 0
                 For Each row In CaldaliaObjects.VDMBindingSource.BindingTableFiltered.Rows
-                    ' The value goes into the last column, which is the one just added. Row handle
-                    ' i in the grid is read into table row i, so both must list rows in the same
-                    ' order.
-                    row(CaldaliaObjects.VDMBindingSource.BindingTableFiltered.Columns.Count - 1) = CaldaliaObjects.DvgReportResultsColumnView.GetRowCellValue(VDMRowCounter, CaldaliaObjects.DvgReportResultsColumnView.Columns(CurrentColumn))
+                    ' The value goes into the last column, which is the one just added. Data source
+                    ' row i in the grid is read into table row i, whatever the grid's sorting,
+                    ' grouping or filtering.
+                    row(CaldaliaObjects.VDMBindingSource.BindingTableFiltered.Columns.Count - 1) = CaldaliaObjects.DvgReportResultsColumnView.GetListSourceRowCellValue(VDMRowCounter, CaldaliaObjects.DvgReportResultsColumnView.Columns(CurrentColumn))
                     VDMRowCounter = VDMRowCounter + 1
                 Next
 
