@@ -306,8 +306,10 @@ Partial Public Class VDMMain
         PivotField.Width = 50 * GlobalVars.widthscale
         pvtDetails.Fields.Add(PivotField)
         ' The field is added before the editor opens, so the expression is edited on a field that
-        ' is already part of the pivot.
+        ' is already part of the pivot. An empty expression after the editor closes counts as
+        ' cancel, and the field is removed again.
         pvtDetails.ShowUnboundExpressionEditor(PivotField)
+        If PivotField.UnboundExpression = "" Then pvtDetails.Fields.Remove(PivotField)
 
     End Sub
 

@@ -262,9 +262,10 @@ Partial Public Class VDMMain
         ' The width is scaled for display density. For example, a ScaleFactor of 1.5 gives 75.
         newfield.Width = 50 * ScaleFactor
         pvtDetails.Fields.Add(newfield)
-        ' The field is added before the editor opens, and the dialog result is not checked, so the
-        ' field stays even when the editor is cancelled.
+        ' The field is added before the editor opens, and it is removed again when the editor is
+        ' cancelled.
         Dim b As Boolean = pvtDetails.ShowUnboundExpressionEditor(newfield)
+        If Not b Then pvtDetails.Fields.Remove(newfield)
 
     End Sub
 
@@ -296,7 +297,7 @@ Partial Public Class VDMMain
             End If
 
         Catch ex As Exception
-
+            MsgBox("Error Reloading Pivot Fields " & ex.Message)
         End Try
     End Sub
 
