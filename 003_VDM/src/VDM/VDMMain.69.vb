@@ -109,7 +109,7 @@ Partial Public Class VDMMain
             iOpen.Hint = "Open a View"
             iSave.Hint = "Save this View"
             iSaveAs.Hint = "Save this View with a new name"
-            ResetToolStripMenuItem.Hint = "Close Current View And Clear Selections" & AppInfo.ViewFilter
+            ResetToolStripMenuItem.Hint = "Close Current View And Clear Selections"
             btnSearch.Caption = "Initiate Search"
             TogglePage("Query")
             ToggleNav()
@@ -205,6 +205,7 @@ Partial Public Class VDMMain
                             If VizFileResult = DialogResult.Cancel Then
                                 AppInfo.SaveCancel = True
                             Else
+                                AppInfo.VizFile = AppInfo.ViewFile
 
 
                                 ' Option Compare Text already makes this comparison
