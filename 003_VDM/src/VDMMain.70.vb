@@ -153,10 +153,15 @@ Partial Public Class VDMMain
             For t As Integer = 0 To GlobalVars.RunInfo.View.VDMSourceTables.Count - 1
                 For Each o As VDMTableLink In GlobalVars.RunInfo.View.VDMSourceTables(t).Links
                     Dim myPen1 As New Pen(Brushes.Black, LinkingLineWidth(False))
+                    Dim DefaultPen As Pen = myPen1
                     ' Controls are looked up by name: the table panel, then its fourth child
-                    ' control, then the field label.
-                    StartControl = PanelLinking.Controls.Item(o.SourceTable).Controls.Item(3).Controls.Item(o.SourceField)
-                    EndControl = PanelLinking.Controls.Item(o.DestinationTable).Controls.Item(3).Controls.Item(o.DestinationField)
+                    ' control, then the field label. A link whose table is missing is skipped.
+                    StartControl = Nothing
+                    EndControl = Nothing
+                    If PanelLinking.Controls.ContainsKey(o.SourceTable) AndAlso PanelLinking.Controls.ContainsKey(o.DestinationTable) Then
+                        StartControl = PanelLinking.Controls.Item(o.SourceTable).Controls.Item(3).Controls.Item(o.SourceField)
+                        EndControl = PanelLinking.Controls.Item(o.DestinationTable).Controls.Item(3).Controls.Item(o.DestinationField)
+                    End If
 
                     If StartControl IsNot Nothing And EndControl IsNot Nothing Then
                         ApplyLinkingFieldColors(CType(StartControl, LabelControl), LinkingFieldLinkedBackColor(), LinkingFieldHoverForeColor())
@@ -209,6 +214,7 @@ Partial Public Class VDMMain
                             Dim pathVDM As New Drawing2D.GraphicsPath
                             pathVDM.AddLines(pa)
                             ' A new path replaces the link's path on every paint.
+                            If o.Path IsNot Nothing Then o.Path.Dispose()
                             o.Path = pathVDM
                             If SelectedLink IsNot Nothing Then
                                 ' o.Path was just replaced, so this reference test holds only when
@@ -266,6 +272,7 @@ Partial Public Class VDMMain
                             pa = {temp, PointFrom, PointTo, temp1}
                             Dim pathVDM As New Drawing2D.GraphicsPath
                             pathVDM.AddLines(pa)
+                            If o.Path IsNot Nothing Then o.Path.Dispose()
                             o.Path = pathVDM
                             If SelectedLink IsNot Nothing Then
                                 If SelectedLink.Path Is o.Path Then
@@ -303,6 +310,8 @@ Partial Public Class VDMMain
                             End If
                         End If
                     End If
+                    If myPen1 IsNot DefaultPen Then myPen1.Dispose()
+                    DefaultPen.Dispose()
                 Next
             Next
             ' Runs only when every link drew. Any exception ends the paint silently, leaving later

@@ -71,8 +71,12 @@ Partial Public Class VDMMain
 
                     ' Each table control keeps its field controls in its fourth child, looked up
                     ' by field name.
-                    SourceControl = PanelLinking.Controls(UIlink.SourceTable).Controls(3).Controls(UIlink.SourceField)
-                    TargetControl = PanelLinking.Controls(UIlink.DestinationTable).Controls(3).Controls(UIlink.DestinationField)
+                    SourceControl = Nothing
+                    TargetControl = Nothing
+                    If PanelLinking.Controls.ContainsKey(UIlink.SourceTable) AndAlso PanelLinking.Controls.ContainsKey(UIlink.DestinationTable) Then
+                        SourceControl = PanelLinking.Controls(UIlink.SourceTable).Controls(3).Controls(UIlink.SourceField)
+                        TargetControl = PanelLinking.Controls(UIlink.DestinationTable).Controls(3).Controls(UIlink.DestinationField)
+                    End If
 
                     If Not SourceControl Is Nothing And Not TargetControl Is Nothing Then
                         SourceControl.BackColor = Color.LightSteelBlue
@@ -135,18 +139,21 @@ Partial Public Class VDMMain
                         graphicsPath.AddLines(pts)
                         ' The path is stored on the link, so the identity check below matches only
                         ' when LinkUI is this same link object.
+                        If UIlink.Path IsNot Nothing Then UIlink.Path.Dispose()
                         UIlink.Path = graphicsPath
 
                         If Not LinkUI Is Nothing Then
                             If LinkUI.Path Is UIlink.Path Then
                                 ' The selected link is drawn blue and one unit wider, whatever its
                                 ' join type.
+                                previousChildBorder.Dispose()
                                 previousChildBorder = New Pen(Brushes.Blue, 6 * pixel)
 
                                 previousChildBorder.SetLineCap(Drawing2D.LineCap.NoAnchor, Drawing2D.LineCap.ArrowAnchor, Drawing2D.DashCap.Flat)
                                 previousChildBorder.LineJoin = Drawing2D.LineJoin.Round
                                 e.Graphics.DrawPath(previousChildBorder, LinkUI.Path)
                             Else
+                                previousChildBorder.Dispose()
                                 Select Case UIlink.Type
                                     Case "=" : previousChildBorder = New Pen(Brushes.Black, 5 * pixel)
                                     Case "<" : previousChildBorder = New Pen(Brushes.Orange, 5 * pixel)
@@ -154,6 +161,7 @@ Partial Public Class VDMMain
                                     Case "<>" : previousChildBorder = New Pen(Brushes.Green, 5 * pixel)
                                     Case "<="
                                         previousChildBorder = New Pen(Brushes.Purple, 5 * pixel)
+                                    Case Else : previousChildBorder = New Pen(Brushes.Black, 5 * pixel)
 
                                 End Select
                                 previousChildBorder.SetLineCap(Drawing2D.LineCap.NoAnchor, Drawing2D.LineCap.ArrowAnchor, Drawing2D.DashCap.Flat)
@@ -163,6 +171,7 @@ Partial Public Class VDMMain
                             End If
                         Else
 
+                            previousChildBorder.Dispose()
                             Select Case UIlink.Type
                                 Case "=" : previousChildBorder = New Pen(Brushes.Black, 5 * pixel)
                                 Case "<" : previousChildBorder = New Pen(Brushes.Orange, 5 * pixel)
@@ -170,6 +179,7 @@ Partial Public Class VDMMain
                                 Case "<>" : previousChildBorder = New Pen(Brushes.Green, 5 * pixel)
                                 Case "<="
                                     previousChildBorder = New Pen(Brushes.Purple, 5 * pixel)
+                                Case Else : previousChildBorder = New Pen(Brushes.Black, 5 * pixel)
 
                             End Select
                             previousChildBorder.SetLineCap(Drawing2D.LineCap.NoAnchor, Drawing2D.LineCap.ArrowAnchor, Drawing2D.DashCap.Flat)
@@ -177,6 +187,7 @@ Partial Public Class VDMMain
                             e.Graphics.DrawPath(previousChildBorder, UIlink.Path)
                         End If
                     End If
+                    previousChildBorder.Dispose()
 
                 Next
             Next
