@@ -448,9 +448,9 @@ Partial Public Class VDMMain
                     Else
 
                         ' Without a .VDM suffix the path is the name up to its last underscore,
-                        ' e.g. "Sales_2" gives "Sales". Such names must contain an underscore;
-                        ' otherwise Substring throws and the load stops at the outer handler.
+                        ' e.g. "Sales_2" gives "Sales". A name with no underscore is its own path.
                         Dim i As Integer = GlobalVars.CurrentVoVBuilder.VoVJobs(t).ViewName.LastIndexOf("_")
+                        If i < 0 Then i = GlobalVars.CurrentVoVBuilder.VoVJobs(t).ViewName.Length
                         GlobalVars.CurrentVoVBuilder.VoVJobs(t).VoVViewSettings.ViewPath = GlobalVars.CurrentVoVBuilder.VoVJobs(t).ViewName.Substring(0, i)
                     End If
                     GlobalVars.CurrentVoVBuilder.VoVJobs(t).VoVViewSettings.ViewName = GlobalVars.CurrentVoVBuilder.VoVJobs(t).ViewName

@@ -58,10 +58,9 @@ Partial Public Class VDMMain
                         Else
                             ' When ViewName does not end in .vdm, the path is everything before
                             ' the last underscore. For example, "C:\Views\Sales.vdm_1" gives
-                            ' "C:\Views\Sales.vdm". A name with no underscore makes LastIndexOf
-                            ' return -1 and Substring throw, and the outer Catch then logs error
-                            ' 6151 without showing a message.
+                            ' "C:\Views\Sales.vdm". A name with no underscore is its own path.
                             Dim index = SelectedView.ViewName.LastIndexOf("_")
+                            If index < 0 Then index = SelectedView.ViewName.Length
                             SelectedView.VoVViewSettings.ViewPath = SelectedView.ViewName.Substring(0, index)
                         End If
                         SelectedView.VoVViewSettings.ViewName = SelectedView.ViewName

@@ -44,10 +44,9 @@ Partial Public Class VDMMain
                         gVDMOutput.VoVJobs(x).VoVViewSettings.ViewPath = gVDMOutput.VoVJobs(x).ViewName
                     Else
                         ' This keeps the folder without its trailing backslash, so
-                        ' "C:\Views\Sales.vw" gives "C:\Views". A name with no backslash makes
-                        ' Substring throw, and the outer Catch then ends the loop for all
-                        ' remaining jobs.
-                        Dim len As Int32 = gVDMOutput.VoVJobs(x).ViewName.LastIndexOf("\")
+                        ' "C:\Views\Sales.vw" gives "C:\Views". A name with no backslash gives
+                        ' an empty path.
+                        Dim len As Int32 = Math.Max(gVDMOutput.VoVJobs(x).ViewName.LastIndexOf("\"), 0)
                         gVDMOutput.VoVJobs(x).VoVViewSettings.ViewPath = gVDMOutput.VoVJobs(x).ViewName.Substring(0, len)
                     End If
 
@@ -197,10 +196,10 @@ Partial Public Class VDMMain
         PopulateArrayTransformationFields()
         If arrTransformationFields.Count > 0 Then
 
+            txtSQLAdvancedDetails.Text = ""
             For i As Integer = 0 To arrTransformationFields.Count - 1
 
-                ' Each field is appended after whatever the editor already holds, followed by a
-                ' blank line.
+                ' Each field is appended to the cleared editor, followed by a blank line.
                 txtSQLAdvancedDetails.Text = txtSQLAdvancedDetails.Text & arrTransformationFields.Item(i) & vbCrLf & vbCrLf
 
             Next
