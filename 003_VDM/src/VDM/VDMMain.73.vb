@@ -221,7 +221,8 @@ Partial Public Class VDMMain
 
             ' Any text payload passes the check above, so the payload must be the index string
             ' sent from MouseMove for this conversion to give a list index.
-            Dim draggedIndex As Integer = CType(e.Data.GetData(DataFormats.Text), Integer)
+            Dim draggedIndex As Integer
+            If Not Integer.TryParse(CStr(e.Data.GetData(DataFormats.Text)), draggedIndex) Then Exit Sub
             Dim dropPoint As Point = lstJobNames.PointToClient(New Point(e.X, e.Y))
             Dim targetIndex As Integer = lstJobNames.IndexFromPoint(dropPoint)
 
