@@ -93,6 +93,7 @@ Partial Public Class VDMMain
                                 'user changed mind about closing the form.
                                 vdmViewRecord.iCancel = True
                             Else
+                                vdmViewRecord.cSavedFileName = vdmViewRecord.ViewCaption
                                 If Path.GetExtension(vdmViewRecord.ViewCaption).ToUpper = ".VWX" Then
                                     myViewStaticFunctions.iJoinDesignTables(vdmViewRecord.DesignControl.View)
                                 Else
