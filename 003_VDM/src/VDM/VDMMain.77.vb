@@ -50,7 +50,7 @@ Partial Public Class VDMMain
                 SaveWithData = True
                 ViewForms.SaveView(ReportFiles.View)
                 SaveWithData = False
-            ElseIf Path.GetExtension(FileNameForSave).ToUpper = SchemaFileType Then
+            ElseIf Path.GetExtension(SelectedConnection).ToUpper = SchemaFileType Then
                 ViewForms.SaveSQLView(ReportFiles.ReturnView, False)
             End If
 
@@ -264,7 +264,7 @@ Partial Public Class VDMMain
         Try
             DvgReportResultsColumnView = dvgReportResults.MainView
 
-            DvgReportResultsColumnView.Columns(ncolumnToAggregateText).DisplayFormat.FormatType = DevExpress.Utils.FormatType.DateTime
+            DvgReportResultsColumnView.Columns(ncolumnToAggregateText).DisplayFormat.FormatType = DevExpress.Utils.FormatType.Numeric
             DvgReportResultsColumnView.Columns(ncolumnToAggregateText).DisplayFormat.FormatString = rm.GetString("str548")
             DvgReportResultsColumnView.Columns(ncolumnToAggregateText).AppearanceCell.TextOptions.HAlignment = HorzAlignment.Far
             SetControlGridViewClearMenu(rm.GetString("str209"), rm.GetString("str549"))
