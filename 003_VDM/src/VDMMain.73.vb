@@ -436,6 +436,7 @@ Partial Public Class VDMMain
             If message.Response = "Yes" Then
                 VDMInitiateSearch()
             End If
+            message.Dispose()
 
             NavBarMain.SelectedItem = NavBarItemView
         End If

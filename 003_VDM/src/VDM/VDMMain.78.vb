@@ -57,10 +57,14 @@ Partial Public Class VDMMain
                 Exit Sub
             End If
 
+            ThisView.Version = New Version(Application.ProductVersion)
+
+            If ThisView.ViewName = "" Then ThisView.ViewName = AppGlobals.Session.ViewFilePath
+
             ' Option Compare Text already makes this comparison case-insensitive.
             If IO.Path.GetExtension(AppGlobals.Session.ViewFilePath).ToUpper = AppGlobals.StringStore.GetString(34148) Then
                 AppGlobals.ViewFiles.WriteXMLView(AppGlobals.Session.ViewDesigner.View)
-            ElseIf IO.Path.GetExtension(AppGlobals.Session.LayoutFilePath).ToUpper = AppGlobals.StringStore.GetString(83557) Then
+            ElseIf IO.Path.GetExtension(AppGlobals.Session.ViewFilePath).ToUpper = AppGlobals.StringStore.GetString(83557) Then
                 AppGlobals.ViewFiles.WriteXMLReportLayout(AppGlobals.Session.ViewDesigner.ReturnView, False)
             End If
             AppGlobals.Session.Modified = False
@@ -68,16 +72,15 @@ Partial Public Class VDMMain
             Me.Text = GetFormText(AppGlobals.Session.ViewFilePath)
 
             AppGlobals.Session.Usage.ViewsSaved += 1
-            ThisView.Version = New Version(Application.ProductVersion)
-
-            If ThisView.ViewName = "" Then ThisView.ViewName = AppGlobals.Session.ViewFilePath
             AppGlobals.Project.Forms.Visualize.Show()
         Else
             Dim YesNoDialog As New VDMYesNoMessageBox
             YesNoDialog.LabelControl1.Text = AppGlobals.StringStore.GetString(380349)
             YesNoDialog.YesNoType = AppGlobals.StringStore.GetString(380667)
             YesNoDialog.ShowDialog()
-            If YesNoDialog.Response = AppGlobals.StringStore.GetString(9300) Then
+            Dim YesNoResponse = YesNoDialog.Response
+            YesNoDialog.Dispose()
+            If YesNoResponse = AppGlobals.StringStore.GetString(9300) Then
                 VDMInitiateSearch()
             End If
             NavBarMain.SelectedItem = NavBarItemView
