@@ -249,7 +249,7 @@ Partial Public Class VDMMain
                                                 Next
                                                 GlobalVars.RunInfo.ServiceApmnts.Add(appt)
                                             Else
-                                                Dim patternRunningTimes As List(Of DateTime) = SchedulerCustomFieldReader.ReadCustomField(Of List(Of DateTime))(appt.CustomFields("RunningFromService"))
+                                                Dim patternRunningTimes As List(Of DateTime) = SchedulerCustomFieldReader.ReadCustomField(Of List(Of DateTime))(appt.RecurrencePattern.CustomFields("RunningFromService"))
                                                 If patternRunningTimes Is Nothing Then
                                                     patternRunningTimes = New List(Of DateTime)
                                                 End If
@@ -285,6 +285,7 @@ Partial Public Class VDMMain
                                                                 If isRecurring Then
                                                                     queueJob.Job.ScheduleName = appt.RecurrencePattern.Subject
                                                                     queueJob.Schedule = appt.RecurrencePattern
+                                                                    queueJob.IsRecurrence = True
                                                                 Else
                                                                     queueJob.Job.ScheduleName = appt.Subject
                                                                     queueJob.Schedule = appt

@@ -273,7 +273,7 @@ Partial Public Class VDMMain
                                                 Next
                                                 vdmTaskThread.ServiceApmnts.Add(Schedule)
                                             Else
-                                                Dim LocReadsList As List(Of Date) = SchedulerInfo.ReadCustomField(Schedule.CustomFields(cReadSRead))
+                                                Dim LocReadsList As List(Of Date) = SchedulerInfo.ReadCustomField(Schedule.RecurrencePattern.CustomFields(cReadSRead))
                                                 If LocReadsList Is Nothing Then
                                                     LocReadsList = New List(Of Date)
                                                 End If
@@ -316,6 +316,7 @@ Partial Public Class VDMMain
                                                                         If RecurrenceFound Then
                                                                             SchedulerQueueJob.Job.ScheduleName = Schedule.RecurrencePattern.Subject
                                                                             SchedulerQueueJob.Schedule = Schedule.RecurrencePattern
+                                                                            SchedulerQueueJob.IsRecurrence = True
                                                                         Else
                                                                             SchedulerQueueJob.Job.ScheduleName = Schedule.Subject
                                                                             SchedulerQueueJob.Schedule = Schedule
