@@ -51,6 +51,7 @@ Partial Public Class VDMMain
                 End Select
             End If
         Catch ex As Exception
+            XtraMessageBox.Show("Filtering Error - " & ex.Message, "Filtering Error")
         End Try
     End Sub
     Private Sub BtnChartDesigner_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnChartDesigner.Click

@@ -73,6 +73,7 @@ Partial Public Class VDMMain
                 End If
             End If
         Catch ex As Exception
+            Dim response As DialogResult = XtraMessageBox.Show("Filtering Error - " & ex.Message, "Filtering Error")
         End Try
     End Sub
 
@@ -462,13 +463,13 @@ Partial Public Class VDMMain
                 chkDefaultGauges.Checked = False
                 chkDefaultMaps.Checked = False
                 chkDefaultVisualize.Checked = False
-                chkDefaultFinishedReporting.Checked = False
+                chkDefaultTotals.Checked = False
 
             Case "Totals"
                 chkDefaultDetails.Checked = False
                 chkDefaultSummary.Checked = False
                 chkDefaultPivot.Checked = False
-                chkDefaultTotals.Checked = False
+                chkDefaultCharting.Checked = False
                 chkDefaultGauges.Checked = False
                 chkDefaultMaps.Checked = False
                 chkDefaultVisualize.Checked = False
@@ -479,7 +480,7 @@ Partial Public Class VDMMain
                 chkDefaultSummary.Checked = False
                 chkDefaultPivot.Checked = False
                 chkDefaultTotals.Checked = False
-                chkDefaultCharting.Checked = False
+                chkDefaultGauges.Checked = False
                 chkDefaultMaps.Checked = False
                 chkDefaultVisualize.Checked = False
                 chkDefaultFinishedReporting.Checked = False
@@ -490,7 +491,7 @@ Partial Public Class VDMMain
                 chkDefaultPivot.Checked = False
                 chkDefaultTotals.Checked = False
                 chkDefaultCharting.Checked = False
-                chkDefaultGauges.Checked = False
+                chkDefaultMaps.Checked = False
                 chkDefaultVisualize.Checked = False
                 chkDefaultFinishedReporting.Checked = False
 
@@ -501,7 +502,7 @@ Partial Public Class VDMMain
                 chkDefaultTotals.Checked = False
                 chkDefaultCharting.Checked = False
                 chkDefaultGauges.Checked = False
-                chkDefaultMaps.Checked = False
+                chkDefaultVisualize.Checked = False
                 chkDefaultFinishedReporting.Checked = False
 
             Case "Visualize"
@@ -512,7 +513,7 @@ Partial Public Class VDMMain
                 chkDefaultCharting.Checked = False
                 chkDefaultGauges.Checked = False
                 chkDefaultMaps.Checked = False
-                chkDefaultVisualize.Checked = False
+                chkDefaultFinishedReporting.Checked = False
 
             Case "Reporting"
                 chkDefaultDetails.Checked = False
