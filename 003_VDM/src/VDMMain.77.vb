@@ -441,8 +441,8 @@ Partial Public Class VDMMain
 
                     Dim link1 As DevExpress.XtraPrinting.PrintableComponentLink = New DevExpress.XtraPrinting.PrintableComponentLink(ps)
                     link1.Component = Me.dvgReportResults
-                    link1.CreateDocument()
                     link1.Landscape = True
+                    link1.CreateDocument()
                     link1.ShowRibbonPreviewDialog(DevExpress.LookAndFeel.UserLookAndFeel.Default)
 
                     GlobalVars.CloseVDM = True

@@ -47,8 +47,8 @@ Partial Public Class VDMMain
                         ' tell that this is an automatic close.
                         Dim psDetails As New PrintingSystem()
                         Dim lnkDetails As New PrintableComponentLink(psDetails) With {.Component = dvgReportResults}
-                        lnkDetails.CreateDocument()
                         lnkDetails.Landscape = True
+                        lnkDetails.CreateDocument()
                         lnkDetails.ShowRibbonPreviewDialog(UserLookAndFeel.Default)
                         bAutoClose = True
                         Me.Close()
