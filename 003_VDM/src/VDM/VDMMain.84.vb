@@ -128,7 +128,7 @@ Partial Public Class VDMMain
         ' When the node for g_TableCode is hidden under a collapsed parent, its parent is scrolled
         ' to and focused instead.
         If g_TableCode <> "" Then
-            If tvAdvQueryFields.FindNodeByFieldValue("Table_Name", g_TableCode).Visible = False AndAlso Not tvAdvQueryFields.FindNodeByFieldValue("Table_Name", g_TableCode) Is Nothing Then
+            If Not tvAdvQueryFields.FindNodeByFieldValue("Table_Name", g_TableCode) Is Nothing AndAlso tvAdvQueryFields.FindNodeByFieldValue("Table_Name", g_TableCode).Visible = False Then
                 tvAdvQueryFields.TopVisibleNodeIndex = tvAdvQueryFields.GetVisibleIndexByNode(tvAdvQueryFields.FindNodeByFieldValue("Table_Name", g_TableCode).ParentNode)
                 tvAdvQueryFields.FocusedNode = tvAdvQueryFields.FindNodeByFieldValue("Table_Name", g_TableCode).ParentNode
             Else
@@ -164,7 +164,9 @@ Partial Public Class VDMMain
         ' name is appended to "VDM." to form the manifest resource name.
         Dim ai As Reflection.Assembly = Reflection.Assembly.GetExecutingAssembly()
         Using str As IO.Stream = ai.GetManifestResourceStream("VDM." & name)
-            Return Image.FromStream(str)
+            Using img As Image = Image.FromStream(str)
+                Return New Bitmap(img)
+            End Using
         End Using
     End Function
 
@@ -337,7 +339,8 @@ Partial Public Class VDMMain
             End If
 
         Catch ex As Exception
-
+            AutoCompeleteClientSelection = False
+            tvAdvQueryFields.Visible = False
         End Try
     End Sub
 End Class
