@@ -80,9 +80,8 @@ Partial Class VDMMain
     Private Sub txtSQLAdvancedDetails_KeyUp(sender As Object,
        e As System.Windows.Forms.KeyEventArgs) _
        Handles txtSQLAdvancedDetails.KeyUp
-        ' The number shown is the caret's character offset from the start of the document, so it
-        ' grows with every character and not once per line.
-        lblAdvQueryStatus.Text = "Ln:" & txtSQLAdvancedDetails.Document.CaretPosition.ToInt
+        ' The number shown is the 1-based index of the paragraph that holds the caret.
+        lblAdvQueryStatus.Text = "Ln:" & (txtSQLAdvancedDetails.Document.Paragraphs.Get(txtSQLAdvancedDetails.Document.CaretPosition).Index + 1)
     End Sub
 
     Private Sub btnAdvQueryUndo_ItemClick(sender As Object, e As ItemClickEventArgs) Handles btnAdvQueryUndo.ItemClick
@@ -163,6 +162,7 @@ Partial Class VDMMain
                     ' child node do nothing here.
                     If tvAdvQueryFields.Selection(0).ParentNode Is Nothing Then
                         If tvAdvQueryFields.Selection(0).Nodes.Count > 0 Then
+                            If e.KeyCode = Keys.Space Then e.SuppressKeyPress = True
 
                             If tvAdvQueryFields.Selection(0).Expanded = True Then
                                 tvAdvQueryFields.Selection(0).Expanded = False
@@ -263,10 +263,10 @@ Partial Class VDMMain
                                 tvAdvQueryFields.Visible = False
                                 ActiveControl = txtSQLAdvancedDetails
 
-                                ' Scrolls so the row whose index equals the focused node's Id is
-                                ' at the top. If FocusedNode is Nothing this throws and the empty
-                                ' Catch skips the button-state refresh.
-                                tvAdvQueryFields.TopVisibleNodeIndex = tvAdvQueryFields.FocusedNode.Id
+                                ' Scrolls so the focused node's visible row is at the top. If
+                                ' FocusedNode is Nothing this throws and the empty Catch skips the
+                                ' button-state refresh.
+                                tvAdvQueryFields.TopVisibleNodeIndex = tvAdvQueryFields.GetVisibleIndexByNode(tvAdvQueryFields.FocusedNode)
                             End If
 
                         End If
@@ -339,7 +339,7 @@ Partial Class VDMMain
                             tvAdvQueryFields.Visible = False
                             ActiveControl = txtSQLAdvancedDetails
 
-                            tvAdvQueryFields.TopVisibleNodeIndex = tvAdvQueryFields.FocusedNode.Id
+                            tvAdvQueryFields.TopVisibleNodeIndex = tvAdvQueryFields.GetVisibleIndexByNode(tvAdvQueryFields.FocusedNode)
                         End If
                     End If
                 End If
@@ -359,7 +359,7 @@ Partial Class VDMMain
                 ' Enter is suppressed so it does not reach KeyPress and get inserted into the SQL
                 ' as a line break. It has already toggled a root node above.
                 e.SuppressKeyPress = True
-                tvAdvQueryFields.TopVisibleNodeIndex = tvAdvQueryFields.FocusedNode.Id
+                tvAdvQueryFields.TopVisibleNodeIndex = tvAdvQueryFields.GetVisibleIndexByNode(tvAdvQueryFields.FocusedNode)
             End If
             ' Runs after every key in the tree, handled or not, unless an exception above skipped
             ' it.
@@ -411,8 +411,8 @@ Partial Class VDMMain
                         '*** GET LAST QUOTE IF EXISTS ***
                         regexResultDQ = txtSQLAdvancedDetails.Document.StartSearch(New Regex(Chr(34), RegexOptions.RightToLeft), documentRange)
 
-                        Dim strChr As String
-                        strChr = txtSQLAdvancedDetails.Document.GetText(txtSQLAdvancedDetails.Document.CreateRange(intCurrPos - 1, 1))
+                        Dim strChr As String = ""
+                        If intCurrPos > 0 Then strChr = txtSQLAdvancedDetails.Document.GetText(txtSQLAdvancedDetails.Document.CreateRange(intCurrPos - 1, 1))
 
                         ' Same rules as the period key path: insert at the caret after "(", or
                         ' after a quote that follows the last comma, otherwise replace the last
