@@ -147,7 +147,7 @@ Partial Public Class VDMMain
         Try
             Dim opField As DevExpress.XtraPivotGrid.PivotGridField = _PivotGridHitInfo.CellInfo.DataField
             opField.CellFormat.FormatType = DevExpress.Utils.FormatType.DateTime
-            opField.CellFormat.FormatString = FormatDateTime(Now, DateFormat.LongDate)
+            opField.CellFormat.FormatString = "D"
         Catch ex As Exception
         End Try
     End Sub
@@ -156,7 +156,7 @@ Partial Public Class VDMMain
         Try
             Dim opField As DevExpress.XtraPivotGrid.PivotGridField = _PivotGridHitInfo.CellInfo.DataField
             opField.CellFormat.FormatType = DevExpress.Utils.FormatType.DateTime
-            opField.CellFormat.FormatString = FormatDateTime(Now, DateFormat.ShortDate)
+            opField.CellFormat.FormatString = "d"
         Catch ex As Exception
         End Try
     End Sub
