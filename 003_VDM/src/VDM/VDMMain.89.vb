@@ -37,8 +37,8 @@ Partial Public Class VDMMain
         Dim listPosNotValidChar As List(Of Integer)
         Dim continueNode As Boolean
         Dim i As Integer
+        Dim temp As Boolean = False
         For i = 0 To TLFilter.Nodes.Count - 1
-            Dim temp As Boolean = False
             Dim selNode1 = TLFilter.Nodes(i)
             ' Column 3 holds the node type; a "B" type changes how textless nodes are handled
             ' below.
@@ -102,8 +102,8 @@ Partial Public Class VDMMain
 
                 End If
             Else
-                ' A textless "B" node in last position discards the whole criteria, not just this
-                ' node.
+                ' A textless node in last position discards the whole criteria, not just this
+                ' node, when it or an earlier node is of type "B".
                 If (selNodeType1 = "B" Or temp) And i = TLFilter.Nodes.Count - 1 Then 'node cuoi cung, du co hien thi hay ko
                     Return "" 'break out of function
                 Else
@@ -134,6 +134,7 @@ Partial Public Class VDMMain
         If listPosNotValidChar.Count > 0 Then
             For j = 0 To arrString.Count - 1
                 Dim temp1 As Integer = 0
+                continueNode = False
                 For k = 0 To listPosNotValidChar.Count - 1
                     If listPosNotValidChar(k) = j Then
                         continueNode = True
