@@ -171,9 +171,9 @@ Partial Public Class VDMMain
 
             If MeasureAggregate(CurrentMeasure) = "COUNT DISTINCT" Or MeasureAggregate(CurrentMeasure) = "COUNT NON-DISTINCT" Then
                 If CanOptimize Then
-                    CurrentFields = fd & "|" & MeasureAggregate(CurrentMeasure) & "|"
+                    CurrentFields = fd & "|" & MeasureAggregate(CurrentMeasure) & "|" & CurrentTable
                 Else
-                    CurrentFields = CleanAlias(rf.Field) & "|" & MeasureAggregate(CurrentMeasure) & "|"
+                    CurrentFields = CleanAlias(rf.Field) & "|" & MeasureAggregate(CurrentMeasure) & "|" & CurrentTable
                 End If
             Else
                 If (MeasureAggregate(CurrentMeasure) = "COUNT" Or MeasureAggregate(CurrentMeasure) = "COUNT DISTINCT") AndAlso PossibleCombinationDuplicate.Count > AppSettings.MaxListSize Then
