@@ -738,7 +738,7 @@ Partial Public Class VDMMain
 
             Count += 1
             If Node1.Nodes.Count > 0 Then
-                Count = Count + GetSubNodeCount(Node1)
+                Count = Count + GetSubNodeCount(Node1) - 1
             End If
         Next
 
@@ -746,8 +746,8 @@ Partial Public Class VDMMain
 
     End Function
     ''' <summary>
-    ''' Each top-level row node gets its own pivot group. Any failure silently ends the loop, and
-    ''' later nodes are not placed.
+    ''' Each top-level row node gets its own pivot group. A node whose field is not found is
+    ''' skipped; any other failure ends the loop with a message, and later nodes are not placed.
     ''' </summary>
     Private Sub GetRowGroupForPivot(ByVal Pivot As PivotGridControl)
         Try
@@ -769,12 +769,13 @@ Partial Public Class VDMMain
                     PF = Pivot.Fields(Field)
                     If PF Is Nothing Then
                         PF = Pivot.Fields(Field.ToUpper)
-                        PF.Caption = Field.ToUpper
+                        If PF IsNot Nothing Then PF.Caption = Field.ToUpper
                     Else
                         PF.Caption = Field
                     End If
 
                 End If
+                If PF Is Nothing Then Continue For
                 PF.Area = PivotArea.RowArea
                 Grp.Add(PF)
                 Pivot.Groups.Add(Grp)
@@ -788,7 +789,7 @@ Partial Public Class VDMMain
             Next
 
         Catch ex As Exception
-
+            DevExpress.XtraEditors.XtraMessageBox.Show(ex.Message)
         End Try
 
     End Sub
@@ -814,11 +815,12 @@ Partial Public Class VDMMain
                     PF = Pivot.Fields(Field)
                     If PF Is Nothing Then
                         PF = Pivot.Fields(Field.ToUpper)
-                        PF.Caption = Field.ToUpper
+                        If PF IsNot Nothing Then PF.Caption = Field.ToUpper
                     Else
                         PF.Caption = Field
                     End If
                 End If
+                If PF Is Nothing Then Continue For
                 PF.Area = PivotArea.ColumnArea
                 Grp.Add(PF)
                 Pivot.Groups.Add(Grp)
@@ -828,7 +830,7 @@ Partial Public Class VDMMain
                 End If
             Next
         Catch ex As Exception
-
+            DevExpress.XtraEditors.XtraMessageBox.Show(ex.Message)
         End Try
 
     End Sub

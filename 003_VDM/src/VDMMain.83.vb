@@ -29,10 +29,14 @@ Partial Public Class VDMMain
                 gridField = Pivot.Fields.Item(NewNodeValue)
                 If gridField Is Nothing Then
                     gridField = Pivot.Fields.Item(NewNodeValue.ToUpper)
-                    gridField.Caption = NewNodeValue.ToUpper
+                    If gridField IsNot Nothing Then gridField.Caption = NewNodeValue.ToUpper
                 Else
                     gridField.Caption = NewNodeValue
                 End If
+            End If
+            If gridField Is Nothing Then
+                If Node.Nodes.Count > 0 Then GetColumnGroupSubForPivot(Node.Nodes.Item(0), Pivot)
+                Exit Sub
             End If
 
             gridField.Area = PivotArea.ColumnArea
@@ -45,6 +49,7 @@ Partial Public Class VDMMain
                 GetColumnGroupSubForPivot(Node.Nodes.Item(0), Pivot)
             End If
         Catch ex As Exception
+            DevExpress.XtraEditors.XtraMessageBox.Show(ex.Message)
         End Try
     End Sub
     Private Sub GetRowGroupSubForPivot(Node As TreeListNode, Pivot As PivotGridControl)
@@ -54,14 +59,18 @@ Partial Public Class VDMMain
 
             Dim gridField As PivotGridField = Pivot.Fields.Item(nodeValue)
             If gridField Is Nothing Then gridField = Pivot.Fields.Item(nodeValue.ToUpper)
-            ' Unlike the column walk, there is no upper-case retry here, so an unmatched name
-            ' throws and is swallowed below.
+            ' Unlike the column walk, there is no upper-case retry here; an unmatched name places
+            ' no field at this level, and the walk goes on with the child.
             If gridField Is Nothing Then
                 Dim temp As String() = Split(Node.GetValue(1), ".")
                 nodeValue = temp(temp.Count - 1).Replace("]", "")
                 nodeValue = nodeValue.Replace("[", "")
                 gridField = Pivot.Fields.Item(nodeValue)
-                gridField.Caption = nodeValue
+                If gridField IsNot Nothing Then gridField.Caption = nodeValue
+            End If
+            If gridField Is Nothing Then
+                If Node.Nodes.Count > 0 Then GetRowGroupSubForPivot(Node.Nodes.Item(0), Pivot)
+                Exit Sub
             End If
             gridField.Area = PivotArea.RowArea
             Group.Add(gridField)
@@ -71,6 +80,7 @@ Partial Public Class VDMMain
                 GetRowGroupSubForPivot(Node.Nodes.Item(0), Pivot)
             End If
         Catch ex As Exception
+            DevExpress.XtraEditors.XtraMessageBox.Show(ex.Message)
         End Try
     End Sub
     Private Function GetDataGroupForPivot(Pivot As PivotGridControl) As PivotGridGroup

@@ -83,7 +83,7 @@ Partial Public Class VDMMain
         For Each childNode As TreeListNode In mnode.Nodes
             c = c + 1
             If childNode.Nodes.Count() > 0 Then
-                c = c + GetNodeCount(childNode)
+                c = c + GetNodeCount(childNode) - 1
             End If
         Next
         Return c
@@ -115,12 +115,13 @@ Partial Public Class VDMMain
                         p158 = p160.Fields.Item(tlc.ToUpper)
                         ' The caption is set only when the field was found through the caption
                         ' path, and it matches the name that succeeded.
-                        p158.Caption = tlc.ToUpper
+                        If p158 IsNot Nothing Then p158.Caption = tlc.ToUpper
                     Else
                         p158.Caption = tlc
                     End If
 
                 End If
+                If p158 Is Nothing Then Continue For
 
                 p158.Area = PivotArea.RowArea
                 Relation.Add(p158)
@@ -132,7 +133,7 @@ Partial Public Class VDMMain
             Next
 
         Catch ec As Exception
-
+            XtraMessageBox.Show(ec.Message)
         End Try
 
     End Sub
@@ -161,12 +162,13 @@ Partial Public Class VDMMain
                     p158 = p160.Fields.Item(tlc)
                     If p158 Is Nothing Then
                         p158 = p160.Fields.Item(tlc.ToUpper)
-                        p158.Caption = tlc.ToUpper
+                        If p158 IsNot Nothing Then p158.Caption = tlc.ToUpper
                     Else
                         p158.Caption = tlc
                     End If
 
                 End If
+                If p158 Is Nothing Then Continue For
 
                 p158.Area = PivotArea.ColumnArea
                 Relation.Add(p158)
@@ -179,7 +181,7 @@ Partial Public Class VDMMain
             Next
 
         Catch es As Exception
-
+            XtraMessageBox.Show(es.Message)
         End Try
 
     End Sub
@@ -203,10 +205,14 @@ Partial Public Class VDMMain
                 p158 = p160.Fields.Item(tlc)
                 If p158 Is Nothing Then
                     p158 = p160.Fields.Item(tlc.ToUpper)
-                    p158.Caption = tlc.ToUpper
+                    If p158 IsNot Nothing Then p158.Caption = tlc.ToUpper
                 Else
                     p158.Caption = tlc
                 End If
+            End If
+            If p158 Is Nothing Then
+                If mnode.Nodes.Count > 0 Then ColGroupNode(mnode.Nodes(0), p160)
+                Exit Sub
             End If
 
             p158.Area = PivotArea.ColumnArea
@@ -217,7 +223,7 @@ Partial Public Class VDMMain
                 ColGroupNode(mnode.Nodes(0), p160)
             End If
         Catch ex As Exception
-
+            XtraMessageBox.Show(ex.Message)
         End Try
 
     End Sub
@@ -241,10 +247,14 @@ Partial Public Class VDMMain
                 p158 = p160.Fields.Item(tlc)
                 If p158 Is Nothing Then
                     p158 = p160.Fields.Item(tlc.ToUpper)
-                    p158.Caption = tlc.ToUpper
+                    If p158 IsNot Nothing Then p158.Caption = tlc.ToUpper
                 Else
                     p158.Caption = tlc
                 End If
+            End If
+            If p158 Is Nothing Then
+                If mnode.Nodes.Count > 0 Then GroupNode(mnode.Nodes(0), p160)
+                Exit Sub
             End If
 
             p158.Area = PivotArea.RowArea
@@ -255,7 +265,7 @@ Partial Public Class VDMMain
                 GroupNode(mnode.Nodes(0), p160)
             End If
         Catch ex As Exception
-
+            XtraMessageBox.Show(ex.Message)
         End Try
 
     End Sub
@@ -283,8 +293,10 @@ Partial Public Class VDMMain
                         p158 = p160.Fields.Item(tlc)
                         ' The field found by caption is renamed to the column 0 value, so the
                         ' DataTable column lookup below uses that same name.
-                        p158.Name = fval
-                        p158.Caption = fval
+                        If p158 IsNot Nothing Then
+                            p158.Name = fval
+                            p158.Caption = fval
+                        End If
                     End If
                     If p158 Is Nothing Then
                         fval = "Measures paramters"
