@@ -108,7 +108,7 @@ Partial Public Class VDMMain
             Case ConditionType11
 
 
-                Return FormatCommaEntity(value, "IntComma_Entity")
+                Return FormatCommaEntity(value, "INTPCTCOMMA_ENTITY")
 
             Case ConditionType12
 
@@ -120,7 +120,7 @@ Partial Public Class VDMMain
 
             Case ConditionType14
 
-                Return FormatCommaEntity(value, "IntComma_Entity")
+                Return FormatCommaEntity(value, "INTPCTCOMMA_ENTITY")
 
 
             Case ConditionType15
@@ -148,11 +148,11 @@ Partial Public Class VDMMain
             Select Case entityType
                 Case "INTCOMMA_ENTITY"
                     entityValue = entityValue.Replace("，", "")
-                    Return "'" & entityValue.Replace("'", "") & ")"
+                    Return "'" & entityValue.Replace("'", "") & "'"
                 Case "PCTCOMMA_ENTITY"
                     entityValue = entityValue.Replace("，", "")
-                    Return "PCTCOMMA(" & entityValue.Replace("'", "") & "'"
-                Case "IntComma_Entity"
+                    Return "PCTCOMMA(" & entityValue.Replace("'", "") & ")"
+                Case "INTPCTCOMMA_ENTITY"
                     entityValue = entityValue.Replace("，", "")
                     Return "PCTCOMMA(" & entityValue.Replace("'", "") & ")"
                 Case Else
@@ -178,7 +178,7 @@ Partial Public Class VDMMain
                             Return fieldValue
                         End If
                         ValueDate = Value
-                        Return """" & ValueDate.Date.ToString("M/d/yyyy") & """"
+                        Return """" & ValueDate.Date.ToString("M/d/yyyy", Globalization.CultureInfo.InvariantCulture) & """"
                     Else
                         Return """" & fieldValue.Replace("""", "") & """"
                     End If
@@ -192,7 +192,7 @@ Partial Public Class VDMMain
                             Return fieldValue
                         End If
                         ValueDate = date1
-                        Return "'" & ValueDate.Date.ToString("M/d/yyyy") & "'"
+                        Return "'" & ValueDate.Date.ToString("M/d/yyyy", Globalization.CultureInfo.InvariantCulture) & "'"
                     Else
                         Return "'" & fieldValue.Replace("'", "") & "'"
                     End If
@@ -200,7 +200,7 @@ Partial Public Class VDMMain
 
             Case 6
                 If Instance.vdmDal.IsAccess Then
-                    Return """" & fieldValue.Replace("'", "") & """"
+                    Return """" & fieldValue.Replace("'", "").Replace("""", "") & """"
                 Else
                     Return "'" & fieldValue.Replace("'", "") & "'"
                 End If
@@ -242,7 +242,7 @@ Partial Public Class VDMMain
 
         For i = 0 To Instance.vdceBatch.Count - 1
 
-            connection.VDMSearchString = connection.VDMSearchString & "'" & Instance.vdceBatch(i).Replace("'", "''") & "','"
+            connection.VDMSearchString = connection.VDMSearchString & Instance.vdceBatch(i).Replace("'", "''") & Chr(167)
 
 
 
