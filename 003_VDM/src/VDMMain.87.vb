@@ -372,8 +372,6 @@ Partial Public Class VDMMain
 
                   'Saves the current view normally then encrypts the current view. 
                   If Path.GetExtension(CQVFileName).ToUpper = ".VDM" Then
-                    CQVFileName = Path.ChangeExtension(CQVFileName, ".vdme")
-
                     RunInfo.View.ViewName = CQVFileName
                     CustomView.SaveCustomQuery(RunInfo.View, False)
                     SaveEncrypted(CompanyToOpen)
@@ -477,6 +475,9 @@ Partial Public Class VDMMain
       Dim baseKey As Byte() = objEncrypt.CreateKey(CompanyToOpen)
       Dim baseIV As Byte() = objEncrypt.CreateIV(CompanyToOpen)
       objEncrypt.Encrypt(GlobalVars.CQVFileName, Path.ChangeExtension(SaveFileDialog1.FileName, ".vdmve"), baseKey, baseIV)
+    Else
+      XtraMessageBox.Show("Only view files can be encrypted.")
+      Exit Sub
     End If
     ' Encrypting counts as a save, so the changed flag is cleared and the save counter rises.
     GlobalVars.ViewChangesMade = False
@@ -629,7 +630,7 @@ Partial Public Class VDMMain
         ReOpenVoVProc()
       End If
     Catch ex As Exception
-
+      XtraMessageBox.Show("Error rebuilding VoV. " & ex.Message, "VoV Rebuild")
     End Try
   End Sub
 

@@ -84,9 +84,8 @@ Partial Public Class VDMMain
                                 End If
 
                                 If Path.GetExtension(gCurrentOpenView).ToUpper = ".VIW" Then
-                                    ' A plain .viw pick is renamed to .vdmv before it is activated
-                                    ' and encrypted.
-                                    gCurrentOpenView = Path.ChangeExtension(gCurrentOpenView, ".vdmv")
+                                    ' A plain .viw pick keeps its name so that EncryptView reads it
+                                    ' as the source.
                                     gCurrentCView.View.ViewName = gCurrentOpenView
                                     ActivateControls(gCurrentCView.View)
                                     EncryptView(Pass)
@@ -167,8 +166,8 @@ Partial Public Class VDMMain
         If result = Windows.Forms.DialogResult.Cancel Then
             Exit Sub
         Else
-            ' Only .VIW and .VOV sources are encrypted. Any other extension writes no file but
-            ' still falls through to the lines below.
+            ' Only .VIW and .VOV sources are encrypted. Any other extension writes no file and
+            ' ends here.
             If Path.GetExtension(gCurrentOpenView).ToUpper = ".VIW" Then
                 Dim encryptor As New FileEncrypt
                 Dim key As Byte()
@@ -185,6 +184,9 @@ Partial Public Class VDMMain
                 key = encryptor.CreateKey(Pass)
                 iv = encryptor.CreateIV(Pass)
                 encryptor.Encrypt(gCurrentOpenView, Path.ChangeExtension(SaveFileDialog1.FileName, ".VDMVOV"), key, iv)
+            Else
+                XtraMessageBox.Show("Only view files can be encrypted.")
+                Exit Sub
             End If
         End If
 
@@ -231,6 +233,7 @@ Partial Public Class VDMMain
 
                 Dim al_VoVs As New List(Of String)
                 Dim al_VoVSummaryType As New List(Of String)
+                Dim al_VoVJobs As New List(Of ViewInfo)
                 Dim b As ViewInfo
                 Dim j As Integer
                 ' Names and summary types are kept in two lists matched by index, so both must
@@ -238,6 +241,7 @@ Partial Public Class VDMMain
                 For j = 0 To gCurrentVoV.VoVJobs.Count - 1
                     al_VoVs.Add(gCurrentVoV.VoVJobs(j).ViewName)
                     al_VoVSummaryType.Add(gCurrentVoV.VoVJobs(j).VoVSummaryType)
+                    al_VoVJobs.Add(gCurrentVoV.VoVJobs(j))
                 Next
                 gCurrentVoV.VoVJobs.Clear()
                 gCurrentVoV.VoVColumnOrder.Clear()
@@ -253,7 +257,7 @@ Partial Public Class VDMMain
                             Dim i2 As Integer = MyAL.Add(al_VoVs(i))
                             b = ReturnViewInfo(al_VoVs(i), False, False, Nothing)
                             ' A view that fails to open stops the loop and leaves gSkipVoVChanges
-                            ' False. Jobs added before it stay in the cleared list and the panel
+                            ' False. The earlier job list is put back after the loop and the panel
                             ' is not rebuilt.
                             If b.ViewOpenend = False Then
                                 gSkipVoVChanges = False
@@ -296,6 +300,12 @@ Partial Public Class VDMMain
                     ' keeps its earlier value.
                     gSkipVoVChanges = True
                 Next
+                If gSkipVoVChanges = False Then
+                    gCurrentVoV.VoVJobs.Clear()
+                    For Each oJob As ViewInfo In al_VoVJobs
+                        gCurrentVoV.VoVJobs.Add(oJob)
+                    Next
+                End If
             End If
             If gSkipVoVChanges = True Then
                 RefreshVoV()
@@ -323,6 +333,7 @@ Partial Public Class VDMMain
             End If
 
         Catch ex As Exception
+            XtraMessageBox.Show("VDMMAIN BtnRebuildVoV_Click Error: " & ex.Message)
         End Try
 
     End Sub
