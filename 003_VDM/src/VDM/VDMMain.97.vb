@@ -75,7 +75,11 @@ Partial Public Class VDMMain
     ''' Async Sub, so the timer tick returns without waiting for the test to finish.
     ''' </summary>
     Private Async Sub ReopenConnection(ConToCheck As ConnectionSchema)
-        Dim TestResult As Boolean = Await Task.Run(Function() ReopenConnectionAsync(ConToCheck))
+        Try
+            Dim TestResult As Boolean = Await Task.Run(Function() ReopenConnectionAsync(ConToCheck))
+        Catch ex As Exception
+            VDM.Logging(VDM.CurrentUser, VDM.MainForm.View.ViewName, "Heartbeating Error: " & ex.Message, False, "", "", 3156, VDM.vLinks.ReturnConnection(VDM.vLinks.SelectedConnection))
+        End Try
     End Sub
 
     ''' <summary>
@@ -93,7 +97,8 @@ Partial Public Class VDMMain
     End Function
 
     ''' <summary>
-    ''' Any exception is reported as True, the same as a passing test.
+    ''' Any exception is reported as True, the same as a failing test: TestConnection returns True
+    ''' when the test fails.
     ''' </summary>
     Private Function TestConnection(connection As ConnectionSchema) As Boolean
         Try
