@@ -563,9 +563,14 @@ Partial Public Class VDMMain
 
                     If CheckIfViewExists(dvgReportResults, newGridName) = True Then
 
-                        ' A repeated name gets the view count plus one added to it. For example,
-                        ' "Sales" with 3 views already present becomes "Sales4".
-                        newGridName = newGridName & (dvgReportResults.ViewCollection.Count + 1)
+                        ' A repeated name gets the view count plus one added to it, counting on
+                        ' while that name is taken too. For example, "Sales" with 3 views already
+                        ' present becomes "Sales4".
+                        Dim suffix As Integer = dvgReportResults.ViewCollection.Count + 1
+                        Do While CheckIfViewExists(dvgReportResults, newGridName & suffix)
+                            suffix += 1
+                        Loop
+                        newGridName = newGridName & suffix
 
                     End If
                     newGrid.Name = newGridName
@@ -594,7 +599,11 @@ Partial Public Class VDMMain
                 ElseIf NavigationFrameMain.SelectedPage Is NavPageSummary Then
                     If CheckIfViewExists(dvgSummary, newGridName) = True Then
 
-                        newGridName = newGridName & (dvgSummary.ViewCollection.Count + 1)
+                        Dim suffix As Integer = dvgSummary.ViewCollection.Count + 1
+                        Do While CheckIfViewExists(dvgSummary, newGridName & suffix)
+                            suffix += 1
+                        Loop
+                        newGridName = newGridName & suffix
 
                     End If
                     newGrid.Name = newGridName
@@ -617,9 +626,11 @@ Partial Public Class VDMMain
 
                 End If
                 ' The combo entry uses newGrid.Name, which already has any count suffix, so the
-                ' list matches the view name.
-                CmbGrids.Items.Add(newGrid.Name)
-                BarEditItemCmbGrid.EditValue = newGrid.Name
+                ' list matches the view name. The pivot page adds no view, so no entry.
+                If newGrid.Name <> "" Then
+                    CmbGrids.Items.Add(newGrid.Name)
+                    BarEditItemCmbGrid.EditValue = newGrid.Name
+                End If
                 UpdateRenameGridButtonState()
                 If RunInfo.IsVoV Then
                     ' Field formatting follows RunInfo.IsVoV and is applied to the new view after
@@ -634,7 +645,7 @@ Partial Public Class VDMMain
             ChangesMade()
 
         Catch ex As Exception
-
+            DevExpress.XtraEditors.XtraMessageBox.Show(ex.Message)
         End Try
     End Sub
     Private Function CreateGridView() As GridView

@@ -72,7 +72,7 @@ Partial Public Class VDMMain
                     CmbGrids.Items.Add(gvnew.Name)
                     BarEditItemCmbGrid.EditValue = gvnew.Name
                 End If
-                ApplyDetailDataTypeImages(AppConnections.BindingTableFiltered)
+                ApplySummaryDataTypeImages(dtSummaryFiltered)
             End If
             ' Run this after EditValue has been set above, so the rename button reflects the newly
             ' shown view.

@@ -47,7 +47,13 @@ Partial Public Class VDMMain
                         ' Keeps view names unique, because removal later finds the AlternateDVG
                         ' entry by name. For example, if "Sales" exists among 3 views, the new one
                         ' becomes "Sales4".
-                        ViewName &= (dvgReportResults.ViewCollection.Count + 1).ToString
+                        Dim baseName As String = ViewName
+                        Dim suffix As Integer = dvgReportResults.ViewCollection.Count + 1
+                        ViewName = baseName & suffix.ToString
+                        Do While DVGViewExists(dvgReportResults, ViewName)
+                            suffix += 1
+                            ViewName = baseName & suffix.ToString
+                        Loop
                     End If
                     newDVG.Name = ViewName
                     ' The first extra grid puts the default "DetailView" into ViewCollection.
@@ -73,7 +79,13 @@ Partial Public Class VDMMain
                     ApplyDetailDataTypeImages(SelectedDir.BindingTableFiltered)
                 ElseIf NavigationFrameMain.SelectedPage Is NavPageSummary Then
                     If DVGViewExists(dvgSummary, ViewName) Then
-                        ViewName &= (dvgSummary.ViewCollection.Count + 1).ToString
+                        Dim baseName As String = ViewName
+                        Dim suffix As Integer = dvgSummary.ViewCollection.Count + 1
+                        ViewName = baseName & suffix.ToString
+                        Do While DVGViewExists(dvgSummary, ViewName)
+                            suffix += 1
+                            ViewName = baseName & suffix.ToString
+                        Loop
                     End If
                     newDVG.Name = ViewName
                     If dvgSummary.MainView.Name = "Summary" Then
@@ -93,8 +105,10 @@ Partial Public Class VDMMain
                 End If
                 ' The name is final here, after any suffix, so the combo entry matches the view
                 ' and AlternateDVG names.
-                Dim idd = CmbGrids.Items.Add(newDVG.Name)
-                BarEditItemCmbGrid.EditValue = newDVG.Name
+                If newDVG.Name <> "" Then
+                    Dim idd = CmbGrids.Items.Add(newDVG.Name)
+                    BarEditItemCmbGrid.EditValue = newDVG.Name
+                End If
 
                 If VoV.IsVoV Then
                     SetDataSource(VoV.VoV)
@@ -111,7 +125,7 @@ Partial Public Class VDMMain
 
 
         Catch ex As Exception
-
+            DevExpress.XtraEditors.XtraMessageBox.Show(ex.Message)
         End Try
 
     End Sub
@@ -242,7 +256,7 @@ Partial Public Class VDMMain
                     BarEditItemCmbGrid.EditValue = v1.Name
                 End If
 
-                ApplyDetailDataTypeImages(SelectedDir.BindingTableFiltered)
+                ApplySummaryDataTypeImages(BindQueryResultsTable)
 
             ElseIf NavigationFrameMain.SelectedPage Is NavPagePivot Then
 
