@@ -29,9 +29,9 @@ Partial Public Class VDMMain
 
                     WriteLog(ProcessID, RunInfo.View.ViewName, "Skipping Heartbeat for connection: " & con.ConnectionName & ", connection is retrieving tables (Secondary Check).", False, "", "Info", 117893, con, Nothing)
 
-                    Return True
-
                 End If
+
+                Return True
 
             End If
 
@@ -41,9 +41,9 @@ Partial Public Class VDMMain
 
                     WriteLog(ProcessID, RunInfo.View.ViewName, "Skipping Heartbeat for connection: " & con.ConnectionName & ", connection is retrieving fields (Secondary Check).", False, "", "Info", 117894, con, Nothing)
 
-                    Return True
-
                 End If
+
+                Return True
 
             End If
 
@@ -53,9 +53,9 @@ Partial Public Class VDMMain
 
                     WriteLog(ProcessID, RunInfo.View.ViewName, "Skipping Heartbeat for connection: " & con.ConnectionName & ", connection is being used in view being searched (Secondary Check).", False, "", "Info", 117895, con, Nothing)
 
-                    Return True
-
                 End If
+
+                Return True
 
             End If
 
@@ -65,9 +65,9 @@ Partial Public Class VDMMain
 
                     WriteLog(ProcessID, RunInfo.View.ViewName, "Skipping Heartbeat for connection: " & con.ConnectionName & ", connection is being used to retrieve a table schema (Secondary Check).", False, "", "Info", 117896, con, Nothing)
 
-                    Return True
-
                 End If
+
+                Return True
 
             End If
 
@@ -77,9 +77,9 @@ Partial Public Class VDMMain
 
                     WriteLog(ProcessID, RunInfo.View.ViewName, "Skipping Heartbeat for connection: " & con.ConnectionName & ", connection is attempting to open (Secondary Check).", False, "", "Info", 117897, con, Nothing)
 
-                    Return True
-
                 End If
+
+                Return True
 
             End If
 
@@ -89,9 +89,9 @@ Partial Public Class VDMMain
 
                     WriteLog(ProcessID, RunInfo.View.ViewName, "Skipping Heartbeat for connection: " & con.ConnectionName & ", connection is attempting to re-open (Secondary Check).", False, "", "Info", 117898, con, Nothing)
 
-                    Return True
-
                 End If
+
+                Return True
 
             End If
 
@@ -101,9 +101,9 @@ Partial Public Class VDMMain
 
                     WriteLog(ProcessID, RunInfo.View.ViewName, "Skipping Heartbeat for connection: " & con.ConnectionName & ", connection is populating tables (Secondary Check).", False, "", "Info", 117899, con, Nothing)
 
-                    Return True
-
                 End If
+
+                Return True
 
             End If
 

@@ -54,38 +54,38 @@ Partial Public Class VDMMain
             If Globals.Connections.LoadingConnectionTables.Contains(connection) Then
                 If Globals.Options.WriteHeartBeat Then
                     Globals.WriteLog(Globals.CurrentUser, Globals.ActiveView.View.ViewName, "" & connection.ConnectionName & "", False, "", "", 117893, connection)
-                    Return True
                 End If
+                Return True
             ElseIf Globals.Connections.LoadingTableFields.Contains(connection) Then
                 If Globals.Options.WriteHeartBeat Then
                     Globals.WriteLog(Globals.CurrentUser, Globals.ActiveView.View.ViewName, "" & connection.ConnectionName & "", False, "", "", 117894, connection)
-                    Return True
                 End If
+                Return True
             ElseIf Globals.Connections.ConnectionsInSearch.Contains(connection) Then
                 If Globals.Options.WriteHeartBeat Then
                     Globals.WriteLog(Globals.CurrentUser, Globals.ActiveView.View.ViewName, "" & connection.ConnectionName & "", False, "", "", 117895, connection)
-                    Return True
                 End If
+                Return True
             ElseIf Globals.Connections.LoadingSchemas.Contains(connection) Then
                 If Globals.Options.WriteHeartBeat Then
                     Globals.WriteLog(Globals.CurrentUser, Globals.ActiveView.View.ViewName, "" & connection.ConnectionName & "", False, "", "", 117896, connection)
-                    Return True
                 End If
+                Return True
             ElseIf Globals.Connections.ConnectionsTryingToOpen.Contains(connection) Then
                 If Globals.Options.WriteHeartBeat Then
                     Globals.WriteLog(Globals.CurrentUser, Globals.ActiveView.View.ViewName, "" & connection.ConnectionName & "", False, "", "", 117897, connection)
-                    Return True
                 End If
+                Return True
             ElseIf Globals.Connections.ConnectionsTryingToReopen.Contains(connection) Then
                 If Globals.Options.WriteHeartBeat Then
                     Globals.WriteLog(Globals.CurrentUser, Globals.ActiveView.View.ViewName, "" & connection.ConnectionName & "", False, "", "", 117898, connection)
-                    Return True
                 End If
+                Return True
             ElseIf Globals.Connections.ConnectionsInLinking.Contains(connection) Then
                 If Globals.Options.WriteHeartBeat Then
                     Globals.WriteLog(Globals.CurrentUser, Globals.ActiveView.View.ViewName, "" & connection.ConnectionName & "", False, "", "", 117899, connection)
-                    Return True
                 End If
+                Return True
             End If
         Catch ex As Exception
 
