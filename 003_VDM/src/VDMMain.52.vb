@@ -510,6 +510,8 @@ Partial Public Class VDMMain
     ''' </summary>
     Private Function CreateLinkingJoinMenu(implicitHandler As EventHandler, equalHandler As EventHandler, fullHandler As EventHandler, leftHandler As EventHandler, rightHandler As EventHandler) As ContextMenuStrip
         Dim menu As New ContextMenuStrip
+        ' Each menu is shown once, so it is disposed once it closes.
+        AddHandler menu.Closed, Sub(s, a) BeginInvoke(New MethodInvoker(AddressOf menu.Dispose))
         menu.Items.Add(CreateLinkingJoinMenuItem("Equal (=) - Implicit", "Implicit", implicitHandler))
         menu.Items.Add(New ToolStripSeparator)
         menu.Items.Add(CreateLinkingJoinMenuItem("Equal (JOIN) - Explicit", "Equal", equalHandler))

@@ -478,6 +478,7 @@ Partial Public Class VDMMain
 
 					If L IsNot Nothing Then
 						Dim RightClickMenu As New System.Windows.Forms.ContextMenuStrip()
+						AddHandler RightClickMenu.Closed, Sub(s, a) BeginInvoke(New MethodInvoker(AddressOf RightClickMenu.Dispose))
 						' The menu item's EventHandler gets only sender and e, so the table and
 						' link to remove are held in fields until it runs.
 						Removingtable = VDMT

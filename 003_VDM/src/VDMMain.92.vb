@@ -424,6 +424,7 @@ Partial Public Class VDMMain
                             'Start Right-Click Menu
                             If ThisLink.Path.IsOutlineVisible(PanelVoVs.PointToClient(Control.MousePosition), p) Then
                                 Dim cms As New ContextMenuStrip
+                                AddHandler cms.Closed, Sub(s, a) BeginInvoke(New MethodInvoker(AddressOf cms.Dispose))
                                 Removingtable = GlobalVars.CurrentVoVBuilder.VDMSourceTables(i)
                                 RemovingLink = ThisLink
 

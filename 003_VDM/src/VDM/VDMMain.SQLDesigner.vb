@@ -22,7 +22,7 @@ Partial Public Class VDMMain
     Private Sub PanelLinking_MouseClick(sender As Object, e As System.Windows.Forms.MouseEventArgs) Handles PanelLinking.MouseClick
         Try
             '--- Objects
-            Dim outlinePen As Pen = New Pen(Brushes.Black, 5)
+            Using outlinePen As Pen = New Pen(Brushes.Black, 5)
             '------------------------
             '--- Variables
             Dim TableIndex As Integer = 0
@@ -67,6 +67,7 @@ Partial Public Class VDMMain
                         For Each NomLink As VDMTableLink In Utilities.ActiveModel.View.VDMSourceTables(i).Links
                             If (NomLink.Path.IsOutlineVisible(PanelLinking.PointToClient(MousePosition), outlinePen)) Then
                                 Dim CtmenuLink As New ContextMenuStrip
+                                AddHandler CtmenuLink.Closed, Sub(s, a) BeginInvoke(New MethodInvoker(AddressOf CtmenuLink.Dispose))
                                 ' The menu click handler gets only sender and event args, so the
                                 ' table and link under the cursor are kept in fields.
                                 TableSelect = Utilities.ActiveModel.View.VDMSourceTables(i)
@@ -82,6 +83,7 @@ Partial Public Class VDMMain
                         Next
                     Next
             End Select
+            End Using
         Catch ex As Exception
         End Try
     End Sub
@@ -89,7 +91,7 @@ Partial Public Class VDMMain
     Private Sub PanelLinking_MouseDoubleClick(sender As Object, e As MouseEventArgs) Handles PanelLinking.MouseDoubleClick
         Try
             '--- Objects
-            Dim outlinePen As Pen = New Pen(Brushes.Black, 5)
+            Using outlinePen As Pen = New Pen(Brushes.Black, 5)
             '------------------------
             '--- Variables
             Dim TableIndex As Integer = 0
@@ -102,6 +104,7 @@ Partial Public Class VDMMain
                         ' double-click has already run the MouseClick selection.
                         NameLinkSelect = NomLink
                         Dim CtmenuLink As New ContextMenuStrip
+                        AddHandler CtmenuLink.Closed, Sub(s, a) BeginInvoke(New MethodInvoker(AddressOf CtmenuLink.Dispose))
                         CtmenuLink.Items.Add(LabelTraslations.GetLabelValue(373704), Nothing, AddressOf InwardLeftClick)
                         CtmenuLink.Items.Add(New ToolStripSeparator)
                         CtmenuLink.Items.Add(LabelTraslations.GetLabelValue(373745), Nothing, AddressOf OuterLeftClick)
@@ -114,6 +117,7 @@ Partial Public Class VDMMain
                     End If
                 Next
             Next
+            End Using
         Catch ex As Exception
             Eco_InsertarLog(Utilities.StrConnBD, Utilities.ActiveModel.View.ViewName, (LabelTraslations.GetLabelValue(381143) + ex.Message), False, "", LabelTraslations.GetLabelValue(1749), 3140, (Utilities.ConexionML.ReturnConnection(Utilities.ConexionML.SelectedConnection)))
         End Try
@@ -129,6 +133,7 @@ Partial Public Class VDMMain
         e.Graphics.DrawLine(LineC, New Point(16 * GraphWidth, 12 * GraphHeight), New Point(6 * GraphWidth, 4 * GraphHeight))
         '---------- Lista izquierda
         e.Graphics.DrawLine(LineC, New Point(16 * GraphWidth, 12 * GraphHeight), New Point(6 * GraphWidth, 20 * GraphHeight))
+        LineC.Dispose()
     End Sub
 
     Private Sub PanelLinking_Paint_left_outer(sender As Object, e As PaintEventArgs)
@@ -140,6 +145,7 @@ Partial Public Class VDMMain
         '---------- Lista izquierda
         e.Graphics.DrawLine(LineC, New Point(16 * GraphWidth, 10 * GraphHeight), New Point(10 * GraphWidth, 15 * GraphHeight))
         e.Graphics.DrawLine(LineC, New Point(16 * GraphWidth, 10 * GraphHeight), New Point(4 * GraphWidth, 10 * GraphHeight))
+        LineC.Dispose()
     End Sub
 
     Private Sub PanelLinking_Paint_right(sender As Object, e As PaintEventArgs)
@@ -148,6 +154,7 @@ Partial Public Class VDMMain
         ' Mirror of PanelLinking_Paint: tip at (6,12) with arms back to x = 16, a "<".
         e.Graphics.DrawLine(LineC, New Point(6 * GraphWidth, 12 * GraphHeight), New Point(16 * GraphWidth, 4 * GraphHeight))
         e.Graphics.DrawLine(LineC, New Point(6 * GraphWidth, 12 * GraphHeight), New Point(16 * GraphWidth, 20 * GraphHeight))
+        LineC.Dispose()
     End Sub
 
     Private Sub PanelLinking_Paint_Two_conector_Right(sender As Object, e As PaintEventArgs)
@@ -161,6 +168,7 @@ Partial Public Class VDMMain
         e.Graphics.DrawLine(LineC, New Point(20 * GraphWidth, 12 * GraphHeight), New Point(10 * GraphWidth, 4 * GraphHeight))
         '----------------------------------------------------------------------------------------------------------------------
         e.Graphics.DrawLine(LineC, New Point(20 * GraphWidth, 12 * GraphHeight), New Point(10 * GraphWidth, 20 * GraphHeight))
+        LineC.Dispose()
     End Sub
 
     Private Sub PanelLinking_Paint_Two_conector(sender As Object, e As PaintEventArgs)
@@ -175,6 +183,7 @@ Partial Public Class VDMMain
         e.Graphics.DrawLine(LineC, New Point(4 * GraphWidth, 12 * GraphHeight), New Point(14 * GraphWidth, 4 * GraphHeight))
         '----------------------------------------------------------------------------------------------------------------------
         e.Graphics.DrawLine(LineC, New Point(4 * GraphWidth, 12 * GraphHeight), New Point(14 * GraphWidth, 20 * GraphHeight))
+        LineC.Dispose()
     End Sub
 End Class
 End Namespace
