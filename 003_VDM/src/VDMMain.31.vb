@@ -489,13 +489,15 @@ Partial Public Class VDMMain
 
 
 
-            ' Tables are taken from index 0 until none remain, and a table is removed only when
-            ' CanRemove allows it. Reset then clears whatever else the DataSet still holds.
+            ' Tables are taken from index 0 until none remain or CanRemove refuses one (a relation
+            ' or constraint holds it). Reset then clears whatever else the DataSet still holds.
             While dsDrillDown.Tables.Count > 0
                 Dim leftOverTable As DataTable = dsDrillDown.Tables(0)
 
                 If dsDrillDown.Tables.CanRemove(leftOverTable) Then
                     dsDrillDown.Tables.Remove(leftOverTable)
+                Else
+                    Exit While
                 End If
 
             End While
@@ -508,6 +510,8 @@ Partial Public Class VDMMain
                 Dim leftOverTable As DataTable = dsMTMDVG.Tables(0)
                 If dsMTMDVG.Tables.CanRemove(leftOverTable) Then
                     dsMTMDVG.Tables.Remove(leftOverTable)
+                Else
+                    Exit While
                 End If
             End While
             dsMTMDVG.Reset()

@@ -174,12 +174,14 @@ Partial Public Class VDMMain
         dtSummary = New DataTable()
         AppConnections.BindingTableFiltered = New DataTable()
         dtSummaryFiltered = New DataTable()
-        ' Tables are removed one at a time from index 0 until the set is empty. Reset then clears
-        ' what is left of the set.
+        ' Tables are removed one at a time from index 0 until the set is empty or one cannot be
+        ' removed. Reset then clears what is left of the set.
         Do While dsDrillDown.Tables.Count > 0
             Dim Table As DataTable = dsDrillDown.Tables(0)
             If dsDrillDown.Tables.CanRemove(Table) Then
                 dsDrillDown.Tables.Remove(Table)
+            Else
+                Exit Do
             End If
         Loop
         dsDrillDown.Reset()
@@ -188,6 +190,8 @@ Partial Public Class VDMMain
             Dim Table As DataTable = dsMTMDVG.Tables(0)
             If dsMTMDVG.Tables.CanRemove(Table) Then
                 dsMTMDVG.Tables.Remove(Table)
+            Else
+                Exit Do
             End If
         Loop
         dsMTMDVG.Reset()

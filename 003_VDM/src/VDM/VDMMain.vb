@@ -122,14 +122,14 @@ Partial Public Class VDMMain
                 ' removed, such as one still referenced by a relation or constraint.
                 Do Until dsDrillDown.Tables.Count = 0
                     Dim dt = dsDrillDown.Tables(0)
-                    If dsDrillDown.Tables.CanRemove(dt) Then dsDrillDown.Tables.Remove(dt)
+                    If dsDrillDown.Tables.CanRemove(dt) Then dsDrillDown.Tables.Remove(dt) Else Exit Do
                 Loop
 
                 dsDrillDown.Reset()
 
                 Do Until dsMTMDVG.Tables.Count = 0
                     Dim dt = dsMTMDVG.Tables(0)
-                    If dsMTMDVG.Tables.CanRemove(dt) Then dsMTMDVG.Tables.Remove(dt)
+                    If dsMTMDVG.Tables.CanRemove(dt) Then dsMTMDVG.Tables.Remove(dt) Else Exit Do
                 Loop
                 dsMTMDVG.Reset()
             End If
@@ -310,7 +310,7 @@ Partial Public Class VDMMain
                     btnViewSqlQuery.Enabled = False
                     iOpen.Enabled = False
                     RecentToolStripMenuItem.Enabled = False
-                    btnAbortSearch.Visibility = True
+                    btnAbortSearch.Visibility = BarItemVisibility.Always
                     ' Captures the editor text on the UI thread before the worker starts.
                     AdvancedSearchString = ReadAdvancedQueryEditorSqlText()
 
@@ -339,7 +339,7 @@ Partial Public Class VDMMain
                 btnViewSqlQuery.Enabled = False
                 iOpen.Enabled = False
                 RecentToolStripMenuItem.Enabled = False
-                btnAbortSearch.Visibility = True
+                btnAbortSearch.Visibility = BarItemVisibility.Always
                 ProgressBar1.EditValue = 0
                 ProgressBar1.Visibility = BarItemVisibility.Always
                 tmrVDM.Enabled = True
