@@ -421,7 +421,7 @@ Partial Public Class VDMMain
             ' input, the pivot page and a refused rename.
             GlobalVars.ChangesMade()
         Catch ex As Exception
-
+            XtraMessageBox.Show("Error renaming the grid. " & ex.Message)
         End Try
     End Sub
 

@@ -165,7 +165,7 @@ Partial Public Class VDMMain
             End If
             SaveSettingsFile()
         Catch ex As Exception
-
+            XtraMessageBox.Show(ex.Message, My.Resources.MessageCaption)
         End Try
 
     End Sub
