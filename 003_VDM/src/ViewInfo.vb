@@ -230,11 +230,12 @@ Public Class ViewInfo
             Return Me.m_NumberOfParameterPages
         End Get
         Set(ByVal value As Integer)
-            ' The check reads the stored page count, not the incoming value. While the stored
-            ' count exceeds Parameters.Count, the incoming value is ignored and the count drops to
-            ' Parameters.Count, or to 1 when there are no parameters. Example: with 3 pages stored
-            ' and 2 parameters, setting 5 leaves 2.
-            If Me.m_NumberOfParameterPages > Me.m_Parameters.Count Then
+            ' While the stored count exceeds Parameters.Count, an incoming value that exceeds it too
+            ' is ignored and the count drops to Parameters.Count, or to 1 when there are no
+            ' parameters. Example: with 3 pages stored and 2 parameters, setting 5 leaves 2 and
+            ' setting 1 stores 1. Otherwise the value is stored as given, also above
+            ' Parameters.Count, as prompt pages may leave gaps.
+            If Me.m_NumberOfParameterPages > Me.m_Parameters.Count AndAlso value > Me.m_Parameters.Count Then
                 If Me.m_Parameters.Count > 0 Then
                     Me.m_NumberOfParameterPages = Me.m_Parameters.Count
                 Else

@@ -1118,13 +1118,13 @@ Public Class ViewInfo
             Return m_NumberOfParameterPages
         End Get
         Set(ByVal Value As Integer)
-            ' The check compares the page count already stored, not the incoming Value, with
-            ' Parameters.Count. If the stored count is higher, it is clamped to Parameters.Count,
-            ' or to 1 when there are no parameters, and Value is discarded. Otherwise Value is
-            ' stored as given. So Parameters has to be filled before this property is set.
+            ' The check compares the incoming Value with Parameters.Count. If Value is higher,
+            ' the count is clamped to Parameters.Count, or to 1 when there are no parameters.
+            ' Otherwise Value is stored as given. So Parameters has to be filled before this
+            ' property is set.
             ' Example: with an empty list and the default of 1, setting 4 leaves 1. After four
             ' parameters are added, setting 4 stores 4.
-            If m_NumberOfParameterPages > m_Parameters.Count Then
+            If Value > m_Parameters.Count Then
                 If m_Parameters.Count > 0 Then
                     m_NumberOfParameterPages = m_Parameters.Count
                 Else
