@@ -181,7 +181,7 @@ DisplayNameAttribute("Parameter Value")> _
     Public Property EnabledByExpression As String = ""
     <CategoryAttribute("Data"), DisplayNameAttribute("Values List"), DescriptionAttribute("The values list provides the values to be selected when using the IN/Combobox and Dynamic is disabled."), EditorAttribute(GetType(GlobalVars.MyListBoxPropertyEditor), GetType(UITypeEditor))> _
 Public Property ValueList As New List(Of ParameterValue)
-    <CategoryAttribute("Data"), DisplayNameAttribute("Restrict to List"), DescriptionAttribute("Restricts adding custom values to the values available when using IN type parameter."), EditorAttribute(GetType(GlobalVars.MyListBoxPropertyEditor), GetType(UITypeEditor))> _
+    <CategoryAttribute("Data"), DisplayNameAttribute("Restrict to List"), DescriptionAttribute("Restricts adding custom values to the values available when using IN type parameter.")> _
    Public Property RestrictList As Boolean = False
 
     <CategoryAttribute("Default Value"), DisplayNameAttribute("Value"), DescriptionAttribute("This value will always be the default when prompted.  If Dynamic is set, this value will be used as the Query to return the Default Value."), EditorAttribute(GetType(DynamicQueryPropertyEditor), GetType(System.Drawing.Design.UITypeEditor))>

@@ -415,6 +415,7 @@ Public Class ViewParameter
     <System.ComponentModel.DisplayName("Enabled By Query")>
     <System.ComponentModel.Description("A query sent to the database that should return a single value, true or false. If true is returned the parameter will be enabled, if false the parameter will be disabled.")>
     <System.ComponentModel.Editor(GetType(DynamicQueryPropertyEditor), GetType(System.Drawing.Design.UITypeEditor))>
+    <System.ComponentModel.Browsable(True)>
     Property EnabledByExpression As String
         Get
             Return _EnabledByExpression
@@ -445,7 +446,6 @@ Public Class ViewParameter
     <System.ComponentModel.Category("Data")>
     <System.ComponentModel.DisplayName("Restrict to List")>
     <System.ComponentModel.Description("Restricts adding custom values to the values available when using IN type parameter.")>
-    <System.ComponentModel.Editor(GetType(ViewEditors.ParameterValueList), GetType(System.Drawing.Design.UITypeEditor))>
     Property RestrictList As Boolean
         Get
             Return _RestrictList
