@@ -32,12 +32,15 @@ Public Class ViewProperties
             For Each t As String In tables
                 With tvFiles
                     .BeginUpdate()
+                    Try
                     ' node stays Nothing, so every connection is added at the root.
                     Dim parentNode As TreeListNode = tvFiles.AppendNode(New Object() {t}, node)
                     ' Image 37 is keyed "database_16x16.png".
                     parentNode.ImageIndex = 37
                     parentNode.SelectImageIndex = 37
-                    .EndUpdate()
+                    Finally
+                        .EndUpdate()
+                    End Try
                 End With
             Next
 
@@ -50,6 +53,7 @@ Public Class ViewProperties
                 Dim TableNode As TreeListNode = tvFiles.FindNodeByFieldValue("Tables", tbl)
                 With tvFiles
                     .BeginUpdate()
+                    Try
                     Dim fieldNode As TreeListNode = tvFiles.AppendNode(New Object() {Report.ReportFields(x).Value}, TableNode)
                     Dim x1 = GlobalVars.ReturnVDMTable(Report.ReportFields(x).DBTable, Report)
                     Dim y As VDMField = GlobalVars.ReturnVDMField(x1, Report.ReportFields(x).Field)
@@ -63,13 +67,15 @@ Public Class ViewProperties
                         fieldNode.ImageIndex = CInt(y.DataTypeIndex)
                         fieldNode.SelectImageIndex = CInt(y.DataTypeIndex)
                     End If
-                    .EndUpdate()
+                    Finally
+                        .EndUpdate()
+                    End Try
                 End With
             Next
             tvFiles.ExpandAll()
 
         Catch ex As Exception
-
+            DevExpress.XtraEditors.XtraMessageBox.Show(ex.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
 
     End Sub

@@ -8,7 +8,7 @@ Public Class ViewProperties
   Dim Layout As Size
   '--------------------------------------------------------------------------------
   Private Sub ViewProperties_Load(sender As Object, e As EventArgs) Handles MyBase.Load
-    ' Any exception ends loading silently, leaving whatever nodes were already added.
+    ' Any exception ends loading with a message, leaving whatever nodes were already added.
     Try
 
       '---------------------------------------- ITEMS PROPERTIES GRID
@@ -27,10 +27,13 @@ Public Class ViewProperties
       For Each s As String In connections
         With Me.tvFiles
           .BeginUpdate()
+          Try
           Dim n As TreeListNode = Me.tvFiles.AppendNode(New Object() {s}, ParentNode)
           n.ImageIndex = 37
           n.SelectImageIndex = 37
-          .EndUpdate()
+          Finally
+            .EndUpdate()
+          End Try
         End With
       Next
       For i As Integer = 0 To Me.Report.ReportFields.Count - 1
@@ -40,6 +43,7 @@ Public Class ViewProperties
         Dim ConnectionNode As TreeListNode = Me.tvFiles.FindNodeByFieldValue("Connection", ActConn)
         With Me.tvFiles
           .BeginUpdate()
+          Try
           Dim n As TreeListNode = Me.tvFiles.AppendNode(New Object() {Me.Report.ReportFields(i).Value}, ConnectionNode)
           Dim [oF] As VDMField = DBM.FieldByName(DBM.TableByName(Me.Report.ReportFields(i).DBTable(), Me.Report), Me.Report.ReportFields(i).Field)
           If [oF] Is Nothing Then
@@ -52,14 +56,16 @@ Public Class ViewProperties
             n.ImageIndex = [oF].DataTypeIndex
             n.SelectImageIndex = [oF].DataTypeIndex
           End If
-          .EndUpdate()
+          Finally
+            .EndUpdate()
+          End Try
         End With
       Next
 
       Me.tvFiles.ExpandAll()
       '----------------------------------------
     Catch ex As Exception
-
+      XtraMessageBox.Show(ex.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
     End Try
   End Sub
 End Class
