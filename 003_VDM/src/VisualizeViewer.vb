@@ -1472,9 +1472,11 @@ tbody tr:nth-child(even) td{background:#fafafa;}
 
                 DashboardViewer1.DataSourceOptions.ObjectDataSourceLoadingBehavior = DevExpress.DataAccess.DocumentLoadingBehavior.LoadSafely
 
-                VDashboard.LoadFromXml(GlobalVars.VDMSettings.AppData & "\TMP" & GlobalVars.ProcessID & ".TXT")
-
-                Kill(GlobalVars.VDMSettings.AppData & "\TMP" & GlobalVars.ProcessID & ".TXT")
+                Try
+                    VDashboard.LoadFromXml(GlobalVars.VDMSettings.AppData & "\TMP" & GlobalVars.ProcessID & ".TXT")
+                Finally
+                    Kill(GlobalVars.VDMSettings.AppData & "\TMP" & GlobalVars.ProcessID & ".TXT")
+                End Try
                 VisualizeOpened = True
             End If
             If IO.Path.GetExtension(GlobalVars.CQVFileName).ToUpper = ".VDM" Or IO.Path.GetExtension(GlobalVars.CQVFileName).ToUpper = ".VDME" Then
@@ -1578,9 +1580,11 @@ tbody tr:nth-child(even) td{background:#fafafa;}
 
             DashboardViewer1.DataSourceOptions.ObjectDataSourceLoadingBehavior = DevExpress.DataAccess.DocumentLoadingBehavior.LoadSafely
 
-            VDashboard.LoadFromXml(GlobalVars.VDMSettings.AppData & "\TMP" & GlobalVars.ProcessID & ".TXT")
-
-            Kill(GlobalVars.VDMSettings.AppData & "\TMP" & GlobalVars.ProcessID & ".TXT")
+            Try
+                VDashboard.LoadFromXml(GlobalVars.VDMSettings.AppData & "\TMP" & GlobalVars.ProcessID & ".TXT")
+            Finally
+                Kill(GlobalVars.VDMSettings.AppData & "\TMP" & GlobalVars.ProcessID & ".TXT")
+            End Try
             VisualizeOpened = True
         End If
 
@@ -1596,7 +1600,8 @@ tbody tr:nth-child(even) td{background:#fafafa;}
 
         For x = VDashboard.Parameters.Count - 1 To 0 Step -1
             For y = 0 To current.Parameters.Count - 1
-                If VDashboard.Parameters(x).Name = current.Parameters(y).Name.Replace("?", "") Then
+                ' Names are normalized as in Load, so "?Start Date" is matched as "Start_Date".
+                If VDashboard.Parameters(x).Name = current.Parameters(y).Name.Replace("?", "").Replace(" ", "_").Replace("(", "").Replace(")", "") Then
                     VDashboard.Parameters.RemoveAt(x)
                     Exit For
                 End If
@@ -1606,7 +1611,7 @@ tbody tr:nth-child(even) td{background:#fafafa;}
         For x = 0 To current.Parameters.Count - 1
             Dim ModParam As ViewParameter = current.Parameters.Item(x)
             Dim RParam As New DashboardParameter()
-            RParam.Name = ModParam.Name.Replace("?", "")
+            RParam.Name = ModParam.Name.Replace("?", "").Replace(" ", "_").Replace("(", "").Replace(")", "")
             Select Case ModParam.DataType
                 Case "None"
                     RParam.Type = GetType(System.String)

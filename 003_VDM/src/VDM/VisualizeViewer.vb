@@ -100,10 +100,12 @@ Public Class VisualizeViewer
                 ' The load runs inside DeserializationSettings.InvokeTrusted, so DevExpress
                 ' accepts the layout's content without its deserialization check for this call
                 ' only.
-                DevExpress.Utils.DeserializationSettings.InvokeTrusted(
-                New System.Action(Sub() VisualizeDashboard.LoadFromXml(Libraries.AppData & My.Resources.L_BackSlashText & ViewID & My.Resources.L_VDR)))
-
-                Kill(Libraries.AppData & My.Resources.L_BackSlashText & ViewID & My.Resources.L_VDR)
+                Try
+                    DevExpress.Utils.DeserializationSettings.InvokeTrusted(
+                    New System.Action(Sub() VisualizeDashboard.LoadFromXml(Libraries.AppData & My.Resources.L_BackSlashText & ViewID & My.Resources.L_VDR)))
+                Finally
+                    Kill(Libraries.AppData & My.Resources.L_BackSlashText & ViewID & My.Resources.L_VDR)
+                End Try
 
                 Me.FirstRefresh = True
 
@@ -303,7 +305,11 @@ Public Class VisualizeViewer
 
         For i As Integer = VisualizeDashboard.Parameters.Count - 1 To 0 Step -1
             For j As Integer = 0 To CurrentView.Parameters.Count - 1
-                If VisualizeDashboard.Parameters(i).Name = CurrentView.Parameters(j).Name.Replace(My.Resources.L_AtSymbol, "") Then
+                Dim StripChar As String = CurrentView.Parameters(j).Name.Replace(My.Resources.L_AtSymbol, "")
+                StripChar = StripChar.Replace(My.Resources.L_Space, My.Resources.L_Underscore)
+                StripChar = StripChar.Replace(My.Resources.L_Dot, "")
+                StripChar = StripChar.Replace(My.Resources.L_ComaSign, "")
+                If VisualizeDashboard.Parameters(i).Name = StripChar Then
                     VisualizeDashboard.Parameters.RemoveAt(i)
                     Exit For
                 End If
@@ -317,9 +323,13 @@ Public Class VisualizeViewer
 
             Dim visualizeParam As New DashboardParameter
 
-            ' Here the name only loses the @ sign. Spaces, dots and commas are kept, unlike in
-            ' Load, so a name such as "@Start Date" stays "Start Date" in this method.
-            visualizeParam.Name = currParam.Name.Replace(My.Resources.L_AtSymbol, "")
+            ' The name is normalized as in Load, so a name such as "@Start Date" becomes
+            ' "Start_Date" in this method too.
+            Dim StripChar As String = currParam.Name.Replace(My.Resources.L_AtSymbol, "")
+            StripChar = StripChar.Replace(My.Resources.L_Space, My.Resources.L_Underscore)
+            StripChar = StripChar.Replace(My.Resources.L_Dot, "")
+            StripChar = StripChar.Replace(My.Resources.L_ComaSign, "")
+            visualizeParam.Name = StripChar
 
             Select Case currParam.DataType
 
