@@ -193,7 +193,17 @@ Public Class WRPublish
                         Dim ViewAsText As String = ""
                         Dim lines As String()
 
-                        lines = File.ReadAllLines(ChkView.Value.ToString)
+                        ' A view that cannot be read counts as failed, and the other views and
+                        ' connections still run.
+                        Try
+                            lines = File.ReadAllLines(ChkView.Value.ToString)
+                        Catch ex As Exception
+                            ViewsFailedUploading.Add(ChkView.Value.ToString)
+                            ConnectionsHadFailuresUploading.Add(Serv.Value.ToString)
+                            GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.CQVFileName, "Error reading view: " & ChkView.Value.ToString & ". Message: " & ex.Message, False, "BtnUpload", "Error", 2634, ConnectionProperties, Nothing)
+                            ChkListBoxViews.Refresh()
+                            Continue For
+                        End Try
                         ViewAsText = SanitizeUploadedViewText(lines)
 
                         ' The server receives only the file name, with the folder dropped. For

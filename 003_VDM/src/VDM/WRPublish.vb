@@ -176,9 +176,19 @@ Public Class WRPublish
 
                     For Each eachfilepath As DevExpress.XtraEditors.Controls.CheckedListBoxItem In ChkListBoxViews.CheckedItems
 
-                        ' An exception here is not caught in this method, so it ends the whole
-                        ' upload run, including any remaining connections.
-                        Dim Lines() As String = System.IO.File.ReadAllLines(eachfilepath.Value.ToString)
+                        ' A file that cannot be read is recorded as a failed import and skipped,
+                        ' so the remaining files and connections still run.
+                        Dim Lines() As String = Nothing
+                        Try
+                            Lines = System.IO.File.ReadAllLines(eachfilepath.Value.ToString)
+                        Catch ex As Exception
+                            ListOfFailedImports.Add(eachfilepath.Value.ToString)
+                            ListOfUploadedConnections.Add(eachConnectionnameListBoxItem.Value.ToString)
+                            WriteAudit(AuditLog, DefaultAuditFN, "Import " & eachfilepath.Value.ToString &
+                           " failed to read the file: " & ex.Message, False, "BtnUpload", "Error", 2634, ConnectionSchemaInstance)
+                            Me.ChkListBoxViews.Refresh()
+                            Continue For
+                        End Try
                         Dim AllLines As String = ""
                         For i As Integer = 0 To Lines.Count - 1
                             ' Every line, the last included, is followed by the same separator
