@@ -89,7 +89,9 @@ Partial Public Class VDMMain
             'Also activate advanced sql 
             If chkUseAdvancedQuery.Checked = False Then chkUseAdvancedQuery.Checked = True
         Catch ex As Exception
-
+            If e.KeyCode = Keys.Tab Then tvAdvQueryFields.Visible = False
+            previousmultilinearray = False
+            valueinsertedinmultilinearray = False
         End Try
     End Sub
 
@@ -149,7 +151,9 @@ Partial Public Class VDMMain
                 Dim iDeltaX As Integer = e.X - ptBoxDown.X
                 Dim iDeltaY As Integer = e.Y - ptBoxDown.Y
                 ' Drags the node recorded in MouseDown. A failed hit test there leaves it Nothing.
-                Dim iRes = tvAdvQueryFiles.DoDragDrop(nodeSource, DragDropEffects.Move)
+                If Math.Abs(iDeltaX) >= SystemInformation.DragSize.Width Or Math.Abs(iDeltaY) >= SystemInformation.DragSize.Height Then
+                    Dim iRes = tvAdvQueryFiles.DoDragDrop(nodeSource, DragDropEffects.Move)
+                End If
             End If
         Catch ex As Exception
 
@@ -179,7 +183,7 @@ Partial Public Class VDMMain
     Private Sub txtSQLAdvancedDetails_DragOver(sender As Object, e As DragEventArgs) Handles txtSQLAdvancedDetails.DragOver
         Dim p As Point = txtSQLAdvancedDetails.PointToClient(Control.MousePosition)
         p = DevExpress.Office.Utils.Units.PixelsToDocuments(p, txtSQLAdvancedDetails.DpiX, txtSQLAdvancedDetails.DpiY)
-        Dim hit As DevExpress.XtraRichEdit.API.Native.DocumentPosition = txtSQLAdvancedDetails.Document.CaretPosition
+        Dim hit As DevExpress.XtraRichEdit.API.Native.DocumentPosition = txtSQLAdvancedDetails.GetPositionFromPoint(p)
         If hit Is Nothing Then
             Return
         End If
