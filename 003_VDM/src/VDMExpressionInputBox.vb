@@ -46,9 +46,13 @@ Public Class VDMExpressionInputBox
     Private Sub BtnCreate_Click(sender As Object, e As EventArgs) Handles btnCreate.Click
         Me.InputValue = txtInput.Text
         If Me.InputValue <> "" Then
-            ' A connection must be selected, since SelectedItem is used without a check.
+            ' A connection must be selected before the existing file is looked up.
             ' DefaultFormulasDirectory must end with a separator. Example: "C:\F\" + "Sales" +
             ' "\Margin.vdmex".
+            If cmbProfiles.SelectedItem Is Nothing Then
+                DevExpress.XtraEditors.XtraMessageBox.Show("Please select a connection for this Expression.")
+                Exit Sub
+            End If
             Dim CheckFile = File.Exists(GlobalVars.VDMSettings.DefaultFormulasDirectory & GlobalVars.AppConnections.ReturnDatabase(cmbProfiles.SelectedItem.ToString) & "\" & Me.InputValue & ".vdmex")
             If CheckFile = True Then
                 Dim MB As New VDMYesNoMessageBox

@@ -54,6 +54,10 @@ Public Class VDMExpressionInputBox
         If InputValue <> "" Then
 
             'VERIFY IF VARIABLE ALREADY EXISTS
+            If cmbProfiles.SelectedItem Is Nothing Then
+                XtraMessageBox.Show("Please select a connection for this variable.")
+                Exit Sub
+            End If
 
             If IO.File.Exists(VDM.Variables.DefaultFormulasDirectory & VDMLiveApp.Connection.ReturnDatabase(cmbProfiles.SelectedItem.ToString) & "." & InputValue & ".VFormula") Then
 
