@@ -63,6 +63,38 @@ Public Class WebReportsTests
         Assert.Equal(view, client.OpenAsync(catalog.views(0).report_name, Sub() Return, Threading.CancellationToken.None).Result)
     End Sub
 
+    ''' Publish to Web Reports with two views checked, the first gone from disk since it was picked: the other is
+    ''' still published (the read of the first ended the whole upload).
+    <Fact>
+    Public Sub APublishedViewThatCannotBeReadLeavesTheOtherViewsPublished()
+        Dim profiles = data & "-profiles"
+        GlobalVars.VDMSettings.ProfilesDirectoryRaw = profiles & "/"
+        Directory.CreateDirectory(Path.Combine(profiles, "Connections"))
+        Dim des As New VDM.Simple3Des(Environment.MachineName & "-XrO0VtQa*$2")
+        File.WriteAllLines(Path.Combine(profiles, "Connections", "Web.vdmcp"),
+                           {"!!Server!!" & des.EncryptData(url), "!!Database!!" & des.EncryptData("Sales"), "!!DatabaseLoginUserName!!" & des.EncryptData("ada"),
+                            "!!DatabaseLoginPassword!!" & des.EncryptData("s3cret"), "!!DSCXValue!!" & des.EncryptData("k1"), "!!ConnectionType!!" & des.EncryptData("QuaneVo")})
+        Dim good = Path.Combine(profiles, "Oslo.vdm")
+        File.WriteAllText(good, "!!Version!!7.0.0" & vbCrLf & "!!AdvancedDetails!!SELECT name FROM customers" & vbCrLf)
+        Try
+            Using form As New WRPublish()
+                form.Show()
+                form.ChkListBoxConnections.SetItemChecked(0, True)
+                For Each view In {Path.Combine(profiles, "Gone.vdm"), good}
+                    form.ChkListBoxViews.Items.Add(New DevExpress.XtraEditors.Controls.CheckedListBoxItem With {.Value = view, .CheckState = CheckState.Checked})
+                Next
+
+                form.BtnUpload.PerformClick()
+            End Using
+
+            Dim con = WebConnection("s3cret")
+            Assert.Equal("Success", WRServices.WROpenConnection(con, True))
+            Assert.Equal("Oslo.vdm", QuaneVoTableReader.Read(WRServices.WRViewReports(con)).Rows.Cast(Of DataRow)().Single()("ViewName"))
+        Finally
+            Directory.Delete(profiles, True)
+        End Try
+    End Sub
+
     ''' The window with the web connection opened and set, as the logon wizard and Open Connection leave it.
     Private Function OpenedWebConnection() As VDMMain
         Dim main = ViewRunTests.DefaultMain()
