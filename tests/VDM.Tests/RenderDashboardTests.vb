@@ -99,6 +99,26 @@ Public Class RenderDashboardTests
         CustomView.UpdateVisualizeDataArray(GlobalVars.RunInfo.View)
     End Sub
 
+    ' A view parameter with a space in its name, refreshed through the main search (StartUpdateData): the dashboard
+    ' keeps the one parameter Load made of it, Start_Date, now with the search's value.
+    <Fact>
+    Public Sub ARefreshFromTheSearchKeepsOneDashboardParameterForANameWithASpace()
+        GlobalVars.AppConnections.BindingTableFiltered = Sales()
+        GlobalVars.CQVFileName = Path.Combine(home, "Sales.vdm")
+        GlobalVars.RunInfo.View = New ViewInfo()
+        GlobalVars.RunInfo.View.Parameters.Add(New ViewParameter With {.Name = "?Start Date", .DataType = "String", .Value = "'North'"})
+        Dim dashboard As New Dashboard()
+        dashboard.DataSources.Add(New DashboardObjectDataSource() With {.Name = "Detail", .DataSource = Sales()})
+        dashboard.Parameters.Add(New DashboardParameter("Start_Date", GetType(String), "West"))
+        KeepInTheView(dashboard)
+
+        Using viewer As New VisualizeViewer()
+            viewer.Show()
+            viewer.StartUpdateData()
+            Assert.Equal({"Start_Date=North"}, viewer.DashboardViewer1.Dashboard.Parameters.Select(Function(p) p.Name & "=" & CStr(p.Value)).ToArray())
+        End Using
+    End Sub
+
     ' The Visualize page's Slide Show Interval and Refresh Interval: the seconds and minutes typed there are those the
     ' viewer's slideshow and refresh wait.
     <Fact>
