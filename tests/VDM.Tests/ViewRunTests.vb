@@ -113,6 +113,27 @@ Public Class ViewRunTests
         Assert.True(Main.NavPageFSGS.Contains(Main.TLGrouping) AndAlso Main.NavPageFSGS.Contains(Main.TLSummary), "the grouping and summary lists stand on the Filter, Sort, Group And Sum page")
     End Sub
 
+    ' A detail expression whose placeholder is not among the result's columns (as with a query of one's own) is added
+    ' after them; the result keeps all its columns.
+    <Fact>
+    Public Sub ADetailExpressionWithoutItsPlaceholderKeepsTheResultColumns()
+        Dim result As New DataTable()
+        result.Columns.Add("name") : result.Columns.Add("amount", GetType(Decimal))
+        result.Rows.Add("Ada", 10.5D) : result.Rows.Add("Bob", 5.25D)
+        Main.dvgReportResults.DataSource = result
+        CType(Main.dvgReportResults.MainView, DevExpress.XtraGrid.Views.Base.ColumnView).PopulateColumns()
+        GlobalVars.RunInfo.View.EmbededExpressions.Add(New VDMExpression With {.Name = "Twice", .DetailExpression = True, .Expression = "[amount] * 2", .DataType = "System.Decimal"})
+        GlobalVars.ExpressionFields = New ArrayList From {"@VDMEX.Twice"}
+        Try
+            Main.InsertExpressions("Detail", CType(Main.dvgReportResults.MainView, DevExpress.XtraGrid.Views.Base.ColumnView), result)
+        Finally
+            GlobalVars.ExpressionFields = New ArrayList()
+        End Try
+
+        Assert.Equal({"name", "amount", "@VDMEX.Twice"}, result.Columns.Cast(Of DataColumn)().Select(Function(c) c.ColumnName).ToArray())
+        Assert.Equal("Ada", result.Rows(0)("name"))
+    End Sub
+
     ' Show Advanced Detail in the home menu puts the statement the view runs into the advanced SQL editor.
     <Fact>
     Public Sub ShowAdvancedDetailShowsTheSqlStatementOfTheView()
