@@ -605,6 +605,32 @@ Public Class ViewRunTests
         Assert.Equal({"customers", "orders"}, view.ReportTables.Select(Function(t) t.TableAlias))
     End Sub
 
+    ' A link drawn between tables of two connections records each linked field under its table's name less the schema
+    ' prefix: "sales.salesorders" of schema "sales" is "salesorders" (every "sales" was cut out, leaving "orders").
+    <Fact>
+    Public Sub ALinkedFieldOfAMultiDatabaseViewKeepsItsWholeTableName()
+        Dim view = GlobalVars.RunInfo.View
+        view.ReportTables.Add(New VDMTable With {.TableName = "sales.salesorders", .TablePrefix = "sales", .TableAlias = "salesorders", .Connection = "RunDB"})
+        view.ReportTables.Add(New VDMTable With {.TableName = "customers", .TableAlias = "customers", .Connection = "OtherDB"})
+        view.ReportFields.Add(New ReportField With {.Table = "salesorders", .Field = "customer_id", .Type = "Data Field", .Connection = "RunDB"})
+        view.ReportFields.Add(New ReportField With {.Table = "customers", .Field = "id", .Type = "Data Field", .Connection = "OtherDB"})
+        Dim fieldOf = Function(table As String, field As String) As Control ' a field in its table's box, as the Linking page holds it
+                          Dim box As New Panel With {.Name = table}, list As New Panel With {.Name = table & "-Fields"}, label As New Label With {.Name = field}
+                          list.Controls.Add(label) : box.Controls.Add(list)
+                          Return label
+                      End Function
+        Dim flags = Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic
+        GetType(VDMMain).GetField("StartControl", flags).SetValue(Main, fieldOf("salesorders", "customer_id"))
+        GetType(VDMMain).GetField("EndControl", flags).SetValue(Main, fieldOf("customers", "id"))
+        GlobalVars.VDMSettings.MultipleDatabase = True
+        Try
+            CallMain("VDMJoinEqual")
+        Finally
+            GlobalVars.VDMSettings.MultipleDatabase = False
+        End Try
+        Assert.Equal({"salesorders.customer_id", "customers.id"}, view.MDSLinkedFields.Select(Function(f) f.Table & "." & f.Field))
+    End Sub
+
     ' Add Table on the Linking page puts the chosen table in the view's tables with its box, so a person can link it
     ' (it went to VDMSourceTables alone: no box, and with no link of its own the SQL took its FROM from that table).
     <Fact>
