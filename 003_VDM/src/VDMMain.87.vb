@@ -68,8 +68,9 @@ Partial Public Class VDMMain
         Case DevExpress.XtraEditors.Controls.ButtonPredefines.Down  'Move right
           TLSorting.BeginUpdate()
           Dim PreviousNode As TreeListNode = TLSorting.FocusedNode.PrevNode
-          ' Makes the focused row a child of the row just before it, one level deeper.
-          TLSorting.MoveNode(TLSorting.FocusedNode, PreviousNode)
+          ' Makes the focused row a child of the row just before it, one level deeper; the first
+          ' row of its level has none and stays where it is.
+          If PreviousNode IsNot Nothing Then TLSorting.MoveNode(TLSorting.FocusedNode, PreviousNode)
           TLSorting.EndUpdate()
       End Select
 
@@ -234,17 +235,17 @@ Partial Public Class VDMMain
     ' Refocusing commits the value before the statement is rebuilt.
     TLFilter.FocusedColumn = TLFilter.Columns(0)
     TLFilter.FocusedColumn = TLFilter.Columns(2)
+    frm.Dispose()
     SetAndCreateStatement()
   End Sub
 
   Private Sub TvFiles_MouseClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles tvFiles.MouseClick
     Try
       Dim info As TreeListHitInfo = tvFiles.CalcHitInfo(New Point(e.X, e.Y))
-      ' A click on empty space clears the selection but keeps the list scrolled to the last
-      ' clicked node.
+      ' A click on empty space clears the selection but keeps the list's scroll position.
       If info.HitInfoType = HitInfoType.Empty OrElse info.HitInfoType = HitInfoType.None OrElse info.HitInfoType = HitInfoType.BehindColumn Then
         tvFiles.BeginUpdate() 'Start update
-        Dim TopVisibleIndex As Integer = tvFiles.GetVisibleIndexByNode(PreviousNodeClicked)
+        Dim TopVisibleIndex As Integer = tvFiles.TopVisibleNodeIndex
 
         tvFiles.FocusedNode = Nothing
         tvFiles.TopVisibleNodeIndex = TopVisibleIndex

@@ -100,9 +100,11 @@ Partial Public Class VDMMain
                     With TLSorting
                         ' b) move up
                         .BeginUpdate()
-                        ' The focused node becomes a child of its previous sibling.
+                        ' The focused node becomes a child of its previous sibling. The first
+                        ' sibling has none and stays where it is.
                         Dim n As DevExpress.XtraTreeList.Nodes.TreeListNode = TLSorting.FocusedNode.PrevNode
-                        Dim berror As Boolean = TLSorting.MoveNode(TLSorting.FocusedNode, n)
+                        Dim berror As Boolean = False
+                        If n IsNot Nothing Then berror = TLSorting.MoveNode(TLSorting.FocusedNode, n)
                         ' end updating
                         .EndUpdate()
                     End With
@@ -319,6 +321,7 @@ Partial Public Class VDMMain
             TLFilter.FocusedColumn = TLFilter.Columns(0)
             TLFilter.FocusedColumn = TLFilter.Columns(2)
         End If
+        _customlist.Dispose()
         SetAndCreateStatement()
     End Sub
 
@@ -331,10 +334,9 @@ Partial Public Class VDMMain
                 ' normal selection.
                 Case DevExpress.XtraTreeList.HitInfoType.Empty, DevExpress.XtraTreeList.HitInfoType.None, DevExpress.XtraTreeList.HitInfoType.BehindColumn
                     tvFiles.BeginUpdate()
-                    ' The index is read before focus is cleared. The node in CopiedFromNode is
-                    ' then scrolled back to the top, so a click on blank space does not change the
-                    ' scroll position.
-                    Dim index As Integer = tvFiles.GetVisibleIndexByNode(CopiedFromNode)
+                    ' The top index is read before focus is cleared and then restored, so a click
+                    ' on blank space does not change the scroll position.
+                    Dim index As Integer = tvFiles.TopVisibleNodeIndex
                     tvFiles.FocusedNode = Nothing
                     tvFiles.TopVisibleNodeIndex = index
                     tvFiles.EndUpdate()
