@@ -196,6 +196,28 @@ Public Class ViewRunTests
         Assert.EndsWith("WHERE  orders.customer_id = customers.id Order By  customers.city DESC", Connection().Query.Trim())
     End Sub
 
+    ' A person moves the first of two sort rows right: it has no row before it to go under, so the sort order stays.
+    <Fact>
+    Public Sub MovingTheFirstSortRowRightKeepsTheSortOrder()
+        BuildView()
+        CallMain("ResetTLSort", False)
+        Dim sort = CellEditors(Main.TLSorting)
+        sort(0).Text = "customers.city" : sort(1).Text = "DESC"
+        Dim row = sort.OfType(Of DevExpress.XtraEditors.ButtonEdit)().Last()
+        row.PerformClick(row.Properties.Buttons.First(Function(b) b.Kind = DevExpress.XtraEditors.Controls.ButtonPredefines.Plus))
+        sort = CellEditors(Main.TLSorting)
+        sort(0).Text = "customers.name" : sort(1).Text = "ASC"
+        Main.TLSorting.FocusedNode = Main.TLSorting.Nodes(0)
+        System.Windows.Forms.Application.DoEvents()
+        row = Main.TLSorting.Controls.OfType(Of DevExpress.XtraEditors.ButtonEdit)().Last()
+
+        row.PerformClick(row.Properties.Buttons.First(Function(b) b.Kind = DevExpress.XtraEditors.Controls.ButtonPredefines.Down))
+
+        GlobalVars.RunInfo.View.CSSorting = False ' Client Side Sorting unticked: the database sorts
+        CallMain("StartPrep", Connection())
+        Assert.EndsWith("Order By  customers.city DESC, customers.name ASC", Connection().Query.Trim())
+    End Sub
+
     ' The filter row's editors follow their cells when the list widens (a person hides the Tables and Fields panel
     ' to make room), so the value box is wide enough to type in.
     <Fact>
