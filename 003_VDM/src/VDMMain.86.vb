@@ -295,33 +295,43 @@ Partial Public Class VDMMain
                 Case DevExpress.XtraEditors.Controls.ButtonPredefines.OK
                     'Add Summary Node
                     TLSummary.BeginUpdate()
-                    Dim pn As DevExpress.XtraTreeList.Nodes.TreeListNode = Nothing
-                    If TLSummary.FocusedNode.ParentNode IsNot Nothing Then
-                        pn = TLSummary.FocusedNode.ParentNode
-                    End If
-                    ' The new summary row starts with an empty field and the "Count" aggregate.
-                    Dim n3 As DevExpress.XtraTreeList.Nodes.TreeListNode = TLSummary.AppendNode(New Object() {"", "Count"}, pn)
-                    ' Inserted directly after the focused summary node, among its siblings.
-                    TLSummary.SetNodeIndex(n3, TLSummary.GetNodeIndex(TLSummary.FocusedNode) + 1)
-                    TLSummary.EndUpdate()
+                    Try
+                        Dim pn As DevExpress.XtraTreeList.Nodes.TreeListNode = Nothing
+                        If TLSummary.FocusedNode.ParentNode IsNot Nothing Then
+                            pn = TLSummary.FocusedNode.ParentNode
+                        End If
+                        ' The new summary row starts with an empty field and the "Count" aggregate.
+                        Dim n3 As DevExpress.XtraTreeList.Nodes.TreeListNode = TLSummary.AppendNode(New Object() {"", "Count"}, pn)
+                        ' Inserted directly after the focused summary node, among its siblings.
+                        TLSummary.SetNodeIndex(n3, TLSummary.GetNodeIndex(TLSummary.FocusedNode) + 1)
+                    Finally
+                        TLSummary.EndUpdate()
+                    End Try
 
                     GlobalVars.ChangesMade() : GlobalVars.RestoreSummaryGridLayout = False
                 Case DevExpress.XtraEditors.Controls.ButtonPredefines.Up
                     TLSummary.BeginUpdate()
-                    Dim n As DevExpress.XtraTreeList.Nodes.TreeListNode = TLSummary.FocusedNode.PrevNode
-                    TLSummary.MoveNode(TLSummary.FocusedNode, n)
-                    TLSummary.EndUpdate()
+                    Try
+                        Dim n As DevExpress.XtraTreeList.Nodes.TreeListNode = TLSummary.FocusedNode.PrevNode
+                        TLSummary.MoveNode(TLSummary.FocusedNode, n)
+                    Finally
+                        TLSummary.EndUpdate()
+                    End Try
                     GlobalVars.RestoreSummaryGridLayout = False
                 Case DevExpress.XtraEditors.Controls.ButtonPredefines.Down
                     TLSummary.BeginUpdate()
-                    If TLSummary.FocusedNode.ParentNode IsNot Nothing Then
-                        TLSummary.MoveNode(TLSummary.FocusedNode, TLSummary.FocusedNode.ParentNode.ParentNode)
-                    End If
-                    TLSummary.EndUpdate()
+                    Try
+                        If TLSummary.FocusedNode.ParentNode IsNot Nothing Then
+                            TLSummary.MoveNode(TLSummary.FocusedNode, TLSummary.FocusedNode.ParentNode.ParentNode)
+                        End If
+                    Finally
+                        TLSummary.EndUpdate()
+                    End Try
                     GlobalVars.RestoreSummaryGridLayout = False
 
             End Select
         Catch ex As Exception
+            DevExpress.XtraEditors.XtraMessageBox.Show(ex.Message)
         End Try
     End Sub
 

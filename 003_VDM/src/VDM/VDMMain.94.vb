@@ -38,6 +38,7 @@ Partial Public Class VDMMain
                     With TLSummary
 
                         .BeginUpdate()
+                        Try
 
                         Dim ParentNode As Nodes.TreeListNode
                         ParentNode = Nothing
@@ -57,7 +58,9 @@ Partial Public Class VDMMain
                         ' the sibling list.
                         TLSummary.SetNodeIndex(thisNode, TLSummary.GetNodeIndex(TLSummary.FocusedNode) + 1)
 
-                        .EndUpdate()
+                        Finally
+                            .EndUpdate()
+                        End Try
 
                     End With
 
@@ -86,6 +89,7 @@ Partial Public Class VDMMain
 
                     With TLSummary
                         .BeginUpdate()
+                        Try
                         If TLSummary.FocusedNode.ParentNode IsNot Nothing Then
                             ' This moves the focused node under its grandparent, or to the root
                             ' when its parent is top level. A top-level node has no parent and
@@ -93,7 +97,9 @@ Partial Public Class VDMMain
                             TLSummary.MoveNode(TLSummary.FocusedNode, TLSummary.FocusedNode.ParentNode.ParentNode)
                         End If
 
-                        .EndUpdate()
+                        Finally
+                            .EndUpdate()
+                        End Try
                     End With
                     TLSummaryDirty = False
 
@@ -101,10 +107,13 @@ Partial Public Class VDMMain
 
                     With TLSummary
                         .BeginUpdate()
+                        Try
 
                         Dim NextNode As Nodes.TreeListNode = TLSummary.FocusedNode.PrevNode
                         TLSummary.MoveNode(TLSummary.FocusedNode, NextNode)
-                        .EndUpdate()
+                        Finally
+                            .EndUpdate()
+                        End Try
                     End With
                     TLSummaryDirty = False
 
@@ -112,7 +121,7 @@ Partial Public Class VDMMain
             End Select
 
         Catch ex As Exception
-
+            XtraMessageBox.Show(Local.Error + ex.Message)
         End Try
 
 
