@@ -191,6 +191,8 @@ Partial Public Class SchedulerWizard
                 Case Else
                     param.Value = strDateTime
             End Select
+        Else
+            param.Value = ""
         End If
 
         ' Apply default value if needed
@@ -243,8 +245,8 @@ Partial Public Class SchedulerWizard
     Private Sub SetTextEditParameterValue(contrl As Control)
         For j As Integer = 0 To Report.Parameters.Count - 1
             Dim param As ViewParameter = Report.Parameters(j)
-            ' Any exception for this parameter is swallowed. Exit For is then skipped, so the loop
-            ' goes on to later parameters and the required check below does not run for this one.
+            ' An exception for the matching parameter falls back to its default query value and
+            ' the required check, then ends the loop.
             Try
                 If param.Name.Replace("?", "") = contrl.Name Then
                     Select Case param.DataType
@@ -300,7 +302,13 @@ Partial Public Class SchedulerWizard
                     Exit For
                 End If
             Catch ex As Exception
-
+                If param.Name.Replace("?", "") = contrl.Name Then
+                    param.Value = param.DefaultQueryValue
+                    If param.Required = True AndAlso (param.Value = "" Or param.Value = param.ObjectIdentifier & param.ObjectIdentifier) Then
+                        RequiredParameterMissing = True
+                    End If
+                    Exit For
+                End If
             End Try
         Next
     End Sub
