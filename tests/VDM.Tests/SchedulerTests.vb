@@ -167,6 +167,24 @@ Public Class SchedulerTests
         End Using
     End Sub
 
+    ' A date parameter whose panel was cleared loses the value an earlier Finish gave it, so its required check runs.
+    <Fact>
+    Public Sub AClearedDateParameterIsMissingAgain()
+        Using wizard As New SchedulerWizard, panel As New DevExpress.XtraEditors.PanelControl
+            Dim param As New ViewParameter With {.Name = "Since", .Required = True, .Value = "'2026-01-31'"}
+            panel.Tag = param
+            panel.Controls.Add(New DevExpress.XtraEditors.DateEdit With {.Name = "DateValue"})
+            panel.Controls.Add(New DevExpress.XtraEditors.ComboBoxEdit With {.Name = "ReservedWordValue"})
+            Dim flags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+            GetType(SchedulerWizard).GetMethod("SetDateReservedEditorMode", flags).Invoke(wizard, {panel, "Date"})
+
+            GetType(SchedulerWizard).GetMethod("SetDateReservedParameterValue", flags).Invoke(wizard, {panel})
+
+            Assert.Equal("", param.Value)
+            Assert.True(CBool(GetType(SchedulerWizard).GetField("RequiredParameterMissing", flags).GetValue(wizard)))
+        End Using
+    End Sub
+
     ' A start typed into the appointment form key by key is the appointment's start.
     <Fact>
     Public Sub AStartTypedIntoTheAppointmentFormIsTheAppointmentsStart()
