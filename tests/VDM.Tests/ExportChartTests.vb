@@ -185,4 +185,36 @@ Public Class ExportChartTests
         AssertDetailsAndSummarySheets(file)
     End Sub
 
+    ' Create Local List on the Details grid with no focused column ends in its error message; the list file it opened is closed again.
+    <Fact>
+    Public Sub ACreateLocalListThatFailsClosesItsFile()
+        Dim file = Path.Combine(home, "list.txt")
+        GlobalVars.RunInfo = New CurrentInfo()
+        GetType(VDMMain).GetField("SelectedGrid", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(main, "Details")
+        CType(main.dvgReportResults.MainView, DevExpress.XtraGrid.Views.Base.ColumnView).FocusedColumn = Nothing
+        Dim message As String = Nothing
+        ' After the save dialog, the error message box is read and closed.
+        Using closing As New Windows.Forms.Timer With {.Interval = 100, .Enabled = True}
+            AddHandler closing.Tick, Sub()
+                                         Dim box = Windows.Forms.Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(x) x.Visible AndAlso x.GetType().Name = "MessageBoxForm")
+                                         If box Is Nothing Then Return
+                                         closing.Stop()
+                                         message = CStr(box.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(box))
+                                         box.Close()
+                                     End Sub
+            ' The handler's save dialog is its own, so its fields are reached through the dialog form's owner.
+            Click("CreateLocalListTooLstripMenuItem_Click", Function(f) f.GetType().Name = "DialogForm",
+                  Sub(f)
+                      Dim dialog = GetType(CommonDialog).GetNestedType("DialogForm", Reflection.BindingFlags.NonPublic).GetField("owner", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f)
+                      Dim field = Function(name As String) GetType(FileDialog).GetField(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(dialog)
+                      CType(field("fileNameComboBox"), Control).Text = file
+                      CType(field("openSaveButton"), Button).PerformClick()
+                  End Sub)
+        End Using
+
+        Assert.Equal("Error creating list.", message)
+        Using New FileStream(file, FileMode.Open, FileAccess.ReadWrite, FileShare.None)
+        End Using
+    End Sub
+
 End Class
