@@ -816,6 +816,28 @@ Public Class ViewRunTests
         Assert.NotEqual(widths(1), view.Columns(1).Width)
     End Sub
 
+    ' On the Details page a person right-clicks a city in another row than the focused one and picks Equals: the
+    ' filter takes that city, not the focused row's cell.
+    <Fact>
+    Public Sub EqualsAfterARightClickFiltersOnTheClickedCell()
+        BuildView()
+        RunView()
+        CallMain("ResetTLFilter", False)
+        Main.nbiDetails.Links(0).PerformClick()
+        Dim grid = Main.dvgReportResults, view = CType(grid.MainView, DevExpress.XtraGrid.Views.Grid.GridView)
+        MakeWindows(grid)
+        grid.CurrentCell = grid.Rows(0).Cells(0)
+        Dim city = grid.Columns.Cast(Of DataGridViewColumn)().First(Function(c) c.Name = "city").Index
+        Dim row = Enumerable.Range(1, view.DataRowCount - 1).First(Function(r) CStr(view.GetRowCellValue(r, "city")) <> CStr(view.GetRowCellValue(0, "city")))
+        Dim cell = grid.GetCellDisplayRectangle(city, row, False)
+        CallMain("DvgReportResults_MouseClick", grid, New MouseEventArgs(MouseButtons.Right, 1, cell.X + 2, cell.Y + 2, 0))
+
+        CallMain("AddEqualSpeedFilterTooLstripMenuItem_Click", Nothing, Nothing)
+
+        Dim added = Main.TLFilter.Nodes.LastNode
+        Assert.Equal({"customers.city", "Equals", CStr(view.GetRowCellValue(row, "city"))}, {CStr(added.GetValue(0)), CStr(added.GetValue(1)), CStr(added.GetValue(2))})
+    End Sub
+
     ' On the Pivot page a person right-clicks a total of the amounts and picks Pivot AVG: the totals show the averages.
     <Fact>
     Public Sub PivotAvgAfterARightClickOnATotalShowsTheAverages()
