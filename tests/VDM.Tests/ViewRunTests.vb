@@ -857,6 +857,23 @@ Public Class ViewRunTests
         Assert.Equal({"Berlin 7.71", "Paris 8.33", "Rome 36.33", "Grand Total 15.02"}, shown)
     End Sub
 
+    ' Send To Pivot with a row group whose field the results don't hold, then the city: the city still groups the rows.
+    <Fact>
+    Public Sub SendToPivotPlacesTheRowGroupsAfterOneWithNoField()
+        BuildView()
+        RunView()
+        Main.TLRowGroups.Nodes.Clear()
+        Main.TLRowGroups.AppendNode(New Object() {"region", "[customers].[region]"}, Nothing)
+        Main.TLRowGroups.AppendNode(New Object() {"city", "[customers].[city]"}, Nothing)
+        Try
+            CallMain("BtnSendToPivotTab_Click", Nothing, Nothing)
+
+            Assert.Equal(DevExpress.XtraPivotGrid.PivotArea.RowArea, Main.pvtDetails.Fields("city").Area)
+        Finally
+            Main.TLRowGroups.Nodes.Clear()
+        End Try
+    End Sub
+
     ' On the Pivot page a person opens Edit Fields: a format button pressed before a field is picked does nothing, and a
     ' summary mode picked from its list for the amount field is what the field shows.
     <Fact>
