@@ -24,7 +24,7 @@ Partial Public Class VDMMain
             If File.Exists(opf.FileName) Then
                 ' FileShare.ReadWrite lets the file be opened while another process still has it
                 ' open.
-                Dim fileStream As New FileStream(opf.FileName, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
+                Dim fileStream As New FileStream(opf.FileName, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
 
                 Dim sds As New SchedulerDataStorage
                 ' The mappings must be in place before LoadFromXml so the seven custom values are
@@ -36,9 +36,12 @@ Partial Public Class VDMMain
                 sds.Appointments.CustomFieldMappings.Add(New DevExpress.XtraScheduler.AppointmentCustomFieldMapping("RunningFromService", "DataFieldFive"))
                 sds.Appointments.CustomFieldMappings.Add(New DevExpress.XtraScheduler.AppointmentCustomFieldMapping("CompletedTimes", "DataFieldSix"))
                 sds.Appointments.CustomFieldMappings.Add(New DevExpress.XtraScheduler.AppointmentCustomFieldMapping("CompletedStartTimes", "DataFieldSeven"))
-                sds.Appointments.LoadFromXml(fileStream)
-                fileStream.Close()
-                fileStream.Dispose()
+                Try
+                    sds.Appointments.LoadFromXml(fileStream)
+                Finally
+                    fileStream.Close()
+                    fileStream.Dispose()
+                End Try
 
                 ' Each source appointment is copied into SchedulerDataStorage1 rather than
                 ' replacing it, so existing appointments stay.
@@ -229,7 +232,11 @@ Partial Public Class VDMMain
         End If
     End Sub
     Private Sub LstSchedulerViews_DragOver(ByVal sender As Object, ByVal e As DragEventArgs) Handles LstSchedulerViews.DragOver
-        e.Effect = DragDropEffects.Move
+        If e.Data.GetData(GetType(CheckedListBoxControl)) Is LstSchedulerViews Then
+            e.Effect = DragDropEffects.Move
+        Else
+            e.Effect = DragDropEffects.None
+        End If
     End Sub
     Private Sub LstSchedulerViews_DragDrop(ByVal sender As Object, ByVal e As DragEventArgs) Handles LstSchedulerViews.DragDrop
         Try
@@ -317,7 +324,11 @@ Partial Public Class VDMMain
         End If
     End Sub
     Private Sub LstExecutions_DragOver(ByVal sender As Object, ByVal e As DragEventArgs) Handles LstExecutions.DragOver
-        e.Effect = DragDropEffects.Move
+        If e.Data.GetData(GetType(CheckedListBoxControl)) Is LstExecutions Then
+            e.Effect = DragDropEffects.Move
+        Else
+            e.Effect = DragDropEffects.None
+        End If
     End Sub
     Private Sub LstExecutions_DragDrop(ByVal sender As Object, ByVal e As DragEventArgs) Handles LstExecutions.DragDrop
         Try

@@ -65,8 +65,7 @@ Partial Public Class VDMMain
                 GlobalVars.dtDVDetails = GlobalVars.DVDetails.ToTable()
                 GlobalVars.RunInfo.DetailCount = GlobalVars.DVDetails.Count
                 ' Example: 125.4 seconds shows as "Total Hits: 500 (125 Seconds/2.09 Minutes)".
-                ' The summary-only message further down formats minutes with N0 instead, giving "2
-                ' Minutes".
+                ' The summary-only message further down formats its minutes the same way.
                 tssRowCount.Caption = "Total Hits: " & GlobalVars.DVDetails.Count & " (" & TotalSearchTime.TotalSeconds.ToString("N0") & " Seconds/" & TotalSearchTime.TotalMinutes.ToString("N2") & " Minutes)"
                 DetailTimeMessage = "Total Hits: " & GlobalVars.DVDetails.Count & " (" & TotalSearchTime.TotalSeconds.ToString("N0") & " Seconds/" & TotalSearchTime.TotalMinutes.ToString("N2") & " Minutes)"
                 GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "View Completed with " & DetailTimeMessage, 0, "EndDetailProcess", "Success", 51, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
@@ -123,7 +122,7 @@ Partial Public Class VDMMain
 
                 FinishFormatingPivot(GlobalVars.RunInfo.View)
                 For Each pvtField As PivotGridField In pvtDetails.Fields
-                    If pvtField.DataType.FullName = "System.DateTime" Then
+                    If pvtField.DataType IsNot Nothing AndAlso pvtField.DataType.FullName = "System.DateTime" Then
                         pvtField.ValueFormat.FormatType = FormatType.DateTime
                         pvtField.ValueFormat.FormatString = "d"
                     End If
@@ -155,8 +154,8 @@ Partial Public Class VDMMain
                 TotalSearchTime = Date.Now - StartSearchTime
                 ' In a summary-only view, the hit count is the number of summary rows, not detail
                 ' rows.
-                tssRowCount.Caption = "Total Hits: " & SummaryBindingTable.Rows.Count & " (" & TotalSearchTime.TotalSeconds.ToString("N0") & " Seconds/" & TotalSearchTime.TotalMinutes.ToString("N0") & " Minutes)"
-                DetailTimeMessage = "Total Hits: " & SummaryBindingTable.Rows.Count & " (" & TotalSearchTime.TotalSeconds.ToString("N0") & " Seconds/" & TotalSearchTime.TotalMinutes.ToString("N0") & " Minutes)"
+                tssRowCount.Caption = "Total Hits: " & SummaryBindingTable.Rows.Count & " (" & TotalSearchTime.TotalSeconds.ToString("N0") & " Seconds/" & TotalSearchTime.TotalMinutes.ToString("N2") & " Minutes)"
+                DetailTimeMessage = "Total Hits: " & SummaryBindingTable.Rows.Count & " (" & TotalSearchTime.TotalSeconds.ToString("N0") & " Seconds/" & TotalSearchTime.TotalMinutes.ToString("N2") & " Minutes)"
                 GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "View Completed with " & DetailTimeMessage, 0, "", "Info", 50, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
             End If
             ' If this block fails, the empty catch leaves SummaryCount unchanged.
@@ -254,7 +253,7 @@ Partial Public Class VDMMain
             RbnPageVisualize.Visible = False
         End If
         ' cs2 can be Nothing if the selected connection is no longer listed. The default-control
-        ' branch tests for that.
+        ' branch and the command field import test for that.
         Dim cs2 As ConnectionSchema = GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection)
         If GlobalVars.SetTabToDetails Then
             GlobalVars.SetTabToDetails = False
@@ -293,7 +292,7 @@ Partial Public Class VDMMain
         End If
         ' The search counts as in progress until all binding above is done.
         GlobalVars.AppConnections.SearchInProgress = False
-        If GlobalVars.ImportCommandFields Then
+        If GlobalVars.ImportCommandFields AndAlso cs2 IsNot Nothing Then
             For i As Integer = 0 To cs2.Result.Columns.Count - 1
                 ' Adds one command value per result column, with its type taken from the column's
                 ' data type image. The flag is then cleared and the form reset, so this runs once
@@ -329,10 +328,9 @@ Partial Public Class VDMMain
         ' summary export. Errors are only logged as a warning (31354) and never rethrown.
         Try
             If GlobalVars.RunInfo.View.DataWarehouseDetails Then
-                Dim objSQLCon As SqlConnection
                 GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Export Details to Data warehouse enabled, start processing.", 0, "", "Info", 31340, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
                 If GlobalVars.RunInfo.View.DataWarehouseDetailsConnection <> "" Then
-                    objSQLCon = GlobalVars.AppConnections.SetDWConnection(GlobalVars.RunInfo.View.DataWarehouseDetailsConnection)
+                    Using objSQLCon As SqlConnection = GlobalVars.AppConnections.SetDWConnection(GlobalVars.RunInfo.View.DataWarehouseDetailsConnection)
                     If GlobalVars.RunInfo.View.DataWarehouseDetailsTable <> "" Then
                         objSQLCon.Open()
                         ' The export works on a copy, so the two added columns never reach the
@@ -375,7 +373,7 @@ Partial Public Class VDMMain
                             End If
                         End If
                         'write the data to the datawarehouse server and table
-                        Dim sqlBulkCopy As New SqlBulkCopy(objSQLCon)
+                        Using sqlBulkCopy As New SqlBulkCopy(objSQLCon)
                         ' A timeout of 0 means the bulk copy has no time limit.
                         sqlBulkCopy.BulkCopyTimeout = 0
                         ' No ColumnMappings are added, so SqlBulkCopy matches columns by position.
@@ -384,12 +382,14 @@ Partial Public Class VDMMain
                         sqlBulkCopy.DestinationTableName = GlobalVars.RunInfo.View.DataWarehouseDetailsTable
                         GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, $"Writing data warehouse details to server:{objSQLCon.Database} table:{GlobalVars.RunInfo.View.DataWarehouseDetailsTable}", 0, "", "Info", 31343, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
                         sqlBulkCopy.WriteToServer(dtDWDetails)
+                        End Using
                         objSQLCon.Close()
                         objSQLCon.Dispose()
                         GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, $"Detail data exported to server:{objSQLCon.Database} table:{GlobalVars.RunInfo.View.DataWarehouseDetailsTable} records:{dtDWDetails.Rows.Count}", 0, "", "Info", 31356, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
                     Else
                         GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, $"Data warehouse Details table name({GlobalVars.RunInfo.View.DataWarehouseDetailsTable}) empty cancelling export.", 0, "", "Warning", 31345, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
                     End If
+                    End Using
                 Else
                     GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, $"Data warehouse Details connection empty cancelling export.", 0, "", "Warning", 31344, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
                 End If
@@ -398,10 +398,9 @@ Partial Public Class VDMMain
             ' This follows the same steps as the detail export, using dtSummaryFiltered and the
             ' summary settings.
             If GlobalVars.RunInfo.View.DataWarehouseSummary Then
-                Dim objSQLCon As SqlConnection
                 GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Export Summary to Data warehouse enabled, start processing.", 0, "", "Info", 31348, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
                 If GlobalVars.RunInfo.View.DataWarehouseSummaryConnection <> "" Then
-                    objSQLCon = GlobalVars.AppConnections.SetDWConnection(GlobalVars.RunInfo.View.DataWarehouseSummaryConnection)
+                    Using objSQLCon As SqlConnection = GlobalVars.AppConnections.SetDWConnection(GlobalVars.RunInfo.View.DataWarehouseSummaryConnection)
                     If GlobalVars.RunInfo.View.DataWarehouseSummaryTable <> "" Then
                         objSQLCon.Open()
                         Dim dtDWSummary As DataTable = GlobalVars.dtSummaryFiltered.Copy()
@@ -433,17 +432,19 @@ Partial Public Class VDMMain
                             End If
                         End If
                         'write the data to the datawarehouse server and table
-                        Dim sqlBulkCopy As New SqlBulkCopy(objSQLCon)
+                        Using sqlBulkCopy As New SqlBulkCopy(objSQLCon)
                         sqlBulkCopy.DestinationTableName = GlobalVars.RunInfo.View.DataWarehouseSummaryTable
                         sqlBulkCopy.BulkCopyTimeout = 0
                         GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, $"Writing data warehouse summary to server:{objSQLCon.Database} table:{GlobalVars.RunInfo.View.DataWarehouseSummaryTable}", 0, "", "Info", 31351, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
                         sqlBulkCopy.WriteToServer(dtDWSummary)
+                        End Using
                         objSQLCon.Close()
                         objSQLCon.Dispose()
                         GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, $"Summary data exported to server:{objSQLCon.Database} table:{GlobalVars.RunInfo.View.DataWarehouseSummaryTable} records:{dtDWSummary.Rows.Count}", 0, "", "Info", 31357, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
                     Else
                         GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, $"Data warehouse summary table name({GlobalVars.RunInfo.View.DataWarehouseSummaryTable}) empty cancelling export.", 0, "", "Warning", 31352, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
                     End If
+                    End Using
                 Else
                     GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, $"Data warehouse Summary connection empty cancelling export.", 0, "", "Warning", 31353, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
                 End If

@@ -51,6 +51,7 @@ Partial Public Class VDMMain
                 End Select
             End If
         Catch ex As Exception
+            XtraMessageBox.Show("Filtering Error - " & ex.Message, "Filtering Error")
         End Try
     End Sub
     Private Sub BtnChartDesigner_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnChartDesigner.Click
@@ -440,8 +441,8 @@ Partial Public Class VDMMain
 
                     Dim link1 As DevExpress.XtraPrinting.PrintableComponentLink = New DevExpress.XtraPrinting.PrintableComponentLink(ps)
                     link1.Component = Me.dvgReportResults
-                    link1.CreateDocument()
                     link1.Landscape = True
+                    link1.CreateDocument()
                     link1.ShowRibbonPreviewDialog(DevExpress.LookAndFeel.UserLookAndFeel.Default)
 
                     GlobalVars.CloseVDM = True

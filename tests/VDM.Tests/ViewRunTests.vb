@@ -113,6 +113,27 @@ Public Class ViewRunTests
         Assert.True(Main.NavPageFSGS.Contains(Main.TLGrouping) AndAlso Main.NavPageFSGS.Contains(Main.TLSummary), "the grouping and summary lists stand on the Filter, Sort, Group And Sum page")
     End Sub
 
+    ' A detail expression whose placeholder is not among the result's columns (as with a query of one's own) is added
+    ' after them; the result keeps all its columns.
+    <Fact>
+    Public Sub ADetailExpressionWithoutItsPlaceholderKeepsTheResultColumns()
+        Dim result As New DataTable()
+        result.Columns.Add("name") : result.Columns.Add("amount", GetType(Decimal))
+        result.Rows.Add("Ada", 10.5D) : result.Rows.Add("Bob", 5.25D)
+        Main.dvgReportResults.DataSource = result
+        CType(Main.dvgReportResults.MainView, DevExpress.XtraGrid.Views.Base.ColumnView).PopulateColumns()
+        GlobalVars.RunInfo.View.EmbededExpressions.Add(New VDMExpression With {.Name = "Twice", .DetailExpression = True, .Expression = "[amount] * 2", .DataType = "System.Decimal"})
+        GlobalVars.ExpressionFields = New ArrayList From {"@VDMEX.Twice"}
+        Try
+            Main.InsertExpressions("Detail", CType(Main.dvgReportResults.MainView, DevExpress.XtraGrid.Views.Base.ColumnView), result)
+        Finally
+            GlobalVars.ExpressionFields = New ArrayList()
+        End Try
+
+        Assert.Equal({"name", "amount", "@VDMEX.Twice"}, result.Columns.Cast(Of DataColumn)().Select(Function(c) c.ColumnName).ToArray())
+        Assert.Equal("Ada", result.Rows(0)("name"))
+    End Sub
+
     ' Show Advanced Detail in the home menu puts the statement the view runs into the advanced SQL editor.
     <Fact>
     Public Sub ShowAdvancedDetailShowsTheSqlStatementOfTheView()
@@ -173,6 +194,28 @@ Public Class ViewRunTests
 
         Assert.StartsWith("SELECT customers.city,SUM(orders.amount),MAX(orders.amount) FROM orders orders,customers customers  WHERE  orders.customer_id = customers.id Group By customers.city", GlobalVars.SearchStringSummary)
         Assert.EndsWith("WHERE  orders.customer_id = customers.id Order By  customers.city DESC", Connection().Query.Trim())
+    End Sub
+
+    ' A person moves the first of two sort rows right: it has no row before it to go under, so the sort order stays.
+    <Fact>
+    Public Sub MovingTheFirstSortRowRightKeepsTheSortOrder()
+        BuildView()
+        CallMain("ResetTLSort", False)
+        Dim sort = CellEditors(Main.TLSorting)
+        sort(0).Text = "customers.city" : sort(1).Text = "DESC"
+        Dim row = sort.OfType(Of DevExpress.XtraEditors.ButtonEdit)().Last()
+        row.PerformClick(row.Properties.Buttons.First(Function(b) b.Kind = DevExpress.XtraEditors.Controls.ButtonPredefines.Plus))
+        sort = CellEditors(Main.TLSorting)
+        sort(0).Text = "customers.name" : sort(1).Text = "ASC"
+        Main.TLSorting.FocusedNode = Main.TLSorting.Nodes(0)
+        System.Windows.Forms.Application.DoEvents()
+        row = Main.TLSorting.Controls.OfType(Of DevExpress.XtraEditors.ButtonEdit)().Last()
+
+        row.PerformClick(row.Properties.Buttons.First(Function(b) b.Kind = DevExpress.XtraEditors.Controls.ButtonPredefines.Down))
+
+        GlobalVars.RunInfo.View.CSSorting = False ' Client Side Sorting unticked: the database sorts
+        CallMain("StartPrep", Connection())
+        Assert.EndsWith("Order By  customers.city DESC, customers.name ASC", Connection().Query.Trim())
     End Sub
 
     ' The filter row's editors follow their cells when the list widens (a person hides the Tables and Fields panel
@@ -584,6 +627,32 @@ Public Class ViewRunTests
         Assert.Equal({"customers", "orders"}, view.ReportTables.Select(Function(t) t.TableAlias))
     End Sub
 
+    ' A link drawn between tables of two connections records each linked field under its table's name less the schema
+    ' prefix: "sales.salesorders" of schema "sales" is "salesorders" (every "sales" was cut out, leaving "orders").
+    <Fact>
+    Public Sub ALinkedFieldOfAMultiDatabaseViewKeepsItsWholeTableName()
+        Dim view = GlobalVars.RunInfo.View
+        view.ReportTables.Add(New VDMTable With {.TableName = "sales.salesorders", .TablePrefix = "sales", .TableAlias = "salesorders", .Connection = "RunDB"})
+        view.ReportTables.Add(New VDMTable With {.TableName = "customers", .TableAlias = "customers", .Connection = "OtherDB"})
+        view.ReportFields.Add(New ReportField With {.Table = "salesorders", .Field = "customer_id", .Type = "Data Field", .Connection = "RunDB"})
+        view.ReportFields.Add(New ReportField With {.Table = "customers", .Field = "id", .Type = "Data Field", .Connection = "OtherDB"})
+        Dim fieldOf = Function(table As String, field As String) As Control ' a field in its table's box, as the Linking page holds it
+                          Dim box As New Panel With {.Name = table}, list As New Panel With {.Name = table & "-Fields"}, label As New Label With {.Name = field}
+                          list.Controls.Add(label) : box.Controls.Add(list)
+                          Return label
+                      End Function
+        Dim flags = Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic
+        GetType(VDMMain).GetField("StartControl", flags).SetValue(Main, fieldOf("salesorders", "customer_id"))
+        GetType(VDMMain).GetField("EndControl", flags).SetValue(Main, fieldOf("customers", "id"))
+        GlobalVars.VDMSettings.MultipleDatabase = True
+        Try
+            CallMain("VDMJoinEqual")
+        Finally
+            GlobalVars.VDMSettings.MultipleDatabase = False
+        End Try
+        Assert.Equal({"salesorders.customer_id", "customers.id"}, view.MDSLinkedFields.Select(Function(f) f.Table & "." & f.Field))
+    End Sub
+
     ' Add Table on the Linking page puts the chosen table in the view's tables with its box, so a person can link it
     ' (it went to VDMSourceTables alone: no box, and with no link of its own the SQL took its FROM from that table).
     <Fact>
@@ -747,6 +816,28 @@ Public Class ViewRunTests
         Assert.NotEqual(widths(1), view.Columns(1).Width)
     End Sub
 
+    ' On the Details page a person right-clicks a city in another row than the focused one and picks Equals: the
+    ' filter takes that city, not the focused row's cell.
+    <Fact>
+    Public Sub EqualsAfterARightClickFiltersOnTheClickedCell()
+        BuildView()
+        RunView()
+        CallMain("ResetTLFilter", False)
+        Main.nbiDetails.Links(0).PerformClick()
+        Dim grid = Main.dvgReportResults, view = CType(grid.MainView, DevExpress.XtraGrid.Views.Grid.GridView)
+        MakeWindows(grid)
+        grid.CurrentCell = grid.Rows(0).Cells(0)
+        Dim city = grid.Columns.Cast(Of DataGridViewColumn)().First(Function(c) c.Name = "city").Index
+        Dim row = Enumerable.Range(1, view.DataRowCount - 1).First(Function(r) CStr(view.GetRowCellValue(r, "city")) <> CStr(view.GetRowCellValue(0, "city")))
+        Dim cell = grid.GetCellDisplayRectangle(city, row, False)
+        CallMain("DvgReportResults_MouseClick", grid, New MouseEventArgs(MouseButtons.Right, 1, cell.X + 2, cell.Y + 2, 0))
+
+        CallMain("AddEqualSpeedFilterTooLstripMenuItem_Click", Nothing, Nothing)
+
+        Dim added = Main.TLFilter.Nodes.LastNode
+        Assert.Equal({"customers.city", "Equals", CStr(view.GetRowCellValue(row, "city"))}, {CStr(added.GetValue(0)), CStr(added.GetValue(1)), CStr(added.GetValue(2))})
+    End Sub
+
     ' On the Pivot page a person right-clicks a total of the amounts and picks Pivot AVG: the totals show the averages.
     <Fact>
     Public Sub PivotAvgAfterARightClickOnATotalShowsTheAverages()
@@ -764,6 +855,23 @@ Public Class ViewRunTests
 
         Dim shown = Main.pvtDetails.Rows.Cast(Of DataGridViewRow)().Select(Function(r) r.Cells(0).Value & " " & Math.Round(CDec(r.Cells(1).Value), 2)).ToList()
         Assert.Equal({"Berlin 7.71", "Paris 8.33", "Rome 36.33", "Grand Total 15.02"}, shown)
+    End Sub
+
+    ' Send To Pivot with a row group whose field the results don't hold, then the city: the city still groups the rows.
+    <Fact>
+    Public Sub SendToPivotPlacesTheRowGroupsAfterOneWithNoField()
+        BuildView()
+        RunView()
+        Main.TLRowGroups.Nodes.Clear()
+        Main.TLRowGroups.AppendNode(New Object() {"region", "[customers].[region]"}, Nothing)
+        Main.TLRowGroups.AppendNode(New Object() {"city", "[customers].[city]"}, Nothing)
+        Try
+            CallMain("BtnSendToPivotTab_Click", Nothing, Nothing)
+
+            Assert.Equal(DevExpress.XtraPivotGrid.PivotArea.RowArea, Main.pvtDetails.Fields("city").Area)
+        Finally
+            Main.TLRowGroups.Nodes.Clear()
+        End Try
     End Sub
 
     ' On the Pivot page a person opens Edit Fields: a format button pressed before a field is picked does nothing, and a
