@@ -92,7 +92,7 @@ Partial Public Class VDMMain
                 If SubExpressions.Count = 0 Then
 
                     'We can add the expression to the search
-                    Dim ColOrd As Integer = 0
+                    Dim ColOrd As Integer = -1
 
                     ' With no rows, the expression is neither added nor deferred.
                     If Table.Rows.Count > 0 Then
@@ -115,7 +115,7 @@ Partial Public Class VDMMain
                         ' A failed removal, for example on a table without columns, is ignored and
                         ' the new column is still added.
                         Try
-                            If tRow(ColOrd).ToString.Replace("@VDMEX.", "@EX") = "@EX" & VDMEX.Name Then Table.Columns.RemoveAt(ColOrd) Else ColOrd = Table.Columns.Count
+                            If ColOrd >= 0 Then Table.Columns.RemoveAt(ColOrd) Else ColOrd = Table.Columns.Count
                         Catch ex As Exception
                         End Try
 
@@ -181,7 +181,7 @@ Partial Public Class VDMMain
                 ' already be in ExpressionsAdded and is then skipped.
                 AddSubExpressions(SubExpressions, ExpressionsAdded, Table, View)
 
-                Dim ColOrd As Integer = 0
+                Dim ColOrd As Integer = -1
 
                 If Table.Rows.Count > 0 And ExpressionsAdded.Contains(SubExpressionsSkipped(i)) = False Then
 
@@ -198,7 +198,7 @@ Partial Public Class VDMMain
                     Next
 
                     Try
-                        If tRow(ColOrd).ToString.Replace("@VDMEX.", "@EX") = "@EX" & VDMEX.Name Then Table.Columns.RemoveAt(ColOrd) Else ColOrd = Table.Columns.Count
+                        If ColOrd >= 0 Then Table.Columns.RemoveAt(ColOrd) Else ColOrd = Table.Columns.Count
                     Catch ex As Exception
                     End Try
 
@@ -388,7 +388,7 @@ Partial Public Class VDMMain
 
             'These should have been added above...
 
-            Dim ColOrd As Integer = 0
+            Dim ColOrd As Integer = -1
 
             ' The ExpressionsAdded check keeps a dependency reached through two paths from being
             ' added twice.
@@ -407,7 +407,7 @@ Partial Public Class VDMMain
                 Next
 
                 Try
-                    If tRow(ColOrd).ToString.Replace("@VDMEX.", "@EX") = "@EX" & VDMEX.Name Then Table.Columns.RemoveAt(ColOrd) Else ColOrd = Table.Columns.Count
+                    If ColOrd >= 0 Then Table.Columns.RemoveAt(ColOrd) Else ColOrd = Table.Columns.Count
                 Catch ex As Exception
                 End Try
 
@@ -501,7 +501,7 @@ Partial Public Class VDMMain
 
                             col.UnboundExpression = expression
 
-                            Dim ColOrd As Integer = 0
+                            Dim ColOrd As Integer = -1
                             ' Grid columns are added only when rows came back, since the
                             ' placeholder position is read from the first row.
                             If Table.Rows.Count > 0 Then
@@ -517,7 +517,7 @@ Partial Public Class VDMMain
                                 Next
 
                                 Try
-                                    If tRow(ColOrd).ToString.Replace("@VDMEX.", "@EX") = "@EX" & VDMEX.Name Then View.Columns.RemoveAt(ColOrd) Else ColOrd = View.Columns.Count
+                                    If ColOrd >= 0 Then View.Columns.RemoveAt(ColOrd) Else ColOrd = View.Columns.Count
                                 Catch ex As Exception
                                 End Try
 
@@ -531,7 +531,7 @@ Partial Public Class VDMMain
 
                         Else
 
-                            Dim ColOrd As Integer = 0
+                            Dim ColOrd As Integer = -1
                             If Table.Rows.Count > 0 Then
                                 Dim tRow As DataRow = Table.Rows(0)
                                 For y = 0 To tRow.ItemArray.Count - 1
@@ -545,7 +545,7 @@ Partial Public Class VDMMain
                                 Next
 
                                 Try
-                                    If tRow(ColOrd).ToString.Replace("@VDMEX.", "@EX") <> "@EX" & VDMEX.Name Then Exit Try
+                                    If ColOrd < 0 Then Exit Try
                                     Table.Columns.RemoveAt(ColOrd)
                                     ' The same index is used for the table and the grid, so the
                                     ' grid columns must be in table order. This branch also runs

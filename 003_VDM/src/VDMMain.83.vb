@@ -34,14 +34,11 @@ Partial Public Class VDMMain
                     gridField.Caption = NewNodeValue
                 End If
             End If
-            If gridField Is Nothing Then
-                If Node.Nodes.Count > 0 Then GetColumnGroupSubForPivot(Node.Nodes.Item(0), Pivot)
-                Exit Sub
+            If gridField IsNot Nothing Then
+                gridField.Area = PivotArea.ColumnArea
+                Group.Add(gridField)
+                Pivot.Groups.Add(Group)
             End If
-
-            gridField.Area = PivotArea.ColumnArea
-            Group.Add(gridField)
-            Pivot.Groups.Add(Group)
 
             ' Only the first child is followed, so each level adds one single-field group, and
             ' sibling nodes are skipped.
@@ -68,13 +65,11 @@ Partial Public Class VDMMain
                 gridField = Pivot.Fields.Item(nodeValue)
                 If gridField IsNot Nothing Then gridField.Caption = nodeValue
             End If
-            If gridField Is Nothing Then
-                If Node.Nodes.Count > 0 Then GetRowGroupSubForPivot(Node.Nodes.Item(0), Pivot)
-                Exit Sub
+            If gridField IsNot Nothing Then
+                gridField.Area = PivotArea.RowArea
+                Group.Add(gridField)
+                Pivot.Groups.Add(Group)
             End If
-            gridField.Area = PivotArea.RowArea
-            Group.Add(gridField)
-            Pivot.Groups.Add(Group)
 
             If Node.Nodes.Count > 0 Then
                 GetRowGroupSubForPivot(Node.Nodes.Item(0), Pivot)
