@@ -18,6 +18,7 @@ Partial Module VDMLinking
         Dim PreviousDestinationTables As New List(Of String)
         Dim AdditionalDestinationTableLinks As List(Of VDMTableLink)
         Dim LinkStatement As String = ""
+        Dim LastOperand As String = ""
 
         For Each TempTable As VDMTable In GlobalVars.RunInfo.View.VDMSourceTables
 
@@ -326,9 +327,9 @@ Partial Module VDMLinking
 
                             ' Implicit links write no JOIN keyword and no table references. They
                             ' append "cond Operand " and change neither FirstTime nor the
-                            ' destination list. The trailing operand is left in the text.
+                            ' destination list. The operand after the last one is removed at the end.
                             LinkStatement = LinkStatement & BuildLinkCondition(TempLink.SourceTable, TempLink.SourceField, TempLink.DestinationTable, TempLink.DestinationField) & " " & TempLink.Operand & " "
-                            Dim LastOperand As String = " " & TempLink.Operand & " "
+                            LastOperand = " " & TempLink.Operand & " "
 
                     End Select
 
@@ -336,6 +337,10 @@ Partial Module VDMLinking
             Next
 
         Next
+
+        If LinkStatement.EndsWith(LastOperand) Then
+            LinkStatement = LinkStatement.Substring(0, LinkStatement.Length - LastOperand.Length)
+        End If
 
         'Link command tables too
         For Each TempTable As VDMTable In GlobalVars.RunInfo.View.ReportTables
@@ -461,12 +466,12 @@ Partial Module VDMLinking
 
                                     For Each TempAdditionalTableLink As VDMTableLink In AdditionalDestinationTableLinks
 
-                                        ' Additional links pass their own SourceTable and
-                                        ' DestinationTable values straight to SetVoVName. The
+                                        ' Additional links resolve their own SourceTable and
+                                        ' DestinationTable aliases to table names for SetVoVName. The
                                         ' columns are still qualified with the cache names of the
                                         ' current link's tables.
-                                        Dim V3 As String = "[" & SetVoVName(Report, TempAdditionalTableLink.SourceTable) & "_" & TempAdditionalTableLink.SourceField & "]"
-                                        Dim V4 As String = "[" & SetVoVName(Report, TempAdditionalTableLink.DestinationTable) & "_" & TempAdditionalTableLink.DestinationField & "]"
+                                        Dim V3 As String = "[" & SetVoVName(Report, ReturnVDMTableByAlias(Report, TempAdditionalTableLink.SourceTable).TableName) & "_" & TempAdditionalTableLink.SourceField & "]"
+                                        Dim V4 As String = "[" & SetVoVName(Report, ReturnVDMTableByAlias(Report, TempAdditionalTableLink.DestinationTable).TableName) & "_" & TempAdditionalTableLink.DestinationField & "]"
                                         LinkStatement = LinkStatement & " " & TempAdditionalTableLink.Operand & " " & CurrentSourceTable.VoVName & "." & V3 & " = " & CurrentDestinationTable.VoVName & "." & V4
 
                                     Next
@@ -487,8 +492,8 @@ Partial Module VDMLinking
 
                                         For Each TempAdditionalTableLink As VDMTableLink In AdditionalDestinationTableLinks
 
-                                            Dim V3 As String = "[" & SetVoVName(Report, TempAdditionalTableLink.SourceTable) & "_" & TempAdditionalTableLink.SourceField & "]"
-                                            Dim V4 As String = "[" & SetVoVName(Report, TempAdditionalTableLink.DestinationTable) & "_" & TempAdditionalTableLink.DestinationField & "]"
+                                            Dim V3 As String = "[" & SetVoVName(Report, ReturnVDMTableByAlias(Report, TempAdditionalTableLink.SourceTable).TableName) & "_" & TempAdditionalTableLink.SourceField & "]"
+                                            Dim V4 As String = "[" & SetVoVName(Report, ReturnVDMTableByAlias(Report, TempAdditionalTableLink.DestinationTable).TableName) & "_" & TempAdditionalTableLink.DestinationField & "]"
                                             LinkStatement = LinkStatement & " " & TempAdditionalTableLink.Operand & " " & CurrentSourceTable.VoVName & "." & V3 & " = " & CurrentDestinationTable.VoVName & "." & V4
 
                                         Next
@@ -509,8 +514,8 @@ Partial Module VDMLinking
 
                                 For Each TempAdditionalTableLink As VDMTableLink In AdditionalDestinationTableLinks
 
-                                    Dim V3 As String = "[" & SetVoVName(Report, TempAdditionalTableLink.SourceTable) & "_" & TempAdditionalTableLink.SourceField & "]"
-                                    Dim V4 As String = "[" & SetVoVName(Report, TempAdditionalTableLink.DestinationTable) & "_" & TempAdditionalTableLink.DestinationField & "]"
+                                    Dim V3 As String = "[" & SetVoVName(Report, ReturnVDMTableByAlias(Report, TempAdditionalTableLink.SourceTable).TableName) & "_" & TempAdditionalTableLink.SourceField & "]"
+                                    Dim V4 As String = "[" & SetVoVName(Report, ReturnVDMTableByAlias(Report, TempAdditionalTableLink.DestinationTable).TableName) & "_" & TempAdditionalTableLink.DestinationField & "]"
                                     LinkStatement = LinkStatement & " " & TempAdditionalTableLink.Operand & " " & CurrentSourceTable.VoVName & "." & V3 & " = " & CurrentDestinationTable.VoVName & "." & V4
 
                                 Next
@@ -537,8 +542,8 @@ Partial Module VDMLinking
 
                                     For Each TempAdditionalTableLink As VDMTableLink In AdditionalDestinationTableLinks
 
-                                        Dim V3 As String = "[" & SetVoVName(Report, TempAdditionalTableLink.SourceTable) & "_" & TempAdditionalTableLink.SourceField & "]"
-                                        Dim V4 As String = "[" & SetVoVName(Report, TempAdditionalTableLink.DestinationTable) & "_" & TempAdditionalTableLink.DestinationField & "]"
+                                        Dim V3 As String = "[" & SetVoVName(Report, ReturnVDMTableByAlias(Report, TempAdditionalTableLink.SourceTable).TableName) & "_" & TempAdditionalTableLink.SourceField & "]"
+                                        Dim V4 As String = "[" & SetVoVName(Report, ReturnVDMTableByAlias(Report, TempAdditionalTableLink.DestinationTable).TableName) & "_" & TempAdditionalTableLink.DestinationField & "]"
                                         LinkStatement = LinkStatement & " " & TempAdditionalTableLink.Operand & " " & CurrentSourceTable.VoVName & "." & V3 & " = " & CurrentDestinationTable.VoVName & "." & V4
 
                                     Next
@@ -557,8 +562,8 @@ Partial Module VDMLinking
 
                                         For Each TempAdditionalTableLink As VDMTableLink In AdditionalDestinationTableLinks
 
-                                            Dim V3 As String = "[" & SetVoVName(Report, TempAdditionalTableLink.SourceTable) & "_" & TempAdditionalTableLink.SourceField & "]"
-                                            Dim V4 As String = "[" & SetVoVName(Report, TempAdditionalTableLink.DestinationTable) & "_" & TempAdditionalTableLink.DestinationField & "]"
+                                            Dim V3 As String = "[" & SetVoVName(Report, ReturnVDMTableByAlias(Report, TempAdditionalTableLink.SourceTable).TableName) & "_" & TempAdditionalTableLink.SourceField & "]"
+                                            Dim V4 As String = "[" & SetVoVName(Report, ReturnVDMTableByAlias(Report, TempAdditionalTableLink.DestinationTable).TableName) & "_" & TempAdditionalTableLink.DestinationField & "]"
                                             LinkStatement = LinkStatement & " " & TempAdditionalTableLink.Operand & " " & CurrentSourceTable.VoVName & "." & V3 & " = " & CurrentDestinationTable.VoVName & "." & V4
 
                                         Next
@@ -578,8 +583,8 @@ Partial Module VDMLinking
 
                                 For Each TempAdditionalTableLink As VDMTableLink In AdditionalDestinationTableLinks
 
-                                    Dim V3 As String = "[" & SetVoVName(Report, TempAdditionalTableLink.SourceTable) & "_" & TempAdditionalTableLink.SourceField & "]"
-                                    Dim V4 As String = "[" & SetVoVName(Report, TempAdditionalTableLink.DestinationTable) & "_" & TempAdditionalTableLink.DestinationField & "]"
+                                    Dim V3 As String = "[" & SetVoVName(Report, ReturnVDMTableByAlias(Report, TempAdditionalTableLink.SourceTable).TableName) & "_" & TempAdditionalTableLink.SourceField & "]"
+                                    Dim V4 As String = "[" & SetVoVName(Report, ReturnVDMTableByAlias(Report, TempAdditionalTableLink.DestinationTable).TableName) & "_" & TempAdditionalTableLink.DestinationField & "]"
                                     LinkStatement = LinkStatement & " " & TempAdditionalTableLink.Operand & " " & CurrentSourceTable.VoVName & "." & V3 & " = " & CurrentDestinationTable.VoVName & "." & V4
 
                                 Next
@@ -606,8 +611,8 @@ Partial Module VDMLinking
 
                                     For Each TempAdditionalTableLink As VDMTableLink In AdditionalDestinationTableLinks
 
-                                        Dim V3 As String = "[" & SetVoVName(Report, TempAdditionalTableLink.SourceTable) & "_" & TempAdditionalTableLink.SourceField & "]"
-                                        Dim V4 As String = "[" & SetVoVName(Report, TempAdditionalTableLink.DestinationTable) & "_" & TempAdditionalTableLink.DestinationField & "]"
+                                        Dim V3 As String = "[" & SetVoVName(Report, ReturnVDMTableByAlias(Report, TempAdditionalTableLink.SourceTable).TableName) & "_" & TempAdditionalTableLink.SourceField & "]"
+                                        Dim V4 As String = "[" & SetVoVName(Report, ReturnVDMTableByAlias(Report, TempAdditionalTableLink.DestinationTable).TableName) & "_" & TempAdditionalTableLink.DestinationField & "]"
                                         LinkStatement = LinkStatement & " " & TempAdditionalTableLink.Operand & " " & CurrentSourceTable.VoVName & "." & V3 & " = " & CurrentDestinationTable.VoVName & "." & V4
 
                                     Next
@@ -626,8 +631,8 @@ Partial Module VDMLinking
 
                                         For Each TempAdditionalTableLink As VDMTableLink In AdditionalDestinationTableLinks
 
-                                            Dim V3 As String = "[" & SetVoVName(Report, TempAdditionalTableLink.SourceTable) & "_" & TempAdditionalTableLink.SourceField & "]"
-                                            Dim V4 As String = "[" & SetVoVName(Report, TempAdditionalTableLink.DestinationTable) & "_" & TempAdditionalTableLink.DestinationField & "]"
+                                            Dim V3 As String = "[" & SetVoVName(Report, ReturnVDMTableByAlias(Report, TempAdditionalTableLink.SourceTable).TableName) & "_" & TempAdditionalTableLink.SourceField & "]"
+                                            Dim V4 As String = "[" & SetVoVName(Report, ReturnVDMTableByAlias(Report, TempAdditionalTableLink.DestinationTable).TableName) & "_" & TempAdditionalTableLink.DestinationField & "]"
                                             LinkStatement = LinkStatement & " " & TempAdditionalTableLink.Operand & " " & CurrentSourceTable.VoVName & "." & V3 & " = " & CurrentDestinationTable.VoVName & "." & V4
 
                                         Next
@@ -647,8 +652,8 @@ Partial Module VDMLinking
 
                                 For Each TempAdditionalTableLink As VDMTableLink In AdditionalDestinationTableLinks
 
-                                    Dim V3 As String = "[" & SetVoVName(Report, TempAdditionalTableLink.SourceTable) & "_" & TempAdditionalTableLink.SourceField & "]"
-                                    Dim V4 As String = "[" & SetVoVName(Report, TempAdditionalTableLink.DestinationTable) & "_" & TempAdditionalTableLink.DestinationField & "]"
+                                    Dim V3 As String = "[" & SetVoVName(Report, ReturnVDMTableByAlias(Report, TempAdditionalTableLink.SourceTable).TableName) & "_" & TempAdditionalTableLink.SourceField & "]"
+                                    Dim V4 As String = "[" & SetVoVName(Report, ReturnVDMTableByAlias(Report, TempAdditionalTableLink.DestinationTable).TableName) & "_" & TempAdditionalTableLink.DestinationField & "]"
                                     LinkStatement = LinkStatement & " " & TempAdditionalTableLink.Operand & " " & CurrentSourceTable.VoVName & "." & V3 & " = " & CurrentDestinationTable.VoVName & "." & V4
 
                                 Next
@@ -675,8 +680,8 @@ Partial Module VDMLinking
 
                                     For Each TempAdditionalTableLink As VDMTableLink In AdditionalDestinationTableLinks
 
-                                        Dim V3 As String = "[" & SetVoVName(Report, TempAdditionalTableLink.SourceTable) & "_" & TempAdditionalTableLink.SourceField & "]"
-                                        Dim V4 As String = "[" & SetVoVName(Report, TempAdditionalTableLink.DestinationTable) & "_" & TempAdditionalTableLink.DestinationField & "]"
+                                        Dim V3 As String = "[" & SetVoVName(Report, ReturnVDMTableByAlias(Report, TempAdditionalTableLink.SourceTable).TableName) & "_" & TempAdditionalTableLink.SourceField & "]"
+                                        Dim V4 As String = "[" & SetVoVName(Report, ReturnVDMTableByAlias(Report, TempAdditionalTableLink.DestinationTable).TableName) & "_" & TempAdditionalTableLink.DestinationField & "]"
                                         LinkStatement = LinkStatement & " " & TempAdditionalTableLink.Operand & " " & CurrentSourceTable.VoVName & "." & V3 & " = " & CurrentDestinationTable.VoVName & "." & V4
 
                                     Next
@@ -695,8 +700,8 @@ Partial Module VDMLinking
 
                                         For Each TempAdditionalTableLink As VDMTableLink In AdditionalDestinationTableLinks
 
-                                            Dim V3 As String = "[" & SetVoVName(Report, TempAdditionalTableLink.SourceTable) & "_" & TempAdditionalTableLink.SourceField & "]"
-                                            Dim V4 As String = "[" & SetVoVName(Report, TempAdditionalTableLink.DestinationTable) & "_" & TempAdditionalTableLink.DestinationField & "]"
+                                            Dim V3 As String = "[" & SetVoVName(Report, ReturnVDMTableByAlias(Report, TempAdditionalTableLink.SourceTable).TableName) & "_" & TempAdditionalTableLink.SourceField & "]"
+                                            Dim V4 As String = "[" & SetVoVName(Report, ReturnVDMTableByAlias(Report, TempAdditionalTableLink.DestinationTable).TableName) & "_" & TempAdditionalTableLink.DestinationField & "]"
                                             LinkStatement = LinkStatement & " " & TempAdditionalTableLink.Operand & " " & CurrentSourceTable.VoVName & "." & V3 & " = " & CurrentDestinationTable.VoVName & "." & V4
 
                                         Next
@@ -716,8 +721,8 @@ Partial Module VDMLinking
 
                                 For Each TempAdditionalTableLink As VDMTableLink In AdditionalDestinationTableLinks
 
-                                    Dim V3 As String = "[" & SetVoVName(Report, TempAdditionalTableLink.SourceTable) & "_" & TempAdditionalTableLink.SourceField & "]"
-                                    Dim V4 As String = "[" & SetVoVName(Report, TempAdditionalTableLink.DestinationTable) & "_" & TempAdditionalTableLink.DestinationField & "]"
+                                    Dim V3 As String = "[" & SetVoVName(Report, ReturnVDMTableByAlias(Report, TempAdditionalTableLink.SourceTable).TableName) & "_" & TempAdditionalTableLink.SourceField & "]"
+                                    Dim V4 As String = "[" & SetVoVName(Report, ReturnVDMTableByAlias(Report, TempAdditionalTableLink.DestinationTable).TableName) & "_" & TempAdditionalTableLink.DestinationField & "]"
                                     LinkStatement = LinkStatement & " " & TempAdditionalTableLink.Operand & " " & CurrentSourceTable.VoVName & "." & V3 & " = " & CurrentDestinationTable.VoVName & "." & V4
 
                                 Next
