@@ -92,14 +92,14 @@ Partial Friend Module VDMLinking
                     Blocked = Await VDMMain.CheckConnectionInUseAsync(CSchema, 5, "(Populate Table)", Tables)
                     If Blocked = False Then
                         If Report.ReportTables(i).CommandTable = True Then
-                            ' The file path is built from the selected connection, not the table's
-                            ' own connection. For example, "@CommandTable.Sales" reads
-                            ' "<dir>Command Tables\<selected>\Sales.vdmct". If the file is
+                            ' The file path is built from the table's own connection. For
+                            ' example, "@CommandTable.Sales" reads
+                            ' "<dir>Command Tables\<connection>\Sales.vdmct". If the file is
                             ' missing, the fields are left as they were, but the table is still
                             ' created below.
-                            If GlobalVars.AppConnections.SelectedConnection <> "" AndAlso IO.File.Exists(GlobalVars.VDMSettings.CommandTablesDirectory & "Command Tables\" & GlobalVars.AppConnections.SelectedConnection & "\" & Report.ReportTables(i).TableName.Replace("@CommandTable.", "") & ".vdmct") = True Then
+                            If Report.ReportTables(i).Connection <> "" AndAlso IO.File.Exists(GlobalVars.VDMSettings.CommandTablesDirectory & "Command Tables\" & Report.ReportTables(i).Connection & "\" & Report.ReportTables(i).TableName.Replace("@CommandTable.", "") & ".vdmct") = True Then
                                 Dim NewCommandTable As New CTable
-                                NewCommandTable.ReadCommandTable(GlobalVars.VDMSettings.CommandTablesDirectory & "Command Tables\" & GlobalVars.AppConnections.SelectedConnection & "\" & Report.ReportTables(i).TableName.Replace("@CommandTable.", "") & ".vdmct")
+                                NewCommandTable.ReadCommandTable(GlobalVars.VDMSettings.CommandTablesDirectory & "Command Tables\" & Report.ReportTables(i).Connection & "\" & Report.ReportTables(i).TableName.Replace("@CommandTable.", "") & ".vdmct")
                                 NewCommandTable.Name = Report.ReportTables(i).TableName.Replace("@CommandTable.", "")
 
                                 ' Fields are replaced rather than appended, so reloading a table
@@ -118,7 +118,7 @@ Partial Friend Module VDMLinking
                                     ' Under Option Compare Text this name match is
                                     ' case-insensitive. The first match is replaced; otherwise the
                                     ' new command table is appended.
-                                    If Report.CommandTables(X).Name = Report.ReportTables(i).TableName Then
+                                    If Report.CommandTables(X).Name = NewCommandTable.Name Then
                                         Report.CommandTables(X) = NewCommandTable
                                         Found = True
                                         Exit For
@@ -159,7 +159,7 @@ Partial Friend Module VDMLinking
 
                                 Dim Found As Boolean = False
                                 For X As Integer = 0 To Report.CommandTables.Count - 1
-                                    If Report.CommandTables(X).Name = Report.ReportTables(i).TableName Then
+                                    If Report.CommandTables(X).Name = NewCommandTable.Name Then
                                         Report.CommandTables(X) = NewCommandTable
                                         Found = True
                                         Exit For
