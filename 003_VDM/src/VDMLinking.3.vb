@@ -186,9 +186,9 @@ Partial Friend Module VDMLinking
             Next
 
             ' This is reached only when every table has been processed without an exception.
-            GlobalVars.AppConnections.LoadingConnectionTables.Clear()
             GlobalVars.VDMReportTablesCreated = True
         Finally
+            GlobalVars.AppConnections.LoadingConnectionTables.Clear()
             VDMMain.EndLinkingTableBulkLoad(Report, RepopList)
             'Set Connections In Use False
             AppConnections.InThread = False

@@ -22,12 +22,12 @@ Partial Module VDMLinking
     ''' </summary>
     Public Async Sub CreateReportTables(Report As ViewInfo, RepopList As Boolean, Tables As Boolean)
         ' With CloudSourceEnabled the load runs synchronously on the calling thread. Otherwise it
-        ' runs on a thread-pool thread through Task.Run.
+        ' is queued through Task.Run and marshalled back to the form's thread.
         If VDMSettings.CloudSourceEnabled Then
             CreateReportTablesCrystal(Report, RepopList, Tables)
         Else
             With VDMMain
-                Await System.Threading.Tasks.Task.Run(Sub() CreateReportTablesCrystal(Report, RepopList, Tables))
+                Await System.Threading.Tasks.Task.Run(Sub() .Invoke(New Action(Sub() CreateReportTablesCrystal(Report, RepopList, Tables))))
             End With
         End If
     End Sub
@@ -75,13 +75,13 @@ Partial Module VDMLinking
                         If Report.ReportTables(i).CommandTable Then
                             ' The definition file path is built by plain concatenation, so
                             ' CommandTablesDirectory must end with a path separator. For example,
-                            ' table "@CommandTable.Orders" with selected connection "Sales" reads
+                            ' table "@CommandTable.Orders" with connection "Sales" reads
                             ' "<CommandTablesDirectory>Command Tables\Sales\Orders.vdmct". If the
                             ' file is missing, the table's Fields and CommandTables are left as
                             ' they were.
-                            If AppConnections.SelectedConnection <> "" AndAlso File.Exists(VDMSettings.CommandTablesDirectory & "Command Tables\" & AppConnections.SelectedConnection & "\" & Report.ReportTables(i).TableName.Replace("@CommandTable.", "") & ".vdmct") Then
+                            If Report.ReportTables(i).Connection <> "" AndAlso File.Exists(VDMSettings.CommandTablesDirectory & "Command Tables\" & Report.ReportTables(i).Connection & "\" & Report.ReportTables(i).TableName.Replace("@CommandTable.", "") & ".vdmct") Then
                                 Dim Cmt As New CTable
-                                Cmt.ReadCommandTable(VDMSettings.CommandTablesDirectory & "Command Tables\" & AppConnections.SelectedConnection & "\" & Report.ReportTables(i).TableName.Replace("@CommandTable.", "") & ".vdmct")
+                                Cmt.ReadCommandTable(VDMSettings.CommandTablesDirectory & "Command Tables\" & Report.ReportTables(i).Connection & "\" & Report.ReportTables(i).TableName.Replace("@CommandTable.", "") & ".vdmct")
                                 Cmt.Name = Report.ReportTables(i).TableName.Replace("@CommandTable.", "")
                                 ' Command-table fields are always rebuilt from the file,
                                 ' discarding any previous list. Regular tables, by contrast, keep
@@ -168,11 +168,11 @@ Partial Module VDMLinking
                     VDMMain.CreateTable(Report, Report.ReportTables(i).TableAlias, RepopList)
                 End If
             Next
-            AppConnections.LoadingConnectionTables.Clear()
             ' This flag is set only here, after every table has been processed. It is never reset
             ' to False in this method.
             VDMReportTablesCreated = True
         Finally
+            AppConnections.LoadingConnectionTables.Clear()
             VDMMain.EndLinkingTableBulkLoad(Report, RepopList)
             AppConnections.InThread = False
         End Try
