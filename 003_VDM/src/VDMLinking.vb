@@ -80,7 +80,7 @@ Partial Module VDMLinking
                                     ' Text.
                                     Dim Found As Boolean = False
                                     For j = 0 To Report.CommandTables.Count - 1
-                                        If Report.CommandTables(j).Name = Report.ReportTables(i).TableName Then
+                                        If Report.CommandTables(j).Name = f.Name Then
                                             Report.CommandTables(j) = f
                                             Found = True
                                             Exit For
@@ -118,7 +118,7 @@ Partial Module VDMLinking
                                 Next
                                 Dim Found As Boolean = False
                                 For j = 0 To Report.CommandTables.Count - 1
-                                    If Report.CommandTables(j).Name = Report.ReportTables(i).TableName Then
+                                    If Report.CommandTables(j).Name = f.Name Then
                                         Report.CommandTables(j) = f
                                         Found = True
                                         Exit For
