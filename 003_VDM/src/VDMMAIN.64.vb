@@ -204,14 +204,14 @@ Partial Public Class VDMMain
                     ' In multi-database mode the "@VDMEX" node sits under the selected
                     ' connection's node. In single mode it is found directly. Its children are
                     ' cleared and reloaded so the new expression appears.
-                    Dim ExpressionNode As TreeListNode = tvFiles.FindNodeByFieldValue("Tables", GlobalVars.AppConnections.SelectedConnection)
+                    Dim ExpressionNode As TreeListNode = tvFiles.FindNodeByFieldValue("Tables", ConnectionSelected)
                     If GlobalVars.VDMSettings.MultipleDatabase = True Then
                         If ExpressionNode IsNot Nothing Then
                             For j = 0 To ExpressionNode.Nodes.Count - 1
                                 If ExpressionNode.Nodes(j).GetDisplayText(0) = "@VDMEX" Then
                                     Dim ExpressionNodeText As TreeListNode = ExpressionNode.Nodes(j)
                                     ExpressionNodeText.Nodes.Clear()
-                                    Call PopulateTables.UpdateLoadExpressions(GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection), ExpressionNodeText)
+                                    Call PopulateTables.UpdateLoadExpressions(GlobalVars.AppConnections.ReturnConnection(ConnectionSelected), ExpressionNodeText)
 
                                     Exit For
                                 End If
