@@ -21,6 +21,7 @@ Partial Public Class VDMMain
 
     Private variableFilterLibraryDragNode As TreeListNode
     Private variableFilterLibraryMouseDownLocation As Point
+    Private variableFilterLibraryReadFailed As Boolean
 
     Private Sub ConfigureVariableFilterLibraryTree()
         variableFilterLibraryTree.BeginUpdate()
@@ -176,6 +177,7 @@ Partial Public Class VDMMain
     ''' </summary>
     Private Function ReadVariableFilterLibraryDocument() As VariableFilterLibraryStorageDocument
         Dim document As VariableFilterLibraryStorageDocument = Nothing
+        variableFilterLibraryReadFailed = False
         Try
             Dim libraryFileName = GetVariableFilterLibraryFilePath()
             ' A missing file is not an error; it just leads to a new document.
@@ -183,7 +185,7 @@ Partial Public Class VDMMain
                 document = JsonConvert.DeserializeObject(Of VariableFilterLibraryStorageDocument)(File.ReadAllText(libraryFileName))
             End If
         Catch ex As Exception
-
+            variableFilterLibraryReadFailed = True
         End Try
 
         If document Is Nothing Then
@@ -196,16 +198,19 @@ Partial Public Class VDMMain
 
     Private Sub SaveVariableFilterLibraryDocument(ByVal document As VariableFilterLibraryStorageDocument)
         Try
+            If variableFilterLibraryReadFailed Then
+                Throw New IOException("The variable filter library file could not be read, so it was not overwritten.")
+            End If
             NormalizeVariableFilterLibraryDocument(document)
             Dim libraryFolder = GetVariableFilterLibraryFolderPath()
             If Not Directory.Exists(libraryFolder) Then
                 Directory.CreateDirectory(libraryFolder)
             End If
             ' The whole file is rewritten as indented JSON. A failure to create the folder or
-            ' write the file is swallowed, and the caller gets no signal.
+            ' write the file is reported to the user.
             File.WriteAllText(GetVariableFilterLibraryFilePath(), JsonConvert.SerializeObject(document, Formatting.Indented))
         Catch ex As Exception
-
+            MessageBox.Show(Me, ex.Message, "Variable Filter Library", MessageBoxButtons.OK, MessageBoxIcon.Warning)
         End Try
     End Sub
 
