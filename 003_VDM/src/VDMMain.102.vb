@@ -61,7 +61,7 @@ Partial Public Class VDMMain
             PopulateTables.UpdateCommandTables(AppConnections.ReturnConnection(AppConnections.SelectedConnection), NodeClicked)
 
         Catch ex As Exception
-
+            Windows.Forms.MessageBox.Show(ex.Message, ApplicationName, Windows.Forms.MessageBoxButtons.OK, Windows.Forms.MessageBoxIcon.Error)
         End Try
     End Sub
 
