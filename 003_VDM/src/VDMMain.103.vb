@@ -85,6 +85,7 @@ Partial Public Class VDMMain
             'Do not process datasets if restoring
 
             Dim DatasetRestored As Boolean = RestoreSavedVoVDataSet()
+            Dim UnionFirstTableRows As Integer = -1
 
 
             If GlobalVars.RunInfo.VoV.VoVOption = "SingleSummary" And DatasetRestored = False Then
@@ -278,6 +279,7 @@ Partial Public Class VDMMain
                     ' adds the other tables' rows into dsVoV.Tables(0). At least one table must
                     ' exist here, or Tables(0) throws outside any Try.
                     MergedTable = GlobalVars.dsVoV.Tables(0)
+                    UnionFirstTableRows = MergedTable.Rows.Count
                     For i As Integer = 1 To GlobalVars.dsVoV.Tables.Count - 1
                         MergedTable.Merge(GlobalVars.dsVoV.Tables(i), True, MissingSchemaAction.Add)
 
@@ -345,18 +347,18 @@ Partial Public Class VDMMain
                                         bulkCopy.BulkCopyTimeout = 0 ' seconds
                                         bulkCopy.DestinationTableName = "[#" + TableName + "]"
 
-                                        ' A failure to create or fill one table is swallowed here.
-                                        ' It surfaces only if the linking SELECT then fails, which
-                                        ' is logged with code 4000 and falls back to
+                                        ' A failure to create or fill one table is passed on to
+                                        ' the outer handler, which logs it with code 4000 and
+                                        ' falls back to
                                         ' SelecTvoVDataSet.
                                         bulkCopy.WriteToServer(GlobalVars.dsVoV.Tables(i))
                                     Catch ex As Exception
-
+                                        Throw
                                     End Try
 
 
                                 Catch ex As Exception
-
+                                    Throw
                                 End Try
                             Next
 
@@ -506,12 +508,14 @@ Partial Public Class VDMMain
                     ' DetailCount adds to whatever value it held before. With no tables, the
                     ' filtered table's count is used instead.
                     For i As Integer = 0 To GlobalVars.dsVoV.Tables.Count - 1
+                        Dim TableRows As Integer = GlobalVars.dsVoV.Tables.Item(i).Rows.Count
+                        If i = 0 AndAlso UnionFirstTableRows >= 0 Then TableRows = UnionFirstTableRows
                         If i = 0 Then
-                            RowCount = GlobalVars.dsVoV.Tables.Item(i).Rows.Count
+                            RowCount = TableRows
                         Else
-                            RowCount &= "/" & GlobalVars.dsVoV.Tables.Item(i).Rows.Count
+                            RowCount &= "/" & TableRows
                         End If
-                        GlobalVars.RunInfo.DetailCount += GlobalVars.dsVoV.Tables.Item(i).Rows.Count
+                        GlobalVars.RunInfo.DetailCount += TableRows
                     Next
                     If RowCount <> "" Then
                         tssRowCount.Caption = "Total Hits: " & RowCount & " (" & TotalSearchTime.TotalSeconds.ToString("N0") & " Seconds/" & TotalSearchTime.TotalMinutes.ToString("N2") & " Minutes)"
