@@ -14,6 +14,7 @@ Partial Public Class VDMMain
 
     Private selectedVariableFilterLibraryNode As TreeListNode
     Private SelectedVariableFilterName As String
+    Private variableFilterLibraryContextMenu As System.Windows.Forms.ContextMenuStrip
 
     Private Sub VariableFilterLibraryTree_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs)
         If e.Button = System.Windows.Forms.MouseButtons.Right Then
@@ -21,7 +22,10 @@ Partial Public Class VDMMain
                 ' Node is Nothing for a click on empty space, which builds the root-level menu.
                 Dim clickedNode = variableFilterLibraryTree.CalcHitInfo(e.Location)?.Node
 
+                ' The menu from the previous right-click is released before a new one is built.
+                variableFilterLibraryContextMenu?.Dispose()
                 Dim contextMenu As New System.Windows.Forms.ContextMenuStrip
+                variableFilterLibraryContextMenu = contextMenu
 
                 ' The clicked node is focused so the menu acts on the highlighted node.
                 If clickedNode IsNot Nothing Then variableFilterLibraryTree.FocusedNode = clickedNode
@@ -219,7 +223,8 @@ Partial Public Class VDMMain
         If IsVariableFilterLibraryFilterNode(sourceNode) Then
             ' A filter needs a target category, and it must differ from the one it is already in;
             ' otherwise the drop would only recreate the same node.
-            Return targetCategoryNode IsNot Nothing AndAlso sourceNode.ParentNode IsNot targetCategoryNode
+            Return targetCategoryNode IsNot Nothing AndAlso sourceNode.ParentNode IsNot targetCategoryNode AndAlso
+                   FindVariableFilterLibraryChildFilterNode(targetCategoryNode, CType(sourceNode.Tag, VDMVariableFilter).Name) Is Nothing
         End If
 
         If Not IsVariableFilterLibraryCategoryNode(sourceNode) Then Return False

@@ -26,6 +26,7 @@ Partial Public Class VDMMain
 
     Private parameterLibraryDragNode As DevExpress.XtraTreeList.Nodes.TreeListNode
     Private parameterLibraryMouseDownLocation As Point
+    Private parameterLibraryContextMenu As ContextMenuStrip
 
     ''' <summary>
     ''' Gives the document non-null collections, cleans category paths and parameter lists, lists
@@ -414,7 +415,10 @@ Partial Public Class VDMMain
             Try
                 Dim hitInfo As DevExpress.XtraTreeList.TreeListHitInfo = parameterLibraryTree.CalcHitInfo(e.Location)
                 Dim node As DevExpress.XtraTreeList.Nodes.TreeListNode = If(hitInfo Is Nothing, Nothing, hitInfo.Node)
+                ' The menu from the previous right-click is released before a new one is built.
+                parameterLibraryContextMenu?.Dispose()
                 Dim menu As New ContextMenuStrip()
+                parameterLibraryContextMenu = menu
                 If (node IsNot Nothing) Then
                     parameterLibraryTree.FocusedNode = node
                 End If
