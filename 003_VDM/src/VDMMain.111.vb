@@ -262,9 +262,11 @@ Partial Public Class VDMMain
             xmlStream = New System.IO.FileStream(FileName, IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.ReadWrite)
             Dim TempScheduler As DevExpress.XtraScheduler.SchedulerDataStorage
             TempScheduler = New DevExpress.XtraScheduler.SchedulerDataStorage()
-            TempScheduler.Appointments.LoadFromXml(xmlStream)
-            xmlStream.Close()
-            xmlStream.Dispose()
+            Using xmlStream
+                TempScheduler.Appointments.LoadFromXml(xmlStream)
+                xmlStream.Close()
+                xmlStream.Dispose()
+            End Using
             For Appnum As Integer = 0 To TempScheduler.Appointments.Count - 1
                 ' Recurring appointments are matched by their content rather than by Id.
                 ' Non-recurring ones are matched by Id alone.
