@@ -203,6 +203,7 @@ Partial Public Class VDMMain
             EnsureVariableFilterLibraryCategorySaved(categoryPath)
             RefreshVariableFilterLibraryFromStorage()
         Catch ex As Exception
+            XtraMessageBox.Show($"The variable filter could not be saved to the library: {ex.Message}", "Variable Filter Library", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
 
