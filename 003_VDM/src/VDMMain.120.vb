@@ -64,7 +64,7 @@ Partial Public Class VDMMain
                             .Name = $"?{name}?",
                             .Description = CStr(arguments("description")),
                             .Required = CBool(arguments("required")),
-                            .Order = If(context.ViewInfo.Parameters IsNot Nothing, context.ViewInfo.Parameters.Select(Function(item) item.Order).DefaultIfEmpty(0).Max() + 1, 1),
+                            .Order = If(context.ViewInfo.Parameters IsNot Nothing, context.ViewInfo.Parameters.Where(Function(item) item IsNot Nothing).Select(Function(item) item.Order).DefaultIfEmpty(0).Max() + 1, 1),
                             .DataType = If(dataType = "string", "String", If(dataType = "integer", "Integer", If(dataType = "decimal", "Decimal", "DateTime"))),
                             .ObjectIdentifier = If(dataType = "integer" OrElse dataType = "decimal", "", "'"),
                             .Type = If(dataType = "date" OrElse dataType = "datetime", "Date Time Picker", "Value"),
