@@ -734,7 +734,7 @@ Partial Public Class VDMMain
         Const logFunctionName As String = "ExecuteOpenedReportRunFromBuilderChat"
 
         Dim currentSql As String = ResolveCurrentAdvancedQueryEditorSql()
-        Dim currentView As ViewInfo = GlobalVars.RunInfo.ReturnView()
+        Dim currentView As ViewInfo = GlobalVars.RunInfo?.ReturnView()
         Dim normalizedSql As String = If(sqlToApplyBeforeRun, "").Trim()
         Dim currentAdvancedQuery As Boolean
 
