@@ -129,7 +129,7 @@ Partial Public Class VDMMain
             End If
 
             Dim existingIndex = currentView.Parameters.FindIndex(
-                Function(parameter) NormalizeReportBuilderStoredParameterName(parameter.Name).Equals(
+                Function(parameter) parameter IsNot Nothing AndAlso NormalizeReportBuilderStoredParameterName(parameter.Name).Equals(
                     normalizedName,
                     StringComparison.OrdinalIgnoreCase))
             If existingIndex >= 0 Then
