@@ -423,9 +423,15 @@ Partial Public Class VDMMain
     End Sub
 
     ''' <summary>
-    ''' Layout steps run only on the UI thread. Visibility and z-order are set on either thread.
+    ''' Off the UI thread the call is reposted, so every step runs on the UI thread.
     ''' </summary>
     Private Async Sub ShowReportBuilderSuccessfulQueryFeedback()
+        If reportBuilderOverlayHost.InvokeRequired Then
+            ReportBuilderSuccessfulQueryActionBar.BeginInvoke(
+                New Action(AddressOf ShowReportBuilderSuccessfulQueryFeedback))
+            Return
+        End If
+
         _reportBuilderReplayFeedbackDismissToken += 1
 
         If Not reportBuilderOverlayHost.InvokeRequired Then
