@@ -203,6 +203,14 @@ Partial Public Class VDMMain
             context.PendingRepairIssueLogicalType = ReportBuilderSchemaMetadataHelpers.LogicalTypeToText(firstIssue.LogicalType)
             context.PendingRepairIssueSqlFragment = If(firstIssue.SqlFragment, "").Trim()
             context.PendingRepairIssueHint = If(firstIssue.Hint, "").Trim()
+        Else
+            context.PendingRepairIssueRuleCode = ""
+            context.PendingRepairIssueTableKey = ""
+            context.PendingRepairIssueColumnName = ""
+            context.PendingRepairIssueRawType = ""
+            context.PendingRepairIssueLogicalType = ""
+            context.PendingRepairIssueSqlFragment = ""
+            context.PendingRepairIssueHint = ""
         End If
         If typeValidation?.Issues IsNot Nothing Then
             For Each issue As ReportBuilderTypeValidationIssue In typeValidation.Issues
