@@ -281,7 +281,7 @@ Partial Public Class VDMMain
             Return String.Equals(sourceSeriesKey, candidateSeriesKey, StringComparison.OrdinalIgnoreCase)
         End If
 
-        If sourceAppt Is Nothing OrElse candidateAppt Is Nothing Then
+        If sourceAppt Is Nothing OrElse candidateAppt Is Nothing OrElse sourceAppt.Id Is Nothing OrElse candidateAppt.Id Is Nothing Then
             Return False
         End If
 
@@ -309,7 +309,7 @@ Partial Public Class VDMMain
             Dim scanEnd As DateTime = currentTime.AddYears(10)
             If appt.RecurrenceInfo IsNot Nothing AndAlso appt.RecurrenceInfo.Range = RecurrenceRange.EndByDate Then
                 ' A series whose end date has already passed has no next run.
-                If appt.RecurrenceInfo.End <= currentTime Then
+                If appt.RecurrenceInfo.End.AddDays(1) <= currentTime Then
                     Return Nothing
                 End If
                 ' RecurrenceInfo.End appears to be normalized to midnight; pad one day so selected-date series are included.
