@@ -235,7 +235,7 @@ Partial Public Class VDMMain
                         ' AddDateAfter is only ever set to True here. When OverWrite is True, the
                         ' default of the execution's section is left as it is.
                         If Not CurrentJob.OverWrite Then NewExecution.Details.AddDateAfter = True
-                        NewExecution.Details.DateFormat = "MMddyyy_hhmm"
+                        NewExecution.Details.DateFormat = "MMddyyy_HHmm"
                         ' Every section takes the same format flags, delimiter and location from
                         ' the one legacy job, and only the name suffix differs. Job "Sales"
                         ' becomes Sales_AdvDetail, Sales_AdvSummary, Sales_AdvPivot, Sales_Chart,
@@ -254,7 +254,7 @@ Partial Public Class VDMMain
 
                         NewExecution.Summary.Enabled = CurrentJob.Summary
                         If Not CurrentJob.OverWrite Then NewExecution.Summary.AddDateAfter = True
-                        NewExecution.Summary.DateFormat = "MMddyyy_hhmm"
+                        NewExecution.Summary.DateFormat = "MMddyyy_HHmm"
                         NewExecution.Summary.FileName = CurrentJob.JobName & "_AdvSummary"
                         NewExecution.Summary.ExportLocation = CurrentJob.ExportLocation
                         NewExecution.Summary.PDF.Enabled = CurrentJob.AdvPDF
@@ -269,7 +269,7 @@ Partial Public Class VDMMain
 
                         NewExecution.Pivot.Enabled = CurrentJob.AdvPivot
                         If Not CurrentJob.OverWrite Then NewExecution.Pivot.AddDateAfter = True
-                        NewExecution.Pivot.DateFormat = "MMddyyy_hhmm"
+                        NewExecution.Pivot.DateFormat = "MMddyyy_HHmm"
                         NewExecution.Pivot.FileName = CurrentJob.JobName & "_AdvPivot"
                         NewExecution.Pivot.ExportLocation = CurrentJob.ExportLocation
                         NewExecution.Pivot.PDF.Enabled = CurrentJob.AdvPDF
@@ -284,7 +284,7 @@ Partial Public Class VDMMain
 
                         NewExecution.Chart.Enabled = CurrentJob.AdvChart
                         If Not CurrentJob.OverWrite Then NewExecution.Chart.AddDateAfter = True
-                        NewExecution.Chart.DateFormat = "MMddyyy_hhmm"
+                        NewExecution.Chart.DateFormat = "MMddyyy_HHmm"
                         NewExecution.Chart.FileName = CurrentJob.JobName & "_Chart"
                         NewExecution.Chart.ExportLocation = CurrentJob.ExportLocation
                         NewExecution.Chart.PDF.Enabled = CurrentJob.AdvPDF
@@ -299,7 +299,7 @@ Partial Public Class VDMMain
 
                         NewExecution.Gauge.Enabled = CurrentJob.Gauge
                         If Not CurrentJob.OverWrite Then NewExecution.Gauge.AddDateAfter = True
-                        NewExecution.Gauge.DateFormat = "MMddyyy_hhmm"
+                        NewExecution.Gauge.DateFormat = "MMddyyy_HHmm"
                         NewExecution.Gauge.FileName = CurrentJob.JobName & "_Gauge"
                         NewExecution.Gauge.ExportLocation = CurrentJob.ExportLocation
                         NewExecution.Gauge.PDF.Enabled = CurrentJob.AdvPDF
@@ -314,7 +314,7 @@ Partial Public Class VDMMain
 
                         NewExecution.FinishedReport.Enabled = CurrentJob.FinishedReport
                         If Not CurrentJob.OverWrite Then NewExecution.FinishedReport.AddDateAfter = True
-                        NewExecution.FinishedReport.DateFormat = "MMddyyy_hhmm"
+                        NewExecution.FinishedReport.DateFormat = "MMddyyy_HHmm"
                         NewExecution.FinishedReport.FileName = CurrentJob.JobName & "_FR"
                         NewExecution.FinishedReport.ExportLocation = CurrentJob.ExportLocation
                         NewExecution.FinishedReport.PDF.Enabled = CurrentJob.AdvPDF

@@ -29,7 +29,7 @@ Partial Public Class VDMMain
         Else
             ssvJob.Details.AddDateAfter = True
         End If
-        ssvJob.Details.DateFormat = "MMddyyy_hhmmss"
+        ssvJob.Details.DateFormat = "MMddyyy_HHmmss"
         ssvJob.Details.FileName = Path.GetFileNameWithoutExtension(ASJob.FileName) & "_AdvDetail"
         ssvJob.Details.ExportLocation = ASJob.ExportLocation
         ssvJob.Details.PDF.Enabled = ASJob.AdvPDF
@@ -46,7 +46,7 @@ Partial Public Class VDMMain
         Else
             ssvJob.Summary.AddDateAfter = True
         End If
-        ssvJob.Summary.DateFormat = "MMddyyy_hhmmss"
+        ssvJob.Summary.DateFormat = "MMddyyy_HHmmss"
         ssvJob.Summary.FileName = Path.GetFileNameWithoutExtension(ASJob.FileName) & "_AdvSummary"
         ssvJob.Summary.ExportLocation = ASJob.ExportLocation
         ssvJob.Summary.PDF.Enabled = ASJob.AdvPDF
@@ -63,7 +63,7 @@ Partial Public Class VDMMain
         Else
             ssvJob.Pivot.AddDateAfter = True
         End If
-        ssvJob.Pivot.DateFormat = "MMddyyy_hhmmss"
+        ssvJob.Pivot.DateFormat = "MMddyyy_HHmmss"
         ssvJob.Pivot.FileName = Path.GetFileNameWithoutExtension(ASJob.FileName) & "_AdvPivot"
         ssvJob.Pivot.ExportLocation = ASJob.ExportLocation
         ssvJob.Pivot.PDF.Enabled = ASJob.AdvPDF
@@ -81,7 +81,7 @@ Partial Public Class VDMMain
         Else
             ssvJob.Chart.AddDateAfter = True
         End If
-        ssvJob.Chart.DateFormat = "MMddyyy_hhmmss"
+        ssvJob.Chart.DateFormat = "MMddyyy_HHmmss"
         ssvJob.Chart.FileName = Path.GetFileNameWithoutExtension(ASJob.FileName) & "_Chart"
         ssvJob.Chart.ExportLocation = ASJob.ExportLocation
         ssvJob.Chart.PDF.Enabled = ASJob.AdvPDF
@@ -99,7 +99,7 @@ Partial Public Class VDMMain
         Else
             ssvJob.Gauge.AddDateAfter = True
         End If
-        ssvJob.Gauge.DateFormat = "MMddyyy_hhmmss"
+        ssvJob.Gauge.DateFormat = "MMddyyy_HHmmss"
         ssvJob.Gauge.FileName = Path.GetFileNameWithoutExtension(ASJob.FileName) & "_Gauge"
         ssvJob.Gauge.ExportLocation = ASJob.ExportLocation
         ssvJob.Gauge.PDF.Enabled = ASJob.AdvPDF
@@ -116,7 +116,7 @@ Partial Public Class VDMMain
         Else
             ssvJob.FinishedReport.AddDateAfter = True
         End If
-        ssvJob.FinishedReport.DateFormat = "MMddyyy_hhmmss"
+        ssvJob.FinishedReport.DateFormat = "MMddyyy_HHmmss"
         ssvJob.FinishedReport.FileName = Path.GetFileNameWithoutExtension(ASJob.FileName) & "_FR"
         ssvJob.FinishedReport.ExportLocation = ASJob.ExportLocation
         ssvJob.FinishedReport.PDF.Enabled = ASJob.AdvPDF
@@ -344,7 +344,9 @@ Partial Public Class VDMMain
                                                                     Case "DateTime"
                                                                         Dim mdate As Date
                                                                         Dim rmdate As Date
-                                                                        If cvParam.ObjectIdentifier <> "" Then
+                                                                        If parray(1) = "" Then
+                                                                            cvParam.Value = parray(1)
+                                                                        ElseIf cvParam.ObjectIdentifier <> "" Then
                                                                             If parray(1) <> "" Then mdate = CDate(parray(1).Replace(cvParam.ObjectIdentifier, ""))
                                                                             If GlobalVars.VDMSettings.NLSDates Then
                                                                                 cvParam.Value = cvParam.ObjectIdentifier & mdate.ToString("yyyy-MM-dd") & cvParam.ObjectIdentifier
