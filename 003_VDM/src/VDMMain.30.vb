@@ -37,9 +37,9 @@ Partial Public Class VDMMain
         ' Both the details and summary variants of a view load their formulas from the same
         ' definition file, named without the suffix.
         If (ViewName.EndsWith("_Details")) Then
-            ViewName = ViewName.Replace("_Details", "")
+            ViewName = ViewName.Substring(0, ViewName.Length - "_Details".Length)
         ElseIf (ViewName.EndsWith("_Summary")) Then
-            ViewName = ViewName.Replace("_Summary", "")
+            ViewName = ViewName.Substring(0, ViewName.Length - "_Summary".Length)
         End If
         Try
             If ViewName <> " " Then
@@ -200,6 +200,7 @@ Partial Public Class VDMMain
                 ' When the wizard has nothing to ask, the search runs straight away. Otherwise the
                 ' wizard is shown modally, and no search is started from here.
                 If Wizard.ClosedNoParameters Then
+                    Wizard.Dispose()
                     Wizard = Nothing
                     If GlobalVars.RunningAPI Then
                         SplashScreenManager1.ShowWaitForm()
@@ -209,6 +210,7 @@ Partial Public Class VDMMain
                     SearchVDMView()
                 Else
                     Wizard.ShowDialog()
+                    Wizard.Dispose()
                 End If
             Else
                 SearchVDMView()
