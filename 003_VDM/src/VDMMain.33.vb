@@ -27,6 +27,7 @@ Partial Public Class VDMMain
     Dim ReportFieldClicked As String
     Dim ReportListReorder As Boolean
     Dim DoMouseDouble As Boolean
+    Dim ReportFieldsContext As ContextMenuStrip
 #End Region
 
 #Region "Report Design - Add Report Field"
@@ -50,9 +51,7 @@ Partial Public Class VDMMain
                 Dim TargetIndex As Integer = lstReportFields.IndexFromPoint(lstReportFields.PointToClient(New Point(e.X, e.Y)))
                 If TargetIndex <> System.Windows.Forms.ListBox.NoMatches Then
                     lstReportFields.SetSelected(TargetIndex, True)
-                    ' ChangesMade runs on every DragOver that is over an item, so the report is
-                    ' marked changed even if no drop follows.
-                    ChangesMade()
+                    ' The report is marked changed only when a drop follows (LstReportFields_DragDrop).
                 End If
             End If
         Catch Ex As Exception
@@ -289,13 +288,15 @@ Partial Public Class VDMMain
             If e.Button = MouseButtons.Right Then
 
                 Dim ReportList As ImageListBoxControl = sender
+                If ReportFieldsContext IsNot Nothing Then ReportFieldsContext.Dispose()
                 Dim rfContext As New ContextMenuStrip
+                ReportFieldsContext = rfContext
                 rfContext.Items.Add("Remove", Nothing, Sub(sender1, e1) RemoveReportField())
                 rfContext.Items.Add(New ToolStripSeparator)
-                ' SelectedItem is Nothing when no item is selected. The resulting exception is
-                ' swallowed and no menu appears. This test uses "@DBF" without the dot that the
+                ' SelectedItem is Nothing when no item is selected, and then the add entry is
+                ' offered. This test uses "@DBF" without the dot that the
                 ' double-click handler checks.
-                If lstReportFields.SelectedItem.ToString.StartsWith("@DBF") Then
+                If lstReportFields.SelectedItem IsNot Nothing AndAlso lstReportFields.SelectedItem.ToString.StartsWith("@DBF") Then
                     rfContext.Items.Add("Edit Custom Field/Function", Nothing, Sub(sender12, e12) EditCustomFieldFunction())
                 Else
                     rfContext.Items.Add("Add Custom Field/Function", Nothing, Sub(sender12, e12) AddCustomFieldOrFunction())
@@ -455,10 +456,10 @@ Partial Public Class VDMMain
         ElseIf Directory.Exists(VDMSettings.DefaultFormulasDirectory & CurrentDConnection.DConnection.DSN) And CurrentDConnection.DConnection.DSN <> "" Then
             DBName = CurrentDConnection.DConnection.DSN
         ElseIf Directory.Exists(VDMSettings.DefaultFormulasDirectory & CurrentDConnection.DConnection.Database) Then
-            ' When Database is empty, the folder tested is DefaultFormulasDirectory itself, so an
-            ' existing base folder makes this return the connection name.
+            ' When Database is empty, the folder tested is DefaultFormulasDirectory itself, whose
+            ' files the tree lists with no folder name (PopulateTables), so no name is returned.
             If CurrentDConnection.DConnection.Database = "" Then
-                DBName = CurrentDConnection.ConnectionName
+                DBName = ""
             Else
                 DBName = CurrentDConnection.DConnection.Database
             End If
