@@ -73,7 +73,7 @@ Public Class ReportField
       End If
    End Function
    Public Function Value(DBF As Boolean, MDS As Boolean) As String
-      Value = m_Connection & "].[" & m_Field & "]"
+      Value = Replace(m_Connection, ".", "_") & "].[" & m_Field & "]"
    End Function
    Public Function Export() As String
       ' Line breaks in the custom function become <br/> so the text stays on one line, and Read

@@ -289,12 +289,12 @@ Partial Module VDMLinking
                 ' Every table on one connection gets the same name; connection "Sales" gives
                 ' "[#Sales]". This is set on the shared table object before the same-connection
                 ' skip below, so it persists even for skipped links.
-                SourceT.VoVName = "[#" & SourceT.Connection & "]"
+                SourceT.VoVName = "[#" & Replace(SourceT.Connection, ".", "_") & "]"
 
 
                 Dim DestinationT As VDMTable = ReturnVDMTableByAlias(Report, Link.DestinationTable)
 
-                DestinationT.VoVName = "[#" & DestinationT.Connection & "]"
+                DestinationT.VoVName = "[#" & Replace(DestinationT.Connection, ".", "_") & "]"
 
 
                 Dim SourceField As String = "[" & Link.SourceField & "]"

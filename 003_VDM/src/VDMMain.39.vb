@@ -21,6 +21,7 @@ Partial Public Class VDMMain
     ''' When False, StartPrep only prepares the query text and does not send it.
     ''' </summary>
     Dim ExecuteQuery As Boolean
+    Private Shared ReadOnly ConnectionsInSearchLock As New Object
 
     ''' <summary>
     ''' Blocks on Wait until every connection's FillData task has ended. Results reach the form only
@@ -175,9 +176,9 @@ Partial Public Class VDMMain
                                 End Using
                                 If i = ReportConnections.Count - 1 Then
                                     ' Builds the FROM list; connections A and B give "[#A],[#B]".
-                                    DatabaseConnections = DatabaseConnections & "[#" & ReportConnections(i) & "]"
+                                    DatabaseConnections = DatabaseConnections & "[#" & ActiveConnectionName.Replace(".", "_") & "]"
                                 Else
-                                    DatabaseConnections = DatabaseConnections & "[#" & ReportConnections(i) & "],"
+                                    DatabaseConnections = DatabaseConnections & "[#" & ActiveConnectionName.Replace(".", "_") & "],"
                                 End If
                             Next
                             CreateMDBSQLTableIndexes(GlobalVars.RunInfo.View.ReportTables, GlobalVars.AppConnections.MDSConnection)
@@ -529,7 +530,9 @@ Partial Public Class VDMMain
             WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "The connection is still being used by another process.  The search has been canceled.  Please verify the connection: " & Con.ConnectionName & " is still available.", ASError:=False, Location:="", Type:="Error", ID:=11257, Connection:=Con)
         Else
             'If the connection is available, perform a search.
-            GlobalVars.AppConnections.ConnectionsInSearch.Add(Con)
+            SyncLock ConnectionsInSearchLock
+                GlobalVars.AppConnections.ConnectionsInSearch.Add(Con)
+            End SyncLock
             If GlobalVars.HasSavedData Then
                 StartPrep(Con)
             Else
@@ -540,14 +543,18 @@ Partial Public Class VDMMain
 
                 ElseIf GlobalVars.AppConnections.TestConnection(Con.ConnectionName) Then
 
-                    GlobalVars.AppConnections.ConnectionsInSearch.Remove(Con)
+                    SyncLock ConnectionsInSearchLock
+                        GlobalVars.AppConnections.ConnectionsInSearch.Remove(Con)
+                    End SyncLock
                     WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Connection Removed from In Search: " & Con.ConnectionName, ASError:=False, Location:="", Type:="Info", ID:=27892, Connection:=Con)
                     WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Connection test failed.", ASError:=False, Location:="", Type:="Warning", ID:=91, Connection:=Con)
                     Thread.Sleep(3000)
 
                     If GlobalVars.AppConnections.ReOpenConnection(Con.ConnectionName) Then
 
-                        GlobalVars.AppConnections.ConnectionsInSearch.Add(Con)
+                        SyncLock ConnectionsInSearchLock
+                            GlobalVars.AppConnections.ConnectionsInSearch.Add(Con)
+                        End SyncLock
                         StartPrep(Con)
 
                     Else

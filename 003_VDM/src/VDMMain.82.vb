@@ -335,7 +335,7 @@ Partial Public Class VDMMain
                         If Not GlobalVars.RunInfo.View.MDSLinkedFields.Contains(RF) Then
                             GlobalVars.RunInfo.View.MDSLinkedFields.Add(RF)
                         End If
-                        FieldMod = "[#" & RF.Connection & "]" & ".[" & RF.Field & "]"
+                        FieldMod = "[#" & Replace(RF.Connection, ".", "_") & "]" & ".[" & RF.Field & "]"
                         LinkedToField = True
 
                     End If
@@ -353,7 +353,7 @@ Partial Public Class VDMMain
                     If RF.Type = "Expression" Then
                         Return Nothing
                     Else
-                        FieldMod = "[#" & RF.Connection & "]" & ".[" & RF.Field & "]"
+                        FieldMod = "[#" & Replace(RF.Connection, ".", "_") & "]" & ".[" & RF.Field & "]"
                         LinkedToField = True
                     End If
                 Else
@@ -409,7 +409,7 @@ Partial Public Class VDMMain
 
 
             If Not RF1.Connection = RF.Connection Then
-                Field = "[#" & RF1.Connection & "]" & ".[" & RF1.Field & "]"
+                Field = "[#" & Replace(RF1.Connection, ".", "_") & "]" & ".[" & RF1.Field & "]"
                 LinkedToValue = True
             End If
 
