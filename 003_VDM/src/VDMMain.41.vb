@@ -148,11 +148,11 @@ Partial Public Class VDMMain
             'Here we need to set the query to the Query Statement function
             If HasSavedData = False Then
                 Try
-                    ' Exceptions from building the command string are swallowed, and sending
+                    ' Exceptions from building the command string are logged, and sending
                     ' continues.
                     con.InitializeCommandString(con.Query, GlobalVars.SearchStringSummary)
                 Catch ex As Exception
-
+                    WriteLog(ProcessID, RunInfo.View.ViewName, "Error building command string: " & ex.Message, False, "SendQuery", "Warning", 1987, con, Nothing)
 
                 End Try
             End If
@@ -500,7 +500,7 @@ Partial Public Class VDMMain
     Private Function DataViewColumnReference(columnName As String) As String
         ' Blank or whitespace names are returned without brackets.
         If String.IsNullOrWhiteSpace(columnName) Then Return columnName
-        Return "[" & columnName.Replace("]", BridgitChatIdMarkerSuffix) & "]"
+        Return "[" & columnName.Replace("\", "\\").Replace("]", "\]") & "]"
     End Function
 
     Private Function ResolveClientFilterColumn(field As ReportField) As String
