@@ -330,16 +330,18 @@ Partial Public Class VDMMain
             Me.BeginInvoke(CallGroupBySpeedFilteringBindToDvg)
         Catch ex As Exception
             WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Error applying Filter/Group. " & ex.Message, False, "GroupBySpeedFiltering", "Error", 1550, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection), Nothing)
-            btnSearch.Enabled = True
-            btnViewSqlQuery.Enabled = True
-            iOpen.Enabled = True
-            RecentToolStripMenuItem.Enabled = True
-            btnAbortSearch.Visibility = BarItemVisibility.Always
-            ResetToolStripMenuItem.Enabled = True
-            tmrVDM.Enabled = False
-            ProgressBar1.Visibility = BarItemVisibility.Never
-            FormatDataGridViews.FormatDVGFields(GlobalVars.RunInfo.View)
-            tmrSearch.Stop()
+            Me.BeginInvoke(New MethodInvoker(Sub()
+                                                 btnSearch.Enabled = True
+                                                 btnViewSqlQuery.Enabled = True
+                                                 iOpen.Enabled = True
+                                                 RecentToolStripMenuItem.Enabled = True
+                                                 btnAbortSearch.Visibility = BarItemVisibility.Always
+                                                 ResetToolStripMenuItem.Enabled = True
+                                                 tmrVDM.Enabled = False
+                                                 ProgressBar1.Visibility = BarItemVisibility.Never
+                                                 FormatDataGridViews.FormatDVGFields(GlobalVars.RunInfo.View)
+                                                 tmrSearch.Stop()
+                                             End Sub))
         End Try
     End Sub
 
