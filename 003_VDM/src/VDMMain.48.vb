@@ -505,6 +505,10 @@ Partial Public Class VDMMain
 
             form.ShowDialog()
             Name = form.InputValue
+            form.Dispose()
+            If String.IsNullOrEmpty(Name) Then
+                Exit Sub
+            End If
             GlobalVars.DvgReportResultsColumnView = dvgReportResults.MainView
             ' Only the Caption changes. FieldName stays, so stored formats and SelectedColumnName
             ' still match the column.

@@ -22,6 +22,10 @@ Partial Public Class VDMMain
             iBox.InputType = "Change Column Name"
             iBox.ShowDialog()
             sInputString = iBox.InputValue
+            iBox.Dispose()
+            If String.IsNullOrEmpty(sInputString) Then
+                Exit Sub
+            End If
 
             ' HideViewSummaryColumns reads this shared field and never sets it itself, so it
             ' depends on this assignment having run.
