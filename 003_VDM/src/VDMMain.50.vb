@@ -292,7 +292,7 @@ Partial Public Class VDMMain
                 TName = NodeClicked.ParentNode.GetValue(0).ToString() & "." & TName
             End If
 
-            GlobalVars.GetFavorites(GlobalVars.AppConnections.SelectedConnection)
+            GlobalVars.FavoriteTables = GlobalVars.GetFavorites(GlobalVars.AppConnections.SelectedConnection)
             GlobalVars.FavoriteTables.Remove(TName)
             GlobalVars.FavoriteTables.Sort()
             ' The whole file is rewritten from the in-memory list, so that list must be complete
