@@ -263,7 +263,9 @@ Partial Public Class VDMMain
             If TypeOf child Is LabelControl Then
                 Dim fieldLabel = CType(child, LabelControl)
                 ApplyLinkingFieldColors(fieldLabel, Color.Transparent, shellForeColor)
-                fieldLabel.Appearance.Font = New Font(fieldLabel.Font, FontStyle.Bold)
+                If Not (fieldLabel.Appearance.Options.UseFont AndAlso fieldLabel.Appearance.Font.Bold) Then
+                    fieldLabel.Appearance.Font = New Font(fieldLabel.Font, FontStyle.Bold)
+                End If
                 fieldLabel.Appearance.Options.UseFont = True
             ElseIf TypeOf child Is TextEdit Then
                 Dim filterEdit = CType(child, TextEdit)
@@ -510,8 +512,8 @@ Partial Public Class VDMMain
     ''' </summary>
     Private Function CreateLinkingJoinMenu(implicitHandler As EventHandler, equalHandler As EventHandler, fullHandler As EventHandler, leftHandler As EventHandler, rightHandler As EventHandler) As ContextMenuStrip
         Dim menu As New ContextMenuStrip
-        ' Each menu is shown once, so it is disposed once it closes.
-        AddHandler menu.Closed, Sub(s, a) BeginInvoke(New MethodInvoker(AddressOf menu.Dispose))
+        ' Each menu is shown once, so it and its swatches are disposed once it closes.
+        AddHandler menu.Closed, Sub(s, a) BeginInvoke(New MethodInvoker(Sub() DisposeLinkingJoinMenu(menu)))
         menu.Items.Add(CreateLinkingJoinMenuItem("Equal (=) - Implicit", "Implicit", implicitHandler))
         menu.Items.Add(New ToolStripSeparator)
         menu.Items.Add(CreateLinkingJoinMenuItem("Equal (JOIN) - Explicit", "Equal", equalHandler))
@@ -520,6 +522,17 @@ Partial Public Class VDMMain
         menu.Items.Add(CreateLinkingJoinMenuItem("Right", "Right", rightHandler))
         Return menu
     End Function
+
+    Private Sub DisposeLinkingJoinMenu(menu As ContextMenuStrip)
+        For Each item As ToolStripItem In menu.Items
+            If item.Image IsNot Nothing Then
+                Dim swatch = item.Image
+                item.Image = Nothing
+                swatch.Dispose()
+            End If
+        Next
+        menu.Dispose()
+    End Sub
 
     Private Function CreateLinkingJoinMenuItem(itemText As String, linkType As String, handler As EventHandler) As ToolStripMenuItem
         Dim item As New ToolStripMenuItem(itemText)
