@@ -479,6 +479,8 @@ Partial Public Class VDMMain
             SourceTable.Links.Add(NewLink)
 
             PanelVoVs.Invalidate()
+
+            ChangesMade()
         Catch ex As Exception
             WriteLog(ProcessID, RunInfo.View.ViewName, "Error linking the tables. " + ex.Message, False, "VoVJoinEqual", "Warning", 3088, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
             XtraMessageBox.Show("Error linking the tables. " + ex.Message, "Linking Error")
