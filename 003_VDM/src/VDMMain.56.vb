@@ -152,7 +152,7 @@ Partial Public Class VDMMain
     Private Sub LstReportFields_SelectedIndexChanged(sender As Object, e As EventArgs) Handles lstReportFields.SelectedValueChanged
         Try
             ' And, not AndAlso, is used here, so every operand is evaluated. Any exception is
-            ' swallowed by the Catch below. The table is loaded only for a built VoV data set
+            ' reported by the Catch below. The table is loaded only for a built VoV data set
             ' outside single-view processing, Union All, report tables, scheduled runs and master
             ' jobs.
             If GlobalVars.RunInfo.VoV.ViewName <> "" And GlobalVars.RunInfo.VoV.VoVOption = "BuildDataSet" And CustomView.ProcessingVoVSingleView = False And dsVoV.Tables.Count > 0 And GlobalVars.RunInfo.VoV.VoVSettings.UnionAll = False And GlobalVars.RunInfo.VoV.ReportTables.Count = 0 Then
@@ -163,6 +163,7 @@ Partial Public Class VDMMain
             End If
 
         Catch ex As Exception
+            XtraMessageBox.Show("Error loading the selected table. " & ex.Message, "Error")
         End Try
     End Sub
 
@@ -253,10 +254,9 @@ Partial Public Class VDMMain
                 End If
             End If
         Else            ' Otherwise take two goals divided in half on for the weekdays and the other for weekends
-            ' The weekday number of CashDate is compared with
-            ' ParameterLibraryDeleteMenuImageIndex. Above it Goal2 is used, otherwise Goal1. A
-            ' missing goal leaves 0, and the fallbacks below then apply.
-            If DatePart(DateInterval.Weekday, CashDate) > ParameterLibraryDeleteMenuImageIndex Then
+            ' Saturday and Sunday take Goal2, the other days Goal1. A missing goal leaves 0, and
+            ' the fallbacks below then apply.
+            If CashDate.DayOfWeek = DayOfWeek.Saturday OrElse CashDate.DayOfWeek = DayOfWeek.Sunday Then
                 If Goal2 IsNot Nothing Then
                     Goal = Goal2
                 End If
@@ -406,6 +406,8 @@ Partial Public Class VDMMain
                             Dim sw As New StreamWriter(sfdMasterJob.FileName)
                             sw.WriteLine(s)
                             sw.Close()
+                            btnSearch.Enabled = True
+                            MasterJobEdited = False
                         Catch ex As Exception
                             WriteLog(ProcessID, GlobalVars.RunInfo.View.ViewName, "Error creating Master Job. " & ex.Message, False, "ISave", "Error", 3102, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection), Nothing)
                             XtraMessageBox.Show("Error creating Master Job", "Error")
@@ -495,7 +497,7 @@ Partial Public Class VDMMain
                         CQVFileName = SaveFileDialog1.FileName
                         If Path.GetExtension(CQVFileName).ToUpper = ".VDM" Then
                             CustomView.SaveCustomQuery(RunInfo.View, False)
-                        ElseIf Path.GetExtension(LastCQVFileName).ToUpper = ".VDMV" Then
+                        ElseIf Path.GetExtension(CQVFileName).ToUpper = ".VDMV" Then
                             If StartOnVoV Then
                                 GlobalVars.RunInfo.View.ViewName = CQVFileName
                             End If

@@ -379,7 +379,7 @@ Partial Public Class Visualize
 
                     If System.IO.Path.GetExtension(CQVFileName).ToUpper = ".VDM" Then
                         CustomView.SaveCustomQuery(rView, False)
-                    ElseIf System.IO.Path.GetExtension(LastCQVFileName).ToUpper = ".VDMV" Then
+                    ElseIf System.IO.Path.GetExtension(CQVFileName).ToUpper = ".VDMV" Then
                         If Voving Then
                             RunInfo.View.ViewName = CQVFileName
                         End If
@@ -460,7 +460,7 @@ Partial Public Class Visualize
 
                             If System.IO.Path.GetExtension(CQVFileName).ToUpper = ".VDM" Then
                                 CustomView.SaveCustomQuery(rView, False)
-                            ElseIf System.IO.Path.GetExtension(LastCQVFileName).ToUpper = ".VDMV" Then
+                            ElseIf System.IO.Path.GetExtension(CQVFileName).ToUpper = ".VDMV" Then
                                 CustomView.SaveVoVQuery(rView, False, False)
                             End If
                             ViewChangesMade = False
