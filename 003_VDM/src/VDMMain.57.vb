@@ -75,9 +75,9 @@ Partial Public Class VDMMain
             ' The branches differ only in the separator; without this check, a directory ending in
             ' "\" would get a doubled separator.
             If GlobalVars.VDMSettings.DefaultViewDirectory.EndsWith("\") = True Then
-                File.Copy(FileName, GlobalVars.VDMSettings.DefaultViewDirectory + "AutoSaveBackups\" + FileVersion.ToString().Replace(".", "_") + "_" + DateTime.Now.ToString("MMddyyyy_hhmmss") + "_" + System.IO.Path.GetFileName(FileName), True)
+                File.Copy(FileName, GlobalVars.VDMSettings.DefaultViewDirectory + "AutoSaveBackups\" + FileVersion.ToString().Replace(".", "_") + "_" + DateTime.Now.ToString("MMddyyyy_HHmmss") + "_" + System.IO.Path.GetFileName(FileName), True)
             Else
-                File.Copy(FileName, GlobalVars.VDMSettings.DefaultViewDirectory + "\AutoSaveBackups\" + FileVersion.ToString().Replace(".", "_") + "_" + DateTime.Now.ToString("MMddyyyy_hhmmss") + "_" + System.IO.Path.GetFileName(FileName), True)
+                File.Copy(FileName, GlobalVars.VDMSettings.DefaultViewDirectory + "\AutoSaveBackups\" + FileVersion.ToString().Replace(".", "_") + "_" + DateTime.Now.ToString("MMddyyyy_HHmmss") + "_" + System.IO.Path.GetFileName(FileName), True)
             End If
         Catch ex As Exception
             ' Failures are logged and not rethrown, so the caller carries on without a backup.
@@ -208,10 +208,12 @@ Partial Public Class VDMMain
             OpenFileDialogMasterJob.InitialDirectory = GlobalVars.VDMSettings.AutoSchedulerDirectory
             OpenFileDialogMasterJob.FileName = ""
             OpenFileDialogMasterJob.ShowDialog()
-            GlobalVars.SelectedMasterJob = OpenFileDialogMasterJob.FileName
-            Me.Text = Path.GetFileNameWithoutExtension(GlobalVars.SelectedMasterJob)
-            PopulateMasterJobForm()
-            GlobalVars.Usage.MasterJobsOpened += 1
+            If OpenFileDialogMasterJob.FileName <> "" Then
+                GlobalVars.SelectedMasterJob = OpenFileDialogMasterJob.FileName
+                Me.Text = Path.GetFileNameWithoutExtension(GlobalVars.SelectedMasterJob)
+                PopulateMasterJobForm()
+                GlobalVars.Usage.MasterJobsOpened += 1
+            End If
             btnSearch.Enabled = True
         ElseIf NavigationFrameMain.SelectedPage Is NavPageAutoScheduler Then
         ElseIf NavigationFrameMain.SelectedPage Is NavPageProfiles Then
