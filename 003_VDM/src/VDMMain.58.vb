@@ -242,14 +242,15 @@ Partial Public Class VDMMain
         If String.IsNullOrWhiteSpace(xmlText) OrElse String.IsNullOrWhiteSpace(dataMember) Then Return xmlText
 
         Try
-            Dim report As XtraReport = ReportLayoutLoader.LoadReportXtraReport(CreateCrystalReportLayoutArray(xmlText))
-            WrapCrystalImportedReportForMulti(report, dataMember)
-            Dim normalizedXml As String
-            Using ms As New IO.MemoryStream()
-                report.SaveLayoutToXml(ms)
-                normalizedXml = System.Text.Encoding.UTF8.GetString(ms.ToArray())
+            Using report As XtraReport = ReportLayoutLoader.LoadReportXtraReport(CreateCrystalReportLayoutArray(xmlText))
+                WrapCrystalImportedReportForMulti(report, dataMember)
+                Dim normalizedXml As String
+                Using ms As New IO.MemoryStream()
+                    report.SaveLayoutToXml(ms)
+                    normalizedXml = System.Text.Encoding.UTF8.GetString(ms.ToArray())
+                End Using
+                Return NormalizeCrystalFinishedReportLayoutXml(normalizedXml, currentReport, dataMember, dataMember)
             End Using
-            Return NormalizeCrystalFinishedReportLayoutXml(normalizedXml, currentReport, dataMember, dataMember)
         Catch
             Return xmlText
         End Try
