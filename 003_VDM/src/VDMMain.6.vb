@@ -176,7 +176,7 @@ Partial Public Class VDMMain
         Text = GetFormText(CQVFileName)
         Me.RefreshBuilderChatForCurrentContext(True, "report_opened")
         Return New With {.connectionId = connectionId, .openedView = True, .saved = True,
-                     .savedPath = CQVFileName, .hasRows = True, .revision = document.Revision,
+                     .savedPath = CQVFileName, .hasRows = False, .revision = document.Revision,
                      .sections = document.Sections, .unsavedChanges = False}
     End Function
 
