@@ -66,9 +66,9 @@ Partial Public Class VDMMain
             trimmed = trimmed.Substring(0, trimmed.Length - 1).TrimEnd()
         End If
 
-        ' The filter goes in front of the first GROUP BY, HAVING or ORDER BY found anywhere in the
-        ' text. With none of them it goes at the end.
-        Dim whereBoundaryMatch As Match = Regex.Match(trimmed, "\b(group\s+by|having|order\s+by)\b", RegexOptions.IgnoreCase)
+        ' The filter goes in front of the first GROUP BY, HAVING or ORDER BY found at the top level
+        ' of the text, outside parentheses. With none of them it goes at the end.
+        Dim whereBoundaryMatch As Match = FindCrystalTopLevelSqlMatch(trimmed, "\b(group\s+by|having|order\s+by)\b")
         Dim insertionIndex As Integer
 
         If whereBoundaryMatch.Success Then
@@ -85,7 +85,7 @@ Partial Public Class VDMMain
         ' An existing WHERE gets the filter ANDed inside parentheses, so an OR in the filter can't
         ' combine with the existing conditions. Without a WHERE, the filter becomes the whole
         ' clause.
-        If Regex.IsMatch(whereClauseStart, "\bwhere\b", RegexOptions.IgnoreCase) Then
+        If FindCrystalTopLevelSqlMatch(whereClauseStart, "\bwhere\b").Success Then
             builder.AppendLine()
             builder.Append("  AND (")
             builder.Append(filterExpression)
@@ -108,6 +108,35 @@ Partial Public Class VDMMain
         Return builder.ToString()
     End Function
 
+
+    Private Function FindCrystalTopLevelSqlMatch(ByVal sql As String, ByVal pattern As String) As Match
+        For Each candidate As Match In Regex.Matches(sql, pattern, RegexOptions.IgnoreCase)
+            If GetCrystalSqlParenthesisDepth(sql, candidate.Index) = 0 Then
+                Return candidate
+            End If
+        Next
+
+        Return Match.Empty
+    End Function
+
+    Private Function GetCrystalSqlParenthesisDepth(ByVal sql As String, ByVal endIndex As Integer) As Integer
+        Dim depth As Integer = 0
+        Dim insideQuote As Boolean = False
+
+        For i As Integer = 0 To endIndex - 1
+            Dim currentChar As Char = sql(i)
+
+            If currentChar = "'"c Then
+                insideQuote = Not insideQuote
+            ElseIf Not insideQuote AndAlso currentChar = "("c Then
+                depth += 1
+            ElseIf Not insideQuote AndAlso currentChar = ")"c Then
+                depth -= 1
+            End If
+        Next
+
+        Return If(insideQuote, -1, depth)
+    End Function
 
     Private Function BuildCrystalAdvancedQueryFilter _
         (ByVal importResult As CrystalImportResult,
@@ -274,7 +303,7 @@ Partial Public Class VDMMain
 
             ' Parentheses keep the formula's own precedence once it is inlined. Example: a formula
             ' with text "a = 1 or b = 2;" referenced as {@Open} becomes "(a = 1 or b = 2)".
-            Dim replacement As String = "(" & formula_expression & ")"
+            Dim replacement As String = ("(" & formula_expression & ")").Replace("$", "$$")
 
             Dim formula_name As String =
                 Regex.Escape(formula.Name.Trim())
@@ -452,6 +481,16 @@ Partial Public Class VDMMain
 
         ' A semicolon can't stay inside the derived table.
         parent_sql = parent_sql.TrimEnd(";"c).Trim()
+
+        ' A derived table can't keep its ORDER BY unless TOP, OFFSET or LIMIT goes with it.
+        Dim parent_order_by As Match = FindCrystalTopLevelSqlMatch(parent_sql, "\border\s+by\b")
+
+        If parent_order_by.Success AndAlso
+            Not Regex.IsMatch(parent_sql, "^\s*select\s+(distinct\s+)?top\b", RegexOptions.IgnoreCase) AndAlso
+            Not Regex.IsMatch(parent_sql.Substring(parent_order_by.Index), "\b(offset|limit)\b", RegexOptions.IgnoreCase) Then
+
+            parent_sql = parent_sql.Substring(0, parent_order_by.Index).TrimEnd()
+        End If
 
         Dim quoted_field As String = QuoteCrystalSqlIdentifier(parentField)
 
