@@ -166,7 +166,7 @@ Partial Public Class VDMMain
             Return trimmed
         End If
 
-        Return $"[{trimmed.Replace("]", BridgitChatIdMarkerSuffix)}]"
+        Return $"[{trimmed.Replace("]", "]]")}]"
     End Function
 
     ''' <summary>
@@ -267,7 +267,7 @@ Partial Public Class VDMMain
 
     Private Function QuoteSqlCommentObjectName(schemaName As String, objectName As String) As String
         ' A Nothing part becomes empty brackets, for example [dbo].[].
-        Return $"[{If(schemaName, "").Replace("]", BridgitChatIdMarkerSuffix)}].[{If(objectName, "").Replace("]", BridgitChatIdMarkerSuffix)}]"
+        Return $"[{If(schemaName, "").Replace("]", "]]")}].[{If(objectName, "").Replace("]", "]]")}]"
     End Function
 
     Private Function ShouldUseCrystalSqlAsAdvancedQuery(importResult As CrystalImportResult) As Boolean
