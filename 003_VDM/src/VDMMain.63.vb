@@ -133,6 +133,7 @@ Partial Public Class VDMMain
         Try
             ChartControl1.ShowRibbonPrintPreview()
         Catch ex As Exception
+            XtraMessageBox.Show("Error showing chart print preview. " & ex.Message)
         End Try
     End Sub
 
@@ -140,6 +141,7 @@ Partial Public Class VDMMain
         Try
             dvgReportResults.ShowRibbonPrintPreview()
         Catch ex As Exception
+            XtraMessageBox.Show("Error showing details print preview. " & ex.Message)
         End Try
     End Sub
 
@@ -147,6 +149,7 @@ Partial Public Class VDMMain
         Try
             dvgSummary.ShowRibbonPrintPreview()
         Catch ex As Exception
+            XtraMessageBox.Show("Error showing summary print preview. " & ex.Message)
         End Try
     End Sub
 

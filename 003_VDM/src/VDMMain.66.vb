@@ -265,7 +265,7 @@ Partial Public Class VDMMain
         Try
             pvtDetails.ShowRibbonPrintPreview()
         Catch ex As Exception
-
+            XtraMessageBox.Show("Error showing pivot print preview. " & ex.Message)
         End Try
 
     End Sub
