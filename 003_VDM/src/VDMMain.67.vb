@@ -106,6 +106,7 @@ Partial Public Class VDMMain
                 ChartControl1.Refresh()
             End If
         Catch ex As Exception
+            XtraMessageBox.Show("Error applying tooltip format: " & ex.Message, "Error")
 
         End Try
     End Sub
