@@ -162,13 +162,14 @@ Partial Public Class VDMMain
 						.Nodes(0).Nodes.Add(fieldParts(fieldParts.Count - 1))
 					Next
 					For i = 0 To GlobalVars.VDMCSGroupedFieldsName.Count - 1
-						Dim groupParts() As String = lstReportFields.Items(i).Value.Split({"."}, StringSplitOptions.RemoveEmptyEntries)
+						Dim groupParts() As String = GlobalVars.VDMCSGroupedFieldsName(i).Value.Split({"."}, StringSplitOptions.RemoveEmptyEntries)
 						.Nodes(1).Nodes.Add(groupParts(groupParts.Count - 1))
 					Next
 					.EndUpdate()
 				End With
 			Catch ex As Exception
-
+				tvFormulas.EndUpdate()
+				MsgBox("Error building formula list. " & ex.Message)
 			End Try
 
 		ElseIf NavigationFrameMain.SelectedPage Is NavPageDetails Then
@@ -553,24 +554,26 @@ Partial Public Class VDMMain
 
 	Private Sub AddButtonPaint(sender As Object, e As PaintEventArgs)
 
-		Dim blackPen As New System.Drawing.Pen(Brushes.Black, 2 * GlobalVars.heightscale)
+		Using blackPen As New System.Drawing.Pen(Brushes.Black, 2 * GlobalVars.heightscale)
 
 		e.Graphics.SmoothingMode = SmoothingMode.HighQuality
 
 		e.Graphics.DrawLine(blackPen, New Point(16 * GlobalVars.widthscale, 12 * GlobalVars.heightscale), New Point(6 * GlobalVars.widthscale, 4 * GlobalVars.heightscale))
 		e.Graphics.DrawLine(blackPen, New Point(16 * GlobalVars.widthscale, 12 * GlobalVars.heightscale), New Point(6 * GlobalVars.widthscale, 20 * GlobalVars.heightscale))
+		End Using
 
 	End Sub
 
 	Private Sub AddIndividualButtonPaint(sender As Object, e As PaintEventArgs)
 
-		Dim blackPen As New System.Drawing.Pen(Brushes.Black, 2 * GlobalVars.heightscale)
+		Using blackPen As New System.Drawing.Pen(Brushes.Black, 2 * GlobalVars.heightscale)
 
 		e.Graphics.SmoothingMode = SmoothingMode.HighQuality
 
 		e.Graphics.DrawLine(blackPen, New Point(16 * GlobalVars.widthscale, 10 * GlobalVars.heightscale), New Point(10 * GlobalVars.widthscale, 5 * GlobalVars.heightscale))
 		e.Graphics.DrawLine(blackPen, New Point(16 * GlobalVars.widthscale, 10 * GlobalVars.heightscale), New Point(10 * GlobalVars.widthscale, ParameterLibraryDeleteMenuImageIndex * GlobalVars.heightscale))
 		e.Graphics.DrawLine(blackPen, New Point(16 * GlobalVars.widthscale, 10 * GlobalVars.heightscale), New Point(4 * GlobalVars.widthscale, 10 * GlobalVars.heightscale))
+		End Using
 
 	End Sub
 
