@@ -22,11 +22,12 @@ Partial Public Class VDMMain
     ''' </summary>
     Private Sub RemoveButtonPaint(sender As Object, e As PaintEventArgs)
         Dim g As System.Drawing.Graphics = e.Graphics
-        Dim myblackPen As Pen = New Pen(Brushes.Black, 2 * heightscale)
+        Using myblackPen As Pen = New Pen(Brushes.Black, 2 * heightscale)
 
         g.SmoothingMode = Drawing2D.SmoothingMode.HighQuality
         g.DrawLine(myblackPen, New Point(6 * widthscale, 12 * heightscale), New Point(16 * widthscale, 4 * heightscale))
         g.DrawLine(myblackPen, New Point(6 * widthscale, 12 * heightscale), New Point(16 * widthscale, 20 * heightscale))
+        End Using
 
 
     End Sub
@@ -37,13 +38,14 @@ Partial Public Class VDMMain
     ''' </summary>
     Private Sub AddAllButtonPaint(sender As Object, e As PaintEventArgs)
         Dim g As System.Drawing.Graphics = e.Graphics
-        Dim myblackPen As Pen = New Pen(Brushes.Black, 2 * heightscale)
+        Using myblackPen As Pen = New Pen(Brushes.Black, 2 * heightscale)
 
         g.SmoothingMode = Drawing2D.SmoothingMode.HighQuality
         g.DrawLine(myblackPen, New Point(14 * widthscale, 12 * heightscale), New Point(4 * widthscale, 4 * heightscale))
         g.DrawLine(myblackPen, New Point(14 * widthscale, 12 * heightscale), New Point(4 * widthscale, 20 * heightscale))
         g.DrawLine(myblackPen, New Point(20 * widthscale, 12 * heightscale), New Point(10 * widthscale, 4 * heightscale))
         g.DrawLine(myblackPen, New Point(20 * widthscale, 12 * heightscale), New Point(10 * widthscale, 20 * heightscale))
+        End Using
 
     End Sub
 
@@ -52,13 +54,14 @@ Partial Public Class VDMMain
     ''' </summary>
     Private Sub RemoveAllButtonPaint(sender As Object, e As PaintEventArgs)
         Dim g As System.Drawing.Graphics = e.Graphics
-        Dim myblackPen As Pen = New Pen(Brushes.Black, 2 * heightscale)
+        Using myblackPen As Pen = New Pen(Brushes.Black, 2 * heightscale)
 
         g.SmoothingMode = Drawing2D.SmoothingMode.HighQuality
         g.DrawLine(myblackPen, New Point(10 * widthscale, 12 * heightscale), New Point(20 * widthscale, 4 * heightscale))
         g.DrawLine(myblackPen, New Point(10 * widthscale, 12 * heightscale), New Point(20 * widthscale, 20 * heightscale))
         g.DrawLine(myblackPen, New Point(4 * widthscale, 12 * heightscale), New Point(14 * widthscale, 4 * heightscale))
         g.DrawLine(myblackPen, New Point(4 * widthscale, 12 * heightscale), New Point(14 * widthscale, 20 * heightscale))
+        End Using
 
     End Sub
 
@@ -119,7 +122,7 @@ Partial Public Class VDMMain
 
         Dim graph As Dictionary(Of String, HashSet(Of String)) = BuildLinkingTableGraph()
         Dim components As List(Of List(Of String)) = ReturnLinkingTableComponents(graph)
-        Dim startX As Integer = ParameterLibraryDeleteMenuImageIndex
+        Dim startX As Integer = 15
         Dim gap As Size = LinkingTableGap()
         ' Max throws on an empty sequence. The fallback default width keeps it defined.
         Dim maxTableWidth As Integer = PanelLinking.Controls.Cast(Of Control).Select(Function(control) control.Width).DefaultIfEmpty(DefaultLinkingTableSize().Width).Max()
