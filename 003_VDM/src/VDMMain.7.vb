@@ -344,7 +344,7 @@ Partial Class VDMMain
         Dim recipients = If(value, String.Empty).Replace(",", ";").Trim().Trim(";"c)
         txtProfileRecipient.Text = recipients
         If emailProfileRecipients IsNot Nothing Then
-            emailProfileRecipients.EditValue = recipients
+            emailProfileRecipients.EditValue = recipients.Replace(";", ",")
         End If
 
     End Sub
