@@ -44,7 +44,7 @@ Partial Public Class VDMMain
 
                 ' Only lines that carry the MasterJobs marker become list entries. Any other line
                 ' is ignored.
-                If fields(1) = "MasterJobs" Then
+                If fields.Length > 2 AndAlso fields(1) = "MasterJobs" Then
                     lstJobNames.Items.Add(fields(2))
                 End If
 
@@ -323,6 +323,7 @@ Partial Public Class VDMMain
     Private Sub BtnRemoveMasterJob_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles btnRemoveMasterJob.ItemClick
         Try
             lstJobNames.Items.Remove(lstJobNames.SelectedItem)
+            MasterJobEdited = True
         Catch ex As Exception
 
         End Try
@@ -332,7 +333,8 @@ Partial Public Class VDMMain
     Private Sub LstJobNames_DragDrop(sender As Object, e As System.Windows.Forms.DragEventArgs) Handles lstJobNames.DragDrop
         If (e.Data.GetDataPresent(DataFormats.Text)) Then
             ' The drag payload is the source row index as text, set in MouseMove.
-            Dim draggedIdx As Integer = CInt(e.Data.GetData(DataFormats.Text))
+            Dim draggedIdx As Integer
+            If Not Integer.TryParse(CStr(e.Data.GetData(DataFormats.Text)), draggedIdx) Then Exit Sub
             ' Drop coordinates are in screen space and must be converted to client space before
             ' the row lookup.
             Dim index As Integer = lstJobNames.IndexFromPoint(lstJobNames.PointToClient(New System.Drawing.Point(e.X, e.Y)))
@@ -343,6 +345,7 @@ Partial Public Class VDMMain
                 ' the removal. Dragging row 0 onto row 2 of three leaves it last.
                 lstJobNames.Items.Remove(item)
                 lstJobNames.Items.Insert(index, item)
+                MasterJobEdited = True
 
                 lstJobNames.SetSelected(index, True)
             End If
