@@ -103,7 +103,7 @@ Partial Public Class VDMMain
                             Else
                                 If System.IO.Path.GetExtension(CQVFileName).ToUpper = ".VDM" Then
                                     CustomView.SaveCustomQuery(RunInfo.View, False)
-                                ElseIf System.IO.Path.GetExtension(LastCQVFileName).ToUpper = ".VDMV" Then
+                                ElseIf System.IO.Path.GetExtension(CQVFileName).ToUpper = ".VDMV" Then
                                     CustomView.SaveVoVQuery(tempview, False, False)
                                 End If
                                 ViewChangesMade = False
@@ -369,7 +369,7 @@ Partial Public Class VDMMain
             Dim profile As EmailProfile = CreateEmailProfileFromEditor()
             Dim fromAddress As New System.Net.Mail.MailAddress(txtProfileFrom.Text)
             Dim recipients As String = GetEmailProfileRecipientsValue()
-            Dim plainView As System.Net.Mail.AlternateView = System.Net.Mail.AlternateView.CreateAlternateViewFromString(recipients, Nothing, "text/plain")
+            Dim plainView As System.Net.Mail.AlternateView
             Dim productTitle As String = ""
             Dim htmlView As System.Net.Mail.AlternateView
             Select Case Application.ProductName
@@ -380,13 +380,16 @@ Partial Public Class VDMMain
                 Case Else
                     productTitle = "NorvaVel VDM"
             End Select
+            plainView = System.Net.Mail.AlternateView.CreateAlternateViewFromString("Test email notification from " & productTitle & ".", Nothing, "text/plain")
             htmlView = System.Net.Mail.AlternateView.CreateAlternateViewFromString("Test email notification from " & productTitle & ".", Nothing, "text/html")
             mail.AlternateViews.Add(plainView)
             mail.AlternateViews.Add(htmlView)
             mail.From = fromAddress
             If InStr(recipients, ";", CompareMethod.Text) <> 0 Then
                 For Each recipient As String In recipients.Split(";")
-                    mail.To.Add(recipient)
+                    If recipient.Trim() <> "" Then
+                        mail.To.Add(recipient)
+                    End If
                 Next
             Else
                 mail.To.Add(recipients)
