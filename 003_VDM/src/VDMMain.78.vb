@@ -511,7 +511,9 @@ Partial Public Class VDMMain
 
     Private Function CreateImageFromResx(name As String) As System.Drawing.Image
         Using s As Stream = System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream("Expander." & name)
-            Return System.Drawing.Image.FromStream(s)
+            Using img As System.Drawing.Image = System.Drawing.Image.FromStream(s)
+                Return New System.Drawing.Bitmap(img)
+            End Using
         End Using
     End Function
 
