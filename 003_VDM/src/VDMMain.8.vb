@@ -474,10 +474,11 @@ Partial Public Class VDMMain
             ' inside the JSON body.
             libraryDocument.Revision = snapshot.Revision
         Catch ex As Exception
+            Throw
         End Try
 
-        ' Read or parse failures are swallowed. Callers then get an empty, normalized document and
-        ' never Nothing.
+        ' Read or parse failures are passed to the caller. Otherwise callers get a normalized
+        ' document and never Nothing.
         If libraryDocument Is Nothing Then libraryDocument = New ParameterLibraryStorageDocument()
         NormalizeParameterLibraryDocument(libraryDocument)
         Return libraryDocument
