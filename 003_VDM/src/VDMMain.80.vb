@@ -20,7 +20,7 @@ Partial Public Class VDMMain
             Units.PixelsToDocuments(txtSQLAdvancedDetails.PointToClient(
                 MousePosition), txtSQLAdvancedDetails.DpiX, txtSQLAdvancedDetails.DpiY)
 
-        Dim position As DocumentPosition = txtSQLAdvancedDetails.Document.CaretPosition
+        Dim position As DocumentPosition = txtSQLAdvancedDetails.GetPositionFromPoint(dropPoint)
         If position IsNot Nothing Then
             Dim rect As Rectangle =
                 Units.DocumentsToPixels(txtSQLAdvancedDetails.GetBoundsFromPosition(position), txtSQLAdvancedDetails.DpiX, txtSQLAdvancedDetails.DpiY)
@@ -512,6 +512,7 @@ Partial Public Class VDMMain
             Dim saveLibraryItem As New ToolStripMenuItem("Save to Library", GetParameterSaveMenuImage())
             AddHandler saveLibraryItem.Click, AddressOf CopyVariableFilterToLibrary
             menu.Items.Add(saveLibraryItem)
+            AddHandler menu.Closed, Sub(s, args) Me.BeginInvoke(New MethodInvoker(AddressOf menu.Dispose))
             menu.Show(lstVariableFilters, e.Location)
         Catch ex As Exception
         End Try

@@ -308,6 +308,7 @@ Partial Public Class VDMMain
                                                            AddSelectedViewParameterToParameterLibrary()
                                                        End Sub
                 popupMenu.Items.Add(addToLibraryMenuItem)
+                AddHandler popupMenu.Closed, Sub(s, args) Me.BeginInvoke(New MethodInvoker(AddressOf popupMenu.Dispose))
 
                 popupMenu.Show(ViewParameterListbox, e.Location)
 

@@ -139,6 +139,11 @@ Namespace DevExpress.XtraRichEdit
             Return New Rectangle(CInt(p.X * 300 / DpiX), CInt(p.Y * 300 / DpiY), 1, CInt(h * 300 / DpiY))
         End Function
 
+        ''' <summary>The point is in document units (1/300 inch) from the control's top left; the position is that of the character nearest to it.</summary>
+        Public Function GetPositionFromPoint(clientPoint As Point) As DocumentPosition
+            Return New DocumentPosition(GetCharIndexFromPosition(New Point(CInt(clientPoint.X * DpiX / 300), CInt(clientPoint.Y * DpiY / 300))))
+        End Function
+
         Public Sub BeginUpdate()
             Document.BeginUpdate()
         End Sub
