@@ -66,8 +66,13 @@ Partial Public Class VDMMain
     ''' old name, so Tag must be set before Name. After the rename, lookups use the new alias.
     ''' </summary>
     Private Sub PropertyGridTable_CellValueChanged(sender As Object, e As DevExpress.XtraVerticalGrid.Events.CellValueChangedEventArgs) Handles PropertyGridTable.CellValueChanged
+        Dim OldAlias As String = SelectedTableAlias
+        Dim TablePanel As Control = Nothing
+        Dim MovedDestinations As New List(Of VDMTableLink)
+        Dim MovedSources As New List(Of VDMTableLink)
         Try
             If SelectedTable.TableAlias <> SelectedTableAlias Then
+                TablePanel = PanelLinking.Controls(SelectedTableAlias)
                 PanelLinking.Controls(SelectedTableAlias).Tag = SelectedTable.TableAlias
                 PanelLinking.Controls(SelectedTableAlias).Name = SelectedTable.TableAlias
                 ' Only the first LabelControl in the table's panel carries the caption.
@@ -83,9 +88,11 @@ Partial Public Class VDMMain
                     For i2 = 0 To GlobalVars.RunInfo.View.VDMSourceTables(i).Links.Count - 1
                         If GlobalVars.RunInfo.View.VDMSourceTables(i).Links(i2).DestinationTable = SelectedTableAlias Then
                             GlobalVars.RunInfo.View.VDMSourceTables(i).Links(i2).DestinationTable = SelectedTable.TableAlias
+                            MovedDestinations.Add(GlobalVars.RunInfo.View.VDMSourceTables(i).Links(i2))
                         End If
                         If GlobalVars.RunInfo.View.VDMSourceTables(i).Links(i2).SourceTable = SelectedTableAlias Then
                             GlobalVars.RunInfo.View.VDMSourceTables(i).Links(i2).SourceTable = SelectedTable.TableAlias
+                            MovedSources.Add(GlobalVars.RunInfo.View.VDMSourceTables(i).Links(i2))
                         End If
                     Next
                 Next
@@ -98,7 +105,32 @@ Partial Public Class VDMMain
             ' Any cell change marks the view changed. An exception anywhere above skips this call.
             GlobalVars.ChangesMade()
         Catch ex As Exception
-
+            ' With no table selected there is nothing to rename or put back.
+            If SelectedTable Is Nothing Then Exit Sub
+            If SelectedTable.TableAlias <> SelectedTableAlias Then
+                ' The rename did not complete, so the previous alias is put back everywhere.
+                If TablePanel IsNot Nothing Then
+                    TablePanel.Tag = SelectedTableAlias
+                    TablePanel.Name = SelectedTableAlias
+                    For Each Child As Control In TablePanel.Controls
+                        If TypeOf Child Is LabelControl Then
+                            Child.Text = SelectedTableAlias
+                            Exit For
+                        End If
+                    Next
+                End If
+                For Each MovedLink As VDMTableLink In MovedDestinations
+                    MovedLink.DestinationTable = SelectedTableAlias
+                Next
+                For Each MovedLink As VDMTableLink In MovedSources
+                    MovedLink.SourceTable = SelectedTableAlias
+                Next
+                SelectedTable.TableAlias = SelectedTableAlias
+                PropertyGridTable.Refresh()
+            ElseIf OldAlias <> SelectedTableAlias Then
+                GlobalVars.ChangesMade()
+            End If
+            XtraMessageBox.Show(ex.Message)
         End Try
     End Sub
 #End Region
