@@ -472,8 +472,11 @@ Partial Public Class VDMMain
             ' YEARSAGO quarter block, which would also match the same text.
             If Value.ToUpper.StartsWith("@") And Value.ToUpper.Contains("QUARTER") And Value.ToUpper.Contains("YEARSAGOSTARTDATE") Then
                 Dim inputs() As String = Split(Value.ToUpper, "QUARTER")
-                ' The count is converted straight to Integer with no IsNumeric test before it, so
-                ' the text between QUARTER and the suffix has to be numeric here.
+                ' When the text between QUARTER and the suffix, or the quarter text, is not
+                ' numeric, the value goes to ProcessValue like the other branches.
+                If Not IsNumeric(inputs(1).Replace("YEARSAGOSTARTDATE", "")) Or Not IsNumeric(inputs(0).Replace("@", "")) Then
+                    Return Field & " " & ReturnOperator(Op) & " " & ProcessValue(Value, Op, Table, FieldName, True)
+                End If
                 Dim intYEARSAGOSTARTDATE As Integer = inputs(1).ToUpper.Replace("YEARSAGOSTARTDATE", "")
                 Dim strQuarterNum As String = inputs(0).Replace("@", "")
 
@@ -547,6 +550,9 @@ Partial Public Class VDMMain
             ' YEARSAGOENDDATE also contains YEARSAGO, so it has to be caught first.
             If Value.ToUpper.StartsWith("@") And Value.ToUpper.Contains("QUARTER") And Value.ToUpper.Contains("YEARSAGOENDDATE") Then
                 Dim inputs() As String = Split(Value.ToUpper, "QUARTER")
+                If Not IsNumeric(inputs(1).Replace("YEARSAGOENDDATE", "")) Or Not IsNumeric(inputs(0).Replace("@", "")) Then
+                    Return Field & " " & ReturnOperator(Op) & " " & ProcessValue(Value, Op, Table, FieldName, True)
+                End If
                 ' Holds the year count left after removing YEARSAGOENDDATE. As in the block above,
                 ' it has to be numeric text.
                 Dim intYEARSAGOSTARTDATE As Integer = inputs(1).ToUpper.Replace("YEARSAGOENDDATE", "")
@@ -615,6 +621,9 @@ Partial Public Class VDMMain
             ' ENDDATE blocks again have to be tested before the plain YEARSOUT quarter block.
             If Value.ToUpper.StartsWith("@") And Value.ToUpper.Contains("QUARTER") And Value.ToUpper.Contains("YEARSOUTSTARTDATE") Then
                 Dim inputs() As String = Split(Value.ToUpper, "QUARTER")
+                If Not IsNumeric(inputs(1).Replace("YEARSOUTSTARTDATE", "")) Or Not IsNumeric(inputs(0).Replace("@", "")) Then
+                    Return Field & " " & ReturnOperator(Op) & " " & ProcessValue(Value, Op, Table, FieldName, True)
+                End If
                 Dim intYEARSOUTSTARTDATE As Integer = inputs(1).ToUpper.Replace("YEARSOUTSTARTDATE", "")
                 Dim strQuarterNum As String = inputs(0).Replace("@", "")
 
@@ -678,6 +687,9 @@ Partial Public Class VDMMain
             End If
             If Value.ToUpper.StartsWith("@") And Value.ToUpper.Contains("QUARTER") And Value.ToUpper.Contains("YEARSOUTENDDATE") Then
                 Dim inputs() As String = Split(Value.ToUpper, "QUARTER")
+                If Not IsNumeric(inputs(1).Replace("YEARSOUTENDDATE", "")) Or Not IsNumeric(inputs(0).Replace("@", "")) Then
+                    Return Field & " " & ReturnOperator(Op) & " " & ProcessValue(Value, Op, Table, FieldName, True)
+                End If
                 Dim intYEARSOUTSTARTDATE As Integer = inputs(1).ToUpper.Replace("YEARSOUTENDDATE", "")
                 Dim strQuarterNum As String = inputs(0).Replace("@", "")
 
@@ -742,6 +754,9 @@ Partial Public Class VDMMain
             ' @4QUARTER0YEARSAGO is 1 October through 31 December of the current year.
             If Value.ToUpper.StartsWith("@") And Value.ToUpper.Contains("QUARTER") And Value.ToUpper.Contains("YEARSAGO") Then
                 Dim inputs() As String = Split(Value.ToUpper, "QUARTER")
+                If Not IsNumeric(inputs(1).Replace("YEARSAGO", "")) Or Not IsNumeric(inputs(0).Replace("@", "")) Then
+                    Return Field & " " & ReturnOperator(Op) & " " & ProcessValue(Value, Op, Table, FieldName, True)
+                End If
                 Dim intYEARSAGO As Integer = inputs(1).ToUpper.Replace("YEARSAGO", "")
                 Dim strQuarterNum As String = inputs(0).Replace("@", "")
 
@@ -799,6 +814,9 @@ Partial Public Class VDMMain
             ' through 31 March of next year.
             If Value.ToUpper.StartsWith("@") And Value.ToUpper.Contains("QUARTER") And Value.ToUpper.Contains("YEARSOUT") Then
                 Dim inputs() As String = Split(Value.ToUpper, "QUARTER")
+                If Not IsNumeric(inputs(1).Replace("YEARSOUT", "")) Or Not IsNumeric(inputs(0).Replace("@", "")) Then
+                    Return Field & " " & ReturnOperator(Op) & " " & ProcessValue(Value, Op, Table, FieldName, True)
+                End If
                 Dim intYEARSOUT As Integer = inputs(1).ToUpper.Replace("YEARSOUT", "")
                 Dim strQuarterNum As String = inputs(0).Replace("@", "")
 
