@@ -106,9 +106,9 @@ Module FormatDataGridViews
                                     GlobalVars.DvgReportResultsColumnView.Columns(column.FieldName).AppearanceCell.TextOptions.HAlignment = HorzAlignment.Far
                                 ElseIf myString = "N2" Then
                                     GlobalVars.DvgReportResultsColumnView.Columns(column.FieldName).DisplayFormat.FormatType = FormatType.Numeric
-                                    ' ".00" has no digit placeholder before the point. So 0.5
-                                    ' shows as ".50" and 1234.5 shows as "1234.50".
-                                    GlobalVars.DvgReportResultsColumnView.Columns(column.FieldName).DisplayFormat.FormatString = ".00"
+                                    ' "0.00" forces a digit before the point. So 0.5
+                                    ' shows as "0.50" and 1234.5 shows as "1234.50".
+                                    GlobalVars.DvgReportResultsColumnView.Columns(column.FieldName).DisplayFormat.FormatString = "0.00"
                                     GlobalVars.DvgReportResultsColumnView.Columns(column.FieldName).AppearanceCell.TextOptions.HAlignment = HorzAlignment.Far
                                 ElseIf myString = "NC2" Then
                                     GlobalVars.DvgReportResultsColumnView.Columns(column.FieldName).DisplayFormat.FormatType = FormatType.Numeric
@@ -250,7 +250,7 @@ Module FormatDataGridViews
                                     GlobalVars.DvgSummaryView.Columns(column.FieldName).AppearanceCell.TextOptions.HAlignment = HorzAlignment.Far
                                 ElseIf myString = "N2" Then
                                     GlobalVars.DvgSummaryView.Columns(column.FieldName).DisplayFormat.FormatType = FormatType.Numeric
-                                    GlobalVars.DvgSummaryView.Columns(column.FieldName).DisplayFormat.FormatString = ".00"
+                                    GlobalVars.DvgSummaryView.Columns(column.FieldName).DisplayFormat.FormatString = "0.00"
                                     GlobalVars.DvgSummaryView.Columns(column.FieldName).AppearanceCell.TextOptions.HAlignment = HorzAlignment.Far
                                 ElseIf myString = "NC2" Then
                                     GlobalVars.DvgSummaryView.Columns(column.FieldName).DisplayFormat.FormatType = FormatType.Numeric
@@ -416,7 +416,7 @@ Module FormatDataGridViews
                                     GlobalVars.DvgReportResultsColumnView.Columns(column.FieldName).AppearanceCell.TextOptions.HAlignment = HorzAlignment.Far
                                 ElseIf myString = "N2" Then
                                     GlobalVars.DvgReportResultsColumnView.Columns(column.FieldName).DisplayFormat.FormatType = FormatType.Numeric
-                                    GlobalVars.DvgReportResultsColumnView.Columns(column.FieldName).DisplayFormat.FormatString = ".00"
+                                    GlobalVars.DvgReportResultsColumnView.Columns(column.FieldName).DisplayFormat.FormatString = "0.00"
                                     GlobalVars.DvgReportResultsColumnView.Columns(column.FieldName).AppearanceCell.TextOptions.HAlignment = HorzAlignment.Far
                                 ElseIf myString = "NC2" Then
                                     GlobalVars.DvgReportResultsColumnView.Columns(column.FieldName).DisplayFormat.FormatType = FormatType.Numeric
@@ -545,7 +545,7 @@ Module FormatDataGridViews
                                     GlobalVars.DvgSummaryView.Columns(column.FieldName).AppearanceCell.TextOptions.HAlignment = HorzAlignment.Far
                                 ElseIf myString = "N2" Then
                                     GlobalVars.DvgSummaryView.Columns(column.FieldName).DisplayFormat.FormatType = FormatType.Numeric
-                                    GlobalVars.DvgSummaryView.Columns(column.FieldName).DisplayFormat.FormatString = ".00"
+                                    GlobalVars.DvgSummaryView.Columns(column.FieldName).DisplayFormat.FormatString = "0.00"
                                     GlobalVars.DvgSummaryView.Columns(column.FieldName).AppearanceCell.TextOptions.HAlignment = HorzAlignment.Far
                                 ElseIf myString = "NC2" Then
                                     GlobalVars.DvgSummaryView.Columns(column.FieldName).DisplayFormat.FormatType = FormatType.Numeric

@@ -54,9 +54,9 @@ Partial Public Class VDMMain
                 ' stay on the column.
                 Gridview1.Columns(SelectedColumnName).DisplayFormat.FormatType = DevExpress.Utils.FormatType.Numeric
 
-                ' The custom pattern ".00" has no digit placeholder before the point. So 1234.5
-                ' shows as "1234.50", but 0.5 shows as ".50" with no leading zero.
-                Gridview1.Columns(SelectedColumnName).DisplayFormat.FormatString = ".00"
+                ' The custom pattern "0.00" forces a digit before the point. So 1234.5
+                ' shows as "1234.50", and 0.5 shows as "0.50" with a leading zero.
+                Gridview1.Columns(SelectedColumnName).DisplayFormat.FormatString = "0.00"
 
 
                 ' Far means right-aligned in left-to-right layouts and flips in right-to-left
@@ -75,7 +75,7 @@ Partial Public Class VDMMain
 
                 Gridview1.Columns(SelectedColumnName).DisplayFormat.FormatType = DevExpress.Utils.FormatType.Numeric
 
-                Gridview1.Columns(SelectedColumnName).DisplayFormat.FormatString = ".00"
+                Gridview1.Columns(SelectedColumnName).DisplayFormat.FormatString = "0.00"
 
 
                 Gridview1.Columns(SelectedColumnName).AppearanceCell.TextOptions.HAlignment = DevExpress.Utils.HorzAlignment.Far
@@ -96,7 +96,7 @@ Partial Public Class VDMMain
                 ' passed on the way grid choices are.
                 PivotGridField1.CellFormat.FormatType = DevExpress.Utils.FormatType.Numeric
 
-                PivotGridField1.CellFormat.FormatString = ".00"
+                PivotGridField1.CellFormat.FormatString = "0.00"
 
                 PivotGridField1.Appearance.Cell.TextOptions.HAlignment = DevExpress.Utils.HorzAlignment.Far
 
