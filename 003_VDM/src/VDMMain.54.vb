@@ -296,6 +296,7 @@ Partial Public Class VDMMain
             Dim TablePanel As PanelControl = CType(sender, PanelControl)
             Dim PointPanel As PanelControl = CType(sender, PanelControl)
             Dim TableMenu As New ContextMenuStrip
+            AddHandler TableMenu.Closed, Sub(s, a) BeginInvoke(New MethodInvoker(AddressOf TableMenu.Dispose))
             ' RemoveControl reads ControlName to know which panel to remove, so it is set before
             ' the menu is shown.
             ControlName = TablePanel
@@ -379,6 +380,7 @@ Partial Public Class VDMMain
             Dim ViewPanel As PanelControl = CType(sender, PanelControl)
             Dim PointPanel As PanelControl = CType(sender, PanelControl)
             Dim ViewMenu As New ContextMenuStrip
+            AddHandler ViewMenu.Closed, Sub(s, a) BeginInvoke(New MethodInvoker(AddressOf ViewMenu.Dispose))
             ControlName = ViewPanel
             ViewMenu.Items.Add("Remove View", Nothing, AddressOf RemoveVoVViewControl)
             Dim ClickPoint As Point = PointPanel.PointToClient(MousePosition)
@@ -419,6 +421,9 @@ Partial Public Class VDMMain
                             PanelVoVs.Controls(CurrentVoVBuilder.ReportTables(i).Links(j).DestinationTable).Controls(1).Controls(CurrentVoVBuilder.ReportTables(i).Links(j).DestinationField).BackColor = Color.Transparent
                         Next
                         CurrentVoVBuilder.VDMSourceTables.Remove(CurrentVoVBuilder.ReportTables(i))
+                        For k As Integer = CurrentVoVBuilder.VDMSourceTables.Count - 1 To 0 Step -1
+                            If CurrentVoVBuilder.VDMSourceTables(k).Links.Count = 0 Then CurrentVoVBuilder.VDMSourceTables.RemoveAt(k)
+                        Next
                     Else
                         ' Both loops run backwards because links and emptied tables are removed
                         ' while iterating. A table left with no links is dropped from
@@ -514,6 +519,9 @@ Partial Public Class VDMMain
                             End Try
                         Next
                         RunInfo.View.VDMSourceTables.Remove(RunInfo.View.ReportTables(i))
+                        For k As Integer = RunInfo.View.VDMSourceTables.Count - 1 To 0 Step -1
+                            If RunInfo.View.VDMSourceTables(k).Links.Count = 0 Then RunInfo.View.VDMSourceTables.RemoveAt(k)
+                        Next
                     Else
                         ' Links pointing at the table are removed, and any table left with no
                         ' links is dropped. The loops run backwards for the same reason as above.
