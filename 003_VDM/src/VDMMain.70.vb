@@ -133,7 +133,9 @@ Partial Public Class VDMMain
         Using guideBrush As New SolidBrush(linkBackColor)
             g.FillPolygon(guideBrush, arrowFillPoints)
         End Using
-        g.FillPolygon(pen.Brush, arrowPoints)
+        Using arrowBrush As Brush = pen.Brush
+            g.FillPolygon(arrowBrush, arrowPoints)
+        End Using
 
     End Sub
 
