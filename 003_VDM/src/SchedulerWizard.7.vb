@@ -119,7 +119,7 @@ Partial Public Class SchedulerWizard
                 Next
             End If
         Catch ex As Exception
-
+            WriteLog(ProcessID, RunInfo.View.ViewName, "Error retrieving user defined fields. " & ex.Message, False, "", "Warning", 28896, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
         End Try
 
         Return Query

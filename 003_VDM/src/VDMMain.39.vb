@@ -372,8 +372,8 @@ Partial Public Class VDMMain
     End Sub
 
     ''' <summary>
-    ''' Substitutes QuaneVo UDF placeholders in parameter values. Any error is swallowed, so the
-    ''' search continues with unreplaced values.
+    ''' Substitutes QuaneVo UDF placeholders in parameter values. An error is recorded in the view
+    ''' errors, and the search continues with unreplaced values.
     ''' </summary>
     Private Sub CheckForUpdateUDFS(ByVal Con As ConnectionSchema)
         Try
@@ -389,7 +389,7 @@ Partial Public Class VDMMain
                 Next
             End If
         Catch ex As Exception
-
+            AddViewError(ex.Message, "CheckForUpdateUDFS", "Error retrieving user defined fields")
         End Try
     End Sub
 

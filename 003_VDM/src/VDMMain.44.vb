@@ -103,7 +103,7 @@ Partial Public Class VDMMain
                 Next
             End If
         Catch ex As Exception
-
+            AddViewError(ex.Message, "UpdateParameterQuery", "Error retrieving user defined fields")
         End Try
 
         Return Query
