@@ -653,6 +653,24 @@ Public Class ViewRunTests
         Assert.Equal({"salesorders.customer_id", "customers.id"}, view.MDSLinkedFields.Select(Function(f) f.Table & "." & f.Field))
     End Sub
 
+    ' Remove Table on a linked table's box also takes out of VDMSourceTables a table whose only link pointed at it
+    ' (orders stayed there with no links when customers, which links to cities, was removed).
+    <Fact>
+    Public Sub RemovingALinkedTableLeavesNoTableWithoutLinksInTheSourceTables()
+        BuildView()
+        Dim view = GlobalVars.RunInfo.View
+        view.ReportTables.Add(New VDMTable With {.TableName = "cities", .TableAlias = "cities", .Connection = "RunDB"})
+        view.ReportTables(0).Links.Add(New VDMTableLink With {.SourceTable = "customers", .SourceField = "city", .DestinationTable = "cities", .DestinationField = "name", .Type = "Implicit"})
+        view.VDMSourceTables.Add(view.ReportTables(0))
+        Main.BeginLinkingTableBulkLoad()
+        view.ReportTables.ForEach(Sub(t) Main.CreateTable(view, t.TableAlias, False))
+        Main.EndLinkingTableBulkLoad(view, False)
+        GetType(VDMMain).GetField("ControlName", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(Main, Main.PanelLinking.Controls("customers")) ' as a right click on its box sets it
+        CallMain("RemoveControl")
+        Assert.Equal({"orders", "cities"}, view.ReportTables.Select(Function(t) t.TableAlias))
+        Assert.Empty(view.VDMSourceTables)
+    End Sub
+
     ' Add Table on the Linking page puts the chosen table in the view's tables with its box, so a person can link it
     ' (it went to VDMSourceTables alone: no box, and with no link of its own the SQL took its FROM from that table).
     <Fact>
