@@ -113,6 +113,17 @@ Public Class ViewRunTests
         Assert.True(Main.NavPageFSGS.Contains(Main.TLGrouping) AndAlso Main.NavPageFSGS.Contains(Main.TLSummary), "the grouping and summary lists stand on the Filter, Sort, Group And Sum page")
     End Sub
 
+    ' An implicit link whose operand is OR: the statement ends with the link's condition, not with its operand.
+    <Fact>
+    Public Sub AnImplicitLinkJoinedByOrLeavesNoOperandAtTheEndOfTheStatement()
+        BuildView()
+        GlobalVars.RunInfo.View.ReportTables(1).Links(0).Operand = "OR"
+
+        CallMain("StartPrep", Connection())
+
+        Assert.Equal("SELECT customers.name, customers.city, orders.amount FROM orders orders,customers customers WHERE  orders.customer_id = customers.id", Connection().Query.Trim())
+    End Sub
+
     ' A detail expression whose placeholder is not among the result's columns (as with a query of one's own) is added
     ' after them; the result keeps all its columns.
     <Fact>
