@@ -110,6 +110,7 @@ Partial Public Class VDMMain
                 ' flag.
                 Case Windows.Forms.DialogResult.Yes
                     SaveScheduleJob()
+                    If ScheduleJobChanged Then Exit Sub
                     ResetASJob()
                 Case Windows.Forms.DialogResult.No
                     ResetASJob()

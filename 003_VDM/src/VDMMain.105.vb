@@ -83,11 +83,12 @@ Partial Public Class VDMMain
                     Exit Sub
                 Case DialogResult.No
                     ' Choosing No drops the changes and clears the flag. Choosing Yes relies on
-                    ' SaveScheduleJob to clear it.
+                    ' SaveScheduleJob to clear it; a cancelled save keeps the job open.
                     OpenASJob()
                     ScheduleJobChanged = False
                 Case DialogResult.Yes
                     SaveScheduleJob()
+                    If ScheduleJobChanged Then Exit Sub
                     OpenASJob()
                 Case Else
             End Select
@@ -201,6 +202,7 @@ Partial Public Class VDMMain
             sfdAutoScheduler.Filter = ApplicationName & "Schedule Jobs (*.vdmj)|*.vdmj"
             sfdAutoScheduler.FileName = ""
             Dim Res As DialogResult = sfdAutoScheduler.ShowDialog()
+            If Res = DialogResult.Cancel OrElse sfdAutoScheduler.FileName = "" Then Exit Sub
             If Res <> DialogResult.Cancel Then
                 If sfdAutoScheduler.FileName <> "" Then
                     ASJob.Name = sfdAutoScheduler.FileName
@@ -408,9 +410,7 @@ Partial Public Class VDMMain
         ' Any exception, for example when no view is selected, ends the click with its message
         ' and adds nothing.
         Try
-            ' The default name comes from the current count, so with 3 executions the new one is
-            ' named Execution4.
-            Dim NewJobName As String = "Execution" & SelectedASView.Executions.Count + 1
+            Dim NewJobName As String = NewExecutionName()
             Dim NewJob As New SchedulerExecution
             NewJob.JobName = NewJobName
             NewJob.View = SelectedASView.View
@@ -425,9 +425,17 @@ Partial Public Class VDMMain
             XtraMessageBox.Show(ex.Message)
         End Try
     End Sub
+    ' With three executions this gives "Execution4", or the next number no execution's name has.
+    Private Function NewExecutionName() As String
+        Dim n = SelectedASView.Executions.Count + 1
+        While SelectedASView.Executions.Exists(Function(v) v.JobName = "Execution" & n)
+            n += 1
+        End While
+        Return "Execution" & n
+    End Function
     Private Sub BtnCopySchedulerExecution_ItemClick(sender As Object, e As ItemClickEventArgs) Handles BtnCopySchedulerExecution.ItemClick
         Try
-            Dim NewJobName As String = "Execution" & SelectedASView.Executions.Count + 1
+            Dim NewJobName As String = NewExecutionName()
             ' List positions map one-to-one onto SelectedASView.Executions. The selected index
             ' picks the execution to clone, and with nothing selected the index is -1, the access
             ' throws and nothing is copied.
