@@ -72,6 +72,22 @@ Public Class FinishedReportTests
         Assert.EndsWith("WHERE [Orders].Region = 'North' and not [Orders].ShippedDate IS NULL", GlobalVars.RunInfo.View.AdvancedDetails)
     End Sub
 
+    ' A Crystal query whose select list holds a subquery with its own WHERE gets the report's filter as its own WHERE.
+    <Fact>
+    Public Sub ACrystalFilterGetsItsOwnWhereBesideASubqueryInTheSelectList()
+        Dim main = ViewRunTests.DefaultMain()
+        Dim unused = main.Handle
+        GlobalVars.RunInfo.View = New ViewInfo()
+        Dim import = Newtonsoft.Json.JsonConvert.DeserializeObject(Of CrystalImportResult)(
+            "{""SqlQueryString"":""SELECT [Orders].[OrderID] AS [OrderID], (SELECT COUNT(*) FROM [dbo].[Lines] AS [Lines] WHERE [Lines].[OrderID] = [Orders].[OrderID]) AS [LineCount] FROM [dbo].[Orders] AS [Orders]"",""AdvancedFiltering"":""Orders.Region = 'North'""," &
+            """Tables"":[{""TableAlias"":""Orders"",""TableName"":""dbo.Orders"",""TablePrefix"":""dbo"",""QualifiedName"":""Sales.dbo.Orders""}]}")
+
+        GetType(VDMMain).GetMethod("ApplyCrystalImportResult", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(main, {import, False})
+        main.chkUseAdvancedQuery.Checked = False
+
+        Assert.EndsWith("WHERE [Orders].Region = 'North'", GlobalVars.RunInfo.View.AdvancedDetails)
+    End Sub
+
     ' Yes to the save prompt on closing the designer of a view that has no file name yet: nothing can be written, so the designer stays open with its changes.
     <Fact>
     Public Sub YesOnClosingTheDesignerOfAViewWithNoFileNameKeepsTheDesignerOpenWithItsChanges()
