@@ -63,33 +63,32 @@ Partial Public Class VDMMain
 
             For Each Row As DataRow In SourceTable.Rows
                 Dim TmpJob As SchedulerExecution = BaseExecution.Clone
-                ' A DBNull cell fails this cast. The Catch then logs the error and skips the
-                ' remaining rows, while jobs already added stay in the view and the list.
-                If CheckIfColumn(TmpJob.JobName, SourceTable) Then TmpJob.JobName = CType(Row(SourceTable.Columns(TmpJob.JobName).Ordinal), String)
-                If CheckIfColumn(TmpJob.ConnectionProfileName, SourceTable) Then TmpJob.ConnectionProfileName = CType(Row(SourceTable.Columns(TmpJob.ConnectionProfileName).Ordinal), String)
-                If CheckIfColumn(TmpJob.Details.FileName, SourceTable) Then TmpJob.Details.FileName = CType(Row(SourceTable.Columns(TmpJob.Details.FileName).Ordinal), String)
-                If CheckIfColumn(TmpJob.Details.ExportLocation, SourceTable) Then TmpJob.Details.ExportLocation = CType(Row(SourceTable.Columns(TmpJob.Details.ExportLocation).Ordinal), String)
-                If CheckIfColumn(TmpJob.CombinedExport.FileName, SourceTable) Then TmpJob.CombinedExport.FileName = CType(Row(SourceTable.Columns(TmpJob.CombinedExport.FileName).Ordinal), String)
-                If CheckIfColumn(TmpJob.CombinedExport.ExportLocation, SourceTable) Then TmpJob.CombinedExport.ExportLocation = CType(Row(SourceTable.Columns(TmpJob.CombinedExport.ExportLocation).Ordinal), String)
-                If CheckIfColumn(TmpJob.EmailCC, SourceTable) Then TmpJob.EmailCC = CType(Row(SourceTable.Columns(TmpJob.EmailCC).Ordinal), String)
-                If CheckIfColumn(TmpJob.EmailTo, SourceTable) Then TmpJob.EmailTo = CType(Row(SourceTable.Columns(TmpJob.EmailTo).Ordinal), String)
-                If CheckIfColumn(TmpJob.MailSubject, SourceTable) Then TmpJob.MailSubject = CType(Row(SourceTable.Columns(TmpJob.MailSubject).Ordinal), String)
-                If CheckIfColumn(TmpJob.Summary.FileName, SourceTable) Then TmpJob.Summary.FileName = CType(Row(SourceTable.Columns(TmpJob.Summary.FileName).Ordinal), String)
-                If CheckIfColumn(TmpJob.Summary.ExportLocation, SourceTable) Then TmpJob.Summary.ExportLocation = CType(Row(SourceTable.Columns(TmpJob.Summary.ExportLocation).Ordinal), String)
-                If CheckIfColumn(TmpJob.Pivot.FileName, SourceTable) Then TmpJob.Pivot.FileName = CType(Row(SourceTable.Columns(TmpJob.Pivot.FileName).Ordinal), String)
-                If CheckIfColumn(TmpJob.Pivot.ExportLocation, SourceTable) Then TmpJob.Pivot.ExportLocation = CType(Row(SourceTable.Columns(TmpJob.Pivot.ExportLocation).Ordinal), String)
-                If CheckIfColumn(TmpJob.Chart.FileName, SourceTable) Then TmpJob.Chart.FileName = CType(Row(SourceTable.Columns(TmpJob.Chart.FileName).Ordinal), String)
-                If CheckIfColumn(TmpJob.Chart.ExportLocation, SourceTable) Then TmpJob.Chart.ExportLocation = CType(Row(SourceTable.Columns(TmpJob.Chart.ExportLocation).Ordinal), String)
-                If CheckIfColumn(TmpJob.Gauge.FileName, SourceTable) Then TmpJob.Gauge.FileName = CType(Row(SourceTable.Columns(TmpJob.Gauge.FileName).Ordinal), String)
-                If CheckIfColumn(TmpJob.Gauge.ExportLocation, SourceTable) Then TmpJob.Gauge.ExportLocation = CType(Row(SourceTable.Columns(TmpJob.Gauge.ExportLocation).Ordinal), String)
-                If CheckIfColumn(TmpJob.FinishedReport.FileName, SourceTable) Then TmpJob.FinishedReport.FileName = CType(Row(SourceTable.Columns(TmpJob.FinishedReport.FileName).Ordinal), String)
-                If CheckIfColumn(TmpJob.FinishedReport.ExportLocation, SourceTable) Then TmpJob.FinishedReport.ExportLocation = CType(Row(SourceTable.Columns(TmpJob.FinishedReport.ExportLocation).Ordinal), String)
+                ' An empty (DBNull) cell gives an empty text.
+                If CheckIfColumn(TmpJob.JobName, SourceTable) Then TmpJob.JobName = BulkCellText(Row(SourceTable.Columns(TmpJob.JobName).Ordinal))
+                If CheckIfColumn(TmpJob.ConnectionProfileName, SourceTable) Then TmpJob.ConnectionProfileName = BulkCellText(Row(SourceTable.Columns(TmpJob.ConnectionProfileName).Ordinal))
+                If CheckIfColumn(TmpJob.Details.FileName, SourceTable) Then TmpJob.Details.FileName = BulkCellText(Row(SourceTable.Columns(TmpJob.Details.FileName).Ordinal))
+                If CheckIfColumn(TmpJob.Details.ExportLocation, SourceTable) Then TmpJob.Details.ExportLocation = BulkCellText(Row(SourceTable.Columns(TmpJob.Details.ExportLocation).Ordinal))
+                If CheckIfColumn(TmpJob.CombinedExport.FileName, SourceTable) Then TmpJob.CombinedExport.FileName = BulkCellText(Row(SourceTable.Columns(TmpJob.CombinedExport.FileName).Ordinal))
+                If CheckIfColumn(TmpJob.CombinedExport.ExportLocation, SourceTable) Then TmpJob.CombinedExport.ExportLocation = BulkCellText(Row(SourceTable.Columns(TmpJob.CombinedExport.ExportLocation).Ordinal))
+                If CheckIfColumn(TmpJob.EmailCC, SourceTable) Then TmpJob.EmailCC = BulkCellText(Row(SourceTable.Columns(TmpJob.EmailCC).Ordinal))
+                If CheckIfColumn(TmpJob.EmailTo, SourceTable) Then TmpJob.EmailTo = BulkCellText(Row(SourceTable.Columns(TmpJob.EmailTo).Ordinal))
+                If CheckIfColumn(TmpJob.MailSubject, SourceTable) Then TmpJob.MailSubject = BulkCellText(Row(SourceTable.Columns(TmpJob.MailSubject).Ordinal))
+                If CheckIfColumn(TmpJob.Summary.FileName, SourceTable) Then TmpJob.Summary.FileName = BulkCellText(Row(SourceTable.Columns(TmpJob.Summary.FileName).Ordinal))
+                If CheckIfColumn(TmpJob.Summary.ExportLocation, SourceTable) Then TmpJob.Summary.ExportLocation = BulkCellText(Row(SourceTable.Columns(TmpJob.Summary.ExportLocation).Ordinal))
+                If CheckIfColumn(TmpJob.Pivot.FileName, SourceTable) Then TmpJob.Pivot.FileName = BulkCellText(Row(SourceTable.Columns(TmpJob.Pivot.FileName).Ordinal))
+                If CheckIfColumn(TmpJob.Pivot.ExportLocation, SourceTable) Then TmpJob.Pivot.ExportLocation = BulkCellText(Row(SourceTable.Columns(TmpJob.Pivot.ExportLocation).Ordinal))
+                If CheckIfColumn(TmpJob.Chart.FileName, SourceTable) Then TmpJob.Chart.FileName = BulkCellText(Row(SourceTable.Columns(TmpJob.Chart.FileName).Ordinal))
+                If CheckIfColumn(TmpJob.Chart.ExportLocation, SourceTable) Then TmpJob.Chart.ExportLocation = BulkCellText(Row(SourceTable.Columns(TmpJob.Chart.ExportLocation).Ordinal))
+                If CheckIfColumn(TmpJob.Gauge.FileName, SourceTable) Then TmpJob.Gauge.FileName = BulkCellText(Row(SourceTable.Columns(TmpJob.Gauge.FileName).Ordinal))
+                If CheckIfColumn(TmpJob.Gauge.ExportLocation, SourceTable) Then TmpJob.Gauge.ExportLocation = BulkCellText(Row(SourceTable.Columns(TmpJob.Gauge.ExportLocation).Ordinal))
+                If CheckIfColumn(TmpJob.FinishedReport.FileName, SourceTable) Then TmpJob.FinishedReport.FileName = BulkCellText(Row(SourceTable.Columns(TmpJob.FinishedReport.FileName).Ordinal))
+                If CheckIfColumn(TmpJob.FinishedReport.ExportLocation, SourceTable) Then TmpJob.FinishedReport.ExportLocation = BulkCellText(Row(SourceTable.Columns(TmpJob.FinishedReport.ExportLocation).Ordinal))
 
                 For Each TmpParam As ViewParameter In TmpJob.Parameters
                     ' The parameter's ObjectIdentifier is stripped before the column lookup. For
                     ' example, if ObjectIdentifier is "@", the value "@Region" is looked up as
                     ' column "Region".
-                    If CheckIfColumn(TmpParam.Value.Replace(TmpParam.ObjectIdentifier, ""), SourceTable) Then TmpParam.Value = CType(Row(SourceTable.Columns(TmpParam.Value.Replace(TmpParam.ObjectIdentifier, "")).Ordinal), String)
+                    If CheckIfColumn(TmpParam.Value.Replace(TmpParam.ObjectIdentifier, ""), SourceTable) Then TmpParam.Value = BulkCellText(Row(SourceTable.Columns(TmpParam.Value.Replace(TmpParam.ObjectIdentifier, "")).Ordinal))
                 Next
 
                 ' The model and the list get the job in the same step. ItemCheck finds executions
@@ -101,6 +100,10 @@ Partial Public Class VDMMain
             GlobalVars.WriteLog(ProcessID, "", "Error creating bulk executions: " & ex.Message, False, "", "Error", 9022, AppConnections.ReturnConnection(AppConnections.SelectedConnection))
         End Try
     End Sub
+    Private Function BulkCellText(ByVal Cell As Object) As String
+        If IsDBNull(Cell) Then Return ""
+        Return CType(Cell, String)
+    End Function
     Private Function CheckIfColumn(ByVal Value As String, ByVal SourceTable As DataTable) As Boolean
 
         ' Nothing counts as no column, so an unset field is left as it is.
@@ -111,9 +114,14 @@ Partial Public Class VDMMain
 
     Private Sub LstSchedulerViews_ItemCheck(sender As Object, e As DevExpress.XtraEditors.Controls.ItemCheckEventArgs) Handles LstSchedulerViews.ItemCheck
         Try
-            ' As with executions, every state other than unchecked enables the view. Any error is
-            ' swallowed.
-            SchedulerVariables.SelectedASView.Enabled = If(e.State = 0, False, True)
+            ' As with executions, the view is found through the checked item's text, and every
+            ' state other than unchecked enables it. Any error is swallowed.
+            For Each TmpView As SchedulerView In SchedulerVariables.ASJob.Views
+                If TmpView.View = LstSchedulerViews.GetItemText(e.Index) Then
+                    TmpView.Enabled = If(e.State = 0, False, True)
+                    Exit For
+                End If
+            Next
 
             SchedulerJobChanges()
         Catch ex As Exception
