@@ -336,6 +336,22 @@ Public Class SchedulerTests
         Assert.Equal("Country", SchedulerVariables.SelectedASView.Executions.Single().Parameters.Single().Value)
     End Sub
 
+    ' Bulk creation makes a job for each row, also for a row whose cell in a named column is empty.
+    <Fact>
+    Public Sub BulkCreationMakesAJobForARowWithAnEmptyCell()
+        Dim form As New VDMMain()
+        SchedulerVariables.SelectedASView = New SchedulerView
+        Dim table As New DataTable
+        table.Columns.Add("Region") : table.Columns.Add("Mail")
+        table.Rows.Add("East", DBNull.Value)
+        table.Rows.Add("West", "west@example.com")
+        Dim template As New SchedulerExecution With {.JobName = "Region", .EmailTo = "Mail"}
+
+        GetType(VDMMain).GetMethod("CreateBulkExecutions", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(form, {template, table})
+
+        Assert.Equal({"East", "West"}, SchedulerVariables.SelectedASView.Executions.Select(Function(x) x.JobName))
+    End Sub
+
     ' Restart Service while the calendar is being edited leaves the calendar to the started service, which opens it for writing.
     <Fact>
     Public Sub TheRestartedServiceCanWriteTheCalendar()
