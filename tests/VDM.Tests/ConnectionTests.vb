@@ -477,6 +477,27 @@ Public Class ConnectionTests
         Assert.Equal({"staff"}, roots(1).Nodes.Cast(Of DevExpress.XtraTreeList.Nodes.TreeListNode)().Select(Function(n) CStr(n.GetValue(0))))
     End Sub
 
+    ' Remove from Favorites keeps the favourites another user added to the connection's file since the tree was loaded.
+    <Fact>
+    Public Sub RemovingAFavouriteKeepsTheOnesAnotherUserAdded()
+        GlobalVars.VDMSettings.FavoriteTablesDirectoryRaw = home & "/"
+        Dim main = ViewRunTests.DefaultMain()
+        Dim unused = main.Handle
+        GlobalVars.AppConnections.AddConnection("Fav", "MySQL", "fav", MariaDb.Server, MariaDb.User, MariaDb.Password, False, "3306", "", False, "", False)
+        GlobalVars.AppConnections.SelectedConnection = "Fav"
+        File.WriteAllLines(Path.Combine(home, "Fav_FAVORITES"), {"orders", "staff"})
+        GlobalVars.FavoriteTables = GlobalVars.GetFavorites("Fav")
+        File.WriteAllLines(Path.Combine(home, "Fav_FAVORITES"), {"customers", "orders", "staff"})
+        main.tvFiles.Nodes.Clear()
+        Dim node = main.tvFiles.AppendNode(New Object() {"orders"}, Nothing)
+        main.tvFiles.Selection.Set(node)
+        GetType(VDMMain).GetField("NodeClicked", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(main, node)
+
+        GetType(VDMMain).GetMethod("RemoveFromFavorites", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(main, Nothing)
+
+        Assert.Equal({"customers", "staff"}, File.ReadAllLines(Path.Combine(home, "Fav_FAVORITES")))
+    End Sub
+
     ' A Datasent connection reopens each time it is asked: each success leaves the reopen list and starts its attempt
     ' count afresh, so the attempt limit never drops it.
     <Fact>
