@@ -369,7 +369,7 @@ Partial Public Class VDMMain
 
             For c1 As Integer = 0 To SubExpressions.Count - 1
 
-                Dim tMatch As Match = Regex.Match(Str, Regex.Escape(SubExpressions(c1)), RegexOptions.IgnoreCase)
+                Dim tMatch As Match = Regex.Match(Str, Regex.Escape(SubExpressions(c1)) & "(?!\w)", RegexOptions.IgnoreCase)
 
                 If tMatch.Success Then
 
@@ -427,7 +427,7 @@ Partial Public Class VDMMain
 
         'Need to remove the quotes if added
         Try
-            ' Any exception below is swallowed and the remaining expressions are left unprocessed.
+            ' Any exception below is added to the view errors and the remaining expressions are left unprocessed.
             ' A column named just "'" meets both tests, and its Substring(1, -1) throws.
             For Each C As DataColumn In Table.Columns
                 If C.ColumnName.StartsWith("'") And C.ColumnName.EndsWith("'") Then
@@ -482,7 +482,7 @@ Partial Public Class VDMMain
                                             ' " Exp ", less any "?"; for "A Exp B Exp ?2" that is
                                             ' 2. A name with fewer than two separators, or a third
                                             ' part that is not numeric, throws, and the outer Try
-                                            ' then silently skips every remaining expression.
+                                            ' then records the error and skips every remaining expression.
                                             Dim tStr() As String = VP.Name.Split(" Exp ")
                                             If ep + 1 = CDbl(tStr(2).Replace("?", "")) Then
                                                 ' Each matched parameter is given the position of
@@ -633,7 +633,7 @@ Partial Public Class VDMMain
             End Select
 
         Catch ex As Exception
-
+            GlobalVars.AddViewError(ex.Message, "InsertExpressions", Type)
         End Try
 
     End Sub
