@@ -540,7 +540,8 @@ Partial Public Class VDMMain
                 SelectTopTenEnabled = False
             End If
         Catch ex As Exception
-
+            SelectTopTenEnabled = False
+            chkSelectTop.Checked = False
         End Try
     End Sub
 
@@ -615,6 +616,7 @@ Partial Public Class VDMMain
                     End If
                     dvgSummary.ViewCollection.Add(newGrid)
                     Dim newAlternateDVG As New AlternateDVG
+                    newAlternateDVG.Name = newGrid.Name
                     newGrid.SaveLayoutToStream(newAlternateDVG.MemStream, OptionsLayoutBase.FullLayout)
                     RunInfo.ReturnView().AlternateSummary.Add(newAlternateDVG)
 
@@ -641,8 +643,8 @@ Partial Public Class VDMMain
                 End If
 
                 ApplyDetailDataTypeImages(AppConnections.BindingTableFiltered)
+                ChangesMade()
             End If
-            ChangesMade()
 
         Catch ex As Exception
             DevExpress.XtraEditors.XtraMessageBox.Show(ex.Message)
