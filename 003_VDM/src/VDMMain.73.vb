@@ -198,6 +198,7 @@ Partial Public Class VDMMain
                                 GlobalVars.LoadedView = ""
                                 ResetForm()
                                 GlobalVars.OpenedVDMFile = False
+                                GlobalVars.GroupTotalsInfo.Clear()
                                 HideButtons()
                                 lblSelectedPage.Text = "VoV Builder"
                                 ResetNavBarItems()
@@ -499,7 +500,7 @@ Partial Public Class VDMMain
                     ' library parameters are always stored as "?Name?".
                     tmpParameter.Name = "?" & tmpParameter.Name.Replace("?", "") & "?"
                     ' The list box shows the name without its ? markers. If nothing is selected in
-                    ' the list, SelectedIndex is -1 and this throws. The catch then swallows it,
+                    ' the list, SelectedIndex is -1 and this throws. The catch then reports it,
                     ' so the grid keeps the new name but the list does not.
                     ViewParameterListbox.Items(ViewParameterListbox.SelectedIndex) = tmpParameter.Name.Replace("?", "")
 
@@ -528,7 +529,7 @@ Partial Public Class VDMMain
 
 
         Catch ex As Exception
-
+            XtraMessageBox.Show("Error updating parameter. " & ex.Message)
         End Try
     End Sub
 
