@@ -145,6 +145,26 @@ Public Class ViewRunTests
         Assert.Equal("Ada", result.Rows(0)("name"))
     End Sub
 
+    ' An expression that uses another whose name begins with its own ("Tax" uses "TaxRate") comes after it.
+    <Fact>
+    Public Sub AnExpressionUsingOneWhoseNameBeginsWithItsOwnComesAfterIt()
+        Dim result As New DataTable()
+        result.Columns.Add("name") : result.Columns.Add("amount", GetType(Decimal))
+        result.Rows.Add("Ada", 10.5D)
+        Main.dvgReportResults.DataSource = result
+        CType(Main.dvgReportResults.MainView, DevExpress.XtraGrid.Views.Base.ColumnView).PopulateColumns()
+        GlobalVars.RunInfo.View.EmbededExpressions.Add(New VDMExpression With {.Name = "Tax", .DetailExpression = True, .Expression = "[@VDMEX.TaxRate] * [amount]", .DataType = "System.Decimal"})
+        GlobalVars.RunInfo.View.EmbededExpressions.Add(New VDMExpression With {.Name = "TaxRate", .DetailExpression = True, .Expression = "0.2", .DataType = "System.Decimal"})
+        GlobalVars.ExpressionFields = New ArrayList From {"@VDMEX.Tax", "@VDMEX.TaxRate"}
+        Try
+            Main.InsertExpressions("Detail", CType(Main.dvgReportResults.MainView, DevExpress.XtraGrid.Views.Base.ColumnView), result)
+        Finally
+            GlobalVars.ExpressionFields = New ArrayList()
+        End Try
+
+        Assert.Equal({"name", "amount", "@VDMEX.TaxRate", "@VDMEX.Tax"}, result.Columns.Cast(Of DataColumn)().Select(Function(c) c.ColumnName).ToArray())
+    End Sub
+
     ' Show Advanced Detail in the home menu puts the statement the view runs into the advanced SQL editor.
     <Fact>
     Public Sub ShowAdvancedDetailShowsTheSqlStatementOfTheView()
