@@ -160,20 +160,16 @@ Partial Public Class VDMMain
                 If [Operator] = "Or" Or BraceAdded Then
                     Return Nothing
                 Else
-                    ' A skipped first or last leaf still emits its bracket, so the group stays
+                    ' A skipped first or last child still emits its bracket, so the group stays
                     ' balanced. The trimming below removes the dangling connector this leaves
                     ' behind.
                     If n = 0 Then
                         If Not Node1 Is Node.Nodes.LastNode Then
-                            If Node1.Nodes.Count <= 0 Then
-                                SQLStatement.Add("(")
-                            End If
+                            SQLStatement.Add("(")
                         End If
                     Else
                         If Node1 Is Node.Nodes.LastNode Then
-                            If Node1.Nodes.Count <= 0 Then
-                                SQLStatement.Add(")")
-                            End If
+                            SQLStatement.Add(")")
                         End If
                     End If
                     Prev = CStr(Node1.GetValue(3))
