@@ -377,8 +377,7 @@ Partial Public Class VDMMain
                     CustomView.SaveCustomQuery(RunInfo.View, False)
                     SaveEncrypted(CompanyToOpen)
 
-                  ElseIf Path.GetExtension(LastCQVFileName).ToUpper = ".VDMV" Then
-                    CQVFileName = Path.ChangeExtension(CQVFileName, ".vdmve")
+                  ElseIf Path.GetExtension(CQVFileName).ToUpper = ".VDMV" Then
                     RunInfo.VoV.ViewName = CQVFileName
                     CustomView.SaveVoVQuery(RunInfo.ReturnView, False, False)
                     SaveEncrypted(CompanyToOpen)
@@ -429,6 +428,13 @@ Partial Public Class VDMMain
               SaveFileDialogCanceled = True
 
             Else
+              If Path.GetExtension(CQVFileName).ToUpper = ".VDM" Then
+                RunInfo.View.ViewName = CQVFileName
+                CustomView.SaveCustomQuery(RunInfo.View, False)
+              ElseIf Path.GetExtension(CQVFileName).ToUpper = ".VDMV" Then
+                RunInfo.VoV.ViewName = CQVFileName
+                CustomView.SaveVoVQuery(RunInfo.ReturnView, False, False)
+              End If
               SaveEncrypted(CompanyToOpen)
             End If
           End If
@@ -632,6 +638,7 @@ Partial Public Class VDMMain
       End If
     Catch ex As Exception
       XtraMessageBox.Show("Error rebuilding VoV. " & ex.Message, "VoV Rebuild")
+      ReOpenVoVProc()
     End Try
   End Sub
 
