@@ -283,6 +283,7 @@ Partial Public Class VDMMain
                             XtraMessageBox.Show("Service account can only be used with the API.", "Access Denied")
                             ' Values already decoded from earlier lines stay in place when loading
                             ' stops here.
+                            ConnectionProfileLoadFailed = True
                             Exit Sub
                         End If
                         ' Lines after this one decode with the domain-and-company seed, while
@@ -302,6 +303,7 @@ Partial Public Class VDMMain
                 End Select
             Next
         Catch ex As Exception
+            ConnectionProfileLoadFailed = True
             WriteLog(ProcessID, RunInfo.View.ViewName, "Error loading connection profile. " & ex.Message, False, "GetConnectionProfile", "Error", 3000, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
         End Try
     End Sub
