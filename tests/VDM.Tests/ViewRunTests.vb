@@ -305,6 +305,24 @@ Public Class ViewRunTests
         Assert.DoesNotContain("amount >", Connection().Query)
     End Sub
 
+    ' A person indents three filter rows under the city's and turns off the first, which has a row of its own indented
+    ' under it: the two others still filter inside the city's group, whose brackets match.
+    <Fact>
+    Public Sub AFilterGroupWhoseFirstRowIsOffKeepsItsOpeningBracket()
+        BuildView()
+        CallMain("ResetTLFilter", False)
+        Dim city = Main.TLFilter.Nodes(0)
+        city.SetValue(0, "customers.city") : city.SetValue(2, "Berlin")
+        Dim off = Main.TLFilter.AppendNode(New Object() {"customers.name", "Equals", "Bob", "And", Nothing, False}, city)
+        Main.TLFilter.AppendNode(New Object() {"customers.name", "Equals", "Di", "And", Nothing, True}, off)
+        Main.TLFilter.AppendNode(New Object() {"orders.amount", "Greater than", "5", "And", Nothing, True}, city)
+        Main.TLFilter.AppendNode(New Object() {"customers.name", "Equals", "Ada", "And", Nothing, True}, city)
+
+        CallMain("StartPrep", Connection())
+
+        Assert.EndsWith("WHERE  ((customers.city = 'Berlin' And  ( orders.amount > 5 And  customers.name = 'Ada'))) AND orders.customer_id = customers.id", Connection().Query.Trim())
+    End Sub
+
     ' A person picks a parameter of the view as a filter's value in the menu the value box's + button opens.
     <Fact>
     Public Sub TheFilterValuesPlusButtonOffersTheViewsParameters()
