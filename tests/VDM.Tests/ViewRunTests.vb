@@ -779,6 +779,35 @@ Public Class ViewRunTests
         Assert.Equal(12, grid.RowCount)
     End Sub
 
+    ' The same view of views with Union All ticked: its hits count the rows of each of its views once.
+    <Fact>
+    Public Sub AViewOfViewsRunWithUnionAllCountsEachViewsRowsOnce()
+        Dim vov As New ViewInfo With {.ViewName = Path.Combine(configHome, "Union.vdmv"), .VoVOption = "BuildDataSet"}
+        vov.VoVSettings.UnionAll = True
+        For Each field In {"customers.name", "orders.amount"}
+            GlobalVars.RunInfo.View = New ViewInfo
+            Dim table = field.Split("."c)(0)
+            GlobalVars.RunInfo.View.ReportTables.Add(New VDMTable With {.TableName = table, .TableAlias = table, .Connection = "RunDB"})
+            GlobalVars.RunInfo.View.ReportFields.Add(New ReportField With {.Table = table, .Field = field.Split("."c)(1), .Type = "Data Field", .Connection = "RunDB"})
+            GlobalVars.CQVFileName = Path.Combine(configHome, table & ".vdm")
+            CustomView.SaveCustomQuery(GlobalVars.RunInfo.View, True)
+            vov.VoVJobs.Add(CustomView.LoadView(GlobalVars.CQVFileName, False))
+            vov.VoVJobs.Last().VoVSummaryType = "Details"
+        Next
+        CustomView.SaveVoVQuery(vov, True)
+
+        Main.OpenView(vov.ViewName, False)
+        Main.tssRowCount.Caption = "" ' a run before may have left its hits
+        Main.btnSearch.PerformClick()
+        Dim deadline = DateTime.Now.AddSeconds(60)
+        Do While (GlobalVars.AppConnections.SearchInProgress OrElse Not Main.btnSearch.Enabled OrElse Not Main.tssRowCount.Caption.StartsWith("Total Hits")) AndAlso DateTime.Now < deadline
+            System.Windows.Forms.Application.DoEvents()
+            Threading.Thread.Sleep(20)
+        Loop
+
+        Assert.StartsWith("Total Hits: 4/12 ", Main.tssRowCount.Caption)
+    End Sub
+
     ' Picking a view in CmbVoVViews of a view of views whose view's file name holds a dot brings that view's settings to the form.
     <Fact>
     Public Sub PickingAViewOfViewsViewWithADotInItsNameShowsThatView()
