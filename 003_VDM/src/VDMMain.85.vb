@@ -117,13 +117,13 @@ Partial Public Class VDMMain
 
             Case "Front"
                 value = value.Replace("%", "")
-                Return "'" & value.Replace("'", "") & "%'"
+                Return "'" & value.Trim("'"c).Replace("''", "'").Replace("'", "''") & "%'"
             Case "End"
                 value = value.Replace("%", "")
-                Return "'%" & value.Replace("'", "") & "'"
+                Return "'%" & value.Trim("'"c).Replace("''", "'").Replace("'", "''") & "'"
             Case "Contains"
                 value = value.Replace("%", "")
-                Return "'%" & value.Replace("'", "") & "%'"
+                Return "'%" & value.Trim("'"c).Replace("''", "'").Replace("'", "''") & "%'"
             Case Else
                 Return value
         End Select
@@ -137,7 +137,7 @@ Partial Public Class VDMMain
         Select Case Datatype
 
             Case VDMField.Datatypes.DBString
-                Return "'" & Value.Replace("'", "") & "'"
+                Return "'" & Value.Trim("'"c).Replace("''", "'").Replace("'", "''") & "'"
 
             Case VDMField.Datatypes.DBDate
 
@@ -270,7 +270,9 @@ Partial Public Class VDMMain
             con.VDMSearchString = con.VDMSearchString.Substring(0, con.VDMSearchString.Length - 1) & ")"
         End If
 
-        GlobalVars.VDMLargeListArray.Add(con.VDMSearchString)
+        If con.VDMSearchString <> "" Then
+            GlobalVars.VDMLargeListArray.Add(con.VDMSearchString)
+        End If
 
         con.VDMSearchString = "" 'reset searchstring againg to prevent duplicates
 
@@ -424,7 +426,12 @@ Partial Public Class VDMMain
 
                     If Items.Count > 1 Then
 
-                        TLFilter.AppendNode(New Object() {Items(0).Trim, ReturnReverseOperator(o), Items(1).Trim, "And", Nothing, True}, Nothing)
+                        Dim RevOp As String = ReturnReverseOperator(o)
+                        If o.EndsWith("LIKE ") AndAlso Items(1).Trim.StartsWith("'%") Then
+                            RevOp = If(Items(1).Trim.EndsWith("%'"), If(o = " LIKE ", "Contains", "Does not contain"), If(o = " LIKE ", "Ends with", "Does not end with"))
+                        End If
+
+                        TLFilter.AppendNode(New Object() {Items(0).Trim, RevOp, Items(1).Trim, "And", Nothing, True}, Nothing)
 
                     End If
 
@@ -654,6 +661,8 @@ Partial Public Class VDMMain
                     End With
 
                     TLFilter.ExpandAll()
+                    SetAndCreateStatement()
+                    GlobalVars.ChangesMade()
 
                 Case DevExpress.XtraEditors.Controls.ButtonPredefines.MoveUp
 
@@ -662,12 +671,14 @@ Partial Public Class VDMMain
 
                         Dim previousNode As TreeListNode = TLFilter.FocusedNode.PrevNode
 
-                        TLFilter.MoveNode(TLFilter.FocusedNode, previousNode)
+                        If previousNode IsNot Nothing Then TLFilter.MoveNode(TLFilter.FocusedNode, previousNode)
 
                         .EndUpdate()
                     End With
 
                     TLFilter.ExpandAll()
+                    SetAndCreateStatement()
+                    GlobalVars.ChangesMade()
 
             End Select
 
