@@ -28,8 +28,8 @@ Partial Public Class VDMMain
                     Dim GrpTempNetTot As New ArrayList
                     For j = 0 To grpTotaldtRowArray.Count - 1
                         Dim TempSearchCriteria As String = ""
-                        Dim Filter() As String = Split(grpTotaldtRowArray(j), ",")
-                        TempSearchCriteria = "[" & grpTotFields(0) & "]='" & Filter(Filter.Length - 1) & "'"
+                        Dim Filter() As String = {CStr(grpTotaldtRowArray(j))}
+                        TempSearchCriteria = "[" & grpTotFields(0) & "]='" & Filter(Filter.Length - 1).Replace("'", "''") & "'"
 
                         dvw.RowFilter = TempSearchCriteria
                         Dim datatable As DataTable = dvw.ToTable()
@@ -51,7 +51,7 @@ Partial Public Class VDMMain
 
                     For Each dtrRow As DataRow In AppConnections.BindingTableFiltered.Rows
                         For d = 0 To grpTotaldtRowArray.Count - 1
-                            Dim RowValues() As String = Split(grpTotaldtRowArray(d), ",")
+                            Dim RowValues() As String = {CStr(grpTotaldtRowArray(d))}
                             If dtrRow.Item(GrpTotFldPosition(0)) = RowValues(0) Then
                                 dtrRow(("GroupTotal" & CStr(i))) = GrpTempNetTot(d)
                                 Exit For
@@ -61,18 +61,18 @@ Partial Public Class VDMMain
                 Case 2
 
                     For Each dtr As DataRow In AppConnections.BindingTableFiltered.Rows
-                        If grpTotaldtRowArray.Contains(dtr(grpTotFields(0)) & "," & dtr(grpTotFields(1))) Then
+                        If grpTotaldtRowArray.Contains(dtr(grpTotFields(0)) & vbNullChar & dtr(grpTotFields(1))) Then
 
                         Else
-                            grpTotaldtRowArray.Add(dtr(grpTotFields(0)) & "," & dtr(grpTotFields(1)))
+                            grpTotaldtRowArray.Add(dtr(grpTotFields(0)) & vbNullChar & dtr(grpTotFields(1)))
                         End If
                     Next
                     Dim dvw As New DataView(AppConnections.BindingTableFiltered)
                     Dim GrpTempNetTot As New ArrayList
                     For j = 0 To grpTotaldtRowArray.Count - 1
                         Dim TempSearchCriteria As String = ""
-                        Dim Filter() As String = Split(grpTotaldtRowArray(j), ",")
-                        TempSearchCriteria = "[" & grpTotFields(0) & "]='" & Filter(0) & "' AND [" & grpTotFields(1) & "]='" & Filter(1) & "'"
+                        Dim Filter() As String = Split(grpTotaldtRowArray(j), vbNullChar)
+                        TempSearchCriteria = "[" & grpTotFields(0) & "]='" & Filter(0).Replace("'", "''") & "' AND [" & grpTotFields(1) & "]='" & Filter(1).Replace("'", "''") & "'"
 
                         dvw.RowFilter = TempSearchCriteria
                         Dim datatable As DataTable = dvw.ToTable()
@@ -94,7 +94,7 @@ Partial Public Class VDMMain
 
                     For Each dtrRow As DataRow In AppConnections.BindingTableFiltered.Rows
                         For d = 0 To grpTotaldtRowArray.Count - 1
-                            Dim RowValues() As String = Split(grpTotaldtRowArray(d), ",")
+                            Dim RowValues() As String = Split(grpTotaldtRowArray(d), vbNullChar)
                             If dtrRow.Item(GrpTotFldPosition(0)) = RowValues(0) And dtrRow.Item(GrpTotFldPosition(1)) = RowValues(1) Then
                                 dtrRow(("GroupTotal" & CStr(i))) = GrpTempNetTot(d)
                                 Exit For
@@ -384,8 +384,9 @@ Partial Public Class VDMMain
         OpenFileDialog1.Filter = "Save List (*.*)|*.*"
         OpenFileDialog1.InitialDirectory = VDMSettings.ListsDirectory & "VDMLists\"
         OpenFileDialog1.FileName = ""
-        OpenFileDialog1.ShowDialog()
-        VDMList = OpenFileDialog1.FileName
+        If OpenFileDialog1.ShowDialog() = Windows.Forms.DialogResult.OK Then
+            VDMList = OpenFileDialog1.FileName
+        End If
     End Sub
 
     Private Sub LnkSQLstatementForSummary_LinkClicked(sender As System.Object, e As System.Windows.Forms.LinkLabelLinkClickedEventArgs)
