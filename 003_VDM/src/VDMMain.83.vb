@@ -56,13 +56,14 @@ Partial Public Class VDMMain
 
             Dim gridField As PivotGridField = Pivot.Fields.Item(nodeValue)
             If gridField Is Nothing Then gridField = Pivot.Fields.Item(nodeValue.ToUpper)
-            ' Unlike the column walk, there is no upper-case retry here; an unmatched name places
-            ' no field at this level, and the walk goes on with the child.
+            ' As in the column walk, the fallback name is retried upper-cased; an unmatched name
+            ' places no field at this level, and the walk goes on with the child.
             If gridField Is Nothing Then
                 Dim temp As String() = Split(Node.GetValue(1), ".")
                 nodeValue = temp(temp.Count - 1).Replace("]", "")
                 nodeValue = nodeValue.Replace("[", "")
                 gridField = Pivot.Fields.Item(nodeValue)
+                If gridField Is Nothing Then gridField = Pivot.Fields.Item(nodeValue.ToUpper)
                 If gridField IsNot Nothing Then gridField.Caption = nodeValue
             End If
             If gridField IsNot Nothing Then
@@ -93,6 +94,7 @@ Partial Public Class VDMMain
             Else
                 For Each Node As TreeListNode In TLMeasures.Nodes
                     Dim nodeValue As String = Node.GetValue(0)
+                    Dim columnName As String = nodeValue
                     Dim gridField As PivotGridField = Pivot.Fields.Item(nodeValue)
                     If gridField Is Nothing Then
                         Dim TypesArray As String() = Split(Node.GetValue(1), ".")
@@ -100,14 +102,16 @@ Partial Public Class VDMMain
                         NewNodeValue = NewNodeValue.Replace("[", "")
                         gridField = Pivot.Fields.Item(NewNodeValue)
                         If gridField IsNot Nothing Then
+                            columnName = NewNodeValue
                             gridField.Name = nodeValue
                             gridField.Caption = nodeValue
                         End If
                     End If
-                    ' An unresolved measure falls back to "Count", and nodeValue changes too, so
-                    ' the column lookup below checks "Count".
+                    ' An unresolved measure falls back to "Count", and nodeValue and columnName
+                    ' change too, so the column lookup below checks "Count".
                     If gridField Is Nothing Then
                         nodeValue = "Count"
+                        columnName = nodeValue
                         gridField = Pivot.Fields.Item(nodeValue)
                         gridField.Name = nodeValue
                         gridField.Caption = nodeValue
@@ -118,7 +122,7 @@ Partial Public Class VDMMain
                     Dim NoCOlumnFound As Boolean = False
                     ' Expects DataSource to be a DataTable; otherwise the cast throws and the
                     ' group built so far is returned.
-                    Dim dataColumn As DataColumn = CType(Pivot.DataSource, DataTable).Columns(nodeValue)
+                    Dim dataColumn As DataColumn = CType(Pivot.DataSource, DataTable).Columns(columnName)
                     If dataColumn Is Nothing Then NoCOlumnFound = True
 
                     If NoCOlumnFound = True Then
