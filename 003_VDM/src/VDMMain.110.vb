@@ -277,6 +277,7 @@ Partial Public Class VDMMain
                 ' not the view in memory. Any edit that was not saved would be left out of the
                 ' upload.
                 iSave.PerformClick()
+                If SaveFileDialogCanceled Then Exit Sub
                 Dim strConvertedView As String = WRPublish.SanitizeUploadedViewText(File.ReadAllLines(RunInfo.ReturnView.ViewName))
                 ' A failed connection test only triggers a reopen. The publish below is always
                 ' attempted, and its result text is what the user sees.
