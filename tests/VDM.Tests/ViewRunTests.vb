@@ -323,6 +323,19 @@ Public Class ViewRunTests
         Assert.EndsWith("WHERE  ((customers.city = 'Berlin' And  ( orders.amount > 5 And  customers.name = 'Ada'))) AND orders.customer_id = customers.id", Connection().Query.Trim())
     End Sub
 
+    ' A person filters on a name with an apostrophe in it: the statement keeps it, doubled.
+    <Fact>
+    Public Sub AFilterValueWithAnApostropheKeepsIt()
+        BuildView()
+        CallMain("ResetTLFilter", False)
+        Dim filter = CellEditors(Main.TLFilter)
+        filter(0).Text = "customers.name" : filter(2).Text = "O'Neil"
+
+        CallMain("StartPrep", Connection())
+
+        Assert.Contains("customers.name = 'O''Neil'", Connection().Query)
+    End Sub
+
     ' A person picks a parameter of the view as a filter's value in the menu the value box's + button opens.
     <Fact>
     Public Sub TheFilterValuesPlusButtonOffersTheViewsParameters()
