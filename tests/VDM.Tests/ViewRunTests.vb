@@ -336,6 +336,18 @@ Public Class ViewRunTests
         Assert.Contains("customers.name = 'O''Neil'", Connection().Query)
     End Sub
 
+    ' An old view's contains filter opens as a contains filter.
+    <Fact>
+    Public Sub ALegacyContainsFilterOpensAsContains()
+        BuildView()
+        Main.TLFilter.Nodes.Clear()
+        Main.ReadLegacyFilterItem("customers.name LIKE '%d%'")
+
+        CallMain("StartPrep", Connection())
+
+        Assert.Contains("customers.name LIKE '%d%'", Connection().Query)
+    End Sub
+
     ' A person picks a parameter of the view as a filter's value in the menu the value box's + button opens.
     <Fact>
     Public Sub TheFilterValuesPlusButtonOffersTheViewsParameters()
