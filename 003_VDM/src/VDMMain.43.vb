@@ -455,8 +455,8 @@ Partial Public Class VDMMain
 								ExpressionFilters.Add(Items(i).Substring(5))
 							ElseIf Items(i).ToUpper.StartsWith(" AND") = True Then
 								ExpressionFilters.Add(Items(i).Substring(4))
-							ElseIf Items(i).ToUpper.StartsWith(" OR ") = True Then
-								ExpressionFilters.Add(Items(i).Substring(4))
+							ElseIf Items(i).ToUpper.StartsWith("OR ") = True Then
+								ExpressionFilters.Add(Items(i).Substring(3))
 							ElseIf Items(i).ToUpper.StartsWith(" OR ") = True Then
 								ExpressionFilters.Add(Items(i).Substring(4))
 							ElseIf Items(i).ToUpper.StartsWith(" OR") = True Then
