@@ -305,8 +305,8 @@ Partial Public Class VDMMain
 
     Private Sub PivotCubePreview_CellDoubleClick(sender As Object, e As DevExpress.XtraPivotGrid.PivotCellEventArgs) Handles PivotCubePreview.CellDoubleClick
 
-        ' Any failure, from a missing group tree node to a failed query, is swallowed and leaves
-        ' the previous drill-down result on screen.
+        ' Any failure, from a missing group tree node to a failed query, is reported to the user
+        ' and leaves the previous drill-down result on screen.
         Try
 
             Dim MDXConnection As ConnectionSchema = GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection)
@@ -426,6 +426,8 @@ Partial Public Class VDMMain
             PrepBadges()
 
         Catch ex As Exception
+
+            DevExpress.XtraEditors.XtraMessageBox.Show("Error with drill through: " & ex.Message, "Error")
 
         End Try
 
@@ -702,10 +704,12 @@ Partial Public Class VDMMain
 
                     Try
 
-                        ' Any error from Rename is swallowed, and the tree refreshes either way.
+                        ' Any error from Rename is shown to the user, and the tree refreshes either way.
                         Rename(GlobalVars.VDMSettings.CommandTablesDirectory & "Command Tables\" & GlobalVars.AppConnections.SelectedConnection & "\" & NodeClicked.GetValue(0) & ".vdmct", GlobalVars.VDMSettings.CommandTablesDirectory & "Command Tables\" & GlobalVars.AppConnections.SelectedConnection & "\" & InptBox.InputValue & ".vdmct")
 
                     Catch ex As Exception
+
+                        DevExpress.XtraEditors.XtraMessageBox.Show("Error renaming Command Table: " & ex.Message, "Error")
 
                     End Try
 
