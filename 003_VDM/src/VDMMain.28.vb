@@ -286,7 +286,7 @@ Partial Public Class VDMMain
                                         For i = 0 To RunInfo.SchedulerQueue.Jobs(0).Job.Parameters.Count - 1
                                             For ii = 0 To WebViewParameters.Count - 1
                                                 Dim parray() As String = Split(WebViewParameters(ii), "!!")
-                                                If parray.Count > 0 Then
+                                                If parray.Count > 1 Then
                                                     If RunInfo.SchedulerQueue.Jobs(0).Job.Parameters(i).Name.Replace("?", "") = parray(0) Then
                                                         Dim cvParam As ViewParameter = RunInfo.SchedulerQueue.Jobs(0).Job.Parameters(i)
                                                         Select Case cvParam.Type

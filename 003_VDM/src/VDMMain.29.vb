@@ -27,7 +27,7 @@ Partial Public Class VDMMain
                     For i = 0 To WebParameterCount
                         Dim ParameterValue As String()
                         ParameterValue = Split(WebViewParameters(i), "!!", , vbTextCompare)
-                        If ParameterValue.Count() > 0 Then
+                        If ParameterValue.Count() > 1 Then
                             If Report.Parameters(k).Name.Replace("?", "") = ParameterValue(0) Then
                                 Dim wvp As ViewParameter = Report.Parameters(k)
                                 Select Case wvp.Type
@@ -123,6 +123,8 @@ Partial Public Class VDMMain
             OpenView(CQVFileName.Replace("""", ""), False)
 
         Catch ex As Exception
+            WriteLog(ProcessID, "", $"Error opening command view. " & ex.Message, False, "OpenCommandLineView - VDMMain", "Error", 20, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
+            DevExpress.XtraEditors.XtraMessageBox.Show("Error opening command view. " & ex.Message, "Error")
         End Try
     End Sub
     Public Sub ExecuteAPIASView()

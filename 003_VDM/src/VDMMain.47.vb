@@ -184,7 +184,7 @@ Partial Public Class VDMMain
             For i = 0 To WebViewParameters.Count - 1
                 Dim Param() As String = Split(WebViewParameters(i), "!!")
                 For j = 0 To SearchView.Parameters.Count - 1
-                    Select Case SearchView.Parameters(j).Name.Replace("?", "") = Param(0)
+                    Select Case Param.Count > 1 AndAlso SearchView.Parameters(j).Name.Replace("?", "") = Param(0)
                         Case True
                             Select Case SearchView.Parameters(j).Type
                                 Case "Combobox"
