@@ -124,6 +124,19 @@ Public Class ViewRunTests
         Assert.Equal("SELECT customers.name, customers.city, orders.amount FROM orders orders,customers customers WHERE  orders.customer_id = customers.id", Connection().Query.Trim())
     End Sub
 
+    ' In advanced filtering an expression's condition may start its # part with OR; it is still filtered on.
+    <Fact>
+    Public Sub AnAdvancedFilterExpressionPartStartingWithOrIsKept()
+        BuildView()
+        GlobalVars.RunInfo.View.AdvancedFilteringOption = True
+        Main.txtFilterStatement.Text = "customers.city = 'Berlin' #OR @VDMEX.Big > 5#"
+
+        CallMain("StartPrep", Connection())
+        Main.txtFilterStatement.Text = ""
+
+        Assert.Contains("@VDMEX.Big > 5", GlobalVars.ExpressionFilters.Cast(Of String)())
+    End Sub
+
     ' A detail expression whose placeholder is not among the result's columns (as with a query of one's own) is added
     ' after them; the result keeps all its columns.
     <Fact>
