@@ -137,6 +137,12 @@ Public Class ViewRunTests
         Assert.Contains("@VDMEX.Big > 5", GlobalVars.ExpressionFilters.Cast(Of String)())
     End Sub
 
+    ' A quarter word whose quarter has a typo goes into the filter as typed, as other words with a typo do.
+    <Fact>
+    Public Sub AQuarterWordWithATypoGoesIntoTheFilterAsTyped()
+        Assert.Equal("orders.amount = @QQUARTER1YEARSAGOSTARTDATE", CallMain("ProcessReservedWord", "@QQUARTER1YEARSAGOSTARTDATE", "orders.amount", "Equals", "orders", "amount"))
+    End Sub
+
     ' A detail expression whose placeholder is not among the result's columns (as with a query of one's own) is added
     ' after them; the result keeps all its columns.
     <Fact>
