@@ -101,6 +101,8 @@ Public Class WebReportsTests
         Dim unused = main.Handle
         GlobalVars.CommandLineArgs = New String() {}
         GlobalVars.RunInfo = New CurrentInfo()
+        ' A new view has no client-side sort (ResetForm clears it); another test's view may have left one.
+        GlobalVars.ClientSideSortStatement = ""
         GlobalVars.AppConnections = New ApplicationConnections()
         GlobalVars.AppConnections.AddConnection(WebConnection("s3cret"))
         Assert.True(GlobalVars.AppConnections.OpenConnection("Web"))
