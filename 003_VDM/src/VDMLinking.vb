@@ -80,7 +80,7 @@ Partial Module VDMLinking
                                     ' Text.
                                     Dim Found As Boolean = False
                                     For j = 0 To Report.CommandTables.Count - 1
-                                        If Report.CommandTables(j).Name = Report.ReportTables(i).TableName Then
+                                        If Report.CommandTables(j).Name = f.Name Then
                                             Report.CommandTables(j) = f
                                             Found = True
                                             Exit For
@@ -118,7 +118,7 @@ Partial Module VDMLinking
                                 Next
                                 Dim Found As Boolean = False
                                 For j = 0 To Report.CommandTables.Count - 1
-                                    If Report.CommandTables(j).Name = Report.ReportTables(i).TableName Then
+                                    If Report.CommandTables(j).Name = f.Name Then
                                         Report.CommandTables(j) = f
                                         Found = True
                                         Exit For
@@ -289,12 +289,12 @@ Partial Module VDMLinking
                 ' Every table on one connection gets the same name; connection "Sales" gives
                 ' "[#Sales]". This is set on the shared table object before the same-connection
                 ' skip below, so it persists even for skipped links.
-                SourceT.VoVName = "[#" & SourceT.Connection & "]"
+                SourceT.VoVName = "[#" & Replace(SourceT.Connection, ".", "_") & "]"
 
 
                 Dim DestinationT As VDMTable = ReturnVDMTableByAlias(Report, Link.DestinationTable)
 
-                DestinationT.VoVName = "[#" & DestinationT.Connection & "]"
+                DestinationT.VoVName = "[#" & Replace(DestinationT.Connection, ".", "_") & "]"
 
 
                 Dim SourceField As String = "[" & Link.SourceField & "]"

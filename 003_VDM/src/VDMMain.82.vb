@@ -160,20 +160,16 @@ Partial Public Class VDMMain
                 If [Operator] = "Or" Or BraceAdded Then
                     Return Nothing
                 Else
-                    ' A skipped first or last leaf still emits its bracket, so the group stays
+                    ' A skipped first or last child still emits its bracket, so the group stays
                     ' balanced. The trimming below removes the dangling connector this leaves
                     ' behind.
                     If n = 0 Then
                         If Not Node1 Is Node.Nodes.LastNode Then
-                            If Node1.Nodes.Count <= 0 Then
-                                SQLStatement.Add("(")
-                            End If
+                            SQLStatement.Add("(")
                         End If
                     Else
                         If Node1 Is Node.Nodes.LastNode Then
-                            If Node1.Nodes.Count <= 0 Then
-                                SQLStatement.Add(")")
-                            End If
+                            SQLStatement.Add(")")
                         End If
                     End If
                     Prev = CStr(Node1.GetValue(3))
@@ -335,7 +331,7 @@ Partial Public Class VDMMain
                         If Not GlobalVars.RunInfo.View.MDSLinkedFields.Contains(RF) Then
                             GlobalVars.RunInfo.View.MDSLinkedFields.Add(RF)
                         End If
-                        FieldMod = "[#" & RF.Connection & "]" & ".[" & RF.Field & "]"
+                        FieldMod = "[#" & Replace(RF.Connection, ".", "_") & "]" & ".[" & RF.Field & "]"
                         LinkedToField = True
 
                     End If
@@ -353,7 +349,7 @@ Partial Public Class VDMMain
                     If RF.Type = "Expression" Then
                         Return Nothing
                     Else
-                        FieldMod = "[#" & RF.Connection & "]" & ".[" & RF.Field & "]"
+                        FieldMod = "[#" & Replace(RF.Connection, ".", "_") & "]" & ".[" & RF.Field & "]"
                         LinkedToField = True
                     End If
                 Else
@@ -409,7 +405,7 @@ Partial Public Class VDMMain
 
 
             If Not RF1.Connection = RF.Connection Then
-                Field = "[#" & RF1.Connection & "]" & ".[" & RF1.Field & "]"
+                Field = "[#" & Replace(RF1.Connection, ".", "_") & "]" & ".[" & RF1.Field & "]"
                 LinkedToValue = True
             End If
 

@@ -113,6 +113,36 @@ Public Class ViewRunTests
         Assert.True(Main.NavPageFSGS.Contains(Main.TLGrouping) AndAlso Main.NavPageFSGS.Contains(Main.TLSummary), "the grouping and summary lists stand on the Filter, Sort, Group And Sum page")
     End Sub
 
+    ' An implicit link whose operand is OR: the statement ends with the link's condition, not with its operand.
+    <Fact>
+    Public Sub AnImplicitLinkJoinedByOrLeavesNoOperandAtTheEndOfTheStatement()
+        BuildView()
+        GlobalVars.RunInfo.View.ReportTables(1).Links(0).Operand = "OR"
+
+        CallMain("StartPrep", Connection())
+
+        Assert.Equal("SELECT customers.name, customers.city, orders.amount FROM orders orders,customers customers WHERE  orders.customer_id = customers.id", Connection().Query.Trim())
+    End Sub
+
+    ' In advanced filtering an expression's condition may start its # part with OR; it is still filtered on.
+    <Fact>
+    Public Sub AnAdvancedFilterExpressionPartStartingWithOrIsKept()
+        BuildView()
+        GlobalVars.RunInfo.View.AdvancedFilteringOption = True
+        Main.txtFilterStatement.Text = "customers.city = 'Berlin' #OR @VDMEX.Big > 5#"
+
+        CallMain("StartPrep", Connection())
+        Main.txtFilterStatement.Text = ""
+
+        Assert.Contains("@VDMEX.Big > 5", GlobalVars.ExpressionFilters.Cast(Of String)())
+    End Sub
+
+    ' A quarter word whose quarter has a typo goes into the filter as typed, as other words with a typo do.
+    <Fact>
+    Public Sub AQuarterWordWithATypoGoesIntoTheFilterAsTyped()
+        Assert.Equal("orders.amount = @QQUARTER1YEARSAGOSTARTDATE", CallMain("ProcessReservedWord", "@QQUARTER1YEARSAGOSTARTDATE", "orders.amount", "Equals", "orders", "amount"))
+    End Sub
+
     ' A detail expression whose placeholder is not among the result's columns (as with a query of one's own) is added
     ' after them; the result keeps all its columns.
     <Fact>
@@ -132,6 +162,26 @@ Public Class ViewRunTests
 
         Assert.Equal({"name", "amount", "@VDMEX.Twice"}, result.Columns.Cast(Of DataColumn)().Select(Function(c) c.ColumnName).ToArray())
         Assert.Equal("Ada", result.Rows(0)("name"))
+    End Sub
+
+    ' An expression that uses another whose name begins with its own ("Tax" uses "TaxRate") comes after it.
+    <Fact>
+    Public Sub AnExpressionUsingOneWhoseNameBeginsWithItsOwnComesAfterIt()
+        Dim result As New DataTable()
+        result.Columns.Add("name") : result.Columns.Add("amount", GetType(Decimal))
+        result.Rows.Add("Ada", 10.5D)
+        Main.dvgReportResults.DataSource = result
+        CType(Main.dvgReportResults.MainView, DevExpress.XtraGrid.Views.Base.ColumnView).PopulateColumns()
+        GlobalVars.RunInfo.View.EmbededExpressions.Add(New VDMExpression With {.Name = "Tax", .DetailExpression = True, .Expression = "[@VDMEX.TaxRate] * [amount]", .DataType = "System.Decimal"})
+        GlobalVars.RunInfo.View.EmbededExpressions.Add(New VDMExpression With {.Name = "TaxRate", .DetailExpression = True, .Expression = "0.2", .DataType = "System.Decimal"})
+        GlobalVars.ExpressionFields = New ArrayList From {"@VDMEX.Tax", "@VDMEX.TaxRate"}
+        Try
+            Main.InsertExpressions("Detail", CType(Main.dvgReportResults.MainView, DevExpress.XtraGrid.Views.Base.ColumnView), result)
+        Finally
+            GlobalVars.ExpressionFields = New ArrayList()
+        End Try
+
+        Assert.Equal({"name", "amount", "@VDMEX.TaxRate", "@VDMEX.Tax"}, result.Columns.Cast(Of DataColumn)().Select(Function(c) c.ColumnName).ToArray())
     End Sub
 
     ' Show Advanced Detail in the home menu puts the statement the view runs into the advanced SQL editor.
@@ -272,6 +322,49 @@ Public Class ViewRunTests
 
         Assert.Contains("customers.city = 'Berlin'", Connection().Query)
         Assert.DoesNotContain("amount >", Connection().Query)
+    End Sub
+
+    ' A person indents three filter rows under the city's and turns off the first, which has a row of its own indented
+    ' under it: the two others still filter inside the city's group, whose brackets match.
+    <Fact>
+    Public Sub AFilterGroupWhoseFirstRowIsOffKeepsItsOpeningBracket()
+        BuildView()
+        CallMain("ResetTLFilter", False)
+        Dim city = Main.TLFilter.Nodes(0)
+        city.SetValue(0, "customers.city") : city.SetValue(2, "Berlin")
+        Dim off = Main.TLFilter.AppendNode(New Object() {"customers.name", "Equals", "Bob", "And", Nothing, False}, city)
+        Main.TLFilter.AppendNode(New Object() {"customers.name", "Equals", "Di", "And", Nothing, True}, off)
+        Main.TLFilter.AppendNode(New Object() {"orders.amount", "Greater than", "5", "And", Nothing, True}, city)
+        Main.TLFilter.AppendNode(New Object() {"customers.name", "Equals", "Ada", "And", Nothing, True}, city)
+
+        CallMain("StartPrep", Connection())
+
+        Assert.EndsWith("WHERE  ((customers.city = 'Berlin' And  ( orders.amount > 5 And  customers.name = 'Ada'))) AND orders.customer_id = customers.id", Connection().Query.Trim())
+    End Sub
+
+    ' A person filters on a name with an apostrophe in it: the statement keeps it, doubled.
+    <Fact>
+    Public Sub AFilterValueWithAnApostropheKeepsIt()
+        BuildView()
+        CallMain("ResetTLFilter", False)
+        Dim filter = CellEditors(Main.TLFilter)
+        filter(0).Text = "customers.name" : filter(2).Text = "O'Neil"
+
+        CallMain("StartPrep", Connection())
+
+        Assert.Contains("customers.name = 'O''Neil'", Connection().Query)
+    End Sub
+
+    ' An old view's contains filter opens as a contains filter.
+    <Fact>
+    Public Sub ALegacyContainsFilterOpensAsContains()
+        BuildView()
+        Main.TLFilter.Nodes.Clear()
+        Main.ReadLegacyFilterItem("customers.name LIKE '%d%'")
+
+        CallMain("StartPrep", Connection())
+
+        Assert.Contains("customers.name LIKE '%d%'", Connection().Query)
     End Sub
 
     ' A person picks a parameter of the view as a filter's value in the menu the value box's + button opens.
@@ -653,6 +746,24 @@ Public Class ViewRunTests
         Assert.Equal({"salesorders.customer_id", "customers.id"}, view.MDSLinkedFields.Select(Function(f) f.Table & "." & f.Field))
     End Sub
 
+    ' Remove Table on a linked table's box also takes out of VDMSourceTables a table whose only link pointed at it
+    ' (orders stayed there with no links when customers, which links to cities, was removed).
+    <Fact>
+    Public Sub RemovingALinkedTableLeavesNoTableWithoutLinksInTheSourceTables()
+        BuildView()
+        Dim view = GlobalVars.RunInfo.View
+        view.ReportTables.Add(New VDMTable With {.TableName = "cities", .TableAlias = "cities", .Connection = "RunDB"})
+        view.ReportTables(0).Links.Add(New VDMTableLink With {.SourceTable = "customers", .SourceField = "city", .DestinationTable = "cities", .DestinationField = "name", .Type = "Implicit"})
+        view.VDMSourceTables.Add(view.ReportTables(0))
+        Main.BeginLinkingTableBulkLoad()
+        view.ReportTables.ForEach(Sub(t) Main.CreateTable(view, t.TableAlias, False))
+        Main.EndLinkingTableBulkLoad(view, False)
+        GetType(VDMMain).GetField("ControlName", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(Main, Main.PanelLinking.Controls("customers")) ' as a right click on its box sets it
+        CallMain("RemoveControl")
+        Assert.Equal({"orders", "cities"}, view.ReportTables.Select(Function(t) t.TableAlias))
+        Assert.Empty(view.VDMSourceTables)
+    End Sub
+
     ' Add Table on the Linking page puts the chosen table in the view's tables with its box, so a person can link it
     ' (it went to VDMSourceTables alone: no box, and with no link of its own the SQL took its FROM from that table).
     <Fact>
@@ -710,6 +821,35 @@ Public Class ViewRunTests
         Assert.Equal({"Ada", "Bob", "Cy", "Di"}, Enumerable.Range(0, grid.RowCount).Select(Function(r) CStr(grid.GetRowCellValue(r, "name"))))
         Main.CmbVoVViews.SelectedIndex = 1
         Assert.Equal(12, grid.RowCount)
+    End Sub
+
+    ' The same view of views with Union All ticked: its hits count the rows of each of its views once.
+    <Fact>
+    Public Sub AViewOfViewsRunWithUnionAllCountsEachViewsRowsOnce()
+        Dim vov As New ViewInfo With {.ViewName = Path.Combine(configHome, "Union.vdmv"), .VoVOption = "BuildDataSet"}
+        vov.VoVSettings.UnionAll = True
+        For Each field In {"customers.name", "orders.amount"}
+            GlobalVars.RunInfo.View = New ViewInfo
+            Dim table = field.Split("."c)(0)
+            GlobalVars.RunInfo.View.ReportTables.Add(New VDMTable With {.TableName = table, .TableAlias = table, .Connection = "RunDB"})
+            GlobalVars.RunInfo.View.ReportFields.Add(New ReportField With {.Table = table, .Field = field.Split("."c)(1), .Type = "Data Field", .Connection = "RunDB"})
+            GlobalVars.CQVFileName = Path.Combine(configHome, table & ".vdm")
+            CustomView.SaveCustomQuery(GlobalVars.RunInfo.View, True)
+            vov.VoVJobs.Add(CustomView.LoadView(GlobalVars.CQVFileName, False))
+            vov.VoVJobs.Last().VoVSummaryType = "Details"
+        Next
+        CustomView.SaveVoVQuery(vov, True)
+
+        Main.OpenView(vov.ViewName, False)
+        Main.tssRowCount.Caption = "" ' a run before may have left its hits
+        Main.btnSearch.PerformClick()
+        Dim deadline = DateTime.Now.AddSeconds(60)
+        Do While (GlobalVars.AppConnections.SearchInProgress OrElse Not Main.btnSearch.Enabled OrElse Not Main.tssRowCount.Caption.StartsWith("Total Hits")) AndAlso DateTime.Now < deadline
+            System.Windows.Forms.Application.DoEvents()
+            Threading.Thread.Sleep(20)
+        Loop
+
+        Assert.StartsWith("Total Hits: 4/12 ", Main.tssRowCount.Caption)
     End Sub
 
     ' Picking a view in CmbVoVViews of a view of views whose view's file name holds a dot brings that view's settings to the form.
