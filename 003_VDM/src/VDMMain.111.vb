@@ -264,8 +264,6 @@ Partial Public Class VDMMain
             TempScheduler = New DevExpress.XtraScheduler.SchedulerDataStorage()
             Using xmlStream
                 TempScheduler.Appointments.LoadFromXml(xmlStream)
-                xmlStream.Close()
-                xmlStream.Dispose()
             End Using
             For Appnum As Integer = 0 To TempScheduler.Appointments.Count - 1
                 ' Recurring appointments are matched by their content rather than by Id.

@@ -28,8 +28,7 @@ Partial Public Class VDMMain
                     Dim GrpTempNetTot As New ArrayList
                     For j = 0 To grpTotaldtRowArray.Count - 1
                         Dim TempSearchCriteria As String = ""
-                        Dim Filter() As String = {CStr(grpTotaldtRowArray(j))}
-                        TempSearchCriteria = "[" & grpTotFields(0) & "]='" & Filter(Filter.Length - 1).Replace("'", "''") & "'"
+                        TempSearchCriteria = "[" & grpTotFields(0) & "]='" & CStr(grpTotaldtRowArray(j)).Replace("'", "''") & "'"
 
                         dvw.RowFilter = TempSearchCriteria
                         Dim datatable As DataTable = dvw.ToTable()
@@ -51,8 +50,7 @@ Partial Public Class VDMMain
 
                     For Each dtrRow As DataRow In AppConnections.BindingTableFiltered.Rows
                         For d = 0 To grpTotaldtRowArray.Count - 1
-                            Dim RowValues() As String = {CStr(grpTotaldtRowArray(d))}
-                            If dtrRow.Item(GrpTotFldPosition(0)) = RowValues(0) Then
+                            If dtrRow.Item(GrpTotFldPosition(0)) = CStr(grpTotaldtRowArray(d)) Then
                                 dtrRow(("GroupTotal" & CStr(i))) = GrpTempNetTot(d)
                                 Exit For
                             End If

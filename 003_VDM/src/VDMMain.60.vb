@@ -111,31 +111,12 @@ Partial Public Class VDMMain
 
     Private Function FindCrystalTopLevelSqlMatch(ByVal sql As String, ByVal pattern As String) As Match
         For Each candidate As Match In Regex.Matches(sql, pattern, RegexOptions.IgnoreCase)
-            If GetCrystalSqlParenthesisDepth(sql, candidate.Index) = 0 Then
+            If ReportBuilderSqlShapeService.IsTopLevelSqlIndex(sql, candidate.Index) Then
                 Return candidate
             End If
         Next
 
         Return Match.Empty
-    End Function
-
-    Private Function GetCrystalSqlParenthesisDepth(ByVal sql As String, ByVal endIndex As Integer) As Integer
-        Dim depth As Integer = 0
-        Dim insideQuote As Boolean = False
-
-        For i As Integer = 0 To endIndex - 1
-            Dim currentChar As Char = sql(i)
-
-            If currentChar = "'"c Then
-                insideQuote = Not insideQuote
-            ElseIf Not insideQuote AndAlso currentChar = "("c Then
-                depth += 1
-            ElseIf Not insideQuote AndAlso currentChar = ")"c Then
-                depth -= 1
-            End If
-        Next
-
-        Return If(insideQuote, -1, depth)
     End Function
 
     Private Function BuildCrystalAdvancedQueryFilter _

@@ -791,11 +791,10 @@ Public Class ViewRunTests
         Assert.Equal({"name", "country"}, Main.PanelLinking.Controls("cities").Controls("cities-Fields").Controls.Cast(Of Control)().Select(Function(c) c.Text))
     End Sub
 
-    ' A view of views of two saved views, opened from its .vdmv and run from the ribbon's Run: picking each
-    ' view in CmbVoVViews shows that view's rows (its fields never reach lstReportFields, the search gate's list).
-    <Fact>
-    Public Sub AViewOfViewsOpenedAndRunShowsTheRowsOfEachOfItsViews()
-        Dim vov As New ViewInfo With {.ViewName = Path.Combine(configHome, "Both.vdmv"), .VoVOption = "BuildDataSet"}
+    ' A view of views of two saved views, customers' names and orders' amounts, saved to its .vdmv.
+    Private Function SavedViewOfViews(fileName As String, unionAll As Boolean) As ViewInfo
+        Dim vov As New ViewInfo With {.ViewName = Path.Combine(configHome, fileName), .VoVOption = "BuildDataSet"}
+        vov.VoVSettings.UnionAll = unionAll
         For Each field In {"customers.name", "orders.amount"}
             GlobalVars.RunInfo.View = New ViewInfo
             Dim table = field.Split("."c)(0)
@@ -807,6 +806,14 @@ Public Class ViewRunTests
             vov.VoVJobs.Last().VoVSummaryType = "Details" ' as Save gives it from the view's VoV type
         Next
         CustomView.SaveVoVQuery(vov, True)
+        Return vov
+    End Function
+
+    ' A view of views of two saved views, opened from its .vdmv and run from the ribbon's Run: picking each
+    ' view in CmbVoVViews shows that view's rows (its fields never reach lstReportFields, the search gate's list).
+    <Fact>
+    Public Sub AViewOfViewsOpenedAndRunShowsTheRowsOfEachOfItsViews()
+        Dim vov = SavedViewOfViews("Both.vdmv", False)
 
         Main.OpenView(vov.ViewName, False)
         Main.btnSearch.PerformClick()
@@ -826,19 +833,7 @@ Public Class ViewRunTests
     ' The same view of views with Union All ticked: its hits count the rows of each of its views once.
     <Fact>
     Public Sub AViewOfViewsRunWithUnionAllCountsEachViewsRowsOnce()
-        Dim vov As New ViewInfo With {.ViewName = Path.Combine(configHome, "Union.vdmv"), .VoVOption = "BuildDataSet"}
-        vov.VoVSettings.UnionAll = True
-        For Each field In {"customers.name", "orders.amount"}
-            GlobalVars.RunInfo.View = New ViewInfo
-            Dim table = field.Split("."c)(0)
-            GlobalVars.RunInfo.View.ReportTables.Add(New VDMTable With {.TableName = table, .TableAlias = table, .Connection = "RunDB"})
-            GlobalVars.RunInfo.View.ReportFields.Add(New ReportField With {.Table = table, .Field = field.Split("."c)(1), .Type = "Data Field", .Connection = "RunDB"})
-            GlobalVars.CQVFileName = Path.Combine(configHome, table & ".vdm")
-            CustomView.SaveCustomQuery(GlobalVars.RunInfo.View, True)
-            vov.VoVJobs.Add(CustomView.LoadView(GlobalVars.CQVFileName, False))
-            vov.VoVJobs.Last().VoVSummaryType = "Details"
-        Next
-        CustomView.SaveVoVQuery(vov, True)
+        Dim vov = SavedViewOfViews("Union.vdmv", True)
 
         Main.OpenView(vov.ViewName, False)
         Main.tssRowCount.Caption = "" ' a run before may have left its hits
