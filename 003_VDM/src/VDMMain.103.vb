@@ -340,7 +340,7 @@ Partial Public Class VDMMain
 
                                     Try
 
-                                        Dim bulkCopy As New Microsoft.Data.SqlClient.SqlBulkCopy(GlobalVars.AppConnections.MDSConnection)
+                                        Using bulkCopy As New Microsoft.Data.SqlClient.SqlBulkCopy(GlobalVars.AppConnections.MDSConnection)
                                         ' A timeout of 0 means no limit for both the bulk copy and
                                         ' the linking command, so a large link can hold the UI for
                                         ' as long as the server takes.
@@ -352,6 +352,7 @@ Partial Public Class VDMMain
                                         ' falls back to
                                         ' SelecTvoVDataSet.
                                         bulkCopy.WriteToServer(GlobalVars.dsVoV.Tables(i))
+                                        End Using
                                     Catch ex As Exception
                                         Throw
                                     End Try

@@ -239,7 +239,8 @@ Partial Public Class VDMMain
     Private Sub InsertRecords(Name As String, DBFile As FileTable, con As SqlConnection)
         Try
             WriteLog(ProcessID, , "Inserting " & DBFile.Table.Rows.Count & " records: " & Name, , , , 50016, AppConnections.ReturnConnection(AppConnections.SelectedConnection))
-            With New SqlBulkCopy(con)
+            Using bc As New SqlBulkCopy(con)
+            With bc
                 ' A timeout of 0 means the bulk copy never times out.
                 .BulkCopyTimeout = 0
                 ' The name is bracket-quoted with "]" doubled, so "Sales]Q1" becomes
@@ -249,6 +250,7 @@ Partial Public Class VDMMain
                 ' column order must match the SQL table.
                 .WriteToServer(DBFile.Table)
             End With
+            End Using
         Catch ex As Exception
             WriteLog(ProcessID, , "Error inserting records to " & Name & ". Please verify all numeric fields and dates do not have special characters. " & ex.Message, , , "Error", 50017, AppConnections.ReturnConnection(AppConnections.SelectedConnection))
         End Try
