@@ -248,7 +248,8 @@ Partial Public Class VDMMain
             ' The dragged node's cube is stored before the checks so it can be compared with the
             ' current one. On a mismatch the previous cube is restored.
             VI.MDXCube = GetCubeName(dragNode)
-            ' The first drop into a view with no cube adopts the dragged node's cube.
+            ' The first drop into a view with no cube adopts the dragged node's cube, unless it
+            ' adds nothing.
             If CurrentCube = "" Then
                 Dim List As TreeList = DirectCast(sender, TreeList)
                 ' Drops onto the tree the node came from are ignored.
@@ -265,6 +266,8 @@ Partial Public Class VDMMain
                     viewMeasure.Datatype = dragNode.ImageIndex
                     VI.Measures.Add(viewMeasure)
                     InsertBrunch(List, dragNode, -1)
+                Else
+                    VI.MDXCube = CurrentCube
                 End If
                 GlobalVars.RestoreGridLayout = False
                 List.ExpandAll()
@@ -322,6 +325,8 @@ Partial Public Class VDMMain
                     Else
                         InsertBrunch(List, dragNode, info.Node.Id)
                     End If
+                Else
+                    VI.MDXCube = CurrentCube
                 End If
                 GlobalVars.RestoreGridLayout = False
                 List.ExpandAll()

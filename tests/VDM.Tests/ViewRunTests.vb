@@ -214,6 +214,28 @@ Public Class ViewRunTests
         Assert.Equal({"customers.name", "customers.city", "orders.amount"}, GlobalVars.RunInfo.View.ReportFields.Select(Function(f) f.Value()).ToArray())
     End Sub
 
+    ' A person drops a cube's Dimensions node onto the empty Measures list, which adds nothing, then a measure of another cube.
+    <Fact>
+    Public Sub AMeasureIsTakenAfterADropOntoTheMeasuresThatAddedNothing()
+        Main.TLMeasures.Nodes.Clear() ' the window is shared: the list as a new view has it
+        Dim cube = Function(name As String)
+                       Dim tree As New DevExpress.XtraTreeList.TreeList()
+                       tree.Columns.Add().Visible = True
+                       Dim root = tree.AppendNode({name}, -1)
+                       tree.AppendNode({"Dimensions"}, root.Id)
+                       Return tree.AppendNode({"Sales"}, tree.AppendNode({"Measures"}, root.Id).Id)
+                   End Function
+        Dim drop = Sub(node As DevExpress.XtraTreeList.Nodes.TreeListNode) CallMain("TLMeasures_DragDrop", Main.TLMeasures, New DragEventArgs(New DataObject(GetType(DevExpress.XtraTreeList.Nodes.TreeListNode).FullName, node), 0, 0, 0, DragDropEffects.Copy, DragDropEffects.Copy))
+        Using closing As New Windows.Forms.Timer With {.Interval = 100, .Enabled = True} ' a "Cannot mix cubes" box is closed
+            AddHandler closing.Tick, Sub() Windows.Forms.Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(x) x.Visible AndAlso x.GetType().Name = "MessageBoxForm")?.Close()
+            drop(cube("CubeA").ParentNode.ParentNode.Nodes(0))
+            drop(cube("CubeB"))
+        End Using
+
+        Assert.Equal("CubeB", GlobalVars.RunInfo.ReturnView().MDXCube)
+        Assert.Equal(1, Main.TLMeasures.Nodes.Count)
+    End Sub
+
     ''' The editors the focused row of a Filter, Sort, Group And Sum list shows over its cells, once its last row is clicked.
     Private Function CellEditors(list As DevExpress.XtraTreeList.TreeList) As List(Of DevExpress.XtraEditors.BaseEdit)
         MakeWindows(list)
