@@ -209,7 +209,7 @@ Partial Public Class VDMMain
                     ViewParameterListbox.SetSelected(selectedIndex2, True)
                 End If
 
-                For i = 0 To ViewParameterListbox.Items.Count
+                For i = 0 To ViewParameterListbox.Items.Count - 1
                     For ii = 0 To theVR.Parameters.Count - 1
                         Dim theVP = theVR.Parameters(ii)
                         ' Option Compare Text makes this comparison case-insensitive, and "?" is
@@ -388,7 +388,7 @@ Partial Public Class VDMMain
             RefreshParameterLibraryFromStorage()
 
         Catch ex As Exception
-
+            DevExpress.XtraEditors.XtraMessageBox.Show(ex.Message, "Parameter Library", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
 

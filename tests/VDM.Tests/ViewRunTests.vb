@@ -403,6 +403,29 @@ Public Class ViewRunTests
         Assert.Equal("?City?", Main.TLFilter.Nodes(0).GetValue(2))
     End Sub
 
+    ' A person saves a parameter of the view to a library whose file cannot be read: a message tells them it was not saved.
+    <Fact>
+    Public Sub SavingAParameterToAnUnreadableLibraryTellsThePerson()
+        GlobalVars.VDMSettings.DefaultParametersDirectory = configHome
+        File.WriteAllText(Path.Combine(configHome, "parameter-library.json"), "{")
+        GlobalVars.RunInfo.View.Parameters.Add(New ViewParameter With {.Name = "?City?"})
+        Main.ViewParameterListbox.Items.Clear()
+        Main.ViewParameterListbox.Items.Add("City")
+        Main.ViewParameterListbox.SelectedIndex = 0
+        Dim caption As String = Nothing
+        Using closing As New Windows.Forms.Timer With {.Interval = 100, .Enabled = True}
+            AddHandler closing.Tick, Sub()
+                                         Dim box = Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form)().FirstOrDefault(Function(x) x.Visible AndAlso x.GetType().Name = "MessageBoxForm")
+                                         If box Is Nothing Then Return
+                                         closing.Stop()
+                                         caption = box.Text
+                                         box.Close()
+                                     End Sub
+            CallMain("AddSelectedViewParameterToParameterLibrary")
+        End Using
+        Assert.Equal("Parameter Library", caption)
+    End Sub
+
     ' A view of views pass with a DATEDIFF formula field among its fields: the days go into the
     ' formula's own new column, and the column at the field's position keeps its dates.
     <Fact>
