@@ -130,8 +130,7 @@ Partial Public Class VDMMain
 
             SaveFileDialog1.Filter = GlobalVars.ApplicationName & "Queries (*.vdm; *.vdmv)|*.vdm;*.vdmv"
             SaveFileDialog1.InitialDirectory = GlobalVars.VDMSettings.DefaultViewDirectory
-            ' The name from before the dialog is kept; the .vdmv branch below tests this previous
-            ' name, not the new one.
+            ' The name from before the dialog is kept.
             GlobalVars.LastCQVFileName = GlobalVars.CQVFileName
             SaveFileDialog1.FileName = GlobalVars.CQVFileName
             If RunInfo.ViewName <> "" Then
@@ -151,13 +150,11 @@ Partial Public Class VDMMain
             ' CQVFileName takes the dialog's name before the cancel check.
             GlobalVars.CQVFileName = SaveFileDialog1.FileName
             If Result <> DialogResult.Cancel Then
-                ' A name ending in .vdm is always saved as a view. If the new name is not .vdm and
-                ' the previous name was not .vdmv, neither save call runs, but the version, flag
-                ' and title below are still updated.
+                ' A name ending in .vdm is always saved as a view, one ending in .vdmv as a VoV.
                 If Path.GetExtension(GlobalVars.CQVFileName).ToUpper = ".VDM" Then
                     GlobalVars.RunInfo.View.ViewName = GlobalVars.CQVFileName
                     CustomView.SaveCustomQuery(GlobalVars.RunInfo.View, False)
-                ElseIf Path.GetExtension(GlobalVars.LastCQVFileName).ToUpper = ".VDMV" Then
+                ElseIf Path.GetExtension(GlobalVars.CQVFileName).ToUpper = ".VDMV" Then
                     GlobalVars.RunInfo.VoV.ViewName = GlobalVars.CQVFileName
                     CustomView.SaveVoVQuery(GlobalVars.RunInfo.ReturnView, False, False)
                 End If

@@ -208,6 +208,7 @@ Partial Public Class VDMMain
             NavigationFrameMain.SelectedPage = NavPageAdvChart
             lblSelectedPage.Text = "Charting"
             ResetNavBarItems()
+            e.Link.Item.Appearance.FontSizeDelta = 0
             e.Link.Item.Appearance.Font = New Font(e.Link.Item.Appearance.Font, FontStyle.Bold)
             e.Link.Item.Appearance.FontSizeDelta = GetFontSizeDelta(heightscale)
             If GlobalVars.ViewOnly = False And GlobalVars.EncryptedView = False Then
@@ -391,7 +392,7 @@ Partial Public Class VDMMain
                                 End If
                                 If IO.Path.GetExtension(GlobalVars.CQVFileName).ToUpper = ".VDM" Then
                                     SaveCustomQuery(RunInfo.View, False)
-                                ElseIf IO.Path.GetExtension(GlobalVars.LastCQVFileName).ToUpper = ".VDMV" Then
+                                ElseIf IO.Path.GetExtension(GlobalVars.CQVFileName).ToUpper = ".VDMV" Then
                                     SaveVoVQuery(CurrentView2, False, False)
                                 End If
                                 GlobalVars.ViewChangesMade = False
@@ -585,7 +586,7 @@ gt:
                     End If
                     If IO.Path.GetExtension(GlobalVars.CQVFileName).ToUpper = ".VDM" Then
                         SaveCustomQuery(RunInfo.View, False)
-                    ElseIf IO.Path.GetExtension(GlobalVars.LastCQVFileName).ToUpper = ".VDMV" Then
+                    ElseIf IO.Path.GetExtension(GlobalVars.CQVFileName).ToUpper = ".VDMV" Then
                         SaveVoVQuery(GlobalVars.RunInfo.ReturnView, False, False)
                     End If
                     GlobalVars.ViewChangesMade = False
