@@ -841,13 +841,32 @@ Public NotInheritable Class VdmKnowledgeViewHelper
                     joinSql.Append(BuildLinkCondition(link))
 
                 ElseIf includedTables.Contains(GetTableAliasOrName(secondaryTable)) Then
-                    joinSql.Append(" ")
-                    joinSql.Append(If(String.IsNullOrWhiteSpace(link.Operand), "AND", link.Operand.Trim().ToUpperInvariant()))
-                    joinSql.Append(" ")
-                    joinSql.Append(BuildLinkCondition(link))
+                    If includedTables.Contains(GetTableAliasOrName(primaryTable)) Then
+                        joinSql.Append(" ")
+                        joinSql.Append(If(String.IsNullOrWhiteSpace(link.Operand), "AND", link.Operand.Trim().ToUpperInvariant()))
+                        joinSql.Append(" ")
+                        joinSql.Append(BuildLinkCondition(link))
+                    Else
+                        ' The source table joins onto the chain here, so the join side is reversed.
+                        joinSql.Append(" ")
+                        joinSql.Append(If(joinKeyword = "LEFT JOIN", "RIGHT JOIN", If(joinKeyword = "RIGHT JOIN", "LEFT JOIN", joinKeyword)))
+                        joinSql.Append(" ")
+                        joinSql.Append(BuildTableReference(primaryTable, parsedView.UseAliasInQuery, connectionName))
+                        includedTables.Add(GetTableAliasOrName(primaryTable))
+
+                        joinSql.Append(" ON ")
+                        joinSql.Append(BuildLinkCondition(link))
+                    End If
                     currentExplicitJoinGroup = joinGroupKey
 
                 Else
+                    ' A source table not yet in the chain starts a new comma-separated join group.
+                    If Not includedTables.Contains(GetTableAliasOrName(primaryTable)) Then
+                        joinSql.Append(", ")
+                        joinSql.Append(BuildTableReference(primaryTable, parsedView.UseAliasInQuery, connectionName))
+                        includedTables.Add(GetTableAliasOrName(primaryTable))
+                    End If
+
                     joinSql.Append(" ")
                     joinSql.Append(joinKeyword)
                     joinSql.Append(" ")
@@ -1361,11 +1380,14 @@ Public NotInheritable Class VdmKnowledgeViewHelper
         End If
 
         Dim numericValue As Double
-        ' NumberStyles.Any accepts signs, group separators and currency symbols, so "1,000" is
-        ' emitted bare.
-        If Double.TryParse(cleanValue, NumberStyles.Any, CultureInfo.InvariantCulture, numericValue) OrElse
-           Double.TryParse(cleanValue, NumberStyles.Any, CultureInfo.CurrentCulture, numericValue) Then
+        ' Only plain numbers are emitted bare. A current-culture decimal is written with an
+        ' invariant decimal point, and values such as "1,000" or currency amounts are quoted.
+        If Double.TryParse(cleanValue, NumberStyles.Float, CultureInfo.InvariantCulture, numericValue) Then
             Return cleanValue
+        End If
+
+        If Double.TryParse(cleanValue, NumberStyles.Float, CultureInfo.CurrentCulture, numericValue) Then
+            Return numericValue.ToString("R", CultureInfo.InvariantCulture)
         End If
 
         Dim booleanValue As Boolean

@@ -184,6 +184,25 @@ Public Class ViewRunTests
         Assert.Equal({"name", "amount", "@VDMEX.TaxRate", "@VDMEX.Tax"}, result.Columns.Cast(Of DataColumn)().Select(Function(c) c.ColumnName).ToArray())
     End Sub
 
+    ' Cities linked into customers after orders are joined to them: the statement the knowledge tools take runs on the database.
+    <Fact>
+    Public Sub AKnowledgeQueryWithATableLinkedIntoTheJoinRuns()
+        Dim view = GlobalVars.RunInfo.View
+        For Each table In {"customers", "orders", "cities"}
+            view.ReportTables.Add(New VDMTable With {.TableName = table, .TableAlias = table, .Connection = "RunDB"})
+        Next
+        view.ReportFields.Add(New ReportField With {.Table = "customers", .Field = "name", .Type = "Data Field", .Connection = "RunDB"})
+        view.ReportTables(1).Links.Add(New VDMTableLink With {.SourceTable = "orders", .SourceField = "customer_id", .DestinationTable = "customers", .DestinationField = "id", .Type = "Left"})
+        view.ReportTables(2).Links.Add(New VDMTableLink With {.SourceTable = "cities", .SourceField = "name", .DestinationTable = "customers", .DestinationField = "city", .Type = "Right"})
+        view.VDMSourceTables.Add(view.ReportTables(1)) : view.VDMSourceTables.Add(view.ReportTables(2))
+
+        Using con As New MySql.Data.MySqlClient.MySqlConnection($"Server={MariaDb.Server};Uid={MariaDb.User};Pwd={MariaDb.Password};Database=vdm_viewrun"), cmd = con.CreateCommand()
+            con.Open()
+            cmd.CommandText = "SELECT COUNT(*) FROM (" & VdmKnowledgeViewHelper.BuildCurrentViewQueryText(view, "RunDB") & ") q"
+            Assert.Equal(12L, CLng(cmd.ExecuteScalar()))
+        End Using
+    End Sub
+
     ' Show Advanced Detail in the home menu puts the statement the view runs into the advanced SQL editor.
     <Fact>
     Public Sub ShowAdvancedDetailShowsTheSqlStatementOfTheView()
