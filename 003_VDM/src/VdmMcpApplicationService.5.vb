@@ -34,7 +34,7 @@ Partial Friend NotInheritable Class VdmMcpApplicationService
         SyncLock syncRoot
             inspections = reportInspections
         End SyncLock
-        If {"inspection_pages", "inspection_artifact"}.Contains(operation) Then _
+        If {"inspection_pages", "inspection_artifact"}.Contains(operation, StringComparer.OrdinalIgnoreCase) Then _
             Return Await inspections.ReadAsync(operation, request, progress, cancellationToken).ConfigureAwait(False)
         Dim inspectsSaved = operation = "inspect_saved"
         If operation <> "create" AndAlso Not inspectsSaved Then
