@@ -341,7 +341,7 @@ Friend NotInheritable Class VdmMcpArtifactHistory
                         If currentRevision <> request.ExpectedSourceRevision Then _
                             Throw New McpException("The current source changed. List history again and reassess " &
                                 "the selected restore; use 'missing' only for an explicitly missing source.")
-                        Dim root = If(entry.Kind = "job", session.SchedulerJobRoot, session.ViewRoot)
+                        Dim root = SourceRoot(entry.Kind)
                         Dim extension = IO.Path.GetExtension(destination),
                             nativePath = VdmMcpSchedulerFiles.Resolve(root, request.ArtifactName, extension)
                         ' Only a bare file name that survives resolution unchanged is accepted.
