@@ -41,7 +41,7 @@ Friend NotInheritable Class VdmMcpCalendarStore
                 stream.Unlock(0L, Long.MaxValue)
             End Using
             Return True
-        Catch ex As IOException
+        Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException
             Return False
         End Try
     End Function
@@ -70,6 +70,7 @@ Friend NotInheritable Class VdmMcpCalendarStore
                 Dim stored = FileSnapshot(current).Xml, item = generated.Root.Elements().ToArray()
                 If stored.Root.Name <> generated.Root.Name Then Throw New McpException($"The native calendar XML layout is unsupported (stored {stored.Root.Name}, installed {generated.Root.Name}); no calendar was changed.")
                 If item.Length <> 1 Then Throw New McpException("Native appointment serialization did not produce one appointment.")
+                If stored.Root.Elements().Count() >= 10_000 Then Throw New McpException("Calendar exceeds the 10000-appointment limit.")
                 stored.Root.Add(New XElement(item(0)))
                 Dim result As Byte()
                 Using memory As New MemoryStream()
@@ -261,7 +262,9 @@ Friend NotInheritable Class VdmMcpCalendarStore
             Using transaction = connection.BeginTransaction(System.Data.IsolationLevel.Serializable)
                 Dim committed As Boolean
                 Try
-                    If ReadSql(connection, transaction).Revision <> expected Then Throw New VdmMcpCalendarConflict("calendar_changed")
+                    Dim snapshot = ReadSql(connection, transaction)
+                    If snapshot.Revision <> expected Then Throw New VdmMcpCalendarConflict("calendar_changed")
+                    If snapshot.Rows.Count >= 10_000 Then Throw New McpException("Calendar exceeds the 10000-appointment limit.")
                     Dim id As Object
                     Using command = connection.CreateCommand()
                         command.Transaction = transaction

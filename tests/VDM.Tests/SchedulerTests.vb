@@ -304,6 +304,20 @@ Public Class SchedulerTests
         Assert.True(New VdmMcpCalendarStore(VdmMcpRuntimeConfiguration.Capture({}, calendarAccess:=VdmMcpCalendarAccess.Manage)).Writable())
     End Sub
 
+    ' save_calendar_appointment on a full file calendar refuses the 10001st appointment, which no later read would take.
+    <Fact>
+    Public Sub McpSavesNoAppointmentPastTheCalendarLimit()
+        SchedulerVariables.SchedulerWriteFile.Close()
+        Dim full As New Xml.Linq.XElement("Items", Enumerable.Range(1, 10000).Select(Function(i) New Xml.Linq.XElement("Appointment", New Xml.Linq.XAttribute("Subject", "Job " & i))))
+        File.WriteAllText(Path.Combine(dir, "CALENDAR"), full.ToString())
+        Dim store As New VdmMcpCalendarStore(VdmMcpRuntimeConfiguration.Capture({}, calendarAccess:=VdmMcpCalendarAccess.Manage))
+        Dim generated As New Xml.Linq.XDocument(New Xml.Linq.XElement("Items", New Xml.Linq.XElement("Appointment", New Xml.Linq.XAttribute("Subject", "One more"))))
+
+        Assert.Throws(Of ModelContextProtocol.McpException)(Sub() store.Save(New DevExpress.XtraScheduler.Appointment() With {.Id = Guid.NewGuid()}, generated, store.Read().Revision, Sub()
+                                                                                                                      End Sub, Threading.CancellationToken.None))
+        Assert.Equal(10000, store.Read().Xml.Root.Elements().Count())
+    End Sub
+
     ' Unticking an execution other than the selected one disables that execution, not the selected one.
     <Fact>
     Public Sub UntickingAnExecutionDisablesThatExecution()
