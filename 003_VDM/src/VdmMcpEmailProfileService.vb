@@ -161,7 +161,7 @@ Friend NotInheritable Class VdmMcpEmailProfileService
                     If pair.Key = "transport" Then text = NativeTransport(text)
             End Select
             Dim nativeName = VdmMcpEmailProfileFields.NativeNames(pair.Key)
-            If Not draft.Values.ContainsKey(nativeName) OrElse draft.Values(nativeName) <> text Then draft.Values(nativeName) = text : draft.Changes(nativeName) = text
+            If Not draft.Values.ContainsKey(nativeName) OrElse Not String.Equals(draft.Values(nativeName), text, StringComparison.Ordinal) Then draft.Values(nativeName) = text : draft.Changes(nativeName) = text
         Next
     End Sub
     Private Shared Function Value(draft As ProfileDraft, native As String) As String
