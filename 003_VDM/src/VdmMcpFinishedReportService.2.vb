@@ -247,7 +247,7 @@ Friend NotInheritable Class VdmMcpFinishedReportService
             End If
             ' A rejected stage returns before the state is touched, so the previous Layout,
             ' Revision and Evidence stay current for repair.
-            If Not validation.Success Then Return New VdmMcpFinishedReportOutput With {.Payload = New With {state.Id, state.Revision, .success = False, .complete = True, validation.ErrorMessage, validation.ArithmeticEvidence,
+            If Not validation.Success Then Return New VdmMcpFinishedReportOutput With {.Payload = New With {state.Id, state.Revision, .success = False, .complete = state.Complete, validation.ErrorMessage, validation.ArithmeticEvidence,
                 validation.ExportEvidence, validation.ScriptEvidence, validation.RenderFailure, .preview_data_scope = Scope(state), .sqlExecuted = False, .canSave = False}}
             ' RequireActive is checked inside the same lock Clear uses, so a draft cleared during
             ' validation is never updated. The new Revision GUID invalidates every earlier
@@ -285,7 +285,7 @@ Friend NotInheritable Class VdmMcpFinishedReportService
             .renderedText = result.RenderedText.Substring(0, Math.Min(16000, result.RenderedText.Length)), .renderedTextLength = result.RenderedText.Length,
             .renderedTextTruncated = result.RenderedText.Length > 16000, .layoutGeometry = result.LayoutGeometry, .arithmeticEvidence = result.ArithmeticEvidence,
             .exportEvidence = result.ExportEvidence, .scriptEvidence = result.ScriptEvidence, .runtimeCompatibilityIssues = result.RuntimeCompatibilityIssues,
-            .preview_data_scope = Scope(state), .canSave = True, .sqlExecuted = False, .canExecuteOperations = False, .opensForm = False}}
+            .preview_data_scope = Scope(state), .canSave = state.Complete, .sqlExecuted = False, .canExecuteOperations = False, .opensForm = False}}
     End Function
     ''' <summary>
     ''' DataMember values are captured before DataSource is cleared and written back afterwards, so
