@@ -69,7 +69,7 @@ Friend NotInheritable Class VdmMcpJobRunObserver
             For Each path As String In If(job.Job.Attachments, New List(Of String)).Distinct(StringComparer.OrdinalIgnoreCase).Take(100)
                 item.Outputs.Add(Capture(path))
             Next
-            item.OutputsTruncated = If(job.Job.Attachments Is Nothing, False, job.Job.Attachments.Count > 100)
+            item.OutputsTruncated = If(job.Job.Attachments Is Nothing, False, job.Job.Attachments.Distinct(StringComparer.OrdinalIgnoreCase).Skip(100).Any())
         End SyncLock
     End Sub
 
