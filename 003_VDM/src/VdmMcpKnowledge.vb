@@ -256,7 +256,7 @@ Friend Function Read(operation As String, request As VdmMcpKnowledgeRequest) As 
             .SearchMode = "literal_case_insensitive_substring; no semantic ranking", .TotalMatches = selected.Length,
             .Entries = page, .NextOffset = If(request.Offset + page.Length >= selected.Length, CType(Nothing, Integer?), request.Offset + page.Length)}
     ElseIf operation = "get" Then
-        Dim found As Entry = entries.FirstOrDefault(Function(item) item.Category = request.Category AndAlso item.Id = request.EntryId)
+        Dim found As Entry = entries.FirstOrDefault(Function(item) item.Category = request.Category AndAlso String.Equals(item.Id, request.EntryId, StringComparison.Ordinal))
         If found Is Nothing OrElse (Not found.Active AndAlso Not request.IncludeInactive) Then _
             Throw New McpException("Knowledge entry is unavailable. Browse entries first; inactive entries require include_inactive=true.")
         ' Content is never empty ("{}" at least), so offset 0 is always valid.
