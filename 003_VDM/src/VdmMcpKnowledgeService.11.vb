@@ -417,7 +417,7 @@ Friend NotInheritable Class VdmMcpKnowledgeService
             End If
             ' Nothing is written when the serialized document is unchanged, and the current
             ' revision is returned unchanged.
-            If before = document.ToString(Newtonsoft.Json.Formatting.None) Then Return New With {.Saved = False, .changed = False, .EntryId = entryId, .SourceRevision = revision, revision}
+            If String.Equals(before, document.ToString(Newtonsoft.Json.Formatting.None), StringComparison.Ordinal) Then Return New With {.Saved = False, .changed = False, .EntryId = entryId, .SourceRevision = revision, revision}
             Dim saved = document.ToString(Newtonsoft.Json.Formatting.Indented)
             Dim savedBytes = New UTF8Encoding(False).GetBytes(saved)
             ' Uses the same 16 MiB limit as ReadBytes, so a saved profile can always be read back.

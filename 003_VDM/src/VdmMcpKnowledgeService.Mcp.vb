@@ -238,7 +238,7 @@ Partial Friend NotInheritable Class VdmMcpKnowledgeService
                 End If
                 ' Nothing changed, so nothing is written and the caller keeps the same revision to
                 ' use.
-                If beforeProfileJson = document.ToString(Newtonsoft.Json.Formatting.None) Then
+                If String.Equals(beforeProfileJson, document.ToString(Newtonsoft.Json.Formatting.None), StringComparison.Ordinal) Then
                     Return New With {.saved = False, .changed = False, .entry_id = "mcp:" & itemId, .knowledge_source = "mcp",
                                      .expected_revision = beforeRevision, .snapshot_revision = beforeRevision,
                                      .bridgit_revision = current.NativeRevision, .mcp_revision = current.OwnedRevision}
