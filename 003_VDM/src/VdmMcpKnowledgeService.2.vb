@@ -101,7 +101,7 @@ Partial Friend NotInheritable Class VdmMcpKnowledgeService
                 ' A captured live provider schema uses no execution catalog. Otherwise the
                 ' discovery catalog is preferred over the saved native catalog, and schemaSource
                 ' records which one was used.
-                Dim executionCatalog = If(request.ExternalSchema.Source <> "live_provider_schema", If(discoveryCatalog, schemaCatalog), Nothing), schemaSource = If(discoveryCatalog IsNot Nothing, "mcp_discovery_catalog", If(executionCatalog Is Nothing, "mcp_captured_metadata", "native_saved_catalog"))
+                Dim executionCatalog = If(request.ExternalSchema.Source <> "live_provider_schema", If(discoveryCatalog, schemaCatalog), Nothing), schemaSource = If(executionCatalog Is Nothing, "mcp_captured_metadata", If(discoveryCatalog IsNot Nothing, "mcp_discovery_catalog", "native_saved_catalog"))
                 If Not native AndAlso discoveryCatalog IsNot Nothing Then
                     If preparing OrElse operation = "external_search" Then Call New KnowledgeAutomationService().SeedSchemaVocabularyFromCatalog(document, discoveryCatalog)
                 End If
