@@ -95,8 +95,8 @@ Partial Friend NotInheritable Class VdmMcpKnowledgeService
                     End If
                     ' Compact serializations are compared so that only a real content change
                     ' causes a write.
-                    Dim nativeChanged = beforeDocument <>
-                                        document.ToString(Newtonsoft.Json.Formatting.None)
+                    Dim nativeChanged = Not String.Equals(beforeDocument,
+                                        document.ToString(Newtonsoft.Json.Formatting.None), StringComparison.Ordinal)
 
                     Dim owned = loaded.OwnedDocument
                     ' Any legacy discovery field in the MCP-owned document forces a change, even
