@@ -176,8 +176,8 @@ Partial Friend NotInheritable Class VdmMcpKnowledgeService
     Private Shared Function FeedbackCandidates(Of T)(exact As IEnumerable(Of JObject), provider As String, fingerprint As String) As List(Of T)
         Dim values As New List(Of T)()
         For Each record As JObject In exact
-            If record("DisabledAtUtc") IsNot Nothing AndAlso record("DisabledAtUtc").Type <> JTokenType.Null Then Throw New McpException("This matching Knowledge entry is disabled.")
             If String.Equals(If(CType(record("ProviderKind"), String), ""), provider, StringComparison.OrdinalIgnoreCase) AndAlso String.Equals(If(CType(record("SchemaFingerprint"), String), ""), fingerprint, StringComparison.Ordinal) Then
+                If record("DisabledAtUtc") IsNot Nothing AndAlso record("DisabledAtUtc").Type <> JTokenType.Null Then Throw New McpException("This matching Knowledge entry is disabled.")
                 values.Add(record.ToObject(Of T)())
             End If
         Next
