@@ -230,9 +230,9 @@ Partial Friend NotInheritable Class VdmMcpKnowledgeSnapshot
             Return New With {.connection_id = request.ConnectionId, .snapshot_revision = Revision, .category = request.Category, .search_mode = "literal_case_insensitive_substring; no semantic ranking", .total = matching.Length, .entries = page, .next_offset = If(request.Offset + page.Length >= matching.Length, CType(Nothing, Integer?), request.Offset + page.Length)}
         End If
         If operation <> "get" Then Throw New McpException("Unsupported knowledge operation.")
-        ' Under Option Compare Text this id match ignores case; the first matching entry is
-        ' returned.
-        Dim found = entries.FirstOrDefault(Function(item) item.Category = request.Category AndAlso item.Id = request.EntryId)
+        ' Under Option Compare Text the category match ignores case; the id match is ordinal,
+        ' like the uniqueness check.
+        Dim found = entries.FirstOrDefault(Function(item) item.Category = request.Category AndAlso String.Equals(item.Id, request.EntryId, StringComparison.Ordinal))
         If found Is Nothing OrElse (Not found.Active AndAlso Not request.IncludeInactive) Then Throw New McpException("Knowledge entry is unavailable. Browse entries first; inactive entries require include_inactive=true.")
         ' An offset equal to the length is rejected, so each call returns at least one character.
         If request.JsonOffset < 0 OrElse request.JsonOffset >= found.Content.Length OrElse request.MaxCharacters < 256 OrElse request.MaxCharacters > 32000 Then Throw New McpException("Use json_offset within the entry and max_characters 256..32000.")
