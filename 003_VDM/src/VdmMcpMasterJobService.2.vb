@@ -121,7 +121,7 @@ Friend NotInheritable Class VdmMcpMasterJobService
                             ' the result requires opening the new file.
                             Dim saved = SaveNew(draft, request.MasterJobName, verify, token)
                             Return New With {.MasterJobId = draft.Id, .MasterRevision = draft.Revision, .NativeFile = saved, .Warnings = result.Warnings,
-                                             .Saved = False, .ScheduledOrQueued = False, .Started = False, .ExecutionStarted = False, .VdmNotified = False, .EmailSent = False}
+                                             .Saved = True, .ScheduledOrQueued = False, .Started = False, .ExecutionStarted = False, .VdmNotified = False, .EmailSent = False}
                         Case Else
                             Throw New ModelContextProtocol.McpException("Unknown master-job operation.")
                     End Select
@@ -238,6 +238,7 @@ Friend NotInheritable Class VdmMcpMasterJobService
         Catch ex As Exception
             ' Any other failure stores a receipt. A run id with a receipt returns its description
             ' and never reaches the runner again.
+            run.HandoffUnknown = True
             run.Receipt = New With {.Status = "outcome_unknown", .RunId = id, .HandoffRecorded = False,
                                     .Warning = "Desktop handoff could not be confirmed. Inspect VDM and its logs; this run cannot be automatically resubmitted."}
         End Try
@@ -246,7 +247,7 @@ Friend NotInheritable Class VdmMcpMasterJobService
 
     Private Shared Function DescribeRun(current As MasterRun) As Object
         Return New With {.RunId = current.Plan.RunId, .MasterJobName = IO.Path.GetFileName(current.Plan.MasterPath),
-                         .MasterRevision = current.Plan.MasterRevision, .Status = If(current.Receipt Is Nothing, If(current.Attempted, "outcome_unknown", "prepared"), "handoff_recorded"),
+                         .MasterRevision = current.Plan.MasterRevision, .Status = If(current.Receipt Is Nothing OrElse current.HandoffUnknown, If(current.Attempted, "outcome_unknown", "prepared"), "handoff_recorded"),
                          .CreatedUtc = current.CreatedUtc, .ExpiresUtc = current.CreatedUtc.AddMinutes(10), .JobCount = current.Plan.Jobs.Count,
                          .ExecutionCount = current.Plan.ExecutionCount, .ConnectionIds = current.Plan.ConnectionIds, .Effects = current.Plan.Effects, .Receipt = current.Receipt,
                          .Warning = "Only run_master_job_in_vdm starts native execution. Reuse run_id to inspect/retry a handoff safely; creating a fresh run_id authorizes another run. Native completion/export/email outcomes must be checked in VDM and its logs."}
@@ -537,7 +538,7 @@ Friend NotInheritable Class VdmMcpMasterJobService
         ''' <summary>
         ''' CreatedUtc is the time the run was prepared, and it starts the 10-minute expiry.
         ''' </summary>
-        Friend Plan As VdmMcpMasterJobRunPlan, Document As MasterDocument, CreatedUtc As Date = Date.UtcNow, Attempted As Boolean, Receipt As Object
+        Friend Plan As VdmMcpMasterJobRunPlan, Document As MasterDocument, CreatedUtc As Date = Date.UtcNow, Attempted As Boolean, Receipt As Object, HandoffUnknown As Boolean
     End Class
 
 End Class

@@ -119,7 +119,7 @@ Friend NotInheritable Class VdmMcpMasterJobService
 
     ''' <summary>
     ''' Status comes from two fields: neither set means prepared, Attempted without Receipt means
-    ''' outcome_unknown, and any Receipt means handoff_recorded.
+    ''' outcome_unknown, and a Receipt means handoff_recorded unless HandoffUnknown is set.
     ''' </summary>
     Private NotInheritable Class MasterRun
         Friend Plan As VdmMcpMasterJobRunPlan
@@ -127,6 +127,7 @@ Friend NotInheritable Class VdmMcpMasterJobService
         Friend CreatedUtc As Date = Date.UtcNow
         Friend Attempted As Boolean
         Friend Receipt As Object
+        Friend HandoffUnknown As Boolean
     End Class
 
     Friend Async Function RunAsync(operation As String, request As VdmMcpMasterJobRequest, verify As Action, token As CancellationToken) As Task(Of Object)
@@ -310,6 +311,7 @@ Friend NotInheritable Class VdmMcpMasterJobService
         Catch
             ' Any other failure may have launched the run, so it is recorded as outcome_unknown
             ' with retry_safe False.
+            current.HandoffUnknown = True
             current.Receipt = New With {.status = "outcome_unknown", .run_id = id, .retry_safe = False, .message = "Desktop handoff could not be confirmed. Inspect VDM and its logs; this run cannot be automatically resubmitted."}
         End Try
         Return Await ObservedRunAsync(current, token, offset, limit).ConfigureAwait(False)
@@ -441,7 +443,7 @@ Friend NotInheritable Class VdmMcpMasterJobService
     Private Shared Function DescribeRun(current As MasterRun) As Object
         Return New With {.run_id = current.Plan.RunId, .master_job_name = Path.GetFileName(current.Plan.MasterPath), .source_kind = current.Plan.SourceKind, .source_name = Path.GetFileName(current.Plan.MasterPath),
             .source_revision = current.Plan.MasterRevision,
-            .status = If(current.Receipt Is Nothing, If(current.Attempted, "outcome_unknown", "prepared"), "handoff_recorded"), .prepared_at_utc = current.CreatedUtc, .expires_at_utc = current.CreatedUtc.Add(RunPreparationLifetime), .job_count = current.Plan.Jobs.Count,
+            .status = If(current.Receipt Is Nothing OrElse current.HandoffUnknown, If(current.Attempted, "outcome_unknown", "prepared"), "handoff_recorded"), .prepared_at_utc = current.CreatedUtc, .expires_at_utc = current.CreatedUtc.Add(RunPreparationLifetime), .job_count = current.Plan.Jobs.Count,
             .execution_count = current.Plan.ExecutionCount, .connection_ids = current.Plan.ConnectionIds, .effects = current.Plan.Effects, .receipt = current.Receipt,
             .note = "run_scheduler_job and run_master_job_in_vdm explicitly start native execution. Reuse run_id to inspect a handoff safely; creating a fresh run_id authorizes another run. Native completion is verified only by result.execution_completion_verified. Captured exports use get_scheduler_job_output; email delivery remains unverified."}
     End Function
