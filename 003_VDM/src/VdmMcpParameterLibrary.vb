@@ -284,7 +284,7 @@ Friend NotInheritable Class VdmMcpParameterLibrary
                 If choices Is Nothing OrElse choices.Count > 1000 OrElse choices.Any(
                     Function(entry)
                         If TypeOf entry Is JObject Then
-                            If Not CType(entry, JObject).Properties().Any(Function(part) part.Name <> "Value" AndAlso part.Name <> "Description") Then
+                            If Not CType(entry, JObject).Properties().Any(Function(part) Not String.Equals(part.Name, "Value", StringComparison.Ordinal) AndAlso Not String.Equals(part.Name, "Description", StringComparison.Ordinal)) Then
                                 Return CType(entry, JObject).Properties().Any(
                                     Function(part) part.Value.Type <> JTokenType.String AndAlso part.Value.Type <> JTokenType.Null)
                             End If
