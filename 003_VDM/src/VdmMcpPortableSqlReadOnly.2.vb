@@ -153,6 +153,8 @@ Friend NotInheritable Class VdmMcpPortableSqlReadOnly
             ElseIf Char.IsLetterOrDigit(c) OrElse c = "_"c OrElse c = "$"c OrElse c = "%"c Then
                 Dim start = i : i += 1
                 While i < sql.Length AndAlso (Char.IsLetterOrDigit(sql(i)) OrElse sql(i) = "_"c OrElse sql(i) = "$"c) : i += 1 : End While
+                ' A word such as $$ or $tag$ opens a dollar-quoted literal in some dialects.
+                If c = "$"c AndAlso sql.IndexOf("$"c, start + 1, i - start - 1) >= 0 Then Reject()
                 r.Add(New SqlToken With {.Kind = "w"c, .Value = sql.Substring(start, i - start)})
             ElseIf "+-*/=<>!|&^~.,(){}?;".IndexOf(c) >= 0 Then
                 r.Add(New SqlToken With {.Kind = "p"c, .Value = c.ToString()}) : i += 1
