@@ -45,7 +45,8 @@ Friend NotInheritable Class VdmMcpPortableSqlReadOnly
         "PG_READ_BINARY_FILE", "PG_LS_DIR", "PG_FILE_WRITE", "PG_FILE_UNLINK", "PG_FILE_RENAME",
         "PG_CREATE_RESTORE_POINT", "PG_SWITCH_WAL", "PG_STAT_RESET",
         "SLEEP", "BENCHMARK", "GET_LOCK", "RELEASE_LOCK", "RELEASE_ALL_LOCKS", "LOAD_FILE",
-        "SYS_EXEC", "SYS_EVAL", "LOAD_EXTENSION", "WRITEFILE", "READFILE", "EDIT", "$ZF"
+        "SYS_EXEC", "SYS_EVAL", "LOAD_EXTENSION", "WRITEFILE", "READFILE", "EDIT", "$ZF",
+        "OPENQUERY", "OPENROWSET", "OPENDATASOURCE"
     }
 
     Friend Shared Sub Validate(sql As String, provider As String)
@@ -285,6 +286,8 @@ Friend NotInheritable Class VdmMcpPortableSqlReadOnly
                 End While
                 Dim word = sql.Substring(start, i - start)
                 If reportService AndAlso word.Contains("$"c) Then Reject()
+                ' A word opening with "$" and holding another "$" may open a dollar-quoted literal.
+                If word(0) = "$"c AndAlso word.IndexOf("$"c, 1) > 0 Then Reject()
                 tokens.Add(New SqlToken() With {.Kind = "w"c, .Value = word})
             Else
                 ' Any other character, including "[" and "]", is rejected.
