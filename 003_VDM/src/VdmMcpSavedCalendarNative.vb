@@ -200,7 +200,7 @@ Partial Friend NotInheritable Class VdmMcpSavedCalendarNative
                 VdmMcpCalendarNative.Text(fieldElement.GetString(), If(field = "description", 16384, 250), field = "subject")
                 Dim key As String = Char.ToUpperInvariant(field(0)) & field.Substring(1)
                 ' Only changed text is recorded, so an unchanged patch produces no column.
-                If fieldElement.GetString() <> Value(target, key, "") Then result(key) = fieldElement.GetString()
+                If Not String.Equals(fieldElement.GetString(), Value(target, key, ""), StringComparison.Ordinal) Then result(key) = fieldElement.GetString()
             End If
         Next
 
