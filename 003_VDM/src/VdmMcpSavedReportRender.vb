@@ -188,7 +188,7 @@ Friend NotInheritable Class VdmMcpSavedReportRender
         result.ReportParameters = report.Parameters.Cast(Of Parameter)().Select(Function(parameter) CObj(New With {.name = parameter.Name, .data_type = parameter.Type.Name, .multi_value = parameter.MultiValue, .allow_null = parameter.AllowNull, .visible = parameter.Visible, .override_supplied = values.ContainsKey(parameter.Name)})).ToList()
         If values.Count > 100 Then Throw Rejected("report_parameter_limit")
         For Each key In values.Keys
-            If Not report.Parameters.Cast(Of Parameter)().Any(Function(parameter) parameter.Name = key) Then Throw Rejected("unknown_report_parameter")
+            If Not report.Parameters.Cast(Of Parameter)().Any(Function(parameter) String.Equals(parameter.Name, key, StringComparison.Ordinal)) Then Throw Rejected("unknown_report_parameter")
         Next
         For Each parameter In report.Parameters
             Dim value As JsonElement
