@@ -446,9 +446,9 @@ Friend NotInheritable Class VdmMcpServer
                 ' State is cleared before the host is awaited, so IsRunning is false at once and
                 ' new requests fail authentication even if shutdown is slow.
                 application = Nothing
-                RaiseEvent RunningChanged(Me, EventArgs.Empty)
                 endpointValue = ""
                 accessTokenValue = ""
+                RaiseEvent RunningChanged(Me, EventArgs.Empty)
                 Volatile.Write(expectedKeyHash, Nothing)
                 ' Cancelling first lets tool calls in progress end before the host waits for them.
                 sessionLifetime?.Cancel()

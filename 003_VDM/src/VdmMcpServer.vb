@@ -323,9 +323,9 @@ Friend NotInheritable Class VdmMcpServer
             ' The server reports as stopped, and RunningChanged fires, before the host has shut
             ' down.
             application = Nothing
-            RaiseEvent RunningChanged(Me, EventArgs.Empty)
             endpointValue = ""
             accessTokenValue = ""
+            RaiseEvent RunningChanged(Me, EventArgs.Empty)
             ' Revoke the API key before waiting for Kestrel or SSE sessions to drain.
             Volatile.Write(Of Byte())(expectedKeyHash, Nothing)
             ' Cancelling the tool token lets in-flight tool work stop while Kestrel drains.
