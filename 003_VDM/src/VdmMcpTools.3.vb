@@ -19,14 +19,14 @@ Partial Friend NotInheritable Class VdmMcpTools
         ' then drops every update.
         Dim progressToken = context.Params.ProgressToken
         Dim progress = New VdmMcpSchemaRefreshProgress(
-            Sub(total, message)
+            Sub(stepNumber, message)
                 If progressToken IsNot Nothing Then
                     ' Sends use the request's cancellationToken, so notifications stop once the
-                    ' request is cancelled.
+                    ' request is cancelled. The refresh has a fixed 18 steps (KnowledgeRetrievalIndexService).
                     context.Server.SendNotificationAsync(
                         NotificationMethods.ProgressNotification,
                         New ProgressNotificationParams With {.ProgressToken = progressToken, .Progress = New ProgressNotificationValue With {
-                            .Progress = 0, .Total = total, .Message = message}}, cancellationToken:=cancellationToken)
+                            .Progress = stepNumber, .Total = 18, .Message = message}}, cancellationToken:=cancellationToken)
                 End If
             End Sub)
         ' The first argument must match the Name in the attribute above, as in every tool here.
