@@ -113,12 +113,12 @@ Partial Friend NotInheritable Class VdmMcpTools
     <McpServerTool(Name:="open_query_view"), Description("Opens an editable single-query view from request SQL used against the requested active schema cache. sql may be omitted only when creating a parameterized view with explicit viewParameters; query-specific parameters stay separate from report parameters. databaseObject targets the entry point by schema-local objectId from schema_catalog.")>
     Public Function OpenQueryView(connectionId As String, name As String, sql As String, token As CancellationToken, Optional viewParameters As List(Of VdmMcpViewParameter) = Nothing, Optional parameterValues As Dictionary(Of String, JsonElement) = Nothing, Optional databaseObject As VdmMcpDatabaseObjectTarget = Nothing) As Task(Of Object)
         ' OpenQueryViewAsync takes the token before sql, unlike this tool's parameter order.
-        Return applicationTools.OpenQueryViewAsync(connectionId, name, token, sql)
+        Return applicationTools.OpenQueryViewAsync(connectionId, name, token, sql, viewParameters, parameterValues, databaseObject)
     End Function
 
     <McpServerTool(Name:="add_query_to_view"), Description("Adds a secondary query to an existing opened query view. parameterValues are query-specific and are persisted alongside view parameters for this query only. databaseObject targets the secondary entry point by schema-local objectId from schema_catalog.")>
     Public Function AddQueryToView(connectionId As String, viewId As String, sql As String, expectedRevision As String, queryName As String, token As CancellationToken, Optional databaseObject As VdmMcpDatabaseObjectTarget = Nothing) As Task(Of Object)
-        Return applicationTools.AddQueryToViewAsync(connectionId, viewId, sql, expectedRevision, queryName, token)
+        Return applicationTools.AddQueryToViewAsync(connectionId, viewId, sql, expectedRevision, queryName, token, databaseObject)
     End Function
 
     ''' <summary>
@@ -126,7 +126,7 @@ Partial Friend NotInheritable Class VdmMcpTools
     ''' </summary>
     <McpServerTool(Name:="set_query_name"), Description("Renames one query in an opened query view. queryIndex is zero-based.")>
     Public Function SetQueryName(connectionId As String, viewId As String, expectedRevision As String, queryIndex As Integer, name As String, token As CancellationToken) As Task(Of Object)
-        Return applicationTools.SetQueryNameAsync(connectionId, viewId, queryIndex, name, token)
+        Return applicationTools.SetQueryNameAsync(connectionId, viewId, expectedRevision, queryIndex, name, token)
     End Function
 
     <McpServerTool(Name:="list_views"), Description("Lists reports and editable query views with stable pageIds.")>
