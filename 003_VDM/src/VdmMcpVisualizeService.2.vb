@@ -261,7 +261,7 @@ Friend NotInheritable Class VdmMcpVisualizeService
             .Images = state.Render.Images,
             .Payload = New With {.dashboard_id = state.Id, .revision = state.Revision, .success = True, .dashboard_xml = state.Xml,
                 .pages = state.Render.Evidence, .result_scope = Scope(state), .review_required = True, .native_data_evidence = state.Render.NativeDataEvidence,
-                .xml_round_trip_complete = state.Render.XmlDiagnostics.Count = 0, .xml_round_trip_diagnostics = state.Render.XmlDiagnostics, .design_committed = False, .xml_round_trip_preserves_source_payload = False, .live_elements_preserved = False}}
+                .xml_round_trip_complete = state.Render.XmlDiagnostics.Count = 0, .xml_round_trip_diagnostics = state.Render.XmlDiagnostics, .design_committed = True, .xml_round_trip_preserves_source_payload = False, .live_elements_preserved = False}}
     End Function
 
     ''' <summary>
