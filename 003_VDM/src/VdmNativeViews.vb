@@ -170,7 +170,7 @@ Friend NotInheritable Class VdmMcpNativeViewDocument
                     If Not String.IsNullOrWhiteSpace(fields(2)) Then profiles.Add(fields(2))
                 Case "ReportTable", "ReportField", "MDSLinkedField"
                     Dim profileIndex = If(fields(1) = "ReportTable", 9, 7)
-                    If fields.Length = If(profileIndex = 9, 13, 8) AndAlso Not String.IsNullOrWhiteSpace(fields(profileIndex)) Then profiles.Add(fields(profileIndex))
+                    If (fields.Length = If(profileIndex = 9, 13, 8) OrElse (profileIndex = 9 AndAlso fields.Length = 10)) AndAlso Not String.IsNullOrWhiteSpace(fields(profileIndex)) Then profiles.Add(fields(profileIndex))
                 Case "AdvancedDetails"
                     ' The MDS test here always uses ";;", not the file's MultiQuerySplitter.
                     ' Profiles are collected from every match, not only a leading one.
