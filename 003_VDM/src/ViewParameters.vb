@@ -52,9 +52,10 @@ Public Class ViewParameter
     ''' Makes a copy whose value list can be edited without touching the original.
     ''' </summary>
     Public Function Clone() As ViewParameter
-        ' MemberwiseClone is shallow. Every reference member, INTempList included, still points to
+        ' MemberwiseClone is shallow. Every reference member still points to
         ' the same object in both copies unless it is replaced below.
         Dim NewParam As ViewParameter = MemberwiseClone()
+        NewParam.INTempList = New List(Of String)(Me.INTempList)
         ' Gives the copy its own list so that adding or removing items in one parameter's list
         ' leaves the other's unchanged.
         NewParam.ValueList = New List(Of ParameterValue)
