@@ -17,7 +17,7 @@ Partial Public Class Visualize
         ' This is true only when no step is a native command. The live data-item and filter checks
         ' further down run only when it is false, because in that case the detached simulation at
         ' the end does not run and cannot catch those problems instead.
-        Dim canSimulateOnDetachedDashboard = Not operations.Any(Function(value) String.Equals(value?.operation, "execute_native_command", StringComparison.OrdinalIgnoreCase))
+        Dim canSimulateOnDetachedDashboard = Not (If(operations, Enumerable.Empty(Of VisualizeDesignerOperation)())).Any(Function(value) String.Equals((If(value?.operation, "")).Trim(), "execute_native_command", StringComparison.OrdinalIgnoreCase))
         Dim issues As New List(Of String)
         Dim dataSourceSchemas = CaptureVisualizeDesignerDataSourceSchemas(dashboard)
         Dim knownItems As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
@@ -111,6 +111,15 @@ Partial Public Class Visualize
                         ' placement target.
                         knownItems.Remove(operation.itemName.Trim())
                         knownTabContainers.Remove(operation.itemName.Trim())
+                        Dim removedItem = EnumerateVisualizeDesignerDashboardObjects(dashboard).FirstOrDefault(Function(item) ItemMatchesRequestedField(item, operation.itemName))
+                        If removedItem IsNot Nothing Then
+                            For Each aliasName In {removedItem.ComponentName, removedItem.Name}
+                                If Not String.IsNullOrWhiteSpace(aliasName) Then
+                                    knownItems.Remove(aliasName)
+                                    knownTabContainers.Remove(aliasName)
+                                End If
+                            Next
+                        End If
                     End If
                 Case "set_item_caption"
                     If String.IsNullOrWhiteSpace(operation.itemName) OrElse Not knownItems.Contains(operation.itemName.Trim()) Then
