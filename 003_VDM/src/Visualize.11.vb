@@ -31,9 +31,9 @@ Partial Public Class Visualize
         ' Two containers with identical page names still count as two.
         Dim matchingContainerCount = (From pair In knownTabPages
                                       Where String.IsNullOrWhiteSpace(containerName) OrElse
-                                            Not pair.Key.StartsWith("title:", StringComparison.Ordinal)
+                                            String.Equals(pair.Key, containerName, StringComparison.OrdinalIgnoreCase)
                                       Where String.IsNullOrWhiteSpace(tabName) OrElse
-                                            Not pair.Key.EndsWith(":" & tabName, StringComparison.Ordinal)
+                                            pair.Value.Contains(tabName)
                                       Select pair.Value).Distinct().Count()
 
         ' Zero matches means the tab cannot be resolved. More than one means the tab name is

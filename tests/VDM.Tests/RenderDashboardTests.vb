@@ -162,6 +162,23 @@ Public Class RenderDashboardTests
         End Using
     End Sub
 
+    ' A designer plan on a dashboard with two tab containers puts texts in their tabs: by the tab's name alone, and by
+    ' the container with its tab. Each names one tab, so the plan has no issue.
+    <Fact>
+    Public Sub ADesignerPlanPlacesItemsInTabsOfOneOfTwoTabContainers()
+        Dim dashboard As New Dashboard()
+        For Each name In {"Sales", "Costs"}
+            Dim tabs As New TabContainerDashboardItem() With {.ComponentName = "tabs" & name, .Name = "tabs" & name}
+            tabs.CreateTabPage().Name = name
+            dashboard.Items.Add(tabs)
+        Next
+        Dim steps = {New VisualizeDesignerOperation With {.operation = "add_text", .itemName = "note1", .text = "Hi", .tabName = "Sales"},
+                     New VisualizeDesignerOperation With {.operation = "add_text", .itemName = "note2", .text = "Hi", .containerItemName = "tabsCosts", .tabName = "Costs"}}
+        Using designer As New Visualize()
+            Assert.Empty(DirectCast(GetType(Visualize).GetMethod("ValidateVisualizeDesignerOperations", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(designer, {dashboard, steps}), List(Of String)))
+        End Using
+    End Sub
+
     ''' The Visualize designer's ribbon shows its Home page with the program's Save (which keeps the dashboard in the view file), and the designer fills the window below it.
     <Fact>
     Public Sub TheVisualizeDesignersSaveStandsOnItsRibbonAndTheDesignerFillsTheWindow()
