@@ -207,14 +207,14 @@ Partial Public Class Visualize
         ' before it stay applied.
         If Not String.IsNullOrWhiteSpace(operation.dataItemSummaryType) Then
             Dim measure = TryCast(dataItem, DashboardCommon.Measure)
-            If TypeOf dataItem IsNot DashboardCommon.Measure Then Throw New InvalidOperationException($"Data item `{operation.dataItemFieldName}` is not a measure and cannot have a summary type.")
+            If TypeOf dataItem IsNot DashboardCommon.Measure Then Throw New InvalidOperationException($"Data item `{dataItem.UniqueId}` is not a measure and cannot have a summary type.")
             Dim summaryType As SummaryType
             If Not [Enum].TryParse(operation.dataItemSummaryType.Trim(), True, summaryType) Then Throw New InvalidOperationException($"Unsupported data-item summary type `{operation.dataItemSummaryType}`.")
             measure.SummaryType = summaryType
         End If
         If Not String.IsNullOrWhiteSpace(operation.dateTimeGroupInterval) Then
             Dim dimension = TryCast(dataItem, DashboardCommon.Dimension)
-            If TypeOf dataItem IsNot DashboardCommon.Dimension Then Throw New InvalidOperationException($"Data item `{operation.dataItemFieldName}` is not a dimension and cannot have a date grouping interval.")
+            If TypeOf dataItem IsNot DashboardCommon.Dimension Then Throw New InvalidOperationException($"Data item `{dataItem.UniqueId}` is not a dimension and cannot have a date grouping interval.")
             Dim interval As DashboardCommon.DateTimeGroupInterval
             If Not [Enum].TryParse(operation.dateTimeGroupInterval.Trim(), True, interval) Then Throw New InvalidOperationException($"Unsupported date grouping interval `{operation.dateTimeGroupInterval}`.")
             dimension.DateTimeGroupInterval = interval
@@ -237,7 +237,7 @@ Partial Public Class Visualize
         If operation.topNCount.HasValue Then
             If operation.topNCount.Value >= 0 Then
                 Dim dimension = TryCast(dataItem, DashboardCommon.Dimension)
-                If dimension Is Nothing Then Throw New InvalidOperationException($"Data item `{operation.dataItemFieldName}` is not a dimension and cannot have Top N options.")
+                If dimension Is Nothing Then Throw New InvalidOperationException($"Data item `{dataItem.UniqueId}` is not a dimension and cannot have Top N options.")
                 If operation.topNCount.Value = 0 Then
                     dimension.TopNOptions.Enabled = False
                 Else
