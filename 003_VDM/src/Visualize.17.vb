@@ -222,13 +222,16 @@ Partial Public Class Visualize
                         'use start method which DevExpress mandates
                         DevExpress.Utils.DeserializationSettings.InvokeTrusted(
                         Sub()
-                            ' A load failure is swallowed. VisualizeOpened stays False and the
+                            ' A load failure is logged. VisualizeOpened stays False and the
                             ' code continues with the empty Dashboard.
                             _Dashboard.LoadFromXml(GlobalVars.VDMSettings.AppData & "\TMP" & GlobalVars.ProcessID & ".TXT")
                         End Sub)
                         VisualizeOpened = True
                     Catch ex As Exception
-
+                        GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Error opening Visualize. " & ex.Message, False, "", "Error",
+                                            3316, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
+                    Finally
+                        Kill(GlobalVars.VDMSettings.AppData & "\TMP" & GlobalVars.ProcessID & ".TXT")
                     End Try
 
 
@@ -252,8 +255,6 @@ Partial Public Class Visualize
                     Else
                         _Dashboard = RefreshData(False, False, _Dashboard)
                     End If
-
-                    Kill(GlobalVars.VDMSettings.AppData & "\TMP" & GlobalVars.ProcessID & ".TXT")
 
                 Else
 
