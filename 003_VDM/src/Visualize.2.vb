@@ -180,10 +180,10 @@ Partial Public Class Visualize
         If String.IsNullOrWhiteSpace(operation.parameterName) Then Throw New InvalidOperationException("parameterName is required.")
         Dim parameter = dashboard.Parameters.SingleOrDefault(Function(item) String.Equals(item.Name, operation.parameterName, StringComparison.OrdinalIgnoreCase))
         ' Under Option Compare Text these comparisons ignore case.
-        If operation.operation = "remove_parameter" Then
+        If operation.operation.Trim() = "remove_parameter" Then
             If parameter Is Nothing Then Throw New InvalidOperationException("The parameter does not exist.")
             dashboard.Parameters.Remove(parameter)
-        ElseIf operation.operation = "set_parameter_value" Then
+        ElseIf operation.operation.Trim() = "set_parameter_value" Then
             If parameter Is Nothing Then Throw New InvalidOperationException("The parameter does not exist.")
             ' The type and array rule come from the existing parameter, so a multiselect parameter
             ' accepts a JSON array.
@@ -335,7 +335,7 @@ Partial Public Class Visualize
 "set_range_selection",
 "upsert_parameter",
 "set_parameter_value",
-"remove_parameter"}.Contains(operation.operation, StringComparer.OrdinalIgnoreCase)
+"remove_parameter"}.Contains(If(operation.operation, "").Trim(), StringComparer.OrdinalIgnoreCase)
     End Function
 
     Private Sub VisualizeBridgitInitialState(ByVal sender As Object, ByVal e As DevExpress.DashboardWin.SetInitialDashboardStateEventArgs) Handles DashboardDesigner1.SetInitialDashboardState

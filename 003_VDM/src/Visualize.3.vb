@@ -88,7 +88,7 @@ Partial Public Class Visualize
 
         ' A remove request needs nothing beyond the removal above, but it fails when no rule had
         ' that name.
-        If operation.operation = "remove_format_rule" Then
+        If operation.operation.Trim() = "remove_format_rule" Then
             If existing Is Nothing Then Throw New InvalidOperationException("The format rule does not exist.")
             Return
         End If

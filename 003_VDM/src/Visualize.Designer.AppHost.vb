@@ -195,7 +195,7 @@ Partial Public Class Visualize
             End If
 
             ' Selection and parameter changes restore the recorded initial state.
-            If operations.Any(Function(operation) {"set_filter_selection", "clear_filter_selection", "set_range_selection", "upsert_parameter", "set_parameter_value", "remove_parameter"}.Contains(operation.operation, StringComparer.OrdinalIgnoreCase)) Then RestoreVisualizeInitialState()
+            If operations.Any(Function(operation) {"set_filter_selection", "clear_filter_selection", "set_range_selection", "upsert_parameter", "set_parameter_value", "remove_parameter"}.Contains(If(operation.operation, "").Trim(), StringComparer.OrdinalIgnoreCase)) Then RestoreVisualizeInitialState()
 
             DashboardDesigner1.Refresh()
             ' Pumping messages lets queued UI work run, which is why the transaction and the
