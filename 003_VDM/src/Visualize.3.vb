@@ -80,9 +80,9 @@ Partial Public Class Visualize
         ' Matching uses Option Compare Text, so rule names compare case-insensitively.
         ' SingleOrDefault throws if two rules share a name under that comparison.
         Dim existing As Object = DirectCast(rules, IEnumerable).Cast(Of Object)().SingleOrDefault(Function(candidate) CStr(candidate.GetType().GetProperty("Name").GetValue(candidate)) = operation.ruleName)
-        If existing IsNot Nothing Then
-            ' The old rule is removed before anything new is built. If a later step throws, the
-            ' item is left with neither the old rule nor a new one.
+        If existing IsNot Nothing AndAlso operation.operation.Trim() = "remove_format_rule" Then
+            ' For a remove request the old rule is removed here. Otherwise it stays until its
+            ' replacement is fully built, so a failing later step leaves the old rule in place.
             rules.GetType().GetMethod("Remove", {existing.GetType()}).Invoke(rules, {existing})
         End If
 
@@ -121,6 +121,7 @@ Partial Public Class Visualize
         ' The condition is checked before it is attached, so an incomplete rule is never added.
         If Not condition.IsValid Then Throw New InvalidOperationException("The native format condition is incomplete.")
         ruleType.GetProperty("Condition").SetValue(rule, condition)
+        If existing IsNot Nothing Then rules.GetType().GetMethod("Remove", {existing.GetType()}).Invoke(rules, {existing})
         rules.GetType().GetMethods().First(Function(method) method.Name = "Add" AndAlso method.GetParameters().Length = 1).Invoke(rules, {rule})
     End Sub
 
