@@ -185,13 +185,13 @@ Partial Public Class Visualize
 		Dim targetVisualization As String
 		Dim captureFailure As Exception = Nothing
 		Try
-			targetVisualization = CaptureVisualizeDesignerRenderedEvidence(candidate.PreviewImages, cancellationToken, ownsHost)
+			targetVisualization = Await OnVisualizeDesignerUiAsync(Function() CaptureVisualizeDesignerRenderedEvidence(New List(Of Byte())(), cancellationToken, ownsHost))
 			If targetVisualization Is Nothing Then Return Nothing
 		Catch ex As Exception
 			captureFailure = ex
 		End Try
 		If captureFailure IsNot Nothing Then
-			Await OnVisualizeDesignerUiAsync(Function() RollbackVisualizeDesignerNativeLayoutUndoCheckpointAsync(rollback, ownsHost))
+			Await (Await OnVisualizeDesignerUiAsync(Function() RollbackVisualizeDesignerNativeLayoutUndoCheckpointAsync(rollback, ownsHost)))
 			ExceptionDispatchInfo.Capture(captureFailure).Throw()
 		End If
 		' Rendering runs on the thread pool with a copy of the image list, so appends do not
@@ -229,7 +229,7 @@ Partial Public Class Visualize
 			failure = ex
 		End Try
 		If failure IsNot Nothing Then
-			Await OnVisualizeDesignerUiAsync(Function() RollbackVisualizeDesignerNativeLayoutUndoCheckpointAsync(layoutRollback, ownsHost))
+			Await (Await OnVisualizeDesignerUiAsync(Function() RollbackVisualizeDesignerNativeLayoutUndoCheckpointAsync(layoutRollback, ownsHost)))
 			ExceptionDispatchInfo.Capture(failure).Throw()
 		End If
 		Dim rollback = Await OnVisualizeDesignerUiAsync(Function() NativeBridgitDataRollback.Capture(DashboardDesigner1))
@@ -241,7 +241,7 @@ Partial Public Class Visualize
 			failure = ex
 		End Try
 		If failure IsNot Nothing Then
-			Await OnVisualizeDesignerUiAsync(Function() NativeBridgitDataRollback.RestoreAsync(DashboardDesigner1, rollback))
+			Await (Await OnVisualizeDesignerUiAsync(Function() NativeBridgitDataRollback.RestoreAsync(DashboardDesigner1, rollback)))
 			ExceptionDispatchInfo.Capture(failure).Throw()
 		End If
 		' At the ceiling there is no render, so the candidate carries no images.
@@ -250,16 +250,16 @@ Partial Public Class Visualize
 		End If
 		Dim targetVisualization As String
 		Try
-			targetVisualization = Await OnVisualizeDesignerUiAsync(Function() CaptureVisualizeDesignerRenderedEvidence(Nothing, cancellationToken, ownsHost))
+			targetVisualization = Await OnVisualizeDesignerUiAsync(Function() CaptureVisualizeDesignerRenderedEvidence(New List(Of Byte())(), cancellationToken, ownsHost))
 			If targetVisualization Is Nothing Then
-				Await OnVisualizeDesignerUiAsync(Function() RollbackVisualizeDesignerNativeLayoutUndoCheckpointAsync(layoutRollback, ownsHost))
+				Await (Await OnVisualizeDesignerUiAsync(Function() RollbackVisualizeDesignerNativeLayoutUndoCheckpointAsync(layoutRollback, ownsHost)))
 				Return Nothing
 			End If
 		Catch ex As Exception
 			failure = ex
 		End Try
 		If failure IsNot Nothing Then
-			Await OnVisualizeDesignerUiAsync(Function() RollbackVisualizeDesignerNativeLayoutUndoCheckpointAsync(layoutRollback, ownsHost))
+			Await (Await OnVisualizeDesignerUiAsync(Function() RollbackVisualizeDesignerNativeLayoutUndoCheckpointAsync(layoutRollback, ownsHost)))
 			ExceptionDispatchInfo.Capture(failure).Throw()
 		End If
 		' Ownership is checked last on the UI thread. If the host is not owned, the finished
