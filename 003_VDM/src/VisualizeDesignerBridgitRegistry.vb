@@ -287,8 +287,8 @@ Friend Module VisualizeDesignerBridgitRegistry
         ' A collected or null target evicts the entry and its conversation checkpoint, so stale
         ' chats are cleaned lazily on lookup.
         If Not Hosts.TryGetValue(key, [ref]) OrElse [ref] Is Nothing OrElse Not [ref].TryGetTarget(host) OrElse host Is Nothing Then
-            If [ref] IsNot Nothing Then
-                Hosts.TryRemove(key, [ref])
+            If [ref] IsNot Nothing AndAlso DirectCast(Hosts, System.Collections.Generic.ICollection(Of System.Collections.Generic.KeyValuePair(Of String, WeakReference(Of IVisualizeDesignerBridgitHost)))).Remove(
+                New System.Collections.Generic.KeyValuePair(Of String, WeakReference(Of IVisualizeDesignerBridgitHost))(key, [ref])) Then
                 VisualizeDesignerConversationCheckpointRegistry.Remove(key)
             End If
             Return False
