@@ -377,16 +377,21 @@ Public NotInheritable Class VisualizeDesignerCapabilityCatalog
                 Return False
             End If
 
-            ' Only the final segment is classified; intermediate segments need only a public
-            ' getter.
+            ' The final segment is classified from the manifest; intermediate segments need a
+            ' public getter and must not be excluded.
             If index = segments.Length - 1 Then
-                If ClassifyProperty(propertyInfo).Classification = GenericDeclarativeSupported Then Return True
-                reason = ClassifyProperty(propertyInfo).Reason
+                Dim classified = FindManifestProperty(currentType, propertyInfo)
+                If classified.Classification = GenericDeclarativeSupported Then Return True
+                reason = classified.Reason
                 Return False
             End If
 
             If propertyInfo.GetMethod Is Nothing OrElse Not propertyInfo.GetMethod.IsPublic Then
                 reason = $"nested property `{segments(index)}` is not publicly readable"
+                Return False
+            End If
+            If ClassifyProperty(propertyInfo).Classification = Excluded Then
+                reason = ClassifyProperty(propertyInfo).Reason
                 Return False
             End If
 
@@ -396,6 +401,16 @@ Public NotInheritable Class VisualizeDesignerCapabilityCatalog
         Next
 
         Return True
+    End Function
+
+    Private Function FindManifestProperty(ownerType As Type, propertyInfo As PropertyInfo) As VisualizeDesignerCapabilityMember
+        Dim candidate = ownerType
+        While candidate IsNot Nothing
+            Dim match = _manifest.Members.FirstOrDefault(Function(item) item.MemberKind IsNot Nothing AndAlso item.MemberKind.EndsWith("property", StringComparison.Ordinal) AndAlso String.Equals(item.TypeName, candidate.FullName, StringComparison.Ordinal) AndAlso String.Equals(item.MemberName, propertyInfo.Name, StringComparison.Ordinal))
+            If match IsNot Nothing Then Return match
+            candidate = candidate.BaseType
+        End While
+        Return ClassifyProperty(propertyInfo)
     End Function
 
     ''' <summary>
@@ -441,7 +456,9 @@ Public NotInheritable Class VisualizeDesignerCapabilityCatalog
             ' Text starting with "#" is parsed as an HTML color; anything else is treated as a
             ' color name.
             If value.StartsWith("#", StringComparison.Ordinal) Then Return ColorTranslator.FromHtml(value)
-            Return Color.FromName(value)
+            Dim namedColor = Color.FromName(value)
+            If Not namedColor.IsKnownColor Then Throw New FormatException($"Unknown color name `{value}`.")
+            Return namedColor
         End If
         ' Font, Date, TimeSpan and the converter fallback all use the invariant culture. Date
         ' parsing keeps the kind given by a Z or offset suffix.
@@ -496,7 +513,7 @@ Public NotInheritable Class VisualizeDesignerCapabilityCatalog
                 Dim member = ClassifyProperty(propertyInfo)
                 member.CapabilityId = capabilityId
                 member.TypeName = designType.FullName
-                member.Documentation = ResolveDocumentation(documentation, $"P:{designType.FullName}.{propertyInfo.Name}")
+                member.Documentation = ResolveDocumentation(documentation, $"P:{GetDocumentationTypeName(designType)}.{propertyInfo.Name}")
                 manifest.Members.Add(member)
             Next
 
@@ -526,7 +543,7 @@ Public NotInheritable Class VisualizeDesignerCapabilityCatalog
                     .ValueType = eventInfo.EventHandlerType?.FullName,
                     .Classification = Excluded,
                     .Reason = "event and delegate injection is not exposed to model output",
-                    .Documentation = ResolveDocumentation(documentation, $"E:{designType.FullName}.{eventInfo.Name}")
+                    .Documentation = ResolveDocumentation(documentation, $"E:{GetDocumentationTypeName(designType)}.{eventInfo.Name}")
                 })
             Next
         Next
@@ -876,10 +893,10 @@ Public NotInheritable Class VisualizeDesignerCapabilityCatalog
     ''' otherwise "M:Type.Method(System.String,System.Int32)".
     ''' </summary>
     Private Shared Function BuildMethodDocumentationId(type As Type, methodInfo As MethodInfo) As String
-        If methodInfo.GetParameters().Length = 0 Then Return $"M:{type.FullName}.{methodInfo.Name}"
+        If methodInfo.GetParameters().Length = 0 Then Return $"M:{GetDocumentationTypeName(type)}.{methodInfo.Name}"
 
         Dim parameters = methodInfo.GetParameters().[Select](Function(parameter) GetDocumentationTypeName(parameter.ParameterType))
-        Return $"M:{type.FullName}.{methodInfo.Name}({String.Join(",", parameters)})"
+        Return $"M:{GetDocumentationTypeName(type)}.{methodInfo.Name}({String.Join(",", parameters)})"
     End Function
 
     Private Shared Function GetDocumentationTypeName(valueType As Type) As String
