@@ -17,7 +17,11 @@ Public Class WRConnectionForm
             TxtEncryptedOktaClientSecret.Text = AES.AES_Encrypt(TxtClientSecret.Text, TxtCompanyID.Text & TxtWRLicenseKey.Text)
             TxtEncryptedOktaAPIToken.Text = AES.AES_Encrypt(TxtOktaAPIToken.Text, TxtCompanyID.Text & TxtWRLicenseKey.Text)
         Catch ex As Exception
-
+            TxtEncryptedOktaDomain.Text = String.Empty
+            TxtEncryptedOktaClientID.Text = String.Empty
+            TxtEncryptedOktaClientSecret.Text = String.Empty
+            TxtEncryptedOktaAPIToken.Text = String.Empty
+            MessageBox.Show(ex.Message, "Okta Strings", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
 
     End Sub
