@@ -334,6 +334,8 @@ Module WRServices
         ' With Reset False, Con.client and Con.cookieContainer must already exist. The cookie
         ' lookup after a successful login reads Con.cookieContainer directly.
         If Reset Then
+            If Con.client IsNot Nothing Then Con.client.Dispose()
+            If Con.handler IsNot Nothing Then Con.handler.Dispose()
             Con.cookieContainer = New System.Net.CookieContainer()
             Con.handler = New HttpClientHandler() With {
 .CookieContainer = Con.cookieContainer,
@@ -389,7 +391,7 @@ Module WRServices
             Dim responceCookies = Con.cookieContainer.GetCookies(baseUri)
             ' Returns "MFA" when the token asks for a second factor, and "Success" otherwise. Any
             ' non-success status returns the raw response body instead.
-            If oktaData.MFA Then
+            If oktaData IsNot Nothing AndAlso oktaData.MFA Then
                 Return "MFA"
             Else
                 Return "Success"

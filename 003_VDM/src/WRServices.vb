@@ -427,7 +427,7 @@ Friend Module WRServices
 
             ' The result is "MFA", "Success", or, when the status is not successful, the raw
             ' response body. Callers have to tell these apart by string value.
-            If vdmoToken.MFA = True Then
+            If vdmoToken IsNot Nothing AndAlso vdmoToken.MFA = True Then
                 Return "MFA"
             Else
                 Return "Success"
