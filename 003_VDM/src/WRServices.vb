@@ -378,6 +378,8 @@ Friend Module WRServices
 
         'Opens a cookie contained connection to the WR API
         If Reset = True Then
+            Con.client?.Dispose()
+            Con.handler?.Dispose()
             Con.cookieContainer = New System.Net.CookieContainer()
             Con.handler = New System.Net.Http.HttpClientHandler() With {.CookieContainer = Con.cookieContainer, .UseDefaultCredentials = Con.DConnection.Trusted}
             Con.client = New System.Net.Http.HttpClient(Con.handler)
