@@ -205,7 +205,7 @@ Friend NotInheritable Class ReportBuilderQueryErrorAnalysisService
         ' For example, "Invalid column name 'Qty'." gives "The generated query could not run
         ' against the current connection. Invalid column name 'Qty'."
         Return New ReportBuilderQueryErrorAnalysisResult With {
-            .UserMessage = $"The generated query could not run against the current connection. {friendlyError}",
+            .UserMessage = If(String.IsNullOrWhiteSpace(errorMessage), friendlyError, $"The generated query could not run against the current connection. {friendlyError}"),
             .GuidanceRequest = "Tell me which table, field, join, or filter should be used instead and I will revise the query."
         }
     End Function
