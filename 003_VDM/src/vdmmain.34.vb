@@ -360,9 +360,10 @@ Partial Public Class VDMMain
         Dim iErrorCount As Integer = 0
         Dim CurrentFilter As New DevExpress.XtraGrid.Views.Base.ViewFilter
         Dim PreviousFilter As ViewFilter = CurrentView.ActiveFilter.Clone
+        Dim PreviousSorting As DevExpress.XtraGrid.Columns.GridColumnSortInfo() = CurrentView.SortInfo.Cast(Of DevExpress.XtraGrid.Columns.GridColumnSortInfo)().ToArray()
         ' Row handle ctr is written to DataSource.Rows(ctr), so the filter and sorting are cleared
-        ' first. With either active, handles follow the filtered or sorted order rather than the
-        ' table's row order.
+        ' first and put back at the end. With either active, handles follow the filtered or sorted
+        ' order rather than the table's row order.
         CurrentView.ActiveFilter.Clear()
         CurrentView.ClearSorting()
 
@@ -407,6 +408,8 @@ Partial Public Class VDMMain
             GlobalVars.AddViewError(ex.Message, "AddColumnToTable", "Error applying column data")
             GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.CQVFileName, "Error applying column data. " & ex.Message, False, "AddColumnToTable", "Error", 502, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
         End Try
+        CurrentView.SortInfo.ClearAndAddRange(PreviousSorting)
+        CurrentView.ActiveFilterString = CriteriaOperator.ToString(PreviousFilter.Criteria)
         Return DataSource
     End Function
 
@@ -421,6 +424,7 @@ Partial Public Class VDMMain
 
         Dim CurrentFilter As New DevExpress.XtraGrid.Views.Base.ViewFilter
         Dim PreviousFilter As ViewFilter = CurrentView.ActiveFilter.Clone
+        Dim PreviousSorting As DevExpress.XtraGrid.Columns.GridColumnSortInfo() = CurrentView.SortInfo.Cast(Of DevExpress.XtraGrid.Columns.GridColumnSortInfo)().ToArray()
         CurrentView.ActiveFilter.Clear()
         CurrentView.ClearSorting()
         Dim iErrorCount As Integer = 0
@@ -456,6 +460,8 @@ Partial Public Class VDMMain
             GlobalVars.AddViewError(ex.Message, "UpdateColumnToTable", "Error updating column data")
             GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.CQVFileName, "Error applying column data. " & ex.Message, False, "UpdateColumnToTable", "Error", 504, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
         End Try
+        CurrentView.SortInfo.ClearAndAddRange(PreviousSorting)
+        CurrentView.ActiveFilterString = CriteriaOperator.ToString(PreviousFilter.Criteria)
         Return DataSource
     End Function
 

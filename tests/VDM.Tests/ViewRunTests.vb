@@ -203,6 +203,29 @@ Public Class ViewRunTests
         End Using
     End Sub
 
+    ' A detail expression added to a sorted and filtered grid leaves the grid sorted and filtered as it was.
+    <Fact>
+    Public Sub ADetailExpressionKeepsTheGridsSortAndFilter()
+        Dim result As New DataTable()
+        result.Columns.Add("name") : result.Columns.Add("amount", GetType(Decimal))
+        result.Rows.Add("Ada", 10.5D) : result.Rows.Add("Bob", 5.25D) : result.Rows.Add("Cy", 3D)
+        Main.dvgReportResults.DataSource = result
+        Dim view = CType(Main.dvgReportResults.MainView, DevExpress.XtraGrid.Views.Base.ColumnView)
+        view.PopulateColumns()
+        view.Columns("amount").SortOrder = DevExpress.Data.ColumnSortOrder.Ascending
+        view.ActiveFilterString = "[amount] > 4"
+        GlobalVars.RunInfo.View.EmbededExpressions.Add(New VDMExpression With {.Name = "Twice", .DetailExpression = True, .Expression = "[amount] * 2", .DataType = "System.Decimal"})
+        GlobalVars.ExpressionFields = New ArrayList From {"@VDMEX.Twice"}
+        Try
+            Main.InsertExpressions("Detail", view, result)
+            Assert.Equal("[amount] > 4", view.ActiveFilterString)
+            Assert.Equal({"Bob", "Ada"}, {view.GetRowCellValue(0, "name"), view.GetRowCellValue(1, "name")})
+        Finally
+            GlobalVars.ExpressionFields = New ArrayList()
+            view.ActiveFilterString = "" : view.SortInfo.Clear()
+        End Try
+    End Sub
+
     ' Show Advanced Detail in the home menu puts the statement the view runs into the advanced SQL editor.
     <Fact>
     Public Sub ShowAdvancedDetailShowsTheSqlStatementOfTheView()
