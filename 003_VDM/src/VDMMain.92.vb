@@ -227,7 +227,7 @@ Partial Public Class VDMMain
                             NewField.ItemCollection.Add(NewFieldValue, Nothing, Nothing, Nothing)
                         Else
                             Dim NewFieldValue As VDMField = GlobalVars.ReturnVDMField(ReturnVDMTable(Report, TableStr), ColumnStr)
-                            NewField.ItemCollection.Add(NewFieldValue, Nothing, Nothing, Nothing)
+                            If NewFieldValue IsNot Nothing Then NewField.ItemCollection.Add(NewFieldValue, Nothing, Nothing, Nothing)
                         End If
                     Else
                         If TableStr = "@VDMEX" Then
@@ -275,12 +275,14 @@ Partial Public Class VDMMain
                             NewField.ItemCollection.Add(NewFieldValue, Nothing, Nothing, Nothing)
                         Else
                             NewFieldValue = GlobalVars.ReturnVDMField(ReturnVDMTable(Report, TableStr), ColumnStr)
-                            ' A new VDMField carries the summary ColumnName, so the object
-                            ' returned by ReturnVDMField is left unchanged. Only DataTypeIndex,
-                            ' IsIndex and IsKey are copied over.
-                            Dim NewFieldValue2 As New VDMField With {.DataTypeIndex = NewFieldValue.DataTypeIndex, .FieldName = NewFieldValue.FieldName, .IsIndex = NewFieldValue.IsIndex, .IsKey = NewFieldValue.IsKey}
-                            NewFieldValue2.FieldName = GlobalVars.VDMCSSummaryFieldsName(i).ColumnName
-                            NewField.ItemCollection.Add(NewFieldValue2, Nothing, Nothing, Nothing)
+                            If NewFieldValue IsNot Nothing Then
+                                ' A new VDMField carries the summary ColumnName, so the object
+                                ' returned by ReturnVDMField is left unchanged. Only DataTypeIndex,
+                                ' IsIndex and IsKey are copied over.
+                                Dim NewFieldValue2 As New VDMField With {.DataTypeIndex = NewFieldValue.DataTypeIndex, .FieldName = NewFieldValue.FieldName, .IsIndex = NewFieldValue.IsIndex, .IsKey = NewFieldValue.IsKey}
+                                NewFieldValue2.FieldName = GlobalVars.VDMCSSummaryFieldsName(i).ColumnName
+                                NewField.ItemCollection.Add(NewFieldValue2, Nothing, Nothing, Nothing)
+                            End If
                         End If
                     Else
                         If TableStr = "@VDMEX" Then
@@ -408,7 +410,7 @@ Partial Public Class VDMMain
                                 SelectedLink = ThisLink
                                 HighLight = ThisLink.Type
                                 PanelVoVs.Invalidate()
-                                Exit For
+                                Exit Select
                             Else
                                 'Redraw
                                 SelectedLink = Nothing
