@@ -259,9 +259,10 @@ Partial Public Class VDMMain
 
                 For intView = 0 To CurrentVoVBuilder.VoVJobs.Count - 1
                     ' Must compare against the old name before it is overwritten below. The grid
-                    ' object and the job both get the new path as their name.
+                    ' object, the job and its panel all get the new path as their name.
                     If VoVView.ViewName = CurrentVoVBuilder.VoVJobs(intView).ViewName Then
 
+                        If Me.PanelVoVs.Controls(VoVView.ViewName) IsNot Nothing Then Me.PanelVoVs.Controls(VoVView.ViewName).Name = VoVView.ViewPath
                         VoVView.ViewName = VoVView.ViewPath
                         CurrentVoVBuilder.VoVJobs(intView).ViewName = VoVView.ViewPath
                         Exit For
