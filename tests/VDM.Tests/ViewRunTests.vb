@@ -489,6 +489,30 @@ Public Class ViewRunTests
         Assert.Equal({#1/1/2026#, #1/4/2026#, 3}, table.Rows(0).ItemArray)
     End Sub
 
+    ' A summary view added to a view of views whose summed field is not among its tables' fields:
+    ' its panel still gets the list of the fields that are found.
+    <Fact>
+    Public Sub ASummaryViewSummingAMissingFieldStillGetsItsFieldListInTheViewOfViews()
+        BuildView()
+        Dim view = GlobalVars.RunInfo.View
+        CallMain("ResetTLGroup", True)
+        CallMain("ResetTLSummary", True)
+        Main.TLGrouping.Nodes(0).SetValue(0, "customers.city")
+        Main.TLSummary.Nodes(0).SetValue(0, "orders.total")
+        Main.TLSummary.Nodes(0).SetValue(1, "Sum")
+        Main.TLGrouping.ExportToXml(view.GroupInfo)
+        Main.TLSummary.ExportToXml(view.SummaryInfo)
+        view.ViewName = "SummaryOfMissing"
+        view.VoVViewSettings.Type = "Summary"
+        Try
+            Main.CreateVoVView(view)
+            Dim list = Main.PanelVoVs.Controls("SummaryOfMissing").Controls.OfType(Of Global.ListBox)().Single()
+            Assert.Equal({"city"}, list.ItemCollection.Cast(Of VDMField)().Select(Function(f) f.FieldName).ToArray())
+        Finally
+            Main.PanelVoVs.Controls("SummaryOfMissing").Dispose()
+        End Try
+    End Sub
+
     ''' Runs the built view grouped by city with the sum of the amounts (and another function of
     ''' them when given), until its summary is bound.
     Private Sub RunView(Optional otherFunction As String = "")
