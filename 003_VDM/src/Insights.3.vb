@@ -41,19 +41,23 @@ Partial Public Class Insights
                 ' temporary file. With AppData "C:\Data" and ProcessID 42 the file is
                 ' "C:\Data\TMP42.TXT", and it is deleted right after loading.
                 sw = New StreamWriter((VDMSettings.AppData & "\TMP" & ProcessID & ".TXT"))
-                For pct = 0 To Layout.Count - 1
-                    sw.WriteLine(Layout(pct))
-                Next
-                sw.Close()
-                ViewerLayout = New Dashboard
-                ViewerControl = New DashboardViewer
-                ViewerControl.AllowPrintDashboardItems = True
-                ViewerControl.AllowInspectAggregatedData = True
-                ViewerControl.AllowInspectRawData = True
-                ViewerControl.Dock = DockStyle.Fill
-                ViewerControl.DataSourceOptions.ObjectDataSourceLoadingBehavior = DevExpress.DataAccess.DocumentLoadingBehavior.LoadAsIs
-                ViewerLayout.LoadFromXml((VDMSettings.AppData & "\TMP" & ProcessID & ".TXT"))
-                Kill(VDMSettings.AppData & "\TMP" & ProcessID & ".TXT")
+                Try
+                    For pct = 0 To Layout.Count - 1
+                        sw.WriteLine(Layout(pct))
+                    Next
+                    sw.Close()
+                    ViewerLayout = New Dashboard
+                    ViewerControl = New DashboardViewer
+                    ViewerControl.AllowPrintDashboardItems = True
+                    ViewerControl.AllowInspectAggregatedData = True
+                    ViewerControl.AllowInspectRawData = True
+                    ViewerControl.Dock = DockStyle.Fill
+                    ViewerControl.DataSourceOptions.ObjectDataSourceLoadingBehavior = DevExpress.DataAccess.DocumentLoadingBehavior.LoadAsIs
+                    ViewerLayout.LoadFromXml((VDMSettings.AppData & "\TMP" & ProcessID & ".TXT"))
+                Finally
+                    sw.Close()
+                    Kill(VDMSettings.AppData & "\TMP" & ProcessID & ".TXT")
+                End Try
                 ' Only the "BuildDataset" option, compared case-insensitively under Option Compare
                 ' Text, maps every table by name. Other VoV options use the Detail/Summary
                 ' pairing.

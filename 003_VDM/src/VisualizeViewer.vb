@@ -908,7 +908,7 @@ tbody tr:nth-child(even) td{background:#fafafa;}
         Dim summaries As New List(Of String)
         Dim seenKeys As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
 
-        For Each match As Match In Regex.Matches(xml, "(?is)<(?<name>[\w:.-]+)(?<attrs>[^>]*)>(?<body>.*?)</\k<name>>|<(?<selfName>[\w:.-]+)(?<selfAttrs>[^>]*)/>")
+        For Each match As Match In Regex.Matches(xml, "(?is)(?=<(?<name>[\w:.-]+)(?<attrs>[^>]*)(?<!/)>(?<body>.*?)</\k<name>>)|<(?<selfName>[\w:.-]+)(?<selfAttrs>[^>]*)/>")
             Dim nodeName As String = FirstNonEmpty(match.Groups("name").Value, match.Groups("selfName").Value)
             If String.IsNullOrWhiteSpace(nodeName) Then Continue For
 
@@ -1343,7 +1343,7 @@ tbody tr:nth-child(even) td{background:#fafafa;}
         If chat Is Nothing OrElse IsDisposed OrElse Disposing Then Exit Function
 
         If InvokeRequired Then
-            BeginInvoke(New Action(Sub() AttachStandaloneVisualizeViewerChat(chat, resetConversation)))
+            BeginInvoke(New Action(Async Sub() Await AttachStandaloneVisualizeViewerChatAsync(chat, resetConversation, deferInitialRequest)))
             Exit Function
         End If
         If Not BridgeIt_Form.IsStandaloneContextActive(chat, BridgitChatType.VizViewer, Me) Then Exit Function
@@ -1465,16 +1465,17 @@ tbody tr:nth-child(even) td{background:#fafafa;}
 
             If current.Visualize.Count > 0 Then
                 Dim Tmp As IO.StreamWriter = New IO.StreamWriter(GlobalVars.VDMSettings.AppData & "\TMP" & GlobalVars.ProcessID & ".TXT")
-                For x = 0 To current.Visualize.Count - 1
-                    Tmp.WriteLine(current.Visualize(x))
-                Next
-                Tmp.Close()
-
-                DashboardViewer1.DataSourceOptions.ObjectDataSourceLoadingBehavior = DevExpress.DataAccess.DocumentLoadingBehavior.LoadSafely
-
                 Try
+                    For x = 0 To current.Visualize.Count - 1
+                        Tmp.WriteLine(current.Visualize(x))
+                    Next
+                    Tmp.Close()
+
+                    DashboardViewer1.DataSourceOptions.ObjectDataSourceLoadingBehavior = DevExpress.DataAccess.DocumentLoadingBehavior.LoadSafely
+
                     VDashboard.LoadFromXml(GlobalVars.VDMSettings.AppData & "\TMP" & GlobalVars.ProcessID & ".TXT")
                 Finally
+                    Tmp.Close()
                     Kill(GlobalVars.VDMSettings.AppData & "\TMP" & GlobalVars.ProcessID & ".TXT")
                 End Try
                 VisualizeOpened = True
@@ -1573,16 +1574,17 @@ tbody tr:nth-child(even) td{background:#fafafa;}
 
         If current.Visualize.Count > 0 Then
             Dim Tmp As IO.StreamWriter = New IO.StreamWriter(GlobalVars.VDMSettings.AppData & "\TMP" & GlobalVars.ProcessID & ".TXT")
-            For x = 0 To current.Visualize.Count - 1
-                Tmp.WriteLine(current.Visualize(x))
-            Next
-            Tmp.Close()
-
-            DashboardViewer1.DataSourceOptions.ObjectDataSourceLoadingBehavior = DevExpress.DataAccess.DocumentLoadingBehavior.LoadSafely
-
             Try
+                For x = 0 To current.Visualize.Count - 1
+                    Tmp.WriteLine(current.Visualize(x))
+                Next
+                Tmp.Close()
+
+                DashboardViewer1.DataSourceOptions.ObjectDataSourceLoadingBehavior = DevExpress.DataAccess.DocumentLoadingBehavior.LoadSafely
+
                 VDashboard.LoadFromXml(GlobalVars.VDMSettings.AppData & "\TMP" & GlobalVars.ProcessID & ".TXT")
             Finally
+                Tmp.Close()
                 Kill(GlobalVars.VDMSettings.AppData & "\TMP" & GlobalVars.ProcessID & ".TXT")
             End Try
             VisualizeOpened = True
