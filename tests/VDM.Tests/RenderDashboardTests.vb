@@ -119,6 +119,28 @@ Public Class RenderDashboardTests
         End Using
     End Sub
 
+    ' A dashboard whose source holds a calculated field, open in the Visualize viewer: the construction summary handed to
+    ' Bridgit lists that field (the field nodes sit inside the root element).
+    <Fact>
+    Public Sub TheVisualizeViewersBridgitSummaryListsTheDashboardsCalculatedField()
+        GlobalVars.AppConnections.BindingTableFiltered = Sales()
+        GlobalVars.CQVFileName = Path.Combine(home, "Sales.vdm")
+        GlobalVars.RunInfo.View = New ViewInfo()
+        Dim dashboard As New Dashboard()
+        Dim source As New DashboardObjectDataSource() With {.Name = "Detail", .DataSource = Sales()}
+        source.CalculatedFields.Add(New CalculatedField("Doubled", "[Amount] * 2"))
+        dashboard.DataSources.Add(source)
+        KeepInTheView(dashboard)
+
+        Using viewer As New VisualizeViewer()
+            viewer.Show()
+            Application.DoEvents()
+            Dim context As ReportViewerVoiceContext = Nothing
+            Assert.True(ReportViewerVoiceContextRegistry.TryGet(viewer.BridgitViewerChatId, context))
+            Assert.Contains("Calculated field definitions found: 1" & vbCrLf & "- name=Doubled; expression=[Amount] * 2", Text.Encoding.UTF8.GetString(context.ConstructionArtifactBytes))
+        End Using
+    End Sub
+
     ' The Visualize page's Slide Show Interval and Refresh Interval: the seconds and minutes typed there are those the
     ' viewer's slideshow and refresh wait.
     <Fact>
