@@ -230,20 +230,10 @@ Public Class ViewInfo
             Return Me.m_NumberOfParameterPages
         End Get
         Set(ByVal value As Integer)
-            ' While the stored count exceeds Parameters.Count, an incoming value that exceeds it too
-            ' is ignored and the count drops to Parameters.Count, or to 1 when there are no
-            ' parameters. Example: with 3 pages stored and 2 parameters, setting 5 leaves 2 and
-            ' setting 1 stores 1. Otherwise the value is stored as given, also above
-            ' Parameters.Count, as prompt pages may leave gaps.
-            If Me.m_NumberOfParameterPages > Me.m_Parameters.Count AndAlso value > Me.m_Parameters.Count Then
-                If Me.m_Parameters.Count > 0 Then
-                    Me.m_NumberOfParameterPages = Me.m_Parameters.Count
-                Else
-                    Me.m_NumberOfParameterPages = 1
-                End If
-            Else
-                Me.m_NumberOfParameterPages = value
-            End If
+            ' The value is stored as given, also above Parameters.Count, as prompt pages may leave
+            ' gaps, and also before Parameters is filled. Example: with 2 parameters on pages 1
+            ' and 3, setting 3 stores 3.
+            Me.m_NumberOfParameterPages = value
         End Set
     End Property
     <Browsable(False)>
@@ -252,8 +242,7 @@ Public Class ViewInfo
             Return Me.m_Parameters
         End Get
         Set(ByVal value As List(Of ViewParameter))
-            ' This swaps the list reference without re-checking NumberOfParameterPages, so set
-            ' Parameters before setting the page count if the count should follow the new list.
+            ' This swaps the list reference without re-checking NumberOfParameterPages.
             Me.m_Parameters = value
         End Set
     End Property
