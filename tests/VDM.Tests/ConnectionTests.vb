@@ -420,6 +420,17 @@ Public Class ConnectionTests
         End Using
     End Sub
 
+    ' Prompt pages may leave gaps: with parameters on pages 1 and 3, the page count stays 3 when it is set again, as VDMMain.18 does on each merge.
+    <Fact>
+    Public Sub APageCountAboveTheParameterCountStaysWhenSetAgain()
+        Dim view As New ViewInfo()
+        view.Parameters.Add(New ViewParameter With {.Name = "?Region", .PromptPage = 1})
+        view.Parameters.Add(New ViewParameter With {.Name = "?City", .PromptPage = 3})
+        view.NumberOfParameterPages = 3
+        view.NumberOfParameterPages = 3
+        Assert.Equal(3, view.NumberOfParameterPages)
+    End Sub
+
     ' Import Fields of a command table runs its SELECT and lists the columns; OK writes them to the .vdmct.
     <Fact>
     Public Sub ImportFieldsOfACommandTableListsItsColumnsAndOkSavesThem()
