@@ -334,7 +334,7 @@ Partial Public Class VDMMain
 
             If CanRenameSelectedGrid() Then
                 Dim NewName As String = ""
-                Dim Dlg As New VDMInputBox
+                Using Dlg As New VDMInputBox
                 Dlg.InputQuestion = "Please enter a new name for the grid."
                 Dlg.InputType = "Change Grid Name"
                 Dlg.ShowDialog()
@@ -415,6 +415,7 @@ Partial Public Class VDMMain
 
                     End If
                 End If
+                End Using
 
             End If
             ' ChangesMade runs on every path that gets here, including a cancelled dialog, empty
