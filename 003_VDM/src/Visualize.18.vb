@@ -150,7 +150,7 @@ Partial Public Class Visualize
                         VDashboard.DataSources.Add(summaryDS)
                     End If
                 Else
-                    ' This branch adds both sources without checking for existing ones by name.
+                    ' This branch refreshes sources already named "Detail" or "Summary" and adds missing ones.
                     If rView.VoVSettings.UnionAll Then
 
                         Dim dtSummary As DataTable = AppConnections.BindingTableFiltered.Copy
@@ -167,8 +167,14 @@ Partial Public Class Visualize
                         summaryDS.Name = "Summary"
 
 
-                        VDashboard.DataSources.Add(detailDS)
-                        VDashboard.DataSources.Add(summaryDS)
+                        For Each newDS As DevExpress.DashboardCommon.DashboardObjectDataSource In {detailDS, summaryDS}
+                            Dim existingDS = VDashboard.DataSources.FirstOrDefault(Function(d) d.Name = newDS.Name)
+                            If existingDS Is Nothing Then
+                                VDashboard.DataSources.Add(newDS)
+                            Else
+                                CType(existingDS, DevExpress.DataAccess.ObjectBinding.ObjectDataSource).DataSource = CType(newDS, DevExpress.DataAccess.ObjectBinding.ObjectDataSource).DataSource
+                            End If
+                        Next
                     Else
                         Dim lstDS As New List(Of DevExpress.DashboardCommon.DashboardObjectDataSource)
                         ' With report tables only "Detail" is added. lstDS stays empty, so the
