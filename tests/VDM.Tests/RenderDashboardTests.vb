@@ -201,6 +201,29 @@ Public Class RenderDashboardTests
         End Using
     End Sub
 
+    ' A Union All VoV built as a data set, its dashboard kept in the view and opened again in the designer: the Detail
+    ' source the card is bound to gets the VoV's rows, with no second Detail beside it.
+    <Fact>
+    Public Sub AUnionAllVoVDashboardOpensInTheDesignerWithItsOwnDetailSourceRefreshed()
+        GlobalVars.AppConnections.BindingTableFiltered = Sales()
+        GlobalVars.dtSummaryFiltered = Sales()
+        GlobalVars.CQVFileName = Path.Combine(home, "Sales.vdmv")
+        GlobalVars.RunInfo.View = New ViewInfo() With {.VoVOption = "BuildDataSet"}
+        GlobalVars.RunInfo.View.VoVSettings.UnionAll = True
+        Dim dashboard As New Dashboard()
+        Dim source As New DashboardObjectDataSource() With {.Name = "Detail"}
+        dashboard.DataSources.Add(source)
+        dashboard.Items.Add(New CardDashboardItem() With {.ComponentName = "card1", .DataSource = source})
+        KeepInTheView(dashboard)
+
+        Using designer As New Visualize()
+            designer.Show()
+            Dim shown = designer.DashboardDesigner1.Dashboard
+            Assert.Equal({"Detail", "Summary"}, shown.DataSources.Select(Function(d) d.Name).ToArray())
+            Assert.Equal(4, DirectCast(DirectCast(DirectCast(shown.Items.Single(), CardDashboardItem).DataSource, DashboardObjectDataSource).DataSource, DataTable).Rows.Count)
+        End Using
+    End Sub
+
     ''' The Visualize designer's ribbon shows its Home page with the program's Save (which keeps the dashboard in the view file), and the designer fills the window below it.
     <Fact>
     Public Sub TheVisualizeDesignersSaveStandsOnItsRibbonAndTheDesignerFillsTheWindow()
