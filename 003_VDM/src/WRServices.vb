@@ -378,6 +378,8 @@ Friend Module WRServices
 
         'Opens a cookie contained connection to the WR API
         If Reset = True Then
+            Con.client?.Dispose()
+            Con.handler?.Dispose()
             Con.cookieContainer = New System.Net.CookieContainer()
             Con.handler = New System.Net.Http.HttpClientHandler() With {.CookieContainer = Con.cookieContainer, .UseDefaultCredentials = Con.DConnection.Trusted}
             Con.client = New System.Net.Http.HttpClient(Con.handler)
@@ -427,7 +429,7 @@ Friend Module WRServices
 
             ' The result is "MFA", "Success", or, when the status is not successful, the raw
             ' response body. Callers have to tell these apart by string value.
-            If vdmoToken.MFA = True Then
+            If vdmoToken IsNot Nothing AndAlso vdmoToken.MFA = True Then
                 Return "MFA"
             Else
                 Return "Success"

@@ -119,6 +119,28 @@ Public Class RenderDashboardTests
         End Using
     End Sub
 
+    ' A dashboard whose source holds a calculated field, open in the Visualize viewer: the construction summary handed to
+    ' Bridgit lists that field (the field nodes sit inside the root element).
+    <Fact>
+    Public Sub TheVisualizeViewersBridgitSummaryListsTheDashboardsCalculatedField()
+        GlobalVars.AppConnections.BindingTableFiltered = Sales()
+        GlobalVars.CQVFileName = Path.Combine(home, "Sales.vdm")
+        GlobalVars.RunInfo.View = New ViewInfo()
+        Dim dashboard As New Dashboard()
+        Dim source As New DashboardObjectDataSource() With {.Name = "Detail", .DataSource = Sales()}
+        source.CalculatedFields.Add(New CalculatedField("Doubled", "[Amount] * 2"))
+        dashboard.DataSources.Add(source)
+        KeepInTheView(dashboard)
+
+        Using viewer As New VisualizeViewer()
+            viewer.Show()
+            Application.DoEvents()
+            Dim context As ReportViewerVoiceContext = Nothing
+            Assert.True(ReportViewerVoiceContextRegistry.TryGet(viewer.BridgitViewerChatId, context))
+            Assert.Contains("Calculated field definitions found: 1" & vbCrLf & "- name=Doubled; expression=[Amount] * 2", Text.Encoding.UTF8.GetString(context.ConstructionArtifactBytes))
+        End Using
+    End Sub
+
     ' The Visualize page's Slide Show Interval and Refresh Interval: the seconds and minutes typed there are those the
     ' viewer's slideshow and refresh wait.
     <Fact>
@@ -159,6 +181,46 @@ Public Class RenderDashboardTests
             Assert.Equal("card1", designer.DashboardDesigner1.Dashboard.Items.Single().ComponentName)
             Assert.Equal("Visualize", designer.Text)
             Assert.False(GlobalVars.ViewChangesMade)
+        End Using
+    End Sub
+
+    ' A designer plan on a dashboard with two tab containers puts texts in their tabs: by the tab's name alone, and by
+    ' the container with its tab. Each names one tab, so the plan has no issue.
+    <Fact>
+    Public Sub ADesignerPlanPlacesItemsInTabsOfOneOfTwoTabContainers()
+        Dim dashboard As New Dashboard()
+        For Each name In {"Sales", "Costs"}
+            Dim tabs As New TabContainerDashboardItem() With {.ComponentName = "tabs" & name, .Name = "tabs" & name}
+            tabs.CreateTabPage().Name = name
+            dashboard.Items.Add(tabs)
+        Next
+        Dim steps = {New VisualizeDesignerOperation With {.operation = "add_text", .itemName = "note1", .text = "Hi", .tabName = "Sales"},
+                     New VisualizeDesignerOperation With {.operation = "add_text", .itemName = "note2", .text = "Hi", .containerItemName = "tabsCosts", .tabName = "Costs"}}
+        Using designer As New Visualize()
+            Assert.Empty(DirectCast(GetType(Visualize).GetMethod("ValidateVisualizeDesignerOperations", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(designer, {dashboard, steps}), List(Of String)))
+        End Using
+    End Sub
+
+    ' A Union All VoV built as a data set, its dashboard kept in the view and opened again in the designer: the Detail
+    ' source the card is bound to gets the VoV's rows, with no second Detail beside it.
+    <Fact>
+    Public Sub AUnionAllVoVDashboardOpensInTheDesignerWithItsOwnDetailSourceRefreshed()
+        GlobalVars.AppConnections.BindingTableFiltered = Sales()
+        GlobalVars.dtSummaryFiltered = Sales()
+        GlobalVars.CQVFileName = Path.Combine(home, "Sales.vdmv")
+        GlobalVars.RunInfo.View = New ViewInfo() With {.VoVOption = "BuildDataSet"}
+        GlobalVars.RunInfo.View.VoVSettings.UnionAll = True
+        Dim dashboard As New Dashboard()
+        Dim source As New DashboardObjectDataSource() With {.Name = "Detail"}
+        dashboard.DataSources.Add(source)
+        dashboard.Items.Add(New CardDashboardItem() With {.ComponentName = "card1", .DataSource = source})
+        KeepInTheView(dashboard)
+
+        Using designer As New Visualize()
+            designer.Show()
+            Dim shown = designer.DashboardDesigner1.Dashboard
+            Assert.Equal({"Detail", "Summary"}, shown.DataSources.Select(Function(d) d.Name).ToArray())
+            Assert.Equal(4, DirectCast(DirectCast(DirectCast(shown.Items.Single(), CardDashboardItem).DataSource, DashboardObjectDataSource).DataSource, DataTable).Rows.Count)
         End Using
     End Sub
 

@@ -184,6 +184,48 @@ Public Class ViewRunTests
         Assert.Equal({"name", "amount", "@VDMEX.TaxRate", "@VDMEX.Tax"}, result.Columns.Cast(Of DataColumn)().Select(Function(c) c.ColumnName).ToArray())
     End Sub
 
+    ' Cities linked into customers after orders are joined to them: the statement the knowledge tools take runs on the database.
+    <Fact>
+    Public Sub AKnowledgeQueryWithATableLinkedIntoTheJoinRuns()
+        Dim view = GlobalVars.RunInfo.View
+        For Each table In {"customers", "orders", "cities"}
+            view.ReportTables.Add(New VDMTable With {.TableName = table, .TableAlias = table, .Connection = "RunDB"})
+        Next
+        view.ReportFields.Add(New ReportField With {.Table = "customers", .Field = "name", .Type = "Data Field", .Connection = "RunDB"})
+        view.ReportTables(1).Links.Add(New VDMTableLink With {.SourceTable = "orders", .SourceField = "customer_id", .DestinationTable = "customers", .DestinationField = "id", .Type = "Left"})
+        view.ReportTables(2).Links.Add(New VDMTableLink With {.SourceTable = "cities", .SourceField = "name", .DestinationTable = "customers", .DestinationField = "city", .Type = "Right"})
+        view.VDMSourceTables.Add(view.ReportTables(1)) : view.VDMSourceTables.Add(view.ReportTables(2))
+
+        Using con As New MySql.Data.MySqlClient.MySqlConnection($"Server={MariaDb.Server};Uid={MariaDb.User};Pwd={MariaDb.Password};Database=vdm_viewrun"), cmd = con.CreateCommand()
+            con.Open()
+            cmd.CommandText = "SELECT COUNT(*) FROM (" & VdmKnowledgeViewHelper.BuildCurrentViewQueryText(view, "RunDB") & ") q"
+            Assert.Equal(12L, CLng(cmd.ExecuteScalar()))
+        End Using
+    End Sub
+
+    ' A detail expression added to a sorted and filtered grid leaves the grid sorted and filtered as it was.
+    <Fact>
+    Public Sub ADetailExpressionKeepsTheGridsSortAndFilter()
+        Dim result As New DataTable()
+        result.Columns.Add("name") : result.Columns.Add("amount", GetType(Decimal))
+        result.Rows.Add("Ada", 10.5D) : result.Rows.Add("Bob", 5.25D) : result.Rows.Add("Cy", 3D)
+        Main.dvgReportResults.DataSource = result
+        Dim view = CType(Main.dvgReportResults.MainView, DevExpress.XtraGrid.Views.Base.ColumnView)
+        view.PopulateColumns()
+        view.Columns("amount").SortOrder = DevExpress.Data.ColumnSortOrder.Ascending
+        view.ActiveFilterString = "[amount] > 4"
+        GlobalVars.RunInfo.View.EmbededExpressions.Add(New VDMExpression With {.Name = "Twice", .DetailExpression = True, .Expression = "[amount] * 2", .DataType = "System.Decimal"})
+        GlobalVars.ExpressionFields = New ArrayList From {"@VDMEX.Twice"}
+        Try
+            Main.InsertExpressions("Detail", view, result)
+            Assert.Equal("[amount] > 4", view.ActiveFilterString)
+            Assert.Equal({"Bob", "Ada"}, {view.GetRowCellValue(0, "name"), view.GetRowCellValue(1, "name")})
+        Finally
+            GlobalVars.ExpressionFields = New ArrayList()
+            view.ActiveFilterString = "" : view.SortInfo.Clear()
+        End Try
+    End Sub
+
     ' Show Advanced Detail in the home menu puts the statement the view runs into the advanced SQL editor.
     <Fact>
     Public Sub ShowAdvancedDetailShowsTheSqlStatementOfTheView()
@@ -212,6 +254,28 @@ Public Class ViewRunTests
         CallMain("LstReportFields_DragDrop", Main.lstReportFields, New DragEventArgs(New DataObject(DataFormats.Text, "0"), 0, onScreen.X, onScreen.Y, DragDropEffects.Move, DragDropEffects.Move))
 
         Assert.Equal({"customers.name", "customers.city", "orders.amount"}, GlobalVars.RunInfo.View.ReportFields.Select(Function(f) f.Value()).ToArray())
+    End Sub
+
+    ' A person drops a cube's Dimensions node onto the empty Measures list, which adds nothing, then a measure of another cube.
+    <Fact>
+    Public Sub AMeasureIsTakenAfterADropOntoTheMeasuresThatAddedNothing()
+        Main.TLMeasures.Nodes.Clear() ' the window is shared: the list as a new view has it
+        Dim cube = Function(name As String)
+                       Dim tree As New DevExpress.XtraTreeList.TreeList()
+                       tree.Columns.Add().Visible = True
+                       Dim root = tree.AppendNode({name}, -1)
+                       tree.AppendNode({"Dimensions"}, root.Id)
+                       Return tree.AppendNode({"Sales"}, tree.AppendNode({"Measures"}, root.Id).Id)
+                   End Function
+        Dim drop = Sub(node As DevExpress.XtraTreeList.Nodes.TreeListNode) CallMain("TLMeasures_DragDrop", Main.TLMeasures, New DragEventArgs(New DataObject(GetType(DevExpress.XtraTreeList.Nodes.TreeListNode).FullName, node), 0, 0, 0, DragDropEffects.Copy, DragDropEffects.Copy))
+        Using closing As New Windows.Forms.Timer With {.Interval = 100, .Enabled = True} ' a "Cannot mix cubes" box is closed
+            AddHandler closing.Tick, Sub() Windows.Forms.Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(x) x.Visible AndAlso x.GetType().Name = "MessageBoxForm")?.Close()
+            drop(cube("CubeA").ParentNode.ParentNode.Nodes(0))
+            drop(cube("CubeB"))
+        End Using
+
+        Assert.Equal("CubeB", GlobalVars.RunInfo.ReturnView().MDXCube)
+        Assert.Equal(1, Main.TLMeasures.Nodes.Count)
     End Sub
 
     ''' The editors the focused row of a Filter, Sort, Group And Sum list shows over its cells, once its last row is clicked.
@@ -381,6 +445,29 @@ Public Class ViewRunTests
         Assert.Equal("?City?", Main.TLFilter.Nodes(0).GetValue(2))
     End Sub
 
+    ' A person saves a parameter of the view to a library whose file cannot be read: a message tells them it was not saved.
+    <Fact>
+    Public Sub SavingAParameterToAnUnreadableLibraryTellsThePerson()
+        GlobalVars.VDMSettings.DefaultParametersDirectory = configHome
+        File.WriteAllText(Path.Combine(configHome, "parameter-library.json"), "{")
+        GlobalVars.RunInfo.View.Parameters.Add(New ViewParameter With {.Name = "?City?"})
+        Main.ViewParameterListbox.Items.Clear()
+        Main.ViewParameterListbox.Items.Add("City")
+        Main.ViewParameterListbox.SelectedIndex = 0
+        Dim caption As String = Nothing
+        Using closing As New Windows.Forms.Timer With {.Interval = 100, .Enabled = True}
+            AddHandler closing.Tick, Sub()
+                                         Dim box = Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form)().FirstOrDefault(Function(x) x.Visible AndAlso x.GetType().Name = "MessageBoxForm")
+                                         If box Is Nothing Then Return
+                                         closing.Stop()
+                                         caption = box.Text
+                                         box.Close()
+                                     End Sub
+            CallMain("AddSelectedViewParameterToParameterLibrary")
+        End Using
+        Assert.Equal("Parameter Library", caption)
+    End Sub
+
     ' A view of views pass with a DATEDIFF formula field among its fields: the days go into the
     ' formula's own new column, and the column at the field's position keeps its dates.
     <Fact>
@@ -400,6 +487,30 @@ Public Class ViewRunTests
         End Try
 
         Assert.Equal({#1/1/2026#, #1/4/2026#, 3}, table.Rows(0).ItemArray)
+    End Sub
+
+    ' A summary view added to a view of views whose summed field is not among its tables' fields:
+    ' its panel still gets the list of the fields that are found.
+    <Fact>
+    Public Sub ASummaryViewSummingAMissingFieldStillGetsItsFieldListInTheViewOfViews()
+        BuildView()
+        Dim view = GlobalVars.RunInfo.View
+        CallMain("ResetTLGroup", True)
+        CallMain("ResetTLSummary", True)
+        Main.TLGrouping.Nodes(0).SetValue(0, "customers.city")
+        Main.TLSummary.Nodes(0).SetValue(0, "orders.total")
+        Main.TLSummary.Nodes(0).SetValue(1, "Sum")
+        Main.TLGrouping.ExportToXml(view.GroupInfo)
+        Main.TLSummary.ExportToXml(view.SummaryInfo)
+        view.ViewName = "SummaryOfMissing"
+        view.VoVViewSettings.Type = "Summary"
+        Try
+            Main.CreateVoVView(view)
+            Dim list = Main.PanelVoVs.Controls("SummaryOfMissing").Controls.OfType(Of Global.ListBox)().Single()
+            Assert.Equal({"city"}, list.ItemCollection.Cast(Of VDMField)().Select(Function(f) f.FieldName).ToArray())
+        Finally
+            Main.PanelVoVs.Controls("SummaryOfMissing").Dispose()
+        End Try
     End Sub
 
     ''' Runs the built view grouped by city with the sum of the amounts (and another function of
