@@ -80,16 +80,12 @@ Partial Public Class Visualize
         ' Matching uses Option Compare Text, so rule names compare case-insensitively.
         ' SingleOrDefault throws if two rules share a name under that comparison.
         Dim existing As Object = DirectCast(rules, IEnumerable).Cast(Of Object)().SingleOrDefault(Function(candidate) CStr(candidate.GetType().GetProperty("Name").GetValue(candidate)) = operation.ruleName)
-        If existing IsNot Nothing AndAlso operation.operation.Trim() = "remove_format_rule" Then
-            ' For a remove request the old rule is removed here. Otherwise it stays until its
-            ' replacement is fully built, so a failing later step leaves the old rule in place.
-            rules.GetType().GetMethod("Remove", {existing.GetType()}).Invoke(rules, {existing})
-        End If
-
-        ' A remove request needs nothing beyond the removal above, but it fails when no rule had
-        ' that name.
+        ' A remove request removes the rule here and fails when no rule had that name. Otherwise
+        ' the old rule stays until its replacement is fully built, so a failing later step leaves
+        ' it in place.
         If operation.operation.Trim() = "remove_format_rule" Then
             If existing Is Nothing Then Throw New InvalidOperationException("The format rule does not exist.")
+            rules.GetType().GetMethod("Remove", {existing.GetType()}).Invoke(rules, {existing})
             Return
         End If
 

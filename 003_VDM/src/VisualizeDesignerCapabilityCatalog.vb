@@ -390,8 +390,9 @@ Public NotInheritable Class VisualizeDesignerCapabilityCatalog
                 reason = $"nested property `{segments(index)}` is not publicly readable"
                 Return False
             End If
-            If ClassifyProperty(propertyInfo).Classification = Excluded Then
-                reason = ClassifyProperty(propertyInfo).Reason
+            Dim stepClassified = ClassifyProperty(propertyInfo)
+            If stepClassified.Classification = Excluded Then
+                reason = stepClassified.Reason
                 Return False
             End If
 
