@@ -70,7 +70,7 @@ Friend NotInheritable Class ReportBuilderWorkflowTurnEnvelope
     ''' </summary>
     Public Property LatestVisibleResultAvailable As Boolean
 
-    ' Phase 2 boundary metadata.
+    ' Boundary metadata of the turn.
     ' HandoffKind identifies how this turn reached its current target and is
     ' only meaningful when present; empty string means no explicit handoff kind.
     ' RunTarget identifies where the active work should execute.

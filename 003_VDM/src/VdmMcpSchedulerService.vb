@@ -7,7 +7,7 @@ Imports ModelContextProtocol
 ''' <summary>
 ''' Implements saved scheduler job/view/execution authoring for MCP: native discovery, type-aware drafts, validation and saves.
 ''' </summary>
-''' <remarks>M1 deliberately does not execute, schedule or create calendar activations.</remarks>
+''' <remarks>This service deliberately does not execute, schedule or create calendar activations.</remarks>
 Friend NotInheritable Class VdmMcpSchedulerService
     Private ReadOnly session As VdmMcpRuntimeConfiguration
     Private ReadOnly catalog As VdmMcpSchedulerCatalog
