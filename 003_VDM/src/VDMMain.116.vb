@@ -244,7 +244,7 @@ Partial Public Class VDMMain
             If GlobalVars.VDMSettings.MultipleDatabase Then
                 newTable.Connection = GlobalVars.AppConnections.SelectedConnection
             End If
-            SeTvDMTablePrefix(newTable)
+            SetVDMTablePrefix(newTable)
 
             ' A "Database Files" connection is created on first use when none is selected, and the
             ' file details for this table are attached to it.

@@ -59,7 +59,7 @@ Partial Public Class VDMMain
                 T2.Connection = AppConnections.SelectedConnection
             End If
 
-            SeTvDMTablePrefix(T2)
+            SetVDMTablePrefix(T2)
             ' A table already in the view is not added twice, but the field-adding block below
             ' still runs.
             If CheckIfTableExists(T2) = False Then
@@ -214,7 +214,7 @@ Partial Public Class VDMMain
                 T2.Connection = AppConnections.SelectedConnection
             End If
 
-            SeTvDMTablePrefix(T2)
+            SetVDMTablePrefix(T2)
             ' An existing table is reused; only its fields are added again.
             If CheckIfTableExists(T2) = False Then
 
@@ -298,7 +298,7 @@ Partial Public Class VDMMain
                 T2.Connection = AppConnections.SelectedConnection
             End If
 
-            SeTvDMTablePrefix(T2)
+            SetVDMTablePrefix(T2)
             If CheckIfTableExists(T2) = False Then
 
                 ReserveNewLinkingTableBounds(T2)
@@ -426,7 +426,7 @@ Partial Public Class VDMMain
                 ' No connection is set on this table here, unlike the drag methods.
                 Dim T2 As New VDMTable
                 T2.TableName = TableName
-                SeTvDMTablePrefix(T2)
+                SetVDMTablePrefix(T2)
 
                 ' CheckIfTableExists is called with i = 0, 1, 2, and so on; the loop ends only
                 ' when it returns True.

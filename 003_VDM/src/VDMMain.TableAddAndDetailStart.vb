@@ -333,7 +333,7 @@ Partial Public Class VDMMain
     ''' and alias "Sales". "Db.dbo.Sales" gives prefix "Db.dbo" and alias "Sales". Four or more
     ''' parts leave the prefix and alias unchanged.
     ''' </summary>
-    Private Sub SeTvDMTablePrefix(ByVal Table As VDMTable)
+    Private Sub SetVDMTablePrefix(ByVal Table As VDMTable)
         ''Sets the prefix and alias table for the table name / connection
         Table.TableName = IdentifierLookupName(Table.TableName)
         If Table.TableName.Contains(".") Then ''If table has a prefix
