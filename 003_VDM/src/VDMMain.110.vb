@@ -365,7 +365,7 @@ Partial Public Class VDMMain
                 End If
                 ApplyBestFitAllOnTableSelection(True, completedData.Tables.Count > 1)
             End If
-            SetAstrics()
+            SetAsterisks()
             ShowDetailsTabForLoadedData()
         End If
         completedResults.Dispose()

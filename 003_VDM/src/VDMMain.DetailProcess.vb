@@ -243,7 +243,7 @@ Partial Public Class VDMMain
         GlobalVars.ViewSearched = True
         BindViewErrors()
         ProcessTotalsUpdate()
-        SetAstrics()
+        SetAsterisks()
         If GlobalVars.RunInfo.View.Visualize.Count > 0 Then
             ' The Visualize ribbon shows only when the view defines at least one visualization.
             VisualizeCategory.Visible = True

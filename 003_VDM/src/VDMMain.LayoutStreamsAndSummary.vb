@@ -15,7 +15,7 @@ Partial Public Class VDMMain
     ''' the search controls and stops the search timers. Each caption sits in its own Try, so an
     ''' error in one does not stop the later captions or the control reset.
     ''' </summary>
-    Private Sub SetAstrics()
+    Private Sub SetAsterisks()
         'change form text
         Try
             'Add astrics to Detail caption if data in detail grid
