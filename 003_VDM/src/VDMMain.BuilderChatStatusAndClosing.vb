@@ -526,7 +526,7 @@ Partial Public Class VDMMain
         End Try
     End Sub
 
-    Private Sub AdjusFSGSSplitters()
+    Private Sub AdjustFSGSSplitters()
     End Sub
 
     Sub InitializeRicheditFilter()
