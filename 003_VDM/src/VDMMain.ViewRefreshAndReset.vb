@@ -249,7 +249,7 @@ Partial Public Class VDMMain
         End If
     End Function
 
-    Private Sub ResetTooLstripMenuItem_Click(sender As Object, e As EventArgs) Handles ResetToolStripMenuItem.ItemClick
+    Private Sub ResetToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles ResetToolStripMenuItem.ItemClick
 
         ' The event is logged only when the chat control's Tag holds a non-empty string.
         Dim bridgitChatId As String = If(TryCast(TryCast(builderAiChat, Control)?.Tag, String), "")
