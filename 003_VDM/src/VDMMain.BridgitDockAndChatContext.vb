@@ -177,7 +177,7 @@ Partial Public Class VDMMain
             ' attached.
             suppressBuilderChatFocusUntilDockShown = False
             HideStandaloneBridgitDock(savePreference:=False)
-            ActiveBridgitChatContextRegistry.Clear(BridgitChatType.ReportBuilder, TryCast(DirectCast(chat, Control).Tag, String))
+            ActiveBridgitChatContextRegistry.Clear(BridgitChatType.ReportBuilder, TryCast(chat.Tag, String))
             builderAiChat = Nothing
             builderChatHostedInStandalone = False
             Return
@@ -223,7 +223,7 @@ Partial Public Class VDMMain
         If chat Is Nothing OrElse ReferenceEquals(builderAiChat, chat) Then
             ' Captured before builderAiChat is cleared, because the registries are keyed by this
             ' id.
-            Dim clearedChatId As String = TryCast(If(builderAiChat Is Nothing, Nothing, DirectCast(builderAiChat, Control).Tag), String)
+            Dim clearedChatId As String = TryCast(If(builderAiChat Is Nothing, Nothing, builderAiChat.Tag), String)
             ActiveBridgitChatContextRegistry.Clear(BridgitChatType.ReportBuilder, clearedChatId)
             ReportBuilderVoiceWorkflowDispatchRegistry.Remove(clearedChatId)
             builderChatHostedInStandalone = False
@@ -241,7 +241,7 @@ Partial Public Class VDMMain
             builderAiChat.LoadMessages(Array.Empty(Of BlazorChatMessage)())
             builderChatSeededChatId = ""
             builderChatSeededPrompt = ""
-            DirectCast(builderAiChat, Control).Tag = Nothing
+            builderAiChat.Tag = Nothing
             UpdateBuilderChatAutomationStatus("")
         End If
 
@@ -317,7 +317,7 @@ Partial Public Class VDMMain
         End If
 
         Dim currentChatId As String = BuildBuilderChatId()
-        Dim boundChatId As String = TryCast((TryCast(builderAiChat, Control)).Tag, String)
+        Dim boundChatId As String = TryCast(builderAiChat.Tag, String)
         ' A placement-only refresh (dock shown or pinned) returns True without rebuilding when the
         ' chat is already bound to the current id and its registered context is on the selected
         ' connection, compared case-insensitively. Conversation and workflow state are left as
@@ -373,7 +373,7 @@ Partial Public Class VDMMain
     Private Sub ResetBuilderChatVoiceBoundaryForCurrentContext(reason As String)
 
         If builderAiChat Is Nothing OrElse IsDisposed OrElse Disposing Then Return
-        Dim chatId As String = TryCast((TryCast(builderAiChat, Control)).Tag, String)
+        Dim chatId As String = TryCast(builderAiChat.Tag, String)
         ResetBuilderChatVoiceBoundaryForCurrentContextAsync(chatId, reason)
 
     End Sub
@@ -394,7 +394,7 @@ Partial Public Class VDMMain
                                                    restored As Boolean,
                                                    reset As Boolean)
 
-        Dim chatId As String = TryCast((TryCast(builderAiChat, Control)).Tag, String)
+        Dim chatId As String = TryCast(builderAiChat.Tag, String)
         Dim boundContext As BuilderChatContext = Nothing
         If Not BuilderChatContextRegistry.TryGet(chatId, boundContext) OrElse boundContext Is Nothing Then Return
 
@@ -436,7 +436,7 @@ Partial Public Class VDMMain
         End If
 
         ' Tag holds the bound chat id. Other methods compare against it to detect a stale binding.
-        DirectCast(builderAiChat, Control).Tag = chatId
+        builderAiChat.Tag = chatId
 
         ' The system prompt is rebuilt on every registration rather than kept from an earlier one.
         Dim reportBuilderPrompt As String = SafeBuildReportBuilderSystemPrompt(Nothing)
@@ -493,7 +493,7 @@ Partial Public Class VDMMain
 
         If builderAiChat Is Nothing Then Return
 
-        Dim chatId As String = TryCast((TryCast(builderAiChat, Control)).Tag, String)
+        Dim chatId As String = TryCast(builderAiChat.Tag, String)
         If String.IsNullOrWhiteSpace(chatId) Then Return
 
         Dim existingContext As BuilderChatContext = Nothing
