@@ -14,7 +14,7 @@ Partial Public Class VDMMain
     ''' and remembers the formatting if the column is bound. Errors during renaming are logged with relevant metadata.
     ''' </remarks>
 
-    Private Sub SummaryChangeColumnNameTooLstripMenuItem_Click(sender As Object, e As EventArgs) Handles SummaryChangeColumnNameToolStripMenuItem.ItemClick
+    Private Sub SummaryChangeColumnNameToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles SummaryChangeColumnNameToolStripMenuItem.ItemClick
         Try
             Dim sInputString As String = ""
             Dim iBox As New VDMInputBox
@@ -52,7 +52,7 @@ Partial Public Class VDMMain
     ''' This method sets the visibility of the selected column to False in the report results grid,
     ''' and adds the column to the hidden columns of the current view.
     ''' </remarks>
-    Private Sub HideColumnTooLstripMenuItem_Click(sender As Object, e As EventArgs) Handles HideColumnToolStripMenuItem.ItemClick
+    Private Sub HideColumnToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles HideColumnToolStripMenuItem.ItemClick
         Try
             GlobalVars.DvgReportResultsColumnView = CType(dvgReportResults.MainView, DevExpress.XtraGrid.Views.Base.ColumnView)
             GlobalVars.DvgReportResultsColumnView.Columns(SelectedColumnName).Visible = False
@@ -145,7 +145,7 @@ Partial Public Class VDMMain
     ''' </summary>
     ''' <param name="sender">The source of the event.</param>
     ''' <param name="e">The event data.</param>
-    Private Sub AddEqualSpeedFilterTooLstripMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs) Handles AddEqualSpeedFilterToolStripMenuItem.ItemClick
+    Private Sub AddEqualSpeedFilterToolStripMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs) Handles AddEqualSpeedFilterToolStripMenuItem.ItemClick
         Dim LstIndex As Integer
         Try
             ' In Visual Basic, comparing a string with Nothing by <> treats Nothing and an empty
@@ -210,7 +210,7 @@ Partial Public Class VDMMain
     ''' </summary>
     ''' <param name="sender">The source of the event.</param>
     ''' <param name="e">The event data.</param>
-    Private Sub AddNotEqualSpeedFilterTooLstripMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs) Handles AddNotEqualSpeedFilterToolStripMenuItem.ItemClick
+    Private Sub AddNotEqualSpeedFilterToolStripMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs) Handles AddNotEqualSpeedFilterToolStripMenuItem.ItemClick
         Dim LstIndex As Integer
         Try
             If SelectedColumnName <> Nothing Then

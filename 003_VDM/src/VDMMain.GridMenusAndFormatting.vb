@@ -101,7 +101,7 @@ Partial Public Class VDMMain
 
 #Region "VDM Options"
 
-    Private Sub AutoUpdateTooLstripMenuItem_Click(sender As Object, e As EventArgs) Handles AutoUpdateToolStripMenuItem.ItemClick
+    Private Sub AutoUpdateToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles AutoUpdateToolStripMenuItem.ItemClick
         Try
             GlobalVars.Usage.Updated += 1
             GetApplicationCount()
@@ -166,10 +166,10 @@ Partial Public Class VDMMain
         End Try
     End Sub
 
-    Private Sub CUCrosswalkTooLstripMenuItem_Click(sender As Object, e As EventArgs) Handles CUCrosswalkToolStripMenuItem.ItemClick
+    Private Sub CUCrosswalkToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles CUCrosswalkToolStripMenuItem.ItemClick
     End Sub
 
-    Private Sub ValidateMasterDeskListTooLstripMenuItem_Click(sender As Object, e As EventArgs) Handles ValidateMasterDeskListToolStripMenuItem.ItemClick
+    Private Sub ValidateMasterDeskListToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles ValidateMasterDeskListToolStripMenuItem.ItemClick
         Dim MissingCFTable As New DataTable
         Dim TableNames As New ArrayList
         Dim Counter As Integer
@@ -445,7 +445,7 @@ Partial Public Class VDMMain
 #End Region
 
 #Region "DVG Report Results Right-Click Text Options"
-    Private Sub DateOption5TooLstripMenuItem_Click(sender As Object, e As EventArgs) Handles DateOption5ToolStripMenuItem.ItemClick
+    Private Sub DateOption5ToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles DateOption5ToolStripMenuItem.ItemClick
         Try
             GlobalVars.DvgReportResultsColumnView = dvgReportResults.MainView
             ' The column is looked up by the FieldName from the last grid click, so that column
@@ -467,7 +467,7 @@ Partial Public Class VDMMain
 #End Region
 
 #Region "DVG Summary Right-Click Options"
-    Private Sub SummaryDateOption5TooLstripMenuItem_Click(sender As Object, e As EventArgs) Handles SummaryDateOption5ToolStripMenuItem.ItemClick
+    Private Sub SummaryDateOption5ToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles SummaryDateOption5ToolStripMenuItem.ItemClick
         Try
 
             GlobalVars.DvgSummaryView = dvgSummary.MainView
@@ -484,7 +484,7 @@ Partial Public Class VDMMain
 
     End Sub
 
-    Private Sub SummaryAlignCenterTooLstripMenuItem_Click(sender As Object, e As EventArgs) Handles SummaryAlignCenterToolStripMenuItem.ItemClick
+    Private Sub SummaryAlignCenterToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles SummaryAlignCenterToolStripMenuItem.ItemClick
         'need error handling here because the grid pretty much has to have values.
         Try
             ' Unlike the date handler, this does not reassign GlobalVars.DvgSummaryView from
@@ -496,7 +496,7 @@ Partial Public Class VDMMain
         End Try
     End Sub
 
-    Private Sub DetailsChangeColumnNameTooLstripMenuItem_Click(sender As Object, e As EventArgs) Handles DetailsChangeColumnNameToolStripMenuItem.ItemClick
+    Private Sub DetailsChangeColumnNameToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles DetailsChangeColumnNameToolStripMenuItem.ItemClick
         Try
             Dim Name As String = ""
             Dim form As VDMInputBox = New VDMInputBox

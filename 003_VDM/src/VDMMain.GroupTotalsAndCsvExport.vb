@@ -394,7 +394,7 @@ Partial Public Class VDMMain
     End Sub
 
 
-    Private Sub RecentTooLstripMenuItem_ListItemClick(sender As Object, e As DevExpress.XtraBars.ListItemClickEventArgs) Handles RecentToolStripMenuItem.ListItemClick
+    Private Sub RecentToolStripMenuItem_ListItemClick(sender As Object, e As DevExpress.XtraBars.ListItemClickEventArgs) Handles RecentToolStripMenuItem.ListItemClick
         If AppConnections.Connections.Count = 0 Then
             XtraMessageBox.Show("Please select a connection before opening a view.")
             Return

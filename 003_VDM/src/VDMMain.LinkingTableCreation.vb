@@ -621,7 +621,7 @@ Partial Public Class VDMMain
         txtExportImage.Text = ofdExportImage.FileName
     End Sub
 
-    Private Sub SummaryOnlyViewTooLstripMenuItem_Click(sender As Object, e As EventArgs) Handles SummaryOnlyViewToolStripMenuItem.ItemClick
+    Private Sub SummaryOnlyViewToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles SummaryOnlyViewToolStripMenuItem.ItemClick
 
         ' Turning summary-only on forces client-side grouping off in the check box, the settings
         ' and the view. Turning it off leaves grouping as it is.
@@ -641,7 +641,7 @@ Partial Public Class VDMMain
         TLFilter.Enabled = False
     End Sub
 
-    Private Sub StandardFilterTooLstripMenuItem_Click(sender As Object, e As EventArgs) Handles StandardFilterToolStripMenuItem.ItemClick
+    Private Sub StandardFilterToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles StandardFilterToolStripMenuItem.ItemClick
 
         chkAdvFiltering.Checked = False
         NavPageFSGS.PerformLayout()

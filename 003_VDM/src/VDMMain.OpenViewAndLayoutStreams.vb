@@ -509,21 +509,21 @@ Partial Public Class VDMMain
     ''' unchecking leaves the last option in place. ReturnView applies it to the VoV when one is
     ''' open.
     ''' </summary>
-    Private Sub SelfpayTooLstripMenuItem_Click(sender As Object, e As EventArgs) Handles SelfpayToolStripMenuItem.ItemClick
+    Private Sub SelfpayToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles SelfpayToolStripMenuItem.ItemClick
         If SelfpayToolStripMenuItem.Checked = True Then
             InsuranceToolStripMenuItem.Checked = False
             BothToolStripMenuItem.Checked = False
             GlobalVars.RunInfo.ReturnView.ManageMedOption = "Selfpay"
         End If
     End Sub
-    Private Sub InsuranceTooLstripMenuItem_Click(sender As Object, e As EventArgs) Handles InsuranceToolStripMenuItem.ItemClick
+    Private Sub InsuranceToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles InsuranceToolStripMenuItem.ItemClick
         If InsuranceToolStripMenuItem.Checked = True Then
             SelfpayToolStripMenuItem.Checked = False
             BothToolStripMenuItem.Checked = False
             GlobalVars.RunInfo.ReturnView.ManageMedOption = "Insurance"
         End If
     End Sub
-    Private Sub BothTooLstripMenuItem_Click(sender As Object, e As EventArgs) Handles BothToolStripMenuItem.ItemClick
+    Private Sub BothToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles BothToolStripMenuItem.ItemClick
         If BothToolStripMenuItem.Checked = True Then
             SelfpayToolStripMenuItem.Checked = False
             InsuranceToolStripMenuItem.Checked = False
@@ -534,7 +534,7 @@ Partial Public Class VDMMain
     ''' Implied AND and advanced filtering are kept opposite. The choice is written to the options
     ''' file either way.
     ''' </summary>
-    Private Sub ImpliedANDTooLstripMenuItem_Click(sender As Object, e As EventArgs) Handles ImpliedANDToolStripMenuItem.ItemClick
+    Private Sub ImpliedANDToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles ImpliedANDToolStripMenuItem.ItemClick
         If ImpliedANDToolStripMenuItem.Checked Then
             GlobalVars.VDMSettings.ImpliedandOption = True
             GlobalVars.RunInfo.View.AdvancedFilteringOption = False
@@ -548,7 +548,7 @@ Partial Public Class VDMMain
     End Sub
 #End Region
 
-    Private Sub RegisterVDMTooLstripMenuItem_Click(sender As Object, e As EventArgs) Handles RegisterVDMToolStripMenuItem.ItemClick
+    Private Sub RegisterVDMToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles RegisterVDMToolStripMenuItem.ItemClick
         GlobalVars.CloseVDM = False
         ShowRegisterVDMForm()
     End Sub

@@ -153,7 +153,7 @@ Partial Public Class VDMMain
         Return dtReturn
     End Function
 
-    Private Sub CreateLocalListTooLstripMenuItem_Click(sender As Object, e As EventArgs) Handles CreateLocalListToolStripMenuItem.ItemClick
+    Private Sub CreateLocalListToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles CreateLocalListToolStripMenuItem.ItemClick
         CreateVDMList()
     End Sub
 

@@ -200,7 +200,7 @@ Partial Public Class VDMMain
     End Sub
 
 
-    Private Sub YouTubeTooLstripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub YouTubeToolStripMenuItem_Click(sender As Object, e As EventArgs)
         Process.Start(New ProcessStartInfo() With {
                             .FileName = "http://www.youtube.com/VDMQuickView",
                             .UseShellExecute = True
@@ -221,7 +221,7 @@ Partial Public Class VDMMain
         End If
     End Sub
 
-    Private Sub SupportTooLstripMenuItem_Click(sender As Object, e As EventArgs) Handles SupportToolStripMenuItem.ItemClick
+    Private Sub SupportToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles SupportToolStripMenuItem.ItemClick
         Try
             ' On .NET, UseShellExecute must be True for a URL to open in the default browser. Any
             ' failure to launch is ignored.

@@ -203,7 +203,7 @@ Public Class ExportChartTests
                                          box.Close()
                                      End Sub
             ' The handler's save dialog is its own, so its fields are reached through the dialog form's owner.
-            Click("CreateLocalListTooLstripMenuItem_Click", Function(f) f.GetType().Name = "DialogForm",
+            Click("CreateLocalListToolStripMenuItem_Click", Function(f) f.GetType().Name = "DialogForm",
                   Sub(f)
                       Dim dialog = GetType(CommonDialog).GetNestedType("DialogForm", Reflection.BindingFlags.NonPublic).GetField("owner", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f)
                       Dim field = Function(name As String) GetType(FileDialog).GetField(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(dialog)

@@ -1078,7 +1078,7 @@ Public Class ViewRunTests
         Dim cell = grid.GetCellDisplayRectangle(city, row, False)
         CallMain("DvgReportResults_MouseClick", grid, New MouseEventArgs(MouseButtons.Right, 1, cell.X + 2, cell.Y + 2, 0))
 
-        CallMain("AddEqualSpeedFilterTooLstripMenuItem_Click", Nothing, Nothing)
+        CallMain("AddEqualSpeedFilterToolStripMenuItem_Click", Nothing, Nothing)
 
         Dim added = Main.TLFilter.Nodes.LastNode
         Assert.Equal({"customers.city", "Equals", CStr(view.GetRowCellValue(row, "city"))}, {CStr(added.GetValue(0)), CStr(added.GetValue(1)), CStr(added.GetValue(2))})
