@@ -468,7 +468,7 @@ Partial Public Class VDMMain
     ''' SelectedVDMFormulaNode must be set before this runs, because GetFormulas loads the formulas
     ''' for that node.
     ''' </summary>
-    Private Sub EdiTvDMFormula()
+    Private Sub EditVDMFormula()
         NavigationFrameMain.SelectedPage = NavPageFormulas
         ClientSideFormulas.GetFormulas(SelectedVDMFormulaNode, "PopulateFormulaForm")
     End Sub
