@@ -350,7 +350,7 @@ Partial Public Class VDMMain
                                         ' A failure to create or fill one table is passed on to
                                         ' the outer handler, which logs it with code 4000 and
                                         ' falls back to
-                                        ' SelecTvoVDataSet.
+                                        ' SelectVoVDataSet.
                                         bulkCopy.WriteToServer(GlobalVars.dsVoV.Tables(i))
                                         End Using
                                     Catch ex As Exception
@@ -384,11 +384,11 @@ Partial Public Class VDMMain
                     Catch ex As Exception
                         GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.VoV.ViewName, "Error linking VoV tables: " & ex.Message, False, "ProcessVoVQueue", "Error", 4000, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))
                         GlobalVars.AppConnections.MDSConnection.Close()
-                        SelecTvoVDataSet()
+                        SelectVoVDataSet()
                     End Try
 
                 Else
-                    SelecTvoVDataSet()
+                    SelectVoVDataSet()
 
 
                 End If

@@ -58,7 +58,7 @@ Partial Public Class VDMMain
 
     End Sub
 
-    Private Sub SelecTvoVDataSet()
+    Private Sub SelectVoVDataSet()
         Dim ReportTableName As String = ""
         Dim ShowDetails As Boolean = False
         Dim ShowSummary As Boolean = False
@@ -157,7 +157,7 @@ Partial Public Class VDMMain
             ' jobs.
             If GlobalVars.RunInfo.VoV.ViewName <> "" And GlobalVars.RunInfo.VoV.VoVOption = "BuildDataSet" And CustomView.ProcessingVoVSingleView = False And dsVoV.Tables.Count > 0 And GlobalVars.RunInfo.VoV.VoVSettings.UnionAll = False And GlobalVars.RunInfo.VoV.ReportTables.Count = 0 Then
                 If GlobalVars.RunInfo.VoV.VoVSettings.UnionAll = False AndAlso GlobalVars.RunInfo.Schedule = False AndAlso GlobalVars.RunInfo.MasterJob = False Then
-                    SelecTvoVDataSet()
+                    SelectVoVDataSet()
                 End If
 
             End If
