@@ -325,7 +325,7 @@ Partial Public Class VDMMain
 
     End Sub
 
-    Private Sub LsTvoVColumnOrder_DragEnter(sender As Object, e As System.Windows.Forms.DragEventArgs)
+    Private Sub LstVoVColumnOrder_DragEnter(sender As Object, e As System.Windows.Forms.DragEventArgs)
 
         Try
             e.Effect = System.Windows.Forms.DragDropEffects.Move
