@@ -468,7 +468,7 @@ Partial Public Class VDMMain
         End Try
     End Sub
 
-    Private Sub LsTvariableFilters_SelectedValueChanged(sender As Object, e As System.EventArgs) Handles lstVariableFilters.SelectedValueChanged
+    Private Sub LstVariableFilters_SelectedValueChanged(sender As Object, e As System.EventArgs) Handles lstVariableFilters.SelectedValueChanged
         ' Selection changes are ignored while updatingBeltalorParameterSettings is set.
         If updatingBeltalorParameterSettings Then
             Exit Sub
