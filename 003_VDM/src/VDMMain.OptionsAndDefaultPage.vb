@@ -258,7 +258,7 @@ Partial Public Class VDMMain
             Next
         End If
     End Sub
-    Private Sub TxtNumberOfParameterPages_EdiTvalueChanged(ByVal sender As Object, ByVal e As EventArgs) Handles txtNumberOfParameterPages.EditValueChanged
+    Private Sub TxtNumberOfParameterPages_EditValueChanged(ByVal sender As Object, ByVal e As EventArgs) Handles txtNumberOfParameterPages.EditValueChanged
         ' Skips changes made while the parameter settings are being loaded programmatically.
         If updatingBridgitParameterSettings = True Then Exit Sub
         Try
