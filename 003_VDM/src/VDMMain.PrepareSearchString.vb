@@ -50,8 +50,8 @@ Partial Public Class VDMMain
 						End If
 						Dim r As New NonRangedReservedWords
 						For s As Integer = 0 To r.ReservedWords.Count - 1
-							Dim me1 As Match = Regex.Match(Replace.Value, r.ReservedWords(s), RegexOptions.IgnoreCase)
-							If me1.Success Then
+							Dim reservedWordMatch As Match = Regex.Match(Replace.Value, r.ReservedWords(s), RegexOptions.IgnoreCase)
+							If reservedWordMatch.Success Then
 								If AppConnections.IsAccess = False Then
 									Replace.Value = Replace.Value.Replace("'", "")
 								Else
@@ -62,7 +62,7 @@ Partial Public Class VDMMain
 								End If
 
 								Dim WordValue As String
-								WordValue = ReservedWords.NonRangeReservedWords(r.ReservedWords(s), me1.Value, Replace, Replace.Value, True, Nothing)
+								WordValue = ReservedWords.NonRangeReservedWords(r.ReservedWords(s), reservedWordMatch.Value, Replace, Replace.Value, True, Nothing)
 								If AppConnections.IsAccess = False Then
 									WordValue = WordValue.Replace("'", "")
 								Else
@@ -394,8 +394,8 @@ Partial Public Class VDMMain
 						End If
 						Dim r As New NonRangedReservedWords
 						For s As Integer = 0 To r.ReservedWords.Count - 1
-							Dim me1 As Match = Regex.Match(Replace.Value, r.ReservedWords(s), RegexOptions.IgnoreCase)
-							If me1.Success Then
+							Dim reservedWordMatch As Match = Regex.Match(Replace.Value, r.ReservedWords(s), RegexOptions.IgnoreCase)
+							If reservedWordMatch.Success Then
 								If AppConnections.IsAccess = False Then
 									Replace.Value = Replace.Value.Replace("'", "")
 								Else
@@ -406,7 +406,7 @@ Partial Public Class VDMMain
 								End If
 
 								Dim WordValue As String
-								WordValue = ReservedWords.NonRangeReservedWords(r.ReservedWords(s), me1.Value, Replace, Replace.Value, True, Nothing)
+								WordValue = ReservedWords.NonRangeReservedWords(r.ReservedWords(s), reservedWordMatch.Value, Replace, Replace.Value, True, Nothing)
 								If AppConnections.IsAccess = False Then
 									WordValue = WordValue.Replace("'", "")
 								Else
@@ -706,20 +706,20 @@ Partial Public Class VDMMain
 				Dim r As New NonRangedReservedWords
 				For x As Integer = 0 To r.ReservedWords.Count - 1
 					Do While Regex.Match(Con.Query, r.ReservedWords(x), RegexOptions.IgnoreCase) IsNot Match.Empty
-						Dim me1 As Match = Regex.Match(Con.Query, r.ReservedWords(x), RegexOptions.IgnoreCase)
-						If me1.Success = True Then
+						Dim reservedWordMatch As Match = Regex.Match(Con.Query, r.ReservedWords(x), RegexOptions.IgnoreCase)
+						If reservedWordMatch.Success = True Then
 							Dim VDMV As New ViewParameter
 							For j As Integer = 0 To tmpView.Parameters.Count - 1
 								Dim VV As ViewParameter = tmpView.Parameters(j)
-								If me1.Value = VV.Value Then
+								If reservedWordMatch.Value = VV.Value Then
 									VDMV = VV
 									Exit For
 								End If
 							Next
 
-							Con.Query = ReservedWords.NonRangeReservedWords(r.ReservedWords(x), me1.Value, VDMV, Con.Query, False, Nothing)
-							SearchStringSummary = ReservedWords.NonRangeReservedWords(r.ReservedWords(x), me1.Value, VDMV, SearchStringSummary, False, Nothing)
-							ExpressionFilterStatement = ReservedWords.NonRangeReservedWords(r.ReservedWords(x), me1.Value, VDMV, ExpressionFilterStatement, False, Nothing)
+							Con.Query = ReservedWords.NonRangeReservedWords(r.ReservedWords(x), reservedWordMatch.Value, VDMV, Con.Query, False, Nothing)
+							SearchStringSummary = ReservedWords.NonRangeReservedWords(r.ReservedWords(x), reservedWordMatch.Value, VDMV, SearchStringSummary, False, Nothing)
+							ExpressionFilterStatement = ReservedWords.NonRangeReservedWords(r.ReservedWords(x), reservedWordMatch.Value, VDMV, ExpressionFilterStatement, False, Nothing)
 						End If
 					Loop
 				Next
