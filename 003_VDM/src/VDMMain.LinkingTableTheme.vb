@@ -455,15 +455,13 @@ Partial Public Class VDMMain
     End Function
 
     Private Sub GLDragDrop(sender As LabelControl, e As DragEventArgs)
-        Dim GLabel = CType(sender, Object)
-
         Dim ParentList = CType(sender.Parent, ListBox)
         ' Lists are compared by Name, so a drop onto any list with the same name as the drag
         ' source is ignored.
         If ParentList.Name = StartControl.Parent.Name Then
             Exit Sub
         End If
-        EndControl = GLabel
+        EndControl = sender
 
         If StartControl.Parent.Name <> EndControl.Parent.Name Then
 
@@ -483,13 +481,11 @@ Partial Public Class VDMMain
     End Sub
 
     Private Sub VoVDragDrop(sender As LabelControl, e As DragEventArgs)
-        Dim GLabel = CType(sender, Object)
-
         Dim ParentList = CType(sender.Parent, ListBox)
         If ParentList.Name = StartControl.Parent.Name Then
             Exit Sub
         End If
-        EndControl = GLabel
+        EndControl = sender
 
         If StartControl.Parent.Name <> EndControl.Parent.Name Then
 
