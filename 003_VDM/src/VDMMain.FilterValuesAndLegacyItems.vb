@@ -606,7 +606,7 @@ Partial Public Class VDMMain
 
         Try
 
-            Select Case CType(e.Button, DevExpress.XtraEditors.Controls.EditorButton).Kind
+            Select Case e.Button.Kind
 
                 Case DevExpress.XtraEditors.Controls.ButtonPredefines.Minus
 

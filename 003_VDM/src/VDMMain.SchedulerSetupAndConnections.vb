@@ -101,18 +101,18 @@ Partial Public Class VDMMain
     ''' </summary>
     Private Function NormalizeStringListField(appt As Appointment, fieldName As String) As Boolean
         Try
-            Dim raw = TryCast(CType(appt, IPersistentObject).CustomFields(fieldName), Byte())
+            Dim raw = TryCast(appt.CustomFields(fieldName), Byte())
             If raw Is Nothing OrElse Not SchedulerCustomFieldReader.IsLegacyBinaryPayload(raw) Then
                 Return False
             End If
 
-            Dim values = SchedulerCustomFieldReader.ReadCustomField(Of List(Of String))(CType(appt, IPersistentObject).CustomFields(fieldName))
+            Dim values = SchedulerCustomFieldReader.ReadCustomField(Of List(Of String))(appt.CustomFields(fieldName))
             ' A payload that reads back as Nothing is kept, not replaced with an empty list.
             If values Is Nothing Then
                 Return False
             End If
 
-            CType(appt, IPersistentObject).CustomFields(fieldName) = SchedulerCustomFieldWriter.WriteCustomField(Of List(Of String))(values)
+            appt.CustomFields(fieldName) = SchedulerCustomFieldWriter.WriteCustomField(Of List(Of String))(values)
             Return True
         Catch
             Return False
@@ -124,17 +124,17 @@ Partial Public Class VDMMain
     ''' </summary>
     Private Function NormalizeDateListField(appt As Appointment, fieldName As String) As Boolean
         Try
-            Dim raw = TryCast(CType(appt, IPersistentObject).CustomFields(fieldName), Byte())
+            Dim raw = TryCast(appt.CustomFields(fieldName), Byte())
             If raw Is Nothing OrElse Not SchedulerCustomFieldReader.IsLegacyBinaryPayload(raw) Then
                 Return False
             End If
 
-            Dim values = SchedulerCustomFieldReader.ReadCustomField(Of List(Of Date))(CType(appt, IPersistentObject).CustomFields(fieldName))
+            Dim values = SchedulerCustomFieldReader.ReadCustomField(Of List(Of Date))(appt.CustomFields(fieldName))
             If values Is Nothing Then
                 Return False
             End If
 
-            CType(appt, IPersistentObject).CustomFields(fieldName) = SchedulerCustomFieldWriter.WriteCustomField(Of List(Of Date))(values)
+            appt.CustomFields(fieldName) = SchedulerCustomFieldWriter.WriteCustomField(Of List(Of Date))(values)
             Return True
         Catch
             Return False
@@ -148,17 +148,17 @@ Partial Public Class VDMMain
     ''' </summary>
     Private Function NormalizeDateField(appt As Appointment, fieldName As String) As Boolean
         Try
-            Dim raw = TryCast(CType(appt, IPersistentObject).CustomFields(fieldName), Byte())
+            Dim raw = TryCast(appt.CustomFields(fieldName), Byte())
             If raw Is Nothing OrElse Not SchedulerCustomFieldReader.IsLegacyBinaryPayload(raw) Then
                 Return False
             End If
 
-            Dim legacyDate = SchedulerCustomFieldReader.ReadDateTime(CType(appt, IPersistentObject).CustomFields(fieldName))
+            Dim legacyDate = SchedulerCustomFieldReader.ReadDateTime(appt.CustomFields(fieldName))
             If Not legacyDate.HasValue Then
                 Return False
             End If
 
-            CType(appt, IPersistentObject).CustomFields(fieldName) = SchedulerCustomFieldWriter.WriteCustomField(Of Date)(legacyDate.Value)
+            appt.CustomFields(fieldName) = SchedulerCustomFieldWriter.WriteCustomField(Of Date)(legacyDate.Value)
             Return True
         Catch
             Return False
