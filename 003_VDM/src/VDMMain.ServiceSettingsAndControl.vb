@@ -26,20 +26,20 @@ Partial Public Class VDMMain
                 Dim principal As New System.Security.Principal.WindowsPrincipal(identity)
                 IsAdmin = principal.IsInRole(System.Security.Principal.WindowsBuiltInRole.Administrator)
 
-                Dim logname1 As String = "Application"
+                Dim LogName As String = "Application"
                 ' A VB array bound of 1 gives two elements: the product's source name and the
                 ' scheduler service name.
-                Dim sourcename1(1) As String
-                sourcename1(0) = SourceName
-                sourcename1(1) = ReturnServiceName()
-                For Each CurrentSource As String In sourcename1
+                Dim EventSources(1) As String
+                EventSources(0) = SourceName
+                EventSources(1) = ReturnServiceName()
+                For Each CurrentSource As String In EventSources
                     ' Event sources are checked one by one. Creating a missing source needs
                     ' administrator rights. A non-admin session stops at the first missing source
                     ' and turns the setting off.
                     If EventLog.SourceExists(CurrentSource) = False Then
                         If IsAdmin = True Then
                             Try
-                                EventLog.CreateEventSource(New EventSourceCreationData(CurrentSource, logname1))
+                                EventLog.CreateEventSource(New EventSourceCreationData(CurrentSource, LogName))
                             Catch ex As Exception
                                 XtraMessageBox.Show("Creating an Event Source for " & CurrentSource & "requires Administrator privlages.  Please close " & CurrentSource & " and 'Run as Administrator'.")
                                 GlobalVars.ServiceVDMSettings.WriteLogsToEvents = False
@@ -410,11 +410,11 @@ Partial Public Class VDMMain
             Dim ServiceName As String = ReturnServiceName()
             Using sc As New ServiceProcess.ServiceController(ServiceName)
                 sc.Stop()
-                Dim loop1 As Integer = 0
+                Dim StopChecks As Integer = 0
                 ' Polls at most five times, one second apart, for the Stopped state. If the service
                 ' never stops within about five seconds, it is not started again and the calendar
                 ' options stay unchanged.
-                Do Until loop1 = 5
+                Do Until StopChecks = 5
                     sc.Refresh()
                     If sc.Status = ServiceProcess.ServiceControllerStatus.Stopped Then
                         ' Start is only called once Stopped is seen. Exit Do then skips the final
@@ -436,7 +436,7 @@ Partial Public Class VDMMain
                         ASScheduler.OptionsCustomization.AllowAppointmentResize = DevExpress.XtraScheduler.UsedAppointmentType.None
                         Exit Do
                     End If
-                    loop1 += 1
+                    StopChecks += 1
                     Threading.Thread.Sleep(1000)
                 Loop
             End Using
