@@ -236,10 +236,10 @@ Partial Public Class VDMMain
                     ' The new node gets the same parent as the focused node. The group cell is
                     ' left empty, which is drawn as "<select field>", and the second column starts
                     ' as "None".
-                    Dim n3 As DevExpress.XtraTreeList.Nodes.TreeListNode = TLGrouping.AppendNode(New Object() {"", "None"}, pn)
+                    Dim NewNode As DevExpress.XtraTreeList.Nodes.TreeListNode = TLGrouping.AppendNode(New Object() {"", "None"}, pn)
                     ' Placed immediately after the focused node; a focused node at index 2 puts
                     ' the new one at index 3.
-                    TLGrouping.SetNodeIndex(n3, TLGrouping.GetNodeIndex(TLGrouping.FocusedNode) + 1)
+                    TLGrouping.SetNodeIndex(NewNode, TLGrouping.GetNodeIndex(TLGrouping.FocusedNode) + 1)
                     TLGrouping.EndUpdate()
 
                     GlobalVars.ChangesMade() : GlobalVars.RestoreSummaryGridLayout = False
@@ -301,9 +301,9 @@ Partial Public Class VDMMain
                             pn = TLSummary.FocusedNode.ParentNode
                         End If
                         ' The new summary row starts with an empty field and the "Count" aggregate.
-                        Dim n3 As DevExpress.XtraTreeList.Nodes.TreeListNode = TLSummary.AppendNode(New Object() {"", "Count"}, pn)
+                        Dim NewNode As DevExpress.XtraTreeList.Nodes.TreeListNode = TLSummary.AppendNode(New Object() {"", "Count"}, pn)
                         ' Inserted directly after the focused summary node, among its siblings.
-                        TLSummary.SetNodeIndex(n3, TLSummary.GetNodeIndex(TLSummary.FocusedNode) + 1)
+                        TLSummary.SetNodeIndex(NewNode, TLSummary.GetNodeIndex(TLSummary.FocusedNode) + 1)
                     Finally
                         TLSummary.EndUpdate()
                     End Try
