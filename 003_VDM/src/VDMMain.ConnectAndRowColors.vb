@@ -398,19 +398,19 @@ Partial Public Class VDMMain
         Try
             ' Only the Details and Summary pages are coloured. The Pivot page is left unchanged.
             If NavigationFrameMain.SelectedPage Is NavPageDetails Then
-                Dim gv1 As GridView = dvgReportResults.MainView
+                Dim gv As GridView = dvgReportResults.MainView
                 If ChkAlternateRowColors.Checked Then
-                    gv1.OptionsView.EnableAppearanceEvenRow = True
-                    gv1.OptionsView.EnableAppearanceOddRow = True
+                    gv.OptionsView.EnableAppearanceEvenRow = True
+                    gv.OptionsView.EnableAppearanceOddRow = True
                     ' Both pickers are reapplied together, so changing either one writes both
                     ' colours to the visible grid.
-                    gv1.Appearance.EvenRow.BackColor = CpEvenRows.EditValue
-                    gv1.Appearance.oddRow.BackColor = CpOddRows.EditValue
+                    gv.Appearance.EvenRow.BackColor = CpEvenRows.EditValue
+                    gv.Appearance.oddRow.BackColor = CpOddRows.EditValue
                 Else
                     ' With alternating colours unchecked, even and odd appearances are turned off
                     ' and the picked colours are not applied.
-                    gv1.OptionsView.EnableAppearanceEvenRow = False
-                    gv1.OptionsView.EnableAppearanceOddRow = False
+                    gv.OptionsView.EnableAppearanceEvenRow = False
+                    gv.OptionsView.EnableAppearanceOddRow = False
                 End If
             ElseIf NavigationFrameMain.SelectedPage Is NavPageSummary Then
                 Dim gv As GridView = dvgSummary.MainView
@@ -438,15 +438,15 @@ Partial Public Class VDMMain
             ' This handler matches CpEvenRows_EditValueChanged, so a change to either picker has
             ' the same effect.
             If NavigationFrameMain.SelectedPage Is NavPageDetails Then
-                Dim gv1 As GridView = dvgReportResults.MainView
+                Dim gv As GridView = dvgReportResults.MainView
                 If ChkAlternateRowColors.Checked Then
-                    gv1.OptionsView.EnableAppearanceEvenRow = True
-                    gv1.OptionsView.EnableAppearanceOddRow = True
-                    gv1.Appearance.EvenRow.BackColor = CpEvenRows.EditValue
-                    gv1.Appearance.oddRow.BackColor = CpOddRows.EditValue
+                    gv.OptionsView.EnableAppearanceEvenRow = True
+                    gv.OptionsView.EnableAppearanceOddRow = True
+                    gv.Appearance.EvenRow.BackColor = CpEvenRows.EditValue
+                    gv.Appearance.oddRow.BackColor = CpOddRows.EditValue
                 Else
-                    gv1.OptionsView.EnableAppearanceEvenRow = False
-                    gv1.OptionsView.EnableAppearanceOddRow = False
+                    gv.OptionsView.EnableAppearanceEvenRow = False
+                    gv.OptionsView.EnableAppearanceOddRow = False
                 End If
             ElseIf NavigationFrameMain.SelectedPage Is NavPageSummary Then
                 Dim gv As GridView = dvgSummary.MainView
