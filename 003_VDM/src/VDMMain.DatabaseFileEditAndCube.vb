@@ -265,7 +265,7 @@ Partial Public Class VDMMain
                     viewMeasure.Name = dragNode.GetValue(0)
                     viewMeasure.Datatype = dragNode.ImageIndex
                     VI.Measures.Add(viewMeasure)
-                    InsertBrunch(List, dragNode, -1)
+                    InsertBranch(List, dragNode, -1)
                 Else
                     VI.MDXCube = CurrentCube
                 End If
@@ -290,7 +290,7 @@ Partial Public Class VDMMain
                     viewMeasure.Name = dragNode.GetValue(0)
                     viewMeasure.Datatype = dragNode.ImageIndex
                     VI.Measures.Add(viewMeasure)
-                    InsertBrunch(List, dragNode, -1)
+                    InsertBranch(List, dragNode, -1)
                 End If
                 GlobalVars.RestoreGridLayout = False
                 List.ExpandAll()
@@ -321,9 +321,9 @@ Partial Public Class VDMMain
                 If dragNode.ParentNode IsNot Nothing AndAlso dragNode.ParentNode.ParentNode IsNot Nothing AndAlso _
                     dragNode.ParentNode.ParentNode.GetValue(0) = "Dimensions" Then
                     If info.Node Is Nothing Then
-                        InsertBrunch(List, dragNode, -1)
+                        InsertBranch(List, dragNode, -1)
                     Else
-                        InsertBrunch(List, dragNode, info.Node.Id)
+                        InsertBranch(List, dragNode, info.Node.Id)
                     End If
                 Else
                     VI.MDXCube = CurrentCube
@@ -351,13 +351,13 @@ Partial Public Class VDMMain
                     ' such a drop goes to the root instead.
                     If info.Node Is Nothing Then
                         If List.Nodes.Count = 0 Then
-                            InsertBrunch(List, dragNode, -1)
+                            InsertBranch(List, dragNode, -1)
                         Else
                             Dim TN As TreeListNode = GetLowestNode(List.Nodes.Item(0))
-                            InsertBrunch(List, dragNode, TN.Id)
+                            InsertBranch(List, dragNode, TN.Id)
                         End If
                     Else
-                        InsertBrunch(List, dragNode, info.Node.Id)
+                        InsertBranch(List, dragNode, info.Node.Id)
                     End If
                 End If
                 GlobalVars.RestoreGridLayout = False
@@ -379,7 +379,7 @@ Partial Public Class VDMMain
     ''' compatible column order. A parent of -1 appends at the root. Each copied node is appended
     ''' before its children so its Id can be their parent. Changes are flagged once per node copied.
     ''' </summary>
-    Private Sub InsertBrunch(ByVal list As TreeList, ByVal node As TreeListNode, ByVal parent As Integer)
+    Private Sub InsertBranch(ByVal list As TreeList, ByVal node As TreeListNode, ByVal parent As Integer)
         Dim Values As New ArrayList
         For Each A As TreeListColumn In node.TreeList.Columns
             Values.Add(node.Item(A))
@@ -391,7 +391,7 @@ Partial Public Class VDMMain
         nNode.SelectImageIndex = node.SelectImageIndex
         If node.HasChildren Then
             For Each childNode As TreeListNode In node.Nodes
-                InsertBrunch(list, childNode, parent)
+                InsertBranch(list, childNode, parent)
             Next
         End If
         GlobalVars.ChangesMade()
