@@ -336,31 +336,31 @@ Partial Public Class FinishedReporting
     Private Sub ActiveDesignPanel_ComponentRemoved(sender As Object, e As ComponentEventArgs)
         If FinishedReportFormLoading = False Then
             Dim view As ViewInfo = GlobalVars.RunInfo.ReturnView
-            Dim sub1 As XRSubreport = TryCast(e.Component, XRSubreport)
-            If sub1 IsNot Nothing Then
-                Dim rep As String = ""
+            Dim removedSubreport As XRSubreport = TryCast(e.Component, XRSubreport)
+            If removedSubreport IsNot Nothing Then
+                Dim linkedReportName As String = ""
                 For i = 0 To view.SubReportLinks.Count - 1
-                    If sub1.Name = view.SubReportLinks(i).SubReport Then
-                        rep = view.SubReportLinks(i).Report
+                    If removedSubreport.Name = view.SubReportLinks(i).SubReport Then
+                        linkedReportName = view.SubReportLinks(i).Report
                         view.SubReportLinks.RemoveAt(i)
                         Exit For
                     End If
                 Next
                 For i = 0 To view.SubReports.Count - 1
-                    If rep = view.SubReports(i).Name Then
+                    If linkedReportName = view.SubReports(i).Name Then
                         view.SubReports.RemoveAt(i)
                         Exit For
                     End If
                 Next
                 Dim ReportDesignerHost As IDesignerHost = TryCast(DirectCast(sender, XRDesignPanel).GetService(GetType(IDesignerHost)), IDesignerHost)
                 For i = 0 To ReportDesignerHost.Container.Components.Count - 1
-                    Dim rep1 As XtraReport = TryCast(ReportDesignerHost.Container.Components(i), XtraReport)
-                    If rep1 IsNot Nothing AndAlso rep1.Name = rep Then
+                    Dim designerReport As XtraReport = TryCast(ReportDesignerHost.Container.Components(i), XtraReport)
+                    If designerReport IsNot Nothing AndAlso designerReport.Name = linkedReportName Then
                         ReportDesignerHost.Container.Remove(ReportDesignerHost.Container.Components(i))
                         Exit For
                     End If
                 Next
-                ReportDesignerHost.Container.Remove(sub1)
+                ReportDesignerHost.Container.Remove(removedSubreport)
             End If
         End If
     End Sub
@@ -369,8 +369,8 @@ Partial Public Class FinishedReporting
     Private Sub ActiveDesignPanel_ComponentChanged(sender As Object, e As ComponentChangedEventArgs)
         If FinishedReportFormLoading = False Then
             Dim view As ViewInfo = GlobalVars.RunInfo.ReturnView
-            Dim sub1 As XRSubreport = TryCast(e.Component, XRSubreport)
-            If sub1 IsNot Nothing AndAlso TypeOf e.NewValue Is String AndAlso e.NewValue = sub1.Name Then
+            Dim changedSubreport As XRSubreport = TryCast(e.Component, XRSubreport)
+            If changedSubreport IsNot Nothing AndAlso TypeOf e.NewValue Is String AndAlso e.NewValue = changedSubreport.Name Then
                 For i = 0 To view.SubReportLinks.Count - 1
                     If view.SubReportLinks(i).SubReport = e.OldValue Then
                         view.SubReportLinks(i).SubReport = e.NewValue
