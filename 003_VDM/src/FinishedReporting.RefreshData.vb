@@ -284,8 +284,8 @@ Partial Public Class FinishedReporting
         For ii As Integer = 0 To Report.Parameters.Count - 1
             Try
                 For VP As Integer = 0 To CurrentReport.Parameters.Count - 1
-                    Dim vp2 As ViewParameter
-                    vp2 = CurrentReport.Parameters(VP)
+                    Dim viewParam As ViewParameter
+                    viewParam = CurrentReport.Parameters(VP)
                     ' The description is only set inside the inner loop. A report parameter in a
                     ' view with no parameters keeps an empty description and falls to the
                     ' name-only branch.
@@ -297,47 +297,47 @@ Partial Public Class FinishedReporting
                     If Report.Parameters(ii).Description = "View Level Parameter" Then
                         ' View parameter "?Start Date" becomes "Start_Date", which matches the
                         ' report parameter "ViewParameter_Start_Date".
-                        If vp2.Name.Replace("?", "").Replace(" ", "_") = Report.Parameters(ii).Name.Replace("ViewParameter_", "") Then
-                            Select Case vp2.DataType
+                        If viewParam.Name.Replace("?", "").Replace(" ", "_") = Report.Parameters(ii).Name.Replace("ViewParameter_", "") Then
+                            Select Case viewParam.DataType
                                 Case "None"
-                                    If vp2.ObjectIdentifier <> "" Then
-                                        Report.Parameters(ii).Value = vp2.Value.Replace(vp2.ObjectIdentifier, "")
+                                    If viewParam.ObjectIdentifier <> "" Then
+                                        Report.Parameters(ii).Value = viewParam.Value.Replace(viewParam.ObjectIdentifier, "")
                                     Else
-                                        Report.Parameters(ii).Value = vp2.Value
+                                        Report.Parameters(ii).Value = viewParam.Value
                                     End If
                                 Case "String"
-                                    If vp2.ObjectIdentifier <> "" Then
-                                        Report.Parameters(ii).Value = vp2.Value.Replace(vp2.ObjectIdentifier, "")
+                                    If viewParam.ObjectIdentifier <> "" Then
+                                        Report.Parameters(ii).Value = viewParam.Value.Replace(viewParam.ObjectIdentifier, "")
                                     Else
-                                        Report.Parameters(ii).Value = vp2.Value
+                                        Report.Parameters(ii).Value = viewParam.Value
                                     End If
                                 Case "DateTime"
-                                    If vp2.ObjectIdentifier <> "" Then
-                                        Report.Parameters(ii).Value = vp2.Value.Replace(vp2.ObjectIdentifier, "")
+                                    If viewParam.ObjectIdentifier <> "" Then
+                                        Report.Parameters(ii).Value = viewParam.Value.Replace(viewParam.ObjectIdentifier, "")
                                     Else
-                                        Report.Parameters(ii).Value = vp2.Value
+                                        Report.Parameters(ii).Value = viewParam.Value
                                     End If
 
                                 Case "Decimal"
-                                    Report.Parameters(ii).Value = vp2.Value
+                                    Report.Parameters(ii).Value = viewParam.Value
                                 Case "Integer"
-                                    Report.Parameters(ii).Value = vp2.Value
+                                    Report.Parameters(ii).Value = viewParam.Value
                                 Case Else
-                                    Report.Parameters(ii).Value = vp2.Value
+                                    Report.Parameters(ii).Value = viewParam.Value
                             End Select
                             ' Only the first matching view parameter is applied to each report
                             ' parameter.
                             Exit For
                         End If
                     Else
-                        If vp2.Name = Report.Parameters(ii).Name Then
-                            If vp2.DataType = "DateTime" Then
+                        If viewParam.Name = Report.Parameters(ii).Name Then
+                            If viewParam.DataType = "DateTime" Then
                                 ' The quotes are stripped before the implicit String to DateTime
                                 ' conversion. That conversion uses the current culture.
-                                Dim dateTimeVal As DateTime = vp2.Value.Replace("'", "")
+                                Dim dateTimeVal As DateTime = viewParam.Value.Replace("'", "")
                                 Report.Parameters(ii).Value = dateTimeVal
                             Else
-                                Report.Parameters(ii).Value = vp2.Value
+                                Report.Parameters(ii).Value = viewParam.Value
                             End If
                             Exit For
                         End If
