@@ -427,8 +427,7 @@ Partial Public Class Insights
                 PrintPreviewStaticItem1.Visibility = BarItemVisibility.Never
                 WriteLog(ProcessID, "", "Reading FR Layout", False, "", "Info", 9004, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection), Nothing)
 
-                Dim report1 As New XtraReport
-                report1 = ReportLayoutLoader.LoadReportXtraReport(Layout)
+                Dim finishedReport As XtraReport = ReportLayoutLoader.LoadReportXtraReport(Layout)
 
                 'Add Parameters here so that DateTime can be built the same as the FR Execution.
                 CurrentReport.Parameters = FRExecution.Parameters
@@ -448,7 +447,7 @@ Partial Public Class Insights
                 ' With an empty InsightsDateLabel, no label is stamped and the report keeps its
                 ' designed text.
                 If FRExecution.InsightsDateLabel <> "" Then
-                    For Each Obj In report1.Controls
+                    For Each Obj In finishedReport.Controls
                         ' The label list is split on commas only, so spaces around the commas stay
                         ' part of each name and must match the control name.
                         SetDateLabel(Split(FRExecution.InsightsDateLabel, ","), Obj.Controls, Pane)
@@ -460,16 +459,16 @@ Partial Public Class Insights
                     If CurrentReport.VoVOption = "BuildDataset" Then
                         ' RefreshData runs after the date labels are set and before the viewer
                         ' renders the document, so the rendered report shows the refreshed data.
-                        FRExecution.RefreshData(CurrentReport, Datasource, report1)
+                        FRExecution.RefreshData(CurrentReport, Datasource, finishedReport)
                     Else
-                        FRExecution.RefreshData(CurrentReport, Datasource, report1)
+                        FRExecution.RefreshData(CurrentReport, Datasource, finishedReport)
                     End If
                 Else
-                    FRExecution.RefreshData(CurrentReport, Datasource, report1)
+                    FRExecution.RefreshData(CurrentReport, Datasource, finishedReport)
                 End If
                 Dim MyViewer As New DocumentViewer
                 MyViewer.Dock = DockStyle.Fill
-                MyViewer.DocumentSource = report1
+                MyViewer.DocumentSource = finishedReport
                 SelectedControl.Controls.Add(MyViewer)
                 ' The ribbon controller is bound to the new viewer so the ribbon's print and
                 ' export commands act on this report.
@@ -478,7 +477,7 @@ Partial Public Class Insights
                     WriteLog(ProcessID, "", "Rendering FR", False, "", "Info", 9005, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection), Nothing)
                     ' The viewer is added first and the document is created afterward, so the
                     ' viewer shows pages as they are produced.
-                    report1.CreateDocument()
+                    finishedReport.CreateDocument()
                     WriteLog(ProcessID, "", "FR Rendered, displaying.", False, "", "Info", 9006, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection), Nothing)
 
                 Catch ex As Exception
