@@ -129,7 +129,7 @@ Partial Public Class SchedulerWizard
     ''' The Handles clause, not the method name, ties this handler to BtnGaugePDFFullName. The
     ''' inserted token is Gauge.PDF.FullName, which matches the button.
     ''' </summary>
-    Private Sub BtnGaugePDFFullPath_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles BtnGaugePDFFullName.ItemClick
+    Private Sub BtnGaugePDFFullName_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles BtnGaugePDFFullName.ItemClick
         Try
             SelectedTXTEdit.Text = SelectedTXTEdit.Text.Insert(SelectedTXTEdit.SelectionStart, "Gauge.PDF.FullName")
         Catch ex As Exception
@@ -156,7 +156,7 @@ Partial Public Class SchedulerWizard
     ''' This handler is wired to BtnGaugeRTFFileName through Handles, whatever the extra letter in
     ''' the method name. The token is Gauge.RTF.FileName.
     ''' </summary>
-    Private Sub BtnGaugeRTFLFileName_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles BtnGaugeRTFFileName.ItemClick
+    Private Sub BtnGaugeRTFFileName_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles BtnGaugeRTFFileName.ItemClick
         Try
             SelectedTXTEdit.Text = SelectedTXTEdit.Text.Insert(SelectedTXTEdit.SelectionStart, "Gauge.RTF.FileName")
         Catch ex As Exception
@@ -346,7 +346,7 @@ Partial Public Class SchedulerWizard
     ''' The Handles clause binds this handler to BtnFRPDFFullName, and the token it inserts is
     ''' FR.PDF.FullName.
     ''' </summary>
-    Private Sub BtnFRPDFFullPath_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles BtnFRPDFFullName.ItemClick
+    Private Sub BtnFRPDFFullName_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles BtnFRPDFFullName.ItemClick
         Try
             SelectedTXTEdit.Text = SelectedTXTEdit.Text.Insert(SelectedTXTEdit.SelectionStart, "FR.PDF.FullName")
         Catch ex As Exception
@@ -369,7 +369,7 @@ Partial Public Class SchedulerWizard
     ''' This handler is bound to BtnFRRTFFileName by its Handles clause, and the token is
     ''' FR.RTF.FileName.
     ''' </summary>
-    Private Sub BtnFRRTFLFileName_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles BtnFRRTFFileName.ItemClick
+    Private Sub BtnFRRTFFileName_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles BtnFRRTFFileName.ItemClick
         Try
             SelectedTXTEdit.Text = SelectedTXTEdit.Text.Insert(SelectedTXTEdit.SelectionStart, "FR.RTF.FileName")
         Catch ex As Exception

@@ -164,7 +164,7 @@ Partial Public Class SchedulerWizard
 		End Try
 	End Sub
 
-	Private Sub BtnFRXLSXFullName_ItemClick(sender As Object, e As ItemClickEventArgs) Handles BtnFRXLSXFullPath.ItemClick
+	Private Sub BtnFRXLSXFullPath_ItemClick(sender As Object, e As ItemClickEventArgs) Handles BtnFRXLSXFullPath.ItemClick
 		Try
 			SelectedTXTEdit.Text = SelectedTXTEdit.Text.Insert(SelectedTXTEdit.SelectionStart, "FR.XLSX.FullName")
 		Catch ex As Exception

@@ -116,7 +116,7 @@ Partial Public Class SchedulerWizard
     ''' The Handles clause binds this method, not its name. It serves BtnPivotPDFFullName and
     ''' inserts the FullName token.
     ''' </summary>
-    Private Sub BtnPivotPDFFullPath_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles BtnPivotPDFFullName.ItemClick
+    Private Sub BtnPivotPDFFullName_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles BtnPivotPDFFullName.ItemClick
         Try
             SelectedTXTEdit.Text = SelectedTXTEdit.Text.Insert(SelectedTXTEdit.SelectionStart, "Pivot.PDF.FullName")
         Catch ex As Exception
@@ -151,7 +151,7 @@ Partial Public Class SchedulerWizard
     ''' Bound to BtnPivotRTFFileName through Handles, even though the method name has an extra
     ''' letter. The FileName token it inserts matches that button.
     ''' </summary>
-    Private Sub BtnPivotRTFLFileName_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles BtnPivotRTFFileName.ItemClick
+    Private Sub BtnPivotRTFFileName_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles BtnPivotRTFFileName.ItemClick
         Try
             SelectedTXTEdit.Text = SelectedTXTEdit.Text.Insert(SelectedTXTEdit.SelectionStart, "Pivot.RTF.FileName")
         Catch ex As Exception
@@ -407,7 +407,7 @@ Partial Public Class SchedulerWizard
     ''' Serves BtnChartPDFFullName through Handles and writes the FullName token, whatever the
     ''' method name suggests.
     ''' </summary>
-    Private Sub BtnChartPDFFullPath_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles BtnChartPDFFullName.ItemClick
+    Private Sub BtnChartPDFFullName_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles BtnChartPDFFullName.ItemClick
         Try
             SelectedTXTEdit.Text = SelectedTXTEdit.Text.Insert(SelectedTXTEdit.SelectionStart, "Chart.PDF.FullName")
         Catch ex As Exception
@@ -438,7 +438,7 @@ Partial Public Class SchedulerWizard
     ''' Same case as the pivot RTF handler: the method name has an extra letter, but Handles names
     ''' BtnChartRTFFileName and the FileName token matches it.
     ''' </summary>
-    Private Sub BtnChartRTFLFileName_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles BtnChartRTFFileName.ItemClick
+    Private Sub BtnChartRTFFileName_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles BtnChartRTFFileName.ItemClick
         Try
             SelectedTXTEdit.Text = SelectedTXTEdit.Text.Insert(SelectedTXTEdit.SelectionStart, "Chart.RTF.FileName")
         Catch ex As Exception

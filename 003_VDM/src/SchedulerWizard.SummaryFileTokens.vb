@@ -163,7 +163,7 @@ Partial Public Class SchedulerWizard
     ''' effect on the wiring. Renaming the method keeps the binding, but renaming the button means
     ''' changing this clause.
     ''' </summary>
-    Private Sub BtnSummaryRTFLFileName_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles BtnSummaryRTFFileName.ItemClick
+    Private Sub BtnSummaryRTFFileName_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles BtnSummaryRTFFileName.ItemClick
         Try
             Me.SelectedTXTEdit.Text = Me.SelectedTXTEdit.Text.Insert(Me.SelectedTXTEdit.SelectionStart, "Summary.RTF.FileName")
         Catch ex As Exception
@@ -244,7 +244,7 @@ Partial Public Class SchedulerWizard
     ''' This is bound to BtnSummaryPDFFullName and inserts the FullName token, whatever the method
     ''' is called.
     ''' </summary>
-    Private Sub BtnSummaryPDFFullPath_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles BtnSummaryPDFFullName.ItemClick
+    Private Sub BtnSummaryPDFFullName_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles BtnSummaryPDFFullName.ItemClick
         Try
             Me.SelectedTXTEdit.Text = Me.SelectedTXTEdit.Text.Insert(Me.SelectedTXTEdit.SelectionStart, "Summary.PDF.FullName")
         Catch ex As Exception

@@ -425,7 +425,7 @@ Partial Public Class SchedulerWizardbulk
     ''' the token is "Gauge.PDF.FullName". The Handles clause, not the method name, decides which
     ''' button raises a handler. Renaming the method has no effect on the wiring.
     ''' </summary>
-    Private Sub BtnGaugePDFFullPath_ItemClick(ByVal sender As System.Object, ByVal e As DevExpress.XtraBars.ItemClickEventArgs) Handles BtnGaugePDFFullName.ItemClick
+    Private Sub BtnGaugePDFFullName_ItemClick(ByVal sender As System.Object, ByVal e As DevExpress.XtraBars.ItemClickEventArgs) Handles BtnGaugePDFFullName.ItemClick
 
         Try
 
@@ -464,7 +464,7 @@ Partial Public Class SchedulerWizardbulk
     ''' "Gauge.RTF.FileName". Renaming the button without updating this Handles clause stops the
     ''' project from compiling, because Handles must name an existing WithEvents field.
     ''' </summary>
-    Private Sub BtnGaugeRTFLFileName_ItemClick(ByVal sender As System.Object, ByVal e As DevExpress.XtraBars.ItemClickEventArgs) Handles BtnGaugeRTFFileName.ItemClick
+    Private Sub BtnGaugeRTFFileName_ItemClick(ByVal sender As System.Object, ByVal e As DevExpress.XtraBars.ItemClickEventArgs) Handles BtnGaugeRTFFileName.ItemClick
 
         Try
 

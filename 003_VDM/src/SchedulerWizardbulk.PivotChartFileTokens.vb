@@ -137,7 +137,7 @@ Partial Public Class SchedulerWizardbulk
     ''' button runs this code. Renaming the method keeps the binding. Renaming or removing the
     ''' button makes the clause fail to compile.
     ''' </summary>
-    Private Sub BtnPivotPDFFullPath_ItemClick(sender As Object, e As ItemClickEventArgs) Handles BtnPivotPDFFullName.ItemClick
+    Private Sub BtnPivotPDFFullName_ItemClick(sender As Object, e As ItemClickEventArgs) Handles BtnPivotPDFFullName.ItemClick
         Try
             SelectedTXTEdit.Text = SelectedTXTEdit.Text.Insert(SelectedTXTEdit.SelectionStart, "Pivot.PDF.FullName")
         Catch ex As Exception
@@ -162,7 +162,7 @@ Partial Public Class SchedulerWizardbulk
     ''' The method name carries an extra L after RTF. Its Handles clause still ties it to
     ''' BtnPivotRTFFileName, and that clause decides which button runs it.
     ''' </summary>
-    Private Sub BtnPivotRTFLFileName_ItemClick(sender As Object, e As ItemClickEventArgs) Handles BtnPivotRTFFileName.ItemClick
+    Private Sub BtnPivotRTFFileName_ItemClick(sender As Object, e As ItemClickEventArgs) Handles BtnPivotRTFFileName.ItemClick
         Try
             SelectedTXTEdit.Text = SelectedTXTEdit.Text.Insert(SelectedTXTEdit.SelectionStart, "Pivot.RTF.FileName")
         Catch ex As Exception
@@ -360,7 +360,7 @@ Partial Public Class SchedulerWizardbulk
     ''' As with the Pivot PDF handler, the FullPath in the method name does not matter. The Handles
     ''' clause binds it to BtnChartPDFFullName, and it inserts Chart.PDF.FullName.
     ''' </summary>
-    Private Sub BtnChartPDFFullPath_ItemClick(sender As Object, e As ItemClickEventArgs) Handles BtnChartPDFFullName.ItemClick
+    Private Sub BtnChartPDFFullName_ItemClick(sender As Object, e As ItemClickEventArgs) Handles BtnChartPDFFullName.ItemClick
         Try
             SelectedTXTEdit.Text = SelectedTXTEdit.Text.Insert(SelectedTXTEdit.SelectionStart, "Chart.PDF.FullName")
         Catch ex As Exception
@@ -385,7 +385,7 @@ Partial Public Class SchedulerWizardbulk
     ''' The extra L in the method name has no effect. The Handles clause binds it to
     ''' BtnChartRTFFileName, and it inserts Chart.RTF.FileName.
     ''' </summary>
-    Private Sub BtnChartRTFLFileName_ItemClick(sender As Object, e As ItemClickEventArgs) Handles BtnChartRTFFileName.ItemClick
+    Private Sub BtnChartRTFFileName_ItemClick(sender As Object, e As ItemClickEventArgs) Handles BtnChartRTFFileName.ItemClick
         Try
             SelectedTXTEdit.Text = SelectedTXTEdit.Text.Insert(SelectedTXTEdit.SelectionStart, "Chart.RTF.FileName")
         Catch ex As Exception

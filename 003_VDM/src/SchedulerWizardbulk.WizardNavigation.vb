@@ -9,7 +9,7 @@ Imports WizardControl = DevExpress.XtraWizard.WizardControl
 Partial Public Class SchedulerWizardbulk
     Inherits DevExpress.XtraEditors.XtraForm
 
-    Private Sub BtnFRPDFFullPath_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles BtnFRPDFFullName.ItemClick
+    Private Sub BtnFRPDFFullName_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles BtnFRPDFFullName.ItemClick
         Try
             ' The placeholder goes in at the caret and replaces the whole text, so any selected
             ' text stays. Any exception, such as no editor being selected yet, is ignored and the
@@ -36,7 +36,7 @@ Partial Public Class SchedulerWizardbulk
         End Try
     End Sub
 
-    Private Sub BtnFRRTFLFileName_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles BtnFRRTFFileName.ItemClick
+    Private Sub BtnFRRTFFileName_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles BtnFRRTFFileName.ItemClick
         Try
 
             SelectedTXTEdit.Text = SelectedTXTEdit.Text.Insert(SelectedTXTEdit.SelectionStart, "FR.RTF.FileName")
@@ -109,7 +109,7 @@ Partial Public Class SchedulerWizardbulk
         End Try
     End Sub
 
-    Private Sub BtnFRXLSXFullName_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles BtnFRXLSXFullPath.ItemClick
+    Private Sub BtnFRXLSXFullPath_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles BtnFRXLSXFullPath.ItemClick
         Try
             SelectedTXTEdit.Text = SelectedTXTEdit.Text.Insert(SelectedTXTEdit.SelectionStart, "FR.XLSX.FullName")
         Catch ex As Exception
