@@ -38,7 +38,7 @@ Partial Public Class SchedulerExecution
                     WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.SchedulerJob.Job.JobName, "No Data No Export (Combined)", False, "", "Info", 10056, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
                 Else
                     Try
-                        Dim export1 As String = CreateFileName(CombinedExport.FileName, CombinedExport.ExportLocation, CombinedExport.AddDateBefore, CombinedExport.AddDateAfter, CombinedExport.DateFormat, ".xlsx", "")
+                        Dim sOutputfile As String = CreateFileName(CombinedExport.FileName, CombinedExport.ExportLocation, CombinedExport.AddDateBefore, CombinedExport.AddDateAfter, CombinedExport.DateFormat, ".xlsx", "")
                         ' ExportList and ExportName are reset on every run. ExportList gains
                         ' exactly one entry per link added below, in the same order, so its index
                         ' matches the sheet index.
@@ -83,15 +83,15 @@ Partial Public Class SchedulerExecution
                         ' One page per link plus the SingleFilePageByPage mode puts each view on
                         ' its own worksheet, in the order the links were added.
                         GlobalVars.RunInfo.ExportLink.CreatePageForEachLink()
-                        GlobalVars.RunInfo.ExportLink.ExportToXlsx(export1, XlsxOptionCombined)
+                        GlobalVars.RunInfo.ExportLink.ExportToXlsx(sOutputfile, XlsxOptionCombined)
 
                         ' These steps run only after ExportToXlsx returns. A failed export is
                         ' logged under 10058 and is never attached or emailed.
-                        CombinedExport.FName = export1
-                        Attachments.Add(export1)
-                        If IncludeInJobEmail Then GlobalVars.RunInfo.AddMasterEmailFile(GlobalVars.RunInfo.SchedulerJob.Job.SSJobName, export1)
+                        CombinedExport.FName = sOutputfile
+                        Attachments.Add(sOutputfile)
+                        If IncludeInJobEmail Then GlobalVars.RunInfo.AddMasterEmailFile(GlobalVars.RunInfo.SchedulerJob.Job.SSJobName, sOutputfile)
 
-                        WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.SchedulerJob.Job.JobName, "File exported: " & export1, False, "", "Info", 10057, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
+                        WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.SchedulerJob.Job.JobName, "File exported: " & sOutputfile, False, "", "Info", 10057, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
                     Catch ex As Exception
                         WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.SchedulerJob.Job.JobName, ex.Message, False, "", "Error", 10058, AppConnections.ReturnConnection(AppConnections.SelectedConnection), Nothing)
                     End Try
