@@ -313,11 +313,11 @@ Partial Public Class SchedulerExecution
                 ' The order is taken only when it has exactly four parts, e.g.
                 ' "Details||Summary||Pivot||Chart". Any other count leaves the current Order
                 ' unchanged. The parts are not checked against known names here.
-                Dim values2() As String = Split(values(2), "||")
-                If values2.Count = 4 Then
+                Dim orderParts() As String = Split(values(2), "||")
+                If orderParts.Count = 4 Then
                     CombinedExport.Order = New List(Of String)
-                    For i As Integer = 0 To values2.Count - 1
-                        CombinedExport.Order.Add(values2(i))
+                    For i As Integer = 0 To orderParts.Count - 1
+                        CombinedExport.Order.Add(orderParts(i))
                     Next
                 End If
 
