@@ -1,3 +1,0 @@
-Partial Public Class ConnectionKnowledgeStore
-
-End Class
