@@ -313,7 +313,7 @@ Friend NotInheritable Class VdmMcpServer
                         "execution."
                 End Sub).WithHttpTransport(
                     Sub(options As HttpServerTransportOptions)
-                        options.SessionMode = CType(2, HttpServerSessionMode)
+                        options.SessionMode = HttpServerSessionMode.AlwaysNew
                         ' At most 16 idle sessions are kept, and each is dropped after 10 minutes
                         ' without activity.
                         options.MaxIdleSessionCount = 16
