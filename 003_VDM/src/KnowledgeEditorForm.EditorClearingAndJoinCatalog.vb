@@ -15,7 +15,7 @@ Partial Public Class KnowledgeEditorForm
         ' Both the remembered item and the Tag are reset, so the panel no longer refers to the
         ' entry selected before.
         ConnectionKnowledgeProfilePersistence.RememberEditorItem(_exampleReportNameTextEdit, Nothing, Nothing)
-        CType(_exampleReportNameTextEdit, Control).Tag = Nothing
+        _exampleReportNameTextEdit.Tag = Nothing
         _exampleReportNameTextEdit.Text = ""
         _exampleReportDescriptionTextEdit.Text = ""
         _exampleReportRequestTextEdit.Text = ""
@@ -84,7 +84,7 @@ Partial Public Class KnowledgeEditorForm
 
     Private Sub ClearMemoryEditor()
         ConnectionKnowledgeProfilePersistence.RememberEditorItem(_memoryKindCombo, Nothing, Nothing)
-        CType(_memoryKindCombo, Control).Tag = Nothing
+        _memoryKindCombo.Tag = Nothing
         ' Clearing restores the default kind, importance and scope rather than leaving them blank.
         _memoryKindCombo.EditValue = "instruction"
         _memoryImportanceCombo.EditValue = "normal"
@@ -95,7 +95,7 @@ Partial Public Class KnowledgeEditorForm
 
     Private Sub ClearSchemaVocabularyEditor()
         ConnectionKnowledgeProfilePersistence.RememberEditorItem(_schemaVocabularyTermTextEdit, Nothing, Nothing)
-        CType(_schemaVocabularyTermTextEdit, Control).Tag = Nothing
+        _schemaVocabularyTermTextEdit.Tag = Nothing
         _schemaVocabularyTermTextEdit.Text = ""
         _schemaVocabularyVariantsTextEdit.Text = ""
         _schemaVocabularyScopeCombo.EditValue = "any"
@@ -118,7 +118,7 @@ Partial Public Class KnowledgeEditorForm
         ' The Tag holds the id of the rule being edited. With no Tag, a new 32-digit hex id is
         ' made with Guid format "N", so saving after a clear adds a new rule instead of
         ' overwriting one.
-        Dim current = TryCast(CType(_joinRuleFromTableTextEdit, Control).Tag, String), item = New KnowledgeJoinRule() With {
+        Dim current = TryCast(_joinRuleFromTableTextEdit.Tag, String), item = New KnowledgeJoinRule() With {
             .Id = If(current, Guid.NewGuid().ToString("N")),
             .FromTable = _joinRuleFromTableTextEdit.Text.Trim(),
             .FromColumn = _joinRuleFromColumnTextEdit.Text.Trim(),
