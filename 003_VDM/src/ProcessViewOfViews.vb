@@ -409,33 +409,33 @@ Module ProcessViewOfViews
                             End If
                         Next
                         If Not blFound Then
-                            Dim obj1 = Nothing
-                            Dim obj2 = Nothing
+                            Dim keyValue0 = Nothing
+                            Dim keyValue1 = Nothing
                             ' A DateTime column cannot take "", so an empty key becomes DBNull
                             ' there. Other column types receive the string, and the DataTable
                             ' converts it to the column type on Rows.Add. For example, "2" goes
                             ' into an Int32 column as 2.
                             If GlobalVars.dsVoV.Tables(0).Columns(0).DataType Is Type.GetType("System.DateTime") Then
                                 If strRef0 = "" Then
-                                    obj1 = DBNull.Value
+                                    keyValue0 = DBNull.Value
                                 Else
-                                    obj1 = strRef0
+                                    keyValue0 = strRef0
                                 End If
                             Else
-                                obj1 = strRef0
+                                keyValue0 = strRef0
                             End If
                             If GlobalVars.dsVoV.Tables(0).Columns(1).DataType Is Type.GetType("System.DateTime") Then
                                 If strRef1 = "" Then
-                                    obj2 = DBNull.Value
+                                    keyValue1 = DBNull.Value
                                 Else
-                                    obj2 = strRef1
+                                    keyValue1 = strRef1
                                 End If
                             Else
-                                obj2 = strRef1
+                                keyValue1 = strRef1
                             End If
                             ' The new row carries only the key values, and its value columns stay
                             ' DBNull until the merge fills them.
-                            GlobalVars.dsVoV.Tables(0).Rows.Add(obj1, obj2)
+                            GlobalVars.dsVoV.Tables(0).Rows.Add(keyValue0, keyValue1)
                         End If
                     Next
 
@@ -549,39 +549,39 @@ Module ProcessViewOfViews
                             End If
                         Next
                         If Not blFound Then
-                            Dim obj1 = Nothing
-                            Dim obj2 = Nothing
-                            Dim obj3 = Nothing
+                            Dim keyValue0 = Nothing
+                            Dim keyValue1 = Nothing
+                            Dim keyValue2 = Nothing
                             ' Empty keys go into DateTime columns as DBNull; other types get the
                             ' string, which the DataTable converts.
                             If GlobalVars.dsVoV.Tables(0).Columns(0).DataType Is Type.GetType("System.DateTime") Then
                                 If strRef0 = "" Then
-                                    obj1 = DBNull.Value
+                                    keyValue0 = DBNull.Value
                                 Else
-                                    obj1 = strRef0
+                                    keyValue0 = strRef0
                                 End If
                             Else
-                                obj1 = strRef0
+                                keyValue0 = strRef0
                             End If
                             If GlobalVars.dsVoV.Tables(0).Columns(1).DataType Is Type.GetType("System.DateTime") Then
                                 If strRef1 = "" Then
-                                    obj2 = DBNull.Value
+                                    keyValue1 = DBNull.Value
                                 Else
-                                    obj2 = strRef1
+                                    keyValue1 = strRef1
                                 End If
                             Else
-                                obj2 = strRef1
+                                keyValue1 = strRef1
                             End If
                             If GlobalVars.dsVoV.Tables(0).Columns(2).DataType Is Type.GetType("System.DateTime") Then
                                 If strRef2 = "" Then
-                                    obj3 = DBNull.Value
+                                    keyValue2 = DBNull.Value
                                 Else
-                                    obj3 = strRef2
+                                    keyValue2 = strRef2
                                 End If
                             Else
-                                obj3 = strRef2
+                                keyValue2 = strRef2
                             End If
-                            GlobalVars.dsVoV.Tables(0).Rows.Add(obj1, obj2, obj3)
+                            GlobalVars.dsVoV.Tables(0).Rows.Add(keyValue0, keyValue1, keyValue2)
                         End If
                     Next
 
@@ -705,49 +705,49 @@ Module ProcessViewOfViews
                             End If
                         Next
                         If Not blFound Then
-                            Dim obj1 = Nothing
-                            Dim obj2 = Nothing
-                            Dim obj3 = Nothing
-                            Dim obj4 = Nothing
+                            Dim keyValue0 = Nothing
+                            Dim keyValue1 = Nothing
+                            Dim keyValue2 = Nothing
+                            Dim keyValue3 = Nothing
                             ' Empty keys go into DateTime columns as DBNull; other types get the
                             ' string, which the DataTable converts.
                             If GlobalVars.dsVoV.Tables(0).Columns(0).DataType Is Type.GetType("System.DateTime") Then
                                 If strRef0 = "" Then
-                                    obj1 = DBNull.Value
+                                    keyValue0 = DBNull.Value
                                 Else
-                                    obj1 = strRef0
+                                    keyValue0 = strRef0
                                 End If
                             Else
-                                obj1 = strRef0
+                                keyValue0 = strRef0
                             End If
                             If GlobalVars.dsVoV.Tables(0).Columns(1).DataType Is Type.GetType("System.DateTime") Then
                                 If strRef1 = "" Then
-                                    obj2 = DBNull.Value
+                                    keyValue1 = DBNull.Value
                                 Else
-                                    obj2 = strRef1
+                                    keyValue1 = strRef1
                                 End If
                             Else
-                                obj2 = strRef1
+                                keyValue1 = strRef1
                             End If
                             If GlobalVars.dsVoV.Tables(0).Columns(2).DataType Is Type.GetType("System.DateTime") Then
                                 If strRef2 = "" Then
-                                    obj3 = DBNull.Value
+                                    keyValue2 = DBNull.Value
                                 Else
-                                    obj3 = strRef2
+                                    keyValue2 = strRef2
                                 End If
                             Else
-                                obj3 = strRef2
+                                keyValue2 = strRef2
                             End If
                             If GlobalVars.dsVoV.Tables(0).Columns(3).DataType Is Type.GetType("System.DateTime") Then
                                 If strRef3 = "" Then
-                                    obj4 = DBNull.Value
+                                    keyValue3 = DBNull.Value
                                 Else
-                                    obj4 = strRef3
+                                    keyValue3 = strRef3
                                 End If
                             Else
-                                obj4 = strRef3
+                                keyValue3 = strRef3
                             End If
-                            GlobalVars.dsVoV.Tables(0).Rows.Add(obj1, obj2, obj3, obj4)
+                            GlobalVars.dsVoV.Tables(0).Rows.Add(keyValue0, keyValue1, keyValue2, keyValue3)
                         End If
                     Next
 
@@ -882,59 +882,59 @@ Module ProcessViewOfViews
                             End If
                         Next
                         If Not blFound Then
-                            Dim obj1 = Nothing
-                            Dim obj2 = Nothing
-                            Dim obj3 = Nothing
-                            Dim obj4 = Nothing
-                            Dim obj5 = Nothing
+                            Dim keyValue0 = Nothing
+                            Dim keyValue1 = Nothing
+                            Dim keyValue2 = Nothing
+                            Dim keyValue3 = Nothing
+                            Dim keyValue4 = Nothing
                             ' Empty keys go into DateTime columns as DBNull; other types get the
                             ' string, which the DataTable converts.
                             If GlobalVars.dsVoV.Tables(0).Columns(0).DataType Is Type.GetType("System.DateTime") Then
                                 If strRef0 = "" Then
-                                    obj1 = DBNull.Value
+                                    keyValue0 = DBNull.Value
                                 Else
-                                    obj1 = strRef0
+                                    keyValue0 = strRef0
                                 End If
                             Else
-                                obj1 = strRef0
+                                keyValue0 = strRef0
                             End If
                             If GlobalVars.dsVoV.Tables(0).Columns(1).DataType Is Type.GetType("System.DateTime") Then
                                 If strRef1 = "" Then
-                                    obj2 = DBNull.Value
+                                    keyValue1 = DBNull.Value
                                 Else
-                                    obj2 = strRef1
+                                    keyValue1 = strRef1
                                 End If
                             Else
-                                obj2 = strRef1
+                                keyValue1 = strRef1
                             End If
                             If GlobalVars.dsVoV.Tables(0).Columns(2).DataType Is Type.GetType("System.DateTime") Then
                                 If strRef2 = "" Then
-                                    obj3 = DBNull.Value
+                                    keyValue2 = DBNull.Value
                                 Else
-                                    obj3 = strRef2
+                                    keyValue2 = strRef2
                                 End If
                             Else
-                                obj3 = strRef2
+                                keyValue2 = strRef2
                             End If
                             If GlobalVars.dsVoV.Tables(0).Columns(3).DataType Is Type.GetType("System.DateTime") Then
                                 If strRef3 = "" Then
-                                    obj4 = DBNull.Value
+                                    keyValue3 = DBNull.Value
                                 Else
-                                    obj4 = strRef3
+                                    keyValue3 = strRef3
                                 End If
                             Else
-                                obj4 = strRef3
+                                keyValue3 = strRef3
                             End If
                             If GlobalVars.dsVoV.Tables(0).Columns(4).DataType Is Type.GetType("System.DateTime") Then
                                 If strRef4 = "" Then
-                                    obj5 = DBNull.Value
+                                    keyValue4 = DBNull.Value
                                 Else
-                                    obj5 = strRef4
+                                    keyValue4 = strRef4
                                 End If
                             Else
-                                obj5 = strRef4
+                                keyValue4 = strRef4
                             End If
-                            GlobalVars.dsVoV.Tables(0).Rows.Add(obj1, obj2, obj3, obj4, obj5)
+                            GlobalVars.dsVoV.Tables(0).Rows.Add(keyValue0, keyValue1, keyValue2, keyValue3, keyValue4)
                         End If
                     Next
 
@@ -1084,69 +1084,69 @@ Module ProcessViewOfViews
                             End If
                         Next
                         If Not blFound Then
-                            Dim obj1 = Nothing
-                            Dim obj2 = Nothing
-                            Dim obj3 = Nothing
-                            Dim obj4 = Nothing
-                            Dim obj5 = Nothing
-                            Dim obj6 = Nothing
+                            Dim keyValue0 = Nothing
+                            Dim keyValue1 = Nothing
+                            Dim keyValue2 = Nothing
+                            Dim keyValue3 = Nothing
+                            Dim keyValue4 = Nothing
+                            Dim keyValue5 = Nothing
                             ' Empty keys go into DateTime columns as DBNull; other types get the
                             ' string, which the DataTable converts.
                             If GlobalVars.dsVoV.Tables(0).Columns(0).DataType Is Type.GetType("System.DateTime") Then
                                 If strRef0 = "" Then
-                                    obj1 = DBNull.Value
+                                    keyValue0 = DBNull.Value
                                 Else
-                                    obj1 = strRef0
+                                    keyValue0 = strRef0
                                 End If
                             Else
-                                obj1 = strRef0
+                                keyValue0 = strRef0
                             End If
                             If GlobalVars.dsVoV.Tables(0).Columns(1).DataType Is Type.GetType("System.DateTime") Then
                                 If strRef1 = "" Then
-                                    obj2 = DBNull.Value
+                                    keyValue1 = DBNull.Value
                                 Else
-                                    obj2 = strRef1
+                                    keyValue1 = strRef1
                                 End If
                             Else
-                                obj2 = strRef1
+                                keyValue1 = strRef1
                             End If
                             If GlobalVars.dsVoV.Tables(0).Columns(2).DataType Is Type.GetType("System.DateTime") Then
                                 If strRef2 = "" Then
-                                    obj3 = DBNull.Value
+                                    keyValue2 = DBNull.Value
                                 Else
-                                    obj3 = strRef2
+                                    keyValue2 = strRef2
                                 End If
                             Else
-                                obj3 = strRef2
+                                keyValue2 = strRef2
                             End If
                             If GlobalVars.dsVoV.Tables(0).Columns(3).DataType Is Type.GetType("System.DateTime") Then
                                 If strRef3 = "" Then
-                                    obj4 = DBNull.Value
+                                    keyValue3 = DBNull.Value
                                 Else
-                                    obj4 = strRef3
+                                    keyValue3 = strRef3
                                 End If
                             Else
-                                obj4 = strRef3
+                                keyValue3 = strRef3
                             End If
                             If GlobalVars.dsVoV.Tables(0).Columns(4).DataType Is Type.GetType("System.DateTime") Then
                                 If strRef4 = "" Then
-                                    obj5 = DBNull.Value
+                                    keyValue4 = DBNull.Value
                                 Else
-                                    obj5 = strRef4
+                                    keyValue4 = strRef4
                                 End If
                             Else
-                                obj5 = strRef4
+                                keyValue4 = strRef4
                             End If
                             If GlobalVars.dsVoV.Tables(0).Columns(5).DataType Is Type.GetType("System.DateTime") Then
                                 If strRef5 = "" Then
-                                    obj6 = DBNull.Value
+                                    keyValue5 = DBNull.Value
                                 Else
-                                    obj6 = strRef5
+                                    keyValue5 = strRef5
                                 End If
                             Else
-                                obj6 = strRef5
+                                keyValue5 = strRef5
                             End If
-                            GlobalVars.dsVoV.Tables(0).Rows.Add(obj1, obj2, obj3, obj4, obj5, obj6)
+                            GlobalVars.dsVoV.Tables(0).Rows.Add(keyValue0, keyValue1, keyValue2, keyValue3, keyValue4, keyValue5)
                         End If
                     Next
 
