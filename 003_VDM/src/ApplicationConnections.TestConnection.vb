@@ -45,7 +45,7 @@ Partial Public Class ApplicationConnections
                             ' Takes the database name from the third column of the first row. An
                             ' empty table list makes Rows(0) throw, and the handler reports that
                             ' as failure.
-                            Dim dbName As String = DirectCast(TableList(connectionSchema), DataTable).Rows(0)(2)
+                            Dim dbName As String = TableList(connectionSchema).Rows(0)(2)
                             Dim SQLSELECT As String = "SELECT CAST(DATABASEPROPERTYEX('" & dbName & "','Status') AS VARCHAR(20)) AS DBStatus"
                             With New SqlDataAdapter
                                 .SelectCommand = New SqlCommand(SQLSELECT, CType(connectionSchema.DConnection.Connection, SqlClient.SqlConnection))
@@ -116,7 +116,7 @@ Partial Public Class ApplicationConnections
                             ' as working.
                             If connectionSchema.DConnection.UseDataServiceConnector = True Then
                             Else
-                                Dim dbName As String = DirectCast(TableList(connectionSchema), DataTable).Rows(0)(2)
+                                Dim dbName As String = TableList(connectionSchema).Rows(0)(2)
                                 ' The attempt is logged with code 23941 before querying. The log
                                 ' then shows which database was being opened even if the query
                                 ' throws.
@@ -132,7 +132,7 @@ Partial Public Class ApplicationConnections
                             System.Threading.Thread.Sleep(1000)
                             If connectionSchema.DConnection.UseDataServiceConnector = True Then
                             Else
-                                Dim dbName As String = DirectCast(TableList(connectionSchema), DataTable).Rows(0)(2)
+                                Dim dbName As String = TableList(connectionSchema).Rows(0)(2)
                                 WriteLog(ProcessID, RunInfo.View.ViewName, "Connect To Database : " & dbName, False, "", "", 23941, connectionSchema)
                                 Dim ds As DataTable = connectionSchema.DConnection.Connection.OpenDatabase("SELECT COUNT (*) FROM INFORMATION_SCHEMA.TABLES;", New String() {Nothing, Nothing, dbName})
                                 If ds.Rows.Count = 0 Then
@@ -148,7 +148,7 @@ Partial Public Class ApplicationConnections
                             System.Threading.Thread.Sleep(1000)
                             If connectionSchema.DConnection.UseDataServiceConnector = True Then
                             Else
-                                Dim dbName As String = DirectCast(TableList(connectionSchema), DataTable).Rows(0)(2)
+                                Dim dbName As String = TableList(connectionSchema).Rows(0)(2)
                                 WriteLog(ProcessID, RunInfo.View.ViewName, "Connect To Database : " & dbName, False, "", "", 23941, connectionSchema)
                                 Dim ds As New DataTable
                                 If Not connectionSchema.DConnection.PostgreSQL Then
@@ -194,7 +194,7 @@ Partial Public Class ApplicationConnections
                             System.Threading.Thread.Sleep(1000)
                             If connectionSchema.DConnection.UseDataServiceConnector = True Then
                             Else
-                                Dim dbName As String = DirectCast(TableList(connectionSchema), DataTable).Rows(0)(2)
+                                Dim dbName As String = TableList(connectionSchema).Rows(0)(2)
                                 WriteLog(ProcessID, RunInfo.View.ViewName, "Connect To Database : " & dbName, False, "", "", 23941, connectionSchema)
                                 Dim ds As New DataTable
                                 If Not connectionSchema.DConnection.PostgreSQL Then
@@ -215,7 +215,7 @@ Partial Public Class ApplicationConnections
                             System.Threading.Thread.Sleep(1000)
                             If connectionSchema.DConnection.UseDataServiceConnector = True Then
                             Else
-                                Dim dbName As String = DirectCast(TableList(connectionSchema), DataTable).Rows(0)(2)
+                                Dim dbName As String = TableList(connectionSchema).Rows(0)(2)
                                 WriteLog(ProcessID, RunInfo.View.ViewName, "Connect To Database : " & dbName, False, "", "", 23941, connectionSchema)
                                 Dim ds As New DataTable
                                 If Not connectionSchema.DConnection.PostgreSQL Then
@@ -236,14 +236,14 @@ Partial Public Class ApplicationConnections
                                 ' With the connector, the query goes through RunSQLStatement and
                                 ' the JSON result is turned into a DataTable. An empty table means
                                 ' failure.
-                                Dim dbName As String = DirectCast(TableList(connectionSchema), DataTable).Rows(0)(2)
+                                Dim dbName As String = TableList(connectionSchema).Rows(0)(2)
                                 Dim rtn As StandardQueryResult = DataServiceStandardQuery(connectionSchema.DConnection, "SELECT COUNT (*) FROM INFORMATION_SCHEMA.TABLES;")
                                 Dim dt As DataTable = JsonConvert.DeserializeObject(Of DataTable)(rtn.Result)
                                 If dt.Rows.Count = 0 Then
                                     Return True
                                 End If
                             Else
-                                Dim dbName As String = DirectCast(TableList(connectionSchema), DataTable).Rows(0)(2)
+                                Dim dbName As String = TableList(connectionSchema).Rows(0)(2)
                                 WriteLog(ProcessID, RunInfo.View.ViewName, "Connect To Database : " & dbName, False, "", "", 23941, connectionSchema)
                                 Dim ds As DataTable = connectionSchema.DConnection.Connection.OpenDatabase("SELECT COUNT (*) FROM INFORMATION_SCHEMA.TABLES;", New String() {Nothing, Nothing, dbName})
                                 If ds.Rows.Count = 0 Then
