@@ -152,7 +152,7 @@ Partial Public Class VDMMain
         End If
     End Sub
 
-    Private Sub ChkDefaulTvisualize_CheckedChanged(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles chkDefaultVisualize.CheckedChanged
+    Private Sub ChkDefaultVisualize_CheckedChanged(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles chkDefaultVisualize.CheckedChanged
         If chkDefaultVisualize.Checked = True Then
             ResetDefaultControlCheckboxes("Visualize")
             GlobalVars.RunInfo.View.DefaultControl = "Visualize"
