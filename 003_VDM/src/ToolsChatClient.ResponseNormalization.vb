@@ -59,7 +59,7 @@ Partial Public NotInheritable Class ToolsChatClient
                                         ' message. The validator-success path passes false and
                                         ' publishes nothing here.
                                         If shouldPublish Then VisualizeDesignerProgressUpdate.Publish(chatId, VisualizeDesignerCorrectionService.FormatImprovementMessage(contract, repairAttempt), "active", requestId, progressPercent)
-                                        Return DirectCast(VisualizeDesignerResponseVerifier.ApplyActionMetadata(response, contract), ChatResponse)
+                                        Return VisualizeDesignerResponseVerifier.ApplyActionMetadata(response, contract)
                                     End Function
 
         Dim standDownResult = Function() As ChatResponse
@@ -100,7 +100,7 @@ Partial Public NotInheritable Class ToolsChatClient
             If contextExpansionCount >= VisualizeDesignerContextExpansionLimit Then
                 VisualizeDesignerProgressUpdate.Publish(chatId, "I can see the design changes are possible, but I do not have the right open control context yet. I stopped safely instead of guessing.", "blocked", requestId)
                 BridgitChatLogger.LogEvent(chatId, "visualize.context.expand_blocked_limit", capabilityRequest.reason, "", "VisualizeDesigner")
-                Return DirectCast(VisualizeDesignerResponseVerifier.WithInternalAutoAgentStop(response, "Context broadening limit reached."), ChatResponse)
+                Return VisualizeDesignerResponseVerifier.WithInternalAutoAgentStop(response, "Context broadening limit reached.")
             End If
 
             ' If the requested capabilities add nothing to the current selection, a new call would
@@ -109,7 +109,7 @@ Partial Public NotInheritable Class ToolsChatClient
             If AreVisualizeDesignerSelectionsEquivalent(capabilitySelection, nextSelection) Then
                 VisualizeDesignerProgressUpdate.Publish(chatId, "I can see the missing detail is available, but I could not expand the context request safely.", "blocked", requestId)
                 BridgitChatLogger.LogEvent(chatId, "visualize.context.expand_blocked_no_change", capabilityRequest.reason, "", "VisualizeDesigner")
-                Return DirectCast(VisualizeDesignerResponseVerifier.WithInternalAutoAgentStop(response, "Context broadening selection did not change."), ChatResponse)
+                Return VisualizeDesignerResponseVerifier.WithInternalAutoAgentStop(response, "Context broadening selection did not change.")
             End If
 
             Dim scopedMessages = VisualizeDesignerContextAssembler.ApplySelection(effectiveMessages, chatId, nextSelection, canonicalUserRequest)
@@ -118,7 +118,7 @@ Partial Public NotInheritable Class ToolsChatClient
             If VisualizeDesignerPromptEnvelope.FindContextMessage(scopedMessages) Is Nothing Then
                 VisualizeDesignerProgressUpdate.Publish(chatId, "I can see the missing detail is available, but I could not open the needed context safely.", "blocked", requestId)
                 BridgitChatLogger.LogEvent(chatId, "visualize.context.expand_blocked_no_context", capabilityRequest.reason, "", "VisualizeDesigner")
-                Return DirectCast(VisualizeDesignerResponseVerifier.WithInternalAutoAgentStop(response, "Context broadening did not produce requested context."), ChatResponse)
+                Return VisualizeDesignerResponseVerifier.WithInternalAutoAgentStop(response, "Context broadening did not produce requested context.")
             End If
 
             VisualizeDesignerProgressUpdate.Publish(
@@ -169,7 +169,7 @@ Partial Public NotInheritable Class ToolsChatClient
         End If
 
         BridgitChatLogger.LogEvent(chatId, "visualize.retry.loop_failed", $"Designer request failed validation after repair {repairAttempt}.", "", "VisualizeDesigner")
-        Return DirectCast(VisualizeDesignerAutoAgentStopService.Apply(chatId, response, InternalAutoAgentStopReason.RepairValidationFailed, requestId, progressPercent, validation.Reason), ChatResponse)
+        Return VisualizeDesignerAutoAgentStopService.Apply(chatId, response, InternalAutoAgentStopReason.RepairValidationFailed, requestId, progressPercent, validation.Reason)
     End Function
 
     Private Shared Function GetCanonicalVisualizeDesignerUserRequest(messages As IEnumerable(Of ChatMessage)) As String
