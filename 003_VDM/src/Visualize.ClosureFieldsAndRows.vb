@@ -1,6 +1,6 @@
 Partial Public Class Visualize
 
-    ' Fields of the closure classes in Visualize.21.vb that its file reads but does not declare.
+    ' Fields of the closure classes in Visualize.ClosureClasses.vb that its file reads but does not declare.
     Partial Friend NotInheritable Class CandidateCapture
         ' candidate: the candidate captured for the request; baselineCandidate: the one holding the baseline snapshot.
         ' Held as Object: VisualizeDesignerCandidate is private to Visualize and these classes are Friend.
@@ -13,7 +13,7 @@ Partial Public Class Visualize
         Friend completion As New TaskCompletionSource(Of Object)()
     End Class
 
-    ' The row shapes the closures in Visualize.21.vb build: a measure's ID, column, summary and value.
+    ' The row shapes the closures in Visualize.ClosureClasses.vb build: a measure's ID, column, summary and value.
     Friend NotInheritable Class MeasureRow(Of TId, TDataMember, TSummaryType, TValue)
         Public Sub New(id As TId, dataMember As TDataMember, summaryType As TSummaryType, value As TValue)
             Me.ID = id : Me.DataMember = dataMember : Me.SummaryType = summaryType : Me.Value = value

@@ -381,7 +381,7 @@ Public Class SchedulerTests
             SchedulerVariables.SchedulerInUse = False ' the restart marked the calendar in use for the started service
         End Try
 
-        ' The service opens CALENDAR this way (VDMMain.27.vb, a service process).
+        ' The service opens CALENDAR this way (VDMMain.MainFormLoading.vb, a service process).
         Using New FileStream(Path.Combine(dir, "CALENDAR"), FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
         End Using
     End Sub
