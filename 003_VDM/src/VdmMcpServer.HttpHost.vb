@@ -313,7 +313,7 @@ Friend NotInheritable Class VdmMcpServer
                         "execution."
                 End Sub).WithHttpTransport(
                     Sub(options As HttpServerTransportOptions)
-                        options.SessionMode = HttpServerSessionMode.AlwaysNew
+                        options.SessionMode = CType(2, HttpServerSessionMode)
                         ' At most 16 idle sessions are kept, and each is dropped after 10 minutes
                         ' without activity.
                         options.MaxIdleSessionCount = 16
