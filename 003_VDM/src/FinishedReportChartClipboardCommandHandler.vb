@@ -355,7 +355,7 @@ Friend NotInheritable Class FinishedReportChartClipboardCommandHandler
             Integer.TryParse(number, digitCount)
         End If
 
-        Dim result As String = name
+        Dim result As String
 
         Do
             digitCount += 1
