@@ -953,11 +953,10 @@ Module ReservedWords
                 ' text into a negative number of months.
                 strReservedWordFilterValue = strReservedWordFilterValue.Replace("MONTHSAGOSTARTDATE", "")
                 strReservedWordFilterValue = strReservedWordFilterValue 'change 1 
-                Dim st As Date = Date.Now
+                Dim st As Date
                 ' From 2024-03-15, "@2MONTHSAGOSTARTDATE" shifts to 2024-01-15 and takes the first
                 ' day of that month, 2024-01-01. AddMonths clamps the day, so a month-end start
-                ' date still lands in the intended month. The Date.Now value assigned just above
-                ' is overwritten here.
+                ' date still lands in the intended month.
                 st = GetFirstDayOfMonth(dtNow.AddMonths(-strReservedWordFilterValue))
                 Dim en As Date = Date.Now
                 en = GetLastDayOfMonth(dtNow.AddMonths(-strReservedWordFilterValue))
@@ -986,7 +985,7 @@ Module ReservedWords
                 ' Both ends are computed, but only en is written. "@2MONTHSAGOENDDATE" from
                 ' 2024-03-15 gives 2024-01-31.
                 st = GetFirstDayOfMonth(dtNow.AddMonths(-strReservedWordFilterValue))
-                Dim en As Date = Date.Now
+                Dim en As Date
                 en = GetLastDayOfMonth(dtNow.AddMonths(-strReservedWordFilterValue))
                 If DoNotSetValue = True Then
                     If GlobalVars.VDMSettings.NLSDates = True Then
@@ -1008,7 +1007,7 @@ Module ReservedWords
                 strReservedWordFilterValue = ReservedWordFilterValueAdvQuery.ToUpper.Replace("@", "")
                 strReservedWordFilterValue = strReservedWordFilterValue.Replace("MONTHSOUTSTARTDATE", "")
                 strReservedWordFilterValue = strReservedWordFilterValue 'change 1
-                Dim st As Date = Date.Now
+                Dim st As Date
                 ' The count is used unsigned, so it moves forward: "@1MONTHSOUTSTARTDATE" from
                 ' 2024-03-15 gives 2024-04-01.
                 st = GetFirstDayOfMonth(dtNow.AddMonths(strReservedWordFilterValue))
@@ -1036,7 +1035,7 @@ Module ReservedWords
                 strReservedWordFilterValue = strReservedWordFilterValue 'change 1
                 Dim st As Date = Date.Now
                 st = GetFirstDayOfMonth(dtNow.AddMonths(strReservedWordFilterValue))
-                Dim en As Date = Date.Now
+                Dim en As Date
                 ' "@1MONTHSOUTENDDATE" from 2024-03-15 gives 2024-04-30.
                 en = GetLastDayOfMonth(dtNow.AddMonths(strReservedWordFilterValue))
                 If DoNotSetValue = True Then
