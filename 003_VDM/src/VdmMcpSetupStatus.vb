@@ -213,16 +213,16 @@ Friend NotInheritable Class VdmMcpSetupStatus
                 .ready = schemaReady,
                 .source = schemaSource,
                 .object_count = objectCount,
-                .refreshed_at_utc = If(schemaRefreshed.Length = 0, CType(Nothing, String), schemaRefreshed)},
+                .refreshed_at_utc = If(schemaRefreshed.Length = 0, Nothing, schemaRefreshed)},
             .knowledge = New With {
-                .state = If(knowledgeState.Length = 0, CType(Nothing, String), knowledgeState),
+                .state = If(knowledgeState.Length = 0, Nothing, knowledgeState),
                 .example_reports = exampleCount},
             .embeddings = New With {
                 .index_present = indexPresent,
                 .index_stale = indexStale,
                 .document_count = documentCount,
                 .embedded_count = embeddedCount,
-                .preparation = If(indexState.Length = 0, CType(Nothing, String), indexState)},
+                .preparation = If(indexState.Length = 0, Nothing, indexState)},
             .notes = limitations.ToArray()}
     End Function
 
