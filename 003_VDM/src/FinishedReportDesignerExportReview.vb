@@ -278,7 +278,7 @@ Friend NotInheritable Class FinishedReportDesignerExportReview
             ' Without exported group fields there are no expected categories, and the loop only
             ' honours cancellation.
             If exportedFieldNames.Count = 0 Then Continue For
-            Dim values = exportedFieldNames.Select(Function(name) If(record.Row.IsNull(name), CObj(Nothing), record(name))).ToArray()
+            Dim values = exportedFieldNames.Select(Function(name) If(record.Row.IsNull(name), Nothing, record(name))).ToArray()
             Dim category = OrganizationKey(values)
             expectedCategories(category) = values
             IncrementCategory(expectedCounts, category)

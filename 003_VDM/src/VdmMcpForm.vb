@@ -61,7 +61,7 @@ Friend NotInheritable Class VdmMcpForm
         If publisher Is Nothing Then Throw New ArgumentNullException(NameOf(publisher))
         Me.environmentWriter = publisher
         ' Without a reader, every variable reads as Nothing.
-        Me.environmentReader = If(reader, Function(variableName) DirectCast(Nothing, String))
+        Me.environmentReader = If(reader, Function(variableName) Nothing)
         Try
             Me.settings = Me.settingsStore.Load()
         Catch ex As Exception
