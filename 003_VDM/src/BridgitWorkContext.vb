@@ -39,13 +39,13 @@ Friend NotInheritable Class BridgitWorkContextSnapshot
         Dim contexts As New JsonArray()
         For Each ctx As BridgitWorkContext In Me.Contexts
             Dim item As New JsonObject From {
-                {"context_id", CType(ctx.Id, JsonNode)},
-                {"capability", CType(ctx.Kind.ToString(), JsonNode)},
-                {"label", CType(ctx.Label, JsonNode)},
-                {"is_current", CType(ctx.IsCurrent, JsonNode)},
-                {"purpose", CType(DescribePurpose(ctx.Kind), JsonNode)},
-                {"requires_open", CType(ctx.RequiresOpen, JsonNode)},
-                {"requires_view_file_name", CType(ctx.RequiresSave, JsonNode)}}
+                {"context_id", ctx.Id},
+                {"capability", ctx.Kind.ToString()},
+                {"label", ctx.Label},
+                {"is_current", ctx.IsCurrent},
+                {"purpose", DescribePurpose(ctx.Kind)},
+                {"requires_open", ctx.RequiresOpen},
+                {"requires_view_file_name", ctx.RequiresSave}}
             If ctx.HasQuery.HasValue Then item("has_query") = ctx.HasQuery.Value
             If ctx.SupportsViewParameters Then item("supports_view_parameters") = True
             If Not String.IsNullOrWhiteSpace(ctx.SourceQueryContextId) Then item("source_query_context_id") = ctx.SourceQueryContextId
