@@ -46,7 +46,7 @@ Friend NotInheritable Class VdmMcpToolContract
                 raw("additionalProperties") = False
                 ' Direct indexing assumes the tool declares decision and user_request. If either
                 ' is absent, construction throws.
-                properties("decision")("enum") = New JsonArray(CType("approve", JsonNode), "reject")
+                properties("decision")("enum") = New JsonArray("approve", "reject")
                 properties("user_request")("maxLength") = 2000
             End If
             If properties("object_id") IsNot Nothing Then properties("object_id")("description") = "Opaque exact object_id from list_objects on this approved profile. Never construct an ID from schema/table names."
@@ -68,26 +68,26 @@ Friend NotInheritable Class VdmMcpToolContract
                 ' Section ids come from a catalog built with default access and no connections.
                 ' "all" is kept first as the catch-all choice.
                 Dim help = JsonSerializer.SerializeToElement(VdmMcpHelpCatalog.Build("all", New VdmMcpHelpAccess(), Array.Empty(Of VdmMcpHelpConnection)(), Nothing))
-                Dim sections As New JsonArray(CType("all", JsonNode))
+                Dim sections As New JsonArray("all")
                 For Each section In help.GetProperty("section_index").EnumerateArray()
                     sections.Add(section.GetProperty("id").GetString())
                 Next
                 properties("section")("enum") = sections
             End If
             If {"list_vdm_log_files", "read_vdm_log", "list_vdm_log_runs", "get_vdm_log_summary"}.Contains(inner.ProtocolTool.Name) Then
-                properties("category")("enum") = New JsonArray(CType("all", JsonNode), "application", "scheduler", "web")
-                If properties("level") IsNot Nothing Then properties("level")("enum") = New JsonArray(CType("all", JsonNode), "info", "success", "warning", "error")
+                properties("category")("enum") = New JsonArray("all", "application", "scheduler", "web")
+                If properties("level") IsNot Nothing Then properties("level")("enum") = New JsonArray("all", "info", "success", "warning", "error")
                 If properties("process_id") IsNot Nothing Then properties("process_id")("minimum") = 0
                 For Each timeName In {"from_local", "to_local"}
                     If properties(timeName) IsNot Nothing Then properties(timeName) = New JsonObject From {
-                        {"type", New JsonArray(CType("string", JsonNode), "null")},
+                        {"type", New JsonArray("string", "null")},
                         {"description", "Native local time yyyy-MM-ddTHH:mm:ss[.fffffff], without Z or an offset. Use the returned time_zone."},
                         {"pattern", "^[0-9]{4}-[0-9]{2}-[0-9]{2}T[0-9]{2}:[0-9]{2}:[0-9]{2}(\.[0-9]{1,7})?$"}
                     }
                 Next
             End If
             If {"checkpoint_vdm_artifact", "list_vdm_artifact_history"}.Contains(inner.ProtocolTool.Name) Then _
-                properties("artifact_kind")("enum") = New JsonArray(CType("view", JsonNode), "job")
+                properties("artifact_kind")("enum") = New JsonArray("view", "job")
             If {"checkpoint_vdm_artifact", "list_vdm_artifact_history",
                 "compare_vdm_artifact_versions", "restore_vdm_artifact_version"}.Contains(inner.ProtocolTool.Name) Then
                 For Each versionName In {"version_id", "right_version_id"}
@@ -110,7 +110,7 @@ Friend NotInheritable Class VdmMcpToolContract
                 properties("embedding_space_id")("maxLength") = 200
                 properties("dimensions")("minimum") = 1
                 properties("dimensions")("maximum") = 4096
-                If properties("source") IsNot Nothing Then properties("source")("enum") = New JsonArray(CType("external", JsonNode), "native")
+                If properties("source") IsNot Nothing Then properties("source")("enum") = New JsonArray("external", "native")
                 If properties("user_request") IsNot Nothing Then
                     properties("user_request")("minLength") = 1
                     properties("user_request")("maxLength") = 16000
@@ -145,7 +145,7 @@ Friend NotInheritable Class VdmMcpToolContract
             If VdmMcpEmailProfileFields.Tools.Contains(inner.ProtocolTool.Name) Then
                 raw("additionalProperties") = False
                 If properties("transport") IsNot Nothing Then _
-                    properties("transport")("enum") = New JsonArray(CType("smtp", JsonNode), "microsoft_graph")
+                    properties("transport")("enum") = New JsonArray("smtp", "microsoft_graph")
                 If properties("settings") IsNot Nothing Then
                     Dim settingsProperties As New JsonObject()
                     For Each name In VdmMcpEmailProfileFields.NativeNames.Keys
@@ -160,12 +160,12 @@ Friend NotInheritable Class VdmMcpToolContract
                             Case "smtp_enable_ssl"
                                 prop = New JsonObject From {{"type", "boolean"}}
                             Case "transport"
-                                prop("enum") = New JsonArray(CType("smtp", JsonNode), "microsoft_graph")
+                                prop("enum") = New JsonArray("smtp", "microsoft_graph")
                         End Select
                         settingsProperties(name) = prop
                     Next
                     properties("settings") = New JsonObject From {
-                        {"type", New JsonArray(CType("object", JsonNode), "null")},
+                        {"type", New JsonArray("object", "null")},
                         {"properties", settingsProperties},
                         {"additionalProperties", False},
                         {"description", "Never put SMTP passwords, Graph client secrets, access tokens or other secrets in MCP arguments or chat. Enter/change credentials locally in VDM's Email Profiles editor. MCP only configures non-secret SMTP or Microsoft Graph settings and preserves existing encrypted credential records without decoding them. Omit a setting to preserve its current value."}
@@ -177,7 +177,7 @@ Friend NotInheritable Class VdmMcpToolContract
         If properties IsNot Nothing AndAlso VdmMcpSavedCalendarFields.Tools.Contains(inner.ProtocolTool.Name) Then
             raw("additionalProperties") = False
             If properties("scope") IsNot Nothing Then _
-                properties("scope")("enum") = New JsonArray(CType("appointment", JsonNode), "series", "occurrence")
+                properties("scope")("enum") = New JsonArray("appointment", "series", "occurrence")
             If properties("occurrence_index") IsNot Nothing Then
                 properties("occurrence_index")("minimum") = 0
                 properties("occurrence_index")("maximum") = 10_000
@@ -187,7 +187,7 @@ Friend NotInheritable Class VdmMcpToolContract
                 properties("limit")("maximum") = 100
             End If
             If properties("operation") IsNot Nothing Then _
-                properties("operation")("enum") = New JsonArray(CType("update", JsonNode), "delete")
+                properties("operation")("enum") = New JsonArray("update", "delete")
             If properties("settings") IsNot Nothing Then
                 Dim settings As New JsonObject()
                 For Each name In VdmMcpSavedCalendarFields.Names
@@ -204,24 +204,24 @@ Friend NotInheritable Class VdmMcpToolContract
                     {"type", "object"},
                     {"properties", New JsonObject From {
                         {"frequency", New JsonObject From {
-                        {"type", "string"}, {"enum", New JsonArray(CType("none", JsonNode), "daily", "weekly", "monthly", "yearly")}}},
+                        {"type", "string"}, {"enum", New JsonArray("none", "daily", "weekly", "monthly", "yearly")}}},
                         {"interval", New JsonObject From {{"type", "integer"}, {"minimum", 1}, {"maximum", 99}}},
                         {"week_days", New JsonObject From {{"type", "array"},
                          {"items", New JsonObject From {
-                            {"type", "string"}, {"enum", New JsonArray(CType("Sunday", JsonNode), "Monday",
+                            {"type", "string"}, {"enum", New JsonArray("Sunday", "Monday",
                                                                        "Tuesday", "Wednesday", "Thursday",
                                                                        "Friday", "Saturday")}}}}},
                         {"day_of_month", New JsonObject From {{"type", "integer"}, {"minimum", 1},
                          {"maximum", 31}}},
                         {"week_of_month", New JsonObject From {
-                            {"type", "string"}, {"enum", New JsonArray(CType("First", JsonNode), "Second", "Third",
+                            {"type", "string"}, {"enum", New JsonArray("First", "Second", "Third",
                                                                        "Fourth", "Last")}}},
                         {"month", New JsonObject From {{"type", "integer"}, {"minimum", 1}, {"maximum", 12}}},
                         {"occurrence_count", New JsonObject From {{"type", "integer"}, {"minimum", 1},
                          {"maximum", 10_000}}},
                         {"until_date", New JsonObject From {{"type", "string"},
                          {"description", "yyyy-MM-dd; omit occurrence_count when using this range"}}}}},
-                    {"additionalProperties", False}, {"required", New JsonArray(CType("frequency", JsonNode))}}
+                    {"additionalProperties", False}, {"required", New JsonArray("frequency")}}
                 properties("settings") = New JsonObject From {
                     {"type", "object"}, {"properties", settings}, {"additionalProperties", False},
                     {"description", "Patch only requested settings. scope=occurrence permits text/start/duration/jobs only and remains a linked exception. Native IDs/history are read-only. Timing edits on a whole series with exceptions are refused."}}
@@ -239,14 +239,14 @@ Friend NotInheritable Class VdmMcpToolContract
                 ' accepts string only; saved_default accepts only null. Each branch fixes mode to
                 ' a single value, so at most one oneOf branch matches a given object.
                 Dim valueType As JsonNode = JsonValue.Create(If(mode = "fixed", "string", If(mode = "reserved", "string", "null")))
-                If mode = "fixed" Then valueType = New JsonArray(CType("string", JsonNode), "number", "boolean", "null")
+                If mode = "fixed" Then valueType = New JsonArray("string", "number", "boolean", "null")
                 choices.Add(New JsonObject From {
                     {"type", "object"}, {"additionalProperties", False},
                     {"properties", New JsonObject From {
-                        {"mode", New JsonObject From {{"type", "string"}, {"enum", New JsonArray(CType(
-                         mode, JsonNode))}}}, {"value", New JsonObject From {{"type", valueType}}}}},
-                    {"required", If(mode = "saved_default", New JsonArray(CType("mode", JsonNode)),
-                                    New JsonArray(CType("mode", JsonNode), "value"))}})
+                        {"mode", New JsonObject From {{"type", "string"}, {"enum", New JsonArray(mode)}}},
+                         {"value", New JsonObject From {{"type", valueType}}}}},
+                    {"required", If(mode = "saved_default", New JsonArray("mode"),
+                                    New JsonArray("mode", "value"))}})
             Next
             Dim parameterValue As New JsonObject From {
                 {"oneOf", choices},
@@ -254,8 +254,8 @@ Friend NotInheritable Class VdmMcpToolContract
             ' Each parameter value is either a bare scalar or a mode object. The two oneOf
             ' branches cannot both match, because one is never an object and the other always is.
             properties("parameter_values")("additionalProperties") = New JsonObject From {{
-                "oneOf", New JsonArray(DirectCast(New JsonObject From {
-                    {"type", New JsonArray(CType("string", JsonNode), "number", "boolean", "null")}}, JsonNode), parameterValue)}}
+                "oneOf", New JsonArray(New JsonObject From {
+                    {"type", New JsonArray("string", "number", "boolean", "null")}}, parameterValue)}}
         End If
         ' The edited schema is serialized once, and the same element is both published to clients
         ' and read by ValidateArguments. Every bound, enum and required list checked at call time
@@ -273,11 +273,11 @@ Friend NotInheritable Class VdmMcpToolContract
             ' below.
             If properties IsNot Nothing AndAlso properties("data_type") IsNot Nothing AndAlso properties("is_list") IsNot Nothing Then
                 properties("data_type")("enum") =
-                    New JsonArray(CType("date", JsonNode), "datetime", "string", "integer", "decimal", "boolean")
+                    New JsonArray("date", "datetime", "string", "integer", "decimal", "boolean")
                 If properties("default_value_mode") IsNot Nothing Then
                     ' The Nothing entry becomes a JSON null, so an explicit null stays a valid
                     ' choice alongside fixed and reserved.
-                    properties("default_value_mode")("enum") = New JsonArray(CType("fixed", JsonNode), "reserved", Nothing)
+                    properties("default_value_mode")("enum") = New JsonArray("fixed", "reserved", Nothing)
                     properties("default_value_mode")("description") = "fixed or reserved. Omit to infer reserved for a supported single-date token on a scalar date/datetime parameter; otherwise fixed. Reserved defaults stay unresolved until native VDM use. Direct MCP query execution requires a concrete value instead."
                 End If
                 properties("is_list")("description") = "True for a typed IN/list input. Supply a nonempty JSON array (1–100 elements); missing/empty lists request user input before opening a connection."
