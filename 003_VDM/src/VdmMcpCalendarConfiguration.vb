@@ -54,7 +54,7 @@ Friend NotInheritable Class VdmMcpCalendarConfiguration
             Dim cs = builder.ConnectionString
             ' The string is built once. Each call creates a new, unopened connection that the
             ' caller owns.
-            Return Function() CType(New SqlConnection(cs), DbConnection)
+            Return Function() New SqlConnection(cs)
         Catch
             Return Nothing
         End Try

@@ -158,7 +158,7 @@ Partial Friend NotInheritable Class VdmMcpKnowledgeService
                 End If
                 ' This copy is the baseline for deciding whether anything needs saving. An action
                 ' that changes nothing, such as a repeated import, saves nothing.
-                Dim baseline = CType(sources.OwnedDocument, JToken).DeepClone()
+                Dim baseline = sources.OwnedDocument.DeepClone()
                 Dim previewView As VdmMcpNativeViewDocument = Nothing
                 Dim result As Object = Nothing
                 Select Case operation
@@ -180,7 +180,7 @@ Partial Friend NotInheritable Class VdmMcpKnowledgeService
                     Case Else
                         Throw New McpException("Unknown Knowledge Center action.")
                 End Select
-                Dim changed = Not JToken.DeepEquals(baseline, CType(sources.OwnedDocument, JToken))
+                Dim changed = Not JToken.DeepEquals(baseline, sources.OwnedDocument)
                 If changed Then
                     ' Locks are always taken in the same order, native path then owned path. The
                     ' revision is checked again inside them because sources were loaded before
