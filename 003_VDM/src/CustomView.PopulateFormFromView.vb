@@ -25,8 +25,8 @@ Partial Module CustomView
     ''' </summary>
     Private Sub AddLegacyTableInfo(ByVal Report As ViewInfo, ByVal LinkingStatement As String)
 
-        Dim Table1 As New VDMTable
-        Dim Table2 As New VDMTable
+        Dim Table1 As VDMTable
+        Dim Table2 As VDMTable
         Dim Statement As String
 
         ' Parentheses and "FROM " are removed first so that nested joins reduce to a flat "A JOIN

@@ -257,7 +257,7 @@ Partial Public Class DialGauge
         Dim rect As RectangleF
         rect = New RectangleF(Me.ClientRectangle.Width / 2 - (w - 30) / 2, Me.ClientRectangle.Height / 2 - (h - 30) / 2, w - 30, h - 30)
 
-        Dim CenterRectangle0 As New RectangleF                      'Rectangle that holds the arrow-center and shading
+        Dim CenterRectangle0 As RectangleF                          'Rectangle that holds the arrow-center and shading
         pen.Dispose()
         pen = New Pen(Brushes.Black, 1)
         ' The hub is one eighth of the size, centred on the point the needle turns about.
@@ -267,7 +267,7 @@ Partial Public Class DialGauge
         g.FillEllipse(BrushA, CenterRectangle0)
         g.DrawEllipse(pen, CenterRectangle0)
 
-        Dim CenterRectangle As New Rectangle                           'Rectangle that holds the display 
+        Dim CenterRectangle As Rectangle                               'Rectangle that holds the display 
         ' The readout box is one third wide and one tenth high, placed below the centre.
         CenterRectangle0 = New Rectangle(Me.ClientRectangle.Width / 2 - (w / 3) / 2, Me.ClientRectangle.Height / 2 - (h / 11) / 2 + (h / 3) - 19, w / 3, h / 10)
         CenterRectangle = New Rectangle(Me.ClientRectangle.Width / 2 - (w / 3) / 2, Me.ClientRectangle.Height / 2 - (h / 11) / 2 + (h / 3) - 19, w / 3, h / 10)

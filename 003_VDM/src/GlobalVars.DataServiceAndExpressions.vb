@@ -506,7 +506,7 @@ Partial Module GlobalVars
     End Function
 
     Public Function ReadExpressionFromView(Report As ViewInfo, Expression As String) As VDMExpression
-        Dim TempExpression As New VDMExpression
+        Dim TempExpression As VDMExpression
         For i = 0 To Report.EmbededExpressions.Count - 1
             TempExpression = Report.EmbededExpressions(i)
             ' The name is compared exactly as passed, without the prefix normalisation used by
