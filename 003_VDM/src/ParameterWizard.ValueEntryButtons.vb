@@ -91,7 +91,7 @@ Partial Public Class ParameterWizard
                     If SelectedList.Items.Contains(a.Trim) = False AndAlso a.Trim <> "" Then
                         'Check Restricted Allowed
                         If bRestrict = True Then
-                            Dim FoundVal As Boolean = True
+                            Dim FoundVal As Boolean
                             FoundVal = False
                             Dim ReturnedVal As String = ""
                             For i = 0 To vDetails.RowCount - 1
@@ -142,7 +142,7 @@ Partial Public Class ParameterWizard
                 End If
             Else
                 If bRestrict = True Then
-                    Dim FoundVal As Boolean = True
+                    Dim FoundVal As Boolean
                     FoundVal = False
                     Dim ReturnedVal As String = ""
                     For i = 0 To vDetails.RowCount - 1
@@ -196,7 +196,7 @@ Partial Public Class ParameterWizard
                 If SelectedList.Items.Contains(a.Trim) = False AndAlso a.Trim <> "" Then
                     'Check Restricted Allowed
                     If bRestrict = True Then
-                        Dim FoundVal As Boolean = True
+                        Dim FoundVal As Boolean
                         FoundVal = False
                         Dim ReturnedVal As String = ""
                         For i = 0 To vDetails.RowCount - 1
@@ -237,7 +237,7 @@ Partial Public Class ParameterWizard
             End If
         Else
             If bRestrict = True Then
-                Dim FoundVal As Boolean = True
+                Dim FoundVal As Boolean
                 FoundVal = False
                 Dim ReturnedVal As String = ""
                 For i = 0 To vDetails.RowCount - 1
