@@ -152,8 +152,6 @@ Module QuickPrint
 
         Dim PageNum As String
 
-        PageNum = nPageNo.ToString() + " of "
-
         If nPageNo = 1 Then
 
             ' For example, 101 rows at 25 per page gives Ceiling(100 / 25) = 4 pages. A result of

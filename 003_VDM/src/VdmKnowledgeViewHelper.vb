@@ -907,7 +907,7 @@ Public NotInheritable Class VdmKnowledgeViewHelper
             Return ""
         End If
 
-        Dim tableName As String = table.TableName
+        Dim tableName As String
         ' A command table is always emitted as a parenthesized subquery with a name (its alias,
         ' else its table name), even when aliases are off, since a derived table needs a name. One
         ' connection type takes the name without "As".
