@@ -28,7 +28,7 @@ Partial Friend NotInheritable Class VdmMcpKnowledgeService
             Case "successful_queries", "repair_lessons"
                 ' Null marks the entry as enabled. Otherwise an ISO 8601 UTC timestamp records
                 ' when it was disabled.
-                item("DisabledAtUtc") = If(enabled, CType(JValue.CreateNull(), JToken), New JValue(DateTime.UtcNow.ToString("O")))
+                item("DisabledAtUtc") = If(enabled, JValue.CreateNull(), New JValue(DateTime.UtcNow.ToString("O")))
                 item("DisabledReason") = If(enabled, String.Empty, "Disabled through MCP by explicit user request.")
             Case Else : Throw New McpException("This category has no native enabled state.")
         End Select
@@ -64,7 +64,7 @@ Partial Friend NotInheritable Class VdmMcpKnowledgeService
         Select Case category
             Case "join_rules"
                 Dim entries = DirectCast(proposed, JToken).ToObject(Of List(Of KnowledgeJoinRule))()
-                ConnectionKnowledgeStore.UpsertJoinRule(entries, DirectCast(item, JToken).ToObject(Of KnowledgeJoinRule)())
+                ConnectionKnowledgeStore.UpsertJoinRule(entries, item.ToObject(Of KnowledgeJoinRule)())
                 count = entries.Count
             Case "schema_vocabulary"
                 ' The limit counts existing entries, so edits are refused too once more than 500
@@ -73,11 +73,11 @@ Partial Friend NotInheritable Class VdmMcpKnowledgeService
                     Throw New McpException("Native vocabulary capacity is reached. Review existing entries in Knowledge Center first.")
                 End If
                 Dim entries = DirectCast(proposed, JToken).ToObject(Of List(Of KnowledgeSchemaVocabularyEntry))()
-                ConnectionKnowledgeStore.UpsertSchemaVocabularyEntry(entries, DirectCast(item, JToken).ToObject(Of KnowledgeSchemaVocabularyEntry)())
+                ConnectionKnowledgeStore.UpsertSchemaVocabularyEntry(entries, item.ToObject(Of KnowledgeSchemaVocabularyEntry)())
                 count = entries.Count
             Case "example_reports"
                 Dim entries = DirectCast(proposed, JToken).ToObject(Of List(Of KnowledgeExampleReport))()
-                ConnectionKnowledgeStore.UpsertExampleReport(entries, DirectCast(item, JToken).ToObject(Of KnowledgeExampleReport)())
+                ConnectionKnowledgeStore.UpsertExampleReport(entries, item.ToObject(Of KnowledgeExampleReport)())
                 count = entries.Count
             Case "memories"
                 ' The same rule applies here, with a limit of 200.
@@ -85,7 +85,7 @@ Partial Friend NotInheritable Class VdmMcpKnowledgeService
                     Throw New McpException("Native profile-memory capacity is reached. Review existing entries in Knowledge Center first.")
                 End If
                 Dim entries = DirectCast(proposed, JToken).ToObject(Of List(Of KnowledgeUserMemory))()
-                ConnectionKnowledgeStore.UpsertUserMemory(entries, DirectCast(item, JToken).ToObject(Of KnowledgeUserMemory)())
+                ConnectionKnowledgeStore.UpsertUserMemory(entries, item.ToObject(Of KnowledgeUserMemory)())
                 count = entries.Count
             Case Else : Return
         End Select
