@@ -76,8 +76,7 @@ Partial Public Class SchedulerWizard
         End If
 
         For i As Integer = 0 To Report.Parameters.Count - 1
-            Dim p As New ViewParameter
-            p = Report.Parameters.Item(i)
+            Dim p As ViewParameter = Report.Parameters.Item(i)
             Dim t As String = ReturnParameterType(p.Name)
             If t <> "" Then
                 p.Value = ReturnParameterWithOperator(p.Value, t)
@@ -201,9 +200,8 @@ Partial Public Class SchedulerWizard
                 For Each v As String In values
                     If v.Trim() <> "" AndAlso Not ListBox.Items.Contains(v.Trim()) Then
                         If Restrict Then
-                            Dim IsPresent As Boolean = True
+                            Dim IsPresent As Boolean = False
 
-                            IsPresent = False
                             For i As Integer = 0 To vw.RowCount - 1
                                 If vw.GetDataRow(i)(0).ToString().ToUpper() = v.Trim().ToUpper() Then
                                     IsPresent = True
@@ -245,9 +243,8 @@ Partial Public Class SchedulerWizard
             Else
 
                 If Restrict Then
-                    Dim IsPresent As Boolean = True
+                    Dim IsPresent As Boolean = False
 
-                    IsPresent = False
                     For i As Integer = 0 To vw.RowCount - 1
                         If vw.GetDataRow(i)(0).ToString().ToUpper() = txt.Text.ToUpper() Then
                             IsPresent = True
@@ -299,9 +296,8 @@ Partial Public Class SchedulerWizard
             For Each v As String In values
                 If v.Trim() <> "" AndAlso Not ListBox.Items.Contains(v.Trim()) Then
                     If Restrict Then
-                        Dim IsPresent As Boolean = True
+                        Dim IsPresent As Boolean = False
 
-                        IsPresent = False
                         For i As Integer = 0 To vw.RowCount - 1
                             If vw.GetDataRow(i)(0).ToString().ToUpper() = v.Trim().ToUpper() Then
                                 IsPresent = True
@@ -343,9 +339,8 @@ Partial Public Class SchedulerWizard
         Else
 
             If Restrict Then
-                Dim IsPresent As Boolean = True
+                Dim IsPresent As Boolean = False
 
-                IsPresent = False
                 For i As Integer = 0 To vw.RowCount - 1
                     If vw.GetDataRow(i)(0).ToString().ToUpper() = txt.Text.ToUpper() Then
                         IsPresent = True
