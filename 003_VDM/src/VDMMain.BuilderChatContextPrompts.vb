@@ -102,7 +102,7 @@ Partial Public Class VDMMain
     ''' </summary>
     Private Function CreateMinimalBuilderChatContext(ByVal chatId As String) As BuilderChatContext
         Dim connectionName As String = ""
-        Dim viewName As String = ParameterLibraryDefaultCategoryName
+        Dim viewName As String
         Dim currentSection As String = ""
 
         Try
@@ -156,7 +156,7 @@ Partial Public Class VDMMain
             LogAskBridgitInitializationWarning("system prompt build", ex)
         End Try
 
-        Dim connectionName As String = "Not selected"
+        Dim connectionName As String
         Try
             connectionName = ResolveReportBuilderPromptConnectionName(overrideConnectionName)
         Catch
