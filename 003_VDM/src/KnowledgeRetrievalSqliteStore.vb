@@ -1088,12 +1088,12 @@ FROM entries"
                         isPrimaryKeyParameter.Value = If(column.IsPrimaryKey, 1, 0)
                         ' An unknown nullable, indexed or unique flag is stored as NULL rather
                         ' than 0, so it loads back as Nothing.
-                        isNullableParameter.Value = If(column.IsNullable.HasValue, CType(If(column.IsNullable.Value, 1, 0), Object), CType(DBNull.Value, Object))
-                        maxLengthParameter.Value = If(column.MaxLength.HasValue, CType(column.MaxLength.Value, Object), CType(DBNull.Value, Object))
-                        precisionParameter.Value = If(column.Precision.HasValue, CType(column.Precision.Value, Object), CType(DBNull.Value, Object))
-                        scaleParameter.Value = If(column.Scale.HasValue, CType(column.Scale.Value, Object), CType(DBNull.Value, Object))
-                        isIndexedParameter.Value = If(column.IsIndexed.HasValue, CType(If(column.IsIndexed.Value, 1, 0), Object), CType(DBNull.Value, Object))
-                        isUniqueParameter.Value = If(column.IsUnique.HasValue, CType(If(column.IsUnique.Value, 1, 0), Object), CType(DBNull.Value, Object))
+                        isNullableParameter.Value = If(column.IsNullable.HasValue, CType(If(column.IsNullable.Value, 1, 0), Object), DBNull.Value)
+                        maxLengthParameter.Value = If(column.MaxLength.HasValue, CType(column.MaxLength.Value, Object), DBNull.Value)
+                        precisionParameter.Value = If(column.Precision.HasValue, CType(column.Precision.Value, Object), DBNull.Value)
+                        scaleParameter.Value = If(column.Scale.HasValue, CType(column.Scale.Value, Object), DBNull.Value)
+                        isIndexedParameter.Value = If(column.IsIndexed.HasValue, CType(If(column.IsIndexed.Value, 1, 0), Object), DBNull.Value)
+                        isUniqueParameter.Value = If(column.IsUnique.HasValue, CType(If(column.IsUnique.Value, 1, 0), Object), DBNull.Value)
                         indexNamesJsonParameter.Value = SerializeList(column.IndexNames)
                         columnOrderIndexParameter.Value = columnIndex
                         columnCommand.ExecuteNonQuery()
