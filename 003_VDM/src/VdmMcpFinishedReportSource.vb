@@ -117,7 +117,7 @@ Friend NotInheritable Class VdmMcpFinishedReportSource
                     ' The budget is 128 KiB of row JSON per table, with DBNull written as null.
                     ' With 1,000-byte rows, 131 rows fit (131,000 bytes); the 132nd would go below
                     ' zero and is not added.
-                    byteBudget -= JsonSerializer.SerializeToUtf8Bytes(values.Select(Function(value) If(value Is DBNull.Value, CObj(Nothing), value))).Length
+                    byteBudget -= JsonSerializer.SerializeToUtf8Bytes(values.Select(Function(value) If(value Is DBNull.Value, Nothing, value))).Length
                     If byteBudget < 0 Then Exit For
                     copy.Rows.Add(values)
                 Next
