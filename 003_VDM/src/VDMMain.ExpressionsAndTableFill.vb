@@ -50,7 +50,7 @@ Partial Public Class VDMMain
             ' A field without a dot throws here.
             Dim ExpressionName() As String = Split(GlobalVars.ExpressionFields(i), ".")
 
-            Dim VDMEX As VDMExpression = New VDMExpression
+            Dim VDMEX As VDMExpression
 
             If GlobalVars.RunInfo.View.EmbedExpressions = True Then
                 VDMEX = GlobalVars.ReadExpressionFromView(GlobalVars.RunInfo.View, ExpressionName(1))
@@ -144,7 +144,7 @@ Partial Public Class VDMMain
 
             Dim ExpressionName() As String = Split(SubExpressionsSkipped(i), ".")
 
-            Dim VDMEX As VDMExpression = New VDMExpression
+            Dim VDMEX As VDMExpression
 
             If GlobalVars.RunInfo.View.EmbedExpressions = True Then
                 VDMEX = GlobalVars.ReadExpressionFromView(GlobalVars.RunInfo.View, ExpressionName(1))
@@ -228,7 +228,7 @@ Partial Public Class VDMMain
 
             Dim ExpressionName() As String = Split(GlobalVars.ExpressionFields(i), ".")
 
-            Dim VDMEX As VDMExpression = New VDMExpression
+            Dim VDMEX As VDMExpression
 
             If GlobalVars.RunInfo.View.EmbedExpressions = True Then
                 VDMEX = GlobalVars.ReadExpressionFromView(GlobalVars.RunInfo.View, ExpressionName(1))
@@ -291,7 +291,7 @@ Partial Public Class VDMMain
 
             Dim ExpressionName() As String = Split(SubExpressionsSkipped(i), ".")
 
-            Dim VDMEX As VDMExpression = New VDMExpression
+            Dim VDMEX As VDMExpression
 
             If GlobalVars.RunInfo.View.EmbedExpressions = True Then
                 VDMEX = GlobalVars.ReadExpressionFromView(GlobalVars.RunInfo.View, ExpressionName(1))
@@ -354,7 +354,7 @@ Partial Public Class VDMMain
         For i As Integer = 0 To SubExpressions.Count - 1
 
             Dim ExpressionName() As String = Split(SubExpressions(i), ".")
-            Dim VDMEX As VDMExpression = New VDMExpression
+            Dim VDMEX As VDMExpression
 
             If GlobalVars.RunInfo.View.EmbedExpressions = True Then
                 VDMEX = GlobalVars.ReadExpressionFromView(GlobalVars.RunInfo.View, ExpressionName(1))
