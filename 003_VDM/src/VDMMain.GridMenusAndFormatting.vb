@@ -170,7 +170,7 @@ Partial Public Class VDMMain
     End Sub
 
     Private Sub ValidateMasterDeskListToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles ValidateMasterDeskListToolStripMenuItem.ItemClick
-        Dim MissingCFTable As New DataTable
+        Dim MissingCFTable As DataTable
         Dim TableNames As New ArrayList
         Dim Counter As Integer
         Dim MissingCF As String = ""
