@@ -113,8 +113,7 @@ Partial Public Class SchedulerWizardbulk
 
     Private Function UpdateParameterQuery(ByVal Query As String)
         For i As Integer = 0 To Report.Parameters.Count - 1
-            Dim Parameter As New ViewParameter
-            Parameter = Report.Parameters(i)
+            Dim Parameter As ViewParameter = Report.Parameters(i)
             Dim ParamOperator As String = ReturnParameterType(Parameter.Name)
             If ParamOperator <> "" Then
                 Parameter.Value = ReturnParameterWithOperator(Parameter.Value, ParamOperator)
