@@ -443,7 +443,6 @@ Partial Public Class VDMMain
 
         Select Case GridType
             Case "Details"
-                Dim IncludeRecord As Boolean = True
                 Dim col As New DataColumn(SelectedColumnName)
                 AppConnections.BindingTableFiltered.Columns.Add(col)
                 Dim idx As Integer = 0
