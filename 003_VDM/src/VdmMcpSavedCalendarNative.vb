@@ -116,7 +116,7 @@ Partial Friend NotInheritable Class VdmMcpSavedCalendarNative
 
     Friend Shared Function Describe(entry As VdmMcpSavedCalendarEntry, zone As String, exceptions As Integer, jobRoot As String) As Object
         Dim references As New List(Of String)()
-        Dim referencesComplete As Boolean = True
+        Dim referencesComplete As Boolean
         Try
             Dim savedJobs As String() = Jobs(entry)
             ' More than 50 saved references marks the projection incomplete, while the first 50
