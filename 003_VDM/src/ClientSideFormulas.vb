@@ -57,7 +57,7 @@ Module ClientSideFormulas
         Dim Expression As String = ""
         Dim UpdateIndex As Integer
         Dim SQLField As String = ""
-        Dim TempVal As New Object
+        Dim TempVal As Object
         Dim CurrentFormula As Boolean = False
         ' Reset on every call. Only the Summary pass fills it with the positions of removed
         ' columns.
