@@ -195,7 +195,7 @@ Partial Public Class ConnectionSchema
                     Dim ColCaptions As List(Of String) = New List(Of String)
                     Dim RowCaptions As List(Of String) = New List(Of String)
                     Dim RowColLocations As List(Of Integer) = New List(Of Integer)
-                    Dim tempCaption As String = RowGroups(i).Caption
+                    Dim tempCaption As String
                     If RowCaption.Contains(RowGroups(i).Caption) Then
                         RowCaptions.Add(RowGroups(i).DisplayName)
                         tempCaption = RowGroups(i).DisplayName

@@ -144,7 +144,7 @@ Partial Public Class ConnectionSchema
 
             Else
                 Dim ColCaption2 As New List(Of String)
-                Dim RowGroup As String = RowGroups(rg).Group
+                Dim RowGroup As String
                 If RowCaption.Contains(RowGroups(rg).Caption) = True
                     RowValue.Add(RowGroups(rg).DisplayName)
                     RowCaption.Add(RowGroups(rg).Caption)
