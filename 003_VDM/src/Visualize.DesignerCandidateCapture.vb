@@ -195,13 +195,12 @@ Partial Public Class Visualize
 			ExceptionDispatchInfo.Capture(captureFailure).Throw()
 		End If
 		' Rendering runs on the thread pool with a copy of the image list, so appends do not
-		' change candidate.PreviewImages. ConfigureAwait(True) resumes on the UI context. A result
-		' that is not a candidate becomes Nothing.
-		Dim boundedCandidate = TryCast(Await Task.Run(Async Function()
+		' change candidate.PreviewImages. ConfigureAwait(True) resumes on the UI context.
+		Dim boundedCandidate = Await Task.Run(Async Function()
 			Dim retainedImages As New List(Of Byte())(candidate.PreviewImages)
 			Dim visualization As String = candidate.Visualization
 			Return Await RenderVisualizeDesignerCandidateOnUiAsync(VisualizeDesignerCandidate.CreateBounded(DashboardDesigner1.Dashboard, candidate.Name, visualization, targetVisualization, retainedImages, initialEvidence, candidate.AssistantEvidence, candidate.Instructions), cancellationToken, ownsHost)
-		End Function, cancellationToken).ConfigureAwait(True), VisualizeDesignerCandidate)
+		End Function, cancellationToken).ConfigureAwait(True)
 		If boundedCandidate Is Nothing Then Return Nothing
 		candidate = boundedCandidate
 		Dim finalEvidence = candidate.AssistantEvidence
