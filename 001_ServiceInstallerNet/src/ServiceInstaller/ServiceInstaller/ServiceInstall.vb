@@ -141,7 +141,7 @@ Public Class ServiceInstall
                 Log(ex.Message)
             End Try
 
-            Dim procInfo As New ProcessStartInfo()
+            Dim procInfo As ProcessStartInfo
             Log("Running NGEN process: C:\windows\Microsoft.NET\Framework64\v4.0.30319\ngen.exe install """ & Para.TargetDirectory & "BRATAREX.exe""")
 
             procInfo = New ProcessStartInfo()
