@@ -594,12 +594,12 @@ Public Class ServiceInstall
         Public Sub New(ByVal installContext As System.Configuration.Install.InstallContext)
             ' Attempt to get the value of the parameters.
 
-            _TargetDirectory = (CType(installContext.Parameters("TargetDirectory"), String)).Trim
+            _TargetDirectory = installContext.Parameters("TargetDirectory").Trim
 
             ' AppName picks the service name, icon, app-data folder, log and registration file, so
             ' install and uninstall must receive the same value.
-            _AppName = CType(installContext.Parameters("AppName"), String)
-            _All = CType(installContext.Parameters("All"), String)
+            _AppName = installContext.Parameters("AppName")
+            _All = installContext.Parameters("All")
             _OPTIONS = CType(installContext.Parameters("OPTIONS"), String)
             _LicType = CType(installContext.Parameters("LicType"), String)
             _CompanyID = CType(installContext.Parameters("CompanyID"), String)
