@@ -251,7 +251,7 @@ Public Class ConnectionTests
         Assert.Contains("View Schema", shown)
     End Sub
 
-    ' Job 10: a fixed-width database file's fields are typed into the Database File dialog's grid (name, type, length),
+    ' A fixed-width database file's fields are typed into the Database File dialog's grid (name, type, length),
     ' and its lines are read by those widths.
     <Fact>
     Public Sub AFixedWidthFilesFieldsTypedIntoTheDatabaseFileDialogReadItsLines()
@@ -287,7 +287,7 @@ Public Class ConnectionTests
         End Using
     End Sub
 
-    ' Job 10: a delimited database file with Add File Name on and no structure keeps the values of its first column.
+    ' A delimited database file with Add File Name on and no structure keeps the values of its first column.
     <Fact>
     Public Sub ADelimitedFileWithAddFileNameAndNoStructureKeepsItsFirstColumn()
         Dim people = Path.Combine(home, "people.csv")

@@ -652,7 +652,7 @@ Public Class ViewRunTests
         Assert.True(Main.NavPageAdvQuery.Contains(Main.txtSQLAdvancedDetails), "the SQL editor stands on the Adv Query page")
     End Sub
 
-    ' Job 13: a view saved encrypted that fails to open under another company's ID leaves its file free, so it is
+    ' A view saved encrypted that fails to open under another company's ID leaves its file free, so it is
     ' saved encrypted again, and it opens under its own company's ID.
     <Fact>
     Public Sub AnEncryptedViewThatFailsToOpenUnderAnotherCompanyIsSavedAgain()
