@@ -238,7 +238,7 @@ Namespace DevExpress.XtraEditors.Controls
             Me.New(description, value) : Me.ImageIndex = imageIndex
         End Sub
         Public Sub New(description As String, imageIndex As Integer)
-            Me.New(description, CObj(description), imageIndex)
+            Me.New(description, description, imageIndex)
         End Sub
         Public Property Description As String
         Public Property ImageIndex As Integer = -1

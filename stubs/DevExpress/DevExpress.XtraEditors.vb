@@ -613,7 +613,7 @@ Namespace DevExpress.XtraEditors
         ' text stays as typed until the edit is left or Enter pressed.
         Protected Overrides Function ParseText(text As String) As Object
             Dim d As Decimal
-            Return If(Decimal.TryParse(text, d) AndAlso Properties.Clamp(d) = d, CObj(d), EditValue)
+            Return If(Decimal.TryParse(text, d) AndAlso Properties.Clamp(d) = d, d, EditValue)
         End Function
         ' Leaving the edit or Enter takes the typed number as the value, clamped to MinValue..MaxValue, and shows it.
         Private Sub TakeTypedValue()
@@ -2014,7 +2014,7 @@ Namespace DevExpress.XtraEditors
         ' The checked entries: values added plainly come back as those values, items as items.
         Public Shadows ReadOnly Property CheckedItems As List(Of Object)
             Get
-                Return Items.Where(Function(i) i.CheckState = CheckState.Checked).Select(Function(i) If(i.Plain, i.Value, CObj(i))).ToList()
+                Return Items.Where(Function(i) i.CheckState = CheckState.Checked).Select(Function(i) If(i.Plain, i.Value, i)).ToList()
             End Get
         End Property
         Public Shadows ReadOnly Property CheckedIndices As List(Of Integer)

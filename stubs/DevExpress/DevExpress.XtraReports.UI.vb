@@ -1678,7 +1678,7 @@ Namespace DevExpress.XtraReports.UI
                     ElseIf p.PropertyType Is GetType(Color) Then
                         p.SetValue(target, Color.FromName(raw.Split("."c).Last()))
                     Else
-                        p.SetValue(target, Convert.ChangeType(If(p.PropertyType.IsEnum, [Enum].Parse(p.PropertyType, raw.Split("."c).Last()), CObj(raw.TrimEnd("F"c, "f"c, "D"c, "d"c, "M"c, "m"c))), p.PropertyType, Globalization.CultureInfo.InvariantCulture))
+                        p.SetValue(target, Convert.ChangeType(If(p.PropertyType.IsEnum, [Enum].Parse(p.PropertyType, raw.Split("."c).Last()), raw.TrimEnd("F"c, "f"c, "D"c, "d"c, "M"c, "m"c)), p.PropertyType, Globalization.CultureInfo.InvariantCulture))
                     End If
                 Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is ArgumentException OrElse TypeOf ex Is InvalidCastException OrElse TypeOf ex Is OverflowException
                 End Try

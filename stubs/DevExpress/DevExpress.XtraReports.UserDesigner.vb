@@ -584,7 +584,7 @@ Namespace DevExpress.XtraReports.UserDesigner
                 tabs.Documents.Add(New DevExpress.XtraBars.Docking2010.Views.BaseDocument() With {.Control = p, .Caption = report.DisplayName})
                 tabs.ActiveDocument = tabs.Documents.Last()
             End If
-            Dim host = If(ContainerControl, CType(Form, Control))
+            Dim host = If(ContainerControl, Form)
             If host IsNot Nothing Then
                 host.Controls.Add(p)
                 p.BringToFront()
