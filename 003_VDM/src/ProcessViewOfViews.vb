@@ -324,7 +324,7 @@ Module ProcessViewOfViews
 
                     Next
 
-                    Dim dv1 As New DataView
+                    Dim dvSorted As New DataView
                     ' ToTable copies the rows sorted ascending by the key into a new table. The
                     ' grid therefore binds to a table that is no longer part of dsVoV.
                     GlobalVars.dtDVDetails = New DataView(dt) With {
@@ -355,14 +355,14 @@ Module ProcessViewOfViews
                         Next
                     Next
                     Dim dv As New DataView
-                    Dim dt2 As New DataTable
+                    Dim dtSortedKeys As New DataTable
                     ' Sorting on both key columns puts equal key pairs next to each other for the
                     ' duplicate pass below.
-                    dt2 = New DataView(dtDup) With {
+                    dtSortedKeys = New DataView(dtDup) With {
                                                .Sort = dtDup.Columns(0).ColumnName & ", " & dtDup.Columns(1).ColumnName
                                    }.ToTable
 
-                    For Each dr As DataRow In dt2.Rows
+                    For Each dr As DataRow In dtSortedKeys.Rows
                         Dim ar As New ArrayList
                         ar.Add(dr.Item(0))
                         ar.Add(dr.Item(1))
@@ -459,7 +459,7 @@ Module ProcessViewOfViews
                         End If
 
                     Next
-                    Dim dv1 As New DataView
+                    Dim dvSorted As New DataView
                     ' Copies the rows sorted by both keys into a new table for the grid.
                     GlobalVars.dtDVDetails = New DataView(dt) With {
                                     .Sort = dt.Columns(0).ColumnName & ", " & dt.Columns(1).ColumnName
@@ -489,12 +489,12 @@ Module ProcessViewOfViews
                         Next
                     Next
                     Dim dv As New DataView
-                    Dim dt2 As New DataTable
-                    dt2 = New DataView(dtDup) With {
+                    Dim dtSortedKeys As New DataTable
+                    dtSortedKeys = New DataView(dtDup) With {
                                                .Sort = dtDup.Columns(0).ColumnName & ", " & dtDup.Columns(1).ColumnName & ", " & dtDup.Columns(2).ColumnName
                                    }.ToTable
 
-                    For Each dr As DataRow In dt2.Rows
+                    For Each dr As DataRow In dtSortedKeys.Rows
                         Dim ar As New ArrayList
                         ar.Add(dr.Item(0))
                         ar.Add(dr.Item(1))
@@ -609,11 +609,11 @@ Module ProcessViewOfViews
 
                     Next
 
-                    Dim dv1 As New DataView
-                    dv1 = New DataView(dt)
+                    Dim dvSorted As New DataView
+                    dvSorted = New DataView(dt)
                     ' Sorts the result on all three keys before copying it out with ToTable.
-                    dv1.Sort = dt.Columns(0).ColumnName & ", " & dt.Columns(1).ColumnName & ", " & dt.Columns(2).ColumnName
-                    GlobalVars.dtDVDetails = dv1.ToTable
+                    dvSorted.Sort = dt.Columns(0).ColumnName & ", " & dt.Columns(1).ColumnName & ", " & dt.Columns(2).ColumnName
+                    GlobalVars.dtDVDetails = dvSorted.ToTable
                     GlobalVars.AppConnections.BindingTableFiltered = GlobalVars.dtDVDetails
                     VDMMain.dvgReportResults.DataSource = GlobalVars.AppConnections.BindingTableFiltered
 
@@ -636,12 +636,12 @@ Module ProcessViewOfViews
                         Next
                     Next
                     Dim dv As New DataView
-                    Dim dt2 As New DataTable
-                    dt2 = New DataView(dtDup) With {
+                    Dim dtSortedKeys As New DataTable
+                    dtSortedKeys = New DataView(dtDup) With {
                         .Sort = dtDup.Columns(0).ColumnName & ", " & dtDup.Columns(1).ColumnName & ", " & dtDup.Columns(2).ColumnName & ", " & dtDup.Columns(3).ColumnName
                     }.ToTable
 
-                    For Each dr As DataRow In dt2.Rows
+                    For Each dr As DataRow In dtSortedKeys.Rows
                         Dim ar As New ArrayList
                         ar.Add(dr.Item(0))
                         ar.Add(dr.Item(1))
@@ -776,10 +776,10 @@ Module ProcessViewOfViews
                         End If
 
                     Next
-                    Dim dv1 As New DataView
-                    dv1 = New DataView(dt)
-                    dv1.Sort = dt.Columns(0).ColumnName & ", " & dt.Columns(1).ColumnName & ", " & dt.Columns(2).ColumnName & ", " & dt.Columns(3).ColumnName
-                    GlobalVars.dtDVDetails = dv1.ToTable
+                    Dim dvSorted As New DataView
+                    dvSorted = New DataView(dt)
+                    dvSorted.Sort = dt.Columns(0).ColumnName & ", " & dt.Columns(1).ColumnName & ", " & dt.Columns(2).ColumnName & ", " & dt.Columns(3).ColumnName
+                    GlobalVars.dtDVDetails = dvSorted.ToTable
                     GlobalVars.AppConnections.BindingTableFiltered = GlobalVars.dtDVDetails
                     VDMMain.dvgReportResults.DataSource = GlobalVars.AppConnections.BindingTableFiltered
 
@@ -803,12 +803,12 @@ Module ProcessViewOfViews
                         Next
                     Next
                     Dim dv As New DataView
-                    Dim dt2 As New DataTable
-                    dt2 = New DataView(dtDup) With {
+                    Dim dtSortedKeys As New DataTable
+                    dtSortedKeys = New DataView(dtDup) With {
                         .Sort = dtDup.Columns(0).ColumnName & ", " & dtDup.Columns(1).ColumnName & ", " & dtDup.Columns(2).ColumnName & ", " & dtDup.Columns(3).ColumnName & ", " & dtDup.Columns(4).ColumnName
                     }.ToTable
 
-                    For Each dr As DataRow In dt2.Rows
+                    For Each dr As DataRow In dtSortedKeys.Rows
                         Dim ar As New ArrayList
                         ar.Add(dr.Item(0))
                         ar.Add(dr.Item(1))
@@ -967,10 +967,10 @@ Module ProcessViewOfViews
                         End If
 
                     Next
-                    Dim dv1 As New DataView
-                    dv1 = New DataView(dt)
-                    dv1.Sort = dt.Columns(0).ColumnName & ", " & dt.Columns(1).ColumnName & ", " & dt.Columns(2).ColumnName & ", " & dt.Columns(3).ColumnName & ", " & dt.Columns(4).ColumnName
-                    GlobalVars.dtDVDetails = dv1.ToTable
+                    Dim dvSorted As New DataView
+                    dvSorted = New DataView(dt)
+                    dvSorted.Sort = dt.Columns(0).ColumnName & ", " & dt.Columns(1).ColumnName & ", " & dt.Columns(2).ColumnName & ", " & dt.Columns(3).ColumnName & ", " & dt.Columns(4).ColumnName
+                    GlobalVars.dtDVDetails = dvSorted.ToTable
                     GlobalVars.AppConnections.BindingTableFiltered = GlobalVars.dtDVDetails
                     VDMMain.dvgReportResults.DataSource = GlobalVars.AppConnections.BindingTableFiltered
 
@@ -995,13 +995,13 @@ Module ProcessViewOfViews
                         Next
                     Next
                     Dim dv As New DataView
-                    Dim dt2 As New DataTable
-                    dt2 = New DataView(dtDup) With {
+                    Dim dtSortedKeys As New DataTable
+                    dtSortedKeys = New DataView(dtDup) With {
                         .Sort = dtDup.Columns(0).ColumnName & ", " & dtDup.Columns(1).ColumnName & ", " & dtDup.Columns(2).ColumnName & ", " & dtDup.Columns(3).ColumnName & ", " & dtDup.Columns(4).ColumnName & ", " &
                           dtDup.Columns(5).ColumnName
                     }.ToTable
 
-                    For Each dr As DataRow In dt2.Rows
+                    For Each dr As DataRow In dtSortedKeys.Rows
                         Dim ar As New ArrayList
                         ar.Add(dr.Item(0))
                         ar.Add(dr.Item(1))
@@ -1183,11 +1183,11 @@ Module ProcessViewOfViews
                         End If
 
                     Next
-                    Dim dv1 As New DataView
-                    dv1 = New DataView(dt)
-                    dv1.Sort = dt.Columns(0).ColumnName & ", " & dt.Columns(1).ColumnName & ", " & dt.Columns(2).ColumnName & ", " & dt.Columns(3).ColumnName & ", " & dt.Columns(4).ColumnName & ", " &
+                    Dim dvSorted As New DataView
+                    dvSorted = New DataView(dt)
+                    dvSorted.Sort = dt.Columns(0).ColumnName & ", " & dt.Columns(1).ColumnName & ", " & dt.Columns(2).ColumnName & ", " & dt.Columns(3).ColumnName & ", " & dt.Columns(4).ColumnName & ", " &
                          dt.Columns(5).ColumnName
-                    GlobalVars.dtDVDetails = dv1.ToTable
+                    GlobalVars.dtDVDetails = dvSorted.ToTable
                     GlobalVars.AppConnections.BindingTableFiltered = GlobalVars.dtDVDetails
                     VDMMain.dvgReportResults.DataSource = GlobalVars.AppConnections.BindingTableFiltered
 
