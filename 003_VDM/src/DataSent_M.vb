@@ -822,34 +822,34 @@ Module DataSent_M
 
                     ' Phone union row: the same account, expiry, source, set and person fields as
                     ' the person union row, plus the phone at 23 to 26.
-                    Dim nnUnionDT2 As DataRow = DatasentInitialDS.Tables(0).NewRow
-                    nnUnionDT2.Item(0) = obj.Account.AccountId
-                    nnUnionDT2.Item(1) = If(String.IsNullOrEmpty(obj.Account.AccountOpenDate), DBNull.Value, obj.Account.AccountOpenDate)
-                    nnUnionDT2.Item(3) = If(String.IsNullOrEmpty(obj.Account.PlacementDate), DBNull.Value, obj.Account.PlacementDate)
-                    nnUnionDT2.Item(4) = If(Not String.IsNullOrEmpty(obj.Account.ChargeOffDate), obj.Account.ChargeOffDate, DBNull.Value)
-                    nnUnionDT2.Item(5) = If(String.IsNullOrEmpty(obj.Account.DateLastWorked), DBNull.Value, obj.Account.DateLastWorked)
-                    nnUnionDT2.Item(6) = If(String.IsNullOrEmpty(obj.Account.DateLastPaid), DBNull.Value, obj.Account.DateLastPaid)
-                    nnUnionDT2.Item(7) = If(String.IsNullOrEmpty(obj.Expiry), DBNull.Value, obj.Expiry)
-                    nnUnionDT2.Item(8) = URLSource.SourceId
-                    nnUnionDT2.Item(9) = URLSource.Name
-                    nnUnionDT2.Item(10) = URLSource.Type
-                    nnUnionDT2.Item(11) = URLSource.Focus
-                    nnUnionDT2.Item(12) = URLSource.Direction
-                    nnUnionDT2.Item(13) = If(String.IsNullOrEmpty(URLSource.CreatedAt), DBNull.Value, URLSource.CreatedAt)
-                    nnUnionDT2.Item(14) = URLSet.SetId
-                    nnUnionDT2.Item(15) = URLSet.Name
-                    nnUnionDT2.Item(16) = URLSet.Type
-                    nnUnionDT2.Item(17) = If(String.IsNullOrEmpty(URLSet.CreatedAt), DBNull.Value, URLSet.CreatedAt)
-                    nnUnionDT2.Item(18) = personItem.PersonId
-                    nnUnionDT2.Item(19) = personItem.FirstName
-                    nnUnionDT2.Item(20) = personItem.LastName
-                    nnUnionDT2.Item(21) = personItem.Score
-                    nnUnionDT2.Item(22) = If(String.IsNullOrEmpty(personItem.Dob), DBNull.Value, personItem.Dob)
-                    nnUnionDT2.Item(23) = phoneItem.PhoneId
-                    nnUnionDT2.Item(24) = phoneItem.PhoneNumber
-                    nnUnionDT2.Item(25) = phoneItem.PhoneNumberExt
-                    nnUnionDT2.Item(26) = phoneItem.PhoneNumberType
-                    DatasentInitialDS.Tables(0).Rows.Add(nnUnionDT2)
+                    Dim nnUnionPhoneDT As DataRow = DatasentInitialDS.Tables(0).NewRow
+                    nnUnionPhoneDT.Item(0) = obj.Account.AccountId
+                    nnUnionPhoneDT.Item(1) = If(String.IsNullOrEmpty(obj.Account.AccountOpenDate), DBNull.Value, obj.Account.AccountOpenDate)
+                    nnUnionPhoneDT.Item(3) = If(String.IsNullOrEmpty(obj.Account.PlacementDate), DBNull.Value, obj.Account.PlacementDate)
+                    nnUnionPhoneDT.Item(4) = If(Not String.IsNullOrEmpty(obj.Account.ChargeOffDate), obj.Account.ChargeOffDate, DBNull.Value)
+                    nnUnionPhoneDT.Item(5) = If(String.IsNullOrEmpty(obj.Account.DateLastWorked), DBNull.Value, obj.Account.DateLastWorked)
+                    nnUnionPhoneDT.Item(6) = If(String.IsNullOrEmpty(obj.Account.DateLastPaid), DBNull.Value, obj.Account.DateLastPaid)
+                    nnUnionPhoneDT.Item(7) = If(String.IsNullOrEmpty(obj.Expiry), DBNull.Value, obj.Expiry)
+                    nnUnionPhoneDT.Item(8) = URLSource.SourceId
+                    nnUnionPhoneDT.Item(9) = URLSource.Name
+                    nnUnionPhoneDT.Item(10) = URLSource.Type
+                    nnUnionPhoneDT.Item(11) = URLSource.Focus
+                    nnUnionPhoneDT.Item(12) = URLSource.Direction
+                    nnUnionPhoneDT.Item(13) = If(String.IsNullOrEmpty(URLSource.CreatedAt), DBNull.Value, URLSource.CreatedAt)
+                    nnUnionPhoneDT.Item(14) = URLSet.SetId
+                    nnUnionPhoneDT.Item(15) = URLSet.Name
+                    nnUnionPhoneDT.Item(16) = URLSet.Type
+                    nnUnionPhoneDT.Item(17) = If(String.IsNullOrEmpty(URLSet.CreatedAt), DBNull.Value, URLSet.CreatedAt)
+                    nnUnionPhoneDT.Item(18) = personItem.PersonId
+                    nnUnionPhoneDT.Item(19) = personItem.FirstName
+                    nnUnionPhoneDT.Item(20) = personItem.LastName
+                    nnUnionPhoneDT.Item(21) = personItem.Score
+                    nnUnionPhoneDT.Item(22) = If(String.IsNullOrEmpty(personItem.Dob), DBNull.Value, personItem.Dob)
+                    nnUnionPhoneDT.Item(23) = phoneItem.PhoneId
+                    nnUnionPhoneDT.Item(24) = phoneItem.PhoneNumber
+                    nnUnionPhoneDT.Item(25) = phoneItem.PhoneNumberExt
+                    nnUnionPhoneDT.Item(26) = phoneItem.PhoneNumberType
+                    DatasentInitialDS.Tables(0).Rows.Add(nnUnionPhoneDT)
 
                 Next
 
@@ -892,37 +892,37 @@ Module DataSent_M
 
                     ' Address union row fills 27 to 33 and leaves phone 23 to 26 and email 34 to
                     ' 35 empty.
-                    Dim nnUnionDT3 As DataRow = DatasentInitialDS.Tables(0).NewRow
-                    nnUnionDT3.Item(0) = obj.Account.AccountId
-                    nnUnionDT3.Item(1) = If(String.IsNullOrEmpty(obj.Account.AccountOpenDate), DBNull.Value, obj.Account.AccountOpenDate)
-                    nnUnionDT3.Item(3) = If(String.IsNullOrEmpty(obj.Account.PlacementDate), DBNull.Value, obj.Account.PlacementDate)
-                    nnUnionDT3.Item(4) = If(Not String.IsNullOrEmpty(obj.Account.ChargeOffDate), obj.Account.ChargeOffDate, DBNull.Value)
-                    nnUnionDT3.Item(5) = If(String.IsNullOrEmpty(obj.Account.DateLastWorked), DBNull.Value, obj.Account.DateLastWorked)
-                    nnUnionDT3.Item(6) = If(String.IsNullOrEmpty(obj.Account.DateLastPaid), DBNull.Value, obj.Account.DateLastPaid)
-                    nnUnionDT3.Item(7) = If(String.IsNullOrEmpty(obj.Expiry), DBNull.Value, obj.Expiry)
-                    nnUnionDT3.Item(8) = URLSource.SourceId
-                    nnUnionDT3.Item(9) = URLSource.Name
-                    nnUnionDT3.Item(10) = URLSource.Type
-                    nnUnionDT3.Item(11) = URLSource.Focus
-                    nnUnionDT3.Item(12) = URLSource.Direction
-                    nnUnionDT3.Item(13) = If(String.IsNullOrEmpty(URLSource.CreatedAt), DBNull.Value, URLSource.CreatedAt)
-                    nnUnionDT3.Item(14) = URLSet.SetId
-                    nnUnionDT3.Item(15) = URLSet.Name
-                    nnUnionDT3.Item(16) = URLSet.Type
-                    nnUnionDT3.Item(17) = If(String.IsNullOrEmpty(URLSet.CreatedAt), DBNull.Value, URLSet.CreatedAt)
-                    nnUnionDT3.Item(18) = personItem.PersonId
-                    nnUnionDT3.Item(19) = personItem.FirstName
-                    nnUnionDT3.Item(20) = personItem.LastName
-                    nnUnionDT3.Item(21) = personItem.Score
-                    nnUnionDT3.Item(22) = If(String.IsNullOrEmpty(personItem.Dob), DBNull.Value, personItem.Dob)
-                    nnUnionDT3.Item(27) = addressItem.AddressId
-                    nnUnionDT3.Item(28) = addressItem.Street1
-                    nnUnionDT3.Item(29) = addressItem.Street2
-                    nnUnionDT3.Item(30) = addressItem.City
-                    nnUnionDT3.Item(31) = addressItem.State
-                    nnUnionDT3.Item(32) = addressItem.Zipcode
-                    nnUnionDT3.Item(33) = addressItem.Country
-                    DatasentInitialDS.Tables(0).Rows.Add(nnUnionDT3)
+                    Dim nnUnionAddressDT As DataRow = DatasentInitialDS.Tables(0).NewRow
+                    nnUnionAddressDT.Item(0) = obj.Account.AccountId
+                    nnUnionAddressDT.Item(1) = If(String.IsNullOrEmpty(obj.Account.AccountOpenDate), DBNull.Value, obj.Account.AccountOpenDate)
+                    nnUnionAddressDT.Item(3) = If(String.IsNullOrEmpty(obj.Account.PlacementDate), DBNull.Value, obj.Account.PlacementDate)
+                    nnUnionAddressDT.Item(4) = If(Not String.IsNullOrEmpty(obj.Account.ChargeOffDate), obj.Account.ChargeOffDate, DBNull.Value)
+                    nnUnionAddressDT.Item(5) = If(String.IsNullOrEmpty(obj.Account.DateLastWorked), DBNull.Value, obj.Account.DateLastWorked)
+                    nnUnionAddressDT.Item(6) = If(String.IsNullOrEmpty(obj.Account.DateLastPaid), DBNull.Value, obj.Account.DateLastPaid)
+                    nnUnionAddressDT.Item(7) = If(String.IsNullOrEmpty(obj.Expiry), DBNull.Value, obj.Expiry)
+                    nnUnionAddressDT.Item(8) = URLSource.SourceId
+                    nnUnionAddressDT.Item(9) = URLSource.Name
+                    nnUnionAddressDT.Item(10) = URLSource.Type
+                    nnUnionAddressDT.Item(11) = URLSource.Focus
+                    nnUnionAddressDT.Item(12) = URLSource.Direction
+                    nnUnionAddressDT.Item(13) = If(String.IsNullOrEmpty(URLSource.CreatedAt), DBNull.Value, URLSource.CreatedAt)
+                    nnUnionAddressDT.Item(14) = URLSet.SetId
+                    nnUnionAddressDT.Item(15) = URLSet.Name
+                    nnUnionAddressDT.Item(16) = URLSet.Type
+                    nnUnionAddressDT.Item(17) = If(String.IsNullOrEmpty(URLSet.CreatedAt), DBNull.Value, URLSet.CreatedAt)
+                    nnUnionAddressDT.Item(18) = personItem.PersonId
+                    nnUnionAddressDT.Item(19) = personItem.FirstName
+                    nnUnionAddressDT.Item(20) = personItem.LastName
+                    nnUnionAddressDT.Item(21) = personItem.Score
+                    nnUnionAddressDT.Item(22) = If(String.IsNullOrEmpty(personItem.Dob), DBNull.Value, personItem.Dob)
+                    nnUnionAddressDT.Item(27) = addressItem.AddressId
+                    nnUnionAddressDT.Item(28) = addressItem.Street1
+                    nnUnionAddressDT.Item(29) = addressItem.Street2
+                    nnUnionAddressDT.Item(30) = addressItem.City
+                    nnUnionAddressDT.Item(31) = addressItem.State
+                    nnUnionAddressDT.Item(32) = addressItem.Zipcode
+                    nnUnionAddressDT.Item(33) = addressItem.Country
+                    DatasentInitialDS.Tables(0).Rows.Add(nnUnionAddressDT)
 
                 Next
 
@@ -959,32 +959,32 @@ Module DataSent_M
 
 
                     ' Email union row fills 34 and 35, the last two columns of UnionInitial.
-                    Dim nnUnionDT4 As DataRow = DatasentInitialDS.Tables(0).NewRow
-                    nnUnionDT4.Item(0) = obj.Account.AccountId
-                    nnUnionDT4.Item(1) = If(String.IsNullOrEmpty(obj.Account.AccountOpenDate), DBNull.Value, obj.Account.AccountOpenDate)
-                    nnUnionDT4.Item(3) = If(String.IsNullOrEmpty(obj.Account.PlacementDate), DBNull.Value, obj.Account.PlacementDate)
-                    nnUnionDT4.Item(4) = If(Not String.IsNullOrEmpty(obj.Account.ChargeOffDate), obj.Account.ChargeOffDate, DBNull.Value)
-                    nnUnionDT4.Item(5) = If(String.IsNullOrEmpty(obj.Account.DateLastWorked), DBNull.Value, obj.Account.DateLastWorked)
-                    nnUnionDT4.Item(6) = If(String.IsNullOrEmpty(obj.Account.DateLastPaid), DBNull.Value, obj.Account.DateLastPaid)
-                    nnUnionDT4.Item(7) = If(String.IsNullOrEmpty(obj.Expiry), DBNull.Value, obj.Expiry)
-                    nnUnionDT4.Item(8) = URLSource.SourceId
-                    nnUnionDT4.Item(9) = URLSource.Name
-                    nnUnionDT4.Item(10) = URLSource.Type
-                    nnUnionDT4.Item(11) = URLSource.Focus
-                    nnUnionDT4.Item(12) = URLSource.Direction
-                    nnUnionDT4.Item(13) = If(String.IsNullOrEmpty(URLSource.CreatedAt), DBNull.Value, URLSource.CreatedAt)
-                    nnUnionDT4.Item(14) = URLSet.SetId
-                    nnUnionDT4.Item(15) = URLSet.Name
-                    nnUnionDT4.Item(16) = URLSet.Type
-                    nnUnionDT4.Item(17) = If(String.IsNullOrEmpty(URLSet.CreatedAt), DBNull.Value, URLSet.CreatedAt)
-                    nnUnionDT4.Item(18) = personItem.PersonId
-                    nnUnionDT4.Item(19) = personItem.FirstName
-                    nnUnionDT4.Item(20) = personItem.LastName
-                    nnUnionDT4.Item(21) = personItem.Score
-                    nnUnionDT4.Item(22) = If(String.IsNullOrEmpty(personItem.Dob), DBNull.Value, personItem.Dob)
-                    nnUnionDT4.Item(34) = emailItem.EmailId
-                    nnUnionDT4.Item(35) = emailItem.Email
-                    DatasentInitialDS.Tables(0).Rows.Add(nnUnionDT4)
+                    Dim nnUnionEmailDT As DataRow = DatasentInitialDS.Tables(0).NewRow
+                    nnUnionEmailDT.Item(0) = obj.Account.AccountId
+                    nnUnionEmailDT.Item(1) = If(String.IsNullOrEmpty(obj.Account.AccountOpenDate), DBNull.Value, obj.Account.AccountOpenDate)
+                    nnUnionEmailDT.Item(3) = If(String.IsNullOrEmpty(obj.Account.PlacementDate), DBNull.Value, obj.Account.PlacementDate)
+                    nnUnionEmailDT.Item(4) = If(Not String.IsNullOrEmpty(obj.Account.ChargeOffDate), obj.Account.ChargeOffDate, DBNull.Value)
+                    nnUnionEmailDT.Item(5) = If(String.IsNullOrEmpty(obj.Account.DateLastWorked), DBNull.Value, obj.Account.DateLastWorked)
+                    nnUnionEmailDT.Item(6) = If(String.IsNullOrEmpty(obj.Account.DateLastPaid), DBNull.Value, obj.Account.DateLastPaid)
+                    nnUnionEmailDT.Item(7) = If(String.IsNullOrEmpty(obj.Expiry), DBNull.Value, obj.Expiry)
+                    nnUnionEmailDT.Item(8) = URLSource.SourceId
+                    nnUnionEmailDT.Item(9) = URLSource.Name
+                    nnUnionEmailDT.Item(10) = URLSource.Type
+                    nnUnionEmailDT.Item(11) = URLSource.Focus
+                    nnUnionEmailDT.Item(12) = URLSource.Direction
+                    nnUnionEmailDT.Item(13) = If(String.IsNullOrEmpty(URLSource.CreatedAt), DBNull.Value, URLSource.CreatedAt)
+                    nnUnionEmailDT.Item(14) = URLSet.SetId
+                    nnUnionEmailDT.Item(15) = URLSet.Name
+                    nnUnionEmailDT.Item(16) = URLSet.Type
+                    nnUnionEmailDT.Item(17) = If(String.IsNullOrEmpty(URLSet.CreatedAt), DBNull.Value, URLSet.CreatedAt)
+                    nnUnionEmailDT.Item(18) = personItem.PersonId
+                    nnUnionEmailDT.Item(19) = personItem.FirstName
+                    nnUnionEmailDT.Item(20) = personItem.LastName
+                    nnUnionEmailDT.Item(21) = personItem.Score
+                    nnUnionEmailDT.Item(22) = If(String.IsNullOrEmpty(personItem.Dob), DBNull.Value, personItem.Dob)
+                    nnUnionEmailDT.Item(34) = emailItem.EmailId
+                    nnUnionEmailDT.Item(35) = emailItem.Email
+                    DatasentInitialDS.Tables(0).Rows.Add(nnUnionEmailDT)
 
                 Next
 
