@@ -521,18 +521,18 @@ Module ClientSideGrouping
                                         Order_By &= VDMCSGroupedFieldsName(i).ReturnedName & " ASC"
                                     Else
 
-                                        Dim Val2 As String = GetField(VDMCSGroupedFieldsName(i).Value)
-                                        Val2 = Val2.Replace("""", "")
-                                        Order_By &= Val2 & " ASC"
+                                        Dim UnquotedField As String = GetField(VDMCSGroupedFieldsName(i).Value)
+                                        UnquotedField = UnquotedField.Replace("""", "")
+                                        Order_By &= UnquotedField & " ASC"
                                     End If
                                 Else
                                     If VDMCSGroupedFieldsName(i).ReturnedName <> "" Then
                                         Order_By &= VDMCSGroupedFieldsName(i).ReturnedName & " ASC, "
                                     Else
 
-                                        Dim Val2 As String = GetField(VDMCSGroupedFieldsName(i).Value)
-                                        Val2 = Val2.Replace("""", "")
-                                        Order_By &= Val2 & " ASC, "
+                                        Dim UnquotedField As String = GetField(VDMCSGroupedFieldsName(i).Value)
+                                        UnquotedField = UnquotedField.Replace("""", "")
+                                        Order_By &= UnquotedField & " ASC, "
                                     End If
                                 End If
                                 Exit For

@@ -644,7 +644,7 @@ Partial Public Class ConnectionSchema
 
         ' This builds a typed copy of the table. On any failure the input table is returned
         ' instead, but cells already set to Nothing stay that way.
-        Dim table2 As DataTable = New DataTable
+        Dim typedTable As DataTable = New DataTable
         Dim ColumnDataTypes As List(Of Type) = New List(Of Type)
 
         Try
@@ -774,20 +774,20 @@ Partial Public Class ConnectionSchema
 
             For i As Integer = 0 To Table.Columns.Count - 1
                 ' ColumnDataTypes needs exactly one entry per column, in column order.
-                table2.Columns.Add(Table.Columns(i).ColumnName, ColumnDataTypes(i))
+                typedTable.Columns.Add(Table.Columns(i).ColumnName, ColumnDataTypes(i))
             Next
 
             For l As Integer = 0 To Table.Rows.Count - 1
                 ' ImportRow converts each value to the new column type. A value that cannot be
                 ' converted ends in the catch below.
-                table2.ImportRow(Table.Rows(l))
+                typedTable.ImportRow(Table.Rows(l))
             Next
 
         Catch ex As Exception
             ' Any failure returns the input table instead of the typed copy.
             Return Table
         End Try
-        Return table2
+        Return typedTable
 
     End Function
 

@@ -63,9 +63,9 @@ Public Class CustomFunctionInput
                 For i As Integer = 0 To tn.Nodes.Count - 1
                     ' Option Compare Text makes this match ignore case.
                     If tn.Nodes(i).GetDisplayText(0) = "@DBF" Then
-                        Dim tn2 As TreeListNode = tn.Nodes(i)
-                        tn2.Nodes.Clear()
-                        PopulateTables.UpdateDBFs(GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection), tn2)
+                        Dim dbfNode As TreeListNode = tn.Nodes(i)
+                        dbfNode.Nodes.Clear()
+                        PopulateTables.UpdateDBFs(GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection), dbfNode)
                         Exit For
                     End If
                 Next

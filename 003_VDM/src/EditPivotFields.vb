@@ -176,9 +176,9 @@ Public Class EditPivotFields
         UpdateAvailable = False
         Me.lstFields.Items.Clear()
         Try
-            Dim Field2 As PivotGridField
-            For Each Field2 In VDMMain.pvtDetails.Fields
-                Me.lstFields.Items.Add(Field2.FieldName)
+            Dim RemainingField As PivotGridField
+            For Each RemainingField In VDMMain.pvtDetails.Fields
+                Me.lstFields.Items.Add(RemainingField.FieldName)
             Next
             ' Set back only after the rebuild completes. If the rebuild throws, edits stay
             ' disabled.
