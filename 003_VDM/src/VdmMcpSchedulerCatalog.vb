@@ -164,21 +164,21 @@ Friend NotInheritable Class VdmMcpSchedulerCatalog
             If field.ValueType Is GetType(Boolean) Then values = {False, True} Else If Not field.ValueType.IsEnum OrElse
                 Not [Enum].GetNames(field.ValueType).Order.SequenceEqual({"Default", "False", "True"}) Then Continue For Else _
                 values = [Enum].GetValues(field.ValueType).Cast(Of Object).ToArray
-            Dim property1 = field.Path.Split("."c).Last
+            Dim propertyName = field.Path.Split("."c).Last
             For Each value In values
                 ' A new options object for each value keeps one probe from affecting the next. The
                 ' value is set first and RawDataMode second, the order in which the saved record
                 ' places them.
-                Dim options = New XLSXOptions, target = NativeProperty(options.GetType, property1)
+                Dim options = New XLSXOptions, target = NativeProperty(options.GetType, propertyName)
                 target.SetValue(options, value)
                 options.RawDataMode = True
                 Dim effective = target.GetValue(options)
                 If Not Object.Equals(value, effective) Then
-                    If Not rawDataEffects.ContainsKey(property1) Then rawDataEffects.Add(property1, New Dictionary(Of String, Object)(StringComparer.Ordinal))
+                    If Not rawDataEffects.ContainsKey(propertyName) Then rawDataEffects.Add(propertyName, New Dictionary(Of String, Object)(StringComparer.Ordinal))
                     ' An entry is kept only when the value changed. It maps the configured value's
                     ' text to the value read back, which is stored as a name for enums. For
                     ' example, True on a boolean that reads back False becomes {"True": False}.
-                    rawDataEffects(property1).Add(value.ToString, If(field.ValueType.IsEnum, effective.ToString, effective))
+                    rawDataEffects(propertyName).Add(value.ToString, If(field.ValueType.IsEnum, effective.ToString, effective))
                 End If
             Next
         Next
@@ -229,9 +229,9 @@ Friend NotInheritable Class VdmMcpSchedulerCatalog
 
     Private Sub AddAnalysis(scope As String, record As String, settings As BridgeitSettings)
         Dim defaults = VdmMcpSchedulerDocument.Value(If(scope = "job", JobTemplate, ExecutionTemplate), record)
-        For Each property1 In {"WebTools", "CodeInterpreter", "Prompt", "SystemPrompt", "Timeout", "APILogging"}
-            Dim field As New VdmMcpSchedulerField With {.Scope = scope, .Path = "AnalysisBridgitSettings." & property1, .Record = record, .Index = -1,
-                .JsonProperty = property1, .JsonDefaults = defaults, .ValueType = NativeProperty(settings.GetType, property1).PropertyType}
+        For Each propertyName In {"WebTools", "CodeInterpreter", "Prompt", "SystemPrompt", "Timeout", "APILogging"}
+            Dim field As New VdmMcpSchedulerField With {.Scope = scope, .Path = "AnalysisBridgitSettings." & propertyName, .Record = record, .Index = -1,
+                .JsonProperty = propertyName, .JsonDefaults = defaults, .ValueType = NativeProperty(settings.GetType, propertyName).PropertyType}
             ' The default is read from the template's JSON record. The path is the same for job
             ' and execution, and the scope prefix in the key tells them apart.
             field.DefaultValue = field.Read(If(scope = "job", JobTemplate, ExecutionTemplate))
@@ -297,8 +297,8 @@ Friend NotInheritable Class VdmMcpSchedulerCatalog
     ''' </summary>
     Private Shared Function NativeProperty(nativeType As Type, name As String) As PropertyInfo
         Do Until nativeType Is Nothing
-            Dim property1 = nativeType.GetProperty(name, BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.DeclaredOnly)
-            If property1 IsNot Nothing Then Return property1
+            Dim declaredProperty = nativeType.GetProperty(name, BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.DeclaredOnly)
+            If declaredProperty IsNot Nothing Then Return declaredProperty
             nativeType = nativeType.BaseType
         Loop
         Return Nothing
@@ -306,11 +306,11 @@ Friend NotInheritable Class VdmMcpSchedulerCatalog
 
     Private Sub Add(scope As String, path As String, [record] As String, index As Integer, target As Object, propertyName As String,
                     Optional output As String = Nothing, Optional format As String = Nothing)
-        Dim property1 = NativeProperty(target.GetType, propertyName)
+        Dim targetProperty = NativeProperty(target.GetType, propertyName)
         ' A missing property throws while the catalog is built, so every field is known to map to
         ' a real native property.
-        If property1 Is Nothing Then Throw New InvalidOperationException("Native scheduler property is unavailable: " & path)
-        Dim field As New VdmMcpSchedulerField With {.Scope = scope, .Path = path, .Record = [record], .Index = index, .ValueType = property1.PropertyType, .Output = output, .Format = format}
+        If targetProperty Is Nothing Then Throw New InvalidOperationException("Native scheduler property is unavailable: " & path)
+        Dim field As New VdmMcpSchedulerField With {.Scope = scope, .Path = path, .Record = [record], .Index = index, .ValueType = targetProperty.PropertyType, .Output = output, .Format = format}
         Dim template = If(scope = "job", JobTemplate, ExecutionTemplate), defaults = VdmMcpSchedulerDocument.Value(template, [record])
         ' Index is a slot in the "||"-separated record, so the template record must already have
         ' that slot. If the native serializer writes fewer slots, this throws while the catalog is
@@ -335,8 +335,8 @@ Friend NotInheritable Class VdmMcpSchedulerCatalog
         ' SDK keeps instead. This requires the target type to have a parameterless constructor.
         If xlsxDefault IsNot Nothing Then
             Dim nativeDefault = Activator.CreateInstance(target.GetType)
-            property1.SetValue(nativeDefault, xlsxDefault)
-            Dim effective = property1.GetValue(nativeDefault)
+            targetProperty.SetValue(nativeDefault, xlsxDefault)
+            Dim effective = targetProperty.GetValue(nativeDefault)
             If Not Object.Equals(effective, xlsxDefault) Then
                 field.ReadOnlyReason = "The installed native export SDK ignores this option. Its saved record is preserved, but MCP cannot configure it."
                 field.IgnoredEffectiveValue = effective
