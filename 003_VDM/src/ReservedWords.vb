@@ -1216,10 +1216,10 @@ Module ReservedWords
     '   Returns: Date
     Function GetLastDayOfMonth(ByVal dtDate As Date) As Date
         Dim dtReturn As Date
-        Dim dtReturn1 As Date
+        Dim dtFirstOfMonth As Date
         ' Built from year and month only, so the result has no time part whatever dtDate carried.
-        dtReturn1 = New DateTime(dtDate.Year, dtDate.Month, 1)
-        dtReturn = dtReturn1.AddMonths(1)
+        dtFirstOfMonth = New DateTime(dtDate.Year, dtDate.Month, 1)
+        dtReturn = dtFirstOfMonth.AddMonths(1)
         ' The first of next month has Day 1, so this steps back exactly one day: February 2024
         ' goes 2024-02-01, then 2024-03-01, then 2024-02-29. December rolls into January of the
         ' next year and back to 31 December.

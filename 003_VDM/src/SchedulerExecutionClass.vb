@@ -122,12 +122,12 @@ Partial Public Class SchedulerExecution
                 dt = GlobalVars.AppConnections.BindingTable.Copy
             End If
             dt.TableName = "Details"
-            Dim dt2 As DataTable = GlobalVars.dtSummaryFiltered.Copy
-            dt2.TableName = "Summary"
-            Dim set1 As New DataSet
-            set1.DataSetName = "VDMData"
-            set1.Tables.Add(dt)
-            set1.Tables.Add(dt2)
+            Dim dtSummary As DataTable = GlobalVars.dtSummaryFiltered.Copy
+            dtSummary.TableName = "Summary"
+            Dim dsVisualize As New DataSet
+            dsVisualize.DataSetName = "VDMData"
+            dsVisualize.Tables.Add(dt)
+            dsVisualize.Tables.Add(dtSummary)
 
             If Directory.Exists(Details.ExportLocation & "\Visualize") = False Then
                 Directory.CreateDirectory(Details.ExportLocation & "\Visualize")
@@ -135,7 +135,7 @@ Partial Public Class SchedulerExecution
 
             ' WriteSchema stores the column types with the data, so the file can be read back
             ' typed.
-            set1.WriteXml(Details.ExportLocation & "\Visualize\" & System.IO.Path.GetFileNameWithoutExtension(View) & dateidentifier & ".xml", XmlWriteMode.WriteSchema)
+            dsVisualize.WriteXml(Details.ExportLocation & "\Visualize\" & System.IO.Path.GetFileNameWithoutExtension(View) & dateidentifier & ".xml", XmlWriteMode.WriteSchema)
             ' The raw layout lines are written first so Dashboard.LoadFromXml can read them. The
             ' writer must be closed before loading, and the file is overwritten below with the
             ' edited parameters.
@@ -263,20 +263,20 @@ Partial Public Class SchedulerExecution
             Dim r As New GlobalVars.NonRangedReservedWords
 
             For i As Integer = 0 To r.ReservedWords.Count - 1
-                Dim oMatch1 As Match = Regex.Match(text, r.ReservedWords(i), RegexOptions.IgnoreCase)
+                Dim oMatch As Match = Regex.Match(text, r.ReservedWords(i), RegexOptions.IgnoreCase)
 
 
-                If oMatch1.Success = True Then
+                If oMatch.Success = True Then
 
-                    text = ReservedWords.NonRangeReservedWords(r.ReservedWords(i), oMatch1.Value, New ViewParameter, text, True)
+                    text = ReservedWords.NonRangeReservedWords(r.ReservedWords(i), oMatch.Value, New ViewParameter, text, True)
                 End If
                 Do While Regex.Match(text, r.ReservedWords(i), RegexOptions.IgnoreCase) IsNot Match.Empty
-                    oMatch1 = Regex.Match(text, r.ReservedWords(i), RegexOptions.IgnoreCase)
+                    oMatch = Regex.Match(text, r.ReservedWords(i), RegexOptions.IgnoreCase)
 
 
-                    If oMatch1.Success = True Then
+                    If oMatch.Success = True Then
 
-                        text = ReservedWords.NonRangeReservedWords(r.ReservedWords(i), oMatch1.Value, New ViewParameter, text, True)
+                        text = ReservedWords.NonRangeReservedWords(r.ReservedWords(i), oMatch.Value, New ViewParameter, text, True)
                     End If
 
                 Loop

@@ -80,17 +80,17 @@ Module Transpose
                         End If
                     End If
                 Else
-                    Dim ColView2 As DevExpress.XtraGrid.Views.Base.ColumnView
-                    ColView2 = VDMMain.dvgReportResults.MainView
-                    If i > ColView2.Columns.Count - 1 Then
+                    Dim ResultsColView As DevExpress.XtraGrid.Views.Base.ColumnView
+                    ResultsColView = VDMMain.dvgReportResults.MainView
+                    If i > ResultsColView.Columns.Count - 1 Then
                         'Because of the measure fields at the end of the query, there will
                         'be columns with no caption
                         newRow(0) = dt.Columns(i).ToString
                     Else
-                        If ColView2.Columns(i).Caption = "" Then
+                        If ResultsColView.Columns(i).Caption = "" Then
                             newRow(0) = dt.Columns(i).ToString
                         Else
-                            newRow(0) = ColView2.Columns(i).Caption
+                            newRow(0) = ResultsColView.Columns(i).Caption
                         End If
                     End If
                 End If

@@ -55,8 +55,8 @@ Public Class ViewProperties
                     .BeginUpdate()
                     Try
                     Dim fieldNode As TreeListNode = tvFiles.AppendNode(New Object() {Report.ReportFields(x).Value}, TableNode)
-                    Dim x1 = GlobalVars.ReturnVDMTable(Report.ReportFields(x).DBTable, Report)
-                    Dim y As VDMField = GlobalVars.ReturnVDMField(x1, Report.ReportFields(x).Field)
+                    Dim fieldTable = GlobalVars.ReturnVDMTable(Report.ReportFields(x).DBTable, Report)
+                    Dim y As VDMField = GlobalVars.ReturnVDMField(fieldTable, Report.ReportFields(x).Field)
                     If y Is Nothing Then
                         ' Fields with no matching VDMField get image 1.
                         fieldNode.ImageIndex = 1
