@@ -740,8 +740,8 @@ Imports System.Text.Json.Nodes
                         End If
                         For Each item In array
                             Dim term As String = Nothing
-                            Dim json2 = TryCast(item, JsonValue)
-                            If json2 Is Nothing OrElse Not json2.TryGetValue(term) OrElse term.Length > 200 Then
+                            Dim termValue = TryCast(item, JsonValue)
+                            If termValue Is Nothing OrElse Not termValue.TryGetValue(term) OrElse term.Length > 200 Then
                                 Return Failure(pair.Key, "invalid_terms",
                                     "Each term must be a string of at most 200 characters.")
                             End If

@@ -31,9 +31,9 @@ Public Module ReportLayoutLoader
                                                                End Sub)
 
         ' Re-save to normalize XML headers / namespaces / structure for stable loading
-        Using ms2 As New MemoryStream()
-            r.SaveLayoutToXml(ms2)
-            Return System.Text.Encoding.UTF8.GetString(ms2.ToArray())
+        Using normalizedLayout As New MemoryStream()
+            r.SaveLayoutToXml(normalizedLayout)
+            Return System.Text.Encoding.UTF8.GetString(normalizedLayout.ToArray())
         End Using
         Finally
             r.Dispose()

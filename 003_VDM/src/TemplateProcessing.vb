@@ -77,11 +77,11 @@ Partial Module TemplateProcessing
             ' Each form feed closes the current page. Empty pieces around a form feed are dropped,
             ' but a blank line without one is kept so row positions stay fixed.
             Dim pageParts = line.Split(ChrW(12))
-            For index2 = 0 To pageParts.Length - 1
-                If index2 > 0 Then FinishFACSBPage(pages, page)
-                If pageParts.Length <= 1 OrElse pageParts(index2).Length <> 0 Then
+            For partIndex = 0 To pageParts.Length - 1
+                If partIndex > 0 Then FinishFACSBPage(pages, page)
+                If pageParts.Length <= 1 OrElse pageParts(partIndex).Length <> 0 Then
                     If page.Lines.Count = FACSBPageLength Then FinishFACSBPage(pages, page)
-                    page.Lines.Add(pageParts(index2))
+                    page.Lines.Add(pageParts(partIndex))
                 End If
             Next
         Next
@@ -280,11 +280,11 @@ Partial Module TemplateProcessing
                 If line.Contains(ChrW(27)) Then Throw New FormatException("Unsupported PCL command in FACS C input.")
             End If
             Dim pageParts = line.Split(ChrW(12))
-            For index2 = 0 To pageParts.Length - 1
-                If index2 > 0 Then FinishFACSCPage(pages, page)
-                If pageParts.Length <= 1 OrElse pageParts(index2).Length <> 0 Then
+            For partIndex = 0 To pageParts.Length - 1
+                If partIndex > 0 Then FinishFACSCPage(pages, page)
+                If pageParts.Length <= 1 OrElse pageParts(partIndex).Length <> 0 Then
                     If page.Lines.Count = FACSCPageLength Then FinishFACSCPage(pages, page)
-                    page.Lines.Add(pageParts(index2))
+                    page.Lines.Add(pageParts(partIndex))
                 End If
             Next
         Next

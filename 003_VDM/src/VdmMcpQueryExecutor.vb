@@ -56,9 +56,9 @@ Friend NotInheritable Class VdmMcpQueryExecutor
         If value IsNot Nothing AndAlso ((TypeOf value Is Double AndAlso Not Net48.IsFinite(CDbl(value))) OrElse (TypeOf value Is Single AndAlso Not Net48.IsFinite(CSng(value)))) Then Return Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture)
         ' Fixed-size scalars are returned unchanged and are never clipped.
         If TypeOf value Is Boolean OrElse TypeOf value Is Byte OrElse TypeOf value Is SByte OrElse TypeOf value Is Short OrElse TypeOf value Is UShort OrElse TypeOf value Is Integer OrElse TypeOf value Is UInteger OrElse TypeOf value Is Long OrElse TypeOf value Is ULong OrElse TypeOf value Is Decimal OrElse TypeOf value Is Double OrElse TypeOf value Is Single OrElse TypeOf value Is Date OrElse TypeOf value Is DateTimeOffset OrElse TypeOf value Is Guid Then Return value
-        Dim text2 = Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture)
-        If text2.Length > MaxCellCharacters Then clipped = True
-        Return Clip(text2, MaxCellCharacters)
+        Dim invariantText = Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture)
+        If invariantText.Length > MaxCellCharacters Then clipped = True
+        Return Clip(invariantText, MaxCellCharacters)
     End Function
 
     Private Shared Function Clip(value As String, maximum As Integer) As String

@@ -181,11 +181,11 @@ tbody tr:nth-child(even) td{background:#fafafa;}
         Dim startFragment = html.IndexOf("<!--StartFragment-->", StringComparison.Ordinal)
         Dim endFragment = html.IndexOf("<!--EndFragment-->", StringComparison.Ordinal)
 
-        Dim s1 = enc.GetBytes(html.Substring(0, startFragment + "<!--StartFragment-->".Length))
-        Dim s2 = enc.GetBytes(html.Substring(0, endFragment))
+        Dim prefixToFragmentStart = enc.GetBytes(html.Substring(0, startFragment + "<!--StartFragment-->".Length))
+        Dim prefixToFragmentEnd = enc.GetBytes(html.Substring(0, endFragment))
 
-        Dim startFrag = startHTML + s1.Length
-        Dim endFrag = startHTML + s2.Length
+        Dim startFrag = startHTML + prefixToFragmentStart.Length
+        Dim endFrag = startHTML + prefixToFragmentEnd.Length
         Return String.Format(header, startHTML, endHTML, startFrag, endFrag) & html
     End Function
 
