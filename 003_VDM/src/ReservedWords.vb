@@ -53,7 +53,7 @@ Module ReservedWords
                 strReservedWordFilterValue = ReservedWordFilterValueAdvQuery.ToUpper.Replace("@", "")
                 strReservedWordFilterValue = strReservedWordFilterValue.Replace("LASTDAY", "")
                 strReservedWordFilterValue = strReservedWordFilterValue.Replace("MONTHSOUT", "")
-                strReservedWordFilterValue = strReservedWordFilterValue 'change 1
+                strReservedWordFilterValue = strReservedWordFilterValue
                 Dim firstDay As New DateTime(dtNow.Year, dtNow.Month, 1)
                 ' Adding count + 1 months to the first of this month and stepping back a day gives
                 ' the last day of the month count months ahead. From 2024-03-15 with 2: 2024-03-01
@@ -95,7 +95,7 @@ Module ReservedWords
                 strReservedWordFilterValue = ReservedWordFilterValueAdvQuery.ToUpper.Replace("@", "")
                 strReservedWordFilterValue = strReservedWordFilterValue.Replace("LASTDAY", "")
                 strReservedWordFilterValue = strReservedWordFilterValue.Replace("MONTHSAGO", "")
-                strReservedWordFilterValue = strReservedWordFilterValue 'change 1 
+                strReservedWordFilterValue = strReservedWordFilterValue
                 Dim firstDay As New DateTime(dtNow.Year, dtNow.Month, 1)
                 ' Moving back count - 1 months from the first of this month, then one day back,
                 ' gives the last day of the month count months ago. From 2024-03-15 with 2: back 1
@@ -211,7 +211,7 @@ Module ReservedWords
                 Dim splitDateBykey() As String = Split(ReservedWordFilterValueAdvQuery.ToUpper, "DAY", -1, CompareMethod.Text)
                 Dim strReservedWordFilterValue As String = ""
                 strReservedWordFilterValue = splitDateBykey(1).Replace("MONTHSAGO", "")
-                strReservedWordFilterValue = CDbl(strReservedWordFilterValue) * -1 'change 1
+                strReservedWordFilterValue = CDbl(strReservedWordFilterValue) * -1
                 Dim qDate As Date
                 dtNow = Date.Now
                 qDate = dtNow.AddMonths(strReservedWordFilterValue)
@@ -231,12 +231,11 @@ Module ReservedWords
                         Parameter.Value = Parameter.Value.Replace(ReservedWordFilterValueAdvQuery, esc & qDate & esc)
                     End If
                 End If
-                'add while resolving #11410
             Case "@[0-9]?[0-9]?QUARTER[0-9]?[0-9]?[0-9]?[0-9]?YEARSOUT"
                 Dim splitDateBykey() As String = Split(ReservedWordFilterValueAdvQuery.ToUpper, "DAY", -1, CompareMethod.Text)
                 Dim strReservedWordFilterValue As String = ""
                 strReservedWordFilterValue = splitDateBykey(1).Replace("MONTHSAGO", "")
-                strReservedWordFilterValue = CDbl(strReservedWordFilterValue) * -1 'change 1
+                strReservedWordFilterValue = CDbl(strReservedWordFilterValue) * -1
                 Dim qDate As Date
                 dtNow = Date.Now
                 qDate = dtNow.AddMonths(strReservedWordFilterValue)
@@ -267,7 +266,7 @@ Module ReservedWords
                 ' The count is negated to move back. The Double result is stored back into the
                 ' String and converted again when passed to AddMonths. A non-numeric count makes
                 ' CDbl throw.
-                strReservedWordFilterValue = CDbl(strReservedWordFilterValue) * -1 'change 1
+                strReservedWordFilterValue = CDbl(strReservedWordFilterValue) * -1
                 Dim qDate As Date
                 ' This takes the current time too, but the time is dropped when qDate is rebuilt
                 ' from text two lines below.
@@ -300,7 +299,7 @@ Module ReservedWords
                 Dim strReservedWordFilterValue As String = ""
                 strReservedWordFilterValue = ReservedWordFilterValue.ToUpper.Replace("@TODAY", "")
                 strReservedWordFilterValue = strReservedWordFilterValue.Replace("MONTHSAGO", "")
-                strReservedWordFilterValue = "-" & strReservedWordFilterValue 'change 1
+                strReservedWordFilterValue = "-" & strReservedWordFilterValue
                 If DoNotSetValue = True Then
                     If GlobalVars.VDMSettings.NLSDates = True Then
                         ReservedSearchString = ReservedSearchString.Replace(ReservedWordFilterValueAdvQuery, " " & esc & dtNow.AddMonths(strReservedWordFilterValue).ToString("yyyy-MM-dd") & esc)
@@ -316,7 +315,6 @@ Module ReservedWords
                         Parameter.Value = Parameter.Value.Replace(ReservedWordFilterValueAdvQuery, esc & dtNow.AddMonths(strReservedWordFilterValue).ToString("d", strCulture) & esc)
                     End If
                 End If
-                'add while resolving #11410
             Case "@[0-9]?[0-9]?DAY[0-9]?[0-9]?[0-9]?[0-9]?MONTHSOUT"
                 Dim splitDateBykey() As String = Split(ReservedWordFilterValueAdvQuery.ToUpper, "DAY", -1, CompareMethod.Text)
                 Dim strReservedWordFilterValue As String = ""
@@ -347,7 +345,7 @@ Module ReservedWords
                 Dim strReservedWordFilterValue As String = ""
                 strReservedWordFilterValue = ReservedWordFilterValue.ToUpper.Replace("@TODAY", "")
                 strReservedWordFilterValue = strReservedWordFilterValue.Replace("MONTHSOUT", "")
-                strReservedWordFilterValue = strReservedWordFilterValue 'change 1
+                strReservedWordFilterValue = strReservedWordFilterValue
                 If DoNotSetValue = True Then
                     If GlobalVars.VDMSettings.NLSDates = True Then
                         ReservedSearchString = ReservedSearchString.Replace(ReservedWordFilterValueAdvQuery, " " & esc & dtNow.AddMonths(strReservedWordFilterValue).ToString("yyyy-MM-dd") & esc)
@@ -363,7 +361,6 @@ Module ReservedWords
                         Parameter.Value = Parameter.Value.Replace(ReservedWordFilterValueAdvQuery, esc & dtNow.AddMonths(strReservedWordFilterValue).ToString("d", strCulture) & esc)
                     End If
                 End If
-                'add while resolving #11410
             Case "@[0-9]?[0-9]?[0-9]?[0-9]?[0-9]?[0-9]?DAYSAGO"
                 Dim strReservedWordFilterValue As String = ""
                 ' "@7DAYSAGO" leaves "7", which the next lines turn into "-7". AddDays converts
@@ -371,7 +368,7 @@ Module ReservedWords
                 ' "-", which cannot be converted and throws.
                 strReservedWordFilterValue = ReservedWordFilterValueAdvQuery.ToUpper.Replace("@", "")
                 strReservedWordFilterValue = strReservedWordFilterValue.Replace("DAYSAGO", "")
-                strReservedWordFilterValue = "-" & strReservedWordFilterValue 'change 1
+                strReservedWordFilterValue = "-" & strReservedWordFilterValue
                 If DoNotSetValue = True Then
                     If GlobalVars.VDMSettings.NLSDates = True Then
                         ReservedSearchString = ReservedSearchString.Replace(ReservedWordFilterValueAdvQuery, " " & esc & dtNow.AddDays(strReservedWordFilterValue).ToString("yyyy-MM-dd") & esc)
@@ -387,14 +384,13 @@ Module ReservedWords
                         Parameter.Value = Parameter.Value.Replace(ReservedWordFilterValueAdvQuery, esc & dtNow.AddDays(strReservedWordFilterValue).ToString("d", strCulture) & esc)
                     End If
                 End If
-                'add while resolving #11410
             Case "@[0-9]?[0-9]?[0-9]?[0-9]?[0-9]?[0-9]?DAYSOUT"
                 Dim strReservedWordFilterValue As String = ""
                 strReservedWordFilterValue = ReservedWordFilterValueAdvQuery.ToUpper.Replace("@", "")
                 strReservedWordFilterValue = strReservedWordFilterValue.Replace("DAYSOUT", "")
                 ' The "+" prefix converts like a plain number: "+10" moves 2024-03-15 to
                 ' 2024-03-25.
-                strReservedWordFilterValue = "+" & strReservedWordFilterValue 'change 1 
+                strReservedWordFilterValue = "+" & strReservedWordFilterValue
                 If DoNotSetValue = True Then
                     If GlobalVars.VDMSettings.NLSDates = True Then
                         ReservedSearchString = ReservedSearchString.Replace(ReservedWordFilterValueAdvQuery, " " & esc & dtNow.AddDays(strReservedWordFilterValue).ToString("yyyy-MM-dd") & esc)
@@ -574,7 +570,7 @@ Module ReservedWords
                 ' AddYears gives 2022-03-15. AddYears clamps 2024-02-29 to 2022-02-28.
                 strReservedWordFilterValue = ReservedWordFilterValueAdvQuery.ToUpper.Replace("@TODAY", "")
                 strReservedWordFilterValue = strReservedWordFilterValue.Replace("YEARSAGO", "")
-                strReservedWordFilterValue = "-" & strReservedWordFilterValue 'change 1
+                strReservedWordFilterValue = "-" & strReservedWordFilterValue
                 If DoNotSetValue = True Then
                     If GlobalVars.VDMSettings.NLSDates = True Then
                         ReservedSearchString = ReservedSearchString.Replace(ReservedWordFilterValueAdvQuery, " " & esc & dtNow.AddYears(strReservedWordFilterValue).ToString("yyyy-MM-dd") & esc)
@@ -596,7 +592,7 @@ Module ReservedWords
                 strReservedWordFilterValue = strReservedWordFilterValue.Replace("YEARSOUT", "")
                 ' No sign, so the count moves forward: "@TODAY1YEARSOUT" from 2024-03-15 gives
                 ' 2025-03-15.
-                strReservedWordFilterValue = strReservedWordFilterValue 'change 1
+                strReservedWordFilterValue = strReservedWordFilterValue
                 If DoNotSetValue = True Then
                     If GlobalVars.VDMSettings.NLSDates = True Then
                         ReservedSearchString = ReservedSearchString.Replace(ReservedWordFilterValueAdvQuery, " " & esc & dtNow.AddYears(strReservedWordFilterValue).ToString("yyyy-MM-dd") & esc)
@@ -619,7 +615,7 @@ Module ReservedWords
                 ' quarter 2 one year back; in 2024 that is 2023-04-01. A non-numeric year count
                 ' makes CInt throw.
                 Dim splitQuarterBykey() As String = Split(ReservedWordFilterValueAdvQuery.ToUpper, "QUARTER", -1, CompareMethod.Text)
-                Dim strCurrentYear As Integer = CInt(splitQuarterBykey(1).ToUpper.Replace("YEARSAGOSTARTDATE", "")) 'change 1
+                Dim strCurrentYear As Integer = CInt(splitQuarterBykey(1).ToUpper.Replace("YEARSAGOSTARTDATE", ""))
                 Dim strEquivalent As String = splitQuarterBykey(0).Replace("@", "")
                 ' The quarter text is compared with the numeric Case values. Anything other than 1
                 ' to 4 falls to Case Else.
@@ -680,7 +676,7 @@ Module ReservedWords
 
             Case "@[0-9]?[0-9]?QUARTER[0-9]?[0-9]?[0-9]?[0-9]?YEARSAGOENDDATE"
                 Dim splitQuarterBykey() As String = Split(ReservedWordFilterValueAdvQuery.ToUpper, "QUARTER", -1, CompareMethod.Text)
-                Dim strCurrentYear As Integer = CInt(splitQuarterBykey(1).ToUpper.Replace("YEARSAGOENDDATE", "")) 'change 1
+                Dim strCurrentYear As Integer = CInt(splitQuarterBykey(1).ToUpper.Replace("YEARSAGOENDDATE", ""))
                 Dim strEquivalent As String = splitQuarterBykey(0).Replace("@", "")
                 Select Case strEquivalent
                     Case 1
@@ -737,7 +733,7 @@ Module ReservedWords
 
             Case "@[0-9]?[0-9]?QUARTER[0-9]?[0-9]?[0-9]?[0-9]?YEARSOUTSTARTDATE"
                 Dim splitQuarterBykey() As String = Split(ReservedWordFilterValueAdvQuery.ToUpper, "QUARTER", -1, CompareMethod.Text)
-                Dim strCurrentYear As Integer = CInt(splitQuarterBykey(1).ToUpper.Replace("YEARSOUTSTARTDATE", "")) 'change 1
+                Dim strCurrentYear As Integer = CInt(splitQuarterBykey(1).ToUpper.Replace("YEARSOUTSTARTDATE", ""))
                 Dim strEquivalent As String = splitQuarterBykey(0).Replace("@", "")
                 Select Case strEquivalent
                     Case 1
@@ -792,7 +788,7 @@ Module ReservedWords
                 End Select
             Case "@[0-9]?[0-9]?QUARTER[0-9]?[0-9]?[0-9]?[0-9]?YEARSOUTENDDATE"
                 Dim splitQuarterBykey() As String = Split(ReservedWordFilterValueAdvQuery.ToUpper, "QUARTER", -1, CompareMethod.Text)
-                Dim strCurrentYear As Integer = CInt(splitQuarterBykey(1).ToUpper.Replace("YEARSOUTENDDATE", "")) 'change 1
+                Dim strCurrentYear As Integer = CInt(splitQuarterBykey(1).ToUpper.Replace("YEARSOUTENDDATE", ""))
                 Dim strEquivalent As String = splitQuarterBykey(0).Replace("@", "")
                 Select Case strEquivalent
                     Case 1
@@ -849,7 +845,7 @@ Module ReservedWords
                 Dim strReservedWordFilterValue As String = ""
                 strReservedWordFilterValue = ReservedWordFilterValueAdvQuery.ToUpper.Replace("@", "")
                 strReservedWordFilterValue = strReservedWordFilterValue.Replace("YEARSAGOSTARTDATE", "")
-                strReservedWordFilterValue = "-" & strReservedWordFilterValue 'change 1 
+                strReservedWordFilterValue = "-" & strReservedWordFilterValue
                 Dim intCurrentDate As Integer = DatePart(DateInterval.Year, dtNow)
                 ' The year count is text such as "-3". Integer + String adds numerically, and +
                 ' binds tighter than &, so 2024 + "-3" gives 2021 before "-01-01" is appended. The
@@ -876,7 +872,7 @@ Module ReservedWords
                 Dim strReservedWordFilterValue As String = ""
                 strReservedWordFilterValue = ReservedWordFilterValueAdvQuery.ToUpper.Replace("@", "")
                 strReservedWordFilterValue = strReservedWordFilterValue.Replace("YEARSAGOENDDATE", "")
-                strReservedWordFilterValue = "-" & strReservedWordFilterValue 'change 1 
+                strReservedWordFilterValue = "-" & strReservedWordFilterValue
                 Dim intCurrentDate As Integer = DatePart(DateInterval.Year, dtNow)
                 ' Same arithmetic as the start-date branch; only endDate is written.
                 ' "@1YEARSAGOENDDATE" in 2024 gives 2023-12-31.
@@ -897,12 +893,11 @@ Module ReservedWords
                         Parameter.Value = Parameter.Value.Replace(ReservedWordFilterValueAdvQuery, esc & endDate & esc)
                     End If
                 End If
-                'add while resolving #11410
             Case "@[0-9]?[0-9]?[0-9]?[0-9]?[0-9]?[0-9]?YEARSOUTSTARTDATE"
                 Dim strReservedWordFilterValue As String = ""
                 strReservedWordFilterValue = ReservedWordFilterValueAdvQuery.ToUpper.Replace("@", "")
                 strReservedWordFilterValue = strReservedWordFilterValue.Replace("YEARSOUTSTARTDATE", "")
-                strReservedWordFilterValue = strReservedWordFilterValue 'change 1 
+                strReservedWordFilterValue = strReservedWordFilterValue
                 Dim intCurrentDate As Integer = DatePart(DateInterval.Year, dtNow)
                 ' No sign is added: 2024 + "2" is 2026, giving a start of 2026-01-01.
                 Dim stDate As Date = CDate(intCurrentDate + strReservedWordFilterValue & "-01-01")
@@ -926,7 +921,7 @@ Module ReservedWords
                 Dim strReservedWordFilterValue As String = ""
                 strReservedWordFilterValue = ReservedWordFilterValueAdvQuery.ToUpper.Replace("@", "")
                 strReservedWordFilterValue = strReservedWordFilterValue.Replace("YEARSOUTENDDATE", "")
-                strReservedWordFilterValue = strReservedWordFilterValue 'change 1 
+                strReservedWordFilterValue = strReservedWordFilterValue
                 Dim intCurrentDate As Integer = DatePart(DateInterval.Year, dtNow)
                 ' "@2YEARSOUTENDDATE" in 2024 gives 2026-12-31; only endDate is written.
                 Dim stDate As Date = CDate(intCurrentDate + strReservedWordFilterValue & "-01-01")
@@ -952,7 +947,7 @@ Module ReservedWords
                 ' The count is left unsigned here. The unary minus on the next lines turns the
                 ' text into a negative number of months.
                 strReservedWordFilterValue = strReservedWordFilterValue.Replace("MONTHSAGOSTARTDATE", "")
-                strReservedWordFilterValue = strReservedWordFilterValue 'change 1 
+                strReservedWordFilterValue = strReservedWordFilterValue
                 Dim st As Date
                 ' From 2024-03-15, "@2MONTHSAGOSTARTDATE" shifts to 2024-01-15 and takes the first
                 ' day of that month, 2024-01-01. AddMonths clamps the day, so a month-end start
@@ -975,12 +970,11 @@ Module ReservedWords
                         Parameter.Value = Parameter.Value.Replace(ReservedWordFilterValueAdvQuery, esc & st & esc)
                     End If
                 End If
-                'add while resolving #11410
             Case "@[0-9]?[0-9]?[0-9]?[0-9]?[0-9]?[0-9]?MONTHSAGOENDDATE"
                 Dim strReservedWordFilterValue As String = ""
                 strReservedWordFilterValue = ReservedWordFilterValueAdvQuery.ToUpper.Replace("@", "")
                 strReservedWordFilterValue = strReservedWordFilterValue.Replace("MONTHSAGOENDDATE", "")
-                strReservedWordFilterValue = strReservedWordFilterValue 'change 1 
+                strReservedWordFilterValue = strReservedWordFilterValue
                 Dim st As Date = Date.Now
                 ' Both ends are computed, but only en is written. "@2MONTHSAGOENDDATE" from
                 ' 2024-03-15 gives 2024-01-31.
@@ -1006,7 +1000,7 @@ Module ReservedWords
                 Dim strReservedWordFilterValue As String = ""
                 strReservedWordFilterValue = ReservedWordFilterValueAdvQuery.ToUpper.Replace("@", "")
                 strReservedWordFilterValue = strReservedWordFilterValue.Replace("MONTHSOUTSTARTDATE", "")
-                strReservedWordFilterValue = strReservedWordFilterValue 'change 1
+                strReservedWordFilterValue = strReservedWordFilterValue
                 Dim st As Date
                 ' The count is used unsigned, so it moves forward: "@1MONTHSOUTSTARTDATE" from
                 ' 2024-03-15 gives 2024-04-01.
@@ -1032,7 +1026,7 @@ Module ReservedWords
                 Dim strReservedWordFilterValue As String = ""
                 strReservedWordFilterValue = ReservedWordFilterValueAdvQuery.ToUpper.Replace("@", "")
                 strReservedWordFilterValue = strReservedWordFilterValue.Replace("MONTHSOUTENDDATE", "")
-                strReservedWordFilterValue = strReservedWordFilterValue 'change 1
+                strReservedWordFilterValue = strReservedWordFilterValue
                 Dim st As Date = Date.Now
                 st = GetFirstDayOfMonth(dtNow.AddMonths(strReservedWordFilterValue))
                 Dim en As Date
@@ -1053,16 +1047,15 @@ Module ReservedWords
                         Parameter.Value = Parameter.Value.Replace(ReservedWordFilterValueAdvQuery, esc & en & esc)
                     End If
                 End If
-                'add while resolving #11410
             Case "@[0-9]?[0-9]?[0-9]?[0-9]?[0-9]?[0-9]?WEEKSAGOSTARTDATE"
                 Dim strReservedWordFilterValue As String = ""
                 strReservedWordFilterValue = ReservedWordFilterValueAdvQuery.ToUpper.Replace("@", "")
                 strReservedWordFilterValue = strReservedWordFilterValue.Replace("WEEKSAGOSTARTDATE", "")
-                strReservedWordFilterValue = "-" & strReservedWordFilterValue 'change 1 
+                strReservedWordFilterValue = "-" & strReservedWordFilterValue
                 ' The signed count times 7 moves by whole weeks, then the week containing that day
                 ' is taken, Sunday to Saturday. From Wednesday 2024-03-13, "@1WEEKSAGOSTARTDATE"
                 ' goes to 2024-03-06 and gives Sunday 2024-03-03.
-                Dim st As Date = GetFirstDayOfWeek(dtNow.AddDays(CDbl(strReservedWordFilterValue) * 7)) 'change 2
+                Dim st As Date = GetFirstDayOfWeek(dtNow.AddDays(CDbl(strReservedWordFilterValue) * 7))
                 Dim en As Date = GetLastDayOfWeek(dtNow.AddDays(CDbl(strReservedWordFilterValue) * 7))
                 If DoNotSetValue = True Then
                     If GlobalVars.VDMSettings.NLSDates = True Then
@@ -1083,11 +1076,11 @@ Module ReservedWords
                 Dim strReservedWordFilterValue As String = ""
                 strReservedWordFilterValue = ReservedWordFilterValueAdvQuery.ToUpper.Replace("@", "")
                 strReservedWordFilterValue = strReservedWordFilterValue.Replace("WEEKSAGOENDDATE", "")
-                strReservedWordFilterValue = "-" & strReservedWordFilterValue 'change 1 
+                strReservedWordFilterValue = "-" & strReservedWordFilterValue
                 Dim st As Date = GetFirstDayOfWeek(dtNow.AddDays(CDbl(strReservedWordFilterValue) * 7))
                 ' From Wednesday 2024-03-13, "@1WEEKSAGOENDDATE" goes to 2024-03-06 and gives
                 ' Saturday 2024-03-09.
-                Dim en As Date = GetLastDayOfWeek(dtNow.AddDays(CDbl(strReservedWordFilterValue) * 7)) 'change 2
+                Dim en As Date = GetLastDayOfWeek(dtNow.AddDays(CDbl(strReservedWordFilterValue) * 7))
                 If DoNotSetValue = True Then
                     If GlobalVars.VDMSettings.NLSDates = True Then
                         ReservedSearchString = ReservedSearchString.Replace(ReservedWordFilterValueAdvQuery, " " & esc & en.ToString("yyyy-MM-dd") & esc)
@@ -1107,10 +1100,10 @@ Module ReservedWords
                 Dim strReservedWordFilterValue As String = ""
                 strReservedWordFilterValue = ReservedWordFilterValueAdvQuery.ToUpper.Replace("@", "")
                 strReservedWordFilterValue = strReservedWordFilterValue.Replace("WEEKSOUTSTARTDATE", "")
-                strReservedWordFilterValue = strReservedWordFilterValue 'change 1 
+                strReservedWordFilterValue = strReservedWordFilterValue
                 ' Text times 7 is computed numerically. "@2WEEKSOUTSTARTDATE" from 2024-03-13
                 ' moves to 2024-03-27 and gives Sunday 2024-03-24.
-                Dim st As Date = GetFirstDayOfWeek(dtNow.AddDays(strReservedWordFilterValue * 7)) 'change 2 
+                Dim st As Date = GetFirstDayOfWeek(dtNow.AddDays(strReservedWordFilterValue * 7))
                 Dim en As Date = GetLastDayOfWeek(dtNow.AddDays(strReservedWordFilterValue * 7))
                 If DoNotSetValue = True Then
                     If GlobalVars.VDMSettings.NLSDates = True Then
@@ -1131,10 +1124,10 @@ Module ReservedWords
                 Dim strReservedWordFilterValue As String = ""
                 strReservedWordFilterValue = ReservedWordFilterValueAdvQuery.ToUpper.Replace("@", "")
                 strReservedWordFilterValue = strReservedWordFilterValue.Replace("WEEKSOUTENDDATE", "")
-                strReservedWordFilterValue = strReservedWordFilterValue 'change 1 
+                strReservedWordFilterValue = strReservedWordFilterValue
                 ' "@2WEEKSOUTENDDATE" from 2024-03-13 moves to 2024-03-27 and gives Saturday
                 ' 2024-03-30.
-                Dim st As Date = GetFirstDayOfWeek(dtNow.AddDays(strReservedWordFilterValue * 7)) 'change 2
+                Dim st As Date = GetFirstDayOfWeek(dtNow.AddDays(strReservedWordFilterValue * 7))
                 Dim en As Date = GetLastDayOfWeek(dtNow.AddDays(strReservedWordFilterValue * 7))
                 If DoNotSetValue = True Then
                     If GlobalVars.VDMSettings.NLSDates = True Then
