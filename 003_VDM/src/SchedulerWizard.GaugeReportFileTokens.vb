@@ -126,8 +126,7 @@ Partial Public Class SchedulerWizard
         End Try
     End Sub
     ''' <summary>
-    ''' The Handles clause, not the method name, ties this handler to BtnGaugePDFFullName. The
-    ''' inserted token is Gauge.PDF.FullName, which matches the button.
+    ''' Inserts the Gauge.PDF.FullName token, which matches the button.
     ''' </summary>
     Private Sub BtnGaugePDFFullName_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles BtnGaugePDFFullName.ItemClick
         Try
@@ -153,8 +152,7 @@ Partial Public Class SchedulerWizard
         End Try
     End Sub
     ''' <summary>
-    ''' This handler is wired to BtnGaugeRTFFileName through Handles, whatever the extra letter in
-    ''' the method name. The token is Gauge.RTF.FileName.
+    ''' Inserts the Gauge.RTF.FileName token.
     ''' </summary>
     Private Sub BtnGaugeRTFFileName_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles BtnGaugeRTFFileName.ItemClick
         Try

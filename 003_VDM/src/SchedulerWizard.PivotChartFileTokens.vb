@@ -113,8 +113,7 @@ Partial Public Class SchedulerWizard
     End Sub
 
     ''' <summary>
-    ''' The Handles clause binds this method, not its name. It serves BtnPivotPDFFullName and
-    ''' inserts the FullName token.
+    ''' Inserts the Pivot.PDF.FullName token.
     ''' </summary>
     Private Sub BtnPivotPDFFullName_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles BtnPivotPDFFullName.ItemClick
         Try
@@ -148,8 +147,7 @@ Partial Public Class SchedulerWizard
     End Sub
 
     ''' <summary>
-    ''' Bound to BtnPivotRTFFileName through Handles, even though the method name has an extra
-    ''' letter. The FileName token it inserts matches that button.
+    ''' Inserts the Pivot.RTF.FileName token, which matches the button.
     ''' </summary>
     Private Sub BtnPivotRTFFileName_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles BtnPivotRTFFileName.ItemClick
         Try
@@ -404,8 +402,7 @@ Partial Public Class SchedulerWizard
     End Sub
 
     ''' <summary>
-    ''' Serves BtnChartPDFFullName through Handles and writes the FullName token, whatever the
-    ''' method name suggests.
+    ''' Inserts the Chart.PDF.FullName token.
     ''' </summary>
     Private Sub BtnChartPDFFullName_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles BtnChartPDFFullName.ItemClick
         Try
@@ -435,8 +432,7 @@ Partial Public Class SchedulerWizard
     End Sub
 
     ''' <summary>
-    ''' Same case as the pivot RTF handler: the method name has an extra letter, but Handles names
-    ''' BtnChartRTFFileName and the FileName token matches it.
+    ''' Inserts the Chart.RTF.FileName token, which matches the button.
     ''' </summary>
     Private Sub BtnChartRTFFileName_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles BtnChartRTFFileName.ItemClick
         Try

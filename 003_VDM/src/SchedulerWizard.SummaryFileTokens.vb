@@ -159,9 +159,8 @@ Partial Public Class SchedulerWizard
     End Sub
 
     ''' <summary>
-    ''' The Handles clause binds this method to BtnSummaryRTFFileName, so the method name has no
-    ''' effect on the wiring. Renaming the method keeps the binding, but renaming the button means
-    ''' changing this clause.
+    ''' Inserts the Summary.RTF.FileName token. Renaming the button means changing this Handles
+    ''' clause.
     ''' </summary>
     Private Sub BtnSummaryRTFFileName_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles BtnSummaryRTFFileName.ItemClick
         Try
@@ -241,8 +240,7 @@ Partial Public Class SchedulerWizard
     End Sub
 
     ''' <summary>
-    ''' This is bound to BtnSummaryPDFFullName and inserts the FullName token, whatever the method
-    ''' is called.
+    ''' Inserts the Summary.PDF.FullName token.
     ''' </summary>
     Private Sub BtnSummaryPDFFullName_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles BtnSummaryPDFFullName.ItemClick
         Try

@@ -358,10 +358,9 @@ Partial Public Class SchedulerWizardbulk
     End Sub
 
     ''' <summary>
-    ''' As with the details PDF button, the routine name says FullPath while the Handles clause
-    ''' names BtnSummaryPDFFullName and the token written is Summary.PDF.FullName.
+    ''' The token written is Summary.PDF.FullName.
     ''' </summary>
-    Private Sub BtnSummaryPDFFullPath_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) _
+    Private Sub BtnSummaryPDFFullName_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) _
         Handles BtnSummaryPDFFullName.ItemClick
         Try
             SelectedTXTEdit.Text = SelectedTXTEdit.Text.Insert(SelectedTXTEdit.SelectionStart, "Summary.PDF.FullName")
@@ -386,10 +385,9 @@ Partial Public Class SchedulerWizardbulk
     End Sub
 
     ''' <summary>
-    ''' The routine name has the same extra L, but it handles BtnSummaryRTFFileName, and the token
-    ''' written is Summary.RTF.FileName.
+    ''' The token written is Summary.RTF.FileName.
     ''' </summary>
-    Private Sub BtnSummaryRTFLFileName_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) _
+    Private Sub BtnSummaryRTFFileName_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) _
         Handles BtnSummaryRTFFileName.ItemClick
         Try
             SelectedTXTEdit.Text = SelectedTXTEdit.Text.Insert(SelectedTXTEdit.SelectionStart, "Summary.RTF.FileName")

@@ -421,9 +421,7 @@ Partial Public Class SchedulerWizardbulk
     End Sub
 
     ''' <summary>
-    ''' The method name says FullPath, but the Handles clause binds it to BtnGaugePDFFullName, and
-    ''' the token is "Gauge.PDF.FullName". The Handles clause, not the method name, decides which
-    ''' button raises a handler. Renaming the method has no effect on the wiring.
+    ''' Inserts the "Gauge.PDF.FullName" token.
     ''' </summary>
     Private Sub BtnGaugePDFFullName_ItemClick(ByVal sender As System.Object, ByVal e As DevExpress.XtraBars.ItemClickEventArgs) Handles BtnGaugePDFFullName.ItemClick
 
@@ -460,9 +458,8 @@ Partial Public Class SchedulerWizardbulk
     End Sub
 
     ''' <summary>
-    ''' The method name contains "RTFL", but it handles BtnGaugeRTFFileName and inserts
-    ''' "Gauge.RTF.FileName". Renaming the button without updating this Handles clause stops the
-    ''' project from compiling, because Handles must name an existing WithEvents field.
+    ''' Inserts "Gauge.RTF.FileName". Renaming the button without updating this Handles clause
+    ''' stops the project from compiling, because Handles must name an existing WithEvents field.
     ''' </summary>
     Private Sub BtnGaugeRTFFileName_ItemClick(ByVal sender As System.Object, ByVal e As DevExpress.XtraBars.ItemClickEventArgs) Handles BtnGaugeRTFFileName.ItemClick
 

@@ -132,10 +132,8 @@ Partial Public Class SchedulerWizardbulk
     End Sub
 
     ''' <summary>
-    ''' The method name ends in FullPath, but its Handles clause binds it to BtnPivotPDFFullName,
-    ''' and it inserts Pivot.PDF.FullName. The Handles clause, not the method name, decides which
-    ''' button runs this code. Renaming the method keeps the binding. Renaming or removing the
-    ''' button makes the clause fail to compile.
+    ''' Inserts Pivot.PDF.FullName. Renaming or removing the button makes the Handles clause fail
+    ''' to compile.
     ''' </summary>
     Private Sub BtnPivotPDFFullName_ItemClick(sender As Object, e As ItemClickEventArgs) Handles BtnPivotPDFFullName.ItemClick
         Try
@@ -159,8 +157,7 @@ Partial Public Class SchedulerWizardbulk
     End Sub
 
     ''' <summary>
-    ''' The method name carries an extra L after RTF. Its Handles clause still ties it to
-    ''' BtnPivotRTFFileName, and that clause decides which button runs it.
+    ''' Inserts Pivot.RTF.FileName.
     ''' </summary>
     Private Sub BtnPivotRTFFileName_ItemClick(sender As Object, e As ItemClickEventArgs) Handles BtnPivotRTFFileName.ItemClick
         Try
@@ -357,8 +354,7 @@ Partial Public Class SchedulerWizardbulk
     End Sub
 
     ''' <summary>
-    ''' As with the Pivot PDF handler, the FullPath in the method name does not matter. The Handles
-    ''' clause binds it to BtnChartPDFFullName, and it inserts Chart.PDF.FullName.
+    ''' Inserts Chart.PDF.FullName.
     ''' </summary>
     Private Sub BtnChartPDFFullName_ItemClick(sender As Object, e As ItemClickEventArgs) Handles BtnChartPDFFullName.ItemClick
         Try
@@ -382,8 +378,7 @@ Partial Public Class SchedulerWizardbulk
     End Sub
 
     ''' <summary>
-    ''' The extra L in the method name has no effect. The Handles clause binds it to
-    ''' BtnChartRTFFileName, and it inserts Chart.RTF.FileName.
+    ''' Inserts Chart.RTF.FileName.
     ''' </summary>
     Private Sub BtnChartRTFFileName_ItemClick(sender As Object, e As ItemClickEventArgs) Handles BtnChartRTFFileName.ItemClick
         Try
