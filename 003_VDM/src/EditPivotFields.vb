@@ -176,9 +176,9 @@ Public Class EditPivotFields
         UpdateAvailable = False
         Me.lstFields.Items.Clear()
         Try
-            Dim RemainingField As PivotGridField
-            For Each RemainingField In VDMMain.pvtDetails.Fields
-                Me.lstFields.Items.Add(RemainingField.FieldName)
+            Dim PivotField As PivotGridField
+            For Each PivotField In VDMMain.pvtDetails.Fields
+                Me.lstFields.Items.Add(PivotField.FieldName)
             Next
             ' Set back only after the rebuild completes. If the rebuild throws, edits stay
             ' disabled.

@@ -91,8 +91,7 @@ Partial Public Class ParameterWizard
                     If SelectedList.Items.Contains(a.Trim) = False AndAlso a.Trim <> "" Then
                         'Check Restricted Allowed
                         If bRestrict = True Then
-                            Dim FoundVal As Boolean
-                            FoundVal = False
+                            Dim FoundVal As Boolean = False
                             Dim ReturnedVal As String = ""
                             For i = 0 To vDetails.RowCount - 1
                                 Dim row As DataRow = vDetails.GetDataRow(i)
@@ -142,8 +141,7 @@ Partial Public Class ParameterWizard
                 End If
             Else
                 If bRestrict = True Then
-                    Dim FoundVal As Boolean
-                    FoundVal = False
+                    Dim FoundVal As Boolean = False
                     Dim ReturnedVal As String = ""
                     For i = 0 To vDetails.RowCount - 1
                         Dim row As DataRow = vDetails.GetDataRow(i)
@@ -196,8 +194,7 @@ Partial Public Class ParameterWizard
                 If SelectedList.Items.Contains(a.Trim) = False AndAlso a.Trim <> "" Then
                     'Check Restricted Allowed
                     If bRestrict = True Then
-                        Dim FoundVal As Boolean
-                        FoundVal = False
+                        Dim FoundVal As Boolean = False
                         Dim ReturnedVal As String = ""
                         For i = 0 To vDetails.RowCount - 1
                             Dim row As DataRow = vDetails.GetDataRow(i)
@@ -237,8 +234,7 @@ Partial Public Class ParameterWizard
             End If
         Else
             If bRestrict = True Then
-                Dim FoundVal As Boolean
-                FoundVal = False
+                Dim FoundVal As Boolean = False
                 Dim ReturnedVal As String = ""
                 For i = 0 To vDetails.RowCount - 1
                     Dim row As DataRow = vDetails.GetDataRow(i)

@@ -252,7 +252,7 @@ Partial Public Class VDMMain
     Private Sub ResetToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles ResetToolStripMenuItem.ItemClick
 
         ' The event is logged only when the chat control's Tag holds a non-empty string.
-        Dim bridgitChatId As String = If(TryCast(TryCast(builderAiChat, Control)?.Tag, String), "")
+        Dim bridgitChatId As String = If(TryCast(builderAiChat?.Tag, String), "")
         If Not String.IsNullOrWhiteSpace(bridgitChatId) Then
             BridgitChatLogger.LogEvent(bridgitChatId, "reportbuilder.new_report_requested", New With {.home_new = TryCast(NavigationFrameMain.SelectedPage, Control)?.Name}, "", BridgitChatType.ReportBuilder.ToString())
         End If
