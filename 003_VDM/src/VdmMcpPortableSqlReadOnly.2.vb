@@ -21,7 +21,8 @@ Friend NotInheritable Class VdmMcpPortableSqlReadOnly
         "ANALYZE", "REINDEX", "LOAD", "COPY", "UNLOAD", "EXPORT", "IMPORT", "BACKUP", "RESTORE", "COMMIT", "ROLLBACK",
         "SAVEPOINT", "RELEASE", "START", "BEGIN", "DECLARE", "OPEN", "FETCH", "CLOSE", "PREPARE", "DEALLOCATE", "PRINT",
         "RAISERROR", "SIGNAL", "RESIGNAL", "HANDLER", "RETURN", "NEXT", "NEXTVAL", "FUNCTION", "PROCEDURE", "TRIGGER",
-        "LOCK", "GO"}
+        "LOCK", "GO", "DBCC", "SHUTDOWN", "CHECKPOINT", "RECONFIGURE", "WRITETEXT", "UPDATETEXT", "SETUSER", "REVERT",
+        "WAITFOR", "RECEIVE", "CONVERSATION", "DUMP"}
     Private Shared ReadOnly pureFunctions As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
     Private Shared ReadOnly structural As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
 

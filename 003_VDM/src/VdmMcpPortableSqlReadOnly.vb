@@ -21,7 +21,8 @@ Friend NotInheritable Class VdmMcpPortableSqlReadOnly
         "UNLOAD", "EXPORT", "IMPORT", "BACKUP", "RESTORE", "COMMIT", "ROLLBACK", "SAVEPOINT", "RELEASE",
         "START", "BEGIN", "DECLARE", "OPEN", "FETCH", "CLOSE", "PREPARE", "DEALLOCATE", "PRINT", "RAISERROR",
         "SIGNAL", "RESIGNAL", "HANDLER", "RETURN", "NEXT", "NEXTVAL", "FUNCTION", "PROCEDURE", "TRIGGER",
-        "LOCK", "GO"
+        "LOCK", "GO", "DBCC", "SHUTDOWN", "CHECKPOINT", "RECONFIGURE", "WRITETEXT", "UPDATETEXT", "SETUSER",
+        "REVERT", "WAITFOR", "RECEIVE", "CONVERSATION", "DUMP"
     }
     ''' <summary>
     ''' These verbs are also blocked, so they are accepted only through the procedure-call path.

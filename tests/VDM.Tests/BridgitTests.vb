@@ -330,6 +330,12 @@ Public Class BridgitTests
     End Sub
 
     <Fact>
+    Public Sub ASecondStatementAfterTheQueryIsRejectedOnAnOdbcConnection()
+        ' An ODBC source may be a server that runs statements back to back without a semicolon.
+        Assert.Throws(Of ModelContextProtocol.McpException)(Sub() VdmMcpSqlPolicy.ValidateReport(GetType(System.Data.Odbc.OdbcConnection), "SELECT name FROM orders CHECKPOINT", VdmMcpAccessLevel.ReadOnlyQueries, False))
+    End Sub
+
+    <Fact>
     Public Sub RetrieveQueryKnowledgeRanksASavedExampleAndGivesARetrievalId()
         Dim port = FreePort()
         Dim token = VdmMcpSettings.NewToken()
