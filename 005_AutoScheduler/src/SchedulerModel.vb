@@ -24,7 +24,7 @@ Public Class SchedulerModel
             End If
 
             Dim stream As New MemoryStream()
-            Dim formatter As New BinaryFormatter()
+            Dim formatter As New BinaryFormatter() With {.Binder = New CustomFieldBinder()}
             Using (stream)
                 stream.Write(DirectCast(value, Byte()), 0, value.Length)
                 stream.Position = 0
@@ -193,6 +193,16 @@ Public Class SchedulerModel
     Private Function Encrypt(ByVal ToEncrypt As String, ByVal sKey As String)
         Dim DES As New Simple3Des(sKey)
         Return DES.EncryptData(ToEncrypt)
+    End Function
+End Class
+
+' Custom fields hold only the scalars, strings, dates and lists the program writes; any other stored type is refused.
+Friend Class CustomFieldBinder
+    Inherits Runtime.Serialization.SerializationBinder
+    Public Overrides Function BindToType(ByVal assemblyName As String, ByVal typeName As String) As Type
+        Dim stored As Type = Type.GetType(typeName & ", " & assemblyName)
+        If stored IsNot Nothing AndAlso (stored.IsPrimitive OrElse Array.IndexOf({GetType(String), GetType(Date), GetType(Decimal), GetType(List(Of String)), GetType(List(Of Date))}, stored) >= 0) Then Return stored
+        Throw New Runtime.Serialization.SerializationException("Custom field type not allowed: " & typeName)
     End Function
 End Class
 End Namespace

@@ -122,7 +122,7 @@ Public Class SchedulerService
 
         If oSettings.SchedulerUseSQL Then
             Dim ms As New MemoryStream()
-            Dim bf As New Runtime.Serialization.Formatters.Binary.BinaryFormatter()
+            Dim bf As New Runtime.Serialization.Formatters.Binary.BinaryFormatter() With {.Binder = New CustomFieldBinder()}
             Using (ms)
                 ms.Write(value, 0, value.Length)
                 ms.Position = 0

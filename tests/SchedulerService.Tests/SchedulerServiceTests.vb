@@ -1,4 +1,4 @@
-' The older VB service's timer pass over Calendar.xml and its "|" settings file.
+' The older VB service's timer pass over Calendar.xml, its "|" settings file and its stored custom fields.
 Imports System.Reflection
 Imports System.Runtime.Serialization.Formatters.Binary
 
@@ -92,6 +92,15 @@ Public Class SchedulerServiceTests
         Invoke("OnStart", New Object() {New String() {}})
         Dim log = File.ReadAllText(Directory.GetFiles(dir, "*SchedulerServiceLog*", SearchOption.AllDirectories)(0))
         Assert.Contains("ProcessID: " & Process.GetCurrentProcess().Id & ",", log)
+    End Sub
+
+    <Fact>
+    Public Sub AStoredCustomFieldReadsBackOnlyAsATypeTheProgramWrites()
+        Dim model As New AutoScheduler.SchedulerModel
+        Dim dates As New List(Of Date) From {New Date(2026, 1, 2, 3, 4, 5)}
+        Assert.Equal(dates, model.ReadCustomField(model.SetCustomField(dates)))
+        Dim table = model.SetCustomField(New Collections.Hashtable From {{"Job", 1}})
+        Assert.Same(table, model.ReadCustomField(table)) ' the stored bytes come back, no Hashtable is built
     End Sub
 
     <Fact>
