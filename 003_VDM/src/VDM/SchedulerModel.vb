@@ -19,7 +19,7 @@ Public Class SchedulerModel
 
 
                 Dim memory As MemoryStream = New MemoryStream()
-                Dim formatter As BinaryFormatter = New BinaryFormatter()
+                Dim formatter As BinaryFormatter = New BinaryFormatter() With {.Binder = New CustomFieldBinder()}
 
                 'Deserialization
                 Using memory
@@ -472,5 +472,14 @@ Public Class SchedulerModel
         Return cipherText
     End Function
 
+End Class
+' Custom fields hold only the scalars, strings, dates and lists the program writes; any other stored type is refused.
+Friend Class CustomFieldBinder
+    Inherits Runtime.Serialization.SerializationBinder
+    Public Overrides Function BindToType(assemblyName As String, typeName As String) As Type
+        Dim stored As Type = Type.GetType(typeName & ", " & assemblyName)
+        If stored IsNot Nothing AndAlso (stored.IsPrimitive OrElse Array.IndexOf({GetType(String), GetType(Date), GetType(Decimal), GetType(List(Of String)), GetType(List(Of Date))}, stored) >= 0) Then Return stored
+        Throw New Runtime.Serialization.SerializationException("Custom field type not allowed: " & typeName)
+    End Function
 End Class
 End Namespace
