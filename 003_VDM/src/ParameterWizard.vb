@@ -191,6 +191,7 @@ Partial Public Class ParameterWizard
                     Dim temp As String = ""
                     temp = Split(slst.Items(x), "  -  ", , CompareMethod.Text)(0)
                     parameter.INTempList.Add(temp)
+                    If parameter.DataType = "String" Or parameter.DataType = "DateTime" Then temp = Replace(temp, parameter.ObjectIdentifier, parameter.ObjectIdentifier & parameter.ObjectIdentifier)
                     If parameter.Type = "IN No Parenthesis" Then
                         Select Case parameter.DataType
                             Case "None"
@@ -326,13 +327,13 @@ Partial Public Class ParameterWizard
                             If TypeOf (contrl) Is DevExpress.XtraEditors.DateEdit Then
                                 parameter.Value = parameter.ObjectIdentifier & SetStringFormat(parameter, DirectCast(contrl, DevExpress.XtraEditors.DateEdit).EditValue) & parameter.ObjectIdentifier
                             Else
-                                parameter.Value = parameter.ObjectIdentifier & contrl.Text & parameter.ObjectIdentifier
+                                parameter.Value = parameter.ObjectIdentifier & Replace(contrl.Text, parameter.ObjectIdentifier, parameter.ObjectIdentifier & parameter.ObjectIdentifier) & parameter.ObjectIdentifier
                             End If
                         Case "DateTime"
                             If TypeOf (contrl) Is DevExpress.XtraEditors.DateEdit Then
                                 parameter.Value = parameter.ObjectIdentifier & SetStringFormat(parameter, DirectCast(contrl, DevExpress.XtraEditors.DateEdit).EditValue) & parameter.ObjectIdentifier
                             Else
-                                parameter.Value = parameter.ObjectIdentifier & contrl.Text & parameter.ObjectIdentifier
+                                parameter.Value = parameter.ObjectIdentifier & Replace(contrl.Text, parameter.ObjectIdentifier, parameter.ObjectIdentifier & parameter.ObjectIdentifier) & parameter.ObjectIdentifier
                             End If
                         Case Else
                             If TypeOf (contrl) Is DevExpress.XtraEditors.DateEdit Then

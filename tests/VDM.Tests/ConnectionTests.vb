@@ -420,6 +420,23 @@ Public Class ConnectionTests
         End Using
     End Sub
 
+    ' A String prompt typed as O'Brien is quoted for the statement with its own quote doubled.
+    <Fact>
+    Public Sub AStringPromptTypedWithAQuoteKeepsItInTheQuotedValue()
+        Dim unused = ViewRunTests.DefaultMain().Handle
+        GlobalVars.RunInfo = New CurrentInfo()
+        Dim view As New ViewInfo()
+        view.Parameters.Add(New ViewParameter With {.Name = "?Customer?", .Type = "Value", .DataType = "String", .ObjectIdentifier = "'", .Order = 1, .PromptPage = 1})
+        Using wizard As New ParameterWizard()
+            wizard.CurrentReport = view
+            wizard.InitializeWizard()
+            Dim box = wizard.Controls.Find("Customer", True).Single()
+            box.Text = "O'Brien"
+            GetType(ParameterWizard).GetMethod("SetTextEditParameterValue", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(wizard, {box})
+            Assert.Equal("'O''Brien'", view.Parameters(0).Value)
+        End Using
+    End Sub
+
     ' Prompt pages may leave gaps: with parameters on pages 1 and 3, the page count stays 3 when it is set again, as VDMMain.18 does on each merge.
     <Fact>
     Public Sub APageCountAboveTheParameterCountStaysWhenSetAgain()
