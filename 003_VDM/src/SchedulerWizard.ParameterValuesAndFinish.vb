@@ -36,6 +36,7 @@ Partial Public Class SchedulerWizard
                     ' Each list item is stored as "value  -  description" and only the text before
                     ' the first "  -  " goes into the query, so "42  -  Widgets" contributes "42".
                     SelectedItem = Split(SelListControl.Items(i), "  -  ")(0)
+                    If param.DataType = "String" Or param.DataType = "DateTime" Then SelectedItem = Replace(SelectedItem, param.ObjectIdentifier, param.ObjectIdentifier & param.ObjectIdentifier)
                     If param.Type = "IN No Parenthesis" Then
                         Select Case param.DataType
                             Case "None"
@@ -187,7 +188,7 @@ Partial Public Class SchedulerWizard
         ElseIf strDateTime <> "" Then
             Select Case param.DataType
                 Case "String", "DateTime"
-                    param.Value = param.ObjectIdentifier & strDateTime & param.ObjectIdentifier
+                    param.Value = param.ObjectIdentifier & Replace(strDateTime, param.ObjectIdentifier, param.ObjectIdentifier & param.ObjectIdentifier) & param.ObjectIdentifier
                 Case Else
                     param.Value = strDateTime
             End Select
@@ -262,13 +263,13 @@ Partial Public Class SchedulerWizard
                             If TypeOf contrl Is DateEdit Then 'Added date check
                                 param.Value = param.ObjectIdentifier & SetStringFormat(param, ProcessReservedWord(CType(contrl, DateEdit).EditValue)) & param.ObjectIdentifier
                             Else
-                                param.Value = param.ObjectIdentifier & contrl.Text & param.ObjectIdentifier
+                                param.Value = param.ObjectIdentifier & Replace(contrl.Text, param.ObjectIdentifier, param.ObjectIdentifier & param.ObjectIdentifier) & param.ObjectIdentifier
                             End If
                         Case "DateTime"
                             If TypeOf contrl Is DateEdit Then 'Added date check
                                 param.Value = param.ObjectIdentifier & SetStringFormat(param, ProcessReservedWord(CType(contrl, DateEdit).EditValue)) & param.ObjectIdentifier
                             Else
-                                param.Value = param.ObjectIdentifier & contrl.Text & param.ObjectIdentifier
+                                param.Value = param.ObjectIdentifier & Replace(contrl.Text, param.ObjectIdentifier, param.ObjectIdentifier & param.ObjectIdentifier) & param.ObjectIdentifier
                             End If
                         Case Else
                             If TypeOf contrl Is DateEdit Then 'Added date check
