@@ -45,14 +45,15 @@ Partial Public Class SchedulerWizardbulk
                         argPVal.Value = contrl.Text
                     Case "String"
                         ' String values are wrapped in the parameter's ObjectIdentifier on both
-                        ' sides. With identifier Q and text abc, the value becomes QabcQ. Empty
-                        ' text still becomes QQ, which is why the empty checks below also test for
-                        ' the doubled identifier.
-                        argPVal.Value = argPVal.ObjectIdentifier & contrl.Text & argPVal.ObjectIdentifier
+                        ' sides, and an identifier inside the text is doubled. With identifier Q,
+                        ' text abc becomes QabcQ and aQb becomes QaQQbQ. Empty text still becomes
+                        ' QQ, which is why the empty checks below also test for the doubled
+                        ' identifier.
+                        argPVal.Value = argPVal.ObjectIdentifier & Replace(contrl.Text, argPVal.ObjectIdentifier, argPVal.ObjectIdentifier & argPVal.ObjectIdentifier) & argPVal.ObjectIdentifier
                     Case "DateTime"
                         ' DateTime text is wrapped the same way as String and is neither parsed
                         ' nor reformatted here.
-                        argPVal.Value = argPVal.ObjectIdentifier & contrl.Text & argPVal.ObjectIdentifier
+                        argPVal.Value = argPVal.ObjectIdentifier & Replace(contrl.Text, argPVal.ObjectIdentifier, argPVal.ObjectIdentifier & argPVal.ObjectIdentifier) & argPVal.ObjectIdentifier
                     Case Else
                         argPVal.Value = contrl.Text
                 End Select
