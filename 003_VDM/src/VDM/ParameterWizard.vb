@@ -225,6 +225,7 @@ Partial Public Class ParameterWizard
                     SplitArray = Split(chklst.Items(i), " - ")
                     SelectedValue = SplitArray(0)
                     TempPEI.INTempList.Add(SelectedValue)
+                    If TempPEI.DataType = "Special" Or TempPEI.DataType = "Numeric" Then SelectedValue = Replace(SelectedValue, TempPEI.ObjectIdentifier, TempPEI.ObjectIdentifier & TempPEI.ObjectIdentifier)
                     If TempPEI.Type = "Data" Then
                         Select Case TempPEI.DataType
                             Case "String"

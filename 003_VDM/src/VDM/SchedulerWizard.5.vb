@@ -166,6 +166,7 @@ Partial Public Class SchedulerWizard
                     ' Text/Text parameter, items "A - Alpha" and "B - Beta" build "A,B".
                     Dim Keys() = Split(ListBox.Items(j), " - ", -1, CompareMethod.Text)
                     aString = Keys(0)
+                    If aViewParameter.DataType = "Numeric" Or aViewParameter.DataType = "MultipleDate" Then aString = Replace(aString, aViewParameter.ObjectIdentifier, aViewParameter.ObjectIdentifier & aViewParameter.ObjectIdentifier)
 
 
                     If aViewParameter.Type = "Text" Then
@@ -353,9 +354,9 @@ Partial Public Class SchedulerWizard
                         Case "Text"
                             aViewParameter.Value = If(TypeOf aDateEdit Is DevExpress.XtraEditors.DateEdit AndAlso DirectCast(aDateEdit, DevExpress.XtraEditors.DateEdit).EditValue IsNot Nothing, ConvertForStringConversion(aViewParameter, SetVarDates(DirectCast(aDateEdit, DevExpress.XtraEditors.DateEdit).EditValue)), aDateEdit.Text)
                         Case "Numeric"
-                            aViewParameter.Value = aViewParameter.ObjectIdentifier & If(TypeOf aDateEdit Is DevExpress.XtraEditors.DateEdit AndAlso DirectCast(aDateEdit, DevExpress.XtraEditors.DateEdit).EditValue IsNot Nothing, ConvertForStringConversion(aViewParameter, SetVarDates(DirectCast(aDateEdit, DevExpress.XtraEditors.DateEdit).EditValue)), aDateEdit.Text) & aViewParameter.ObjectIdentifier
+                            aViewParameter.Value = aViewParameter.ObjectIdentifier & If(TypeOf aDateEdit Is DevExpress.XtraEditors.DateEdit AndAlso DirectCast(aDateEdit, DevExpress.XtraEditors.DateEdit).EditValue IsNot Nothing, ConvertForStringConversion(aViewParameter, SetVarDates(DirectCast(aDateEdit, DevExpress.XtraEditors.DateEdit).EditValue)), Replace(aDateEdit.Text, aViewParameter.ObjectIdentifier, aViewParameter.ObjectIdentifier & aViewParameter.ObjectIdentifier)) & aViewParameter.ObjectIdentifier
                         Case "MultipleDate"
-                            aViewParameter.Value = aViewParameter.ObjectIdentifier & If(TypeOf aDateEdit Is DevExpress.XtraEditors.DateEdit AndAlso DirectCast(aDateEdit, DevExpress.XtraEditors.DateEdit).EditValue IsNot Nothing, ConvertForStringConversion(aViewParameter, SetVarDates(DirectCast(aDateEdit, DevExpress.XtraEditors.DateEdit).EditValue)), aDateEdit.Text) & aViewParameter.ObjectIdentifier
+                            aViewParameter.Value = aViewParameter.ObjectIdentifier & If(TypeOf aDateEdit Is DevExpress.XtraEditors.DateEdit AndAlso DirectCast(aDateEdit, DevExpress.XtraEditors.DateEdit).EditValue IsNot Nothing, ConvertForStringConversion(aViewParameter, SetVarDates(DirectCast(aDateEdit, DevExpress.XtraEditors.DateEdit).EditValue)), Replace(aDateEdit.Text, aViewParameter.ObjectIdentifier, aViewParameter.ObjectIdentifier & aViewParameter.ObjectIdentifier)) & aViewParameter.ObjectIdentifier
                         Case Else
                             aViewParameter.Value = If(TypeOf aDateEdit Is DevExpress.XtraEditors.DateEdit AndAlso DirectCast(aDateEdit, DevExpress.XtraEditors.DateEdit).EditValue IsNot Nothing, ConvertForStringConversion(aViewParameter, SetVarDates(DirectCast(aDateEdit, DevExpress.XtraEditors.DateEdit).EditValue)), aDateEdit.Text)
                     End Select

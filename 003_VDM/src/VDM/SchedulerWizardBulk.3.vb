@@ -305,6 +305,7 @@ Partial Public Class SchedulerWizardbulk
                     ' contributes "ABC"; an item without " [" is used whole.
                     Dim parts() As String = Split(LbxValues.Items.Item(ii), " [", , vbTextCompare)
                     IndSearchString = parts(0)
+                    If p.DataType = "Varchar2" Or p.DataType = "Char" Then IndSearchString = Replace(IndSearchString, p.ObjectIdentifier, p.ObjectIdentifier & p.ObjectIdentifier)
 
                     If p.Type = "View Based Column" Then
                         Select Case p.DataType

@@ -56,9 +56,9 @@ Partial Public Class SchedulerWizardbulk
                         ' DateTime and Int32 values are wrapped in ObjectIdentifier on both sides.
                         ' With identifier X and text 5 the value is X5X, and empty text gives XX,
                         ' which the empty checks below treat as blank.
-                        Viewparams.Value = Viewparams.ObjectIdentifier & ctl.Text & Viewparams.ObjectIdentifier
+                        Viewparams.Value = Viewparams.ObjectIdentifier & Replace(ctl.Text, Viewparams.ObjectIdentifier, Viewparams.ObjectIdentifier & Viewparams.ObjectIdentifier) & Viewparams.ObjectIdentifier
                     Case "System.Int32"
-                        Viewparams.Value = Viewparams.ObjectIdentifier & ctl.Text & Viewparams.ObjectIdentifier
+                        Viewparams.Value = Viewparams.ObjectIdentifier & Replace(ctl.Text, Viewparams.ObjectIdentifier, Viewparams.ObjectIdentifier & Viewparams.ObjectIdentifier) & Viewparams.ObjectIdentifier
                     Case Else
                         Viewparams.Value = ctl.Text
                 End Select
