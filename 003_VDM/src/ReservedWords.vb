@@ -516,24 +516,24 @@ Module ReservedWords
                     ' The WR tokens always use single quotes whatever the database, and
                     ' Parameter.Value receives the quoted value as well, unlike @WORKSTATION and
                     ' the connection tokens above.
-                    ReservedSearchString = ReservedSearchString.Replace(ReservedWordFilterValueAdvQuery, "'" & GlobalVars.WRUserName & "'")
+                    ReservedSearchString = ReservedSearchString.Replace(ReservedWordFilterValueAdvQuery, "'" & Replace(GlobalVars.WRUserName, "'", "''") & "'")
                 Else
-                    ReservedSearchString = ReservedSearchString.Replace(ReservedWordFilterValueAdvQuery, "'" & GlobalVars.WRUserName & "'")
-                    Parameter.Value = Parameter.Value.Replace(ReservedWordFilterValueAdvQuery, "'" & GlobalVars.WRUserName & "'")
+                    ReservedSearchString = ReservedSearchString.Replace(ReservedWordFilterValueAdvQuery, "'" & Replace(GlobalVars.WRUserName, "'", "''") & "'")
+                    Parameter.Value = Parameter.Value.Replace(ReservedWordFilterValueAdvQuery, "'" & Replace(GlobalVars.WRUserName, "'", "''") & "'")
                 End If
             Case "@WRROLE"
                 If DoNotSetValue = True Then
-                    ReservedSearchString = ReservedSearchString.Replace(ReservedWordFilterValueAdvQuery, "'" & GlobalVars.WRRole & "'")
+                    ReservedSearchString = ReservedSearchString.Replace(ReservedWordFilterValueAdvQuery, "'" & Replace(GlobalVars.WRRole, "'", "''") & "'")
                 Else
-                    ReservedSearchString = ReservedSearchString.Replace(ReservedWordFilterValueAdvQuery, "'" & GlobalVars.WRRole & "'")
-                    Parameter.Value = Parameter.Value.Replace(ReservedWordFilterValueAdvQuery, "'" & GlobalVars.WRRole & "'")
+                    ReservedSearchString = ReservedSearchString.Replace(ReservedWordFilterValueAdvQuery, "'" & Replace(GlobalVars.WRRole, "'", "''") & "'")
+                    Parameter.Value = Parameter.Value.Replace(ReservedWordFilterValueAdvQuery, "'" & Replace(GlobalVars.WRRole, "'", "''") & "'")
                 End If
             Case "@WREMAIL"
                 If DoNotSetValue = True Then
-                    ReservedSearchString = ReservedSearchString.Replace(ReservedWordFilterValueAdvQuery, "'" & GlobalVars.WREmail & "'")
+                    ReservedSearchString = ReservedSearchString.Replace(ReservedWordFilterValueAdvQuery, "'" & Replace(GlobalVars.WREmail, "'", "''") & "'")
                 Else
-                    ReservedSearchString = ReservedSearchString.Replace(ReservedWordFilterValueAdvQuery, "'" & GlobalVars.WREmail & "'")
-                    Parameter.Value = Parameter.Value.Replace(ReservedWordFilterValueAdvQuery, "'" & GlobalVars.WREmail & "'")
+                    ReservedSearchString = ReservedSearchString.Replace(ReservedWordFilterValueAdvQuery, "'" & Replace(GlobalVars.WREmail, "'", "''") & "'")
+                    Parameter.Value = Parameter.Value.Replace(ReservedWordFilterValueAdvQuery, "'" & Replace(GlobalVars.WREmail, "'", "''") & "'")
                 End If
             Case "@WRHOSTNAME"
                 If DoNotSetValue = True Then

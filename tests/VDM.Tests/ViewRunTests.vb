@@ -419,6 +419,21 @@ Public Class ViewRunTests
         Assert.Contains("customers.name = 'O''Neil'", Connection().Query)
     End Sub
 
+    ' A web reports user named O'Brien runs an advanced query on @WRUSERNAME: the statement has the name, its apostrophe doubled.
+    <Fact>
+    Public Sub AWebReportsUserNameWithAnApostropheKeepsIt()
+        GlobalVars.WRUserName = "O'Brien"
+        Main.SearchType = "Advanced"
+        Main.AdvancedSearchString = "SELECT name FROM customers WHERE name <> @WRUSERNAME"
+        Try
+            CallMain("StartPrep", Connection())
+        Finally
+            GlobalVars.WRUserName = "" : Main.SearchType = Nothing : Main.AdvancedSearchString = Nothing
+        End Try
+
+        Assert.Equal("SELECT name FROM customers WHERE name <> 'O''Brien'", Connection().Query.Trim())
+    End Sub
+
     ' An old view's contains filter opens as a contains filter.
     <Fact>
     Public Sub ALegacyContainsFilterOpensAsContains()
