@@ -326,13 +326,13 @@ Partial Public Class ParameterWizard
                             If TypeOf (contrl) Is DevExpress.XtraEditors.DateEdit Then
                                 parameter.Value = parameter.ObjectIdentifier & SetStringFormat(parameter, DirectCast(contrl, DevExpress.XtraEditors.DateEdit).EditValue) & parameter.ObjectIdentifier
                             Else
-                                parameter.Value = parameter.ObjectIdentifier & contrl.Text & parameter.ObjectIdentifier
+                                parameter.Value = parameter.ObjectIdentifier & Replace(contrl.Text, parameter.ObjectIdentifier, parameter.ObjectIdentifier & parameter.ObjectIdentifier) & parameter.ObjectIdentifier
                             End If
                         Case "DateTime"
                             If TypeOf (contrl) Is DevExpress.XtraEditors.DateEdit Then
                                 parameter.Value = parameter.ObjectIdentifier & SetStringFormat(parameter, DirectCast(contrl, DevExpress.XtraEditors.DateEdit).EditValue) & parameter.ObjectIdentifier
                             Else
-                                parameter.Value = parameter.ObjectIdentifier & contrl.Text & parameter.ObjectIdentifier
+                                parameter.Value = parameter.ObjectIdentifier & Replace(contrl.Text, parameter.ObjectIdentifier, parameter.ObjectIdentifier & parameter.ObjectIdentifier) & parameter.ObjectIdentifier
                             End If
                         Case Else
                             If TypeOf (contrl) Is DevExpress.XtraEditors.DateEdit Then

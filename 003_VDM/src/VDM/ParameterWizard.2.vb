@@ -38,11 +38,11 @@ Partial Public Class ParameterWizard
                             ' ObjectIdentifier.
                             parameter.Value = parameter.ObjectIdentifier & If(TypeOf pageControl Is DevExpress.XtraEditors.DateEdit,
                                                                                GetFormattedDate(parameter, CType(CType(pageControl, DevExpress.XtraEditors.DateEdit).EditValue, DateTime)),
-                                                                               pageControl.Text) & parameter.ObjectIdentifier
+                                                                               Replace(pageControl.Text, parameter.ObjectIdentifier, parameter.ObjectIdentifier & parameter.ObjectIdentifier)) & parameter.ObjectIdentifier
                         Case "Object"
                             parameter.Value = parameter.ObjectIdentifier & If(TypeOf pageControl Is DevExpress.XtraEditors.DateEdit,
                                                                                GetFormattedDate(parameter, CType(CType(pageControl, DevExpress.XtraEditors.DateEdit).EditValue, DateTime)),
-                                                                               pageControl.Text) & parameter.ObjectIdentifier
+                                                                               Replace(pageControl.Text, parameter.ObjectIdentifier, parameter.ObjectIdentifier & parameter.ObjectIdentifier)) & parameter.ObjectIdentifier
                         Case Else
 
                             If TypeOf pageControl Is DevExpress.XtraEditors.DateEdit Then

@@ -40,7 +40,7 @@ Partial Public Class VDMMain
                 Dim regex = Regex.Match(Parameter.Value, ReserveWord.ReservedWords(j), RegexOptions.IgnoreCase)
                 If regex.Success Then
                     If Not CurrentCompany.IsAccess Then
-                        Parameter.Value = Parameter.Value.Replace(Chr(9), "")
+                        Parameter.Value = Parameter.Value.Replace("'", "")
                     Else
                         Parameter.Value = Parameter.Value.Replace("VDM ACCESS", "")
                     End If
