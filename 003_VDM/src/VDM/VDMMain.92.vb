@@ -225,7 +225,7 @@ Partial Public Class VDMMain
 
         For i = 0 To Instance.vdceBatch.Count - 1
             If Not Instance.vdceBatch(i) = "" Then
-                batchQueries.Add(Replace(connection.Query, "@executeandchain_value1ForInList@", Instance.vdceBatch(i)))
+                batchQueries.Add(Replace(connection.Query, "@executeandchain_value1ForInList@", Instance.vdceBatch(i).Replace("'", "''")))
             End If
         Next
 
