@@ -20,13 +20,13 @@ Partial Public Class FinishedReporting
         AddHandler ReportDesigner1.ActiveDesignPanel.ComponentAdded, AddressOf ActiveDesignPanel_ComponentAdded
         AddHandler ReportDesigner1.ActiveDesignPanel.ComponentChanged, AddressOf ActiveDesignPanel_ComponentChanged
         AddHandler ReportDesigner1.ActiveDesignPanel.ComponentRemoved, AddressOf ActiveDesignPanel_ComponentRemoved
-        DevExpress.XtraReports.Configuration.Settings.Default.UserDesignerOptions.ReportLoadingRestrictionLevel = DevExpress.XtraReports.UI.RestrictionLevel.UnrestrictedLoading
+        DevExpress.XtraReports.Configuration.Settings.Default.UserDesignerOptions.ReportLoadingRestrictionLevel = DevExpress.XtraReports.UI.RestrictionLevel.RestrictedLoading
 
         ReportDesigner1.XtraTabbedMdiManager.View.DocumentProperties.AllowClose = False
         ReportDesigner1.XtraTabbedMdiManager.View.DocumentProperties.AllowFloat = False
 
         DevExpress.XtraReports.Configuration.Settings.Default.StorageOptions.ShouldKeepLoadingFormat = False
-        DevExpress.XtraReports.Configuration.Settings.Default.AllowCodeDomLayoutDeserialization = True
+        DevExpress.XtraReports.Configuration.Settings.Default.AllowCodeDomLayoutDeserialization = False
         GlobalVars.SaveFinishedReport = False
 
         Try

@@ -10,7 +10,7 @@ Module Program
     <STAThread>
     Sub Main()
 
-        DevExpress.XtraReports.Configuration.Settings.Default.AllowCodeDomLayoutDeserialization = True
+        DevExpress.XtraReports.Configuration.Settings.Default.AllowCodeDomLayoutDeserialization = False
 
         DeserializationSettings.RegisterTrustedClass(GetType(DataSet))
         DeserializationSettings.RegisterTrustedClass(GetType(DataTable))

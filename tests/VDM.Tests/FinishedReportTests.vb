@@ -120,6 +120,32 @@ Public Class FinishedReportTests
         End Using
     End Sub
 
+    ' Once the designer has been open, a finished-report layout kept as report code rather than XML is still not built
+    ' inside VDM's own process: old layouts reach it only as XML from the converter.
+    <Fact>
+    Public Sub ALayoutKeptAsCodeIsNotBuiltInVdmAfterTheDesignerHasBeenOpen()
+        GlobalVars.AppConnections.BindingTableFiltered = New DataTable("Results")
+        GlobalVars.CQVFileName = ""
+        GlobalVars.RunInfo.View = New ViewInfo()
+        Using report As New DevExpress.XtraReports.UI.XtraReport() With {.DataMember = "Details"}
+            report.Bands.Add(New DevExpress.XtraReports.UI.DetailBand() With {.Name = "Detail"})
+            GlobalVars.RunInfo.View.FinishedReport = LayoutLines(report)
+        End Using
+        Using designer As New FinishedReporting()
+            Dim layout = GlobalVars.RunInfo.ReadFR(GlobalVars.RunInfo.View.FinishedReport)
+            designer.RefreshData(GlobalVars.RunInfo.View, layout)
+            designer.ReportDesigner1.OpenReport(layout)
+            designer.Show()
+            designer.ReportDesigner1.ActiveDesignPanel.ReportState = DevExpress.XtraReports.UserDesigner.ReportState.Saved
+        End Using
+
+        Dim code As New ArrayList From {
+            "public class Orders : DevExpress.XtraReports.UI.XtraReport {", " private void InitializeComponent() {",
+            "  this.Detail = new DevExpress.XtraReports.UI.DetailBand();",
+            "  this.Bands.AddRange(new DevExpress.XtraReports.UI.Band[] {", "  this.Detail});", " }", "}"}
+        Assert.Throws(Of InvalidOperationException)(Sub() ReportLayoutLoader.LoadReportXtraReport(code).Dispose())
+    End Sub
+
     ' A subreport kept in the view (its layout and link) is loaded into the viewer's report and given the view's rows.
     <Fact>
     Public Sub ASubreportKeptInTheViewGetsItsLayoutAndTheViewsRowsInTheViewer()
