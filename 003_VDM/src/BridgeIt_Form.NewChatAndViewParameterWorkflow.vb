@@ -60,11 +60,17 @@ Partial Public Class BridgeIt_Form
 
                 AddHandler waveIn.DataAvailable, Sub(o, args)
                                                      waveWriter.Write(args.Buffer, 0, args.BytesRecorded)
+                                                     ' A buffer holding a 16-bit sample louder than 1/64 of full scale counts as
+                                                     ' speech; the silence timeout runs from the last such buffer.
+                                                     For i As Integer = 0 To args.BytesRecorded - 2 Step 2
+                                                         If Math.Abs(CInt(BitConverter.ToInt16(args.Buffer, i))) > 512 Then lastDataTime = DateTime.Now : Exit For
+                                                     Next
                                                  End Sub
 
                 waveIn.StartRecording()
                 Do While recordingComplete
                     Await Task.Delay(100)
+                    If DateTime.Now - lastDataTime > silenceTimeout Then recordingComplete = False
                 Loop
             End Using
         End Using
