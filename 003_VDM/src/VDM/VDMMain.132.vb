@@ -245,7 +245,7 @@ Partial Public Class VDMMain
 
                                         RelTypeInText = RelTypeInText.Replace("ï»¿", "")
 
-                                        RelTypeInText = "relation_type = " & RelTypeInText
+                                        RelTypeInText = "column_id = " & RelTypeInText
 
                                         Nqlresult_FinalText = (Nqlresult_FinalText.Replace(cap.Value, RelTypeInText))
 
