@@ -56,7 +56,8 @@ Partial Public Class BridgeIt_Form
 
         If Equals(hasTypedOutput, True) Then
             Dim titleRequest = New Dictionary(Of String, Object) From {
-                {"model", "Generate a title in less than 80 characters"},
+                {"model", Me.AISettings.model},
+                {"input", "Generate a title in less than 80 characters"},
                 {"previous_response_id", Me.previousResponseId}
             }
 
