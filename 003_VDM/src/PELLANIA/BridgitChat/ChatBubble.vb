@@ -316,9 +316,9 @@ Public Class ChatBubble
 
     ' Set Markdown message
     Private Sub SetMessagePlain_MarkDown(ByVal rtf As RichEditControl, ByVal message As String)
-        ' In CommonMark, a backslash before ASCII punctuation is an escape, so "\{" still renders
-        ' as a literal "{".
-        Dim markdown = If(message.Replace("{", "\{"), String.Empty)
+        ' Braces go through as they are: CommonMark gives "{" no meaning, and inside code spans
+        ' and fenced blocks a "\{" escape would show its backslash.
+        Dim markdown = If(message, String.Empty)
         Dim html = MarkdownRtfHelper.MarkdownToHtml(markdown)
 
         ' The wrapper gives the imported HTML the same font, size and dark text colour for every
