@@ -1124,10 +1124,12 @@ namespace CrystalImportBridge_4_8
             value = value.Replace("]", ")");
             value = value.Replace("\"", "'");
 
-            // Each pass rewrites the first isnull( call into "x IS NULL". When a pass changes
-            // nothing, the loop does not end.
-            while (value.Contains("isnull("))
+            // Each pass rewrites the first isnull( call into "x IS NULL". A pass that changes
+            // nothing (a nested call or one without its ")") ends the loop, leaving that call as written.
+            string previousValue = null;
+            while (value.Contains("isnull(") && value != previousValue)
             {
+                previousValue = value;
                 value = ConvertIsNulls(value);
             }
 

@@ -52,6 +52,20 @@ public class CrystalImportBridgeTests
     }
 
     [Fact]
+    public async System.Threading.Tasks.Task RecordFilter_WithANestedOrUnclosedIsnull_IsImportedAsWritten()
+    {
+        foreach (string formula in new[] { "not isnull(isnull({Orders.Weight}))", "isnull({Orders.Weight}" })
+        {
+            string report = Path.Combine(Temp, "IsNull.rpt");
+            Directory.CreateDirectory(Temp);
+            File.WriteAllText(report, new XElement("StandInReport", new XElement("RecordSelection", formula)).ToString());
+            var extract = System.Threading.Tasks.Task.Run(() => CrystalReportExtractor.Extract(report));
+            Assert.Same(extract, await System.Threading.Tasks.Task.WhenAny(extract, System.Threading.Tasks.Task.Delay(20000)));
+            Assert.Equal(formula.Replace("{", "").Replace("}", ""), (await extract).AdvancedFiltering);
+        }
+    }
+
+    [Fact]
     public void Sql_WhenTheEngineGivesNone_IsBuiltFromFieldsAndLinks_OrTakenFromTheCommandTable()
     {
         CrystalImportResult orders = CrystalReportExtractor.Extract(Path.Combine(Reports, "Orders.rpt"));
