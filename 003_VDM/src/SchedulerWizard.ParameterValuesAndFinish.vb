@@ -99,8 +99,8 @@ Partial Public Class SchedulerWizard
                 Else
                     param.Value = FormattedSelectedList
                 End If
-                ' Only a value that is exactly "(" sets the flag here.
-                If param.Required = True AndAlso param.Value = "(" Then
+                ' A required list left empty, with no default query value to take its place, sets the flag.
+                If param.Required = True AndAlso (param.Value = "(" Or param.Value = "") Then
                     RequiredParameterMissing = True
                 End If
                 Exit For

@@ -185,6 +185,22 @@ Public Class SchedulerTests
         End Using
     End Sub
 
+    ' A required list parameter left with no item and no default query value is missing.
+    <Fact>
+    Public Sub ARequiredListWithNothingSelectedIsMissing()
+        Using wizard As New SchedulerWizard, group As New DevExpress.XtraEditors.GroupControl With {.Name = "Regions"}
+            group.Controls.Add(New DevExpress.XtraEditors.ListBoxControl With {.Name = "SelectedList"})
+            Dim report As New ViewInfo
+            report.Parameters.Add(New ViewParameter With {.Name = "?Regions?", .Required = True, .DataType = "String", .ObjectIdentifier = "'"})
+            Dim flags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+            GetType(SchedulerWizard).GetField("Report", flags).SetValue(wizard, report)
+
+            GetType(SchedulerWizard).GetMethod("SetGroupControlParameterValue", flags).Invoke(wizard, {group})
+
+            Assert.True(CBool(GetType(SchedulerWizard).GetField("RequiredParameterMissing", flags).GetValue(wizard)))
+        End Using
+    End Sub
+
     ' A start typed into the appointment form key by key is the appointment's start.
     <Fact>
     Public Sub AStartTypedIntoTheAppointmentFormIsTheAppointmentsStart()
