@@ -77,10 +77,10 @@ Partial Public Class VDMMain
         ElseIf IO.Directory.Exists(My.Settings.DefaultFormulasDirectory & x.DConnection.DSN) And Not x.DConnection.DSN = "" Then
             ret = x.DConnection.DSN
         ElseIf IO.Directory.Exists(My.Settings.DefaultFormulasDirectory & x.DConnection.Database) Then
-            ' An empty database name makes the check above test the formulas directory itself, so
-            ' the connection name is returned instead of an empty folder name.
+            ' An empty database name makes the check above test the formulas directory itself,
+            ' whose files are listed with no folder name, so no name is returned.
             If x.DConnection.Database = "" Then
-                ret = x.ConnectionName
+                ret = ""
             Else
                 ret = x.DConnection.Database
             End If
