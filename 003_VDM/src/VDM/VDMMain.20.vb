@@ -156,10 +156,10 @@ Partial Public Class VDMMain
             ' Line breaks are replaced so the statement logs on one line.
             Logger(LogFile, CurrentViewSettings.View.ViewName, "SQL: " & DetailSQL.Replace(vbCrLf, " "), False, CurrentSagaLiteral, CurrentMethodName, 1988, DataConnection.ReturnConnection(DataConnection.SelectedConnection))
             Dim TempDT As DataTable = DataConnection.BindingTable
-            If DetailSQL.Contains("SELECT *") Then
+            If ExpressionFilterStatement.Contains("VDMEX") Then
                 Try
                     DetailDataView = New DataView(TempDT) With {
-                        .RowFilter = DetailSQL,
+                        .RowFilter = ExpressionFilterStatement,
                         .Sort = DetailSortOrder
                     }
                     DataConnection.BindingTableFiltered = DetailDataView.ToTable
