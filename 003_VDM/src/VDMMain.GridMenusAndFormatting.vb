@@ -187,6 +187,15 @@ Partial Public Class VDMMain
                     TableNames.Add(MissingCFTable.Rows(Counter)("TABLE_NAME").ToString)
                 End If
             Next
+            'check each CF File of the view's VDMMasterDesk list against those tables
+            For Each node As DevExpress.XtraTreeList.Nodes.TreeListNode In TLFilter.Nodes
+                If CStr(node.GetValue(0)) = "VDMMASTERDESK.MasterDeskList" AndAlso node.GetValue(2).ToString.Contains("&VDMList&") Then
+                    MissingCFFound = True
+                    For Each CFFile As String In IO.File.ReadAllLines(node.GetValue(2).ToString.Replace("&VDMList&", ""))
+                        If CFFile <> "" AndAlso Not TableNames.Contains(CFFile) Then MissingCF &= CFFile & vbCrLf
+                    Next
+                End If
+            Next
 
         Catch ex As Exception
             GlobalVars.WriteLog(GlobalVars.ProcessID, GlobalVars.RunInfo.View.ViewName, "Error getting table names from database. " & ex.Message, False, "ValidateMasterDeskList", "Error", 3054, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection))

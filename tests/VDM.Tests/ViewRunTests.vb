@@ -483,6 +483,34 @@ Public Class ViewRunTests
         Assert.Equal("Parameter Library", caption)
     End Sub
 
+    ' Validate Master Desk List with a master desk list among the view's filters: a CF file the
+    ' database lacks is reported, a list of CF files it has passes.
+    <Fact>
+    Public Sub ValidatingTheMasterDeskListChecksItsCFFilesAgainstTheDatabase()
+        Using cmd = Connection().DConnection.Connection.CreateCommand()
+            cmd.CommandText = "CREATE TABLE CFDESK (id INT)" : cmd.ExecuteNonQuery()
+        End Using
+        Dim list = Path.Combine(configHome, "desks.txt")
+        Main.TLFilter.AppendNode(New Object() {"VDMMASTERDESK.MasterDeskList", "Equals", "&VDMList&" & list, "And", Nothing, True}, Nothing)
+        Dim validate = Function(lines As String())
+                           File.WriteAllLines(list, lines)
+                           Dim caption As String = Nothing
+                           Using closing As New Windows.Forms.Timer With {.Interval = 100, .Enabled = True}
+                               AddHandler closing.Tick, Sub()
+                                                            Dim box = Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form)().FirstOrDefault(Function(x) x.Visible AndAlso x.GetType().Name = "MessageBoxForm")
+                                                            If box Is Nothing Then Return
+                                                            closing.Stop()
+                                                            caption = box.Text
+                                                            box.Close()
+                                                        End Sub
+                               CallMain("ValidateMasterDeskListToolStripMenuItem_Click", Main, EventArgs.Empty)
+                           End Using
+                           Return caption
+                       End Function
+        Assert.Equal("Missing CF", validate({"CFDESK", "CFGONE"}))
+        Assert.Equal("Success", validate({"CFDESK"}))
+    End Sub
+
     ' A view of views pass with a DATEDIFF formula field among its fields: the days go into the
     ' formula's own new column, and the column at the field's position keeps its dates.
     <Fact>

@@ -153,6 +153,11 @@ Partial Public Class VDMMain
                     DisplayAL.Add(WorkDt.Rows(NmbIdx).Item("COLUMN_NAME").ToString)
                 End If
             Next
+            'each DeskList field found more than once is listed once
+            RowAdded = DisplayAL.Count > 0
+            For NmbIdx = 0 To DisplayAL.Count - 1
+                If DisplayAL.IndexOf(DisplayAL(NmbIdx)) = NmbIdx AndAlso DisplayAL.LastIndexOf(DisplayAL(NmbIdx)) <> NmbIdx Then DisplayStr &= DisplayAL(NmbIdx) & " "
+            Next
 
         Catch ex As Exception
 
