@@ -62,8 +62,9 @@ Partial Public Class FinishedReporting
                     cis.Add(ci)
                 End If
             Next
-            ' Second collection pass, over controls placed inside bands. Charts are recorded here,
-            ' and their DateTime arguments get matching column types before any chart is bound.
+            ' Second collection pass, over controls placed inside bands. Charts, pivots and cross
+            ' tabs are recorded here, and chart DateTime arguments get matching column types before
+            ' any chart is bound.
             For xi = 0 To Report.Bands.Count - 1
                 For xc = 0 To Report.Bands(xi).Controls.Count - 1
                     If TypeOf Report.Bands(xi).Controls(xc) Is DevExpress.XtraReports.UI.XRChart Then
@@ -105,11 +106,13 @@ Partial Public Class FinishedReporting
                     ' fixed table name.
                     If TypeOf Report.Bands(xi).Controls(xc) Is DevExpress.XtraReports.UI.XRPivotGrid Then
                         Dim pvg As DevExpress.XtraReports.UI.XRPivotGrid = Report.Bands(xi).Controls(xc)
+                        cis.Add(New ComponentInfo With {.Type = "Pivot", .Name = pvg.Name, .Member = pvg.DataMember})
                         pvg.DataSource = ReportDataSet
                         pvg.DataMember = GetDataMember(cis, "Pivot", pvg.Name)
                     End If
                     If TypeOf Report.Bands(xi).Controls(xc) Is DevExpress.XtraReports.UI.XRCrossTab Then
                         Dim ctab As DevExpress.XtraReports.UI.XRCrossTab = Report.Bands(xi).Controls(xc)
+                        cis.Add(New ComponentInfo With {.Type = "CrossTab", .Name = ctab.Name, .Member = ctab.DataMember})
                         ctab.DataSource = ReportDataSet
                         ctab.DataMember = GetDataMember(cis, "CrossTab", ctab.Name)
                     End If

@@ -82,8 +82,8 @@ Partial Public Class FinishedReportingViewer
             Dim intBand As Integer
             Dim intControl As Integer
 
-            ' Charts inside bands are added to the list, but pivots and cross-tabs found here are
-            ' bound at once.
+            ' Charts and pivots inside bands are added to the list; pivots and cross-tabs found here
+            ' are bound at once.
             For intBand = 0 To Report.Bands.Count - 1
                 For intControl = 0 To Report.Bands(intBand).Controls.Count - 1
                     If TypeOf (Report.Bands(intBand).Controls(intControl)) Is XRReports.XRChart Then
@@ -110,6 +110,7 @@ Partial Public Class FinishedReportingViewer
                     ' from the same list.
                     If TypeOf (Report.Bands(intBand).Controls(intControl)) Is XRReports.XRPivotGrid Then
                         Dim RepItem As XRReports.XRPivotGrid = Report.Bands(intBand).Controls(intControl)
+                        ComponentList.Add(New FinishedReporting.ComponentInfo With {.Type = "Pivot", .Name = RepItem.Name, .Member = RepItem.DataMember})
                         RepItem.DataSource = ReportDataSet
                         RepItem.DataMember = GetDataMember(ComponentList, "Pivot", RepItem.Name)
                     End If

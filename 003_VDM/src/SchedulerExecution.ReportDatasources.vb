@@ -77,8 +77,8 @@ Partial Public Class SchedulerExecution
             Next
 
             ' This pass covers charts, pivots and cross tabs sitting directly on a top-level band.
-            ' Charts are recorded into ControlList with their designed member, while pivots and
-            ' cross tabs are rebound right away.
+            ' Each is recorded into ControlList with its designed member; pivots and cross tabs are
+            ' then rebound right away to the member just recorded.
             For x As Integer = 0 To Report.Bands.Count - 1
                 For ctrl As Integer = 0 To Report.Bands(x).Controls.Count - 1
                     If TypeOf (Report.Bands(x).Controls(ctrl)) Is DevExpress.XtraReports.UI.XRChart Then
@@ -114,13 +114,15 @@ Partial Public Class SchedulerExecution
                     End If
                     If TypeOf (Report.Bands(x).Controls(ctrl)) Is DevExpress.XtraReports.UI.XRPivotGrid Then
                         Dim pivot As DevExpress.XtraReports.UI.XRPivotGrid = Report.Bands(x).Controls(ctrl)
+                        ControlList.Add(New ComponentInfo With {.Type = "Pivot", .Name = pivot.Name, .Member = pivot.DataMember})
                         pivot.DataSource = ReportDataSet
                         pivot.DataMember = GetDataMember(ControlList, "Pivot", pivot.Name)
                     End If
                     If TypeOf (Report.Bands(x).Controls(ctrl)) Is XRCrossTab Then
                         Dim Cross As XRCrossTab = Report.Bands(x).Controls(ctrl)
+                        ControlList.Add(New ComponentInfo With {.Type = "CrossTab", .Name = Cross.Name, .Member = Cross.DataMember})
                         Cross.DataSource = Dset
-                        Cross.DataMember = GetDataMember(ControlList, "Pivot", Cross.Name)
+                        Cross.DataMember = GetDataMember(ControlList, "CrossTab", Cross.Name)
                     End If
                 Next
             Next

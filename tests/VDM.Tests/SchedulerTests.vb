@@ -467,4 +467,22 @@ Public Class SchedulerTests
         End Try
     End Sub
 
+    ' A multi-table job's report with a cross tab and a pivot placed straight on a band keeps the tables they were designed on.
+    <Fact>
+    Public Sub ACrossTabAndPivotOnABandKeepTheirDesignedTableInAMultiReport()
+        Dim data As New DataSet()
+        data.Tables.Add("Orders") : data.Tables.Add("Stock")
+        Dim cross As New DevExpress.XtraReports.UI.XRCrossTab() With {.Name = "crossOrders", .DataMember = "Orders"}
+        Dim pivot As New DevExpress.XtraReports.UI.XRPivotGrid() With {.Name = "pivotStock", .DataMember = "Stock"}
+        Dim detail As New DevExpress.XtraReports.UI.DetailBand() With {.Name = "Detail"}
+        detail.Controls.Add(cross) : detail.Controls.Add(pivot)
+        Using report As New DevExpress.XtraReports.UI.XtraReport()
+            report.Bands.Add(detail)
+
+            GetType(SchedulerExecution).GetMethod("UpdateReportDatasources", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(New SchedulerExecution, {data, "Multi", report, New ViewInfo()})
+
+            Assert.Equal({"Orders", "Stock"}, {cross.DataMember, pivot.DataMember})
+        End Using
+    End Sub
+
 End Class
