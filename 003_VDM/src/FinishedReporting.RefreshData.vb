@@ -349,7 +349,7 @@ Partial Public Class FinishedReporting
         Next
     End Sub
 
-    Private Sub SetSR(ByVal Report As XRSubreport, ByVal type As String, CurrentReport As ViewInfo)
+    Private Sub SetSR(ByVal Report As XRSubreport, ByVal type As String, CurrentReport As ViewInfo, components As List(Of ComponentInfo))
         Dim SubReport As XtraReport = New XtraReport
 
 

@@ -139,7 +139,7 @@ Partial Public Class FinishedReporting
                         For q = 0 To CType(Report.Controls(xi), DevExpress.XtraReports.UI.DetailBand).SubBands.Count - 1
                             For w = 0 To CType(Report.Controls(xi), DevExpress.XtraReports.UI.DetailBand).SubBands(q).Controls.Count - 1
                                 If TypeOf CType(Report.Controls(xi), DevExpress.XtraReports.UI.DetailBand).SubBands(q).Controls(w) Is DevExpress.XtraReports.UI.XRSubreport Then
-                                    SetSR(CType(Report.Controls(xi), DevExpress.XtraReports.UI.DetailBand).SubBands(q).Controls(w), Type, CurrentReport)
+                                    SetSR(CType(Report.Controls(xi), DevExpress.XtraReports.UI.DetailBand).SubBands(q).Controls(w), Type, CurrentReport, cis)
                                 End If
                             Next
                         Next
@@ -147,7 +147,7 @@ Partial Public Class FinishedReporting
                         For q = 0 To CType(Report.Controls(xi), DevExpress.XtraReports.UI.ReportHeaderBand).SubBands.Count - 1
                             For w = 0 To CType(Report.Controls(xi), DevExpress.XtraReports.UI.ReportHeaderBand).SubBands(q).Controls.Count - 1
                                 If TypeOf CType(Report.Controls(xi), DevExpress.XtraReports.UI.ReportHeaderBand).SubBands(q).Controls(w) Is DevExpress.XtraReports.UI.XRSubreport Then
-                                    SetSR(CType(Report.Controls(xi), DevExpress.XtraReports.UI.ReportHeaderBand).SubBands(q).Controls(w), Type, CurrentReport)
+                                    SetSR(CType(Report.Controls(xi), DevExpress.XtraReports.UI.ReportHeaderBand).SubBands(q).Controls(w), Type, CurrentReport, cis)
                                 End If
                             Next
                         Next
@@ -155,7 +155,7 @@ Partial Public Class FinishedReporting
                         For q = 0 To CType(Report.Controls(xi), DevExpress.XtraReports.UI.PageHeaderBand).SubBands.Count - 1
                             For w = 0 To CType(Report.Controls(xi), DevExpress.XtraReports.UI.PageHeaderBand).SubBands(q).Controls.Count - 1
                                 If TypeOf CType(Report.Controls(xi), DevExpress.XtraReports.UI.PageHeaderBand).SubBands(q).Controls(w) Is DevExpress.XtraReports.UI.XRSubreport Then
-                                    SetSR(CType(Report.Controls(xi), DevExpress.XtraReports.UI.PageHeaderBand).SubBands(q).Controls(w), Type, CurrentReport)
+                                    SetSR(CType(Report.Controls(xi), DevExpress.XtraReports.UI.PageHeaderBand).SubBands(q).Controls(w), Type, CurrentReport, cis)
                                 End If
                             Next
                         Next
@@ -163,7 +163,7 @@ Partial Public Class FinishedReporting
                         For q = 0 To CType(Report.Controls(xi), DevExpress.XtraReports.UI.PageFooterBand).SubBands.Count - 1
                             For w = 0 To CType(Report.Controls(xi), DevExpress.XtraReports.UI.PageFooterBand).SubBands(q).Controls.Count - 1
                                 If TypeOf CType(Report.Controls(xi), DevExpress.XtraReports.UI.PageFooterBand).SubBands(q).Controls(w) Is DevExpress.XtraReports.UI.XRSubreport Then
-                                    SetSR(CType(Report.Controls(xi), DevExpress.XtraReports.UI.PageFooterBand).SubBands(q).Controls(w), Type, CurrentReport)
+                                    SetSR(CType(Report.Controls(xi), DevExpress.XtraReports.UI.PageFooterBand).SubBands(q).Controls(w), Type, CurrentReport, cis)
                                 End If
                             Next
                         Next
@@ -171,7 +171,7 @@ Partial Public Class FinishedReporting
                         For q = 0 To CType(Report.Controls(xi), DevExpress.XtraReports.UI.BottomMarginBand).SubBands.Count - 1
                             For w = 0 To CType(Report.Controls(xi), DevExpress.XtraReports.UI.BottomMarginBand).SubBands(q).Controls.Count - 1
                                 If TypeOf CType(Report.Controls(xi), DevExpress.XtraReports.UI.BottomMarginBand).SubBands(q).Controls(w) Is DevExpress.XtraReports.UI.XRSubreport Then
-                                    SetSR(CType(Report.Controls(xi), DevExpress.XtraReports.UI.BottomMarginBand).SubBands(q).Controls(w), Type, CurrentReport)
+                                    SetSR(CType(Report.Controls(xi), DevExpress.XtraReports.UI.BottomMarginBand).SubBands(q).Controls(w), Type, CurrentReport, cis)
                                 End If
                             Next
                         Next
@@ -179,7 +179,7 @@ Partial Public Class FinishedReporting
                         For q = 0 To CType(Report.Controls(xi), DevExpress.XtraReports.UI.ReportFooterBand).SubBands.Count - 1
                             For w = 0 To CType(Report.Controls(xi), DevExpress.XtraReports.UI.ReportFooterBand).SubBands(q).Controls.Count - 1
                                 If TypeOf CType(Report.Controls(xi), DevExpress.XtraReports.UI.ReportFooterBand).SubBands(q).Controls(w) Is DevExpress.XtraReports.UI.XRSubreport Then
-                                    SetSR(CType(Report.Controls(xi), DevExpress.XtraReports.UI.ReportFooterBand).SubBands(q).Controls(w), Type, CurrentReport)
+                                    SetSR(CType(Report.Controls(xi), DevExpress.XtraReports.UI.ReportFooterBand).SubBands(q).Controls(w), Type, CurrentReport, cis)
                                 End If
                             Next
                         Next
@@ -187,7 +187,7 @@ Partial Public Class FinishedReporting
                         For q = 0 To CType(Report.Controls(xi), DevExpress.XtraReports.UI.GroupHeaderBand).SubBands.Count - 1
                             For w = 0 To CType(Report.Controls(xi), DevExpress.XtraReports.UI.GroupHeaderBand).SubBands(q).Controls.Count - 1
                                 If TypeOf CType(Report.Controls(xi), DevExpress.XtraReports.UI.GroupHeaderBand).SubBands(q).Controls(w) Is DevExpress.XtraReports.UI.XRSubreport Then
-                                    SetSR(CType(Report.Controls(xi), DevExpress.XtraReports.UI.GroupHeaderBand).SubBands(q).Controls(w), Type, CurrentReport)
+                                    SetSR(CType(Report.Controls(xi), DevExpress.XtraReports.UI.GroupHeaderBand).SubBands(q).Controls(w), Type, CurrentReport, cis)
                                 End If
                             Next
                         Next
@@ -195,7 +195,7 @@ Partial Public Class FinishedReporting
                         For q = 0 To CType(Report.Controls(xi), DevExpress.XtraReports.UI.GroupFooterBand).SubBands.Count - 1
                             For w = 0 To CType(Report.Controls(xi), DevExpress.XtraReports.UI.GroupFooterBand).SubBands(q).Controls.Count - 1
                                 If TypeOf CType(Report.Controls(xi), DevExpress.XtraReports.UI.GroupFooterBand).SubBands(q).Controls(w) Is DevExpress.XtraReports.UI.XRSubreport Then
-                                    SetSR(CType(Report.Controls(xi), DevExpress.XtraReports.UI.GroupFooterBand).SubBands(q).Controls(w), Type, CurrentReport)
+                                    SetSR(CType(Report.Controls(xi), DevExpress.XtraReports.UI.GroupFooterBand).SubBands(q).Controls(w), Type, CurrentReport, cis)
                                 End If
                             Next
                         Next
@@ -203,7 +203,7 @@ Partial Public Class FinishedReporting
                         For q = 0 To CType(Report.Controls(xi), DevExpress.XtraReports.UI.TopMarginBand).SubBands.Count - 1
                             For w = 0 To CType(Report.Controls(xi), DevExpress.XtraReports.UI.TopMarginBand).SubBands(q).Controls.Count - 1
                                 If TypeOf CType(Report.Controls(xi), DevExpress.XtraReports.UI.TopMarginBand).SubBands(q).Controls(w) Is DevExpress.XtraReports.UI.XRSubreport Then
-                                    SetSR(CType(Report.Controls(xi), DevExpress.XtraReports.UI.TopMarginBand).SubBands(q).Controls(w), Type, CurrentReport)
+                                    SetSR(CType(Report.Controls(xi), DevExpress.XtraReports.UI.TopMarginBand).SubBands(q).Controls(w), Type, CurrentReport, cis)
                                 End If
                             Next
                         Next
@@ -211,13 +211,13 @@ Partial Public Class FinishedReporting
                     ' Direct controls of the band are visited after its sub-bands, so subreports
                     ' in sub-bands get SetSR first.
                     For q = 0 To Report.Controls(xi).Controls.Count - 1
-                        If TypeOf Report.Controls(xi).Controls(q) Is DevExpress.XtraReports.UI.XRSubreport Then SetSR(Report.Controls(xi).Controls(q), Type, CurrentReport)
+                        If TypeOf Report.Controls(xi).Controls(q) Is DevExpress.XtraReports.UI.XRSubreport Then SetSR(Report.Controls(xi).Controls(q), Type, CurrentReport, cis)
                     Next
                 ElseIf TypeOf Report.Controls(xi) Is DevExpress.XtraReports.UI.DetailReportBand Then
                     For q = 0 To CType(Report.Controls(xi), DevExpress.XtraReports.UI.DetailReportBand).Controls.Count - 1
                         If TypeOf CType(Report.Controls(xi), DevExpress.XtraReports.UI.DetailReportBand).Controls(q) Is DevExpress.XtraReports.UI.ReportHeaderBand Or TypeOf CType(Report.Controls(xi), DevExpress.XtraReports.UI.DetailReportBand).Controls(q) Is DevExpress.XtraReports.UI.PageHeaderBand Or TypeOf CType(Report.Controls(xi), DevExpress.XtraReports.UI.DetailReportBand).Controls(q) Is DevExpress.XtraReports.UI.PageFooterBand Or TypeOf CType(Report.Controls(xi), DevExpress.XtraReports.UI.DetailReportBand).Controls(q) Is DevExpress.XtraReports.UI.BottomMarginBand Or TypeOf CType(Report.Controls(xi), DevExpress.XtraReports.UI.DetailReportBand).Controls(q) Is DevExpress.XtraReports.UI.DetailBand Or TypeOf CType(Report.Controls(xi), DevExpress.XtraReports.UI.DetailReportBand).Controls(q) Is DevExpress.XtraReports.UI.TopMarginBand Or TypeOf CType(Report.Controls(xi), DevExpress.XtraReports.UI.DetailReportBand).Controls(q) Is DevExpress.XtraReports.UI.ReportFooterBand Or TypeOf CType(Report.Controls(xi), DevExpress.XtraReports.UI.DetailReportBand).Controls(q) Is DevExpress.XtraReports.UI.GroupHeaderBand Or TypeOf CType(Report.Controls(xi), DevExpress.XtraReports.UI.DetailReportBand).Controls(q) Is DevExpress.XtraReports.UI.GroupFooterBand Then
                             For u = 0 To CType(Report.Controls(xi), DevExpress.XtraReports.UI.DetailReportBand).Controls(q).Controls.Count - 1
-                                If TypeOf CType(Report.Controls(xi), DevExpress.XtraReports.UI.DetailReportBand).Controls(q).Controls(u) Is DevExpress.XtraReports.UI.XRSubreport Then SetSR(CType(Report.Controls(xi), DevExpress.XtraReports.UI.DetailReportBand).Controls(q).Controls(u), Type, CurrentReport)
+                                If TypeOf CType(Report.Controls(xi), DevExpress.XtraReports.UI.DetailReportBand).Controls(q).Controls(u) Is DevExpress.XtraReports.UI.XRSubreport Then SetSR(CType(Report.Controls(xi), DevExpress.XtraReports.UI.DetailReportBand).Controls(q).Controls(u), Type, CurrentReport, cis)
                                 If TypeOf CType(Report.Controls(xi), DevExpress.XtraReports.UI.DetailReportBand).Controls(q).Controls(u) Is DevExpress.XtraReports.UI.XRPivotGrid Then
                                     Dim pvg As DevExpress.XtraReports.UI.XRPivotGrid = CType(Report.Controls(xi), DevExpress.XtraReports.UI.DetailReportBand).Controls(q).Controls(u)
                                     pvg.DataSource = ReportDataSet
@@ -496,7 +496,7 @@ Partial Public Class FinishedReporting
                             If TypeOf Report.Bands(xi).Controls(xc) Is DevExpress.XtraReports.UI.ReportHeaderBand Or TypeOf Report.Bands(xi).Controls(xc) Is DevExpress.XtraReports.UI.PageHeaderBand Or TypeOf Report.Bands(xi).Controls(xc) Is DevExpress.XtraReports.UI.PageFooterBand Or TypeOf Report.Bands(xi).Controls(xc) Is DevExpress.XtraReports.UI.BottomMarginBand Or TypeOf Report.Bands(xi).Controls(xc) Is DevExpress.XtraReports.UI.DetailBand Or TypeOf Report.Bands(xi).Controls(xc) Is DevExpress.XtraReports.UI.TopMarginBand Or TypeOf Report.Bands(xi).Controls(xc) Is DevExpress.XtraReports.UI.ReportFooterBand Or TypeOf Report.Bands(xi).Controls(xc) Is DevExpress.XtraReports.UI.GroupHeaderBand Or TypeOf Report.Bands(xi).Controls(xc) Is DevExpress.XtraReports.UI.GroupFooterBand Then
                                 For xcs = 0 To CType(Report.Bands(xi).Controls(xc), DevExpress.XtraReports.UI.Band).SubBands.Count - 1
                                     For c = 0 To CType(Report.Bands(xi).Controls(xc), DevExpress.XtraReports.UI.Band).SubBands(xcs).Controls.Count - 1
-                                        If TypeOf CType(Report.Bands(xi).Controls(xc), DevExpress.XtraReports.UI.Band).SubBands(xcs).Controls(c) Is DevExpress.XtraReports.UI.XRSubreport Then SetSR(CType(Report.Bands(xi).Controls(xc), DevExpress.XtraReports.UI.Band).SubBands(xcs).Controls(c), Type, CurrentReport)
+                                        If TypeOf CType(Report.Bands(xi).Controls(xc), DevExpress.XtraReports.UI.Band).SubBands(xcs).Controls(c) Is DevExpress.XtraReports.UI.XRSubreport Then SetSR(CType(Report.Bands(xi).Controls(xc), DevExpress.XtraReports.UI.Band).SubBands(xcs).Controls(c), Type, CurrentReport, cis)
                                         If TypeOf CType(Report.Bands(xi).Controls(xc), DevExpress.XtraReports.UI.Band).SubBands(xcs).Controls(c) Is DevExpress.XtraReports.UI.XRPivotGrid Then
                                             Dim pvg As DevExpress.XtraReports.UI.XRPivotGrid = CType(Report.Bands(xi).Controls(xc), DevExpress.XtraReports.UI.Band).SubBands(xcs).Controls(c)
                                             pvg.DataSource = ReportDataSet

@@ -159,7 +159,7 @@ Partial Public Class FinishedReportingViewer
                         For intSub As Integer = 0 To CType(Report.Controls(intCount), XRReports.Band).SubBands.Count - 1
                             For intSubBand As Integer = 0 To CType(Report.Controls(intCount), XRReports.Band).SubBands(intSub).Controls.Count - 1
                                 If TypeOf (CType(Report.Controls(intCount), XRReports.Band).SubBands(intSub).Controls(intSubBand)) Is XRReports.XRSubreport Then
-                                    SetSR(CType(CType(Report.Controls(intCount), XRReports.Band).SubBands(intSub).Controls(intSubBand), XRReports.XRSubreport), Type, View)
+                                    SetSR(CType(CType(Report.Controls(intCount), XRReports.Band).SubBands(intSub).Controls(intSubBand), XRReports.XRSubreport), Type, View, ComponentList)
                                 End If
                             Next
                         Next
@@ -167,7 +167,7 @@ Partial Public Class FinishedReportingViewer
                         For intSub As Integer = 0 To CType(Report.Controls(intCount), XRReports.Band).SubBands.Count - 1
                             For intSubBand As Integer = 0 To CType(Report.Controls(intCount), XRReports.Band).SubBands(intSub).Controls.Count - 1
                                 If TypeOf (CType(Report.Controls(intCount), XRReports.Band).SubBands(intSub).Controls(intSubBand)) Is XRReports.XRSubreport Then
-                                    SetSR(CType(CType(Report.Controls(intCount), XRReports.Band).SubBands(intSub).Controls(intSubBand), XRReports.XRSubreport), Type, View)
+                                    SetSR(CType(CType(Report.Controls(intCount), XRReports.Band).SubBands(intSub).Controls(intSubBand), XRReports.XRSubreport), Type, View, ComponentList)
                                 End If
                             Next
                         Next
@@ -175,7 +175,7 @@ Partial Public Class FinishedReportingViewer
                         For intSub As Integer = 0 To CType(Report.Controls(intCount), XRReports.Band).SubBands.Count - 1
                             For intSubBand As Integer = 0 To CType(Report.Controls(intCount), XRReports.Band).SubBands(intSub).Controls.Count - 1
                                 If TypeOf (CType(Report.Controls(intCount), XRReports.Band).SubBands(intSub).Controls(intSubBand)) Is XRReports.XRSubreport Then
-                                    SetSR(CType(CType(Report.Controls(intCount), XRReports.Band).SubBands(intSub).Controls(intSubBand), XRReports.XRSubreport), Type, View)
+                                    SetSR(CType(CType(Report.Controls(intCount), XRReports.Band).SubBands(intSub).Controls(intSubBand), XRReports.XRSubreport), Type, View, ComponentList)
                                 End If
                             Next
                         Next
@@ -183,7 +183,7 @@ Partial Public Class FinishedReportingViewer
                         For intSub As Integer = 0 To CType(Report.Controls(intCount), XRReports.Band).SubBands.Count - 1
                             For intSubBand As Integer = 0 To CType(Report.Controls(intCount), XRReports.Band).SubBands(intSub).Controls.Count - 1
                                 If TypeOf (CType(Report.Controls(intCount), XRReports.Band).SubBands(intSub).Controls(intSubBand)) Is XRReports.XRSubreport Then
-                                    SetSR(CType(CType(Report.Controls(intCount), XRReports.Band).SubBands(intSub).Controls(intSubBand), XRReports.XRSubreport), Type, View)
+                                    SetSR(CType(CType(Report.Controls(intCount), XRReports.Band).SubBands(intSub).Controls(intSubBand), XRReports.XRSubreport), Type, View, ComponentList)
                                 End If
                             Next
                         Next
@@ -191,7 +191,7 @@ Partial Public Class FinishedReportingViewer
                         For intSub As Integer = 0 To CType(Report.Controls(intCount), XRReports.Band).SubBands.Count - 1
                             For intSubBand As Integer = 0 To CType(Report.Controls(intCount), XRReports.Band).SubBands(intSub).Controls.Count - 1
                                 If TypeOf (CType(Report.Controls(intCount), XRReports.Band).SubBands(intSub).Controls(intSubBand)) Is XRReports.XRSubreport Then
-                                    SetSR(CType(CType(Report.Controls(intCount), XRReports.Band).SubBands(intSub).Controls(intSubBand), XRReports.XRSubreport), Type, View)
+                                    SetSR(CType(CType(Report.Controls(intCount), XRReports.Band).SubBands(intSub).Controls(intSubBand), XRReports.XRSubreport), Type, View, ComponentList)
                                 End If
                             Next
                         Next
@@ -199,7 +199,7 @@ Partial Public Class FinishedReportingViewer
                         For intSub As Integer = 0 To CType(Report.Controls(intCount), XRReports.Band).SubBands.Count - 1
                             For intSubBand As Integer = 0 To CType(Report.Controls(intCount), XRReports.Band).SubBands(intSub).Controls.Count - 1
                                 If TypeOf (CType(Report.Controls(intCount), XRReports.Band).SubBands(intSub).Controls(intSubBand)) Is XRReports.XRSubreport Then
-                                    SetSR(CType(CType(Report.Controls(intCount), XRReports.Band).SubBands(intSub).Controls(intSubBand), XRReports.XRSubreport), Type, View)
+                                    SetSR(CType(CType(Report.Controls(intCount), XRReports.Band).SubBands(intSub).Controls(intSubBand), XRReports.XRSubreport), Type, View, ComponentList)
                                 End If
                             Next
                         Next
@@ -207,7 +207,7 @@ Partial Public Class FinishedReportingViewer
                         For intSub As Integer = 0 To CType(Report.Controls(intCount), XRReports.Band).SubBands.Count - 1
                             For intSubBand As Integer = 0 To CType(Report.Controls(intCount), XRReports.Band).SubBands(intSub).Controls.Count - 1
                                 If TypeOf (CType(Report.Controls(intCount), XRReports.Band).SubBands(intSub).Controls(intSubBand)) Is XRReports.XRSubreport Then
-                                    SetSR(CType(CType(Report.Controls(intCount), XRReports.Band).SubBands(intSub).Controls(intSubBand), XRReports.XRSubreport), Type, View)
+                                    SetSR(CType(CType(Report.Controls(intCount), XRReports.Band).SubBands(intSub).Controls(intSubBand), XRReports.XRSubreport), Type, View, ComponentList)
                                 End If
                             Next
                         Next
@@ -215,7 +215,7 @@ Partial Public Class FinishedReportingViewer
                         For intSub As Integer = 0 To CType(Report.Controls(intCount), XRReports.Band).SubBands.Count - 1
                             For intSubBand As Integer = 0 To CType(Report.Controls(intCount), XRReports.Band).SubBands(intSub).Controls.Count - 1
                                 If TypeOf (CType(Report.Controls(intCount), XRReports.Band).SubBands(intSub).Controls(intSubBand)) Is XRReports.XRSubreport Then
-                                    SetSR(CType(CType(Report.Controls(intCount), XRReports.Band).SubBands(intSub).Controls(intSubBand), XRReports.XRSubreport), Type, View)
+                                    SetSR(CType(CType(Report.Controls(intCount), XRReports.Band).SubBands(intSub).Controls(intSubBand), XRReports.XRSubreport), Type, View, ComponentList)
                                 End If
                             Next
                         Next
@@ -223,7 +223,7 @@ Partial Public Class FinishedReportingViewer
                         For intSub As Integer = 0 To CType(Report.Controls(intCount), XRReports.Band).SubBands.Count - 1
                             For intSubBand As Integer = 0 To CType(Report.Controls(intCount), XRReports.Band).SubBands(intSub).Controls.Count - 1
                                 If TypeOf (CType(Report.Controls(intCount), XRReports.Band).SubBands(intSub).Controls(intSubBand)) Is XRReports.XRSubreport Then
-                                    SetSR(CType(CType(Report.Controls(intCount), XRReports.Band).SubBands(intSub).Controls(intSubBand), XRReports.XRSubreport), Type, View)
+                                    SetSR(CType(CType(Report.Controls(intCount), XRReports.Band).SubBands(intSub).Controls(intSubBand), XRReports.XRSubreport), Type, View, ComponentList)
                                 End If
                             Next
                         Next
@@ -234,7 +234,7 @@ Partial Public Class FinishedReportingViewer
                     ' Select Case branch resets it.
                     For intBand = 0 To Report.Controls(intCount).Controls.Count - 1
                         If TypeOf (Report.Controls(intCount).Controls(intBand)) Is XRReports.XRSubreport Then
-                            SetSR(Report.Controls(intCount).Controls(intBand), Type, View)
+                            SetSR(Report.Controls(intCount).Controls(intBand), Type, View, ComponentList)
                         End If
                     Next
 
@@ -256,7 +256,7 @@ Partial Public Class FinishedReportingViewer
                                     ' View is fetched again for each subreport found, not once per
                                     ' band.
                                     Dim View = RunInfo.ReturnView()
-                                    SetSR(Report.Controls(intCount).Controls(intIndex).Controls(intBand), Type, View)
+                                    SetSR(Report.Controls(intCount).Controls(intIndex).Controls(intBand), Type, View, ComponentList)
                                 End If
                                 If TypeOf (Report.Controls(intCount).Controls(intIndex).Controls(intBand)) Is XRReports.XRPivotGrid Then
                                     Dim RepItem As XRReports.XRPivotGrid = Report.Controls(intCount).Controls(intIndex).Controls(intBand)
@@ -591,7 +591,7 @@ Partial Public Class FinishedReportingViewer
                                         If TypeOf (DirectCast(Report.Bands(intBand).Controls(intControl), XRReports.Band).SubBands(intSub).Controls(intSubBand)) Is XRReports.XRSubreport Then
                                             SetSR(CType(DirectCast(Report.Bands(intBand).Controls(intControl), XRReports.Band).SubBands(intSub).Controls(intSubBand), XRReports.XRSubreport),
                                           Type,
-                                          RunInfo.ReturnView())
+                                          RunInfo.ReturnView(), ComponentList)
                                         End If
                                         If TypeOf (DirectCast(Report.Bands(intBand).Controls(intControl), XRReports.Band).SubBands(intSub).Controls(intSubBand)) Is XRReports.XRPivotGrid Then
                                             Dim RepItem As XRReports.XRPivotGrid = DirectCast(Report.Bands(intBand).Controls(intControl), XRReports.Band).SubBands(intSub).Controls(intSubBand)

@@ -11,7 +11,7 @@ Partial Public Class FinishedReportingViewer
 
 	Private SubReportDataset As System.Data.DataSet
 
-	Private Sub SetSR(Report As XRSubreport, type As String, CurrentReport As ViewInfo)
+	Private Sub SetSR(Report As XRSubreport, type As String, CurrentReport As ViewInfo, components As List(Of FinishedReporting.ComponentInfo))
 
 		Dim SubRpt As New XtraReport
 		Dim LinkTo As New SubReportLink
@@ -160,7 +160,7 @@ Partial Public Class FinishedReportingViewer
 								Pivot.DataSource = SubReportDataset
 								' Each pivot's table is looked up by its control name. Cross-tabs
 								' in this mode keep the data member stored in the layout.
-								Pivot.DataMember = GetDataMember(Me.components, "Pivot", Pivot.Name)
+								Pivot.DataMember = GetDataMember(components, "Pivot", Pivot.Name)
 							End If
 							If TypeOf SubRpt.Bands(i).Controls(y).Controls(z) Is XRCrossTab Then
 								Dim ctgrid As XRCrossTab = SubRpt.Bands(i).Controls(y).Controls(z)

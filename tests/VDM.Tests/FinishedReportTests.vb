@@ -243,6 +243,31 @@ Public Class FinishedReportTests
         End Using
     End Sub
 
+    ' A multi-table report's subreport whose pivot grid sits in a panel on a band is bound and handed to the subreport in the designer.
+    <Fact>
+    Public Sub ASubreportWithAPivotInAPanelIsBoundInAMultiReport()
+        Dim view As New ViewInfo()
+        Using stock As New DevExpress.XtraReports.UI.XtraReport()
+            Dim panel As New DevExpress.XtraReports.UI.XRPanel() With {.Name = "panelStock"}
+            panel.Controls.Add(New DevExpress.XtraReports.UI.XRPivotGrid() With {.Name = "pivotStock", .DataMember = "Stock"})
+            Dim stockDetail As New DevExpress.XtraReports.UI.DetailBand() With {.Name = "Detail"}
+            stockDetail.Controls.Add(panel)
+            stock.Bands.Add(stockDetail)
+            view.SubReports.Add(New FRSubReport() With {.Name = "Stock", .Report = LayoutLines(stock)})
+        End Using
+        view.SubReportLinks.Add(New SubReportLink() With {.SubReport = "StockSubreport", .Report = "Stock"})
+        Dim subreport As New DevExpress.XtraReports.UI.XRSubreport() With {.Name = "StockSubreport"}
+        Dim detail As New DevExpress.XtraReports.UI.DetailBand() With {.Name = "Detail"}
+        detail.Controls.Add(subreport)
+        Using report As New DevExpress.XtraReports.UI.XtraReport(), designer As New FinishedReporting()
+            report.Bands.Add(detail)
+
+            designer.UpdateReportDatasources(New DataSet(), "Multi", report, view)
+
+            Assert.Equal({"pivotStock"}, subreport.ReportSource.AllControls(Of DevExpress.XtraReports.UI.XRPivotGrid)().Select(Function(c) c.Name).ToArray())
+        End Using
+    End Sub
+
     Private Shared Function LayoutLines(report As DevExpress.XtraReports.UI.XtraReport) As ArrayList
         Using stream As New MemoryStream()
             report.SaveLayoutToXml(stream)

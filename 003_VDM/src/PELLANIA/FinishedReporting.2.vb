@@ -23,7 +23,7 @@ Partial Public Class FinishedReporting
     ''' sets it as the subreport's source. The first link whose SubReport equals subrpt.Name is
     ''' used. Under Option Compare Text, these name comparisons ignore case.
     ''' </summary>
-    Private Sub AddSubReports(ByVal subrpt As XRSubreport, ByVal calcDataMember As String, ByVal thisView As ViewInfo)
+    Private Sub AddSubReports(ByVal subrpt As XRSubreport, ByVal calcDataMember As String, ByVal thisView As ViewInfo, ByVal components As List(Of ComponentInfo))
 
         Dim newDoc As New XtraReport
 
