@@ -89,9 +89,9 @@ Friend NotInheritable Class FinishedReportChartSerializationService
 
     Public Overrides Function Deserialize(ByVal store As SerializationStore, ByVal container As IContainer) As ICollection
         Dim result = nativeService.Deserialize(store, container)
-        ' Restores over every component in the container, not just the returned ones. Any chart
-        ' whose name has a snapshot in this store is reloaded.
-        RestoreCharts(store, container.Components)
+        ' Restores over the returned components only, so charts already in the container keep
+        ' their later edits. A returned chart whose name has a snapshot in this store is reloaded.
+        RestoreCharts(store, result)
         Return result
     End Function
 

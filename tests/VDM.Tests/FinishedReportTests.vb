@@ -268,6 +268,67 @@ Public Class FinishedReportTests
         End Using
     End Sub
 
+    ' Pasting a copied chart back into the designer, where the copy gets a new name, leaves the chart it was copied from
+    ' with the edits made to it after the copy.
+    <Fact>
+    Public Sub PastingACopiedChartKeepsTheEditsMadeToTheOriginalAfterTheCopy()
+        Dim chart As New DevExpress.XtraReports.UI.XRChart() With {.Name = "chartSales"}
+        chart.Series.Add(New DevExpress.XtraCharts.Series("2025", DevExpress.XtraCharts.ViewType.Bar))
+        Dim detail As New DevExpress.XtraReports.UI.DetailBand() With {.Name = "Detail"}
+        detail.Controls.Add(chart)
+        Using report As New DevExpress.XtraReports.UI.XtraReport(), panel As New DevExpress.XtraReports.UserDesigner.XRDesignPanel()
+            report.Bands.Add(detail)
+            panel.OpenReport(report)
+            panel.AddService(GetType(ComponentModel.Design.Serialization.ComponentSerializationService), New PasteAsNewChart())
+            FinishedReportChartSerializationService.Install(panel)
+            Dim service = DirectCast(panel.GetService(GetType(ComponentModel.Design.Serialization.ComponentSerializationService)), ComponentModel.Design.Serialization.ComponentSerializationService)
+            Dim store = service.CreateStore()
+            service.Serialize(store, chart)
+            chart.Series.Add(New DevExpress.XtraCharts.Series("2026", DevExpress.XtraCharts.ViewType.Bar))
+
+            service.Deserialize(store, DirectCast(panel.GetService(GetType(ComponentModel.Design.IDesignerHost)), ComponentModel.Design.IDesignerHost).Container)
+
+            Assert.Equal({"2025", "2026"}, chart.Series.Cast(Of DevExpress.XtraCharts.Series)().Select(Function(x) x.Name).ToArray())
+        End Using
+    End Sub
+
+    ' The designer's own paste as far as this test needs it: the stored chart comes back as a new chart under a new name.
+    Private NotInheritable Class PasteAsNewChart
+        Inherits ComponentModel.Design.Serialization.ComponentSerializationService
+        Private NotInheritable Class Store
+            Inherits ComponentModel.Design.Serialization.SerializationStore
+            Public Overrides ReadOnly Property Errors As Collections.ICollection = New Object() {}
+            Public Overrides Sub Close()
+            End Sub
+            Public Overrides Sub Save(stream As Stream)
+            End Sub
+        End Class
+        Public Overrides Function CreateStore() As ComponentModel.Design.Serialization.SerializationStore
+            Return New Store()
+        End Function
+        Public Overrides Function LoadStore(stream As Stream) As ComponentModel.Design.Serialization.SerializationStore
+            Return New Store()
+        End Function
+        Public Overrides Sub Serialize(store As ComponentModel.Design.Serialization.SerializationStore, value As Object)
+        End Sub
+        Public Overrides Sub SerializeAbsolute(store As ComponentModel.Design.Serialization.SerializationStore, value As Object)
+        End Sub
+        Public Overrides Sub SerializeMember(store As ComponentModel.Design.Serialization.SerializationStore, owningObject As Object, member As ComponentModel.MemberDescriptor)
+        End Sub
+        Public Overrides Sub SerializeMemberAbsolute(store As ComponentModel.Design.Serialization.SerializationStore, owningObject As Object, member As ComponentModel.MemberDescriptor)
+        End Sub
+        Public Overrides Function Deserialize(store As ComponentModel.Design.Serialization.SerializationStore) As Collections.ICollection
+            Return New Object() {}
+        End Function
+        Public Overrides Function Deserialize(store As ComponentModel.Design.Serialization.SerializationStore, container As ComponentModel.IContainer) As Collections.ICollection
+            Dim copy As New DevExpress.XtraReports.UI.XRChart() With {.Name = "chartSales2"}
+            container.Add(copy, copy.Name)
+            Return New Object() {copy}
+        End Function
+        Public Overrides Sub DeserializeTo(store As ComponentModel.Design.Serialization.SerializationStore, container As ComponentModel.IContainer, validateRecycledTypes As Boolean, applyDefaults As Boolean)
+        End Sub
+    End Class
+
     Private Shared Function LayoutLines(report As DevExpress.XtraReports.UI.XtraReport) As ArrayList
         Using stream As New MemoryStream()
             report.SaveLayoutToXml(stream)
