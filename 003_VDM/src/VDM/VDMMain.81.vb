@@ -451,7 +451,7 @@ Partial Public Class VDMMain
 
                                     If Path.GetExtension(goViewGlobal.ViewFilename).ToUpper = ".VDM" Then
                                         SaveView(ViewGlobal.View)
-                                    ElseIf Path.GetExtension(goViewGlobal.ViewNameAs).ToUpper = ".VDMV" Then
+                                    ElseIf Path.GetExtension(goViewGlobal.ViewFilename).ToUpper = ".VDMV" Then
                                         GVDMViewXmlFile(View, False)
                                     End If
                                     goViewGlobal.DetectChanges = False
@@ -638,7 +638,7 @@ Partial Public Class VDMMain
 
                         If Path.GetExtension(goViewGlobal.ViewFilename).ToUpper = ".VDM" Then
                             SaveView(ViewGlobal.View)
-                        ElseIf Path.GetExtension(goViewGlobal.ViewNameAs).ToUpper = ".VDMV" Then
+                        ElseIf Path.GetExtension(goViewGlobal.ViewFilename).ToUpper = ".VDMV" Then
                             GVDMViewXmlFile(ViewGlobal.ReturnView, False)
                         End If
 
