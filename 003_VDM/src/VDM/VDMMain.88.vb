@@ -466,7 +466,7 @@ Partial Public Class VDMMain
                 If g.ReturnedName = "" Then
 
                     g.ColumnName = g.SelectedFunction.ToUpper & "(" & g.Value & ")"
-                    st = st & g.SelectedFunction.ToUpper & "(" & g.Value & ")" & " = 0"
+                    st = st & g.SelectedFunction.ToUpper & "(" & g.Value & ")" & vbCrLf
 
                 Else
 
