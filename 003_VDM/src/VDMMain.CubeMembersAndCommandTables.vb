@@ -389,11 +389,11 @@ Partial Public Class VDMMain
 
                 If z = RowNames.Count - 1 Then
 
-                    Rows &= RowNames(z) & ".&[" & RowValues(z) & "]"
+                    Rows &= RowNames(z) & ".&[" & ReturnDateMemberValueRows(RowValues, z, MDXConnection.DSRowGroup, RowValues(z), z - 1) & "]"
 
                 Else
 
-                    Rows &= RowNames(z) & ".&[" & RowValues(z) & "],"
+                    Rows &= RowNames(z) & ".&[" & ReturnDateMemberValueRows(RowValues, z, MDXConnection.DSRowGroup, RowValues(z), z - 1) & "],"
 
                 End If
 
@@ -415,8 +415,8 @@ Partial Public Class VDMMain
             'DRILLTHROUGH SELECT FROM (SELECT ([Measures].[Qty Sold]) ON COLUMNS, NON EMPTY ([Category].[Category Name].children * [Territory].[Territory].children) ON ROWS FROM [Financial Backup])  FILTER (%FILTER ([Category].[Category Name].&[Water Bottles - 30 oz.] , [Territory].[Territory].&[Central]))
             Dim CMDText As String = "DRILLTHROUGH SELECT FROM [" & MDXView.MDXCube & "] " & Columns & Rows
             GlobalVars.WriteLog(GlobalVars.ProcessID, "", "Drill through query sent: " & CMDText, False, "", "Info", 19741, GlobalVars.AppConnections.ReturnConnection(GlobalVars.AppConnections.SelectedConnection), Nothing)
-            ' Row values go into the filter as displayed, without the date-to-key translation
-            ' applied to the columns.
+            ' Row values go into the filter through the same date-to-key translation as the
+            ' columns.
             Dim DTDrillDown As DataTable = MDXConnection.DrillDown(CMDText)
             GridControlDeepSeeDrillDown.DataSource = DTDrillDown
             GridControlDeepSeeDrillDown.Visible = True

@@ -538,4 +538,59 @@ Public Class ConnectionTests
         Assert.False(GlobalVars.AppConnections.Connecting)
     End Sub
 
+    ' A drill-down on a pivot cell whose row is a date sends the DeepSee service the date's member key, not the date
+    ' text the pivot shows.
+    <Fact>
+    Public Sub ADrillDownOnADateRowFiltersOnTheDatesMemberKey()
+        Dim sent As New Text.StringBuilder()
+        Dim service As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        service.Start()
+        Dim answering As New Threading.Thread(Sub()
+                                                  Try
+                                                      While True
+                                                          Using client = service.AcceptTcpClient(), stream = client.GetStream(), reader As New StreamReader(stream)
+                                                              Dim length = 0, line = reader.ReadLine()
+                                                              While line <> ""
+                                                                  If line.StartsWith("Content-Length:", StringComparison.OrdinalIgnoreCase) Then length = CInt(line.Substring(15))
+                                                                  line = reader.ReadLine()
+                                                              End While
+                                                              Dim body(length - 1) As Char
+                                                              reader.ReadBlock(body, 0, length)
+                                                              SyncLock sent : sent.Append(body) : End SyncLock
+                                                              Dim json = Text.Encoding.UTF8.GetBytes("{""Info"":{},""Result"":{""Cubes"":[],""children"":[]}}")
+                                                              Dim head = Text.Encoding.ASCII.GetBytes($"HTTP/1.0 200 OK{vbCrLf}Content-Length: {json.Length}{vbCrLf}{vbCrLf}")
+                                                              stream.Write(head, 0, head.Length)
+                                                              stream.Write(json, 0, json.Length)
+                                                          End Using
+                                                      End While
+                                                  Catch
+                                                  End Try
+                                              End Sub) With {.IsBackground = True}
+        answering.Start()
+        Try
+            Dim main = ViewRunTests.DefaultMain()
+            Dim unused = main.Handle
+            GlobalVars.RunInfo = New CurrentInfo()
+            GlobalVars.RunInfo.ReturnView.MDXCube = "Sales"
+            GlobalVars.AppConnections.AddConnection("Cube", "InterSystems DeepSee", "", $"http://127.0.0.1:{CType(service.LocalEndpoint, Net.IPEndPoint).Port}/", "u", "p", False, "", "", False, "", False)
+            Assert.True(GlobalVars.AppConnections.OpenConnection("Cube"))
+            GlobalVars.AppConnections.SetConnection("Cube")
+            GlobalVars.AppConnections.ReturnConnection("Cube").DSRowGroup = New List(Of PELLANIA.RowGroup) From {New PELLANIA.RowGroup With {.Caption = "2024-01-31", .MKey = "20240131"}}
+            main.TLRowGroups.Nodes.Clear()
+            main.TLRowGroups.AppendNode({"DaySold", "[DateOfSale].[Actual].[DaySold]"}, Nothing)
+            Dim table As New DataTable()
+            table.Columns.Add("DaySold")
+            table.Columns.Add("Amount", GetType(Decimal))
+            table.Rows.Add("2024-01-31", 5D)
+            main.PivotCubePreview.Fields.Clear()
+            main.PivotCubePreview.Fields.AddRange({New DevExpress.XtraPivotGrid.PivotGridField("DaySold", DevExpress.XtraPivotGrid.PivotArea.RowArea), New DevExpress.XtraPivotGrid.PivotGridField("Amount", DevExpress.XtraPivotGrid.PivotArea.DataArea)})
+            main.PivotCubePreview.DataSource = table
+            Dim cell = GetType(DevExpress.XtraPivotGrid.PivotGridControl).GetMethod("CellInfo", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(main.PivotCubePreview, {0, 0})
+            GetType(VDMMain).GetMethod("PivotCubePreview_CellDoubleClick", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(main, {main.PivotCubePreview, cell})
+            SyncLock sent : Assert.Contains("%FILTER [DateOfSale].[Actual].[DaySold].&[20240131]", sent.ToString()) : End SyncLock
+        Finally
+            service.Stop()
+        End Try
+    End Sub
+
 End Class
