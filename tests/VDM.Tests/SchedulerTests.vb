@@ -185,6 +185,22 @@ Public Class SchedulerTests
         End Using
     End Sub
 
+    ' A required list parameter left with no item and no default query value is missing.
+    <Fact>
+    Public Sub ARequiredListWithNothingSelectedIsMissing()
+        Using wizard As New SchedulerWizard, group As New DevExpress.XtraEditors.GroupControl With {.Name = "Regions"}
+            group.Controls.Add(New DevExpress.XtraEditors.ListBoxControl With {.Name = "SelectedList"})
+            Dim report As New ViewInfo
+            report.Parameters.Add(New ViewParameter With {.Name = "?Regions?", .Required = True, .DataType = "String", .ObjectIdentifier = "'"})
+            Dim flags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+            GetType(SchedulerWizard).GetField("Report", flags).SetValue(wizard, report)
+
+            GetType(SchedulerWizard).GetMethod("SetGroupControlParameterValue", flags).Invoke(wizard, {group})
+
+            Assert.True(CBool(GetType(SchedulerWizard).GetField("RequiredParameterMissing", flags).GetValue(wizard)))
+        End Using
+    End Sub
+
     ' A start typed into the appointment form key by key is the appointment's start.
     <Fact>
     Public Sub AStartTypedIntoTheAppointmentFormIsTheAppointmentsStart()
@@ -465,6 +481,24 @@ Public Class SchedulerTests
         Finally
             GlobalVars.VDMSettings.AutoSchedulerDirectoryRaw = saved
         End Try
+    End Sub
+
+    ' A multi-table job's report with a cross tab and a pivot placed straight on a band keeps the tables they were designed on.
+    <Fact>
+    Public Sub ACrossTabAndPivotOnABandKeepTheirDesignedTableInAMultiReport()
+        Dim data As New DataSet()
+        data.Tables.Add("Orders") : data.Tables.Add("Stock")
+        Dim cross As New DevExpress.XtraReports.UI.XRCrossTab() With {.Name = "crossOrders", .DataMember = "Orders"}
+        Dim pivot As New DevExpress.XtraReports.UI.XRPivotGrid() With {.Name = "pivotStock", .DataMember = "Stock"}
+        Dim detail As New DevExpress.XtraReports.UI.DetailBand() With {.Name = "Detail"}
+        detail.Controls.Add(cross) : detail.Controls.Add(pivot)
+        Using report As New DevExpress.XtraReports.UI.XtraReport()
+            report.Bands.Add(detail)
+
+            GetType(SchedulerExecution).GetMethod("UpdateReportDatasources", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(New SchedulerExecution, {data, "Multi", report, New ViewInfo()})
+
+            Assert.Equal({"Orders", "Stock"}, {cross.DataMember, pivot.DataMember})
+        End Using
     End Sub
 
 End Class
