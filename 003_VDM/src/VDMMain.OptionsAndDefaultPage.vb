@@ -14,12 +14,12 @@ Partial Public Class VDMMain
 
     Private Sub ChkAdvFiltering_CheckChanged(ByVal sender As Object, ByVal e As EventArgs) Handles chkAdvFiltering.CheckedChanged
         Try
-            ' Clear the flag before re-checking the box. Setting Checked raises this handler
-            ' again, and that nested call then runs the checked branch instead of coming back
-            ' here.
+            ' Clear the flag after re-checking the box. Setting Checked raises this handler
+            ' again, and that nested call still sees the flag and leaves, so the checked branch
+            ' doesn't run and the filters stay.
             If CancelDisableAdvFilter = True Then
-                CancelDisableAdvFilter = False
                 chkAdvFiltering.Checked = True
+                CancelDisableAdvFilter = False
                 Exit Sub
             End If
             ' For a VoV report the box still toggles, but no settings or panels change.

@@ -137,6 +137,22 @@ Public Class ViewRunTests
         Assert.Contains("@VDMEX.Big > 5", GlobalVars.ExpressionFilters.Cast(Of String)())
     End Sub
 
+    ' Answering No to disabling advanced filtering puts the box back and keeps the expression filters.
+    <Fact>
+    Public Sub CancellingTheDisablingOfAdvancedFilteringKeepsItsFilters()
+        Main.chkAdvFiltering.Checked = True
+        GlobalVars.ExpressionFilters.Add("@VDMEX.Big > 5")
+        GetType(VDMMain).GetField("CancelDisableAdvFilter", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(Main, True)
+
+        Main.chkAdvFiltering.Checked = False
+        Dim kept = GlobalVars.ExpressionFilters.Cast(Of String)().ToList()
+        Dim checkedAgain = Main.chkAdvFiltering.Checked
+        Main.chkAdvFiltering.Checked = False
+
+        Assert.True(checkedAgain)
+        Assert.Contains("@VDMEX.Big > 5", kept)
+    End Sub
+
     ' A quarter word whose quarter has a typo goes into the filter as typed, as other words with a typo do.
     <Fact>
     Public Sub AQuarterWordWithATypoGoesIntoTheFilterAsTyped()
