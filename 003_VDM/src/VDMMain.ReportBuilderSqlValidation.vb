@@ -558,7 +558,7 @@ Partial Public Class VDMMain
 
             Using cmd As DbCommand = dbConnection.CreateCommand()
                 cmd.CommandText = validationSql
-                cmd.CommandTimeout = ParameterLibraryDeleteMenuImageIndex
+                cmd.CommandTimeout = 15
 
                 ' For SQL Server the user SQL travels only as the @tsql parameter value, never as
                 ' command text. It goes in with any trailing semicolon removed. A non-empty scalar
