@@ -561,6 +561,8 @@ Partial Public Class VDMMain
                 Dim dt As DataTable = g_DatasetStorage.Tables.Item(0)
                 If g_DatasetStorage.Tables.CanRemove(dt) Then
                     g_DatasetStorage.Tables.Remove(dt)
+                Else
+                    Exit While
                 End If
             End While
 
@@ -571,6 +573,8 @@ Partial Public Class VDMMain
                 Dim dt As DataTable = g_DeepSeeDataSet.Tables.Item(0)
                 If g_DeepSeeDataSet.Tables.CanRemove(dt) Then
                     g_DeepSeeDataSet.Tables.Remove(dt)
+                Else
+                    Exit While
                 End If
             End While
             g_DeepSeeDataSet.Reset()

@@ -127,6 +127,8 @@ Partial Public Class VDMMain
             If VDMFactory.DS.Tables.CanRemove(table) Then
                 ' The table can be removed, so remove it.
                 VDMFactory.DS.Tables.Remove(table)
+            Else
+                Exit While
             End If
         End While
         VDMFactory.DS.Reset()
@@ -135,6 +137,8 @@ Partial Public Class VDMMain
             If VDMFactory.DSProcessed.Tables.CanRemove(table) Then
                 ' The table can be removed, so remove it.
                 VDMFactory.DSProcessed.Tables.Remove(table)
+            Else
+                Exit While
             End If
         End While
         VDMFactory.DSProcessed.Reset()
