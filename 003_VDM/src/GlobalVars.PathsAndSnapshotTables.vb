@@ -346,10 +346,10 @@ Partial Friend Module GlobalVars
 		End Try
 	End Function
 
-	Public Sub ClearDBFileTable(ByVal Connection As SqlConnection, ByVal TableName As String)
+	Public Sub ClearDBFileTable(ByVal Connection As SqlConnection, ByVal TableName As String, Optional ByVal Transaction As SqlTransaction = Nothing)
 		Try
 			Dim sql As String = "DELETE FROM " & TableName
-			Dim cmd As New SqlCommand(sql, Connection) With {.CommandTimeout = 0}
+			Dim cmd As New SqlCommand(sql, Connection, Transaction) With {.CommandTimeout = 0}
 			WriteLog(ProcessID, "", "Deleting table records: " & TableName, False, "", "Info", 50014, AppConnections.ReturnConnection("Database Files"), Nothing)
 			cmd.ExecuteNonQuery()
 

@@ -236,10 +236,10 @@ Partial Public Class VDMMain
         Catch ex As Exception
         End Try
     End Sub
-    Private Sub InsertRecords(Name As String, DBFile As FileTable, con As SqlConnection)
+    Private Function InsertRecords(Name As String, DBFile As FileTable, con As SqlConnection, Optional tran As SqlTransaction = Nothing) As Boolean
         Try
             WriteLog(ProcessID, , "Inserting " & DBFile.Table.Rows.Count & " records: " & Name, , , , 50016, AppConnections.ReturnConnection(AppConnections.SelectedConnection))
-            Using bc As New SqlBulkCopy(con)
+            Using bc As New SqlBulkCopy(con, SqlBulkCopyOptions.Default, tran)
             With bc
                 ' A timeout of 0 means the bulk copy never times out.
                 .BulkCopyTimeout = 0
@@ -251,10 +251,12 @@ Partial Public Class VDMMain
                 .WriteToServer(DBFile.Table)
             End With
             End Using
+            Return True
         Catch ex As Exception
             WriteLog(ProcessID, , "Error inserting records to " & Name & ". Please verify all numeric fields and dates do not have special characters. " & ex.Message, , , "Error", 50017, AppConnections.ReturnConnection(AppConnections.SelectedConnection))
+            Return False
         End Try
-    End Sub
+    End Function
     Private Sub RefreshDatabaseFile(Name As String)
         Try
             Dim DBFile As FileTable = GetFileTable(Name)
@@ -280,9 +282,12 @@ Partial Public Class VDMMain
                 Throw New InvalidDataException(DataFileToTableError)
             End If
             ' The table is cleared only after the import has succeeded, so a read error leaves the
-            ' existing rows in place.
-            ClearDBFileTable(con, Name)
-            InsertRecords(DBFile.Name, DBFile, con)
+            ' existing rows in place. Clearing and inserting share one transaction, committed only
+            ' when the insert succeeds, so a failed insert leaves them in place too.
+            Using tran As SqlTransaction = con.BeginTransaction()
+                ClearDBFileTable(con, Name, tran)
+                If InsertRecords(DBFile.Name, DBFile, con, tran) Then tran.Commit()
+            End Using
         Catch ex As Exception
             WriteLog(ProcessID, , "Error refreshing file to database. " & ex.Message, , "RefreshDatabaseFile", "Error", 50007, AppConnections.ReturnConnection(AppConnections.SelectedConnection))
         End Try

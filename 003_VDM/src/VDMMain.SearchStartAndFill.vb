@@ -455,12 +455,15 @@ Partial Public Class VDMMain
                                 End If
                                 ' ImportFileToTable reports failure through DataFileToTableError,
                                 ' so the error is cleared first and checked after. The table is
-                                ' cleared and reloaded only when the import succeeded.
+                                ' cleared and reloaded only when the import succeeded, and the
+                                ' clearing is kept only when the reload succeeds.
                                 GlobalVars.DataFileToTableError = ""
                                 TableInfo.ImportFileToTable()
                                 If GlobalVars.DataFileToTableError <> "" Then Throw New InvalidDataException(GlobalVars.DataFileToTableError)
-                                ClearDBFileTable(Con.DConnection.Connection, VRun.ReportTables(i).TableName)
-                                InsertRecords(TableInfo.Name, TableInfo, Con.DConnection.Connection)
+                                Using tran As SqlTransaction = CType(Con.DConnection.Connection, SqlConnection).BeginTransaction()
+                                    ClearDBFileTable(Con.DConnection.Connection, VRun.ReportTables(i).TableName, tran)
+                                    If InsertRecords(TableInfo.Name, TableInfo, Con.DConnection.Connection, tran) Then tran.Commit()
+                                End Using
                             End If
                         End If
                     End If

@@ -186,10 +186,13 @@ Partial Public Class VDMMain
                                 End If
 
                                 ' The table is cleared only after the import succeeded, so a
-                                ' failed import leaves the existing rows in place.
-                                GlobalVars.ClearDBFileTable(CType(conDataFiles.DConnection.Connection, SqlConnection), currentView.ReportTables.Item(index).TableName)
+                                ' failed import leaves the existing rows in place; the clearing
+                                ' is committed only with a successful insert.
+                                Using tran As SqlTransaction = CType(conDataFiles.DConnection.Connection, SqlConnection).BeginTransaction()
+                                    GlobalVars.ClearDBFileTable(CType(conDataFiles.DConnection.Connection, SqlConnection), currentView.ReportTables.Item(index).TableName, tran)
 
-                                InsertRecords(currentDataFile.Name, currentDataFile, CType(conDataFiles.DConnection.Connection, SqlConnection))
+                                    If InsertRecords(currentDataFile.Name, currentDataFile, CType(conDataFiles.DConnection.Connection, SqlConnection), tran) Then tran.Commit()
+                                End Using
                             End If
                         End If
                     Next
