@@ -709,7 +709,7 @@ where UPerform = '0' order by UID asc
 
                         WriteEvent(ProcessID, Job, Message, ASError, Location, Eventtype, ID)
                     Catch ex As Exception
-                        WriteLog(ProcessID, "", "Error during Write Event to System: " & ex.Message, False, "", "Error", 6860, True)
+                        If ID <> 6860 Then WriteLog(ProcessID, "", "Error during Write Event to System: " & ex.Message, False, "", "Error", 6860, True)
                     End Try
                 End If
             End If

@@ -95,6 +95,19 @@ Public Class SchedulerServiceTests
     End Sub
 
     <Fact>
+    Public Sub AFailingEventLogIsNotedOnceInTheLogFile()
+        DirectCast(Field("oSettings"), AutoScheduler.Settings).WriteLogsToEvents = True
+        Environment.SetEnvironmentVariable("MONO_EVENTLOG_TYPE", "win32") ' no Windows event log here: SourceExists throws
+        Try
+            service.WriteLog(1, "", "Hello", False, "", "Verbose", 1)
+        Finally
+            Environment.SetEnvironmentVariable("MONO_EVENTLOG_TYPE", Nothing)
+        End Try
+        Dim log = File.ReadAllText(Directory.GetFiles(dir, "*SchedulerServiceLog*", SearchOption.AllDirectories)(0))
+        Assert.Single(Text.RegularExpressions.Regex.Matches(log, "Error during Write Event to System"))
+    End Sub
+
+    <Fact>
     Public Sub AStoredCustomFieldReadsBackOnlyAsATypeTheProgramWrites()
         Dim model As New AutoScheduler.SchedulerModel
         Dim dates As New List(Of Date) From {New Date(2026, 1, 2, 3, 4, 5)}
