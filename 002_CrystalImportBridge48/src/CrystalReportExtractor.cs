@@ -643,7 +643,10 @@ namespace CrystalImportBridge_4_8
                 else
                 {
                     sql.AppendLine();
-                    sql.Append(ConvertJoinTypeToSql(link.Type));
+                    // A link found from its destination side joins its source table, so the side
+                    // that keeps unmatched rows is the other one.
+                    string joinSql = ConvertJoinTypeToSql(link.Type);
+                    sql.Append(!StringComparer.OrdinalIgnoreCase.Equals(link.SourceTable, table.TableAlias) ? joinSql : joinSql == "LEFT JOIN" ? "RIGHT JOIN" : joinSql == "RIGHT JOIN" ? "LEFT JOIN" : joinSql);
                     sql.Append(" ");
                     sql.Append(FormatTableReference(table));
                     sql.Append(" ON ");

@@ -86,6 +86,23 @@ public class CrystalImportBridgeTests
     }
 
     [Fact]
+    public void Sql_KeepsTheLeftTablesRows_WhenTheLinksDestinationIsTheFromTable()
+    {
+        // Customers has the most links, so it becomes the FROM table and Orders joins it from the link's source side.
+        string report = Path.Combine(Temp, "Three.rpt");
+        Directory.CreateDirectory(Temp);
+        File.WriteAllText(report, "<StandInReport>" +
+            "<Table name='Orders' location='Orders'><Field name='OrderID' type='Int32sField' /><Field name='CustomerID' type='Int32sField' /></Table>" +
+            "<Table name='Customers' location='Customers'><Field name='CustomerID' type='Int32sField' /><Field name='RegionID' type='Int32sField' /></Table>" +
+            "<Table name='Regions' location='Regions'><Field name='RegionID' type='Int32sField' /><Field name='Name' type='StringField' /></Table>" +
+            "<Link source='Orders' destination='Customers' join='LeftOuter'><On sourceField='CustomerID' destinationField='CustomerID' /></Link>" +
+            "<Link source='Customers' destination='Regions' join='Equal'><On sourceField='RegionID' destinationField='RegionID' /></Link>" +
+            "<Area name='DetailArea1' kind='Detail'><Section name='DetailSection1' height='300'><FieldObject name='F1' field='{Orders.OrderID}' />" +
+            "<FieldObject name='F2' field='{Regions.Name}' /></Section></Area></StandInReport>");
+        Assert.Contains("RIGHT JOIN [Orders] AS [Orders] ON [Orders].[CustomerID] = [Customers].[CustomerID]", CrystalReportExtractor.Extract(report).SqlQueryString);
+    }
+
+    [Fact]
     public void LayoutJob_WritesTheImportedLayoutCleaned()
     {
         string layout = Path.Combine(Temp, "layout", "Orders.xml");
