@@ -1250,11 +1250,9 @@ Partial Public Class SchedulerWizard
                 If IsDateReservedWordValue(Parameter.Value) Then
                     sReservedValue = Parameter.Value
                 Else
-                    ' When DefaultValue is set, this branch decides the value and Parameter.Value
-                    ' is not read again. A stored value that is not a reserved word is therefore
-                    ' replaced by the default. Only a stored reserved-word value, checked above,
-                    ' survives a non-empty default.
-                    If Parameter.DefaultValue <> "" Then
+                    ' The default is used only when there is no stored value, as in the other
+                    ' parameter types; a stored value is shown by the Else branch below.
+                    If Parameter.DefaultValue <> "" AndAlso Parameter.Value = "" Then
 
                         Dim defaultMatch As Boolean = False
 

@@ -185,6 +185,19 @@ Public Class SchedulerTests
         End Using
     End Sub
 
+    ' A date parameter with a default shows the date saved with the job, not its default.
+    <Fact>
+    Public Sub ADateParameterShowsItsSavedDateOverItsDefault()
+        Using wizard As New SchedulerWizard, page As New DevExpress.XtraWizard.WizardPage
+            page.Controls.Add(New DevExpress.XtraEditors.XtraScrollableControl With {.Name = "ScrollControl"})
+            Dim param As New ViewParameter With {.Name = "?Since?", .Type = "Date Time Picker", .DataType = "DateTime", .ObjectIdentifier = "'", .DefaultValue = "2025-01-01", .Value = "'2026-01-31'"}
+
+            GetType(SchedulerWizard).GetMethod("CreateParameter", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(wizard, {param, page})
+
+            Assert.Equal("2026-01-31", CStr(page.Controls.Find("DateValue", True).Single().Text))
+        End Using
+    End Sub
+
     ' A required list parameter left with no item and no default query value is missing.
     <Fact>
     Public Sub ARequiredListWithNothingSelectedIsMissing()

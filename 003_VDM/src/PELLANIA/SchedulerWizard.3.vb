@@ -976,7 +976,7 @@ Partial Class SchedulerWizard
                     Me._controlList.Add(SVGDatePicker)
                 End If
                 'fill parameters
-                If View.DefaultValue <> "" Then
+                If View.DefaultValue <> "" AndAlso View.Value = "" Then
                     Dim rw As New ReservedWords
                     For i = 0 To rw.ReservedWords.Count - 1
                         ' The loop ends only through Exit For, because View.DefaultValue is never
@@ -1009,8 +1009,8 @@ Partial Class SchedulerWizard
                         End If
                     End If
                 Else
-                    ' Reached only when DefaultValue is empty. A blank saved value here therefore
-                    ' leaves the picker empty unless a dynamic default exists.
+                    ' Reached when DefaultValue is empty or a value was saved. A blank saved value
+                    ' here therefore leaves the picker empty unless a dynamic default exists.
                     If View.Value = "" Then
                         If View.DynamicDefaultValue Then
                             Dim defaultList = DynamicDefaultValueList(View)
