@@ -19,7 +19,7 @@ Partial Public Class FinishedReportingViewer
 		If FinishedReportSource IsNot Nothing Then FinishedReportSource.CreateDocumentAsync()
 	End Sub
 
-	Private Sub DoLoadSubReport(subreport As XRSubreport, ReportName As String, view As ViewInfo)
+	Private Sub DoLoadSubReport(subreport As XRSubreport, ReportName As String, view As ViewInfo, components As List(Of FinishedReporting.ComponentInfo))
 
 
 		Dim report As New XtraReport()
