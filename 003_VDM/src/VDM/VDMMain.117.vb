@@ -63,15 +63,15 @@ Partial Public Class VDMMain
         Try
             'Below code will write the last run time of ran appointments
             For Each apt In SchedulesThatRan
-                apt.CustomFields.Item("sCalendar") = Date.Now
-                Dim dateList As List(Of Date) = SchedulerInfo.ReadCustomField(apt.CustomFields("sFolder"))
+                apt.CustomFields.Item("LastRun") = Date.Now
+                Dim dateList As List(Of Date) = SchedulerInfo.ReadCustomField(apt.CustomFields("CompletedTimes"))
                 If dateList Is Nothing Then
                     dateList = New List(Of Date)
                     dateList.Add(Date.Now)
-                    apt.CustomFields("sFolder") = SchedulerInfo.SetCustomField(dateList)
+                    apt.CustomFields("CompletedTimes") = SchedulerInfo.SetCustomField(dateList)
                 Else
                     dateList.Add(Date.Now)
-                    apt.CustomFields("sFolder") = SchedulerInfo.SetCustomField(dateList)
+                    apt.CustomFields("CompletedTimes") = SchedulerInfo.SetCustomField(dateList)
                 End If
             Next
 
