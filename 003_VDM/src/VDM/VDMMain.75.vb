@@ -70,6 +70,7 @@ Partial Public Class VDMMain
                             myView.Version = New Version(Application.ProductVersion)
                             'Save the connection First
                             vdmViewRecord.SaveConnection(vdmViewRecord.conn_Editor.ReturnConnection(vdmViewRecord.conn_Editor.SelectedConnection), False)
+                            SaveView(myView)
                             ' Clearing DataLoaded stops the next visit from asking to save the
                             ' same view again.
                             vdmViewRecord.DataLoaded = False
@@ -101,6 +102,7 @@ Partial Public Class VDMMain
                                         myViewStaticFunctions.iJoinViewDesignTables(myView, False)
                                     End If
                                 End If
+                                SaveView(myView)
                                 vdmViewRecord.DataLoaded = False
                                 Me.Text = GetFormText(vdmViewRecord.ViewCaption)
                                 Version = vdmViewRecord.Usage
