@@ -298,7 +298,7 @@ Partial Public Class VDMMain
 		Try
 			' The "Ago" buttons negate their count and the "Out" buttons do not. With %Weeks% at 2
 			' the right side is -2 * 7 = -14. The %...% tokens are stored as typed here.
-			TLFilter.FocusedNode.SetValue(TLFilter.Columns(2), "DATEDIFF(NOW(), %ColName%) = -%Weeks% * 7")
+			TLFilter.FocusedNode.SetValue(TLFilter.Columns(2), "DATEDIFF(%ColName%, NOW()) = -%Weeks% * 7")
 			TLFilter.Focus()
 		Catch ex As Exception
 			'20200624 - give users a chance to get back to the form if they get off in a no mans land.
@@ -307,7 +307,7 @@ Partial Public Class VDMMain
 
 	Private Sub btnAtWeeksOut_Click(ByVal sender As Object, ByVal e As DevExpress.XtraBars.ItemClickEventArgs) Handles btnAtWeeksOut.ItemClick
 		Try
-			TLFilter.FocusedNode.SetValue(TLFilter.Columns(2), "DATEDIFF(NOW(), %ColName%) = %Weeks% * 7")
+			TLFilter.FocusedNode.SetValue(TLFilter.Columns(2), "DATEDIFF(%ColName%, NOW()) = %Weeks% * 7")
 			TLFilter.Focus()
 		Catch ex As Exception
 			'20200624 - give users a chance to get back to the form if they get off in a no mans land.
@@ -316,7 +316,7 @@ Partial Public Class VDMMain
 
 	Private Sub btnAtXDaysAgo_Click(ByVal sender As Object, ByVal e As DevExpress.XtraBars.ItemClickEventArgs) Handles btnAtXDaysAgo.ItemClick
 		Try
-			TLFilter.FocusedNode.SetValue(TLFilter.Columns(2), "DATEDIFF(NOW(), %ColName%) = -%Days%")
+			TLFilter.FocusedNode.SetValue(TLFilter.Columns(2), "DATEDIFF(%ColName%, NOW()) = -%Days%")
 			TLFilter.Focus()
 		Catch ex As Exception
 			'20200624 - give users a chance to get back to the form if they get off in a no mans land.
@@ -325,7 +325,7 @@ Partial Public Class VDMMain
 
 	Private Sub btnAtXDaysOut_Click(ByVal sender As Object, ByVal e As DevExpress.XtraBars.ItemClickEventArgs) Handles btnAtXDaysOut.ItemClick
 		Try
-			TLFilter.FocusedNode.SetValue(TLFilter.Columns(2), "DATEDIFF(NOW(), %ColName%) = %Days%")
+			TLFilter.FocusedNode.SetValue(TLFilter.Columns(2), "DATEDIFF(%ColName%, NOW()) = %Days%")
 			TLFilter.Focus()
 		Catch ex As Exception
 			'20200624 - give users a chance to get back to the form if they get off in a no mans land.
