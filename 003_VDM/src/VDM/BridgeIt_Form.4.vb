@@ -51,7 +51,7 @@ Partial Public Class BridgeIt_Form
         Dim output = responseJson("output")
 
         ' True only when output is non-empty and every item has a "type". A second request then
-        ' continues the same response chain, and its output replaces the first.
+        ' continues the same response chain; the answer's output is kept.
         Dim hasTypedOutput As Boolean = (output IsNot Nothing AndAlso output.HasValues AndAlso output.All(Function(token As JToken) token("type") IsNot Nothing))
 
         If Equals(hasTypedOutput, True) Then
@@ -71,7 +71,6 @@ Partial Public Class BridgeIt_Form
             ' The title response becomes the head of the chain, so the next question continues
             ' from it.
             Me.previousResponseId = titleResponseJson("id")?.ToString()
-            output = titleResponseJson("output")
         End If
 
         Dim reply As String = "no reply"
