@@ -37,8 +37,9 @@ Public Class NoSQL
     End Sub
 
     Private Shared Sub ApplyListQuery()
-        ' The last entity's type decides between removing fields and adding them, so at least one
-        ' entity is expected.
+        ' The last entity's type decides between removing fields and adding them; a response with
+        ' no entities changes nothing.
+        If QR.Entities.Count = 0 Then Return
         If QR.Entities(QR.Entities.Count - 1).Type = "DB.Reports" Then
             ' Runs backwards so that removing an item does not shift indices still to be visited.
             For J1 = VDMMain.lstReportFields.Items.Count - 1 To 0 Step -1
