@@ -302,11 +302,12 @@ Partial Public Class BridgeIt_Form
         RootGroup = AccordionChatHistory.Elements.Item(0)
 
         Dim saveTimer As New System.Windows.Forms.Timer
-        ' aiSaveTimer_Tick runs once per second while this timer lives.
+        ' aiSaveTimer_Tick runs once per second until the form is closed.
         saveTimer.Interval = 1000
         AddHandler saveTimer.Tick, AddressOf aiSaveTimer_Tick
 
         saveTimer.Start()
+        AddHandler FormClosed, Sub(closedSender, closedArgs) saveTimer.Dispose()
 
         Dim readiness As New ReadinessTimerClosure(Nothing) With {.Owner = Me, .Timer = New System.Windows.Forms.Timer With {.Interval = 500}}
         AddHandler readiness.Timer.Tick, AddressOf readiness.OnTick

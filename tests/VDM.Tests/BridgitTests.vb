@@ -572,6 +572,22 @@ Public Class BridgitTests
         End Using
     End Sub
 
+    ' Bridgit's window saves its chat each second while shown; once it is closed no timer ticks on it (Mono's message queue holds the running timers).
+    <Fact>
+    Public Sub AClosedBridgitWindowLeavesNoTimerTickingOnIt()
+        GlobalVars.GetVDMOptions()
+        Dim form As New BridgeIt_Form()
+        form.Show()
+        For i = 1 To 50 : Windows.Forms.Application.DoEvents() : Threading.Thread.Sleep(20) : Next
+        form.Close()
+        Windows.Forms.Application.DoEvents()
+        Dim x11 = GetType(Form).Assembly.GetType("System.Windows.Forms.XplatUIX11")
+        Dim timers = CType(x11.GetField("MessageQueues", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).GetValue(Nothing), IDictionary).Values.Cast(Of Object)().
+            SelectMany(Function(q) CType(q.GetType().GetField("timer_list", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(q), IList).Cast(Of Windows.Forms.Timer)())
+        Dim tick = GetType(Windows.Forms.Timer).GetField("Tick", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
+        Assert.DoesNotContain(timers, Function(t) t.Enabled AndAlso CType(tick.GetValue(t), [Delegate])?.GetInvocationList().Any(Function(d) d.Target Is form))
+    End Sub
+
     ' The SQL check before a query runs: a FROM list of two tables, each with its alias, is valid SQL and passes.
     <Fact>
     Public Sub ACommaSeparatedFromListPassesTheSqlCheck()
