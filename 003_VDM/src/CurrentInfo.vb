@@ -691,8 +691,8 @@ Public Class ServiceSettings
     End Property
 
     ''' <summary>
-    ''' A missing file leaves the current values as they are. If the file lacks the AutoScheduler
-    ''' settings section, csSection is Nothing and the loop throws.
+    ''' A missing file, or one without the AutoScheduler settings section, leaves the current values
+    ''' as they are.
     ''' </summary>
     Public Sub Load(FileName As String)
         If System.IO.File.Exists(FileName) Then
@@ -700,6 +700,7 @@ Public Class ServiceSettings
             configMap.ExeConfigFilename = FileName
             m_Config = System.Configuration.ConfigurationManager.OpenMappedExeConfiguration(configMap, System.Configuration.ConfigurationUserLevel.None)
             Dim csSection As System.Configuration.ClientSettingsSection = DirectCast(m_Config.GetSection("userSettings/AutoScheduler.My.MySettings"), System.Configuration.ClientSettingsSection)
+            If csSection Is Nothing Then Return
             For Each element As System.Configuration.SettingElement In csSection.Settings
                 ' Load sets the value through the property, so OPTIONSLocation gets the expanded
                 ' form of the loaded value.
@@ -709,14 +710,15 @@ Public Class ServiceSettings
     End Sub
 
     ''' <summary>
-    ''' The file is not checked for existence first. If it has no OPTIONS element, nothing is added
-    ''' and the value is not stored.
+    ''' The file is not checked for existence first. If it has no settings section or no OPTIONS
+    ''' element, nothing is added and the value is not stored.
     ''' </summary>
     Public Sub Save(FileName As String)
         Dim configMap As New System.Configuration.ExeConfigurationFileMap
         configMap.ExeConfigFilename = FileName
         m_Config = System.Configuration.ConfigurationManager.OpenMappedExeConfiguration(configMap, System.Configuration.ConfigurationUserLevel.None)
         Dim csSection As System.Configuration.ClientSettingsSection = DirectCast(m_Config.GetSection("userSettings/AutoScheduler.My.MySettings"), System.Configuration.ClientSettingsSection)
+        If csSection Is Nothing Then Return
         For Each element As System.Configuration.SettingElement In csSection.Settings
             ' The raw value is written, so environment variables stay unexpanded in the file.
             If element.Name = "OPTIONS" Then element.Value.ValueXml.InnerText = m_OPTIONSLocation

@@ -62,6 +62,17 @@ Public Class StartTests
         Assert.Equal(250, service.Bridgit_ResultProfileMaxRows)
     End Sub
 
+    ' The start loads the service's AutoScheduler.exe.config when it exists; one without the scheduler's settings section is passed over.
+    <Fact>
+    Public Sub AServiceConfigWithoutTheSchedulerSectionIsSavedAndLoadedWithoutError()
+        Dim file = Path.Combine(configHome, "AutoScheduler.exe.config")
+        IO.File.WriteAllText(file, "<?xml version=""1.0"" encoding=""utf-8""?><configuration />")
+        Dim service As New ServiceSettings() With {.OPTIONSLocationRaw = "OPTIONS"}
+        service.Save(file)
+        service.Load(file)
+        Assert.Equal("OPTIONS", service.OPTIONSLocationRaw)
+    End Sub
+
     <Fact>
     Public Sub WithoutOptionsFileTheDefaultsHoldAndWithoutLicenceTheRegistrationIsMissing()
         GlobalVars.GetVDMOptions()

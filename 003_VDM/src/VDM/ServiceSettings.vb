@@ -23,7 +23,7 @@ Public Class ServiceSettings
     Private m_ServiceConfig As System.Configuration.Configuration
 
     Public Sub Load(ByVal FileName As String)
-        ' A missing file leaves the fields and stored configuration unchanged, with no error.
+        ' A missing file, or one without the settings section, leaves the fields unchanged, with no error.
         If System.IO.File.Exists(FileName) Then
             Dim fileMap As ExeConfigurationFileMap = New ExeConfigurationFileMap()
             fileMap.ExeConfigFilename = FileName
@@ -32,6 +32,7 @@ Public Class ServiceSettings
 
             ' Load Service settings
             Dim ServiceSection As ClientSettingsSection = m_ServiceConfig.GetSection("VDM.My.MySettings")
+            If ServiceSection Is Nothing Then Return
 
             ' For each Setting, Load the value, and set the VB field associated with it
             For Each Setting As SettingElement In ServiceSection.Settings
@@ -47,12 +48,13 @@ Public Class ServiceSettings
         Dim fileMap As ExeConfigurationFileMap = New ExeConfigurationFileMap()
         fileMap.ExeConfigFilename = FileName
         ' Reopens the file instead of reusing the loaded configuration, so Save can target another
-        ' file; only settings already in the section are written.
+        ' file; only settings already in the section are written, and a file without the section is left as it is.
         m_ServiceConfig = ConfigurationManager.OpenMappedExeConfiguration(fileMap, ConfigurationUserLevel.None)
 
 
         ' Load Service settings
         Dim ServiceSection As ClientSettingsSection = m_ServiceConfig.GetSection("VDM.My.MySettings")
+        If ServiceSection Is Nothing Then Return
 
         ' For each Setting, store the value of the VB field associated with it
         For Each Setting As SettingElement In ServiceSection.Settings
