@@ -290,6 +290,7 @@ Module VDMTotals
 
                     Dim ColumnFound As Boolean = False
                     Total = 0
+                    Dim ValueCount As Integer = 0
 
                     Try
 
@@ -301,14 +302,15 @@ Module VDMTotals
                                         GlobalVars.DvgReportResultsColumnView.GetRowCellValue(rowhandle, GlobalVars.DvgReportResultsColumnView.Columns(GlobalVars.DvgReportResultsColumnView.FocusedColumn.AbsoluteIndex)) Is DBNull.Value = False Then
 
                                         Total = Total + GlobalVars.DvgReportResultsColumnView.GetRowCellValue(rowhandle, GlobalVars.DvgReportResultsColumnView.Columns(GlobalVars.DvgReportResultsColumnView.FocusedColumn.AbsoluteIndex))
+                                        ValueCount += 1
 
                                     End If
                                 Next
 
-                                ' The divisor is the data row count, so 30 over 3 rows gives 10.
-                                ' With no rows, Decimal division by zero throws and the catch
+                                ' The divisor is the count of non-null values, so 30 over 3 values gives 10.
+                                ' With none, Decimal division by zero throws and the catch
                                 ' drops the request.
-                                Total = (Total / GlobalVars.DvgReportResultsColumnView.DataRowCount)
+                                Total = (Total / ValueCount)
 
                             Case "Search"
 
@@ -321,6 +323,7 @@ Module VDMTotals
                                     GlobalVars.DvgReportResultsColumnView.GetRowCellValue(rowhandle, GlobalVars.DvgReportResultsColumnView.Columns(columncounter)) Is DBNull.Value = False Then
 
                                                 Total = Total + GlobalVars.DvgReportResultsColumnView.GetRowCellValue(rowhandle, GlobalVars.DvgReportResultsColumnView.Columns(columncounter))
+                                                ValueCount += 1
 
                                             End If
                                         Next
@@ -329,7 +332,7 @@ Module VDMTotals
 
                                 Next
 
-                                Total = (Total / GlobalVars.DvgReportResultsColumnView.DataRowCount)
+                                Total = (Total / ValueCount)
 
                         End Select
 

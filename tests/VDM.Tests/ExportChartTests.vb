@@ -145,6 +145,23 @@ Public Class ExportChartTests
         AssertDetailsAndSummarySheets(Path.Combine(home, "combined.xlsx"))
     End Sub
 
+    ' A summary field's Avg (VDMMain's totals list) averages the filled cells of its column; a blank cell is not counted.
+    <Fact>
+    Public Sub AnAverageOverAColumnWithABlankCellDividesByTheFilledCells()
+        Dim shown = ViewRunTests.DefaultMain()
+        GetType(VDMMain).GetMethod("ClearDvgs", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(shown, Nothing)
+        Dim t As New DataTable("Results")
+        t.Columns.Add("Amount", GetType(Decimal))
+        t.Rows.Add(10D) : t.Rows.Add(20D) : t.Rows.Add(DBNull.Value)
+        shown.dvgReportResults.DataSource = t
+        VDMTotals.dtSumDetail = New DataTable
+        GlobalVars.FormatAsCurrency = False
+
+        ProcessVDMTotals("AVG", "Amount", "Search")
+
+        Assert.Equal("15", VDMTotals.dtSumDetail.Rows.Cast(Of DataRow)().Single(Function(r) r(1).ToString() = "AVG")(2).ToString())
+    End Sub
+
     ' The summary totals both combined-export tests put in the Summary grid.
     Private Shared Function Totals() As DataTable
         Dim table As New DataTable("Totals")
