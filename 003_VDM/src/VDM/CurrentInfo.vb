@@ -127,7 +127,7 @@ Public Class CurrentInfo
             End If
 
         Catch ex As Exception
-
+            SaveError(LogID, Job, "Error Sending Master Email Attachments. " & ex.Message, False, "SendEmailAttachments", "Error", 11795, DataInfo.ReturnConnection(DataInfo.SelectedConnection))
         End Try
 
 
