@@ -101,12 +101,10 @@ Partial Public Class SchedulerWizard
                     XtraMessageBox.Show("Please enter a valid job name to continue")
                     Exit Sub
                 End If
-                ' An empty or unset connection also keeps the wizard on the welcome page. The
-                ' message only informs.
+                ' An empty or unset connection does not stop the wizard. The message only
+                ' informs that the default connection will be used.
                 If CmbConnection.EditValue = "" Then
-                    e.Cancel = True
                     Dim aResult = XtraMessageBox.Show("The default connection will be used when running the schedule. If you need to specify a different connection, please exit this screen and change the default connection from within the View Designer.")
-                    Exit Sub
                 End If
                 ' At least one of the seven export choices must be checked before moving on.
                 If ChkExportDetails.Checked = False AndAlso
