@@ -514,4 +514,11 @@ Public Class SchedulerTests
         End Using
     End Sub
 
+    ' A custom field holding an array of numeric strings or of small integers is read back as those values.
+    <Fact>
+    Public Sub ACustomFieldArrayOfSmallNumbersIsReadBackAsItsValues()
+        Assert.Equal({"1", "2"}, PELLANIA.Models.Scheduler.SchedulerCustomFieldReader.ReadCustomField(Of Collections.Generic.List(Of String))(New String() {"1", "2"}))
+        Assert.Equal({1, 2}, PELLANIA.Models.Scheduler.SchedulerCustomFieldReader.ReadCustomField(Of Integer())(New Integer() {1, 2}))
+    End Sub
+
 End Class

@@ -21,7 +21,7 @@ Public NotInheritable Class SchedulerCustomFieldReader
         End If
 
         Try
-            ' Byte arrays, byte sequences and convertible arrays all take the byte path, so they
+            ' Byte arrays, byte sequences and arrays of boxed bytes take the byte path, so they
             ' never reach the direct type check below.
             Dim bytes() As Byte = TryCoerceToByteArray(value)
             If bytes IsNot Nothing Then
@@ -290,8 +290,7 @@ Public NotInheritable Class SchedulerCustomFieldReader
     End Function
 
     ''' <summary>
-    ''' Returns Nothing rather than a partial array when any element is Nothing or cannot be
-    ''' converted.
+    ''' Returns Nothing rather than a partial array when any element is not a Byte.
     ''' </summary>
     Private Shared Function TryCoerceToByteArray(ByVal value As Object) As Byte()
         Try
@@ -303,19 +302,18 @@ Public NotInheritable Class SchedulerCustomFieldReader
                 Return CType(value, IEnumerable(Of Byte)).ToArray()
             End If
 
-            ' Any array is tried element by element, so a String array holding "1" and "2" also
-            ' becomes bytes; non-numeric items make it fall through.
+            ' Any other array is bytes only when every element is a Byte, such as an Object
+            ' array of boxed bytes; a String array holding "1" and "2" or an Integer array
+            ' falls through and is read as its values.
             If TypeOf value Is Array Then
                 Dim arr As Array = CType(value, Array)
                 Dim b(arr.Length - 1) As Byte
                 For i As Integer = 0 To arr.Length - 1
                     Dim item As Object = arr.GetValue(i)
-                    If item Is Nothing Then
+                    If Not TypeOf item Is Byte Then
                         Return Nothing
                     End If
 
-                    ' Values outside 0 to 255 throw an overflow that is caught below; an Integer
-                    ' array holding 72 and 300 gives Nothing.
                     b(i) = Convert.ToByte(item, CultureInfo.InvariantCulture)
                 Next
 
