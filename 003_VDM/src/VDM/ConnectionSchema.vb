@@ -450,7 +450,8 @@ Public Class ConnectionSchema
     End Function
     ''' <summary>
     ''' Matches on upper-cased IDs, so the comparison ignores case. Returns Nothing when nothing
-    ''' matches, and callers then take the headline or cache-out-of-sync paths.
+    ''' matches, and callers then skip the column member or take the headline or
+    ''' cache-out-of-sync paths.
     ''' </summary>
     Private Function GetNodeLevelByID(MemberInfo As SeeQueryResults.MemberInfo(), NodeID As String) As SeeQueryResults.MemberInfo
         For I As Integer = 0 To MemberInfo.Count - 1
@@ -515,6 +516,7 @@ Public Class ConnectionSchema
                             For TupleID As Integer = (Tuple.Members.Count) - 1 To 0 Step -1
                                 If TupleID = (Tuple.Members.Count) - 1 Then
                                     Dim LastNode As SeeQueryResults.MemberInfo = GetNodeLevelByID(Tuple.MemberInfo, Tuple.Members(TupleID)._ID)
+                                    If LastNode Is Nothing Then Continue For
                                     ' A member with a level name is a dimension level and becomes
                                     ' a group. Without a level name, it becomes a group only if
                                     ' its dimension name is neither empty nor "Dimension".
@@ -566,6 +568,7 @@ Public Class ConnectionSchema
                                     End If
                                 Else
                                     Dim LastNode As SeeQueryResults.MemberInfo = GetNodeLevelByID(Tuple.MemberInfo, Tuple.Members(TupleID)._ID)
+                                    If LastNode Is Nothing Then Continue For
                                     If LastNode.levelName <> "" Then
                                         ' Depth of this member below the top group. Example: with
                                         ' 3 members and TupleID 0, ColLevel is 2, so the parent
