@@ -297,6 +297,18 @@ Public Class ConnectionTests
         Assert.Equal({"001|Ada", "002|Bob"}, DBFile.Table.Rows.Cast(Of DataRow)().Select(Function(r) String.Join("|", r.ItemArray)))
     End Sub
 
+    ' An AWS role list import keeps a role that has an instance profile.
+    <Fact>
+    Public Sub AnAwsRoleListImportKeepsARoleWithAnInstanceProfile()
+        Dim details = Path.Combine(home, "details.json")
+        File.WriteAllText(details, "{""RoleDetailList"":[{""RoleName"":""web"",""AssumeRolePolicyDocument"":{""Statement"":[]},""InstanceProfileList"":[{""InstanceProfileName"":""web""}],""RolePolicyList"":[],""RoleLastUsed"":{}}]}")
+        GlobalVars.RunInfo = New CurrentInfo()
+        Dim DBFile As New FileTable() With {.Location = details, .JSONFile = True, .JSONType = "AWS", .JSONAWSCommand = "GetAccountAuthorizationDetails_V2", .JSONSelection = "RoleDetailList"}
+        DBFile.StructuredTable = DBFile.AWSStructure(DBFile.JSONSelection, New DataTable)
+        DBFile.ImportFileToTable()
+        Assert.Equal({"web"}, DBFile.Table.Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("RoleName"))))
+    End Sub
+
     ' Add Table offers each table of the connection once, also after the tables tree was filled again (Show All Tables).
     <Fact>
     Public Sub AddTableOffersEachTableOnceAfterTheTablesAreShownAgain()
