@@ -369,8 +369,9 @@ Partial Public Class VDMMain
 
     Private Function ReturnExistingLinkingTableCount(tableAlias As String) As Integer
         ' Canvas panel names and view aliases are merged case-insensitively, so a table is counted
-        ' once whether it has a panel, a model entry or both. The alias being placed and blank
-        ' names are excluded, so re-placing a table does not count itself.
+        ' once whether it has a panel, a model entry or both. The alias being placed, blank names
+        ' and view tables not placed yet (no bounds) are excluded, so re-placing a table does not
+        ' count itself and tables loaded without bounds take one slot each.
         Dim tableNames As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
         If PanelLinking IsNot Nothing Then
             For Each ctl As Control In PanelLinking.Controls
@@ -382,7 +383,7 @@ Partial Public Class VDMMain
 
         If GlobalVars.RunInfo IsNot Nothing AndAlso GlobalVars.RunInfo.View IsNot Nothing AndAlso GlobalVars.RunInfo.View.ReportTables IsNot Nothing Then
             For Each table As VDMTable In GlobalVars.RunInfo.View.ReportTables
-                If table IsNot Nothing AndAlso Not String.Equals(table.TableAlias, tableAlias, StringComparison.OrdinalIgnoreCase) AndAlso Not String.IsNullOrWhiteSpace(table.TableAlias) Then
+                If table IsNot Nothing AndAlso Not String.Equals(table.TableAlias, tableAlias, StringComparison.OrdinalIgnoreCase) AndAlso Not String.IsNullOrWhiteSpace(table.TableAlias) AndAlso HasSavedLinkingBounds(table) Then
                     tableNames.Add(table.TableAlias)
                 End If
             Next

@@ -961,6 +961,21 @@ Public Class ViewRunTests
         Assert.Equal({"name", "country"}, Main.PanelLinking.Controls("cities").Controls("cities-Fields").Controls.Cast(Of Control)().Select(Function(c) c.Text))
     End Sub
 
+    ' A view whose tables have no saved places opens with each table's box in a slot of its own on the Linking page
+    ' (each table counted all the others of the view, so every box took the same slot).
+    <Fact>
+    Public Sub TablesWithNoSavedPlacesOpenInBoxesClearOfEachOther()
+        BuildView()
+        Dim view = GlobalVars.RunInfo.View
+        view.ReportTables.Add(New VDMTable With {.TableName = "cities", .TableAlias = "cities", .Connection = "RunDB"})
+        Main.ClearLinkingTableControls()
+        Main.BeginLinkingTableBulkLoad()
+        view.ReportTables.ForEach(Sub(t) Main.CreateTable(view, t.TableAlias, False))
+        Main.EndLinkingTableBulkLoad(view, False)
+        Dim places = view.ReportTables.Select(Function(t) Main.PanelLinking.Controls(t.TableAlias).Location).ToList()
+        Assert.Equal(3, places.Distinct().Count())
+    End Sub
+
     ' A view of views of two saved views, customers' names and orders' amounts, saved to its .vdmv.
     Private Function SavedViewOfViews(fileName As String, unionAll As Boolean) As ViewInfo
         Dim vov As New ViewInfo With {.ViewName = Path.Combine(configHome, fileName), .VoVOption = "BuildDataSet"}
