@@ -531,6 +531,8 @@ Partial Public Class VDMMain
                     Dim leftOverTable As DataTable = dsVoV.Tables(0)
                     If dsVoV.Tables.CanRemove(leftOverTable) Then
                         dsVoV.Tables.Remove(leftOverTable)
+                    Else
+                        Exit While
                     End If
                 End While
                 dsVoV.Reset()

@@ -239,12 +239,14 @@ Partial Public Class VDMMain
             End If
 
             ' Tables are always taken from index 0, so the loop removes them one by one until the
-            ' set is empty. Reset then clears the remaining schema.
+            ' set is empty or the first one cannot be removed. Reset then clears the rest.
             If GlobalVars.RunInfo.VoV.VoVOption = "SingleSummary" Then
                 While GlobalVars.dsVoV.Tables.Count > 0
                     Dim tbl As DataTable = GlobalVars.dsVoV.Tables.Item(0)
                     If GlobalVars.dsVoV.Tables.CanRemove(tbl) Then
                         GlobalVars.dsVoV.Tables.Remove(tbl)
+                    Else
+                        Exit While
                     End If
                 End While
 

@@ -1047,6 +1047,20 @@ Public Class ViewRunTests
         Assert.Equal("south.orders notes", Main.TxtNotes.Text)
     End Sub
 
+    ' Reset with a view of views' data set holding two related tables (the parent can't go while its relation holds it)
+    ' ends with the data set empty (the loop spun on the parent table for ever).
+    <Fact>
+    Public Sub ResetEndsWithRelatedTablesInTheViewOfViewsDataSet()
+        GlobalVars.dsVoV = New DataSet
+        Dim parent = GlobalVars.dsVoV.Tables.Add("north_Details"), child = GlobalVars.dsVoV.Tables.Add("north_Summary")
+        parent.Columns.Add("id", GetType(Integer)) : child.Columns.Add("id", GetType(Integer))
+        GlobalVars.dsVoV.Relations.Add(parent.Columns(0), child.Columns(0))
+
+        Main.ResetForm()
+
+        Assert.Equal(0, GlobalVars.dsVoV.Tables.Count)
+    End Sub
+
     ' A person leaves the View Of Views page: its builder is cleared for the next view of views. On the page the view's
     ' grid and the view of views' own grid both lie clear of the other controls of their panel (the VoV grid lay under the rest),
     ' and the panels of two added views lie inside the canvas, clear of its buttons, of each other and of the page's other

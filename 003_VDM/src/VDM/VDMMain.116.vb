@@ -212,6 +212,8 @@ Partial Public Class VDMMain
                     Dim tbl As DataTable = VDMDataSet.Tables(0)
                     If VDMDataSet.Tables.CanRemove(tbl) Then
                         VDMDataSet.Tables.Remove(tbl)
+                    Else
+                        Exit Do
                     End If
                 Loop
 
