@@ -465,7 +465,7 @@ Partial Public Class VDMMain
                         ' read even when the option differs. The view picker is shown only for
                         ' BuildDataSet VoVs without source tables or UnionAll.
                         If RunInfo.VoV.VoVOption = "BuildDataSet" And RunInfo.VoV.VDMSourceTables.Count = 0 And RunInfo.VoV.VoVSettings.UnionAll = False Then
-                            If CmbVoVViews.SelectedText = "" Then
+                            If CmbVoVViews.SelectedIndex = -1 Then
                                 CmbVoVViews.SelectedIndex = 0
                             End If
                             CmbVoVViews.BringToFront()
@@ -494,7 +494,7 @@ Partial Public Class VDMMain
                     Me.nbiSummary.Appearance.FontSizeDelta = GetFontSizeDelta(heightscale)
                     If RunInfo.IsVoV Then
                         If RunInfo.VoV.VoVOption = "BuildDataSet" And RunInfo.VoV.VDMSourceTables.Count = 0 And RunInfo.VoV.VoVSettings.UnionAll = False Then
-                            If CmbVoVViews.SelectedText = "" Then
+                            If CmbVoVViews.SelectedIndex = -1 Then
                                 CmbVoVViews.SelectedIndex = 0
                             End If
                             CmbVoVViews.BringToFront()

@@ -191,7 +191,7 @@ Partial Public Class VDMMain
 
 				' With nothing chosen, the first view is selected. This needs the picker to hold
 				' at least one item.
-				If CmbVoVViews.SelectedText = "" Then
+				If CmbVoVViews.SelectedIndex = -1 Then
 					CmbVoVViews.SelectedIndex = 0
 				End If
 
@@ -239,7 +239,7 @@ Partial Public Class VDMMain
 			btnSearch.Enabled = True
 
 			If GlobalVars.RunInfo.IsVoV = True AndAlso (GlobalVars.RunInfo.VoV.VoVOption = "BuildDataSet" And GlobalVars.RunInfo.VoV.VDMSourceTables.Count = 0 And GlobalVars.RunInfo.VoV.VoVSettings.UnionAll = False) Then
-				If CmbVoVViews.SelectedText = "" Then
+				If CmbVoVViews.SelectedIndex = -1 Then
 					CmbVoVViews.SelectedIndex = 0
 				End If
 				CmbVoVViews.BringToFront()

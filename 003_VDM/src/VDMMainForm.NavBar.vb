@@ -168,8 +168,8 @@ Partial Public Class VDMMain
             ' evaluates all three terms, so VoV, VoVSettings and VDMSourceTables must all be
             ' non-null whenever IsVoV is true.
             If RunInfo.IsVoV AndAlso (RunInfo.VoV.VoVOption = "BuildDataSet" And RunInfo.VoV.VDMSourceTables.Count = 0 And RunInfo.VoV.VoVSettings.UnionAll = False) Then
-                ' Selects the first entry only when SelectedText is empty.
-                If CmbVoVViews.SelectedText = "" Then
+                ' Selects the first entry only when no entry is selected.
+                If CmbVoVViews.SelectedIndex = -1 Then
                     CmbVoVViews.SelectedIndex = 0
                 End If
                 ' BringToFront changes the z-order so the combo draws above any control

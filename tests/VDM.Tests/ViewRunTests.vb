@@ -1047,6 +1047,25 @@ Public Class ViewRunTests
         Assert.Equal("south.orders notes", Main.TxtNotes.Text)
     End Sub
 
+    ' Back on the Details page after picking the second view of a view of views in CmbVoVViews, the pick stays (the
+    ' page picked the first view again whenever no text was highlighted in the box).
+    <Fact>
+    Public Sub AViewOfViewsViewPickedStaysOnReturningToTheDetailsPage()
+        GlobalVars.RunInfo.IsVoV = True
+        GlobalVars.RunInfo.VoV = New ViewInfo With {.VoVOption = "BuildDataSet"}
+        Main.CmbVoVViews.Properties.Items.Clear()
+        For Each name In {"north", "south"}
+            GlobalVars.RunInfo.VoV.VoVJobs.Add(New ViewInfo With {.ViewName = Path.Combine(configHome, name & ".vdm"), .VoVSummaryType = "Details"})
+            Main.CmbVoVViews.Properties.Items.Add(GlobalVars.RunInfo.VoV.VoVJobs.Last().ViewName & "_Details")
+        Next
+        Main.CmbVoVViews.SelectedIndex = 1
+
+        Main.nbiSummary.Links(0).PerformClick()
+        Main.nbiDetails.Links(0).PerformClick()
+
+        Assert.Equal(1, Main.CmbVoVViews.SelectedIndex)
+    End Sub
+
     ' Reset with a view of views' data set holding two related tables (the parent can't go while its relation holds it)
     ' ends with the data set empty (the loop spun on the parent table for ever).
     <Fact>

@@ -181,9 +181,8 @@ Partial Public Class VDMMain
                 ' The view picker is shown only for a view of views with the same-column option,
                 ' no source tables and UnionAll off.
                 If VDMView.ReturnView.VoV.VoVOption = A.VoV_Contains_Same_Column And VDMView.ReturnView.VoV.VDMSourceTables.Count = 0 And Not VDMView.ReturnView.VoV.VoVSettings.UnionAll Then
-                    ' With Option Compare Text this is a text comparison. When nothing is
-                    ' selected, the first entry is chosen.
-                    If CmbVoVViews.SelectedText = "" Then
+                    ' When nothing is selected, the first entry is chosen.
+                    If CmbVoVViews.SelectedIndex = -1 Then
                         CmbVoVViews.SelectedIndex = 0
                     End If
                     CmbVoVViews.BringToFront()
@@ -223,7 +222,7 @@ Partial Public Class VDMMain
             Me.btnSearch.Enabled = True
             If VDMView.ReturnView.IsVoV Then
                 If VDMView.ReturnView.VoV.VoVOption = A.VoV_Contains_Same_Column And VDMView.ReturnView.VoV.VDMSourceTables.Count = 0 And Not VDMView.ReturnView.VoV.VoVSettings.UnionAll Then
-                    If CmbVoVViews.SelectedText = "" Then
+                    If CmbVoVViews.SelectedIndex = -1 Then
                         CmbVoVViews.SelectedIndex = 0
                     End If
                     CmbVoVViews.BringToFront()

@@ -209,7 +209,7 @@ Partial Public Class VDMMain
                 If ViewGlobal.VoV.VoVOption = "Union" And ViewGlobal.VoV.VDMSourceTables.Count = 0 And ViewGlobal.VoV.VoVSettings.UnionAll = False Then
                     ' For a distinct union with no source tables, the view picker is shown, and
                     ' the first entry is selected when none is selected.
-                    If CmbVoVViews.SelectedText = "" Then
+                    If CmbVoVViews.SelectedIndex = -1 Then
                         CmbVoVViews.SelectedIndex = 0
                     End If
                     CmbVoVViews.BringToFront()

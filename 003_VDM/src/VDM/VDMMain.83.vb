@@ -66,7 +66,7 @@ Partial Public Class VDMMain
                             ' here, because And does not short-circuit.
                             If SelectedReportInfo.VoV.VoVOption = gc_VoVViews And SelectedReportInfo.VoV.VDMSourceTables.Count = 0 And SelectedReportInfo.VoV.VoVSettings.UnionAll = False Then
                                 ' If nothing is chosen, the picker starts on its first entry.
-                                If CmbVoVViews.SelectedText = "" Then
+                                If CmbVoVViews.SelectedIndex = -1 Then
                                     CmbVoVViews.SelectedIndex = 0
                                 End If
                                 CmbVoVViews.BringToFront()
@@ -90,7 +90,7 @@ Partial Public Class VDMMain
                         nbiSummary.Appearance.Font = New Font(nbiSummary.Appearance.Font, FontStyle.Bold)
                         If SelectedReportInfo.IsVoV Then
                             If SelectedReportInfo.VoV.VoVOption = gc_VoVViews And SelectedReportInfo.VoV.VDMSourceTables.Count = 0 And SelectedReportInfo.VoV.VoVSettings.UnionAll = False Then
-                                If CmbVoVViews.SelectedText = "" Then
+                                If CmbVoVViews.SelectedIndex = -1 Then
                                     CmbVoVViews.SelectedIndex = 0
                                 End If
                                 CmbVoVViews.BringToFront()
