@@ -400,9 +400,8 @@ Partial Public Class VDMMain
                     Case "Yes"
                         ResetFilterAndSortInfo()
                         ' ResetViewSearch is cleared first so that only a cancelled save dialog
-                        ' below can stop the switch to the master job page; every other outcome of
-                        ' this branch, including the refusal message, still reaches the page
-                        ' switch.
+                        ' or the refusal message below can stop the switch to the master job
+                        ' page; every other outcome of this branch still reaches the page switch.
                         goViewGlobal.ResetViewSearch = False
 
                         ' Views whose name ends with the view or watcher extension cannot be saved
@@ -461,9 +460,10 @@ Partial Public Class VDMMain
                                 End If
                             End If
                         Else
-                            ' ResetViewSearch is still False on this path, so after this message
-                            ' the form is reset and the master job page opens all the same.
+                            ' Nothing was saved, so ResetViewSearch keeps the form and page
+                            ' unchanged, as a cancelled dialog does.
                             DevExpress.XtraEditors.XtraMessageBox.Show("You cannot save a standard View as an MFD file. The MFD Designer is currently disabled. Please select 'No' to re-enable")
+                            goViewGlobal.ResetViewSearch = True
                         End If
                         If goViewGlobal.ResetViewSearch = False Then
                             ' ResetForm discards the current view, so the save steps above must
