@@ -212,12 +212,12 @@ Partial Public Class VDMMain
 
                                     For Each cap As Capture In Match.Captures
 
-                                        ' Element 1 must exist, so the match needs a double quote.
-                                        ' Without one the index fails and the outer Catch ends the
-                                        ' click. For ` relation_type = "ab` the split gives "ab",
-                                        ' and the match becomes "relation_type = ab" without its
-                                        ' leading space.
+                                        ' A match with no double quote (an unquoted value) is
+                                        ' left as it is. For ` relation_type = "ab` the split gives
+                                        ' "ab", and the match becomes "relation_type = ab" without
+                                        ' its leading space.
                                         Dim tmpSQLText() As String = cap.Value.Split("""")
+                                        If tmpSQLText.Length < 2 Then Continue For
                                         Dim RelTypeInText As String = tmpSQLText(1)
 
                                         ' Strips a UTF-8 byte order mark that shows up as these
@@ -232,8 +232,8 @@ Partial Public Class VDMMain
 
                                 Next
 
-                                ' Same shape as above, but the value must sit behind a single
-                                ' quote. For ` column_id = '12` the split gives "12".
+                                ' Same shape as above, but the value sits behind a single quote.
+                                ' For ` column_id = '12` the split gives "12".
                                 matches = Regex.Matches(Nqlresult_FinalText, " column_id =(...\w)", RegexOptions.IgnoreCase)
 
                                 For Each Match As Match In matches
@@ -241,6 +241,7 @@ Partial Public Class VDMMain
                                     For Each cap As Capture In Match.Captures
 
                                         Dim tmpSQLText() As String = cap.Value.Split("'")
+                                        If tmpSQLText.Length < 2 Then Continue For
                                         Dim RelTypeInText As String = tmpSQLText(1)
 
                                         RelTypeInText = RelTypeInText.Replace("ï»¿", "")
