@@ -268,7 +268,7 @@ Partial Public Class VDMMain
 
 	Private Sub btnAtLastDayofLastMonth_Click(sender As Object, e As ItemClickEventArgs) Handles btnAtLastDayofLastMonth.ItemClick
 		Try
-			TLFilter.FocusedNode.SetValue(TLFilter.Columns(2), "MONTH(%ColName%) =	(MONTH(NOW()) - 1) and year(%ColName%)=YEAR(now()) and %ColName% =Date_add(%ColName%,interval -day(%ColName%)day)")
+			TLFilter.FocusedNode.SetValue(TLFilter.Columns(2), "MONTH(%ColName%) =	(MONTH(NOW()) - 1) and year(%ColName%)=YEAR(now()) and DATE(%ColName%) =Date_add(CURDATE(),interval -day(CURDATE())day)")
 			TLFilter.Focus()
 		Catch ex As Exception
 			'20200624 - give users a chance to get back to the form if they get off in a no mans land.
