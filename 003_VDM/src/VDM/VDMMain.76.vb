@@ -268,7 +268,7 @@ Partial Public Class VDMMain
 
 	Private Sub btnAtLastDayofLastMonth_Click(sender As Object, e As ItemClickEventArgs) Handles btnAtLastDayofLastMonth.ItemClick
 		Try
-			TLFilter.FocusedNode.SetValue(TLFilter.Columns(2), "MONTH(%ColName%) =	(MONTH(NOW()) - 1) and year(%ColName%)=YEAR(now()) and DATE(%ColName%) =Date_add(CURDATE(),interval -day(CURDATE())day)")
+			TLFilter.FocusedNode.SetValue(TLFilter.Columns(2), "MONTH(%ColName%) =	MONTH(NOW() - INTERVAL 1 MONTH) and year(%ColName%)=YEAR(NOW() - INTERVAL 1 MONTH) and DATE(%ColName%) =Date_add(CURDATE(),interval -day(CURDATE())day)")
 			TLFilter.Focus()
 		Catch ex As Exception
 			'20200624 - give users a chance to get back to the form if they get off in a no mans land.
@@ -278,7 +278,7 @@ Partial Public Class VDMMain
 
 	Private Sub btnAtLastMonth_Click(sender As Object, e As ItemClickEventArgs) Handles btnAtLastMonth.ItemClick
 		Try
-			TLFilter.FocusedNode.SetValue(TLFilter.Columns(2), "MONTH(%ColName%) = MONTH(NOW()) - 1 and year(%ColName%)=YEAR(now())")
+			TLFilter.FocusedNode.SetValue(TLFilter.Columns(2), "MONTH(%ColName%) = MONTH(NOW() - INTERVAL 1 MONTH) and year(%ColName%)=YEAR(NOW() - INTERVAL 1 MONTH)")
 			TLFilter.Focus()
 		Catch ex As Exception
 			'20200624 - give users a chance to get back to the form if they get off in a no mans land.
