@@ -961,6 +961,21 @@ Public Class ViewRunTests
         Assert.Equal({"name", "country"}, Main.PanelLinking.Controls("cities").Controls("cities-Fields").Controls.Cast(Of Control)().Select(Function(c) c.Text))
     End Sub
 
+    ' A view whose tables have no saved places opens with each table's box in a slot of its own on the Linking page
+    ' (each table counted all the others of the view, so every box took the same slot).
+    <Fact>
+    Public Sub TablesWithNoSavedPlacesOpenInBoxesClearOfEachOther()
+        BuildView()
+        Dim view = GlobalVars.RunInfo.View
+        view.ReportTables.Add(New VDMTable With {.TableName = "cities", .TableAlias = "cities", .Connection = "RunDB"})
+        Main.ClearLinkingTableControls()
+        Main.BeginLinkingTableBulkLoad()
+        view.ReportTables.ForEach(Sub(t) Main.CreateTable(view, t.TableAlias, False))
+        Main.EndLinkingTableBulkLoad(view, False)
+        Dim places = view.ReportTables.Select(Function(t) Main.PanelLinking.Controls(t.TableAlias).Location).ToList()
+        Assert.Equal(3, places.Distinct().Count())
+    End Sub
+
     ' A view of views of two saved views, customers' names and orders' amounts, saved to its .vdmv.
     Private Function SavedViewOfViews(fileName As String, unionAll As Boolean) As ViewInfo
         Dim vov As New ViewInfo With {.ViewName = Path.Combine(configHome, fileName), .VoVOption = "BuildDataSet"}
@@ -1030,6 +1045,39 @@ Public Class ViewRunTests
         Main.CmbVoVViews.SelectedIndex = 1
 
         Assert.Equal("south.orders notes", Main.TxtNotes.Text)
+    End Sub
+
+    ' Back on the Details page after picking the second view of a view of views in CmbVoVViews, the pick stays (the
+    ' page picked the first view again whenever no text was highlighted in the box).
+    <Fact>
+    Public Sub AViewOfViewsViewPickedStaysOnReturningToTheDetailsPage()
+        GlobalVars.RunInfo.IsVoV = True
+        GlobalVars.RunInfo.VoV = New ViewInfo With {.VoVOption = "BuildDataSet"}
+        Main.CmbVoVViews.Properties.Items.Clear()
+        For Each name In {"north", "south"}
+            GlobalVars.RunInfo.VoV.VoVJobs.Add(New ViewInfo With {.ViewName = Path.Combine(configHome, name & ".vdm"), .VoVSummaryType = "Details"})
+            Main.CmbVoVViews.Properties.Items.Add(GlobalVars.RunInfo.VoV.VoVJobs.Last().ViewName & "_Details")
+        Next
+        Main.CmbVoVViews.SelectedIndex = 1
+
+        Main.nbiSummary.Links(0).PerformClick()
+        Main.nbiDetails.Links(0).PerformClick()
+
+        Assert.Equal(1, Main.CmbVoVViews.SelectedIndex)
+    End Sub
+
+    ' Reset with a view of views' data set holding two related tables (the parent can't go while its relation holds it)
+    ' ends with the data set empty (the loop spun on the parent table for ever).
+    <Fact>
+    Public Sub ResetEndsWithRelatedTablesInTheViewOfViewsDataSet()
+        GlobalVars.dsVoV = New DataSet
+        Dim parent = GlobalVars.dsVoV.Tables.Add("north_Details"), child = GlobalVars.dsVoV.Tables.Add("north_Summary")
+        parent.Columns.Add("id", GetType(Integer)) : child.Columns.Add("id", GetType(Integer))
+        GlobalVars.dsVoV.Relations.Add(parent.Columns(0), child.Columns(0))
+
+        Main.ResetForm()
+
+        Assert.Equal(0, GlobalVars.dsVoV.Tables.Count)
     End Sub
 
     ' A person leaves the View Of Views page: its builder is cleared for the next view of views. On the page the view's
