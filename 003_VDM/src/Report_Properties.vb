@@ -2327,8 +2327,8 @@ Public Class BorderColor
         Private m_ChartName As String
         Private m_Bookmark As String
         Private m_ChartDataSet As String
-        Private m_ChartType As RDL2010.ChartType
-        Private m_SubChartType As RDL2010.ChartType
+        Private m_ChartType As String
+        Private m_SubChartType As String
         Private m_Height As Integer
         Private m_Width As Integer
         Private m_Left As Integer
@@ -2512,11 +2512,11 @@ Public Class BorderColor
         <CategoryAttribute("Chart"), _
         TypeConverter(GetType(ReportProperties.ChartType)), _
         DisplayName("Chart Type")> _
-        Public Property ChartType() As RDL2010.ChartType
+        Public Property ChartType() As String
             Get
                 Return m_ChartType
             End Get
-            Set(ByVal Value As RDL2010.ChartType)
+            Set(ByVal Value As String)
                 m_ChartType = Value
             End Set
         End Property
@@ -2524,11 +2524,11 @@ Public Class BorderColor
         <CategoryAttribute("Chart"), _
         TypeConverter(GetType(ReportProperties.SubChartType)), _
         DisplayName("Sub Chart Type")> _
-         Public Property SubChartType() As RDL2010.ChartType
+         Public Property SubChartType() As String
             Get
                 Return m_SubChartType
             End Get
-            Set(ByVal Value As RDL2010.ChartType)
+            Set(ByVal Value As String)
                 m_SubChartType = Value
             End Set
         End Property

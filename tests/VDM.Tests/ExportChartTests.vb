@@ -57,6 +57,17 @@ Public Class ExportChartTests
         Assert.Equal({"Amount"}, main.cmbSeries.Items.Cast(Of Object)().Select(Function(o) o.ToString()).ToArray())
     End Sub
 
+    ' A chart type and a sub chart type picked from the chart properties' lists, as the property grid sets them, are kept.
+    <Fact>
+    Public Sub AChartTypeAndSubChartTypePickedFromTheirListsAreKept()
+        Dim chart As New ReportProperties.ChartProperties()
+        For Each pick In {({"ChartType", "Column"}), ({"SubChartType", "Stacked"})}
+            Dim p = ComponentModel.TypeDescriptor.GetProperties(chart)(pick(0))
+            p.SetValue(chart, p.Converter.ConvertFromString(pick(1)))
+            Assert.Equal(Of Object)(pick(1), p.GetValue(chart))
+        Next
+    End Sub
+
     ' A note typed on the Notes page marks the view changed, as other edits of the view do, so the window's title shows it and leaving asks to save.
     <Fact>
     Public Sub TypingANoteMarksTheViewChanged()
