@@ -115,10 +115,10 @@ Partial Public Class VDMMain
             ' A "Remove" selection changes nothing here.
             Case "Remove"
 
-            ' When Selection is empty, a bucket is still added from the dialog values, provided
-            ' the original text before " As " was not empty.
+            ' When Selection is empty the dialog was closed without an action and gave no
+            ' function, so no bucket is added.
             Case ""
-                If ManipString(0) <> "" Then
+                If NewCustomFunction <> "" Then
                     If ManipString.Count > 1 Then
                         Dim Comparison As String = ManipString(1)
                     End If

@@ -272,6 +272,19 @@ Public Class ViewRunTests
         Assert.Equal({"customers.name", "customers.city", "orders.amount"}, GlobalVars.RunInfo.View.ReportFields.Select(Function(f) f.Value()).ToArray())
     End Sub
 
+    ' A person opens the Edit Percent Bucket dialog on a bucket and closes it without Update or Remove: the fields stay as they were.
+    <Fact>
+    Public Sub ClosingThePercentBucketEditorWithoutAnActionAddsNoBucket()
+        Main.lstReportFields.Items.Clear() ' the window is shared: the list as a new view has it
+        Main.lstReportFields.Items.Add("@PB SUM(amount) As Share")
+        Using closing As New Windows.Forms.Timer With {.Interval = 100, .Enabled = True}
+            AddHandler closing.Tick, Sub() Windows.Forms.Application.OpenForms.OfType(Of CustomFunctionInput)().FirstOrDefault(Function(x) x.Visible)?.Close()
+            CallMain("EditPBField", "SUM(amount) As Share")
+        End Using
+
+        Assert.Equal({"@PB SUM(amount) As Share"}, Main.lstReportFields.Items.Cast(Of Object)().Select(Function(i) i.ToString()).ToArray())
+    End Sub
+
     ' A person drops a cube's Dimensions node onto the empty Measures list, which adds nothing, then a measure of another cube.
     <Fact>
     Public Sub AMeasureIsTakenAfterADropOntoTheMeasuresThatAddedNothing()
