@@ -1192,8 +1192,8 @@ Public Class ViewRunTests
         End Try
     End Sub
 
-    ' On the Pivot page a person opens Edit Fields: a format button pressed before a field is picked does nothing, and a
-    ' summary mode picked from its list for the amount field is what the field shows.
+    ' On the Pivot page a person opens Edit Fields: a format button or Remove Field pressed before a field is picked does
+    ' nothing, and a summary mode picked from its list for the amount field is what the field shows.
     <Fact>
     Public Sub EditFieldsAppliesTheSummaryModePickedFromItsList()
         BuildView()
@@ -1205,6 +1205,7 @@ Public Class ViewRunTests
         Try
             System.Windows.Forms.Application.DoEvents() ' Shown fills the list of fields
             edit.btnFieldOptionCurrency1.PerformClick()
+            edit.btnRemoveField.PerformClick()
 
             edit.lstFields.SelectedItem = "amount"
             edit.cmbSummaryMode.SelectedItem = "Percent of the Grand Total"
