@@ -139,10 +139,10 @@ Partial Public Class VDMMain
             ' Remove leaves the function off the list.
             Case "Remove"
                 Exit Sub
-            ' With no selection, the dialog's values are still added whenever the original text
-            ' was not empty.
+            ' With no selection the dialog was closed without a choice and gave no function, so
+            ' nothing is added.
             Case ""
-                If ary(0) <> "" Then
+                If cf <> "" Then
                     Dim parms As String = ""
                     If ary.Count > 1 Then
                         parms = ary(1)
