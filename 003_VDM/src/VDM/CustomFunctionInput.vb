@@ -33,7 +33,7 @@ Public Class CustomFunctionInput
         ' Ok does nothing while the column name is empty, so Selection stays "" and the caller
         ' sees no choice.
         If (txtColumnName.Text <> "") Then
-            Selection = "Ok"
+            Selection = "Okay"
             CustomFunction = txtFunction.Text
             ColumnName = txtColumnName.Text
             Me.Close()
