@@ -272,6 +272,19 @@ Public Class ViewRunTests
         Assert.Equal({"customers.name", "customers.city", "orders.amount"}, GlobalVars.RunInfo.View.ReportFields.Select(Function(f) f.Value()).ToArray())
     End Sub
 
+    ' A person opens the Edit Percent Bucket dialog on a bucket and closes it without Update or Remove: the fields stay as they were.
+    <Fact>
+    Public Sub ClosingThePercentBucketEditorWithoutAnActionAddsNoBucket()
+        Main.lstReportFields.Items.Clear() ' the window is shared: the list as a new view has it
+        Main.lstReportFields.Items.Add("@PB SUM(amount) As Share")
+        Using closing As New Windows.Forms.Timer With {.Interval = 100, .Enabled = True}
+            AddHandler closing.Tick, Sub() Windows.Forms.Application.OpenForms.OfType(Of CustomFunctionInput)().FirstOrDefault(Function(x) x.Visible)?.Close()
+            CallMain("EditPBField", "SUM(amount) As Share")
+        End Using
+
+        Assert.Equal({"@PB SUM(amount) As Share"}, Main.lstReportFields.Items.Cast(Of Object)().Select(Function(i) i.ToString()).ToArray())
+    End Sub
+
     ' A person drops a cube's Dimensions node onto the empty Measures list, which adds nothing, then a measure of another cube.
     <Fact>
     Public Sub AMeasureIsTakenAfterADropOntoTheMeasuresThatAddedNothing()
@@ -1227,8 +1240,8 @@ Public Class ViewRunTests
         End Try
     End Sub
 
-    ' On the Pivot page a person opens Edit Fields: a format button pressed before a field is picked does nothing, and a
-    ' summary mode picked from its list for the amount field is what the field shows.
+    ' On the Pivot page a person opens Edit Fields: a format button or Remove Field pressed before a field is picked does
+    ' nothing, and a summary mode picked from its list for the amount field is what the field shows.
     <Fact>
     Public Sub EditFieldsAppliesTheSummaryModePickedFromItsList()
         BuildView()
@@ -1240,6 +1253,7 @@ Public Class ViewRunTests
         Try
             System.Windows.Forms.Application.DoEvents() ' Shown fills the list of fields
             edit.btnFieldOptionCurrency1.PerformClick()
+            edit.btnRemoveField.PerformClick()
 
             edit.lstFields.SelectedItem = "amount"
             edit.cmbSummaryMode.SelectedItem = "Percent of the Grand Total"
