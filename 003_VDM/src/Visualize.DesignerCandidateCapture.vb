@@ -302,9 +302,9 @@ Partial Public Class Visualize
 	End Function
 
 	Private Shared Async Function RenderVisualizeDesignerCandidateOnUiAsync(ByVal candidate As VisualizeDesignerCandidate, ByVal cancellationToken As Threading.CancellationToken, ByVal ownsHost As Func(Of Boolean)) As Task(Of VisualizeDesignerCandidate)
-		' This uses the most recently opened Visualize form. Last throws if no Visualize form is
-		' open.
-		Dim instance = Application.OpenForms.OfType(Of Visualize)().Last()
+		' This uses the Visualize form showing the candidate's dashboard. First throws if no
+		' Visualize form shows it.
+		Dim instance = Application.OpenForms.OfType(Of Visualize)().First(Function(form) form.DashboardDesigner1.Dashboard Is candidate.Dashboard)
 		Return Await instance.OnVisualizeDesignerUiAsync(Function()
 			Dim images = candidate.PreviewImages.ToList()
 			' Evidence about hidden-section visibility comes first, followed by the rendered-page

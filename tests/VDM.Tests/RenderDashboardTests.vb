@@ -224,6 +224,26 @@ Public Class RenderDashboardTests
         End Using
     End Sub
 
+    ' Two designer windows open, a preview prepared in the older one: its candidate is rendered on its own dashboard.
+    <Fact>
+    Public Sub APreviewPreparedInTheOlderOfTwoDesignersRendersOnItsOwnDashboard()
+        Using older As New Visualize(), newer As New Visualize()
+            For Each pair In {(older, "olderCard"), (newer, "newerCard")}
+                pair.Item1.Show()
+                Dim dashboard As New Dashboard()
+                dashboard.Items.Add(New CardDashboardItem() With {.ComponentName = pair.Item2})
+                pair.Item1.DashboardDesigner1.Dashboard = dashboard
+            Next
+            Dim candidateType = GetType(Visualize).GetNestedType("VisualizeDesignerCandidate", Reflection.BindingFlags.NonPublic)
+            Dim candidate = Activator.CreateInstance(candidateType, True)
+            candidateType.GetProperty("Dashboard").SetValue(candidate, older.DashboardDesigner1.Dashboard)
+            Dim render = DirectCast(GetType(Visualize).GetMethod("RenderVisualizeDesignerCandidateOnUiAsync", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).Invoke(Nothing, {candidate, CancellationToken.None, New Func(Of Boolean)(Function() True)}), Task)
+            While Not render.IsCompleted : Application.DoEvents() : End While
+            Dim rendered = render.GetType().GetProperty("Result").GetValue(render)
+            Assert.Contains("olderCard", CStr(candidateType.GetProperty("Visualization").GetValue(rendered)))
+        End Using
+    End Sub
+
     ''' The Visualize designer's ribbon shows its Home page with the program's Save (which keeps the dashboard in the view file), and the designer fills the window below it.
     <Fact>
     Public Sub TheVisualizeDesignersSaveStandsOnItsRibbonAndTheDesignerFillsTheWindow()
