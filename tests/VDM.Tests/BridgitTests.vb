@@ -655,4 +655,14 @@ Public Class BridgitTests
         Assert.Equal({topFive}, search.SearchCandidates("top 5 customers", {topFive, regions}))
     End Sub
 
+    ' Several reference links on a bubble with a short message: the bubble grows to hold every link button.
+    <Fact>
+    Public Sub ABubbleWithAShortMessageHoldsAllItsReferenceLinkButtons()
+        Using bubble As New PELLANIA.BridgitChat.ChatBubble("Hi", DateTime.Now, BubbleType.AI, 400)
+            bubble.AddReferenceLinkButtons(Enumerable.Range(1, 5).Select(Function(n) New PELLANIA.BridgitChat.ChatBubble.ReferenceLink With {.Title = "Link " & n, .Url = "https://example.com/" & n}).ToList())
+            Dim actions = bubble.Controls.OfType(Of FlowLayoutPanel)().First()
+            Assert.True(actions.Top + actions.Controls.Cast(Of Control)().Last().Bottom <= bubble.Height, $"last link ends at {actions.Top + actions.Controls.Cast(Of Control)().Last().Bottom}, bubble is {bubble.Height} high")
+        End Using
+    End Sub
+
 End Class

@@ -503,6 +503,8 @@ Public Class ChatBubble
 
             actionPanel.Controls.Add(refButton)
         Next
+        ' The bubble grows to hold the action column, so the lowest link button is not clipped.
+        Me.Height = Math.Max(Me.Height, actionPanel.Bottom + 10)
 
 
     End Sub
