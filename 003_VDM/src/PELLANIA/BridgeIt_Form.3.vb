@@ -152,7 +152,7 @@ Partial Public Class BridgeIt_Form
                 yesOrNoMessageBox.YesNoType = "Delete"
                 yesOrNoMessageBox.ShowDialog()
                 If yesOrNoMessageBox.Response = "Yes" Then
-                    System.IO.File.Delete(PELLANIA.StaticVariables.BridgitChatHistoryDirectory & "\" & CmbDisposition.EditValue & ".xml")
+                    System.IO.File.Delete(SettingsManagerBridgit.API.BridgitChatHistoryDirectory & APIKey & CmbDisposition.EditValue & ".txt")
                     ' Removes the selected entry, which is the one whose file was just deleted,
                     ' then falls back to a new session.
                     CmbDisposition.Properties.Items.RemoveAt(CmbDisposition.SelectedIndex)
