@@ -33,10 +33,10 @@ Partial Friend NotInheritable Class VdmMcpTools
     End Function
 
     <McpServerTool(Name:="publish"), Description("Publishes the current in-memory Knowledge draft for one schema cache and optionally installs it into a loaded editable VDM report/dashboard Bridgit workspace. reviewAction is required for every reviewed draft: approved, draft, needs_review, or no_change_needed. It does not activate environment guidance.")>
-    Public Function Publish(connectionId As String, category As String, entryId As String, expectedRevision As String, expectedBridgitRevision As String, replaceExisting As Boolean, token As CancellationToken) As Task(Of Object)
+    Public Function Publish(connectionId As String, category As String, entryId As String, reviewAction As String, expectedRevision As String, expectedBridgitRevision As String, replaceExisting As Boolean, token As CancellationToken) As Task(Of Object)
         ' Among the knowledge operations shown, only publish sets ExpectedBridgitRevision and
         ' ReplaceExisting.
-        Return applicationTools.KnowledgeAsync("publish", New VdmMcpKnowledgeRequest() With {.ConnectionId = connectionId, .Category = category, .EntryId = entryId, .ExpectedRevision = expectedRevision, .ExpectedBridgitRevision = expectedBridgitRevision, .ReplaceExisting = replaceExisting}, token)
+        Return applicationTools.KnowledgeAsync("publish", New VdmMcpKnowledgeRequest() With {.ConnectionId = connectionId, .Category = category, .EntryId = entryId, .ReviewAction = reviewAction, .ExpectedRevision = expectedRevision, .ExpectedBridgitRevision = expectedBridgitRevision, .ReplaceExisting = replaceExisting}, token)
     End Function
 
     ''' <summary>
