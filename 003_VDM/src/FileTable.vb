@@ -2243,12 +2243,71 @@ Public Class FileTable
                     ' without the statement columns.
                     Case = "RoleDetailList"
                         For Each item In x.RoleDetailList
-                            If item.RolePolicyList.Count > 0 Then
-                                For Each policy In item.RolePolicyList
-                                    If policy.PolicyDocument.Statement.Count > 0 Then
-                                        For Each state In policy.PolicyDocument.Statement
-                                            If state.Action.Count > 0 Then
-                                                For Each action In state.Action
+                                If item.RolePolicyList.Count > 0 Then
+                                    For Each policy In item.RolePolicyList
+                                        If policy.PolicyDocument.Statement.Count > 0 Then
+                                            For Each state In policy.PolicyDocument.Statement
+                                                If state.Action.Count > 0 Then
+                                                    For Each action In state.Action
+                                                        Dim RowIRead As DataRow
+                                                        RowIRead = m_Table.NewRow()
+                                                        RowIRead(0) = item.Path
+                                                        RowIRead(1) = item.RoleName
+                                                        RowIRead(2) = item.RoleId
+                                                        RowIRead(3) = item.Arn
+                                                        RowIRead(4) = item.CreateDate
+                                                        RowIRead(5) = item.AssumeRolePolicyDocument.Version
+                                                        If item.AssumeRolePolicyDocument.Statement.Count > 0 Then
+                                                            RowIRead(6) = item.AssumeRolePolicyDocument.Statement(0).Effect
+                                                            RowIRead(7) = item.AssumeRolePolicyDocument.Statement(0).Principal.Service
+                                                            RowIRead(8) = item.AssumeRolePolicyDocument.Statement(0).Action
+                                                        End If
+                                                        RowIRead(9) = ""
+                                                        RowIRead(10) = policy.PolicyName
+                                                        RowIRead(11) = policy.PolicyDocument.Version
+                                                        RowIRead(12) = state.Sid
+                                                        RowIRead(13) = state.Effect
+                                                        RowIRead(14) = action
+                                                        RowIRead(15) = state.Resource
+                                                        RowIRead(18) = item.RoleLastUsed.LastUsedDate
+                                                        RowIRead(19) = item.RoleLastUsed.Region
+
+                                                        'Add filename if selected.
+                                                        If m_AddFileName Then
+                                                            Dim loc As Integer = 0
+                                                            Dim dt As DataTable = m_StructuredTable
+                                                            For i As Integer = 0 To dt.Rows.Count - 1
+                                                                If dt.Rows(i)(0) = "DBFFileName" Then
+                                                                    loc = i
+                                                                    Exit For
+                                                                End If
+                                                            Next
+                                                            RowIRead(loc) = Location
+                                                        End If
+
+                                                        'Add import date if selected.
+                                                        If m_AddImportDate Then
+                                                            Dim loc As Integer = 0
+                                                            Dim dt As DataTable = m_StructuredTable
+                                                            For i As Integer = 0 To dt.Rows.Count - 1
+                                                                If dt.Rows(i)(0) = "DBFImportDate" Then
+                                                                    loc = i
+                                                                    Exit For
+                                                                End If
+                                                            Next
+                                                            RowIRead(loc) = DateTime.Now
+                                                        End If
+                                                        For i As Integer = 0 To Expressions.Count - 1
+                                                            For j As Integer = 0 To m_Table.Columns.Count - 1
+                                                                If m_Table.Columns.Item(j).ColumnName = Expressions(i) Then
+                                                                    RowIRead(j) = Expressions(i)
+                                                                    Exit For
+                                                                End If
+                                                            Next
+                                                        Next
+                                                        m_Table.Rows.Add(RowIRead)
+                                                    Next
+                                                Else
                                                     Dim RowIRead As DataRow
                                                     RowIRead = m_Table.NewRow()
                                                     RowIRead(0) = item.Path
@@ -2267,7 +2326,6 @@ Public Class FileTable
                                                     RowIRead(11) = policy.PolicyDocument.Version
                                                     RowIRead(12) = state.Sid
                                                     RowIRead(13) = state.Effect
-                                                    RowIRead(14) = action
                                                     RowIRead(15) = state.Resource
                                                     RowIRead(18) = item.RoleLastUsed.LastUsedDate
                                                     RowIRead(19) = item.RoleLastUsed.Region
@@ -2306,154 +2364,96 @@ Public Class FileTable
                                                         Next
                                                     Next
                                                     m_Table.Rows.Add(RowIRead)
-                                                Next
-                                            Else
-                                                Dim RowIRead As DataRow
-                                                RowIRead = m_Table.NewRow()
-                                                RowIRead(0) = item.Path
-                                                RowIRead(1) = item.RoleName
-                                                RowIRead(2) = item.RoleId
-                                                RowIRead(3) = item.Arn
-                                                RowIRead(4) = item.CreateDate
-                                                RowIRead(5) = item.AssumeRolePolicyDocument.Version
-                                                If item.AssumeRolePolicyDocument.Statement.Count > 0 Then
-                                                    RowIRead(6) = item.AssumeRolePolicyDocument.Statement(0).Effect
-                                                    RowIRead(7) = item.AssumeRolePolicyDocument.Statement(0).Principal.Service
-                                                    RowIRead(8) = item.AssumeRolePolicyDocument.Statement(0).Action
                                                 End If
-                                                RowIRead(9) = ""
-                                                RowIRead(10) = policy.PolicyName
-                                                RowIRead(11) = policy.PolicyDocument.Version
-                                                RowIRead(12) = state.Sid
-                                                RowIRead(13) = state.Effect
-                                                RowIRead(15) = state.Resource
-                                                RowIRead(18) = item.RoleLastUsed.LastUsedDate
-                                                RowIRead(19) = item.RoleLastUsed.Region
-
-                                                'Add filename if selected.
-                                                If m_AddFileName Then
-                                                    Dim loc As Integer = 0
-                                                    Dim dt As DataTable = m_StructuredTable
-                                                    For i As Integer = 0 To dt.Rows.Count - 1
-                                                        If dt.Rows(i)(0) = "DBFFileName" Then
-                                                            loc = i
-                                                            Exit For
-                                                        End If
-                                                    Next
-                                                    RowIRead(loc) = Location
-                                                End If
-
-                                                'Add import date if selected.
-                                                If m_AddImportDate Then
-                                                    Dim loc As Integer = 0
-                                                    Dim dt As DataTable = m_StructuredTable
-                                                    For i As Integer = 0 To dt.Rows.Count - 1
-                                                        If dt.Rows(i)(0) = "DBFImportDate" Then
-                                                            loc = i
-                                                            Exit For
-                                                        End If
-                                                    Next
-                                                    RowIRead(loc) = DateTime.Now
-                                                End If
-                                                For i As Integer = 0 To Expressions.Count - 1
-                                                    For j As Integer = 0 To m_Table.Columns.Count - 1
-                                                        If m_Table.Columns.Item(j).ColumnName = Expressions(i) Then
-                                                            RowIRead(j) = Expressions(i)
-                                                            Exit For
-                                                        End If
-                                                    Next
-                                                Next
-                                                m_Table.Rows.Add(RowIRead)
+                                            Next
+                                        Else
+                                            Dim RowIRead As DataRow
+                                            RowIRead = m_Table.NewRow()
+                                            RowIRead(0) = item.Path
+                                            RowIRead(1) = item.RoleName
+                                            RowIRead(2) = item.RoleId
+                                            RowIRead(3) = item.Arn
+                                            RowIRead(4) = item.CreateDate
+                                            RowIRead(5) = item.AssumeRolePolicyDocument.Version
+                                            If item.AssumeRolePolicyDocument.Statement.Count > 0 Then
+                                                RowIRead(6) = item.AssumeRolePolicyDocument.Statement(0).Effect
+                                                RowIRead(7) = item.AssumeRolePolicyDocument.Statement(0).Principal.Service
+                                                RowIRead(8) = item.AssumeRolePolicyDocument.Statement(0).Action
                                             End If
-                                        Next
-                                    Else
-                                        Dim RowIRead As DataRow
-                                        RowIRead = m_Table.NewRow()
-                                        RowIRead(0) = item.Path
-                                        RowIRead(1) = item.RoleName
-                                        RowIRead(2) = item.RoleId
-                                        RowIRead(3) = item.Arn
-                                        RowIRead(4) = item.CreateDate
-                                        RowIRead(5) = item.AssumeRolePolicyDocument.Version
-                                        If item.AssumeRolePolicyDocument.Statement.Count > 0 Then
-                                            RowIRead(6) = item.AssumeRolePolicyDocument.Statement(0).Effect
-                                            RowIRead(7) = item.AssumeRolePolicyDocument.Statement(0).Principal.Service
-                                            RowIRead(8) = item.AssumeRolePolicyDocument.Statement(0).Action
-                                        End If
-                                        RowIRead(9) = ""
-                                        RowIRead(10) = policy.PolicyName
-                                        RowIRead(11) = policy.PolicyDocument.Version
-                                        RowIRead(18) = item.RoleLastUsed.LastUsedDate
-                                        RowIRead(19) = item.RoleLastUsed.Region
+                                            RowIRead(9) = ""
+                                            RowIRead(10) = policy.PolicyName
+                                            RowIRead(11) = policy.PolicyDocument.Version
+                                            RowIRead(18) = item.RoleLastUsed.LastUsedDate
+                                            RowIRead(19) = item.RoleLastUsed.Region
 
-                                        'Add filename if selected.
-                                        If m_AddFileName Then
-                                            Dim loc As Integer = 0
-                                            Dim dt As DataTable = m_StructuredTable
-                                            For i As Integer = 0 To dt.Rows.Count - 1
-                                                If dt.Rows(i)(0) = "DBFFileName" Then
-                                                    loc = i
-                                                    Exit For
-                                                End If
-                                            Next
-                                            RowIRead(loc) = Location
-                                        End If
+                                            'Add filename if selected.
+                                            If m_AddFileName Then
+                                                Dim loc As Integer = 0
+                                                Dim dt As DataTable = m_StructuredTable
+                                                For i As Integer = 0 To dt.Rows.Count - 1
+                                                    If dt.Rows(i)(0) = "DBFFileName" Then
+                                                        loc = i
+                                                        Exit For
+                                                    End If
+                                                Next
+                                                RowIRead(loc) = Location
+                                            End If
 
-                                        'Add import date if selected.
-                                        If m_AddImportDate Then
-                                            Dim loc As Integer = 0
-                                            Dim dt As DataTable = m_StructuredTable
-                                            For i As Integer = 0 To dt.Rows.Count - 1
-                                                If dt.Rows(i)(0) = "DBFImportDate" Then
-                                                    loc = i
-                                                    Exit For
-                                                End If
-                                            Next
-                                            RowIRead(loc) = DateTime.Now
-                                        End If
-                                        m_Table.Rows.Add(RowIRead)
-                                    End If
-                                Next
-                            Else
-                                Dim RowIRead As DataRow
-                                RowIRead = m_Table.NewRow()
-                                RowIRead(0) = item.Path
-                                RowIRead(1) = item.RoleName
-                                RowIRead(2) = item.RoleId
-                                RowIRead(3) = item.Arn
-                                RowIRead(4) = item.CreateDate
-                                RowIRead(5) = item.AssumeRolePolicyDocument.Version
-                                If item.AssumeRolePolicyDocument.Statement.Count > 0 Then
-                                    RowIRead(6) = item.AssumeRolePolicyDocument.Statement(0).Effect
-                                    RowIRead(7) = item.AssumeRolePolicyDocument.Statement(0).Principal.Service
-                                    RowIRead(8) = item.AssumeRolePolicyDocument.Statement(0).Action
-                                End If
-                                RowIRead(9) = ""
-
-                                RowIRead(18) = item.RoleLastUsed.LastUsedDate
-                                RowIRead(19) = item.RoleLastUsed.Region
-
-                                'Add filename if selected.
-                                If m_AddFileName Then
-                                    Dim loc As Integer = AddedFieldIndex("DBFFileName")
-                                    If loc >= 0 Then RowIRead(loc) = Location
-                                End If
-
-                                'Add import date if selected.
-                                If m_AddImportDate Then
-                                    Dim loc As Integer = AddedFieldIndex("DBFImportDate")
-                                    If loc >= 0 Then RowIRead(loc) = DateTime.Now
-                                End If
-                                For i As Integer = 0 To Expressions.Count - 1
-                                    For j As Integer = 0 To m_Table.Columns.Count - 1
-                                        If m_Table.Columns.Item(j).ColumnName = Expressions(i) Then
-                                            RowIRead(j) = Expressions(i)
-                                            Exit For
+                                            'Add import date if selected.
+                                            If m_AddImportDate Then
+                                                Dim loc As Integer = 0
+                                                Dim dt As DataTable = m_StructuredTable
+                                                For i As Integer = 0 To dt.Rows.Count - 1
+                                                    If dt.Rows(i)(0) = "DBFImportDate" Then
+                                                        loc = i
+                                                        Exit For
+                                                    End If
+                                                Next
+                                                RowIRead(loc) = DateTime.Now
+                                            End If
+                                            m_Table.Rows.Add(RowIRead)
                                         End If
                                     Next
-                                Next
-                                m_Table.Rows.Add(RowIRead)
-                            End If
+                                Else
+                                    Dim RowIRead As DataRow
+                                    RowIRead = m_Table.NewRow()
+                                    RowIRead(0) = item.Path
+                                    RowIRead(1) = item.RoleName
+                                    RowIRead(2) = item.RoleId
+                                    RowIRead(3) = item.Arn
+                                    RowIRead(4) = item.CreateDate
+                                    RowIRead(5) = item.AssumeRolePolicyDocument.Version
+                                    If item.AssumeRolePolicyDocument.Statement.Count > 0 Then
+                                        RowIRead(6) = item.AssumeRolePolicyDocument.Statement(0).Effect
+                                        RowIRead(7) = item.AssumeRolePolicyDocument.Statement(0).Principal.Service
+                                        RowIRead(8) = item.AssumeRolePolicyDocument.Statement(0).Action
+                                    End If
+                                    RowIRead(9) = ""
+
+                                    RowIRead(18) = item.RoleLastUsed.LastUsedDate
+                                    RowIRead(19) = item.RoleLastUsed.Region
+
+                                    'Add filename if selected.
+                                    If m_AddFileName Then
+                                        Dim loc As Integer = AddedFieldIndex("DBFFileName")
+                                        If loc >= 0 Then RowIRead(loc) = Location
+                                    End If
+
+                                    'Add import date if selected.
+                                    If m_AddImportDate Then
+                                        Dim loc As Integer = AddedFieldIndex("DBFImportDate")
+                                        If loc >= 0 Then RowIRead(loc) = DateTime.Now
+                                    End If
+                                    For i As Integer = 0 To Expressions.Count - 1
+                                        For j As Integer = 0 To m_Table.Columns.Count - 1
+                                            If m_Table.Columns.Item(j).ColumnName = Expressions(i) Then
+                                                RowIRead(j) = Expressions(i)
+                                                Exit For
+                                            End If
+                                        Next
+                                    Next
+                                    m_Table.Rows.Add(RowIRead)
+                                End If
                         Next
                 End Select
             End If

@@ -1729,19 +1729,46 @@ Public Class FileTable
                                     Next
                                 Case My.Resources.ListRoles_Role
                                     For Each role As IAMJson.IAM_Role In iamTemplate.RoleDetailList
-                                        If role.RolePolicyList.Count > 0 Then
-                                            ' These roles expand to one row per inline policy
-                                            ' times statement times action, with an empty list
-                                            ' counting as one pass. Example: 1 inline policy
-                                            ' with 2 statements of 3 actions each gives 6 rows.
-                                            ' RoleLastUsed and AssumeRolePolicyDocument are
-                                            ' dereferenced on every row, so they must not be
-                                            ' Nothing.
-                                            For Each rolePolicy As IAMJson.IAM_RolePolicy In role.RolePolicyList
-                                                If rolePolicy.PolicyDocument.Statement.Count > 0 Then
-                                                    For Each statement As IAMJson.IAM_Statement In rolePolicy.PolicyDocument.Statement
-                                                        If statement.Action.Count > 0 Then
-                                                            For Each stateAction As String In statement.Action
+                                            If role.RolePolicyList.Count > 0 Then
+                                                ' These roles expand to one row per inline policy
+                                                ' times statement times action, with an empty list
+                                                ' counting as one pass. Example: 1 inline policy
+                                                ' with 2 statements of 3 actions each gives 6 rows.
+                                                ' RoleLastUsed and AssumeRolePolicyDocument are
+                                                ' dereferenced on every row, so they must not be
+                                                ' Nothing.
+                                                For Each rolePolicy As IAMJson.IAM_RolePolicy In role.RolePolicyList
+                                                    If rolePolicy.PolicyDocument.Statement.Count > 0 Then
+                                                        For Each statement As IAMJson.IAM_Statement In rolePolicy.PolicyDocument.Statement
+                                                            If statement.Action.Count > 0 Then
+                                                                For Each stateAction As String In statement.Action
+                                                                    Dim row As DataRow = m_Table.NewRow
+                                                                    row(0) = role.Path
+                                                                    row(1) = role.RoleName
+                                                                    row(2) = role.RoleId
+                                                                    row(3) = role.Arn
+                                                                    row(4) = role.CreateDate
+                                                                    row(5) = role.AssumeRolePolicyDocument.Version
+                                                                    ' Only the first assume-role statement fills columns
+                                                                    ' 6 to 8. A role without assume-role statements
+                                                                    ' leaves those three columns null.
+                                                                    If role.AssumeRolePolicyDocument.Statement.Count > 0 Then
+                                                                        row(6) = role.AssumeRolePolicyDocument.Statement(0).Effect
+                                                                        row(7) = role.AssumeRolePolicyDocument.Statement(0).Principal.Service
+                                                                        row(8) = role.AssumeRolePolicyDocument.Statement(0).Action
+                                                                    End If
+                                                                    row(9) = ""
+                                                                    row(10) = rolePolicy.PolicyName
+                                                                    row(11) = rolePolicy.PolicyDocument.Version
+                                                                    row(12) = statement.Sid
+                                                                    row(13) = statement.Effect
+                                                                    row(14) = stateAction
+                                                                    row(15) = statement.Resource
+                                                                    row(18) = role.RoleLastUsed.LastUsedDate
+                                                                    row(19) = role.RoleLastUsed.Region
+                                                                    m_Table.Rows.Add(row)
+                                                                Next
+                                                            Else
                                                                 Dim row As DataRow = m_Table.NewRow
                                                                 row(0) = role.Path
                                                                 row(1) = role.RoleName
@@ -1749,9 +1776,6 @@ Public Class FileTable
                                                                 row(3) = role.Arn
                                                                 row(4) = role.CreateDate
                                                                 row(5) = role.AssumeRolePolicyDocument.Version
-                                                                ' Only the first assume-role statement fills columns
-                                                                ' 6 to 8. A role without assume-role statements
-                                                                ' leaves those three columns null.
                                                                 If role.AssumeRolePolicyDocument.Statement.Count > 0 Then
                                                                     row(6) = role.AssumeRolePolicyDocument.Statement(0).Effect
                                                                     row(7) = role.AssumeRolePolicyDocument.Statement(0).Principal.Service
@@ -1762,75 +1786,51 @@ Public Class FileTable
                                                                 row(11) = rolePolicy.PolicyDocument.Version
                                                                 row(12) = statement.Sid
                                                                 row(13) = statement.Effect
-                                                                row(14) = stateAction
                                                                 row(15) = statement.Resource
                                                                 row(18) = role.RoleLastUsed.LastUsedDate
                                                                 row(19) = role.RoleLastUsed.Region
                                                                 m_Table.Rows.Add(row)
-                                                            Next
-                                                        Else
-                                                            Dim row As DataRow = m_Table.NewRow
-                                                            row(0) = role.Path
-                                                            row(1) = role.RoleName
-                                                            row(2) = role.RoleId
-                                                            row(3) = role.Arn
-                                                            row(4) = role.CreateDate
-                                                            row(5) = role.AssumeRolePolicyDocument.Version
-                                                            If role.AssumeRolePolicyDocument.Statement.Count > 0 Then
-                                                                row(6) = role.AssumeRolePolicyDocument.Statement(0).Effect
-                                                                row(7) = role.AssumeRolePolicyDocument.Statement(0).Principal.Service
-                                                                row(8) = role.AssumeRolePolicyDocument.Statement(0).Action
                                                             End If
-                                                            row(9) = ""
-                                                            row(10) = rolePolicy.PolicyName
-                                                            row(11) = rolePolicy.PolicyDocument.Version
-                                                            row(12) = statement.Sid
-                                                            row(13) = statement.Effect
-                                                            row(15) = statement.Resource
-                                                            row(18) = role.RoleLastUsed.LastUsedDate
-                                                            row(19) = role.RoleLastUsed.Region
-                                                            m_Table.Rows.Add(row)
+                                                        Next
+                                                    Else
+                                                        Dim row As DataRow = m_Table.NewRow
+                                                        row(0) = role.Path
+                                                        row(1) = role.RoleName
+                                                        row(2) = role.RoleId
+                                                        row(3) = role.Arn
+                                                        row(4) = role.CreateDate
+                                                        row(5) = role.AssumeRolePolicyDocument.Version
+                                                        If role.AssumeRolePolicyDocument.Statement.Count > 0 Then
+                                                            row(6) = role.AssumeRolePolicyDocument.Statement(0).Effect
+                                                            row(7) = role.AssumeRolePolicyDocument.Statement(0).Principal.Service
+                                                            row(8) = role.AssumeRolePolicyDocument.Statement(0).Action
                                                         End If
-                                                    Next
-                                                Else
-                                                    Dim row As DataRow = m_Table.NewRow
-                                                    row(0) = role.Path
-                                                    row(1) = role.RoleName
-                                                    row(2) = role.RoleId
-                                                    row(3) = role.Arn
-                                                    row(4) = role.CreateDate
-                                                    row(5) = role.AssumeRolePolicyDocument.Version
-                                                    If role.AssumeRolePolicyDocument.Statement.Count > 0 Then
-                                                        row(6) = role.AssumeRolePolicyDocument.Statement(0).Effect
-                                                        row(7) = role.AssumeRolePolicyDocument.Statement(0).Principal.Service
-                                                        row(8) = role.AssumeRolePolicyDocument.Statement(0).Action
+                                                        row(9) = ""
+                                                        row(10) = rolePolicy.PolicyName
+                                                        row(11) = rolePolicy.PolicyDocument.Version
+                                                        row(18) = role.RoleLastUsed.LastUsedDate
+                                                        row(19) = role.RoleLastUsed.Region
+                                                        m_Table.Rows.Add(row)
                                                     End If
-                                                    row(9) = ""
-                                                    row(10) = rolePolicy.PolicyName
-                                                    row(11) = rolePolicy.PolicyDocument.Version
-                                                    row(18) = role.RoleLastUsed.LastUsedDate
-                                                    row(19) = role.RoleLastUsed.Region
-                                                    m_Table.Rows.Add(row)
+                                                Next
+                                            Else
+                                                Dim row As DataRow = m_Table.NewRow
+                                                row(0) = role.Path
+                                                row(1) = role.RoleName
+                                                row(2) = role.RoleId
+                                                row(3) = role.Arn
+                                                row(4) = role.CreateDate
+                                                row(5) = role.AssumeRolePolicyDocument.Version
+                                                If role.AssumeRolePolicyDocument.Statement.Count > 0 Then
+                                                    row(6) = role.AssumeRolePolicyDocument.Statement(0).Effect
+                                                    row(7) = role.AssumeRolePolicyDocument.Statement(0).Principal.Service
+                                                    row(8) = role.AssumeRolePolicyDocument.Statement(0).Action
                                                 End If
-                                            Next
-                                        Else
-                                            Dim row As DataRow = m_Table.NewRow
-                                            row(0) = role.Path
-                                            row(1) = role.RoleName
-                                            row(2) = role.RoleId
-                                            row(3) = role.Arn
-                                            row(4) = role.CreateDate
-                                            row(5) = role.AssumeRolePolicyDocument.Version
-                                            If role.AssumeRolePolicyDocument.Statement.Count > 0 Then
-                                                row(6) = role.AssumeRolePolicyDocument.Statement(0).Effect
-                                                row(7) = role.AssumeRolePolicyDocument.Statement(0).Principal.Service
-                                                row(8) = role.AssumeRolePolicyDocument.Statement(0).Action
+                                                row(9) = ""
+                                                row(18) = role.RoleLastUsed.LastUsedDate
+                                                row(19) = role.RoleLastUsed.Region
+                                                m_Table.Rows.Add(row)
                                             End If
-                                            row(9) = ""
-                                            row(18) = role.RoleLastUsed.LastUsedDate
-                                            row(19) = role.RoleLastUsed.Region
-                                            m_Table.Rows.Add(row)
-                                        End If
                                     Next
                             End Select
                     End Select
