@@ -2243,7 +2243,6 @@ Public Class FileTable
                     ' without the statement columns.
                     Case = "RoleDetailList"
                         For Each item In x.RoleDetailList
-                            If item.InstanceProfileList.Count <= 0 Then
                                 If item.RolePolicyList.Count > 0 Then
                                     For Each policy In item.RolePolicyList
                                         If policy.PolicyDocument.Statement.Count > 0 Then
@@ -2455,7 +2454,6 @@ Public Class FileTable
                                     Next
                                     m_Table.Rows.Add(RowIRead)
                                 End If
-                            End If
                         Next
                 End Select
             End If

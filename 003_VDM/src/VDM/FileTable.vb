@@ -1729,11 +1729,6 @@ Public Class FileTable
                                     Next
                                 Case My.Resources.ListRoles_Role
                                     For Each role As IAMJson.IAM_Role In iamTemplate.RoleDetailList
-                                        ' A role with any instance profile produces no row at all;
-                                        ' only roles with an empty instance profile list reach the
-                                        ' branches below.
-                                        If role.InstanceProfileList.Count > 0 Then
-                                        Else
                                             If role.RolePolicyList.Count > 0 Then
                                                 ' These roles expand to one row per inline policy
                                                 ' times statement times action, with an empty list
@@ -1836,7 +1831,6 @@ Public Class FileTable
                                                 row(19) = role.RoleLastUsed.Region
                                                 m_Table.Rows.Add(row)
                                             End If
-                                        End If
                                     Next
                             End Select
                     End Select
