@@ -127,14 +127,12 @@ Public Class ConnectionTests
         Assert.Contains("DsSales", OpenedWebConnectionsTree("Datasent", "[{""source_id"":""s1"",""name"":""DsSales""}]", "DsSales"))
     End Sub
 
-    ' Opens a web connection, whose service on this machine answers every request with the JSON given, as VDMMain's
-    ' Open Connection does, and gives the nodes of its trees (tables, and cubes for DeepSee) once they list the one
-    ' expected (or after 10 s).
-    Private Shared Function OpenedWebConnectionsTree(type As String, json As String, expected As String) As List(Of String)
+    ' A service on this machine that answers every request with the JSON given, and adds each request's body to sent when
+    ' one is given.
+    Private Shared Function AnsweringService(json As String, Optional sent As Text.StringBuilder = Nothing) As Net.Sockets.TcpListener
         ' Plain sockets on a thread of its own: mono's HttpListener left thread-pool work that crashed the test host at unload.
         Dim service As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
         service.Start()
-        Dim url = $"http://127.0.0.1:{CType(service.LocalEndpoint, Net.IPEndPoint).Port}/"
         Dim answering As New Threading.Thread(Sub()
                                                   Try
                                                       While True
@@ -144,7 +142,9 @@ Public Class ConnectionTests
                                                                   If line.StartsWith("Content-Length:", StringComparison.OrdinalIgnoreCase) Then length = CInt(line.Substring(15))
                                                                   line = reader.ReadLine()
                                                               End While
-                                                              reader.ReadBlock(New Char(length) {}, 0, length)
+                                                              Dim request(length - 1) As Char
+                                                              reader.ReadBlock(request, 0, length)
+                                                              If sent IsNot Nothing Then SyncLock sent : sent.Append(request) : End SyncLock
                                                               Dim body = Text.Encoding.UTF8.GetBytes(json)
                                                               Dim head = Text.Encoding.ASCII.GetBytes($"HTTP/1.0 200 OK{vbCrLf}Content-Length: {body.Length}{vbCrLf}{vbCrLf}")
                                                               stream.Write(head, 0, head.Length)
@@ -155,6 +155,15 @@ Public Class ConnectionTests
                                                   End Try
                                               End Sub) With {.IsBackground = True}
         answering.Start()
+        Return service
+    End Function
+
+    ' Opens a web connection, whose service on this machine answers every request with the JSON given, as VDMMain's
+    ' Open Connection does, and gives the nodes of its trees (tables, and cubes for DeepSee) once they list the one
+    ' expected (or after 10 s).
+    Private Shared Function OpenedWebConnectionsTree(type As String, json As String, expected As String) As List(Of String)
+        Dim service = AnsweringService(json)
+        Dim url = $"http://127.0.0.1:{CType(service.LocalEndpoint, Net.IPEndPoint).Port}/"
         Try
             Dim main = ViewRunTests.DefaultMain()
             Dim unused = main.Handle
@@ -555,30 +564,7 @@ Public Class ConnectionTests
     <Fact>
     Public Sub ADrillDownOnADateRowFiltersOnTheDatesMemberKey()
         Dim sent As New Text.StringBuilder()
-        Dim service As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        service.Start()
-        Dim answering As New Threading.Thread(Sub()
-                                                  Try
-                                                      While True
-                                                          Using client = service.AcceptTcpClient(), stream = client.GetStream(), reader As New StreamReader(stream)
-                                                              Dim length = 0, line = reader.ReadLine()
-                                                              While line <> ""
-                                                                  If line.StartsWith("Content-Length:", StringComparison.OrdinalIgnoreCase) Then length = CInt(line.Substring(15))
-                                                                  line = reader.ReadLine()
-                                                              End While
-                                                              Dim body(length - 1) As Char
-                                                              reader.ReadBlock(body, 0, length)
-                                                              SyncLock sent : sent.Append(body) : End SyncLock
-                                                              Dim json = Text.Encoding.UTF8.GetBytes("{""Info"":{},""Result"":{""Cubes"":[],""children"":[]}}")
-                                                              Dim head = Text.Encoding.ASCII.GetBytes($"HTTP/1.0 200 OK{vbCrLf}Content-Length: {json.Length}{vbCrLf}{vbCrLf}")
-                                                              stream.Write(head, 0, head.Length)
-                                                              stream.Write(json, 0, json.Length)
-                                                          End Using
-                                                      End While
-                                                  Catch
-                                                  End Try
-                                              End Sub) With {.IsBackground = True}
-        answering.Start()
+        Dim service = AnsweringService("{""Info"":{},""Result"":{""Cubes"":[],""children"":[]}}", sent)
         Try
             Dim main = ViewRunTests.DefaultMain()
             Dim unused = main.Handle
